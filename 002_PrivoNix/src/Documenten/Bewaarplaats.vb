@@ -1,0 +1,21 @@
+Namespace Documenten
+''' <summary>
+''' Niet is value 0 and so the default placement.
+''' </summary>
+Public Enum Bewaarplaats
+
+	Niet
+
+	' Naast een dossier
+	Dossier
+
+	' Naast een project
+	Project
+
+	' Naast een klant
+	Relatie
+
+	Werkbon
+
+End Enum
+End Namespace

@@ -1,0 +1,13 @@
+Namespace Documenten
+''' <summary>
+''' Alle is value 0 and therefore the default filter.
+''' </summary>
+Public Enum BonFilter
+
+	Alle
+	Open
+	Afgewerkt
+	Gefactureerd
+
+End Enum
+End Namespace

@@ -1,0 +1,25 @@
+Namespace Lijsten
+
+    ''' <summary>Een bron van gegevens voor een aanpasbare weergave.</summary>
+    Public Interface IWeergavebron
+
+        Function WeergaveKolommen() As List(Of WeergaveKolom)
+
+        ''' <summary>
+        ''' Columns are requested by name. vanaf is nullable, so Nothing passes no start date.
+        ''' </summary>
+        Function WeergaveAsync(kolommen As IList(Of String), vanaf As Date?, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of WeergaveData)
+
+    End Interface
+
+    ''' <summary>Soort waarde in een weergavekolom.</summary>
+    Public Enum WeergaveSoort
+        Tekst = 0
+        Getal = 1
+        Bedrag = 2
+        Datum = 3
+        JaNee = 4
+        DatumTijd = 5
+    End Enum
+
+End Namespace

@@ -1,0 +1,127 @@
+Imports System.Threading
+Imports PrivoNix.Dashboards
+Imports Dapper
+
+Namespace Dashboards
+Partial Public Class SqlDashboards
+    Implements IDashboards
+
+    ''' <summary>
+    ''' Een dashboards-dataset, gegroepeerd: één rij per unieke (G1, G2)-
+    ''' combinatie met de twee geselecteerde maten.
+    ''' </summary>
+    Private Async Function GroeperenAsync(p As Plan, g1 As String, g2 As String,
+                                          bereik As (Vanaf As Date?, TotMet As Date?)) _
+                                          As Task(Of List(Of Groepsrij))
+        If p.Def.IsGeheugen Then
+            Return Await GroeperenGeheugenAsync(p, g1, g2, bereik)
+        Else
+            Dim bd = p.Def
+            Dim params As New DynamicParameters()
+            Dim tijd = Tijdgroep.IsTijd(g1)
+            Dim voorwaarde = Waar(p, params, bereik, tijd)
+            Dim t1 = If(g1 = "", "", If(tijd, TijdSql(g1, bd.Velden(p.DatumVeld)),
+                                         TekstSql(bd, g1)))
+            Dim t2 = If(g2 = "", "", TekstSql(bd, g2))
+            Dim m1 = bd.Maten(p.Maat1.Sleutel)
+            ' The NULL literal keeps an M2 column in every query, so each row maps the same way
+            ' whether or not a second measure is chosen.
+            Dim m2 = If(p.Maat2 Is Nothing, "NULL", bd.Maten(p.Maat2.Sleutel))
+            Dim sql As String
+            If g1 = "" Then
+                ' geen groepering: één "groep" met de filtertotalen
+                sql = $"SELECT N'' AS G1, N'' AS G2, CAST({m1} AS float) AS M1, CAST({m2} AS float) AS M2 " &
+                      $"FROM {bd.Bron} AS f WHERE {voorwaarde}"
+            Else
+                ' When there is no second grouping, G2 becomes the constant N'' and is left out of
+                ' the GROUP BY, so each G1 value yields exactly one row.
+                sql =
+                    $"SELECT {t1} AS G1, {(If(g2 = "", "N''", t2))} AS G2, CAST({m1} AS float) AS M1, CAST({m2} AS float) AS M2" & vbLf &
+                    $"FROM {bd.Bron} AS f WHERE {voorwaarde}" & vbLf &
+                    $"GROUP BY {t1}{(If(g2 = "", "", ", " & t2))}"
+            End If
+
+            Using con = Await OpenVoorAsync(bd)
+                Dim alle = Await con.QueryAsync(Of Groepsrij)(
+                    New CommandDefinition(sql, params, commandTimeout:=bd.Timeout))
+                Return alle.ToList()
+            End Using
+        End If
+    End Function
+
+    ''' <summary>
+    ''' In-memory pendant van de groepering: haal de rijen op via
+    ''' <see cref="DatasetDef.Rijen"/>, filter ze met
+    ''' <see cref="Geheugenrijen"/> en groepeer daarna.
+    ''' </summary>
+    Private Shared Async Function GroeperenGeheugenAsync(p As Plan, g1 As String, g2 As String,
+                                          bereik As (Vanaf As Date?, TotMet As Date?)) _
+                                          As Task(Of List(Of Groepsrij))
+        ' This read cannot be cancelled because no token reaches this method.
+        Dim alleRijen = Await p.Def.Rijen(CancellationToken.None)
+        Dim gefilterd = Geheugenrijen(p, alleRijen, bereik, Tijdgroep.IsTijd(g1))
+        Dim m1 = p.Def.GeheugenMaten(p.Maat1.Sleutel)
+        Dim m2 = If(p.Maat2 Is Nothing, Nothing, p.Def.GeheugenMaten(p.Maat2.Sleutel))
+        Return gefilterd _
+            .GroupBy(Function(r) (G1:=GruepSleutel(r, g1), G2:=GruepSleutel(r, g2))) _
+            .Select(Function(gr) New Groepsrij() With {
+                .G1 = gr.Key.G1,
+                .G2 = gr.Key.G2,
+                .M1 = MaatWaarde(gr, m1),
+                .M2 = MaatWaarde(gr, m2)}) _
+            .Where(Function(r) Bewaren(r.M1, r.M2)) _
+            .ToList()
+    End Function
+
+    Public Async Function WaardenAsync(dataset As String, veld As String,
+                                       context As TegelContext,
+                                       Optional annuleer As CancellationToken = Nothing) _
+                                       As Task(Of List(Of String)) _
+                                       Implements IDashboards.WaardenAsync
+        If context Is Nothing Then context = New TegelContext()
+        ' Missing rights give an empty list, not an error.
+        If Not DashboardRechten.MagInzicht(dataset, context.IsBeheerder) Then Return New List(Of String)
+
+        Dim bd = Await DefAsync(dataset, annuleer)
+        ' A null field name is treated as "", so an unknown dataset or field gives an empty list
+        ' rather than an exception.
+        If bd Is Nothing OrElse Not bd.Velden.ContainsKey(If(veld, "")) Then Return New List(Of String)
+
+        ' 200 meest voorkomende waarden, zonder periode-beperking.
+        Dim inst As New TegelInstelling() With {.Dataset = dataset, .Periode = "altijd"}
+        ' The own-records restriction applies only when the dataset supports it and the context
+        ' requests it.
+        Dim p As New Plan() With {.Def = bd, .Inst = inst, .Ctx = context, .Mijn = bd.Info.MijnMogelijk AndAlso context.ForceerMijn}
+
+        If bd.IsGeheugen Then
+            Dim rijen = Geheugenrijen(p, Await bd.Rijen(annuleer), (Nothing, Nothing), False)
+            ' Values are counted case-insensitively; each group keeps the spelling that appeared
+            ' first. The ranking is stable, so at the 200 cutoff, ties keep the order in which
+            ' they were first seen.
+            Return rijen _
+                .Select(Function(r) Convert.ToString(r(veld))) _
+                .GroupBy(Function(x) x, StringComparer.OrdinalIgnoreCase) _
+                .OrderByDescending(Function(gr) gr.Count()) _
+                .Take(200) _
+                .Select(Function(gr) gr.Key) _
+                .OrderBy(Function(x) x, StringComparer.CurrentCultureIgnoreCase) _
+                .ToList()
+        End If
+
+        Dim params As New DynamicParameters()
+        Dim voorwaarde = Waar(p, params, (Nothing, Nothing), False)
+        Dim t1 = TekstSql(bd, veld)
+        Dim sql = $"SELECT TOP (200) {t1} AS W FROM {bd.Bron} AS f WHERE {voorwaarde} GROUP BY {t1} ORDER BY COUNT(*) DESC"
+
+        Using con = Await OpenVoorAsync(bd)
+            Dim values = Await con.QueryAsync(Of String)(
+                New CommandDefinition(sql, params, commandTimeout:=bd.Timeout, cancellationToken:=annuleer))
+            ' The database returns the top 200 by frequency; they are re-sorted alphabetically
+            ' here. Whether case variants merge depends on the column collation, not on this
+            ' comparer.
+            Return values.OrderBy(Function(x) x, StringComparer.CurrentCultureIgnoreCase).ToList()
+        End Using
+    End Function
+End Class
+
+End Namespace

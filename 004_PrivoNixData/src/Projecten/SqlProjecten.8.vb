@@ -1,0 +1,58 @@
+Imports System.Threading
+Imports PrivoNix.Data.Lijsten
+Imports PrivoNix.Lijsten
+Imports PrivoNix.Projecten
+Imports Dapper
+
+Namespace Projecten
+Partial Public Class SqlProjecten : Implements IProjecten, IWeergavebron
+
+    Public Async Function KostVerwijderenAsync(id As String, kostId As Integer) As Task(Of String) Implements IProjecten.KostVerwijderenAsync
+        Using bd As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync()
+
+            ' Only removes a hand-entered line (source 1, NULL counts as 0) of this project that
+            ' has no transfer invoice and is not booked to stock; any other line matches no row.
+            Dim rijen = Await bd.ExecuteAsync("
+DELETE FROM TALTENIX.followup_cost
+WHERE id = @kostId AND project_id = @id AND ISNULL(source, 0) = @bron AND ISNULL(transfer_invoice_id, N'') = N'' AND ISNULL(stock_booked, 0) = 0",
+  New With {.kostId = kostId, .id = id, .bron = 1})
+
+            ' An empty string means success; zero rows returns the message instead.
+            If rijen = 1 Then
+                Return ""
+            Else
+                Return "Enkel een kostlijn die met de hand ingegeven werd en nog niet gefactureerd is, kan hier weg."
+            End If
+        End Using
+    End Function
+
+    Public Async Function WeergaveAsync(kolommen As IList(Of String), vanaf As Date?, maximum As Integer, Optional annuleer As CancellationToken = Nothing) As Task(Of WeergaveData) Implements IProjecten.WeergaveAsync
+        Using bd As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync(annuleer)
+            ' Projects without a date fall back to their creation time; newest come first, with
+            ' p.id breaking ties.
+            Return Await SqlWeergave.LaadAsync(
+                bd,
+                WeergaveCatalogus(),
+                kolommen,
+                "p.id",
+                $"FROM TALTENIX.project AS p LEFT JOIN TALTENIX.relation AS r ON r.id = p.relation_id LEFT JOIN {_db.Sys}code AS cs ON cs.code = 50 AND cs.value = p.state",
+                "",
+                "COALESCE(p.[date], p.ts_crea)",
+                "COALESCE(p.[date], p.ts_crea) DESC, p.id DESC",
+                vanaf,
+                maximum,
+                annuleer)
+        End Using
+    End Function
+
+    Public Async Function RecentAsync(Optional maxMinuten As Integer = 10) As Task(Of List(Of ProjectKort)) Implements IProjecten.RecentAsync
+        ' The cached list is reused only while it is at most maxMinutes old; otherwise everything
+        ' is reloaded.
+        If _laatste IsNot Nothing AndAlso (DateTime.Now - _laatsteOp).TotalMinutes <= maxMinuten Then
+            Return _laatste
+        End If
+        Return Await AllesAsync()
+    End Function
+
+End Class
+End Namespace

@@ -1,0 +1,145 @@
+Imports Avalonia
+Imports Avalonia.Controls
+Imports Avalonia.Controls.Primitives
+Imports Avalonia.Controls.Selection
+Imports Avalonia.Input
+Imports Avalonia.Layout
+Imports Avalonia.Media
+Imports Avalonia.Platform.Storage
+Imports PrivoNix.Aanmelding
+Imports PrivoNix.Beheer
+Imports PrivoNix.Data
+
+Partial Public Class BeheerPaneel
+    Inherits UserControl
+
+    Private Async Function OpenAsync(id As Integer) As Task
+        Try
+            Dim f = Await _diensten.Beheer.HaalAsync(_d.Soort, id)
+            If f Is Nothing Then
+                Melding("Deze fiche bestaat niet (meer).")
+                Exit Function
+            End If
+            Dim samenstelling As List(Of ElementLijn) = Nothing
+            If _d.Soort = BeheerSoort.Elementen Then samenstelling = Await _diensten.Beheer.SamenstellingAsync(id)
+            Await ToonAsync(f, samenstelling)
+        Catch ex As Exception
+            Melding(Vt("Openen lukte niet: ") & ex.Message)
+        End Try
+    End Function
+
+    Private Async Function NieuwAsync(kopie As Boolean) As Task
+        ' Unsaved changes are settled before the current record is replaced.
+        If Not Await MagWeggaanAsync() Then Exit Function
+        Dim f As BeheerFiche
+        ' A copy takes only the field values; its composition is not carried over because Nothing
+        ' is passed to ToonAsync.
+        If kopie AndAlso _fiche IsNot Nothing Then
+            f = New BeheerFiche
+            For Each bo In _fiche.Waarden
+                f.Waarden(bo.Key) = bo.Value
+            Next
+        Else
+            Dim fl = Filter()
+            f = Await _diensten.Beheer.NieuwAsync(_d.Soort, fl.GroepId, fl.CatalogusId, fl.GroepType)
+        End If
+        ' Clearing the selection is wrapped in _terugzetten so anything checking that flag can
+        ' tell this programmatic change from a user click.
+        _terugzetten = True
+        _grid.SelectedItem = Nothing
+        _terugzetten = False
+        Await ToonAsync(f, Nothing)
+        If kopie Then Melding("Kopie: pas minstens de code aan en bewaar.")
+        Dim eerste As Control = Nothing
+        If _velden.TryGetValue("call_id", eerste) Then eerste.Focus()
+    End Function
+
+    Private Async Function ToonAsync(f As BeheerFiche, samenstelling As List(Of ElementLijn)) As Task
+        _fiche = f
+        _metSamenstelling = samenstelling IsNot Nothing AndAlso samenstelling.Count > 0
+        Melding("")
+        Dim nieuw = f.Id = 0
+        ' A new record needs the add right, and an existing one needs the change right.
+        Dim canEdit = Mag(If(nieuw, Toegang.Toevoegen, Toegang.Wijzigen))
+        _titel.Text = If(nieuw, VtF($"Nieuw: {Vt(_d.Enkelvoud, "enkelvoud")}"), $"{f.Tekst("call_id")}")
+        _onder.Text = If(nieuw, Vt("Nog niet bewaard."), f.Tekst("descr_l1")) _
+                      & If(nieuw OrElse f.GewijzigdOp Is Nothing, "", Environment.NewLine & VtF($"Laatst gewijzigd {f.GewijzigdOp:dd/MM/yyyy HH:mm} door {f.GewijzigdDoor}")) _
+                      & If(canEdit, "", Environment.NewLine & If(nieuw, Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te maken."), Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te wijzigen.")))
+        _btnBewaar.IsVisible = canEdit
+        _btnKopie.IsVisible = Not nieuw AndAlso Mag(Toegang.Toevoegen)
+        _btnVerwijder.IsVisible = Not nieuw AndAlso Mag(Toegang.Verwijderen)
+        Await BouwFicheAsync(f, samenstelling)
+        ' Editability is set after the rebuild because BouwFicheAsync replaces every child of
+        ' _kaart.
+        _kaart.IsEnabled = canEdit
+        ' The baseline snapshot is taken only after the fields are rebuilt and filled, so it
+        ' matches exactly what is on screen.
+        _bewaard = Momentopname()
+        ToonGewijzigd()
+    End Function
+
+    Private Async Function BouwFicheAsync(f As BeheerFiche, samenstelling As List(Of ElementLijn)) As Task
+        _vullen = True
+        _velden.Clear()
+        _kaart.Children.Clear()
+        Dim TypeId = If(_d.Soort = BeheerSoort.Typen, f.Geheel("type_id"), 0)
+        Dim ExcludeCost = _diensten.KostprijzenVerborgen
+        For Each sectie In _d.Secties
+            Dim velden = (From v In _d.Velden Where v.Sectie = sectie).ToList()
+            If velden.Count = 0 Then Continue For
+            Dim ins As New StackPanel With {.Spacing = 10}
+            ins.Children.Add(Kaart.CreateTextBlock(sectie, "SectionTitle"))
+            Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,16,*")}
+            Dim r = 0, k = 0
+            For Each v In velden
+                Dim bind = Await MaakVeldAsync(v, f)
+                _velden(v.Kolom) = bind.Item2
+                ' A wide field never shares a row: if the left column is already taken, it starts
+                ' on the next row.
+                If v.Breed AndAlso k = 1 Then r += 1 : k = 0
+                ' One Auto row is added per field, which is more than needed when two narrow
+                ' fields share a row; unused Auto rows take no height.
+                rij.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
+                Grid.SetRow(bind.Item1, r) : Grid.SetColumn(bind.Item1, k * 2)
+                If v.Breed Then Grid.SetColumnSpan(bind.Item1, 3)
+                bind.Item1.Margin = New Thickness(0, 0, 0, 10)
+                rij.Children.Add(bind.Item1)
+                ' Example: narrow, narrow, wide, narrow gives row 0 columns 0 and 2, row 1
+                ' spanning all three columns, then row 2 column 0.
+                If v.Breed OrElse k = 1 Then r += 1 : k = 0 Else k = 1
+            Next
+            ins.Children.Add(rij)
+            Dim sectieKaart As New Border With {.Child = ins}
+            sectieKaart.Classes.Add("Card") : _kaart.Children.Add(sectieKaart)
+        Next
+        If _d.Soort = BeheerSoort.Elementen Then
+            _samenKaart = New Border With {.Child = SamenstellingInhoud(f, samenstelling)}
+            _samenKaart.Classes.Add("Card")
+            _kaart.Children.Add(_samenKaart)
+        End If
+        ' Files and suppliers are keyed on f.Id, so they appear only for records that are already
+        ' saved.
+        If _d.Soort = BeheerSoort.Leveringen AndAlso f.Id <> 0 Then
+            Dim bi As New StackPanel With {.Spacing = 10}
+            bi.Children.Add(Kaart.CreateTextBlock("Bestanden", "SectionTitle"))
+            bi.Children.Add(New BestandenPaneel(_diensten, Documenten.Mapsoort.Leveringen, f.Id.ToString(), Nothing) With {.Height = 320})
+            Dim bkaart As New Border With {.Child = bi}
+            bkaart.Classes.Add("Card") : _kaart.Children.Add(bkaart)
+        End If
+        ' Suppliers stay hidden whenever cost prices are hidden.
+        If _d.Soort = BeheerSoort.Artikels AndAlso f.Id <> 0 AndAlso Not ExcludeCost Then
+            Dim lv As New StackPanel With {.Spacing = 10}
+            lv.Children.Add(Kaart.CreateTextBlock("Leveranciers", "SectionTitle"))
+            lv.Children.Add(New ArtikelLeveranciersPaneel(_diensten, f.Id, _lijsten.Van("leverancier").ToList(), Mag(Toegang.Wijzigen), AddressOf PrijzenVernieuwenAsync))
+            Dim lkaart As New Border With {.Child = lv}
+            lkaart.Classes.Add("Card") : _kaart.Children.Add(lkaart)
+        End If
+        If f.Id <> 0 Then
+            If f.AangemaaktOp IsNot Nothing Then
+                _kaart.Children.Add(Kaart.CreateTextBlock(VtF($"Aangemaakt {f.AangemaaktOp:dd/MM/yyyy} door {f.AangemaaktDoor} · nummer {f.Id}"), "Muted"))
+            End If
+        End If
+        _vullen = False
+    End Function
+
+End Class

@@ -1,0 +1,40 @@
+Imports Avalonia.Controls
+Imports Avalonia.Interactivity
+Imports Microsoft.Data.SqlClient
+
+Partial Public Class InstellingenView
+    Inherits UserControl
+
+#Region "Databank"
+    Private Async Sub OnTestCloudClick(s As Object, e As RoutedEventArgs)
+        Dim txtState = Me.FindControl(Of TextBlock)("TxtCloudStaat")
+        Dim cnstr = Ingevuld().CloudConnectionString()
+        ' An empty string means server or database is missing; no connection is attempted then.
+        If cnstr = "" Then
+            txtState.Text = "Vul server en database in."
+            Return
+        End If
+        txtState.Text = "Verbinden…"
+        ' Async Sub handlers cannot be awaited by their caller, so any failure while opening or
+        ' querying is caught here and shown in the status text instead of escaping.
+        Try
+            Using connectie As New SqlConnection(cnstr)
+                Await connectie.OpenAsync()
+                Using commando = New SqlCommand("SELECT COUNT(*) FROM Companys", connectie)
+                    Dim resultaat = Await commando.ExecuteScalarAsync()
+                    txtState.Text = $"Verbonden: {resultaat} bedrijven in Companys."
+                End Using
+            End Using
+        Catch ex As Exception
+            txtState.Text = "Verbinden lukte niet: " & ex.Message
+        End Try
+    End Sub
+#End Region
+
+#Region "Slack"
+    Private Async Sub OnTestSlackClick(s As Object, e As RoutedEventArgs)
+        Await SlackTestAsync()
+    End Sub
+#End Region
+
+End Class

@@ -1,0 +1,227 @@
+Imports Avalonia.Controls
+Imports Avalonia.Layout
+Imports Avalonia.Media
+Imports PrivoNix.Offertes
+Imports STUNT
+Imports STUNT.Codering
+
+Partial Public Class OfferteView
+
+    ' De calculatie-parameters in een dialoog, zoals het tabblad Calculatie van een offerte in TALTENIX.
+    Private Async Function CalculatieAsync(bewerk As Boolean) As Task
+        ' When GeenKost is set, the function returns without showing the dialog.
+        If Not GeenKost Then
+            Dim CurrentOfferte = _offerte
+            ' This box starts checked only when more than one row is selected. A single
+            ' selection leaves it off.
+            Dim FifthCheckBox As New CheckBox With {.Content = "Enkel op de gekozen posten (anders alle posten)", .IsChecked = _grid.SelectedItems.Count > 1}
+
+            Dim bepaling As New StackPanel With {.Spacing = 12}
+            bepaling.Children.Add(Kaart.CreateTextBlock("Zoals het tabblad Calculatie van een offerte in TALTENIX.", "Muted"))
+
+            Dim ArbeidComboBox As New ComboBox With {.ItemsSource = _keuzes.Arbeid.Select(Function(a) a.Item2).ToList(), .MinWidth = 260}
+            ' FindIndex gives -1 when no hour code matches, which leaves the combo box with no
+            ' selection.
+            ArbeidComboBox.SelectedIndex = _keuzes.Arbeid.FindIndex(Function(a) a.Item1 = CalcGetal("labor_c_type"))
+            Dim ArbeidTextBox = GetalVak(CalcGetal("labor_c_price"), 110)
+            AddHandler ArbeidComboBox.SelectionChanged, Sub()
+                                                            Dim rij = _keuzes.Uurcode(ArbeidComboBox.SelectedIndex)
+                                                            ' The hourly rate is replaced only when the chosen
+                                                            ' code carries a non-blank numeric value. Otherwise
+                                                            ' the typed rate stays.
+                                                            If rij IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(rij.Item3) AndAlso IsNumeric(rij.Item3) Then ArbeidTextBox.Text = CDbl(rij.Item3).Waarde2Tekst
+                                                        End Sub
+            Dim nuToepassen As New Button With {.Content = "Nu toepassen op de posten"}
+            nuToepassen.Classes.Add("Secondary")
+            ToolTip.SetTip(nuToepassen, "Deze uurcode en loonkost op de posten zetten (bij een element op zijn middelen).")
+
+            Dim ApplySalesPriceCheck As New CheckBox With {.Content = "Verkoopprijs toepassen", .IsChecked = CurrentOfferte.VerkoopprijsToepassen}
+            Dim PriceLevelSelector As New ComboBox With {.ItemsSource = {"Verkoopprijs 1", "Verkoopprijs 2", "Verkoopprijs 3"}, .SelectedIndex = Math.Max(0, Math.Min(2, CurrentOfferte.StandaardVerkoopprijs - 1)), .IsEnabled = CurrentOfferte.VerkoopprijsToepassen}
+            Dim CustomerPriceTypeCheck As New CheckBox With {.Content = "Prijsbepaling van de klant", .IsChecked = CurrentOfferte.PrijstypeKlant}
+            Dim PriceBlockCheck As New CheckBox With {.Content = "Prijs blokkeren (nieuwe elementen)", .IsChecked = CurrentOfferte.PrijsBlokkeren}
+            Dim FourthCheckBox As New CheckBox With {.Content = "Afbeeldingen afdrukken", .IsChecked = CurrentOfferte.FotosAfdrukken}
+            AddHandler ApplySalesPriceCheck.IsCheckedChanged, Sub() PriceLevelSelector.IsEnabled = ApplySalesPriceCheck.IsChecked
+            AddHandler CustomerPriceTypeCheck.IsCheckedChanged, Sub() CustomerPriceTypeCheck.FontWeight = If(CustomerPriceTypeCheck.IsChecked, FontWeight.SemiBold, FontWeight.Regular)
+
+            Dim delen As New StackPanel With {.Spacing = 6}
+            delen.Children.Add(CalcRij("Uurcode", ArbeidComboBox))
+            delen.Children.Add(CalcRij("Loonkost per uur", ArbeidTextBox, nuToepassen))
+            delen.Children.Add(CalcRij("Verkoopprijs", ApplySalesPriceCheck, PriceLevelSelector))
+            delen.Children.Add(CalcRij("", CustomerPriceTypeCheck))
+            delen.Children.Add(CalcRij("", PriceBlockCheck))
+            delen.Children.Add(CalcRij("", FourthCheckBox))
+            bepaling.Children.Add(Projectoverzicht.Kaartje("Als standaard voor nieuwe posten", "Bewaard met de offerte; geldt meteen voor de posten die je daarna toevoegt.", delen))
+
+            Dim FirstRadioButton As New RadioButton With {.Content = "Factoren per soort", .GroupName = "methode", .IsChecked = True}
+            Dim FirstPriceBox = GetalVak(CalcGetal("factor_material"), 80)
+            Dim LaborFactorBox = GetalVak(CalcGetal("factor_labor"), 80)
+            Dim EquipmentFactorBox = GetalVak(CalcGetal("factor_equipment"), 80)
+            Dim FourthPriceBox = GetalVak(CalcGetal("factor_subcontract"), 80)
+            Dim FifthPriceBox = GetalVak(CalcGetal("factor_unitprice"), 80)
+            Dim SecondRadioButton As New RadioButton With {.Content = "Verkoopprijzen uit de bibliotheek", .GroupName = "methode"}
+            ' Index 0 is cost price without factors. The stored value is clamped to 0..3, so
+            ' an out-of-range value still selects an entry.
+            Dim SecondComboBox As New ComboBox With {.ItemsSource = {"Kostprijs (geen factoren)", "Verkoopprijs 1", "Verkoopprijs 2", "Verkoopprijs 3"}, .SelectedIndex = Math.Max(0, Math.Min(3, CInt(CalcGetal("sales_price"))))}
+            Dim ThirdRadioButton As New RadioButton With {.Content = "Hoeveelheid uren", .GroupName = "methode"}
+            Dim LaborQtyFactorBox = GetalVak(CalcGetal("factor_qty_labor"), 80)
+            Dim AdditionalHoursBox = GetalVak(CalcGetal("additional_hours"), 80)
+            Dim open As New RadioButton With {.Content = "Open begroting (factoren op het totaal)", .GroupName = "methode"}
+            ' This builds three rows, read from keys factor1 to factor3. Their description
+            ' boxes start empty.
+            Dim ValueRows = Enumerable.Range(1, 3).Select(Function(i) (Factor:=GetalVak(CalcGetal("factor" & i), 80), Omschrijving:=New TextBox)).ToList()
+            Dim toepassen As New Button With {.Content = "Methode toepassen…"}
+            toepassen.Classes.Add("Primary")
+            Dim delenFactor As New StackPanel With {.Spacing = 6}
+            delenFactor.Children.Add(FirstRadioButton)
+            delenFactor.Children.Add(CalcRij("   materiaal / arbeid (%)", FirstPriceBox, LaborFactorBox))
+            delenFactor.Children.Add(CalcRij("   materieel / onderaanneming (%)", EquipmentFactorBox, FourthPriceBox))
+            delenFactor.Children.Add(CalcRij("   factor op de eenheidsprijs (%)", FifthPriceBox))
+            delenFactor.Children.Add(SecondRadioButton)
+            delenFactor.Children.Add(CalcRij("   prijs", SecondComboBox))
+            delenFactor.Children.Add(ThirdRadioButton)
+            delenFactor.Children.Add(CalcRij("   uren + % of extra uren", LaborQtyFactorBox, AdditionalHoursBox))
+            delenFactor.Children.Add(open)
+            For Each v In ValueRows
+                delenFactor.Children.Add(CalcRij("   factor (%) en omschrijving", v.Factor, v.Omschrijving))
+            Next
+            delenFactor.Children.Add(FifthCheckBox)
+            delenFactor.Children.Add(toepassen)
+            bepaling.Children.Add(Projectoverzicht.Kaartje("Calculatiemethoden", "Op alle posten of op de gekozen posten, zoals in TALTENIX.", delenFactor))
+
+            Dim kostsoorten As (String, String)() = {("company", "Algemene bedrijfskosten"), ("transport", "Transport"), ("calculation", "Calculatie"), ("design", "Ontwerp"), ("insurance", "Verzekering"), ("management", "Werfleiding"), ("building_site1", "Werfkosten 1"), ("building_site2", "Werfkosten 2"), ("building_site3", "Werfkosten 3"), ("building_site4", "Werfkosten 4"), ("any1", "Diversen 1"), ("any2", "Diversen 2"), ("any3", "Diversen 3")}
+            ' Each tuple holds the key, the label, an amount box starting at 0 and a text box
+            ' filled from CalcTekst by key.
+            Dim ExtraCostRows = kostsoorten.Select(Function(c) (c.Item1, c.Item2, GetalVak(0, 80), New TextBox With {.Text = CalcTekst(c.Item1)})).ToList()
+            Dim kostbox As New StackPanel With {.Spacing = 4}
+            For Each k In ExtraCostRows
+                kostbox.Children.Add(CalcRij(k.Item2, k.Item3, k.Item4))
+            Next
+            Dim TransportTextBox = GetalVak(0, 80)
+            ' The number of people starts at no less than 1, even when qty_employees is 0.
+            Dim EmployeeCountBox = GetalVak(Math.Max(1, CalcGetal("qty_employees")), 80)
+            Dim transport As New Button With {.Content = "Transport berekenen"}
+            transport.Classes.Add("Secondary")
+            ToolTip.SetTip(transport, "Zoals TALTENIX: km × transportkost per km × bestelwagens × mensen × (uren / 8 / mensen) × 2 (heen en terug).")
+            AddHandler transport.Click, Sub()
+                                            Dim km = CDbl(TransportTextBox.Text), aantal = CDbl(EmployeeCountBox.Text)
+                                            If km > 0 AndAlso aantal > 0 Then
+                                                ' Example: 40 km, 2 people and a RekenKost of 0.5
+                                                ' give 2 × 1 / 8 × 40 × 2 × 0.5 = 10. The result
+                                                ' never falls below 1.25, even for a very short
+                                                ' trip.
+                                                Dim bedrag = Math.Max(1.25, 2 * 1 / 8 * km * aantal * RekenKost)
+                                                ' The row is found by its label, so the "Transport"
+                                                ' label in kostsoorten must keep exactly that text.
+                                                ' If no row matches, nothing is written.
+                                                Dim idx = ExtraCostRows.FindIndex(Function(k) k.Item2 = "Transport")
+                                                If idx >= 0 Then ExtraCostRows(idx).Item4.Text = bedrag.Waarde2Tekst
+                                            Else
+                                                ' This message is shown when the distance or the
+                                                ' number of people is 0 or negative.
+                                                _melding.Text = "Vul de kilometerafstand tot de werf en het aantal mensen in."
+                                            End If
+                                        End Sub
+            kostbox.Children.Add(CalcRij("Transport: km tot de werf / mensen", TransportTextBox, EmployeeCountBox, transport))
+
+            Dim verdelen As New Button With {.Content = "Verdelen over de posten…"}
+            verdelen.Classes.Add("Primary")
+            kostbox.Children.Add(verdelen)
+            bepaling.Children.Add(Projectoverzicht.Kaartje("Diverse kosten", "Het totaal wordt verdeeld over de posten volgens hun totaal, als extra kost (zoals in TALTENIX).", kostbox))
+
+            Dim diverseKosten As New Button With {.Content = "‘Diversen’ op 0 zetten…"}
+            diverseKosten.Classes.Add("Secondary")
+            ToolTip.SetTip(diverseKosten, "De extra kost van alle posten met een kostprijs op 0 zetten (posten zonder kostprijs houden hun prijs).")
+            bepaling.Children.Add(diverseKosten)
+
+            For Each bedieningselement As Control In New Control() {ArbeidComboBox, ArbeidTextBox, nuToepassen, ApplySalesPriceCheck, PriceLevelSelector, CustomerPriceTypeCheck, PriceBlockCheck, FourthCheckBox, toepassen, verdelen, diverseKosten, transport}
+                ' The AndAlso keeps controls that were already disabled, such as
+                ' PriceLevelSelector when no sales price applies. Read-only mode then disables
+                ' the whole list. The radio buttons and factor boxes are not in this list and
+                ' stay editable.
+                bedieningselement.IsEnabled = bedieningselement.IsEnabled AndAlso bewerk
+            Next
+
+            Dim EnabledFlag As ResultFunc(Of Boolean) = Function() FirstRadioButton.IsChecked.GetValueOrDefault()
+            AddHandler nuToepassen.Click, Sub() KostNuToepassen()
+            AddHandler toepassen.Click, Async Sub() Await KostFactorenToepassen()
+            AddHandler verdelen.Click, Async Sub() Await KostVerdelen()
+            AddHandler diverseKosten.Click, Async Sub()
+                                                Dim toepassing = Await Dialoog.JN("Alle posten met een kostprijs op 0 zetten?", "Bij ‘Diversen’ kiezen", metSchaduw:=False)
+                                                ' A Nothing answer leaves all rows and the total
+                                                ' unchanged.
+                                                If toepassing Is Nothing Then Return
+                                                Dim nuTellenSchrap As New ArbeidsTelling
+                                                Dim aantal = 0
+                                                For Each item In _posten
+                                                    ' Rows with a cost price of 0 are never touched. If
+                                                    ' the answer is True, every other row is reset. If
+                                                    ' it is False, only the rows for which WatNuTelt
+                                                    ' returns True are reset, checked against a fresh
+                                                    ' ArbeidsTelling.
+                                                    If item.PostKostprijs <> 0 AndAlso (toepassing OrElse item.WatNuTelt(nuTellenSchrap)) Then
+                                                        aantal += 1
+                                                        item.ZetKost(0)
+                                                        VulKostprijs(item, Nothing)
+                                                        _gewijzigd = True
+                                                    End If
+                                                Next
+                                                ' The total is refreshed once after the loop, even
+                                                ' when no row changed.
+                                                ToonTotaal()
+                                            End Sub
+
+            Dim keuze = Await Dialoog.ToonAsync(Vanaf, "Calculatie", New ScrollViewer With {.Content = bepaling, .MaxHeight = 680}, 820,
+                                                If(bewerk, {"Annuleren", "Overnemen"}, {"Sluiten"}))
+
+            ' Index 1 is "Overnemen". Cancel, Close and read-only mode store nothing and only
+            ' refresh the header.
+            If keuze <> 1 OrElse Not bewerk Then
+                KopTekstBijwerken()
+                Exit Function
+            End If
+
+            ' De keuzes overnemen als standaard voor nieuwe posten.
+            Dim standaardOvernemen As NoArgAction = Sub()
+                                                        CurrentOfferte.VerkoopprijsToepassen = ApplySalesPriceCheck.IsChecked.GetValueOrDefault()
+                                                        CurrentOfferte.StandaardVerkoopprijs = PriceLevelSelector.SelectedIndex + 1
+                                                        CurrentOfferte.PrijstypeKlant = CustomerPriceTypeCheck.IsChecked.GetValueOrDefault()
+                                                        CurrentOfferte.PrijsBlokkeren = PriceBlockCheck.IsChecked.GetValueOrDefault()
+                                                        CurrentOfferte.FotosAfdrukken = FourthCheckBox.IsChecked.GetValueOrDefault()
+                                                    End Sub
+            standaardOvernemen.Invoke()
+
+            ' The flag reads the first radio button after the dialog has closed. The quote is
+            ' saved only when "Factoren per soort" is still chosen at that moment. Otherwise
+            ' the defaults stay in memory unsaved.
+            Dim nuOpGekozen = EnabledFlag.Invoke()
+            ' This is set before saving, so the success message only shows when BewaarAsync
+            ' leaves _gewijzigd False again.
+            _gewijzigd = True
+            KopTekstBijwerken()
+            If nuOpGekozen Then
+                Await BewaarAsync()
+                If Not _gewijzigd Then _melding.Text = "Calculatie bewaard: nieuwe posten volgen nu deze standaard."
+            Else
+                _melding.Text = "Calculatie overgenomen. Niet bewaard."
+            End If
+        End If
+    End Function
+
+    ' De factoren per soort toepassen op de posten, met een voorbeeld vooraf.
+    Private Async Function FactorenAsync(posten As List(Of OfferteRij), fm As Double, fa As Double, fe As Double, fs As Double, fep As Double) As Task
+        ' A non-zero fep keeps every row. With fep at 0, rows whose PostKostprijs is 0 are
+        ' dropped.
+        Dim teWijzigen = posten.Where(Function(r) fep <> 0 OrElse r.PostKostprijs <> 0).ToList()
+        ' Each row gets one factor per source: material, labour, equipment and subcontracting.
+        Dim zetFactoren As LabelAction(Of OfferteLijn) = Sub(t)
+                                                             t.ZetFactor(fm, OfferteLijn.Bron.Materiaal)
+                                                             t.ZetFactor(fa, OfferteLijn.Bron.Arbeid)
+                                                             t.ZetFactor(fe, OfferteLijn.Bron.Materieel)
+                                                             t.ZetFactor(fs, OfferteLijn.Bron.Onderaanneming)
+                                                         End Sub
+        ' The unit-price part of the message is added only when fep is non-zero.
+        Await ToepassenMetVoorbeeldAsync("Factoren per soort", teWijzigen, zetFactoren, Nothing,
+                           VertaalFuncties.VtF($"Materiaal {fm:0.##} %, arbeid {fa:0.##} %, materieel {fe:0.##} %, onderaanneming {fs:0.##} %") &
+                           If(fep <> 0, VertaalFuncties.VtF($", eenheidsprijs +{fep:0.##} %"), "") & VertaalFuncties.Vt(". Posten met een verkoopprijs en elementen houden hun factoren."))
+    End Function
+End Class
