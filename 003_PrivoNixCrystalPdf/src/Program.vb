@@ -99,13 +99,13 @@ Module Program
             Return New CrystalResultaat() With {.Pdf = o.Pdf, .Paginas = paginas}
         Finally
             ' The report is released before the application that opened it.
-            Marshal.FinalReleaseComObject(rpt)
-            Marshal.FinalReleaseComObject(app)
+            If Marshal.IsComObject(rpt) Then Marshal.FinalReleaseComObject(rpt)
+            If Marshal.IsComObject(app) Then Marshal.FinalReleaseComObject(app)
         End Try
     End Function
 
     Private Sub ZetLocatie(rapport As Object, o As CrystalOpdracht, wat As String)
-        For Each tab In rapport.Database.Tables
+        For Each tab As Object In rapport.Database.Tables
             Dim naam As String = tab.Name
             ' Only the last dot-separated part of the old location is kept. For example,
             ' "Oud.dbo.Klant" becomes "Klant", and the new location is "<db>.TALTENIX.Klant".
@@ -236,7 +236,7 @@ Module Program
     End Function
 
     Private Sub Toon(rapport As Object, inspring As String)
-        For Each tab In rapport.Database.Tables
+        For Each tab As Object In rapport.Database.Tables
             Dim driver As String = ""
             Try
                 driver = CStr(tab.DllName)

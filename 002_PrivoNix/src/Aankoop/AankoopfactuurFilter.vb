@@ -46,5 +46,12 @@ Public Enum AankoopfactuurFilter
     ''' </summary>
     KlaarVoorBetaling
 
+    Historiek
+    AllesBehalveCreditnotas
+    ' Andere namen voor dezelfde filter
+    Openstaand = TeBetalen
+    ArtVoorGoedkeuring = TeGoedkeuren
+    ZonderGoedkeurders = ZonderGoedkeurder
+    Goedgekeurd = KlaarVoorBetaling
 End Enum
 End Namespace

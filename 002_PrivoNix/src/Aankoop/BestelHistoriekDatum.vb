@@ -19,5 +19,6 @@ Public Enum BestelHistoriekDatum
     ''' </summary>
     Leverdatum = 2
 
+    Geen = Alle
 End Enum
 End Namespace

@@ -19,5 +19,8 @@ Public Enum BestelHistoriekSoort
     ''' </summary>
     Geleverd = 2
 
+    Openstaande = TeLeveren
+    Bestelbonlijnen = Besteld
+    Ontvangsten = Geleverd
 End Enum
 End Namespace

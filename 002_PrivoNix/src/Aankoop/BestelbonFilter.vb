@@ -6,5 +6,7 @@ Public Enum BestelbonFilter
     Open
     TeLaat
     Alle
+    OpenBonnen = Open
+    TeLeveren = Open
 End Enum
 End Namespace

@@ -22,5 +22,11 @@ Public Enum Bevestigingsantwoord
     ''' Geweigerd, op commerciële of technische gronden
     ''' </summary>
     Geweigerd = 3
+    Onbekend = Ontvangen
+    Bevestigd = Aanvaard
+    Ja = Aanvaard
+    Gedeeltelijk = Gewijzigd
+    MetWijzigingen = Gewijzigd
+    Wijziging = Gewijzigd
 End Enum
 End Namespace

@@ -21,10 +21,7 @@ Public Interface IAankoopfacturen
 
     ' Fiche
     Function HaalAsync(id As Integer) As Task(Of Aankoopfactuur)
-    ''' <summary>
-    ''' The lijnen tuples are unnamed; only their position binds the String and the Integer.
-    ''' </summary>
-    Function NaarProjectAsync(id As Integer, lijnen As IEnumerable(Of (String, Integer))) As Task(Of (Integer, String))
+    Function NaarProjectAsync(id As Integer, lijnen As IEnumerable(Of (Rekening As String, SeqNr As Integer))) As Task(Of (Integer, String))
 
     ' UBL
     Function UblLijstAsync(map As String, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of UblAankoop))

@@ -27,9 +27,9 @@ Public Interface IBestelbonnen
     Function NaarKlantVoorbeeldAsync(nummer As String) As Task(Of BestelbonNaarKlant)
     ''' <summary>
     ''' Returns no value, unlike the other writes here. It takes the same nummer that
-    ''' NaarKlantVoorbeeldAsync previews, and its lijnen tuples are unnamed.
+    ''' NaarKlantVoorbeeldAsync previews.
     ''' </summary>
-    Function GeleverdAanKlantAsync(nummer As String, bon As String, lijnen As IEnumerable(Of (Integer, Double))) As Task
+    Function GeleverdAanKlantAsync(nummer As String, bon As String, lijnen As IEnumerable(Of (SeqNr As Integer, Leverfactor As Double))) As Task
 
     ' Bewaren
     Function NieuwAsync(leverancierId As Integer) As Task(Of Bestelbon)

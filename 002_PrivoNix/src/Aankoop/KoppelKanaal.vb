@@ -17,5 +17,11 @@ Public Enum Koppelkanaal
     ''' PDF met een CSV-bestand.
     ''' </summary>
     PdfMetCsv
+    Geen = Pdf
+    Ubl = PdfMetUbl
+    Peppolbox = PdfMetUbl
+    BestandPeppolSoort = PdfMetUbl
+    Csv = PdfMetCsv
+    BestandCsv = PdfMetCsv
 End Enum
 End Namespace

@@ -14,5 +14,6 @@ Public Enum OntvangstNaar
     ''' </summary>
     Voorraad = 6
 
+    Magazijn = Voorraad
 End Enum
 End Namespace

@@ -96,5 +96,54 @@ Public Enum DocumentSoort
     ''' Overzichtsfiche van aangekochte en opgemeten artikels
     ''' </summary>
     Transport
+    Bon
+    Opdracht
+    Ontvangstbewijs
+    LeverbaarOverzicht
+    IntracursusOrderbevestiging
+    IntracursusOrderbevestigingE
+    Offerteaanvraag
+    ' Andere namen voor dezelfde soort
+    Delivery = Leveringsbon
+    VerkoopLeveringsbon = Leveringsbon
+    Levering = Leveringsbon
+    VerkoopFactuur = Factuur
+    FactuurUit = Factuur
+    CreditFactuur = Creditnota
+    Factuur_credit = Creditnota
+    VerkoopKrediet = Creditnota
+    FactuurIn = Creditnota
+    Ontvangen_factuur = Creditnota
+    WerkDocument = Werkbon
+    OpdrachtWerkbon = Werkbon
+    Herinnering = Aanmaning
+    OfferteOnderhoud = Verkoopofferte
+    VerkoopBestelbon = Verkoopofferte
+    AankoopBestelbon = Bestelbon
+    Aankooporder = Bestelbon
+    OrderLeverancier = Bestelbon
+    Offerte = GroteOfferte
+    Offerte_extern = GroteOfferte
+    Klantorder = Orderbevestiging
+    OrderKlant = Orderbevestiging
+    OrderCustomer = Orderbevestiging
+    OrderFactuur = Orderbevestiging
+    VerkoopOrderbevestiging = Orderbevestiging
+    Afspraak = AfspraakKlant
+    Afspraakbevestiging = AfspraakKlant
+    AfspraakMail = AfspraakKlant
+    AfspraakMailTechnieker = AfspraakTechnieker
+    WerkbonTechnieker = AfspraakTechnieker
+    Vorderingsdetailstaat = Vorderingsstaat
+    Voorblad = VorderingVoorblad
+    Vorderingsvoorblad = VorderingVoorblad
+    TotaalHuidige = VorderingTotaal
+    Vorderingstotaaloverzicht = VorderingTotaal
+    TotaalAlle = VorderingTotaalAlle
+    Vorderingstotaaloverzicht_alle = VorderingTotaalAlle
+    Prijsopvraag = Prijsaanvraag
+    PrijaanvraagVoorstel = Prijsaanvraag
+    Pakbon = Opdracht
+    Order = Opdracht
 End Enum
 End Namespace

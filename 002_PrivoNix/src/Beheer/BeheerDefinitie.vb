@@ -22,6 +22,9 @@ Namespace Beheer
         Public Property VoorTypes As Integer() = {}
         Public Property Breed As Boolean
         Public Property Kost As Boolean
+        ''' <summary>Enkel voor beheerders (zie GebruikerssessieBeheerder).</summary>
+        Public Property AdminVereist As Boolean
+        Public Property SuperGebruikerVereist As Boolean
     End Class
 
     ''' <summary>Eén kolom in de gegevenstabel van een beheerpagina.</summary>

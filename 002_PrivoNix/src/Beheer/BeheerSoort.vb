@@ -14,5 +14,31 @@ Public Enum BeheerSoort
     'Groepnietdeel
     Catalogus = 10
     Groep = 11
+    arbeidscatalogus = 12
+    arbeidsgroep = 13
+    artikelsoort = 14
+    artikelgroep = 15
+    subgroep = 16
+    uitgave = 17
+    PeriodiekeBoeking = 18
+    Valuta = 19
+    Relatie = 20
+    Typen = 21
+    Leveringen = 22
+    ' Andere namen voor dezelfde soort
+    Material = Materiaal
+    Artikels = Materiaal
+    Artikelen = Materiaal
+    CatalogusArtikelen = Materiaal
+    Labor = Arbeid
+    Artikel = Arbeid
+    Equipment = Materieel
+    Subcontract = Onderaanneming
+    Elementen = Element
+    Samenstellingen = Element
+    Catalog = Catalogus
+    Bibliotheek = Catalogus
+    Group = Groep
+    Diensttype = Groep
 End Enum
 End Namespace

@@ -9,5 +9,10 @@ Public Enum ControleErnst
     LetOp
     Probleem
     Onbekend
+    OK = Goed
+    Niet = Onbekend
+    Waarschuwing = LetOp
+    Waarschuwen = LetOp
+    Kritisch = Probleem
 End Enum
 End Namespace

@@ -13,5 +13,7 @@ Public Enum Optieopslag
     ' Waarde die enkel de gebruiker binnen het bedrijf aanbelangt
     Setting
 
+    Databank = Systeem
+    ErpDatabase = Setting
 End Enum
 End Namespace

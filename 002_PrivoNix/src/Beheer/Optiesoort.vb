@@ -28,5 +28,12 @@ Public Enum Optiesoort
     ' Map op de (server)schijf
     Map
 
+    Datum
+    JaNee = Vinkje
+    Decimaal = Getal
+    Bedrag = Getal
+    MeerdereRegels = LangeTekst
+    Keuzelijst = Keuze
+    Mapnaam = Map
 End Enum
 End Namespace

@@ -13,5 +13,21 @@ Public Enum VeldSoort
     Keuze
     Voorstel
 
+    Memo = Lang
+    Geheel = Getal
+    Oppervlakte = Getal
+    Percentage = Getal
+    Geld = Bedrag
+    Prijs = Bedrag
+    Valuta = Bedrag
+    [Boolean] = Vink
+    Logisch = Vink
+    Ja = Vink
+    Keuzelijst = Keuze
+    Lijst = Keuze
+    Verwijzing = Keuze
+    Sleutel = Keuze
+    Zoek = Voorstel
+    Relatie = Voorstel
 End Enum
 End Namespace

@@ -14,5 +14,7 @@ Public Enum Boekhoudpakket
 
 	Octopus
 
+	Onbekend = Geen
+	Exact = ExactOnline
 End Enum
 End Namespace

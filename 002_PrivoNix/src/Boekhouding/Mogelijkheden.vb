@@ -31,5 +31,10 @@ Public Enum Mogelijkheden
 	' Verkopen staan ook in de verkoopmodule van het pakket zelf, niet enkel in de boekhouding
 	VerkoopInPakket = 64
 
+	' Vergelijken met wat in het pakket staat
+	Vergelijken = 128
+	Binnenhalen = AankopenBinnenhalen
+	AankoopVaPakket = AankopenBinnenhalen
+	VerkoopAankopen = Verkoop Or Aankopen
 End Enum
 End Namespace

@@ -7,6 +7,8 @@ Public Enum Gesprekssoort As Byte
 	Prive = 1
 	Groep = 2
 	Iedereen = 3
+	Kanaal = Iedereen
+	BerichtAlleAlleen = Iedereen
 End Enum
 
 ''' <summary>

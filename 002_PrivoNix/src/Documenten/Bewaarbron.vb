@@ -12,5 +12,21 @@ Public Enum Bewaarbron
 	Leveringsbon
 	Orderbevestiging
 
+	Bestelling
+	Onderhoud
+	Klant
+	Project
+	Offerte = GroteOfferte
+	Verkoopoffertes = Verkoopofferte
+	Verkoopfacturen = Factuur
+	VerstuurdeFactuur = Factuur
+	Klantbestellingen = Orderbevestiging
+	VerstuurdeOrderbevestiging = Orderbevestiging
+	VerstuurdeBestelbon = Bestelbon
+	VerstuurdeBestelbonVerkoop = Verkoopofferte
+	VerstuurdeWerkbon = Werkbon
+	VerstuurdeLeveringsbon = Leveringsbon
+	Inkooporder = Bestelbon
+	VerstuurdeOrderbevestigingIntracursus = Orderbevestiging
 End Enum
 End Namespace

@@ -17,5 +17,14 @@ Public Enum Bewaarplaats
 
 	Werkbon
 
+	DossierVanDocument
+	VerzamelmapVanDocument
+	DocumentOfDossier
+	DossierVanContact
+	VerzamelmapVanContact
+	DossierVanProject
+	VerzamelmapVanProject
+	NietBewaren = Niet
+	Geen = Niet
 End Enum
 End Namespace

@@ -9,5 +9,6 @@ Public Enum BonFilter
 	Afgewerkt
 	Gefactureerd
 
+	TeFactureren = Afgewerkt
 End Enum
 End Namespace

@@ -16,5 +16,12 @@ Public Enum CodaZekerheid
 	' Er is reeds een betaling geboekt voor (een gedeelte van) de post
 	AlGedaan
 
+	' Andere namen voor dezelfde zekerheid
+	Gegarandeerd = Zeker
+	StrikteMatch = Zeker
+	ZekereFactuur = Zeker
+	ZelfKiezen = Geen
+	NaTeKijken = Geen
+	Geboekt = AlGedaan
 End Enum
 End Namespace

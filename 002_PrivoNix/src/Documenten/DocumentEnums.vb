@@ -9,6 +9,13 @@ Public Enum Mapsoort
     Onderhoud = 4
     Werknemer = 5
     Materieel = 6
+    Leveringen = 7
+    Dossiers = Dossier
+    Relaties = Relatie
+    Projecten = Project
+    Werkbonnen = Werkbon
+    Onderhoudscontracten = Onderhoud
+    Werknemers = Werknemer
 End Enum
 
 ''' <summary>Nummerreeksen van de documenten.</summary>
@@ -21,6 +28,21 @@ Public Enum Nummerreeks
     Orderbevestiging = 5
     Werkvoorbereiding = 6
     Bestelbon = 7
+    Dossier = 8
+    FactuurVerkoop = Factuur
+    DebiteurenFactuur = Factuur
+    Facturen = Factuur
+    CreditnotaVerkoop = Creditnota
+    DebiteurenCreditnota = Creditnota
+    Creditfacturen = Creditnota
+    WerkbonStandaard = Werkbon
+    Werkbonnen = Werkbon
+    Prijsofferte = Verkoopofferte
+    Offertes = Verkoopofferte
+    Orderbevestigingen = Orderbevestiging
+    Jobopvolging = Werkvoorbereiding
+    WaardeVoorstel = Werkvoorbereiding
+    Werkvoorbereidingen = Werkvoorbereiding
 End Enum
 
 ''' <summary>Doel van gedeeltelijke of definitieve kloning.</summary>
@@ -48,6 +70,7 @@ Public Enum OrderbevestigingFilter
     Afgewerkt = 1
     Alle = 2
     LeverdatumVoorbij = 3
+    TeLaat = LeverdatumVoorbij
 End Enum
 
 ''' <summary>Wijze van prijsberekening.</summary>
@@ -56,6 +79,23 @@ Public Enum PrijsWijze
     Groepstoeslag = 1
     Verkoopprijs = 2
     Adviesprijs = 3
+    Kostprijs = KostprijsPlusMarge
+    KostprijsMarge = KostprijsPlusMarge
+    Factor = KostprijsPlusMarge
+    LijnGebruikenMaar = KostprijsPlusMarge
+    VolgensContractprijs = KostprijsPlusMarge
+    KostprijsGroepstoeslag = Groepstoeslag
+    ArtikelgroepToeslag = Groepstoeslag
+    VolgensKortingsgroep = Groepstoeslag
+    PrijsVolgensType = Groepstoeslag
+    Speciaal = Verkoopprijs
+    Prijslijst = Verkoopprijs
+    Jaarkorting = Verkoopprijs
+    Lijnkorting = Verkoopprijs
+    PrijsVolgensKlant = Verkoopprijs
+    VanKlant = Verkoopprijs
+    Geen = Adviesprijs
+    PrijsVolgensStandaard = Adviesprijs
 End Enum
 
 ''' <summary>Soort regielijn.</summary>
@@ -66,6 +106,10 @@ Public Enum RegieSoort
     Kost = 1
     Uren = 2
     Verplaatsing = 3
+    Fatso = Kost
+    Staff = Uren
+    StaffKm = Verplaatsing
+    Verplaatsingen = Verplaatsing
 End Enum
 
 ''' <summary>Voorraaddocumenten.</summary>
@@ -76,6 +120,9 @@ Public Enum VoorraadDocument
     ''' </summary>
     Werkbon = 7
     Leveringsbon = 3
+    Terugneming = 9
+    Uitvoerdoc = Werkbon
+    PickLijst = Leveringsbon
 End Enum
 
 ''' <summary>Filter op werkbonnen.</summary>
@@ -83,6 +130,9 @@ Public Enum WerkbonFilter
     Open = 0
     TeFactureren = 1
     Alle = 2
+    Openstaand = Open
+    Afgewerkt = TeFactureren
+    AfgewerktNogTeFactureren = TeFactureren
 End Enum
 
 End Namespace

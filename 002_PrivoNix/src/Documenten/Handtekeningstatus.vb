@@ -10,5 +10,8 @@ Public Enum Handtekeningstatus
 	Ingetrokken
 	Vervallen
 
+	Open = Wacht
+	Aangevraagd = Wacht
+	Verlopen = Vervallen
 End Enum
 End Namespace

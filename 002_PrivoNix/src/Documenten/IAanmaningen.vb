@@ -26,7 +26,7 @@ Public Interface IAanmaningen
 	Function BewaarInstellingenAsync(i As AanmaningInstellingen) As Task
 
 	' De facturen als verstuurd beschouwen op dit niveau
-	Function VerstuurdAsync(facturen As IEnumerable(Of (String, FactuurSoort)), niveau As Integer) As Task
+	Function VerstuurdAsync(facturen As IEnumerable(Of (Nummer As String, Soort As FactuurSoort)), niveau As Integer) As Task
 
 End Interface
 End Namespace

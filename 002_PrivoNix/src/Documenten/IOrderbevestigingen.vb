@@ -45,14 +45,14 @@ Public Interface IOrderbevestigingen
 	''' <summary>
 	''' Lines are passed as pairs of an integer and a Double.
 	''' </summary>
-	Function MarkeerBesteldAsync(nummer As String, bestelbon As String, lijnen As IEnumerable(Of (Integer, Double))) As Task
+	Function MarkeerBesteldAsync(nummer As String, bestelbon As String, lijnen As IEnumerable(Of (Volgnr As Integer, Aantal As Double))) As Task
 
 	Function TeLeverenAsync(nummer As String) As Task(Of List(Of TeLeverenLijn))
 
 	''' <summary>
 	''' Same pair shape as MarkeerBesteldAsync, tied to the delivery slip bon.
 	''' </summary>
-	Function MarkeerGeleverdAsync(nummer As String, bon As String, lijnen As IEnumerable(Of (Integer, Double))) As Task
+	Function MarkeerGeleverdAsync(nummer As String, bon As String, lijnen As IEnumerable(Of (Volgnr As Integer, Aantal As Double))) As Task
 
 	''' <summary>
 	''' Returns a count, a list of texts and one more text; enkelVrij defaults to False.

@@ -25,7 +25,7 @@ Public Interface IVoorraad
 	''' <summary>
 	''' Each pick is a string, an integer and a Double quantity.
 	''' </summary>
-	Function PickenAsync(picks As IEnumerable(Of (String, Integer, Double))) As Task(Of (Integer, String))
+	Function PickenAsync(picks As IEnumerable(Of (Werkbon As String, Volgnr As Integer, Aantal As Double))) As Task(Of (Integer, String))
 
 	''' <summary>
 	''' Preview of RestantNaarVoorraadAsync for the same document.

@@ -20,6 +20,35 @@ Namespace Lijsten
         Datum = 3
         JaNee = 4
         DatumTijd = 5
+        ' Andere namen voor dezelfde soort
+        Text = Tekst
+        tx = Tekst
+        tp = Tekst
+        Number = Getal
+        Aantal = Getal
+        Hoeveelheid = Getal
+        Geld = Bedrag
+        Geldbedrag = Bedrag
+        Valuta = Bedrag
+        Currency = Bedrag
+        bd = Bedrag
+        [Date] = Datum
+        dt = Datum
+        [Boolean] = JaNee
+        Bit = JaNee
+        Ja = JaNee
+        Ja_Neen = JaNee
+        Ja_nee = JaNee
+        Vlag = JaNee
+        Aanvinken = JaNee
+        Waarheid = JaNee
+        Keuze = JaNee
+        bl = JaNee
+        Tijdstip = DatumTijd
+        Timestamp = DatumTijd
+        ts = DatumTijd
+        Momentopname = DatumTijd
+        Tijd = DatumTijd
     End Enum
 
 End Namespace

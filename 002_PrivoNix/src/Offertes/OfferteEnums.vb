@@ -28,6 +28,9 @@ Public Enum VervangVelden
     ''' Alles is 15 (1 Or 2 Or 4 Or 8). Extend it when a flag is added.
     ''' </summary>
     Alles = Code Or Omschrijving Or Leverancier Or Groep
+    Post = Code
+    Middel = Omschrijving
+    Categorie = Groep
 End Enum
 
 ''' <summary>Typen gegevens in de meetstaat.</summary>
@@ -44,6 +47,9 @@ Public Enum MeetstaatVeld
     Eenheidsprijs
     Artikelnummer
     Totaal
+    Nummer
+    Opmerking
+    Geen = Niets
 End Enum
 
 End Namespace

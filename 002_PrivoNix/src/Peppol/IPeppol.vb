@@ -65,6 +65,9 @@ Namespace Peppol
         ''' deliveries that did not succeed.
         ''' </summary>
         Fout = 3
+        NietVerstuurd = Niet
+        Bezorgd = Afgeleverd
+        Geweigerd = Fout
     End Enum
 
 End Namespace

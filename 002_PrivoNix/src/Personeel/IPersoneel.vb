@@ -46,6 +46,11 @@ Namespace Personeel
         Alle
         ''' <summary>Werknemers die aandacht vragen.</summary>
         Aandacht
+        Alles = Alle
+        Techniekers = Alle
+        InActief = Passief
+        Geschikt = Aandacht
+        KeuringOfUitdienst = Aandacht
     End Enum
 
 End Namespace

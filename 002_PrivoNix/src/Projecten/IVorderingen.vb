@@ -8,6 +8,8 @@ Namespace Projecten
       Basis = 1
       Meerwerk = 2
       Extra = 3
+      Aanneming = Basis
+      Bestek = Basis
    End Enum
 
    Public Interface IVorderingen

@@ -41,7 +41,7 @@ Namespace Relaties
       ''' Each pipeline carries its own list of phases. The tuple element names are compile-time
       ''' labels only and do not change the underlying ValueTuple types.
       ''' </summary>
-      Function KeuzesAsync() As Task(Of (pijplijnen As List(Of (id As String, naam As String, fasen As List(Of (id As String, naam As String)))), gebruikers As List(Of (id As String, naam As String, mail As String, team As String))))
+      Function KeuzesAsync() As Task(Of (pijplijnen As List(Of (id As String, label As String, fases As List(Of (id As String, label As String)))), eigenaars As List(Of (id As String, naam As String, userId As String, email As String))))
 
       Function BedrijfAsync(relatieId As Integer, btw As String) As Task(Of String)
 

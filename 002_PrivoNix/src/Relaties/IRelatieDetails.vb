@@ -12,6 +12,9 @@ Namespace Relaties
 
       NieuwAdres
 
+      Niets = Vragen
+      MeeWijzigen = DocumentenAanpassen
+      AanpassenOpDocumenten = DocumentenAanpassen
    End Enum
 
    Public Interface IRelatieDetails

@@ -7,6 +7,10 @@ Namespace Relaties
       Alle
       Klanten
       Leveranciers
+      Alles = Alle
+      Klant = Klanten
+      Leverancier = Leveranciers
+      LeverancierBestellingen = Leveranciers
    End Enum
 
    Public Interface IRelaties

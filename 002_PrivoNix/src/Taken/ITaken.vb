@@ -9,6 +9,10 @@ Namespace Taken
       Mijn
       DoorMij
       Iedereen
+      Mij = Mijn
+      IkBetrokken = Mijn
+      Gemaakt = DoorMij
+      IkGemaakt = DoorMij
    End Enum
 
    ''' <summary>
@@ -18,6 +22,7 @@ Namespace Taken
       Open
       Afgewerkt
       Alles
+      Klaar = Afgewerkt
    End Enum
 
    Public Interface ITaken

@@ -11,6 +11,12 @@ Namespace Uren
       Grijs
       Blauw
       Niets
+      VoorstelKlaar = Groen
+      NakijkenNodig = Oranje
+      StaatInTaltenix = Grijs
+      Afwezig = Blauw
+      WerkdagZonderUren = Leeg
+      OngekendeDag = Niets
    End Enum
 
    Public Interface ITikkingen

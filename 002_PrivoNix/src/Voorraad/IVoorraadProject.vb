@@ -7,6 +7,8 @@ Namespace Voorraad
       Alle
       Vervallen
       Lopend
+      Achterstallig = Vervallen
+      NogNodig = Lopend
    End Enum
 
    Public Interface IVoorraadProject

@@ -11,6 +11,8 @@ Namespace Voorraad
       ZonderBeweging
       Gereserveerd
       Negatief
+      Alles = Alle
+      NegatieveVoorraad = Negatief
    End Enum
 
    ''' <summary>

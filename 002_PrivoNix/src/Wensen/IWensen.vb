@@ -20,6 +20,21 @@ Namespace Wensen
 
       Samengevoegd
 
+      Ingetrokken
+      InWacht = Nieuw
+      Bekeken = InOverweging
+      InBehandeling = InOverweging
+      Aanvaard = Gepland
+      Ingepland = Gepland
+      Geplaatst = InOntwikkeling
+      InUitvoering = InOntwikkeling
+      Geleverd = Klaar
+      Uitgevoerd = Klaar
+      Geweigerd = NietAanvaard
+      Afgekeurd = NietAanvaard
+      Duplicaat = Samengevoegd
+      Samenvoegt = Samengevoegd
+      AlIngebouwd = Samengevoegd
    End Enum
 
    ''' <summary>
@@ -35,6 +50,14 @@ Namespace Wensen
 
       Onbereikbaar
 
+      Onbekend
+      NietIngesteld = GeenSleutel
+      Geweigerd = SleutelGeweigerd
+      ToegangGeweigerd = SleutelGeweigerd
+      SleutelNietGoed = SleutelGeweigerd
+      NietBereikbaar = Onbereikbaar
+      EindpuntNietBereikbaar = Onbereikbaar
+      Tijdelijk = Onbereikbaar
    End Enum
 
    Public Interface IWensen
