@@ -23,6 +23,7 @@ Public Class BestelLijn
     Property RefLeverancier As String = ""
     Property Opmerking As String = ""
     Property Doel As Integer
+    Property BtwPercent As Double
 
     ''' <summary>
     ''' A line is editable only while nothing is posted, delivered or on backorder; any nonzero

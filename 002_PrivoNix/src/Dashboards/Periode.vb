@@ -262,5 +262,10 @@ Public NotInheritable Class Tijdgroep
             Case Else   : Return d.ToString("dddd d MMMM yyyy", nl)
         End Select
     End Function
+
+    ''' <summary>De sleutel van het tijdsblokje dat met *d* start, zoals de groepering hem geeft (yyyy-MM-dd).</summary>
+    Public Shared Function AfKey(d As Date) As String
+        Return d.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
+    End Function
 End Class
 End Namespace

@@ -127,11 +127,11 @@ Public Class Herziening
         If J0 <= 0 Then Throw New InvalidOperationException("J0 (het aantal werkdagen van het project) ontbreekt.")
         If s Is Nothing OrElse s.Basis = 0 Then Throw New InvalidOperationException("S0 (de loonindex bij de offerte) ontbreekt.")
         If s.Huidig = 0 Then Throw New InvalidOperationException($"Ontbrekende index: {s.Label}.")
-        Dim dagen As Double = VorigeDagen + Dagen
-        If dagen <= 0 Then Throw New InvalidOperationException("Er zijn nog geen werkdagen: J0k is 0.")
+        Dim totNu As Double = VorigeDagen + Dagen
+        If totNu <= 0 Then Throw New InvalidOperationException("Er zijn nog geen werkdagen: J0k is 0.")
 
-        J0Bereikt = dagen > J0
-        J0k = Math.Min(dagen, J0)
+        J0Bereikt = totNu > J0
+        J0k = Math.Min(totNu, J0)
         ' Σ(j × s): die van de vorige vorderingen plus de werkdagen van deze maal de loonindex nu.
         Dim somJS = VorigeDagenS + Dagen * s.Huidig
         HC = R5(1 - s.Coef + s.Coef * somJS / (J0k * s.Basis))

@@ -1,6 +1,8 @@
 Namespace Relaties
 Public Class HubspotBericht
 
+    ''' <summary>De id van het bericht of de e-mail in Hubspot.</summary>
+    Property ExternId As String = ""
     Property Tijd As Date
     Property Soort As String = ""
     Property Van As New HubspotAdres
