@@ -1,0 +1,276 @@
+-- SQL Server stand-in (not SQL Server): PostgreSQL compatibility functions, operators and catalog
+-- views that the T-SQL executor (Tsql*.vb) relies on. Loaded once into database taltenix before schema.sql.
+-- Names: company DB TALTENIX -> schema taltenix, system DB [<db>SYSTEM].TALTENIX -> taltenix_sys, dbo -> public.
+SET client_min_messages = warning;
+CREATE EXTENSION IF NOT EXISTS citext;
+CREATE SCHEMA IF NOT EXISTS taltenix;
+CREATE SCHEMA IF NOT EXISTS taltenix_sys;
+CREATE SCHEMA IF NOT EXISTS erp;
+CREATE SCHEMA IF NOT EXISTS sys;
+
+-- string + string (NULL + x gives NULL, as CONCAT_NULL_YIELDS_NULL)
+CREATE OR REPLACE FUNCTION public.tsql_plus(text, text) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT $1 || $2';
+DROP OPERATOR IF EXISTS public.+ (text, text);
+CREATE OPERATOR public.+ (LEFTARG = text, RIGHTARG = text, FUNCTION = public.tsql_plus);
+
+-- CAST(x AS bit) gives boolean; T-SQL compares it with 1/0
+CREATE OR REPLACE FUNCTION public.tsql_bool_eq(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 = ($2 <> 0)';
+CREATE OR REPLACE FUNCTION public.tsql_bool_ne(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 <> ($2 <> 0)';
+DROP OPERATOR IF EXISTS public.= (boolean, integer);
+DROP OPERATOR IF EXISTS public.<> (boolean, integer);
+CREATE OPERATOR public.= (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = public.tsql_bool_eq);
+CREATE OPERATOR public.<> (LEFTARG = boolean, RIGHTARG = integer, FUNCTION = public.tsql_bool_ne);
+
+-- CAST(x AS int) truncates in T-SQL (PostgreSQL rounds)
+CREATE OR REPLACE FUNCTION public.tsql_int(integer) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1';
+CREATE OR REPLACE FUNCTION public.tsql_int(smallint) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer';
+CREATE OR REPLACE FUNCTION public.tsql_int(bigint) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer';
+CREATE OR REPLACE FUNCTION public.tsql_int(numeric) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT trunc($1)::integer';
+CREATE OR REPLACE FUNCTION public.tsql_int(double precision) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT trunc($1)::integer';
+CREATE OR REPLACE FUNCTION public.tsql_int(boolean) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT $1::integer';
+CREATE OR REPLACE FUNCTION public.tsql_int(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT trim($1)::numeric::integer';
+
+-- TRY_CAST / TRY_CONVERT: tsql_try(text, NULL::type)
+CREATE OR REPLACE FUNCTION public.tsql_try(v text, soort anyelement) RETURNS anyelement LANGUAGE plpgsql STABLE AS $$
+DECLARE r soort%TYPE;
+BEGIN
+  IF v IS NULL THEN RETURN NULL; END IF;
+  EXECUTE format('SELECT %L::%s', trim(v), pg_typeof(soort)) INTO r;
+  RETURN r;
+EXCEPTION WHEN others THEN RETURN NULL;
+END $$;
+
+-- dates
+CREATE OR REPLACE FUNCTION public.getdate() RETURNS timestamp(3) LANGUAGE sql STABLE AS 'SELECT statement_timestamp()::timestamp(3)';
+CREATE OR REPLACE FUNCTION public.tsql_interval(unit text, n double precision) RETURNS interval LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE lower(unit)
+  WHEN 'year' THEN make_interval(years => trunc(n)::int) WHEN 'yy' THEN make_interval(years => trunc(n)::int) WHEN 'yyyy' THEN make_interval(years => trunc(n)::int)
+  WHEN 'quarter' THEN make_interval(months => 3 * trunc(n)::int) WHEN 'qq' THEN make_interval(months => 3 * trunc(n)::int)
+  WHEN 'month' THEN make_interval(months => trunc(n)::int) WHEN 'mm' THEN make_interval(months => trunc(n)::int) WHEN 'm' THEN make_interval(months => trunc(n)::int)
+  WHEN 'week' THEN make_interval(weeks => trunc(n)::int) WHEN 'wk' THEN make_interval(weeks => trunc(n)::int) WHEN 'ww' THEN make_interval(weeks => trunc(n)::int)
+  WHEN 'hour' THEN make_interval(hours => trunc(n)::int) WHEN 'hh' THEN make_interval(hours => trunc(n)::int)
+  WHEN 'minute' THEN make_interval(mins => trunc(n)::int) WHEN 'mi' THEN make_interval(mins => trunc(n)::int) WHEN 'n' THEN make_interval(mins => trunc(n)::int)
+  WHEN 'second' THEN make_interval(secs => trunc(n)) WHEN 'ss' THEN make_interval(secs => trunc(n)) WHEN 's' THEN make_interval(secs => trunc(n))
+  WHEN 'millisecond' THEN make_interval(secs => trunc(n) / 1000.0) WHEN 'ms' THEN make_interval(secs => trunc(n) / 1000.0)
+  ELSE make_interval(days => trunc(n)::int) END $$;
+CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS 'SELECT $3 + public.tsql_interval($1, $2)';
+CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d date) RETURNS date LANGUAGE sql IMMUTABLE AS 'SELECT ($3 + public.tsql_interval($1, $2))::date';
+CREATE OR REPLACE FUNCTION public.datepart(unit text, d timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE lower(unit)
+  WHEN 'year' THEN extract(year FROM d) WHEN 'yy' THEN extract(year FROM d) WHEN 'yyyy' THEN extract(year FROM d)
+  WHEN 'quarter' THEN extract(quarter FROM d) WHEN 'qq' THEN extract(quarter FROM d)
+  WHEN 'month' THEN extract(month FROM d) WHEN 'mm' THEN extract(month FROM d) WHEN 'm' THEN extract(month FROM d)
+  WHEN 'dayofyear' THEN extract(doy FROM d) WHEN 'dy' THEN extract(doy FROM d) WHEN 'y' THEN extract(doy FROM d)
+  WHEN 'week' THEN ((extract(doy FROM d)::int + extract(dow FROM date_trunc('year', d))::int - 1) / 7 + 1) WHEN 'wk' THEN ((extract(doy FROM d)::int + extract(dow FROM date_trunc('year', d))::int - 1) / 7 + 1)
+  WHEN 'iso_week' THEN extract(week FROM d) WHEN 'isowk' THEN extract(week FROM d)
+  WHEN 'weekday' THEN extract(dow FROM d) + 1 WHEN 'dw' THEN extract(dow FROM d) + 1
+  WHEN 'hour' THEN extract(hour FROM d) WHEN 'hh' THEN extract(hour FROM d)
+  WHEN 'minute' THEN extract(minute FROM d) WHEN 'mi' THEN extract(minute FROM d)
+  WHEN 'second' THEN trunc(extract(second FROM d)) WHEN 'ss' THEN trunc(extract(second FROM d))
+  WHEN 'millisecond' THEN trunc(extract(milliseconds FROM d))::int % 1000
+  ELSE extract(day FROM d) END::integer $$;
+CREATE OR REPLACE FUNCTION public.datediff(unit text, a timestamp, b timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE
+  WHEN lower(unit) IN ('year', 'yy', 'yyyy') THEN extract(year FROM b) - extract(year FROM a)
+  WHEN lower(unit) IN ('quarter', 'qq') THEN (extract(year FROM b) - extract(year FROM a)) * 4 + extract(quarter FROM b) - extract(quarter FROM a)
+  WHEN lower(unit) IN ('month', 'mm', 'm') THEN (extract(year FROM b) - extract(year FROM a)) * 12 + extract(month FROM b) - extract(month FROM a)
+  WHEN lower(unit) IN ('week', 'wk', 'ww') THEN ((b::date - extract(dow FROM b)::int) - (a::date - extract(dow FROM a)::int)) / 7
+  WHEN lower(unit) IN ('hour', 'hh') THEN extract(epoch FROM date_trunc('hour', b) - date_trunc('hour', a)) / 3600
+  WHEN lower(unit) IN ('minute', 'mi', 'n') THEN extract(epoch FROM date_trunc('minute', b) - date_trunc('minute', a)) / 60
+  WHEN lower(unit) IN ('second', 'ss', 's') THEN extract(epoch FROM date_trunc('second', b) - date_trunc('second', a))
+  WHEN lower(unit) IN ('millisecond', 'ms') THEN extract(epoch FROM b - a) * 1000
+  ELSE b::date - a::date END::integer $$;
+CREATE OR REPLACE FUNCTION public.year(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(year FROM $1)::integer';
+CREATE OR REPLACE FUNCTION public.month(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(month FROM $1)::integer';
+CREATE OR REPLACE FUNCTION public.day(timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT extract(day FROM $1)::integer';
+CREATE OR REPLACE FUNCTION public.eomonth(d timestamp, n integer DEFAULT 0) RETURNS date LANGUAGE sql IMMUTABLE AS
+  $$SELECT (date_trunc('month', d) + make_interval(months => n + 1) - interval '1 day')::date$$;
+CREATE OR REPLACE FUNCTION public.datetimefromparts(y int, m int, d int, h int, mi int, s int, ms int) RETURNS timestamp LANGUAGE sql IMMUTABLE AS
+  'SELECT make_timestamp(y, m, d, h, mi, s + ms / 1000.0)';
+-- CONVERT(nvarchar, date, style)
+CREATE OR REPLACE FUNCTION public.tsql_datumtekst(d timestamp, stijl integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+SELECT to_char(d, CASE stijl
+  WHEN 1 THEN 'MM/DD/YY' WHEN 101 THEN 'MM/DD/YYYY' WHEN 3 THEN 'DD/MM/YY' WHEN 103 THEN 'DD/MM/YYYY'
+  WHEN 4 THEN 'DD.MM.YY' WHEN 104 THEN 'DD.MM.YYYY' WHEN 5 THEN 'DD-MM-YY' WHEN 105 THEN 'DD-MM-YYYY'
+  WHEN 8 THEN 'HH24:MI:SS' WHEN 108 THEN 'HH24:MI:SS' WHEN 112 THEN 'YYYYMMDD' WHEN 23 THEN 'YYYY-MM-DD'
+  WHEN 20 THEN 'YYYY-MM-DD HH24:MI:SS' WHEN 120 THEN 'YYYY-MM-DD HH24:MI:SS' WHEN 21 THEN 'YYYY-MM-DD HH24:MI:SS.MS'
+  WHEN 121 THEN 'YYYY-MM-DD HH24:MI:SS.MS' WHEN 126 THEN 'YYYY-MM-DD"T"HH24:MI:SS.MS' ELSE 'YYYY-MM-DD HH24:MI:SS' END) $$;
+
+-- FORMAT(value, .NET pattern[, culture])
+CREATE OR REPLACE FUNCTION public.tsql_format(d timestamp, patroon text, cultuur text DEFAULT NULL) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+SELECT to_char(d, replace(replace(replace(replace(replace(replace(replace(replace(replace(patroon,
+  'yyyy', 'YYYY'), 'yy', 'YY'), 'HH', 'HH24'), 'hh', 'HH12'), 'mm', 'MI'), 'ss', 'SS'), 'dd', 'DD'), 'fff', 'MS'), 'tt', 'AM')) $$;
+CREATE OR REPLACE FUNCTION public.tsql_format(v numeric, patroon text, cultuur text DEFAULT NULL) RETURNS text LANGUAGE plpgsql IMMUTABLE AS $$
+DECLARE s text; dec int; pt text := coalesce(patroon, ''); nl boolean := coalesce(lower(cultuur), '') LIKE 'nl%' OR lower(coalesce(cultuur, '')) LIKE 'fr%' OR lower(coalesce(cultuur, '')) LIKE 'de%';
+BEGIN
+  IF v IS NULL THEN RETURN NULL; END IF;
+  IF pt ~* '^[NF][0-9]*$' THEN
+    dec := coalesce(nullif(substr(pt, 2), '')::int, 2);
+    s := to_char(round(v, dec), CASE WHEN upper(left(pt, 1)) = 'N' THEN 'FM999G999G999G999G990' ELSE 'FM999999999999990' END || CASE WHEN dec > 0 THEN 'D' || repeat('0', dec) ELSE '' END);
+  ELSE
+    dec := coalesce(length(substring(pt FROM '\.([0#]+)')), 0);
+    s := round(v, dec)::text;
+    IF position('#' IN pt) > 0 AND position('.' IN s) > 0 AND substring(pt FROM '\.(0*)') = '' THEN s := rtrim(rtrim(s, '0'), '.'); END IF;
+    IF position(',' IN pt) > 0 THEN s := to_char(round(v, dec), 'FM999G999G999G999G990' || CASE WHEN dec > 0 THEN 'D' || repeat('0', dec) ELSE '' END); END IF;
+  END IF;
+  IF nl THEN s := translate(s, '.,', ',.'); END IF;
+  RETURN s;
+END $$;
+CREATE OR REPLACE FUNCTION public.tsql_format(v double precision, patroon text, cultuur text DEFAULT NULL) RETURNS text LANGUAGE sql IMMUTABLE AS
+  'SELECT public.tsql_format($1::numeric, $2, $3)';
+
+-- strings
+CREATE OR REPLACE FUNCTION public.len(text) RETURNS integer LANGUAGE sql IMMUTABLE AS $$SELECT length(rtrim($1, ' '))$$;
+CREATE OR REPLACE FUNCTION public.datalength(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT 2 * length($1)';
+CREATE OR REPLACE FUNCTION public.datalength(bytea) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
+CREATE OR REPLACE FUNCTION public.charindex(zoek text, tekst text, start integer DEFAULT 1) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE WHEN strpos(lower(substr(tekst, greatest(start, 1))), lower(zoek)) = 0 THEN 0
+  ELSE strpos(lower(substr(tekst, greatest(start, 1))), lower(zoek)) + greatest(start, 1) - 1 END $$;
+CREATE OR REPLACE FUNCTION public.stuff(s text, start integer, n integer, r text) RETURNS text LANGUAGE sql IMMUTABLE AS
+  $$SELECT CASE WHEN start < 1 OR start > length(s) THEN NULL ELSE overlay(s PLACING coalesce(r, '') FROM start FOR n) END$$;
+CREATE OR REPLACE FUNCTION public.quotename(s text, q text DEFAULT '[') RETURNS text LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE WHEN q = '"' THEN '"' || replace(s, '"', '""') || '"' WHEN q = '''' THEN '''' || replace(s, '''', '''''') || ''''
+  ELSE '[' || replace(s, ']', ']]') || ']' END $$;
+CREATE OR REPLACE FUNCTION public.json_value(j text, pad text) RETURNS text LANGUAGE sql IMMUTABLE AS
+  $$SELECT jsonb_path_query_first(j::jsonb, pad::jsonpath) #>> '{}'$$;
+CREATE OR REPLACE FUNCTION public.round(double precision, integer) RETURNS double precision LANGUAGE sql IMMUTABLE AS 'SELECT round($1::numeric, $2)::double precision';
+CREATE OR REPLACE FUNCTION public.round(numeric, integer, integer) RETURNS numeric LANGUAGE sql IMMUTABLE AS 'SELECT CASE WHEN $3 <> 0 THEN trunc($1, $2) ELSE round($1, $2) END';
+CREATE OR REPLACE FUNCTION public.round(double precision, integer, integer) RETURNS double precision LANGUAGE sql IMMUTABLE AS 'SELECT public.round($1::numeric, $2, $3)::double precision';
+
+-- T-SQL LIKE (case-insensitive, [..] classes): a ~~~ b, a !~~~ b
+CREATE OR REPLACE FUNCTION public.tsql_like_re(p text) RETURNS text LANGUAGE plpgsql IMMUTABLE STRICT AS $$
+DECLARE r text := '^'; i int := 1; n int := length(p); c text; j int;
+BEGIN
+  WHILE i <= n LOOP
+    c := substr(p, i, 1);
+    IF c = '%' THEN r := r || '.*';
+    ELSIF c = '_' THEN r := r || '.';
+    ELSIF c = '[' THEN
+      j := strpos(substr(p, i + 1), ']');
+      IF j = 0 THEN r := r || '\['; ELSE
+        IF j = 1 AND substr(p, i + 2, 1) = ']' THEN j := 2; END IF;
+        c := substr(p, i + 1, j - 1);
+        r := r || '[' || CASE WHEN left(c, 1) = '^' THEN '^' || replace(substr(c, 2), '\', '\\') ELSE replace(replace(c, '\', '\\'), '[', '\[') END || ']';
+        i := i + j;
+      END IF;
+    ELSIF c ~ '[\\.^$|?*+(){}]' THEN r := r || '\' || c;
+    ELSE r := r || c;
+    END IF;
+    i := i + 1;
+  END LOOP;
+  RETURN r || '$';
+END $$;
+CREATE OR REPLACE FUNCTION public.tsql_like(a text, p text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT $1 ~* public.tsql_like_re($2)';
+CREATE OR REPLACE FUNCTION public.tsql_notlike(a text, p text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'SELECT NOT ($1 ~* public.tsql_like_re($2))';
+DROP OPERATOR IF EXISTS public.~~~ (text, text);
+DROP OPERATOR IF EXISTS public.!~~~ (text, text);
+CREATE OPERATOR public.~~~ (LEFTARG = text, RIGHTARG = text, FUNCTION = public.tsql_like);
+CREATE OPERATOR public.!~~~ (LEFTARG = text, RIGHTARG = text, FUNCTION = public.tsql_notlike);
+
+-- identity of the last insert in this session
+CREATE OR REPLACE FUNCTION public.scope_identity() RETURNS numeric LANGUAGE plpgsql VOLATILE AS $$
+BEGIN RETURN lastval(); EXCEPTION WHEN others THEN RETURN NULL; END $$;
+
+-- names: a T-SQL object name ('TALTENIX.x', '[db].TALTENIX.x', 'tempdb..#t') for the session database -> schema, table
+CREATE OR REPLACE FUNCTION public.tsql_delen(naam text, db text, OUT schema_naam text, OUT tabel text) LANGUAGE plpgsql IMMUTABLE AS $$
+DECLARE d text[]; n int; s text; dbn text := coalesce(db, '');
+BEGIN
+  d := string_to_array(regexp_replace(coalesce(naam, ''), '[\[\]"]', '', 'g'), '.');
+  n := coalesce(array_length(d, 1), 0);
+  IF n = 0 THEN RETURN; END IF;
+  tabel := lower(d[n]);
+  s := CASE WHEN n >= 2 THEN lower(d[n - 1]) ELSE '' END;
+  IF n >= 3 AND d[n - 2] <> '' THEN dbn := d[n - 2]; END IF;
+  IF left(tabel, 1) = '#' THEN schema_naam := 'pg_temp'; RETURN; END IF;
+  schema_naam := CASE WHEN s = 'taltenix' THEN CASE WHEN lower(dbn) LIKE '%system' THEN 'taltenix_sys' ELSE 'taltenix' END
+                      WHEN s IN ('', 'dbo') THEN 'public' ELSE s END;
+END $$;
+CREATE OR REPLACE FUNCTION public.object_id(naam text, soort text DEFAULT NULL, db text DEFAULT NULL) RETURNS integer LANGUAGE plpgsql STABLE AS $$
+DECLARE s text; t text; o oid;
+BEGIN
+  SELECT schema_naam, tabel INTO s, t FROM public.tsql_delen(naam, coalesce(db, current_setting('tsql.db', true)));
+  IF t IS NULL THEN RETURN NULL; END IF;
+  IF upper(coalesce(soort, '')) IN ('P', 'FN', 'IF', 'TF') THEN
+    SELECT p.oid INTO o FROM pg_proc p JOIN pg_namespace n ON n.oid = p.pronamespace WHERE n.nspname = s AND lower(p.proname) = t LIMIT 1;
+    RETURN o::bigint::integer;
+  END IF;
+  SELECT c.oid INTO o FROM pg_class c WHERE c.oid = to_regclass(format('%I.%I', s, t))
+    AND (soort IS NULL OR (upper(soort) = 'U' AND c.relkind IN ('r', 'p')) OR (upper(soort) = 'V' AND c.relkind IN ('v', 'm')) OR upper(soort) NOT IN ('U', 'V'));
+  IF o IS NULL AND soort IS NULL THEN
+    SELECT p.oid INTO o FROM pg_proc p JOIN pg_namespace n ON n.oid = p.pronamespace WHERE n.nspname = s AND lower(p.proname) = t LIMIT 1;
+  END IF;
+  RETURN o::bigint::integer;
+END $$;
+CREATE OR REPLACE FUNCTION public.tsql_typeid(t oid) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE format_type(t, NULL) WHEN 'integer' THEN 56 WHEN 'bigint' THEN 127 WHEN 'smallint' THEN 52 WHEN 'boolean' THEN 104
+  WHEN 'double precision' THEN 62 WHEN 'real' THEN 59 WHEN 'numeric' THEN 106 WHEN 'date' THEN 40
+  WHEN 'time without time zone' THEN 41 WHEN 'timestamp without time zone' THEN 61 WHEN 'timestamp with time zone' THEN 43
+  WHEN 'bytea' THEN 165 WHEN 'uuid' THEN 36 WHEN 'character' THEN 239 ELSE 231 END $$;
+CREATE OR REPLACE FUNCTION public.tsql_maxlengte(t oid, m integer) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE format_type(t, NULL) WHEN 'integer' THEN 4 WHEN 'bigint' THEN 8 WHEN 'smallint' THEN 2 WHEN 'boolean' THEN 1
+  WHEN 'double precision' THEN 8 WHEN 'real' THEN 4 WHEN 'numeric' THEN 9 WHEN 'date' THEN 3 WHEN 'time without time zone' THEN 5
+  WHEN 'timestamp without time zone' THEN 8 WHEN 'timestamp with time zone' THEN 10 WHEN 'uuid' THEN 16
+  ELSE CASE WHEN m > 4 THEN 2 * (m - 4) ELSE -1 END END $$;
+CREATE OR REPLACE FUNCTION public.col_length(tabel text, kolom text, db text DEFAULT NULL) RETURNS integer LANGUAGE sql STABLE AS $$
+SELECT public.tsql_maxlengte(a.atttypid, a.atttypmod) FROM pg_attribute a
+WHERE a.attrelid = public.object_id(tabel, NULL, db)::bigint::oid AND lower(a.attname) = lower(kolom) AND a.attnum > 0 AND NOT a.attisdropped $$;
+CREATE OR REPLACE FUNCTION public.type_name(id integer) RETURNS citext LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE id WHEN 56 THEN 'int' WHEN 127 THEN 'bigint' WHEN 52 THEN 'smallint' WHEN 104 THEN 'bit' WHEN 62 THEN 'float' WHEN 59 THEN 'real'
+  WHEN 106 THEN 'decimal' WHEN 40 THEN 'date' WHEN 41 THEN 'time' WHEN 61 THEN 'datetime' WHEN 43 THEN 'datetimeoffset' WHEN 165 THEN 'varbinary'
+  WHEN 36 THEN 'uniqueidentifier' WHEN 239 THEN 'nchar' WHEN 231 THEN 'nvarchar' END::citext $$;
+CREATE OR REPLACE FUNCTION public.object_name(id integer) RETURNS citext LANGUAGE sql STABLE AS 'SELECT relname::citext FROM pg_class WHERE oid = $1::bigint::oid';
+CREATE OR REPLACE FUNCTION public.schema_name(id integer DEFAULT NULL) RETURNS citext LANGUAGE sql STABLE AS
+  $$SELECT coalesce((SELECT CASE nspname WHEN 'public' THEN 'dbo' WHEN 'taltenix_sys' THEN 'TALTENIX' WHEN 'taltenix' THEN 'TALTENIX' ELSE nspname END FROM pg_namespace WHERE oid = $1::bigint::oid), 'dbo')::citext$$;
+CREATE OR REPLACE FUNCTION public.schema_id(naam text DEFAULT NULL) RETURNS integer LANGUAGE sql STABLE AS
+  $$SELECT oid::bigint::integer FROM pg_namespace WHERE nspname = CASE lower(coalesce(naam, 'dbo')) WHEN 'dbo' THEN 'public' ELSE lower(naam) END$$;
+CREATE OR REPLACE FUNCTION public.tsql_basisdb() RETURNS text LANGUAGE sql STABLE AS
+  $$SELECT regexp_replace(coalesce(current_setting('tsql.db', true), ''), 'SYSTEM$', '', 'i')$$;
+CREATE OR REPLACE FUNCTION public.db_id(naam text DEFAULT NULL) RETURNS integer LANGUAGE sql STABLE AS $$
+SELECT CASE WHEN naam IS NULL THEN CASE WHEN current_setting('tsql.db', true) ILIKE '%system' THEN 6 ELSE 5 END
+  WHEN lower(naam) = 'master' THEN 1 WHEN lower(naam) = 'tempdb' THEN 2 WHEN lower(naam) = 'model' THEN 3 WHEN lower(naam) = 'msdb' THEN 4
+  WHEN lower(naam) = lower(public.tsql_basisdb()) THEN 5 WHEN lower(naam) = lower(public.tsql_basisdb() || 'SYSTEM') THEN 6 END $$;
+CREATE OR REPLACE FUNCTION public.has_dbaccess(naam text) RETURNS integer LANGUAGE sql STABLE AS 'SELECT CASE WHEN public.db_id($1) IS NULL THEN NULL ELSE 1 END';
+CREATE OR REPLACE FUNCTION public.is_srvrolemember(rol text, login text DEFAULT NULL) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT 0';
+CREATE OR REPLACE FUNCTION public.is_member(rol text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT 0';
+CREATE OR REPLACE FUNCTION public.serverproperty(naam text) RETURNS citext LANGUAGE sql STABLE AS $$
+SELECT CASE lower(naam) WHEN 'productversion' THEN '16.0.1000.6' WHEN 'edition' THEN 'Developer Edition (stand-in)' WHEN 'engineedition' THEN '3'
+  WHEN 'servername' THEN 'PRIVONIX' WHEN 'machinename' THEN 'PRIVONIX' WHEN 'collation' THEN 'Latin1_General_CI_AS' WHEN 'productlevel' THEN 'RTM' END::citext $$;
+CREATE OR REPLACE FUNCTION public.tsql_schemas() RETURNS name[] LANGUAGE sql STABLE AS $$
+SELECT CASE WHEN current_setting('tsql.db', true) ILIKE '%system' THEN ARRAY['taltenix_sys', 'public', 'sys']::name[]
+  ELSE ARRAY['taltenix', 'public', 'erp', 'sys']::name[] END || (SELECT array_agg(nspname) FROM pg_namespace WHERE oid = pg_my_temp_schema()) $$;
+
+-- catalog views (sys.*) over pg_catalog, limited to the schemas of the session's database
+CREATE OR REPLACE VIEW sys.schemas AS
+  SELECT n.oid::bigint::integer AS schema_id, (CASE n.nspname WHEN 'public' THEN 'dbo' WHEN 'taltenix_sys' THEN 'TALTENIX' WHEN 'taltenix' THEN 'TALTENIX' ELSE n.nspname END)::citext AS name
+  FROM pg_namespace n WHERE n.nspname = ANY (public.tsql_schemas());
+CREATE OR REPLACE VIEW sys.objects AS
+  SELECT c.oid::bigint::integer AS object_id, c.relname::citext AS name, c.relnamespace::bigint::integer AS schema_id,
+         (CASE c.relkind WHEN 'v' THEN 'V' WHEN 'i' THEN 'IX' ELSE 'U' END)::citext AS type, 0 AS is_ms_shipped
+  FROM pg_class c WHERE c.relkind IN ('r', 'p', 'v') AND c.relnamespace::regnamespace::name = ANY (public.tsql_schemas());
+CREATE OR REPLACE VIEW sys.tables AS SELECT object_id, name, schema_id, type, is_ms_shipped FROM sys.objects WHERE type = 'U';
+CREATE OR REPLACE VIEW sys.views AS SELECT object_id, name, schema_id, type, is_ms_shipped FROM sys.objects WHERE type = 'V';
+CREATE OR REPLACE VIEW sys.columns AS
+  SELECT a.attrelid::bigint::integer AS object_id, a.attname::citext AS name, a.attnum::integer AS column_id,
+         public.tsql_typeid(a.atttypid) AS system_type_id, public.tsql_typeid(a.atttypid) AS user_type_id,
+         public.tsql_maxlengte(a.atttypid, a.atttypmod)::smallint AS max_length,
+         (CASE WHEN format_type(a.atttypid, NULL) = 'numeric' THEN ((a.atttypmod - 4) >> 16) & 65535 ELSE 0 END)::smallint AS precision,
+         (CASE WHEN format_type(a.atttypid, NULL) = 'numeric' THEN (a.atttypmod - 4) & 65535 ELSE 0 END)::smallint AS scale,
+         (NOT a.attnotnull) AS is_nullable, (a.attidentity <> '') AS is_identity, (a.attgenerated <> '') AS is_computed
+  FROM pg_attribute a JOIN pg_class c ON c.oid = a.attrelid
+  WHERE a.attnum > 0 AND NOT a.attisdropped AND c.relkind IN ('r', 'p', 'v') AND c.relnamespace::regnamespace::name = ANY (public.tsql_schemas());
+CREATE OR REPLACE VIEW sys.types AS
+  SELECT v.id AS system_type_id, v.id AS user_type_id, v.naam::citext AS name
+  FROM (VALUES (56, 'int'), (127, 'bigint'), (52, 'smallint'), (48, 'tinyint'), (104, 'bit'), (62, 'float'), (59, 'real'), (106, 'decimal'),
+    (108, 'numeric'), (40, 'date'), (41, 'time'), (61, 'datetime'), (42, 'datetime2'), (43, 'datetimeoffset'), (165, 'varbinary'),
+    (36, 'uniqueidentifier'), (239, 'nchar'), (231, 'nvarchar'), (167, 'varchar'), (175, 'char'), (99, 'ntext'), (35, 'text'), (34, 'image'), (189, 'timestamp')) AS v (id, naam);
+CREATE OR REPLACE VIEW sys.indexes AS
+  SELECT i.indrelid::bigint::integer AS object_id, c.relname::citext AS name, i.indexrelid::bigint::integer AS index_id,
+         i.indisunique AS is_unique, i.indisprimary AS is_primary_key, (CASE WHEN i.indisprimary THEN 1 ELSE 2 END)::smallint AS type
+  FROM pg_index i JOIN pg_class c ON c.oid = i.indexrelid
+  WHERE c.relnamespace::regnamespace::name = ANY (public.tsql_schemas());
+CREATE OR REPLACE VIEW sys.parameters AS
+  SELECT p.oid::bigint::integer AS object_id, ('@' || a.naam)::citext AS name, a.nr::integer AS parameter_id
+  FROM pg_proc p, unnest(p.proargnames) WITH ORDINALITY AS a (naam, nr) WHERE p.pronamespace::regnamespace::name IN ('taltenix', 'taltenix_sys', 'erp');
+CREATE OR REPLACE VIEW sys.databases AS
+  SELECT v.naam::citext AS name, v.id AS database_id, 0 AS state, 0::smallint AS is_read_only
+  FROM (VALUES ('master', 1), ('tempdb', 2), ('model', 3), ('msdb', 4), (public.tsql_basisdb(), 5), (public.tsql_basisdb() || 'SYSTEM', 6)) AS v (naam, id);
