@@ -121,4 +121,25 @@ Public Class TaltenixDatabase
         End Get
     End Property
 
+    ''' <summary>Kort voor SchemaPrefix: tabellen van de systeemdatabase.</summary>
+    Public ReadOnly Property Sys As String
+        Get
+            Return SchemaPrefix
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Voert werk uit binnen één transactie op een eigen verbinding. Het werk wordt bevestigd als
+    ''' het zonder uitzondering afloopt; anders wordt het teruggedraaid.
+    ''' </summary>
+    Public Async Function TransactieAsync(Of T)(werk As Func(Of SqlConnection, SqlTransaction, Task(Of T))) As Task(Of T)
+        Using verbinding = Await OpenAsync()
+            Using tx = verbinding.BeginTransaction()
+                Dim resultaat = Await werk(verbinding, tx)
+                tx.Commit()
+                Return resultaat
+            End Using
+        End Using
+    End Function
+
 End Class

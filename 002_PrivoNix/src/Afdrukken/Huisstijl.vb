@@ -203,6 +203,16 @@ Public Class LayoutVeld
     Public Property Code As String = ""
     Public Property Uitleg As String = ""
     Public Property Voorbeeld As String = ""
+
+    Public Sub New()
+    End Sub
+
+    ''' <summary>Een veld van het model met zijn waarde als voorbeeld; waar/onwaar als "waar"/"niet waar".</summary>
+    Public Sub New(groep As String, code As String, voorbeeld As Object)
+        Me.Groep = groep
+        Me.Code = code
+        Me.Voorbeeld = If(TypeOf voorbeeld Is Boolean, If(CBool(voorbeeld), "waar", "niet waar"), Convert.ToString(voorbeeld, Globalization.CultureInfo.InvariantCulture))
+    End Sub
 End Class
 
 Public Class LayoutVersie

@@ -21,6 +21,8 @@ Public Interface IHuisstijlen
     ''' This is the only synchronous member, so an implementation must answer without awaiting.
     ''' </summary>
     Function StandaardSjabloon(soort As String) As String
+    Function KiesAsync(soort As Afdrukken.DocumentSoort, sleutel As String, nummer As String) As Task(Of (Huisstijl As Huisstijl, Personaliseren As Boolean))
+    Function BetaalcodeAsync(nummer As String) As Task(Of String)
 
     ' Validatie
 

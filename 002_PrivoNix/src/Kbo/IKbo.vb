@@ -70,7 +70,7 @@ Namespace Kbo
         Function KoppelRelatieAsync(o As KboOnderneming, relatieId As Integer) As Task
 
         ''' <summary>De relaties selecteren om te (her)contacteren.</summary>
-        Function TeBellenAsync() As Task(Of (id As Integer, naam As String))
+        Function TeBellenAsync() As Task(Of (aantal As Integer, naam As String))
 
         ''' <summary>De onderneming opzoeken die bij een relatie hoort.</summary>
         Function ProspectVanRelatieAsync(relatieId As Integer, btw As String) As Task(Of KboOnderneming)

@@ -72,9 +72,9 @@ Namespace Offertes
         Function VerwijderStandaardtekstAsync(eind As Boolean, id As Integer) As Task
 
         ''' <summary>Verkoopprijzen van een lijst artikels opzoeken.</summary>
-        ''' <param name="artikels">Soort, id en eventuele variante</param>
+        ''' <param name="artikels">Soort, id en eventuele arbeid (ArbeidId)</param>
         ''' <returns>Verzameling per string in de vorm soort,id,variant</returns>
-        Function VerkoopprijzenAsync(artikels As IEnumerable(Of (Soort As Integer, ID As Integer, [Variant] As Integer)), nr As Integer) As Task(Of Dictionary(Of String, ArtikelVerkoopprijs))
+        Function VerkoopprijzenAsync(artikels As IEnumerable(Of (Soort As Integer, ID As Integer, ArbeidId As Integer)), nr As Integer) As Task(Of Dictionary(Of String, ArtikelVerkoopprijs))
 
         ''' <summary>Alle formules ophalen.</summary>
         Function FormulesAsync() As Task(Of List(Of OfferteFormule))

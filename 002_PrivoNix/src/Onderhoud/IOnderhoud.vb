@@ -47,10 +47,10 @@ Public Interface IOnderhoud
 
     ''' <summary>Een werkbon maken voor een contract.</summary>
     ''' <param name="beurt">Als er een geplande beurt is waarvoor een werkbon gemaakt moet worden, hier doorgeven.</param>
-    ''' <returns>Nummers van contract, werkbon, beurt</returns>
+    ''' <returns>Het nummer van de werkbon, een foutmelding (leeg als het lukte) en het aantal lijnen.</returns>
     Function WerkbonMakenAsync(contractId As String, beurt As Date?, datum As Date,
                             techniekers As IEnumerable(Of Integer),
-                            van As TimeSpan?, tot As TimeSpan?) As Task(Of (Contract As String, Werkbon As String, Beurt As Integer))
+                            van As TimeSpan?, tot As TimeSpan?) As Task(Of (werkbonNummer As String, Fout As String, Lijnen As Integer))
 
     ''' <summary>Een beurt losmaken van een geplande werkbon.</summary>
     ''' <param name="beurt">Datum van de beurt.</param>
@@ -80,7 +80,7 @@ Public Interface IOnderhoud
     Function UitProjectAsync(projectId As String) As Task(Of NaarContractBron)
 
     ''' <summary>Lijnen tot contractlijnen omvormen.</summary>
-    Function NaarContractAsync(contractId As String, bron As NaarContractBron, lijnen As IEnumerable(Of NaarContractLijn)) As Task(Of (doc As Integer, parent As Integer))
+    Function NaarContractAsync(contractId As String, bron As NaarContractBron, lijnen As IEnumerable(Of NaarContractLijn)) As Task(Of (toegevoegd As Integer, overgeslagen As Integer))
 
     ''' <summary>De coefficiënten opvragen.</summary>
     Function CoefficientenAsync() As Task(Of (α As Double, β As Double))

@@ -28,7 +28,7 @@ Namespace Personeel
         Function KeuzelijstenAsync() As Task(Of Dictionary(Of String, List(Of Relaties.Keuze)))
 
         ''' <summary>De rechten van een gebruiker op de werknemersfiches.</summary>
-        Function RechtenAsync(gebruikerId As Integer) As Task(Of (Wijzigen As Boolean, TaltenixVelden As Boolean))
+        Function RechtenAsync(gebruikerId As Integer) As Task(Of (Prijzen As Boolean, InArchief As Boolean))
 
         ''' <summary>Overzichtgegevens van een werknemer.</summary>
         Function OverzichtAsync(id As Integer) As Task(Of WerknemerOverzicht)

@@ -14,7 +14,7 @@ Namespace Voorraad
    Public Interface IVoorraadProject
 
       ' Toewijzen
-      Function ProjectenAsync(tekst As String) As Task(Of List(Of (naam As String, veld As String)))
+      Function ProjectenAsync(tekst As String) As Task(Of List(Of (Nummer As String, Omschrijving As String)))
 
       ''' <summary>
       ''' NaarProjectAsync and RetourAsync take identical parameters, so only the method chosen
@@ -42,7 +42,7 @@ Namespace Voorraad
       Function BewaarMinMaxAsync(locatieId As Integer, rijen As IEnumerable(Of WagenRij)) As Task
 
       ' Aanvullen
-      Function AanvullenAsync(naarLocatie As Integer, vanLocatie As Integer, rijen As IEnumerable(Of (artId As Integer, artType As Integer, aantal As Double, minimum As Double))) As Task(Of String)
+      Function AanvullenAsync(naarLocatie As Integer, vanLocatie As Integer, rijen As IEnumerable(Of (artId As Integer, artType As Integer, aantal As Double, kostprijs As Double))) As Task(Of String)
 
       ' Reservaties
       Function ReservatiesAsync(filter As ReservatieFilter) As Task(Of List(Of ReservatieRij))

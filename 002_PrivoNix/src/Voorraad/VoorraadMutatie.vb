@@ -14,5 +14,8 @@ Namespace Voorraad
         Public Property Document As String = ""
         Public Property DocumentDatum As DateTime?
         Public Property Kostprijs As Double?
+        ''' <summary>Soort mutatie en een opmerking bij de beweging.</summary>
+        Public Property Mut As Integer
+        Public Property Opmerking As String = ""
     End Class
 End Namespace

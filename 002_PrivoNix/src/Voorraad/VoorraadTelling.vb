@@ -8,5 +8,8 @@ Namespace Voorraad
         Public Property LocatieId As Integer
         Public Property Plaats As String = ""
         Public Property Geteld As Double
+        ''' <summary>Het aantal dat vóór de telling geboekt stond, en een opmerking bij de telling.</summary>
+        Public Property Geboekt As Double
+        Public Property Opmerking As String = ""
     End Class
 End Namespace

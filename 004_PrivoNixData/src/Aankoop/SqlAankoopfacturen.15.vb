@@ -3,7 +3,7 @@ Imports Dapper
 Imports Microsoft.Data.SqlClient
 
 Namespace Aankoop
-    Partial Public Class SqlAankoopfacturen : Implements IAankoopfacturen, Lijsten.IWeergavebron
+    Partial Public Class SqlAankoopfacturen : Implements IAankoopfacturen, Global.PrivoNix.Lijsten.IWeergavebron
 
         ''' <summary>
         ''' Voer <paramref name="werk"/> uit in een transactie

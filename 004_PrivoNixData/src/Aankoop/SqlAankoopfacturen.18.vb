@@ -8,9 +8,15 @@ Imports Microsoft.Data.SqlClient
 Namespace Aankoop
 
     Partial Public Class SqlAankoopfacturen
-        Implements IAankoopfacturen, Lijsten.IWeergavebron
+        Implements IAankoopfacturen, Global.PrivoNix.Lijsten.IWeergavebron
 
         Partial Friend NotInheritable Class AddPaymentScope
+
+            Public Repository As SqlAankoopfacturen
+            Public Id5 As Integer
+            Public [Date] As Date
+            Public Amount As Double
+            Public Reference As String
 
             ''' <summary>
             ''' Every refusal returns before any write.
@@ -111,6 +117,21 @@ Namespace Aankoop
                     If Await Aankoopbetalingen.VolledigBetaaldAsync(conn, tx, id, Me.PaidOn.Date, "Factuur betaald", Me.Owner.Login, Me.Owner.MemoNaam) Then Me.PaidCount += 1
                 Next
                 Return ""
+            End Function
+
+        End Class
+
+        Friend NotInheritable Class ReminderMailScope
+
+            Public Reminder As Herinnering
+
+            Public Sub New(other As ReminderMailScope)
+                If other IsNot Nothing Then Reminder = other.Reminder
+            End Sub
+
+            ''' <summary>Een andere wachtende goedkeurder dan de ontvanger van de herinnering.</summary>
+            Friend Function IsOtherName(naam As String) As Boolean
+                Return Not String.Equals(naam.Trim(), Reminder.Naam.Trim(), StringComparison.OrdinalIgnoreCase)
             End Function
 
         End Class

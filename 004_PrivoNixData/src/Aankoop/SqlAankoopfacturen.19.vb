@@ -7,7 +7,7 @@ Namespace Aankoop
     Partial Public Class SqlAankoopfacturen
         Implements IAankoopfacturen, IWeergavebron
 
-        Partial Private Class PaidStatusUpdater
+        Partial Friend Class PaidStatusUpdater
 
             Friend Async Function UpdatePaidStatusAsync(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
                 Dim betaalstand As Aankoopbetalingen.Stand = Await Aankoopbetalingen.LeesAsync(conn, tx, InvoiceId)

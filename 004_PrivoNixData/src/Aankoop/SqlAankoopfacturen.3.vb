@@ -12,10 +12,10 @@ Partial Public Class SqlAankoopfacturen
 
   ''' <summary>Lijnen zoals in SQL.</summary>
   Partial Private Class LijnRijDb
-    Private _Ventilatiecode As Integer
-    Private _Opmerking As String
-    Private _Doorgeboekt As Integer
-    Private _Verdeeld As Boolean
+    Public Property Ventilatiecode As Integer
+    Public Property Opmerking As String = ""
+    Public Property Doorgeboekt As Integer
+    Public Property Verdeeld As Boolean
 
     ''' <param name="soort">Soort DC-document: 1 factuur, 2 creditnota, 3 (inkoop)order, 4 offerte.</param>
     Function Naar(soort As Integer) As IngaveLijn
@@ -87,17 +87,17 @@ Partial Public Class SqlAankoopfacturen
     Dim sortering = If(filter = AankoopfactuurFilter.Vervallen, "f.Vervaldatum, f.Id", "f.Datum DESC, f.Id DESC")
     Dim whereF As String = $"WHERE {WaarSql(filter, If(goedkeurder, "").Trim <> "")}{LijstfilterSql.Waar(extra, FilterVelden, "f.Datum", par, "f", "", "f.Incl", "f.Actief", "f.Id|f.Factuurnummer", "zoek")}"
 
-    ' Historiek skips NogNaarProject. Other filters apply TOP inside the subquery, so
-    ' NogNaarProjectSql runs for at most @max rows. The outer ORDER BY is repeated because
-    ' subquery order does not carry over.
-    Dim sql As String = If(filter = AankoopfactuurFilter.Historiek,
+    ' NogNaarProject filters on that column, so Basis computes it for every row. Other
+    ' filters apply TOP inside the subquery, so NogNaarProjectSql runs for at most @max rows.
+    ' The outer ORDER BY is repeated because subquery order does not carry over.
+    Dim sql As String = If(filter = AankoopfactuurFilter.NogNaarProject,
        $"
-SELECT TOP (@max) * FROM ({Basis(withHist:=True)}) AS f
+SELECT TOP (@max) * FROM ({Basis(metNogNaarProject:=True)}) AS f
 {whereF}
 ORDER BY {sortering};",
        $"
 SELECT f.*, {NogNaarProjectSql("f.Id")} AS NogNaarProject
-FROM (SELECT TOP (@max) * FROM ({Basis(withHist:=False)}) AS f
+FROM (SELECT TOP (@max) * FROM ({Basis(metNogNaarProject:=False)}) AS f
       {whereF}
       ORDER BY {sortering}) AS f
 ORDER BY {sortering};")
@@ -111,7 +111,7 @@ ORDER BY {sortering};")
   Public Async Function FilterKeuzesAsync(
       zoek As String, filter As AankoopfactuurFilter, extra As Lijstfilter,
       Optional goedkeurder As String = "", Optional annuleer As CancellationToken = Nothing
-  ) As Task(Of List(Of FilterKeuze)) Implements IWeergavebron.FilterKeuzesAsync
+  ) As Task(Of List(Of FilterKeuze)) Implements IAankoopfacturen.FilterKeuzesAsync
 
     Dim par = Parameters(zoek, goedkeurder)
     Dim whereF As String = WaarSql(filter, If(goedkeurder, "").Trim <> "")
@@ -120,7 +120,7 @@ ORDER BY {sortering};")
     ' Base rows, history included, are copied once into #f so the five counts reuse them instead
     ' of rebuilding Basis each time.
     Dim sql = $"
-SELECT * INTO #f FROM ({Basis(withHist:=True)}) AS f;
+SELECT * INTO #f FROM ({Basis(metNogNaarProject:=True)}) AS f;
 SELECT N'Soort' AS Veld, {SoortSql} AS Waarde, COUNT(*) AS Aantal FROM #f AS f
 {plf("Soort", "fs")}
 GROUP BY {SoortSql}

@@ -11,7 +11,7 @@ Namespace Aankoop
 
 #Region "Overzicht + details (IAankoopfacturen)"
 
-        Public Async Function NaarProjectAsync(id As Integer, lijnen As IEnumerable(Of (Rekening As String, SeqNr As Integer))) As Task(Of (naarProject As Integer, probleem As String)) Implements PrivoNix.Aankoop.IAankoopfacturen.NaarProjectAsync
+        Public Async Function NaarProjectAsync(id As Integer, lijnen As IEnumerable(Of (Rekening As String, SeqNr As Integer))) As Task(Of (Integer, String)) Implements PrivoNix.Aankoop.IAankoopfacturen.NaarProjectAsync
             Dim teOverboeken = lijnen.ToList()
             If teOverboeken.Count = 0 Then Return (0, "geen lijnen aangeduid")
 

@@ -58,13 +58,13 @@ SELECT TOP (1) CAST(ISNULL(fl_purchase_checktotalaccountlines, 0) AS bit), CAST(
                 ' Duplicate journal names are dropped case-insensitively. The query already orders
                 ' by value, so the first occurrence stays.
                 antwoord.Dagboeken = (Await query.ReadAsync(Of String)).Distinct(StringComparer.OrdinalIgnoreCase).ToList
-                antwoord.BtwTypes = (Await query.ReadAsync(Of Relaties.Keuze)).ToList
+                antwoord.BtwTypes = (Await query.ReadAsync(Of Global.PrivoNix.Relaties.Keuze)).ToList
                 antwoord.BtwTarieven = (Await query.ReadAsync(Of BtwTarief)).ToList
                 antwoord.Rekeningen = (Await query.ReadAsync(Of String)).ToList
-                antwoord.Fasen = (Await query.ReadAsync(Of Relaties.Keuze)).ToList
-                antwoord.Kostsoorten = (Await query.ReadAsync(Of Relaties.Keuze)).ToList
-                antwoord.Statussen = (Await query.ReadAsync(Of Relaties.Keuze)).ToList
-                antwoord.Ventilatiecodes = (Await query.ReadAsync(Of Relaties.Keuze)).ToList
+                antwoord.Fasen = (Await query.ReadAsync(Of Global.PrivoNix.Relaties.Keuze)).ToList
+                antwoord.Kostsoorten = (Await query.ReadAsync(Of Global.PrivoNix.Relaties.Keuze)).ToList
+                antwoord.Statussen = (Await query.ReadAsync(Of Global.PrivoNix.Relaties.Keuze)).ToList
+                antwoord.Ventilatiecodes = (Await query.ReadAsync(Of Global.PrivoNix.Relaties.Keuze)).ToList
                 antwoord.Btwvakken = (Await query.ReadAsync(Of String)).ToList
                 antwoord.Medewerkers = (Await query.ReadAsync(Of String)).ToList
 

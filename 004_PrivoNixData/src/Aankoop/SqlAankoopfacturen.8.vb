@@ -63,7 +63,7 @@ SELECT COALESCE(
 
         End Function
 
-        Public Async Function NieuweIngaveAsync(leverancierId As Integer, soort As Integer) As Task(Of AankoopIngave)
+        Public Async Function NieuweIngaveAsync(leverancierId As Integer, soort As Integer) As Task(Of AankoopIngave) Implements IAankoopfacturen.NieuweIngaveAsync
 
             ' Any other value becomes an invoice, so only the two known kinds reach the queries.
             If soort <> Aankoopfactuursoort.Crediteringsnota Then soort = Aankoopfactuursoort.Aankoopfactuur
@@ -115,7 +115,7 @@ SELECT COALESCE(
 
         End Function
 
-        Public Async Function ProjectStandaardAsync(projectId As String) As Task(Of (Project As String, Fase As Integer, Kostsoort As Integer)) Implements IAankoopfacturen.ProjectStandaardAsync
+        Public Async Function ProjectStandaardAsync(projectId As String) As Task(Of (String, Integer, Integer)) Implements IAankoopfacturen.ProjectStandaardAsync
 
             Using conn As SqlConnection = Await _db.OpenAsync()
                 Return Await ProjectStandaardAsync(conn, Nothing, projectId)

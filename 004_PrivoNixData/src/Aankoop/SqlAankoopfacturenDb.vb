@@ -50,7 +50,11 @@ FROM TALTENIX.erp_aankoop_betaling WHERE aankoop_id = @id ORDER BY datum, id", N
         End Using
     End Function
 
-    Public Async Function FactuurBetaaldAsync(ids As IEnumerable(Of Integer), datum As Date) As Task(Of (Aantal As Integer, Probleem As String)) Implements IAankoopfacturen.FactuurBetaaldAsync
+    Private Shared Sub Log(ex As Exception)
+        Trace.TraceError(ex.ToString())
+    End Sub
+
+    Public Async Function FactuurBetaaldAsync(ids As IEnumerable(Of Integer), datum As Date) As Task(Of (Integer, String)) Implements IAankoopfacturen.FactuurBetaaldAsync
         Dim aantal As Integer = 0
         Dim probleem = Await InTransactieAsync(
             Async Function(verbinding, transactie)

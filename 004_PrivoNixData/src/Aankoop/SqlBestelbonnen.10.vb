@@ -15,7 +15,7 @@ Partial Public Class SqlBestelbonnen
     Implements IPrijsaanvragen
     Implements IWeergavebron
 
-    Public Async Function RechtenAsync() As Task(Of BestelRechten)
+    Public Async Function RechtenAsync() As Task(Of BestelRechten) Implements IBestelbonnen.RechtenAsync
 
         Using conn = Await _db.OpenAsync
             Return Await RechtenAsync(conn, Nothing)

@@ -9,7 +9,7 @@ Namespace Aankoop
     Partial Public Class SqlBestelbonnen
         Implements IBestelbonnen, IPrijsaanvragen, IWeergavebron
 
-        Public Async Function LeveranciersVanGroepAsync(groepId As Integer) As Task(Of List(Of Integer))
+        Public Async Function LeveranciersVanGroepAsync(groepId As Integer) As Task(Of List(Of Integer)) Implements IPrijsaanvragen.LeveranciersVanGroepAsync
 
             Using db As SqlConnection = Await _db.OpenAsync
                 Return (Await db.QueryAsync(Of Integer)("

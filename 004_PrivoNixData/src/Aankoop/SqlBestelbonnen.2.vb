@@ -61,7 +61,7 @@ ORDER BY l.seq_nr", New With {.nummer = nummer})).ToList
         End Function
 
         '''<summary>De bestelbonnen naar de leveranciers op klant en afleveradres.</summary>
-        Public Async Function ZoekAsync(zoek As String, filter As BestelbonFilter, max As Integer, Optional annuleer As Threading.CancellationToken = Nothing, Optional extra As Lijstfilter = Nothing) As Task(Of List(Of BestelbonKort)) Implements IBestelbonnen.ZoekAsync, IPrijsaanvragen.ZoekAsync
+        Public Async Function ZoekAsync(zoek As String, filter As BestelbonFilter, max As Integer, Optional annuleer As Threading.CancellationToken = Nothing, Optional extra As Lijstfilter = Nothing) As Task(Of List(Of BestelbonKort)) Implements IBestelbonnen.ZoekAsync
             ' A null search counts as empty, and then @like is "%%", which matches every row.
             Dim zoektekst = If(zoek, "").Trim
             Dim param As New DynamicParameters(New With {.max = max, .zoek = zoektekst, .[like] = "%" & zoektekst & "%"})
@@ -100,7 +100,7 @@ OPTION (OPTIMIZE FOR (@zoek = N'', @like = N'%%', @max = 200));"
         End Function
 
         ''' <summary>De toestandsopdeling voor de Filters-balk.</summary>
-        Public Async Function FilterKeuzesAsync(zoek As String, filter As BestelbonFilter, extra As Lijstfilter, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements IBestelbonnen.FilterKeuzesAsync, IPrijsaanvragen.FilterKeuzesAsync
+        Public Async Function FilterKeuzesAsync(zoek As String, filter As BestelbonFilter, extra As Lijstfilter, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements IBestelbonnen.FilterKeuzesAsync
             ' Eén #b-tussentabel voor de telling per toestand en per status.
             Dim zoektekst = If(zoek, "").Trim
             Dim param As New DynamicParameters(New With {.zoek = zoektekst, .[like] = "%" & zoektekst & "%"})

@@ -4,7 +4,7 @@ Imports Dapper
 Namespace Aankoop
 
     Partial Public Class SqlBestelbonnen
-        Implements IBestelbonnen, IPrijsaanvragen, Lijsten.IWeergavebron
+        Implements IBestelbonnen, IPrijsaanvragen, Global.PrivoNix.Lijsten.IWeergavebron
 
         Public Async Function HaalAsync(nummer As String) As Task(Of Bestelbon) Implements IBestelbonnen.HaalAsync
             ' One batch with two result sets: the order header, then its lines by seq_nr. Dates on

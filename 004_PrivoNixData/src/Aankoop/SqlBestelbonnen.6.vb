@@ -76,7 +76,7 @@ ORDER BY CASE WHEN EXISTS (SELECT 1 FROM TALTENIX.contact_link AS k WHERE k.rela
 
 #Region "IPrijsaanvragen"
 
-        Public Async Function LeveradresAsync(ByVal projectId As String) As Task(Of String) Implements IPrijsaanvragen.LeveradresAsync
+        Public Async Function LeveradresAsync(ByVal projectId As String) As Task(Of String) Implements IBestelbonnen.LeveradresAsync
             Using conn = Await _db.OpenAsync()
                 Dim adresRij = Await conn.QueryFirstOrDefaultAsync(Of (Boolean, String))("
 SELECT CAST(ISNULL(p.fl_default_delivery_address, 0) AS bit), ISNULL(CAST(t.txt AS nvarchar(max)), N'')

@@ -14,21 +14,21 @@ Namespace Aankoop
         ' de klant bevat <tekst>. Actieve projecten eerst.
         Public Async Function ZoekProjectenAsync(tekst As String,
                 maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) _
-                As Task(Of List(Of BestelProject)) Implements IPrijsaanvragen.ZoekProjectenAsync
+                As Task(Of List(Of BestelProject)) Implements IBestelbonnen.ZoekProjectenAsync
 
             Dim zoek = If(tekst, "").Trim()
             Using cnt = Await _db.OpenAsync(annuleer)
                 ' Projects with a NULL active flag count as active. After that, ID prefix matches
                 ' come first, then the newest. An empty search returns every project up to
                 ' @maximum.
-                Dim prjs = Await cnt.QueryAsync(Of BestelProject)("
+                Dim prjs = Await cnt.QueryAsync(Of BestelProject)(New CommandDefinition("
 SELECT TOP (@maximum) p.id AS Id, ISNULL(p.descr, N'') AS Omschrijving, ISNULL(r.name, N'') AS Klant,
        CAST(ISNULL(p.fl_active, 1) AS bit) AS Actief, CAST(ISNULL(p.fl_locked, 0) AS bit) AS Geblokkeerd
 FROM TALTENIX.project AS p LEFT JOIN TALTENIX.relation AS r ON r.id = p.relation_id
 WHERE @zoek = N'' OR p.id LIKE @begin OR p.descr LIKE @like OR r.name LIKE @like
 ORDER BY CASE WHEN ISNULL(p.fl_active, 1) = 1 THEN 0 ELSE 1 END, CASE WHEN p.id LIKE @begin THEN 0 ELSE 1 END, p.ts_crea DESC, p.id DESC",
                     New With {.maximum = maximum, .zoek = zoek, .begin = zoek & "%", .[like] = "%" & zoek & "%"},
-                    commandTimeout:=60, cancellationToken:=annuleer)
+                    commandTimeout:=60, cancellationToken:=annuleer))
                 Return prjs.ToList()
             End Using
         End Function
@@ -38,7 +38,7 @@ ORDER BY CASE WHEN ISNULL(p.fl_active, 1) = 1 THEN 0 ELSE 1 END, CASE WHEN p.id 
         ' waarvan een code of referentie met het zoekveld begint.
         Public Async Function ZoekArtikelSnelAsync(tekst As String, leverancierId As Integer,
                 maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) _
-                As Task(Of List(Of BestelArtikel)) Implements IPrijsaanvragen.ZoekArtikelSnelAsync
+                As Task(Of List(Of BestelArtikel)) Implements IBestelbonnen.ZoekArtikelSnelAsync
 
             Dim zoek = (If(tekst, "")).Trim()
             ' Volgorde is -COUNT(*), so the most-ordered article sorts first. In the prefix
@@ -67,7 +67,7 @@ SELECT TOP (@maximum) id, 0, MIN(v) FROM (
         ' zoekveld, of de omschrijving bevat alle woorden van het zoekveld.
         Public Async Function ZoekArtikelTraagAsync(tekst As String, leverancierId As Integer,
                 maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) _
-                As Task(Of List(Of BestelArtikel)) Implements IPrijsaanvragen.ZoekArtikelTraagAsync
+                As Task(Of List(Of BestelArtikel)) Implements IBestelbonnen.ZoekArtikelTraagAsync
 
             Dim zoek = (If(tekst, "")).Trim()
             ' Words shorter than 2 characters are dropped and at most 5 are kept. For example,
@@ -125,7 +125,7 @@ ORDER BY k.Volgorde, m.call_id;
 DROP TABLE #kandidaat;"
 
             Using cnt = Await _db.OpenAsync(annuleer)
-                Dim arts = Await cnt.QueryAsync(Of BestelArtikel)(sql, p, commandTimeout:=timeout, cancellationToken:=annuleer)
+                Dim arts = Await cnt.QueryAsync(Of BestelArtikel)(New CommandDefinition(sql, p, commandTimeout:=timeout, cancellationToken:=annuleer))
                 Dim als = arts.ToList()
 
                 ' De eenheden in de taal van de leverancier.

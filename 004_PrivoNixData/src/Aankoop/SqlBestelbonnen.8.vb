@@ -8,7 +8,7 @@ Partial Public Class SqlBestelbonnen
 #Region "Transactionele CRUD"
     ''' Geeft (Nummer, Fout) terug. Runt in eigen transactie; bij een
     ''' sleutelconflict op een nieuw nummer wordt tot vijf keer opnieuw geprobeerd.
-    Public Async Function BewaarAsync(b As Bestelbon) As Task(Of (Nummer As String, Fout As String))
+    Public Async Function BewaarAsync(b As Bestelbon) As Task(Of (String, String)) Implements IBestelbonnen.BewaarAsync
         If b.LeverancierId = 0 Then Return (b.Nummer, "Kies eerst een leverancier.")
         For Each l In b.Lijnen
             ' Null or whitespace-only description and code count as empty.
@@ -24,7 +24,7 @@ Partial Public Class SqlBestelbonnen
                         Dim r = Await BewaarInTransactieAsync(db, tx, b)
                         ' An error from the save undoes this attempt's writes but is still
                         ' returned.
-                        If r.Fout <> "" Then tx.Rollback() Else tx.Commit()
+                        If r.Item2 <> "" Then tx.Rollback() Else tx.Commit()
                         Return r
                     Catch ex As Exception When b.Nummer = "" AndAlso Nummering.IsSleutelconflict(ex) AndAlso poging < 5
                         tx.Rollback()

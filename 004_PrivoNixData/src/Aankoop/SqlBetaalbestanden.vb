@@ -173,7 +173,7 @@ FROM TALTENIX.erp_betaalbestand WHERE ingetrokken IS NULL ORDER BY id DESC")).To
     ''' <summary>
     ''' Geeft de inhoud (XML) van een gegenereerd betaalbestand.
     ''' </summary>
-    Public Async Function InhoudAsync(id As Integer) As Task(Of (Bestandsnaam As String, Inhoud As Byte())) _
+    Public Async Function InhoudAsync(id As Integer) As Task(Of (String, Byte())) _
             Implements IBetaalbestanden.InhoudAsync
         Using conn = Await _db.OpenAsync()
             ' QuerySingleAsync throws when the id does not exist.

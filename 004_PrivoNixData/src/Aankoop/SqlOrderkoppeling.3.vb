@@ -167,14 +167,14 @@ Namespace Aankoop
                     s.Add("Bevestiging ontvangen")
             End Select
             If Not b.NummerLeverancier = "" Then s.Add($"order {b.NummerLeverancier}")
-            Dim ontbrekend As Integer = rijen.Count(Function(r) Not r.Gevonden)
+            Dim ontbrekend As Integer = rijen.AsEnumerable().Count(Function(r) Not r.Gevonden)
             s.Add($"{rijen.Count - ontbrekend} van {rijen.Count} lijnen in de bevestiging")
             If datums > 0 Then s.Add($"{datums} leverdatum{If(datums = 1, "", "s")} aangepast")
             If aantallen > 0 Then s.Add($"{aantallen} aantal{If(aantallen = 1, "", "len")} aangepast")
             If prijzen > 0 Then s.Add($"{prijzen} prijs{If(prijzen = 1, "", "zen")} aangepast")
             ' This counts matched rows with a quantity or price difference that was not taken
             ' over.
-            Dim overgeslagen As Integer = rijen.Count(Function(r) r.Gevonden AndAlso ((r.AnderAantal AndAlso Not r.NeemAantal) OrElse (r.AnderePrijs AndAlso Not r.NeemPrijs)))
+            Dim overgeslagen As Integer = rijen.AsEnumerable().Count(Function(r) r.Gevonden AndAlso ((r.AnderAantal AndAlso Not r.NeemAantal) OrElse (r.AnderePrijs AndAlso Not r.NeemPrijs)))
             If overgeslagen > 0 Then s.Add($"{overgeslagen} verschil{If(overgeslagen = 1, "", "len")} niet overgenomen")
             Return String.Join(" · ", s)
         End Function

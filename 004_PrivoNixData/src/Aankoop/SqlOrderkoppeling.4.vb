@@ -77,6 +77,12 @@ SELECT ISNULL(name, N'') AS Naam, ISNULL(street, N'') AS Straat, ISNULL(zipcode,
 			Dim k = Await KoppelingAsync(bestelbon.LeverancierId)
 			Using conn = Await _db.OpenAsync()
 				Dim p = Await PartijenAsync(conn, bestelbon.LeverancierId, k)
+				' Het btw-percentage van elke lijn, uit haar btw-code.
+				Dim tarieven = (Await conn.QueryAsync(Of (Integer, Double))($"SELECT ol.seq_nr, ISNULL(v.percentage, 0) FROM TALTENIX.order_line AS ol LEFT JOIN {_db.Sys}vat_code AS v ON v.id = ol.vat_code WHERE ol.invoice_id = @nummer",
+					New With {.nummer = nummer})).ToDictionary(Function(x) x.Item1, Function(x) x.Item2)
+				For Each l In bestelbon.Lijnen
+					If tarieven.ContainsKey(l.SeqNr) Then l.BtwPercent = tarieven(l.SeqNr)
+				Next
 				Return MaakUblOrder(bestelbon, p.Item1, p.Item2)
 			End Using
 		End Function

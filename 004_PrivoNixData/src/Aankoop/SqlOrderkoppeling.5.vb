@@ -28,7 +28,7 @@ Namespace Aankoop
       Dim bevestiging As Leveranciersbevestiging
 
       If IsPdf(inhoud) Then
-        Dim tekstregels = Await Task.Run(Function() inhoud.AsTextLines())
+        Dim tekstregels = Await Task.Run(Function() PdfRegels(inhoud))
 
         Using connection = Await _db.OpenAsync()
 

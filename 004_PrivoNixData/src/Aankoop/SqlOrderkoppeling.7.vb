@@ -25,7 +25,7 @@ WHERE @nummer = N'' OR b.order_id = @nummer ORDER BY b.ontvangen DESC", New With
         End Using
     End Function
 
-    Public Async Function BestandAsync(id As Integer) As Task(Of (Bestandsnaam As String, Data As Byte())) Implements IOrderkoppeling.BestandAsync
+    Public Async Function BestandAsync(id As Integer) As Task(Of (String, Byte())) Implements IOrderkoppeling.BestandAsync
         Using Db As SqlConnection = Await _db.OpenAsync
             If Not Await BestaatAsync(Db) Then Return (Nothing, Nothing)
             ' A missing id gives the default tuple (Nothing, Nothing). A stored file with no name

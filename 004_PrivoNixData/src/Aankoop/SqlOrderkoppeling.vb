@@ -146,11 +146,11 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
                         bedrag("LineExtensionAmount", subtotaal),
                         bedrag("PayableAmount", subtotaal)),
                     b.Lijnen.Select(Function(l) New XElement(Cac + "OrderLine",
-                        New XElement(Cbc + "ID", CStr(l.Volgnummer)),
+                        New XElement(Cbc + "ID", CStr(l.SeqNr)),
                         bedrag("LineExtensionAmount", Math.Round(l.Besteld * l.Aankoopprijs, 2)),
                         New XElement(Cbc + "Note", l.Opmerking),
                         New XElement(Cac + "Item",
-                            New XElement(Cbc + "Name", l.Artikel),
+                            New XElement(Cbc + "Name", l.Omschrijving),
                             New XElement(Cac + "ClassifiedTaxCategory",
                                 New XElement(Cbc + "ID", "S"),
                                 New XElement(Cbc + "Percent", l.BtwPercent.ToString("0.##", Inv)),
@@ -159,10 +159,10 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
                         New XElement(Cac + "Delivery",
                             New XElement(Cbc + "Quantity", l.Besteld.ToString("0.##", Inv)),
                             New XElement(Cbc + "UnitCode", Eenheidscode(l.Eenheid)),
-                            If(l.Verwachte_lever.HasValue,
+                            If(l.Leverdatum.HasValue,
                                New XElement(Cac + "RequestedDeliveryPeriod",
-                                   New XElement(Cbc + "StartDate", l.Verwachte_lever.Value.ToString("yyyy-MM-dd", Inv)),
-                                   New XElement(Cbc + "EndDate", l.Verwachte_lever.Value.ToString("yyyy-MM-dd", Inv))), Nothing))))))
+                                   New XElement(Cbc + "StartDate", l.Leverdatum.Value.ToString("yyyy-MM-dd", Inv)),
+                                   New XElement(Cbc + "EndDate", l.Leverdatum.Value.ToString("yyyy-MM-dd", Inv))), Nothing))))))
             Using writer As New Utf8Writer()
                 xml.Save(writer)
                 Return writer.ToString()

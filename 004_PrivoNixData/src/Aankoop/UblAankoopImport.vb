@@ -1201,7 +1201,7 @@ Namespace Aankoop
                 " AND ISNULL(r.tp_supplier, 0) <> 0",
                 " AND ISNULL(r.ref_supp, N'') <> N''"
             }
-            For Each filter In filters
+            For Each filter As String In filters
                 ' TOP (2) is enough to tell "exactly one" from "more than one".
                 Dim ids = (Await conn.QueryAsync(Of Integer)(
                     "SELECT TOP (2) r.id FROM TALTENIX.relation r WHERE ISNULL(r.archive, 0) = 0 AND REPLACE(REPLACE(REPLACE(r.vat, '.', ''), ' ', ''), 'BE', '') = @v" & filter,

@@ -123,6 +123,7 @@ Namespace Aanmelding
                 _db.Gebruiker = User.Login
                 _db.KostprijzenVerborgen = User.KostprijzenVerborgen
                 _db.AankoopprijzenVerborgen = User.AankoopprijzenVerborgen
+                Data.Beheer.GebruikerssessieBeheerder.Huidige = New Data.Beheer.GebruikerssessieBeheerder With {.Admin = User.IsAdministrator}
                 Return New AanmeldResultaat() With {.Gebruiker = User}
             End Using
         End Function

@@ -253,7 +253,7 @@ WHERE report = @Report AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige 
     ''' Gives the most recently created document for the report by ts_crea. Unhandled report values
     ''' or an empty table return ("", Nothing).
     ''' </summary>
-    Public Async Function LaatsteDocumentAsync(report As Integer) As Task(Of (nummer As String, soort As DocumentSoort?)) Implements IDocumentInstellingen.LaatsteDocumentAsync
+    Public Async Function LaatsteDocumentAsync(report As Integer) As Task(Of (String, DocumentSoort?)) Implements IDocumentInstellingen.LaatsteDocumentAsync
         Using dbc = Await _db.OpenAsync()
             Select Case report
                 Case 1

@@ -30,8 +30,8 @@ Partial Public Class SqlVersturen
         Dim txt As String
         ' Optional bedrijf defaults to 0, which skips the company lookup.
         If bedrijf > 0 Then
-            Dim eigensleutel = EigenSleutel(soort, "Tekst", taal, bedrijf)
-            Dim txtid = Await InstellingAsync(conn, eigensleutel)
+            Dim tekstsleutel = EigenSleutel(soort, "Tekst", taal, bedrijf)
+            Dim txtid = Await InstellingAsync(conn, tekstsleutel)
 
             ' A stored "0" counts as no company template, so the general chain is tried.
             If txtid <> "" AndAlso txtid <> "0" Then

@@ -77,6 +77,20 @@ ORDER BY CASE WHEN descr_l1 = @t THEN 0 ELSE 1 END, value",
       End Using
     End Function
 
+    ''' <summary>Schrijft een instelling binnen de transactie; een lege waarde verwijdert de sleutel.</summary>
+    Private Shared Async Function BewaarSleutelAsync(conn As SqlConnection, tx As SqlTransaction, sleutel As String, waarde As String, gebruiker As String) As Task
+      If waarde = "" Then
+        Await conn.ExecuteAsync("DELETE FROM TALTENIX.settings WHERE setting_key = @sleutel", New With {sleutel}, tx)
+      Else
+        Await conn.ExecuteAsync("
+IF EXISTS (SELECT 1 FROM TALTENIX.settings WHERE setting_key = @sleutel)
+    UPDATE TALTENIX.settings SET setting_value = @waarde, ts_modif = GETDATE(), user_modif = @gebruiker WHERE setting_key = @sleutel
+ELSE
+    INSERT INTO TALTENIX.settings (setting_key, setting_value, ts_crea, user_crea, ts_modif, user_modif) VALUES (@sleutel, @waarde, GETDATE(), @gebruiker, GETDATE(), @gebruiker)",
+                                New With {sleutel, waarde, gebruiker}, tx)
+      End If
+    End Function
+
     Public Async Function SjabloonTerugAsync(soort As DocumentSoort, taal As Integer, Optional bedrijf As Integer = 0) As Task Implements IVersturen.SjabloonTerugAsync
       'Verwijderen: de eigen-taal set van dit bedrijf.
       Using conn = Await _db.OpenAsync, tx = conn.BeginTransaction()

@@ -93,13 +93,13 @@ FROM TALTENIX.estimate AS e LEFT JOIN {_db.Sys}vat_code AS v ON v.id = e.vat_cod
                 If soort = DocumentSoort.levering Then contactemail = If(Await verb.ExecuteScalarAsync(Of String)("SELECT r.email FROM TALTENIX.delivery AS d INNER JOIN TALTENIX.relation AS r ON r.id = d.carrier_id WHERE d.id = @nummer", New With {nummer}), "").Trim()
 
                 Dim sjabloon = Await SjabloonInTaalAsync(verb, soort, taal, bedrijf)
-                Dim standaardmail = Standaardmail(soort, taal)
+                Dim standaard = Standaardmail(soort, taal)
 
                 ' The standard mail is used only when the template body is blank. Its subject is
                 ' taken only when the template subject is also blank.
-                If standaardmail.Item2 <> "" AndAlso String.IsNullOrWhiteSpace(sjabloon.Item1.Html) Then
-                    sjabloon.Item1.Html = standaardmail.Item2
-                    If sjabloon.Item1.Onderwerp.Trim() = "" Then sjabloon.Item1.Onderwerp = standaardmail.Item1
+                If standaard.Item2 <> "" AndAlso String.IsNullOrWhiteSpace(sjabloon.Item1.Html) Then
+                    sjabloon.Item1.Html = standaard.Item2
+                    If sjabloon.Item1.Onderwerp.Trim() = "" Then sjabloon.Item1.Onderwerp = standaard.Item1
                 End If
 
                 Dim pdfBijlage = Await TaltenixInstellingAsync(verb, soort, "Attachment", taal)

@@ -38,12 +38,12 @@ Namespace Automatisatie
         ''' <summary>
         ''' Deel orderbevestigingen
         ''' </summary>
-        Public Property Orderbevestigingen As Documenten.IOrderbevestigingen
+        Public Property Orderbevestigingen As Global.PrivoNix.Documenten.IOrderbevestigingen
 
         ''' <summary>
         ''' Werkvoorbereidingen
         ''' </summary>
-        Public Property Werkvoorbereidingen As Documenten.IOrderbevestigingen
+        Public Property Werkvoorbereidingen As Global.PrivoNix.Documenten.IOrderbevestigingen
 
         ''' <summary>
         ''' Onderhoud

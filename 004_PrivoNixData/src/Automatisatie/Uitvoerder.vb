@@ -26,12 +26,12 @@ Public Class Uitvoerder
 
 
     Private ReadOnly _a As IAutomatisatie
-    Private ReadOnly _mail As Func(Of Afdrukken.MailBericht, String)
+    Private ReadOnly _mail As Func(Of Global.PrivoNix.Afdrukken.MailBericht, String)
     Private ReadOnly _naarHtml As Func(Of String, String)
     Private ReadOnly _dd As AutoDiensten
 
 
-    Public Sub New(a As IAutomatisatie, mail As Func(Of Afdrukken.MailBericht, String), naarHtml As Func(Of String, String), Optional diensten As AutoDiensten = Nothing)
+    Public Sub New(a As IAutomatisatie, mail As Func(Of Global.PrivoNix.Afdrukken.MailBericht, String), naarHtml As Func(Of String, String), Optional diensten As AutoDiensten = Nothing)
         _a = a
         _mail = mail
         _naarHtml = naarHtml
@@ -201,7 +201,7 @@ Public Class Uitvoerder
                                         log.Add(vanglog(actie, "proef", tekst))
                                         resultaat.Proef += 1
                                     Else
-                                        Dim fout = _mail(New Afdrukken.MailBericht With {
+                                        Dim fout = _mail(New Global.PrivoNix.Afdrukken.MailBericht With {
                                             .Aan = a.Aan, .Onderwerp = onderwerp, .Html = _naarHtml(tekst)})
                                         ' VB treats Nothing as "", so Nothing also counts as sent.
                                         If fout = "" Then
@@ -291,7 +291,7 @@ Public Class Uitvoerder
                                         ' to the computed beurt.
                                         Dim maak = Await _dd.Onderhoud.WerkbonMakenAsync(g.Id, g.Datum, beurt, Enumerable.Empty(Of Integer)(), Nothing, Nothing)
                                         If maak.Fout = "" Then
-                                            log.Add(vanglog($"{actie}: {maak.Nummer}", "gedaan", $"{maak.Lijnen} lijn(en)"))
+                                            log.Add(vanglog($"{actie}: {maak.werkbonNummer}", "gedaan", $"{maak.Lijnen} lijn(en)"))
                                             resultaat.Gedaan += 1
                                         Else
                                             log.Add(vanglog(actie, "fout", maak.Fout))

@@ -286,12 +286,12 @@ ORDER BY c.descr_l1"
                 ' (fout 8622), dan opnieuw zonder die hint.
 
                 Try
-                    Return (Await conn.QueryAsync(Of CatalogusKeuze)(String.Format(sql, "WITH (FORCESEEK)"), Nothing, Nothing, 30)).ToList()
+                    Return (Await conn.QueryAsync(Of CatalogusKeuze)(String.Format(sql, "WITH (FORCESEEK)"), commandTimeout:=30)).ToList()
                 Catch ex As SqlException When ex.Number = 8622
                 End Try
 
                 ' Without the hint, the plan may need longer, hence the larger timeout.
-                Return (Await conn.QueryAsync(Of CatalogusKeuze)(String.Format(sql, ""), Nothing, Nothing, 120)).ToList()
+                Return (Await conn.QueryAsync(Of CatalogusKeuze)(String.Format(sql, ""), commandTimeout:=120)).ToList()
             End Using
         End Function
 

@@ -200,7 +200,7 @@ Namespace Beheer
         End Function
 
         Public Async Function OntbrekendeSubmappenAsync(soort As Mapsoort, alleenTellen As Boolean) _
-            As Task(Of (Totaal As Integer, Ontbrekend As Integer, Hoofdmap As String)) Implements IBedrijfsinstellingen.OntbrekendeSubmappenAsync
+            As Task(Of (Integer, Integer, String)) Implements IBedrijfsinstellingen.OntbrekendeSubmappenAsync
 
             Dim kolom As String = Data.Documenten.SqlDocumentmappen.Hoofdmapkolom(soort)
             Dim hoofdmap As String

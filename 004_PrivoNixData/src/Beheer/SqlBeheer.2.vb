@@ -88,9 +88,10 @@ Namespace Beheer
             Dim verbergKostprijzen = _db.KostprijzenVerborgen
 
             ' Column names are deduplicated case-insensitively. When cost prices are hidden, those
-            ' columns are left out, so they keep their stored values.
+            ' columns are left out, so they keep their stored values. Of the read-only fields only the
+            ' computed cost fields are written; the price date of materials is set by the update itself.
             Dim velden = definitie.Velden _
-                .Where(Function(v) v.Is_Opgeslagen AndAlso (Not verbergKostprijzen OrElse v.Is_Kostprijs = False)) _
+                .Where(Function(v) (Not v.AlleenLezen OrElse v.Kost) AndAlso (Not verbergKostprijzen OrElse v.Kost = False)) _
                 .[Select](Function(v) v.Kolom) _
                 .Distinct(StringComparer.OrdinalIgnoreCase) _
                 .ToList

@@ -10,8 +10,8 @@ Partial Public Class SqlBeheer
 	''' <summary>
 	''' Geeft kolomnamen en types terug in [schema].[tabel]
 	''' </summary>
-	Private Async Function SchemaAsync(tabel As String) As Task(Of Dictionary(Of String, (String, Integer)))
-		Dim info As Dictionary(Of String, (String, Integer)) = Nothing
+	Private Async Function SchemaAsync(tabel As String) As Task(Of Dictionary(Of String, (Type As String, Lengte As Integer)))
+		Dim info As Dictionary(Of String, (Type As String, Lengte As Integer)) = Nothing
 
 		' The schema is read from the database only on the first request for a table; later calls
 		' reuse the cached dictionary.
@@ -94,10 +94,10 @@ WHERE c.object_id = OBJECT_ID(@tabel) AND c.is_computed = 0 AND ty.name <> N'tim
 		' Labour price is rate times norm, e.g. 40 × 0.5 = 20. Mogelijk marks tables that also
 		' search call_id2.
 		Dim tabelInfo As (Tabel As String, Prijs As String, Mogelijk As Boolean) =
-					If(type = Items.Labor, ("TALTENIX.labor", "ISNULL(x.labor_c_price, 0) * ISNULL(x.norm, 0)", False),
-					If(type = Items.Materieel, ("TALTENIX.equipment", "ISNULL(x.costprice, 0)", True),
-					If(type = Items.OnderAanneming, ("TALTENIX.subcontract", "ISNULL(x.costprice, 0)", False),
-					If(type = Items.Product, ("TALTENIX.element", "ISNULL(x.costprice, 0)", True),
+					If(type = BeheerSoort.Arbeid, ("TALTENIX.labor", "ISNULL(x.labor_c_price, 0) * ISNULL(x.norm, 0)", False),
+					If(type = BeheerSoort.Materieel, ("TALTENIX.equipment", "ISNULL(x.costprice, 0)", True),
+					If(type = BeheerSoort.Onderaanneming, ("TALTENIX.subcontract", "ISNULL(x.costprice, 0)", False),
+					If(type = BeheerSoort.Element, ("TALTENIX.element", "ISNULL(x.costprice, 0)", True),
 					(CStr(Nothing), "", False)))))
 
 		If tabelInfo.Tabel Is Nothing Then Return New List(Of ElementKandidaat)

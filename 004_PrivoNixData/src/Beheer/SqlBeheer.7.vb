@@ -109,6 +109,59 @@ WHERE element_id = @elementId AND child_id = @id AND type = @type",
 
         Return New BewaarResultaat With {.Id = elementId}
     End Function
+
+    ''' <summary>
+    ''' Overschrijft de verkoopprijzen van het element met de som van zijn lijnen (aantal × verkoopprijs).
+    ''' </summary>
+    Public Async Function VerkoopprijzenUitLijnenAsync(elementId As Integer) As Task(Of BewaarResultaat) Implements IBeheer.VerkoopprijzenUitLijnenAsync
+        Using conn = Await _db.OpenAsync()
+            ' An element without lines keeps its own prices.
+            Dim aantal = Await conn.ExecuteAsync("
+UPDATE e SET sales_price_1 = a.v1, sales_price_2 = a.v2, sales_price_3 = a.v3, ts_modif = GETDATE(), user_modif = @gebruiker
+FROM TALTENIX.element AS e
+CROSS APPLY (SELECT ROUND(SUM(ISNULL(t.quantity, 0) * ISNULL(t.sales_price_1, 0)), 4) AS v1, ROUND(SUM(ISNULL(t.quantity, 0) * ISNULL(t.sales_price_2, 0)), 4) AS v2,
+                    ROUND(SUM(ISNULL(t.quantity, 0) * ISNULL(t.sales_price_3, 0)), 4) AS v3
+             FROM TALTENIX.element_tree AS t WHERE t.element_id = e.id) AS a
+WHERE e.id = @elementId AND EXISTS (SELECT 1 FROM TALTENIX.element_tree WHERE element_id = e.id)",
+                New With {elementId, .gebruiker = _db.Gebruiker})
+            If aantal = 0 Then Return Fout(elementId, "Dit element heeft geen samenstelling.")
+        End Using
+
+        Return New BewaarResultaat With {.Id = elementId}
+    End Function
+
+    ''' <summary>
+    ''' Rekent de kostprijs van een element opnieuw uit zijn lijnen: de lijnen nemen eerst de huidige kostprijs
+    ''' van hun artikel over, daarna krijgt het element per soort de som (aantal × kost), de norm en de arbeid.
+    ''' </summary>
+    Private Async Function HerberekenAsync(conn As SqlConnection, tx As SqlTransaction, elementId As Integer) As Task
+        ' Labour is norm × hourly cost on every line; a sub-element brings its own parts. An element
+        ' without lines keeps the costs filled in by hand.
+        Await conn.ExecuteAsync("
+UPDATE t SET costprice = CASE t.type WHEN 1 THEN ISNULL(m.costprice, 0) WHEN 3 THEN ISNULL(q.costprice, 0) WHEN 4 THEN ISNULL(s.costprice, 0)
+                                     WHEN 5 THEN ISNULL(x.costprice, 0) ELSE 0 END
+FROM TALTENIX.element_tree AS t
+LEFT JOIN TALTENIX.material AS m ON t.type = 1 AND m.id = t.child_id
+LEFT JOIN TALTENIX.equipment AS q ON t.type = 3 AND q.id = t.child_id
+LEFT JOIN TALTENIX.subcontract AS s ON t.type = 4 AND s.id = t.child_id
+LEFT JOIN TALTENIX.element AS x ON t.type = 5 AND x.id = t.child_id
+WHERE t.element_id = @elementId;
+UPDATE e SET costprice_material = a.mat, costprice_labor = a.arb, costprice_equipment = a.mtl, costprice_subcontract = a.oa, norm = a.norm,
+       labor_c_price = CASE WHEN a.norm <> 0 THEN ROUND(a.arb / a.norm, 4) ELSE e.labor_c_price END,
+       costprice = a.mat + a.arb + a.mtl + a.oa, ts_modif = GETDATE(), user_modif = @gebruiker
+FROM TALTENIX.element AS e
+CROSS APPLY (
+    SELECT ROUND(ISNULL(SUM(CASE t.type WHEN 1 THEN ISNULL(t.quantity, 0) * ISNULL(t.costprice, 0) WHEN 5 THEN ISNULL(t.quantity, 0) * ISNULL(x.costprice_material, 0) ELSE 0 END), 0), 4) AS mat,
+           ROUND(ISNULL(SUM(CASE t.type WHEN 5 THEN ISNULL(t.quantity, 0) * ISNULL(x.costprice_labor, 0) ELSE ISNULL(t.quantity, 0) * ISNULL(t.child_norm, 0) * ISNULL(t.labor_c_price, 0) END), 0), 4) AS arb,
+           ROUND(ISNULL(SUM(CASE t.type WHEN 3 THEN ISNULL(t.quantity, 0) * ISNULL(t.costprice, 0) WHEN 5 THEN ISNULL(t.quantity, 0) * ISNULL(x.costprice_equipment, 0) ELSE 0 END), 0), 4) AS mtl,
+           ROUND(ISNULL(SUM(CASE t.type WHEN 4 THEN ISNULL(t.quantity, 0) * ISNULL(t.costprice, 0) WHEN 5 THEN ISNULL(t.quantity, 0) * ISNULL(x.costprice_subcontract, 0) ELSE 0 END), 0), 4) AS oa,
+           ROUND(ISNULL(SUM(CASE t.type WHEN 5 THEN ISNULL(t.quantity, 0) * ISNULL(x.norm, 0) ELSE ISNULL(t.quantity, 0) * ISNULL(t.child_norm, 0) END), 0), 4) AS norm
+    FROM TALTENIX.element_tree AS t
+    LEFT JOIN TALTENIX.element AS x ON t.type = 5 AND x.id = t.child_id
+    WHERE t.element_id = e.id) AS a
+WHERE e.id = @elementId AND EXISTS (SELECT 1 FROM TALTENIX.element_tree WHERE element_id = e.id)",
+            New With {elementId, .gebruiker = _db.Gebruiker}, tx)
+    End Function
 #End Region
 
 End Class

@@ -11,7 +11,7 @@ Partial Public Class SqlBeheer : Implements IBeheer
     ''' Berekent de kostprijs van een element op proef: leest de waarden voor en na de herberekening
     ''' en draait de transactie daarna terug
     ''' </summary>
-    Public Async Function ProefKostprijsAsync(elementId As Integer) As Task(Of (Double(), Double())) Implements IBeheer.ProefKostprijsAsync
+    Public Async Function ProefKostprijsAsync(elementId As Integer) As Task(Of (Double(), Double()))
 
         Using db As SqlConnection = Await _db.OpenAsync()
             Using transactie = db.BeginTransaction()

@@ -13,7 +13,7 @@ Namespace Beheer
 	''' <remarks>
 	''' <para>Dit omvat alle beheer definities met een keuzelijst en die geen groep zijn.</para>
 	''' </remarks>
-	Public Async Function KeuzelijstenAsync() As Threading.Tasks.Task(Of BeheerKeuzelijsten) Implements IBeheer.Keuzelijsten
+	Public Async Function KeuzelijstenAsync() As Threading.Tasks.Task(Of BeheerKeuzelijsten) Implements IBeheer.KeuzelijstenAsync
 
 		Dim sys As String = _db.Sys
 
@@ -68,7 +68,7 @@ SELECT ISNULL(NULLIF(vat_code, 0), 1) FROM {sys}[system];"
 
 	''' <summary>Lijst met alle groepen voor een bepaald type.</summary>
 	''' <remarks>Leeg voor soorten artikel.</remarks>
-	Public Async Function GroepenAsync([type] As Int32, catalogusId As Int32) As Threading.Tasks.Task(Of List(Of Keuze)) Implements IBeheer.Groepen
+	Public Async Function GroepenAsync([type] As Int32, catalogusId As Int32) As Threading.Tasks.Task(Of List(Of Keuze)) Implements IBeheer.GroepenAsync
 
 #Region "SQL"
 

@@ -47,19 +47,19 @@ Friend Class BillitOrder
         ' Every field read returns Nothing instead of throwing on a missing field or an unexpected
         ' type, so a partial order still loads. OrderID falls back to "" so it is never Nothing.
         Dim order As New BillitOrder With {
-            .OrderID = If(Tekst(e, "OrderID"), ""),
-            .OrderNumber = Tekst(e, "OrderNumber"),
-            .OrderType = Tekst(e, "OrderType"),
-            .OrderDirection = Tekst(e, "OrderDirection"),
-            .OrderDate = Datum(e, "OrderDate"),
-            .ExpiryDate = Datum(e, "ExpiryDate"),
-            .Reference = Tekst(e, "Reference"),
-            .PaymentReference = Tekst(e, "PaymentReference"),
-            .TotalExcl = Getal(e, "TotalExcl"),
-            .TotalIncl = Getal(e, "TotalIncl"),
-            .TotalVAT = Getal(e, "TotalVAT"),
-            .PaymentDiscountPercentage = Getal(e, "PaymentDiscountPercentage"),
-            .PaymentDiscountAmount = Getal(e, "PaymentDiscountAmount")
+            .OrderID = If(BillitJson.Tekst(e, "OrderID"), ""),
+            .OrderNumber = BillitJson.Tekst(e, "OrderNumber"),
+            .OrderType = BillitJson.Tekst(e, "OrderType"),
+            .OrderDirection = BillitJson.Tekst(e, "OrderDirection"),
+            .OrderDate = BillitJson.Datum(e, "OrderDate"),
+            .ExpiryDate = BillitJson.Datum(e, "ExpiryDate"),
+            .Reference = BillitJson.Tekst(e, "Reference"),
+            .PaymentReference = BillitJson.Tekst(e, "PaymentReference"),
+            .TotalExcl = BillitJson.Getal(e, "TotalExcl"),
+            .TotalIncl = BillitJson.Getal(e, "TotalIncl"),
+            .TotalVAT = BillitJson.Getal(e, "TotalVAT"),
+            .PaymentDiscountPercentage = BillitJson.Getal(e, "PaymentDiscountPercentage"),
+            .PaymentDiscountAmount = BillitJson.Getal(e, "PaymentDiscountAmount")
             }
 
         ' CounterParty stays Nothing when the field is absent, null or not an object.
@@ -86,11 +86,11 @@ Friend Class BillitOrder
                 If lijn.ValueKind = JsonValueKind.Object Then
                     ' Only these five line fields are read. Any other line data is dropped.
                     order.OrderLines.Add(New BillitOrderlijn() With {
-                                           .Description = Tekst(lijn, "Description"),
-                                           .Reference = Tekst(lijn, "Reference"),
-                                           .Quantity = Getal(lijn, "Quantity"),
-                                           .UnitPriceExcl = Getal(lijn, "UnitPriceExcl"),
-                                           .VATPercentage = Getal(lijn, "VATPercentage")
+                                           .Description = BillitJson.Tekst(lijn, "Description"),
+                                           .Reference = BillitJson.Tekst(lijn, "Reference"),
+                                           .Quantity = BillitJson.Getal(lijn, "Quantity"),
+                                           .UnitPriceExcl = BillitJson.Getal(lijn, "UnitPriceExcl"),
+                                           .VATPercentage = BillitJson.Getal(lijn, "VATPercentage")
                     })
                 End If
             Next
@@ -130,17 +130,17 @@ Friend Class BillitPartij
         ' "ZipCode" is read as well.
         Return New BillitPartij With {
             .PartyID = Geheel(e, "PartyID"),
-            .PartyType = Tekst(e, "PartyType"),
-            .Nr = Tekst(e, "Nr"),
-            .Name = Tekst(e, "Name"),
-            .DisplayName = Tekst(e, "DisplayName"),
-            .VATNumber = Tekst(e, "VATNumber"),
-            .Email = Tekst(e, "Email"),
-            .Street = Tekst(e, "Street"),
-            .StreetNumber = Tekst(e, "StreetNumber"),
-            .ZipCode = Tekst(e, "Zipcode"),
-            .City = Tekst(e, "City"),
-            .CountryCode = Tekst(e, "CountryCode")
+            .PartyType = BillitJson.Tekst(e, "PartyType"),
+            .Nr = BillitJson.Tekst(e, "Nr"),
+            .Name = BillitJson.Tekst(e, "Name"),
+            .DisplayName = BillitJson.Tekst(e, "DisplayName"),
+            .VATNumber = BillitJson.Tekst(e, "VATNumber"),
+            .Email = BillitJson.Tekst(e, "Email"),
+            .Street = BillitJson.Tekst(e, "Street"),
+            .StreetNumber = BillitJson.Tekst(e, "StreetNumber"),
+            .ZipCode = BillitJson.Tekst(e, "Zipcode"),
+            .City = BillitJson.Tekst(e, "City"),
+            .CountryCode = BillitJson.Tekst(e, "CountryCode")
         }
     End Function
 End Class
@@ -157,8 +157,8 @@ Friend Class BillitBestandRef
 
     Friend Shared Function Lees(e As JsonElement) As BillitBestandRef
         Return New BillitBestandRef With {
-            .FileID = Tekst(e, "FileID"),
-            .FileName = Tekst(e, "FileName")
+            .FileID = BillitJson.Tekst(e, "FileID"),
+            .FileName = BillitJson.Tekst(e, "FileName")
         }
     End Function
 

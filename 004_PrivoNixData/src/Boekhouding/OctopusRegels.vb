@@ -434,14 +434,14 @@ Namespace Boekhouding
                 For Each p In b.Periodes
                     ' Both period bounds are inclusive. The first matching period, in list order,
                     ' wins.
-                    If datum >= p.Startdatum AndAlso datum <= p.Einddatum Then Return (b.Id, p.Nummer)
+                    If datum >= p.vanaf AndAlso datum <= p.tot Then Return (b.Id, p.teller)
                 Next
             Next
             ' The fallback is the book year with the highest Id, not the last one in the list. If
             ' that year has no periods, period 0 is returned.
             Dim laatste = boekjaren.OrderByDescending(Function(x) x.Id).First()
             If laatste.Periodes.Count = 0 Then Return (laatste.Id, 0)
-            Return (laatste.Id, laatste.Periodes.Max(Function(p) p.Nummer))
+            Return (laatste.Id, laatste.Periodes.Max(Function(p) p.teller))
         End Function
     End Class
 End Namespace

@@ -97,7 +97,7 @@ Namespace Boekhouding
             Catch ex As Exception
                 ' Any failure here, not only bad JSON, leaves t empty, so the next call signs in
                 ' again.
-                _ctx.Log("Octopus: bewaarde tokens onleesbaar, opnieuw aanmelden")
+                _ctx.Log.Invoke("Octopus: bewaarde tokens onleesbaar, opnieuw aanmelden")
             End Try
             Return t
         End Function
@@ -165,7 +165,7 @@ Namespace Boekhouding
             ControleerInstellingen()
             Dim r As New HttpRequestMessage(HttpMethod.Post, RestUrl & "authentication")
             r.Headers.Add("softwareHouseUuid", SoftwareHouseId)
-            r.Content = New StringContent(New OctopusJson().Begin().Naam("user").Tekst(_gebruiker).Naam("password").Tekst(_wachtwoord).Einde.ToString(), Text.Encoding.UTF8, "application/json")
+            r.Content = New StringContent(New OctopusJson().Begin().Name("user").Tekst(_gebruiker).Name("password").Tekst(_wachtwoord).Einde.ToString(), Text.Encoding.UTF8, "application/json")
             Dim antwoord = Await StuurAsync(r, ct)
             If Not Gelukt(antwoord.Status) Then Throw New OctopusFout($"Aanmelden bij Octopus lukt niet ({antwoord.Status}): {Kort(antwoord.Body)}", antwoord.Status)
             Dim token As String = Nothing
@@ -216,7 +216,7 @@ Namespace Boekhouding
                 ' Only the first 401 leads to a new login. A 401 on the second attempt falls
                 ' through to the status check below and becomes an error.
                 If antwoord.Status = 401 AndAlso poging < 2 Then
-                    _ctx.Log("Octopus: token geweigerd bij het openen van het dossier, opnieuw aanmelden")
+                    _ctx.Log.Invoke("Octopus: token geweigerd bij het openen van het dossier, opnieuw aanmelden")
                     Await AanmeldenAsync(ct)
                 Else
                     Exit Do
@@ -229,7 +229,7 @@ Namespace Boekhouding
                 Using doc = JsonDocument.Parse(antwoord.Body)
                     With doc.RootElement
                         If .ValueKind = JsonValueKind.Object Then
-                            For Each eig In .EnumerateObject
+                            For Each eig As JsonProperty In .EnumerateObject
                                 ' An exact "dossiertoken" property, in any case, wins. Only when
                                 ' it is absent is the first property whose name contains both
                                 ' "dossier" and "token" used. A root that is not an object leaves
@@ -237,7 +237,7 @@ Namespace Boekhouding
                                 If eig.Name.Equals("dossiertoken", StringComparison.OrdinalIgnoreCase) Then token = OctopusJs.AlsTekst(eig.Value) : Exit For
                             Next
                             If token Is Nothing Then
-                                For Each eig In .EnumerateObject
+                                For Each eig As JsonProperty In .EnumerateObject
                                     If eig.Name.IndexOf("dossier", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso eig.Name.IndexOf("token", StringComparison.OrdinalIgnoreCase) >= 0 Then token = OctopusJs.AlsTekst(eig.Value) : Exit For
                                 Next
                             End If
@@ -293,11 +293,11 @@ Namespace Boekhouding
             If _ctx.BewaarGeheimAsync Is Nothing Then Return
             ' Only the REST login and dossier tokens are persisted, and the FileSync tokens live
             ' only in memory. Times are written in the round-trip "o" format that Tijd reads back.
-            Dim json = New OctopusJson().Begin().Naam("gebruiker").Tekst(_gebruiker).Naam("dossier").Tekst(Dossier).Naam("token").Tekst(_t.Token).Naam("tokenTijd").Tekst(If(_t.TokenTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Naam("dossierToken").Tekst(_t.DossierToken).Naam("dossierTokenTijd").Tekst(If(_t.DossierTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Einde().ToString()
+            Dim json = New OctopusJson().Begin().Name("gebruiker").Tekst(_gebruiker).Name("dossier").Tekst(Dossier).Name("token").Tekst(_t.Token).Name("tokenTijd").Tekst(If(_t.TokenTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Name("dossierToken").Tekst(_t.DossierToken).Name("dossierTokenTijd").Tekst(If(_t.DossierTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Einde().ToString()
             Try
                 Await _ctx.BewaarGeheimAsync(TokenGeheim, json)
             Catch ex As Exception
-                _ctx.Log("Octopus: tokens bewaren lukte niet: " & ex.Message)
+                _ctx.Log.Invoke("Octopus: tokens bewaren lukte niet: " & ex.Message)
             End Try
         End Function
 
@@ -333,7 +333,7 @@ Namespace Boekhouding
                 ' There are at most two sends. A second 401, or any other status on either
                 ' attempt, is returned to the caller as it is.
                 If antwoord.Status <> 401 OrElse poging >= 2 Then Exit Do
-                If poging = 1 Then _ctx.Log("Octopus: 401, dossiertoken vernieuwen en opnieuw proberen")
+                If poging = 1 Then _ctx.Log.Invoke("Octopus: 401, dossiertoken vernieuwen en opnieuw proberen")
                 poging += 1
             Loop
             Return antwoord
@@ -528,7 +528,7 @@ Namespace Boekhouding
                     Dim r As New HttpRequestMessage(HttpMethod.Post, FileSyncUrl & "authentication")
                     r.Headers.Add("softwareHouseUuid", SoftwareHouseId)
                     r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
-                    r.Content = New StringContent(New OctopusJson().Begin().Naam("user").Tekst(_gebruiker).Naam("password").Tekst(_wachtwoord).Einde.ToString(), Text.Encoding.UTF8, "application/json")
+                    r.Content = New StringContent(New OctopusJson().Begin().Name("user").Tekst(_gebruiker).Name("password").Tekst(_wachtwoord).Einde.ToString(), Text.Encoding.UTF8, "application/json")
                     Dim antwoord = Await StuurAsync(r, ct)
                     If Not Gelukt(antwoord.Status) Then Throw New OctopusFout($"Aanmelden bij Octopus FileSync lukt niet ({antwoord.Status}).", antwoord.Status)
                     _t.FsToken = LeesTekstEigenschap(antwoord.Body, "token")
@@ -611,7 +611,7 @@ Namespace Boekhouding
         Friend Async Function DownloadAsync(boekjaarId As Integer, dagboekType As Integer, dagboekNr As Integer, volgnummer As Integer, bestandsnaam As String, ct As Threading.CancellationToken) As Task(Of Byte())
             ' The body is built once, outside the request factory, so both attempts send the same
             ' content. fileSubDirectoryList is always an empty list.
-            Dim aanvraag = New OctopusJson().Begin().Naam("documentKey").Begin().Naam("bookyearKey").Begin().Naam("id").Getal(boekjaarId).Einde().Naam("journalType").Getal(dagboekType).Naam("journalSequenceNr").Getal(dagboekNr).Naam("documentSequenceNr").Getal(volgnummer).Einde().Naam("fileName").Tekst(bestandsnaam).Naam("fileSubDirectoryList").BeginLijst().EindeLijst().Einde().ToString()
+            Dim aanvraag = New OctopusJson().Begin().Name("documentKey").Begin().Name("bookyearKey").Begin().Name("id").Getal(boekjaarId).Einde().Name("journalType").Getal(dagboekType).Name("journalSequenceNr").Getal(dagboekNr).Name("documentSequenceNr").Getal(volgnummer).Einde().Name("fileName").Tekst(bestandsnaam).Name("fileSubDirectoryList").BeginLijst().EindeLijst().Einde().ToString()
             Using antwoord = Await FileSyncAsync(Function(token)
                                                      Dim r As New HttpRequestMessage(HttpMethod.Post, $"{FileSyncUrl}{DossierPad}bookingfiles")
                                                      r.Headers.Add("dossierToken", token)

@@ -28,7 +28,7 @@ VALUES (GETDATE(), @wie, @bedrijf, @pakket, @soort, @sleutel, @status, @extern, 
     End Function
 
     ''' <summary>Levert de laatste max log-regels (meta, zonder grote inhoud), nieuwste eerst.</summary>
-    Public Async Function LogboekAsync(bedrijf As Integer, Optional max As Integer = 500) As Task(Of List(Of BoekhoudLogRegel)) Implements IBoekhoudLog.LogboekAsync
+    Public Async Function LogboekAsync(bedrijf As Integer, Optional max As Integer = 500) As Task(Of List(Of BoekhoudLogRegel)) Implements IBoekhouding.LogboekAsync
         Using Connection As SqlConnection = Await _db.OpenAsync()
             ' Reading never calls MaakTabel, so without the log an empty list comes back.
             If Not Await LogBestaatAsync(Connection) Then Return New List(Of BoekhoudLogRegel)
@@ -44,13 +44,18 @@ FROM TALTENIX.erp_boekhouding_log WHERE bedrijf = @bedrijf ORDER BY id DESC",
     End Function
 
     ''' <summary>Haalt de volledige inhoud (request/antwoord-JSON) van een enkele log-regel op.</summary>
-    Public Async Function LogInhoudAsync(id As Long) As Task(Of String) Implements IBoekhoudLog.LogInhoudAsync
+    Public Async Function LogInhoudAsync(id As Long) As Task(Of String) Implements IBoekhouding.LogInhoudAsync
         Using Connection As SqlConnection = Await _db.OpenAsync()
             Dim inhoud As String = Await Connection.ExecuteScalarAsync(Of String)(
                 "SELECT inhoud FROM TALTENIX.erp_boekhouding_log WHERE id = @id", New With {.id = id})
             ' An unknown id and a NULL inhoud both give "".
             Return If(inhoud, "")
         End Using
+    End Function
+
+    ''' <summary>Een diagnoseregel van een stekker, met bedrijf en pakket ervoor, in het logbestand.</summary>
+    Private Shared Function LogTextAsync(k As BoekhoudKoppeling, regel As String) As Task
+        Return Task.Run(Sub() BoekhoudLogbestand.Schrijf($"{k.Bedrijf} {k.Pakket}: {regel}"))
     End Function
 
 #End Region

@@ -42,7 +42,7 @@ Partial Public Class SqlBoekhouding
         End Using
         ' Logging runs after the connection is closed, and only when the company has a link to the
         ' package; otherwise the accepted link is stored but not logged.
-        Dim eigen = (Await KoppelingenAsync()).FirstOrDefault(Function(k) k.BedrijfId = bedrijf)
+        Dim eigen = (Await KoppelingenAsync()).FirstOrDefault(Function(k) k.Bedrijf = bedrijf)
         If eigen IsNot Nothing Then
             Await LogAsync(eigen, "Relatie", relatieId.ToString(),
                 New BoekhoudResultaat With {.Ok = True, .ExternId = c,

@@ -72,7 +72,7 @@ Partial Public Class SqlBoekhouding
       Await VulTaltenixKantAsync(lijst)
 
       Dim resultaten As New List(Of BoekhoudResultaat)
-      For Each aankoop In lijst.Where(Function(x) x.Journaal <> "")
+      For Each aankoop As PakketAankoop In lijst.Where(Function(x) x.Journaal <> "")
         resultaten.Add(New BoekhoudResultaat With {.Sleutel = aankoop.ExternId, .Ok = False, .Melding = String.Format("Staat al in TALTENIX ({0})", aankoop.Journaal)})
       Next
 

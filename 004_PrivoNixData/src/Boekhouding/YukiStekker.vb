@@ -649,7 +649,7 @@ ORDER BY seq_nr"
             End Try
 
             Dim nummer As Integer = 0
-            For Each aankoop In aankopen
+            For Each aankoop As PakketAankoop In aankopen
                 ' Cancelling between purchases leaves the ones already committed in TALTENIX.
                 annuleer.ThrowIfCancellationRequested()
                 nummer += 1
@@ -893,7 +893,7 @@ ORDER BY seq_nr"
                             End If
                         Catch ex As Exception
                             pdfFout(i) = "zonder PDF: " & ex.Message
-                            Ctx.Log($"Yuki: PDF van {doc} lukte niet: {ex.GetType().Name}")
+                            Ctx.Log.Invoke($"Yuki: PDF van {doc} lukte niet: {ex.GetType().Name}")
                         End Try
                     End If
 
@@ -1067,7 +1067,7 @@ ORDER BY seq_nr"
                 Dim ruw As String = If(antwoord Is Nothing, "(leeg)", antwoord.OuterXml)
                 ' Only the length of the raw answer is logged. The answer itself, cut to 20000
                 ' characters, goes into each document's Inhoud.
-                Ctx.Log($"Yuki: antwoord zonder resultaat per factuur ({ruw.Length} tekens)")
+                Ctx.Log.Invoke($"Yuki: antwoord zonder resultaat per factuur ({ruw.Length} tekens)")
                 For Each k In zending
                     With resultaten(k.Index)
                         .Ok = False
@@ -1085,7 +1085,7 @@ ORDER BY seq_nr"
                     Dim gevonden As Klaar = Nothing
                     If Not overOns.TryGetValue(b.Item1, gevonden) Then
                         ' An answer for a reference outside this zending is logged and ignored.
-                        Ctx.Log($"Yuki meldt een factuur die niet in deze zending zat ({If(b.Item2, "geslaagd", "mislukt")})")
+                        Ctx.Log.Invoke($"Yuki meldt een factuur die niet in deze zending zat ({If(b.Item2, "geslaagd", "mislukt")})")
                         Continue For
                     End If
                     Dim resultaat As BoekhoudResultaat = resultaten(gevonden.Index)

@@ -5,7 +5,7 @@ Namespace Chat
 Partial Public Class SqlChat
 
   ''' <summary>Privegesprek tussen twee gebruikers; geeft het gesprek-id (nieuw, of bestaand).</summary>
-  Public Async Function PriveAsync(mijnId As Integer, anderId As Integer) As Task(Of Integer) Implements Erp.Chat.IChat.Prive
+  Public Async Function PriveAsync(mijnId As Integer, anderId As Integer) As Task(Of Integer) Implements Erp.Chat.IChat.PriveAsync
     Using db = Await OpenAsync()
       ' Finds the oldest private conversation (kind 1) that has both users as members.
       Dim bestaand = Await db.ExecuteScalarAsync(Of Integer?)(
@@ -34,7 +34,7 @@ ORDER BY g.id", New With {.mijnId = mijnId, .anderId = anderId})
   End Function
 
   ''' <summary>Iedereen-gesprek (één per installatie); eenmalig aanmaken en alle actieve gebruikers toevoegen; geeft het gesprek-id.</summary>
-  Public Async Function IedereenAsync(mijnId As Integer) As Task(Of Integer) Implements Erp.Chat.IChat.Iedereen
+  Public Async Function IedereenAsync(mijnId As Integer) As Task(Of Integer) Implements Erp.Chat.IChat.IedereenAsync
     Using db = Await OpenAsync()
       ' The conversation is created only if no kind-3 one exists; afterwards only active users who
       ' aren't yet members are added, so repeated calls are harmless. New members start with
@@ -56,7 +56,7 @@ SELECT @id;", New With {.mijnId = mijnId})
   End Function
 
   ''' <summary>Groepsgesprek met de genoemde naam en leden; de maker wordt ook lid en beheerder; geeft het gesprek-id.</summary>
-  Public Async Function GroepMakenAsync(mijnId As Integer, naam As String, leden As IEnumerable(Of Integer)) As Task(Of Integer) Implements Erp.Chat.IChat.GroepMaken
+  Public Async Function GroepMakenAsync(mijnId As Integer, naam As String, leden As IEnumerable(Of Integer)) As Task(Of Integer) Implements Erp.Chat.IChat.GroepMakenAsync
     ' A Nothing name is treated as empty, then trimmed and passed through Kort with 100.
     naam = Kort(If(naam, "").Trim(), 100)
     If naam = "" Then naam = "Groep"

@@ -91,7 +91,7 @@ WHERE gesprek_id = @gesprekId AND user_id = @mijnId;", Me.SchemaPrefix, Me.Schem
 
     ''' <summary> Geeft per actieve deelnemer (behalve de verzender) wanneer hij dit bericht gelezen heeft.
     ''' Een null-datum betekent nog niet gelezen. Gelezen eerst, oplopend op leestijdstip, dan op naam. </summary>
-    Public Async Function GelezenDoorAsync(berichtId As Integer) As Task(Of List(Of (Naam As String, Op As DateTime?))) Implements IChat.GelezenDoorAsync
+    Public Async Function GelezenDoorAsync(berichtId As Integer) As Task(Of List(Of (String, DateTime?))) Implements IChat.GelezenDoorAsync
         Using conn As SqlConnection = Await Me.OpenAsync()
 
             ' Falls back to login when name is NULL or empty. Unread rows sort last; the final "1"

@@ -31,7 +31,7 @@ IF @@ROWCOUNT = 0 AND EXISTS (SELECT 1 FROM {SchemaPrefix}erp_chat_bericht WHERE
     End Function
 
     ''' <summary>De recent gebruikte gif-bijlagen, voor de GIF-bibliotheek.</summary>
-    Public Async Function GifBibliotheekAsync(Optional ByVal aantal As Integer = 48) As Task(Of List(Of (Id As Integer, Naam As String))) Implements IChat.GifBibliotheekAsync
+    Public Async Function GifBibliotheekAsync(Optional ByVal aantal As Integer = 48) As Task(Of List(Of (Integer, String))) Implements IChat.GifBibliotheekAsync
         Using conn = Await OpenAsync()
             Dim rijen = Await conn.QueryAsync(Of (Id As Integer, Naam As String))($"
 SELECT TOP (@aantal) j.id, j.naam FROM {SchemaPrefix}erp_chat_bijlage AS j

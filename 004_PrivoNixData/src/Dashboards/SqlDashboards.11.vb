@@ -62,6 +62,17 @@ Partial Public Class SqlDashboards
         Dim gefilterd = Geheugenrijen(p, alleRijen, bereik, Tijdgroep.IsTijd(g1))
         Dim m1 = p.Def.GeheugenMaten(p.Maat1.Sleutel)
         Dim m2 = If(p.Maat2 Is Nothing, Nothing, p.Def.GeheugenMaten(p.Maat2.Sleutel))
+        ' The key of a row, as the SQL path gives it: "" without grouping, the yyyy-MM-dd start of
+        ' the time block of the date field, or the field's text.
+        Dim GruepSleutel = Function(r As Dictionary(Of String, Object), g As String) As String
+                               If g = "" Then Return ""
+                               If Tijdgroep.IsTijd(g) Then
+                                   Dim d = DatumVan(r, p.DatumVeld)
+                                   Return If(d.HasValue, Tijdgroep.AfKey(Tijdgroep.Begin(g, d.Value)), "")
+                               End If
+                               Dim v As Object = Nothing
+                               Return If(r.TryGetValue(g, v), Tekst(v), "")
+                           End Function
         Return gefilterd _
             .GroupBy(Function(r) (G1:=GruepSleutel(r, g1), G2:=GruepSleutel(r, g2))) _
             .Select(Function(gr) New Groepsrij() With {
@@ -71,6 +82,18 @@ Partial Public Class SqlDashboards
                 .M2 = MaatWaarde(gr, m2)}) _
             .Where(Function(r) Bewaren(r.M1, r.M2)) _
             .ToList()
+    End Function
+
+    ''' <summary>De maat over de rijen van een groep; Nothing zonder maat.</summary>
+    Private Shared Function MaatWaarde(rijen As IEnumerable(Of Dictionary(Of String, Object)),
+                                       maat As Func(Of List(Of Dictionary(Of String, Object)), Double?)) As Double?
+        If maat Is Nothing Then Return Nothing
+        Return maat(rijen.ToList())
+    End Function
+
+    ''' <summary>Een groep blijft enkel als minstens één maat er een waarde voor geeft.</summary>
+    Private Shared Function Bewaren(m1 As Double?, m2 As Double?) As Boolean
+        Return m1.HasValue OrElse m2.HasValue
     End Function
 
     Public Async Function WaardenAsync(dataset As String, veld As String,

@@ -78,7 +78,7 @@ Namespace Dashboards
 
             ' A Nothing key is skipped. A key not in the shown set counts into the last slot when
             ' metRest is set, otherwise it is dropped.
-            Dim idx As New GroupSelector(Of String, Integer)(Function(s) If(s Is Nothing,
+            Dim idx As New Func(Of String, Integer)(Function(s) If(s Is Nothing,
                 -1, If(sleutels.IndexOf(s) >= 0, sleutels.IndexOf(s), If(metRest, sleutels.Count - 1, -1))))
 
             If reeks = "" Then

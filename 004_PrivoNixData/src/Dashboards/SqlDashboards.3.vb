@@ -126,6 +126,14 @@ ORDER BY Volgorde, Id",
             Public Property G2 As String = ""
             Public Property M1 As Double?
             Public Property M2 As Double?
+            ''' <summary>G1 als datum bij een tijdgroepering; Nothing als G1 geen yyyy-MM-dd is.</summary>
+            Public ReadOnly Property G1Dat As Date?
+                Get
+                    Dim d As Date
+                    If Date.TryParseExact(G1, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return d
+                    Return Nothing
+                End Get
+            End Property
         End Class
         Private Class Plan
             Public Def As DatasetDef

@@ -9,7 +9,7 @@ Namespace Dashboards
         Implements IDashboards
 
         Public Async Function VerwijderBordAsync(ByVal bordId As Integer, ByVal gebruikerId As Integer, ByVal isBeheerder As Boolean) As Task Implements IDashboards.VerwijderBordAsync
-            Using connection = Await OpenAsync()
+            Using connection = Await OpenAsync(False)
                 If Not _bestaat Then Return
                 Dim eigenaarId As Integer? = Await connection.ExecuteScalarAsync(Of Integer?)("SELECT eigenaar_id FROM TALTENIX.erp_dash_bord WHERE id = @bordId", New With {.bordId = bordId})
                 ' A missing board is ignored rather than reported.
@@ -46,7 +46,7 @@ Namespace Dashboards
         End Function
 
         Public Async Function VolgordeAsync(ByVal gebruikerId As Integer, ByVal bordIds As IList(Of Integer)) As Task Implements IDashboards.VolgordeAsync
-            Using connection = Await OpenAsync()
+            Using connection = Await OpenAsync(False)
                 If Not _bestaat Then Return
                 Using transaction = connection.BeginTransaction
                     For v = 0 To bordIds.Count - 1

@@ -114,7 +114,7 @@ Namespace Dashboards
                 Dim kandidaten As List(Of BiDatabase) =
                     toestand.Kandidaten _
                     .Where(Function(b) String.Equals(b.TaltenixDatabase, taltenix, StringComparison.OrdinalIgnoreCase)) _
-                    .OrderByDescending(Function(x) StringComparer.OrdinalIgnoreCase.Equals(x.AfkomstigVan, taltenix)) _
+                    .OrderByDescending(Function(x) StringComparer.OrdinalIgnoreCase.Equals(x.TaltenixDatabase, taltenix)) _
                     .ThenBy(Function(x) x.Naam) _
                     .ToList()
 

@@ -90,7 +90,7 @@ Namespace Dashboards
             ' Seeded with the fixed columns so a field never takes the name of one. The set is
             ' shared by all fields of this table.
             Dim gebruikt As New HashSet(Of String)(EigenVast, StringComparer.OrdinalIgnoreCase)
-            Dim veldNaam As StringSelector(Of String, String) =
+            Dim veldNaam As Func(Of String, String) =
                Function(veldSleutel As String) As String
                   Dim kolom As String = veldSleutel
                   Dim volgnummer As Integer = 2

@@ -383,7 +383,7 @@ SELECT value, LTRIM(RTRIM(ISNULL(descr_l1, N''))), LTRIM(RTRIM(ISNULL(NULLIF(des
     ''' <summary>
     ''' De naam van de leverancier en de groep (code en omschrijving) van artikelen, per artikel-id.
     ''' </summary>
-    Public Async Function LijnInfoAsync(ids As IEnumerable(Of Integer)) As Task(Of Dictionary(Of Integer, (Omschrijving As String, Leverancier As String))) Implements IArtikelen.LijnInfoAsync
+    Public Async Function LijnInfoAsync(ids As IEnumerable(Of Integer)) As Task(Of Dictionary(Of Integer, (String, String))) Implements IArtikelen.LijnInfoAsync
         ' Only positive, distinct ids are queried. Ids not found are absent from the result.
         Dim lijst As List(Of Integer) = ids.Where(Function(i) i > 0).Distinct().ToList()
         Dim resultaat As New Dictionary(Of Integer, (String, String))()

@@ -58,7 +58,7 @@ Namespace Documenten
         ''' Geeft per voorstel de fout (of lege string) terug
         ''' </summary>
         '''-------------------------------------------------------------------------------
-        Public Async Function BoekAsync(ByVal voorstellen As IEnumerable(Of CodaVoorstel)) As Task(Of List(Of (Voorstel As CodaVoorstel, Fout As String))) _
+        Public Async Function BoekAsync(ByVal voorstellen As IEnumerable(Of CodaVoorstel)) As Task(Of List(Of (CodaVoorstel, String))) _
             Implements ICodaBetalingen.BoekAsync
 
             ' Every proposal gets exactly one entry, in input order. An empty Fout means it was

@@ -193,5 +193,10 @@ Partial Public Class SqlWerkbonnen
         Next
     End Function
 
+    ' Een tekst dupliceren; geen tekst (0) geeft 0.
+    Private Shared Async Function KopieerTekstAsync(conn As SqlConnection, tx As SqlTransaction, tekstId As Integer, gebruiker As String) As Task(Of Integer)
+        Return Await Teksten.BewaarAsync(conn, tx, 0, Await Teksten.LeesAsync(conn, tx, tekstId), gebruiker)
+    End Function
+
 End Class
 End Namespace

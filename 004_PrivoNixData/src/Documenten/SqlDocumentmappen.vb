@@ -14,7 +14,7 @@ Namespace Documenten
         End Sub
 
         ''' <summary>Vervangt desgewenst de ingestelde hoofdmap van een mapsoort (mapsoort en pad in, nieuw pad uit).</summary>
-        Public Property HoofdmapVervangen As Func(Of PrivoNix.Documenten.Mapsoort, String, String) Implements PrivoNix.Documenten.IDocumentmappen.HoofdmapVervangen
+        Public Property HoofdmapVervangen As Func(Of PrivoNix.Documenten.Mapsoort, String, String)
 
         ''' <summary>Enkelvoud van een mapsoort, zoals gebruikt in meldingen (<c>geen project op dit document</c>); voor een soort zonder eigen enkelvoud via <c>Naam</c>.</summary>
         Private Shared Function Enkelvoud(soort As PrivoNix.Documenten.Mapsoort) As String

@@ -8,7 +8,7 @@ Imports Microsoft.Data.SqlClient
 
 Namespace Documenten
     Partial Public Class SqlFacturen
-        Implements IFacturen, Lijsten.IWeergavebron
+        Implements IFacturen, Global.PrivoNix.Lijsten.IWeergavebron
 
 #Region "Documenten"
 

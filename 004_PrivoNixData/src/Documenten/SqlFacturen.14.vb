@@ -259,5 +259,14 @@ WHERE id = @nummer AND type = @soort AND ISNULL(fl_booked_in_cubic, 0) = 0
         Return New DocumentResultaat With {.Nummer = nummer}
     End Function
 
+    ''' <summary>Geeft 1 voor een vinkje dat de gebruiker in deze editie wijzigde, anders 0.</summary>
+    Private Class ChangedFlagResolver
+        Public Property Factuur As Factuur
+
+        Public Function GetChangedFlag(naam As String) As Integer
+            Return If(Factuur.GewijzigdeVinkjes?.Contains(naam), 1, 0)
+        End Function
+    End Class
+
 End Class
 End Namespace

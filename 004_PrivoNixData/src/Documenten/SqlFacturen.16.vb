@@ -43,7 +43,7 @@ Partial Public Class SqlFacturen
         Return (deeltotaal:=deeltotaal + inhoudingen, totaal:=deeltotaal + inhoudingen + btw)
     End Function
 
-    Public Async Function ProefTotalenAsync(nummer As String, soort As Integer) As Task(Of (deeltotaal As Double, totaal As Double, inhoudingen As Double, ant_no As Double, ogm As String, brandstof As String)) Implements DOC.IFacturen.ProefTotalenAsync
+    Public Async Function ProefTotalenAsync(nummer As String, soort As Integer) As Task(Of (deeltotaal As Double, totaal As Double, inhoudingen As Double, ant_no As Double, ogm As String, brandstof As String))
         Using conn = Await _db.OpenAsync()
             Using tx = conn.BeginTransaction()
                 Dim fact = Await conn.QuerySingleAsync(Of (deeltotaal As Double, totaal As Double, brandstof As String, bedrijf As Integer, datum As Date, ts_crea As Date?)) _

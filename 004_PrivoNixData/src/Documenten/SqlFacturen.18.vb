@@ -106,7 +106,7 @@ WHERE invoice_id = @offerte AND ISNULL(transfer_type, 0) = 0;",
                 Dim rondOpen = barcode.RoundTo2Decimals AndAlso If(barcode.Invoice2Decimals Is Nothing, True, Date.Today >= barcode.Invoice2Decimals.Value.Date)
                 If rondOpen Then Await conn.ExecuteAsync("UPDATE TALTENIX.invoice_line SET unit_price = ROUND(unit_price, 2), st_sales_price = ROUND(st_sales_price, 2) WHERE invoice_id = @nummer AND type = @soort", New With {nummer, .soort = documentsoort}, tx)
                 Dim totaal = Await TotalenAsync(conn, tx, nummer, documentsoort, rondOpen)
-                Await conn.ExecuteAsync("UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl WHERE id = @nummer AND type = @soort", New With {totaal.Excl, totaal.Incl, nummer, .soort = documentsoort}, tx)
+                Await conn.ExecuteAsync("UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl WHERE id = @nummer AND type = @soort", New With {.Excl = totaal.Item1, .Incl = totaal.Item2, nummer, .soort = documentsoort}, tx)
             Else
                 Dim rondOpen = barcode.RoundTo2DecimalsDeliv AndAlso If(barcode.Delivery2Decimals Is Nothing, True, Date.Today >= barcode.Delivery2Decimals.Value.Date)
                 If rondOpen Then Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET unit_price = ROUND(unit_price, 2), st_sales_price = ROUND(st_sales_price, 2) WHERE invoice_id = @nummer", New With {nummer}, tx)

@@ -5,7 +5,7 @@ Imports Microsoft.Data.SqlClient
 
 Namespace Documenten
 Partial Public Class SqlFacturen
-    Implements IFacturen, Lijsten.IWeergavebron
+    Implements IFacturen, Global.PrivoNix.Lijsten.IWeergavebron
 
 #Region "Orders (verkoop, levering en facturatie)"
 

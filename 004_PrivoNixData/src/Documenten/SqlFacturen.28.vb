@@ -73,7 +73,7 @@ WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq AND ISNULL(vat_type, 
                     ' The totals are read inside the same transaction, so they already reflect the
                     ' new line rates.
                     Await verb.ExecuteAsync("UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl, ts_modif = GETDATE(), user_modif = @gebruiker WHERE id = @nummer AND type = @s",
-                        New With {totalen.Excl, totalen.Incl, .gebruiker = _db.Gebruiker, nummer, .s = stype}, trx)
+                        New With {.Excl = totalen.Item1, .Incl = totalen.Item2, .gebruiker = _db.Gebruiker, nummer, .s = stype}, trx)
 
                     ' The commit is only reached once both status checks have passed.
                     trx.Commit()
@@ -120,7 +120,7 @@ WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq AND ISNULL(vat_type, 
             End If
 
             ' Missing options fall back to the defaults.
-            Return Await DoorboekenNaarAsync(werkbonnen, facturatiebedrijf, If(opties, New WerkbonFactuurOpties()), AddressOf NaarFactuur, pdfData)
+            Return Await DoorboekenNaarAsync(werkbonnen, facturatiebedrijf, If(opties, New WerkbonFactuurOpties()), NaarFactuur, pdfData)
 
         End Function
 

@@ -186,7 +186,7 @@ Partial Class SqlFacturen
                                                 d.IsFactuur, d.LijnWaarden, seq, lijn1, lijn2, lijn3, lijn4, 0I, descIdTotal, gebruiker)
                                 End Function
             Dim voegKopTotaalToe = Async Function(tabel As String, waar As String) As Task
-                                       Await VoegKopTotaalLijnToe(conn, tx, tabel, "", [type], kop, kopDesc,
+                                       Await VoegKopTotaalLijnToe(conn, tx, tabel, wb, [type], kop, kopDesc,
                                                    waar,
                                                        d.IsFactuur, d.LijnWaarden, seq, descIdTotal, gebruiker)
                                    End Function
@@ -508,6 +508,41 @@ FROM TALTENIX.workdoc AS w WHERE w.id = @wb",
             End If
             ' An empty error text means the work order was posted into header kop.
             Return (kop, doel, "")
+        End Function
+
+        ''' <summary>
+        ''' Voegt na de laatste lijn van het doeldocument een totaallijn toe: aantal 1 aan prijs, met de
+        ''' bijdragen (auvibel, bebat, recupel) per stuk en het btw-regime van de kop.
+        ''' </summary>
+        Private Shared Async Function VoegTotaalLijnToe(conn As SqlConnection, tx As SqlTransaction, bronTabel As String, bron As String,
+                                                        soort As Integer, nummer As String, omschrijving As String, isFactuur As Boolean,
+                                                        lijnWaarden As String, seq As Integer, prijs As Double, auvibel As Double, bebat As Double,
+                                                        recupel As Double, artId As Integer, eenheid As String, gebruiker As String) As Task
+            Dim lijnTabel = If(isFactuur, "invoice_line", "delivery_line")
+            Dim waar = If(isFactuur, "invoice_id = @nummer AND type = @soort", "invoice_id = @nummer")
+            Dim p = New With {nummer, soort}
+            Dim btw = Await conn.QuerySingleAsync(Of (Integer, Integer))(
+                $"SELECT ISNULL(vat_type, 0), ISNULL(vat_code, 0) FROM TALTENIX.{If(isFactuur, "invoice", "delivery")} WHERE {waar.Replace("invoice_id", "id")}", p, tx)
+            Dim nr = Await Nummering.MaxPlusEenAsync(conn, tx, $"TALTENIX.{lijnTabel}", "seq_nr", seq + 1, waar, p)
+            Await conn.ExecuteAsync($"
+INSERT INTO TALTENIX.{lijnTabel} ({If(isFactuur, "invoice_id, type", "invoice_id")}, seq_nr, art_id, art_type, descr, quantity, unit, unit_price, st_sales_price,
+    auvibel, bebat, recupel_excl, vat_type, vat_code, transfer_type, transfer_id, ts_crea, user_crea, ts_modif, user_modif)
+VALUES ({lijnWaarden}, @nr, @artId, 0, @omschrijving, 1, @eenheid, @prijs, @prijs,
+    @auvibel, @bebat, @recupel, @VatType, @VatCode, 0, N'', GETDATE(), @gebruiker, GETDATE(), @gebruiker)",
+                New With {nummer, soort, nr, artId, .omschrijving = If(isFactuur, omschrijving, Left(omschrijving, 255)), eenheid, prijs,
+                          auvibel, bebat, recupel, .VatType = btw.Item1, .VatCode = btw.Item2, gebruiker}, tx)
+        End Function
+
+        ''' <summary>
+        ''' Zet de bronlijnen van tabel die aan waar voldoen (waar gebruikt @wb) op doorgeboekt naar
+        ''' het doeldocument: transfer_type 3 voor een factuur, 2 voor een leveringsbon.
+        ''' </summary>
+        Private Shared Async Function VoegKopTotaalLijnToe(conn As SqlConnection, tx As SqlTransaction, tabel As String, wb As String,
+                                                           soort As Integer, nummer As String, omschrijving As String, waar As String,
+                                                           isFactuur As Boolean, lijnWaarden As String, seq As Integer, eenheid As String,
+                                                           gebruiker As String) As Task
+            Await conn.ExecuteAsync($"UPDATE TALTENIX.{tabel} SET transfer_type = @naar, transfer_id = @nummer, ts_modif = GETDATE(), user_modif = @gebruiker WHERE {waar}",
+                New With {wb, .naar = If(isFactuur, 3, 2), nummer, gebruiker}, tx)
         End Function
 
 End Class

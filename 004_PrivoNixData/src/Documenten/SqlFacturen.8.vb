@@ -108,7 +108,7 @@ FROM TALTENIX.invoice AS f WHERE f.id = @nummer AND f.type = @soort", _db.Sys, _
     ''' </summary>
     Private Shared Async Function GedeeldeKolommenAsync(conn As SqlConnection, tx As SqlTransaction,
                                                         doel As String, bron As String,
-                                                        behalve As String()) As Task(Of List(Of String))
+                                                        ParamArray behalve As String()) As Task(Of List(Of String))
         Dim kolommen = Await conn.QueryAsync(Of String)(
             "
 SELECT d.name FROM sys.columns AS d

@@ -35,7 +35,7 @@ ORDER BY p.seq_nr"
     ''' <param name="annuleer">Token waarmee de zoekactie geannuleerd wordt wanneer ze overbodig wordt.</param>
     Public Async Function ZoekAsync(
             tekst As String, filter As FactuurFilter, maximum As Integer, Optional annuleer As CancellationToken = Nothing,
-            Optional extra As Lijstfilter = Nothing) As Task(Of List(Of FactuurKort))
+            Optional extra As Lijstfilter = Nothing) As Task(Of List(Of FactuurKort)) Implements IFacturen.ZoekAsync
 
         Dim argumenten = Parameters(tekst, filter)
         ' Waar adds its own parameters to this same set.
@@ -63,11 +63,11 @@ ORDER BY CAST(f.[date] AS date) DESC, f.id DESC"
 
     ''' <summary>Telt de facturen per soort, toestand en Peppol-status als keuzes voor lijstfilters.</summary>
     Public Async Function FilterKeuzesAsync(
-            tekst As String, filter As FactuurFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements IWeergavebron.FilterKeuzesAsync
+            tekst As String, filter As FactuurFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements IFacturen.FilterKeuzesAsync
 
         Dim argumenten = Parameters(tekst, filter)
         Dim waar = Function(veld As String, voorvoegsel As String) As String
-                       Return WaarSql & LijstfilterSql.Waar(extra, FilterVelden, "f.[date]", argumenten, "f", voorvoegsel, "ISNULL(f.total_price, 0)", "f.fl_active", "f.id", "tekst", veld)
+                       Return WaarSql & LijstfilterSql.Waar(extra, FilterVelden, "f.[date]", argumenten, voorvoegsel, veld, "ISNULL(f.total_price, 0)", "f.fl_active", "f.id", "tekst")
                    End Function
 
         ' Each branch builds its own WHERE with a distinct prefix and its own field name, while

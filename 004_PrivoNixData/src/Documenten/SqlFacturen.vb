@@ -147,7 +147,7 @@ Namespace Documenten
         ''' <summary>
         ''' This starts as "" rather than Nothing.
         ''' </summary>
-        Public Property GebruikerNaam As String = "" Implements IFacturen.GebruikerNaam
+        Public Property GebruikerNaam As String = ""
 
         Public Sub New(db As TaltenixDatabase)
             ' The database is stored as given, without a check for Nothing.
@@ -342,11 +342,6 @@ Namespace Documenten
 
             Public Property Landcode As String = ""
             Public Property MemoId As Integer
-        End Class
-
-        Partial Private Class BestaandeLijn
-            Public Property seq_nr As Integer
-            Public Property transfer_type As Integer
         End Class
 
     End Class

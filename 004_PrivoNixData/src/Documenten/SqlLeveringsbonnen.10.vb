@@ -9,7 +9,7 @@ Partial Public Class SqlLeveringsbonnen
     Implements ILeveringsbonnen, IWeergavebron
 
 
-    Public Async Function NaarProjectAsync(nummer As String) As Task(Of WerkbonNaarProject)
+    Public Async Function NaarProjectAsync(nummer As String) As Task(Of WerkbonNaarProject) Implements ILeveringsbonnen.NaarProjectAsync
 
         Dim gebruiker As String = If(GebruikerNaam = "", _db.Gebruiker, GebruikerNaam)
         ' The same 15-character value feeds the counter and user_crea/user_modif.

@@ -9,7 +9,7 @@ Partial Public Class SqlLeveringsbonnen : Implements ILeveringsbonnen, IWeergave
     ''' <summary>
     ''' Returns at most maximum notes, highest id first; a maximum of 0 returns an empty list.
     ''' </summary>
-    Public Async Function ZoekAsync(tekst As String, filter As BonFilter, maximum As Integer, Optional annuleer As CancellationToken = Nothing, Optional extra As Lijstfilter = Nothing) As Task(Of List(Of LeveringsbonKort))
+    Public Async Function ZoekAsync(tekst As String, filter As BonFilter, maximum As Integer, Optional annuleer As CancellationToken = Nothing, Optional extra As Lijstfilter = Nothing) As Task(Of List(Of LeveringsbonKort)) Implements ILeveringsbonnen.ZoekAsync
         Dim p = Parameters(tekst, filter)
         p.Add("maximum", maximum)
         ' The LEFT JOIN keeps notes whose status has no code 55 entry; they show an empty status.
@@ -29,7 +29,7 @@ ORDER BY d.id DESC"
             Return (Await cnn.QueryAsync(Of LeveringsbonKort)(q)).ToList
         End Using
     End Function
-    Public Async Function FilterKeuzesAsync(tekst As String, filter As BonFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze))
+    Public Async Function FilterKeuzesAsync(tekst As String, filter As BonFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements ILeveringsbonnen.FilterKeuzesAsync
         ' Both count branches add to the same parameter set p, so each uses its own prefix, ft or
         ' fs.
         Dim p = Parameters(tekst, filter),

@@ -9,7 +9,7 @@ Imports Dapper
 
 Namespace Documenten
 Partial Public Class SqlLeveringsbonnen
-    Implements ILeveringsbonnen, Lijsten.IWeergavebron
+    Implements ILeveringsbonnen, Global.PrivoNix.Lijsten.IWeergavebron
 
     ''' <summary>
     ''' Builds the dashboard summary in one round trip. oudNaDagen sets the cutoff: with 30, notes
@@ -89,9 +89,9 @@ SELECT id AS Waarde, ISNULL(name, N'') AS Tekst FROM TALTENIX.relation WHERE ISN
             Using meerdere = Await cn.QueryMultipleAsync(sql)
                 Dim k As New LeveringsbonKeuzelijsten
                 ' Reads follow the statement order: statuses, VAT codes, carriers.
-                k.Statussen = (Await meerdere.ReadAsync(Of Relaties.Keuze)).ToList
+                k.Statussen = (Await meerdere.ReadAsync(Of Global.PrivoNix.Relaties.Keuze)).ToList
                 k.BtwCodes = (Await meerdere.ReadAsync(Of BtwCode)).ToList
-                k.Transporteurs = (Await meerdere.ReadAsync(Of Relaties.Keuze)).ToList
+                k.Transporteurs = (Await meerdere.ReadAsync(Of Global.PrivoNix.Relaties.Keuze)).ToList
                 Return k
             End Using
         End Using

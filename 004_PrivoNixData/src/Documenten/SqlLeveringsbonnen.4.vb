@@ -12,7 +12,7 @@ Namespace Documenten
       ''' <summary>
       ''' Haalt een leveringsbon volledig op (kop + lijnen + prijsbepaling), of Nothing indien niet gevonden.
       ''' </summary>
-      Public Async Function HaalAsync(nummer As String) As Task(Of Leveringsbon) Implements IDocumentModel(Of Leveringsbon).HaalAsync
+      Public Async Function HaalAsync(nummer As String) As Task(Of Leveringsbon) Implements ILeveringsbonnen.HaalAsync
 
          Dim sql As String
          ' The {0} placeholder puts _db.Sys in front of the code table only. The SQL must contain
@@ -79,7 +79,7 @@ FROM TALTENIX.delivery_line WHERE invoice_id = @nummer ORDER BY seq_nr;", _db.Sy
       ''' extra afleveradressen (relation_delivery) van de relatie. Het adres wordt
       ''' op de leveringsbon opgebouwd uit straat, postcode en gemeente.
       ''' </summary>
-      Public Async Function AfleveradressenAsync(relatieId As Integer) As Task(Of List(Of Afleveradres))
+      Public Async Function AfleveradressenAsync(relatieId As Integer) As Task(Of List(Of Afleveradres)) Implements ILeveringsbonnen.AfleveradressenAsync
          ' The customer's own address is always Volgnr 0, and ORDER BY 1 sorts on Volgnr. An
          ' unknown relation yields no customer row. Extra addresses with NULL fl_active are left
          ' out. Postcode is returned but not shown in Tekst.

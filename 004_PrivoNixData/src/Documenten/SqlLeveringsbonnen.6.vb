@@ -8,7 +8,7 @@ Imports PrivoNix.Documenten
 
 Namespace Documenten
 Partial Public Class SqlLeveringsbonnen
-    Implements ILeveringsbonnen, Lijsten.IWeergavebron
+    Implements ILeveringsbonnen, Global.PrivoNix.Lijsten.IWeergavebron
 
     Private Async Function BewaarInTransactieAsync(conn As SqlConnection, tx As SqlTransaction, bon As Leveringsbon) As Task(Of DocumentResultaat)
         Dim gebruiker As String = _db.Gebruiker

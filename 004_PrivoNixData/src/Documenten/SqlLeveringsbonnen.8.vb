@@ -35,7 +35,7 @@ Namespace Documenten
 
                     ' The stock is returned while the row still exists, and only the row's key is
                     ' passed.
-                    If l.stock = 1 Then Await SqlVoorraad.TerugInVoorraadAsync(conn, tx, "delivery_line", "invoice_id", "delivery", nummer, l.seq_nr, TransactieType.VklLeveringskeerzijde, _db.Gebruiker)
+                    If l.stock = 1 Then Await SqlVoorraad.TerugInVoorraadAsync(conn, tx, "delivery_line", "invoice_id", "delivery", nummer, l.seq_nr, VoorraadDocument.Leveringsbon, _db.Gebruiker)
                     Await conn.ExecuteAsync("DELETE FROM TALTENIX.delivery_line WHERE invoice_id = @nummer AND seq_nr = @seq",
                         New With {.nummer = nummer, .seq = l.seq_nr}, transaction:=tx)
                 Next
@@ -99,8 +99,8 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @art_id A
                             ' A normal note books the negated difference and a return note books
                             ' it as is. For example, quantity 5 changed to 8 books -3 on a normal
                             ' note and +3 on a return note.
-                            Await SqlVoorraad.BoekAsync(conn, tx, oud.art_id, DocumentType.voorraadbijstelling, oud.location_id, oud.position,
-                                TransactieType.VklLeveringskeerzijde, nummer, oudePartner.Item1, oud.costprice, If(oudePartner.Item2, vrijAantal, -vrijAantal), _db.Gebruiker)
+                            Await SqlVoorraad.BoekAsync(conn, tx, oud.art_id, ArtikelSoort.iMat, oud.location_id, oud.position,
+                                VoorraadDocument.Leveringsbon, nummer, oudePartner.Item1, oud.costprice, If(oudePartner.Item2, vrijAantal, -vrijAantal), _db.Gebruiker)
                         End If
                         ' The UPDATE changes the quantity of a stock line (1 or 2) only when it
                         ' was rebooked here. Reserved-stock lines, and stock lines without an

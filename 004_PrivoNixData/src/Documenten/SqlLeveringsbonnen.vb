@@ -16,8 +16,7 @@ Namespace Documenten
         ''' <summary>
         ''' Starts as an empty string rather than Nothing.
         ''' </summary>
-        Public Property GebruikerNaam As String = "" _
-            Implements PrivoNix.Documenten.ILeveringsbonnen.GebruikerNaam
+        Public Property GebruikerNaam As String = ""
 
         Public Sub New(db As TaltenixDatabase)
             _db = db

@@ -5,7 +5,7 @@ Imports Dapper
 Namespace Documenten
 
     Partial Public Class SqlOrderbevestigingen
-        Implements IOrderbevestigingen, Lijsten.IWeergavebron
+        Implements IOrderbevestigingen, Global.PrivoNix.Lijsten.IWeergavebron
 
         ''' <summary>
         ''' Returns Nothing when the quote does not exist; otherwise builds the plan on one open

@@ -17,7 +17,7 @@ Namespace Documenten
         ''' Returns the file number and a message. Both are empty when the quotation has no file and
         ''' maken is False.
         ''' </summary>
-        Public Async Function DossierVoorOfferteAsync(offerteId As String, maken As Boolean) As Task(Of (dossierId As String, bericht As String))
+        Public Async Function DossierVoorOfferteAsync(offerteId As String, maken As Boolean) As Task(Of (String, String)) Implements IOrderbevestigingen.DossierVoorOfferteAsync
 
 			Using cn = Await _db.OpenAsync(), tx = cn.BeginTransaction()
 
@@ -84,7 +84,7 @@ VALUES (@d, @seq, @r, @naam, 0, 0, 0, 1, CAST(GETDATE() AS date), @descr, @ref, 
 
         End Function
 
-        Public Async Function OfferteGoedkeurenAsync(offerteId As String) As Task
+        Public Async Function OfferteGoedkeurenAsync(offerteId As String) As Task Implements IOrderbevestigingen.OfferteGoedkeurenAsync
 
 			Using cn = Await _db.OpenAsync()
 

@@ -7,7 +7,7 @@ Imports Microsoft.Data.SqlClient
 Namespace Documenten
 
 Partial Public Class SqlOrderbevestigingen
-    Implements IOrderbevestigingen, Lijsten.IWeergavebron
+    Implements IOrderbevestigingen, Global.PrivoNix.Lijsten.IWeergavebron
 
     ''' <summary>
     ''' Converts the quote's open lines into one new order confirmation and marks those lines as

@@ -140,7 +140,7 @@ ORDER BY CAST(o.[date] AS date) DESC, o.id DESC"
 
     End Function
 
-    Public Async Function FilterKeuzesAsync(tekst As String, filter As OrderbevestigingFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements IWeergavebron.FilterKeuzesAsync
+    Public Async Function FilterKeuzesAsync(tekst As String, filter As OrderbevestigingFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements IOrderbevestigingen.FilterKeuzesAsync
 
         Dim parameters As New DynamicParameters(New With {.tekst = If(tekst, "").Trim(), .filter = CInt(filter)})
         Dim codeView As String = $"

@@ -5,7 +5,7 @@ Imports Microsoft.Data.SqlClient
 
 Namespace Documenten
     Partial Public Class SqlOrderbevestigingen
-        Implements IOrderbevestigingen, Lijsten.IWeergavebron
+        Implements IOrderbevestigingen, Global.PrivoNix.Lijsten.IWeergavebron
 
 
 #Region "Download"

@@ -8,7 +8,7 @@ Namespace Documenten
     ''' SQL-gestuurde bedrijfslogica voor orderbevestigingen.
     ''' </summary>
     Partial Public Class SqlOrderbevestigingen
-        Implements IOrderbevestigingen, Lijsten.IWeergavebron
+        Implements IOrderbevestigingen, Global.PrivoNix.Lijsten.IWeergavebron
 
         ''' <summary>
         ''' Zet een offerte <paramref name="offerteId"/> om in een order.

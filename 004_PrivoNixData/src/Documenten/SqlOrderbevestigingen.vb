@@ -181,7 +181,7 @@ VALUES (
                 Dim bron As Double = 0
                 Dim btw As Integer = 0
                 Dim houdtPost As Boolean = False
-                Dim einde As VoidHandler = Sub()
+                Dim einde As Action = Sub()
                                                ' ——— Afsluiten ———
                                                If houdtPost Then lijnen.Add(New DocumentLijn With {.ArtikelId = 0, .ArtikelType = 0, .Omschrijving = naam, .Aantal = 0, .Eenheidsprijs = totaal, .Kostprijs = bron, .BtwCode = btw})
                                                totaal = 0 : bron = 0 : btw = 0 : houdtPost = False

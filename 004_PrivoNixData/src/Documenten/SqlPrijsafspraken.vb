@@ -527,7 +527,7 @@ WHERE r.id = @relatieId AND {GekoppeldSql} AND {OptieAanSql} AND LTRIM(RTRIM(r.p
         End Function
 
         ' Staat de optie aan dat prijsafspraken de verkoopprijs bepalen?
-        Public Async Function AanAsync() As Task(Of Boolean)
+        Public Async Function AanAsync() As Task(Of Boolean) Implements IPrijsafspraken.AanAsync
             Using conn = Await _db.OpenAsync
                 Return Await conn.ExecuteScalarAsync(Of Integer)($"SELECT CASE WHEN {OptieAanSql} THEN 1 ELSE 0 END") = 1
             End Using

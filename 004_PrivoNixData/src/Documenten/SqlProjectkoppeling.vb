@@ -15,7 +15,7 @@ Namespace Documenten
 
         Private ReadOnly _db As TaltenixDatabase
 
-        Public Property GebruikerNaam As String = "" Implements IProjectkoppeling.GebruikerNaam
+        Public Property GebruikerNaam As String = ""
 
         Public Sub New(db As TaltenixDatabase)
             _db = db

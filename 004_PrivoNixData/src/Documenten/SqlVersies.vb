@@ -474,7 +474,7 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
 
         ''' <summary>Het verschil van de versie tegenover de huidige toestand.
         ''' Lege lijst als de versie of het document niet bestaat.</summary>
-        Public Async Function VerschilAsync(soort As String, nummer As String, versieId As Long) As Task(Of List(Of PrivoNix.Documenten.VersieVerschil))
+        Public Async Function VerschilAsync(soort As String, nummer As String, versieId As Long) As Task(Of List(Of PrivoNix.Documenten.VersieVerschil)) Implements PrivoNix.Documenten.IVersies.VerschilAsync
             soort = soort.ToLowerInvariant
             Dim details = Info(soort)
             Using conn = Await _db.OpenAsync()
@@ -491,7 +491,7 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
 
         ''' <summary>De lijnen (estimate_item) van een offerteversie, volgens
         ''' seq_nr – een losse kopie, raakt de werkelijke lijnen niet aan.</summary>
-        Public Async Function OfferteLijnenAsync(nummer As String, versieId As Long) As Task(Of List(Of PrivoNix.Offertes.OfferteLijn))
+        Public Async Function OfferteLijnenAsync(nummer As String, versieId As Long) As Task(Of List(Of PrivoNix.Offertes.OfferteLijn)) Implements PrivoNix.Documenten.IVersies.OfferteLijnenAsync
             Using conn = Await _db.OpenAsync()
                 Await KlaarAsync(conn)
                 Dim inhoud = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Byte())(conn,
@@ -531,7 +531,7 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
         End Function
 
         ''' <summary>Of terugzetten kan: lege tekst = ja, anders de reden.</summary>
-        Public Async Function KanTerugzettenAsync(soort As String, nummer As String) As Task(Of String)
+        Public Async Function KanTerugzettenAsync(soort As String, nummer As String) As Task(Of String) Implements PrivoNix.Documenten.IVersies.KanTerugzettenAsync
             Using conn = Await _db.OpenAsync()
                 Return Await WaaromNietAsync(conn, Nothing, soort.ToLowerInvariant, nummer)
             End Using
@@ -571,7 +571,7 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
         ''' <summary>Zet een document terug naar een versie: de huidige toestand
         ''' wordt eerst vastgelegd, daarna worden kop, teksten en lijnen in één
         ''' transactie overschreven. Lege tekst = gelukt, anders de reden.</summary>
-        Public Async Function TerugzettenAsync(soort As String, nummer As String, versieId As Long) As Task(Of String)
+        Public Async Function TerugzettenAsync(soort As String, nummer As String, versieId As Long) As Task(Of String) Implements PrivoNix.Documenten.IVersies.TerugzettenAsync
             soort = soort.ToLowerInvariant
             Dim details = Info(soort)
             If details Is Nothing Then Return "Deze soort heeft geen versies."

@@ -12,7 +12,7 @@ Partial Public Class SqlVoorraad
     ''' Reserves every open material line that has a location and enough free stock, and flags all
     ''' others to be ordered; returns both counts. Null bekend skips nothing.
     ''' </summary>
-    Public Async Function AutomatischReserverenAsync(werkbon As String, bekend As IEnumerable(Of Integer)) As Task(Of (Gereserveerd As Integer, Niet As Integer)) Implements IVoorraad.AutomatischReserverenAsync
+    Public Async Function AutomatischReserverenAsync(werkbon As String, bekend As IEnumerable(Of Integer)) As Task(Of (Integer, Integer)) Implements IVoorraad.AutomatischReserverenAsync
         Dim bekendZet As New HashSet(Of Integer)(If(bekend, Enumerable.Empty(Of Integer)()))
 
         ' UPDLOCK on the work order row holds until commit, so two runs for the same work order

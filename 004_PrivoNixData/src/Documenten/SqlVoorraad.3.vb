@@ -16,7 +16,7 @@ Partial Public Class SqlVoorraad
   ''' </summary>
   ''' <param name="picks">Lijst met (werkbon, volgnr, aantal) per gepickte lijn</param>
   ''' <returns>(aantal verwerkte lijnen, foutboodschap)</returns>
-  Public Async Function PickenAsync(picks As IEnumerable(Of (Werkbon As String, Volgnr As Integer, Aantal As Double))) As Task(Of (Aantal As Integer, Fout As String)) Implements IVoorraad.PickenAsync
+  Public Async Function PickenAsync(picks As IEnumerable(Of (Werkbon As String, Volgnr As Integer, Aantal As Double))) As Task(Of (Integer, String)) Implements IVoorraad.PickenAsync
 
     ' Lines with zero or negative quantities are dropped here, so only positive picks are booked
     ' and counted.
@@ -47,7 +47,7 @@ WHERE m.workdoc_id = @Werkbon AND m.seq_nr = @Volgnr", New With {p.Werkbon, p.Vo
           If nieuwPickings <= 0 Then Continue For
 
           ' negatieve voorraadbeweging (picking) op de bron
-          Await BoekAsync(conn, tx, x.Artikel, 1, x.Plaats, x.Positie, VoorraadbewType.Picking, p.Werkbon, x.Relatie, x.Kostprijs, -nieuwPickings, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
+          Await BoekAsync(conn, tx, x.Artikel, 1, x.Plaats, x.Positie, VoorraadDocument.Werkbon, p.Werkbon, x.Relatie, x.Kostprijs, -nieuwPickings, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
 
           ' inkorting van de reservatie (verwijderd zodra er niets meer gereserveerd blijft)
           Await ReservatieMinAsync(conn, tx, x.Artikel, p.Werkbon, x.Plaats, x.Positie, x.Relatie, nieuwPickings)
@@ -120,7 +120,7 @@ FROM TALTENIX.workdoc_material AS m INNER JOIN TALTENIX.workdoc AS w ON w.id = m
       ' never had one.
       If m.gepickt > 0 AndAlso m.locatie <> 0 Then
         ' indien gepickt vanop een locatie dan bestaat er een voorraadbeweging ("nulliseren")
-        Await BoekAsync(conn, tx, m.artId, 1, m.locatie, m.positie, VoorraadbewType.Picking, werkbon, m.relatie, m.kostprijs, m.gepickt, gebruiker, 0, False, Nothing, Nothing, "", "")
+        Await BoekAsync(conn, tx, m.artId, 1, m.locatie, m.positie, VoorraadDocument.Werkbon, werkbon, m.relatie, m.kostprijs, m.gepickt, gebruiker, 0, False, Nothing, Nothing, "", "")
       End If
 
     End If

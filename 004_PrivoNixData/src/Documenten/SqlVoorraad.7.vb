@@ -7,7 +7,7 @@ Namespace Documenten
     Partial Public Class SqlVoorraad
         Implements IVoorraad
 
-        Public Async Function AfboekenAsync(document As VoorraadDocument, nummer As String) As Task(Of (aantalregels As Integer, fout As String)) Implements IVoorraad.AfboekenAsync
+        Public Async Function AfboekenAsync(document As VoorraadDocument, nummer As String) As Task(Of (Integer, String)) Implements IVoorraad.AfboekenAsync
             Dim bronInfo As (table As String, lineTable As String, column As String) = Bron(document)
 
             Using conn = Await _db.OpenAsync()

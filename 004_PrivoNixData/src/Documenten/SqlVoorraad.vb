@@ -64,7 +64,7 @@ Namespace Documenten
             ' present. For example, a line location with a stock line (1) wins over the van of a
             ' technician (2). Beschikbaar and Gereserveerd are summed for the chosen location and
             ' position only, with a NULL position matching an empty one.
-            Dim bron = Bron(document)
+            Dim bron = SqlVoorraad.Bron(document)
             Return $"
 SELECT l.seq_nr AS Volgnr, COALESCE(NULLIF(l.call_id, N''), NULLIF(l.ref, N''), N'') AS Artikelcode, LEFT(ISNULL(CAST(l.descr AS nvarchar(max)), N''), 200) AS Omschrijving,
        ISNULL(l.quantity, 0) AS Aantal, ISNULL(p.LocatieId, 0) AS LocatieId, ISNULL(loc.location, N'') AS Locatie, ISNULL(p.Positie, N'') AS Positie,
@@ -114,7 +114,7 @@ ORDER BY l.seq_nr"
         ''' standaardlocatie van het artikel, anders die van het bedrijf. Met slot worden de lijnen vergrendeld.
         ''' </summary>
         Private Shared Function RestantSql(document As PrivoNix.Documenten.VoorraadDocument, slot As Boolean) As String
-            Dim bron = Bron(document)
+            Dim bron = SqlVoorraad.Bron(document)
             ' The extra fl_reserved and order conditions apply only to work orders, because the
             ' SQL names those columns only for workdoc_material.
             Dim werkbon = document = PrivoNix.Documenten.VoorraadDocument.Werkbon
@@ -150,7 +150,7 @@ ORDER BY l.seq_nr"
         ''' Returns the number of reserved lines and an error text. When the text is not empty,
         ''' nothing has been committed.
         ''' </summary>
-        Public Async Function ReserverenAsync(werkbon As String) As Task(Of (lijnen As Integer, fout As String)) Implements PrivoNix.Documenten.IVoorraad.ReserverenAsync
+        Public Async Function ReserverenAsync(werkbon As String) As Task(Of (Integer, String)) Implements PrivoNix.Documenten.IVoorraad.ReserverenAsync
             Using connection = Await _db.OpenAsync()
                 Using transaction = connection.BeginTransaction()
                     ' UPDLOCK holds the work order row until commit or rollback, so two

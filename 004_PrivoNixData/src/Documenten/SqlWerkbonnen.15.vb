@@ -13,7 +13,7 @@ Partial Public Class SqlWerkbonnen
   ''' </summary>
   ''' <param name="werkbon">Werkbonnummer (ID van werkbon)</param>
   ''' <returns>Maximaal 300 werkbonnen; die van dezelfde klant eerst, daarna de recentste</returns>
-  Public Async Function VerplaatsDoelenAsync(werkbon As String) As Task(Of List(Of WerkbonKort))
+  Public Async Function VerplaatsDoelenAsync(werkbon As String) As Task(Of List(Of WerkbonKort)) Implements PrivoNix.Documenten.IWerkbonnen.VerplaatsDoelenAsync
     Using cn = Await _db.OpenAsync(CancellationToken.None)
       ' If werkbon does not exist, the cross join with the empty source row returns no rows, so
       ' the list is empty. Cancelled, locked and invoiced work orders are left out, as
@@ -44,7 +44,7 @@ ORDER BY CASE WHEN w.relation_id = bron.relation_id THEN 0 ELSE 1 END, w.[date] 
   ''' <returns> "" bij geslaagde operatie, anders de foutmelding</returns>
   Public Async Function VerplaatsLijnenAsync(van As String, naar As String,
                                             materiaal As IEnumerable(Of Integer),
-                                            uren As IEnumerable(Of Integer)) As Task(Of String)
+                                            uren As IEnumerable(Of Integer)) As Task(Of String) Implements PrivoNix.Documenten.IWerkbonnen.VerplaatsLijnenAsync
     ' Nothing counts as no lines, and duplicate SeqIDs are dropped.
     Dim mat = If(materiaal, Enumerable.Empty(Of Integer)()).Distinct.ToList
     Dim urn = If(uren, Enumerable.Empty(Of Integer)()).Distinct.ToList

@@ -53,6 +53,12 @@ ELSE
             End Using
         End Function
 
+        ' De drie labels zoals ze bewaard worden: een ontbrekend label wordt leeg, een langer wordt
+        ' afgekapt op 30 tekens (zoals bij de facturen).
+        Private Shared Function ExtraWaarden(namen As String()) As String()
+            Return Enumerable.Range(0, 3).Select(Function(i) Left(If(namen IsNot Nothing AndAlso namen.Length > i, namen(i), ""), 30)).ToArray()
+        End Function
+
         Public Async Function FotosAsync(werkbon As String) As Task(Of List(Of WerkbonFoto)) Implements IWerkbonnen.FotosAsync
             Using conn = Await _db.OpenAsync()
                 ' DATALENGTH gives the size without sending the picture bytes, and a NULL picture

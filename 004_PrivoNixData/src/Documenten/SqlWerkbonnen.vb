@@ -76,7 +76,7 @@ Namespace Documenten
     End Function
 
     Private ReadOnly _db As TaltenixDatabase
-    Public Property GebruikerNaam As String = "" Implements IWerkbonnen.GebruikerNaam
+    Public Property GebruikerNaam As String = ""
 
     Public Sub New(db As TaltenixDatabase)
       _db = db

@@ -211,7 +211,7 @@ VALUES (@id, 1, @relatieId, @naam, 0, 0, 0, 1, CAST(GETDATE() AS date), @descr, 
         Return id
     End Function
 
-    Public Async Function BewaarAsync(d As Dossier) As Task(Of (Id As String, Fout As String)) Implements IDossiers.BewaarAsync
+    Public Async Function BewaarAsync(d As Dossier) As Task(Of (String, String)) Implements IDossiers.BewaarAsync
         If d Is Nothing Then Return ("", "Geen dossier.")
         ' "&" treats Nothing as "", so a description or a name alone is enough.
         If (d.Omschrijving & d.Naam).Trim = "" Then Return (d.Id, "Geef het dossier een omschrijving.")

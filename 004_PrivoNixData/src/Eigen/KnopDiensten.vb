@@ -21,10 +21,10 @@ Public Class KnopDiensten
     Public Property Projectkoppeling As IProjectkoppeling
     Public Property Chat As IChat
 
-    Public Property Mail As Func(Of Afdrukken.MailBericht, IReadOnlyList(Of String), Boolean, String)
+    Public Property Mail As Func(Of Global.PrivoNix.Afdrukken.MailBericht, IReadOnlyList(Of String), Boolean, String)
     Public Property Excel As Action(Of String, IList(Of String), IList(Of Object())) 'titel, kolommen en rijen
     Public Property Pdf As Func(Of EigenPdfVraag, String, Task(Of String))
-    Public Property NieuweWerkbon As Action(Of Documenten.Werkbon)
+    Public Property NieuweWerkbon As Action(Of Global.PrivoNix.Documenten.Werkbon)
 
     Public Property Http As HttpClient
     Public Property LokaalHttpToegestaan As Boolean

@@ -9,7 +9,7 @@ Public Class SqlEigenKnoppen
 
     Private ReadOnly _db As TaltenixDatabase
     Private _bestaat As Boolean
-    Public Property LokaalHttpToegestaan As Boolean Implements IEigenKnoppen.LokaalHttpToegestaan
+    Public Property LokaalHttpToegestaan As Boolean
 
     Private Shared ReadOnly JsonOpties As New JsonSerializerOptions With {
         .Encoder = System.Text.Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping
@@ -191,7 +191,7 @@ WHERE id = @Id AND tabel_id = @TabelId",
         End Using
     End Function
 
-    Public Async Function DagOpeisenAsync(knopId As Integer, dag As Date) As Task(Of Boolean)
+    Public Async Function DagOpeisenAsync(knopId As Integer, dag As Date) As Task(Of Boolean) Implements IEigenKnoppen.DagOpeisenAsync
         Using conn = Await OpenAsync(False)
             ' Without tables there is no knop to claim, so nothing may run.
             If Not _bestaat Then Return False
@@ -203,7 +203,7 @@ WHERE id = @Id AND tabel_id = @TabelId",
         End Using
     End Function
 
-    Public Async Function DatumOpeisenAsync(knopId As Integer, rijId As Long, datum As Date) As Task(Of Boolean)
+    Public Async Function DatumOpeisenAsync(knopId As Integer, rijId As Long, datum As Date) As Task(Of Boolean) Implements IEigenKnoppen.DatumOpeisenAsync
         Using conn = Await OpenAsync(True)
             Try
                 ' UPDLOCK with HOLDLOCK makes concurrent claims for the same knop, row and date

@@ -85,19 +85,19 @@ Namespace Importeren
             End If
 
             Dim wt = Function(veld As String, ja As Action(Of String)) _
-                        VulAan(Profiel, Record, Relatie, Errors, veld, ja)
+                        VulAan(Profiel, Record, Relatie, ke, Errors, veld, ja)
             wt("naam", Sub(w) Relatie.Naam = w)
             wt("titel", Sub(w) Relatie.Titel = w)
-            wt("soort", Sub(w) Relatie.Soort = w)
-            wt("klant", Sub(w) Relatie.Klant = w)
-            wt("leverancier", Sub(w) Relatie.Leverancier = w)
+            wt("soort", Sub(w) ZetSoort(Relatie, w))
+            wt("klant", Sub(w) Relatie.IsKlant = w)
+            wt("leverancier", Sub(w) Relatie.IsLeverancier = w)
             wt("klantnummer", Sub(w) Relatie.Klantnummer = w)
             wt("leveranciersnummer", Sub(w) Relatie.Leveranciersnummer = w)
             wt("land", Sub(w) Relatie.Land = w)
             wt("straat", Sub(w) Relatie.Straat = w)
             wt("postcode", Sub(w) Relatie.Postcode = w)
             wt("gemeente", Sub(w) Relatie.Gemeente = w)
-            wt("telefoon", Sub(w) Relatie.Telefoon = w)
+            wt("telefoon", Sub(w) Relatie.Telefoon1 = w)
             wt("telefoon2", Sub(w) Relatie.Telefoon2 = w)
             wt("gsm", Sub(w) Relatie.Gsm = w)
             wt("email", Sub(w) Relatie.Email = w)
@@ -105,10 +105,10 @@ Namespace Importeren
             Dim CountryCode = Landcode(ke, Relatie.Land)
             Dim btwNr = wt("btw", Sub(w) Relatie.Btw = w)
             wt("btwtype", Sub(w) Relatie.BtwType = CInt(w))
-            wt("btwtarief", Sub(w) Relatie.BtwTarief = Double.Parse(w))
+            wt("btwtarief", Sub(w) Relatie.BtwCode = CInt(w))
             wt("taal", Sub(w) Relatie.Taal = w)
-            wt("termijnklant", Sub(w) Relatie.TermijnKlant = CInt(w))
-            wt("termijnleverancier", Sub(w) Relatie.TermijnLeverancier = CInt(w))
+            wt("termijnklant", Sub(w) Relatie.BetalingstermijnKlant = CInt(w))
+            wt("termijnleverancier", Sub(w) Relatie.BetalingstermijnLeverancier = CInt(w))
             wt("gearchiveerd", Sub(w) Relatie.Gearchiveerd = Boolean.Parse(w))
             wt("geblokkeerd", Sub(w) Relatie.Geblokkeerd = Boolean.Parse(w))
             CountryCode = Landcode(ke, Relatie.Land)
@@ -137,9 +137,9 @@ Namespace Importeren
             If btwRegelFout <> "" Then Errors.Add(btwRegelFout)
             ' The type and rate combination is checked only when a VAT code with exactly this
             ' percentage exists. The comparison is exact Double equality.
-            Dim btwCode = ke.BtwCodes.FirstOrDefault(Function(b) b.Percentage = Relatie.BtwTarief)
+            Dim btwCode = ke.BtwCodes.FirstOrDefault(Function(b) b.Waarde = Relatie.BtwCode)
             If btwCode IsNot Nothing Then
-                Dim btwTariefFout = RelatieRegels.BtwCombinatieFout(Relatie.BtwType, If(ke.BtwTypes.FirstOrDefault(Function(t) t.Id = Relatie.BtwType)?.Tekst, ""),
+                Dim btwTariefFout = RelatieRegels.BtwCombinatieFout(Relatie.BtwType, If(ke.BtwTypes.FirstOrDefault(Function(t) t.Waarde = Relatie.BtwType)?.Tekst, ""),
     btwCode.Percentage)
                 If btwTariefFout <> "" Then Errors.Add(btwTariefFout)
             End If

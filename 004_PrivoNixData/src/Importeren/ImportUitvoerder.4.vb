@@ -14,7 +14,7 @@ Namespace Importeren
         Private Async Function ContactenAsync(p As ImportProfiel, ronde As Ronde, r As ImportRecord, relatieId As Integer, f As RelatieFiche, schrijven As Boolean) As Task(Of SubUitkomst)
             Dim s As New SubUitkomst
             ' Contact-groep elementen.
-            Dim elementen = Elementen(p, r, "contact")
+            Dim elementen = ImportUitvoerder.Elementen(p, r, "contact")
             If elementen.Count = 0 Then Return s
 
             Dim keuzes = Await KeuzesAsync(ronde)
@@ -29,7 +29,7 @@ Namespace Importeren
                 Dim naam = MappedValue(p, el, "contact.naam")
                 Dim email = MappedValue(p, el, "contact.email").Trim()
                 ' Elements with no contact column at all are skipped without a message.
-                If Not ronde.Velden.Where(Function(x) x.Groep = "contact").Any(Function(v) el.Waarden.ContainsKey($"{v.Veld}.{v.SubVeld}") OrElse el.Waarden.ContainsKey(v.Veld)) Then Continue For
+                If Not ronde.Velden.Where(Function(x) x.Groep = "contact").Any(Function(v) MappedValue(p, el, v.Sleutel) <> "") Then Continue For
                 If naam = "" Then
                     s.Meldingen.Add("Een contactpersoon zonder naam is overgeslagen.")
                     Continue For
@@ -76,7 +76,7 @@ Namespace Importeren
                 Lees(p, el, "contact.gsm", Sub(v) cp.Gsm = v)
                 Lees(p, el, "contact.email", Sub(v) cp.Email = v)
                 Lees(p, el, "contact.opmerking", Sub(v) cp.Opmerking = v)
-                Lees(p, el, "contact.taal", Sub(v) cp.Taal = Fiches.Taal.ParseCode(v, f.Taal))
+                Lees(p, el, "contact.taal", Sub(v) cp.Taal = TaalVan(keuzes, v, f.Taal))
                 Dim nieuweSleutel = $"{cp.Naam}|{cp.Titel}|{cp.Functie}|{cp.Afdeling}|{cp.TelefoonWerk}|{cp.Gsm}|{cp.Email}|{cp.Taal.ToString(CultureInfo.InvariantCulture)}|{cp.Opmerking}"
                 ' An existing contact with no field change is neither saved nor counted.
                 If match IsNot Nothing AndAlso oudeSleutel = nieuweSleutel Then Continue For

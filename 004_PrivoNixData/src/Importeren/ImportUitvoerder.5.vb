@@ -133,7 +133,7 @@ Namespace Importeren
             If levAdr <> "" AndAlso bon.RelatieId <> 0 Then
                 ' Addresses are matched on trimmed text. When nothing matches, the current
                 ' delivery address stays.
-                Dim adr = (Await _services.RelatieDetails.LeveringsadressenAsync(bon.RelatieId, False)).FirstOrDefault(Function(x) x.Adres.Trim = levAdr.Trim)
+                Dim adr = (Await _services.RelatieDetails.LeveringsadressenAsync(bon.RelatieId, False)).FirstOrDefault(Function(x) x.Naam.Trim = levAdr.Trim)
                 If adr Is Nothing Then
                     meldingen.Add($"Leveringsadres '{levAdr}' niet gevonden bij de klant: het standaardadres blijft.")
                 Else

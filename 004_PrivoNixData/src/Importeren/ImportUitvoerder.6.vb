@@ -89,7 +89,7 @@ Partial Public Class ImportUitvoerder
             ' An existing row keeps its relation unless a customer column is present; a new row
             ' always looks one up.
             If {"klantnummer", "klantbtw", "klantemail", "klantid", "klantnaam"}.Any(
-                AddressOf r.Kolommen.Contains) OrElse nieuw Then
+                AddressOf p.Gekoppeld) OrElse nieuw Then
 
                 Dim rk = Await KlantAsync(p, ronde, r)
                 If rk.Item3 <> "" Then Return Fout(r, sleutel, rk.Item3)

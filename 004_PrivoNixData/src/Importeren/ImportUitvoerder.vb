@@ -159,7 +159,7 @@ Namespace Importeren
             Dim genormaliseerd = ImportRegels.Normaal(t)
             ' The normalised cell text is compared, ignoring case, with the country name as it is
             ' stored in the list.
-            Dim maar = k.Landen.FirstOrDefault(Function(x) x.Naam.Equals(genormaliseerd, StringComparison.OrdinalIgnoreCase))
+            Dim maar = k.Landen.FirstOrDefault(Function(x) x.Tekst.Equals(genormaliseerd, StringComparison.OrdinalIgnoreCase))
             If maar IsNot Nothing Then Return maar.Waarde
 
             Dim alternatieveCode = ""
@@ -183,13 +183,13 @@ Namespace Importeren
 
             ' The order of the checks matters. A name match wins over a numeric value, and with
             ' dagen set, '30' picks an entry named '30 …' before the entry whose value is 30.
-            Dim gevonden = lijst.FirstOrDefault(Function(x) ImportRegels.Normaal(x.Naam) = genormaliseerd)
+            Dim gevonden = lijst.FirstOrDefault(Function(x) ImportRegels.Normaal(x.Tekst) = genormaliseerd)
             If gevonden IsNot Nothing Then Return gevonden.Waarde
 
             Dim getal As Integer
             If Integer.TryParse(t, NumberStyles.Integer, CultureInfo.InvariantCulture, getal) Then
                 If dagen Then
-                    Dim opDagen = lijst.FirstOrDefault(Function(x) x.Naam.StartsWith(getal.ToString(CultureInfo.InvariantCulture) & " "))
+                    Dim opDagen = lijst.FirstOrDefault(Function(x) x.Tekst.StartsWith(getal.ToString(CultureInfo.InvariantCulture) & " "))
                     If opDagen IsNot Nothing Then Return opDagen.Waarde
                 End If
 
@@ -198,7 +198,7 @@ Namespace Importeren
 
             ' A prefix match counts only when exactly one entry fits. An ambiguous prefix gives no
             ' match.
-            Dim begin = lijst.Where(Function(x) ImportRegels.Normaal(x.Naam).StartsWith(genormaliseerd)).ToList
+            Dim begin = lijst.Where(Function(x) ImportRegels.Normaal(x.Tekst).StartsWith(genormaliseerd)).ToList
             If begin.Count = 1 Then Return begin(0).Waarde
 
             ' Nothing means no match, which is different from the value 0.

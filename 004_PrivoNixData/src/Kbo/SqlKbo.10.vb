@@ -10,7 +10,7 @@ Namespace Kbo
     Partial Public Class SqlKbo
         Implements IKbo
 
-        Public Async Function TeBellenAsync() As Task(Of (aantal As Integer, naam As String)) Implements IKbo.TeBellen
+        Public Async Function TeBellenAsync() As Task(Of (aantal As Integer, naam As String)) Implements IKbo.TeBellenAsync
             Using conn = Await Me._db.OpenAsync()
                 If Not Await OpvolgingBestaatAsync(conn) Then
                     Return (0, "")
@@ -43,7 +43,7 @@ New With {.ik = Wie})
         ''' <summary>
         ''' De gebruiker kan een aantal codes opslaan (bv. De nummers van mensen in Assebroek).
         ''' </summary>
-        Public Async Function KeuzeAsync(keuze As String) As Task(Of List(Of String)) Implements IKbo.Keuze
+        Public Async Function KeuzeAsync(keuze As String) As Task(Of List(Of String)) Implements IKbo.KeuzeAsync
             Dim naam = Await DatabaseNaamAsync()
             If naam = "" Then Return New List(Of String)
 
@@ -59,7 +59,7 @@ New With {.ik = Wie})
         ''' <summary>
         ''' De gebruiker kan een aantal codes opslaan (bv. De nummers van mensen in Assebroek).
         ''' </summary>
-        Public Async Function BewaarKeuzeAsync(keuze As String, codes As IEnumerable(Of String)) As Task Implements IKbo.BewaarKeuze
+        Public Async Function BewaarKeuzeAsync(keuze As String, codes As IEnumerable(Of String)) As Task Implements IKbo.BewaarKeuzeAsync
             Dim naam = Await DatabaseNaamAsync()
             If naam = "" Then Return
 

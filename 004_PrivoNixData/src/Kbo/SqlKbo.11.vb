@@ -25,7 +25,7 @@ Namespace Kbo
         ''' <summary>
         ''' De namen van alle opgeslagen keuzes in de database.
         ''' </summary>
-        Public Async Function KeuzenamenAsync() As Task(Of List(Of String))
+        Public Async Function KeuzenamenAsync() As Task(Of List(Of String)) Implements IKbo.KeuzenamenAsync
             Dim d = Await Me.DatabaseNaamAsync
             If d = "" Then Return New List(Of String)
 
@@ -41,7 +41,7 @@ Namespace Kbo
         ''' <summary>
         ''' Wis de keuze met opgegeven naam.
         ''' </summary>
-        Public Async Function WisKeuzeAsync(ByVal keuze As String) As Task
+        Public Async Function WisKeuzeAsync(ByVal keuze As String) As Task Implements IKbo.WisKeuzeAsync
             Dim d = Await Me.DatabaseNaamAsync
             If d = "" OrElse String.IsNullOrEmpty(keuze) Then Return
 
@@ -53,7 +53,7 @@ Namespace Kbo
             End Using
         End Function
 
-        Public Async Function InstellingenAsync() As Task(Of KboInstellingen)
+        Public Async Function InstellingenAsync() As Task(Of KboInstellingen) Implements IKbo.InstellingenAsync
             Dim i = New KboInstellingen
 
             i.Database = (Await _instellingen.ErpWaardeAsync(DatabaseSleutel)).Trim
@@ -67,7 +67,7 @@ Namespace Kbo
             Return i
         End Function
 
-        Public Async Function BewaarInstellingenAsync(ByVal database As String, ByVal login As String, ByVal wachtwoord As String) As Task
+        Public Async Function BewaarInstellingenAsync(ByVal database As String, ByVal login As String, ByVal wachtwoord As String) As Task Implements IKbo.BewaarInstellingenAsync
             database = (If(database, "")).Trim
             ' An empty name is allowed and means no registry database. Any other name must pass
             ' GeldigeNaam because it is spliced into SQL text through DatabasePrefix, where

@@ -79,7 +79,7 @@ Partial Public Class SqlKbo
     ''' <returns>Een prospect met opvolging, als ze bestaat.</returns>
     Public Async Function ProspectVanRelatieAsync(relatieId As Integer, btw As String) As Task(Of KboOnderneming) Implements IKbo.ProspectVanRelatieAsync
 
-        Dim nr = btw.NormaliseerBtw
+        Dim nr = Extensiesleutel.NormaliseerBtw(btw)
 
         Using db = Await _db.OpenAsync(Nothing)
             If Not Await OpvolgingBestaatAsync(db) Then Return Nothing

@@ -26,11 +26,11 @@ Namespace Lijsten
             Return New With {.maximum = Math.Max(1, maximum), .ruim = Math.Max(1, maximum) * 10, .begin = patroon & "%", .patroon = "%" & patroon & "%"}
         End Function
 
-        Public Function FacturenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Documenten.FactuurKort)) Implements IZoekbalk.FacturenAsync
+        Public Function FacturenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Documenten.FactuurKort)) Implements IZoekbalk.FacturenAsync
             ' The inner query keeps the ruim matches with the highest id, and the outer query
             ' re-sorts only those by date. A match with a low id but a recent date can therefore
             ' drop out of the result.
-            Return LeesAsync(Of Documenten.FactuurKort)(<__>
+            Return LeesAsync(Of Global.PrivoNix.Documenten.FactuurKort)(<__>
 SELECT TOP (@maximum) * FROM (
     SELECT TOP (@ruim) f.id AS Nummer, f.type AS Soort, CAST(f.[date] AS date) AS Datum, CAST(f.date_expiration AS date) AS Vervaldag,
            ISNULL(f.name, N'') AS Klant, COALESCE(NULLIF(f.ref_cust, N''), NULLIF(f.project_name, N''), NULLIF(f.project_id, N''), N'') AS Referentie,
@@ -43,11 +43,11 @@ ORDER BY x.Datum DESC, x.Nummer DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value, tekst, maximum, annuleer)
         End Function
 
-        Public Function WerkbonnenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Documenten.WerkbonKort)) Implements IZoekbalk.WerkbonnenAsync
+        Public Function WerkbonnenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Documenten.WerkbonKort)) Implements IZoekbalk.WerkbonnenAsync
             ' Work orders named 'xxx' are excluded. The text join runs only on the rows that were
             ' kept. In the description CR becomes a space and LF is removed, and the result is cut
             ' to 120 characters. A Tekst of 0 or NULL skips the join.
-            Return LeesAsync(Of Documenten.WerkbonKort)(<__>
+            Return LeesAsync(Of Global.PrivoNix.Documenten.WerkbonKort)(<__>
 SELECT TOP (@maximum) x.*, LEFT(REPLACE(REPLACE(ISNULL(CAST(t.txt AS nvarchar(max)), N''), CHAR(13), N' '), CHAR(10), N''), 120) AS Beschrijving
 FROM (
     SELECT TOP (@ruim) w.id AS Nummer, CAST(w.[date] AS date) AS Datum, ISNULL(w.name, N'') AS Klant, ISNULL(w.city, N'') AS Gemeente, w.workdescr AS Tekst,
@@ -61,8 +61,8 @@ ORDER BY x.Datum DESC, x.Nummer DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value, tekst, maximum, annuleer)
         End Function
 
-        Public Function LeveringsbonnenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Documenten.LeveringsbonKort)) Implements IZoekbalk.LeveringsbonnenAsync
-            Return LeesAsync(Of Documenten.LeveringsbonKort)(<__>
+        Public Function LeveringsbonnenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Documenten.LeveringsbonKort)) Implements IZoekbalk.LeveringsbonnenAsync
+            Return LeesAsync(Of Global.PrivoNix.Documenten.LeveringsbonKort)(<__>
 SELECT TOP (@maximum) * FROM (
     SELECT TOP (@ruim) d.id AS Nummer, CAST(d.[date] AS date) AS Datum, ISNULL(d.name, N'') AS Klant,
            COALESCE(NULLIF(d.ref_cust, N''), NULLIF(d.project_name, N''), NULLIF(d.project_id, N''), N'') AS Referentie,
@@ -75,11 +75,11 @@ ORDER BY x.Datum DESC, x.Nummer DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value, tekst, maximum, annuleer)
         End Function
 
-        Public Function OrderbevestigingenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Documenten.OrderbevestigingKort)) Implements IZoekbalk.OrderbevestigingenAsync
+        Public Function OrderbevestigingenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Documenten.OrderbevestigingKort)) Implements IZoekbalk.OrderbevestigingenAsync
             ' Only records with fl_order set count as order confirmations. IsDoorgeboekt is true
             ' when any line has a nonzero transfer_type, and it is computed only for rows that are
             ' returned.
-            Return LeesAsync(Of Documenten.OrderbevestigingKort)(<__>
+            Return LeesAsync(Of Global.PrivoNix.Documenten.OrderbevestigingKort)(<__>
 SELECT TOP (@maximum) x.*,
        CAST(CASE WHEN EXISTS (SELECT 1 FROM TALTENIX.order_line_customer AS l WHERE l.invoice_id = x.Nummer AND ISNULL(l.transfer_type, 0) &lt;&gt; 0) THEN 1 ELSE 0 END AS bit) AS IsDoorgeboekt
 FROM (
@@ -94,10 +94,10 @@ ORDER BY x.Datum DESC, x.Nummer DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value, tekst, maximum, annuleer)
         End Function
 
-        Public Function VerkoopoffertesAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Documenten.VerkoopofferteKort)) Implements IZoekbalk.VerkoopoffertesAsync
+        Public Function VerkoopoffertesAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Documenten.VerkoopofferteKort)) Implements IZoekbalk.VerkoopoffertesAsync
             ' A quote counts as converted if its own flag is set or if any of its lines was
             ' transferred.
-            Return LeesAsync(Of Documenten.VerkoopofferteKort)(<__>
+            Return LeesAsync(Of Global.PrivoNix.Documenten.VerkoopofferteKort)(<__>
 SELECT TOP (@maximum) x.*,
        CAST(CASE WHEN x.Doorgeboekt = 1 OR EXISTS (SELECT 1 FROM TALTENIX.sales_estimate_line AS l WHERE l.invoice_id = x.Nummer AND ISNULL(l.transfer_type, 0) &lt;&gt; 0) THEN 1 ELSE 0 END AS bit) AS IsOmgezet
 FROM (
@@ -112,12 +112,12 @@ ORDER BY x.Datum DESC, x.Nummer DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value, tekst, maximum, annuleer)
         End Function
 
-        Public Function BestelbonnenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Aankoop.BestelbonKort)) Implements IZoekbalk.BestelbonnenAsync
+        Public Function BestelbonnenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Aankoop.BestelbonKort)) Implements IZoekbalk.BestelbonnenAsync
             ' A line that has not been transferred counts its full quantity as open; a transferred
             ' line counts only its backorder. For example, quantity 5, backorder 2, transferred,
             ' at cost 10 gives an open value of 20. Delivery dates on or before 1900-01-01 become
             ' NULL.
-            Return LeesAsync(Of Aankoop.BestelbonKort)(<__>
+            Return LeesAsync(Of Global.PrivoNix.Aankoop.BestelbonKort)(<__>
 SELECT TOP (@maximum) x.Nummer, x.Datum, x.LeverancierId, ISNULL(COALESCE(r.name, x.Naam), N'') AS Leverancier, x.ProjectId, x.Referentie, x.Leverdatum,
        ISNULL(t.Waarde, 0) AS Waarde, ISNULL(t.OpenWaarde, 0) AS OpenWaarde, ISNULL(t.Lijnen, 0) AS Lijnen, ISNULL(t.LijnenOpen, 0) AS LijnenOpen, x.Doorgeboekt
 FROM (
@@ -137,7 +137,7 @@ ORDER BY x.Datum DESC, x.Nummer DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value, tekst, maximum, annuleer)
         End Function
 
-        Public Function AankoopfacturenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Aankoop.AankoopfactuurKort)) Implements IZoekbalk.AankoopfacturenAsync
+        Public Function AankoopfacturenAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Aankoop.AankoopfactuurKort)) Implements IZoekbalk.AankoopfacturenAsync
             ' Betaald is true when fl_paid is set or when status is 2. Status labels come from
             ' code group 67, and an empty type defaults to 1.
             Dim tpl = <__>
@@ -157,10 +157,10 @@ ORDER BY x.Datum DESC, x.Id DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value
             ' String.Format fills {0} with the schema prefix for the code table. Any literal brace
             ' added to the template must be doubled.
-            Return LeesAsync(Of Aankoop.AankoopfactuurKort)(String.Format(tpl, _db.SchemaPrefix), tekst, maximum, annuleer)
+            Return LeesAsync(Of Global.PrivoNix.Aankoop.AankoopfactuurKort)(String.Format(tpl, _db.SchemaPrefix), tekst, maximum, annuleer)
         End Function
 
-        Public Function GroteOffertesAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Offertes.OfferteKort)) Implements IZoekbalk.GroteOffertesAsync
+        Public Function GroteOffertesAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Offertes.OfferteKort)) Implements IZoekbalk.GroteOffertesAsync
             ' Besides matching its own columns, an estimate also matches when its relation's
             ' current name contains the input.
             Dim tpl = <__>
@@ -178,10 +178,10 @@ LEFT JOIN TALTENIX.relation AS r ON r.id = x.KlantId
 LEFT JOIN {0}code AS c21 ON c21.code = 21 AND c21.value = x.StatusCode
 ORDER BY x.Datum DESC, x.Id DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value
-            Return LeesAsync(Of Offertes.OfferteKort)(String.Format(tpl, _db.SchemaPrefix), tekst, maximum, annuleer)
+            Return LeesAsync(Of Global.PrivoNix.Offertes.OfferteKort)(String.Format(tpl, _db.SchemaPrefix), tekst, maximum, annuleer)
         End Function
 
-        Public Function DossiersAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Dossiers.DossierKort)) Implements IZoekbalk.DossiersAsync
+        Public Function DossiersAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Dossiers.DossierKort)) Implements IZoekbalk.DossiersAsync
             ' Dossiers are ordered by id only, not by date, and the id may match anywhere in the
             ' text. The applicant names are joined in Seqnr order; STUFF removes the leading ", ",
             ' and TYPE with value() keeps characters such as "&" unescaped.
@@ -199,14 +199,14 @@ FROM (
 LEFT JOIN {0}code AS c ON c.code = 60 AND c.value = x.StatusCode
 ORDER BY x.Id DESC
 OPTION (OPTIMIZE FOR UNKNOWN)</__>.Value
-            Return LeesAsync(Of Dossiers.DossierKort)(String.Format(tpl, _db.SchemaPrefix), tekst, maximum, annuleer)
+            Return LeesAsync(Of Global.PrivoNix.Dossiers.DossierKort)(String.Format(tpl, _db.SchemaPrefix), tekst, maximum, annuleer)
         End Function
 
-        Public Async Function RelatiesAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Relaties.RelatieKort)) Implements IZoekbalk.RelatiesAsync
+        Public Async Function RelatiesAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of Global.PrivoNix.Relaties.RelatieKort)) Implements IZoekbalk.RelatiesAsync
             Dim ruw = (If(tekst, "")).Trim
             ' At most six words are used; any words after that are ignored.
             Dim woorden = ruw.Split(" "c, StringSplitOptions.RemoveEmptyEntries).Take(6).ToList
-            If woorden.Count = 0 Then Return New List(Of Relaties.RelatieKort)
+            If woorden.Count = 0 Then Return New List(Of Global.PrivoNix.Relaties.RelatieKort)
             ' The untrimmed-word fields hold the whole input. tekst, begin and patroon are used
             ' only for ranking, not for filtering.
             Dim p As New DynamicParameters(New With {.maximum = Math.Max(1, maximum), .tekst = ruw, .begin = ruw & "%", .patroon = "%" & ruw & "%"})
@@ -245,7 +245,7 @@ ORDER BY CASE WHEN r.ref = @tekst OR r.ref_supp = @tekst OR CAST(r.id AS nvarcha
 OPTION (OPTIMIZE FOR UNKNOWN)"
             ' There is no ruim preselection here, so TOP applies directly after the ranking.
             Using cn = Await _db.OpenAsync(annuleer)
-                Return (Await cn.QueryAsync(Of Relaties.RelatieKort)(New CommandDefinition(sql, p, commandTimeout:=30, cancellationToken:=annuleer))).ToList
+                Return (Await cn.QueryAsync(Of Global.PrivoNix.Relaties.RelatieKort)(New CommandDefinition(sql, p, commandTimeout:=30, cancellationToken:=annuleer))).ToList
             End Using
         End Function
 

@@ -98,10 +98,10 @@ FROM TALTENIX.element AS a LEFT JOIN TALTENIX.[group] AS g ON g.id = a.group_id 
                 Dim artikel As ArtikelRij = Await con.QuerySingleOrDefaultAsync(Of ArtikelRij)(sql, New With {.id = id})
                 If artikel Is Nothing Then Return Nothing
                 ' Vertaal de eenheid naar de taal van de offerte
-                If Documenttaal.OfNederlands(kop.Taal) <> Taalscenario.Nederlands Then
+                If Documenttaal.OfNederlands(kop.Taal) <> Documenttaal.Nederlands Then
                     ' The unit list is loaded only when the quote is not in Dutch, because
                     ' catalogue units are stored in Dutch.
-                    artikel.Eenheid = Documenttaal.VertaalEenheid(artikel.Eenheid, Taalscenario.Nederlands, kop.Taal, Await SqlArtikelen.EenhedenAsync(con, _db.Sys, Nothing))
+                    artikel.Eenheid = Documenttaal.VertaalEenheid(artikel.Eenheid, Documenttaal.Nederlands, kop.Taal, Await SqlArtikelen.EenhedenAsync(con, _db.Sys, Nothing))
                 End If
 
                 ' Vul de offertepostvelden uit het artikel

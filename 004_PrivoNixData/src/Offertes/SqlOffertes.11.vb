@@ -6,7 +6,7 @@ Imports Dapper
 Namespace Offertes
 
 
-Partial Public Class SqlOffertes : Implements IOffertes, Lijsten.IWeergavebron
+Partial Public Class SqlOffertes : Implements IOffertes, Global.PrivoNix.Lijsten.IWeergavebron
 
 #Region "Domeinmodel"
 
@@ -31,7 +31,7 @@ Partial Public Class SqlOffertes : Implements IOffertes, Lijsten.IWeergavebron
             ' Nested elements are expanded one level only, with children numbered from 0 and
             ' linked by ParentSeqNr. Example: top items 0 and 1, where item 1 is an element with
             ' two children, giving children 0 and 1 with ParentSeqNr 1.
-            If m.ArtType = Contract.ArtikelType.Element Then
+            If m.ArtType = Erp.Beheer.BeheerSoort.Element Then
                 Dim y As Integer = 0
                 For Each n In (Await NieuweMiddelenAsync(5, m.ArtId, taal)).Where(Function(x) x.Niveau = 2)
                     n.Niveau = 2

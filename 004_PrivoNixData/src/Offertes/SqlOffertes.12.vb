@@ -10,7 +10,7 @@ Partial Public Class SqlOffertes
     ''' Geeft terug hoeveel van de opgegeven regels van een offerte al
     ''' zijn doorgeboekt
     ''' </summary>
-    Public Async Function DoorgeboektAsync(offerteId As String, seqNrs As IEnumerable(Of Integer)) As Task(Of Integer)
+    Public Async Function DoorgeboektAsync(offerteId As String, seqNrs As IEnumerable(Of Integer)) As Task(Of Integer) Implements IOffertes.DoorgeboektAsync
         ' Negative and duplicate numbers are dropped. With nothing left the answer is 0 and no
         ' connection is opened.
         Dim nrs = seqNrs.Where(Function(s) s >= 0).Distinct.ToArray

@@ -4,7 +4,7 @@ Imports Dapper
 
 Namespace Offertes
 Partial Public Class SqlOffertes
-    Implements IOffertes, Lijsten.IWeergavebron
+    Implements IOffertes, Global.PrivoNix.Lijsten.IWeergavebron
 
 #Region "Standaardtekst"
 
@@ -53,7 +53,7 @@ Partial Public Class SqlOffertes
             For Each p In artikels.Distinct
                 Dim a As New ArtikelVerkoopprijs
                 Select Case p.Soort
-                    Case Soort.Materiaal
+                    Case Erp.Beheer.BeheerSoort.Materiaal
                         Dim g = Await db.QueryFirstOrDefaultAsync(Of (Double, Integer))(
                             $"SELECT ISNULL({col}, 0), ISNULL(labor_id, 0) FROM TALTENIX.material WHERE id = @Id",
                             New With {.Id = p.Id})
@@ -65,15 +65,15 @@ Partial Public Class SqlOffertes
                             a.PerUur = Await db.ExecuteScalarAsync(Of Double)(
                                 $"SELECT ISNULL({col}, 0) FROM TALTENIX.labor WHERE id = @arbeid", New With {.arbeid = arbeid})
                         End If
-                    Case Soort.Arbeid
+                    Case Erp.Beheer.BeheerSoort.Arbeid
                         a.PerUur = Await db.ExecuteScalarAsync(Of Double)(
                             $"SELECT ISNULL({col}, 0) FROM TALTENIX.labor WHERE id = @Id",
                             New With {.Id = p.Id})
-                    Case Soort.Materieel
+                    Case Erp.Beheer.BeheerSoort.Materieel
                         a.Materieel = Await db.ExecuteScalarAsync(Of Double)(
                             $"SELECT ISNULL({col}, 0) FROM TALTENIX.equipment WHERE id = @Id",
                             New With {.Id = p.Id})
-                    Case Soort.Onderaanneming
+                    Case Erp.Beheer.BeheerSoort.Onderaanneming
                         a.Onderaanneming = Await db.ExecuteScalarAsync(Of Double)(
                             $"SELECT ISNULL({col}, 0) FROM TALTENIX.subcontract WHERE id = @Id",
                             New With {.Id = p.Id})

@@ -12,7 +12,7 @@ Partial Public Class SqlOffertes
 	''' Laad de taal van de offerte (1 tot 4, standaard 1)
 	''' en de talen die voor een offerte beschikbaar zijn.
 	''' </summary>
-	Public Async Function TalenAsync(offerteId As String) As Task(Of (taal As Integer, talen As List(Of (Id As Integer, Naam As String))))
+	Public Async Function TalenAsync(offerteId As String) As Task(Of (doctaal As Integer, talen As List(Of (Id As Integer, Omschrijving As String)))) Implements IOffertes.TalenAsync
 		Using conn = Await _db.OpenAsync()
 
 			' De taal van de offerte
@@ -29,7 +29,7 @@ Partial Public Class SqlOffertes
 		End Using
 	End Function
 
-	Public Async Function ArtikelInfoAsync(artikels As IEnumerable(Of (type As Integer, Id As Integer)), taal As Integer) As Task(Of Dictionary(Of String, ArtikelInfo))
+	Public Async Function ArtikelInfoAsync(artikels As IEnumerable(Of (soort As Integer, Id As Integer)), taal As Integer) As Task(Of Dictionary(Of String, ArtikelInfo)) Implements IOffertes.ArtikelInfoAsync
 		Dim result = New Dictionary(Of String, ArtikelInfo)
 		' Clamping keeps the column name limited to descr_l1 to descr_l4 before it is put into the
 		' SQL text.
@@ -42,7 +42,7 @@ Partial Public Class SqlOffertes
 			' Elk Bibliotheektabellen-element heeft eigen vorm. Elke query dus apart opstellen:
 			For Each artikeltype In Bibliotheektabellen
 				' Alleen verschillende waarden uitvoeren
-				Dim artId = (From a In aLis Where a.type = artikeltype.Item1 Select a.Id).Distinct.ToList()
+				Dim artId = (From a In aLis Where a.soort = artikeltype.Item1 Select a.Id).Distinct.ToList()
 				If artId.Count > 0 Then
 					' An empty or blank text in the chosen language falls back to descr_l1.
 					' Without a relation or vendor column, the join is left out and the field is

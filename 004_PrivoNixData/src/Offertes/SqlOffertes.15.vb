@@ -13,8 +13,8 @@ Namespace Offertes
         Implements IOffertes, IWeergavebron
 
         ''' <inheritdoc/>
-        Public Async Function VervangVoorstellenAsync(artikels As IEnumerable(Of (Record As Integer, Locator As Integer)),
-                                                      wissels As IList(Of (Van As String, Naar As String))) As Task(Of Dictionary(Of String, VervangVoorstel)) Implements IOffertes.VervangVoorstellenAsync
+        Public Async Function VervangVoorstellenAsync(artikels As IEnumerable(Of (soort As Integer, id As Integer)),
+                                                      wissels As IList(Of (vroeger As String, door As String))) As Task(Of Dictionary(Of String, VervangVoorstel)) Implements IOffertes.VervangVoorstellenAsync
             Dim resultaat As New Dictionary(Of String, VervangVoorstel)()
 
             ' With no swaps nothing can change, so an empty result is returned before a connection
@@ -25,7 +25,7 @@ Namespace Offertes
             ' all target texts, are used. For example, "RVS-inox 304" gives "RVS", "inox" and
             ' "304". The split removes every other character, so a term can never contain a LIKE
             ' wildcard.
-            Dim zoekTermen As List(Of String) = wissels.SelectMany(Function(w) Regex.Split(If(w.Naar, ""), "[^\p{L}\p{N}]+")) _
+            Dim zoekTermen As List(Of String) = wissels.SelectMany(Function(w) Regex.Split(If(w.door, ""), "[^\p{L}\p{N}]+")) _
                                                        .Where(Function(t) t.Length >= 2) _
                                                        .Distinct(StringComparer.CurrentCultureIgnoreCase).Take(3).ToList()
 
@@ -33,18 +33,18 @@ Namespace Offertes
 
                 ' Only record types 1 to 5 with a positive locator are handled. Duplicates are
                 ' dropped, and at most 300 articles are processed per call.
-                For Each artikel In artikels.Where(Function(a) a.Record >= 1 AndAlso a.Record <= 5 AndAlso a.Locator > 0).Distinct().Take(300)
+                For Each artikel In artikels.Where(Function(a) a.soort >= 1 AndAlso a.soort <= 5 AndAlso a.id > 0).Distinct().Take(300)
 
                     ' First throws if no library table has this constant, so every type from 1 to
                     ' 5 must be present.
-                    Dim bibliotheektabel = Bibliotheektabellen.First(Function(a) a.constante = artikel.Record)
+                    Dim bibliotheektabel = Bibliotheektabellen.First(Function(a) a.constante = artikel.soort)
 
                     Dim rij As (artikel_code As String, omschrijving As String, merk As Integer, leverancier As Integer, eenheid As Integer) = Await db.QueryFirstOrDefaultAsync(Of (String, String, Integer, Integer, Integer)) _
                         ($"
 SELECT ISNULL(CAST(x.call_id AS nvarchar(100)), N''), ISNULL(CAST(x.descr_l1 AS nvarchar(max)), N''),
        {If(bibliotheektabel.kol_brand = "", "0", $"ISNULL({bibliotheektabel.kol_brand}, 0)")}, {If(bibliotheektabel.kol_suppl = "", "0", $"ISNULL({bibliotheektabel.kol_suppl}, 0)")},
        {If(bibliotheektabel.kol_base = "", "0", $"ISNULL({bibliotheektabel.kol_base}, 0)")}
-FROM TALTENIX.{bibliotheektabel.tabel} AS x WHERE x.id = @Id", New With {.Id = artikel.Locator})
+FROM TALTENIX.{bibliotheektabel.tabel} AS x WHERE x.id = @Id", New With {.Id = artikel.id})
 
                     ' When no row is found, the default tuple has a Nothing code. An existing row
                     ' always yields a non-null code because of the ISNULL.
@@ -70,9 +70,9 @@ FROM TALTENIX.{bibliotheektabel.tabel} AS x WHERE x.id = @Id", New With {.Id = a
                     Else
                         ' Type 1 with no grouping value gets no description search. Other types
                         ' then search the whole table.
-                        selectief = If(artikel.Record = 1, "1 = 0", "1 = 1")
+                        selectief = If(artikel.soort = 1, "1 = 0", "1 = 1")
                     End If
-                    Dim params = New With {.Id = artikel.Locator, .Merk = rij.merk, .Lev = rij.leverancier, .Cat = rij.eenheid, .doelCode = nieuweCode}
+                    Dim params = New With {.Id = artikel.id, .Merk = rij.merk, .Lev = rij.leverancier, .Cat = rij.eenheid, .doelCode = nieuweCode}
 
                     ' One parameter set is shared by both queries, including values a query does
                     ' not use.
@@ -123,14 +123,14 @@ FROM TALTENIX.{bibliotheektabel.tabel} AS x WHERE x.id = @Id", New With {.Id = a
                         ' The strict comparison keeps the earlier candidate on a tie. A row
                         ' returned by both queries is simply scored twice.
                         If beste Is Nothing OrElse score > beste.Score Then
-                            beste = New VervangVoorstel With {.Type = artikel.Record, .Id = kandidaat.Id, .Code = kandidaat.Code, .Omschrijving = kandidaat.Omschrijving, .Eenheid = kandidaat.Eenheid, .Kostprijs = kandidaat.Kostprijs, .Score = score}
+                            beste = New VervangVoorstel With {.Type = artikel.soort, .Id = kandidaat.Id, .Code = kandidaat.Code, .Omschrijving = kandidaat.Omschrijving, .Eenheid = kandidaat.Eenheid, .Kostprijs = kandidaat.Kostprijs, .Score = score}
                         End If
                     Next
 
                     ' Below 0.6 no proposal is stored, so the caller finds no key for that
                     ' article.
                     If beste IsNot Nothing AndAlso beste.Score >= 0.6 Then
-                        resultaat.Item(Offerteacties.ArtikelSleutel(artikel.Record, artikel.Locator)) = beste
+                        resultaat.Item(Offerteacties.ArtikelSleutel(artikel.soort, artikel.id)) = beste
                     End If
 
                 Next

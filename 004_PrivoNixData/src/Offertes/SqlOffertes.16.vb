@@ -63,8 +63,8 @@ SELECT @bestaand;",
                         ' Empty or whitespace-only descriptions are skipped, so such articles get
                         ' no key.
                         Dim rijen = Await db.QueryAsync(Of (id As Integer, oms As String))($"SELECT id, CAST({kolom} AS nvarchar(max)) FROM TALTENIX.{s.tabel} WHERE id IN @deel AND LTRIM(RTRIM(ISNULL(CAST({kolom} AS nvarchar(max)), N''))) <> N''", New With {.deel = stuk})
-                        For Each r In rijen
-                            resultaat(Offerteacties.ArtikelSleutel(s.soort, r.id)) = r.oms
+                        For Each rij In rijen
+                            resultaat(Offerteacties.ArtikelSleutel(s.soort, rij.id)) = rij.oms
                         Next
                     Next
                 Next

@@ -35,6 +35,15 @@ ORDER BY {If(filter = OffertesFilter.Opvolgen, "o.Opvolgen, o.Datum DESC", "o.Da
             Return (Await db.QueryAsync(Of OfferteKort)(New CommandDefinition(sql, p, cancellationToken:=annuleer))).ToList()
         End Using
     End Function
+
+    ''' <summary>
+    ''' De WHERE voor de keuzes van één filterveld: dezelfde voorwaarden als bij het zoeken, maar
+    ''' zonder wat in dat veld zelf gekozen is.
+    ''' </summary>
+    Private Shared Function FilterKeuzeSql(filter As OffertesFilter, extra As Lijstfilter, p As DynamicParameters, veld As String, voorvoegsel As String) As String
+        Return "WHERE " & FilterSql(filter) & LijstfilterSql.Waar(extra, FilterVelden, "o.Datum", p, voorvoegsel, veld,
+            "o.Totaal", "o.Actief", "o.Id", "zoek") & ZoekSql
+    End Function
 #End Region
 
 #Region "Hulpklassen"

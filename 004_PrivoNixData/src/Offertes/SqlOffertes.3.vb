@@ -8,7 +8,7 @@ Imports Microsoft.Data.SqlClient
 Namespace Offertes
 
     Partial Public Class SqlOffertes
-        Implements IOffertes, Lijsten.IWeergavebron
+        Implements IOffertes, Global.PrivoNix.Lijsten.IWeergavebron
 
         Public Async Function OverzichtAsync() As Threading.Tasks.Task(Of OffertesOverzicht) Implements IOffertes.OverzichtAsync
             Dim bron = Basis()

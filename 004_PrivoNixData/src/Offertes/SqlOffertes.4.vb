@@ -9,7 +9,7 @@ Namespace Offertes
 
 #Region "Klantoffertes"
 
-    Public Async Function MeettypeAsync(tekst As String) As Task(Of Integer)
+    Public Async Function MeettypeAsync(tekst As String) As Task(Of Integer) Implements PrivoNix.Offertes.IOffertes.MeettypeAsync
       Dim t As String = If(tekst, "").Trim
       ' Null, empty or blank text returns 0 without opening a connection.
       If t = "" Then Return 0

@@ -6,7 +6,7 @@ Imports Microsoft.Data.SqlClient
 Namespace Offertes
 
     Partial Public Class SqlOffertes
-        Implements IOffertes, Lijsten.IWeergavebron
+        Implements IOffertes, Global.PrivoNix.Lijsten.IWeergavebron
 
         ''' <summary> Bewaar de offerte met de gewijzigde middelen. Geeft lege string als OK, anders een foutboodschap. </summary>
         Public Async Function BewaarAsync(o As Offerte) As Task(Of String) Implements IOffertes.BewaarAsync

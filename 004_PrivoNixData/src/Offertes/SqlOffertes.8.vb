@@ -150,6 +150,32 @@ Namespace Offertes
             Throw New InvalidOperationException("Geen vrij offertenummer gevonden; probeer opnieuw.")
         End Function
 
+        ''' <summary>
+        ''' Maakt binnen de transactie een nieuwe offerte aan met de gegevens van de klant en de
+        ''' gekozen prijsopties, en geeft het nummer terug: het volgende na het hoogste, of het jaar
+        ''' gevolgd door 000001 voor de eerste.
+        ''' </summary>
+        Private Async Function NieuwInTransactieAsync(conn As SqlConnection, tr As SqlTransaction, klantId As Integer, omschrijving As String, opties As NieuweOfferteOpties) As Task(Of String)
+            Dim k = Await conn.QuerySingleOrDefaultAsync(Of KlantRij)("
+SELECT ISNULL(ref, N'') AS Ref, ISNULL(name, N'') AS Naam, ISNULL(title, N'') AS Titel, ISNULL(street, N'') AS Straat, ISNULL(zipcode, N'') AS Postcode,
+       ISNULL(city, N'') AS Gemeente, ISNULL(currency, 0) AS Munt, ISNULL(vat, N'') AS Btw, ISNULL(tel1, N'') AS Tel, ISNULL(fax, N'') AS Fax,
+       ISNULL(vat_type, 0) AS BtwType, ISNULL(vat_code, 0) AS BtwCode, ISNULL(NULLIF([language], 0), 1) AS Taal
+FROM TALTENIX.relation WHERE id = @klantId", New With {klantId}, tr)
+            If k Is Nothing Then Throw New InvalidOperationException("De klant bestaat niet (meer).")
+            ' UPDLOCK with HOLDLOCK holds the key range until the commit, so a second new quote waits for this number.
+            Dim vorige = Await conn.ExecuteScalarAsync(Of String)("SELECT MAX(id) FROM TALTENIX.estimate WITH (UPDLOCK, HOLDLOCK)", transaction:=tr)
+            Dim id = If(String.IsNullOrWhiteSpace(vorige), Date.Today.ToString("yyyy") & "000001", DocumentNummer.Volgende(vorige.Trim(), Date.MinValue))
+            Await conn.ExecuteAsync("
+INSERT INTO TALTENIX.estimate (id, [date], descr, relation_id, relation_ref, name, title, street, zipcode, city, currency, vat, tel, fax, vat_type, vat_code, [language],
+    status, fl_active, fl_apply_salesprice, standard_salesprice, fl_apply_pricetype_relation, fl_lock_price, fl_print_pics, ts_crea, user_crea, ts_modif, user_modif)
+VALUES (@id, CAST(GETDATE() AS date), @descr, @klantId, @Ref, @Naam, @Titel, @Straat, @Postcode, @Gemeente, @Munt, @Btw, @Tel, @Fax, @BtwType, @BtwCode, @Taal,
+    0, 1, @verkoopprijs, @standaard, @prijstype, @vergrendelen, @fotos, GETDATE(), @wie, GETDATE(), @wie)",
+                New With {id, .descr = Kort(omschrijving, 100), klantId, k.Ref, k.Naam, k.Titel, k.Straat, k.Postcode, k.Gemeente, k.Munt, k.Btw, k.Tel, k.Fax,
+                          k.BtwType, k.BtwCode, k.Taal, .verkoopprijs = opties.Verkoopprijs <> 0, .standaard = opties.Verkoopprijs, .prijstype = opties.PrijstypeKlant,
+                          .vergrendelen = opties.PrijsVergrendelen, .fotos = opties.FotosAfdrukken, .wie = Kort(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), 30)}, tr)
+            Return id
+        End Function
+
     End Class
 
 End Namespace

@@ -12,6 +12,11 @@ Partial Public Class SqlOffertes
 
 #Region "Koppeling met project"
 
+    ''' <summary>Zet de offerte in één transactie om naar een nieuw project; geeft het projectnummer terug.</summary>
+    Public Function NaarProjectAsync(offerteId As String) As Task(Of String) Implements Erp.Offertes.IOffertes.NaarProjectAsync
+        Return _db.TransactieAsync(Function(conn, tr) NaarProjectInTransactieAsync(conn, tr, offerteId))
+    End Function
+
     ''' <summary>Maakt een nieuw project aan met de gegevens van de offerte en koppelt ze er aan,
     ''' en zorgt voor de commerciële opvolging: standaardwaarden op basis van deze offerte. Geeft het nummer van het nieuwe
     ''' project terug.</summary>

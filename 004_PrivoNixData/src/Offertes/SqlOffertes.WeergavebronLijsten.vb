@@ -9,7 +9,7 @@ Partial Public Class SqlOffertes
 
 
     ' FilterKeuzesAsync geeft de filterkeuzes met hun aantallen terug.
-    Public Async Function FilterKeuzesAsync(zoek As String, filter As OffertesFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze))
+    Public Async Function FilterKeuzesAsync(zoek As String, filter As OffertesFilter, extra As Lijstfilter, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of FilterKeuze)) Implements IOffertes.FilterKeuzesAsync
         ' A null search counts as empty; trimming keeps stray spaces out of the LIKE pattern.
         Dim zoekterm As String = If(zoek, "").Trim()
         Dim param As New DynamicParameters(New With {
@@ -38,7 +38,7 @@ GROUP BY o.Status"
     End Function
 
     ' FormulesAsync retourneert alle beschikbare formules.
-    Public Async Function FormulesAsync() As Task(Of List(Of OfferteFormule))
+    Public Async Function FormulesAsync() As Task(Of List(Of OfferteFormule)) Implements IOffertes.FormulesAsync
         Using con = Await _db.OpenAsync()
             ' A NULL formula is returned as an empty string, never Nothing.
             Dim qr = Await con.QueryAsync(Of OfferteFormule)("SELECT [ID] AS Id, ISNULL(CAST([formula] AS nvarchar(max)), N'') AS Formule FROM TALTENIX.estimate_formulas ORDER BY [ID]")

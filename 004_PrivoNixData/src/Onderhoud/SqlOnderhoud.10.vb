@@ -79,22 +79,22 @@ ORDER BY i.[date], m.rel_name",
     ''' Lines are invoiced one at a time in the given order; duplicates are not filtered out.
     ''' </summary>
     Public Async Function FacturerenAsync(
-            rijen As IEnumerable(Of (contractId As String, datum As Date))) As Task(Of OnderhoudFacturatie) Implements IOnderhoud.FacturerenAsync
+            rijen As IEnumerable(Of (Contract As String, Datum As Date))) As Task(Of OnderhoudFacturatie) Implements IOnderhoud.FacturerenAsync
         Dim result As New OnderhoudFacturatie()
         For Each r In rijen
             ' A failure on one line is caught and its message stored as the skip reason, so the
             ' remaining lines are still processed.
             Try
-                Dim f = Await FactuurAsync(r.contractId, r.datum.Date)
+                Dim f = Await FactuurAsync(r.Contract, r.datum.Date)
                 ' A non-empty third item means the line was skipped for that reason, so it is not
                 ' recorded as an invoice.
                 If f.Item3 <> "" Then
-                    result.Overgeslagen.Add((r.contractId, r.datum, f.Item3))
+                    result.Overgeslagen.Add((r.Contract, r.datum, f.Item3))
                 Else
-                    result.Facturen.Add((r.contractId, r.datum, f.Item1, f.Item2))
+                    result.Facturen.Add((r.Contract, r.datum, f.Item1, f.Item2))
                 End If
             Catch ex As Exception
-                result.Overgeslagen.Add((r.contractId, r.datum, ex.Message))
+                result.Overgeslagen.Add((r.Contract, r.datum, ex.Message))
             End Try
         Next
         Return result

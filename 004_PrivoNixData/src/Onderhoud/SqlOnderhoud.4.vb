@@ -111,7 +111,7 @@ FROM TALTENIX.maintenance_content WHERE contract_id = @id ORDER BY ISNULL(ordern
         End Using
     End Function
 
-    Public Async Function NieuwAsync(relatieId As Integer) As Task(Of Onderhoudscontract)
+    Public Async Function NieuwAsync(relatieId As Integer) As Task(Of Onderhoudscontract) Implements IOnderhoud.NieuwAsync
         ' When GebruikerNaam is empty, the connection's user name is used instead.
         Dim record = New Onderhoudscontract With {.Medewerker1 = If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker)}
 

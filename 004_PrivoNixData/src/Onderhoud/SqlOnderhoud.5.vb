@@ -7,7 +7,7 @@ Imports Microsoft.Data.SqlClient
 Namespace Onderhoud
 
     Partial Public Class SqlOnderhoud
-        Implements Lijsten.IWeergavebron, IOnderhoud
+        Implements Global.PrivoNix.Lijsten.IWeergavebron, IOnderhoud
 
         ' Vul alle klantgegevens op basis van relationumber.
         Private Shared Async Function VulKlantAsync(conn As SqlConnection, tx As SqlTransaction,
@@ -16,7 +16,7 @@ Namespace Onderhoud
             ' The tuple has more than seven items, so the last three come through Rest. A language
             ' of 0 or NULL reads as 1.
             Dim k = Await conn.QuerySingleOrDefaultAsync(Of (String, String, String, String, String,
-                                                                    Integer, String, (Integer, String, Integer)))(
+                                                                    Integer, String, Integer, String, Integer))(
                                  "
 SELECT ISNULL(ref, N''), ISNULL(name, N''), ISNULL(street, N''), ISNULL(zipcode, N''), ISNULL(city, N''), ISNULL(country, 0), ISNULL(tel1, N''),
        ISNULL(NULLIF(language, 0), 1), ISNULL(vat, N''), ISNULL(vat_type, 0)

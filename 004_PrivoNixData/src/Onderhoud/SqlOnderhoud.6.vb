@@ -41,7 +41,7 @@ Partial Public Class SqlOnderhoud : Implements IWeergavebron, IOnderhoud
 
     ''' <summary>Vult de kalender met facturen (<paramref name="facturen"/>) of servicebeurten aan tot het
     ''' einde van de duurtijd. Geeft (aantal toegevoegd, eventuele foutmelding).</summary>
-    Public Async Function KalenderAanvullenAsync(ByVal id As String, ByVal facturen As Boolean) As Task(Of (aantal As Integer, melding As String)) Implements IOnderhoud.KalenderAanvullenAsync
+    Public Async Function KalenderAanvullenAsync(ByVal id As String, ByVal facturen As Boolean) As Task(Of (Geplaatst As Integer, Fout As String)) Implements IOnderhoud.KalenderAanvullenAsync
         Using conn = Await _db.OpenAsync()
             Using tx = conn.BeginTransaction()
                 Dim h = Await conn.QuerySingleOrDefaultAsync(Of KopRij)(KopSelect, New With {.id = id}, tx)

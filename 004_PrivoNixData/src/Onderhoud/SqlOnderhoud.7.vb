@@ -64,7 +64,7 @@ Namespace Onderhoud
             ' Only components due on or before the work order date are taken: those with a
             ' quantity, plus type 1 components without a child item.
             Dim components As List(Of OnderhoudComponent) =
-                     contract.Componenten.Where(Function(cmp) cmp.Hernieuwing <= datum AndAlso
+                     contract.Componenten.Where(Function(cmp) cmp.Nazicht <= datum AndAlso
                                           (cmp.Aantal <> 0 OrElse (cmp.Type = 1 AndAlso cmp.ChildId = 0))).ToList
 
             ' hier alles ineens afloggen: er worden verschillende statements uitgevoerd:

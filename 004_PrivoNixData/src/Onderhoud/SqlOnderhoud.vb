@@ -80,7 +80,7 @@ Partial Public Class SqlOnderhoud
         _db = db
     End Sub
 
-    Public Property GebruikerNaam As String Implements IOnderhoud.GebruikerNaam
+    Public Property GebruikerNaam As String
         Get
             Return _GebruikerNaam
         End Get

@@ -242,7 +242,7 @@ WHERE id = @nummer AND type = @type", New With {.nummer = nummer, .type = type, 
     End Function
 
     ''' <summary>De stand van alle verstuurde facturen die nog ter verwerking staan vernieuwen. Geeft (aantal, aantal met fout) terug.</summary>
-    Public Async Function VernieuwAllesAsync(Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of (Integer, Integer))
+    Public Async Function VernieuwAllesAsync(Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of (Integer, Integer)) Implements IPeppol.VernieuwAllesAsync
         Dim te As List(Of (String, Integer, String, Integer))
         Using conn = Await _db.OpenAsync(annuleer)
             ' The rows are buffered into a list and the connection is closed before the

@@ -163,7 +163,7 @@ Namespace Personeel
 
     ''' <summary>Het volgende personeelsnummer (<c>call_id</c>), afgeleid van het hoogste
     ''' bestaande — zie <see cref="Klantnummer.Volgende"/>.</summary>
-    Public Async Function VolgendNummerAsync() As Task(Of String)
+    Public Async Function VolgendNummerAsync() As Task(Of String) Implements IPersoneel.VolgendNummerAsync
       Using cn = Await _db.OpenAsync()
         Dim hoogste = Await cn.ExecuteScalarAsync(Of String)(
           "SELECT MAX(call_id) FROM TALTENIX.employee WHERE ISNULL(call_id, N'') <> N''")

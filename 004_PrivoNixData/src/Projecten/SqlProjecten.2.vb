@@ -6,7 +6,7 @@ Imports PrivoNix.Language
 
 Namespace Projecten
 Partial Public Class SqlProjecten
-    Implements IProjecten, Lijsten.IWeergavebron
+    Implements IProjecten, Global.PrivoNix.Lijsten.IWeergavebron
 
     ''' <summary>Alle projecten, berekend met de koppeling over het geheel van de projecten.</summary>
     Public Async Function AllesAsync(Optional annuleer As System.Threading.CancellationToken = Nothing) As Task(Of List(Of ProjectKort)) Implements IProjecten.AllesAsync
@@ -15,7 +15,7 @@ Partial Public Class SqlProjecten
         Using db = Await _db.OpenAsync(annuleer)
             Dim projecten = Await LeesAsync(db, Nothing, annuleer)
             For Each project In projecten
-                Bereken(project, Instellingen)
+                Bereken(project, Instellingen, 1)
             Next
             _koppeling = Koppeling(projecten)
             For Each project In projecten

@@ -21,7 +21,7 @@ Namespace Projecten
         ''' falling back to ts_crea when date is not after 1900-01-01.
         ''' </summary>
         Public Async Function ZoekAsync(tekst As String, max As Integer,
-                Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of ProjectKort))
+                Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of ProjectKort)) Implements IProjecten.ZoekAsync
             ' Zoekt projecten op Id, omschrijving, klant of dossiernummer en geeft de bondige vorm terug.
             Dim patroon = If(tekst, "").Trim()
             Using db = Await _db.OpenAsync(annuleer)

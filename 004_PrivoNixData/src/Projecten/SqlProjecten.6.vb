@@ -8,7 +8,7 @@ Namespace Projecten
 Partial Public Class SqlProjecten
     Implements Global.PrivoNix.Projecten.IProjecten, Global.PrivoNix.Lijsten.IWeergavebron
 
-    Public Async Function BewaarAsync(w As ProjectWijziging) As Task(Of String)
+    Public Async Function BewaarAsync(w As ProjectWijziging) As Task(Of String) Implements IProjecten.BewaarAsync
         ' Validation failures return a message without touching the database.
         If w.PctLeider < 0 OrElse w.PctLeider > 100 Then Return "Het percentage beëindigd moet tussen 0 en 100 liggen"
         If w.UrenLeider < 0 Then Return "Het aantal te presteren uren kan niet negatief zijn"
@@ -53,7 +53,7 @@ ELSE
     End Function
 
 
-    Public Async Function NieuwAsync(p As NieuwProject) As Task(Of (Id As String, Fout As String))
+    Public Async Function NieuwAsync(p As NieuwProject) As Task(Of (String, String)) Implements IProjecten.NieuwAsync
         ' KlantId 0 means no customer was chosen.
         If p.KlantId = 0 Then Return ("", "Kies de klant.")
         If CStr(If(p.Omschrijving, "")).Trim = "" Then Return ("", "Geef het project een naam (omschrijving).")
@@ -131,7 +131,7 @@ INSERT INTO TALTENIX.followup_cost_standardvalues (project_id) VALUES (@id);",
     ''' <summary>
     ''' Returns Nothing for an unknown id. Null budget columns are read as 0.
     ''' </summary>
-    Public Async Function BudgetAsync(id As String) As Task(Of ProjectBudget)
+    Public Async Function BudgetAsync(id As String) As Task(Of ProjectBudget) Implements IProjecten.BudgetAsync
         Using db As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync()
         Return Await db.QuerySingleOrDefaultAsync(Of ProjectBudget)("
 SELECT ISNULL(budget_material, 0) AS Materiaal, ISNULL(budget_equipment, 0) AS Materieel, ISNULL(budget_subcontract, 0) AS Onderaanneming,

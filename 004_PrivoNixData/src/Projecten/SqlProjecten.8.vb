@@ -26,7 +26,30 @@ WHERE id = @kostId AND project_id = @id AND ISNULL(source, 0) = @bron AND ISNULL
         End Using
     End Function
 
-    Public Async Function WeergaveAsync(kolommen As IList(Of String), vanaf As Date?, maximum As Integer, Optional annuleer As CancellationToken = Nothing) As Task(Of WeergaveData) Implements IProjecten.WeergaveAsync
+    Private Function WeergaveCatalogus() As List(Of WeergaveSql)
+        ' The expressions may refer to p. (project), r. (customer) and cs. (status code 50), as in WeergaveAsync.
+        Return SqlWeergave.Zichtbaar(New List(Of WeergaveSql) From {
+            New WeergaveSql("Nummer", "Nummer", WeergaveSoort.Tekst, "p.id", True, 110, "", False, False),
+            New WeergaveSql("Omschrijving", "Omschrijving", WeergaveSoort.Tekst, "ISNULL(p.descr, N'')", True, 220, "", False, False),
+            New WeergaveSql("Klant", "Klant", WeergaveSoort.Tekst, "ISNULL(COALESCE(r.name, p.name), N'')", True, 200, "", False, False),
+            New WeergaveSql("Status", "Status", WeergaveSoort.Tekst, "ISNULL(cs.descr_l1, N'')", True, 130, "", False, False),
+            New WeergaveSql("Datum", "Datum", WeergaveSoort.Datum, "CAST(p.[date] AS date)", True, 100, "", False, False),
+            New WeergaveSql("Actief", "Actief", WeergaveSoort.JaNee, "CAST(ISNULL(p.fl_active, 0) AS bit)", True, 80, "", False, False),
+            New WeergaveSql("Klantnummer", "Klantnummer", WeergaveSoort.Tekst, "ISNULL(r.ref, N'')", False, 120, "", False, False),
+            New WeergaveSql("Gemeente", "Gemeente klant", WeergaveSoort.Tekst, "ISNULL(r.city, N'')", False, 130, "", False, False),
+            New WeergaveSql("Dossier", "Dossier", WeergaveSoort.Tekst, "ISNULL(p.dossier, N'')", False, 100, "", False, False),
+            New WeergaveSql("RefKlant", "Referentie klant", WeergaveSoort.Tekst, "ISNULL(p.ref_cust, N'')", False, 150, "", False, False),
+            New WeergaveSql("Ref", "Referentie", WeergaveSoort.Tekst, "ISNULL(p.ref, N'')", False, 120, "", False, False),
+            New WeergaveSql("Start", "Start", WeergaveSoort.Datum, "CAST(p.date_start AS date)", False, 100, "", False, False),
+            New WeergaveSql("Einde", "Einde", WeergaveSoort.Datum, "CAST(p.date_end AS date)", False, 100, "", False, False),
+            New WeergaveSql("Vergrendeld", "Vergrendeld", WeergaveSoort.JaNee, "CAST(ISNULL(p.fl_locked, 0) AS bit)", False, 100, "", False, False),
+            New WeergaveSql("Budget", "Budget", WeergaveSoort.Bedrag, "ISNULL(p.budget_material, 0) + ISNULL(p.budget_equipment, 0) + ISNULL(p.budget_subcontract, 0) + ISNULL(p.budget_extra_cost, 0)", False, 120, "", True, False),
+            New WeergaveSql("GemaaktOp", "Gemaakt op", WeergaveSoort.DatumTijd, "p.ts_crea", False, 140, "", False, False),
+            New WeergaveSql("GewijzigdOp", "Gewijzigd op", WeergaveSoort.DatumTijd, "p.ts_modif", False, 140, "", False, False)
+        }, _db)
+    End Function
+
+    Public Async Function WeergaveAsync(kolommen As IList(Of String), vanaf As Date?, maximum As Integer, Optional annuleer As CancellationToken = Nothing) As Task(Of WeergaveData) Implements IWeergavebron.WeergaveAsync
         Using bd As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync(annuleer)
             ' Projects without a date fall back to their creation time; newest come first, with
             ' p.id breaking ties.

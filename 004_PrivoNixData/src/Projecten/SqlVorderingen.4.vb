@@ -6,7 +6,7 @@ Namespace Projecten
 Partial Public Class SqlVorderingen
     Implements IVorderingen
 
-    Public Async Function BewaarVorderingAsync(v As Vordering) As Task(Of Integer)
+    Public Async Function BewaarVorderingAsync(v As Vordering) As Task(Of Integer) Implements IVorderingen.BewaarVorderingAsync
 
         ' A claim that starts and ends on the same day is allowed.
         If v.Tot < v.Van Then Throw New InvalidOperationException("De einddatum ligt voor de begindatum.")

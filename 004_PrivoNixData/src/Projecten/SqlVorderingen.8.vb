@@ -78,7 +78,7 @@ SELECT [Year] AS Jaar, [month] AS Maand, NULLIF(S, 0) AS S, NULLIF(I, 0) AS I, N
     End Function
 
     Public Async Function BewaarIndexenAsync(maanden As IEnumerable(Of IndexMaand)) As Task Implements IVorderingen.BewaarIndexenAsync
-        Dim rijen = maanden.Select(Function(m) New With {m.Jaar, m.Maand, .S = CType(m.S, Double?), .I = CType(m.I, Double?), .I2021 = CType(m.I2021, Double?), m.Wie}).ToList
+        Dim rijen = maanden.Select(Function(m) New With {m.Jaar, m.Maand, .S = CType(m.S, Double?), .I = CType(m.I, Double?), .I2021 = CType(m.I2021, Double?), .wie = Wie}).ToList
         ' With no rows, no connection is opened.
         If rijen.Count = 0 Then
             Exit Function

@@ -103,14 +103,14 @@ Namespace Relaties
             Try
                 Dim bedrijf = Await Me.KlantBedrijfAsync(relatieId, btw)
                 ' An unknown company also gives Nothing.
-                If bedrijf.Id = "" Then Return Nothing
-                Dim r As New HubspotOpvolging With {.BedrijfId = bedrijf.Id}
+                If bedrijf.BedrijfId = "" Then Return Nothing
+                Dim r As New HubspotOpvolging With {.BedrijfId = bedrijf.BedrijfId}
                 Dim portal = Await Me.PortalAsync()
                 If portal <> "" Then r.BedrijfUrl =
-                    $"https://app.hubspot.com/contacts/{portal}/record/0-2/{bedrijf.Id}"
+                    $"https://app.hubspot.com/contacts/{portal}/record/0-2/{bedrijf.BedrijfId}"
 
                 Using antw = Await Me.VraagAsync(HttpMethod.Get,
-                      $"crm/v3/objects/companies/{bedrijf.Id}?properties=hubspot_owner_id,notes_next_activity_date,notes_last_contacted", Nothing)
+                      $"crm/v3/objects/companies/{bedrijf.BedrijfId}?properties=hubspot_owner_id,notes_next_activity_date,notes_last_contacted", Nothing)
                     Dim props As JsonElement = antw.RootElement.GetProperty("properties")
                     Dim ownerId = Prop(props, "hubspot_owner_id")
                     If ownerId <> "" Then

@@ -36,7 +36,7 @@ Partial Public Class HubspotKoppeling
     ''' <param name="ids">Lijst van hubspot id's</param>
     ''' <param name="eigenschappen">De te laden properties</param>
     ''' <returns>Een verzameling van JsonElement die de 'properties' bevatten</returns>
-    Private Async Function BatchAsync(soort As String, ids As List(Of String), eigenschappen() As String) As Task(Of List(Of Text.Json.JsonElement))
+    Private Async Function BatchAsync(soort As String, ids As List(Of String), ParamArray eigenschappen() As String) As Task(Of List(Of Text.Json.JsonElement))
         Dim response As New List(Of Text.Json.JsonElement)
         ' Each request reads at most 100 ids, so 250 ids take three calls of 100, 100 and 50. An
         ' empty list sends nothing and returns an empty list.

@@ -16,7 +16,7 @@ Namespace Relaties
         ''' </remarks>
         Public Async Function AntwoordAsync(detail As HubspotTicketDetail, gebruikerId As String,
                                             aan As IEnumerable(Of String), cc As IEnumerable(Of String),
-                                            onderwerp As String, tekst As String) As Task(Of String) Implements IHubspot.Antwoord
+                                            onderwerp As String, tekst As String) As Task(Of String) Implements IHubspot.AntwoordAsync
             If detail.DraadId = "" Then Return "Dit ticket hangt niet aan een draad in de HubSpot-inbox: antwoorden vanuit de ERP kan dan niet."
             If String.IsNullOrWhiteSpace(gebruikerId) Then Return "Kies als wie je antwoordt (een HubSpot-gebruiker)."
             ' Blank entries are dropped and the rest trimmed, with "TO" for Aan and "CC" for cc.

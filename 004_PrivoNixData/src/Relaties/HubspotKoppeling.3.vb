@@ -11,15 +11,13 @@ Namespace Relaties
 
         Implements IHubspot
 
-        Private ReadOnly Http As HttpClient
-
 
         Private Async Function DealFasenAsync() As Task(Of Dictionary(Of String,
-                                                                 (fase As String,
-                                                                  naam As String,
-                                                                  isGewonnen As Boolean,
-                                                                  isVerloren As Boolean,
-                                                                  kans As Double?)))
+                                                                 (Pijplijn As String,
+                                                                  Naam As String,
+                                                                  Gesloten As Boolean,
+                                                                  Gewonnen As Boolean,
+                                                                  Kans As Double?)))
             ' The first complete read is cached for the life of this instance. If the request or
             ' parsing throws, the cache stays Nothing, so the next call tries again.
             If _dealFasen IsNot Nothing Then

@@ -9,7 +9,7 @@ Partial Public Class HubspotKoppeling
     ''' <summary>
     ''' Haalt de HubSpot-tickets op die aan het bedrijf van de klant gekoppeld zijn.
     ''' </summary>
-    Public Async Function TicketsAsync(relatieId As Integer, btw As String) As Task(Of HubspotTickets)
+    Public Async Function TicketsAsync(relatieId As Integer, btw As String) As Task(Of HubspotTickets) Implements IHubspot.TicketsAsync
         Dim uitkomst As New HubspotTickets
         If String.IsNullOrWhiteSpace(_token()) Then
             uitkomst.Melding = "Er is nog geen HubSpot-token ingevuld (Instellingen)."

@@ -96,7 +96,7 @@ Namespace Relaties
         ''' Zoekt het bedrijf met de gegeven eigenschapswaarde. Geeft het
         ''' HubSpot-id en de naam terug, of twee lege teksten als het er niet is.
         ''' </summary>
-        Private Async Function ZoekBedrijfAsync(eigenschap As String, waarde As String) As Task(Of (Id As String, Naam As String))
+        Private Async Function ZoekBedrijfAsync(eigenschap As String, waarde As String) As Task(Of (BedrijfId As String, BedrijfLink As String))
 
             Dim lichaam = JsonSerializer.Serialize(New With {
                 .filterGroups = {New With {

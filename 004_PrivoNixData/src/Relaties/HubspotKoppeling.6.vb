@@ -10,8 +10,6 @@ Partial Public Class HubspotKoppeling
 
   ' ---- Hulpfuncties ----------------------------
 
-  Private _eigenaars As Dictionary(Of String, String)
-
   ''' <summary>Map van HubSpot ownerId naar naam (actief + gearchiveerd), met in-memory cache.</summary>
   Private Async Function EigenaarsAsync() As Task(Of Dictionary(Of String, String))
     ' Once set, the map is never fetched again, not even after a failure, so it lives as long as
@@ -47,7 +45,6 @@ Partial Public Class HubspotKoppeling
 
   ' ---- Publieke functies ----------------------------------------------------
 
-  Private _portal As String
   ''' <summary>HubSpot-portal-id (voor deeplinks naar records). Gecached; "" bij fout.</summary>
   Private Async Function PortalAsync() As Task(Of String)
     If _portal IsNot Nothing Then Return _portal
@@ -63,7 +60,7 @@ Partial Public Class HubspotKoppeling
   End Function
 
   ''' <summary>Keuzeopties voor de aanmaak-dialoog: tickets-pijplijnen+fases en ticket-eigenaars.</summary>
-  Public Async Function KeuzesAsync() As Task(Of (pijplijnen As List(Of (id As String, label As String, fases As List(Of (id As String, label As String)))), eigenaars As List(Of (id As String, naam As String, userId As String, email As String))))
+  Public Async Function KeuzesAsync() As Task(Of (pijplijnen As List(Of (id As String, label As String, fases As List(Of (id As String, label As String)))), eigenaars As List(Of (id As String, naam As String, userId As String, email As String)))) Implements PrivoNix.Relaties.IHubspot.KeuzesAsync
     ' Both must run first, because the two fields are read below.
     Await FasenAsync()        ' vult _pijplijnen
     Await EigenaarsAsync()    ' vult _eigenaarsVol
@@ -80,7 +77,7 @@ Partial Public Class HubspotKoppeling
     Return (pijpl, ow)
   End Function
 
-  Public Async Function BedrijfAsync(relatieId As Integer, btw As String) As Task(Of String)
+  Public Async Function BedrijfAsync(relatieId As Integer, btw As String) As Task(Of String) Implements PrivoNix.Relaties.IHubspot.BedrijfAsync
     Dim bedrijf = Await ZoekBedrijfAsync("cafcaid", relatieId.ToString(CultureInfo.InvariantCulture))
     ' " be 0123.456-789 " becomes "BE0123456789".
     Dim schoon = Regex.Replace(If(btw, "").Trim().ToUpperInvariant(), "[\s\.\-/]", "")

@@ -22,7 +22,7 @@ Namespace Relaties
         End Function
 
         ' Caches: het Hubspot-bedrijf per klant, de taken per relatie, de dealfasen en de open deals.
-        Private ReadOnly _bedrijfVanKlant As New Concurrent.ConcurrentDictionary(Of String, Task(Of (Btw As String, Id As String, Vestiging As String, Stan As Boolean)))
+        Private ReadOnly _bedrijfVanKlant As New Concurrent.ConcurrentDictionary(Of String, Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean)))
         Private ReadOnly _taken As New Concurrent.ConcurrentDictionary(Of String, (Op As Date, Taak As Task(Of HubspotTaken)))
         Private _dealFasen As Dictionary(Of String, (Pijplijn As String, Naam As String, Gesloten As Boolean, Gewonnen As Boolean, Kans As Double?))
         Private _openDeals As (Op As Date, Deals As Task(Of HubspotDeals))
@@ -54,15 +54,15 @@ Namespace Relaties
         End Sub
 
         ''' <summary>Het Hubspot-bedrijf van een klant, eenmalig opgezocht per relatie en btw-nummer.</summary>
-        Private Function KlantBedrijfAsync(relatieId As Integer, btw As String) As Task(Of (Btw As String, Id As String, Vestiging As String, Stan As Boolean))
+        Private Function KlantBedrijfAsync(relatieId As Integer, btw As String) As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))
             Dim staat As New CustomerLookupState()
             staat.Koppeling2 = Me
             staat.LookupId = relatieId
             staat.SearchName = Regex.Replace(If(btw, "").Trim().ToUpperInvariant(), "[\s\.\-/]", "")
             staat.CacheKey = staat.LookupId.ToString(Globalization.CultureInfo.InvariantCulture) & "|" & staat.SearchName
             Return _bedrijfVanKlant.GetOrAdd(staat.CacheKey,
-                New Func(Of String, Task(Of (Btw As String, Id As String, Vestiging As String, Stan As Boolean)))(AddressOf staat.LookupCustomerCompany)) _
-                .ContinueWith(New Func(Of Task(Of (Btw As String, Id As String, Vestiging As String, Stan As Boolean)), Task(Of (Btw As String, Id As String, Vestiging As String, Stan As Boolean)))(AddressOf staat.EvictFailedLookup)) _
+                New Func(Of String, Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean)))(AddressOf staat.LookupCustomerCompany)) _
+                .ContinueWith(New Func(Of Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean)), Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean)))(AddressOf staat.EvictFailedLookup)) _
                 .Unwrap()
         End Function
 
@@ -71,6 +71,16 @@ Namespace Relaties
             Public SearchName As String
             Public CacheKey As String
             Public Koppeling2 As HubspotKoppeling
+
+            Public Function LookupCustomerCompany(sleutel As String) As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))
+                Return Koppeling2.ZoekKlantBedrijfAsync(LookupId, SearchName)
+            End Function
+
+            ''' <summary>Een mislukte opzoeking gaat uit de cache, zodat de volgende vraag opnieuw zoekt.</summary>
+            Public Function EvictFailedLookup(t As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))) As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))
+                If t.IsFaulted OrElse t.IsCanceled Then Koppeling2._bedrijfVanKlant.TryRemove(CacheKey, Nothing)
+                Return t
+            End Function
         End Class
 
         ''' <summary>De taken van een relatie, een minuut gecachet.</summary>
@@ -249,6 +259,7 @@ Namespace Relaties
                 Case Else : Return Nothing
             End Select
             Dim _msg As New HubspotBericht With {
+                .ExternId = Prop(m, "id"),
                 .Tijd = If(Datum(Prop(m, "createdAt")), Date.MinValue),
                 .Onderwerp = Prop(m, "subject"),
                 .Soort = If(Prop(m, "type") = "COMMENT", "Commentaar",
@@ -291,6 +302,7 @@ Namespace Relaties
         Private Shared Function UitEmail(e As JsonElement) As HubspotBericht
             Dim p = e.GetProperty("properties")
             Dim m As New HubspotBericht With {
+                .ExternId = Prop(e, "id"),
                 .Tijd = If(Datum(Prop(p, "hs_timestamp")), Date.MinValue),
                 .Onderwerp = Prop(p, "hs_email_subject"),
                 .Soort = If(Prop(p, "hs_email_direction") = "INCOMING_EMAIL", "Inkomend", "Uitgaand")}

@@ -205,7 +205,7 @@ Public Class SlackKoppeling
     End Function
 
     ''' <summary>De koppeling testen met ``auth.test``: is het token geldig, dan de werkruimte erbij.</summary>
-    Public Async Function TestAsync() As Task(Of (Gelukt As Boolean, Melding As String)) Implements ISlack.TestAsync
+    Public Async Function TestAsync() As Task(Of (ok As Boolean, fout As String)) Implements ISlack.TestAsync
         Try
             Using doc = Await VraagAsync("auth.test")
                 Dim root = doc.RootElement
@@ -337,7 +337,7 @@ Public Class SlackKoppeling
     ''' Taltenix zelf in een openbaar kanaal zetten (``conversations.join``), zodat
     ''' de app er mag lezen en posten. Bij een privékanaal kan dat niet.
     ''' </summary>
-    Public Async Function KanaalInAsync(kanaalId As String) As Task(Of String)
+    Public Async Function KanaalInAsync(kanaalId As String) As Task(Of String) Implements ISlack.KanaalInAsync
         ' Only SlackFout is caught here. Network errors and timeouts go to the caller, which
         ' PostAsync catches in its outer Try.
         Try

@@ -46,7 +46,7 @@ Namespace Relaties
 
 #Region "Relatie-Slack"
 
-    Public Async Function KanaalVanRelatieAsync(relatieId As Integer) As Task(Of (Id As String, Naam As String)) Implements ISlackInstellingen.KanaalVanRelatieAsync
+    Public Async Function KanaalVanRelatieAsync(relatieId As Integer) As Task(Of (kanaalId As String, kanaalNaam As String)) Implements ISlackInstellingen.KanaalVanRelatieAsync
 
       Using conn = Await _db.OpenAsync(CancellationToken.None)
         Dim waarde = Await conn.ExecuteScalarAsync(Of String)(
@@ -75,7 +75,7 @@ Namespace Relaties
 
 #Region "Team-meldingen"
 
-    Public Async Function MeldingenAsync() As Task(Of Dictionary(Of String, (Id As String, Naam As String))) Implements ISlackInstellingen.MeldingenAsync
+    Public Async Function MeldingenAsync() As Task(Of Dictionary(Of String, (kanaalId As String, kanaalNaam As String))) Implements ISlackInstellingen.MeldingenAsync
 
       Using conn = Await _db.OpenAsync(CancellationToken.None)
         Dim rijen = Await conn.QueryAsync(Of (sleutel As String, waarde As String))(
@@ -94,7 +94,7 @@ Namespace Relaties
     End Function
 
 
-    Public Async Function BewaarMeldingenAsync(meldingen As Dictionary(Of String, (Id As String, Naam As String))) As Task Implements ISlackInstellingen.BewaarMeldingenAsync
+    Public Async Function BewaarMeldingenAsync(meldingen As Dictionary(Of String, (kanaalId As String, kanaalNaam As String))) As Task Implements ISlackInstellingen.BewaarMeldingenAsync
 
       Using conn = Await _db.OpenAsync(CancellationToken.None)
         ' Every known event is written. An event missing from the dictionary or with a blank id is
@@ -103,10 +103,10 @@ Namespace Relaties
 
           Dim m As (Id As String, Naam As String)
           m = Nothing
-          Dim waarde = If(meldingen.TryGetValue(g.Id, m) AndAlso Not String.IsNullOrWhiteSpace(m.Id),
+          Dim waarde = If(meldingen.TryGetValue(g.Tag, m) AndAlso Not String.IsNullOrWhiteSpace(m.Id),
             m.Id & "|" & m.Naam, "")
 
-          Await ZetAsync(conn, Melding & g.Id, waarde)
+          Await ZetAsync(conn, Melding & g.Tag, waarde)
         Next
 
       End Using

@@ -2,8 +2,8 @@ Namespace Routes
 Public Class Route
     Public Property Meters As Double
     Public Property Seconden As Double
-    Public Property Van As Contract.Routes.Plaats
-    Public Property Naar As Contract.Routes.Plaats
+    Public Property Van As Plaats
+    Public Property Naar As Plaats
 
     Public ReadOnly Property Km As Double
         Get

@@ -26,7 +26,7 @@ Namespace Taken
         Private Const DoorgeboektNaarWerkbon As Integer = 9
 
         Private ReadOnly _db As TaltenixDatabase
-        Public Property GebruikerNaam As String = "" Implements ITaken.GebruikerNaam
+        Public Property GebruikerNaam As String = ""
 
         Public Sub New(db As TaltenixDatabase)
             _db = db
@@ -286,7 +286,7 @@ WHERE id = @ticketId;",
         End Function
 
         ' Hoeveel open taken de gebruiker heeft, en hoeveel daarvan te laat zijn.
-        Public Async Function MijnAantalAsync(ikId As Integer, ikNaam As String) As Task(Of (Open As Integer, Laat As Integer, Titel As String)) Implements ITaken.MijnAantalAsync
+        Public Async Function MijnAantalAsync(ikId As Integer, ikNaam As String) As Task(Of (open As Integer, overtijd As Integer, laatste As String)) Implements ITaken.MijnAantalAsync
             ' Counts come from LijstAsync, so they never exceed its 500-row cap. Titel is taken
             ' from the first row in its sort order.
             Dim lijst = Await LijstAsync(New TaakFilter With {.Wie = TaakWie.Mij, .Staat = TaakStaat.Open}, ikId, ikNaam, "")

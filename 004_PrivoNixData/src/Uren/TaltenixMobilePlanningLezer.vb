@@ -22,7 +22,7 @@ Public Class TaltenixMobilePlanningLezer
     ''' </summary>
     Private Shared ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(120)}
 
-    Public Property Url As String = "https://planning.example/Util/ErpExport.ashx" Implements ITaltenixMobilePlanning.Url
+    Public Property Url As String = "https://planning.example/Util/ErpExport.ashx"
 
     ''' <summary>
     ''' Places the rows per employee per day between van and tot inclusive. It expects van and tot

@@ -17,12 +17,12 @@ Namespace Voorraad
     ''' voorraad als besteld gemarkeerd.
     ''' </summary>
     Public Async Function BestellenAsync(rijen As IEnumerable(Of BestelvoorstelRij), Optional leverancierId As Integer = 0) _
-    As Task(Of (aangemaakt As List(Of String), fout As String)) Implements IVoorraadActies.BestellenAsync
+    As Task(Of (bestellingen As List(Of String), fout As String)) Implements IVoorraadbeheer.BestellenAsync
       Dim aangemaakt As New List(Of String)
 
       ' Alles selecteren waarvoor een bestelling aangemaakt moet worden.
       Dim partijen As List(Of (rij As BestelvoorstelRij, lev As Integer)) = If(rijen, Enumerable.Empty(Of BestelvoorstelRij)()).
-        Select(Function(r) (rij:=r, lev:=PartnerVoorRij(r, leverancierId))).
+        Select(Function(r) (rij:=r, lev:=(New SupplierPicker(Nothing) With {.PreferredSupplierId = leverancierId}).PickSupplier(r).Item2)).
         Where(Function(p) p.lev <> 0 AndAlso p.rij.Voorstel > 0).
         ToList
 

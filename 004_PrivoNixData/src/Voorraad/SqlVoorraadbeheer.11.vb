@@ -16,6 +16,12 @@ Namespace Voorraad
 
         Partial Friend NotInheritable Class LocatieSaveContext
 
+            ' De te bewaren locatie, haar (getrimde) naam, de eigenaar, en of de vrijstellingsvlag wijzigt.
+            Public Location As Locatie
+            Public Text As String
+            Public Parent As SqlVoorraadbeheer
+            Public IsActive As Boolean
+
             ' Runs inside a transaction provided by TransactieAsync.
             Friend Async Function SaveAsync(conn As SqlConnection, tx As SqlTransaction) As Task(Of (Id As Integer, Melding As String))
                 ' Re-validate uniqueness inside the transaction to avoid TOCTOU races.
@@ -97,6 +103,9 @@ Namespace Voorraad
         End Class
 
         Partial Friend NotInheritable Class MinimumPriorityFilter
+
+            ' De treffers van één code.
+            Private Group As IEnumerable(Of CodeTreffer)
 
             ''' <summary>
             ''' A Nothing source leaves Group unset.

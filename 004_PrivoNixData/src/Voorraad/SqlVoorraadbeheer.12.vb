@@ -7,7 +7,7 @@ Partial Public Class SqlVoorraadbeheer
 	Implements IBeginvoorraad, IBibliotheekMatch, IVoorraadActies, IVoorraadbeheer
 
 	Partial Friend NotInheritable Class LocationPositionSaver
-		Public Request As LocatiePlaats
+		Public Request As Plaats
 
 		''' <summary>
 		''' Returns the position id and an empty message on success, or id 0 with a message

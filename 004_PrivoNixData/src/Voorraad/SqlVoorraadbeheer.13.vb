@@ -17,7 +17,7 @@ Namespace Voorraad
         ''' user.
         ''' </summary>
         Public Function PositieVerplaats(locatieId As Integer, artType As Integer, artId As Integer,
-                                         van As String, naar As String) As Task(Of String) Implements IVoorraadActies.PositieVerplaats
+                                         van As String, naar As String) As Task(Of String)
             Dim abort = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
 
                               Dim key = New With {artId, artType, locatieId, van, naar}
@@ -98,7 +98,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
 
         End Function
 
-        Public Function VoorraadStort(mutatie As VoorraadMutatie) As Task(Of String) Implements IVoorraadActies.VoorraadStort
+        Public Function VoorraadStort(mutatie As VoorraadMutatie) As Task(Of String)
 
             Dim abort = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
 
@@ -115,7 +115,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
 
         End Function
 
-        Public Function VoorraadVerplaats(locatieId As Integer, artType As Integer, artId As Integer, aantal As Double, van As String, naarLocatieId As Integer, naar As String, document As String) As Task(Of String) Implements IVoorraadActies.VoorraadVerplaats
+        Public Function VoorraadVerplaats(locatieId As Integer, artType As Integer, artId As Integer, aantal As Double, van As String, naarLocatieId As Integer, naar As String, document As String) As Task(Of String)
 
             ' Negative amounts are refused. Anything below 0.0000001 counts as nothing to move and
             ' returns success without opening a transaction.
@@ -143,7 +143,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
         ''' list changes nothing. Repeating an article is harmless, because the second pass finds
         ''' nothing left to change.
         ''' </summary>
-        Public Function VoorraadTellingBewaar(telling As List(Of VoorraadTelling)) As Task(Of String) Implements IVoorraadActies.VoorraadTellingBewaar
+        Public Function VoorraadTellingBewaar(telling As List(Of VoorraadTelling)) As Task(Of String)
 
             Dim abort = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
 

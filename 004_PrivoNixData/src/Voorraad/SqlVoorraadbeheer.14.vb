@@ -9,6 +9,9 @@ Namespace Voorraad
 
         Partial Friend NotInheritable Class CountContext
 
+            Public Owner As SqlVoorraadbeheer
+            Public Tellingen As IEnumerable(Of VoorraadTelling)
+
             ''' <summary> Verwerkt de tellingen in de voorraad per locatie en journaliseert ze in de historiek. </summary>
             ''' <param name="conn">Open SQL connectie.</param>
             ''' <param name="tx">SQL transactie.</param>

@@ -22,7 +22,7 @@ Partial Public Class SqlVoorraadbeheer
     Return New HashSet(Of String)(kols, StringComparer.OrdinalIgnoreCase)
   End Function
 
-  Public Async Function MatchenMetBibliotheekAsync(artikels As IEnumerable(Of (art_type As Integer, art_id As Integer)),
+  Public Async Function MatchenMetBibliotheekAsync(artikels As IEnumerable(Of (artId As Integer, artType As Integer)),
     velden As Matchvelden
     ) As Task(Of Matchresultaat) Implements IBibliotheekMatch.MatchenMetBibliotheekAsync
     Dim resultaat = New Matchresultaat()

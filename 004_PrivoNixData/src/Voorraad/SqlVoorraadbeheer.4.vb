@@ -70,7 +70,7 @@ IF @artType = 1 UPDATE TALTENIX.material SET fl_stock = 0 WHERE id = @artId;", N
 
     End Function
 
-    Public Overloads Async Function ZoekSnelAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of VoorraadRij))
+    Public Overloads Async Function ZoekSnelAsync(tekst As String, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of VoorraadRij)) Implements IVoorraadActies.ZoekSnelAsync
 
       ' Wildcards are bracket-escaped so they match literally, e.g. "50%_" becomes "50[%][_]".
       Dim patroon As String = If(tekst, "").Trim.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]")

@@ -11,7 +11,7 @@ Namespace Voorraad
         ' Zoekt artikelen op code: eerst op call_id, dan op call_id2, dan op ref.
         ' Per code telt enkel de laagste prioriteit die een treffer oplevert.
 
-        Public Async Function ArtikelenOpCodeAsync(codes As IEnumerable(Of String)) As Task(Of Dictionary(Of String, ImportArtikel)) Implements IBibliotheekMatch.ArtikelenOpCodeAsync
+        Public Async Function ArtikelenOpCodeAsync(codes As IEnumerable(Of String)) As Task(Of Dictionary(Of String, ImportArtikel)) Implements IBeginvoorraad.ArtikelenOpCodeAsync
             Dim resultaat As New Dictionary(Of String, ImportArtikel)(StringComparer.OrdinalIgnoreCase)
             ' Null and blank codes are dropped, and codes differing only in case are queried once.
             Dim lijst = codes.Select(Function(c) If(c, "").Trim()).Where(Function(c) c <> "").Distinct(StringComparer.OrdinalIgnoreCase).ToList

@@ -8,7 +8,7 @@ Namespace Voorraad
 Partial Public Class SqlVoorraadbeheer
 
     Public Async Function ZoekAsync(tekst As String, filter As VoorraadFilter, locatieId As Integer,
-                                    max As Integer, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of VoorraadRij))
+                                    max As Integer, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of VoorraadRij)) Implements IVoorraadbeheer.ZoekAsync
 
         Dim v As String
         ' Toestand codes are 1 no stock, 2 below minimum, 3 above maximum and 4 no movement, the
@@ -56,7 +56,7 @@ OPTION (OPTIMIZE FOR (@tekst = N'', @begin = N'%', @patroon = N'%%', @locatieId 
 
     End Function
 
-    Public Async Function OnderMinimumAsync() As Task(Of Integer)
+    Public Async Function OnderMinimumAsync() As Task(Of Integer) Implements IVoorraadbeheer.OnderMinimumAsync
 
         Dim a As Integer
         Using con As SqlConnection = Await _db.OpenAsync(Nothing)
@@ -67,7 +67,7 @@ OPTION (OPTIMIZE FOR (@tekst = N'', @begin = N'%', @patroon = N'%%', @locatieId 
 
     End Function
 
-    Public Async Function OverzichtAsync() As Task(Of VoorraadOverzicht)
+    Public Async Function OverzichtAsync() As Task(Of VoorraadOverzicht) Implements IVoorraadbeheer.OverzichtAsync
 
         ' #v runs Basis once for all result sets, and the reads below must follow the SELECT
         ' order. Months start on the first of the month eleven months back, giving twelve months

@@ -9,7 +9,7 @@ Namespace Voorraad
         ''' <summary>
         ''' Returns only rows with art_type 1. Row order is not defined, even across batches.
         ''' </summary>
-        Public Async Function StandenAsync(artIds As IEnumerable(Of Integer)) As Task(Of List(Of VoorraadStand))
+        Public Async Function StandenAsync(artIds As IEnumerable(Of Integer)) As Task(Of List(Of VoorraadStand)) Implements IBeginvoorraad.StandenAsync
 
             ' Without Distinct, an id repeated across two batches would return its rows twice.
             Dim uniqueArtIds = artIds.Distinct().ToList()
@@ -59,7 +59,7 @@ FROM TALTENIX.location AS l ORDER BY l.location"
 
         End Function
 
-        Public Async Function FicheAsync(artId As Integer, artType As Integer) As Task(Of VoorraadFiche)
+        Public Async Function FicheAsync(artId As Integer, artType As Integer) As Task(Of VoorraadFiche) Implements IVoorraadbeheer.FicheAsync
 
             Using connection = Await Me._db.OpenAsync()
 

@@ -95,7 +95,7 @@ SELECT COALESCE((SELECT costprice FROM TALTENIX.stock WHERE art_id = @artId AND 
 
 #Region "SELECT"
 
-  Public Async Function PlaatsenAsync(locatieId As Integer) As Task(Of List(Of String)) Implements IBibliotheekMatch.PlaatsenAsync
+  Public Async Function PlaatsenAsync(locatieId As Integer) As Task(Of List(Of String)) Implements IVoorraadbeheer.PlaatsenAsync
     Using conn = Await _db.OpenAsync
       ' UNION removes duplicates across both tables. Only descr is trimmed, and blank positions
       ' are filtered out after combining.

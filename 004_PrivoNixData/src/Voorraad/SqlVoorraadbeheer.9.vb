@@ -9,7 +9,7 @@ Partial Public Class SqlVoorraadbeheer
     ''' when a check fails.
     ''' </summary>
     Public Async Function MinMaxAsync(artId As Integer, artType As Integer, locatieId As Integer, minimum As Double, maximum As Double) As Task(Of String) _
-        Implements IVoorraadActies.MinMaxAsync
+        Implements IVoorraadbeheer.MinMaxAsync
 
         If minimum < 0 OrElse maximum < 0 Then Return "Minimum en maximum kunnen niet negatief zijn."
         ' A maximum of 0 means no maximum, so it may sit below the minimum; the order proposal
@@ -60,7 +60,7 @@ IF @@ROWCOUNT = 0
     ''' always gives a proposal of 0. Reservations only decide whether a line is listed, not the
     ''' size of the proposal.
     ''' </summary>
-    Public Async Function BestelvoorstelAsync() As Task(Of List(Of BestelvoorstelRij))
+    Public Async Function BestelvoorstelAsync() As Task(Of List(Of BestelvoorstelRij)) Implements IVoorraadbeheer.BestelvoorstelAsync
 
         ' Open order lines count in full only when they have neither a project nor a customer;
         ' otherwise only their surplus counts. The command may run for up to 120 seconds.

@@ -66,7 +66,7 @@ CASE WHEN o.Aantal <= 0 THEN 1
      ELSE 0 END"
 
         ' De bibliotheken (artikeltype en naam).
-        Private Shared ReadOnly Bibliotheken() As (Soort As Integer, NaamVanBib As String) = {(1, "material"), (3, "equipment"), (5, "element")}
+        Private Shared ReadOnly Bibliotheken() As (art_type As Integer, tabel As String) = {(1, "material"), (3, "equipment"), (5, "element")}
 
         ' Zet de gekozen matchvelden om in de kolommen van een artikel; enkel de toegelaten kolommen tellen.
         Private Shared Function Zet(v As Erp.Voorraad.Matchvelden, type As Integer, bib As HashSet(Of String)) As String
@@ -260,7 +260,7 @@ CASE WHEN o.Aantal <= 0 THEN 1
         End Sub
 
         ' Een voorraadbeweging boeken (positief = erbij, negatief = eraf).
-        Public Function BewegingAsync(m As Erp.Voorraad.VoorraadMutatie) As Task(Of String) Implements Erp.Voorraad.IVoorraadActies.BewegingAsync
+        Public Function BewegingAsync(m As Erp.Voorraad.VoorraadMutatie) As Task(Of String) Implements Erp.Voorraad.IVoorraadbeheer.BewegingAsync
             ' The checks run in this order, so a missing mutation never reaches the reads of
             ' LocatieId or Aantal.
             If m Is Nothing OrElse m.ArtId = 0 Then
@@ -287,7 +287,7 @@ CASE WHEN o.Aantal <= 0 THEN 1
         ' Voorraad van een plaats naar een andere plaats verplaatsen.
         Public Function VerplaatsAsync(artId As Integer, artType As Integer, vanLocatie As Integer, vanPlaats As String _
                                         , naarLocatie As Integer, naarPlaats As String, aantal As Double, document As String
-                                        ) As Task(Of String) Implements Erp.Voorraad.IVoorraadActies.VerplaatsAsync
+                                        ) As Task(Of String) Implements Erp.Voorraad.IVoorraadbeheer.VerplaatsAsync
             ' Direction is given by the two places, not by the sign, so only amounts above 0 are
             ' accepted. The source location is not checked for 0 here.
             If aantal <= 0.0 Then
@@ -312,7 +312,7 @@ CASE WHEN o.Aantal <= 0 THEN 1
         End Function
 
         ' Tellingen (inventarisatie) boeken.
-        Public Function TellingenAsync(tellingen As IEnumerable(Of Erp.Voorraad.VoorraadTelling)) As Task(Of String) Implements Erp.Voorraad.IVoorraadActies.TellingenAsync
+        Public Function TellingenAsync(tellingen As IEnumerable(Of Erp.Voorraad.VoorraadTelling)) As Task(Of String) Implements Erp.Voorraad.IVoorraadbeheer.TellingenAsync
             ' The input is read into a list once, so counting and passing it on do not walk the
             ' source twice. Nothing counts as an empty list.
             Dim t As List(Of Erp.Voorraad.VoorraadTelling) = If(tellingen, Enumerable.Empty(Of Erp.Voorraad.VoorraadTelling)()).ToList()

@@ -10,7 +10,7 @@ Namespace Voorraad
 		Implements IVoorraadActies
 		Implements IBeginvoorraad
 
-		Public Async Function PrijswijzigingenAsync(artikels As IEnumerable(Of (Integer, Integer))) As Task(Of List(Of Prijswijziging))
+		Public Async Function PrijswijzigingenAsync(artikels As IEnumerable(Of (Integer, Integer))) As Task(Of List(Of Prijswijziging)) Implements IBibliotheekMatch.PrijswijzigingenAsync
 			' Materialized once because it is filtered again for every library.
 			Dim lijst = If(artikels Is Nothing, Nothing, artikels.ToList())
 			Dim resultaat As New List(Of Prijswijziging)
@@ -45,13 +45,13 @@ WHERE {filterTekst} AND ISNULL(s.fl_costprice_blocked, 0) = 0 AND ABS(ISNULL(s.c
 			Return resultaat.OrderByDescending(Function(p) Math.Abs(p.WaardeVerschil)).ToList()
 		End Function
 
-		Public Async Function AantalVoorraadartikelsAsync() As Task(Of Integer)
+		Public Async Function AantalVoorraadartikelsAsync() As Task(Of Integer) Implements IBibliotheekMatch.AantalVoorraadartikelsAsync
 			Using conn = Await _db.OpenAsync(CancellationToken.None)
 				Return Await conn.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.stock WHERE art_type IN (1, 3, 5)")
 			End Using
 		End Function
 
-		Public Async Function PlaatsenBeheerAsync(locatieId As Integer) As Task(Of List(Of Plaats))
+		Public Async Function PlaatsenBeheerAsync(locatieId As Integer) As Task(Of List(Of Plaats)) Implements IVoorraadbeheer.PlaatsenBeheerAsync
 			Using conn = Await _db.OpenAsync(CancellationToken.None)
 				Dim posities = Await conn.QueryAsync(Of Plaats)(
 							"

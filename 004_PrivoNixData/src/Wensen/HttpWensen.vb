@@ -89,7 +89,7 @@ Namespace Wensen
     ''' De ongewijzigde tekst van het laatste antwoord van de server. Leeg als er
     ''' nog geen antwoord is opgehaald.
     ''' </summary>
-    Public Property LaatsteAntwoord As String = "" Implements IWensen.LaatsteAntwoord
+    Public Property LaatsteAntwoord As String = ""
 
     ''' <summary><paramref name="n"/> als invariante tekst.</summary>
     Private Shared Function Getal(n As Integer) As String
@@ -386,7 +386,7 @@ Namespace Wensen
     ''' <summary>
     ''' Geeft aan of er een sleutel is ingesteld, zonder een fout te werpen.
     ''' </summary>
-    Public Async Function IsIngesteldAsync() As Task(Of Boolean)
+    Public Async Function IsIngesteldAsync() As Task(Of Boolean) Implements IWensen.IsIngesteldAsync
       Dim v = Await _verbinding.Invoke()
       Return v IsNot Nothing AndAlso WensStatussen.NormaleSleutel(v.Sleutel) <> ""
     End Function
