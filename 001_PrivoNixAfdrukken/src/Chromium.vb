@@ -82,6 +82,8 @@ Public Module Chromium
                                   "--user-data-dir=" & gebruikersmap}
                 procesInfo.ArgumentList.Add(opdracht)
             Next
+            ' Als root start Chromium alleen zonder sandbox.
+            If Environment.UserName = "root" Then procesInfo.ArgumentList.Add("--no-sandbox")
             If png Then
                 ' With the invariant culture, 1.5 stays "1.5" and does not become "1,5" under
                 ' a Dutch culture.
@@ -140,7 +142,7 @@ Public Module Chromium
             Catch
             End Try
             Try
-                For Each dir In IO.Directory.GetDirectories(tempdir, "chromium-*")
+                For Each dir As String In IO.Directory.GetDirectories(tempdir, "chromium-*")
                     Try
                         ' Other profile folders younger than five minutes may belong to a
                         ' Chromium still running elsewhere, so they stay. This run's own

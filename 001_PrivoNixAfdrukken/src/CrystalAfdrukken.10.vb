@@ -16,7 +16,9 @@ Partial Public Class CrystalAfdrukken
 
         Try
             ' Uitvoerder aanroepen
-            Dim start = New ProcessStartInfo(_hulpprogramma) With {.RedirectStandardOutput = True, .RedirectStandardError = True, .UseShellExecute = False, .CreateNoWindow = True}
+            ' Buiten Windows start een .NET Framework-exe onder mono.
+            Dim start = New ProcessStartInfo(If(OperatingSystem.IsWindows(), _hulpprogramma, "mono")) With {.RedirectStandardOutput = True, .RedirectStandardError = True, .UseShellExecute = False, .CreateNoWindow = True}
+            If Not OperatingSystem.IsWindows() Then start.ArgumentList.Add(_hulpprogramma)
             start.ArgumentList.Add(bestand)
             Using proces = Process.Start(start)
                 ' Output is read to the end before waiting for exit, because waiting first could

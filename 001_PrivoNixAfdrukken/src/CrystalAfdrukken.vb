@@ -397,10 +397,11 @@ Partial Public Class CrystalAfdrukken
 
         ' The layout name is limited to 50 characters of letters, digits, spaces, underscores,
         ' hyphens, dots and backslashes before it is joined to the share path. The probe runs
-        ' on a worker task so that a hanging network path cannot block this call.
-        Dim defaultFrm = Task.Run(Function() opdracht.Rpt.Length <= 50 AndAlso
+        ' on a worker task so that a hanging network path cannot block this call. With a set
+        ' LayoutMap the layout is probed there instead.
+        Dim defaultFrm = Task.Run(Function() If(LayoutMap <> "", File.Exists(opdracht.Rpt), opdracht.Rpt.Length <= 50 AndAlso
                                              Regex.IsMatch(opdracht.Rpt, "^[A-Z a-z 0-9 _ \-\. \\]*$") AndAlso
-                                             File.Exists("\\fileserver.example\Database\Erp_Layout\" & opdracht.Rpt))
+                                             File.Exists("\\fileserver.example\Database\Erp_Layout\" & opdracht.Rpt)))
 
         ' The probe gets 5 seconds. Result is read only once the probe has finished, because
         ' OrElse short-circuits. If it times out, the worker task keeps running in the

@@ -488,7 +488,7 @@ SELECT CAST(SCOPE_IDENTITY() AS int);", New With {.naam = naam, .json = json, .w
 
 #End Region
 
-    Public Async Function ArtikelsAsync(vragen As IEnumerable(Of EtiketVraag), prijs As Integer) As Task(Of List(Of EtiketArtikel))
+    Public Async Function ArtikelsAsync(vragen As IEnumerable(Of EtiketVraag), prijs As Integer) As Task(Of List(Of EtiketArtikel)) Implements PrivoNix.Etiketten.IEtiketten.ArtikelsAsync
         ' Requests without a valid article id are ignored.
         Dim gevraagd = vragen.Where(Function(v) v.ArtId > 0).ToList()
         Dim resultaat As New List(Of EtiketArtikel)()

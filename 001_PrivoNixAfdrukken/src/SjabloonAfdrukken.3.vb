@@ -32,7 +32,7 @@ Partial Public Class SjabloonAfdrukken
     End Function
 
     ''' <summary>Standaardnummer voor een afdruk van documentsoort <paramref name="soort"/>.</summary>
-    Public Async Function VoorbeeldNummerAsync(soort As String) As Task(Of String) Implements IAfdrukken.VoorbeeldNummerAsync
+    Public Async Function VoorbeeldNummerAsync(soort As String) As Task(Of String) Implements IHuisstijlen.VoorbeeldNummerAsync
         Dim recenten = Await RecenteAsync(soort, 1)
         ' Returns an empty string when no document qualifies.
         Return If(recenten.FirstOrDefault, "")

@@ -93,7 +93,7 @@ ELSE
     Public Async Function VoorbeeldAsync(soort As DocumentSoort,
         nummer As String,
         stijl As Huisstijl,
-        Optional metPdf As Boolean = False) As Task(Of LayoutVoorbeeld) Implements IAfdrukken.VoorbeeldAsync
+        Optional metPdf As Boolean = False) As Task(Of LayoutVoorbeeld) Implements IHuisstijlen.VoorbeeldAsync
         ' Passing metPdf and Not metPdf asks for exactly one output form.
         Dim resultaat = Await MaakAsync(soort, nummer, stijl, metPdf, Not metPdf, Nothing, False, False)
         ' PdfPad holds the path of whichever form was made. It lands in Pdf or Png according to

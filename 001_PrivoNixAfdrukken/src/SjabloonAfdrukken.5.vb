@@ -6,7 +6,7 @@ Partial Public Class SjabloonAfdrukken
    Implements IAfdrukken, IHuisstijlen
 
    ''' <summary> De beschikbare velden van het model (voor Scriban), per groep </summary>
-   Public Async Function VeldenAsync(soort As DocumentSoort, nummer As String, stijl As Huisstijl) As Task(Of List(Of LayoutVeld))
+   Public Async Function VeldenAsync(soort As DocumentSoort, nummer As String, stijl As Huisstijl) As Task(Of List(Of LayoutVeld)) Implements IHuisstijlen.VeldenAsync
 
       Dim velden As New List(Of LayoutVeld)
       ' A blank number returns an empty list without opening the database.
@@ -33,8 +33,8 @@ Partial Public Class SjabloonAfdrukken
       Dim toevoegen = Sub(sectie As String, key As String, value As Object)
                          ' The first occurrence of a key wins, and later duplicates are dropped
                          ' silently.
-                         If velden.Any(Function(veld) veld.Key = key) Then Return
-                         velden.Add(New LayoutVeld(sectie, key, value))
+                         If velden.Any(Function(veld) veld.Code = key) Then Return
+                         velden.Add(New LayoutVeld(sectie, key, value) With {.Uitleg = If(Uitleg.GetValueOrDefault(key), "")})
                       End Sub
       For Each item In model
          If TypeOf item.Value Is ScriptObject Then
@@ -91,7 +91,7 @@ Partial Public Class SjabloonAfdrukken
       ' in volgorde (labels, style, loops, Andere) all rank 5 and follow in the order they were
       ' first added.
       Return velden.OrderBy(Function(veld)
-                               Dim positie = Array.IndexOf(volgorde, veld.Sectie)
+                               Dim positie = Array.IndexOf(volgorde, veld.Groep)
                                Return If(positie < 0, volgorde.Length, positie)
                             End Function).ToList
    End Function

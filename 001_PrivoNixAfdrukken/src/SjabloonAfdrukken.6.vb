@@ -15,7 +15,7 @@ Partial Public Class SjabloonAfdrukken
   ''' </summary>
   ''' <param name="soort">Hetgeen te controleren. Bijv. "factuur" of "offerte"</param>
   ''' <param name="stijl">Een van de aan te maken huisstijlen</param>
-  Public Async Function ControleerAsync(soort As DocumentSoort, stijl As Huisstijl, Optional bedrijfId As Integer = -1) As Task(Of List(Of String))
+  Public Async Function ControleerAsync(soort As DocumentSoort, stijl As Huisstijl, Optional bedrijfId As Integer = -1) As Task(Of List(Of String)) Implements IHuisstijlen.ControleerAsync
 
     Dim controleFouten As New List(Of String)
 

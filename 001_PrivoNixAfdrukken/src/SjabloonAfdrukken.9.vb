@@ -359,7 +359,7 @@ Partial Public Class SjabloonAfdrukken
         Dim adresBedrijf = BedrijfAdres(bedrijf)
         Dim voetBedrijven As New Scriban.Runtime.ScriptArray()
         ' Ontwerp: een onbekend ontwerp valt terug op "modern".
-        Dim ontwerp As String = If(Huisstijl.Ontwerpen.Any(Function(o) o.waarde = stijl.Ontwerp), stijl.Ontwerp, "modern")
+        Dim ontwerp As String = If(Huisstijl.Ontwerpen.Any(Function(o) o.Sleutel = stijl.Ontwerp), stijl.Ontwerp, "modern")
         ' Letterhead is used only with the "briefpapier" design and a non-empty image.
         Dim heeftBriefpapier As Boolean = (ontwerp = "briefpapier" AndAlso stijl.Briefpapier IsNot Nothing AndAlso stijl.Briefpapier.Length > 0)
         If stijl.Bedrijfsgegevens Then
@@ -457,7 +457,7 @@ Partial Public Class SjabloonAfdrukken
             Dim kolomTitel = k.TitelIn(taal).Trim()
             If kolomTitel <> "" Then
                 titel = HtmlEncodeOrEmpty(kolomTitel)
-            ElseIf Not labels.TryGetValue(labelsleutel, titel) Then
+            ElseIf Not CType(labels, IDictionary(Of String, Object)).TryGetValue(labelsleutel, titel) Then
                 titel = HtmlEncodeOrEmpty(onderdeel.Naam)
             End If
             kolomLijst.Add(New Scriban.Runtime.ScriptObject From {

@@ -161,7 +161,7 @@ CREATE TABLE TALTENIX.erp_huisstijl_historiek (
         If h Is Nothing Then Return ""
 
         ' bv. "niet in gebruik, Klassiek, zwart, zonder logo, eigen sjabloon"
-        Dim ontwerp = Huisstijl.Ontwerpen.FirstOrDefault(Function(t) t.Item1 = h.Sjabloon).Item2
+        Dim ontwerp = Huisstijl.Ontwerpen.FirstOrDefault(Function(t) t.Item1 = h.Ontwerp).Item2
 
         ' VB's <> treats Nothing as an empty string, so a Kleur of Nothing is dropped just like an
         ' empty one. A missing design name shows as "Modern".

@@ -305,6 +305,9 @@ CREATE TABLE taltenix.project (
 );
 
 CREATE TABLE taltenix."system" (
+  website citext,
+  bankrelation2 citext,
+  commer_register citext,
   acc_ledger_creditnote integer,
   acc_ledger_invoice integer,
   bankrelation1 citext,
@@ -2202,6 +2205,12 @@ CREATE TABLE taltenix.element_tree (
 );
 
 CREATE TABLE taltenix.invoice_companies (
+  tel citext,
+  fax citext,
+  email citext,
+  website citext,
+  registrationnr citext,
+  commer_register citext,
   id integer,
   acc_ledger_creditnote integer,
   acc_ledger_invoice integer,

@@ -107,7 +107,7 @@ Public NotInheritable Class AanmaningRegels
     End Function
 
     Public Shared Function Selectie(ByVal lijst As IEnumerable(Of AanmaningKlant),
-        ByVal i As AanmaningAutomatisch) As (List(Of AanmaningKlant), List(Of (AanmaningKlant, String)), Integer)
+        ByVal i As AanmaningAutomatisch) As (Selectie As List(Of AanmaningKlant), Manueel As List(Of (AanmaningKlant, String)), Later As Integer)
         Dim vandaag As New List(Of AanmaningKlant)()
         Dim verworpen As New List(Of (AanmaningKlant, String))()
 
