@@ -164,7 +164,7 @@ Public Module Aanmanen
                          $"<th style=""text-align:left;padding:3px 14px 3px 0;border-bottom:1px solid #999"">Aanmaning</th>" &
                          $"<th style=""text-align:right;padding:3px 14px 3px 0;border-bottom:1px solid #999"">Open</th>" &
                          $"<th style=""text-align:left;padding:3px 14px 3px 0;border-bottom:1px solid #999"">{kop}</th></tr>")
-                For Each regel In rij
+                For Each regel As (AanmaningKlant, String) In rij
                     Dim k = regel.Item1, uitkomst = regel.Item2
                     b.Append($"<tr><td style=""padding:2px 14px 2px 0"">{Net.WebUtility.HtmlEncode(k.Klant)}</td>" &
                              $"<td style=""padding:2px 14px 2px 0"">{Net.WebUtility.HtmlEncode(NiveauNaam(k.VolgendNiveau, 1))}</td>" &

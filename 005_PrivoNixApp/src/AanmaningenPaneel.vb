@@ -7,6 +7,7 @@ Imports Avalonia.Media
 Imports Avalonia.Threading
 Imports Avalonia.VisualTree
 Imports PrivoNix.Documenten
+Imports PrivoNix.Aanmelding
 
 ''' <summary>
 ''' The overdue-invoice reminder panel: choosing customers, the interval and interest per level, and
@@ -75,7 +76,7 @@ Public Class AanmaningenPaneel
                                                                  ' example after LaadAsync.
                                                                  autoVak.IsChecked = Not _auto.Uitgesloten.Contains(r.Klant.RelatieId)
                                                                  ' Without write rights the box only shows the state.
-                                                                 autoVak.IsEnabled = _diensten.Mag(Toegang.Documenten, Aanmelding.Toegang.Schrijf)
+                                                                 autoVak.IsEnabled = _diensten.Mag(TaltenixMenu.Documenten, Aanmelding.Toegang.Schrijf)
                                                                  ToolTip.SetTip(autoVak, "Aangevinkt: deze klant mag automatisch een aanmaning krijgen.")
                                                                  AddHandler autoVak.IsCheckedChanged, Async Sub(s, e) Await ZetAutoAsync(r.Klant, autoVak.IsChecked.GetValueOrDefault())
                                                              End If
@@ -143,7 +144,7 @@ Public Class AanmaningenPaneel
         Grid.SetRow(_grid, 4) : auto.Children.Add(_grid)
         Content = auto
         ' Rights are read once here; the buttons do not follow a later change of rights.
-        Dim mag = _diensten.Mag(Toegang.Documenten, Aanmelding.Toegang.Schrijf)
+        Dim mag = _diensten.Mag(TaltenixMenu.Documenten, Aanmelding.Toegang.Schrijf)
         _verstuur.IsEnabled = mag : _open.IsEnabled = mag
     End Sub
 
@@ -291,7 +292,7 @@ Public Class AanmaningenPaneel
             _melding.Text = Vt("Instellingen laden lukte niet: ") & ex.Message
             Return
         End Try
-        Dim mag = _diensten.Mag(Toegang.Documenten, Aanmelding.Toegang.Schrijf)
+        Dim mag = _diensten.Mag(TaltenixMenu.Documenten, Aanmelding.Toegang.Schrijf)
         ' "0.##" drops trailing zeros: 8.50 shows as "8,5" (or "8.5", depending on the culture)
         ' and 8 shows as "8".
         Dim intrest = Function(v As Double) v.ToString("0.##", Globalization.CultureInfo.CurrentCulture)
@@ -507,7 +508,7 @@ Public Class AanmaningenPaneel
                 j.MaxPerRun = If(Integer.TryParse(perRun.Text, aantal), Math.Max(1, aantal), i.MaxPerRun)
                 Return j
             End Function
-        Dim mag = _diensten.Mag(Toegang.Documenten, Aanmelding.Toegang.Schrijf)
+        Dim mag = _diensten.Mag(TaltenixMenu.Documenten, Aanmelding.Toegang.Schrijf)
         ' Button indices: 0 cancel or close, 1 trial, 2 run now, 3 save. Without rights only 0 and
         ' 1 exist, and the AndAlso mag checks below guard 2 and 3.
         Dim knoppen = If(mag, New String() {"Annuleren", "Proef: wie krijgt wat?", "Nu uitvoeren", "Bewaren"},

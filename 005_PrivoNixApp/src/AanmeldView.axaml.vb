@@ -18,7 +18,8 @@ Public Class AanmeldView
         _gelukt = gelukt
         AvaloniaXamlLoader.Load(Me)
         Dim txtLogin = FindControl(Of TextBox)("TxtLogin")
-        txtLogin.Text = Instellingen.Huidig.LaatsteLogin
+        ' --als names the user of this session; otherwise the last login is filled in.
+        txtLogin.Text = If(Program.AlsGebruiker <> "", Program.AlsGebruiker, Instellingen.Huidig.LaatsteLogin)
         AddHandler FindControl(Of Button)("BtnAanmelden").Click, Async Sub(s, e) Await AanmeldenAsync()
         AddHandler Loaded, Sub(s, e)
                                ' Posted at Input priority so focus is set after the Loaded

@@ -63,7 +63,7 @@ Public Module Afspraakmail
                 {"@ID", bon.Nummer},
                 {"@NAME", bon.Naam},
                 {"@CONTACTNAME", If(bon.Contactpersoon <> "", bon.Contactpersoon, bon.Naam)},
-                {"@WANNEER", Wanneer(bon.Datum, bon.AfspraakVan, bon.AfspraakTot, nr)},
+                {"@WANNEER", Afspraakmail.Wanneer(bon.Datum, bon.AfspraakVan, bon.AfspraakTot, nr)},
                 {"@DATUM", bon.Datum.ToString("dd/MM/yyyy")},
                 {"@VAN", If(bon.AfspraakVan.HasValue, bon.AfspraakVan.Value.ToString("hh\:mm"), "")},
                 {"@TOT", If(bon.AfspraakTot.HasValue, bon.AfspraakTot.Value.ToString("hh\:mm"), "")},
@@ -171,9 +171,9 @@ Public Module Afspraakmail
         For Each ontvanger In ontvangers
             Try
                 If direct Then
-                    Mailprogramma.Verstuur(ontvanger.bericht)
+                    Mailprogramma.Verstuur(ontvanger.bericht, ontvanger.bericht.ExtraBijlagen)
                 Else
-                    Mailprogramma.Open(ontvanger.bericht)
+                    Mailprogramma.Open(ontvanger.bericht, ontvanger.bericht.ExtraBijlagen)
                 End If
                 al.Add($"{ontvanger.naam} ({ontvanger.bericht.Aan})")
             Catch ex As Exception
@@ -221,18 +221,18 @@ Public Module Afspraakmail
         Dim veldlijst As New List(Of String)
         ' Longest placeholders are replaced first because @NAME is contained in @CONTACTNAME.
         ' Replacing @NAME first would leave "@CONTACT" followed by the name.
-        For Each veld In velden.Keys.OrderByDescending(Function(k) k.Length) : veldlijst.Add(veld)
+        For Each veld As String In velden.Keys.OrderByDescending(Function(k) k.Length) : veldlijst.Add(veld)
         Next
 
         Dim uitkomst As New List(Of String)
-        For Each regel In (If(tekst, "").Replace(vbCrLf, vbLf).Split(vbLf(0)))
+        For Each regel As String In (If(tekst, "").Replace(vbCrLf, vbLf).Split(vbLf(0)))
             ' A line that mentions a placeholder with an empty value is dropped if, once filled,
             ' it is blank or ends with a colon. So "Telefoon: @TELEFOON" disappears when there is
             ' no phone number.
             Dim bleefOpenstaand As Boolean = veldlijst.Any(
                 Function(k) regel.Contains(k, StringComparison.OrdinalIgnoreCase) AndAlso velden(k) = "")
             Dim ingevuld = regel
-            For Each veld In veldlijst
+            For Each veld As String In veldlijst
                 ingevuld = ingevuld.Replace(veld, velden(veld), StringComparison.OrdinalIgnoreCase)
             Next
             If bleefOpenstaand AndAlso (ingevuld.Trim() = "" OrElse ingevuld.TrimEnd().EndsWith(":")) Then

@@ -126,22 +126,14 @@ Public Class AfstandenView
     End Sub
 
     Private Async Function LaadAsync() As Task
-        Dim adressen = Await AfstandberekeningData.AdressenAsync(_d, _ids, _metAdressen.IsChecked.GetValueOrDefault())
-        ' At least two addresses are needed, because the info text below reads adressen(0) and
-        ' adressen(1).
-        If adressen.Count < 2 Then _info.Text = VertaalFuncties.Vt("Te weinig adressen om van de afstand te spreken.") : _regels.Clear() : TelGekozen() : Return
-
-        Dim gevuld = Await Routenauwte.KolomAfstandAanwezigAsync(_d.Gegevens)
-        Dim tekst = VertaalFuncties.VtF($"Onderweg op {adressen(0).LabelAdres()} → {adressen(1).LabelAdres()}: de km die de auto van het bedrijf rijdt van die ene naar die andere, enkele rit (24,5 km wil dus 49 km rijden zeggen, heen en weer).")
-        If gevuld Then tekst &= " " & VertaalFuncties.Vt("Bij de gele punten is de afstand al bewaard en telt mee in de te berekenen kilometers.")
-        _info.Text = tekst
+        Dim adressen = Await New SqlAfstanden(_d.Database).AdressenAsync(_ids, _metAdressen.IsChecked.GetValueOrDefault(), False)
         _regels.Clear()
 
         For Each r In adressen
             ' With the checkbox ticked, addresses that already have stored km are left out of the
             ' grid.
-            If _enkelZonder.IsChecked AndAlso r.Bron.Afstand IsNot Nothing Then Continue For
-            _regels.Add(r)
+            If _enkelZonder.IsChecked AndAlso r.Afstand <> 0 Then Continue For
+            _regels.Add(New AfstandRegel(r))
         Next
         TelGekozen()
         _staat.Text = If(_regels.Count = 0, VertaalFuncties.Vt("Hier is alles al berekend: er is niets meer te doen."), VertaalFuncties.VtF($"{_regels.Count} adres(sen). Klik Berekenen en tel hoeveel er niet gevonden zijn; kijk gerust ook de gevonden adressen (rechts naast de fiche) na."))
@@ -236,7 +228,7 @@ Public Class AfstandenView
         Dim regels = _regels.Where(Function(r) r.Overnemen).ToList()
         ' With nothing ticked, nothing is written.
         If regels.Count = 0 Then Return
-        Await AfstandberekeningData.BewaarAsync(_d, regels)
+        Await New SqlAfstanden(_d.Database).BewaarAsync(regels.Select(Function(r) (r.Bron.RelatieId, r.Bron.Volgnr, r.Nieuw.Value)))
         ' Reloads after saving so the grid shows the stored km and the tick count starts again
         ' from zero.
         Await LaadAsync()
@@ -246,7 +238,7 @@ Public Class AfstandenView
         ' Leaving cancels a running calculation first. The check for unsaved ticked rows follows
         ' after that.
         If _bezig Then _stop?.Cancel()
-        Dim niet = _regels.Count(Function(r) r.Overnemen)
+        Dim niet = _regels.Where(Function(r) r.Overnemen).Count
         If niet > 0 Then
             Dim antw = Await Dialoog.VraagAsync(Me, VertaalFuncties.Vt("Niet bewaard"), VertaalFuncties.VtF($"{niet} berekende km zijn nog niet bewaard. Toch weggaan?"), {"Blijven", "Weggaan"})
             ' Only answer 1 ("Weggaan") leaves the screen. Any other answer stays on it.

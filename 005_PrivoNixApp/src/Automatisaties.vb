@@ -58,7 +58,7 @@ Public Module Automatisaties
                 ' An empty string means the mail was sent; otherwise the text explains why it was
                 ' not.
                 If Not Mailprogramma.KanDirectVersturen() Then Return "Op deze pc kan het ERP niet zelf mailen (Outlook)."
-                Mailprogramma.Verstuur(m)
+                Mailprogramma.Verstuur(m, m.ExtraBijlagen)
                 Return ""
             End Function
         Dim vertaalHtml As Func(Of String, String) = AddressOf Mailprogramma.NaarHtml

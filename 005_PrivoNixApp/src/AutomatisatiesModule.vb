@@ -40,13 +40,13 @@ Public Class AutomatisatiesModule
         End Get
     End Property
 
-    Public Function Zichtbaar(diensten As Helpers.Diensten) As Boolean Implements IModule.Zichtbaar
+    Public Function Zichtbaar(diensten As Diensten) As Boolean Implements IModule.Zichtbaar
         ' Gebruiker is Nothing when nobody is signed in; AndAlso short-circuits so IsAdministrator
         ' is never read then, and the entry stays hidden.
         Return diensten.Gebruiker IsNot Nothing AndAlso diensten.Gebruiker.IsAdministrator
     End Function
 
-    Public Function MaakScherm(diensten As Helpers.Diensten) As Avalonia.Controls.Control Implements IModule.MaakScherm
+    Public Function MaakScherm(diensten As Diensten) As Avalonia.Controls.Control Implements IModule.MaakScherm
         ' Each call builds a new view and hands it the given services; no instance is cached here.
         Return New AutomatisatiesView(diensten)
     End Function

@@ -36,7 +36,7 @@ Public Class AutomatisatiesView
     ''' Shared status line: ToonStaat writes the run state here, and log load errors also land here
     ''' until the next ToonStaat overwrites them.
     ''' </summary>
-    Private ReadOnly _staat As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _staat As TextBlock = Kaart.CreateTextBlock("", "Muted")
     ''' <summary>
     ''' Replaced on every LaadAsync and empty until the first load finishes. Soort() falls back to a
     ''' placeholder for any key not found here.
@@ -47,8 +47,8 @@ Public Class AutomatisatiesView
         _diensten = diensten
 
         Dim kop As New StackPanel With {.Spacing = 4}
-        kop.Children.Add(Kaart.T("Automatisaties", "PageTitle"))
-        Dim sub1 = Kaart.T("Wanneer de status van een document wijzigt (ook in TALTENIX), of een aantal dagen voor of na een datum, doet het ERP iets: een status zetten, mailen, een taak maken, een orderbevestiging of werkbon maken, … Een nieuwe regel staat in proefmodus.", "PageSubtitle")
+        kop.Children.Add(Kaart.CreateTextBlock("Automatisaties", "PageTitle"))
+        Dim sub1 = Kaart.CreateTextBlock("Wanneer de status van een document wijzigt (ook in TALTENIX), of een aantal dagen voor of na een datum, doet het ERP iets: een status zetten, mailen, een taak maken, een orderbevestiging of werkbon maken, … Een nieuwe regel staat in proefmodus.", "PageSubtitle")
         sub1.TextWrapping = TextWrapping.Wrap
         kop.Children.Add(sub1)
 
@@ -208,7 +208,7 @@ Public Class AutomatisatiesView
         kop.Children.Add(Kaart.Badge(If(Not r.Actief, "Uit", If(r.Proef, "Proefmodus", "Actief"))))
         tekst.Children.Add(kop)
         tekst.Children.Add(New TextBlock With {.Text = Zin(r), .TextWrapping = TextWrapping.Wrap})
-        If r.GewijzigdOp.HasValue Then tekst.Children.Add(Kaart.T(VertaalFuncties.VtF($"Gewijzigd {r.GewijzigdOp.Value:dd/MM/yyyy HH:mm} door {r.GewijzigdDoor}"), "Muted"))
+        If r.GewijzigdOp.HasValue Then tekst.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Gewijzigd {r.GewijzigdOp.Value:dd/MM/yyyy HH:mm} door {r.GewijzigdDoor}"), "Muted"))
         rij.Children.Add(tekst)
         Dim knoppen As New StackPanel With {.Orientation = Avalonia.Layout.Orientation.Horizontal, .Spacing = 6, .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Top}
         Dim bewerk As New Button With {.Content = "Bewerken"}
@@ -298,7 +298,7 @@ Public Class AutomatisatiesView
 
     Private Sub ToonVoorbeelden()
         _voorbeelden.Children.Clear()
-        Dim sub1 = Kaart.T("Een voorbeeld opent als nieuwe regel in proefmodus: pas aan wat nodig is (statussen, adressen, wie de taak krijgt) en bewaar.", "Muted")
+        Dim sub1 = Kaart.CreateTextBlock("Een voorbeeld opent als nieuwe regel in proefmodus: pas aan wat nodig is (statussen, adressen, wie de taak krijgt) en bewaar.", "Muted")
         sub1.TextWrapping = TextWrapping.Wrap
         _voorbeelden.Children.Add(sub1)
         For Each voorbeeld In Voorbeelden()
@@ -378,7 +378,7 @@ Public Class AutomatisatiesView
             Dim act = a
             Dim blok As New StackPanel With {.Spacing = 6}
             Dim kop As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
-            kop.Children.Add(Kaart.T(ActieTitel(a.Soort, soortSleutel), "FieldLabel"))
+            kop.Children.Add(Kaart.CreateTextBlock(ActieTitel(a.Soort, soortSleutel), "FieldLabel"))
             Dim weg As New Button With {.Content = "✕"}
             weg.Classes.Add("Ghost")
             AddHandler weg.Click, Sub(s, e)
@@ -449,15 +449,15 @@ Public Class AutomatisatiesView
                         AddHandler project.IsCheckedChanged, Sub(s, e) act.Dagen = If(project.IsChecked.GetValueOrDefault(), 1, 0)
                         blok.Children.Add(project)
                     End If
-                    blok.Children.Add(Kaart.T("Zoals Doorboeken in TALTENIX: met de goedgekeurde posten, een dossier als er nog geen is, en de offerte op goedgekeurd.", "Muted"))
+                    blok.Children.Add(Kaart.CreateTextBlock("Zoals Doorboeken in TALTENIX: met de goedgekeurde posten, een dossier als er nog geen is, en de offerte op goedgekeurd.", "Muted"))
                 Case "werkbon"
-                    blok.Children.Add(Kaart.T("Zoals Doorboeken → Werkbon bij het contract: klant, adres en componenten van het contract, op de datum van de beurt.", "Muted"))
+                    blok.Children.Add(Kaart.CreateTextBlock("Zoals Doorboeken → Werkbon bij het contract: klant, adres en componenten van het contract, op de datum van de beurt.", "Muted"))
             End Select
             Dim blokKaart = New Border With {.Child = blok, .Padding = New Thickness(12, 8), .CornerRadius = New CornerRadius(6), .BorderThickness = New Thickness(1),
                                              .BorderBrush = Thema.Borstel("#D5DBE1")}
             paneel.Children.Add(blokKaart)
         Next
-        If r.Acties.Count = 0 Then paneel.Children.Add(Kaart.T("Nog geen acties: voeg er hieronder een toe.", "Muted"))
+        If r.Acties.Count = 0 Then paneel.Children.Add(Kaart.CreateTextBlock("Nog geen acties: voeg er hieronder een toe.", "Muted"))
     End Sub
 
     Private Shared Function ActieTitel(soort As String, soortSleutel As String) As String
@@ -474,7 +474,7 @@ Public Class AutomatisatiesView
 
     Private Shared Function Vak(label As String, waarde As String, zet As Action(Of String), Optional meerdere As Boolean = False, Optional velden As Boolean = False) As Control
         Dim blok As New StackPanel With {.Spacing = 2}
-        blok.Children.Add(Kaart.T(label, "Muted"))
+        blok.Children.Add(Kaart.CreateTextBlock(label, "Muted"))
         Dim velt As New TextBox With {.Text = waarde, .AcceptsReturn = meerdere,
                                       .TextWrapping = If(meerdere, TextWrapping.Wrap, TextWrapping.NoWrap), .MinHeight = If(meerdere, 70, 36)}
         ' Every keystroke writes straight into the action through zet, and a Nothing text is
@@ -528,9 +528,9 @@ Public Class AutomatisatiesView
         Dim isTijd = Function() Gekozen(trigger) = "tijd"
         Dim statusRij As New WrapPanel With {.Orientation = Avalonia.Layout.Orientation.Horizontal}
         Dim tijdRij As New WrapPanel With {.Orientation = Avalonia.Layout.Orientation.Horizontal}
-        Dim wanneer = Kaart.T("wanneer")
-        Dim wordt = Kaart.T("wordt")
-        Dim vanLabel = Kaart.T("van")
+        Dim wanneer = Kaart.CreateTextBlock("wanneer")
+        Dim wordt = Kaart.CreateTextBlock("wordt")
+        Dim vanLabel = Kaart.CreateTextBlock("van")
         ' behoud = True restores the rule's saved choices when the dialog opens. After a change of
         ' kind, field or trigger the old values may not exist in the new lists, so False starts
         ' from the first option.
@@ -617,7 +617,7 @@ Public Class AutomatisatiesView
                          Next
                      End Sub
         Dim eersteRij As New WrapPanel With {.Orientation = Avalonia.Layout.Orientation.Horizontal}
-        vulRij(eersteRij, New Control() {trigger, Kaart.T("van een"), soortKeuze})
+        vulRij(eersteRij, New Control() {trigger, Kaart.CreateTextBlock("van een"), soortKeuze})
         vulRij(tijdRij, New Control() {dagen, richting, datum})
         vulRij(statusRij, New Control() {wanneer, veld, wordt, naar, vanLabel, van})
 
@@ -628,10 +628,10 @@ Public Class AutomatisatiesView
         formulier.Children.Add(statusRij)
         formulier.Children.Add(ookNieuw)
         formulier.Children.Add(ookVerleden)
-        formulier.Children.Add(Kaart.T("Dan:", "FieldLabel"))
+        formulier.Children.Add(Kaart.CreateTextBlock("Dan:", "FieldLabel"))
         formulier.Children.Add(acties)
         formulier.Children.Add(actieKnoppen)
-        Dim info = Kaart.T("Velden zoals het nummer of de klant kies je met ‘@ Veld’ naast onderwerp en tekst; ze worden ingevuld voor het document.", "Muted")
+        Dim info = Kaart.CreateTextBlock("Velden zoals het nummer of de klant kies je met ‘@ Veld’ naast onderwerp en tekst; ze worden ingevuld voor het document.", "Muted")
         info.TextWrapping = TextWrapping.Wrap
         formulier.Children.Add(info)
         formulier.Children.Add(proef)
@@ -695,8 +695,8 @@ Public Class AutomatisatiesView
     ' Windows Taakplanner op deze pc: elke 5 minuten één ronde.
     Private Function TaakplannerKaart() As Control
         Dim blok As New StackPanel With {.Spacing = 6}
-        blok.Children.Add(Kaart.T("Ook als niemand het ERP openheeft: Windows Taakplanner", "SectionTitle"))
-        Dim t = Kaart.T("Op een pc die altijd aanstaat (met Outlook, voor de mails): elke 5 minuten één ronde. Dit is de opdracht:", "Muted")
+        blok.Children.Add(Kaart.CreateTextBlock("Ook als niemand het ERP openheeft: Windows Taakplanner", "SectionTitle"))
+        Dim t = Kaart.CreateTextBlock("Op een pc die altijd aanstaat (met Outlook, voor de mails): elke 5 minuten één ronde. Dit is de opdracht:", "Muted")
         t.TextWrapping = TextWrapping.Wrap
         blok.Children.Add(t)
         ' The process path is quoted so that a path with spaces still works when the command is
@@ -735,7 +735,7 @@ Public Class AutomatisatiesView
             ' On failure the rule list shows only the error message; the examples and the log stay
             ' as they were.
             _regels.Children.Clear()
-            _regels.Children.Add(Kaart.T(VertaalFuncties.Vt("Laden mislukt: ") & ex.Message, "Muted"))
+            _regels.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.Vt("Laden mislukt: ") & ex.Message, "Muted"))
         End Try
     End Function
 End Class

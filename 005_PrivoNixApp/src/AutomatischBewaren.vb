@@ -61,7 +61,7 @@ Public Module AutomatischBewaren
                 Return ""
             Else
 
-                Dim docPad = Await diensten.Documentmappen.AutomatischBewarenMetUitlegAsync(sleutel, bron, nummer, naam, inhoud)
+                Dim docPad As (bestandsPad As String, uitleg As String) = Await diensten.Documentmappen.AutomatischBewarenMetUitlegAsync(sleutel, bron, nummer, naam, inhoud)
 
                 If docPad.bestandsPad = "" Then
                     ' Every non-empty message starts with a space so the caller can append it

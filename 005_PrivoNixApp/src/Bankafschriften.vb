@@ -26,7 +26,7 @@ Public Module Bankafschriften
         map = Environment.ExpandEnvironmentVariables(If(map, "").Trim())
         ' A blank or missing folder gives three empty lists rather than an error.
         If map = "" OrElse Not IO.Directory.Exists(map) Then Return (bewegingen, New List(Of Documenten.CodaVoorstel), New List(Of Documenten.OpenFactuur))
-        For Each bestand In Bestanden(map)
+        For Each bestand As String In Bestanden(map)
             bewegingen.AddRange(Documenten.CodaLezer.Lees(Await IO.File.ReadAllTextAsync(bestand, System.Text.Encoding.Latin1), bestand))
         Next
         Dim openFacturen = Await d.Coda.OpenFacturenAsync()

@@ -258,8 +258,8 @@ Public Module BeginvoorraadImport
                            ' created.
                            Dim ecoLocaties = tellend.Where(Function(r) r.NieuweLocatie).Select(Function(r) r.Locatie.ToLowerInvariant()).Distinct().Count()
                            Dim ecoPlaatsen = tellend.Where(Function(r) r.NieuwePlaats).Select(Function(r) (r.Locatie & "|" & r.Plaats).ToLowerInvariant()).Distinct().Count()
-                           totaal.Text = VtF($"{tellend.Count} lijn(en) te boeken ({tellend.Count(Function(r) Not ongewijzigd.Contains(r))} met een ander aantal)") & If(ecoLocaties + ecoPlaatsen > 0, VtF($", {ecoLocaties} nieuwe locatie(s) en {ecoPlaatsen} nieuwe plaats(en)"), "") & ". " &
-                               VtF($"{rijen.Count(Function(r) Not r.Ok AndAlso Not overgeslagen.Contains(r))} rij(en) worden overgeslagen (zie Wat).")
+                           totaal.Text = VtF($"{tellend.Count} lijn(en) te boeken ({tellend.Where(Function(r) Not ongewijzigd.Contains(r)).Count()} met een ander aantal)") & If(ecoLocaties + ecoPlaatsen > 0, VtF($", {ecoLocaties} nieuwe locatie(s) en {ecoPlaatsen} nieuwe plaats(en)"), "") & ". " &
+                               VtF($"{rijen.Where(Function(r) Not r.Ok AndAlso Not overgeslagen.Contains(r)).Count()} rij(en) worden overgeslagen (zie Wat).")
                        End Function
         ' Changing the sheet or the create-option re-runs the whole match, including the
         ' article and stock lookups.
@@ -293,7 +293,7 @@ Public Module BeginvoorraadImport
         ' Existing names are trimmed and case-insensitive. If two locations share a name, the
         ' first id wins.
         Dim locatieIds = locaties.GroupBy(Function(l) l.Naam.Trim(), StringComparer.OrdinalIgnoreCase).ToDictionary(Function(g) g.Key, Function(g) g.First().Id, StringComparer.OrdinalIgnoreCase)
-        For Each naam In tellend2.Where(Function(r) r.NieuweLocatie).Select(Function(r) r.Locatie).Distinct(StringComparer.OrdinalIgnoreCase)
+        For Each naam As String In tellend2.Where(Function(r) r.NieuweLocatie).Select(Function(r) r.Locatie).Distinct(StringComparer.OrdinalIgnoreCase)
             ' A name can already be present here, so no second location is created for it.
             If locatieIds.ContainsKey(naam) Then Continue For
             Dim resultaat = Await d.Voorraadbeheer.LocatieBewaarAsync(New Locatie With {.Naam = naam}, False)
@@ -308,7 +308,7 @@ Public Module BeginvoorraadImport
         Next
 
         'de nieuwe plaatsen maken
-        For Each t In tellend2.Where(Function(r) r.NieuwePlaats).GroupBy(Function(r) (r.Locatie & "|" & r.Plaats).ToLowerInvariant()).Select(Function(g) g.First())
+        For Each t As BeginvoorraadRij In tellend2.Where(Function(r) r.NieuwePlaats).GroupBy(Function(r) (r.Locatie & "|" & r.Plaats).ToLowerInvariant()).Select(Function(g) g.First())
             Dim plaatsen As Integer
             If locatieIds.TryGetValue(t.Locatie, plaatsen) Then
                 Dim resultaat = Await d.Voorraadbeheer.PlaatsBewaarAsync(New Plaats With {.LocatieId = plaatsen, .Naam = t.Plaats})
@@ -322,7 +322,7 @@ Public Module BeginvoorraadImport
 
         'dan alle tellingen boeken, per 500
         Dim telStap = New List(Of VoorraadTelling)
-        For Each t In tellend2
+        For Each t As BeginvoorraadRij In tellend2
             Dim plaats As Integer
             If locatieIds.TryGetValue(t.Locatie, plaats) Then
                 telStap.Add(New VoorraadTelling With {.ArtId = t.ArtId, .ArtType = 1, .LocatieId = plaats, .Plaats = t.Plaats, .Geteld = t.Aantal.Value})

@@ -15,13 +15,13 @@ Partial Public Class BeheerPaneel
 
     Private Async Function OpenAsync(id As Integer) As Task
         Try
-            Dim f = Await _diensten.Beheer.HaalAsync(_d.Soort, id)
+            Dim f = Await _diensten.Beheer.HaalAsync(_definitie.Soort, id)
             If f Is Nothing Then
                 Melding("Deze fiche bestaat niet (meer).")
                 Exit Function
             End If
             Dim samenstelling As List(Of ElementLijn) = Nothing
-            If _d.Soort = BeheerSoort.Elementen Then samenstelling = Await _diensten.Beheer.SamenstellingAsync(id)
+            If _definitie.Soort = BeheerSoort.Elementen Then samenstelling = Await _diensten.Beheer.SamenstellingAsync(id)
             Await ToonAsync(f, samenstelling)
         Catch ex As Exception
             Melding(Vt("Openen lukte niet: ") & ex.Message)
@@ -41,7 +41,7 @@ Partial Public Class BeheerPaneel
             Next
         Else
             Dim fl = Filter()
-            f = Await _diensten.Beheer.NieuwAsync(_d.Soort, fl.GroepId, fl.CatalogusId, fl.GroepType)
+            f = Await _diensten.Beheer.NieuwAsync(_definitie.Soort, fl.GroepId, fl.CatalogusId, fl.GroepType)
         End If
         ' Clearing the selection is wrapped in _terugzetten so anything checking that flag can
         ' tell this programmatic change from a user click.
@@ -61,7 +61,7 @@ Partial Public Class BeheerPaneel
         Dim nieuw = f.Id = 0
         ' A new record needs the add right, and an existing one needs the change right.
         Dim canEdit = Mag(If(nieuw, Toegang.Toevoegen, Toegang.Wijzigen))
-        _titel.Text = If(nieuw, VtF($"Nieuw: {Vt(_d.Enkelvoud, "enkelvoud")}"), $"{f.Tekst("call_id")}")
+        _titel.Text = If(nieuw, VtF($"Nieuw: {Vt(_definitie.Enkelvoud, "enkelvoud")}"), $"{f.Tekst("call_id")}")
         _onder.Text = If(nieuw, Vt("Nog niet bewaard."), f.Tekst("descr_l1")) _
                       & If(nieuw OrElse f.GewijzigdOp Is Nothing, "", Environment.NewLine & VtF($"Laatst gewijzigd {f.GewijzigdOp:dd/MM/yyyy HH:mm} door {f.GewijzigdDoor}")) _
                       & If(canEdit, "", Environment.NewLine & If(nieuw, Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te maken."), Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te wijzigen.")))
@@ -82,10 +82,10 @@ Partial Public Class BeheerPaneel
         _vullen = True
         _velden.Clear()
         _kaart.Children.Clear()
-        Dim TypeId = If(_d.Soort = BeheerSoort.Typen, f.Geheel("type_id"), 0)
+        Dim TypeId = If(_definitie.Soort = BeheerSoort.Typen, f.Geheel("type_id"), 0)
         Dim ExcludeCost = _diensten.KostprijzenVerborgen
-        For Each sectie In _d.Secties
-            Dim velden = (From v In _d.Velden Where v.Sectie = sectie).ToList()
+        For Each sectie In _definitie.Secties
+            Dim velden = (From v In _definitie.Velden Where v.Sectie = sectie).ToList()
             If velden.Count = 0 Then Continue For
             Dim ins As New StackPanel With {.Spacing = 10}
             ins.Children.Add(Kaart.CreateTextBlock(sectie, "SectionTitle"))
@@ -112,14 +112,14 @@ Partial Public Class BeheerPaneel
             Dim sectieKaart As New Border With {.Child = ins}
             sectieKaart.Classes.Add("Card") : _kaart.Children.Add(sectieKaart)
         Next
-        If _d.Soort = BeheerSoort.Elementen Then
+        If _definitie.Soort = BeheerSoort.Elementen Then
             _samenKaart = New Border With {.Child = SamenstellingInhoud(f, samenstelling)}
             _samenKaart.Classes.Add("Card")
             _kaart.Children.Add(_samenKaart)
         End If
         ' Files and suppliers are keyed on f.Id, so they appear only for records that are already
         ' saved.
-        If _d.Soort = BeheerSoort.Leveringen AndAlso f.Id <> 0 Then
+        If _definitie.Soort = BeheerSoort.Leveringen AndAlso f.Id <> 0 Then
             Dim bi As New StackPanel With {.Spacing = 10}
             bi.Children.Add(Kaart.CreateTextBlock("Bestanden", "SectionTitle"))
             bi.Children.Add(New BestandenPaneel(_diensten, Documenten.Mapsoort.Leveringen, f.Id.ToString(), Nothing) With {.Height = 320})
@@ -127,7 +127,7 @@ Partial Public Class BeheerPaneel
             bkaart.Classes.Add("Card") : _kaart.Children.Add(bkaart)
         End If
         ' Suppliers stay hidden whenever cost prices are hidden.
-        If _d.Soort = BeheerSoort.Artikels AndAlso f.Id <> 0 AndAlso Not ExcludeCost Then
+        If _definitie.Soort = BeheerSoort.Artikels AndAlso f.Id <> 0 AndAlso Not ExcludeCost Then
             Dim lv As New StackPanel With {.Spacing = 10}
             lv.Children.Add(Kaart.CreateTextBlock("Leveranciers", "SectionTitle"))
             lv.Children.Add(New ArtikelLeveranciersPaneel(_diensten, f.Id, _lijsten.Van("leverancier").ToList(), Mag(Toegang.Wijzigen), AddressOf PrijzenVernieuwenAsync))

@@ -19,10 +19,11 @@ Partial Public Class BeheerPaneel
     ''' Only answer 1 runs the removal. Any other answer leaves the assembly unchanged.
     ''' </summary>
     Private Async Function VerwijderLijnAsync(r As ElementLijnRij) As Task
+        If r Is Nothing Then Return
         Dim antwoord = Await Dialoog.VraagAsync(Me, "Lijn verwijderen?",
             VtF($"{r.Code} – {r.Omschrijving} gaat uit de samenstelling."),
             "Annuleren", "Verwijderen")
-        If antwoord = 1 Then Await SamenstellingWijzigAsync(Function() _diensten.Beheer.WisLijnAsync(_fiche.Id, r.Lijn))
+        If antwoord = 1 Then Await SamenstellingWijzigAsync(Function() _diensten.Beheer.LijnVerwijderenAsync(_fiche.Id, r.Lijn.Type, r.Lijn.Id))
     End Function
 
     ' Voert een wijziging aan de samenstelling uit en haalt daarna de fiche

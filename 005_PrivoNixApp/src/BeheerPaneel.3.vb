@@ -25,17 +25,18 @@ Partial Public Class BeheerPaneel
             Case VeldSoort.Lang, VeldSoort.Valuta
                 Dim t As New TextBox With {.Text = Formatteer(v, f.Getal(v.Kolom)),
                                            .TextAlignment = TextAlignment.Right}   ' getallen rechts
-                AddHandler t.TextChanged, Sub(s, e) f.Zet(v.Kolom, t.Text)
+                Dim g As Double
+                AddHandler t.TextChanged, Sub(s, e) If LeesGetal(t.Text, g) Then Gewijzigd(v, g)
                 ' bij verlaten het getal normaliseren
                 AddHandler t.LostFocus, Sub(s, e)
                                             If t.Text = "" Then Return
-                                            Dim g = Funkties.KanNummer(t.Text)
+                                            Dim gelezen = LeesGetal(t.Text, g)
                                             ' Unreadable input is rewritten from the card's value.
                                             ' Valid input is formatted with the field's decimals,
                                             ' and that text change is stored again through
                                             ' TextChanged.
-                                            If g Is Nothing Then t.Text = Formatteer(v, f.Getal(v.Kolom)) _
-                                            Else t.Text = ApplicationSettings.Format(g, v.Decimalen)
+                                            If Not gelezen Then t.Text = Formatteer(v, f.Getal(v.Kolom)) _
+                                            Else t.Text = Formatteer(v, g)
                                         End Sub
                 invoer = t
             Case VeldSoort.Ja
@@ -44,7 +45,7 @@ Partial Public Class BeheerPaneel
                                             .Margin = New Thickness(0, 18, 0, 0)}   ' uitgelijnd op invoervelden, niet op hun labels
                 AddHandler k.IsCheckedChanged,
                     Sub(s, e)
-                        f.Zet(v.Kolom, CDec(If(k.IsChecked = True, 1, 0)))
+                        Gewijzigd(v, CDec(If(k.IsChecked = True, 1, 0)))
                         If v.Kolom = "active" Then ToonGewijzigd()   ' verbergt/toont de andere actieknoppen
                     End Sub
                 invoer = k
@@ -58,8 +59,8 @@ Partial Public Class BeheerPaneel
                 t.SelectedDate = If(TypeOf d Is Date, CType(d, Date?), CType(Nothing, Date?))
                 AddHandler t.SelectedDateChanged,
                     Sub(s, e)
-                        If t.SelectedDate Is Nothing Then f.Zet(v.Kolom, Nothing) _
-                                    Else f.Zet(v.Kolom, t.SelectedDate.Value)
+                        If t.SelectedDate Is Nothing Then Gewijzigd(v, Nothing) _
+                                    Else Gewijzigd(v, t.SelectedDate.Value)
                     End Sub
                 invoer = t
             Case VeldSoort.Verwijzing
@@ -70,8 +71,7 @@ Partial Public Class BeheerPaneel
                         If _vullen Then Return
                         Dim k = TryCast(cmb.SelectedItem, Keuze)
                         If k Is Nothing Then Return
-                        f.Zet(v.Kolom, k.Waarde)
-                        ToonGewijzigd()
+                        Gewijzigd(v, k.Waarde)
                     End Sub
                 invoer = cmb
             Case VeldSoort.Relatie
@@ -85,13 +85,12 @@ Partial Public Class BeheerPaneel
                                               Dim tekst = If(t.Text, "").Trim()
                                               ' Empty text stores 0. Any other text stores the
                                               ' value the list gives for that text.
-                                              If tekst = "" Then f.Zet(v.Kolom, 0) _
-                                              Else f.Zet(v.Kolom, _lijsten.VanTekst(v.Lijst, tekst))
-                                              If _vullen = False Then ToonGewijzigd()
+                                              If tekst = "" Then Gewijzigd(v, 0) _
+                                              Else Gewijzigd(v, If(_lijsten.Van(v.Lijst).FirstOrDefault(Function(k) k.Tekst = tekst)?.Waarde, 0))
                                           End Sub
                 ' bij het openen alles selecteren, wegvegen is één toets
                 AddHandler t.GotFocus, Sub(s, e)
-                                           Dim tb = TryCast(t.TextBox, TextBox)
+                                           Dim tb = Avalonia.VisualTree.VisualExtensions.FindDescendantOfType(Of TextBox)(t)
                                            If tb Is Nothing = False Then tb.SelectAll()
                                        End Sub
                 invoer = t
@@ -100,7 +99,7 @@ Partial Public Class BeheerPaneel
                 If v.Soort = VeldSoort.Memo Then
                     t.AcceptsReturn = True : t.TextWrapping = TextWrapping.Wrap : t.MinHeight = 64
                 End If
-                AddHandler t.TextChanged, Sub(s, e) f.Zet(v.Kolom, t.Text)
+                AddHandler t.TextChanged, Sub(s, e) Gewijzigd(v, t.Text)
                 If v.Hoofdletters Then AddHandler t.LostFocus,
                     Sub(s, e)
                         If t.Text = "" Then Return

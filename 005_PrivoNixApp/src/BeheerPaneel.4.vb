@@ -113,7 +113,7 @@ Partial Public Class BeheerPaneel
                                 End Sub
 
         ' Posted so the first search runs after the constructor has finished.
-        Dispatcher.UIThread.Post(Sub() StartOpenZoeken(openId))
+        Dispatcher.UIThread.Post(Async Sub() Await StartAsync(openId))
     End Sub
 
 #End Region

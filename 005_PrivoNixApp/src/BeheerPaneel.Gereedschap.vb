@@ -31,7 +31,7 @@ Partial Public Class BeheerPaneel
         If magBewerken Then
             Dim zoeken As New ZoekVak With {.Watermark = "Toevoegen: zoek materiaal, arbeid, materieel, onderaanneming of een element (code of omschrijving)…"}
             zoeken.Snel = Async Function(t, annuleer)
-                              Return Await _diensten.Beheer.ZoekElementKandidatenAsync(_fiche.Id, t, annuleer)
+                              Return Await _diensten.Beheer.ElementKandidatenAsync(t, annuleer)
                           End Function
             zoeken.Weergave = Function(o As Object)
                                   Dim k = CType(o, ElementKandidaat)
@@ -49,13 +49,9 @@ Partial Public Class BeheerPaneel
                               End Function
             AddHandler zoeken.Gekozen, Async Sub(kandidaat As Object)
                                            Dim k = CType(kandidaat, ElementKandidaat)
-                                           ' Without a positive norm on the candidate, the line
-                                           ' starts with norm 1. A false result means the
-                                           ' article is already in the list.
-                                           Dim toegevoegd = Await _diensten.Beheer.VoegLijnToeAsync(_fiche.Id, k.Type, k.Id, If(k.Norm > 0, k.Norm, 1D))
-                                           If Not toegevoegd Then Melding(Vt("Dit artikel staat hier al in de lijst, gebruik dan de bestaande lijn."))
-                                           ' Totals are refreshed even when nothing was added.
-                                           TrekNaTotalenEnLoon()
+                                           ' The line starts with quantity 1. An article that is
+                                           ' already in the list comes back as the service's message.
+                                           Await SamenstellingWijzigAsync(Function() _diensten.Beheer.LijnToevoegenAsync(_fiche.Id, k.Type, k.Id, 1))
                                        End Sub
             paneel.Children.Add(zoeken)
         End If
@@ -66,11 +62,9 @@ Partial Public Class BeheerPaneel
                                           ' aantal, norm of TP gewijzigd: kostprijs herrekenen (opgeslagen) en de grid verversen
                                           AddHandler rij.Gewijzigd, Async Sub(x)
                                                                         ' Every cell edit is written at once with all
-                                                                        ' editable values of the row. Totals are refreshed
-                                                                        ' whether or not the service accepted it.
-                                                                        Dim r = Await _diensten.Beheer.LijnWijzigenAsync(x.Lijn.Id, x.Aantal, x.TelEen, x.Norm, x.Loonkost)
-                                                                        If Not r.Geldig Then Melding(r.Melding)
-                                                                        TrekNaTotalenEnLoon()
+                                                                        ' editable values of the row; the cost fields
+                                                                        ' follow without rebuilding the grid.
+                                                                        Await SamenstellingWijzigAsync(Function() _diensten.Beheer.LijnWijzigenAsync(_fiche.Id, x.Lijn), False)
                                                                     End Sub
                                           Return rij
                                       End Function).ToList()
@@ -93,7 +87,7 @@ Partial Public Class BeheerPaneel
                                               If e.Key = Key.Delete Then
                                                   ' SelectedItem may be Nothing when no line is
                                                   ' selected.
-                                                  Await VerwijderLijn(TryCast(tabel.SelectedItem, ElementLijnRij))
+                                                  Await VerwijderLijnAsync(TryCast(tabel.SelectedItem, ElementLijnRij))
                                               End If
                                           End Sub
             End If
@@ -115,12 +109,9 @@ Partial Public Class BeheerPaneel
                 herbereken.Classes.Add("Secondary")
                 ToolTip.SetTip(herbereken, "Haalt de actuele kostprijzen van de artikels op en rekent het element opnieuw uit (zoals ‘prijzen berekenen’ in TALTENIX).")
                 AddHandler herbereken.Click, Async Sub(s, e)
-                                                 Dim r = Await RecalculateCostPriceAsync()
-                                                 Melding(r.Melding)
-                                                 ' Reloads the fiche with the returned key so the
-                                                 ' grid and the cost fields show the recalculated
-                                                 ' values.
-                                                 LaadFiche(New String() {r.Sleutel})
+                                                 ' The grid and the cost fields show the recalculated
+                                                 ' values afterwards.
+                                                 Await SamenstellingWijzigAsync(AddressOf RecalculateCostPriceAsync)
                                              End Sub
                 ' Verkoopprijzen uit de lijnen: verkoopprijs 1, 2 en 3 van het element = de som van
                 ' aantal × artikelverkoopprijs. Het overschrijft de huidige verkoopprijzen, dus met bevestiging.
@@ -130,17 +121,15 @@ Partial Public Class BeheerPaneel
                 AddHandler verkoopprijzen.Click, Async Sub(s, e)
                                                      ' Stops when the user cancels. The dialog tells the
                                                      ' user the element still has to be saved afterwards.
-                                                     If Not Await Bevestig("Verkoopprijzen bijwerken", "Overschrijft de huidige verkoopprijzen met de som van aantal en artikelverkoopprijs uit de lijnen. Bewaar daarna nog om het element op te slaan.", "Bijwerken", TryCast(s, Control)) Then Return
-                                                     Dim r = Await ApplySalesPricesFromLinesAsync()
-                                                     Melding(r.Melding)
-                                                     LaadFiche(New String() {r.Sleutel})
+                                                     If Await Dialoog.VraagAsync(Me, "Verkoopprijzen bijwerken", "Overschrijft de huidige verkoopprijzen met de som van aantal en artikelverkoopprijs uit de lijnen. Bewaar daarna nog om het element op te slaan.", "Annuleren", "Bijwerken") <> 1 Then Return
+                                                     Await SamenstellingWijzigAsync(AddressOf ApplySalesPricesFromLinesAsync, True, True)
                                                  End Sub
                 knoppen.Children.Add(herbereken)
                 knoppen.Children.Add(verkoopprijzen)
                 Dim lijnWis As New Button() With {.Content = "Lijn verwijderen"}
                 lijnWis.Classes.Add("Ghost")
                 ToolTip.SetTip(lijnWis, "Verwijdert de gekozen lijn (of druk Delete in de tabel).")
-                AddHandler lijnWis.Click, Async Sub(s, e) Await VerwijderLijn(TryCast(tabel.SelectedItem, ElementLijnRij))
+                AddHandler lijnWis.Click, Async Sub(s, e) Await VerwijderLijnAsync(TryCast(tabel.SelectedItem, ElementLijnRij))
                 knoppen.Children.Add(lijnWis)
                 paneel.Children.Add(knoppen)
             End If
@@ -159,7 +148,7 @@ Partial Public Class BeheerPaneel
         If _samenTotaal Is Nothing Then Return
         ' The total is the plain sum of each row's Totaal. The TP count only adds the
         ' explanatory sentence.
-        Dim metTp = rijen.Count(Function(r) r.Tp)
+        Dim metTp = Enumerable.Count(rijen, Function(r) r.Tp)
         _samenTotaal.Text = If(_diensten.KostprijzenVerborgen, "", VtF($"Totaal kostprijs {rijen.Sum(Function(r) r.Totaal).ToString("€ #,##0.00", NL)}.")) &
             If(metTp > 0, VtF($" {metTp} lijn(en) met TP: die tellen maar één keer, ook als dit element meermaals gebruikt wordt."), "") &
             Vt(" Elke wijziging wordt meteen bewaard.")
@@ -172,13 +161,14 @@ Partial Public Class BeheerPaneel
             .IsReadOnly = True, .SortMemberPath = "Omschrijving", .Tag = "vast",
             .CellTemplate = New FuncDataTemplate(Of ElementLijnRij)(Function(rij, ns)
                                                                         ' Clicking the article name runs the row's command.
-                                                                        Dim t = Zoek.Artikel(rij.Omschrijving, Sub() rij.Commando.Execute(Nothing))
+                                                                        Dim t As Control = Nothing
+                                                                        t = Zoek.Artikel(rij.Omschrijving, Sub() BeheerView.Open(t, rij.Lijn))
                                                                         Dim bloks As New StackPanel() With {.VerticalAlignment = VerticalAlignment.Center}
                                                                         bloks.Children.Add(t)
                                                                         ' The type label is shown only for lines that are
                                                                         ' not Onderdeel.
-                                                                        If rij.Type <> ElementtypeLijn.Onderdeel Then
-                                                                            bloks.Children.Add(New TextBlock With {.Text = Vt(ElementLijn.Naam(CInt(rij.Type))), .FontSize = 10, .Foreground = Thema.Borstel("#7A8494")})
+                                                                        If rij.Lijn.Type <> ElementtypeLijn.Onderdeel Then
+                                                                            bloks.Children.Add(New TextBlock With {.Text = Vt(rij.TypeNaam), .FontSize = 10, .Foreground = Thema.Borstel("#7A8494")})
                                                                         End If
                                                                         Return bloks
                                                                     End Function, False)}

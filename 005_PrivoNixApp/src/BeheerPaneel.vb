@@ -82,7 +82,7 @@ Partial Public Class BeheerPaneel
         AddHandler _grid.SelectionChanged, Async Sub(s, e)
                                                ' A cleared selection or a row of another type
                                                ' reaches ToonFicheAsync as Nothing.
-                                               Await ToonFicheAsync(TryCast(_grid.SelectedItem, BeheerRij))
+                                               Await RijGekozenAsync()
                                            End Sub
 
         Dim zoekrijen As New Grid With {
@@ -106,8 +106,8 @@ Partial Public Class BeheerPaneel
         _btnBewaar.Classes.Add("Primary")
         _btnBewaar.Classes.Add("Bewaar")
         ToolTip.SetTip(_btnBewaar, "Bewaren (Ctrl+S)")
-        AddHandler _btnNieuw.Click, Async Sub(s, e) Await NieuwAsync()
-        AddHandler _btnKopie.Click, Async Sub(s, e) Await KopieerAsync()
+        AddHandler _btnNieuw.Click, Async Sub(s, e) Await NieuwAsync(False)
+        AddHandler _btnKopie.Click, Async Sub(s, e) Await NieuwAsync(True)
         AddHandler _btnVerwijder.Click, Async Sub(s, e) Await VerwijderAsync()
         AddHandler _btnBewaar.Click, Async Sub(s, e) Await BewaarAsync()
         ' Ctrl+S bewaart de kaart.
@@ -134,7 +134,7 @@ Partial Public Class BeheerPaneel
             btnPrijs.Classes.Add("Ghost")
             ToolTip.SetTip(btnPrijs, "De prijzen van een leverancier overnemen uit zijn catalogus; " &
                "de artikels die hem volgen, volgen mee. Je ziet eerst wat er verandert.")
-            AddHandler btnPrijs.Click, Async Sub(s, e) Await PrijsBijwerkenAsync()
+            AddHandler btnPrijs.Click, Async Sub(s, e) Await PrijzenBijwerken.ToonAsync(Me, _diensten, _lijsten.Van("leverancier"))
             knoppen.Children.Add(btnPrijs)
         End If
         If _definitie.Soort = BeheerSoort.Artikels Then
@@ -227,6 +227,10 @@ Partial Public Class BeheerPaneel
         Public Questions As List(Of EtiketVraag)
         Public TitleSuffix As String
         Public Panel As BeheerPaneel
+
+        Public Function CreateView() As Control
+            Return New EtikettenView(Panel._diensten, Function(prijs) Panel._diensten.Etiketten.ArtikelsAsync(Questions, prijs), TitleSuffix)
+        End Function
     End Class
 
     Private Function Mag(nodig As Toegang) As Boolean

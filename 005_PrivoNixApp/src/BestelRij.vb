@@ -349,3 +349,9 @@ Public Class BestelRij
     End Property
 
 End Class
+
+''' <summary>Doel van een bestellijn (target in TALTENIX): naar het project of, zonder project, naar de voorraad.</summary>
+Public Enum Projectnummer
+    Sterkte = 1
+    Blanco = 3
+End Enum

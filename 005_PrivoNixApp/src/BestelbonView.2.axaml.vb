@@ -107,7 +107,7 @@ Partial Public Class BestelbonView
         If keuze <> 1 Then Return
         Try
             Dim r = Await _diensten.Documentacties.DoorboekingVerwijderenAsync(
-                    SqlDocumentacties.Soort.Aankoop, _nummer, 0, rij.Lijn.SeqNr, False, False)
+                    SqlDocumentacties.Soort.Bestelbon, _nummer, 0, rij.Lijn.SeqNr, False, False)
             Await LaadAsync()
             _melding.Text = If(r = 0, "Er was geen doorboeking om te verwijderen.",
                 "Doorboeking verwijderd: de lijn kan opnieuw doorgeboekt worden.")

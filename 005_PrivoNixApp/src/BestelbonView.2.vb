@@ -14,9 +14,6 @@ Partial Public Class BestelbonView
     Inherits UserControl
     Implements ILaadbaar, IHerkenbaar
 
-    ''' <summary>Bij geen enkele prijs tonen in de weergaven en afdrukken.</summary>
-    Private ReadOnly Property GeenPrijzen As Boolean
-
     ''' <summary>
     ''' Rebuilds the whole view for the given order. Filling is flagged and the change flag cleared
     ''' first, so rows added below are not taken for user edits.
@@ -97,10 +94,7 @@ Partial Public Class BestelbonView
                 ToolTip.SetTip(rij, "Klik om de bevestiging te openen.")
                 AddHandler rij.PointerPressed,
                     Async Sub(sender, e)
-                        Await Bevestigingen.OpenHistoriek(_diensten, hist,
-                            Async Function()
-                                Return (Await _diensten.Aankoop.LeesBestelbon(hist.BestelbonId)).Naam
-                            End Function)
+                        Await Bevestigingen.OpenAsync(Me, _diensten, hist)
                         e.Handled = True
                     End Sub
             End If
@@ -111,13 +105,13 @@ Partial Public Class BestelbonView
         _bewaar = New Button With {.Content = "Bewaren", .IsEnabled = bewerkbaar}
         _bewaar.Classes.Add("Primary")
         ToolTip.SetTip(_bewaar, "Bewaren (Ctrl+S)")
-        AddHandler _bewaar.Click, Async Sub() Await bewaar()
+        AddHandler _bewaar.Click, Async Sub() Await BewaarAsync()
         _pdf = New Button With {.Content = "PDF"}
         _pdf.Classes.Add("Secondary")
         ToolTip.SetTip(_pdf,
                        "Afdrukken (Ctrl+P) met de lay-out uit Beheer › Lay-outs: de eigen lay-out of die " &
                        "van TALTENIX. Een nieuwe of gewijzigde bestelbon wordt eerst bewaard.")
-        AddHandler _pdf.Click, Async Sub(sender, e) Await AfdrukVoorbeeldWeergave()
+        AddHandler _pdf.Click, Async Sub(sender, e) Await PdfAsync()
         ' A new order is printable only when it can be edited, because printing saves it first.
         _pdf.IsVisible = Not nieuw OrElse bewerkbaar
         knoppen.Children.Add(_pdf)
@@ -184,7 +178,7 @@ Partial Public Class BestelbonView
         ToolTip.SetTip(_versturen,
                        Vt("Per e-mail naar de leverancier, ") & verstuurWijze &
                        If(b.Verstuurd, Vt(" Deze bestelbon werd al verstuurd."), ""))
-        AddHandler _versturen.Click, Async Sub(sender, e) Await Versturen()
+        AddHandler _versturen.Click, Async Sub(sender, e) Await VersturenAsync()
         _versturen.IsVisible = Not nieuw OrElse bewerkbaar
         knoppen.Children.Add(_versturen)
         If Not nieuw AndAlso bewerkbaar Then
@@ -193,16 +187,13 @@ Partial Public Class BestelbonView
             ToolTip.SetTip(bevestigen,
                            "De orderbevestiging van de leverancier inlezen (PDF of UBL): per lijn zien wat bevestigd " &
                            "is en leverdatum, aantal of prijs overnemen. Je kan het bestand ook op de bestelbon slepen.")
-            AddHandler bevestigen.Click, Async Sub(sender, e) Await Bevestigingen.Inlezen(_diensten, b)
+            AddHandler bevestigen.Click, AddressOf Bevestigen_Klik
             knoppen.Children.Add(bevestigen)
             ' Bouw runs again on every rebuild. The flag registers the drop target only once, so
             ' one dropped file is not processed several times.
             If Not _alsDoel Then
                 _alsDoel = True
-                Bevestigingen.MaakDoel(Me,
-                    Async Function(bestand As Byte(), naam As String)
-                        Await Bevestigingen.Verwerk(_diensten, bewaar, bestand, naam)
-                    End Function)
+                Bevestigingen.MaakDoel(Me, AddressOf VerwerkBevestigingAsync)
             End If
         End If
         ' The save button is always created but only shown when editing is allowed, and then as

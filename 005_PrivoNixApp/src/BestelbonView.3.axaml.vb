@@ -1,5 +1,7 @@
 Imports Avalonia.Controls
 Imports Avalonia.Threading
+Imports PrivoNix.Afdrukken
+Imports PrivoNix.Aankoop
 
 Partial Public Class BestelbonView
     Inherits UserControl
@@ -41,7 +43,7 @@ Partial Public Class BestelbonView
             End If
 
             Dim keuze = Await MailDialoog.NakijkenAsync(Me, bericht)
-            If keuze = MailDialoog.MailKeuze.Geannuleerd Then Return
+            If keuze = MailDialoog.MailKeuze.Annuleren Then Return
 
             _melding.Text = "PDF maken…"
             Dim afdruk = Await _diensten.Afdrukken.PdfAsync(soort, _nummer, Afdrukopties())

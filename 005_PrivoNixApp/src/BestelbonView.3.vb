@@ -23,7 +23,7 @@ Partial Public Class BestelbonView : Inherits UserControl
 
         ' "(geen)" with Waarde 0 is put in front of the loaded statuses. A bon status that matches
         ' none of them falls back to that first entry instead of leaving the box empty.
-        _status = New ComboBox With {.ItemsSource = statuslijst, .HorizontalAlignment = HorizontalAlignment.Stretch, .IsEnabled = bewerk, .SelectedItem = If(statuslijst.FirstOrDefault(Function(k) k.Waarde = b.Status), statuslijst(0))}
+        _status = New ComboBox With {.ItemsSource = statuslijst, .HorizontalAlignment = HorizontalAlignment.Stretch, .IsEnabled = bewerk, .SelectedItem = If(statuslijst.FirstOrDefault(Function(k) k.Waarde = b.StatusCode), statuslijst(0))}
 
         _ref = New TextBox() With {.Text = b.Referentie, .IsEnabled = bewerk}
         _opm1 = New TextBox() With {.Text = b.Opmerking1, .IsEnabled = bewerk}
@@ -33,7 +33,7 @@ Partial Public Class BestelbonView : Inherits UserControl
         _project = New ZoekVak() With {.Watermark = "Geen: voorraad", .Tekst = b.ProjectId, .IsEnabled = bewerk}
 
         _project.Snel = Async Function(t, annuleer)
-                            Return Await _diensten.BestelProjecten.ZoekAsync(t, annuleer)
+                            Return Await ZoekProjectenAsync(t, annuleer)
                         End Function
 
         _project.Weergave = Function(o)
@@ -47,7 +47,7 @@ Partial Public Class BestelbonView : Inherits UserControl
         AddHandler _project.Gekozen, Async Sub(o)
                                          Dim p = DirectCast(o, BestelProject)
 
-                                         ZetProject(p.Id, p.Omschrijving)
+                                         Await ProjectGekozenAsync(p)
                                      End Sub
 
         _projectNaam = New Button With {.HorizontalAlignment = HorizontalAlignment.Left, .Margin = New Thickness(0, 6, 0, 0)}
@@ -150,17 +150,17 @@ Partial Public Class BestelbonView : Inherits UserControl
     Private Function Toevoegbalk() As Control
         Dim toevoegen = New ZoekVak() With {.Watermark = "Artikel toevoegen: code of omschrijving (leeg = wat je het meest bij deze leverancier bestelt)  ·  Enter zonder keuze = tekstlijn"}
 
-        ' The quick search is limited to the bon's supplier. The slow search below passes Nothing
-        ' to search all suppliers.
+        ' The quick search starts from the bon's supplier's codes; the slow search below also
+        ' looks in the descriptions of all articles.
         toevoegen.Snel = Async Function(t, annuleer)
 
-                             Return Await _diensten.BestelArtikels.ZoekAsync(t, _bon.LeverancierId, annuleer)
+                             Return Await ZoekArtikelSnelAsync(t, annuleer)
                          End Function
 
 
         toevoegen.Traag = Async Function(t, annuleer)
 
-                              Return Await _diensten.BestelArtikels.ZoekAsync(t, Nothing, annuleer)
+                              Return Await ZoekArtikelTraagAsync(t, annuleer)
                           End Function
 
         toevoegen.Weergave = Function(o)
@@ -175,8 +175,9 @@ Partial Public Class BestelbonView : Inherits UserControl
                                  Return Regel(artikel.Omschrijving, String.Join("  ·  ", delen.Where(Function(x) x <> "")), If(GeenPrijzen, artikel.Eenheid, Fmt.Prijs(artikel.Aankoopprijs) & If(artikel.Eenheid <> "", " / " & artikel.Eenheid, "")), If(GeenPrijzen, "", artikel.Prijsbron))
                              End Function
 
-        AddHandler toevoegen.Gekozen, AddressOf VoegToe
-        AddHandler toevoegen.EnterZonderKeuze, AddressOf VoegTekstToe
+        Dim regels As New AddLineBarState With {.SearchBox = toevoegen, .Owner = Me}
+        AddHandler toevoegen.Gekozen, AddressOf regels.AddArtikelLine
+        AddHandler toevoegen.EnterZonderKeuze, AddressOf regels.AddOmschrijvingLine
 
         Dim lijnWeg = New Button With {.Content = "Lijn verwijderen", .Margin = New Thickness(8, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Stretch}
 

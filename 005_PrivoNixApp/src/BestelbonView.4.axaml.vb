@@ -56,7 +56,7 @@ Partial Public Class BestelbonView
 
     ' --- Zoeklijnen ---
 
-    Private Async Function ZoekProjectenAsync(v As String, ct As Threading.CancellationToken) As Task(Of IList)
+    Private Async Function ZoekProjectenAsync(v As String, ct As Global.System.Threading.CancellationToken) As Task(Of IList)
 
         ' Each search returns at most 30 results.
         Return Await _diensten.Bestelbonnen.ZoekProjectenAsync(v, 30, ct)
@@ -68,7 +68,7 @@ Partial Public Class BestelbonView
         Await ProjectGekozenAsync(CType(s, BestelProject))
     End Sub
 
-    Private Async Function ZoekArtikelSnelAsync(v As String, ct As Threading.CancellationToken) As Task(Of IList)
+    Private Async Function ZoekArtikelSnelAsync(v As String, ct As Global.System.Threading.CancellationToken) As Task(Of IList)
 
         ' The search is limited to the current order's supplier, so _bon must be set before
         ' searching.
@@ -77,7 +77,7 @@ Partial Public Class BestelbonView
     End Function
 
 
-    Private Async Function ZoekArtikelTraagAsync(v As String, ct As Threading.CancellationToken) As Task(Of IList)
+    Private Async Function ZoekArtikelTraagAsync(v As String, ct As Global.System.Threading.CancellationToken) As Task(Of IList)
 
         Return Await _diensten.Bestelbonnen.ZoekArtikelTraagAsync(v, _bon.LeverancierId, 30, ct)
 

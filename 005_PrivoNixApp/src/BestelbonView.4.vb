@@ -41,12 +41,12 @@ Partial Public Class BestelbonView
                 ToolTip.SetTip(naarVoorraad, "Zoals 'doorboeken naar voorraad' in TALTENIX: materiaal en materieel komen in voorraad (standaardlocatie). Wat je niet ontvangt, wordt backorder.")
                 ' Both receive buttons stay disabled while a receipt runs, so a second click
                 ' cannot start a parallel receipt. Finally re-enables them even when
-                ' OntvangBestelbon throws.
+                ' ReceiveAsync throws.
                 Dim ontvang = Async Function(naar As OntvangstNaar) As Task
                                   naarProject.IsEnabled = False
                                   naarVoorraad.IsEnabled = False
                                   Try
-                                      Await OntvangBestelbon(naar)
+                                      Await (New ReceiptButtons With {.ReceiveButton = naarProject, .ReceiveAllButton = naarVoorraad, .Owner = Me}).ReceiveAsync(naar)
                                   Finally
                                       naarProject.IsEnabled = True
                                       naarVoorraad.IsEnabled = True
@@ -68,17 +68,17 @@ Partial Public Class BestelbonView
                         Async Sub()
                             rechtstreeks.IsEnabled = False
                             Try
-                                Await OpenLeveringsbon()
+                                Await NaarKlantAsync(rechtstreeks)
                             Finally
                                 rechtstreeks.IsEnabled = True
                             End Try
                         End Sub
                     rij.Children.Add(rechtstreeks)
                 End If
-                rij.Children.Add(Midden(Kaart.T("Pas 'Nu binnen' aan als er minder binnenkwam.", "Muted")))
+                rij.Children.Add(Midden(Kaart.CreateTextBlock("Pas 'Nu binnen' aan als er minder binnenkwam.", "Muted")))
             End If
             ' The message line is always added, even when the receive buttons are not shown.
-            rij.Children.Add(Midden(Kaart.Los(_melding)))
+            rij.Children.Add(Midden(Kaart.Detach(_melding)))
             Return rij
         End Function
 
@@ -166,22 +166,22 @@ Partial Public Class BestelbonView
             _som.Children.Clear()
             Dim verborgen = GeenPrijzen
             If Not verborgen Then
-                _som.Children.Add(Kaart.T(VtF($"Besteld: {Fmt.Euro(_rijen.Sum(Function(r) r.Totaal))}"), "SectionTitle"))
+                _som.Children.Add(Kaart.CreateTextBlock(VtF($"Besteld: {Fmt.Euro(_rijen.Sum(Function(r) r.Totaal))}"), "SectionTitle"))
             End If
             ' Weight uses the ordered quantity, not what is still open. For example, 3 units at
             ' 2.5 kg give 7.5 kg.
             Dim gewicht As Double = _rijen.Sum(Function(r) r.Lijn.Besteld * r.Lijn.GewichtPerEenheid)
             If gewicht > 0 AndAlso Documentopties.Lees(BestelOpties, "ShowWeight") Then _
-                _som.Children.Add(Kaart.T(VtF($"Gewicht: {gewicht:#,##0.##} kg"), "SectionTitle"))
+                _som.Children.Add(Kaart.CreateTextBlock(VtF($"Gewicht: {gewicht:#,##0.##} kg"), "SectionTitle"))
             ' Wat nog te ontvangen is, aan de aankoopprijs; lijnen met SeqNr 0 tellen niet.
             Dim nog = _rijen.Where(Function(r) r.Lijn.SeqNr <> 0).Sum(Function(r) Math.Max(0, r.Lijn.Besteld - r.Lijn.Geleverd) * r.Lijn.Aankoopprijs)
             ' Only a saved bon (non-empty Nummer) with visible prices shows the remaining value.
             If _bon.Nummer <> "" AndAlso Not verborgen Then _
-                _som.Children.Add(Kaart.T(VtF($"Nog te ontvangen: {Fmt.Euro(nog)}"), "SectionTitle"))
+                _som.Children.Add(Kaart.CreateTextBlock(VtF($"Nog te ontvangen: {Fmt.Euro(nog)}"), "SectionTitle"))
             ' This uses the same margin as the receive buttons, so the open count matches the
             ' lines they would receive.
-            Dim nogAf = _rijen.Count(Function(r) r.Lijn.Besteld - r.Lijn.Geleverd > 0.000001)
-            _som.Children.Add(Midden(Kaart.T(If(_rijen.Count = 0, "nog geen lijnen: zoek hierboven een artikel",
+            Dim nogAf = _rijen.Where(Function(r) r.Lijn.Besteld - r.Lijn.Geleverd > 0.000001).Count()
+            _som.Children.Add(Midden(Kaart.CreateTextBlock(If(_rijen.Count = 0, "nog geen lijnen: zoek hierboven een artikel",
                 VtF($"{_rijen.Count} lijnen") &
                 If(_bon.Nummer <> "", VtF($", {nogAf} nog open"), "") &
                 If(_bon.ProjectId = "", Vt(" · zonder project gaat alles naar de voorraad"), "")), "Muted")))
@@ -263,11 +263,11 @@ Partial Public Class BestelbonView
         Private Function AfdrukoptiesKnop() As Button
             Dim hidePrice = New CheckBox With {.Content = "Prijzen verbergen op de afdruk"}
             Dim usePartNr = New CheckBox With {.Content = "Code van de leverancier afdrukken in plaats van onze artikelcode"}
-            Dim info = Kaart.T("", "Muted")
+            Dim info = Kaart.CreateTextBlock("", "Muted")
             info.TextWrapping = TextWrapping.Wrap
             info.MaxWidth = 340
             Dim inhoud As New StackPanel With {.Spacing = 8, .Margin = New Thickness(6)}
-            inhoud.Children.Add(Kaart.T("Afdrukopties", "SectionTitle"))
+            inhoud.Children.Add(Kaart.CreateTextBlock("Afdrukopties", "SectionTitle"))
             inhoud.Children.Add(hidePrice)
             inhoud.Children.Add(usePartNr)
             inhoud.Children.Add(info)

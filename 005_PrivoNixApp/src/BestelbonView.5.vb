@@ -18,7 +18,7 @@ Partial Public Class BestelbonView
 
     Private Async Function LaadAsync() As Task
         Try
-            _mag = _diensten.Mag(Bron.Bestellingen, Aanmelding.Toegang.Schrijven)
+            _mag = _diensten.Mag(Aanmelding.TaltenixMenu.Bestelbonnen, Aanmelding.Toegang.Schrijven)
 
             If _statussen Is Nothing Then _statussen = Await _diensten.Bestelbonnen.StatussenAsync()
             If _rechten Is Nothing Then _rechten = Await _diensten.Bestelbonnen.RechtenAsync()

@@ -52,6 +52,13 @@ Partial Public Class BestelbonView
             If(ontbrekend > 0, VtF($"{ontbrekend} lijn{VerkoopTaal.PluralSuffix(ontbrekend, "en")} zonder verkoopprijs (bv. voor de voorraad) tellen niet mee."), ""))
     End Function
 
+    ''' <summary>Opent de bestelhistoriek van het artikel op de gekozen lijn (zonder gekozen lijn: alle bestellijnen).</summary>
+    Private Function GoBackAsync() As Task
+        Dim rij = TryCast(_lijnen?.SelectedItem, BestelRij)
+        _diensten.GaMetTerug(Function() New BestelhistoriekView(_diensten, If(rij?.Lijn.Code, "")), Me)
+        Return Task.CompletedTask
+    End Function
+
     Private Async Function VerwijderAsync() As Task
         ' Continues only when the second button, "Verwijderen" (index 1), is chosen. Cancelling or
         ' closing the dialog leaves the order untouched.
@@ -86,7 +93,7 @@ Partial Public Class BestelbonView
         Await LaadAsync()
     End Sub
 
-    Private Async Function LaadLeveranciersAsync(filter As String, annuleer As Threading.CancellationToken) As Task(Of IList)
+    Private Async Function LaadLeveranciersAsync(filter As String, annuleer As Global.System.Threading.CancellationToken) As Task(Of IList)
         Return Await _diensten.Relaties.ZoekAsync(filter, RelatieFilter.Leverancier, False, 30, annuleer)
     End Function
 

@@ -54,6 +54,7 @@ Partial Public Class BestelbonView
                                  .Tekst = "Saldo voorraad", .Standaard = True, .InErp = False,
                                  .Uitleg = "In TALTENIX (enkel met een VDB-licentie) gaat het verschil tussen besteld en de volledige verpakking als saldo naar de voorraad. De ERP toont of boekt dat saldo niet."}}
 
+    ''' <summary>Bij geen enkele prijs tonen in de weergaven en afdrukken.</summary>
     Private ReadOnly Property GeenPrijzen As Boolean
         Get
             ' AndAlso binds tighter than OrElse, so prices are hidden by the global setting or
@@ -84,7 +85,7 @@ Partial Public Class BestelbonView
             .Schermen = Function() {"Bestelbonnen"},
             .TerugNaar = Function() _terugNaar,
             .Sleutel = Function() If(_bon Is Nothing, "", _bon.Nummer),
-            .OpNummer = AddressOf OpNummerAsync,
+            .OpNummer = AddressOf BuurbonnummersAsync,
             .Openen = Sub(nr)
                           ' The next order gets the same _terugNaar, so Back returns to the
                           ' screen this view was opened from rather than to every order
@@ -95,12 +96,12 @@ Partial Public Class BestelbonView
             .Melding = Sub(t) _melding.Text = t}
         _bladeren.KoppelToetsen(Me)
 
-        ' This placeholder shows until LadenAsync replaces Content.
+        ' This placeholder shows until LaadAsync replaces Content.
         Content = Kaart.Laden("Bestelbon laden…")
-        AddHandler KeyDown, Async Sub(s, e) Await AfhandelenSleutelAsync(s, e)
+        AddHandler KeyDown, AddressOf ToetsOpSchermAangeslagen
         ' Loading is posted rather than awaited, because a constructor cannot await. The view
         ' is therefore returned before any order data exists.
-        Dispatcher.UIThread.Post(Async Sub() Await LadenAsync())
+        Dispatcher.UIThread.Post(Async Sub() Await LaadAsync())
     End Sub
 
     ''' <summary>
@@ -118,13 +119,10 @@ Partial Public Class BestelbonView
             {.Watermark = "Zoek de leverancier: naam, leveranciersnummer, gemeente…",
              .MaxWidth = 640, .HorizontalAlignment = HorizontalAlignment.Left}
         ' An empty query lists the first 50 suppliers; otherwise the search is also capped at
-        ' 50 hits. GeldigeAsync runs before every query.
+        ' 50 hits.
         zoek.Snel = Async Function(t, annuleer)
-                        Await _diensten.GeldigeAsync()
                         Dim l As New List(Of Object)()
-                        For Each r As Relaties.RelatieKort In Await (If(String.IsNullOrWhiteSpace(t),
-                                _diensten.Relaties.LeverancierEersteAsync(50, annuleer),
-                                _diensten.Relaties.LeverancierVindenAsync(t, 50, annuleer)))
+                        For Each r As Relaties.RelatieKort In Await _diensten.Relaties.ZoekAsync(t, Relaties.RelatieFilter.Leverancier, False, 50, annuleer)
                             l.Add(r)
                         Next
                         Return CType(l, IList)
@@ -142,8 +140,7 @@ Partial Public Class BestelbonView
                                      ' A pick with Id 0 is ignored, so no order is saved
                                      ' without a real supplier.
                                      If r.Id = 0 Then Return
-                                     ' Choosing the supplier saves the new order at once.
-                                     Await BewaarNieuweAsync(r.Id)
+                                     LeverancierGeselecteerd(r)
                                  End Sub
         Dim kop As New StackPanel With {.Spacing = 4}
         kop.Children.Add(Kaart.CreateTextBlock("Nieuwe bestelbon", "PageTitle"))

@@ -32,8 +32,8 @@ Public Class BestelbonnenView : Inherits UserControl : Implements ILijstScherm
         _diensten = diensten
 
         Dim koptekst As New StackPanel With {.Spacing = 4}
-        koptekst.Children.Add(Kaart.T("Bestelbonnen", "PageTitle"))
-        Dim uitleg = Kaart.T("Bestellingen bij leveranciers: wat er nog moet binnenkomen en wat te laat is. Open een bestelbon om te ontvangen naar het project of de voorraad.", "PageSubtitle")
+        koptekst.Children.Add(Kaart.CreateTextBlock("Bestelbonnen", "PageTitle"))
+        Dim uitleg = Kaart.CreateTextBlock("Bestellingen bij leveranciers: wat er nog moet binnenkomen en wat te laat is. Open een bestelbon om te ontvangen naar het project of de voorraad.", "PageSubtitle")
         uitleg.TextWrapping = TextWrapping.Wrap
         koptekst.Children.Add(uitleg)
         Dim kop As New Grid With {.Margin = New Thickness(0, 0, 0, 14), .ColumnDefinitions = New ColumnDefinitions("*,Auto")}
@@ -222,20 +222,20 @@ Public Class BestelbonnenView : Inherits UserControl : Implements ILijstScherm
         ' Aankoopprijzen verborgen: enkel aantallen, geen euro's.
         If _diensten.AankoopprijzenVerborgen Then
             Dim tellingen As New UniformGrid With {.Columns = 2, .Margin = New Thickness(0, 0, -12, 4)}
-            tellingen.Children.Add(Klik(Kaart.Kpi("Nog te ontvangen", o.OpenAantal.ToString, "bestelbonnen (laatste 3 jaar)", "Bestelbonnen die nog niet (volledig) binnen zijn. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(0, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
-            tellingen.Children.Add(Klik(Kaart.Kpi("Te laat", o.TeLaatAantal.ToString, "bestelbonnen voorbij de leverdatum", "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(1, ""), "Toon wat te laat is"))
+            tellingen.Children.Add(Klik(Kaart.KpiCard("Nog te ontvangen", o.OpenAantal.ToString, "bestelbonnen (laatste 3 jaar)", "Bestelbonnen die nog niet (volledig) binnen zijn. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(0, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
+            tellingen.Children.Add(Klik(Kaart.KpiCard("Te laat", o.TeLaatAantal.ToString, "bestelbonnen voorbij de leverdatum", "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(1, ""), "Toon wat te laat is"))
             blok.Children.Add(tellingen)
-            blok.Children.Add(Kaart.T("Aankoopprijzen zijn voor jou verborgen (instelling van je gebruiker in TALTENIX).", "Muted"))
+            blok.Children.Add(Kaart.CreateTextBlock("Aankoopprijzen zijn voor jou verborgen (instelling van je gebruiker in TALTENIX).", "Muted"))
             Return blok
         End If
         Dim kpis As New UniformGrid With {.Columns = 3, .Margin = New Thickness(0, 0, -12, 4)}
-        kpis.Children.Add(Klik(Kaart.Kpi("Nog te ontvangen", Fmt.Euro(o.OpenWaarde), VtF($"{o.OpenAantal} bestelbonnen (laatste 3 jaar)"), "Wat besteld is en nog niet (volledig) binnen, aan aankoopprijs. Zoals TALTENIX: niet doorgeboekt = de hele lijn, doorgeboekt = de backorder. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(0, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
-        kpis.Children.Add(Klik(Kaart.Kpi("Te laat", Fmt.Euro(o.TeLaatWaarde), VtF($"{o.TeLaatAantal} bestelbonnen voorbij de leverdatum"), "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(1, ""), "Toon wat te laat is"))
+        kpis.Children.Add(Klik(Kaart.KpiCard("Nog te ontvangen", Fmt.Euro(o.OpenWaarde), VtF($"{o.OpenAantal} bestelbonnen (laatste 3 jaar)"), "Wat besteld is en nog niet (volledig) binnen, aan aankoopprijs. Zoals TALTENIX: niet doorgeboekt = de hele lijn, doorgeboekt = de backorder. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(0, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
+        kpis.Children.Add(Klik(Kaart.KpiCard("Te laat", Fmt.Euro(o.TeLaatWaarde), VtF($"{o.TeLaatAantal} bestelbonnen voorbij de leverdatum"), "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(1, ""), "Toon wat te laat is"))
         ' With no orders last month there is no percentage, which avoids a division by zero.
         ' Example: 12,000 this month against 10,000 gives "▲ 20%"; 8,000 against 10,000 gives "▼
         ' 20%".
         Dim verschil = If(o.VorigeMaand = 0, "", VtF($"{If(o.DezeMaand >= o.VorigeMaand, "▲", "▼")} {Math.Abs(o.DezeMaand - o.VorigeMaand) / Math.Abs(o.VorigeMaand):P0} t.o.v. vorige maand (zelfde dagen)"))
-        kpis.Children.Add(Kaart.Kpi("Besteld deze maand", Fmt.Euro(o.DezeMaand), verschil, "Waarde van de bestelbonnen van deze maand, aan aankoopprijs.", "#5F6773", "#81C019"))
+        kpis.Children.Add(Kaart.KpiCard("Besteld deze maand", Fmt.Euro(o.DezeMaand), verschil, "Waarde van de bestelbonnen van deze maand, aan aankoopprijs.", "#5F6773", "#81C019"))
         blok.Children.Add(kpis)
 
         ' Besteld versus ontvangen per maand (aankoopwaarde).

@@ -44,7 +44,7 @@ Public Module Bestelbonverzending
         ' Per leverancier: eerst het voorstel per mail tonen, pas na
         ' bevestiging versturen via Outlook.
         Dim pane As New StackPanel With {.Spacing = 4}
-        Dim toelichting = Kaart.T("Deze bestelbonnen gaan meteen per mail naar de gekoppelde leverancier, met de PDF en de bestelling als bestand (zoals bij Versturen op de bestelbon). De mailtekst is die van de bestelbonnen in TALTENIX.", "Muted")
+        Dim toelichting = Kaart.CreateTextBlock("Deze bestelbonnen gaan meteen per mail naar de gekoppelde leverancier, met de PDF en de bestelling als bestand (zoals bij Versturen op de bestelbon). De mailtekst is die van de bestelbonnen in TALTENIX.", "Muted")
         toelichting.TextWrapping = Avalonia.Media.TextWrapping.Wrap
         pane.Children.Add(toelichting)
         ' Keeps the address shown in the overview, so the mail goes to exactly the address the
@@ -56,10 +56,10 @@ Public Module Bestelbonverzending
             ' The link's own address wins; the proposal's recipient is only the fallback.
             Dim aan = If(rij.Leverancierskoppeling.Email = "", If(bericht?.Aan, ""), rij.Leverancierskoppeling.Email)
             naBevestiging(rij.Nummer) = aan
-            pane.Children.Add(Kaart.T($"{rij.Nummer}  ·  {rij.Leverancier}  →  {If(aan = "", Vt("(geen e-mailadres!)"), aan)}  ·  {Vt(rij.Leverancierskoppeling.KanaalTekst)}", ""))
+            pane.Children.Add(Kaart.CreateTextBlock($"{rij.Nummer}  ·  {rij.Leverancier}  →  {If(aan = "", Vt("(geen e-mailadres!)"), aan)}  ·  {Vt(rij.Leverancierskoppeling.KanaalTekst)}", ""))
         Next
         For Each fout In overgeslagen
-            pane.Children.Add(Kaart.T(Vt("Niet: ") & fout, "Muted"))
+            pane.Children.Add(Kaart.CreateTextBlock(Vt("Niet: ") & fout, "Muted"))
         Next
 
         ' Only the second button (index 1) sends; any other choice, including closing, returns an

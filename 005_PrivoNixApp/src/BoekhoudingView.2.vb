@@ -18,8 +18,7 @@ Partial Public Class BoekhoudingView
         Dim ophalen = Knop("Ophalen uit het pakket", False)
         AddHandler ophalen.Click,
             Async Sub(s, e)
-                Await HaalOpLijst(Of PakketAankoop)(PakketTypes.Aankopen, $"de aankopen {_purchaseImportButton.Content}", _purchaseFrom.SelectedDate,
-                        Sub(vee) VulAankoopRijen(CType(vee, IEnumerable(Of PakketAankoop))))
+                Await LaadAankopenAsync()
             End Sub
         Dim werkbalk = Rij(Kaart.CreateTextBlock("Vanaf"), _purchaseFrom, ophalen)
 
@@ -43,8 +42,7 @@ Partial Public Class BoekhoudingView
                     Exit Sub
                 End If
 
-                Dim r = CType(_aGrid.SelectedItem, KiesRij(Of PakketAankoop))
-                Await OpenPakketAankoop(r.Item)
+                Await ToonAankoopPdfAsync()
             End Sub
 
         _purchaseImportButton.Classes.Clear()
@@ -54,7 +52,7 @@ Partial Public Class BoekhoudingView
         _purchaseImportButton.IsVisible = _magDoen AndAlso kan.HasFlag(Mogelijkheden.AankoopVaPakket) AndAlso _diensten.Mag(79, Toegang.Zetten)
         AddHandler _purchaseImportButton.Click,
             Async Sub(s, e)
-                Await MaakIn()
+                Await BinnenhalenAsync()
             End Sub
 
         Dim vink = Knop("Alle nieuwe aanvinken", False)
@@ -67,19 +65,7 @@ Partial Public Class BoekhoudingView
         Dim excel = Knop("PDF bekijken", False)
         AddHandler excel.Click,
             Async Sub(s, e)
-                Dim openDlog = New OpenFileDialog()
-                openDlog.AllowMultiple = False
-                openDlog.Directory = Omgeving.SnelToegang
-                openDlog.Filters.Add(New FileDialogFilter() With {.Name = "stdocs-bestanden", .Extensions = New List(Of String) From {"pdf"}})
-                Dim bestanden = Await openDlog.ShowAsync(_diensten.Window)
-                ' Cancelling the dialog gives Nothing or an empty array. Both end the handler.
-                If bestanden Is Nothing OrElse bestanden.Length = 0 Then
-                    Exit Sub
-                End If
-
-                Dim pad = bestanden(0)
-                Await ToonPdfVenster("Pakket", pad, Sub()
-                                                    End Sub)
+                Await ToonAankoopPdfAsync()
             End Sub
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
@@ -129,8 +115,7 @@ Partial Public Class BoekhoudingView
         Dim ophalen = Knop("Ophalen uit het pakket", False)
         AddHandler ophalen.Click,
             Async Sub(s, e)
-                Await HaalOpLijst(Of PakketRelatie)(PakketTypes.Relaties, "de lijst van relaties",
-                        Nothing, Sub(vee) VulPakketRelaties(CType(vee, IEnumerable(Of PakketRelatie))))
+                Await LaadRelatiesAsync()
             End Sub
 
         ' Het overzicht.
@@ -150,58 +135,7 @@ Partial Public Class BoekhoudingView
         vervlecht.IsVisible = _magDoen AndAlso _diensten.Mag(11, Toegang.Veranderen)
         AddHandler vervlecht.Click,
             Async Sub(s, e)
-                Dim keuzes = KeuzesUit(Of RelatieVervlechtingEntry)(_rGrid)
-                ' The confirmation and the updates are reached only with at least one ticked pair.
-                If keuzes.Count = 0 Then
-                    Await _diensten.InfoBox.Toon(Of Object)("Niets gekozen",
-                        "Vink eerst ten minste één paar (pakketcode – TALTENIX-relatie) aan.", Nothing, Nothing)
-                    Exit Sub
-                End If
-                ' Only an explicit Confirm goes on. Any other answer, including closing the box,
-                ' stops before anything is written.
-                If Await _diensten.InfoBox.Toon(Of Boolean)("Code als klantnummer overnemen",
-                        $"De pakketcode wordt het klantnummer van de gekozen TALTENIX-relaties ({keuzes.Count}). Doorgaan?",
-                        Nothing, Nothing, "+Cancel, Confirm") <> StikBox.Confirm Then
-                    Exit Sub
-                End If
-
-                Dim gedaan = 0
-                For Each kz In keuzes
-                    Dim r = CType(kz.Item, RelatieVervlechtingEntry)
-                    ' Each pair is handled on its own. A query that throws drops only that pair,
-                    ' and the loop goes on with the next.
-                    Try
-                        ' Een code die al aan een andere relatie hangt, wordt overgeslagen (nooit dubbel).
-                        Dim bezet = CType(Await _diensten.Db.Query(VraagType.RelatieBestaatAl, False,
-                            Sub(q) q.Text = "select count(*) from Relatie where Id<>@I and Relatienummer=@A", r.RelatieId, r.Code), Integer)
-                        If bezet > 0 Then
-                            Continue For
-                        End If
-                        ' The current name, VAT number and country are read first and written back
-                        ' unchanged. Only Relatienummer takes the package code.
-                        Dim oud = CType(Await _diensten.Db.Query(VraagType.RelatieNaam, Nothing,
-                            Sub(q) q.Text = "select Relatienummer,Naam,Btw,Land from Relatie where Id=@I", r.RelatieId), RelatieNaam)
-                        ' A relation that no longer exists is skipped without an error.
-                        If oud Is Nothing Then
-                            Continue For
-                        End If
-                        Await _diensten.Db.Query(VraagType.RelatieVeranderd, Nothing,
-                            Sub(q) q.Text = "update Relatie set Relatienummer=@De,Naam=@Nw,Btw=@Bw,Land=@La where Id=@I",
-                            r.RelatieId, r.Code, oud.Naam, oud.Btw, oud.Land, Omgeving.Toestel)
-                        ' Only relations that were actually updated are counted. Clashing, missing
-                        ' and failing rows are not, so the reported number can be lower than the
-                        ' number chosen.
-                        gedaan += 1
-                    Catch
-                        ' weg met deze rij
-                    End Try
-                Next
-                r.Log.Schrijf("Boekhouding: {0} relaties vervlochten (code als klantnummer)", gedaan)
-                _rMelding.Text = $"{gedaan} relaties vervlochten: de pakketcode staat nu als klantnummer in TALTENIX."
-                ' The relation names are reloaded after the updates, so the new customer numbers
-                ' show up without restarting.
-                Await ToonRelatieNaam.HerlaadRelatieNamen(_diensten.Db)
-                Await _diensten.InfoBox.Toon(Of Object)("Vervlochten", _rMelding.Text, Nothing, Nothing)
+                Await KoppelRelatieAsync()
             End Sub
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
@@ -219,9 +153,7 @@ Partial Public Class BoekhoudingView
         Dim vergelijken = Knop($"Vergelijken met {pak}", True)
         AddHandler vergelijken.Click,
             Async Sub(s, e)
-                ' An empty date picker falls back to the current calendar year, from 1 January to
-                ' 31 December, so a comparison always has a closed period.
-                Await Vergelijk(If(_compareFrom.SelectedDate, New Date(Date.Today.Year, 1, 1)), If(_compareTo.SelectedDate, New Date(Date.Today.Year, 12, 31)), pak)
+                Await VergelijkAsync()
             End Sub
         AddHandler _cEnkel.IsCheckedChanged, Sub(s, e) ToonVergelijking()
         Dim uitleg = Kaart.CreateTextBlock(VtF($"Zet de facturen en creditnota's van de periode in TALTENIX naast die in {pak}: staat elke factuur erin, met hetzelfde bedrag, ") &
@@ -252,39 +184,17 @@ Partial Public Class BoekhoudingView
         doorgeboekt.IsVisible = _magDoen
         AddHandler doorgeboekt.Click,
             Async Sub(s, e)
-                Dim keuzes = KeuzesUit(Of FactuurDoorgeboektEntry)(_cGrid)
-                ' Nothing is written unless at least one row is chosen.
-                If keuzes.Count = 0 Then
-                    Await _diensten.InfoBox.Toon(Of Object)("Niets gekozen", "Vink eerst ten minste één rij aan.", Nothing, Nothing)
-                    Exit Sub
-                End If
-                For Each kz In keuzes
-                    Await Doorboeking(Of PakketFactuur)(_diensten.Db, "Factuur", kz.Item.FactuurId, "doorgeboekt", True)
-                Next
-                r.Log.Schrijf("Boekhouding: {0} facturen als doorgeboekt aangevinkt (vergelijking)", keuzes.Count)
-                ' The comparison runs again so the rows and badges show the marks that were just
-                ' written.
-                Await Vergelijk(, , pak)
+                Await VinkjeZettenAsync()
             End Sub
         Dim terugdraaien = Knop("Vinkje doorgeboekt weg")
         ToolTip.SetTip(terugdraaien, $"Voor de gekozen rijen die in TALTENIX aangevinkt zijn maar niet in {pak} staan: weer op 'nog niet doorgeboekt', zodat je ze opnieuw kan doorboeken.")
         terugdraaien.IsVisible = _magDoen
         AddHandler terugdraaien.Click,
             Async Sub(s, e)
-                Dim keuzes = KeuzesUit(Of FactuurIndrachtEntry)(_cGrid)
-                If keuzes.Count = 0 Then
-                    Await _diensten.InfoBox.Toon(Of Object)("Niets gekozen", "Vink eerst ten minste één rij aan.", Nothing, Nothing)
-                    Exit Sub
-                End If
-                For Each kz In keuzes
-                    Await Doorboeking(Of PakketFactuur)(_diensten.Db, "Factuur", kz.Item.FactuurId, "doorgeboekt", False)
-                Next
-                r.Log.Schrijf("Boekhouding: {0} facturen als niet-doorgeboekt aangevinkt (vergelijking)", keuzes.Count)
-                ' The comparison runs again so the reset rows show up as not posted.
-                Await Vergelijk(, , pak)
+                Await VinkjeWegAsync()
             End Sub
         Dim excel = Knop("Excel")
-        AddHandler excel.Click, Async Sub(s, e) Await VergelijkingNaarExcel(pak)
+        AddHandler excel.Click, Async Sub(s, e) Await TabelExport.ExporteerAsync(_cGrid, Nothing, "Vergelijking met " & pak)
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         onderPaneel.Children.Add(Rij(doorgeboekt, terugdraaien, excel))

@@ -28,7 +28,7 @@ Partial Public Class BoekhoudingView
 
     Private Function LogboekTab() As Control
         Dim Vernieuw As Button = Knop("Vernieuwen", False)
-        AddHandler Vernieuw.Click, AddressOf KiesVerkoop
+        AddHandler Vernieuw.Click, Async Sub(s, e) Await LaadLogboekAsync()
 
         _lGrid.Columns.Clear()
         ' Shown as day/month/year with a 24-hour clock.
@@ -39,14 +39,14 @@ Partial Public Class BoekhoudingView
         _lGrid.Columns.Add(Kolom.Badge(Of BoekhoudLogRegel)("", Function(l) l.Status, 90))
         _lGrid.Columns.Add(Kolom.Lang("Melding", "Melding", 200))
         EnterOpent.Aan(_lGrid)
-        AddHandler _lGrid.DoubleTapped, AddressOf HaalInhoudOp
+        AddHandler _lGrid.DoubleTapped, AddressOf ToonInhoud
         Dim Inhoud As Button = Knop("Inhoud bekijken", False)
-        AddHandler Inhoud.Click, AddressOf HaalInhoudOp
+        AddHandler Inhoud.Click, AddressOf HaalSync
 
         Dim Kop As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         Kop.Children.Add(Rij(Inhoud))
         Kop.Children.Add(Ouder.Los(_lMelding))
-        AddHandler _tabs.SelectionChanged, AddressOf WisselBedrijf
+        AddHandler _tabs.SelectionChanged, AddressOf LogboekSelectieWijzig
         Return Paneel(Rij(Vernieuw), _lGrid, Kop)
     End Function
 
@@ -62,7 +62,7 @@ Partial Public Class BoekhoudingView
         ' no fields are shown.
         _iPakket.ItemsSource = (New Object() {"(geen koppeling)"}).Concat(_pakketten.Cast(Of Object)()).ToList()
         ' Falls back to the placeholder when there is no company or no package name matches.
-        _iPakket.SelectedItem = If(CObj(_pakketten.FirstOrDefault(Function(k) k.Naam = Kp?.Pakket)), "(geen koppeling)")
+        _iPakket.SelectedItem = If(CObj(_pakketten.FirstOrDefault(Function(k) k.Soort = Kp?.Pakket)), "(geen koppeling)")
         ' Removing before adding keeps exactly one subscription when this tab is built again. The
         ' first time, the selection set above happens before the handler exists, so VulVelden
         ' below fills the fields for it.
@@ -83,14 +83,14 @@ Partial Public Class BoekhoudingView
 
         Dim Doet As Button = Knop("Bewaren", True)
         Doet.IsVisible = _magDoen ' een kijker mag het scherm zien, maar niets veranderen
-        AddHandler Doet.Click, AddressOf BewaarKoppeling
+        AddHandler Doet.Click, AddressOf OnSaveClick
         ' Unlike saving, the connection test is not hidden from users who may only view.
         Dim Test As Button = Knop("Verbinding testen", False)
-        AddHandler Test.Click, AddressOf TestKoppeling
+        AddHandler Test.Click, AddressOf OnTestConnectionClick
 
         _iLink.Classes.Add("Secondary")
         ToolTip.SetTip(_iLink, "Opent de link uit de melding in je browser (en zet ze op het klembord).")
-        AddHandler _iLink.Click, AddressOf OpenMeldinglink
+        AddHandler _iLink.Click, AddressOf OnCopyLinkClick
 
         Kolom.Children.Add(Rij(Doet, Test, _iLink))
         Kolom.Children.Add(Ouder.Los(_iMelding))

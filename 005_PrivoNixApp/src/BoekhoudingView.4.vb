@@ -74,7 +74,7 @@ Partial Public Class BoekhoudingView
                 For Each r In resultaat
                     ' A row is found by Id and Soort together. A result with no matching
                     ' ticked row is skipped.
-                    Dim keuze = keuzes.FirstOrDefault(Function(i) i.Item.Id = r.Id AndAlso i.Item.Soort = r.Soort)
+                    Dim keuze = keuzes.FirstOrDefault(Function(i) i.Item.Id = r.Sleutel AndAlso i.Item.Soort = r.Soort)
                     If keuze IsNot Nothing Then
                         keuze.Melding = If(r.Ok, If(r.Proef, Vt("Proef: klaargemaakt, niet verstuurd"),
                                                            Vt("Doorgeboekt") & If(r.ExternId <> "", " (" & r.ExternId & ")", "")) &

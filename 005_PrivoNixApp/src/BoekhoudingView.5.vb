@@ -17,7 +17,7 @@ Partial Public Class BoekhoudingView
         ' Only the 2000 entries that LogboekAsync returns are searched, and the first match in
         ' that order is shown. An older message is not found, so the "nothing prepared" note
         ' appears.
-        Dim l = (Await _diensten.Boekhouding.LogboekAsync(bk.Bedrijf, 2000)).FirstOrDefault(Function(x) x.Soort = "factuurverkoop" AndAlso x.Sleutel = k.Item.Tools.Ster)
+        Dim l = (Await _diensten.Boekhouding.LogboekAsync(bk.Bedrijf, 2000)).FirstOrDefault(Function(x) x.Soort = "Verkoop" AndAlso x.Sleutel = $"{k.Item.Soort}:{k.Item.Id}")
         If l Is Nothing Then
             _vMelding.Text = "Voor deze factuur is er nog niets klaargemaakt of verstuurd."
             Return
@@ -73,7 +73,7 @@ Partial Public Class BoekhoudingView
             Try
                 Dim resultaten = Await _diensten.Boekhouding.BinnenhalenAsync(bk.Bedrijf, rijen.Select(Function(x) x.Item).ToList(), voortgang, CancellationToken.None)
                 For Each res In resultaten
-                    Dim rij = rijen.FirstOrDefault(Function(x) x.Item.Id = res.Aankoop)
+                    Dim rij = rijen.FirstOrDefault(Function(x) x.Item.ExternId = res.Sleutel)
                     If rij IsNot Nothing Then
                         rij.Melding = If(res.Ok, VertaalFuncties.Vt("In TALTENIX") & If(res.ExternId <> "", " (" & res.ExternId & ")", "") & If(res.Melding <> "", " · " & res.Melding, ""), res.Melding)
                         If res.Ok Then

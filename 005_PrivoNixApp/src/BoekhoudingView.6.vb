@@ -76,7 +76,7 @@ Partial Public Class BoekhoudingView
         _diensten = diensten
         ' Rights are read once here, so a change in access only takes effect in a newly created
         ' view.
-        _magDoen = diensten.Mag(Toegangsonderdeel.BoekhoudKoppeling, Toegang.Volledig)
+        _magDoen = diensten.Mag(TaltenixMenu.Boekhoudkoppeling, Toegang.Volledig)
 
         ' Messages can be long, so every message block wraps instead of widening the layout.
         For Each t In {_vMelding, _aMelding, _rMelding, _oMelding, _cMelding, _lMelding, _iMelding}

@@ -56,7 +56,7 @@ Partial Public Class BoekhoudingView
             Dim Koppeling3 As BoekhoudKoppeling = Koppeling
             If Koppeling3 IsNot Nothing Then
                 ' Nothing when no description has the same Pakket as the chosen link.
-                Return _pakketten.FirstOrDefault(Function(p) p.Pakket = Koppeling3.Pakket)
+                Return _pakketten.FirstOrDefault(Function(p) p.Soort = Koppeling3.Pakket)
             End If
             Return Nothing
         End Get
@@ -98,7 +98,7 @@ Partial Public Class BoekhoudingView
             ' Post queues the load until after this handler returns and the new tabs are in place.
             ' It only happens when the package has Verkoop.
             If kan.HasFlag(Mogelijkheden.Verkoop) Then
-                Dispatcher.UIThread.Post(AddressOf BedrijfGekozenRunner)
+                Dispatcher.UIThread.Post(Async Sub() Await LaadVerkoopAsync())
             End If
         End If
     End Sub
@@ -150,8 +150,8 @@ Partial Public Class BoekhoudingView
 
     Private Function VerkoopTab(kan As Mogelijkheden) As Control
         Dim vernieuwen As Button = Knop("Vernieuwen")
-        AddHandler vernieuwen.Click, AddressOf SalesFilterStateMachine
-        AddHandler _salesIncludePosted.IsCheckedChanged, AddressOf SalesFetchStateMachine
+        AddHandler vernieuwen.Click, AddressOf OnSalesFilterChanged
+        AddHandler _salesIncludePosted.IsCheckedChanged, AddressOf OnSalesFetchRequested
         Dim kop As StackPanel = Rij(Kaart.CreateTextBlock("Van", New String() {}), _salesFrom,
                                     Kaart.CreateTextBlock("tot", New String() {}), _salesTo,
                                     _salesIncludePosted, vernieuwen)
@@ -176,7 +176,7 @@ Partial Public Class BoekhoudingView
         _salesPostButton.Classes.Add("Primary")
         ' Without _magDoen the post button stays hidden, though it is still built and counted.
         _salesPostButton.IsVisible = _magDoen
-        AddHandler _salesPostButton.Click, AddressOf DoeKlik
+        AddHandler _salesPostButton.Click, AddressOf OnPostRequested
 
         Dim allesAan As Button = Knop("Alles aanvinken")
         AddHandler allesAan.Click,
@@ -194,19 +194,19 @@ Partial Public Class BoekhoudingView
 
         Dim gestuurd As Button = Knop("Wat werd er gestuurd?")
         ToolTip.SetTip(gestuurd, "De laatste poging van de gekozen factuur, zoals ze naar het pakket ging (of in proef zou gaan).")
-        AddHandler gestuurd.Click, AddressOf ShowLatestContentMachine
+        AddHandler gestuurd.Click, AddressOf OnShowLatestClick
 
         Dim vinkjeWeg As Button = Knop("Vinkje doorgeboekt weg")
         ToolTip.SetTip(vinkjeWeg, "Voor de aangevinkte facturen: opnieuw als 'nog niet doorgeboekt' (bv. als ze in het pakket verwijderd zijn).")
         ' Hidden without _magDoen, like the post button.
         vinkjeWeg.IsVisible = _magDoen
-        AddHandler vinkjeWeg.Click, AddressOf UnpostedStateMachine
+        AddHandler vinkjeWeg.Click, AddressOf OnUnpostedRequested
 
         Dim vergelijken As Button = Knop(VertaalFuncties.VtF($"Vergelijken met {If(Pakket?.Naam, "het pakket")}…"))
         ToolTip.SetTip(vergelijken, "Dezelfde periode naast wat in het pakket staat: ontbreekt er iets, verschilt een bedrag, klopt het vinkje 'doorgeboekt'?")
         ' Only shown when the package supports Vergelijken.
         vergelijken.IsVisible = kan.HasFlag(Mogelijkheden.Vergelijken)
-        AddHandler vergelijken.Click, AddressOf CompareStateMachine
+        AddHandler vergelijken.Click, AddressOf OnCompareRequested
 
         Dim onder As New StackPanel With {
             .Spacing = 6,

@@ -21,8 +21,8 @@ Public Class CodesView
   Private ReadOnly _zoek As New TextBox() With {.Watermark = "Zoek een soort…", .Margin = New Thickness(0, 0, 0, 8)}
   Private ReadOnly _soorten As New ListBox
   Private ReadOnly _codes As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .SelectionMode = DataGridSelectionMode.Single}
-  Private ReadOnly _titel As TextBlock = Kaart.T("", "SectionTitle")
-  Private ReadOnly _uitleg As TextBlock = Kaart.T("", "Muted")
+  Private ReadOnly _titel As TextBlock = Kaart.CreateTextBlock("", "SectionTitle")
+  Private ReadOnly _uitleg As TextBlock = Kaart.CreateTextBlock("", "Muted")
 
   Private ReadOnly _nl As New TextBox With {.MaxLength = 50}
   Private ReadOnly _fr As New TextBox With {.MaxLength = 50}
@@ -31,7 +31,7 @@ Public Class CodesView
   Private ReadOnly _nieuw As New Button() With {.Content = "+  Nieuwe code"}
   Private ReadOnly _bewaar As New Button() With {.Content = "Bewaren"}
   Private ReadOnly _verwijder As New Button() With {.Content = "Verwijderen"}
-  Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+  Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
 
   Private _alle As New List(Of Codesoort)
   Private _soort As Codesoort
@@ -48,8 +48,8 @@ Public Class CodesView
     ' — kopblok —
     Dim kop As New StackPanel() With {.Spacing = 4}
     kop.Margin = New Thickness(0, 0, 0, 14)
-    kop.Children.Add(Kaart.T("Codes", "PageTitle"))
-    Dim ondertitel = Kaart.T(
+    kop.Children.Add(Kaart.CreateTextBlock("Codes", "PageTitle"))
+    Dim ondertitel = Kaart.CreateTextBlock(
       "De keuzelijsten van TALTENIX: statussen, dagboeken, eenheden, … " &
       "Wat je hier wijzigt, geldt meteen ook in TALTENIX (een TALTENIX die al " &
       "openstaat, ziet het pas na herstarten).", "PageSubtitle")
@@ -153,7 +153,7 @@ Public Class CodesView
 
   Private Shared Function Veld(label As String, c As Control) As Control
     Dim v As New StackPanel() With {.Spacing = 3}
-    v.Children.Add(Kaart.T(label, "FieldLabel"))
+    v.Children.Add(Kaart.CreateTextBlock(label, "FieldLabel"))
     v.Children.Add(c)
     Return v
   End Function
@@ -209,16 +209,16 @@ Public Class CodesView
     ' Adding a code needs the Toevoegen right and editing one needs Aanpassen. Either way the
     ' category itself must be editable.
     Dim schrijven = MagAanpassen() AndAlso
-      _diensten.Mag(Afdeling.Codes, If(nieuwe, Aanmelding.Toegang.Toevoegen, Aanmelding.Toegang.Aanpassen))
+      _diensten.Mag(Aanmelding.TaltenixMenu.Codes, If(nieuwe, Aanmelding.Toegang.Toevoegen, Aanmelding.Toegang.Aanpassen))
     For Each v In {_nl, _fr, _en, _de} : v.IsReadOnly = Not schrijven : Next
     ' Adding depends on the category and the Toevoegen right, not on the code shown.
-    _nieuw.IsEnabled = MagAanpassen() AndAlso _diensten.Mag(Afdeling.Codes, Aanmelding.Toegang.Toevoegen)
+    _nieuw.IsEnabled = MagAanpassen() AndAlso _diensten.Mag(Aanmelding.TaltenixMenu.Codes, Aanmelding.Toegang.Toevoegen)
     _bewaar.IsEnabled = schrijven
     _bewaar.Content = If(nieuwe, "Toevoegen", "Bewaren")
     ' Hidden for unsaved codes, for categories that forbid deletion, and without the Verwijderen
     ' right.
     _verwijder.IsVisible = Not nieuwe AndAlso MagAanpassen() AndAlso _soort.VerwijderenKan AndAlso
-        _diensten.Mag(Afdeling.Codes, Aanmelding.Toegang.Verwijderen)
+        _diensten.Mag(Aanmelding.TaltenixMenu.Codes, Aanmelding.Toegang.Verwijderen)
   End Sub
 
   ' — laden en opslaan —
@@ -319,8 +319,7 @@ Public Class CodesView
     ' An unsaved code (Waarde 0) has nothing to delete.
     If _huidig Is Nothing OrElse _huidig.Waarde = 0 OrElse _soort Is Nothing Then Return
     If Await Dialoog.VraagAsync(Me, "Code verwijderen?",
-         VtF($"""{_huidig.Nederlands}"" (nr {_huidig.Waarde}) uit {_soort.Naam} verwijderen? " &
-             "Documenten die deze code gebruiken, tonen dan geen omschrijving meer."),
+         VtF($"""{_huidig.Nederlands}"" (nr {_huidig.Waarde}) uit {_soort.Naam} verwijderen? Documenten die deze code gebruiken, tonen dan geen omschrijving meer."),
          {"Annuleren", "Verwijderen"}) <> 1 Then Return
     Try
       Await _diensten.Codes.VerwijderAsync(_soort.Code, _huidig.Waarde)

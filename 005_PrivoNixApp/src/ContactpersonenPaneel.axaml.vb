@@ -84,17 +84,17 @@ Public Class ContactpersonenPaneel
 
         ' Volgnr 0 marks a contact that has not been saved yet.
         Me.FindControl(Of TextBlock)("TxtKop").Text = If(c.Volgnr = 0, "Nieuwe contactpersoon", c.Naam)
-        Zet(Me, "TxtNaam", c.Naam)
-        Zet(Me, "TxtTitel", c.Titel)
-        Zet(Me, "TxtFunctie", c.Functie)
-        Zet(Me, "TxtAfdeling", c.Afdeling)
-        Zet(Me, "TxtGsm", c.Gsm)
-        Zet(Me, "TxtTelWerk", c.TelefoonWerk)
-        Zet(Me, "TxtTelPrive", c.TelefoonPrive)
-        Zet(Me, "TxtEmail", c.Email)
-        Zet(Me, "TxtEmailPrive", c.EmailPrive)
-        Zet(Me, "TxtOpmerking", c.Opmerking)
-        Keuzes(Me, "CmbTaal", _talen, c.Taal)
+        Velden.Zet(Me, "TxtNaam", c.Naam)
+        Velden.Zet(Me, "TxtTitel", c.Titel)
+        Velden.Zet(Me, "TxtFunctie", c.Functie)
+        Velden.Zet(Me, "TxtAfdeling", c.Afdeling)
+        Velden.Zet(Me, "TxtGsm", c.Gsm)
+        Velden.Zet(Me, "TxtTelWerk", c.TelefoonWerk)
+        Velden.Zet(Me, "TxtTelPrive", c.TelefoonPrive)
+        Velden.Zet(Me, "TxtEmail", c.Email)
+        Velden.Zet(Me, "TxtEmailPrive", c.EmailPrive)
+        Velden.Zet(Me, "TxtOpmerking", c.Opmerking)
+        Velden.Keuzes(Me, "CmbTaal", _talen, c.Taal)
 
         ' Only a saved contact can be deleted.
         Me.FindControl(Of Button)("BtnVerwijder").IsVisible = _magWijzigen AndAlso c.Volgnr <> 0
@@ -127,17 +127,17 @@ Public Class ContactpersonenPaneel
             .RelatieId = _relatieId,
             .Volgnr = _huidig.Volgnr,
             .GewijzigdOp = _huidig.GewijzigdOp,
-            .Naam = Lees(Me, "TxtNaam"),
-            .Titel = Lees(Me, "TxtTitel"),
-            .Functie = Lees(Me, "TxtFunctie"),
-            .Afdeling = Lees(Me, "TxtAfdeling"),
-            .Gsm = Lees(Me, "TxtGsm"),
-            .TelefoonWerk = Lees(Me, "TxtTelWerk"),
-            .TelefoonPrive = Lees(Me, "TxtTelPrive"),
-            .Email = Lees(Me, "TxtEmail"),
-            .EmailPrive = Lees(Me, "TxtEmailPrive"),
-            .Opmerking = Lees(Me, "TxtOpmerking"),
-            .Taal = Gekozen(Me, "CmbTaal", _huidig.Taal)}
+            .Naam = Velden.Lees(Me, "TxtNaam"),
+            .Titel = Velden.Lees(Me, "TxtTitel"),
+            .Functie = Velden.Lees(Me, "TxtFunctie"),
+            .Afdeling = Velden.Lees(Me, "TxtAfdeling"),
+            .Gsm = Velden.Lees(Me, "TxtGsm"),
+            .TelefoonWerk = Velden.Lees(Me, "TxtTelWerk"),
+            .TelefoonPrive = Velden.Lees(Me, "TxtTelPrive"),
+            .Email = Velden.Lees(Me, "TxtEmail"),
+            .EmailPrive = Velden.Lees(Me, "TxtEmailPrive"),
+            .Opmerking = Velden.Lees(Me, "TxtOpmerking"),
+            .Taal = Velden.Gekozen(Me, "CmbTaal", _huidig.Taal)}
 
         Try
             Dim res = Await _diensten.RelatieDetails.BewaarContactpersoonAsync(c)

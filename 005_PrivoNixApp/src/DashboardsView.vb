@@ -28,7 +28,7 @@ Public Class DashboardsView
         .Margin = New Thickness(0, 0, 0, 10)
     }
     Private ReadOnly _raster As BordRaster = New BordRaster()
-    Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _leeg As ContentControl = New ContentControl() With {.IsVisible = False}
     Private ReadOnly _vernieuw As Button = New Button() With {
         .Content = "Vernieuwen", .VerticalAlignment = VerticalAlignment.Top
@@ -58,8 +58,8 @@ Public Class DashboardsView
         _d = d
 
         Dim kop = New StackPanel() With {.Spacing = 4}
-        kop.Children.Add(Kaart.T("Dashboards", "PageTitle"))
-        Dim uitleg = Kaart.T("Je eigen borden met kerncijfers en grafieken. Klik op een cijfer, staaf of regel om de lijst te openen; met Bewerken stel je de tegels zelf samen.", "PageSubtitle")
+        kop.Children.Add(Kaart.CreateTextBlock("Dashboards", "PageTitle"))
+        Dim uitleg = Kaart.CreateTextBlock("Je eigen borden met kerncijfers en grafieken. Klik op een cijfer, staaf of regel om de lijst te openen; met Bewerken stel je de tegels zelf samen.", "PageSubtitle")
         uitleg.TextWrapping = TextWrapping.Wrap
         kop.Children.Add(uitleg)
         _vernieuw.Classes.Add("Secondary")
@@ -475,7 +475,7 @@ Public Class DashboardsView
         Dim veld As New TextBox() With {.Text = standaard}
         veld.MinWidth = 360
         Dim inhoud As New StackPanel() With {.Spacing = 6}
-        inhoud.Children.Add(Kaart.T("Naam van het bord", "FieldLabel"))
+        inhoud.Children.Add(Kaart.CreateTextBlock("Naam van het bord", "FieldLabel"))
         inhoud.Children.Add(veld)
         ' Background priority runs this after the dialog below has opened. Focusing the box
         ' before it is shown would have no effect.
@@ -586,7 +586,7 @@ Public Class DashboardsView
             Dim regel As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,Auto,Auto")}
             Dim tekst As New StackPanel()
             tekst.Children.Add(New TextBlock() With {.Text = b.Naam, .FontWeight = FontWeight.SemiBold})
-            tekst.Children.Add(Kaart.T(VtF($"van {If(b.EigenaarNaam = "", "?", b.EigenaarNaam)} · {b.Tegels.Count} tegel(s)") &
+            tekst.Children.Add(Kaart.CreateTextBlock(VtF($"van {If(b.EigenaarNaam = "", "?", b.EigenaarNaam)} · {b.Tegels.Count} tegel(s)") &
                 If(b.Standaard, Vt(" · standaard voor nieuwe gebruikers"), ""), "Muted"))
             regel.Children.Add(tekst)
 
@@ -671,13 +671,13 @@ Public Class DashboardsView
             veld.SelectedIndex = Math.Max(0, keuzes.FindIndex(Function(x) x.Boven = toestand.Database))
 
         Dim inhoud As New StackPanel() With {.Spacing = 8, .MaxWidth = 620}
-        Dim uitleg = Kaart.T("TALTENIX Inzicht (TaltenixBI) is een aparte database met kant-en-klare cijfers (bi.*): projectgezondheid, klanten, nacalculatie, cash … De dashboards lezen er enkel uit. Automatisch = de database waarvan bi.Info naar deze TALTENIX-database wijst.", "Muted")
+        Dim uitleg = Kaart.CreateTextBlock("TALTENIX Inzicht (TaltenixBI) is een aparte database met kant-en-klare cijfers (bi.*): projectgezondheid, klanten, nacalculatie, cash … De dashboards lezen er enkel uit. Automatisch = de database waarvan bi.Info naar deze TALTENIX-database wijst.", "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         inhoud.Children.Add(uitleg)
-        inhoud.Children.Add(Kaart.T(
+        inhoud.Children.Add(Kaart.CreateTextBlock(
             VtF($"Nu: {If(toestand.Database = "", Vt("geen"), toestand.Database)} ({Vt(toestand.Bron)})"), "Body"))
         If toestand.Melding <> "" Then
-            Dim m = Kaart.T(toestand.Melding, "Muted")
+            Dim m = Kaart.CreateTextBlock(toestand.Melding, "Muted")
             m.TextWrapping = TextWrapping.Wrap
             inhoud.Children.Add(m)
         End If
@@ -693,7 +693,7 @@ Public Class DashboardsView
         Await LaadBiAsync()
         Dim nu = Await _d.Dashboards.BiAsync(False)
         ' Only sources with Bron "bi" are counted.
-        Meld(VtF($"TALTENIX Inzicht: {If(nu.Database = "", Vt("niet gebruikt"), nu.Database)}. {_datasets.Count(Function(x) x.Bron = "bi")} gegevensbronnen uit Inzicht."))
+        Meld(VtF($"TALTENIX Inzicht: {If(nu.Database = "", Vt("niet gebruikt"), nu.Database)}. {Enumerable.Count(_datasets, Function(x) x.Bron = "bi")} gegevensbronnen uit Inzicht."))
         BouwRaster()
     End Function
 

@@ -697,6 +697,11 @@ Public Class Diensten
         Navigeer?.Invoke(scherm)
     End Sub
 
+    ''' <summary>Toont de fiche van deze relatie.</summary>
+    Public Sub OpenRelatie(id As Integer)
+        Ga(New RelatieFicheView(Me, id))
+    End Sub
+
     Private ReadOnly _vensters As New List(Of ExtraVenster)
 
     ''' <summary>Hoofdvenster naast de geopende extra vensters.</summary>

@@ -153,7 +153,7 @@ Public Class DocumentenPaneel
                 Veld("", _printers(i - 1).Liggend)))
             _kaart.Children.Add(KaartRand(blok))
         Next
-        For Each t In {_map, _bestand, _bestandAlt, _alias, _aliasAlt}
+        For Each t As TextBox In {_map, _bestand, _bestandAlt, _alias, _aliasAlt}
             AddHandler t.TextChanged, Sub() Gewijzigd()
         Next
         ' The reachability line depends only on map and file, so only those two trigger a
@@ -168,7 +168,7 @@ Public Class DocumentenPaneel
         Next
         For Each p In _printers
             AddHandler p.Drukker.TextChanged, Sub() Gewijzigd()
-            For Each t In {p.Kopies, p.Lade, p.Bereik, p.AantalPaginas}
+            For Each t As TextBox In {p.Kopies, p.Lade, p.Bereik, p.AantalPaginas}
                 AddHandler t.TextChanged, Sub() Gewijzigd()
             Next
             AddHandler p.Duplex.SelectionChanged, Sub() Gewijzigd()

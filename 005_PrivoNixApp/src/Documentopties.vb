@@ -166,7 +166,7 @@ Public Module Documentopties
         ' acties may be Nothing or empty. In that case no separator or buttons are added.
         If acties IsNot Nothing AndAlso acties.Count > 0 Then
             inhoud.Children.Add(New Border With {.Height = 1, .Background = Thema.Borstel("#E3E7EB"), .Margin = New Thickness(0, 4)})
-            For Each actie In acties
+            For Each actie As Documentactie In acties
                 Dim Actie1 = actie
                 Dim het = New Button With {.Content = Actie1.Tekst, .HorizontalAlignment = HorizontalAlignment.Left}
                 het.Classes.Add("Secondary")

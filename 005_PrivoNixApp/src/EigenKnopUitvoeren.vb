@@ -155,7 +155,7 @@ Public Module EigenKnopUitvoeren
         If u.Regels.Count > 60 Then inhoud.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"… en nog {u.Regels.Count - 60} regel(s): zie het logboek (Beheer › Eigen tabellen)."), "Muted"))
         ' Distinct gives one button per file, even when the run reports the same path more than
         ' once.
-        For Each bron In u.Bestanden.Distinct
+        For Each bron As String In u.Bestanden.Distinct
             Dim d = bron
             Dim h As New Button With {.Content = VertaalFuncties.Vt("Openen: ") & Path.GetFileName(d), .HorizontalAlignment = HorizontalAlignment.Left}
             h.Classes.Add("Secondary") : ToolTip.SetTip(h, d)

@@ -376,7 +376,7 @@ Public Class EigenTabellenBeheerView : Inherits UserControl
             .Koppeling = Koppelingen(Math.Max(0, _koppeling.SelectedIndex)).Naam,
             .InMenu = _inMenu.IsChecked.GetValueOrDefault(), .EnkelBeheerders = _beheerders.IsChecked.GetValueOrDefault(),
             .Actief = _actief.IsChecked.GetValueOrDefault(), .Volgorde = _huidig.Volgorde}
-        For Each regel In _velden
+        For Each regel As VeldRegel In _velden
             t.Velden.Add(New EigenVeld With {
                 .Id = regel.Veld.Id, .Sleutel = regel.Veld.Sleutel,
                 .Label = If(regel.Label.Text, "").Trim(),

@@ -12,7 +12,6 @@ Partial Public Class EigenWeergave
     Inherits UserControl
 
     Private Const Maximum As Integer = 20000
-    Friend Shared ReadOnly Periodes As (String, String, Func(Of Date?))()
 
     Private Sub BouwKolommen()
         _grid.Columns.Clear()
@@ -39,7 +38,7 @@ Partial Public Class EigenWeergave
             ' The header is built once per rebuild, so its sort arrow and filter mark only
             ' change when BouwKolommen runs again.
             kolom.HeaderTemplate = New FuncDataTemplate(Of Object)(Function(x, s) Kop(sleutel), False)
-            kolom.CellTemplate = New FuncDataTemplate(Of Object)(Function(x, s) Cel(expr, rechts), False)
+            kolom.CellTemplate = New FuncDataTemplate(Of Object)(Function(x, s) (New ColumnContext(Nothing) With {.BindingPath = expr, .AlignRight = rechts}).BuildCell(x, s), False)
             AddHandler kolom.PropertyChanged, Sub(s, e)
                                                   ' Each width change restarts the save timer instead
                                                   ' of saving at once, so dragging a column edge saves
@@ -107,7 +106,7 @@ Partial Public Class EigenWeergave
         ' Free-text search only looks in the chosen columns, not in hidden ones.
         Dim uiGekozen = _instelling.Kolommen.Select(Function(k) Index(k.Sleutel)).Where(Function(i) i >= 0).ToArray
         Return _rijen.Where(Function(rij)
-                                For Each filter In filters
+                                For Each filter As (Integer, HashSet(Of String)) In filters
                                     Dim t = rij.Teksten(filter.Item1)
                                     ' A row must match every active filter exactly, ignoring
                                     ' case. The search then needs a substring hit in at least
@@ -129,7 +128,7 @@ Partial Public Class EigenWeergave
         If sor >= 0 Then
             ' This sorts on the typed compare values, not on the display texts, so numbers and
             ' dates sort by value.
-            Dim oplopend As Comparison(Of WeergaveTabelRij) = Function(a, b) Vergelijk(a.Vergelijk(sor), b.Vergelijk(sor))
+            Dim oplopend As Comparison(Of WeergaveTabelRij) = Function(a, b) Vergelijk(a.Waarden(sor), b.Waarden(sor))
             If _instelling.Aflopend Then
                 ' Descending swaps the arguments, so rows without a value move from first to
                 ' last.
@@ -198,7 +197,7 @@ Partial Public Class EigenWeergave
         Dim def = _perSleutel(sleutel)
         ' Values are grouped ignoring case. The first row's compare value stands for the
         ' group, and counts cover only rows passing the other filters.
-        Dim keuzes = Gefilterd(sleutel).GroupBy(Function(r) r.Teksten(i), StringComparer.OrdinalIgnoreCase).Select(Function(g) (w:=g.Key, x:=g.First.Vergelijk(i), n:=g.Count)).ToList
+        Dim keuzes = Gefilterd(sleutel).GroupBy(Function(r) r.Teksten(i), StringComparer.OrdinalIgnoreCase).Select(Function(g) (w:=g.Key, x:=g.First.Waarden(i), n:=g.Count)).ToList
         ' The empty value always goes last; the others follow Vergelijk order.
         keuzes.Sort(Function(a, b) If(a.w = Leeg, If(b.w = Leeg, 0, 1), If(b.w = Leeg, -1, Vergelijk(a.x, b.x))))
         Dim bestaand As List(Of String) = Nothing

@@ -13,8 +13,6 @@ Partial Public Class EigenWeergave
     Private Const KopUitleg As String =
         "Klik: deze groep dicht- of openklappen · Ctrl+klik: alle groepen · Rechtsklik: meer"
 
-    Friend Shared ReadOnly Periodes As (String, String, Func(Of Date?))()
-
     Private Function Standaard(naam As String) As WeergaveInstelling
         Dim w As New WeergaveInstelling With {
             .Naam = naam,
@@ -281,32 +279,10 @@ Partial Public Class EigenWeergave
             labelKolom = volgorde.Select(Function(k) Index(k)).FirstOrDefault(Function(i) i >= 0, 0)
         End If
         Dim totalenCols = _geladenKolommen.Count
+        Dim som As New GroupingState(Nothing) With {.ColumnKeys = volgorde, .HiddenColumns = totalenSet, .GroupColumn = gi,
+            .ColumnCount = totalenCols, .AggregateColumns = totalenIdx.Select(Function(x) (x.Index, x.Soort)).ToList(), .LabelColumn = labelKolom}
         Dim totaal = Function(niveau As Integer, groep As String, tekst As String,
-                              bronnen As IEnumerable(Of WeergaveTabelRij)) As WeergaveTabelRij
-
-                         Dim t As Decimal? = Nothing
-                         Dim teksten As New List(Of String)()
-                         For i = 0 To totalenCols - 1
-                             If totalenSet.Contains(i) Then
-                                 teksten.Add(Nothing)
-                             Else
-                                 teksten.Add("")
-                             End If
-                         Next
-                         If labelKolom < teksten.Count Then teksten(labelKolom) = tekst
-                         For Each si In totalenIdx
-                             teksten(si.Index) = WeergaveTotaal.Bereken(bronnen.Select(Function(r) r.Totalen(si.Index)), si.Soort)
-                         Next
-
-                         Dim rij As New WeergaveTabelRij() With {
-                              .Bron = Nothing,
-                              .Soort = niveau,
-                              .Groep = groep,
-                              .Teksten = teksten
-                          }
-                         rij.Bedrag = t
-                         Return rij
-                     End Function
+                              bronnen As IEnumerable(Of WeergaveTabelRij)) som.BuildSummaryRow(niveau, groep, tekst, bronnen)
 
         Dim resultaat As New List(Of WeergaveTabelRij)()
 
@@ -337,7 +313,7 @@ Partial Public Class EigenWeergave
             Next
 
             _allesKnop.Content = If(groepen.Any(Function(g) Not _dicht.Contains(g.Key)),
-                                    Vt(""), Vt("Alles openklappen"))
+                                    Vt("Alles dichtklappen"), Vt("Alles openklappen"))
         Else
             resultaat.AddRange(lijst)
         End If

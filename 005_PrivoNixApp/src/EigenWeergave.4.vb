@@ -52,7 +52,8 @@ Partial Public Class EigenWeergave : Inherits UserControl
                                           .IsChecked = _instelling.Totalen.Contains(sleutel, StringComparer.OrdinalIgnoreCase)}
             ToolTip.SetTip(som, "De som per groep en onderaan, van wat er na de filters zichtbaar is.")
             AddHandler som.IsCheckedChanged, Sub(s, e)
-                                                 Alleen(_instelling.Totalen, sleutel, som.IsChecked = True)
+                                                 _instelling.Totalen.RemoveAll(Function(k) String.Equals(k, sleutel, StringComparison.OrdinalIgnoreCase))
+                                                 If som.IsChecked = True Then _instelling.Totalen.Add(sleutel)
                                                  Bewaar()
                                                  Toon()
                                              End Sub
@@ -210,7 +211,8 @@ Partial Public Class EigenWeergave : Inherits UserControl
             ' Kinds follow the order of the loaded columns, not of the view's columns, so each row
             ' value gets the kind of its own loaded column.
             Dim soorten = data.Kolommen.Select(AddressOf GetColumnKind).ToArray()
-            _rijen = data.Rijen.Select(Function(r) New WeergaveTabelRij(r, soorten)).ToList()
+            Dim rijMaker As New LoadResultContext With {.SoortTypes = soorten}
+            _rijen = data.Rijen.Select(AddressOf rijMaker.CreateTableRow).ToList()
             BouwKolommen()
             Toon()
             _info.Text &= $" · {klok.ElapsedMilliseconds} ms"

@@ -28,7 +28,7 @@ Partial Public Class EigenWeergave
         Dim Columns = _instelling.Kolommen.Where(AddressOf HasColumnDefinition).Select(AddressOf GetColumnDefinition).
                     Concat(_alle.Where(AddressOf IsColumnUnused)).ToList()
 
-        Dim VisibleKeys As New HashSet(Of String)(_instelling.Kolommen.Select(Function(k) k.Naam), StringComparer.OrdinalIgnoreCase)
+        Dim VisibleKeys As New HashSet(Of String)(_instelling.Kolommen.Select(Function(k) k.Sleutel), StringComparer.OrdinalIgnoreCase)
 
         ' Zoekfilter: toont de gekozen kolommen en de kolommen die aan de zoektekst voldoen.
         Dim ColumnsPanel As New StackPanel With {.Spacing = 2}
@@ -40,10 +40,10 @@ Partial Public Class EigenWeergave
                         For Each k In Columns
                             ' A ticked column is always listed. An unticked one appears only
                             ' when the search text is non-empty and matches its name or title.
-                            Dim zichtbaar = VisibleKeys.Contains(k.Naam) OrElse
-                                (zoekText <> "" AndAlso (k.Naam.Contains(zoekText, StringComparison.OrdinalIgnoreCase) OrElse k.Titel.Contains(zoekText, StringComparison.OrdinalIgnoreCase)))
+                            Dim zichtbaar = VisibleKeys.Contains(k.Sleutel) OrElse
+                                (zoekText <> "" AndAlso (k.Sleutel.Contains(zoekText, StringComparison.OrdinalIgnoreCase) OrElse k.Titel.Contains(zoekText, StringComparison.OrdinalIgnoreCase)))
                             If zichtbaar Then
-                                Dim sleutel = k.Naam
+                                Dim sleutel = k.Sleutel
                                 Dim vink As New CheckBox With {.Content = k.Titel, .IsChecked = VisibleKeys.Contains(sleutel)}
                                 AddHandler vink.IsCheckedChanged, Sub()
                                                                       If vink.IsChecked = True Then
@@ -83,18 +83,18 @@ Partial Public Class EigenWeergave
             If VisibleKeys.Count = 0 Then Await Dialoog.VraagAsync(Me, "Kolommen", "Kies minstens één kolom.", New String() {"OK"}) : Exit Function
 
             ' De breedtes van de bestaande kolommen blijven behouden.
-            Dim Widths = _instelling.Kolommen.ToDictionary(Function(k) k.Naam, Function(k) k.Breedte, StringComparer.OrdinalIgnoreCase)
+            Dim Widths = _instelling.Kolommen.ToDictionary(Function(k) k.Sleutel, Function(k) k.Breedte, StringComparer.OrdinalIgnoreCase)
             ' The saved order follows the Columns list, not the order of ticking. A newly
             ' shown column gets width 0.
-            _instelling.Kolommen = Columns.Where(Function(k) VisibleKeys.Contains(k.Naam)).Select(
-                          Function(k) New WeergaveKolomKeuze(k.Naam, If(Widths.ContainsKey(k.Naam), Widths(k.Naam), 0)) With {.Titel = If(k.Instelling, k.Titel)}).ToList()
+            _instelling.Kolommen = Columns.Where(Function(k) VisibleKeys.Contains(k.Sleutel)).Select(
+                          Function(k) New WeergaveKolomKeuze With {.Sleutel = k.Sleutel, .Breedte = If(Widths.ContainsKey(k.Sleutel), Widths(k.Sleutel), 0)}).ToList()
         End If
 
         ' Filters op kolommen die niet meer getoond worden, vallen weg; hetzelfde geldt voor de sorteerstand.
         For Each naam In _instelling.Filters.Keys.ToList()
             ' Filters are keyed by column name. A filter goes when no kept column has that
             ' name.
-            If Not _instelling.Kolommen.Any(Function(k) k.Naam = naam) Then _instelling.Filters.Remove(naam)
+            If Not _instelling.Kolommen.Any(Function(k) k.Sleutel = naam) Then _instelling.Filters.Remove(naam)
         Next
         If Not _instelling.Kolommen.Any(AddressOf IsSortedColumn) Then _instelling.Sorteer = ""
         Bewaar()

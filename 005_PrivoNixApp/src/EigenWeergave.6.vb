@@ -72,7 +72,7 @@ Partial Public Class EigenWeergave
         Dim titel As String = String.Format("{0} - {1}", _sleutel, _instelling.Naam)
         Dim fout = ""
         Try
-            Dim weg As String = Await Task.Run(Function() SchrijfExcel(kolommen, rijen, titel))
+            Dim weg As String = Await Task.Run(Function() (New ExcelExport With {.Kolommen = kolommen, .Tabel = rijen, .ExportName = titel, .View = Me}).ExportToExcel())
             Process.Start(New ProcessStartInfo(weg) With {.UseShellExecute = True})
         Catch ex As Exception
             fout = ex.Message

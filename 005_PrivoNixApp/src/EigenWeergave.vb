@@ -123,22 +123,22 @@ Partial Public Class EigenWeergave
         kolommen.Classes.Add("Secondary")
         ToolTip.SetTip(kolommen,
             "Kiezen welke kolommen je ziet, en in welke volgorde. Breedte: sleep de rand van een kolomkop; volgorde: sleep de kop.")
-        AddHandler kolommen.Click, Async Sub() Await KiesKolommen()
+        AddHandler kolommen.Click, AddressOf OnKolommenKiezenClick
         Dim nieuw As New Button With {.Content = "+  Nieuwe weergave", .Margin = New Thickness(8, 0, 0, 0),
                                       .VerticalAlignment = VerticalAlignment.Stretch}
         nieuw.Classes.Add("Secondary")
-        AddHandler nieuw.Click, Async Sub() Await NieuweWeergave()
+        AddHandler nieuw.Click, AddressOf OnNieuweWeergaveClick
         Dim beheer As New Button With {.Content = "⋯", .Margin = New Thickness(4, 0, 0, 0),
                                        .VerticalAlignment = VerticalAlignment.Stretch, .MinWidth = 36}
         beheer.Classes.Add("Secondary")
         ToolTip.SetTip(beheer, "Hernoemen, kopiëren of verwijderen")
         Dim menu As New MenuFlyout()
         Dim hernoem As New MenuItem With {.Header = "Hernoemen…"}
-        AddHandler hernoem.Click, Async Sub() Await HernoemWeergave()
+        AddHandler hernoem.Click, AddressOf OnHernoemClick
         Dim kopie As New MenuItem With {.Header = "Kopie maken…"}
-        AddHandler kopie.Click, Async Sub() Await KopieerWeergave()
+        AddHandler kopie.Click, AddressOf OnNieuweWeergaveCopyClick
         Dim wis As New MenuItem With {.Header = "Verwijderen…"}
-        AddHandler wis.Click, Async Sub() Await VerwijderWeergave()
+        AddHandler wis.Click, AddressOf OnVerwijderClick
         menu.Items.Add(hernoem)
         menu.Items.Add(kopie)
         menu.Items.Add(wis)
@@ -146,7 +146,7 @@ Partial Public Class EigenWeergave
         Dim autoExport As New MenuItem With {.Header = "Automatisch exporteren…"}
         ToolTip.SetTip(autoExport,
             "Deze weergave op vaste tijden als Excel- of CSV-bestand in een map zetten (bv. een share voor Power BI of de boekhouder).")
-        AddHandler autoExport.Click, Async Sub() Await AutomatischeExport()
+        AddHandler autoExport.Click, AddressOf OnExportInstellenClick
         menu.Items.Add(autoExport)
         beheer.Flyout = menu
 
@@ -155,9 +155,9 @@ Partial Public Class EigenWeergave
                                        .VerticalAlignment = VerticalAlignment.Stretch}
         export.Classes.Add("Secondary")
         ToolTip.SetTip(export, "Wat je nu ziet (kolommen, filters, sortering) naar Excel")
-        ' The lambda reads _instelling and _geladenKolommen when the button is clicked, so it
-        ' exports the view that is active at that moment.
-        AddHandler export.Click, Async Sub() Await WeergaveNaarExcel(Me, _bron, _instelling, _geladenKolommen)
+        ' ExcelAsync reads the grid and _instelling when the button is clicked, so it exports the
+        ' view that is active at that moment.
+        AddHandler export.Click, AddressOf OnExcelClick
 
         AddHandler _wis.Click, Sub()
                                    ' Clearing _zoek also raises its TextChanged handler when the
@@ -200,11 +200,11 @@ Partial Public Class EigenWeergave
 
         VulKeuze()
 
-        ' These handlers are added after VulKeuze, so filling the chooser cannot trigger Wissel.
-        AddHandler _keuze.SelectionChanged, AddressOf Wissel
-        AddHandler _periode.SelectionChanged, AddressOf WisselPeriode
+        ' These handlers are added after VulKeuze, so filling the chooser cannot trigger OnViewSelectionChanged.
+        AddHandler _keuze.SelectionChanged, AddressOf OnViewSelectionChanged
+        AddHandler _periode.SelectionChanged, AddressOf OnPeriodeSelectionChanged
         ' The SelectionChanged handler is already attached, so setting the index here fires
-        ' WisselPeriode. _vullen is True only for this one assignment, marking the change as
+        ' OnPeriodeSelectionChanged. _vullen is True only for this one assignment, marking the change as
         ' coming from code and not from the user.
         _vullen = True
         _periode.SelectedIndex = PeriodeIndex(_instelling.Periode)
@@ -234,7 +234,7 @@ Partial Public Class EigenWeergave
                                       End Sub
         ' Items that are not a WeergaveTabelRij give Nothing as their key.
         Lijstacties.KoppelLijstacties(_grid, Diensten, sleutel, Function(r) TryCast(r, WeergaveTabelRij)?.Sleutel,
-                                      open, AddressOf VernieuwAsync,
+                                      open, AddressOf ReloadAsync,
                                       Function() If(ExtraActies?.Invoke(), New List(Of Lijstactie)()))
     End Sub
 

@@ -459,7 +459,7 @@ Public Class EtikettenView
                 If oud.TryGetValue(a.ArtId, nieuw) Then
                     ' Only the three price values are replaced. The quantity and the other values
                     ' of a line stay as they are.
-                    For Each sleutel In {"prijs_excl", "prijs_incl", "prijs_eenheid"}
+                    For Each sleutel As String In {"prijs_excl", "prijs_incl", "prijs_eenheid"}
                         a.Waarden(sleutel) = nieuw.Waarde(sleutel)
                     Next
                 End If

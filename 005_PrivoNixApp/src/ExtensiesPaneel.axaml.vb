@@ -15,8 +15,8 @@ Public Class ExtensiesPaneel
     Private ReadOnly _mag As Boolean
     Private ReadOnly _aan As New CheckBox With {.Content = "HubSpot-extensie aan, voor iedereen van dit bedrijf"}
     Private ReadOnly _token As New TextBox With {.PasswordChar = "●"c, .Watermark = "private-app-token (leeg = ongewijzigd)", .MinWidth = 420}
-    Private ReadOnly _staat As TextBlock = Kaart.T("", "Muted")
-    Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _staat As TextBlock = Kaart.CreateTextBlock("", "Muted")
+    Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _overnemen As New Button With {.Content = "Token van deze pc overnemen", .IsVisible = False}
 
     Private _tokenInDatabase As Boolean
@@ -48,7 +48,7 @@ Public Class ExtensiesPaneel
         tokenRij.Children.Add(_token)
         tokenRij.Children.Add(_overnemen)
 
-        Dim uitleg As TextBlock = Kaart.T("Met HubSpot zie je op de klantfiche de tickets, deals, wie de klant opvolgt en de open taken, en op Mijn werk je eigen taken, deals en tickets. Het token wordt versleuteld bewaard in de database van dit bedrijf: zo heeft elke collega het meteen, op elke pc.",
+        Dim uitleg As TextBlock = Kaart.CreateTextBlock("Met HubSpot zie je op de klantfiche de tickets, deals, wie de klant opvolgt en de open taken, en op Mijn werk je eigen taken, deals en tickets. Het token wordt versleuteld bewaard in de database van dit bedrijf: zo heeft elke collega het meteen, op elke pc.",
                                           "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         _staat.TextWrapping = TextWrapping.Wrap
@@ -66,7 +66,7 @@ Public Class ExtensiesPaneel
         inhoud.Children.Add(_staat)
         inhoud.Children.Add(rij)
 
-        Dim slackUitleg As TextBlock = Kaart.T("Slack stel je (nog) per pc in: Instellingen onderaan links. De meldingen per gebeurtenis gelden wel voor het hele bedrijf.",
+        Dim slackUitleg As TextBlock = Kaart.CreateTextBlock("Slack stel je (nog) per pc in: Instellingen onderaan links. De meldingen per gebeurtenis gelden wel voor het hele bedrijf.",
                                                "Muted")
         slackUitleg.TextWrapping = TextWrapping.Wrap
 

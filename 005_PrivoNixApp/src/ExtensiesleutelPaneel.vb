@@ -23,7 +23,7 @@ Public Class ExtensiesleutelPaneel
     Public Sub New(diensten As Diensten, gewijzigd As Action)
         _d = diensten
         _gewijzigd = gewijzigd
-        _mag = diensten.Mag(AppWorkspace.Beheer, Aanmelding.Toegang.Schrijfrecht)
+        _mag = diensten.Mag(Aanmelding.TaltenixMenu.Instellingen, Aanmelding.Toegang.Schrijfrecht)
 
         _sleutel = New TextBox With {
             .Watermark = "Plak hier de extensiesleutel van Taltenix (begint met TALTENIX1-)",

@@ -107,7 +107,7 @@ Public Module GoedkeurHerinnering
                     .Html = h.Html
                 }
                 Try
-                    Mailprogramma.Verstuur(mail)
+                    Mailprogramma.Verstuur(mail, Array.Empty(Of String)())
                     resultaat.Add((h.Naam, True, $"{h.Facturen.Count} facturen → {aan}"))
                 Catch fout As Exception
                     resultaat.Add((h.Naam, False, fout.Message))

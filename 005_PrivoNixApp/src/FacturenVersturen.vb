@@ -62,7 +62,7 @@ Public Module FacturenVersturen
                 "Annuleren", "Verder") <> 1 Then Return ""
 
         Dim regels As New List(Of Regel)
-        For Each sleutel In sleutels
+        For Each sleutel As String In sleutels
             ' A key has the form "number|kind". Kind "2" means a credit note. A missing or
             ' other kind means an invoice.
             Dim l = sleutel.Split("|"c)

@@ -41,7 +41,7 @@ Public Module FactuurNaarDocument
             If Not nog.Any(Function(l) Not l.IsTekstlijn) Then Return ("Er zijn geen lijnen meer om door te boeken: alles is al doorgeboekt.", Nothing)
             ' Counts real lines only, for the messages, although text lines in nog are still
             ' copied.
-            Dim lijnen = nog.Count(Function(l) Not l.IsTekstlijn)
+            Dim lijnen = nog.Where(Function(l) Not l.IsTekstlijn).Count()
             Dim doel = VertaalFuncties.Vt(soort, "aantal")
             ' Only the second button returns 1; cancelling or closing the dialog returns an empty
             ' message and changes nothing.

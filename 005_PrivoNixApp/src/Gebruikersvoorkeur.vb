@@ -138,7 +138,7 @@ Public NotInheritable Class Werkbladkolommen
     Public Shared Function Standaard() As WerkbladInstelling
         Dim i As New WerkbladInstelling
         ' The order of this list is the order in which the default columns are stored.
-        For Each sleutel In {"pos", "oms", "aantal", "eenheid", "kostmat", "norm", "kosteenh", "eenhprijs", "totaal", "winst", "marge", "uren", "ok"}
+        For Each sleutel As String In {"pos", "oms", "aantal", "eenheid", "kostmat", "norm", "kosteenh", "eenhprijs", "totaal", "winst", "marge", "uren", "ok"}
             ' The four main input columns get "#FFFBEA", which is also an entry in Kleuren.
             i.Kolommen.Add(New WerkbladKolomKeuze With {.Sleutel = sleutel, .Kleur = If(sleutel = "aantal" OrElse sleutel = "kostmat" OrElse sleutel = "norm" OrElse sleutel = "eenhprijs", "#FFFBEA", "")})
         Next

@@ -91,6 +91,13 @@ Partial Public Class GifBeeld
         End Using
     End Sub
 
+    ''' <summary>Een frame van SkiaSharp als Avalonia-bitmap (via PNG).</summary>
+    Private Shared Function NaarAvalonia(bmp As SKBitmap) As Bitmap
+        Using beeld = SKImage.FromBitmap(bmp), png = beeld.Encode(SKEncodedImageFormat.Png, 100)
+            Return New Bitmap(png.AsStream())
+        End Using
+    End Function
+
     ' ── Afspelen — alleen zolang het beeld in de boom hangt ==================
 
     Protected Overrides Sub OnAttachedToVisualTree(e As VisualTreeAttachmentEventArgs)

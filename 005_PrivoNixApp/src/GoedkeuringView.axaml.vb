@@ -38,7 +38,7 @@ Public Class GoedkeuringView
         _terugNaar = diensten.NeemTerug()
 
         Dim magBewerken = _diensten.Mag(79, Aanmelding.Toegang.Schrijven)
-        For Each t In {_melding, _mailMelding}
+        For Each t As TextBlock In {_melding, _mailMelding}
             t.TextWrapping = TextWrapping.Wrap
         Next
 
@@ -227,7 +227,7 @@ Public Class GoedkeuringView
                                              bericht.Aan = If(_testAdres.Text?.Trim() <> "", _testAdres.Text.Trim(), h.Email)
                                              bericht.Onderwerp = h.Onderwerp
                                              bericht.Html = h.Html
-                                             Mailprogramma.Open(bericht)
+                                             Mailprogramma.Open(bericht, Array.Empty(Of String)())
                                          Catch ex As Exception
                                              _melding.Text = VertaalFuncties.Vt("Openen lukte niet: ") & ex.Message
                                          End Try

@@ -248,17 +248,17 @@ Public Class HandleidingWeergave
         For Each vlam As Match In onder
             Dim deel As String = vlam.Value
             If deel.StartsWith("**") AndAlso deel.EndsWith("**") AndAlso deel.Length > 4 Then
-                vlammen.Add(New Run(deel.Substring(2, deel.Length - 4)) With {.FontWeight = FontWeight.SemiBold})
+                vlammen.Add(New Documents.Run(deel.Substring(2, deel.Length - 4)) With {.FontWeight = FontWeight.SemiBold})
             ElseIf deel.StartsWith("*") AndAlso deel.EndsWith("*") AndAlso deel.Length > 2 Then
-                vlammen.Add(New Run(deel.Substring(1, deel.Length - 2)) With {.FontStyle = FontStyle.Italic})
+                vlammen.Add(New Documents.Run(deel.Substring(1, deel.Length - 2)) With {.FontStyle = FontStyle.Italic})
             ElseIf deel.StartsWith("`") AndAlso deel.EndsWith("`") AndAlso deel.Length > 2 Then
                 ' The spaces around the code text keep its background from touching the
                 ' neighbouring words.
-                vlammen.Add(New Run(" " & deel.Substring(1, deel.Length - 2) & " ") With {
+                vlammen.Add(New Documents.Run(" " & deel.Substring(1, deel.Length - 2) & " ") With {
                     .FontFamily = New FontFamily("Cascadia Mono, Consolas, monospace"),
                     .FontSize = grootte - 1, .Background = Thema.Borstel("#EDF1F5")})
             Else
-                vlammen.Add(New Run(deel))
+                vlammen.Add(New Documents.Run(deel))
             End If
         Next
         blok.Inlines = vlammen

@@ -116,7 +116,7 @@ Public Class HubspotTicketView
                                       End If
                                   End Sub
         Dim rij = New WrapPanel With {.Orientation = Orientation.Horizontal}
-        For Each c In {CType(Kaart.Los(Kaart.T("Fase", "FieldLabel")), Control), faseBox, Kaart.Los(Kaart.T("Eigenaar", "FieldLabel")), eigenaarBox, bewaar}
+        For Each c In {CType(Ouder.Los(Kaart.CreateTextBlock("Fase", "FieldLabel")), Control), faseBox, Ouder.Los(Kaart.CreateTextBlock("Eigenaar", "FieldLabel")), eigenaarBox, bewaar}
             c.Margin = New Thickness(0, 0, 10, 4)
             c.VerticalAlignment = VerticalAlignment.Center
             rij.Children.Add(c)
@@ -182,7 +182,7 @@ Public Class HubspotTicketView
             Return OutlookAntwoordVak()
         End If
         If _d.DraadId = "" Then
-            Dim uitleg = Kaart.T("Dit ticket hangt niet aan een gesprek in de HubSpot-inbox (bv. manueel aangemaakt). Antwoorden kan dan enkel in HubSpot zelf; een interne notitie kan wel.", "Muted")
+            Dim uitleg = Kaart.CreateTextBlock("Dit ticket hangt niet aan een gesprek in de HubSpot-inbox (bv. manueel aangemaakt). Antwoorden kan dan enkel in HubSpot zelf; een interne notitie kan wel.", "Muted")
             uitleg.TextWrapping = TextWrapping.Wrap
             Return uitleg
         End If
@@ -310,7 +310,7 @@ Public Class HubspotTicketView
         Dim plaats = Sub(label As String, c As Control, rij As Integer)
                          ' With an empty label, only the control is placed.
                          If label <> "" Then
-                             Dim l = Kaart.Los(Kaart.T(label, "FieldLabel"))
+                             Dim l = Ouder.Los(Kaart.CreateTextBlock(label, "FieldLabel"))
                              l.VerticalAlignment = VerticalAlignment.Center
                              Grid.SetRow(l, rij)
                              rijen.Children.Add(l)
@@ -402,7 +402,7 @@ Public Class HubspotTicketView
                 End Try
             End Sub
         Dim stapel = New StackPanel With {.Spacing = 8}
-        stapel.Children.Add(Kaart.T("Dit ticket komt uit je Outlook: je antwoordt vanuit je eigen mailbox, op de laatste mail van het gesprek.", "Muted"))
+        stapel.Children.Add(Kaart.CreateTextBlock("Dit ticket komt uit je Outlook: je antwoordt vanuit je eigen mailbox, op de laatste mail van het gesprek.", "Muted"))
         stapel.Children.Add(rij)
         stapel.Children.Add(vermelder.Geheel)
         stapel.Children.Add(verstuur)
@@ -559,7 +559,7 @@ Public Class HubspotTicketView
         Catch ex As Exception
             ' On failure the whole view becomes this text, including the back button and the
             ' message frame.
-            Content = Kaart.T(VertaalFuncties.Vt("Ticket laden lukte niet: ") & ex.Message, "Muted")
+            Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Ticket laden lukte niet: ") & ex.Message, "Muted")
         Finally
             ' TrySetResult lets only the first load complete Geladen, whether it succeeded or
             ' failed; later reloads leave the task as it is.
@@ -615,7 +615,7 @@ Public Class HubspotTicketView
         ' Back goes to the control given to the constructor.
         AddHandler terug.Click, Sub() _diensten.Ga(_terug)
         Dim kop = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 10}
-        kop.Children.Add(Kaart.T(If(t.Onderwerp <> "", t.Onderwerp, "Ticket " & t.Id), "PageTitle"))
+        kop.Children.Add(Kaart.CreateTextBlock(If(t.Onderwerp <> "", t.Onderwerp, "Ticket " & t.Id), "PageTitle"))
         Dim badge = Kaart.Badge(t.Toestand)
         badge.VerticalAlignment = VerticalAlignment.Center
         kop.Children.Add(badge)
@@ -623,7 +623,7 @@ Public Class HubspotTicketView
             If(t.Aangemaakt IsNot Nothing, VertaalFuncties.VtF($"aangemaakt {t.Aangemaakt:dd/MM/yyyy}"), ""),
             $"{_d.Berichten.Where(Function(b) Not b.IsIntern).Count()} mails",
             VertaalFuncties.VtF($"{_d.Berichten.Where(Function(b) b.IsIntern).Count()} notities")}
-        Dim subtitel = Kaart.T(String.Join(" · ", delen.Where(Function(x) x <> "")), "PageSubtitle")
+        Dim subtitel = Kaart.CreateTextBlock(String.Join(" · ", delen.Where(Function(x) x <> "")), "PageSubtitle")
         Dim taalstuk = New StackPanel With {.Spacing = 3}
         taalstuk.Children.Add(kop)
         taalstuk.Children.Add(subtitel)
@@ -664,14 +664,14 @@ Public Class HubspotTicketView
         ' schrijven en het gesprek.
         Dim gesprek = New StackPanel With {.Spacing = 10}
         ' A ticket without messages gets a placeholder line instead of an empty list.
-        If _d.Berichten.Count = 0 Then gesprek.Children.Add(Kaart.T("Nog geen berichten bij dit ticket.", "Muted"))
+        If _d.Berichten.Count = 0 Then gesprek.Children.Add(Kaart.CreateTextBlock("Nog geen berichten bij dit ticket.", "Muted"))
         For Each b In _d.Berichten
             gesprek.Children.Add(Bericht(b))
         Next
         Dim romp = New StackPanel With {.Spacing = 12}
         ' The message frame is a single field reused by every rebuild, so Melding updates whatever
         ' is on screen.
-        romp.Children.Add(Kaart.Los(_meldingKader))
+        romp.Children.Add(Ouder.Los(_meldingKader))
         romp.Children.Add(TicketKaart())
         romp.Children.Add(Schrijfkaart())
         romp.Children.Add(gesprek)

@@ -47,14 +47,14 @@ Partial Public Class ImportsView
             {.ItemsSource = _doelen.Select(Function(x) x.Label).ToList(), .HorizontalAlignment = HorizontalAlignment.Stretch,
              .SelectedIndex = Math.Max(0, _doelen.FindIndex(Function(x) x.Soort = p.Doel AndAlso (p.Doel <> "eigen" OrElse x.Eigen = p.EigenTabel)))}
         _modus = New ComboBox() With
-            {.ItemsSource = ImportModus.Alle.Select(Function(x) x.Label).ToList(), .HorizontalAlignment = HorizontalAlignment.Stretch,
-             .SelectedIndex = Math.Max(0, ImportModus.Alle.ToList().FindIndex(Function(x) x.Waarde = p.Modus))}
+            {.ItemsSource = ImportModus.Alle.Select(Function(x) x.Uitleg).ToList(), .HorizontalAlignment = HorizontalAlignment.Stretch,
+             .SelectedIndex = Math.Max(0, ImportModus.Alle.ToList().FindIndex(Function(x) x.Code = p.Modus))}
         _sleutel = New ComboBox() With {.HorizontalAlignment = HorizontalAlignment.Stretch}
         _nakijken = New CheckBox() With
             {.Content = "Eerst alles nakijken: is er één rij fout, dan wordt niets ingelezen", .IsChecked = p.EerstNakijken}
         _formaat = New ComboBox() With
-            {.ItemsSource = ImportFormaat.Alle.Select(Function(x) x.Label).ToList(), .HorizontalAlignment = HorizontalAlignment.Stretch,
-             .SelectedIndex = Math.Max(0, ImportFormaat.Alle.ToList().FindIndex(Function(x) x.Waarde = p.Formaat))}
+            {.ItemsSource = ImportFormaat.Alle.Select(Function(x) x.Uitleg).ToList(), .HorizontalAlignment = HorizontalAlignment.Stretch,
+             .SelectedIndex = Math.Max(0, ImportFormaat.Alle.ToList().FindIndex(Function(x) x.Code = p.Formaat))}
         _lijstPad = New TextBox() With {.Text = p.Lijst, .Watermark = "leeg = het bestand is de lijst (of één rij)"}
         _werkblad = New TextBox() With {.Text = p.Werkblad, .Watermark = "leeg = het eerste"}
         ' In VB, a Nothing path also equals "", so both cases show the hint. BestandTekst is only
@@ -102,7 +102,7 @@ Partial Public Class ImportsView
         Dim lijstKnop As New Button() With {.Content = "▾", .Padding = New Thickness(8, 4)}
         lijstKnop.Classes.Add("Secondary")
         ToolTip.SetTip(lijstKnop, "De lijsten in het voorbeeldbestand.")
-        AddHandler lijstKnop.Click, AddressOf ToonLijsten
+        AddHandler lijstKnop.Click, Sub(s, e) KeuzeMenu(lijstKnop, _jsonLijsten.Select(Function(x) ($"{x.Pad} ({x.Aantal})", x.Pad)).ToList(), AddressOf SetListPath)
 
         Dim bestand As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,4,Auto")}
         bestand.Children.Add(_lijstPad)
@@ -168,7 +168,7 @@ Partial Public Class ImportsView
         ' Voorbeeld toont alleen wat er zou gebeuren.
         Dim be As New Button With {.Content = "Bewaren"}
         be.Classes.Add("Primary")
-        AddHandler be.Click, Async Sub(s, e) Await BewarenAsync()
+        AddHandler be.Click, Async Sub(s, e) Await BewaarAsync()
         Dim voorbeeld As New Button With {.Content = "Voorbeeld"}
         voorbeeld.Classes.Add("Secondary")
         ToolTip.SetTip(voorbeeld, "Wat er met de rijen van het voorbeeldbestand zou gebeuren (nieuw, bijwerken, fout en waarom). Er wordt niets bewaard.")
@@ -176,17 +176,17 @@ Partial Public Class ImportsView
         Dim inlezen As New Button With {.Content = "Bestand inlezen…"}
         inlezen.Classes.Add("Secondary")
         ToolTip.SetTip(inlezen, "Een bestand nu echt inlezen (het profiel wordt eerst bewaard). Het bestand blijft waar het staat.")
-        AddHandler inlezen.Click, Async Sub(s, e) Await InlezenNuAsync()
+        AddHandler inlezen.Click, Async Sub(s, e) Await InlezenAsync()
         Dim nu As New Button With {.Content = "Map nu verwerken"}
         nu.Classes.Add("Secondary")
         ToolTip.SetTip(nu, "De bestanden in de map nu inlezen, zonder op de ronde te wachten (ook als 'vanzelf' uit staat).")
-        AddHandler nu.Click, Async Sub(s, e) Await NuMapVerwerkenAsync()
+        AddHandler nu.Click, Async Sub(s, e) Await MapNuAsync()
 
         ' Het logboek van al eerder ingelezen bestanden; bij een nieuw profiel
         ' is er nog niets in te lezen.
         Dim logboek As New Button With {.Content = "Logboek…", .IsVisible = p.Id <> 0}
         logboek.Classes.Add("Secondary")
-        AddHandler logboek.Click, Async Sub(s, e) Await LogboekAsync()
+        AddHandler logboek.Click, Async Sub(s, e) Await LogboekAsync(p.Id)
 
         ' Verwijderen kan alleen bij een bewaard profiel.
         Dim verwijder As New Button With {.Content = "Verwijderen…", .IsVisible = p.Id <> 0}

@@ -76,7 +76,7 @@ Partial Public Class ImportsView
                                                          VernieuwVoorbeelden()
                                                      End Sub
                 AddHandler sublijstKnop.Click, Sub(s, e) KeuzeMenu(sublijstKnop,
-                                                                   SublijstKeuzes(),
+                                                                   ImportBestand.LijstPaden(_records).Select(Function(x) (x, x)).ToList(),
                                                                    toonLijst)
                 Dim sublijstRij = New Grid With {.ColumnDefinitions = New ColumnDefinitions(kolomdeel)}
                 Dim kopSubLijst = Kaart.CreateTextBlock("Lijst in een rij", "Body")

@@ -60,7 +60,7 @@ Partial Public Class ImportsView
         Try
             Await _diensten.Importprofielen.VerwijderAsync(profiel.Id)
             _huidig = Nothing
-            _editor.Content = Kaart.T(VtF($"'{profiel.Naam}' is verwijderd."), "Muted")
+            _editor.Content = Kaart.CreateTextBlock(VtF($"'{profiel.Naam}' is verwijderd."), "Muted")
             Await LaadAsync(0)
         Catch ex As Exception
             _melding.Text = Vt("Verwijderen lukte niet: ") & ex.Message
@@ -104,11 +104,11 @@ Partial Public Class ImportsView
             End Sub
 
         Dim inhoud As New StackPanel With {.Spacing = 8}
-        inhoud.Children.Add(Kaart.T("Elk bestand dat ingelezen werd (uit de map of met de hand). Dubbelklik voor wat er met elke rij gebeurde.", "Muted"))
+        inhoud.Children.Add(Kaart.CreateTextBlock("Elk bestand dat ingelezen werd (uit de map of met de hand). Dubbelklik voor wat er met elke rij gebeurde.", "Muted"))
         inhoud.Children.Add(tabel)
         Dim btnExcel As New Button With {.Content = "Excel"}
         btnExcel.Classes.Add("Secondary")
-        AddHandler btnExcel.Click, AddressOf ToonAlleImportsInExcel
+        AddHandler btnExcel.Click, Async Sub(s2, e2) Await TabelExport.ExporteerAsync(tabel, Nothing, "Logboek imports")
         inhoud.Children.Add(btnExcel)
 
         Dim titel = If(profielId = 0, "Logboek: alle imports",
@@ -129,7 +129,7 @@ Partial Public Class ImportsView
         Catch ex As JsonException
         End Try
         Dim inhoud As New StackPanel With {.Spacing = 8}
-        Dim melding = Kaart.T(regel.Melding, "Body")
+        Dim melding = Kaart.CreateTextBlock(regel.Melding, "Body")
         melding.TextWrapping = TextWrapping.Wrap
         inhoud.Children.Add(melding)
 

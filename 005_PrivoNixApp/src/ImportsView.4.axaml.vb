@@ -1,5 +1,6 @@
 Imports Avalonia.Controls
 Imports Avalonia.Media
+Imports Avalonia.Platform.Storage
 Imports PrivoNix.Importeren
 
 Partial Public Class ImportsView

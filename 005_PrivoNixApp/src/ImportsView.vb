@@ -30,22 +30,10 @@ Partial Public Class ImportsView
     Private _huidig As ImportProfiel
     Private _voorbeeldPad As String = ""
     Private _records As New List(Of ImportRecord)
-    Private _jsonLijsten As New List(Of (Naam As String, Aantal As Integer))
+    Private _jsonLijsten As New List(Of (Pad As String, Aantal As Integer))
 
     ' de velden van het huidige profiel
     Private _doel As ComboBox
-    Private _modus As ComboBox
-    Private _sleutel As ComboBox
-    Private _nakijken As CheckBox
-    Private _formaat As ComboBox
-    Private _lijstPad As TextBox
-    Private _werkblad As TextBox
-    Private _bestandInfo As TextBlock
-    Private _actief As CheckBox
-    Private _map As TextBox
-    Private _patroon As TextBox
-    Private _minuten As TextBox
-    Private _meldenAan As TextBox
     ''' <summary>
     ''' The field-keyed dictionaries ignore case, so a field name matches in any casing.
     ''' </summary>
@@ -55,8 +43,8 @@ Partial Public Class ImportsView
     Private ReadOnly _sublijsten As New Dictionary(Of String, TextBox)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly _veldenPaneel As New StackPanel With {.Spacing = 6}
     Private ReadOnly _uitkomst As New StackPanel With {.Spacing = 8}
-    Private _doelen As New List(Of (Naam As String, Beschrijving As String, EigenTabel As String))
-    Private _sleutels As New List(Of (Naam As String, Beschrijving As String))
+    Private _doelen As New List(Of (Soort As String, Eigen As String, Label As String))
+    Private _sleutels As New List(Of (Sleutel As String, Label As String))
 
     Public Sub New(diensten As Diensten)
         _diensten = diensten
@@ -93,7 +81,7 @@ Partial Public Class ImportsView
             ' name.
             Dim naam As String = voorbeeld.Item1
             Dim item As New MenuItem With {.Header = String.Format("{0}: {1}", voorbeeld.Item1, voorbeeld.Item2)}
-            AddHandler item.Click, Sub(s, e) KiesVoorbeeld(naam)
+            AddHandler item.Click, Sub(s, e) ToonEditor(ImportVoorbeelden.Alle().First(Function(v) v.Item1 = naam).Item3)
             voorbeeldMenu.Items.Add(item)
         Next
         voorbeeldKnop.ContextMenu = voorbeeldMenu
@@ -104,7 +92,7 @@ Partial Public Class ImportsView
         Dim logboek As New Button With {.Content = "Logboek…", .HorizontalAlignment = HorizontalAlignment.Stretch}
         logboek.Classes.Add("Secondary")
         ToolTip.SetTip(logboek, "Wat er ingelezen werd, van alle profielen: wanneer, welk bestand, hoeveel nieuw, bijgewerkt en fout.")
-        AddHandler logboek.Click, Async Sub(s, e) Await ToonLogboek()
+        AddHandler logboek.Click, Async Sub(s, e) Await LogboekAsync(0)
 
         Dim links As New StackPanel With {.Spacing = 8, .Width = 280}
         links.Children.Add(nieuw)
@@ -151,14 +139,14 @@ Partial Public Class ImportsView
         _editor.Content = Kaart.CreateTextBlock("Kies een profiel links, of maak een nieuw (ook vanuit een voorbeeld).", "Muted")
         ' A constructor cannot await, so loading is posted to the UI thread and runs after
         ' construction. Until then the list is empty and the editor shows the placeholder text.
-        Dispatcher.UIThread.Post(Async Sub() Await Laad())
+        Dispatcher.UIThread.Post(Async Sub() Await LaadAsync())
     End Sub
 
     Private Function DoelTekst(p As ImportProfiel) As String
         If p.Doel = "eigen" Then
             ' If no loaded table has this code, the label falls back to the raw code. Before
             ' loading finishes, the table list is empty, so the code is always shown then.
-            Return ImportDoel.Label(p.Doel, If(_eigenTabellen.FirstOrDefault(Function(t) t.Code = p.EigenTabel)?.Naam, p.EigenTabel))
+            Return ImportDoel.Label(p.Doel, If(_eigenTabellen.FirstOrDefault(Function(t) t.Sleutel = p.EigenTabel)?.Naam, p.EigenTabel))
         End If
         Return ImportDoel.Label(p.Doel, "")
     End Function

@@ -80,7 +80,7 @@ Public Class IndexRij : Implements INotifyPropertyChanged
 
       Dim w As Double
 
-      If LeesGetal(t, w) Then
+      If Fichevelden.LeesGetal(t, w) Then
 
         d = w
         Return True

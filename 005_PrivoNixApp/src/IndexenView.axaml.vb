@@ -343,7 +343,7 @@ Public Class IndexenView
         Dim samen = New IndexOphaling()
         ' Each file is read separately. A failing file adds a message and the remaining files are
         ' still read.
-        For Each bestand In gekozen
+        For Each bestand As IStorageFile In gekozen
             Try
                 Using stroom = Await bestand.OpenReadAsync()
                     Using mem As New System.IO.MemoryStream()

@@ -54,11 +54,11 @@ Partial Public Class InstellingenView
         End Try
     End Function
 
-    Private Async Sub OnSlackUitlegButtonClick(s As Object, e As RoutedEventArgs)
+    Private Async Sub OnSlackMeldingenButtonClick(s As Object, e As RoutedEventArgs)
         Await Me.SlackMeldingenAsync()
     End Sub
 
-    Private Async Sub OnSlackMeldingenButtonClick(s As Object, e As RoutedEventArgs)
+    Private Async Sub OnSlackUitlegButtonClick(s As Object, e As RoutedEventArgs)
         Await Dialoog.VraagAsync(Me, "De Slack-app aanmaken (eenmalig, 5 minuten)",
             SlackUitleg, New String() {"Sluiten"})
     End Sub

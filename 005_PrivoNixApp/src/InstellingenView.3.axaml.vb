@@ -151,7 +151,7 @@ Partial Public Class InstellingenView
                     Try
                         ' This starts the same executable with the test profile as a separate
                         ' process, so this window stays on the real database.
-                        Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(
+                        Global.System.Diagnostics.Process.Start(New Global.System.Diagnostics.ProcessStartInfo(
                             Environment.ProcessPath, $"--profiel {profielTest}") With {.UseShellExecute = False})
                     Catch ex As Exception
                         resultaat.Text = Vt("Openen lukte niet: ") & ex.Message

@@ -34,6 +34,7 @@ Partial Public Class InstellingenView
     Public Sub New(venster As MainWindow)
         _venster = venster
         AvaloniaXamlLoader.Load(Me)
+        PopulateView(Nothing, Me)
 
         ' Hier zie je alleen of er een handtekening bewaard is.
         Dim verversHandtekening = Sub()
@@ -44,8 +45,9 @@ Partial Public Class InstellingenView
         verversHandtekening()
 
         AddHandler Me.FindControl(Of Button)("BtnHandtekening").Click,
-            Sub(sender, e)
-                _venster?.TekenHandtekening(Ingevuld, "instellingen")
+            Async Sub(sender, e)
+                Await HandtekeningBewerkenAsync(Me)
+                verversHandtekening()
             End Sub
 
         Dim themaKnoppen = {("Licht", "BtnLicht"), ("Donker", "BtnDonker"),
@@ -53,7 +55,7 @@ Partial Public Class InstellingenView
         Dim verversThema = Sub()
                                For Each knop In themaKnoppen
                                    Me.FindControl(Of Button)(knop.Item2).Classes.Set("Actief",
-                                       knop.Item1 = Instellingen.Huidig.Thema)
+                                       knop.Item1 = Instellingen.Huidig.Weergave)
                                Next
                            End Sub
         For Each knop In themaKnoppen
@@ -61,11 +63,10 @@ Partial Public Class InstellingenView
             Dim thema = knop.Item1
             AddHandler Me.FindControl(Of Button)(knop.Item2).Click,
                 Sub(sender, e)
-                    ' Theme is saved at once, without Bewaren. Opslaan on Huidig saves none of
-                    ' the unsaved edits on this screen.
-                    Instellingen.Huidig.Thema = thema
-                    Instellingen.Huidig.Opslaan()
-                    _venster?.PasThemaToe(thema)
+                    ' Theme is saved at once, without Bewaren. BewaarWeergave saves none of the
+                    ' unsaved edits on this screen.
+                    Instellingen.BewaarWeergave(thema)
+                    Global.PrivoNix.App.Thema.Zet(thema)
                     verversThema()
                 End Sub
         Next
@@ -77,18 +78,17 @@ Partial Public Class InstellingenView
         Dim verversTaal = Sub()
                               For Each knop In taalKnoppen
                                   Me.FindControl(Of Button)(knop.Item2).Classes.Set("Actief",
-                                      knop.Item1 = Instellingen.Huidig.Taal)
+                                      knop.Item1 = Instellingen.Huidig.ErpTaal)
                               Next
                           End Sub
         For Each knop In taalKnoppen
             Dim taal = knop.Item1
             AddHandler Me.FindControl(Of Button)(knop.Item2).Click,
                 Sub(sender, e)
-                    ' Like the theme, language is saved immediately. The integer is what Taal
-                    ' stores and what TaalVi.Pasop receives.
-                    Instellingen.Huidig.Taal = taal
-                    Instellingen.Huidig.Opslaan()
-                    TaalVi.Pasop(taal)
+                    ' Like the theme, language is saved immediately. The integer is what ErpTaal
+                    ' stores and what PasTaalToe reads.
+                    Instellingen.BewaarTaal(taal, Instellingen.Huidig.LaatsteTaal)
+                    _venster?.PasTaalToe()
                     verversTaal()
                 End Sub
         Next
@@ -144,30 +144,7 @@ Partial Public Class InstellingenView
             If(i.CloudServer = "", "Niet ingevuld: de testmodus kan dan niets terugzetten.",
             If(i.CloudWindowsAanmelding OrElse i.CloudWachtwoordVersleuteld <> "",
                "Ingevuld.", "Wachtwoord ontbreekt."))
-        AddHandler Me.FindControl(Of Button)("BtnCloudTest").Click,
-            Async Sub()
-                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtCloudServer", "TxtCloudDatabase"},
-                    Sub(p)
-                        ' The cloud values go into Server and Database of a fresh
-                        ' Instellingen, because TaltenixDbContext connects with those fields.
-                        ' An empty password field is encrypted as empty here, not replaced by
-                        ' the stored one.
-                        Dim s As New Instellingen() With {
-                            .Server = p("TxtCloudServer"),
-                            .Database = p("TxtCloudDatabase"),
-                            .SqlGebruiker = p("TxtCloudGebruiker"),
-                            .SqlWachtwoordVersleuteld = Instellingen.Versleutel(p("TxtCloudWachtwoord")),
-                            .CloudWindowsAanmelding = p("ChkCloudWindows") = "True",
-                            .WindowsAanmelding = Instellingen.Huidig.WindowsAanmelding
-                        }
-                        Using db As New PrivoNix.Data.TaltenixDbContext(s)
-                            ' Identification runs before the query, so a failure there shows
-                            ' up as a test failure too.
-                            PrivoNix.Data.Bewaren.ControleerIdentificatie(db)
-                            db.Sql.QuerySingle(Of Integer)("SELECT 1")
-                        End Using
-                    End Sub)
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnCloudTest").Click, AddressOf OnTestCloudClick
 
         ' Hubspot
         Me.FindControl(Of CheckBox)("ChkHubspot").IsChecked = i.Hubspot.Aan
@@ -181,26 +158,9 @@ Partial Public Class InstellingenView
         Me.FindControl(Of TextBlock)("TxtSlackStaat").Text =
             $"{If(i.SlackTokenVersleuteld <> "", "Token ingevuld. ", "Nog geen token. ")}" &
             $"{If(i.SlackWebhookVersleuteld <> "", "Webhook ingevuld.", "")}"
-        AddHandler Me.FindControl(Of Button)("BtnSlackTest").Click,
-            Async Sub()
-                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtSlackToken", "TxtSlackWebhook"},
-                    Async Sub(p)
-                        Await SlackVanScherm().TestAsync()
-                    End Sub)
-            End Sub
-        AddHandler Me.FindControl(Of Button)("BtnSlackMeldingen").Click,
-            Async Sub()
-                Dim geplaatst = Await SlackMeldingenVenster.KiesAsync(SlackVanScherm())
-                ' An empty string means nothing was placed, so no reminder is shown.
-                If geplaatst <> "" Then
-                    Await Donker.ZegIets(geplaatst & vbLf &
-                                         "Vergeet niet op de knop 'Bewaren' te drukken.")
-                End If
-            End Sub
-        AddHandler Me.FindControl(Of Button)("BtnSlackUitleg").Click,
-            Async Sub()
-                Await Donker.ZegIets(SlackUitleg)
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnSlackTest").Click, AddressOf OnTestSlackClick
+        AddHandler Me.FindControl(Of Button)("BtnSlackMeldingen").Click, AddressOf OnSlackMeldingenButtonClick
+        AddHandler Me.FindControl(Of Button)("BtnSlackUitleg").Click, AddressOf OnSlackUitlegButtonClick
 
         ' The status refers to the database loaded at open, since each company has its own
         ' token.
@@ -208,17 +168,7 @@ Partial Public Class InstellingenView
             $"{If(i.Hubspot.TokenVersleuteld <> "", "Token ingevuld", "Nog geen token")} voor {i.Database} (elk bedrijf heeft een eigen token)."
 
         ' Hubspot Bingo
-        AddHandler Me.FindControl(Of Button)("BtnHubspotBingo").Click,
-            Async Sub()
-                Dim gekozen = Await HubspotBingoVenster.KiesAsync(Instellingen.Huidig.Hubspot.Bingo)
-                ' Nothing means the window was cancelled, and the earlier choice stays.
-                If gekozen IsNot Nothing Then
-                    ' Niet meteen bewaren: dat gebeurt pas met 'Bewaren'.
-                    _hubspotUitBingo = gekozen
-                    Await Donker.ZegIets("De Hubspot Bingo is opgezet." & vbLf &
-                                         "Vergeet niet op de knop 'Bewaren' te drukken.")
-                End If
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnHubspotBingo").Click, AddressOf OnHubspotImportButtonClick
 
         ' Windows-aanmelding vs SQL-aanmelding
         Dim chkWindows = CType(Me.FindControl(Of CheckBox)("ChkWindows"), CheckBox)
@@ -227,43 +177,9 @@ Partial Public Class InstellingenView
         AddHandler chkWindows.IsCheckedChanged,
             Sub() Me.FindControl(Of StackPanel)("PanelSql").IsVisible = Not chkWindows.IsChecked
 
-        AddHandler Me.FindControl(Of Button)("BtnTest").Click,
-            Async Sub()
-                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtServer", "TxtDatabase"},
-                    Async Sub(p)
-                        Dim s As New Instellingen() With {
-                            .Server = p("TxtServer"),
-                            .Database = p("TxtDatabase"),
-                            .SqlGebruiker = p("TxtGebruiker"),
-                            .SqlWachtwoordVersleuteld = Instellingen.Versleutel(p("TxtWachtwoord")),
-                            .WindowsAanmelding = p("ChkWindows") = "True"
-                        }
-                        Using db As New PrivoNix.Data.TaltenixDbContext(s)
-                            Await db.KanVerbindenAsync()
-                        End Using
-                    End Sub)
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnTest").Click, AddressOf OnTestButtonClick
 
-        AddHandler Me.FindControl(Of Button)("BtnTestomgeving").Click,
-            Async Sub()
-                ' Await is not allowed inside Catch in Visual Basic, so the error is kept and
-                ' shown after the Try.
-                Dim fout As Exception = Nothing
-                Try
-                    ' Uses the saved settings, not the screen. Unsaved edits are ignored until
-                    ' Bewaren.
-                    Await Alfa.MaakTestomgevingAsync(Instellingen.Huidig.Server, Instellingen.Huidig.SqlGebruiker,
-                                                     Instellingen.Huidig.SqlWachtwoord, Instellingen.Huidig.LayoutMap,
-                                                     TestProfiel(Instellingen.Huidig.Database))
-                    Await Donker.ZegIets("De testomgeving staat." & vbLf &
-                                         "Open de instellingen en bewaar, om te wisselen.")
-                Catch ex As Exception
-                    fout = ex
-                End Try
-                If fout IsNot Nothing Then
-                    Await Donker.Foutmelding(fout)
-                End If
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnTestomgeving").Click, AddressOf OnTestEnvironmentButtonClick
 
         ' Opzetten via TALTENIX
         AddHandler Me.FindControl(Of Button)("BtnTaltenixZoeken").Click,
@@ -277,22 +193,7 @@ Partial Public Class InstellingenView
             End Sub
 
         ' Bewaren
-        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click,
-            Async Sub()
-                Await Donker.DoeHetState(
-                    Function() Ingevuld(),
-                    Async Function(s)
-                        s.Opslaan()
-
-                        ' The F5 hint is shown only when the saved connection reaches a
-                        ' database with the Klant table.
-                        Return If(s.BestaatAlsDatabaseEnTabel(Tabel.Klant),
-                                  "Bewaard." & vbLf & vbLf &
-                                  "Vernieuw het beeld (F5) om een eventuele andere omgeving of database te laden.",
-                                  "Bewaard.")
-
-                    End Function)
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click, AddressOf OnSaveButtonClick
     End Sub
 
     Private Function Ingevuld() As Instellingen

@@ -27,7 +27,7 @@ Public Module Kaartlinks
             ' VB string equality treats Nothing as "", so a missing setting also falls back to
             ' the company address.
             If strikt = "" Then
-                Dim id = Await d.Huisstijlen.BedrijfAsync(Layout.LayoutDocumentType.Factuur)
+                Dim id = Await d.Huisstijlen.BedrijfAsync(0)
                 strikt = id?.Adres
             End If
         Catch

@@ -14,9 +14,9 @@ Imports PrivoNix.Relaties
 Public Class KasboekView : Inherits UserControl
     Private ReadOnly _diensten As Diensten
     Private ReadOnly _tabel As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .HeadersVisibility = DataGridHeadersVisibility.Column}
-    Private ReadOnly _saldo As TextBlock = Kaart.T("", "SectionTitle")
-    Private ReadOnly _som As TextBlock = Kaart.T("", "Muted")
-    Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _saldo As TextBlock = Kaart.CreateTextBlock("", "SectionTitle")
+    Private ReadOnly _som As TextBlock = Kaart.CreateTextBlock("", "Muted")
+    Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _periode As ComboBox = New ComboBox() With {.ItemsSource = New List(Of String) From {"Vandaag", "Deze week", "Deze maand", "Alles"}, .SelectedIndex = 0, .MinWidth = 150}
     Private ReadOnly _archief As New CheckBox With {.Content = "Ook gearchiveerd"}
     Private _rijen As New List(Of PrivoNix.Documenten.Kasboekrij)
@@ -271,7 +271,7 @@ Public Class KasboekView : Inherits UserControl
         Dim Eigen As New TextBox With {.Width = 160, .Text = Nu.ToString("0.00", Be), .HorizontalContentAlignment = HorizontalAlignment.Right}
         Dim Vandaar As New TextBox With {.Width = 320, .Watermark = "Opmerking (bv. geteld door …)", .MaxLength = 50}
         Dim Inhoud As New StackPanel With {.Spacing = 8}
-        Inhoud.Children.Add(Kaart.T(VertaalFuncties.VtF($"Nu in het kasboek: {Fmt.Prijs(Nu)}. Vul in wat er echt in de kas zit."), "Muted"))
+        Inhoud.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Nu in het kasboek: {Fmt.Prijs(Nu)}. Vul in wat er echt in de kas zit."), "Muted"))
         Inhoud.Children.Add(Eigen)
         Inhoud.Children.Add(Vandaar)
         If Await Dialoog.ToonAsync(Me, "Kassaldo rechtzetten", Inhoud, 440, "Annuleren", "Bewaren") <> 1 Then Return
@@ -302,7 +302,7 @@ Public Class KasboekView : Inherits UserControl
         ' archived.
         Dim Tot As New CalendarDatePicker With {.SelectedDate = Date.Today.AddYears(-1), .SelectedDateFormat = CalendarDatePickerFormat.Short, .Width = 160}
         Dim Inhoud As New StackPanel With {.Spacing = 8}
-        Inhoud.Children.Add(Kaart.T("Alle rijen tot en met deze datum archiveren. Ze blijven bewaard (ook in TALTENIX), maar staan niet meer in de lijst, tenzij je ""Ook gearchiveerd"" aanvinkt.", "Muted"))
+        Inhoud.Children.Add(Kaart.CreateTextBlock("Alle rijen tot en met deze datum archiveren. Ze blijven bewaard (ook in TALTENIX), maar staan niet meer in de lijst, tenzij je ""Ook gearchiveerd"" aanvinkt.", "Muted"))
         Inhoud.Children.Add(Tot)
         ' A cancelled dialog or a cleared date archives nothing.
         If Await Dialoog.ToonAsync(Me, "Archiveren", Inhoud, 460, "Annuleren", "Archiveren") <> 1 OrElse

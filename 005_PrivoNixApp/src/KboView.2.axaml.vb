@@ -51,7 +51,7 @@ Partial Public Class KboView
         Dim versie = Interlocked.Increment(_versieTellingen)
         Try
             Dim f = Filter()
-            Dim tellingen = Await Task.Run(Function() _services.Kbo.Tellingen(f))
+            Dim tellingen = Await Task.Run(Function() _services.Kbo.TellingenAsync(f))
             If versie <> _versieTellingen Then Return
             For Each k In _knopen.Values
                 Dim n As Integer
@@ -77,7 +77,7 @@ Partial Public Class KboView
         End If
         _aantal.Text = VertaalFuncties.Vt("Zoeken…")
         Try
-            Dim resultaat = Await Task.Run(Function() _services.Kbo.Ondernemingen(f))
+            Dim resultaat = Await Task.Run(Function() _services.Kbo.OndernemingenAsync(f))
             If versie <> _versieLijst Then Return
             For Each o In resultaat.Ondernemingen
                 ' This changes the row in place, so "62010" becomes "62010", two spaces, then its

@@ -89,6 +89,12 @@ Partial Public Class KboView
 
     End Function
 
+    ''' <summary>Vinkt de codes van een bewaarde keuze aan en toont de bedrijven ervan.</summary>
+    Private Async Function PasKeuzeToeAsync(naam As String) As Task
+        ZetKeuze(Await _services.Kbo.KeuzeAsync(naam))
+        Gekozen()
+    End Function
+
     Private Async Function BewaarAlsAsync() As Task
         Dim naamVak As New TextBox With {.Watermark = Vt("bv. Installateurs, Bouw West-Vlaanderen"), .Width = 360}
         Dim antw = Await Dialoog.ToonAsync(Me, Vt("Keuze bewaren"), naamVak, 420, Vt("Annuleren"), Vt("Bewaren"))

@@ -44,7 +44,7 @@ Partial Public Class KboView
         'woorden voorkomen, een boom toont automatisch enkel wat eronder past
         Dim woorden = (If(_zoekActiviteit.Text, "")).Trim().Split(" "c, StringSplitOptions.RemoveEmptyEntries)
         Dim filtert As Boolean = woorden.Length > 0
-        Dim pastWoorden = Function(k As KboKnoop) woorden.All(Function(woord) k.Naamgeving.ToLowerInvariant().Contains(woord))
+        Dim pastWoorden = Function(k As KboKnoop) woorden.All(Function(woord) k.Label.ToLowerInvariant().Contains(woord))
         Dim past As Func(Of KboKnoop, Boolean, Boolean) = Nothing
         past = Function(k As KboKnoop, ouderVoldoet As Boolean) As Boolean
                    ' A matching ancestor makes the whole branch below it count as matching, so the
@@ -232,7 +232,7 @@ Partial Public Class KboView
             ' A company that is already a relation opens that relation. Any other opens its
             ' register page.
             If rij.RelatieId > 0 Then
-                _services.GaMetTerug(Function() New Relatie(_services, rij.RelatieId), Me)
+                _services.GaMetTerug(Function() New RelatieFicheView(_services, rij.RelatieId), Me)
             Else
                 ContactLinks.Open(KboAdres(rij))
             End If
@@ -271,7 +271,7 @@ Partial Public Class KboView
                         .VerticalAlignment = VerticalAlignment.Center}
                     knop.Classes.Add("Ghost")
                     ToolTip.SetTip(knop, VertaalFuncties.Vt("Bellen (Teams) en meteen het gesprek noteren"))
-                    AddHandler knop.Click, Async Sub(s, e) Await Bel(r)
+                    AddHandler knop.Click, Async Sub(s, e) Await BelAsync(r)
                     inhoud = knop
                 End If
                 Return inhoud

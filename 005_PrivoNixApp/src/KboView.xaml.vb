@@ -55,7 +55,7 @@ Partial Public Class KboView
     ''' </summary>
     Private ReadOnly _grid As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .SelectionMode = DataGridSelectionMode.Extended, .CanUserSortColumns = True}
     Private ReadOnly _inhoud As New ContentControl()
-    Private ReadOnly _nace As New Dictionary(Of String, String)()
+    Private _nace As New Dictionary(Of String, String)()
     Private ReadOnly _tellingenKlok As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(400)}
     Private ReadOnly _lijstKlok As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(350)}
     Private ReadOnly _zoekKlok As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(250)}
@@ -129,7 +129,7 @@ Partial Public Class KboView
                                     Next
                                     Gekozen()
                                 End Sub
-        AddHandler _keuzes.Click, AddressOf ToonBewaarde
+        AddHandler _keuzes.Click, AddressOf ToonKeuzesClick
 
         ' Zoekveld + knoppen staan volledig in de linkerkolom.
         Dim rechts = New WrapPanel With {.Orientation = Orientation.Horizontal}
@@ -236,22 +236,22 @@ Partial Public Class KboView
                                           If o IsNot Nothing AndAlso o.Website <> "" Then ContactLinks.Open(If(o.Website.StartsWith("http", StringComparison.OrdinalIgnoreCase), o.Website, "https://" & o.Website))
                                       End Sub
         Dim NewItem = New MenuItem With {.Header = "Als prospect toevoegen…"}
-        AddHandler NewItem.Click, AddressOf Toevoegen
+        AddHandler NewItem.Click, AddressOf OnProspectToevoegenClick
         Dim ZoekItem = New MenuItem With {.Header = "Zoek op internet ↗"}
         Dim DeleteItem = New MenuItem With {.Header = "Openen in Companyweb ↗"}
         Dim PhoneItem = New MenuItem With {.Header = "Bellen"}
         AddHandler ZoekItem.Click, Sub() ZoekOpInternet()
         AddHandler DeleteItem.Click, Sub() OpenCompanyweb()
-        AddHandler PhoneItem.Click, AddressOf BelOuder
+        AddHandler PhoneItem.Click, AddressOf OnBelClick
         Dim NotitieItem = New MenuItem With {.Header = "Contact noteren…"}
-        AddHandler NotitieItem.Click, AddressOf Noteren
+        AddHandler NotitieItem.Click, AddressOf OnContactClick
         Dim StatusItem = New MenuItem With {.Header = "Status"}
         For Each s In KboOpvolging.Statussen
             ' Each handler captures its own copy of the status, so every menu item sets its
             ' own value.
             Dim NewStatus = s
             Dim opt = New MenuItem With {.Header = s}
-            AddHandler opt.Click, Sub() ZetStatus(NewStatus)
+            AddHandler opt.Click, Async Sub() Await ZetStatusAsync(NewStatus)
             StatusItem.Items.Add(opt)
         Next
         snelmenu.Items.Add(NewItem)
@@ -272,7 +272,7 @@ Partial Public Class KboView
         ToolTip.SetTip(_prospect, "De gekozen bedrijven (Ctrl+klik, Shift+klik) als relatie in TALTENIX zetten, " &
                                   "met naam, adres, btw-nummer en contact uit de KBO. Wie al in TALTENIX staat, " &
                                   "wordt overgeslagen.")
-        AddHandler _prospect.Click, AddressOf Toevoegen
+        AddHandler _prospect.Click, AddressOf OnProspectToevoegenClick
         AddHandler _grid.SelectionChanged, Sub(s, e)
                                                ' Enabling the button needs both the edit right and
                                                ' at least one selected company returned by
@@ -372,16 +372,21 @@ Partial Public Class KboView
                                             ' it could tick again every 400 ms while the counts
                                             ' are still loading.
                                             _tellingenKlok.Stop()
-                                            Await TellingenLadenAsync()
+                                            Await TellingenAsync()
                                         End Sub
         AddHandler _lijstKlok.Tick, Async Sub(s, e)
                                         ' The same applies here: stop first, so a slow list
                                         ' load is not started again every 350 ms.
                                         _lijstKlok.Stop()
-                                        Await LijstLadenAsync()
+                                        Await LijstAsync()
                                     End Sub
         ' Posting defers loading until after the constructor has returned and the control is
         ' fully built. The "activities loading" placeholder stays in _inhoud until then.
-        Dispatcher.UIThread.Post(Async Sub() Await LadenAsync())
+        Dispatcher.UIThread.Post(AddressOf RunStartupAsync)
+    End Sub
+
+    Private Sub BijOpenen(sender As Object, e As CancelEventArgs)
+        ' Every item acts on the chosen company, so without one the menu stays closed.
+        e.Cancel = _grid.SelectedItem Is Nothing
     End Sub
 End Class

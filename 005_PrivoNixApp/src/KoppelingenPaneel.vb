@@ -20,7 +20,7 @@ Public Class KoppelingenPaneel
 
     Public Sub New(diensten As Diensten)
         _diensten = diensten
-        Dim magSchrijven As Boolean = diensten.Mag(ToegangItem.Belnelio_Rechten, Toegang.Schrijven)
+        Dim magSchrijven As Boolean = diensten.Mag(TaltenixMenu.Bestelbonnen, Toegang.Schrijven)
 
         Dim nieuw As New Button With {.Content = "+  Leverancier koppelen",
             .IsEnabled = magSchrijven}

@@ -25,7 +25,7 @@ Public Module KostenIngeven
 
     Private Function Veld(label As String, c As Control) As Control
         Dim p As New StackPanel With {.Spacing = 4}
-        p.Children.Add(Kaart.T(label, "FieldLabel"))
+        p.Children.Add(Kaart.CreateTextBlock(label, "FieldLabel"))
         p.Children.Add(c)
         Return p
     End Function
@@ -79,7 +79,7 @@ Public Module KostenIngeven
             .SelectedIndex = Math.Max(0, Math.Min(UrenRegels.Validaties.Length - 1, p.Validatie)),
             .HorizontalAlignment = HorizontalAlignment.Stretch}
 
-        Dim melding As TextBlock = Kaart.T("", "Muted")
+        Dim melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
         melding.TextWrapping = TextWrapping.Wrap
 
         Dim artikelCode As String = ""
@@ -92,7 +92,7 @@ Public Module KostenIngeven
                            End Function
         artikelVak.Weergave = Function(o As Object) As Control
                                   Dim a As Artikel = CType(o, Artikel)
-                                  Return Kaart.T(VertaalFuncties.VtF($"{a.Artikelcode}  {a.Omschrijving}  ·  kost {a.Kostprijs.ToString("#,##0.00", Nl)}"), "Body")
+                                  Return Kaart.CreateTextBlock(VertaalFuncties.VtF($"{a.Artikelcode}  {a.Omschrijving}  ·  kost {a.Kostprijs.ToString("#,##0.00", Nl)}"), "Body")
                               End Function
 
         AddHandler artikelVak.Gekozen, Sub(o As Object)
@@ -158,7 +158,7 @@ Public Module KostenIngeven
         lijst.Columns.Add(Kolom.Rechts("Verkoop", "TotaalVerkoop", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 100, False))
         lijst.Columns.Add(Kolom.Tekst("Datum", "Datum", 95, 0, "{0:dd/MM/yyyy}"))
         lijst.Columns.Add(Kolom.Tekst("Bon", "Bonnummer", 110, 0, Nothing))
-        Dim leeg As TextBlock = Kaart.T("Nog geen lijnen.", "Muted")
+        Dim leeg As TextBlock = Kaart.CreateTextBlock("Nog geen lijnen.", "Muted")
         ' The doorrekenen total only sums the sales totals of lines with Doorrekenen set.
         Dim ververs As New NoArgAction(Sub()
                                            leeg.Text = If(lijnen.Count <> 0,
@@ -271,7 +271,7 @@ Public Module KostenIngeven
         rij3.Children.Add(toevoeg)
 
         Dim rijen As New StackPanel With {.Spacing = 10}
-        Dim uitleg As TextBlock = Kaart.T(VertaalFuncties.Vt("Kosten die niet via een bestelbon, aankoopfactuur, werkbon of de voorraad op het project komen. " &
+        Dim uitleg As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.Vt("Kosten die niet via een bestelbon, aankoopfactuur, werkbon of de voorraad op het project komen. " &
                                    "Vul een lijn in en klik op Lijn toevoegen (of Enter in de verkoopprijs); verzamel zo alle " &
                                    "lijnen en boek ze daarna in één keer door. Delete haalt de gekozen lijn uit de lijst.") &
                                    If(p.Toeslag, VertaalFuncties.Vt(" De verkoopprijs volgt de toeslag op kostprijs van het project."), ""), "Muted")

@@ -32,7 +32,7 @@ Partial Public Class LayoutPaneel
         logoRijen.Children.Add(Ouder.Los(_logoPositie))
 
         Dim logoHoogteRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        Dim logoHoogteLabel = Kaart.T("Hoogte", "FieldLabel")
+        Dim logoHoogteLabel = Kaart.CreateTextBlock("Hoogte", "FieldLabel")
         logoHoogteLabel.VerticalAlignment = VerticalAlignment.Center
         logoHoogteRij.Children.Add(logoHoogteLabel)
         logoHoogteRij.Children.Add(_logoHoogte)
@@ -64,7 +64,7 @@ Partial Public Class LayoutPaneel
             kleurRij.Children.Add(bolletje)
         Next
         Dim kleurInhoud As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        Dim kleurLabel = Kaart.T("Eigen kleur", "FieldLabel")
+        Dim kleurLabel = Kaart.CreateTextBlock("Eigen kleur", "FieldLabel")
         kleurLabel.VerticalAlignment = VerticalAlignment.Center
         kleurInhoud.Children.Add(kleurLabel)
         kleurInhoud.Children.Add(Ouder.Los(_kleur))
@@ -79,13 +79,13 @@ Partial Public Class LayoutPaneel
         looksInhoud.Children.Add(kleurInhoud)
         looksInhoud.Children.Add(letterRij)
 
-        Dim kopTip = Kaart.T("Vink aan wat bovenaan komt; met ↑ ↓ de volgorde. Een veld zonder waarde valt vanzelf weg.", "Muted")
+        Dim kopTip = Kaart.CreateTextBlock("Vink aan wat bovenaan komt; met ↑ ↓ de volgorde. Een veld zonder waarde valt vanzelf weg.", "Muted")
         kopTip.TextWrapping = TextWrapping.Wrap
         Dim kopInhoud As New StackPanel With {.Spacing = 6}
         kopInhoud.Children.Add(kopTip)
         kopInhoud.Children.Add(Ouder.Los(_kopRijen))
 
-        Dim kolomTip = Kaart.T("Vink aan welke kolommen er komen, met ↑ ↓ de volgorde. Breedte in mm (0 = vanzelf); de omschrijving krijgt wat overblijft. Een eigen titel is optioneel en geldt per taal: kies de taal hieronder om hem te vertalen (niet vertaald = het gewone woord in de taal van het document).", "Muted")
+        Dim kolomTip = Kaart.CreateTextBlock("Vink aan welke kolommen er komen, met ↑ ↓ de volgorde. Breedte in mm (0 = vanzelf); de omschrijving krijgt wat overblijft. Een eigen titel is optioneel en geldt per taal: kies de taal hieronder om hem te vertalen (niet vertaald = het gewone woord in de taal van het document).", "Muted")
         kolomTip.TextWrapping = TextWrapping.Wrap
         Dim kolomInhoud As New StackPanel With {.Spacing = 6}
         kolomInhoud.Children.Add(kolomTip)
@@ -103,7 +103,7 @@ Partial Public Class LayoutPaneel
         OnderdeelInhoud.Children.Add(Ouder.Los(_handtekening))
         OnderdeelInhoud.Children.Add(Ouder.Los(_bedrijf))
         If Not _soort.Totalen Then
-            Dim prijsTip = Kaart.T("Ook als de totalen aan staan: kiest iemand bij het afdrukken 'prijzen verbergen', dan vallen de prijzen en totalen weg.", "Muted")
+            Dim prijsTip = Kaart.CreateTextBlock("Ook als de totalen aan staan: kiest iemand bij het afdrukken 'prijzen verbergen', dan vallen de prijzen en totalen weg.", "Muted")
             prijsTip.TextWrapping = TextWrapping.Wrap
             OnderdeelInhoud.Children.Add(prijsTip)
         End If
@@ -111,7 +111,7 @@ Partial Public Class LayoutPaneel
         ' marges met instelwaarden, per ligging een eigen veld
         Dim margeRooster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,Auto,24,Auto,Auto"), .RowDefinitions = New RowDefinitions("Auto,6,Auto")}
         Dim Plaats = Sub(label As String, veld As Control, rij As Integer, kolom As Integer)
-                         Dim l = Kaart.T(label, "FieldLabel")
+                         Dim l = Kaart.CreateTextBlock(label, "FieldLabel")
                          l.VerticalAlignment = VerticalAlignment.Center
                          Grid.SetColumn(l, kolom)
                          Grid.SetRow(l, rij)
@@ -124,7 +124,7 @@ Partial Public Class LayoutPaneel
         Plaats("Onder", _margeOnder, 0, 3)
         Plaats("Links", _margeLinks, 2, 0)
         Plaats("Rechts", _margeRechts, 2, 3)
-        Dim bladTip = Kaart.T("Marges in mm; 0 = die van het ontwerp. Onderaan blijft plaats nodig voor de voet met de bedrijfsgegevens.", "Muted")
+        Dim bladTip = Kaart.CreateTextBlock("Marges in mm; 0 = die van het ontwerp. Onderaan blijft plaats nodig voor de voet met de bedrijfsgegevens.", "Muted")
         bladTip.TextWrapping = TextWrapping.Wrap
         Dim bladInhoud As New StackPanel With {.Spacing = 8}
         bladInhoud.Children.Add(margeRooster)
@@ -135,7 +135,7 @@ Partial Public Class LayoutPaneel
         For Each ontwerp In HS.Ontwerpen
             Dim vormInhoud As New StackPanel With {.Spacing = 0}
             vormInhoud.Children.Add(New TextBlock With {.Text = ontwerp.Item2, .FontWeight = FontWeight.SemiBold})
-            Dim uitleg = Kaart.T(ontwerp.Item3, "Muted")
+            Dim uitleg = Kaart.CreateTextBlock(ontwerp.Item3, "Muted")
             uitleg.TextWrapping = TextWrapping.Wrap
             vormInhoud.Children.Add(uitleg)
             ' The group name includes the document type key. Radio buttons with the same group
@@ -161,13 +161,13 @@ Partial Public Class LayoutPaneel
         ' briefpapier: de afbeelding en hoeveel er bovenaan/onderaan vrij blijft
         Dim briefpapierKies As New Button With {.Content = "Briefpapier kiezen…", .IsEnabled = _mag}
         briefpapierKies.Classes.Add("Secondary")
-        AddHandler briefpapierKies.Click, Async Sub(s, e) Await BriefpapierKiezenAsync()
-        Dim briefpapierTip = Kaart.T("Een afbeelding (PNG of JPG) van je volledige briefpapier, staand A4. Heb je het als PDF of Word: bewaar het als afbeelding (bv. met Knipprogramma of 'Exporteren als PNG').", "Muted")
+        AddHandler briefpapierKies.Click, AddressOf KiesBriefpapier_Click
+        Dim briefpapierTip = Kaart.CreateTextBlock("Een afbeelding (PNG of JPG) van je volledige briefpapier, staand A4. Heb je het als PDF of Word: bewaar het als afbeelding (bv. met Knipprogramma of 'Exporteren als PNG').", "Muted")
         briefpapierTip.TextWrapping = TextWrapping.Wrap
 
         Dim randRij = Function(label As String, sl As Slider, tekst As TextBlock) As Control
                           Dim dag As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-                          Dim dagLabel = Kaart.T(label, "FieldLabel")
+                          Dim dagLabel = Kaart.CreateTextBlock(label, "FieldLabel")
                           dagLabel.Width = 150
                           dagLabel.VerticalAlignment = VerticalAlignment.Center
                           tekst.VerticalAlignment = VerticalAlignment.Center
@@ -193,24 +193,24 @@ Partial Public Class LayoutPaneel
         ' text therefore follows whichever language is selected at that moment.
         tekstInhoud.Children.Add(TekstRij("Boven de lijnen", _aanhef, Function() _stijl.Tekst("aanhef", _tekstTaal), Sub(t) _stijl.ZetTekst("aanhef", _tekstTaal, t)))
         tekstInhoud.Children.Add(TekstRij("Onder de totalen", _slot, Function() _stijl.Tekst("slottekst", _tekstTaal), Sub(t) _stijl.ZetTekst("slottekst", _tekstTaal, t)))
-        tekstInhoud.Children.Add(Kaart.T("Onderaan elke pagina (gewone tekst)", "FieldLabel"))
+        tekstInhoud.Children.Add(Kaart.CreateTextBlock("Onderaan elke pagina (gewone tekst)", "FieldLabel"))
         tekstInhoud.Children.Add(Ouder.Los(_voet))
 
         For Each box In {_taalKolommen, _taalTeksten}
             ' Each box gets its own list, and index 0 is selected before the handler is attached.
-            ' That way the initial selection does not run Taalkeuze_Gewijzigd while the panel is
-            ' still being built.
+            ' That way the initial selection does not switch the language while the panel is
+            ' still being built.  Both lists follow each other through WisselTekstTaal.
             box.ItemsSource = Documenttaal.Talen().Select(Function(x) x.Tekst).ToList()
             box.SelectedIndex = 0
-            AddHandler box.SelectionChanged, AddressOf Taalkeuze_Gewijzigd
+            AddHandler box.SelectionChanged, Sub(s, e) WisselTekstTaal(box.SelectedIndex + 1)
         Next
 
         ' The sentence about statutory notices is only added for invoices.
-        Dim veldTip = Kaart.T(VertaalFuncties.Vt("In elke tekst mogen velden, bv. {{ klant.naam }} of {{ document.nummer }}.") & If(_soort.Sleutel = "factuur", VertaalFuncties.Vt(" De wettelijke vermeldingen (medecontractant, intracommunautair, 6 %) komen er vanzelf bij, uit de vaste teksten van TALTENIX."), ""), "Muted")
+        Dim veldTip = Kaart.CreateTextBlock(VertaalFuncties.Vt("In elke tekst mogen velden, bv. {{ klant.naam }} of {{ document.nummer }}.") & If(_soort.Sleutel = "factuur", VertaalFuncties.Vt(" De wettelijke vermeldingen (medecontractant, intracommunautair, 6 %) komen er vanzelf bij, uit de vaste teksten van TALTENIX."), ""), "Muted")
         veldTip.TextWrapping = TextWrapping.Wrap
         tekstInhoud.Children.Add(veldTip)
 
-        Dim bedrijfTip = Kaart.T(VertaalFuncties.Vt("Elk bedrijf kan anders: zoals hierboven, altijd de eigen lay-out of altijd Crystal, en een eigen logo. ") & If(_soort.Sleutel = "factuur", VertaalFuncties.Vt("Het bedrijf is dat van de factuur."), VertaalFuncties.Vt("Het bedrijf is dat van het project van het document.")) & VertaalFuncties.Vt(" Een volledig eigen lay-out (andere kleur, kolommen, teksten, …) kies je bovenaan bij Facturatiebedrijf."), "Muted")
+        Dim bedrijfTip = Kaart.CreateTextBlock(VertaalFuncties.Vt("Elk bedrijf kan anders: zoals hierboven, altijd de eigen lay-out of altijd Crystal, en een eigen logo. ") & If(_soort.Sleutel = "factuur", VertaalFuncties.Vt("Het bedrijf is dat van de factuur."), VertaalFuncties.Vt("Het bedrijf is dat van het project van het document.")) & VertaalFuncties.Vt(" Een volledig eigen lay-out (andere kleur, kolommen, teksten, …) kies je bovenaan bij Facturatiebedrijf."), "Muted")
         bedrijfTip.TextWrapping = TextWrapping.Wrap
         Dim bedrijfInhoud As New StackPanel With {.Spacing = 8}
         bedrijfInhoud.Children.Add(bedrijfTip)
@@ -223,15 +223,15 @@ Partial Public Class LayoutPaneel
         ' meer dan één bedrijf: welke lay-out bewerk je nu?
         If _bedrijven.Count > 1 Then
             Dim taalKiesRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-            Dim taalKiesLabel = Kaart.T("Lay-out voor", "FieldLabel")
+            Dim taalKiesLabel = Kaart.CreateTextBlock("Lay-out voor", "FieldLabel")
             taalKiesLabel.VerticalAlignment = VerticalAlignment.Center
             taalKiesRij.Children.Add(taalKiesLabel)
             taalKiesRij.Children.Add(Ouder.Los(_bedrijfKeuze))
             ' The company list is filled before its SelectionChanged handler is attached, so
-            ' filling it does not start WisselBedrijf. Keep this order.
+            ' filling it does not start the switch. Keep this order.
             VulBedrijfKeuze()
-            AddHandler _bedrijfKeuze.SelectionChanged, Async Sub(s, e) Await WisselBedrijf()
-            AddHandler _eigenVoorBedrijf.IsCheckedChanged, Async Sub(s, e) Await SchakelBedrijf()
+            AddHandler _bedrijfKeuze.SelectionChanged, AddressOf BedrijfKeuze_SelectionChanged
+            AddHandler _eigenVoorBedrijf.IsCheckedChanged, AddressOf EigenVoorBedrijf_Changed
             _bedrijfUitleg.TextWrapping = TextWrapping.Wrap
             Dim taalInhoud As New StackPanel With {.Spacing = 8}
             taalInhoud.Children.Add(taalKiesRij)
@@ -242,7 +242,7 @@ Partial Public Class LayoutPaneel
 
         ' de BIC naast de IBAN: TALTENIX kent die velden niet
         Dim bicRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        Dim bicLabel = Kaart.T("BIC", "FieldLabel")
+        Dim bicLabel = Kaart.CreateTextBlock("BIC", "FieldLabel")
         bicLabel.VerticalAlignment = VerticalAlignment.Center
         bicRij.Children.Add(bicLabel)
         bicRij.Children.Add(Ouder.Los(_bic))
@@ -254,7 +254,7 @@ Partial Public Class LayoutPaneel
                                          If Not _laden Then _gewijzigd = True
                                      End Sub
         _gegevens.TextWrapping = TextWrapping.Wrap
-        Dim gegevensTip = Kaart.T("Naam, adres, btw-nummer, KBO, rekening en contact komen uit TALTENIX (Bedrijfsgegevens, of Bedrijfsgegevens facturatiebedrijven): wijzig ze daar. De BIC kent TALTENIX niet: vul ze hier in. Ze geldt voor deze rekening, op elke documentsoort.", "Muted")
+        Dim gegevensTip = Kaart.CreateTextBlock("Naam, adres, btw-nummer, KBO, rekening en contact komen uit TALTENIX (Bedrijfsgegevens, of Bedrijfsgegevens facturatiebedrijven): wijzig ze daar. De BIC kent TALTENIX niet: vul ze hier in. Ze geldt voor deze rekening, op elke documentsoort.", "Muted")
         gegevensTip.TextWrapping = TextWrapping.Wrap
         Dim gegevensInhoud As New StackPanel With {.Spacing = 8}
         gegevensInhoud.Children.Add(Ouder.Los(_gegevens))
@@ -265,7 +265,7 @@ Partial Public Class LayoutPaneel
         ' het sjabloon: eigen tekst bewerken en de terugweg naar het standaard
         Dim sjabloonBewerk As New Button With {.Content = "Sjabloon bewerken…", .IsEnabled = _mag}
         sjabloonBewerk.Classes.Add("Secondary")
-        AddHandler sjabloonBewerk.Click, Async Sub(s, e) Await SjabloonBewerkenAsync()
+        AddHandler sjabloonBewerk.Click, AddressOf BewerkSjabloon_Click
         Dim sjabloonStandaard As New Button With {.Content = "Terug naar het standaardsjabloon", .IsEnabled = _mag}
         sjabloonStandaard.Classes.Add("Secondary")
         AddHandler sjabloonStandaard.Click, Sub(s, e)
@@ -276,7 +276,7 @@ Partial Public Class LayoutPaneel
         Dim sjabloonRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
         sjabloonRij.Children.Add(sjabloonBewerk)
         sjabloonRij.Children.Add(sjabloonStandaard)
-        Dim sjabloonTip = Kaart.T("Voor wie verder wil: de hele lay-out als HTML met velden zoals {{ klant.naam }}, {{ for l in lijnen }} en {{ for k in kolommen }}. De keuzes hierboven blijven gelden waar het sjabloon ze gebruikt.", "Muted")
+        Dim sjabloonTip = Kaart.CreateTextBlock("Voor wie verder wil: de hele lay-out als HTML met velden zoals {{ klant.naam }}, {{ for l in lijnen }} en {{ for k in kolommen }}. De keuzes hierboven blijven gelden waar het sjabloon ze gebruikt.", "Muted")
         sjabloonTip.TextWrapping = TextWrapping.Wrap
         Dim sjabloonInhoud As New StackPanel With {.Spacing = 8}
         sjabloonInhoud.Children.Add(sjabloonTip)
@@ -286,16 +286,16 @@ Partial Public Class LayoutPaneel
         ' de knoppen onderaan
         Dim bewaar As New Button With {.Content = "Bewaren", .IsEnabled = _mag}
         bewaar.Classes.Add("Primary")
-        AddHandler bewaar.Click, Async Sub(s, e) Await BewarenAsync()
+        AddHandler bewaar.Click, AddressOf Bewaar_Click
 
         Dim vorig As New Button With {.Content = "Vorige versies…"}
         vorig.Classes.Add("Secondary")
-        AddHandler vorig.Click, Async Sub(s, e) Await VorigeAsync()
+        AddHandler vorig.Click, AddressOf Versies_Click
 
         Dim standaard As New Button With {.Content = "Standaard herstellen", .IsEnabled = _mag}
         standaard.Classes.Add("Ghost")
         ToolTip.SetTip(standaard, "Kop, kolommen, onderdelen, marges, ontwerp, kleur en letters terug zoals standaard. Logo, briefpapier en teksten blijven.")
-        AddHandler standaard.Click, Async Sub(s, e) Await HerstellenAsync()
+        AddHandler standaard.Click, AddressOf StandaardHerstellen_Click
 
         Dim knopRij As New WrapPanel()
         ' The cast on the first element makes Control the array's element type, which lets Margin
@@ -311,7 +311,7 @@ Partial Public Class LayoutPaneel
         ' het instellingenblok
         Dim instellingen As New StackPanel With {.Spacing = 14}
         instellingen.Margin = New Thickness(0, 0, 14, 20)
-        Dim heerschKop = Kaart.T(VertaalFuncties.VtF($"Stel zelf de lay-out van {SoortNaamT().ToLowerInvariant()} in: rechts zie je meteen het resultaat met een echt document. Zolang het vinkje hieronder uit staat, verandert er niets aan het afdrukken."), "Muted")
+        Dim heerschKop = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Stel zelf de lay-out van {SoortNaamT().ToLowerInvariant()} in: rechts zie je meteen het resultaat met een echt document. Zolang het vinkje hieronder uit staat, verandert er niets aan het afdrukken."), "Muted")
         heerschKop.TextWrapping = TextWrapping.Wrap
         instellingen.Children.Add(heerschKop)
         ' _bedrijfKeuzeKaart is only created when there is more than one company, so it is Nothing
@@ -325,7 +325,7 @@ Partial Public Class LayoutPaneel
             Dim overnemen As New Button With {.Content = "Huisstijl overnemen van de factuur", .IsEnabled = _mag}
             overnemen.Classes.Add("Secondary")
             ToolTip.SetTip(overnemen, "Logo, kleur, letters, ontwerp, briefpapier en voettekst van de factuur overnemen, zodat alle documenten er hetzelfde uitzien.")
-            AddHandler overnemen.Click, Async Sub(s, e) Await HuisstijlOvernemenAsync()
+            AddHandler overnemen.Click, AddressOf NeemHuisstijlOver_Click
             _bewerkVak.Children.Add(overnemen)
         End If
         _bewerkVak.Children.Add(Projectoverzicht.Kaartje(VertaalFuncties.Vt("Ontwerp", "layout"), "Kies een vertrekpunt; logo, kleur en teksten hieronder gelden voor elk ontwerp.", ontwerpInhoud))
@@ -350,7 +350,7 @@ Partial Public Class LayoutPaneel
         ' het voorbeeld aan de rechterkant
         Dim openVoorbeeld As New Button With {.Content = "PDF openen"}
         openVoorbeeld.Classes.Add("Secondary")
-        AddHandler openVoorbeeld.Click, Async Sub(s, e) Await OpenVoorbeeldAsync()
+        AddHandler openVoorbeeld.Click, AddressOf OpenPdf_Click
         ' The preview is redrawn when the number field loses focus or Enter is pressed, not on
         ' every keystroke.
         AddHandler _nummer.LostFocus, Sub(s, e) Vernieuw(0)
@@ -369,7 +369,7 @@ Partial Public Class LayoutPaneel
                                              End Sub
         Dim voorbeeldKop As New WrapPanel()
         voorbeeldKop.Margin = New Thickness(0, 0, 0, 8)
-        Dim nummerLabel = Kaart.T(VertaalFuncties.Vt("Voorbeeld met ") & WoordT(), "FieldLabel")
+        Dim nummerLabel = Kaart.CreateTextBlock(VertaalFuncties.Vt("Voorbeeld met ") & WoordT(), "FieldLabel")
         nummerLabel.VerticalAlignment = VerticalAlignment.Center
         For Each onderdeel In {CType(nummerLabel, Control), _nummer, _recent, openVoorbeeld, _voorbeeldToestand}
             onderdeel.Margin = New Thickness(0, 0, 8, 4)

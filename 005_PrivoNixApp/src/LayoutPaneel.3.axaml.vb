@@ -69,6 +69,72 @@ Partial Public Class LayoutPaneel
         Return gevonden
     End Function
 
+    Private Async Function LogoKiezenAsync() As Task
+        Dim logo = Await KiesAfbeeldingAsync("Logo", 2097152)
+        If logo Is Nothing Then Return
+        _stijl.Logo = logo
+        ToonLogo()
+        Gewijzigd()
+    End Function
+
+    ''' <summary>
+    ''' Neemt logo, kleur, letters, ontwerp, briefpapier en voettekst over van de lay-out van de
+    ''' factuur; pas bij Bewaren geldt het.
+    ''' </summary>
+    Private Async Function NeemHuisstijlOverAsync() As Task
+        Dim factuur As Huisstijl
+        Try
+            factuur = Await _diensten.Huisstijlen.LeesAsync("factuur")
+        Catch ex As Exception
+            _melding.Text = VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message
+            Return
+        End Try
+        Dim stijl = Lees()
+        stijl.Logo = factuur.Logo : stijl.LogoPositie = factuur.LogoPositie : stijl.LogoHoogte = factuur.LogoHoogte
+        stijl.Kleur = factuur.Kleur : stijl.Lettertype = factuur.Lettertype : stijl.Lettergrootte = factuur.Lettergrootte
+        stijl.Ontwerp = factuur.Ontwerp : stijl.Briefpapier = factuur.Briefpapier
+        stijl.BriefpapierBoven = factuur.BriefpapierBoven : stijl.BriefpapierOnder = factuur.BriefpapierOnder
+        stijl.Voettekst = factuur.Voettekst
+        _laden = True
+        _stijl = stijl
+        Zet()
+        _laden = False
+        Gewijzigd()
+        _melding.Text = "De huisstijl van de factuur staat in het scherm. Druk op Bewaren om ze te gebruiken."
+    End Function
+
+    ''' <summary>Het voorbeeld rechts: het gekozen document met de lay-out zoals ze in het scherm staat.</summary>
+    Private Async Sub Toon()
+        _voorbeeldToestand.Text = "voorbeeld maken…"
+        Dim uitkomst As LayoutVoorbeeld
+        Try
+            uitkomst = Await _diensten.Huisstijlen.VoorbeeldAsync(_docSoort, If(_nummer.Text, "").Trim(), Lees())
+        Catch ex As Exception
+            uitkomst = New LayoutVoorbeeld With {.Fout = ex.Message}
+        End Try
+        _voorbeeldToestand.Text = uitkomst.Fout
+        If uitkomst.Fout <> "" Then Return
+        Try
+            Using stroom As New MemoryStream(Await File.ReadAllBytesAsync(uitkomst.Png))
+                _voorbeeld.Source = New Bitmap(stroom)
+            End Using
+        Catch
+        End Try
+        VerwijderStil(_voorbeeldPad) : _voorbeeldPad = uitkomst.Png
+    End Sub
+
+    ''' <summary>Het voorbeeld als PDF, in het standaardprogramma.</summary>
+    Private Async Function OpenPdfAsync() As Task
+        _voorbeeldToestand.Text = "PDF maken…"
+        Try
+            Dim uitkomst = Await _diensten.Huisstijlen.VoorbeeldAsync(_docSoort, If(_nummer.Text, "").Trim(), Lees(), True)
+            _voorbeeldToestand.Text = uitkomst.Fout
+            If uitkomst.Fout = "" Then EigenKnopUitvoeren.OpenBestand(uitkomst.Pdf)
+        Catch ex As Exception
+            _voorbeeldToestand.Text = ex.Message
+        End Try
+    End Function
+
 #End Region
 
 #Region "Mal"

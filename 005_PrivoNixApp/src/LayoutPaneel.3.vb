@@ -37,7 +37,7 @@ Partial Public Class LayoutPaneel
     ' ------------------------------------------------------------ taal
     Private Function TaalRij(ByVal label As String, ByVal keuze As ComboBox) As Control
         Dim r As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        Dim l = Kaart.T(label, "FieldLabel")
+        Dim l = Kaart.CreateTextBlock(label, "FieldLabel")
         l.VerticalAlignment = VerticalAlignment.Center
         r.Children.Add(l)
         r.Children.Add(keuze)

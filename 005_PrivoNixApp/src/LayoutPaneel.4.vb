@@ -25,7 +25,7 @@ Partial Public Class LayoutPaneel
 
     Private ReadOnly _gebruiken As New CheckBox With {.FontWeight = FontWeight.SemiBold}
     Private ReadOnly _logoBeeld As New Image With {.Height = 44, .MaxWidth = 200, .Stretch = Stretch.Uniform, .HorizontalAlignment = HorizontalAlignment.Left}
-    Private ReadOnly _logoGeen As TextBlock = Kaart.T("Geen logo: de naam van het bedrijf in de kleur.", "Muted")
+    Private ReadOnly _logoGeen As TextBlock = Kaart.CreateTextBlock("Geen logo: de naam van het bedrijf in de kleur.", "Muted")
     Private ReadOnly _logoPositie As New ComboBox With {.ItemsSource = New String() {"Logo links", "Logo rechts"}, .MinWidth = 140}
     Private ReadOnly _logoHoogte As New Slider With {.Minimum = 10, .Maximum = 45, .TickFrequency = 1, .IsSnapToTickEnabled = True, .Width = 180}
     Private ReadOnly _kleur As New TextBox With {.Width = 90, .MaxLength = 7}
@@ -44,7 +44,7 @@ Partial Public Class LayoutPaneel
     Private ReadOnly _uren As New CheckBox With {.Content = "Gewerkte uren en km als tweede tabel"}
     Private ReadOnly _margeBoven As NumericUpDown = Getal(0, 80), _margeRechts As NumericUpDown = Getal(0, 60),
                      _margeOnder As NumericUpDown = Getal(0, 80), _margeLinks As NumericUpDown = Getal(0, 60)
-    Private ReadOnly _aanhef As TextBlock = Kaart.T("", "Muted"), _slot As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _aanhef As TextBlock = Kaart.CreateTextBlock("", "Muted"), _slot As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _voet As New TextBox With {.AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap,
                                                 .Height = 54, .Watermark = "bv. Op al onze documenten zijn onze algemene voorwaarden van toepassing (zie www…)."}
 
@@ -53,20 +53,20 @@ Partial Public Class LayoutPaneel
         .Spacing = 8, .Margin = New Thickness(28, 4, 0, 0)}
     Private ReadOnly _briefpapierBeeld As New Image With {
         .Height = 120, .Stretch = Stretch.Uniform, .HorizontalAlignment = HorizontalAlignment.Left}
-    Private ReadOnly _briefpapierGeen As TextBlock = Kaart.T("Nog geen briefpapier gekozen.", "Muted")
+    Private ReadOnly _briefpapierGeen As TextBlock = Kaart.CreateTextBlock("Nog geen briefpapier gekozen.", "Muted")
     Private ReadOnly _bpBoven As New Slider With {.Minimum = 10, .Maximum = 120, .TickFrequency = 1,
                                                   .IsSnapToTickEnabled = True, .Width = 180}
     Private ReadOnly _bpOnder As New Slider With {.Minimum = 10, .Maximum = 80, .TickFrequency = 1,
                                                   .IsSnapToTickEnabled = True, .Width = 180}
-    Private ReadOnly _bpBovenTekst As TextBlock = Kaart.T("", "Muted")
-    Private ReadOnly _bpOnderTekst As TextBlock = Kaart.T("", "Muted")
-    Private ReadOnly _sjabloonToestand As TextBlock = Kaart.T("", "Muted")
-    Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _bpBovenTekst As TextBlock = Kaart.CreateTextBlock("", "Muted")
+    Private ReadOnly _bpOnderTekst As TextBlock = Kaart.CreateTextBlock("", "Muted")
+    Private ReadOnly _sjabloonToestand As TextBlock = Kaart.CreateTextBlock("", "Muted")
+    Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
 
     Private _tekstTaal As Integer = 1
     Private ReadOnly _taalKolommen As New ComboBox With {.MinWidth = 130}
     Private ReadOnly _taalTeksten As New ComboBox With {.MinWidth = 130}
-    Private ReadOnly _taalUitleg As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _taalUitleg As TextBlock = Kaart.CreateTextBlock("", "Muted")
 
     Private _kop As New List(Of KolomKeuze)
     Private _kol As New List(Of KolomKeuze)
@@ -80,18 +80,18 @@ Partial Public Class LayoutPaneel
     Private ReadOnly _bedrijfKeuze As New ComboBox With {.MinWidth = 260}
     Private ReadOnly _eigenVoorBedrijf As New CheckBox With {.Content = "Eigen lay-out voor dit bedrijf",
                                                         .FontWeight = FontWeight.SemiBold}
-    Private ReadOnly _bedrijfUitleg As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _bedrijfUitleg As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _bewerkVak As New StackPanel With {.Spacing = 14}
 
     ' de gegevens van het gekozen bedrijf op het documenten-tabblad, met
     ' de BIC die op elk document staat
-    Private ReadOnly _gegevens As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _gegevens As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _bic As New TextBox With {.Width = 140, .MaxLength = 14, .Watermark = "bv. GEBABEBB"}
     Private _bicWas As String = ""
 
     Private ReadOnly _voorbeeld As New Image With {.Stretch = Stretch.Uniform,
         .HorizontalAlignment = HorizontalAlignment.Center, .VerticalAlignment = VerticalAlignment.Top}
-    Private ReadOnly _voorbeeldToestand As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _voorbeeldToestand As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _nummer As New TextBox With {.Width = 120}
     Private ReadOnly _recent As New ComboBox With {.MinWidth = 40, .MaxWidth = 340,
                                                    .PlaceholderText = "recent…"}
@@ -120,7 +120,7 @@ Partial Public Class LayoutPaneel
         ' the service for company 0, where a failure means no company. With several companies
         ' and none chosen, b stays Nothing.
         If _bedrijfId > 0 Then
-            b = _bedrijven.FirstOrDefault(AddressOf IsCurrentCompanyChoice)
+            b = _bedrijven.FirstOrDefault(Function(x) x.Id = _bedrijfId)
         ElseIf _bedrijven.Count = 1 Then
             b = _bedrijven(0)
         ElseIf _bedrijven.Count = 0 Then

@@ -179,19 +179,18 @@ Partial Public Class LayoutPaneel
                                                         End Sub
                 ' Eigen logo van dit bedrijf; leeg = dat van de lay-out.
                 Dim logoVoorbeeld As New Image() With {.Height = 28, .MaxWidth = 120, .Stretch = Stretch.Uniform}
-                ' The preview reads cfg.LogoFoto on each call, so it is rerun after every change.
+                ' The preview reads cfg.Logo on each call, so it is rerun after every change.
                 Dim toonLogo As Action = Sub()
-                                             logoVoorbeeld.Source = Foto.Beeld(cfg.LogoFoto)
+                                             logoVoorbeeld.Source = Foto.Beeld(cfg.Logo)
                                          End Sub
                 toonLogo()
                 Dim logoKies As New Button() With {.Content = "Eigen logo…", .IsEnabled = _mag}
                 logoKies.Classes.Add("Secondary")
                 AddHandler logoKies.Click, Async Sub()
-                                               Dim gevonden = Await Kaart.KiesAfbeelding()
-                                               ' A cancelled pick or a pick without data keeps the
-                                               ' current logo.
-                                               If gevonden Is Nothing OrElse String.IsNullOrWhiteSpace(gevonden.Data) Then Return
-                                               cfg.LogoFoto = gevonden.Data
+                                               Dim gevonden = Await KiesAfbeeldingAsync("Eigen logo van " & b.Naam, 2097152)
+                                               ' A cancelled pick keeps the current logo.
+                                               If gevonden Is Nothing Then Return
+                                               cfg.Logo = gevonden
                                                toonLogo()
                                                Gewijzigd()
                                            End Sub
@@ -199,9 +198,8 @@ Partial Public Class LayoutPaneel
                 logoWis.Classes.Add("Ghost")
                 ToolTip.SetTip(logoWis, "Geen eigen logo (dat van de lay-out)")
                 AddHandler logoWis.Click, Sub()
-                                              ' An empty string means the layout's own logo is
-                                              ' used.
-                                              cfg.LogoFoto = ""
+                                              ' No logo means the layout's own logo is used.
+                                              cfg.Logo = Nothing
                                               toonLogo()
                                               Gewijzigd()
                                           End Sub
@@ -330,7 +328,7 @@ Partial Public Class LayoutPaneel
         Dim bewerken As New Button() With {.Content = "Bewerken…", .IsEnabled = _mag, .VerticalAlignment = VerticalAlignment.Top}
         bewerken.Classes.Add("Secondary")
         AddHandler bewerken.Click, Async Sub()
-                                       Dim nieuwe = Await KiesTekst(titel, lees())
+                                       Dim nieuwe = Await BewerkTekstAsync(titel, lees())
                                        ' Nothing means the editor was cancelled. An empty string
                                        ' is still saved.
                                        If nieuwe Is Nothing Then Return

@@ -30,11 +30,6 @@ Partial Public Class LayoutPaneel
 	''' </summary>
 	Private Shared ReadOnly Groottes As Double() = {8, 8.5, 9, 9.5, 10, 10.5, 11, 12}
 
-	Private ReadOnly _margeRechts As NumericUpDown
-	Private ReadOnly _margeOnder As NumericUpDown
-	Private ReadOnly _margeLinks As NumericUpDown
-	Private ReadOnly _slot As TextBlock
-
 	Private _bedrijfKaart As Control
 	Private _bedrijfId As Integer
 	Private _bedrijfKeuzeKaart As Control

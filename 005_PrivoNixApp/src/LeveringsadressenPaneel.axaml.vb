@@ -34,12 +34,12 @@ Public Class LeveringsadressenPaneel
     _magWijzigen = magWijzigen
     InitializeComponent()
     KoppelHoofdletters(Me, "TxtNaam", "TxtStraat", "TxtExtra")
-    MaakKlikbaar(FindControl(Of TextBox)(Me, "TxtTelefoon"), "telefoon")
-    MaakKlikbaar(FindControl(Of TextBox)(Me, "TxtEmail"), "mail")
+    ContactLinks.MaakKlikbaar(FindControl(Of TextBox)(Me, "TxtTelefoon"), "telefoon")
+    ContactLinks.MaakKlikbaar(FindControl(Of TextBox)(Me, "TxtEmail"), "mail")
     ' Without services the postcode link, distance field and km button are left out.
     If _diensten IsNot Nothing Then PostcodeKoppeling.Koppel(_diensten.Relaties, Me, "TxtPostcode", "TxtGemeente", "CmbLand")
     If _diensten IsNot Nothing Then
-      _afstand = New AfstandVeld(_diensten, Function() Routes.Routeadres.Van(Lees(Me, "TxtStraat"), Lees(Me, "TxtPostcode"), Lees(Me, "TxtGemeente"),
+      _afstand = New AfstandVeld(_diensten, Function() Routes.Routeadres.Van(Velden.Lees(Me, "TxtStraat"), Velden.Lees(Me, "TxtPostcode"), Velden.Lees(Me, "TxtGemeente"),
           If(TryCast(FindControl(Of ComboBox)(Me, "CmbLand").SelectedItem, Keuze)?.Code, "")))
       CType(FindControl(Of StackPanel)(Me, "KaartKnoppen"), Panel).Children.Add(_afstand)
     End If
@@ -91,27 +91,27 @@ Public Class LeveringsadressenPaneel
     FindControl(Of TextBlock)(Me, "TxtKop").Text = If(a.Volgnr = 0, "Nieuw leveringsadres", a.Naam)
     FindControl(Of TextBlock)(Me, "TxtGebruik").Text = If(a.AantalDocumenten > 0,
       VtF($"Staat op {a.AantalDocumenten} document(en). Wijzig je het adres, dan vraagt de app of die mee moeten veranderen."), "")
-    Zet(Me, "TxtNaam", a.Naam)
-    Zet(Me, "TxtTitel", a.Titel)
-    Zet(Me, "TxtStraat", a.Straat)
-    Zet(Me, "TxtExtra", a.Extra)
-    Zet(Me, "TxtPostcode", a.Postcode)
-    Zet(Me, "TxtGemeente", a.Gemeente)
+    Velden.Zet(Me, "TxtNaam", a.Naam)
+    Velden.Zet(Me, "TxtTitel", a.Titel)
+    Velden.Zet(Me, "TxtStraat", a.Straat)
+    Velden.Zet(Me, "TxtExtra", a.Extra)
+    Velden.Zet(Me, "TxtPostcode", a.Postcode)
+    Velden.Zet(Me, "TxtGemeente", a.Gemeente)
     If _afstand IsNot Nothing Then _afstand.Km = a.Afstand
-    Zet(Me, "TxtTelefoon", a.Telefoon)
-    Zet(Me, "TxtEmail", a.Email)
-    Zet(Me, "TxtOpmerking", a.Opmerking)
-    Keuzes(Me, "CmbLand", _lijsten.Landen, a.Land)
-    Keuzes(Me, "CmbTaal", _lijsten.Talen, a.Taal)
-    Vink(Me, "ChkStandaard", a.IsStandaard)
-    Vink(Me, "ChkActief", a.IsActief)
-    Vink(Me, "ChkGeblokkeerd", a.Geblokkeerd)
+    Velden.Zet(Me, "TxtTelefoon", a.Telefoon)
+    Velden.Zet(Me, "TxtEmail", a.Email)
+    Velden.Zet(Me, "TxtOpmerking", a.Opmerking)
+    Velden.Keuzes(Me, "CmbLand", _lijsten.Landen, a.Land)
+    Velden.Keuzes(Me, "CmbTaal", _lijsten.Talen, a.Taal)
+    Velden.Vink(Me, "ChkStandaard", a.IsStandaard)
+    Velden.Vink(Me, "ChkActief", a.IsActief)
+    Velden.Vink(Me, "ChkGeblokkeerd", a.Geblokkeerd)
     ' Users who may not edit see the address but cannot save it.
     FindControl(Of Button)(Me, "BtnBewaar").IsVisible = _magWijzigen
   End Sub
 
   Public Async Function LaadAsync(Optional kies As Integer = 0) As Task
-    Dim allesMee = Gevinkt(Me, "ChkAlle")
+    Dim allesMee = Velden.Gevinkt(Me, "ChkAlle")
     _lijst = Await _diensten.RelatieDetails.LeveringsadressenAsync(_relatieId, allesMee)
     Dim lijstGrid = FindControl(Of DataGrid)(Me, "Grid")
     lijstGrid.ItemsSource = _lijst
@@ -130,14 +130,14 @@ Public Class LeveringsadressenPaneel
   Private Async Function BewaarAsync(documenten As AdresOpDocumenten) As Task
     ' Volgnr 0 marks a new address; GewijzigdOp is carried over from the loaded address.
     Dim r As New Leveringsadres() With {.RelatieId = _relatieId, .Volgnr = _huidig.Volgnr, .GewijzigdOp = _huidig.GewijzigdOp,
-                                        .Naam = Lees(Me, "TxtNaam"), .Titel = Lees(Me, "TxtTitel"),
-                                        .Straat = Lees(Me, "TxtStraat"), .Extra = Lees(Me, "TxtExtra"),
-                                        .Postcode = Lees(Me, "TxtPostcode"), .Gemeente = Lees(Me, "TxtGemeente"),
-                                        .Land = Gekozen(Me, "CmbLand", _huidig.Land), .Taal = Gekozen(Me, "CmbTaal", _huidig.Taal)}
+                                        .Naam = Velden.Lees(Me, "TxtNaam"), .Titel = Velden.Lees(Me, "TxtTitel"),
+                                        .Straat = Velden.Lees(Me, "TxtStraat"), .Extra = Velden.Lees(Me, "TxtExtra"),
+                                        .Postcode = Velden.Lees(Me, "TxtPostcode"), .Gemeente = Velden.Lees(Me, "TxtGemeente"),
+                                        .Land = Velden.Gekozen(Me, "CmbLand", _huidig.Land), .Taal = Velden.Gekozen(Me, "CmbTaal", _huidig.Taal)}
     ' Without the distance field the stored km is kept.
     r.Afstand = If(_afstand Is Nothing, _huidig.Afstand, _afstand.Km)
-    r.Telefoon = Lees(Me, "TxtTelefoon") : r.Email = Lees(Me, "TxtEmail") : r.Opmerking = Lees(Me, "TxtOpmerking")
-    r.IsStandaard = Gevinkt(Me, "ChkStandaard") : r.IsActief = Gevinkt(Me, "ChkActief") : r.Geblokkeerd = Gevinkt(Me, "ChkGeblokkeerd")
+    r.Telefoon = Velden.Lees(Me, "TxtTelefoon") : r.Email = Velden.Lees(Me, "TxtEmail") : r.Opmerking = Velden.Lees(Me, "TxtOpmerking")
+    r.IsStandaard = Velden.Gevinkt(Me, "ChkStandaard") : r.IsActief = Velden.Gevinkt(Me, "ChkActief") : r.Geblokkeerd = Velden.Gevinkt(Me, "ChkGeblokkeerd")
     Try
       Dim d = Await _diensten.RelatieDetails.BewaarLeveringsadresAsync(r, documenten)
       If d.VraagDocumenten Then
@@ -196,4 +196,8 @@ Public Class LeveringsadressenPaneel
   Private Sub InitializeComponent()
     AvaloniaXamlLoader.Load(Me)
   End Sub
+
+  Private Shared Function FindControl(Of T As Control)(scherm As Control, naam As String) As T
+    Return scherm.FindControl(Of T)(naam)
+  End Function
 End Class

@@ -27,7 +27,7 @@ Public Module Licentiecontrole
         Task.Run(Async Function()
                      Try
                          Dim resultaat = Await ControleerAsync(d)
-                         If resultaat.staat = Contractstaat.Ongeldig Then
+                         If resultaat.staat = Contractstaat.NietGeldig Then
                              ' The dialog needs the UI thread, so the stop is posted there.
                              Dispatcher.UIThread.Post(Async Sub() Await StopAsync(resultaat.reden))
                          ElseIf resultaat.staat = Contractstaat.Onbekend AndAlso resultaat.reden <> "" Then
@@ -86,7 +86,7 @@ Public Module Licentiecontrole
         If Onderhoudscontract.IsUitzondering(btw.Item1, btw.Item2) Then Return (Contractstaat.Geldig, "")
         ' Fewer than 4 characters after normalising counts as missing, which makes the
         ' contract invalid and closes the application.
-        If Onderhoudscontract.GewoonBtw(btw.Item2).Length < 4 Then Return (Contractstaat.Ongeldig, VertaalFuncties.Vt("Het btw-nummer van het bedrijf ontbreekt (TALTENIX › Instellingen › Bedrijfsgegevens): daarmee wordt het onderhoudscontract nagekeken."))
+        If Onderhoudscontract.GewoonBtw(btw.Item2).Length < 4 Then Return (Contractstaat.NietGeldig, VertaalFuncties.Vt("Het btw-nummer van het bedrijf ontbreekt (TALTENIX › Instellingen › Bedrijfsgegevens): daarmee wordt het onderhoudscontract nagekeken."))
         Return Await Onderhoudscontract.ControleerAsync(bedrijf.aanmeldcode, bedrijf.btw, btw.Item2, Nothing)
     End Function
 

@@ -293,7 +293,7 @@ Public Module Lijstacties
                                 ' selection count at opening. For example, "Openen" has Maximum 1,
                                 ' so it only shows for a single row, and "Openen in nieuw venster"
                                 ' hides above 6 rows.
-                                For Each actie In acties.Where(Function(x) gekozen.Count >= x.Minimum AndAlso Not gekozen.Count > x.Maximum)
+                                For Each actie As Lijstactie In acties.Where(Function(x) gekozen.Count >= x.Minimum AndAlso Not gekozen.Count > x.Maximum)
                                     Dim item As New MenuItem With {.Header = actie.Tekst, .Tag = Merk}
                                     If actie.Uitleg <> "" Then ToolTip.SetTip(item, actie.Uitleg)
                                     Dim geklikt = actie
@@ -358,7 +358,7 @@ Public Module Lijstacties
                                          vak.Children.Add(tellerTekst)
                                          ' Only actions with InBalk appear as buttons, so the two
                                          ' open actions and "Weer actief zetten" stay menu-only.
-                                         For Each actie In acties.Where(Function(o) o.InBalk AndAlso gekozen.Count >= o.Minimum AndAlso Not gekozen.Count > o.Maximum)
+                                         For Each actie As Lijstactie In acties.Where(Function(o) o.InBalk AndAlso gekozen.Count >= o.Minimum AndAlso Not gekozen.Count > o.Maximum)
                                              Dim knop As New Button With {.Content = actie.Tekst}
                                              knop.Classes.Add("Secondary")
                                              If actie.Uitleg <> "" Then ToolTip.SetTip(knop, actie.Uitleg)
@@ -497,7 +497,7 @@ Public Module Lijstacties
 
         Dim gemaakt As Integer = 0
         Dim mislukt As New List(Of String)()
-        For Each sleutel In sleutels
+        For Each sleutel As String In sleutels
             Dim doc = soortVan(sleutel)
             ' A failing document is recorded and the loop moves on, so one bad key does not stop
             ' the rest.
@@ -518,7 +518,7 @@ Public Module Lijstacties
         ' The folder is only opened in the file manager when at least one PDF was made.
         If gemaakt > 0 Then
             Try
-                Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(map) With {.UseShellExecute = True})
+                Global.System.Diagnostics.Process.Start(New Global.System.Diagnostics.ProcessStartInfo(map) With {.UseShellExecute = True})
             Catch
                 ' Geen bestandsverkenner beschikbaar: niet erg.
             End Try

@@ -485,7 +485,7 @@ Public Class Lijstfilterbalk
       For Each w In waarden
         Dim veld = w.Key
         Dim waarde = w.Value
-        Dim geldig = keuzes.Where(Function(k) String.Equals(k.Veld, veld, StringComparison.OrdinalIgnoreCase) AndAlso k.Waarde <> "" AndAlso Zoekvragen.Past(k.Waarde, waarde)).
+        Dim geldig = keuzes.Where(Function(k) String.Equals(k.Veld, veld, StringComparison.OrdinalIgnoreCase) AndAlso k.Waarde <> "" AndAlso PrivoNix.Offertes.Offertevervangen.Past(k.Waarde, waarde)).
                             Select(Function(k) k.Waarde).Distinct.ToList
         If geldig.Count = 0 Then genegeerd.Add(waarde) Else nieuw.Enkel(veld) = geldig
       Next

@@ -28,16 +28,16 @@ Public Class LoonexportView
         _jaar = v.Year
         _maand = v.Month
 
-        _maandTekst = Kaart.T("", "SectionTitle")
+        _maandTekst = Kaart.CreateTextBlock("", "SectionTitle")
         _inhoud = New ContentControl()
-        Me._melding = Kaart.T("", "Muted")
+        Me._melding = Kaart.CreateTextBlock("", "Muted")
         Dim b As New Button With {.Content = If(_terugNaar IsNot Nothing, "← Terug", "← Uren"),
             .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(0, 0, 12, 0)}
         b.Classes.Add("Terug")
         AddHandler b.Click, Sub(s, e) _diensten.Ga(If(_terugNaar, New UrenView(_diensten, Nothing)))
         Dim kop As New StackPanel With {.Spacing = 4}
-        kop.Children.Add(Kaart.T("Loonexport", "PageTitle"))
-        Dim onderschrift = Kaart.T("De uren van een maand naar het sociaal secretariaat: eerst nakijken, dan exporteren. " &
+        kop.Children.Add(Kaart.CreateTextBlock("Loonexport", "PageTitle"))
+        Dim onderschrift = Kaart.CreateTextBlock("De uren van een maand naar het sociaal secretariaat: eerst nakijken, dan exporteren. " &
             "Een geëxporteerde maand wordt vergrendeld, zodat er niets meer ongemerkt verandert.", "PageSubtitle")
         onderschrift.TextWrapping = TextWrapping.Wrap
         kop.Children.Add(onderschrift)
@@ -79,7 +79,7 @@ Public Class LoonexportView
 
     Private Shared Function Veld(label As String, c As Control) As Control
         Dim stapel As New StackPanel With {.Spacing = 3}
-        stapel.Children.Add(Kaart.T(label, "FieldLabel"))
+        stapel.Children.Add(Kaart.CreateTextBlock(label, "FieldLabel"))
         stapel.Children.Add(c)
         Return stapel
     End Function
@@ -162,7 +162,7 @@ Public Class LoonexportView
     Private Async Function OntgrendelAsync() As Task
         Dim reden As New TextBox With {.Watermark = "waarom (bv. correctie ziekte Jan)"}
         Dim stapel As New StackPanel With {.Spacing = 8}
-        stapel.Children.Add(Kaart.T("Na het ontgrendelen kan je de uren van deze maand weer aanpassen. Vergeet niet de correctie aan het secretariaat te bezorgen.", "Muted"))
+        stapel.Children.Add(Kaart.CreateTextBlock("Na het ontgrendelen kan je de uren van deze maand weer aanpassen. Vergeet niet de correctie aan het secretariaat te bezorgen.", "Muted"))
         stapel.Children.Add(reden)
         If Await Dialoog.ToonAsync(Me, "Maand ontgrendelen", stapel, 480, "Annuleren", "Ontgrendelen") <> 1 Then Return
         Await _diensten.LoonExport.OntgrendelAsync(_jaar, _maand, If(reden.Text, ""))
@@ -214,7 +214,7 @@ Public Class LoonexportView
         extra.Children.Add(kop)
         add(extra, 2, 4)
         Dim stapel As New StackPanel With {.Spacing = 10}
-        Dim toelichting = Kaart.T("Vraag het formaat op bij jullie sociaal secretariaat (SD Worx, Securex, Partena, Acerta, Liantis…): " &
+        Dim toelichting = Kaart.CreateTextBlock("Vraag het formaat op bij jullie sociaal secretariaat (SD Worx, Securex, Partena, Acerta, Liantis…): " &
             "welke kolommen, in welke volgorde, en hun prestatiecodes. Vul die hieronder in; het voorbeeld toont meteen het resultaat.", "Muted")
         toelichting.TextWrapping = TextWrapping.Wrap
         stapel.Children.Add(toelichting)
@@ -225,7 +225,7 @@ Public Class LoonexportView
         stapel.Children.Add(Veld("Prestatiecodes (leeg = de looncode zelf)", codegrid))
         stapel.Children.Add(zonderCode)
         Dim voorbeeld As New TextBox With {.IsReadOnly = True, .AcceptsReturn = True, .FontFamily = New FontFamily("Consolas,Courier New,monospace"), .FontSize = 12, .Height = 120, .TextWrapping = TextWrapping.NoWrap}
-        Dim fout As TextBlock = Kaart.T("", "Muted")
+        Dim fout As TextBlock = Kaart.CreateTextBlock("", "Muted")
         fout.Foreground = Thema.Borstel("#C53030")
         Dim bouwProfiel = Function() As LoonProfiel
                               Dim nieuwProfiel As New LoonProfiel With {
@@ -280,11 +280,11 @@ Public Class LoonexportView
         Dim stand = _data.Stand
         Dim standStapel As New StackPanel With {.Spacing = 6}
         If stand.Vergrendeld Then
-            standStapel.Children.Add(Kaart.T(VertaalFuncties.VtF($"Geëxporteerd en vergrendeld op {stand.ExportOp:dd/MM/yyyy HH:mm} door {stand.ExportDoor}: {stand.Lijnen} lijnen, {stand.Uren.ToString("0.##", Be)} u."), "FieldLabel"))
-            If stand.Bestand <> "" Then standStapel.Children.Add(Kaart.T(VertaalFuncties.Vt("Bestand: ") & stand.Bestand, "Muted"))
+            standStapel.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Geëxporteerd en vergrendeld op {stand.ExportOp:dd/MM/yyyy HH:mm} door {stand.ExportDoor}: {stand.Lijnen} lijnen, {stand.Uren.ToString("0.##", Be)} u."), "FieldLabel"))
+            If stand.Bestand <> "" Then standStapel.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.Vt("Bestand: ") & stand.Bestand, "Muted"))
             Dim gesomd = _data.Regels.Sum(Function(r) r.Uren)
             If _data.GewijzigdNaExport > 0 OrElse Math.Abs(gesomd - stand.Uren) > 0.01 OrElse _data.Regels.Count <> stand.Lijnen Then
-                Dim waarschuwing = Kaart.T(VertaalFuncties.VtF($"Let op: na de export veranderd in TALTENIX — nu {_data.Regels.Count} lijnen en {gesomd.ToString("0.##", Be)} u") & If(_data.GewijzigdNaExport > 0, VertaalFuncties.VtF($", {_data.GewijzigdNaExport} lijnen aangepast"), "") & VertaalFuncties.Vt(". Bezorg de correctie aan het secretariaat."), "Muted")
+                Dim waarschuwing = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Let op: na de export veranderd in TALTENIX — nu {_data.Regels.Count} lijnen en {gesomd.ToString("0.##", Be)} u") & If(_data.GewijzigdNaExport > 0, VertaalFuncties.VtF($", {_data.GewijzigdNaExport} lijnen aangepast"), "") & VertaalFuncties.Vt(". Bezorg de correctie aan het secretariaat."), "Muted")
                 waarschuwing.Foreground = Thema.Borstel("#C53030")
                 waarschuwing.TextWrapping = TextWrapping.Wrap
                 standStapel.Children.Add(waarschuwing)
@@ -294,24 +294,24 @@ Public Class LoonexportView
             AddHandler ontgrendel.Click, Async Sub(s, e) Await OntgrendelAsync()
             standStapel.Children.Add(ontgrendel)
         Else
-            standStapel.Children.Add(Kaart.T(If(stand.ExportOp.HasValue,
+            standStapel.Children.Add(Kaart.CreateTextBlock(If(stand.ExportOp.HasValue,
                 VertaalFuncties.VtF($"Ontgrendeld op {stand.OntgrendeldOp:dd/MM/yyyy HH:mm} door {stand.OntgrendeldDoor}") & If(stand.Reden <> "", $" ({stand.Reden})", "") & VertaalFuncties.VtF($". Eerder geëxporteerd op {stand.ExportOp:dd/MM/yyyy}."),
                 "Nog niet geëxporteerd."), "FieldLabel"))
         End If
         stapel.Children.Add(Projectoverzicht.Kaartje("Stand", "", standStapel))
         Dim kpis As New UniformGrid With {.Columns = 4, .Margin = New Thickness(0, 0, -12, 0)}
-        kpis.Children.Add(Kaart.Kpi("Uren", _data.Regels.Sum(Function(r) r.Uren).ToString("#,##0.##", Be), VertaalFuncties.VtF($"{_data.Regels.Select(Function(r) r.MedewerkerId).Distinct().Count()} medewerkers"), "Alle uren van de maand in TALTENIX.", "#5F6773", "#0A72C2"))
-        kpis.Children.Add(Kaart.Kpi("In het bestand", regels.Sum(Function(r) r.Item1.Uren).ToString("#,##0.##", Be), VertaalFuncties.VtF($"{regels.Count} regels"), "Uren die met een prestatiecode meegaan.", "#5F6773", "#81C019"))
-        Dim fout = _data.Controles.Count(Function(c) Not c.Waarschuwing)
-        Dim waarsch = _data.Controles.Count(Function(c) c.Waarschuwing)
-        kpis.Children.Add(Kaart.Kpi("Fouten", fout.ToString(), "eerst oplossen", "Dingen die de loonverwerking fout maken (geen werknemernummer, uren die niet meegaan).", If(fout > 0, "#C53030", "#5F6773"), "#D64545"))
-        kpis.Children.Add(Kaart.Kpi("Na te kijken", waarsch.ToString(), "lege dagen, open weken…", "Waarschuwingen: kijk ze na, ze houden de export niet tegen.", If(waarsch > 0, "#B7791F", "#5F6773"), "#E3A21A"))
+        kpis.Children.Add(Kaart.KpiCard("Uren", _data.Regels.Sum(Function(r) r.Uren).ToString("#,##0.##", Be), VertaalFuncties.VtF($"{_data.Regels.Select(Function(r) r.MedewerkerId).Distinct().Count()} medewerkers"), "Alle uren van de maand in TALTENIX.", "#5F6773", "#0A72C2"))
+        kpis.Children.Add(Kaart.KpiCard("In het bestand", regels.Sum(Function(r) r.Item1.Uren).ToString("#,##0.##", Be), VertaalFuncties.VtF($"{regels.Count} regels"), "Uren die met een prestatiecode meegaan.", "#5F6773", "#81C019"))
+        Dim fout = _data.Controles.Where(Function(c) Not c.Waarschuwing).Count()
+        Dim waarsch = _data.Controles.Where(Function(c) c.Waarschuwing).Count()
+        kpis.Children.Add(Kaart.KpiCard("Fouten", fout.ToString(), "eerst oplossen", "Dingen die de loonverwerking fout maken (geen werknemernummer, uren die niet meegaan).", If(fout > 0, "#C53030", "#5F6773"), "#D64545"))
+        kpis.Children.Add(Kaart.KpiCard("Na te kijken", waarsch.ToString(), "lege dagen, open weken…", "Waarschuwingen: kijk ze na, ze houden de export niet tegen.", If(waarsch > 0, "#B7791F", "#5F6773"), "#E3A21A"))
         stapel.Children.Add(kpis)
 
         If _data.Controles.Count > 0 Then
             Dim controlestapel As New StackPanel With {.Spacing = 3}
             For Each c In _data.Controles.OrderBy(Function(x) x.Waarschuwing)
-                Dim regel As TextBlock = Kaart.T((If(c.Waarschuwing, "• ", "✕ ")) & c.Tekst, "Muted")
+                Dim regel As TextBlock = Kaart.CreateTextBlock((If(c.Waarschuwing, "• ", "✕ ")) & c.Tekst, "Muted")
                 regel.TextWrapping = TextWrapping.Wrap
                 If Not c.Waarschuwing Then regel.Foreground = Thema.Borstel("#C53030")
                 controlestapel.Children.Add(regel)
@@ -323,7 +323,7 @@ Public Class LoonexportView
         Dim perCode = regels.GroupBy(Function(r) r.Item2).Select(Function(groep) (groep.Key, _data.LooncodeNaam(groep.First().Item1.Looncode), groep.Sum(Function(r) r.Item1.Uren))).OrderBy(Function(x) x.Item1).ToList()
         Dim perCodeStapel As New StackPanel With {.Spacing = 3}
         For Each groep In perCode
-            perCodeStapel.Children.Add(Kaart.T(VertaalFuncties.VtF($"{groep.Item1}  {groep.Item2}: {groep.Item3.ToString("#,##0.##", Be)} u"), "Muted"))
+            perCodeStapel.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"{groep.Item1}  {groep.Item2}: {groep.Item3.ToString("#,##0.##", Be)} u"), "Muted"))
         Next
 
         Dim voorbeeldgrid As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .MaxHeight = 440}

@@ -29,6 +29,12 @@ Partial Public Class MainWindow
         AvaloniaObjectExtensions.Bind(target, prop, New DynamicResourceExtension(key))
     End Sub
 
+    ''' <summary>Loads MainWindow.axaml (the window itself) and builds its content.</summary>
+    Private Shared Sub InitializeXaml(venster As MainWindow)
+        Avalonia.Markup.Xaml.AvaloniaXamlLoader.Load(venster)
+        venster.BuildWindowContent()
+    End Sub
+
     ''' <summary>
     ''' Builds the whole visual tree in code. Every control that is looked up by name is registered
     ''' in one shared NameScope, because setting Name alone does not make it findable.

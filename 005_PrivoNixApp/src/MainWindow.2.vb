@@ -8,6 +8,23 @@ Imports Avalonia.VisualTree
 Partial Public Class MainWindow
     Inherits Window
 
+    ''' <summary>
+    ''' Zoekt een nieuwe versie en downloadt ze; is er een, dan toont de bovenbalk de knop die ze
+    ''' installeert en het programma herstart.
+    ''' </summary>
+    Private Async Sub ZoekUpdate()
+        Try
+            Dim info = Await Updates.ZoekEnDownloadAsync()
+            If info Is Nothing Then Return
+            Dim knop = Me.FindControl(Of Button)("BtnUpdate")
+            knop.Content = VertaalFuncties.VtF($"Bijwerken naar {info.TargetFullRelease.Version}")
+            AddHandler knop.Click, Sub(s, a) Updates.ToepassenEnHerstarten(info)
+            knop.IsVisible = True
+        Catch ex As Exception
+            Foutvanger.Schrijf(ex, "Updates zoeken")
+        End Try
+    End Sub
+
     Protected Overrides Async Sub OnOpened(e As EventArgs)
         MyBase.OnOpened(e)
         Opstartlog.Punt("venster")

@@ -19,7 +19,7 @@ Partial Public Class MainWindow
 
         ' Posting defers the recording until the content change has finished. The captured d keeps
         ' the services that were current at this point.
-        Dispatcher.UIThread.Post(Sub() Recente.MeldOpening(d, scherm))
+        Dispatcher.UIThread.Post(Sub() Favorietenlijst.NoteerRecent(d, Favorietenlijst.VoorScherm(d, scherm, "")))
     End Sub
 
     Private Sub MenuRechtsklik(knop As Button, m As IModule)
@@ -43,7 +43,7 @@ Partial Public Class MainWindow
             ' missing from this list, appIndex is -1 and both move items are disabled.
             Dim vFavs As List(Of String) = (From x In Favorietenlijst.Favorieten(_diensten)
                                             Where x.Aard = "module"
-                                            Where alleModules.Any(Function(am) am.Sleutel = x.Sleutel)
+                                            Where alleModules.Any(Function(am) "module:" & am.Sleutel = x.Sleutel)
                                             Select x.Sleutel).ToList
             Dim appIndex = vFavs.IndexOf(f.Sleutel)
             Dim mnuOmhoog As New MenuItem() With {
@@ -70,6 +70,34 @@ Partial Public Class MainWindow
         keuzeMenu.Items.Add(mnuFavoriet)
 
         keuzeMenu.Open(knop)
+    End Sub
+
+    ''' <summary>Ctrl+Shift+D: het scherm waar je staat (of zijn lijst of Mijn weergave) bij je favorieten.</summary>
+    Private Async Function FavorietHierAsync() As Task
+        Dim f = Favorietenlijst.VoorScherm(_diensten, Me.FindControl(Of ContentControl)("Inhoud").Content, ActieveModule())
+        If f IsNot Nothing Then Await Favorietenlijst.VoegToeAsync(_diensten, f)
+    End Function
+
+    ''' <summary>Zet een module vast bij de favorieten, of maakt ze weer los.</summary>
+    Private Async Sub FavorietTogglen(f As Favoriet)
+        If Favorietenlijst.IsFavoriet(f.Sleutel) Then
+            Await Favorietenlijst.VerwijderAsync(_diensten, f.Sleutel)
+        Else
+            Await Favorietenlijst.VoegToeAsync(_diensten, f)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Verplaatst een vastgezette module een plaats omhoog of omlaag tussen de vastgezette modules
+    ''' die in het menu staan.
+    ''' </summary>
+    Private Async Sub VerplaatsFavoriet(f As Favoriet, omhoog As Boolean)
+        Dim inMenu = ZichtbareModules().Select(Function(m) "module:" & m.Sleutel).ToList()
+        Dim vastgezet = Favorietenlijst.Favorieten(_diensten).Select(Function(x) x.Sleutel).Where(Function(s) inMenu.Contains(s)).ToList()
+        Dim nu = vastgezet.IndexOf(f.Sleutel)
+        Dim doel = nu + If(omhoog, -1, 1)
+        If nu < 0 OrElse doel < 0 OrElse doel >= vastgezet.Count Then Return
+        Await Favorietenlijst.WisselAsync(_diensten, f.Sleutel, vastgezet(doel))
     End Sub
 
     Private Sub MenuNaFavorieten()
@@ -104,7 +132,7 @@ Partial Public Class MainWindow
         If _diensten IsNot Nothing Then
             For Each fav In (From f In Favorietenlijst.Favorieten(_diensten)
                              Where f.Aard = "module")
-                Dim m = alleZichtbare.FirstOrDefault(Function(x) x.Sleutel = fav.Sleutel)
+                Dim m = alleZichtbare.FirstOrDefault(Function(x) "module:" & x.Sleutel = fav.Sleutel)
                 If m IsNot Nothing AndAlso m.Groep <> "" Then favorietenMenus.Add(m)
             Next
         End If
@@ -137,6 +165,12 @@ Partial Public Class MainWindow
                                       If Not i Then i = True : Exit Sub
                                       pnlMenu.Children.Add(New Border With {.Background = Brushes.Black})
                                   End Sub)
+        ' Pinned modules come first, in the order of the favourites.
+        For Each m In favorietenMenus
+            Dim btn = MaakBtn(m)
+            pnlMenu.Children.Add(btn)
+            _knoppen.Add(btn)
+        Next
         ' Pinned modules are left out here. Groupless modules are never pinned (see the Groep
         ' check above), so they always stay in this list.
         Dim gegroepeerd = alleZichtbare.Where(Function(m) Not favorietenMenus.Contains(m)).GroupBy(Function(m) m.Groep)

@@ -144,6 +144,8 @@ Partial Public Class MainWindow
                 End If
             End Sub
 
+        ' A change of the favourites (pin, unpin, move) rebuilds the menu.
+        Favorietenlijst.Gewijzigd.Add(AddressOf MenuNaFavorieten)
         Herstart()
         ' Closing the main window also closes the other windows of the current Diensten.
         AddHandler Closed, Sub(s, e) _diensten?.SluitVensters()
@@ -282,6 +284,93 @@ Partial Public Class MainWindow
         AangemeldAsync(g)
     End Sub
 
+    ' Of de schermen die de startparameters vragen al geopend zijn (enkel bij de eerste aanmelding).
+    Private _startGeopend As Boolean
+
+    ''' <summary>
+    ''' Na het aanmelden: de gebruiker zetten, de extensies en favorieten laden, het menu bouwen,
+    ''' chat, oproepen en automatisaties starten, het onderhoudscontract laten nakijken en openen wat
+    ''' de startparameters vragen (anders Mijn werk).
+    ''' </summary>
+    Private Async Function AangemeldAsync(g As Gebruiker) As Task
+        Dim d = _diensten
+        d.Gebruiker = g
+        Try
+            Await d.LaadExtensiesAsync()
+        Catch ex As Exception
+            ' Like the extension key, the extensions never block the start: without them the base
+            ' version is shown.
+            Foutvanger.Schrijf(ex, "Extensies laden")
+        End Try
+        Await Favorietenlijst.LaadAsync(d)
+
+        Me.FindControl(Of TextBlock)("TxtGebruiker").Text = g.Naam
+        For Each naam In {"BtnAfmelden", "BtnFavorieten", "BtnVenster", "BtnNavTerug", "BtnNavVooruit"}
+            Me.FindControl(Of Button)(naam).IsVisible = True
+        Next
+        Me.FindControl(Of Border)("TaalKeuze").IsVisible = True
+        Dim zoeker = Me.FindControl(Of ZoekVak)("AppZoeker")
+        AppZoeken.Koppel(zoeker, d, True)
+        zoeker.IsVisible = True
+        PasTaalToe()
+        BouwMenu()
+
+        StartChat()
+        Oproepen.Start(d, Me.FindControl(Of StackPanel)("ChatPopups"))
+        Automatisaties.Start(d)
+        Licentiecontrole.StartOpAchtergrond(d)
+
+        If _startGeopend OrElse Not OpenGevraagd(d) Then Toon("Start")
+        _startGeopend = True
+        ' The own tables come into the menu last, so the first screen does not wait for them.
+        Await VernieuwEigenModulesAsync()
+    End Function
+
+    ''' <summary>
+    ''' Opent wat de startparameters vragen (--relatie, --factuur, --bon, --werkbon, --offerte,
+    ''' --project, --onderhoud, --vordering met --id, --grote-offerte, --bestelbon, --aankoopfactuur,
+    ''' --beheer met --id). False als er niets gevraagd is.
+    ''' </summary>
+    Private Function OpenGevraagd(d As Diensten) As Boolean
+        If Program.NieuweRelatieBtw <> "" Then
+            d.Ga(New RelatieFicheView(d, 0, Program.NieuweRelatieBtw))
+        ElseIf Program.OpenRelatie <> 0 Then
+            d.OpenRelatie(Program.OpenRelatie)
+        ElseIf Program.OpenFactuur <> "" Then
+            d.Ga(VerkoopdocumentView.Factuur(d, Program.OpenFactuur))
+        ElseIf Program.OpenBon <> "" Then
+            d.Ga(VerkoopdocumentView.Leveringsbon(d, Program.OpenBon))
+        ElseIf Program.OpenWerkbon <> "" Then
+            d.Ga(VerkoopdocumentView.Werkbon(d, Program.OpenWerkbon))
+        ElseIf Program.OpenOfferte <> "" Then
+            d.Ga(VerkoopdocumentView.Offerte(d, Program.OpenOfferte))
+        ElseIf Program.OpenProject <> "" Then
+            d.Ga(New ProjectFicheView(d, Program.OpenProject))
+        ElseIf Program.OpenOnderhoud = "lijst" Then
+            ' The overview itself reads OpenOnderhoud and OpenTab for its tab.
+            Toon("Onderhoud")
+        ElseIf Program.OpenOnderhoud <> "" Then
+            d.Ga(New OnderhoudFicheView(d, Program.OpenOnderhoud))
+        ElseIf Program.OpenVordering <> "" Then
+            d.Ga(New VorderingView(d, Program.OpenVordering, Program.OpenId))
+        ElseIf Program.OpenGroteOfferte <> "" Then
+            d.Ga(New OfferteView(d, Program.OpenGroteOfferte))
+        ElseIf Program.OpenBestelbon <> "" Then
+            d.Ga(New BestelbonView(d, Program.OpenBestelbon))
+        ElseIf Program.OpenAankoopfactuur <> "" Then
+            d.Ga(New AankoopfactuurView(d, CInt(Val(Program.OpenAankoopfactuur))))
+        ElseIf Program.OpenBeheer <> "" Then
+            ' The Beheer screen by its title (Materiaal, Arbeid, Elementen, ...).
+            Dim definitie = Erp.Beheer.BeheerDefinities.Alle.FirstOrDefault(
+                Function(b) String.Equals(b.Titel, Program.OpenBeheer, StringComparison.OrdinalIgnoreCase))
+            If definitie Is Nothing Then Return False
+            d.Ga(New BeheerPaneel(d, definitie, d.Beheer.KeuzelijstenAsync(), Program.OpenId))
+        Else
+            Return False
+        End If
+        Return True
+    End Function
+
     Private Sub StartChat()
         Dim badge As New ChatBadgeHandler()
         badge.Window = Me
@@ -305,6 +394,16 @@ Partial Public Class MainWindow
         Return Modules.Alle.Concat(_eigenModules).
             Where(Function(m) m.Zichtbaar(_diensten)).
             OrderBy(Function(m) m.Volgorde)
+    End Function
+
+    ''' <summary>
+    ''' Reads the own tables again and rebuilds the menu, so a new or changed table shows as a
+    ''' module (EigenTabelModule.Maak).
+    ''' </summary>
+    Public Async Function VernieuwEigenModulesAsync() As Task
+        If _diensten?.Gebruiker Is Nothing Then Return
+        _eigenModules = EigenTabelModule.Maak(Await _diensten.EigenTabellen.TabellenAsync(), Modules.Alle)
+        MenuNaFavorieten()
     End Function
 
     Private Sub KiesTaal(taal As Integer)

@@ -492,7 +492,7 @@ Public Class MijnWerkView
             ' loads run side by side and finish in any order.
             Dispatcher.UIThread.Post(
                 Async Sub()
-                    Dim zie = Diagnostics.Stopwatch.StartNew
+                    Dim zie = Global.System.Diagnostics.Stopwatch.StartNew
                     Try
                         Dim x = Await t.Laad.Invoke()
                         t.Duur = zie.ElapsedMilliseconds

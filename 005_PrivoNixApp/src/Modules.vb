@@ -467,3 +467,49 @@ Public Class OffertesModule
     End Function
 
 End Class
+
+''' <summary>
+''' Alle vaste menu-modules van de app. Het hoofdvenster toont er de modules van die Zichtbaar zijn
+''' voor de aangemelde gebruiker, samen met de eigen tabellen (EigenTabelModule.Maak).
+''' </summary>
+Public NotInheritable Class Modules
+
+    Private Sub New()
+    End Sub
+
+    Public Shared ReadOnly Alle As IReadOnlyList(Of IModule) = New List(Of IModule) From {
+        New MijnWerkModule(), New ChatModule(), New TakenModule(), New DashboardsModule(),
+        New OffertesModule(), New DossiersModule(), New RelatiesModule(), New OpenTicketsModule(),
+        New VerkoopoffertesModule(), New PrijsafsprakenModule(), New OpenDealsModule(),
+        New OrderbevestigingenModule(), New MailingModule(), New KboModule(), New WerkbonnenModule(),
+        New KasboekModule(), New LeveringsbonnenModule(), New FacturenModule(),
+        New BestelbonnenModule(), New AankoopfacturenModule(), New VoorraadModule(),
+        New ProjectenModule(), New WerkvoorbereidingenModule(), New OnderhoudModule(),
+        New PersoneelModule(), New PlanningModule(), New UrenModule(),
+        New BedrijfsinstellingenModule(), New BeheerModule(), New LayoutsModule(), New EigenTabellenModule(), New ImportsModule(),
+        New GebruikersModule(), New CodesModule(), New AutomatisatiesModule(), New DatapushModule(),
+        New DatabaseControleModule(), New HandleidingModule(), New WensenModule()}
+End Class
+
+''' <summary>
+''' De dashboards (DashboardsView): de sleutel "Dashboards" die de favorieten ("dashboard:…") en
+''' Mijn werk ("Naar Dashboards") openen.
+''' </summary>
+Public Class DashboardsModule
+    Implements IModule
+
+    Public ReadOnly Property Sleutel As String = "Dashboards" Implements IModule.Sleutel
+    Public ReadOnly Property Groep As String = "" Implements IModule.Groep
+    Public ReadOnly Property Titel As String = "Dashboards" Implements IModule.Titel
+    Public ReadOnly Property Icoon As String = "grafiek" Implements IModule.Icoon
+    Public ReadOnly Property Volgorde As Integer = 3 Implements IModule.Volgorde
+    Public ReadOnly Property MenuId As Integer = 0 Implements IModule.MenuId
+
+    Public Function Zichtbaar(diensten As Diensten) As Boolean Implements IModule.Zichtbaar
+        Return diensten.Gebruiker IsNot Nothing AndAlso diensten.Dashboards IsNot Nothing
+    End Function
+
+    Public Function MaakScherm(diensten As Diensten) As Avalonia.Controls.Control Implements IModule.MaakScherm
+        Return New DashboardsView(diensten)
+    End Function
+End Class

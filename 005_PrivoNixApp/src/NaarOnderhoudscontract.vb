@@ -16,7 +16,7 @@ Public Module NaarOnderhoudscontract
 
     ''' <summary>Naar onderhoud mag wie onderhoudscontracten mag wijzigen.</summary>
     Public Function CanManageContracts(diensten As Diensten) As Boolean
-        Return diensten.Mag(Toegangen.Onderhoudscontracten, Toegang.WijzigenRecht)
+        Return diensten.Mag(TaltenixMenu.Onderhoud, Toegang.WijzigenRecht)
     End Function
 
     ''' <summary>De vervolgactie van "Naar onderhoudscontract": laat aanvinken wat
@@ -110,7 +110,7 @@ Public Module NaarOnderhoudscontract
         If nieuwContract Then
             ' Creating a contract needs NieuwRecht on top of the WijzigenRecht checked at the
             ' start.
-            If Not diensten.Mag(Toegangen.Onderhoudscontracten, Toegang.NieuwRecht) Then _
+            If Not diensten.Mag(TaltenixMenu.Onderhoud, Toegang.NieuwRecht) Then _
                 Return (Vt("Je hebt in TALTENIX geen recht om onderhoudscontracten te maken."), Nothing)
             Dim contract = Await diensten.Onderhoud.NieuwAsync(bron.RelatieId)
             ' NieuwAsync gives Nothing when the customer no longer exists.

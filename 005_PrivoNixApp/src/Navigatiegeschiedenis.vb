@@ -15,13 +15,13 @@ Public Class Navigatiegeschiedenis
     ''' Keyed weakly on the window, so the history never keeps a closed window alive, and each
     ''' window gets exactly one history.
     ''' </summary>
-    Private Shared ReadOnly PerVenster As New Runtime.CompilerServices.ConditionalWeakTable(Of Controls.TopLevel, Navigatiegeschiedenis)
+    Private Shared ReadOnly PerVenster As New Runtime.CompilerServices.ConditionalWeakTable(Of TopLevel, Navigatiegeschiedenis)
     Private Shared _klassenKlaar As Boolean
     Private Const MaxTerug As Integer = 25
-    Private ReadOnly _venster As Controls.Window
+    Private ReadOnly _venster As Window
     Private ReadOnly _host As ContentControl
-    Private ReadOnly _terug As New List(Of Controls.Control)
-    Private ReadOnly _vooruit As New Stack(Of Controls.Control)
+    Private ReadOnly _terug As New List(Of Control)
+    Private ReadOnly _vooruit As New Stack(Of Control)
     Private _terugknopOp As Date = Date.MinValue
     Private _zelf As Boolean
 
@@ -53,10 +53,10 @@ Public Class Navigatiegeschiedenis
 
     Private Shared Sub TerugknopAangewezen(ByVal knop As Button, ByVal e As Input.PointerEventArgs)
         If Not knop.Classes.Contains("Terug") Then Return
-        Dim tip As String = TryCast(Controls.ToolTip.GetTip(knop), String)
+        Dim tip As String = TryCast(ToolTip.GetTip(knop), String)
         ' The tooltip already mentions the shortcut, so it is not extended a second time.
         If tip IsNot Nothing AndAlso tip.Contains("Alt+←") Then Return
-        Controls.ToolTip.SetTip(knop, If(String.IsNullOrWhiteSpace(tip),
+        ToolTip.SetTip(knop, If(String.IsNullOrWhiteSpace(tip),
                                          "Terug (Alt+←). Met Alt+→ ga je weer vooruit naar dit scherm.",
                                          tip.TrimEnd & VertaalFuncties.Vt(" (Alt+←; Alt+→ weer vooruit)")))
     End Sub
@@ -86,8 +86,8 @@ Public Class Navigatiegeschiedenis
         ' While Wissel changes the content, it keeps the stacks itself, so that change is not
         ' recorded a second time.
         If Not ReferenceEquals(e.[Property], ContentControl.ContentProperty) OrElse _zelf Then Return
-        Dim oud = TryCast(e.OldValue, Controls.Control)
-        Dim nieuw = TryCast(e.NewValue, Controls.Control)
+        Dim oud = TryCast(e.OldValue, Control)
+        Dim nieuw = TryCast(e.NewValue, Control)
         If oud Is Nothing OrElse ReferenceEquals(oud, nieuw) Then Return
         ' A content change counts as a back step only within 15 s of a back-button click.
         ' Resetting to MinValue means one click marks at most one change.
@@ -114,7 +114,7 @@ Public Class Navigatiegeschiedenis
         If e.KeyModifiers <> KeyModifiers.Alt Then Return
         If e.Key <> Key.Left AndAlso e.Key <> Key.Right Then Return
         ' Achter een open dialoog niet heen-en-weer navigeren.
-        Dim laag As Controls.Panel = _venster.FindControl(Of Controls.Panel)("DialoogLaag")
+        Dim laag As Panel = _venster.FindControl(Of Panel)("DialoogLaag")
         If laag IsNot Nothing AndAlso laag.IsVisible Then Return
         e.Handled = True
         If e.Key = Key.Left Then Terug() Else Vooruit()
@@ -123,7 +123,7 @@ Public Class Navigatiegeschiedenis
     ''' <summary>Gaat één scherm terug. Een "Terug"-knop in beeld neemt het
     ''' over; zo niet, dan wordt het vorige scherm geladen.</summary>
     Public Sub Terug()
-        Dim vorige As Controls.Control = TryCast(_host.Content, Controls.Control)
+        Dim vorige As Control = TryCast(_host.Content, Control)
         If vorige IsNot Nothing Then
             Dim knop = vorige.GetVisualDescendants.OfType(Of Button)().FirstOrDefault(
                 Function(b) b.Classes.Contains("Terug") AndAlso b.IsEffectivelyVisible AndAlso b.IsEffectivelyEnabled)
@@ -144,7 +144,7 @@ Public Class Navigatiegeschiedenis
     ''' <summary>Gaat één scherm vooruit (nadat er eerst terug is gegaan).</summary>
     Public Sub Vooruit()
         If _vooruit.Count = 0 Then Return
-        Dim vorige As Controls.Control = TryCast(_host.Content, Controls.Control)
+        Dim vorige As Control = TryCast(_host.Content, Control)
         Dim stap = _vooruit.Pop()
         Wissel(stap, Sub()
                          ' The 25-step cap is not applied here.
@@ -152,7 +152,7 @@ Public Class Navigatiegeschiedenis
                      End Sub)
     End Sub
 
-    Private Sub Wissel(ByVal naar As Controls.Control, ByVal boek As Action)
+    Private Sub Wissel(ByVal naar As Control, ByVal boek As Action)
         _zelf = True
         Try
             boek.Invoke()

@@ -28,35 +28,12 @@ Partial Public Class OfferteView
         Dim marge As CostResolver(Of Double, Double, Double) =
             Function(sp, kost) If(kost <> 0, Offerteberekening.R((sp - kost) / kost * 100, 2), 0.0)
 
-        Dim verkoopprijsFactor As LabelAction(Of OfferteLijn) =
-            Sub(lijn As OfferteLijn)
-                If lijn.IsElement OrElse lijn.ArtType < 1 OrElse lijn.ArtType > 4 OrElse lijn.ArtId = 0 Then
-                    lijn.KostFactor = 1
-                Else
-                    Dim sp As ArtikelVerkoopprijs = Nothing
-                    If vp IsNot Nothing Then
-                        Dim sleutel As String = VerkoopprijsSleutel(lijn.ArtType, lijn.ArtId, lijn.ArbeidId)
-                        vp.TryGetValue(sleutel, sp)
-                    End If
-                    If sp IsNot Nothing Then
-                        lijn.KostFactor = sp.Kost
-                        lijn.TransportFactor = sp.Transport
-                        lijn.OpslagFactor = sp.Opslag
-                    Else
-                        lijn.KostFactor = 1    ' geen verkoopprijs in de bibliotheek: de eenheidsprijs wordt de kostprijs
-                    End If
-                End If
-                ' The extra cost is cleared before recalculating, so the post's values follow the
-                ' new factors alone.
-                lijn.ExtraKost = 0
-                lijn.ExtraKostTotaal = 0
-                OfferteBerekening.IndividueleWaarden(lijn)
-            End Sub
+        Dim verkoopprijsFactor As New PriceTypeClosure With {.PriceType = nr, .SalesPrices = vp, .FactorCalculator = marge}
 
         Await ToepassenMetVoorbeeldAsync(
             If(nr = 0, "Kostprijs", VtF($"Verkoopprijs {nr}")),
             posten,
-            verkoopprijsFactor,
+            AddressOf verkoopprijsFactor.ApplyPriceType,
             Nothing,
             If(nr = 0, "Alle factoren en de extra kost op 0: de eenheidsprijs wordt de kostprijs.",
                        VtF($"De factoren volgen verkoopprijs {nr} uit de bibliotheek; posten zonder artikel krijgen de kostprijs. De extra kost valt weg.")))
@@ -101,9 +78,10 @@ Partial Public Class OfferteView
             _melding.Text = "Er zijn geen posten met een totaal om de kosten over te verdelen."
             Return
         End If
-        ' Adds to the existing DiverseKost rather than replacing it, so applying twice stacks the
+        ' Adds to the existing ExtraKost rather than replacing it, so applying twice stacks the
         ' costs. Example: kosten 100, totTotaal 1000, a post with Totaal 250 gets +25.
-        Await ToepassenMetVoorbeeldAsync("Diverse kosten verdelen", arti, Sub(l) l.DiverseKost = l.DiverseKost + kosten * l.Totaal / totTotaal,
+        Dim verdeling As New ExtraCostAllocClosure With {.TotalCost = totTotaal, .ExtraCostShare = kosten}
+        Await ToepassenMetVoorbeeldAsync("Diverse kosten verdelen", arti, AddressOf verdeling.AllocateExtraCost,
                                          Nothing,
                                          VtF($"{Fmt.Euro(kosten)} diverse kosten, verdeeld volgens het totaal van elke post (als extra kost)."))
     End Function

@@ -68,7 +68,7 @@ Partial Public Class OfferteView
 
         ' The rows are copied with ToList first, because removing from _rijen while enumerating it
         ' would fail. Each removed row is unhooked from RijGewijzigd before removal.
-        For Each r In _rijen.Where(Function(x) teVerwijderenPosten.Contains(x.Lijn)).ToList()
+        For Each r As OfferteRij In _rijen.Where(Function(x) teVerwijderenPosten.Contains(x.Lijn)).ToList()
             RemoveHandler r.Gewijzigd, AddressOf RijGewijzigd
             _rijen.Remove(r)
         Next
@@ -81,7 +81,7 @@ Partial Public Class OfferteView
             ' ToLookup builds a snapshot, so it is rebuilt after RemoveAll; otherwise it would
             ' still contain the removed resources when the elements are recalculated below.
             _middelen = _offerte.Middelen.ToLookup(Function(m) m.CompositionId)
-            For Each r In _rijen.Where(Function(x) x.Lijn.IsElement AndAlso geraaktComposities.Contains(x.Lijn.CompositionId))
+            For Each r As OfferteRij In _rijen.Where(Function(x) x.Lijn.IsElement AndAlso geraaktComposities.Contains(x.Lijn.CompositionId))
                 Reken(r.Lijn)
             Next
         End If

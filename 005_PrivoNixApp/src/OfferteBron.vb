@@ -47,7 +47,7 @@ Public Class OfferteBron : Inherits DocumentBron
 
     Public Overrides ReadOnly Property DoorboekSoort As PrivoNix.Data.Documenten.SqlDocumentacties.Soort?
         Get
-            Return PrivoNix.Data.Documenten.SqlDocumentacties.Soort.Offerte
+            Return PrivoNix.Data.Documenten.SqlDocumentacties.Soort.Verkoopofferte
         End Get
     End Property
 #End Region
@@ -59,7 +59,7 @@ Public Class OfferteBron : Inherits DocumentBron
     Public Overrides ReadOnly Property Naam As String = "offerte"
     Public Overrides ReadOnly Property ExtraTitel As String = "Offerte"
     Public Overrides ReadOnly Property MenuId As Integer = 51
-    Public Overrides ReadOnly Property PdfSoort As DocumentSoort? = DocumentSoort.Offerte
+    Public Overrides ReadOnly Property PdfSoort As DocumentSoort? = DocumentSoort.Verkoopofferte
     Public Overrides ReadOnly Property Uitleg As String = "Omzetten naar een orderbevestiging, factuur, leveringsbon of werkbon doe je met Omzetten…; materiaal bestellen via ⚙. Vaste prijzen per klant (TALTENIX: prijszettingen) staan onder Verkoop › Prijsafspraken."
 
     Public Overrides Function Toestand(doc As Verkoopdocument) As String

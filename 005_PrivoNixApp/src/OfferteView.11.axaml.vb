@@ -39,7 +39,7 @@ Partial Public Class OfferteView
     ''' </returns>
     Private Async Function PrijsplanAsync(rijen As IEnumerable(Of OfferteRij), aan As HashSet(Of Integer),
                                           metNorm As Boolean, extraBehouden As Boolean, Optional voortgang As Action(Of Integer, Integer) = Nothing,
-                                          Optional annuleer As Threading.CancellationToken = Nothing) _
+                                          Optional annuleer As Global.System.Threading.CancellationToken = Nothing) _
                                    As Task(Of (voorstellen As List(Of (Rij As OfferteRij, Lijn As OfferteLijn, Middelen As List(Of ElementMiddel))), overslaanCodes As List(Of String)))
         Dim voorstellen As New List(Of (Rij As OfferteRij, Lijn As OfferteLijn, Middelen As List(Of ElementMiddel)))
         Dim overslaanCodes As New List(Of String)
@@ -52,7 +52,7 @@ Partial Public Class OfferteView
                            ' A Nothing result is cached too, so each missing post is looked up
                            ' only once.
                            If Not postCache.TryGetValue((artType, artId), gevondenPost) Then
-                               gevondenPost = Await NieuwePostAsync(artType, artId) : postCache((artType, artId)) = gevondenPost
+                               gevondenPost = Await _diensten.Offertes.NieuwePostAsync(_id, artType, artId, _offerte.Taal) : postCache((artType, artId)) = gevondenPost
                            End If
                            Return gevondenPost
                        End Function
@@ -61,7 +61,7 @@ Partial Public Class OfferteView
                              Dim gevondenLijn As OfferteLijn = Nothing
                              ' A Nothing result is cached here as well.
                              If Not arbeidsCache.TryGetValue(arbeidId, gevondenLijn) Then
-                                 gevondenLijn = Await ArbeidslijnAsync(arbeidId) : arbeidsCache(arbeidId) = gevondenLijn
+                                 gevondenLijn = (Await haalPost(2, arbeidId))?.Lijn : arbeidsCache(arbeidId) = gevondenLijn
                              End If
                              Return gevondenLijn
                          End Function

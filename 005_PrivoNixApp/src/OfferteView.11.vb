@@ -69,6 +69,47 @@ Partial Public Class OfferteView
             Public Property Zichtbaar As Boolean
             Public Property Kleur As String = ""
             Public Property Breedte As Double
+
+            ''' <summary>Een bewaarde kolom: zichtbaar, met haar breedte en kleur.</summary>
+            Public Sub New(k As WerkbladKolomKeuze)
+                Def = Werkbladkolommen.Zoek(k.Sleutel) : Zichtbaar = True : Kleur = k.Kleur : Breedte = k.Breedte
+            End Sub
+
+            ''' <summary>Een kolom die (nog) niet gekozen is.</summary>
+            Public Sub New(d As WerkbladKolomDef)
+                Def = d
+            End Sub
+
+            ''' <summary>De keuze zoals ze bewaard wordt.</summary>
+            Public ReadOnly Property Keuze As WerkbladKolomKeuze
+                Get
+                    Return New WerkbladKolomKeuze With {.Sleutel = Def.Sleutel, .Breedte = Breedte, .Kleur = Kleur}
+                End Get
+            End Property
+
+            ''' <summary>Eén regel: een vinkje met de kop (✎ = je kan erin typen), ▲ ▼ om de kolom in lijst te
+            ''' verplaatsen (daarna bouwt vernieuw de lijst opnieuw) en de kleur.</summary>
+            Public Function RegelDeel(vernieuw As Action, lijst As List(Of KolomRegel)) As Control
+                Dim rij As New StackPanel With {.Orientation = Layout.Orientation.Horizontal, .Spacing = 4}
+                Dim vink As New CheckBox With {.Content = Def.Kop & If(Def.Bewerkbaar, " ✎", ""), .IsChecked = Zichtbaar, .MinWidth = 220}
+                If Def.Uitleg <> "" Then ToolTip.SetTip(vink, Def.Uitleg)
+                AddHandler vink.IsCheckedChanged, Sub(s, e) Zichtbaar = vink.IsChecked.GetValueOrDefault()
+                rij.Children.Add(vink)
+                For Each stap In {-1, 1}
+                    Dim knop As New Button With {.Content = If(stap < 0, "▲", "▼"), .Padding = New Thickness(6, 0)}
+                    knop.Classes.Add("Ghost")
+                    AddHandler knop.Click, Sub(s, e)
+                                               Dim naar = lijst.IndexOf(Me) + stap
+                                               If naar < 0 OrElse naar >= lijst.Count Then Return
+                                               lijst.Remove(Me)
+                                               lijst.Insert(naar, Me)
+                                               vernieuw()
+                                           End Sub
+                    rij.Children.Add(knop)
+                Next
+                rij.Children.Add(Kleurkeuze(Kleur, Sub(w) Kleur = w))
+                Return rij
+            End Function
         End Class
 
         ''' <summary>

@@ -17,11 +17,11 @@ Partial Public Class OfferteView
             ' from.
             LeesKolommenUitTabel()
 
-            Dim regels = _inst.Kolommen.ToDictionary(Function(k) k.Naam)
+            Dim regels = _inst.Kolommen.ToDictionary(Function(k) k.Sleutel)
             Dim alles = _inst.Kolommen.Select(Function(k) New KolomRegel(k)).Where(Function(k) k IsNot Nothing).ToList
             ' Saved columns come first in their saved order, then every known column not yet
             ' saved. ToDictionary throws if two saved columns share a Naam.
-            alles.AddRange((From d In Werkbladkolommen.Alle Where Not regels.ContainsKey(d.Naam)).Select(Function(d) New KolomRegel(d)))
+            alles.AddRange((From d In Werkbladkolommen.Alle Where Not regels.ContainsKey(d.Sleutel)).Select(Function(d) New KolomRegel(d)))
 
             Dim kolommen As New StackPanel With {.Spacing = 2}
             ' This is declared before it is assigned so the lambda can hand itself to each row,
@@ -30,8 +30,8 @@ Partial Public Class OfferteView
             vernieuwKolommen =
                 Sub()
                     kolommen.Children.Clear()
-                    For Each regel In alles
-                        kolommen.Children.Add(regel.RegelDeel(vernieuwKolommen))
+                    For Each regel As KolomRegel In alles
+                        kolommen.Children.Add(regel.RegelDeel(vernieuwKolommen, alles))
                     Next
                 End Sub
             vernieuwKolommen()
@@ -111,7 +111,7 @@ Partial Public Class OfferteView
                 _inst = std
 
             ElseIf keuze = 2 Then
-                Dim afVink = alles.Where(Function(k) k.Aan).ToList
+                Dim afVink = alles.Where(Function(k) k.Zichtbaar).ToList
                 ' The dialog is already closed here, so returning drops every edit made in it, and
                 ' nothing is saved.
                 If Not afVink.Any(AddressOf IsColumnAllowed) Then

@@ -39,6 +39,11 @@ Partial Public Class OfferteView
         Me._diensten.Ga(resultaat.View)
     End Function
 
+    ''' <summary>Dezelfde offerte opnieuw geopend (nieuw scherm).</summary>
+    Private Function CreateOfferteView() As Control
+        Return New OfferteView(_diensten, _id)
+    End Function
+
     ' Make a new project from this quote and optionally open it.
     Private Async Function NaarProjectAsync() As Task
         ' Onopgeslagen wijzigingen eerst bewaren.

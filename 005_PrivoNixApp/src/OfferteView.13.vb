@@ -50,7 +50,7 @@ Partial Public Class OfferteView
                            ' In the compact layout the label text is hidden, so the tooltip
                            ' carries the label along with the explanation.
                            ToolTip.SetTip(k, If(smal, VertaalFuncties.Vt(tekst) & ". " & VertaalFuncties.Vt(uitleg), uitleg))
-                           AddHandler k.Click, Sub() Doe(actie)
+                           AddHandler k.Click, Async Sub() Await actie()
                            paneel.Children.Add(k)
                            Return k
                        End Function
@@ -143,6 +143,11 @@ Partial Public Class OfferteView
             ' Each rebuild creates new undo and redo buttons, so their state must be brought up to
             ' date after they exist.
             WerkStapknoppenBij()
+        End Sub
+
+        ''' <summary>Onthoudt waar het slepen begint: enkel met de linkerknop.</summary>
+        Private Sub SleepBegin(s As Object, e As PointerPressedEventArgs)
+            If e.GetCurrentPoint(Me).Properties.IsLeftButtonPressed Then _sleepStart = e.GetPosition(Me)
         End Sub
 
         Private Function SleepKolom() As DataGridTemplateColumn

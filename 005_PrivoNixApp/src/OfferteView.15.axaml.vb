@@ -30,7 +30,7 @@ Partial Public Class OfferteView
             Sub(sleutelMee, aan)
                 ' Writes to the same file and group that the "what to adjust" checkboxes read
                 ' from, so each saved choice shows again next time.
-                TaltenixGebruikersinstellingen.Schrijf(AfdrukBestand, "FEstimate", sleutelMee, aan)
+                TaltenixGebruikersinstellingen.Zet(AfdrukBestand, "FEstimate", sleutelMee, aan)
             End Sub)
         Dim lijstOpties As New StackPanel With {.Spacing = 2, .Margin = New Thickness(28, 0, 0, 4)}
         For Each optie In OfferteOpties.Alle
@@ -51,7 +51,7 @@ Partial Public Class OfferteView
                 vakje.Foreground = Thema.Borstel("#5F6773")
             End If
             AddHandler vakje.Click, Sub(sender, e)
-                                        OfferteOpties.Schrijf(sleutel, vakje.IsChecked.GetValueOrDefault())
+                                        OfferteOpties.Zet(sleutel, vakje.IsChecked.GetValueOrDefault())
                                     End Sub
             opties.Children.Add(vakje)
 
@@ -80,16 +80,9 @@ Partial Public Class OfferteView
         Dim vakjeMemo As New CheckBox With {.Content = "Statuswijziging bijhouden in memo (voor iedereen)",
                                             .IsChecked = _statusNaarMemo, .IsEnabled = _mag}
         ToolTip.SetTip(vakjeMemo, "Bij bewaren met een andere status komt er een regel onderaan het memo: datum ; gebruiker ; oude status -> nieuwe status. Geldt voor het hele bedrijf, zoals in TALTENIX.")
-        AddHandler vakjeMemo.Click, Sub(sender, e)
-                                        ' The field is set before writing, so the rest of this
-                                        ' view uses the new value even if the write fails.
-                                        _statusNaarMemo = vakjeMemo.IsChecked.GetValueOrDefault()
-                                        ' With Afstempelmodus.Bedrijf this setting applies to the
-                                        ' whole company, not just this user on this pc. That is
-                                        ' why the checkbox is disabled unless _mag is set.
-                                        TaltenixGebruikersinstellingen.Schrijf(Afdruk.Programma, Afdruk.InstellingenGroep,
-                                            "OfferteStatusMemo", _statusNaarMemo, Afstempelmodus.Bedrijf)
-                                    End Sub
+        ' Bewaart voor het hele bedrijf (bedrijfsinstelling); lukt dat niet, dan springt het vinkje terug.
+        Dim memoKeuze As New OptionsCapture(Nothing) With {.StatusText = bijschrift, .StatusToggle = vakjeMemo, .View = Me}
+        AddHandler vakjeMemo.Click, AddressOf memoKeuze.OnOptionToggled
         opties.Children.Add(vakjeMemo)
 
         ' De bedrijfsopties voor offertes: alleen voor wie het beheer mag.
@@ -127,18 +120,20 @@ Partial Public Class OfferteView
         Return knop
     End Function
 
+    ''' <summary>De bedrijfsinstellingen op het tabblad Verkoop (met de opties voor offertes).</summary>
+    Private Function CreateSettingsView() As Control
+        Return New BedrijfsinstellingenView(_diensten, "Verkoop")
+    End Function
+
     ''' <summary>De acties in het uitklapmenu: prijzen bijwerken, artikelnummers vergelijken,
     ''' afronden, doorboeken, doorboeking verwijderen. Het menu Opties (met het bijhouden van
     ''' de statuswijziging in memo) staat als een lokale knop ernaast.</summary>
     Private Function ActiesKnop(
             magWijzigen As Boolean) As Button
         Dim acties As New MenuFlyout
-        Dim items As New TextTipAction(Of String, String, Func(Of Task))(
-            Sub(titel, uitleg, actie)
-                ' The icon is looked up by the title text, so rewording a title can change or lose
-                ' its icon.
-                acties.Items.Add(MaakActieItem(_diensten, titel, uitleg, actie, Iconen.Voor(titel)))
-            End Sub)
+        ' Each item is enabled only when the lines may be changed.
+        Dim scope As New ActionsScope(Nothing) With {.Enabled = magWijzigen, .Menu = acties, .View = Me}
+        Dim items As New TextTipAction(Of String, String, Func(Of Task))(AddressOf scope.AddMenuItem)
         items.Invoke("Offerte aanpassen aan nieuwe prijzen en normen…", "De kostprijzen (en eventueel normen) van de gekozen posten opnieuw uit de bibliotheek, zoals TALTENIX. Je ziet eerst wat er verandert.", AddressOf NieuwePrijzenAsync)
         items.Invoke("Artikelnummers vergelijken met de bibliotheek…", "Posten met een artikelnummer koppelen aan het artikel uit de bibliotheek, met zijn prijzen. Je ziet eerst wat er gevonden wordt.", AddressOf CodesVergelijkenAsync)
         items.Invoke("Eenheidsprijzen afronden…", "De eenheidsprijs van de gekozen posten afronden; het verschil komt in de extra kost, zoals TALTENIX.", AddressOf AfrondenAsync)
@@ -156,7 +151,7 @@ Partial Public Class OfferteView
                 ' sentence.
                 items.Invoke(VertaalFuncties.VtF($"Doorboeken naar {VertaalFuncties.Vt(OfferteNaarDocument.DoelNaam(doel), "aantal")}…"),
                     VertaalFuncties.VtF($"De goedgekeurde posten die nog nergens naartoe gingen, naar een nieuwe {VertaalFuncties.Vt(OfferteNaarDocument.DoelNaam(doel), "aantal")} (zoals Doorboeken in TALTENIX)."),
-                    Function() DoorboekenAsync(doel))
+                    Function() NaarDocumentAsync(doel))
             End If
         Next
         ' Shown only to users who may manage contracts.

@@ -97,7 +97,7 @@ Partial Public Class OfferteView
         Next
 
         'Voeg op de plaats van de geselecteerde rij in, dit voorkomt verwarring
-        Dim geselectieNR = (From r In _grid.SelectedItems.OfType(Of OfferteRij)() Select RijIndexOf(r)).Where(Function(nr) nr >= 0).ToList()
+        Dim geselectieNR = (From r In _grid.SelectedItems.OfType(Of OfferteRij)() Select _rijen.IndexOf(r)).Where(Function(nr) nr >= 0).ToList()
         ' With no selection the lines are appended. Otherwise they go after the highest
         ' selected index: rows 3 and 7 selected gives position 8.
         Dim insertPosNr = If(geselectieNR.Count = 0, _rijen.Count, geselectieNR.Max() + 1)

@@ -29,6 +29,13 @@ Partial Public Class OfferteView
         Public FifthPriceBox As TextBox
         Public LaborQtyFactorBox As TextBox
         Public AdditionalHoursBox As TextBox
+        Public FifthCheckBox As CheckBox
+        Public FirstRadioButton As RadioButton
+        Public SecondRadioButton As RadioButton
+        Public ThirdRadioButton As RadioButton
+        Public SecondComboBox As ComboBox
+        Public ValueRows As List(Of (TextBox, TextBox))
+        Public EnabledFlag As ResultFunc(Of Boolean)
         Public Owner As OfferteView
 
         ''' <summary>
@@ -324,7 +331,9 @@ Partial Public Class OfferteView
     ''' </summary>
     Partial Friend NotInheritable Class ImportPanel
         Public TablePath As String
+        Public Werkbladen As List(Of Tabelbestand.Werkblad)
         Public Sheet As Tabelbestand.Werkblad
+        Public Rows As List(Of ImportRij)
         Public MeetstaatRecognizer As MeetstaatHerkenning
         Public Grid As DataGrid
         Public StatusText As TextBlock

@@ -48,7 +48,7 @@ Partial Public Class OfferteView
         Dim werkbladen As List(Of Tabelbestand.Werkblad)
         Try
             _melding.Text = "Meetstaat lezen…"
-            werkbladen = Await Task.Run(Function() Meetstaatbestand.Lees(pad))
+            werkbladen = Await Task.Run(Function() Tabelbestand.Lees(pad))
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Het bestand lezen lukte niet: ") & ex.Message
             Return

@@ -113,7 +113,7 @@ Partial Public Class OfferteView
         End Sub
     End Class
 
-    Friend NotInheritable Class KindFilter
+    Private NotInheritable Class KindFilter
         Public Kind As String
 
         Public Sub New(other As KindFilter)

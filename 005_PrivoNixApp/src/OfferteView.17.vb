@@ -34,8 +34,8 @@ Partial Public Class OfferteView
         Dim catalogusKeuze As New ComboBox With {.ItemsSource = catalogi, .SelectedIndex = 0, .MinWidth = 360}
 
         Dim bevestigingKaart As New StackPanel With {.Spacing = 8}
-        bevestigingKaart.Children.Add(Kaart.T(VertaalFuncties.VtF($"{ingevuld.Count} {If(posten.Item2, VertaalFuncties.Vt("posten"), VertaalFuncties.Vt("gekozen posten"))} met een artikelnummer. Elk nummer wordt gezocht bij materiaal (in de catalogus), dan elementen, materieel en onderaanneming."), "Muted"))
-        bevestigingKaart.Children.Add(Kaart.T("Materiaal zoeken in de catalogus", "FieldLabel"))
+        bevestigingKaart.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"{ingevuld.Count} {If(posten.Item2, VertaalFuncties.Vt("posten"), VertaalFuncties.Vt("gekozen posten"))} met een artikelnummer. Elk nummer wordt gezocht bij materiaal (in de catalogus), dan elementen, materieel en onderaanneming."), "Muted"))
+        bevestigingKaart.Children.Add(Kaart.CreateTextBlock("Materiaal zoeken in de catalogus", "FieldLabel"))
         bevestigingKaart.Children.Add(catalogusKeuze)
         For Each l As TextBlock In bevestigingKaart.Children.OfType(Of TextBlock)()
             l.TextWrapping = TextWrapping.Wrap
@@ -69,14 +69,14 @@ Partial Public Class OfferteView
         ' Lines already linked to the same article count as found but not as new, and they are
         ' still relinked on apply.
         Dim nieuw = gevonden.Where(Function(t) t.Item1.Lijn.ArtType <> t.Item2 OrElse t.Item1.Lijn.ArtId <> t.Item3).Count
-        uitkomstKaart.Children.Add(Kaart.T(VertaalFuncties.VtF($"{gevonden.Count} gevonden in de bibliotheek, waarvan {nieuw} nog niet (of aan een ander artikel) gekoppeld. {niet.Count} niet gevonden."), "FieldLabel"))
-        Dim effectLabel = Kaart.T(VertaalFuncties.Vt("Toepassen koppelt de gevonden posten aan hun artikel en haalt de prijzen op zoals deze offerte ze vraagt; de hoeveelheid blijft.") &
+        uitkomstKaart.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"{gevonden.Count} gevonden in de bibliotheek, waarvan {nieuw} nog niet (of aan een ander artikel) gekoppeld. {niet.Count} niet gevonden."), "FieldLabel"))
+        Dim effectLabel = Kaart.CreateTextBlock(VertaalFuncties.Vt("Toepassen koppelt de gevonden posten aan hun artikel en haalt de prijzen op zoals deze offerte ze vraagt; de hoeveelheid blijft.") &
             If(OfferteOpties.Lees("CopyDescriptions"), VertaalFuncties.Vt(" Omschrijving en eenheid worden die van de bibliotheek (optie Omschrijvingen bib overnemen)."), VertaalFuncties.Vt(" Omschrijving en eenheid blijven.")), "Muted")
         effectLabel.TextWrapping = TextWrapping.Wrap
         uitkomstKaart.Children.Add(effectLabel)
         If niet.Count > 0 Then
             ' At most MaxStappen distinct codes are listed.
-            Dim nietLabel = Kaart.T(VertaalFuncties.VtF($"Niet gevonden: {String.Join(", ", niet.Distinct().Take(MaxStappen))}{If(niet.Count > MaxStappen, "…", "")}"), "Muted")
+            Dim nietLabel = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Niet gevonden: {String.Join(", ", niet.Distinct().Take(MaxStappen))}{If(niet.Count > MaxStappen, "…", "")}"), "Muted")
             nietLabel.TextWrapping = TextWrapping.Wrap
             uitkomstKaart.Children.Add(nietLabel)
         End If
@@ -131,7 +131,7 @@ Partial Public Class OfferteView
             If l.IsElement Then
                 ' When a line stops being an element, its element resources are removed so none
                 ' stay attached to a line that no longer uses them.
-                _offerte.Middelen.RemoveAll(Function(m As ElementMiddel) m.LijnId = l.Id)
+                _offerte.Middelen.RemoveAll(Function(m As ElementMiddel) m.CompositionId = l.CompositionId)
             End If
             l.CompositionId = 0
         End If

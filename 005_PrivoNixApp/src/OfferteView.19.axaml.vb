@@ -51,7 +51,7 @@ Partial Public Class OfferteView
         End Function
     End Class
 
-    Friend NotInheritable Class ReplacementPickClosure
+    Private NotInheritable Class ReplacementPickClosure
         Public _searchBox As ZoekVak
         Public _choice As VervangKeuze
         Public _parent As OfferteHandlers
@@ -98,6 +98,9 @@ Partial Public Class OfferteView
         Public _conversionCombo As ComboBox
         Public _conversions As List(Of Omzetting)
         Public _owner As OfferteView
+        Public _refreshChoice As KeyAction(Of VervangKeuze)
+        Public _extraControl As List(Of VervangKeuze)
+        Public _extraValue As KeyMapper(Of VervangKeuze, Control)
 
         Public Sub New(other As OfferteHandlers)
             If other IsNot Nothing Then
@@ -123,7 +126,7 @@ Partial Public Class OfferteView
             End If
         End Sub
 
-        Private Function BuildReplacementRow(k As VervangKeuze) As Control
+        Friend Function BuildReplacementRow(k As VervangKeuze) As Control
             ' Starts from Nothing, so every field OnPicked uses (_parent, _choice and _searchBox)
             ' has to be assigned in this method before the row is used.
             Dim pick As New ReplacementPickClosure(Nothing)

@@ -180,8 +180,8 @@ Partial Public Class OfferteView
 										 melding.Text = VertaalFuncties.Vt("Vul een korte omschrijving in.") : Return
 									 End If
 									 Try
-										 Dim nieuweStandaardtekst = Await _diensten.Offertes.StandaardtekstBewarenAsync(gekozen, naam, If(inhoud.Text, ""), eind)
-										 Await bouwopnieuw(nieuweStandaardtekst.Id)
+										 Dim nieuweId = Await _diensten.Offertes.BewaarStandaardtekstAsync(eind, New Standaardtekst With {.Id = If(gekozen?.Id, 0), .Omschrijving = naam, .Tekst = If(inhoud.Text, "")})
+										 Await bouwopnieuw(nieuweId)
 										 melding.Text = VertaalFuncties.Vt("Standaardtekst bewaard.")
 									 Catch ex As Exception
 										 melding.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
@@ -195,7 +195,7 @@ Partial Public Class OfferteView
 											VertaalFuncties.Vt($"De standaardtekst ""{gekozen.Omschrijving}"" wordt weggegooid. De offertes waar hij in staat, veranderen niet."),
 											{"Annuleren", "Verwijderen"})).Equals(1) Then Return
 										Try
-											Await _diensten.Offertes.StandaardtekstVerwijderenAsync(gekozen)
+											Await _diensten.Offertes.VerwijderStandaardtekstAsync(eind, gekozen.Id)
 											gekozen = Nothing : invul.Text = "" : inhoud.Text = ""
 											Await bouwopnieuw(0)
 											melding.Text = VertaalFuncties.Vt("Standaardtekst verwijderd.")

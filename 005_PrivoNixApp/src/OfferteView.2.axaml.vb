@@ -18,8 +18,8 @@ Partial Public Class OfferteView
         ' With no line selected, only a title and an explanation are shown. The text depends on
         ' whether costs are hidden.
         If rij Is Nothing Then
-            stapel.Children.Add(Kaart.T("Berekening", "SectionTitle"))
-            Dim uitleg = Kaart.T(If(GeenKost,
+            stapel.Children.Add(Kaart.CreateTextBlock("Berekening", "SectionTitle"))
+            Dim uitleg = Kaart.CreateTextBlock(If(GeenKost,
                 VertaalFuncties.Vt("Kies een lijn om ze te bewerken: aantal, norm, eenheidsprijs en (bij een element) de middelen. ") _
                     & "Kostprijzen en marges zijn voor jou verborgen (instelling van je gebruiker in TALTENIX).",
                 "Kies een lijn om te zien hoe de prijs is opgebouwd: kostprijzen, factoren, uren en (bij een element) de middelen."), "Muted")
@@ -31,16 +31,17 @@ Partial Public Class OfferteView
 
         Dim lijn = rij.Lijn
         ' Soort en code van de lijn, daaronder de omschrijving (bewerkbaar).
-        stapel.Children.Add(Kaart.T($"{rij.Soort}{If(lijn.Code <> "", " · " & lijn.Code, "")}", "SectionTitle"))
+        stapel.Children.Add(Kaart.CreateTextBlock($"{rij.Soort}{If(lijn.Code <> "", " · " & lijn.Code, "")}", "SectionTitle"))
         _omsVak = New TextBox With {.Text = lijn.Omschrijving, .AcceptsReturn = True,
             .TextWrapping = TextWrapping.Wrap, .MinHeight = 56, .IsEnabled = rij.MagBewerken}
         ' A MaxLength of 0 means no limit on the Avalonia TextBox. The option caps the description
         ' at 255 characters.
         _omsVak.MaxLength = If(OfferteOpties.Lees("DescrMax255"), 255, 0)
-        AddHandler _omsVak.LostFocus, AddressOf OmschrijvingBewaard
+        Dim detail As New DetailContext With {.Omschrijving2 = _omsVak, .Lijn6 = lijn, .Rij7 = rij, .Owner = Me}
+        AddHandler _omsVak.LostFocus, AddressOf detail.OnOmschrijvingChanged
         stapel.Children.Add(_omsVak)
         If rij.MagBewerken Then
-            Dim uitleg = Kaart.T("De tekst komt in de lijn zodra je het vak verlaat; Bewaren bovenaan bewaart de offerte.", "Muted")
+            Dim uitleg = Kaart.CreateTextBlock("De tekst komt in de lijn zodra je het vak verlaat; Bewaren bovenaan bewaart de offerte.", "Muted")
             uitleg.TextWrapping = TextWrapping.Wrap : uitleg.FontSize = 12
             stapel.Children.Add(uitleg)
         End If
@@ -48,17 +49,17 @@ Partial Public Class OfferteView
         If lijn.IsTitel Then
             ' De som van de posten eronder; de hoeveelheid ervan telt als factor
             Dim titelTekst = VertaalFuncties.VtF($"Som van de posten eronder: {Fmt.Euro(lijn.Totaal)}. De titelhoeveelheid ({lijn.Aantal:0.###}) vermenigvuldigt ze in het offertetotaal (0 telt als 1).")
-            Dim uitleg = Kaart.T(titelTekst, "Muted")
+            Dim uitleg = Kaart.CreateTextBlock(titelTekst, "Muted")
             uitleg.TextWrapping = TextWrapping.Wrap
             stapel.Children.Add(uitleg)
         ElseIf lijn.IsPost Then
             ' The title quantity is only mentioned when it actually changes the count, which means
             ' a factor other than 1.
             If rij.Titelfactor <> 1 Then
-                stapel.Children.Add(Kaart.T(VertaalFuncties.VtF($"Telt {rij.Titelfactor:0.###} × mee (hoeveelheid van de titel)."), "Muted"))
+                stapel.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Telt {rij.Titelfactor:0.###} × mee (hoeveelheid van de titel)."), "Muted"))
             End If
             If lijn.Vergrendeld Then
-                stapel.Children.Add(Kaart.T("Prijs vergrendeld in TALTENIX: de eenheidsprijs blijft staan.", "Muted"))
+                stapel.Children.Add(Kaart.CreateTextBlock("Prijs vergrendeld in TALTENIX: de eenheidsprijs blijft staan.", "Muted"))
             End If
             Dim openen As New Button With {
                 .Content = If(lijn.IsElement, "Openen en middelen bewerken…", "Openen en bewerken…"),
@@ -66,7 +67,7 @@ Partial Public Class OfferteView
             openen.Classes.Add(If(rij.MagBewerken, "Primary", "Secondary"))
             ToolTip.SetTip(openen, VertaalFuncties.Vt("Of dubbelklik op de lijn.") & If(lijn.IsElement,
                 VertaalFuncties.Vt(" De middelen van een element wijzig je enkel in deze offerte."), ""))
-            AddHandler openen.Click, AddressOf BewerkLijn
+            AddHandler openen.Click, AddressOf detail.OnOpenPost
             stapel.Children.Add(openen)
             ' The breakdown box is only offered when the line may be edited and its price is not
             ' locked.
@@ -77,7 +78,8 @@ Partial Public Class OfferteView
             Dim variantVak As CheckBox
             variantVak = New CheckBox With {.Content = "Variant (telt niet mee in het totaal)",
                 .IsChecked = lijn.IsVariant, .IsEnabled = rij.MagBewerken}
-            AddHandler variantVak.IsCheckedChanged, AddressOf VariantGewijzigd
+            Dim varianten As New PostContext With {.Checkbox = variantVak, .Parent = detail}
+            AddHandler variantVak.IsCheckedChanged, AddressOf varianten.OnVariantChanged
             stapel.Children.Add(variantVak)
         End If
         ' Every selected line, title or item, gets the page-break check box. Only items get the
@@ -92,7 +94,7 @@ Partial Public Class OfferteView
     Private Function ComponentenZonderKost(rij As OfferteRij) As Control
         Dim l = rij.Lijn
         Dim stapel As New StackPanel With {.Spacing = 6}
-        stapel.Children.Add(Kaart.T("Verkoop per eenheid", "Muted"))
+        stapel.Children.Add(Kaart.CreateTextBlock("Verkoop per eenheid", "Muted"))
         For Each t In {("Materiaal", l.KostMateriaal, l.FactorMateriaal),
                        ("Arbeid", l.KostArbeid, l.FactorArbeid),
                        ("Materieel", l.KostMaterieel, l.FactorMaterieel),
@@ -105,12 +107,13 @@ Partial Public Class OfferteView
         ' that is not an element.
         If rij.MagBewerken AndAlso Not l.IsElement AndAlso Not l.Vergrendeld Then
             Dim rijN As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,90")}
-            Dim nLabel = Kaart.T("Norm (u)")
+            Dim nLabel = Kaart.CreateTextBlock("Norm (u)")
             nLabel.VerticalAlignment = VerticalAlignment.Center
             rijN.Children.Add(nLabel)
             Dim normVak = New TextBox With {.Text = l.Norm.ToString("0.####"), .TextAlignment = TextAlignment.Right,
                 .Padding = New Thickness(4, 2)}
-            AddHandler normVak.LostFocus, AddressOf NormGewijzigd
+            Dim norm As New NormContext With {.Invoer = normVak, .Context = New CostContext With {.Lijn7 = l, .Rij8 = rij}}
+            AddHandler normVak.LostFocus, AddressOf norm.OnNormInput
             AddHandler normVak.KeyDown, Sub(o, e)
                 ' Enter moves focus to the grid, which fires LostFocus on the box and so saves the
                 ' norm.
@@ -128,7 +131,7 @@ Partial Public Class OfferteView
         stapel.Children.Add(Kaart.Regel(VertaalFuncties.Vt("Totaal (× ") & l.Aantal.ToString("0.###") & ")", Fmt.Prijs(l.Totaal), Nothing))
         ' Hours are quantity times norm. For example, 4 units at a norm of 1.5 give 6 hours.
         stapel.Children.Add(Kaart.Regel("Uren", (l.Aantal * l.Norm).ToString("0.##"), Nothing))
-        Dim uitleg = Kaart.T("Kostprijzen en marges zijn voor jou verborgen (instelling van je gebruiker in TALTENIX).", "Muted")
+        Dim uitleg = Kaart.CreateTextBlock("Kostprijzen en marges zijn voor jou verborgen (instelling van je gebruiker in TALTENIX).", "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         stapel.Children.Add(uitleg)
         Return stapel
@@ -150,7 +153,7 @@ Partial Public Class OfferteView
         ' placing itself, so the rows start at 1.
         Dim i = 0
         Dim kop = Sub(tekst As String, c As Integer)
-                      Dim kopTekst = Kaart.T(tekst, "Muted")
+                      Dim kopTekst = Kaart.CreateTextBlock(tekst, "Muted")
                       Grid.SetColumn(kopTekst, c)
                       tabel.Children.Add(kopTekst)
                   End Sub
@@ -174,14 +177,14 @@ Partial Public Class OfferteView
                     End Sub
                     v = vak
                 Else
-                    v = Kaart.T(x.ToString(f))
+                    v = Kaart.CreateTextBlock(x.ToString(f))
                 End If
                 Grid.SetColumn(v, c) : Return v
             End Function
         Dim kk = Sub(t As String, k As Double, f As Double, zk As Action(Of OfferteLijn, Double), zf As Action(Of OfferteLijn, Double))
                      i += 1
                      tabel.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
-                     Dim naam = Kaart.T(t)
+                     Dim naam = Kaart.CreateTextBlock(t)
                      Grid.SetRow(naam, i) : tabel.Children.Add(naam)
                      Dim kostCel = celt(k, "0.00##", zk, 1)
                      Grid.SetRow(kostCel, i) : tabel.Children.Add(kostCel)
@@ -190,7 +193,7 @@ Partial Public Class OfferteView
                      ' Sale per unit is the cost raised by the factor percentage. For example, a
                      ' cost of 10 with a factor of 25 gives 12.50. It is recalculated only when
                      ' the panel is rebuilt.
-                     Dim verkoop = Kaart.T((k * (1 + f / 100)).ToString("0.00"))
+                     Dim verkoop = Kaart.CreateTextBlock((k * (1 + f / 100)).ToString("0.00"))
                      Grid.SetColumn(verkoop, 3) : Grid.SetRow(verkoop, i) : tabel.Children.Add(verkoop)
                  End Sub
         kk("Materiaal", r.KostMateriaal, r.FactorMateriaal, Sub(x, d) x.KostMateriaal = d, Sub(x, d) x.FactorMateriaal = d)
@@ -211,18 +214,18 @@ Partial Public Class OfferteView
 
         ' Norm, uurkost en extra kost
         Dim rij2 As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,72,*,68")}
-        Dim lNorm = Kaart.T("Norm (u)") : lNorm.VerticalAlignment = VerticalAlignment.Center
+        Dim lNorm = Kaart.CreateTextBlock("Norm (u)") : lNorm.VerticalAlignment = VerticalAlignment.Center
         rij2.Children.Add(lNorm)
         Dim norm As Control = celt(r.Norm, "0.####", Sub(x, d) x.Norm = d, 1)
         Grid.SetColumn(norm, 1) : rij2.Children.Add(norm)
-        Dim lUurkost = Kaart.T("  Uurkost") : lUurkost.VerticalAlignment = VerticalAlignment.Center
+        Dim lUurkost = Kaart.CreateTextBlock("  Uurkost") : lUurkost.VerticalAlignment = VerticalAlignment.Center
         Grid.SetColumn(lUurkost, 2) : rij2.Children.Add(lUurkost)
         Dim uurkost As Control = celt(r.Uurkost, "0.00##", Sub(x, d) x.Uurkost = d, 3)
         Grid.SetColumn(uurkost, 3) : rij2.Children.Add(uurkost)
         stapel.Children.Add(rij2)
 
         Dim rij3 As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,68")}
-        Dim l3 = Kaart.T("Extra kost (diversen)") : l3.VerticalAlignment = VerticalAlignment.Center
+        Dim l3 = Kaart.CreateTextBlock("Extra kost (diversen)") : l3.VerticalAlignment = VerticalAlignment.Center
         rij3.Children.Add(l3)
         Dim extraKost As Control = celt(r.ExtraKost, "0.00##", Sub(x, d) x.ExtraKost = d, 1)
         Grid.SetColumn(extraKost, 1) : rij3.Children.Add(extraKost)
@@ -237,7 +240,7 @@ Partial Public Class OfferteView
         stapel.Children.Add(Kaart.Regel("Uren", (r.Aantal * r.Norm).ToString("0.##"), Nothing))
 
         If r.IsElement Then
-            Dim uitleg = Kaart.T("Element: kostprijzen, norm, uurkost en factoren komen uit de middelen hieronder (zoals TALTENIX ze herrekent). Pas het aantal of de eenheidsprijs aan in de tabel.", "Muted")
+            Dim uitleg = Kaart.CreateTextBlock("Element: kostprijzen, norm, uurkost en factoren komen uit de middelen hieronder (zoals TALTENIX ze herrekent). Pas het aantal of de eenheidsprijs aan in de tabel.", "Muted")
             uitleg.TextWrapping = TextWrapping.Wrap
             stapel.Children.Add(uitleg)
         End If

@@ -86,7 +86,7 @@ Partial Public Class OfferteView
 
     ''' <summary>De kaart bovenaan met de gegevens van de offerte: omschrijving, referentie, status, datums, taal en goedkeuring.</summary>
     Private Function KopKaart(bewerk As Boolean) As Control
-        Dim binder As New FormFieldBinder(Nothing)
+        Dim binder As New FormFieldBinder()
         binder.Owner = Me
         binder.Offerte = _offerte
         _omschrijving = New TextBox() With {.Text = binder.Offerte.Omschrijving, .IsEnabled = bewerk}

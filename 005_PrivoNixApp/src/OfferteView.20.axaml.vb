@@ -30,7 +30,7 @@ Partial Public Class OfferteView
             ' When no box is ticked, all four fields are searched rather than none.
             If velden = 0 Then velden = VervangVelden.Post Or VervangVelden.Middel Or VervangVelden.Categorie Or VervangVelden.Leverancier
             Dim artikelen = Offertevervangen.Zoek(_offerLines, _owner._offerte.Middelen, _articleInfoByCode, zoek, velden)
-            Dim wisselingen = Offertevervangen.Wissels(zoek, _naar.Text)
+            Dim wisselingen = Offertevervangen.Wissels(zoek, _secondInput.Text)
             Dim voorstellen = New Dictionary(Of String, VervangVoorstel)()
             ' The button stays disabled while the lookup is awaited, so a second search can't
             ' start. Finally re-enables it even when the lookup throws.
@@ -47,7 +47,7 @@ Partial Public Class OfferteView
             Finally
                 _actionButton.IsEnabled = True
             End Try
-            _kiezer.Clear()
+            _extraControl.Clear()
             _detailPanel.Children.Clear()
             Dim vangst As ItemCapture = Nothing
             For Each v In artikelen
@@ -67,20 +67,20 @@ Partial Public Class OfferteView
                     ' one, Naar stays Nothing.
                     If voorstellen.TryGetValue(v.Sleutel, aanbod) Then keuze.Naar = aanbod
                 End If
-                _kiezer.Add(keuze)
-                _detailPanel.Children.Add(_maakRij.Invoke(keuze))
+                _extraControl.Add(keuze)
+                _detailPanel.Children.Add(_extraValue.Invoke(keuze))
             Next
             If artikelen.Count = 0 Then
                 _summaryText.Text = VertaalFuncties.VtF($"Niets gevonden met ""{zoek}"" in de posten en de middelen.")
             Else
                 ' This counts both rule-based and library proposals.
-                Dim vasteVoorstellen = _kiezer.Where(Function(k) k.Naar IsNot Nothing).Count()
+                Dim vasteVoorstellen = _extraControl.Where(Function(k) k.Naar IsNot Nothing).Count()
                 _summaryText.Text = VertaalFuncties.VtF($"{artikelen.Count} artikel{VerkoopTaal.PluralSuffix(artikelen.Count, "s")} gevonden, {vasteVoorstellen} met een vervanger. Kijk elk paar na: vink uit wat niet moet, of zoek een ander artikel.")
             End If
             ' An existing name, typed or loaded from a rule, is never overwritten.
             If If(_statusTextBox.Text, "").Trim() = "" Then
                 ' Nog geen naam bedacht: val terug op zoek en vervang.
-                If If(_naar.Text, "").Trim() <> "" Then _statusTextBox.Text = $"{zoek} → {_naar.Text.Trim()}"
+                If If(_secondInput.Text, "").Trim() <> "" Then _statusTextBox.Text = $"{zoek} → {_secondInput.Text.Trim()}"
             End If
         End Function
 
@@ -109,7 +109,7 @@ Partial Public Class OfferteView
             ' Set the rule before rerunning the search, so that run applies its pairs.
             _conversion = gekozen
             _searchInput.Text = gekozen.Zoek
-            _naar.Text = gekozen.Vervang
+            _secondInput.Text = gekozen.Vervang
             _statusTextBox.Text = gekozen.Naam
             Await _callback.Invoke()
         End Sub

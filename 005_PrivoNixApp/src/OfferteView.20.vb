@@ -118,13 +118,21 @@ Partial Public Class OfferteView
                         k.Vink.IsEnabled = k.Naar IsNot Nothing
                     End Sub
 
-        _bouwRij = AddressOf BuildReplacementRow
-        _callback = AddressOf RunSearchAsync
-        AddHandler _actionButton.Click, AddressOf OnButtonClick
-        AddHandler _searchInput.KeyDown, AddressOf OnReturnKeyDown
-        AddHandler _vervangtekst.KeyDown, AddressOf OnTunnelKeyDown
-        AddHandler _conversionCombo.SelectionChanged, AddressOf OnSelectionChanged
-        AddHandler omzetVerwijder.Click, AddressOf OnDeleteClick
+        ' The search and its handlers work on the same controls and lists as this dialog.
+        Dim handlers As New OfferteHandlers(Nothing) With {._owner = Me, ._searchInput = _searchInput, ._summaryText = _summaryText,
+            .FirstCheckBox = FirstCheckBox, .SecondCheckBox = SecondCheckBox, .ThirdCheckBox = ThirdCheckBox, .FourthCheckBox = FourthCheckBox,
+            ._offerLines = _offerLines, ._articleInfoByCode = _articleInfoByCode, ._secondInput = _vervangtekst, ._actionButton = _actionButton,
+            ._extraControl = _zoekKeuzes, ._detailPanel = _detailPanel, ._statusTextBox = _statusTextBox,
+            ._conversionCombo = _conversionCombo, ._conversions = _conversions, ._refreshChoice = _toonNaar}
+        _bouwRij = AddressOf handlers.BuildReplacementRow
+        _callback = AddressOf handlers.RunSearchAsync
+        handlers._extraValue = _bouwRij
+        handlers._callback = _callback
+        AddHandler _actionButton.Click, AddressOf handlers.OnButtonClick
+        AddHandler _searchInput.KeyDown, AddressOf handlers.OnReturnKeyDown
+        AddHandler _vervangtekst.KeyDown, AddressOf handlers.OnTunnelKeyDown
+        AddHandler _conversionCombo.SelectionChanged, AddressOf handlers.OnSelectionChanged
+        AddHandler omzetVerwijder.Click, AddressOf handlers.OnDeleteClick
         Dim Content As New StackPanel() With {.Spacing = 8}
         Dim inleiding = Kaart.CreateTextBlock("Zoek een reeks, merk, leverancier, groep, nummer of omschrijving in alle posten en in de middelen van elementen. Per gevonden artikel kies je de vervanger; met ""wordt"" krijg je een voorstel van hetzelfde merk met de woorden gewisseld. De hoeveelheden blijven, de prijzen worden opnieuw bepaald zoals deze offerte een artikel prijst.", "Muted")
         inleiding.TextWrapping = TextWrapping.Wrap
@@ -152,7 +160,7 @@ Partial Public Class OfferteView
         Content.Children.Add(bovenste)
         Dim zoekOpties As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 14}
         zoekOpties.Children.Add(Kaart.CreateTextBlock("Zoeken in:", "Muted"))
-        For Each vink In {FirstCheckBox, SecondCheckBox, ThirdCheckBox, FourthCheckBox}
+        For Each vink As CheckBox In {FirstCheckBox, SecondCheckBox, ThirdCheckBox, FourthCheckBox}
             zoekOpties.Children.Add(vink)
         Next
         Content.Children.Add(zoekOpties)
@@ -171,7 +179,7 @@ Partial Public Class OfferteView
 
         ' The search box gets focus once it is in the visual tree; before that, focusing has no
         ' effect.
-        AddHandler _searchInput.AttachedToVisualTree, AddressOf FocusSearchOnAttached
+        AddHandler _searchInput.AttachedToVisualTree, AddressOf handlers.FocusSearchOnAttached
 
         ' Both options are read once and passed to the preview and the real run, so the two runs
         ' use identical settings.
@@ -278,7 +286,8 @@ Herteon:
         Dim nakijk As New StackPanel() With {.Spacing = 2}
         ' Only choices that received a target are listed, at most 300 so the dialog stays bounded.
         ' The counts above still cover every change.
-        For Each kk In Keuzes.Where(AddressOf HasDoelForKeuze).Take(300)
+        Dim doelZoeker As New OmzettingLookup With {.Doelen = Doelen}
+        For Each kk In Keuzes.Where(AddressOf doelZoeker.HasDoelForKeuze).Take(300)
             nakijk.Children.Add(New TextBlock() With {
                 .Text = $"{kk.Artikel.Code} {kk.Artikel.Omschrijving}  →  {kk.Naar.Code} {kk.Naar.Omschrijving}",
                 .FontSize = 12, .TextTrimming = TextTrimming.CharacterEllipsis})
@@ -333,6 +342,7 @@ Herteon:
         NaActie()
         Dim Melding = VtF($"{uit2.Posten} post{VerkoopTaal.PluralSuffix(uit2.Posten, "en")} en {uit2.Middelen} middel{VerkoopTaal.PluralSuffix(uit2.Middelen, "en")} vervangen ({Fmt.Euro(OriginalTotals.Verkoop)} → {Fmt.Euro(Offerteberekening.Totalen(_offerLines).Verkoop)}). Ctrl+Z maakt het ongedaan. Niet bewaard.")
         Naam = If(_statusTextBox.Text, "").Trim()
+        doelZoeker.Naam = Naam
         ' Saving needs both the tick and a non-empty name. A ticked box with an empty name saves
         ' nothing and reports nothing.
         If SaveAsCheckBox.IsChecked.GetValueOrDefault() Then
@@ -340,10 +350,10 @@ Herteon:
                 Try
                     ' A saved conversion matching the name is updated under its own Id. Without
                     ' one, Id 0 is passed.
-                    Dim bestaande = _conversions.FirstOrDefault(AddressOf NaamMatches)
+                    Dim bestaande = _conversions.FirstOrDefault(AddressOf doelZoeker.NaamMatches)
                     ' Only choices that received a target are stored. Missing replacements are not
                     ' saved as pairs.
-                    Paren = Keuzes.Where(AddressOf HasDoelForKeuzeAgain).Select(
+                    Paren = Keuzes.Where(AddressOf doelZoeker.HasDoelForKeuzeAgain).Select(
                         Function(x) New OmzettingPaar() With {
                             .VanType = x.Artikel.Type, .VanId = x.Artikel.Id,
                             .VanCode = x.Artikel.Code, .VanOmschrijving = x.Artikel.Omschrijving,
@@ -354,7 +364,8 @@ Herteon:
                     ' dropping it.
                     Dim bewaarParen = Paren.ToList()
                     If bestaande IsNot Nothing Then
-                        bewaarParen.AddRange(bestaande.Paren.Where(AddressOf HasNoMatchingPair))
+                        Dim ontwerp As New OmzettingDraft With {.Paren = Paren}
+                        bewaarParen.AddRange(bestaande.Paren.Where(AddressOf ontwerp.HasNoMatchingPair))
                     End If
                     Await _diensten.Offertes.BewaarOmzettingAsync(New Omzetting() With {
                         .Id = If(bestaande?.Id, 0), .Naam = Naam,

@@ -55,7 +55,7 @@ Partial Public Class OfferteView
             Dim nummer = VolgtNummering()
 
             ' Remove all of them first, then insert at 0..n-1 so they keep their original order.
-            For Each r In items : _rijen.Remove(r) : Next
+            For Each r As OfferteRij In items : _rijen.Remove(r) : Next
             For n = 0 To items.Count - 1 : _rijen.Insert(n, items(n)) : Next
 
             NaWijziging(nummer)

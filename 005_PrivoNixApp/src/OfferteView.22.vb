@@ -70,14 +70,8 @@ Partial Public Class OfferteView
         Dim lr = nieuw.Lijn
         ' The fields are copied into the existing row rather than swapping the row, so the row
         ' keeps its place and identity in the grid.
-        r.ZetComponent(Sub(x)
-                               x.Type = lr.Type : x.ArtType = lr.ArtType : x.ArtId = lr.ArtId : x.Vrtk = lr.Vrtk
-                               x.Code = lr.Code : x.Omschrijving = lr.Omschrijving : x.Basis = lr.Basis : x.BasisPrs = lr.BasisPrs : x.Stuk = lr.Stuk
-                               x.Aantal = lr.Aantal : x.Eenheden = lr.Eenheden : x.Eenheid = lr.Eenheid : x.Vorm = lr.Vorm
-                               x.Maat = lr.Maat : x.Gewicht = lr.Gewicht : x.Bedrag = lr.Bedrag : x.LeverId = lr.LeverId
-                               x.RichtAant = lr.RichtAant : x.RichtAantEenheid = lr.RichtAantEenheid
-                               x.RichtPrijs = lr.RichtPrijs : x.RichtPrijsBasis = lr.RichtPrijsBasis : x.RichtPrijsStuk = lr.RichtPrijsStuk
-                           End Sub)
+        Dim kopie As New LijnCopier With {.Lijn5 = orig, .Bron = lr}
+        r.ZetComponent(AddressOf kopie.CopyFrom)
         _melding.Text = Vt("Post aangepast") & If(orig.IsElement, Vt(" (middelen enkel in deze offerte)"), "") & Vt(". Niet bewaard.")
     End Function
 
@@ -123,15 +117,15 @@ Partial Public Class OfferteView
         If markeer.Count = 0 Then Return
         ' Confirmation is asked only when the selection contains an element; any answer but
         ' Remove keeps every row.
-        If markeer.Any(Function(x) x.Lijn.Type = "E") AndAlso Await Dialoog.VraagAsync(Vanaf, "Element verwijderen",
+        If markeer.Any(Function(x) x.Lijn.IsElement) AndAlso Await Dialoog.VraagAsync(Vanaf, "Element verwijderen",
             "Ook de middelen van de elementen verdwijnen bij het bewaren. Doorgaan?", {"Annuleren", "Verwijderen"}) <> 1 Then Return
         ' The lowest index is taken before removal to reselect afterwards. For example, with 6
         ' rows, removing indexes 4 and 5 leaves 4 rows and selects index 3.
-        Dim oude = markeer.Select(AddressOf FindRijIndex).Min()
+        Dim oude = markeer.Select(Function(x) _rijen.IndexOf(x)).Min()
         ' The numbering is captured before removal so that NaWijziging can apply it
         ' afterwards.
         Dim lijst = VolgtNummering()
-        For Each r In markeer
+        For Each r As OfferteRij In markeer
             _rijen.Remove(r)
         Next
         NaWijziging(lijst)

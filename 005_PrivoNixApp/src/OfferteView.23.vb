@@ -23,7 +23,7 @@ Partial Public Class OfferteView
         ' Elements in the selection are not merged. They are only counted, so the user can be told
         ' they stay.
         Dim posten = gekozen.Where(Function(x) x.Lijn.IsPost AndAlso Not x.Lijn.IsElement).ToList
-        Dim aantalElementen = gekozen.Count(Function(x) x.Lijn.IsPost AndAlso x.Lijn.IsElement)
+        Dim aantalElementen = gekozen.Where(Function(x) x.Lijn.IsPost AndAlso x.Lijn.IsElement).Count()
         If posten.Count = 0 Then
             _melding.Text = If(aantalElementen > 0,
                 "Dit is al een element. Kies de posten die je wil samenvoegen (Ctrl+klik of Shift+klik).",
@@ -50,7 +50,7 @@ Partial Public Class OfferteView
         If aantalElementen > 0 Then
             inhoud.Children.Add(Kaart.CreateTextBlock(VtF($"{aantalElementen} element{VerkoopTaal.PluralSuffix(aantalElementen, "en")} in je keuze blijven staan, zoals in TALTENIX."), "Muted"))
         End If
-        Dim nietMee = posten.Count(Function(x) Not x.Lijn.TeltMee)
+        Dim nietMee = posten.Where(Function(x) Not x.Lijn.TeltMee).Count()
         If nietMee > 0 Then
             inhoud.Children.Add(Kaart.CreateTextBlock(VtF($"Opgelet: {nietMee} van deze posten {If(nietMee = 1, Vt("is", "ww"), Vt("zijn", "ww"))} variant of niet goedgekeurd. Als middel tellen ze wel mee."), "Muted"))
         End If

@@ -31,7 +31,7 @@ Partial Public Class OfferteView
         inhoud.Children.Add(taalKeus)
         inhoud.Children.Add(Kaart.CreateTextBlock("Ctrl+Z maakt het ongedaan; bewaard wordt pas als je bewaart.", {"Muted"}))
         ' Wrapping is set afterwards, so it covers every text block added above.
-        For Each tekst In inhoud.Children.OfType(Of TextBlock)()
+        For Each tekst As TextBlock In inhoud.Children.OfType(Of TextBlock)()
             tekst.TextWrapping = TextWrapping.Wrap
         Next
         Dim antwoord = Await Dialoog.ToonAsync(Vanaf, "Taal van de omschrijvingen", inhoud, 560, {"Annuleren", "Omschrijvingen aanpassen"})
@@ -103,17 +103,15 @@ Partial Public Class OfferteView
             Function(tekst As String, uitleg As String, magHet As Boolean, aktie As Func(Of Task)) As Button
                 Dim knop As New Button With {.Content = tekst}
                 ToolTip.SetTip(knop, uitleg)
-                AddHandler knop.Click, Sub()
+                AddHandler knop.Click, Async Sub()
                                            ' The permission is fixed when the button is built, so
                                            ' a disallowed button stays clickable but does nothing.
                                            If Not magHet Then Return
                                            Try
-                                               ' Failures inside the running task go to VangFout.
-                                               ' Exceptions thrown before the task exists are
-                                               ' caught below.
-                                               Call aktie().ContinueWith(AddressOf VangFout)
+                                               ' A failure of the action shows in the message line.
+                                               Await aktie()
                                            Catch ex As Exception
-                                               Feedback.MeldFout(ex.Message)
+                                               _melding.Text = ex.Message
                                            End Try
                                        End Sub
                 werk.Children.Add(knop)

@@ -6,6 +6,7 @@ Imports Avalonia.Layout
 Imports Avalonia.Media
 Imports PrivoNix.Afdrukken
 Imports PrivoNix.Beheer
+Imports PrivoNix.Offertes
 
 Partial Public Class OfferteView
     Inherits UserControl
@@ -39,27 +40,9 @@ Partial Public Class OfferteView
                            rij.Children.Add(prijs)
                            Return rij
                        End Function
-        AddHandler szk.Gekozen, Async Sub(k)
-                                    Dim kand = CType(k, ElementKandidaat)
-
-                                    ' While _schort is set, a choice inserts nothing, but the box
-                                    ' is still cleared below.
-                                    If Not _schort Then
-                                        Dim lijn As OfferteLijn = Nothing
-                                        Dim doel = TryCast(_grid.SelectedItem, OfferteRij)
-                                        ' Only a non-post row serves as the anchor; with no
-                                        ' selection or a post selected, the line reference stays
-                                        ' Nothing.
-                                        If doel IsNot Nothing AndAlso Not doel.Lijn.IsPost Then lijn = doel.Lijn
-                                        ' Een enkel materiaal is een kale regel; alleen een zelfstandig arbeidsitem of onderaanneming komt
-                                        ' als eigen mini-blok, net als een element. Voor post en calc is dat hetzelfde; het bewaarmoment
-                                        ' maakt ze onderscheiden.
-                                        Await VoegArtikelNietAanDezeLijnToeAsync(_meting, kand.Id, 1, lijn)
-                                    End If
-                                    ' The query is cleared after every choice, so the next search
-                                    ' starts empty.
-                                    szk.Text = ""
-                                End Sub
+        ' A choice empties the box and inserts the article under the chosen line.
+        Dim toevoegen As New ArtikelAddHandler With {.Zoek = szk, .Owner = Me}
+        AddHandler szk.Gekozen, AddressOf toevoegen.AddArtikel
         Return szk
     End Function
 

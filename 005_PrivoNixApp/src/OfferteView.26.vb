@@ -29,7 +29,7 @@ Partial Public Class OfferteView
         Public Doelen As Dictionary(Of String, VervangDoel)
         Public Naam As String
 
-        Private Function HasDoelForKeuze(x As VervangKeuze) As Boolean
+        Friend Function HasDoelForKeuze(x As VervangKeuze) As Boolean
             Return Doelen.ContainsKey(x.Artikel.Sleutel)
         End Function
 
@@ -37,7 +37,7 @@ Partial Public Class OfferteView
             Return o.Naam.Equals(Naam, StringComparison.CurrentCultureIgnoreCase)
         End Function
 
-        Private Function HasDoelForKeuzeAgain(x As VervangKeuze) As Boolean
+        Friend Function HasDoelForKeuzeAgain(x As VervangKeuze) As Boolean
             Return Doelen.ContainsKey(x.Artikel.Sleutel)
         End Function
 

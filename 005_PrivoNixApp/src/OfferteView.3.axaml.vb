@@ -130,7 +130,7 @@ Partial Public Class OfferteView
                     ' exception cannot leave propagation switched off.
                     _zelfdeBezig = True
                     Try
-                        For Each r In zelfde
+                        For Each r As OfferteRij In zelfde
                             r.ZetComponent(Sub(n)
                                                If teverwijderen Then n.KostMaterieel = lijn.KostMaterieel : n.KostOnderaanneming = lijn.KostOnderaanneming : n.KostMateriaal = lijn.KostMateriaal
                                                If uurverschil Then n.Uurkost = lijn.Uurkost
@@ -184,7 +184,7 @@ Partial Public Class OfferteView
     Private Shared Function Wijzigingslijst(regels As IEnumerable(Of (omsch As String, eenheid As String, oud As Double, nieuw As Double))) As Control
         Dim paneeltje As New StackPanel With {.Spacing = 2}
         'Max. 300 regels, grootste verschillen eerst!
-        For Each regel In regels.OrderByDescending(Function(x) Math.Abs(x.nieuw - x.oud)).Take(300)
+        For Each regel As (omsch As String, eenheid As String, oud As Double, nieuw As Double) In regels.OrderByDescending(Function(x) Math.Abs(x.nieuw - x.oud)).Take(300)
             ' No percentage is shown when the old price is zero, to avoid dividing by zero.
             ' Old 200 and new 230 shows " (+15 %)".
             Dim percentage = If(regel.oud <> 0, $" ({(regel.nieuw - regel.oud) / regel.oud * 100:+0.#;-0.#;0} %)", "")

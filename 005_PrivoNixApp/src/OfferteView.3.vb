@@ -151,7 +151,7 @@ Partial Public Class OfferteView
             Dim vink = New CheckBox With {.Content = k.Tekst}
             ' Each click writes its own choice to the settings at once. There is no separate save
             ' step for print options.
-            AddHandler vink.Click, Sub(s, e) TaltenixGebruikersinstellingen.Schrijf(AfdrukBestand, AfdrukScherm, k.Naam, vink.IsChecked = True, AfdrukGroep)
+            AddHandler vink.Click, Sub(s, e) TaltenixGebruikersinstellingen.ZetTekst(AfdrukBestand, AfdrukScherm, k.Naam, If(vink.IsChecked = True, "1", "0"), AfdrukGroep)
             alle.Add((k, vink))
             ' The first (Count + 1) \ 2 choices go to the left column, so an odd count puts the
             ' extra one on the left. With 7 choices, 4 go left and 3 go right.
@@ -166,7 +166,7 @@ Partial Public Class OfferteView
         ' The boxes are reloaded from the stored settings on every click, so the picker shows what
         ' is stored now rather than what was stored when the button was built.
         AddHandler knop.Click, Sub(s, e)
-                                   For Each item In alle
+                                   For Each item As (Keuze As OfferteAfdrukKeuze, Vink As CheckBox) In alle
                                        item.Vink.IsChecked = TaltenixGebruikersinstellingen.Lees(AfdrukBestand, AfdrukScherm, item.Keuze.Naam, item.Keuze.Standaard, AfdrukGroep)
                                    Next
                                End Sub
@@ -177,7 +177,8 @@ Partial Public Class OfferteView
     ''' doorvoeren, pagina-einde, samenvoegen, posten met 0 verwijderen, zoeken en
     ''' vervangen, formules en taal.</summary>
     Private Sub VoegLijnactiesToe(m As MenuFlyout, magWijzigen As Boolean)
-        Dim voegEr = Sub(naam As String, tip As String, aan As Boolean, uit As Func(Of Task)) VoegToe(m, naam, tip, aan, uit)
+        Dim fabriek As New FlyoutItemFactory With {.Flyout = m}
+        Dim voegEr = Sub(naam As String, tip As String, aan As Boolean, uit As Func(Of Task)) fabriek.AddFlyoutItem(naam, tip, aan, uit)
         m.Items.Add(New Separator)
         voegEr("Hoeveelheid doorvoeren (Ctrl+Q)", TipDoorvoeren, magWijzigen, AddressOf HoeveelheidDoorvoerenAsync)
         voegEr("Pagina-einde na de gekozen lijn (aan/uit)", TipPaginaEinde, magWijzigen, AddressOf PaginaEindeWisselenAsync)
@@ -193,7 +194,8 @@ Partial Public Class OfferteView
     Private Sub VoegRechtsklikActiesToe(m As ContextMenu)
         ' Unlike the menu version, this returns the item, so the page-break entry can be kept for
         ' the check-state update below.
-        Dim voegEr = Function(naam As String, tip As String, sneltoets As KeyGesture, aan As Boolean, uit As Func(Of Task)) VoegToe(m, naam, tip, sneltoets, aan, uit)
+        Dim bouwer As New ContextMenuBuilder With {.ContextMenu = m, .View = Me}
+        Dim voegEr = Function(naam As String, tip As String, sneltoets As KeyGesture, aan As Boolean, uit As Func(Of Task)) bouwer.CreateMenuItem(naam, tip, sneltoets, aan, uit)
         m.Items.Add(New Separator)
         voegEr("Hoeveelheid doorvoeren", TipDoorvoeren, New KeyGesture(Key.Q, KeyModifiers.Control), _magVerplaatsen, AddressOf HoeveelheidDoorvoerenAsync)
         Dim nieuweEinde = voegEr("Pagina-einde na deze lijn", TipPaginaEinde, Nothing, _magVerplaatsen, AddressOf PaginaEindeWisselenAsync)
@@ -245,17 +247,8 @@ Partial Public Class OfferteView
             .MinHeight = 40, .IsEnabled = r.MagBewerken,
             .Watermark = "Typ je in een getalvak een berekening (bv. =12*2,5), dan komt ze hier."}
         ToolTip.SetTip(vak, "De opmerking van de post (zoals in TALTENIX). Een berekening die je in een getalvak typt (=…), komt hier als [=…].")
-        AddHandler vak.LostFocus, Sub(s, e)
-                                      Dim tot = Offerteactiecoordinator.BewerkOpmerking(r.Lijn, vak.Text)
-                                      ' Only a new or replacing result is applied. Otherwise the
-                                      ' offer stays unchanged and is not marked as changed.
-                                      If Not tot.IsNewOrReplace Then Return
-                                      Offerteactiecoordinator.PasTotToe(tot)
-                                      OnthoudStand()
-                                      r.HerbereidenTonen()
-                                      ToonDetail()
-                                      _gewijzigd = True
-                                  End Sub
+        Dim opmerking As New OpmerkingContext With {.TextBox = vak, .Row = r}
+        AddHandler vak.LostFocus, AddressOf opmerking.OnTextChanged
         paneel.Children.Add(vak)
         Return paneel
     End Function
@@ -304,7 +297,7 @@ Partial Public Class OfferteView
         ' Off only when every selected line has a page break, otherwise on for all. Three lines
         ' with on, off, on all become on.
         Dim ingesteld = Not rijen.All(Function(x) x.Lijn.PaginaEinde)
-        For Each r In rijen
+        For Each r As OfferteRij In rijen
             r.Lijn.PaginaEinde = ingesteld
         Next
         NaActie()

@@ -46,8 +46,9 @@ Partial Public Class OfferteView
         ToonDetail()
         ' Only the first four entries of d are read, one per column name. For example, d = {2, 0,
         ' -1.5, 0} gives "name0 +2.0 %-punt, name2 −1.5 %-punt" (decimal separator per culture).
-        Dim delen = String.Join(", ", Enumerable.Range(0, 4).Where(Function(i) d(i) <> 0).
-            Select(Function(i) $"{KolomNamen(i)} {Punten(d(i))}"))
+        Dim opslag As New OpslagState With {.Punten2 = d}
+        Dim delen = String.Join(", ", Enumerable.Range(0, 4).Where(Function(i) opslag.HasPunten(i)).
+            Select(Function(i) opslag.FormatPunten(i)))
         _melding.Text = VtF($"Opslag aangepast ({delen}) op {aantal} posten. Ctrl+Z maakt het ongedaan. Niet bewaard.")
         Return aantal
     End Function
@@ -182,22 +183,21 @@ Partial Public Class OfferteView
     End Sub
 
     Private Function NieuweBibliotheek() As Bibliotheek
-        ' The choice is posted to the UI thread, so ElementKeuze runs there after the callback has
+        ' The choice is posted to the UI thread, so the insert runs there after the callback has
         ' returned.
         Return New Bibliotheek(_diensten, _offerte.KlantId, {1, 5, 2, 3, 4},
-            Sub(k, n) Avalonia.Threading.Dispatcher.UIThread.Post(Sub() ElementKeuze(k, n))) _
+            Sub(k, n) Avalonia.Threading.Dispatcher.UIThread.Post(Async Sub() Await VoegUitBibliotheekToeAsync(k, n))) _
                 With {.Taal = _offerte.Taal}
     End Function
 
     ' Maakt van een tabel een doel om uit de bibliotheek naartoe te slepen.
     Private Sub MaakBibliotheekDoel(doel As DataGrid)
         DragDrop.SetAllowDrop(doel, True)
-        ' DragOver runs the check for feedback; Drop checks again before inserting.
-        doel.AddHandler(DragDrop.DragOverEvent, Sub(s, e) Bibliotheek.Inslepen(e, Selectie()))
-        doel.AddHandler(DragDrop.DropEvent,
-            Sub(s, e)
-                If Bibliotheek.Inslepen(e, Selectie()) Then OnderInsleep(s, e)
-            End Sub)
+        ' DragOver runs the check for feedback; Drop checks again before inserting, under or above
+        ' the row below the pointer.
+        Dim sleep As New DoelSleepState With {.Resolver = AddressOf Werkblad.ColumnLambdaCache.Instance.ResolveDropTarget2, .Datagrid = doel, .Owner = Me}
+        doel.AddHandler(DragDrop.DragOverEvent, New EventHandler(Of DragEventArgs)(AddressOf sleep.HandleDragOver))
+        doel.AddHandler(DragDrop.DropEvent, New EventHandler(Of DragEventArgs)(AddressOf sleep.HandleDropAsync))
     End Sub
 
     Private Function BibliotheekKnop() As Button

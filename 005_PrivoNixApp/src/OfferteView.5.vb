@@ -199,14 +199,14 @@ Partial Public Class OfferteView
             rijVak.Children.Add(aandeelPaneel)
             If ispost Then
                 ToolTip.SetTip(rijVak, "Klik: deze post kiezen in de offerte en het werkblad.")
-                AddHandler rijVak.PointerPressed, Sub() UiFout(Sub() PostKiezen(k.Rij))
+                AddHandler rijVak.PointerPressed, Sub() _offerte2.GaNaarLijn(k.Rij)
             Else
                 ToolTip.SetTip(rijVak, If(open, "Klik om dicht te klappen.", "Klik om open te klappen: subtitels en posten."))
                 AddHandler rijVak.PointerPressed, Sub()
                                                       ' Remove returns False when the key was absent, so
                                                       ' this line toggles between open and closed.
                                                       If Not _open.Remove(sleutelRij) Then _open.Add(sleutelRij)
-                                                      Vraag()
+                                                      Bouw()
                                                   End Sub
             End If
             vak.Children.Add(rijVak)
@@ -227,21 +227,15 @@ Partial Public Class OfferteView
             ' empty list returns before setting the flag, so a later call with ids can still load.
             If ids.Count = 0 OrElse _groepenLaden Then Return
             _groepenLaden = True
-            Dispatcher.UIThread.Post(Sub()
-                                         Dim namen As Dictionary(Of Long, String) = Nothing
-                                         UiLaden($"De groepen van de {ids.Count} rijen ophalen…",
-                                                 Sub() namen = Service.Regelgroepen(ids),
-                                                 , Sub()
-                                                       For Each rij In Regels
-                                                           Dim naam As String = Nothing
-                                                           ' Rows without a group id, or with an id not in the
-                                                           ' result, keep their current group.
-                                                           If rij.GroepId IsNot Nothing AndAlso namen.TryGetValue(rij.GroepId, naam) Then
-                                                               rij.Groep = naam
-                                                           End If
-                                                       Next
-                                                       RegelgroepColorEnCache()
-                                                   End Sub)
+            Dispatcher.UIThread.Post(Async Sub()
+                                         Try
+                                             For Each groep As KeyValuePair(Of Integer, String) In Await _offerte2._diensten.Beheer.GroepNamenAsync(ids)
+                                                 _groepNamen(groep.Key) = groep.Value
+                                             Next
+                                         Catch
+                                             ' Without names the groups keep showing "…".
+                                         End Try
+                                         If IsVisible Then Bouw()
                                      End Sub)
         End Sub
     End Class

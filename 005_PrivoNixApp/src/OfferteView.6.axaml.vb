@@ -124,7 +124,7 @@ Partial Public Class OfferteView
                         ToolTip.SetTip(pr, "Klik: deze post kiezen in de offerte en het werkblad.")
                         Dim pp = p ' lus-variabele apart vastleggen voor de lambda
                         AddHandler pr.PointerPressed, Sub(ss, e)
-                                                          Kies(pp)
+                                                          _offerte2.GaNaarLijn(pp)
                                                           e.Handled = True
                                                       End Sub
                         sp.Children.Add(pr)
@@ -162,7 +162,7 @@ Partial Public Class OfferteView
             r.Children.Add(t)
             ToolTip.SetTip(r, "Klik: deze post kiezen in de offerte en het werkblad.")
             AddHandler r.PointerPressed, Sub(s, e)
-                                             Kies(x)
+                                             _offerte2.GaNaarLijn(x)
                                              e.Handled = True
                                          End Sub
             Return r

@@ -159,7 +159,7 @@ Partial Public Class OfferteView
             Dim factorenNieuw = Offerteberekening.Titelfactoren(nieuw),
                 factorenVorige = Offerteberekening.Titelfactoren(_versieLijnen)
             Dim wijziging As New List(Of (Tekst As String, Soort As String, Bedrag As Double, Rij As OfferteRij))
-            For Each item In perPostsleutelontwerp
+            For Each item As KeyValuePair(Of String, (Lijn As OfferteLijn, Titel As String)) In perPostsleutelontwerp
                 Dim nu = item.Value.Item1
                 ' The quote row is matched on position and unit price. The first match wins.
                 ' With no match, post stays Nothing and the row is not clickable.
@@ -197,7 +197,7 @@ Partial Public Class OfferteView
             Next
             ' Posts whose key is gone from the open quote have no row to select. Their lost
             ' sales count as a negative amount.
-            For Each item In perPostsleutel.Where(Function(x) Not perPostsleutelontwerp.ContainsKey(x.Key))
+            For Each item As KeyValuePair(Of String, (Lijn As OfferteLijn, Titel As String)) In perPostsleutel.Where(Function(x) Not perPostsleutelontwerp.ContainsKey(x.Key))
                 Dim vervallenLijn As OfferteLijn = item.Value.Item1
                 wijziging.Add(($"{vervallenLijn.Positie}  {vervallenLijn.Omschrijving}",
                                "weg",
@@ -226,7 +226,7 @@ Partial Public Class OfferteView
                 If verschil.Rij IsNot Nothing Then
                     rij.Cursor = New Cursor(StandardCursorType.Hand)
                     ToolTip.SetTip(rij, "Klik: deze post kiezen in de offerte en het werkblad.")
-                    AddHandler rij.PointerPressed, Sub() KiesPost(verschil.Rij)
+                    AddHandler rij.PointerPressed, Sub() _offerte2.GaNaarLijn(verschil.Rij)
                 End If
                 vak.Children.Add(rij)
             Next

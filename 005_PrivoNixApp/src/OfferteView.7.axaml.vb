@@ -184,6 +184,12 @@ Partial Public Class OfferteView
             If IsVisible Then Bouw()
         End Sub
 
+        ''' <summary>Een andere versie gekozen om mee te vergelijken: die laden.</summary>
+        Private Async Sub VersieAangepast(s As Object, e As SelectionChangedEventArgs)
+            Dim i = DirectCast(s, ComboBox).SelectedIndex
+            If i >= 0 AndAlso i < _versies.Count Then Await LaadVersie(_versies(i).Id)
+        End Sub
+
         Private Async Function LaadVersie(id As Long) As Task
             _versieId = id
             ' Cleared before the fetch, so a failed load leaves Nothing instead of the previous

@@ -296,7 +296,7 @@ Partial Public Class OfferteView
             toon.Children.Add(Kaart.CreateTextBlock(Vt("Marge per soort: ") & String.Join("  ·  ", soorten), "Muted"))
 
             ' Only posts are counted, and only the locked ones.
-            Dim vergrendeld = _offerte2._rijen.Count(Function(x) x.Lijn.IsPost AndAlso x.Lijn.Vergrendeld)
+            Dim vergrendeld = _offerte2._rijen.Where(Function(x) x.Lijn.IsPost AndAlso x.Lijn.Vergrendeld).Count()
             If vergrendeld > 0 Then
                 toon.Children.Add(Kaart.CreateTextBlock(VTF(
                     $"{vergrendeld} post{VerkoopTaal.PluralSuffix(vergrendeld, "en")} met een vergrendelde prijs {If(vergrendeld = 1, Vt("blijft", "ww"), Vt("blijven", "ww"))} zoals {If(vergrendeld = 1, Vt("ze is", "ww"), Vt("ze zijn", "ww"))}."), "Muted"))

@@ -33,7 +33,7 @@ Partial Public Class OfferteView
 
         Dim naamInvoer As New TextBox With {.Text = If(pak?.Omschrijving, ""), .Watermark = "Naam van de bloklijst", .MaxLength = 100}
         Dim inhoud As New StackPanel With {.Spacing = 8}
-        inhoud.Children.Add(Kaart.CreateTextBlock(VtF($"{lijnen.Count} lijnen, waarvan {lijnen.Count(Function(l) l.IsPost)} posten. Bewaard met omschrijving, aantal, prijzen en (bij elementen) de middelen."), "Muted"))
+        inhoud.Children.Add(Kaart.CreateTextBlock(VtF($"{lijnen.Count} lijnen, waarvan {lijnen.Where(Function(l) l.IsPost).Count()} posten. Bewaard met omschrijving, aantal, prijzen en (bij elementen) de middelen."), "Muted"))
         inhoud.Children.Add(naamInvoer)
         ' The overwrite warning only matters when at least one block list already exists.
         If bloklijsten.Count > 0 Then
@@ -93,7 +93,7 @@ Partial Public Class OfferteView
             Function(b, bereik)
                 Dim paneel As New StackPanel
                 paneel.Children.Add(New TextBlock With {.Text = b.Naam})
-                paneel.Children.Add(Kaart.CreateTextBlock(VtF($"{b.Lijnen.Count} lijnen, {b.Lijnen.Count(Function(l) l.IsPost)} posten"), "Muted"))
+                paneel.Children.Add(Kaart.CreateTextBlock(VtF($"{b.Lijnen.Count} lijnen, {b.Lijnen.Where(Function(l) l.IsPost).Count()} posten"), "Muted"))
                 Return paneel
             End Function, False)
 

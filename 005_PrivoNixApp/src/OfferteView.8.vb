@@ -18,7 +18,7 @@ Partial Public Class OfferteView
 #Region "Load / import Excel / EDP / werkblad"
 
     ' Meetstaatlijn in de importlijst; de soort (T, S, P of X) is per lijn te kiezen.
-    Partial Private Class ImportRij
+    Partial Friend Class ImportRij
         Implements INotifyPropertyChanged
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

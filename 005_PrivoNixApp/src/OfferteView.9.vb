@@ -13,7 +13,7 @@ Imports PrivoNix.Offertes
 Partial Public Class OfferteView
     Inherits UserControl
 
-    Partial Private Class ImportRij
+    Partial Friend Class ImportRij
         Implements System.ComponentModel.INotifyPropertyChanged
 
         Public ReadOnly Property Eenheid As String
@@ -52,7 +52,7 @@ Partial Public Class OfferteView
         Public Property GewijzigdeElementen As New List(Of Integer)
     End Class
 
-    Private Class VervangKeuze
+    Friend Class VervangKeuze
         Public Artikel As VervangArtikel
         Public Naar As VervangVoorstel
         Public Vink As CheckBox
@@ -127,10 +127,10 @@ Partial Public Class OfferteView
             ' The enabled state is copied once, when the window is built.
             Dim bewaarKnop = New Button With {.Content = "Bewaren (Ctrl+S)", .IsEnabled = scherm._bewaar IsNot Nothing AndAlso scherm._bewaar.IsEnabled, .Margin = New Thickness(12, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Center}
             bewaarKnop.Classes.Add("Primary")
-            AddHandler bewaarKnop.Click, AddressOf BewaarClick
+            AddHandler bewaarKnop.Click, Async Sub(s, e) Await BewaarAsync()
             Dim vormKnop = New Button With {.Content = "Kolommen en kleuren…", .Margin = New Thickness(8, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Center}
             vormKnop.Classes.Add("Secondary")
-            AddHandler vormKnop.Click, AddressOf VormClick
+            AddHandler vormKnop.Click, Async Sub(s, e) Await KolommenEnKleurenAsync()
             Dim sluitKnop = New Button With {.Content = "Terug naar de offerte", .Margin = New Thickness(8, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Center}
             sluitKnop.Classes.Add("Secondary")
             ToolTip.SetTip(sluitKnop, "Dit venster sluiten. Je wijzigingen staan ook in het offertescherm; bewaar daar of hier.")
@@ -229,7 +229,7 @@ Partial Public Class OfferteView
             Content = wortel
             ' Inhoud is the main grid without the overlay, not the root grid.
             _Inhoud = hoofdRaster
-            AddHandler KeyDown, AddressOf WerkbladToetsClick
+            AddHandler KeyDown, Async Sub(s, e) Await ToetsAsync(e)
             ZetPositie(hoofd)
             AddHandler Closing, Sub(s, e) OnthoudPositie()
             AddHandler Closed, AddressOf DetachAndClose
@@ -290,6 +290,12 @@ Voort:      If _inst.Gemaximaliseerd Then WindowState = WindowState.Maximized
         End Sub
 
         ''' <summary>Voert de actie meteen uit en geeft een voltooide taak terug.</summary>
+        ''' <summary>Dubbelklik op een post opent ze (bij een element met de middelen).</summary>
+        Private Async Sub DubbelTikt(s As Object, e As TappedEventArgs)
+            Dim r = TryCast(_tabel.SelectedItem, OfferteRij)
+            If r IsNot Nothing AndAlso r.Lijn.IsPost Then Await _offerte.OpenPostAsync(r)
+        End Sub
+
         Private Shared Function Doe(actie As Action) As Task
             actie()
             Return Task.CompletedTask

@@ -46,27 +46,22 @@ Partial Public Class OfferteView
                 vak.Children.Add(nakijkknop)
                 Return vak
             End If
-            Dim iBasis = PrivoNix.Offertes.Offerteberekening.Titelfactoren(
-                (From x In _offerte2._rijen Select x.Lijn).ToList())
             ' Only posts still in the quotation are compared. The list is sorted by the largest
             ' absolute difference, so the 25 rows shown below are the biggest ones.
-            Dim gekeken = _prijsplan.Where(Function(p) _offerte2._rijen.Contains(p.Lijn)).
+            Dim gekeken = _prijsplan.Where(Function(p) _offerte2._rijen.Contains(p.Rij)).
                 Select(Function(p)
-                           ' Posts on code levels 1 to MaxNiveau are scaled by their title factor,
-                           ' and all others by their own quantity. Item1 is taken as the quote's
-                           ' cost and Item2 as today's, so d is positive when the post got more
-                           ' expensive.
-                           Dim z = p.Lijn.Titelformule(
-                               If(p.Lijn.CodeNiveau > 0 AndAlso p.Lijn.CodeNiveau <= PrivoNix.Offertes.Offerteberekening.MaxNiveau,
-                                  iBasis(p.Lijn.CodeNiveau), p.Lijn.Aantal))
-                           Return (Lijn:=p.Lijn, Origineel:=p.Origineel, Plan:=p.Plan, a:=z.Item1, b:=z.Item2, d:=z.Item2 - z.Item1)
+                           ' a is the quote's cost per unit and b today's (the plan), so d, the
+                           ' change of the post's total with its title factor, is positive when the
+                           ' post got more expensive.
+                           Return (Lijn:=p.Rij, Plan:=p, a:=p.Rij.KostEenheid, b:=New OfferteRij(p.Lijn).KostEenheid,
+                                   d:=(p.Lijn.Totaal - p.Rij.Lijn.Totaal) * p.Rij.Titelfactor)
                        End Function).
                 Where(Function(n) Math.Abs(n.b - n.a) >= 0.005 AndAlso
                                   (n.a = 0 OrElse Math.Abs(n.b - n.a) / Math.Abs(n.a) >= 0.005)).
                 OrderByDescending(Function(n) Math.Abs(n.d)).ToList()
 
             ' Van de nagekeken posten staan er intussen af of nieuw toe: daarvan klopt de lijst niet meer.
-            If _prijsplan.Any(Function(p) Not _offerte2._rijen.Contains(p.Lijn)) Then
+            If _prijsplan.Any(Function(p) Not _offerte2._rijen.Contains(p.Rij)) Then
                 vak.Children.Add(Kaart.CreateTextBlock("De offerte veranderde sinds het nakijken (bv. ongedaan gemaakt of opnieuw geladen): kijk opnieuw na voor een volledige lijst.", "Muted"))
             End If
 
@@ -76,7 +71,7 @@ Partial Public Class OfferteView
                 ' The differences are summed with their sign. The sign is written apart, with a
                 ' real minus, and the amount is formatted unsigned.
                 Dim verschilEuro As Double = gekeken.Sum(Function(x) x.d)
-                Dim duurder = gekeken.Count(Function(x) x.b > x.a)
+                Dim duurder = gekeken.Where(Function(x) x.b > x.a).Count()
                 Dim uitleg As New TextBlock With {
                     .Text = VtF($"{gekeken.Count} {If(gekeken.Count = 1, Vt("post heeft"), Vt("posten hebben"))} een andere kostprijs dan de bibliotheek nu ({duurder} duurder, {gekeken.Count - duurder} goedkoper). ") +
                             VtF($"Bijwerken verandert de verkoop met {If(verschilEuro >= 0, "+", "−")}{Fmt.Euro(Math.Abs(verschilEuro))} (opslag blijft). Nagekeken om {_prijsTijd:HH:mm}."),
@@ -109,7 +104,7 @@ Partial Public Class OfferteView
                     ToolTip.SetTip(r, "Klik: deze post kiezen in de offerte en het werkblad.")
                     Dim lijn = x.Lijn
                     ' Each row's handler uses its own copy of the line.
-                    AddHandler r.PointerPressed, Sub(s, e) _offerte2.PostTonen(lijn)
+                    AddHandler r.PointerPressed, Sub(s, e) _offerte2.GaNaarLijn(lijn)
                     vak.Children.Add(r)
                 Next
                 If gekeken.Count > 25 Then vak.Children.Add(Kaart.CreateTextBlock(VtF($"… en nog {gekeken.Count - 25}"), "Muted"))
@@ -130,7 +125,7 @@ Partial Public Class OfferteView
                 bijwerken.Classes.Add("Primary")
                 ToolTip.SetTip(bijwerken, "De kostprijzen van de bibliotheek op deze posten zetten, in één stap (Ctrl+Z maakt het ongedaan). De opslag en de extra kost blijven. Daarna nog bewaren.")
                 ' Applies exactly the posts listed when this panel was built.
-                AddHandler bijwerken.Click, Sub() PrijzenBijwerken(gekeken)
+                AddHandler bijwerken.Click, Sub() _offerte2.PasPrijsplanToe(gekeken.Select(Function(x) x.Plan))
                 knoppen.Children.Add(bijwerken)
             End If
             ' The check button is added either here or in the early return, so it never gets two

@@ -31,7 +31,7 @@ Partial Public Class OfferteView
                                 If lijst.Count = 0 Then Return False
                                 stapel.Children.Add(KopRij(kop, lijst.Count.ToString))
                                 For Each p In lijst
-                                    stapel.Children.Add(PostRij(p.Lijn, wat(p), terRood))
+                                    stapel.Children.Add(PostRegel(p.Lijn, wat(p), terRood))
                                 Next
                                 stapel.Children.Add(KopRij(""))
                                 Return True
@@ -42,6 +42,14 @@ Partial Public Class OfferteView
             ' The stack is only empty when all three lists were empty.
             If stapel.Children.Count = 0 Then stapel.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Niets: elke post heeft een prijs, een kost en een marge van minstens {_drempel:0.#} %."), "Muted"))
             Return stapel
+        End Function
+
+        ''' <summary>Een kopregel met rechts het aantal; een lege kop is een tussenruimte.</summary>
+        Private Shared Function KopRij(tekst As String, Optional aantal As String = "") As Control
+            Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto"), .MinHeight = 26}
+            rij.Children.Add(Cel(tekst, 0, False, True))
+            rij.Children.Add(Cel(aantal, 1, True, False, True))
+            Return rij
         End Function
 
         Private Function GrootstePosten(posten As List(Of (Lijn As OfferteRij, Details As Cijfers)), totaal As Double) As Control
@@ -66,7 +74,7 @@ Partial Public Class OfferteView
                 Dim lijn = p.Lijn
                 ToolTip.SetTip(rij, "Klik: deze post kiezen in de offerte en het werkblad.")
                 AddHandler rij.PointerPressed, Sub(s, e)
-                                                   RaiseEvent PostGekozen(lijn.Positie)
+                                                   _offerte2.GaNaarLijn(lijn)
                                                    ' Marking the press handled keeps it from also
                                                    ' reaching the parent controls.
                                                    e.Handled = True

@@ -25,11 +25,11 @@ Partial Public Class OfferteView
             ArbeidComboBox.SelectedIndex = _keuzes.Arbeid.FindIndex(Function(a) a.Item1 = CalcGetal("labor_c_type"))
             Dim ArbeidTextBox = GetalVak(CalcGetal("labor_c_price"), 110)
             AddHandler ArbeidComboBox.SelectionChanged, Sub()
-                                                            Dim rij = _keuzes.Uurcode(ArbeidComboBox.SelectedIndex)
+                                                            Dim rij = If(ArbeidComboBox.SelectedIndex >= 0, _keuzes.Arbeid(ArbeidComboBox.SelectedIndex).ToTuple(), Nothing)
                                                             ' The hourly rate is replaced only when the chosen
                                                             ' code carries a non-blank numeric value. Otherwise
                                                             ' the typed rate stays.
-                                                            If rij IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(rij.Item3) AndAlso IsNumeric(rij.Item3) Then ArbeidTextBox.Text = CDbl(rij.Item3).Waarde2Tekst
+                                                            If rij IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(rij.Item3) AndAlso IsNumeric(rij.Item3) Then ArbeidTextBox.Text = CDbl(rij.Item3).ToString("0.####", Globalization.CultureInfo.CurrentCulture)
                                                         End Sub
             Dim nuToepassen As New Button With {.Content = "Nu toepassen op de posten"}
             nuToepassen.Classes.Add("Secondary")
@@ -105,16 +105,16 @@ Partial Public Class OfferteView
             AddHandler transport.Click, Sub()
                                             Dim km = CDbl(TransportTextBox.Text), aantal = CDbl(EmployeeCountBox.Text)
                                             If km > 0 AndAlso aantal > 0 Then
-                                                ' Example: 40 km, 2 people and a RekenKost of 0.5
+                                                ' Example: 40 km, 2 people and a Transportkost of 0.5
                                                 ' give 2 × 1 / 8 × 40 × 2 × 0.5 = 10. The result
                                                 ' never falls below 1.25, even for a very short
                                                 ' trip.
-                                                Dim bedrag = Math.Max(1.25, 2 * 1 / 8 * km * aantal * RekenKost)
+                                                Dim bedrag = Math.Max(1.25, 2 * 1 / 8 * km * aantal * _keuzes.Transportkost)
                                                 ' The row is found by its label, so the "Transport"
                                                 ' label in kostsoorten must keep exactly that text.
                                                 ' If no row matches, nothing is written.
                                                 Dim idx = ExtraCostRows.FindIndex(Function(k) k.Item2 = "Transport")
-                                                If idx >= 0 Then ExtraCostRows(idx).Item4.Text = bedrag.Waarde2Tekst
+                                                If idx >= 0 Then ExtraCostRows(idx).Item4.Text = bedrag.ToString("0.####", Globalization.CultureInfo.CurrentCulture)
                                             Else
                                                 ' This message is shown when the distance or the
                                                 ' number of people is 0 or negative.
@@ -142,33 +142,18 @@ Partial Public Class OfferteView
             Next
 
             Dim EnabledFlag As ResultFunc(Of Boolean) = Function() FirstRadioButton.IsChecked.GetValueOrDefault()
-            AddHandler nuToepassen.Click, Sub() KostNuToepassen()
-            AddHandler toepassen.Click, Async Sub() Await KostFactorenToepassen()
-            AddHandler verdelen.Click, Async Sub() Await KostVerdelen()
-            AddHandler diverseKosten.Click, Async Sub()
-                                                Dim toepassing = Await Dialoog.JN("Alle posten met een kostprijs op 0 zetten?", "Bij ‘Diversen’ kiezen", metSchaduw:=False)
-                                                ' A Nothing answer leaves all rows and the total
-                                                ' unchanged.
-                                                If toepassing Is Nothing Then Return
-                                                Dim nuTellenSchrap As New ArbeidsTelling
-                                                Dim aantal = 0
-                                                For Each item In _posten
-                                                    ' Rows with a cost price of 0 are never touched. If
-                                                    ' the answer is True, every other row is reset. If
-                                                    ' it is False, only the rows for which WatNuTelt
-                                                    ' returns True are reset, checked against a fresh
-                                                    ' ArbeidsTelling.
-                                                    If item.PostKostprijs <> 0 AndAlso (toepassing OrElse item.WatNuTelt(nuTellenSchrap)) Then
-                                                        aantal += 1
-                                                        item.ZetKost(0)
-                                                        VulKostprijs(item, Nothing)
-                                                        _gewijzigd = True
-                                                    End If
-                                                Next
-                                                ' The total is refreshed once after the loop, even
-                                                ' when no row changed.
-                                                ToonTotaal()
-                                            End Sub
+            Dim calc As New CalculatieControls With {.Owner = Me, .CurrentOfferte = CurrentOfferte, .ArbeidComboBox = ArbeidComboBox, .ArbeidTextBox = ArbeidTextBox,
+                .PriceLevelSelector = PriceLevelSelector, .ApplySalesPriceCheck = ApplySalesPriceCheck, .CustomerPriceTypeCheck = CustomerPriceTypeCheck,
+                .PriceBlockCheck = PriceBlockCheck, .FourthCheckBox = FourthCheckBox, .EmployeeCountBox = EmployeeCountBox, .ExtraCostRows = ExtraCostRows,
+                .FirstPriceBox = FirstPriceBox, .LaborFactorBox = LaborFactorBox, .EquipmentFactorBox = EquipmentFactorBox, .FourthPriceBox = FourthPriceBox,
+                .FifthPriceBox = FifthPriceBox, .LaborQtyFactorBox = LaborQtyFactorBox, .AdditionalHoursBox = AdditionalHoursBox, .FifthCheckBox = FifthCheckBox,
+                .FirstRadioButton = FirstRadioButton, .SecondRadioButton = SecondRadioButton, .SecondComboBox = SecondComboBox, .ThirdRadioButton = ThirdRadioButton,
+                .ValueRows = ValueRows, .EnabledFlag = EnabledFlag}
+            AddHandler nuToepassen.Click, AddressOf calc.ApplyLaborCost
+            AddHandler toepassen.Click, AddressOf calc.ApplyFactors
+            AddHandler verdelen.Click, AddressOf calc.ApplyMiscCosts
+            ' Extra kost op 0 voor de posten met een kostprijs, met een voorbeeld vooraf.
+            AddHandler diverseKosten.Click, AddressOf ResetExtraCostClicked
 
             Dim keuze = Await Dialoog.ToonAsync(Vanaf, "Calculatie", New ScrollViewer With {.Content = bepaling, .MaxHeight = 680}, 820,
                                                 If(bewerk, {"Annuleren", "Overnemen"}, {"Sluiten"}))
@@ -209,18 +194,12 @@ Partial Public Class OfferteView
 
     ' De factoren per soort toepassen op de posten, met een voorbeeld vooraf.
     Private Async Function FactorenAsync(posten As List(Of OfferteRij), fm As Double, fa As Double, fe As Double, fs As Double, fep As Double) As Task
-        ' A non-zero fep keeps every row. With fep at 0, rows whose PostKostprijs is 0 are
-        ' dropped.
-        Dim teWijzigen = posten.Where(Function(r) fep <> 0 OrElse r.PostKostprijs <> 0).ToList()
-        ' Each row gets one factor per source: material, labour, equipment and subcontracting.
-        Dim zetFactoren As LabelAction(Of OfferteLijn) = Sub(t)
-                                                             t.ZetFactor(fm, OfferteLijn.Bron.Materiaal)
-                                                             t.ZetFactor(fa, OfferteLijn.Bron.Arbeid)
-                                                             t.ZetFactor(fe, OfferteLijn.Bron.Materieel)
-                                                             t.ZetFactor(fs, OfferteLijn.Bron.Onderaanneming)
-                                                         End Sub
+        ' Elements are dropped. A non-zero fep keeps every other row; with fep at 0, only posts
+        ' with price type 0 and a cost are kept.
+        Dim zetFactoren As New ExtraCostClosure With {.MaterialFactorValue = fm, .LaborFactorValue = fa, .EquipmentFactorValue = fe, .SubcontractFactorValue = fs, .ExtraCostPercent = fep}
+        Dim teWijzigen = posten.Where(AddressOf zetFactoren.HasCostToPrice).ToList()
         ' The unit-price part of the message is added only when fep is non-zero.
-        Await ToepassenMetVoorbeeldAsync("Factoren per soort", teWijzigen, zetFactoren, Nothing,
+        Await ToepassenMetVoorbeeldAsync("Factoren per soort", teWijzigen, AddressOf zetFactoren.ApplyExtraCost, Nothing,
                            VertaalFuncties.VtF($"Materiaal {fm:0.##} %, arbeid {fa:0.##} %, materieel {fe:0.##} %, onderaanneming {fs:0.##} %") &
                            If(fep <> 0, VertaalFuncties.VtF($", eenheidsprijs +{fep:0.##} %"), "") & VertaalFuncties.Vt(". Posten met een verkoopprijs en elementen houden hun factoren."))
     End Function

@@ -17,14 +17,14 @@ Partial Public Class OfferteView
         Dim terug0 As New Button With {.Content = Lijstschermen.TerugTekst(_terugNaar),
             .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(0, 0, 12, 0)}
         terug0.Classes.Add("Terug")
-        AddHandler terug0.Click, Async Sub(s, e) Await TerugNaarNaastenNumeriek(Nothing)
+        AddHandler terug0.Click, Sub(s, e) DoeTerug()
         Dim ttop As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 10}
         ttop.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Offerte {_offerte.Id}"), "PageTitle"))
         ' If no status matches, FirstOrDefault returns a default tuple whose Item2 is Nothing. In
         ' VB, Nothing <> "" is False, so no badge is added.
         Dim statuslabel = _keuzes.Statussen.FirstOrDefault(Function(s) s.Item1 = _offerte.StatusCode).Item2
         If statuslabel <> "" Then
-            Dim bs = Kaart.Badge(Offertes.Offerteuitkomst.Van(statuslabel))
+            Dim bs = Kaart.Badge(PrivoNix.Offertes.Offerteuitkomst.Van(statuslabel))
             bs.VerticalAlignment = VerticalAlignment.Center
             ToolTip.SetTip(bs, statuslabel)
             ttop.Children.Add(bs)
@@ -45,20 +45,21 @@ Partial Public Class OfferteView
         _bewaar = New Button With {.Content = "Bewaren (Ctrl+S)", .IsEnabled = bewerk,
             .VerticalAlignment = VerticalAlignment.Top}
         _bewaar.Classes.Add("Primary")
-        AddHandler _bewaar.Click, Async Sub(s, e) Await Bewaar()
+        AddHandler _bewaar.Click, Async Sub(s, e) Await BewaarAsync()
 
         Dim totalenrij As New WrapPanel() With {.ItemSpacing = 8, .LineSpacing = 8, .Margin = New Thickness(0, 12, 0, 0)}
+        Dim scope As New BouwScope With {.Offerte = _offerte, .Owner = Me}
         If _offerte.KlantId <> 0 Then
             Dim bklant As New Button With {.Content = "Klant ⧉"}
             bklant.Classes.Add("Secondary")
             ToolTip.SetTip(bklant, "De klantenfiche in een nieuw venster (bv. als de klant belt). De offerte blijft open.")
-            AddHandler bklant.Click, AddressOf OpenKlantVenster
+            AddHandler bklant.Click, AddressOf scope.OpenRelatie
             totalenrij.Children.Add(bklant)
         End If
         If _offerte.ProjectId <> "" Then
             Dim bproject As New Button With {.Content = "Project"}
             bproject.Classes.Add("Secondary")
-            AddHandler bproject.Click, Async Sub(s, e) Await OpenProjectOfferte()
+            AddHandler bproject.Click, AddressOf scope.OpenProject
             totalenrij.Children.Add(bproject)
         End If
         ' Conversion is offered only while no project is linked and the quote can be edited.
@@ -67,31 +68,31 @@ Partial Public Class OfferteView
             Dim bomzetten As New Button With {.Content = "Omzetten naar project"}
             bomzetten.Classes.Add("Secondary")
             ToolTip.SetTip(bomzetten, "Zoals TALTENIX: een nieuw project met de gegevens van deze offerte, met de offerte als basisofferte.")
-            AddHandler bomzetten.Click, Async Sub(s, e) Await OmzettenNaarProject()
+            AddHandler bomzetten.Click, Async Sub(s, e) Await NaarProjectAsync()
             totalenrij.Children.Add(bomzetten)
         End If
         If bewerk AndAlso _diensten.Mag(36, Aanmelding.Toegang.Toevoegen) Then
             Dim bvinken As New Button With {.Content = "Goedgekeurd…"}
             bvinken.Classes.Add("Secondary")
             ToolTip.SetTip(bvinken, "De klant keurde de offerte goed: één scherm met alles wat er dan moet gebeuren (dossier, project, orderbevestiging, werkvoorbereiding, reserveren, bestellen, mail aan de klant), met de voorraad per artikel.")
-            AddHandler bvinken.Click, Async Sub(s, e) Await VinkenGoedgekeurd()
+            AddHandler bvinken.Click, Async Sub(s, e) Await GoedgekeurdAsync()
             totalenrij.Children.Add(bvinken)
         End If
         _pdf = New Button With {.Content = "PDF"}
         _pdf.Classes.Add("Secondary")
         ToolTip.SetTip(_pdf, "De offerte met de lay-out van TALTENIX (ESTIMATE.RPT), zoals bewaard.")
-        AddHandler _pdf.Click, Async Sub(s, e) Await ToonPdf()
+        AddHandler _pdf.Click, Async Sub(s, e) Await PdfAsync()
         totalenrij.Children.Add(_pdf)
         totalenrij.Children.Add(AfdrukoptiesKnop())
         _versturen = New Button With {.Content = "Versturen…"}
         _versturen.Classes.Add("Secondary")
         ToolTip.SetTip(_versturen, "Per e-mail met de PDF als bijlage, met de mailtekst van de offertes in TALTENIX.")
-        AddHandler _versturen.Click, Async Sub(s, e) Await VerstuurMail()
+        AddHandler _versturen.Click, Async Sub(s, e) Await VersturenAsync()
         totalenrij.Children.Add(_versturen)
         Dim bteken As New Button With {.Content = "Laten tekenen…"}
         bteken.Classes.Add("Secondary")
         ToolTip.SetTip(bteken, "De klant digitaal laten tekenen: een mail met een link waar hij de offerte bekijkt en tekent (of weigert). Het resultaat komt hier en bij Mijn werk.")
-        AddHandler bteken.Click, Async Sub(s, e) Await VerstuurVoorOndertekening()
+        AddHandler bteken.Click, Async Sub(s, e) Await LatenTekenenAsync()
         totalenrij.Children.Add(bteken)
 
         ' De kop: links terug, in het midden de titel, rechts bewaren.
@@ -158,7 +159,7 @@ Partial Public Class OfferteView
             ' Each handler captures its own copy of the line kind (T, S, P or X), so each button
             ' adds its own kind.
             Dim soort = d.Item2
-            AddHandler b.Click, Async Sub(s, e) Await NieuweTitel(soort)
+            AddHandler b.Click, Sub(s, e) VoegToe(soort)
             linieRij.Children.Add(b)
         Next
         For Each h In {("↑", -1), ("↓", 1)}
@@ -167,7 +168,7 @@ Partial Public Class OfferteView
             ' -1 moves the selected line up, +1 moves it down.
             Dim kant = h.Item2
             ToolTip.SetTip(blijn, If(kant < 0, "Lijn omhoog (Alt+↑)", "Lijn omlaag (Alt+↓)"))
-            AddHandler blijn.Click, Async Sub(s, e) Await LijnVerplaatsen(kant)
+            AddHandler blijn.Click, Sub(s, e) Verplaats(kant)
             linieRij.Children.Add(blijn)
         Next
         Dim zoeker = ArtikelZoeker(magToevoegen)
@@ -198,7 +199,7 @@ Partial Public Class OfferteView
         Dim bverwijder As New Button With {.Content = "Verwijderen", .IsEnabled = magVerwijderen}
         bverwijder.Classes.Add("Secondary")
         ToolTip.SetTip(bverwijder, "De gekozen lijnen verwijderen (Delete). Terugzetten: Ctrl+Z.")
-        AddHandler bverwijder.Click, Async Sub(s, e) Await VerwijderLijnen()
+        AddHandler bverwijder.Click, Async Sub(s, e) Await VerwijderAsync()
         linieRij.Children.Add(bverwijder)
         linieRij.Children.Add(New TextBlock() With {.Text = "Aantal en eenheidsprijs pas je aan in de tabel; de berekening rechts.",
             .VerticalAlignment = VerticalAlignment.Center, .Foreground = Thema.Borstel("#5F6773"), .Margin = New Thickness(10, 0, 0, 0)})
@@ -242,7 +243,7 @@ Partial Public Class OfferteView
         AddHandler _grid.SelectionChanged, Sub(s, e) ToonDetail()
         ' Dropping from the library onto the grid is wired up only when lines may be added.
         If magToevoegen Then MaakBibliotheekDoel(_grid)
-        AddHandler _grid.DoubleTapped, Async Sub(s, e) Await OpenAnalyse()
+        AddHandler _grid.DoubleTapped, Sub(s, e) OpenAnalyse()
 
         Dim tabel As New Grid() With {.RowDefinitions = New RowDefinitions("Auto,Auto,*")}
         tabel.Children.Add(linieRij)

@@ -125,56 +125,60 @@ Partial Public Class OfferteView
         Content = Kaart.Laden("Offerte laden…")
         ' Leaving the visual tree saves the quotation. This handler is async void, so the detach
         ' does not wait for the save to finish.
-        AddHandler DetachedFromVisualTree, Async Sub(s, e) Await Bewaar()
+        AddHandler DetachedFromVisualTree, Async Sub(s, e) Await BewaarAsync()
         AddHandler AttachedToVisualTree, Sub(s, e) KoppelVensterToetsen()
         ' Ctrl+Z / Ctrl+Y voor het nabewerken (preview tunnelt), niet in de DataGrid –
         ' die heeft zijn eigen ongedaan-maken van cellen.
-        AddHandler KeyDown, Async Sub(s, e)
+        AddHandler KeyDown, Sub(s, e)
                                 If e.Handled OrElse (e.Key <> Key.Z AndAlso e.Key <> Key.Y) Then Exit Sub
                                 If TypeOf TopLevel.GetTopLevel(Me)?.FocusManager?.GetFocusedElement() Is DataGrid Then Exit Sub
-                                ' Only a button with a Command counts as coming from outside. Any
-                                ' other source, including a button without a Command, is handled
-                                ' here.
-                                Dim binnen = If(TypeOf e.Source Is Button, DirectCast(e.Source, Button).Command Is Nothing, True)
-                                If Not binnen AndAlso InvalCursorsBinnen(Window.GetTopLevel(TryCast(e.Source, Control))) Then Exit Sub
-                                ' The async method runs synchronously up to its first await, so
-                                ' e.Handled must be set before awaiting. Otherwise the key keeps
-                                ' routing while the undo or redo is still running.
-                                Dim doe = If(e.Key = Key.Z, NabewerkOngedaanAsync(), NabewerkOpnieuwAsync())
-                                e.Handled = True
-                                Await doe
+                                ' StapToets takes only Ctrl+Z / Ctrl+Y (Ctrl+Shift+Z) outside a text box.
+                                e.Handled = StapToets(e)
                             End Sub
         ' Loading is posted to the UI thread so the constructor returns first and the loading card
         ' stays visible while Laden runs.
-        Dispatcher.UIThread.Post(Async Sub()
-                                     If Await Laden() Then
-                                         _klaar.TrySetResult(True)
-                                     Else
-                                         If GebruikersInstellingenService.Laden.GroteOfferte = "Gedeeld" Then
-                                             ' Keus 0 is the first button, "Blijven proberen",
-                                             ' which restarts loading through Laad.
-                                             If (Await Vragen($"'{_id}' niet opgehaald.",
-                                                             "Geen toegang tot de map van de companies. Probeer opnieuw wanneer de map terug bereikbaar is.",
-                                                             "Blijven proberen", "Opgeven")).Keus = 0 Then Laad()
-                                             ' In shared mode the handler stops here whatever the
-                                             ' choice. _klaar is not set and DoeTerug is not
-                                             ' called, so Geladen stays pending.
-                                             Exit Sub
-                                         Else
-                                             Await Bericht($"'{_id}' niet opgehaald.",
-                                                           "Geen toegang tot de database Grote-offerte." & vbLf &
-                                                           "Probeer opnieuw wanneer de connectie terug bereikbaar is.")
-                                             ' This only works under a classic desktop lifetime.
-                                             ' With any other lifetime the TryCast gives Nothing
-                                             ' and nothing shuts down.
-                                             TryCast(Avalonia.Application.Current?.ApplicationLifetime, IClassicDesktopStyleApplicationLifetime)?.Shutdown(-1)
-                                         End If
-                                     End If
-                                     ' TrySetResult does nothing if a result is already set, so
-                                     ' the True from a successful load is kept.
-                                     _klaar.TrySetResult(False)
-                                     DoeTerug()
-                                 End Sub)
+        Dispatcher.UIThread.Post(AddressOf Laad)
+    End Sub
+    ''' <summary>Laadt de offerte; lukt dat niet, dan volgt een melding.</summary>
+    Private Async Sub Laad()
+        If Await Laden() Then
+            _klaar.TrySetResult(True)
+        Else
+            If GebruikersInstellingenService.Laden.GroteOfferte = "Gedeeld" Then
+                ' Keus 0 is the first button, "Blijven proberen",
+                ' which restarts loading through Laad.
+                If (Await Dialoog.VraagAsync(Me, $"'{_id}' niet opgehaald.",
+                                "Geen toegang tot de map van de companies. Probeer opnieuw wanneer de map terug bereikbaar is.",
+                                "Blijven proberen", "Opgeven")) = 0 Then Laad()
+                ' In shared mode the handler stops here whatever the
+                ' choice. _klaar is not set and DoeTerug is not
+                ' called, so Geladen stays pending.
+                Exit Sub
+            Else
+                Await Dialoog.VraagAsync(Me, $"'{_id}' niet opgehaald.",
+                              "Geen toegang tot de database Grote-offerte." & vbLf &
+                              "Probeer opnieuw wanneer de connectie terug bereikbaar is.", "OK")
+                ' This only works under a classic desktop lifetime.
+                ' With any other lifetime the TryCast gives Nothing
+                ' and nothing shuts down.
+                TryCast(Avalonia.Application.Current?.ApplicationLifetime, IClassicDesktopStyleApplicationLifetime)?.Shutdown(-1)
+            End If
+        End If
+        ' TrySetResult does nothing if a result is already set, so
+        ' the True from a successful load is kept.
+        _klaar.TrySetResult(False)
+        DoeTerug()
+    End Sub
+
+    ''' <summary>LaadAsync met de gevraagde overname; False als de database niet bereikbaar was (geen keuzelijsten).</summary>
+    Private Async Function Laden() As Task(Of Boolean)
+        Await LaadAsync(_overnemen)
+        Return _keuzes IsNot Nothing
+    End Function
+
+    ''' <summary>Terug naar het scherm van daarnet, anders naar de lijst van de offertes. Het verlaten bewaart.</summary>
+    Private Sub DoeTerug()
+        _diensten?.Ga(If(_terugNaar, Lijstschermen.OpLijst(New OffertesView(_diensten))))
     End Sub
     ''' <summary>
     ''' This completes with True after a successful load and with False once loading has failed

@@ -40,8 +40,8 @@ Public Class OffertesView
         _diensten = diensten
 
         Dim paneel As New StackPanel With {.Spacing = 4}
-        paneel.Children.Add(Kaart.T("Offertes", "PageTitle"))
-        Dim ondertitel = Kaart.T(
+        paneel.Children.Add(Kaart.CreateTextBlock("Offertes", "PageTitle"))
+        Dim ondertitel = Kaart.CreateTextBlock(
             "De calculatie-offertes van TALTENIX: titels, posten en elementen, " &
             "gerekend zoals TALTENIX. Dubbelklik of Enter opent de offerte.", "PageSubtitle")
         ondertitel.TextWrapping = TextWrapping.Wrap
@@ -50,7 +50,7 @@ Public Class OffertesView
             .ColumnDefinitions = New ColumnDefinitions("*,Auto")}
         koptekst.Children.Add(paneel)
         ' The button to create a new quote appears only with write access to Offertes.
-        If _diensten.Mag(Domein.Offertes, Aanmelding.Toegang.Schrijven) Then
+        If _diensten.Mag(Aanmelding.TaltenixMenu.Offertes, Aanmelding.Toegang.Schrijven) Then
             Dim nieuw As New Button With {.Content = "+  Nieuwe offerte",
                 .VerticalAlignment = VerticalAlignment.Top}
             nieuw.Classes.AddRange({"Primary", "Nieuw"})
@@ -250,18 +250,18 @@ Public Class OffertesView
     Private Function Overzicht(o As OffertesOverzicht) As Control
         Dim deel As New StackPanel
         Dim getallen As New UniformGrid With {.Columns = 4, .Margin = New Thickness(0, 0, -12, 4)}
-        getallen.Children.Add(Klik(Kaart.Kpi("Lopend", Fmt.Euro(o.LopendWaarde),
+        getallen.Children.Add(Klik(Kaart.KpiCard("Lopend", Fmt.Euro(o.LopendWaarde),
             VtF($"{o.LopendAantal} offertes van de laatste 6 maanden"),
             "Offertes zonder uitkomst (niet gewonnen, verloren of geannuleerd volgens hun " &
             "status), gemaakt in de laatste 6 maanden. Oudere 'lopende' offertes tellen niet " &
             "meer mee. Klik voor de lijst.", "#5F6773", "#0A72C2"),
             Sub() ToonLijst(0, ""), "Toon de lopende offertes"))
-        getallen.Children.Add(Klik(Kaart.Kpi("Op te volgen", o.OpvolgenAantal.ToString(),
+        getallen.Children.Add(Klik(Kaart.KpiCard("Op te volgen", o.OpvolgenAantal.ToString(),
             "opvolgdatum binnen 7 dagen of voorbij",
             "Lopende offertes met een opvolgdatum die vandaag, deze week of al voorbij is. Klik voor de lijst.",
             If(o.OpvolgenAantal > 0, "#C53030", "#5F6773"), "#E3A21A"),
             Sub() ToonLijst(1, ""), "Toon de op te volgen offertes"))
-        getallen.Children.Add(Kaart.Kpi("Score",
+        getallen.Children.Add(Kaart.KpiCard("Score",
             If(o.ScoreAantal Is Nothing, "—", o.ScoreAantal.Value.ToString("P0")),
             If(o.ScoreWaarde Is Nothing, "nog geen uitkomsten", VtF($"{o.ScoreWaarde.Value:P0} van de waarde")),
             "Laatste 12 maanden: gewonnen ÷ (gewonnen + verloren + geannuleerd), in aantal en " &
@@ -270,7 +270,7 @@ Public Class OffertesView
             ' Without the margin card, three columns keep the remaining cards filling the row.
             getallen.Columns = 3
         Else
-            getallen.Children.Add(Kaart.Kpi("Gemiddelde marge",
+            getallen.Children.Add(Kaart.KpiCard("Gemiddelde marge",
                 If(o.GemiddeldeMarge Is Nothing, "—", Fmt.Pct(o.GemiddeldeMarge, 1)),
                 "offertes van de laatste 12 maanden",
                 "(Verkoop − kost) ÷ verkoop, gemiddeld over de offertes met een kostprijs.",

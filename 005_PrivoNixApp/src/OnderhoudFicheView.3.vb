@@ -23,8 +23,9 @@ Partial Public Class OnderhoudFicheView
         ' Posted at Background priority so it runs after the dispatcher's pending work, such
         ' as laying out the new grid. The index points into bs, the date-sorted list that is
         ' also the grid's ItemsSource.
-        If eerstOpen >= 0 Then Dispatcher.UIThread.Post(Sub() ZetNaarEerstOpen(g, eerstOpen), DispatcherPriority.Background)
-        Dim gaNaarWerkbon = New ResultFunc(Of Task)(AddressOf WerkbonVanOnderhoudsBeurt)
+        Dim beurten As New BeurtGridHelper With {.Grid = g, .SelectedIndex = eerstOpen, .Beurten = bs, .Owner = Me}
+        If eerstOpen >= 0 Then Dispatcher.UIThread.Post(AddressOf beurten.SelectAndScroll, DispatcherPriority.Background)
+        Dim gaNaarWerkbon = New ResultFunc(Of Task)(AddressOf beurten.CreateWerkbonAsync)
         ' Dubbelklik op een rij opent de bijbehorende werkbon; alleen voor een beurt zonder werkbon bestaat nog niets:
         ' dan de werkbon maken uit het contract en meteen openen (dit laat de knop ‘Werkbon maken’ eveneens toe).
         AddHandler g.DoubleTapped, Async Sub(s, e)

@@ -12,37 +12,37 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
     ''' is chosen and all six numbers parse.
     ''' </summary>
     Private Async Function ComponentBewerkenAsync(m As OnderhoudComponent) As Task
-        Dim elementId = m.ChildId
-        Dim elementType = m.Type
-        Dim bewerkCode As TextBox = CreateTextBox(m.Code)
-        Dim bewerkOmschrijving As TextBox = CreateTextBox(m.Omschrijving)
-        Dim bewerkAantal As TextBox = CreateAmountBox(m.Aantal, "0.###")
-        Dim bewerkKostprijs As TextBox = CreateAmountBox(m.Kostprijs, "0.00")
-        Dim bewerkVerkoopprijs As TextBox = CreateAmountBox(m.Verkoopprijs, "0.00")
+        Dim form As New ComponentFormData With {.Culture = Globalization.CultureInfo.GetCultureInfo("nl-BE"), .ElementId = m.ChildId, .ElementType = m.Type}
+        Dim bewerkCode As TextBox = DelegateCache.Instance.CreateTextBox(m.Code)
+        Dim bewerkOmschrijving As TextBox = DelegateCache.Instance.CreateTextBox(m.Omschrijving)
+        Dim bewerkAantal As TextBox = form.CreateAmountBox(m.Aantal, "0.###")
+        Dim bewerkKostprijs As TextBox = form.CreateAmountBox(m.Kostprijs, "0.00")
+        Dim bewerkVerkoopprijs As TextBox = form.CreateAmountBox(m.Verkoopprijs, "0.00")
         Dim zoekVak As New ZoekVak() With {.Watermark = "Artikel zoeken (materiaal of materieel), of hieronder vrij invullen…"}
         zoekVak.Snel = AddressOf FilterKandidatenAsync
         zoekVak.Weergave = AddressOf BuildCandidate
-        AddHandler zoekVak.Gekozen, Sub(g) LoadCandidate(g, elementId, elementType, bewerkCode, bewerkOmschrijving, bewerkKostprijs)
-        AddHandler bewerkCode.TextChanged, AddressOf OnCodeChanged
+        form.CodeBox = bewerkCode : form.DescriptionBox = bewerkOmschrijving : form.PriceBox = bewerkKostprijs : form.SearchBox = zoekVak
+        AddHandler zoekVak.Gekozen, AddressOf form.LoadCandidate
+        AddHandler bewerkCode.TextChanged, AddressOf form.OnCodeChanged
 
         ' Keuzevelden.
-        Dim bewerkBtwCode As ComboBox = CreateChoiceComboBox(_keuzes.BtwCodes, m.BtwCode)
-        Dim bewerkBtwType As ComboBox = CreateChoiceComboBox(_keuzes.BtwTypes, m.BtwType)
+        Dim bewerkBtwCode As ComboBox = DelegateCache.Instance.CreateChoiceComboBox(_keuzes.BtwCodes, m.BtwCode)
+        Dim bewerkBtwType As ComboBox = DelegateCache.Instance.CreateChoiceComboBox(_keuzes.BtwTypes, m.BtwType)
 
         ' Datumvelden.
-        Dim bewerkAankoop As CalendarDatePicker = CreateDatePicker(m.Aankoopdatum)
-        Dim bewerkNazicht As CalendarDatePicker = CreateDatePicker(m.Nazicht)
-        Dim bewerkVervangenOp As CalendarDatePicker = CreateDatePicker(m.VervangenOp)
+        Dim bewerkAankoop As CalendarDatePicker = DelegateCache.Instance.CreateDatePicker(m.Aankoopdatum)
+        Dim bewerkNazicht As CalendarDatePicker = DelegateCache.Instance.CreateDatePicker(m.Nazicht)
+        Dim bewerkVervangenOp As CalendarDatePicker = DelegateCache.Instance.CreateDatePicker(m.VervangenOp)
 
         ' Planningsvelden.
-        Dim bewerkFrequentie As TextBox = CreateAmountBox(m.Frequentie, "0.##")
-        Dim bewerkBuffer As TextBox = CreateAmountBox(m.Buffer, "0.##")
-        Dim bewerkGarantie As TextBox = CreateAmountBox(m.Garantie, "0.##")
+        Dim bewerkFrequentie As TextBox = form.CreateAmountBox(m.Frequentie, "0.##")
+        Dim bewerkBuffer As TextBox = form.CreateAmountBox(m.Buffer, "0.##")
+        Dim bewerkGarantie As TextBox = form.CreateAmountBox(m.Garantie, "0.##")
 
         ' Identificerende en tekstvelden.
-        Dim bewerkSerienummer As TextBox = CreateTextBox(m.Serienummer)
-        Dim bewerkErkenning As TextBox = CreateTextBox(m.Erkenningsnummer)
-        Dim bewerkOpmerking As TextBox = CreateTextBox(m.Opmerking)
+        Dim bewerkSerienummer As TextBox = DelegateCache.Instance.CreateTextBox(m.Serienummer)
+        Dim bewerkErkenning As TextBox = DelegateCache.Instance.CreateTextBox(m.Erkenningsnummer)
+        Dim bewerkOpmerking As TextBox = DelegateCache.Instance.CreateTextBox(m.Opmerking)
 
         ' Aanduidingen.
         Dim bewerkWerkbon As New CheckBox() With {.Content = "Opnemen in werkbon", .IsChecked = m.Werkbon}
@@ -51,15 +51,10 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
 
         Dim nieuw As Boolean = m.Nieuw
         Dim vorm As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,12,*,12,*")}
-        ' Starts at -1 so the first column-0 row becomes row 0, the only row without the 18 top
-        ' margin.
-        Dim rij As Integer = -1
-        Dim AddFormRow = Sub(tekst As String, invoer As Control, kolom As Integer, chrome As Boolean)
-                             ' Only column 0 opens a new row. Columns 1 and 2 join the current
-                             ' row, so call order decides the layout.
-                             If kolom = 0 Then rij += 1
-                             VeldWijzer(vorm, tekst, If(rij = 0, 0, 18), rij, kolom, invoer, chrome)
-                         End Sub
+        form.FormGrid = vorm
+        ' Only column 0 opens a new row. Columns 1 and 2 join the current row, so call order
+        ' decides the layout.
+        Dim AddFormRow As Action(Of String, Control, Integer, Boolean) = AddressOf form.AddFormRow
 
         Dim elt As String = If(m.ElementId = 0 AndAlso m.ElementCode = "", "geen (los middel)", m.Element)
         AddFormRow("Element", Kaart.CreateTextBlock(elt, New String() {""}), 0, True)
@@ -104,8 +99,8 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
             Melding("Aantal, prijzen, frequentie, buffer en garantie moeten getallen zijn. Niets bewaard.") : Exit Function
         End If
 
-        m.ChildId = elementId
-        m.Type = elementType
+        m.ChildId = form.ElementId
+        m.Type = form.ElementType
         m.Code = If(bewerkCode.Text, "").Trim()
         m.Omschrijving = If(bewerkOmschrijving.Text, "").Trim()
         m.Aantal = aantal : m.Kostprijs = kostprijs : m.Verkoopprijs = verkoopprijs

@@ -54,7 +54,7 @@ Partial Public Class OnderhoudFicheView
                 If Not String.IsNullOrEmpty(_id) AndAlso Not _id = "0" Then
                     Await LaadAsync()
                 Else
-                    Await NieuwAsync(relatieId)
+                    Await LaadAsync(relatieId)
                 End If
             End Sub)
     End Sub

@@ -73,7 +73,7 @@ Partial Public Class OnderhoudFicheView
         _klaar.TrySetResult(True)
         ' Focus is set at Background priority, so it runs after the new content has been put
         ' in place.
-        Avalonia.Threading.Dispatcher.UIThread.Post(Sub() kiezer.FocusEerste(), Avalonia.Threading.DispatcherPriority.Background)
+        Avalonia.Threading.Dispatcher.UIThread.Post(Sub() kiezer.Focus2(), Avalonia.Threading.DispatcherPriority.Background)
     End Sub
 
     Private Async Sub OnAndereKlantGekozen(o As Object)

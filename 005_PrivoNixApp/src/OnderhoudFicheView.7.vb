@@ -153,7 +153,7 @@ Partial Public Class OnderhoudFicheView
 
     Friend NotInheritable Class FacturenGridScope
         Public Grid As DataGrid
-        Public Rows As List(Of FactuurRegel(Of Date, Double, String, String, String))
+        Public Rows As List(Of (Datum As Date, Bedrag As Double, Factuur As String, Toestand As String, ToestandTekst As String))
         Public Index As Integer
 
         Friend Sub ScrollToRow()

@@ -71,7 +71,8 @@ Partial Public Class OnderhoudFicheView
 
         ' Background priority defers this until higher-priority dispatcher work queued by the new
         ' controls has run.
-        Dispatcher.UIThread.Post(AddressOf WisselUit, DispatcherPriority.Background)
+        Dim geladen As New BouwContext With {.Contract = co, .Owner = Me}
+        Dispatcher.UIThread.Post(AddressOf geladen.ApplyLoadedContract, DispatcherPriority.Background)
     End Function
 
     Private Async Function KlantKaartAsync() As Task(Of Control)
@@ -91,7 +92,7 @@ Partial Public Class OnderhoudFicheView
         ' If loading the delivery addresses fails, only the customer address (0) is offered.
         Try
             _afleveradressen = Await _diensten.Leveringsbonnen.AfleveradressenAsync(co.RelatieId)
-            keuzes.AddRange(_afleveradressen.Select(Function(afl) New Keuze With {.Waarde = afl.Volgnr, .Tekst = afl.Omschrijving}))
+            keuzes.AddRange(_afleveradressen.Select(AddressOf DelegateCache.Instance.ToChoice))
         Catch ex As Exception
         End Try
         _adres = Keuzevak(keuzes, co.LeveringsadresVolgnr, Nothing)

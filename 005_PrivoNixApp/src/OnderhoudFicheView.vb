@@ -33,24 +33,16 @@ Partial Public Class OnderhoudFicheView
     Private _contactNaam As TextBox
     Private _contactEmail As TextBox
     Private _contactGsm As TextBox
-    Private _soort As ComboBox
-    Private _status As ComboBox
     Private _route As ComboBox
     Private _btwCode As ComboBox
     Private _btwType As ComboBox
-    Private _project As ZoekVak
-    Private _datum As CalendarDatePicker
     Private _startFacturatie As CalendarDatePicker
     Private _startUitvoering As CalendarDatePicker
     Private _opgezegd As CalendarDatePicker
-    Private _omschrijving As TextBox
-    Private _installatie As TextBox
     Private _factuurOmschrijving As TextBox
     Private _eenheid As TextBox
     Private _rekening As TextBox
     Private _reden As TextBox
-    Private _mw1 As TextBox
-    Private _mw2 As TextBox
     Private _bedrag As TextBox
     Private _facturenPerJaar As TextBox
     Private _beurtenPerJaar As TextBox
@@ -98,21 +90,19 @@ Partial Public Class OnderhoudFicheView
         tabel.Columns.Add(Kolom.Tekst("Vervangen op", "VervangenOp", 110, 0, "{0:dd/MM/yyyy}"))
         tabel.Columns.Add(Kolom.Tekst("Serienummer", "Serienummer", 110, 0, Nothing))
         tabel.Columns.Add(Kolom.Badge(Of OnderhoudComponent)(VertaalFuncties.Vt("Werkbon", "badge"), Function(m) If(m.Werkbon, "Werkbon", ""), 90))
+        Dim scope As New ComponentenPaneelScope With {.ComponentGrid = tabel, .View = Me, .TotalAmount = rijen.Sum(Function(m) m.Totaal)}
         If _mag Then
             ' Double-tap editing is only wired when editing is allowed; the action row below
             ' is hidden in that case as well.
-            AddHandler tabel.DoubleTapped, Async Sub() Await WijzigComponent(tabel)
+            AddHandler tabel.DoubleTapped, AddressOf scope.OnComponentTapped
         End If
 
         Dim acties As New WrapPanel With {.Margin = New Thickness(0, 8, 0, 8), .IsVisible = _mag}
-        Dim actieknop = Function(tekst As String, uitleg As String) As Button
-                            Dim k As Button = Toolbar.Knop(tekst, Nothing, Nothing, uitleg)
-                            acties.Children.Add(k)
-                            Return k
-                        End Function
+        scope.ButtonPanel = acties
+        Dim actieknop As Func(Of String, String, Button) = AddressOf scope.CreateButton
         Dim toevoegen = actieknop("+ Middel", "Een middel zonder element: een artikel (materiaal of materieel) of vrije tekst.")
         AddHandler toevoegen.Click, Async Sub(s, e)
-                                        Await ComponentToevoegen()
+                                        voegToe(s, e)
                                     End Sub
         ' Een element uit de bibliotheek kiezen: zijn materiaal en materieel komen er als
         ' componenten bij, met hun prijzen.
@@ -120,37 +110,26 @@ Partial Public Class OnderhoudFicheView
             .Width = 340, .Margin = New Thickness(0, 0, 8, 6)}
         ' The search receives the typed text, the contract name and the cancellation token of
         ' the search box.
-        elementKeuze.Snel = Async Function(t, annuleer) Await _diensten.ElementenZoeken(t, _contract.Naam, annuleer)
+        elementKeuze.Snel = AddressOf elementenZoekerAsync
         ' The cost price is left out of each candidate line when cost prices are hidden for
         ' this user.
         elementKeuze.Weergave = Function(o) Kandidaat(DirectCast(o, ElementKandidaat), _diensten.KostprijzenVerborgen)
         ToolTip.SetTip(elementKeuze, "Zoals in TALTENIX: het materiaal en materieel van het element komen er als componenten bij, met hun prijzen.")
-        AddHandler elementKeuze.Gekozen, Async Sub(o) Await ElementToevoegen(o)
+        scope.SearchBox = elementKeuze
+        AddHandler elementKeuze.Gekozen, AddressOf scope.AddSelectedElementAsync
         acties.Children.Add(elementKeuze)
         Dim wijzigen = actieknop("Wijzigen", "De gekozen component wijzigen (of dubbelklik).")
-        AddHandler wijzigen.Click, Async Sub() Await WijzigComponent(tabel)
+        AddHandler wijzigen.Click, AddressOf scope.OnEditComponentClicked
         Dim verwijderen = actieknop("Verwijderen", "De gekozen component verwijderen.")
-        AddHandler verwijderen.Click, Async Sub() Await VerwijderComponent(tabel)
+        AddHandler verwijderen.Click, AddressOf scope.OnDeleteComponentClicked
         Dim totaal = rijen.Sum(Function(m) m.Totaal)
-        ' The sum in the caption is fixed when the panel is built; the click handler sums the
-        ' components again.
+        ' The sum in the caption and the amount the button takes over are fixed when the panel is
+        ' built; every change to the components rebuilds the panel.
         Dim berekenen = actieknop(VertaalFuncties.VtF($"Factuurbedrag = som ({Fmt.Prijs(totaal)})"),
                                   "TALTENIX 'Bereken factuurbedrag': som van aantal × verkoopprijs van de componenten als bedrag per factuur. Daarna nog bewaren.")
         ' With no components there is nothing to take over, so the button starts disabled.
         berekenen.IsEnabled = rijen.Count > 0
-        AddHandler berekenen.Click, Sub()
-                                        ' An empty list leaves the amount unchanged instead of
-                                        ' setting it to zero.
-                                        If _contract.Componenten.Count = 0 Then Exit Sub
-                                        _contract.Bedrag = SimpelRond(_contract.Componenten.Sum(Function(m) m.Totaal))
-                                        ' At most two decimals are shown, e.g. 1234.5 becomes
-                                        ' "1234.5" and 80 becomes "80".
-                                        _bedrag.Text = _contract.Bedrag.ToString("0.##", Fmen)
-                                        Instellen()
-                                        ' The amount is only changed in memory; the contract
-                                        ' is marked as changed and still has to be saved.
-                                        Gewijzigd()
-                                    End Sub
+        AddHandler berekenen.Click, AddressOf scope.ApplyTotalAmount
 
         Dim paneel As New StackPanel
         paneel.Children.Add(acties)
@@ -233,7 +212,7 @@ Partial Public Class OnderhoudFicheView
     ''' nieuwe rij.
     ''' </summary>
     Private Function Kaartje(titel As String, kolommen As Integer,
-                             velden As IEnumerable(Of (Tekst As String, Ding As Control, Hele As Boolean))) As Control
+                             ParamArray velden As (Tekst As String, Ding As Control, Hele As Boolean)()) As Control
         Dim g As New Grid
         ' Each field column is a star column, with 12-pixel gutters between them. Field k sits
         ' in grid column k*2; e.g. three columns give five grid columns, with fields at 0, 2

@@ -10,7 +10,7 @@ Public Class OnderhoudView
     Private ReadOnly _pauze As New Avalonia.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(200)}
     Private ReadOnly _zoek As New TextBox With {.Watermark = "Zoek op contract, klant, gemeente, type, omschrijving, project of component (artikelcode)…", .MinHeight = 36, .FontSize = 14}
     Private ReadOnly _passief As New CheckBox With {.Content = "Ook passieve contracten", .Margin = New Avalonia.Thickness(12, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Center}
-    Private ReadOnly _aantal As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _aantal As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _grid As New DataGrid With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Single, .IsReadOnly = True, .CanUserSortColumns = True}
     Private ReadOnly _kpis As New ContentControl
     Private ReadOnly _tabs As New TabControl With {.Padding = New Avalonia.Thickness(0, 10, 0, 0)}
@@ -24,8 +24,8 @@ Public Class OnderhoudView
         _diensten = diensten
 
         Dim kopBalk As New StackPanel With {.Spacing = 4}
-        kopBalk.Children.Add(Kaart.T("Onderhoudscontracten", "PageTitle"))
-        Dim ondertitel = Kaart.T("Contracten met hun geplande facturen en onderhoudsbeurten. Factuur = de eerstvolgende geplande. Zelfde gegevens als TALTENIX en TALTENIX Cloud; dubbelklik of Enter opent een contract.", "PageSubtitle")
+        kopBalk.Children.Add(Kaart.CreateTextBlock("Onderhoudscontracten", "PageTitle"))
+        Dim ondertitel = Kaart.CreateTextBlock("Contracten met hun geplande facturen en onderhoudsbeurten. Factuur = de eerstvolgende geplande. Zelfde gegevens als TALTENIX en TALTENIX Cloud; dubbelklik of Enter opent een contract.", "PageSubtitle")
         ondertitel.TextWrapping = Avalonia.Media.TextWrapping.Wrap
         kopBalk.Children.Add(ondertitel)
         ' The button is shown only with write access.
@@ -167,16 +167,16 @@ Public Class OnderhoudView
         Try
             Dim o = Await _diensten.Onderhoud.OverzichtAsync()
             Dim raster As New Primitives.UniformGrid With {.Columns = 4, .Margin = New Avalonia.Thickness(0, 0, -12, 4)} ' vier kaarten op één rij
-            raster.Children.Add(Kaart.Kpi("Actieve contracten", o.Actief.ToString("N0"), VertaalFuncties.VtF($"samen {Fmt.Euro(o.Jaarbedrag)} per jaar"), "Actief en niet opgezegd; bedrag per factuur × facturen per jaar.", "#5F6773", "#0A72C2"))
-            Dim teFactureren = Kaart.Kpi("Te factureren", o.TeFactureren.ToString("N0"), VertaalFuncties.VtF($"{Fmt.Euro(o.TeFacturerenBedrag)} gepland tot vandaag"), "Geplande facturen tot vandaag die nog niet gefactureerd zijn. Klik om ze te factureren.", If(o.TeFactureren > 0, "#B7791F", "#5F6773"), "#E3A21A")
+            raster.Children.Add(Kaart.KpiCard("Actieve contracten", o.Actief.ToString("N0"), VertaalFuncties.VtF($"samen {Fmt.Euro(o.Jaarbedrag)} per jaar"), "Actief en niet opgezegd; bedrag per factuur × facturen per jaar.", "#5F6773", "#0A72C2"))
+            Dim teFactureren = Kaart.KpiCard("Te factureren", o.TeFactureren.ToString("N0"), VertaalFuncties.VtF($"{Fmt.Euro(o.TeFacturerenBedrag)} gepland tot vandaag"), "Geplande facturen tot vandaag die nog niet gefactureerd zijn. Klik om ze te factureren.", If(o.TeFactureren > 0, "#B7791F", "#5F6773"), "#E3A21A")
             ' Clicking this card switches to the Te factureren tab.
             Klikbaar(teFactureren, Sub() _tabs.SelectedItem = _teFacturerenTab)
             raster.Children.Add(teFactureren)
-            raster.Children.Add(Kaart.Kpi("Zonder geplande factuur", o.ZonderPlanning.ToString("N0"), "actief, maar geen factuur meer gepland", "Actieve contracten met facturen per jaar, maar zonder geplande factuur: kalender aanvullen op het contract.", "#5F6773", "#B8C0CA"))
-            raster.Children.Add(Kaart.Kpi("Vervallen beurten", o.VervallenBeurten.ToString("N0"), "gepland vóór vandaag, zonder werkbon", "Onderhoudsbeurten in het verleden zonder werkbon.", If(o.VervallenBeurten > 0, "#C53030", "#5F6773"), "#D64545"))
+            raster.Children.Add(Kaart.KpiCard("Zonder geplande factuur", o.ZonderPlanning.ToString("N0"), "actief, maar geen factuur meer gepland", "Actieve contracten met facturen per jaar, maar zonder geplande factuur: kalender aanvullen op het contract.", "#5F6773", "#B8C0CA"))
+            raster.Children.Add(Kaart.KpiCard("Vervallen beurten", o.VervallenBeurten.ToString("N0"), "gepland vóór vandaag, zonder werkbon", "Onderhoudsbeurten in het verleden zonder werkbon.", If(o.VervallenBeurten > 0, "#C53030", "#5F6773"), "#D64545"))
             _kpis.Content = raster
         Catch ex As Exception
-            _kpis.Content = Kaart.T(VertaalFuncties.Vt("Kerncijfers laden lukte niet: ") & ex.Message, "Muted")
+            _kpis.Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Kerncijfers laden lukte niet: ") & ex.Message, "Muted")
         End Try
         ' This runs outside the Try, so the list still loads when the KPI cards fail.
         Await ZoekAsync()

@@ -47,7 +47,7 @@ Public Module Ondertekenen
                    Catch ex As Exception
                        ' Any error while loading replaces the bar with a muted line that carries
                        ' the exception message.
-                       vak.Content = Kaart.T(VertaalFuncties.Vt("Toestand van de handtekening ophalen lukte niet: ") & ex.Message, "Muted")
+                       vak.Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Toestand van de handtekening ophalen lukte niet: ") & ex.Message, "Muted")
                    End Try
                End Function
         ' Posted to the UI thread so Balk returns the empty container at once and the content
@@ -86,7 +86,7 @@ Public Module Ondertekenen
             Case Else
                 tekst = VertaalFuncties.VtF($"De link van {aanvraag.Verstuurd:dd/MM/yyyy} werd ingetrokken.")
         End Select
-        Dim omschrijving = Kaart.T(tekst, "")
+        Dim omschrijving = Kaart.CreateTextBlock(tekst, "")
         omschrijving.TextWrapping = TextWrapping.Wrap
         omschrijving.VerticalAlignment = VerticalAlignment.Center
         omschrijving.MaxWidth = 760
@@ -180,10 +180,10 @@ Public Module Ondertekenen
         Dim velVerval As New ComboBox() With {.ItemsSource = New String() {"14 dagen", "30 dagen", "60 dagen", "90 dagen"}, .SelectedIndex = 1, .HorizontalAlignment = HorizontalAlignment.Stretch}
         Dim velTaal As New ComboBox() With {.ItemsSource = New String() {"Nederlands", "Frans", "Engels"}, .SelectedIndex = 0, .HorizontalAlignment = HorizontalAlignment.Stretch}
         Dim paneel As New StackPanel() With {.Spacing = 6}
-        Dim overzicht = Kaart.T("De klant krijgt een mail met een link. Daar bekijkt hij de offerte en tekent hij met zijn naam en een handtekening (met de muis of op zijn gsm), of geeft hij aan dat hij niet akkoord gaat. Het ERP haalt het resultaat op; de getekende offerte (met een blad met handtekening en bewijs) open je hier op de offerte.", "Muted")
+        Dim overzicht = Kaart.CreateTextBlock("De klant krijgt een mail met een link. Daar bekijkt hij de offerte en tekent hij met zijn naam en een handtekening (met de muis of op zijn gsm), of geeft hij aan dat hij niet akkoord gaat. Het ERP haalt het resultaat op; de getekende offerte (met een blad met handtekening en bewijs) open je hier op de offerte.", "Muted")
         overzicht.TextWrapping = TextWrapping.Wrap : paneel.Children.Add(overzicht)
-        paneel.Children.Add(Kaart.T("De link is geldig", "Muted")) : paneel.Children.Add(velVerval)
-        paneel.Children.Add(Kaart.T("Taal van de pagina voor de klant", "Muted")) : paneel.Children.Add(velTaal)
+        paneel.Children.Add(Kaart.CreateTextBlock("De link is geldig", "Muted")) : paneel.Children.Add(velVerval)
+        paneel.Children.Add(Kaart.CreateTextBlock("Taal van de pagina voor de klant", "Muted")) : paneel.Children.Add(velTaal)
         If Await Dialoog.ToonAsync(vanaf, VertaalFuncties.VtF($"Offerte {nummer} laten tekenen"), paneel, 520, "Annuleren", "Verder") <> 1 Then Return ""
         ' The index picks from an array that must keep the order of the combo box items, e.g.
         ' index 1 gives 30 days. Math.Max turns a missing selection, -1, into the first option.

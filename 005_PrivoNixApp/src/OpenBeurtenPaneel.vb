@@ -33,7 +33,7 @@ Public Class OpenBeurtenPaneel
         _vooruit.SelectedIndex = 2
         _route = New ComboBox With {.MinWidth = 180}
         _grid = New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .MaxHeight = 560, .CanUserSortColumns = True, .SelectionMode = DataGridSelectionMode.Single}
-        _som = Kaart.T("", "Muted")
+        _som = Kaart.CreateTextBlock("", "Muted")
         _reeks = New Button With {.Content = "Werkbonnen maken"}
 
         ' Ticking a row recounts, so the button label and summary follow the ticks.
@@ -59,7 +59,7 @@ Public Class OpenBeurtenPaneel
                       c.VerticalAlignment = VerticalAlignment.Center
                       balk.Children.Add(c)
                   End Sub
-        add(Kaart.Los(Kaart.T("Toon", "Muted")))
+        add(Kaart.Detach(Kaart.CreateTextBlock("Toon", "Muted")))
         add(_vooruit)
         add(_route)
         Dim hele As New Button With {.Content = "Alles aanvinken", .IsVisible = mag}
@@ -78,7 +78,7 @@ Public Class OpenBeurtenPaneel
         AddHandler _reeks.Click, Async Sub(s, e) Await ReeksAsync()
         add(_reeks)
 
-        Dim toelichting = Kaart.T("Beurten zonder werkbon van actieve contracten. Vink aan (of kies een route en klik op Alles aanvinken) en klik op Werkbonnen maken. Eén voor één kan ook op het planbord: Planning › In te plannen › Onderhoud, en slepen. Dubbelklik opent het contract.", "Muted")
+        Dim toelichting = Kaart.CreateTextBlock("Beurten zonder werkbon van actieve contracten. Vink aan (of kies een route en klik op Alles aanvinken) en klik op Werkbonnen maken. Eén voor één kan ook op het planbord: Planning › In te plannen › Onderhoud, en slepen. Dubbelklik opent het contract.", "Muted")
         toelichting.TextWrapping = Media.TextWrapping.Wrap : toelichting.Margin = New Avalonia.Thickness(0, 8, 0, 0)
         _som.Margin = New Avalonia.Thickness(0, 6, 0, 0) : _som.TextWrapping = Media.TextWrapping.Wrap
         Dim stapel = New StackPanel
@@ -173,16 +173,16 @@ Public Class OpenBeurtenPaneel
         datumRij.Children.Add(datum)
         inhoud.Children.Add(datumRij)
         Dim techniekerRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        techniekerRij.Children.Add(Kaart.Los(Kaart.T("Technieker", "FieldLabel")))
+        techniekerRij.Children.Add(Kaart.Detach(Kaart.CreateTextBlock("Technieker", "FieldLabel")))
         techniekerRij.Children.Add(technieker)
         inhoud.Children.Add(techniekerRij)
         Dim afspraakRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6}
-        afspraakRij.Children.Add(Kaart.Los(Kaart.T("Afspraak", "FieldLabel")))
+        afspraakRij.Children.Add(Kaart.Detach(Kaart.CreateTextBlock("Afspraak", "FieldLabel")))
         afspraakRij.Children.Add(van)
-        afspraakRij.Children.Add(Kaart.Los(Kaart.T("tot", "Muted")))
+        afspraakRij.Children.Add(Kaart.Detach(Kaart.CreateTextBlock("tot", "Muted")))
         afspraakRij.Children.Add(tot)
         inhoud.Children.Add(afspraakRij)
-        Dim uitleg = Kaart.T(VertaalFuncties.VtF($"Er komen {gekozen.Count} werkbonnen, elk met de klant, het installatieadres, het uit te voeren werk en de componenten van het contract. ") & VertaalFuncties.Vt("Een geblokkeerd contract wordt overgeslagen."), "Muted")
+        Dim uitleg = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Er komen {gekozen.Count} werkbonnen, elk met de klant, het installatieadres, het uit te voeren werk en de componenten van het contract. ") & VertaalFuncties.Vt("Een geblokkeerd contract wordt overgeslagen."), "Muted")
         uitleg.TextWrapping = Media.TextWrapping.Wrap
         inhoud.Children.Add(uitleg)
         ' Only the second button (index 1) goes ahead; cancel or closing stops here.

@@ -165,7 +165,7 @@ Public Class OpenTicketsView
         _grid.ItemsSource = gefilterd
         ' Counted over the filtered tickets only, so a filtered list of 12 out of 40 reads "12 van
         ' 40 open tickets  ·  3 zonder bedrijf".
-        Dim zonderKlant = gefilterd.Count(Function(t) t.Klant = "")
+        Dim zonderKlant = gefilterd.Where(Function(t) t.Klant = "").Count
         _aantal.Text = VtF($"{gefilterd.Count} van {_alle.Count} open tickets") +
                        If(zonderKlant > 0, VtF($"  ·  {zonderKlant} zonder bedrijf"), "") +
                        If(_melding <> "", "  ·  " & Vt(_melding), "")
@@ -182,7 +182,7 @@ Public Class OpenTicketsView
         Try
             ' UseShellExecute hands the URL to the system's default handler. A failed launch is
             ' ignored and leaves this screen unchanged.
-            Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo(url) With {.UseShellExecute = True})
+            Global.System.Diagnostics.Process.Start(New Global.System.Diagnostics.ProcessStartInfo(url) With {.UseShellExecute = True})
         Catch
         End Try
     End Sub

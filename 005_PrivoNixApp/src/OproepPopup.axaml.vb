@@ -95,7 +95,7 @@ Public Class OproepPopup
         End If
         ' At most three relations get a row. For example, with five matches the card shows three
         ' rows plus "en nog 2 andere relaties".
-        For Each beller In bellers.Take(3)
+        For Each beller As Beller In bellers.Take(3)
             Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
             Dim naam As New StackPanel With {.Spacing = 1, .VerticalAlignment = VerticalAlignment.Center}
             naam.Children.Add(New TextBlock With {.Text = beller.Naam,

@@ -572,7 +572,7 @@ Partial Public Class OpzetView
                                                 If voortgang OrElse String.IsNullOrEmpty(t) Then Return
                                                 _melding.Text = b.Naam & ": " & t
                                                 ZetStatus(r, "⏳ " & t)
-                                            End Sub), Threading.CancellationToken.None, b.SysteemDatabase)
+                                            End Sub), Global.System.Threading.CancellationToken.None, b.SysteemDatabase)
                 ' Progress(Of String) raises its reports through the captured synchronization
                 ' context, so they can arrive after MaakAsync has returned. This flag makes late
                 ' reports return early instead of overwriting the final status set below.

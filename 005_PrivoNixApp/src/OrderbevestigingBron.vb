@@ -278,11 +278,11 @@ Public Class OrderbevestigingBron
             lijnen As IReadOnlyList(Of DocumentLijn)) As Task(Of (String, Control))
         Dim doel = Await Facturatie.KiesDoelAsync(vanaf, Diensten, 1, doc.Nummer)
         ' Without a chosen target kind nothing is invoiced, and no message or view is returned.
-        If doel.soort Is Nothing Then Return ("", Nothing)
+        If doel.doel Is Nothing Then Return ("", Nothing)
         ' Only the sequence numbers of the chosen lines are passed, so the invoice covers just
         ' that selection.
-        Dim resultaat = Await Diensten.Facturen.OrderNaarFactuurAsync(doc.Nummer, doel.klantId,
-            lijnen.Select(Function(l) l.Volgnr), doel.soort)
+        Dim resultaat = Await Diensten.Facturen.OrderNaarFactuurAsync(doc.Nummer, doel.facturatiebedrijf,
+            lijnen.Select(Function(l) l.Volgnr), doel.doel)
         ' On failure no view is opened. The message carries the service's error text.
         If resultaat.Fout <> "" Then Return (VtF($"Niet gefactureerd: {resultaat.Fout}."), Nothing)
         Return (VtF($"{lijnen.Count} lijn{VerkoopTaal.PluralSuffix(lijnen.Count, "en")} gefactureerd op factuur {resultaat.Nummer}."),
@@ -306,7 +306,7 @@ Public Class OrderbevestigingBron
 
     Public Overrides ReadOnly Property DoorboekSoort As SqlDocumentacties.Soort?
         Get
-            Return SqlDocumentacties.Soort.doorgeboekt
+            Return SqlDocumentacties.Soort.Orderbevestiging
         End Get
     End Property
 

@@ -72,7 +72,7 @@ Public Class OutlookTicketView
         Catch ex As Exception
             Dim fout = New StackPanel With {.Spacing = 10}
             fout.Children.Add(TerugKnop())
-            fout.Children.Add(Kaart.T(ex.Message, "Muted"))
+            fout.Children.Add(Kaart.CreateTextBlock(ex.Message, "Muted"))
             Content = fout
             ' Geladen also completes when Outlook cannot be read. The page then shows the error
             ' with a way back.
@@ -93,7 +93,7 @@ Public Class OutlookTicketView
                 Melding("Deze klant staat niet in HubSpot: het ticket hangt dan enkel aan de contactpersoon.")
         Catch ex As Exception
             ' The whole page is replaced by the error text.
-            Content = Kaart.T(VertaalFuncties.Vt("HubSpot lezen lukte niet: ") & ex.Message, "Muted")
+            Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("HubSpot lezen lukte niet: ") & ex.Message, "Muted")
         Finally
             ' TrySetResult, so completing Geladen here and on an earlier path never throws.
             _klaar.TrySetResult(True)
@@ -115,11 +115,11 @@ Public Class OutlookTicketView
 
         Dim maakTitel = New StackPanel With {.Spacing = 4}
         If _mail.IsUitgaand Then
-            maakTitel.Children.Add(Kaart.T("Ticket van verzonden mail", "PageTitle"))
-            maakTitel.Children.Add(Kaart.T("Van een mail die je zelf verstuurde een ticket maken: het hangt aan de (eerste) ontvanger en de mail komt in het ticket. Je kan er eventueel meteen nog een mail achteraan sturen.", "PageSubtitle"))
+            maakTitel.Children.Add(Kaart.CreateTextBlock("Ticket van verzonden mail", "PageTitle"))
+            maakTitel.Children.Add(Kaart.CreateTextBlock("Van een mail die je zelf verstuurde een ticket maken: het hangt aan de (eerste) ontvanger en de mail komt in het ticket. Je kan er eventueel meteen nog een mail achteraan sturen.", "PageSubtitle"))
         Else
-            maakTitel.Children.Add(Kaart.T("Ticket van Outlook-mail", "PageTitle"))
-            maakTitel.Children.Add(Kaart.T("Antwoorden en er een ticket van maken, in één keer. De mail en je antwoord komen in het ticket; het antwoord vertrekt vanuit je eigen Outlook.", "PageSubtitle"))
+            maakTitel.Children.Add(Kaart.CreateTextBlock("Ticket van Outlook-mail", "PageTitle"))
+            maakTitel.Children.Add(Kaart.CreateTextBlock("Antwoorden en er een ticket van maken, in één keer. De mail en je antwoord komen in het ticket; het antwoord vertrekt vanuit je eigen Outlook.", "PageSubtitle"))
         End If
         Dim kop = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*"), .Margin = New Thickness(0, 0, 0, 10)}
         kop.Children.Add(TerugKnop())
@@ -191,7 +191,7 @@ Public Class OutlookTicketView
         ' rows are 8-pixel spacers. An empty label adds only the control.
         Dim fieldRow = Sub(rooster As Grid, label As String, c As Control, rij As Integer)
                            If label <> "" Then
-                               Dim veldlabel = Kaart.Los(Kaart.T(label, "FieldLabel"))
+                               Dim veldlabel = Ouder.Los(Kaart.CreateTextBlock(label, "FieldLabel"))
                                veldlabel.VerticalAlignment = VerticalAlignment.Center
                                Grid.SetRow(veldlabel, rij)
                                rooster.Children.Add(veldlabel)
@@ -352,7 +352,7 @@ Public Class OutlookTicketView
 
         ' De meldingen staan bovenaan
         Dim kolom = New StackPanel With {.Spacing = 12}
-        kolom.Children.Add(Kaart.Los(_meldingKader))
+        kolom.Children.Add(Ouder.Los(_meldingKader))
         kolom.Children.Add(afzender)
         kolom.Children.Add(overTicket)
         kolom.Children.Add(mailkadertje)

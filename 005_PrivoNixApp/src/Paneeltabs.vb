@@ -22,6 +22,11 @@ Public Class Paneeltabs
         _vak.IsVisible = False
     End Sub
 
+    Public Sub New(soort As String)
+        Me.New(soort, New StackPanel With {.Orientation = Avalonia.Layout.Orientation.Horizontal, .Spacing = 2}, MaakVak(), New Panel)
+        DirectCast(_vak, Border).Child = _houders
+    End Sub
+
     Private Shared Function MaakVak() As Border
         Dim vak As New Border
         vak.Classes.Add("Card")

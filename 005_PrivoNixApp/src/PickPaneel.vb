@@ -15,7 +15,7 @@ Public Class PickPaneel
 
     Private ReadOnly _diensten As Diensten
     Private ReadOnly _grid As New DataGrid With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Single}
-    Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
     ''' <summary>Een picklijn, met het te picken aantal dat bij het boeken wordt ingevuld.</summary>
     Public Class PickRij
         Public Sub New(l As PickLijn)
@@ -102,7 +102,7 @@ Public Class PickPaneel
                            End If
                        End Sub
 
-        Dim uitleg As TextBlock = Kaart.T("Gereserveerd materiaal van alle werkbonnen, per locatie en positie. Pas 'Pick' aan als er minder lag, en boek: dat gaat van de voorraad af en de reservatie wordt kleiner. Wat volledig gepickt is, verdwijnt van de lijst. Dubbelklik opent de werkbon.", "Muted")
+        Dim uitleg As TextBlock = Kaart.CreateTextBlock("Gereserveerd materiaal van alle werkbonnen, per locatie en positie. Pas 'Pick' aan als er minder lag, en boek: dat gaat van de voorraad af en de reservatie wordt kleiner. Wat volledig gepickt is, verdwijnt van de lijst. Dubbelklik opent de werkbon.", "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         Dim knoppen As New StackPanel With {.Orientation = Orientation.Horizontal, .HorizontalAlignment = HorizontalAlignment.Right}
         knoppen.Children.Add(ververs)
@@ -125,7 +125,7 @@ Public Class PickPaneel
         _boek.IsVisible = diensten.Mag(71, Aanmelding.Toegang.Wijzigen)
     End Sub
 
-    Public Async Function LaadAsync() As Threading.Tasks.Task
+    Public Async Function LaadAsync() As Global.System.Threading.Tasks.Task
         Try
             Dim lijnen = Await _diensten.Voorraad.PicklijstAsync()
             _grid.ItemsSource = lijnen.Select(Function(l) New PickRij(l)).ToList()
@@ -139,7 +139,7 @@ Public Class PickPaneel
         End Try
     End Function
 
-    Private Async Function BoekAsync() As Threading.Tasks.Task
+    Private Async Function BoekAsync() As Global.System.Threading.Tasks.Task
         ' Commits a Pick cell still being edited, otherwise its typed value never reaches the
         ' row before it is read.
         _grid.CommitEdit()

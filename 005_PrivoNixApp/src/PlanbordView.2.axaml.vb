@@ -28,13 +28,13 @@ Partial Public Class PlanbordView
             Await AfspraakAsync(i.Afspraak, i.MedewerkerId, If(i.Datum, Date.Today), i.Van)
         Else
             If i.Soort = "Beurt" Then
-                _diensten.GaMetTerug(Function() New PlanbordBeurtView With {.BeurtId = i.Sleutel}, Me)
+                _diensten.GaMetTerug(Function() New OnderhoudFicheView(_diensten, i.Sleutel, 0), Me)
 
             ElseIf i.Soort = "Werkbon" Then
-                _diensten.GaMetTerug(Function() New SerialinkEditor With {.Id = i.Sleutel}, Me)
+                _diensten.GaMetTerug(Function() VerkoopdocumentView.Werkbon(_diensten, i.Sleutel), Me)
 
             ElseIf i.ProjectId <> "" Then
-                _diensten.GaMetTerug(Function() New ProjectBeheerView With {.Bonnr = i.ProjectId, .Id = i.Sleutel}, Me)
+                _diensten.GaMetTerug(Function() New ProjectFicheView(_diensten, i.ProjectId, Nothing), Me)
 
             ElseIf i.Soort = "TaltenixMobile" Then
                 OpenTaltenixMobile()
@@ -117,7 +117,10 @@ Partial Public Class PlanbordView
 
             ' Te verschuiven datums bepalen
             Dim weekend = Function(x As Date) x.DayOfWeek = DayOfWeek.Saturday OrElse x.DayOfWeek = DayOfWeek.Sunday
-            Dim met = Function(van As Date, tot As Date) Planbord.SchuifbareDagen(van, tot, weekend)
+            ' A weekend day only counts when the project is already planned on it (to wipe it).
+            Dim schuifbaar As New DayAvailabilityFilter(Nothing) With {.OriginalDate = begin, .Item = i, .Owner = Me}
+            schuifbaar.IsBlocked = Function(x As Date) weekend(x) AndAlso Not schuifbaar.HasSameProject(x)
+            Dim met = Function(van As Date, tot As Date) schuifbaar.GetDays(van, tot)
 
             Dim toe As List(Of Date) = Nothing, age As List(Of Date) = Nothing
             ' For the right edge, a later target adds begin+1..doel and an earlier one removes

@@ -67,6 +67,7 @@ Partial Public Class PlanbordView
         Dim nu = Date.Now
 
         ' één rij per doel
+        Dim dagContext As New DayContext(Nothing) With {.Datum = dag, .View = Me}
         For Each doel In Medewerkers()
             Dim medewerker = doel.Item1
             Dim bedrijf = doel.Item2
@@ -77,7 +78,7 @@ Partial Public Class PlanbordView
             Dim itemKolom = zonderHeleDag.OrderBy(Function(i) i.Van.Value).ToList()
             Dim eindBijKolom As New List(Of TimeSpan)
             Dim kolomVanItem As New Dictionary(Of PlanbordItem, Integer)
-            For Each item In itemKolom
+            For Each item As PlanbordItem In itemKolom
                 ' Lanes are filled greedily in start order: an item takes the first lane whose
                 ' last end is at or before its start, otherwise it opens a new lane. Example:
                 ' 08–10, 09–11, 10–12 gives lanes 0, 1, 0.
@@ -109,8 +110,9 @@ Partial Public Class PlanbordView
                 .BorderBrush = Thema.Borstel("#E3E7EC"), .BorderThickness = New Thickness(0, 0, 1, 1),
                 .Background = Thema.Borstel(If(afwezig IsNot Nothing, "#FFFBF2", "#FFFFFF"))}
             ' A drop on the all-day cell carries no time.
-            MaakDoel(poolCel, Function(e) (medewerker, dag, Nothing, False))
-            AddHandler poolCel.Tapped, Sub(s, e) VoegeToeNaast(poolCel, e)
+            Dim rijContext As New EmployeeRowContext(Nothing) With {.MedewerkerId = medewerker, .Vak = poolCel, .BeginUur = startUur, .Dag = dagContext}
+            MaakDoel(poolCel, AddressOf rijContext.ComputeDragEnter)
+            AddHandler poolCel.Tapped, AddressOf rijContext.OnBorderTapped
             Grid.SetColumn(poolCel, 1)
             doelRij.Children.Add(poolCel)
 
@@ -142,7 +144,7 @@ Partial Public Class PlanbordView
             End If
 
             ' kaartjes
-            For Each item In itemKolom
+            For Each item As PlanbordItem In itemKolom
                 Dim kaartje = Me.Kaartje(item, True)
                 ' The card is 4 narrower than its span, with a 36 minimum so short jobs stay
                 ' clickable.
@@ -154,10 +156,10 @@ Partial Public Class PlanbordView
                 baan.Children.Add(kaartje)
             Next
             Dim baanKader As New Border() With {.Child = baan, .BorderBrush = Thema.Borstel("#E3E7EC"), .BorderThickness = New Thickness(0, 0, 0, 1)}
-            Dim beginUur = startUur
-            MaakDoel(baanKader, Function(e) ToekenDatum(medewerker, dag, e, beginUur))
+            rijContext.Tijdlijn = baan
+            MaakDoel(baanKader, AddressOf rijContext.ComputeDragOver)
             ToolTip.SetTip(baan, "Klik op een leeg uur: nieuwe werkbon of project vanaf dat uur")
-            AddHandler baan.Tapped, Sub(s, e) VoegeToeTijdsstipLeeg(baan, UurBreedte, dag, beginUur, e)
+            AddHandler baan.Tapped, AddressOf rijContext.OnCanvasTapped
             Grid.SetColumn(baanKader, 2)
             doelRij.Children.Add(baanKader)
 
@@ -198,6 +200,25 @@ Partial Public Class PlanbordView
             toelaten = _magProject
         End If
         Return toelaten
+    End Function
+
+    ''' <summary>De soort van een kaartje in woorden (Werkbon, Project, Onderhoudsbeurt, Afspraak).</summary>
+    Private Shared Function SoortTekst(soort As String) As String
+        Select Case soort
+            Case "Beurt" : Return Vt("Onderhoudsbeurt")
+            Case "TaltenixMobile" : Return Vt("Afspraak")
+            Case Else : Return Vt(soort)
+        End Select
+    End Function
+
+    ''' <summary>De afwezigheidscode (V, Z, F, A zoals in het maandoverzicht) in woorden.</summary>
+    Private Shared Function AfwezigTekst(code As String) As String
+        Return If(code = "V", "verlof", If(code = "Z", "ziek", If(code = "F", "feestdag", "afwezig")))
+    End Function
+
+    ''' <summary>Mag de gebruiker afspraken in de planning van TaltenixMobile bekijken of wijzigen?</summary>
+    Private Function MagAfspraak(nodig As Toegang) As Boolean
+        Return _diensten.Mag(TaltenixMenu.Prestaties, nodig)
     End Function
 
 #End Region

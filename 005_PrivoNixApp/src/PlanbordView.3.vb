@@ -68,21 +68,22 @@ Partial Public Class PlanbordView
         ' A string Tag lets CelOnder walk past the card to the cell underneath, because it only
         ' stops at a tuple Tag.
         kader.Tag = "kaart"
+        Dim kaartContext As New KaartContext With {.Item = i, .Kaart = kader, .PerTred = opTijdlijn, .View = Me}
         Dim menu As New ContextMenu()
         Dim openen As New MenuItem With {.Header = "Openen"}
-        AddHandler openen.Click, AddressOf OnOpenClick
+        AddHandler openen.Click, AddressOf kaartContext.OnOpenClick
         menu.Items.Add(openen)
         If cm Then
             ' Same condition as the "klik om te wijzigen" tooltip text, so the tooltip and the
             ' menu agree.
             If i.Afspraak IsNot Nothing AndAlso i.Afspraak.Bewerkbaar AndAlso MagAfspraak(Toegang.Zien) Then
                 Dim wijz As New MenuItem With {.Header = "Afspraak wijzigen…"}
-                AddHandler wijz.Click, AddressOf OnEditAppointmentAsync
+                AddHandler wijz.Click, AddressOf kaartContext.OnEditAppointmentAsync
                 menu.Items.Add(wijz)
             End If
             If i.ProjectId <> "" Then
                 Dim proj As New MenuItem With {.Header = VtF($"Project {i.ProjectId} openen")}
-                AddHandler proj.Click, AddressOf OnProjectClick
+                AddHandler proj.Click, AddressOf kaartContext.OnProjectClick
                 menu.Items.Add(proj)
             End If
             Dim webplanner As New MenuItem With {.Header = "Planning in TaltenixMobile openen"}
@@ -92,7 +93,7 @@ Partial Public Class PlanbordView
         ' Mailing needs a date, so undated work orders and visits get no mail item.
         If werkbon AndAlso i.Datum IsNot Nothing Then
             Dim mail As New MenuItem With {.Header = "✉  Afspraak mailen…"}
-            AddHandler mail.Click, AddressOf OnShowMailAsync
+            AddHandler mail.Click, AddressOf kaartContext.OnShowMailAsync
             menu.Items.Add(mail)
         End If
         kader.ContextMenu = menu
@@ -113,9 +114,9 @@ Partial Public Class PlanbordView
                 kader.Child = rand
             End If
         End If
-        AddHandler kader.PointerPressed, AddressOf OnPointerPressed
-        AddHandler kader.PointerMoved, AddressOf OnDragStartAsync
-        AddHandler kader.PointerReleased, AddressOf OnPointerReleased
+        AddHandler kader.PointerPressed, AddressOf kaartContext.OnPointerPressed
+        AddHandler kader.PointerMoved, AddressOf kaartContext.OnDragStartAsync
+        AddHandler kader.PointerReleased, AddressOf kaartContext.OnPointerReleased
         Return kader
     End Function
 
@@ -138,11 +139,16 @@ Partial Public Class PlanbordView
         Dim EndTime = If(i.Tot, TimeSpan.Zero)
         Dim StartDate = i.Datum.GetValueOrDefault()
         Dim SavedBrushes As New List(Of (Border, IBrush))
-        Dim herstel As NoArgAction = AddressOf RestoreSavedBrushes
-        AddHandler PressBorder.PointerPressed, AddressOf OnBorderPressed
-        AddHandler PressBorder.PointerMoved, AddressOf OnPointerMoved
-        AddHandler PressBorder.PointerReleased, AddressOf OnPointerReleased
-        AddHandler PressBorder.PointerCaptureLost, AddressOf OnPointerCaptureLost
+        ' On the timeline a grip changes the hours; off it, it extends the project over days.
+        Dim sessie As New DragSession(Nothing) With {.SavedBrushes = SavedBrushes, .PressBorder = PressBorder, .Bar = k, .Item = i,
+            .StartTime = StartTime, .EndTime = EndTime, .ItemDate = StartDate, .TargetDate = StartDate,
+            .IsMoveAllowed = opTijdlijn, .IsStartEdge = links, .Owner = Me}
+        Dim herstel As NoArgAction = AddressOf sessie.RestoreSavedBrushes
+        sessie.ResetHighlights = herstel
+        AddHandler PressBorder.PointerPressed, AddressOf sessie.OnBorderPressed
+        AddHandler PressBorder.PointerMoved, AddressOf sessie.OnPointerMoved
+        AddHandler PressBorder.PointerReleased, AddressOf sessie.OnPointerReleased
+        AddHandler PressBorder.PointerCaptureLost, AddressOf sessie.OnPointerCaptureLost
         Return PressBorder
     End Function
 
@@ -177,10 +183,11 @@ Partial Public Class PlanbordView
     Private Sub MaakDoel(vak As Border, waar As Func(Of DragEventArgs, (Integer, Date, TimeSpan?, Boolean)))
         DragDrop.SetAllowDrop(vak, True)
         Dim OriginalBrush = vak.Background
+        Dim doel As New DoelContext With {.Cell = vak, .OriginalBrush = OriginalBrush, .ReadDrop = waar, .Owner = Me}
         ' Bubble routing lets drops that land on cards inside the cell still reach the cell.
-        vak.AddHandler(DragDrop.DragOverEvent, New EventHandler(Of DragEventArgs)(AddressOf OnDragOver), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
-        vak.AddHandler(DragDrop.DragLeaveEvent, New EventHandler(Of DragEventArgs)(AddressOf OnDragLeave), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
-        vak.AddHandler(DragDrop.DropEvent, New EventHandler(Of DragEventArgs)(AddressOf OnDrop), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
+        vak.AddHandler(DragDrop.DragOverEvent, New EventHandler(Of DragEventArgs)(AddressOf doel.OnDragOver), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
+        vak.AddHandler(DragDrop.DragLeaveEvent, New EventHandler(Of DragEventArgs)(AddressOf doel.OnDragLeave), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
+        vak.AddHandler(DragDrop.DropEvent, New EventHandler(Of DragEventArgs)(AddressOf doel.OnDrop), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
     End Sub
 
     ''' <summary>

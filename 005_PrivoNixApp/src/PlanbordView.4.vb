@@ -97,7 +97,7 @@ Partial Public Class PlanbordView
                 If a.HeleDag Then
                     a.Van = dag : a.Tot = If(kiesTot.SelectedDate, dag).Date
                 Else
-                    Dim van2 = Uur(van1.Text), tot2 = Uur(tot1.Text)
+                    Dim van2 = UrenWeekView.LeesTijd(van1.Text), tot2 = UrenWeekView.LeesTijd(tot1.Text)
                     ' Both times must parse, otherwise nothing is saved and the board is not
                     ' reloaded.
                     If Not van2.HasValue OrElse Not tot2.HasValue Then Melding("Geef het uur als 08:00 tot 10:30.", True) : Return
@@ -110,5 +110,17 @@ Partial Public Class PlanbordView
         Catch x As Exception : Melding(x.Message, True) : End Try
     End Function
 
+    ''' <summary>Een veld van het afspraakformulier: het label boven het invulvak.</summary>
+    Private Shared Function AfspraakVeld(label As String, c As Control) As Control
+        Dim veld As New StackPanel With {.Spacing = 2}
+        veld.Children.Add(Kaart.CreateTextBlock(label, "FieldLabel"))
+        veld.Children.Add(c)
+        Return veld
+    End Function
+
+    ''' <summary>Een medewerker uit de keuzes van TaltenixMobile: zijn nummer in de cloud, in TALTENIX en zijn naam.</summary>
+    Private Shared Function ResolveMedewerker(m As (Mw As Integer, Id As Integer, Naam As String)) As (CloudMedewerker As Integer, MedewerkerId As Integer, Naam As String)
+        Return (m.Mw, m.Id, m.Naam)
+    End Function
 
 End Class

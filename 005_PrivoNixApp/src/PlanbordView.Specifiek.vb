@@ -3,12 +3,66 @@ Imports Avalonia.Controls
 Imports Avalonia.Input
 Imports Avalonia.Interactivity
 Imports Avalonia.Media
+Imports Avalonia.VisualTree
 Imports PrivoNix.Uren
 
 Partial Public Class PlanbordView
     Inherits UserControl
 
+    ''' <summary>Een klik op een lege plek van het bord: een keuzemenu om daar een werkbon, project,
+    ''' onderhoudsbeurt of afspraak in te plannen (vanaf het aangeklikte uur, of de hele dag).</summary>
+    Private Sub KlikVak(vak As Control, e As TappedEventArgs, mw As Integer, datum As Date, uur As TimeSpan?)
+        ' A tap on a card bubbles up to its cell; the card opens itself.
+        Dim v = TryCast(e.Source, Visual)
+        Do While v IsNot Nothing AndAlso v IsNot vak
+            If TypeOf v Is Border AndAlso Equals(DirectCast(v, Border).Tag, "kaart") Then Return
+            v = v.GetVisualParent()
+        Loop
+        Dim naam = _bord.Medewerkers.FirstOrDefault(Function(m) m.Id = mw).Naam
+        Dim plek = UrenTaal.DagTitel(datum.ToString("ddd d/MM", UrenTaal.Datumcultuur())) & If(uur.HasValue, $" {uur.Value:hh\:mm}", "")
+        Dim klik As New ClickContext With {.View = Me, .Id = mw, .Datum = datum, .Van = uur,
+            .EindTijd = If(uur.HasValue, uur.Value + TimeSpan.FromHours(2), New TimeSpan?), .Klant = naam, .ProjectCode = plek}
+        Dim menu As New ContextMenu
+        If _magWerkbon Then
+            Dim werkbon As New ProjectMenuContext(Nothing) With {.Soort = $"{naam}, {plek}", .Click = klik}
+            Dim item As New MenuItem With {.Header = "Nieuwe werkbon hier…"}
+            AddHandler item.Click, AddressOf werkbon.OnCreateWorkOrder
+            menu.Items.Add(item)
+        End If
+        If _magProject Then
+            Dim item As New MenuItem With {.Header = "Project hier inplannen…"}
+            AddHandler item.Click, Sub()
+                                       _wachtPlek = (mw, datum, uur)
+                                       ZijModus(True)
+                                       Melding(VtF($"Klik rechts op het project voor {naam}, {plek} (of sleep het naar het bord)."), False)
+                                   End Sub
+            menu.Items.Add(item)
+        End If
+        If _knopZijOnderhoud.IsVisible Then
+            Dim item As New MenuItem With {.Header = "Onderhoudsbeurt hier inplannen…"}
+            AddHandler item.Click, AddressOf klik.OnWorkOrderClick
+            menu.Items.Add(item)
+        End If
+        If _metTaltenixMobile AndAlso MagAfspraak(Aanmelding.Toegang.Beheer) Then
+            Dim item As New MenuItem With {.Header = "Afspraak in TaltenixMobile…"}
+            AddHandler item.Click, AddressOf klik.OnAppointmentClick
+            menu.Items.Add(item)
+        End If
+        If menu.Items.Count = 0 Then Return
+        e.Handled = True
+        menu.Open(vak)
+    End Sub
+
     Partial Friend NotInheritable Class ClickContext
+        Public View As PlanbordView
+        Public Id As Integer
+        Public Datum As Date
+        Public Van As TimeSpan?
+        Public EindTijd As TimeSpan?
+        ''' <summary>De naam van de medewerker.</summary>
+        Public Klant As String
+        ''' <summary>De dag (en het uur) in woorden.</summary>
+        Public ProjectCode As String
 
         Friend Async Sub OnWorkOrderClick(o As Object, x As RoutedEventArgs)
             ' The slot is stored before the side panel is awaited.
@@ -56,7 +110,7 @@ Partial Public Class PlanbordView
         Public UitgebreidPaneel As Control
         Public Bijwerken As NoArgAction
 
-        Friend Function MatchesWorker(m As MedewerkerKeuze(Of Integer, Integer, String)) As Boolean
+        Friend Function MatchesWorker(m As (Mw As Integer, MedewerkerId As Integer, Naam As String)) As Boolean
             Return m.MedewerkerId = Afspraak.MedewerkerId
         End Function
 

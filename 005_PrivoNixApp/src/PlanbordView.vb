@@ -17,7 +17,6 @@ Partial Public Class PlanbordView
     Private UurBreedte As Double = 84
     Private Const NaamBreedte = 170.0
     Private Const HeleDagBreedte = 170.0
-    Private Const BaanHoogte = 50.0
     Private ReadOnly _diensten As Diensten
     Private _dagModus As Boolean
     Private _dag As Date = Date.Today         ' ankerdag van de week, of gekozen dag
@@ -56,7 +55,6 @@ Partial Public Class PlanbordView
     Private ReadOnly _bordKeuze As New ComboBox With {.MinWidth = 200, .Margin = New Thickness(10, 0, 0, 0), .IsVisible = False}
     Private _cmBorden As New List(Of PlanbordBord)
     Private _cmKeuzes As TaltenixMobileKeuzes
-    Private Const PlanningUrl = "https://planning.example/Plannings/Planning.aspx"
     Private _alGetoond As Boolean
 
     Public Sub New(diensten As Diensten)
@@ -93,8 +91,8 @@ Partial Public Class PlanbordView
         For Each knop In {knopVoor, knopNa, knopNu}
             knop.Classes.Add("Secondary")
         Next
-        AddHandler knopVoor.Click, Async Sub(s, e) Await Verschuif(-1)
-        AddHandler knopNa.Click, Async Sub(s, e) Await Verschuif(1)
+        AddHandler knopVoor.Click, Async Sub(s, e) Await StapAsync(-1)
+        AddHandler knopNa.Click, Async Sub(s, e) Await StapAsync(1)
         AddHandler knopNu.Click, Async Sub(s, e) Await ZetDatum(Date.Today)
         AddHandler _zoek.TextChanged, Sub() Teken()
         Dim werkbalk As New WrapPanel With {.Orientation = Orientation.Horizontal, .Margin = New Thickness(0, 0, 0, 10)}
@@ -127,9 +125,8 @@ Partial Public Class PlanbordView
                                         ' Stop first so one pause triggers exactly one search, not
                                         ' one every 250 ms.
                                         _zoekPauze.Stop()
-                                        ' The search uses the current _bord. A null box is sent as
-                                        ' an empty, trimmed term.
-                                        _projecten = (Await _diensten.Planbord.ProjectenZoeken(_bord, If(_zoekZij.Text, "").Trim)).ToList
+                                        ' A null box is sent as an empty, trimmed term.
+                                        _projecten = Await _diensten.Planbord.PlanbareProjectenAsync(If(_zoekZij.Text, "").Trim, 60)
                                         TekenZijlijst()
                                     End Sub
 
@@ -142,7 +139,7 @@ Partial Public Class PlanbordView
         ' Maintenance needs read access on 74 and manage access on 71. Missing either one hides
         ' the button.
         _knopZijOnderhoud.IsVisible = _diensten.Mag(74, Toegang.Lezen) AndAlso _diensten.Mag(71, Toegang.Beheer)
-        AddHandler _knopZijOnderhoud.Click, Async Sub(s, e) Await VulBeurten()
+        AddHandler _knopZijOnderhoud.Click, Async Sub(s, e) Await ZijOnderhoudAsync()
 
         Dim wisseling As New StackPanel With {.Orientation = Orientation.Horizontal}
         wisseling.Children.Add(_knopZijWerkbon)
@@ -188,7 +185,7 @@ Partial Public Class PlanbordView
         ZijModus(False)
         ' Loading is posted to the UI thread queue so the constructor returns first. Until then
         ' the "Planning laden…" placeholder stays visible.
-        Avalonia.Threading.Dispatcher.UIThread.Post(Async Sub() Await StartDag())
+        Avalonia.Threading.Dispatcher.UIThread.Post(Async Sub() Await LaadAsync())
     End Sub
 
     ''' <summary>De maandag van de getoonde week, of de gekozen dag.</summary>
@@ -200,7 +197,7 @@ Partial Public Class PlanbordView
         End Get
     End Property
 
-    Private Sub Melding(tekst As String, fout As Boolean)
+    Private Sub Melding(tekst As String, Optional fout As Boolean = False)
         _melding.Text = tekst
         _melding.Foreground = Thema.Borstel(If(fout, "#C53030", "#4E7A0F"))
         ' An empty text hides the bar instead of leaving a blank line.
@@ -219,12 +216,11 @@ Partial Public Class PlanbordView
         If keuze IsNot Nothing Then
             ' The board filter runs after the name search, so searching only narrows the board's
             ' own people. It never adds someone who is not on the board.
-            lijst = lijst.Where(Function(m) keuze.MwIds.Contains(m.Id)).ToList
+            lijst = lijst.Where(Function(m) keuze.Toont(m.Id)).ToList
             If Not keuze.AllesBehalve Then
-                ' MwIds decides the row order only when AllesBehalve is False. Otherwise the order
-                ' of _bord.Medewerkers is kept, even though the rows are still limited to ids in
-                ' MwIds.
-                lijst = lijst.OrderBy(Function(m) keuze.MwIds.IndexOf(m.Id)).ToList
+                ' The board's list decides the row order only when AllesBehalve is False.
+                ' Otherwise the order of _bord.Medewerkers is kept.
+                lijst = lijst.OrderBy(Function(m) keuze.Medewerkers.IndexOf(m.Id)).ToList
             End If
         End If
         Return lijst
@@ -283,5 +279,59 @@ Partial Public Class PlanbordView
             ' growing.
             Return New ScrollViewer With {.Content = rooster, .HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled}
         End If
+    End Function
+
+    Private Async Function ToonWeek() As Task
+        _dagModus = False
+        Await LaadAsync()
+    End Function
+
+    Private Async Function ToonDag() As Task
+        _dagModus = True
+        Await LaadAsync()
+    End Function
+
+    Private Async Function ZetDatum(d As Date) As Task
+        _dag = d
+        Await LaadAsync()
+    End Function
+
+    ''' <summary>De naam van de technieker vooraan zijn rij.</summary>
+    Private Shared Function NaamCel(naam As String) As Control
+        Return New Border With {.Padding = New Thickness(10, 8), .Width = NaamBreedte,
+            .BorderBrush = Thema.Borstel("#E3E7EC"), .BorderThickness = New Thickness(0, 0, 1, 1),
+            .Child = New TextBlock With {.Text = naam, .FontWeight = FontWeight.SemiBold, .TextTrimming = TextTrimming.CharacterEllipsis}}
+    End Function
+
+    ''' <summary>De kop van een dagkolom in de week: dag, datum en een feestdag.</summary>
+    Private Function DagKop(d As Date) As Control
+        Dim tekst As New StackPanel
+        tekst.Children.Add(New TextBlock With {.Text = UrenTaal.DagTitel(d.ToString("ddd d/MM", UrenTaal.Datumcultuur())), .FontSize = 11.5,
+            .FontWeight = FontWeight.SemiBold, .Foreground = Thema.Borstel(If(d = Date.Today, "#0A72C2", "#5B6570"))})
+        Dim feest As String = Nothing
+        If _bord.Feestdagen.TryGetValue(d, feest) Then tekst.Children.Add(New TextBlock With {.Text = feest, .FontSize = 11, .Foreground = Thema.Borstel("#5B6570"), .TextTrimming = TextTrimming.CharacterEllipsis})
+        Return New Border With {.Child = tekst, .Padding = New Thickness(10, 8), .Background = Thema.Borstel("#F7F8FA"),
+            .BorderBrush = Thema.Borstel("#E3E7EC"), .BorderThickness = New Thickness(0, 0, 1, 1)}
+    End Function
+
+    ''' <summary>Eén cel van de week: de kaartjes van de technieker op die dag, en een doel om naar te slepen.</summary>
+    Private Function WeekCel(mw As Integer, d As Date) As Border
+        Dim inhoud As New StackPanel With {.Spacing = 4}
+        Dim afwezig As String = Nothing
+        If _bord.Afwezig.TryGetValue((mw, d), afwezig) Then inhoud.Children.Add(Kaart.Badge(AfwezigTekst(afwezig)))
+        For Each i As PlanbordItem In _bord.Op(mw, d)
+            inhoud.Children.Add(Kaartje(i, False))
+        Next
+        ' A day without a day task (the weekend) is grey, an absence light orange. The tuple Tag
+        ' lets CelOnder find the cell.
+        Dim cel As New Border With {.Child = inhoud, .Padding = New Thickness(4), .MinHeight = 56,
+            .BorderBrush = Thema.Borstel("#E3E7EC"), .BorderThickness = New Thickness(0, 0, 1, 1),
+            .Background = Thema.Borstel(If(afwezig IsNot Nothing, "#FFFBF2", If(_bord.DagtaakVan(mw, d) = 0, "#F7F8FA", "#FFFFFF"))),
+            .Tag = (mw, d)}
+        Dim rij As New EmployeeRowContext(Nothing) With {.MedewerkerId = mw, .Vak = cel, .Dag = New DayContext(Nothing) With {.Datum = d, .View = Me}}
+        MaakDoel(cel, AddressOf rij.ComputeDragEnter)
+        AddHandler cel.Tapped, AddressOf rij.OnBorderTapped
+        _weekCellen((mw, d)) = cel
+        Return cel
     End Function
 End Class

@@ -60,7 +60,7 @@ Public Class PlanningView
         ' is passed through UrenRegels.Maandag before it becomes the week start.
         _maandag = UrenRegels.Maandag(If(maandag = Nothing, Date.Today, maandag))
         ' Without edit rights, the planning buttons are disabled, but cells can still be selected.
-        _mag = diensten.Mag(Toegangen.Plannings, Toegang.Aanpassen)
+        _mag = diensten.Mag(TaltenixMenu.Prestaties, Toegang.Aanpassen)
 
         Dim koptekst As New StackPanel() With {.Spacing = 4}
         koptekst.Children.Add(Kaart.CreateTextBlock("Planning", "PageTitle"))
@@ -322,7 +322,7 @@ Public Class PlanningView
             achtergrond = "#EEF0F3"
         End If
 
-        For Each item In w.Op(mw, d)
+        For Each item As PlanItem In w.Op(mw, d)
             Dim etiket As New Border() With {
                 .Background = Kleur(ProjectKleur(item.ProjectId)),
                 .CornerRadius = New CornerRadius(4),

@@ -10,6 +10,12 @@ Imports PrivoNix.Offertes
 
 Public Module PostEditor
 
+    ''' <summary>Prijstype van een lijn: Calc (0) rekent met de factoren van de lijn zelf, 1 tot 3 met die van
+    ''' verkoopprijs 1 tot 3 van de middelen.</summary>
+    Public Enum PrijsTypes
+        Calc = 0
+    End Enum
+
     ''' <summary>
     ''' Returns the first line of the text for the dialog title, cut to 80 characters with an
     ''' ellipsis.

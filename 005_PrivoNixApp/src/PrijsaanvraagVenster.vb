@@ -58,7 +58,7 @@ Public Module PrijsaanvraagVenster
                                    bestelbon As String,
                                    magWijzigen As Boolean) As Task(Of Boolean)
       Dim keuzeGekozenLeverancier = False
-      Dim info = Kaart.T("", "Muted")
+      Dim info = Kaart.CreateTextBlock("", "Muted")
       info.TextWrapping = TextWrapping.Wrap
 
       Dim lijst As New DataGrid With {.AutoGenerateColumns = False,
@@ -270,7 +270,7 @@ Public Module PrijsaanvraagVenster
                                         If magWijzigen Then wijzig.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
                                      End Sub
 
-      Dim uitleg = Kaart.T("Vraag dezelfde bestelling aan meerdere leveranciers: elk krijgt de bestelbon als prijsaanvraag (de lay-out ‘prijsaanvraag’ van TALTENIX, zonder prijzen), per e-mail naar de contactpersoon. Houd bij wie antwoordde; wie de beste prijs gaf, krijgt de bestelling.", "Muted")
+      Dim uitleg = Kaart.CreateTextBlock("Vraag dezelfde bestelling aan meerdere leveranciers: elk krijgt de bestelbon als prijsaanvraag (de lay-out ‘prijsaanvraag’ van TALTENIX, zonder prijzen), per e-mail naar de contactpersoon. Houd bij wie antwoordde; wie de beste prijs gaf, krijgt de bestelling.", "Muted")
       uitleg.TextWrapping = TextWrapping.Wrap
       Dim inhoud As New StackPanel() With {.Spacing = 10}
       inhoud.Children.Add(uitleg)
@@ -313,7 +313,7 @@ Public Module PrijsaanvraagVenster
             ("Verstuurd op", DirectCast(verstuurd, Control)),
             ("Antwoord ontvangen op", DirectCast(ontvangenRij, Control)),
             ("Opmerking (prijs, levertermijn, …)", DirectCast(opmerking, Control))}
-         inhoud.Children.Add(Kaart.T(r.Item1, "FieldLabel"))
+         inhoud.Children.Add(Kaart.CreateTextBlock(r.Item1, "FieldLabel"))
          inhoud.Children.Add(r.Item2)
       Next
       ' On cancel, p is left untouched; it is only changed after Bewaren.

@@ -15,7 +15,7 @@ Public Module PrijsafspraakBijwerken
         ' Lines are sorted by the text prefix of Reden, so these strings must match what
         ' PrijzenBijwerkenAsync writes. What remains after excluding "vaste prijs" and "al
         ' juist" is counted as lines without a price.
-        Dim permanent = wijzigingen.Count(Function(w) w.Reden.StartsWith("vaste prijs"))
+        Dim permanent = wijzigingen.Where(Function(w) w.Reden.StartsWith("vaste prijs")).Count()
         Dim onveranderd = wijzigingen.Where(Function(w) Not w.Verandert AndAlso Not w.Reden.StartsWith("vaste prijs") AndAlso w.Reden <> "al juist").ToList()
         ' Maar ook zeggen wat er bewust bij blijft: een vaste prijs overleeft – ook deze knop; en een
         ' artikel zonder prijsbron in de bron heeft straks nog steeds geen prijs.

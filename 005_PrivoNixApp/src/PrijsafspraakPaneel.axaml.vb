@@ -107,14 +107,14 @@ Public Class PrijsafspraakPaneel
 		Get
 			' An agreement that is not saved yet (Nummer "") needs the add right. A saved one
 			' needs the change right. With no agreement loaded, the change right is checked.
-			Return _diensten.Mag(OnderdeelBeperking.Prijsafspraak, If(_a IsNot Nothing AndAlso _a.Nummer = "", Aanmelding.Toegang.Voegtoe, Aanmelding.Toegang.Wijzigen))
+			Return _diensten.Mag(51, If(_a IsNot Nothing AndAlso _a.Nummer = "", Aanmelding.Toegang.Voegtoe, Aanmelding.Toegang.Wijzigen))
 		End Get
 	End Property
 
 	Private Function MagLijn(nodig As Aanmelding.Toegang) As Boolean
 		' Line rights need both the right on the agreement itself and the detail right for the
 		' same access.
-		Return MagWijzigen AndAlso _diensten.MagDetail(OnderdeelBeperking.Prijsafspraak, nodig)
+		Return MagWijzigen AndAlso _diensten.MagDetail(51, nodig)
 	End Function
 
 
@@ -133,7 +133,7 @@ Public Class PrijsafspraakPaneel
 											End Sub))
 			End If
 			Dim maak As New Button With {.Content = "+  Prijsafspraak maken",
-										 .IsVisible = _diensten.Mag(OnderdeelBeperking.Prijsafspraak, Aanmelding.Toegang.Voegtoe),
+										 .IsVisible = _diensten.Mag(51, Aanmelding.Toegang.Voegtoe),
 										 .HorizontalAlignment = HorizontalAlignment.Left}
 			maak.Classes.Add("Primary")
 			AddHandler maak.Click, Async Sub(s, e) Await NieuwVoorKlantAsync(_relatieId)
@@ -178,7 +178,7 @@ Public Class PrijsafspraakPaneel
 		Dim tekst As TextBlock = Kaart.CreateTextBlock("Prijsafspraken gelden nu nog nergens: de optie 'Verkoopprijzen aan de hand van de prijszetting' staat uit (Bedrijfsinstellingen › Algemeen › Artikels en prijzen; in TALTENIX: Opties). Zolang ze uit staat, krijgen documenten de gewone prijzen, in de ERP én in TALTENIX.")
 		tekst.TextWrapping = TextWrapping.Wrap
 		box.Children.Add(tekst)
-		If d.Mag(OnderdeelBeperking.Opties, Aanmelding.Toegang.Wijzigen) Then
+		If d.Mag(Aanmelding.TaltenixMenu.Instellingen, Aanmelding.Toegang.Wijzigen) Then
 			Dim aan As New Button With {.Content = "Optie aanzetten (ook voor TALTENIX)", .HorizontalAlignment = HorizontalAlignment.Left}
 			aan.Classes.Add("Secondary")
 			AddHandler aan.Click, Async Sub(s, e)
@@ -308,7 +308,7 @@ Public Class PrijsafspraakPaneel
 									Await TabelExport.ExporteerAsync(_grid, Nothing, Vt("Prijsafspraak ") & If(a.Nummer = "", a.Klant, a.Nummer))
 								End Sub
 		balk.Children.Add(excel)
-		Dim verwijderen As New Button With {.Content = "Prijsafspraak verwijderen", .IsVisible = a.Nummer <> "" AndAlso _diensten.Mag(OnderdeelBeperking.Prijsafspraak, Aanmelding.Toegang.Verwijderen), .Margin = New Thickness(0, 0, 8, 6)}
+		Dim verwijderen As New Button With {.Content = "Prijsafspraak verwijderen", .IsVisible = a.Nummer <> "" AndAlso _diensten.Mag(51, Aanmelding.Toegang.Verwijderen), .Margin = New Thickness(0, 0, 8, 6)}
 		verwijderen.Classes.Add("Secondary")
 		AddHandler verwijderen.Click, Async Sub(s, e) Await VerwijderAsync()
 		balk.Children.Add(verwijderen)
@@ -571,7 +571,7 @@ Public Class PrijsafspraakPaneel
 		Else
 			tekst = VtF($"{_rijen.Count} artikel(s)") &
 				If(mee.Count > 0, VtF($" · gemiddeld {Math.Abs(gemiddeldVerschil):0.#} % {Vt(If(gemiddeldVerschil <= 0, "onder", "boven"), "prijs")} de gewone prijs van de klant"), "") &
-				If(_rijen.Any(Function(r) r.Lijn.IsOmgezet), VtF($" · {_rijen.Count(Function(r) r.Lijn.IsOmgezet)} lijn(en) werden in TALTENIX al omgezet naar een document; hun prijs kan je nog aanpassen"), "")
+				If(_rijen.Any(Function(r) r.Lijn.IsOmgezet), VtF($" · {_rijen.Where(Function(r) r.Lijn.IsOmgezet).Count()} lijn(en) werden in TALTENIX al omgezet naar een document; hun prijs kan je nog aanpassen"), "")
 		End If
 		_som.Text = tekst
 	End Sub

@@ -18,7 +18,7 @@ Public Class PrijsafsprakenView
     Private ReadOnly _diensten As Diensten
     Private ReadOnly _pauze As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(250)}
     Private ReadOnly _zoek As New TextBox With {.Watermark = "Zoek op klant, klantnummer, nummer of omschrijving…", .MinHeight = 36, .FontSize = 14}
-    Private ReadOnly _aantal As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _aantal As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _optie As New ContentControl()
     Private ReadOnly _grid As New DataGrid() With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Single, .IsReadOnly = True}
     Private _versie As Integer
@@ -54,8 +54,8 @@ Public Class PrijsafsprakenView
 
         ' De titel en uitleg staan als kaart los naast de bedieningsknoppen.
         Dim uitleg As New StackPanel() With {.Spacing = 4}
-        uitleg.Children.Add(Kaart.T("Prijsafspraken", "PageTitle"))
-        Dim subtitel = Kaart.T("Vaste prijzen en kortingen per klant, bv. voor syndici en aannemers " &
+        uitleg.Children.Add(Kaart.CreateTextBlock("Prijsafspraken", "PageTitle"))
+        Dim subtitel = Kaart.CreateTextBlock("Vaste prijzen en kortingen per klant, bv. voor syndici en aannemers " &
             "(in TALTENIX: prijszettingen). Artikels uit de afspraak krijgen op elk verkoopdocument van " &
             "die klant de afgesproken prijs. Dubbelklik of Enter opent een afspraak; ook op de " &
             "klantfiche, tabblad Prijsafspraak.", "PageSubtitle")

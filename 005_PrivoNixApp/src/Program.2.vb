@@ -161,6 +161,17 @@ Module Program
         Return args(i + 1)
     End Function
 
+    ''' <summary>
+    ''' Opent een fiche op haar sleutel, zoals een favoriet ("relatie:42", "project:P1", …; "klant:42"
+    ''' is de relatie), bij de diensten van het hoofdvenster.
+    ''' </summary>
+    Public Sub OpenFiche(sleutel As String)
+        Dim venster = TryCast(TryCast(Application.Current?.ApplicationLifetime, Controls.ApplicationLifetimes.IClassicDesktopStyleApplicationLifetime)?.MainWindow, MainWindow)
+        If venster?.Diensten Is Nothing Then Return
+        If sleutel.StartsWith("klant:") Then sleutel = "relatie:" & sleutel.Substring(6)
+        Favorietenlijst.Openen(venster.Diensten, New Favorieten.Favoriet With {.Sleutel = sleutel})
+    End Sub
+
     Public Function BuildAvaloniaApp() As AppBuilder
         ' Only warnings and more serious events are logged, to the trace output.
         Return AppBuilder.Configure(Of App)() _

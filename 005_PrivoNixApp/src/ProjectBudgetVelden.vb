@@ -30,7 +30,7 @@ Public Module ProjectBudgetVelden
         ' Labels and boxes use the even columns 0 to 8; the odd columns are 10-pixel gaps.
         Dim Raster = New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,10,*,10,*,10,*,10,*"), .RowDefinitions = New RowDefinitions("Auto,Auto")}
         Dim Kolom As Integer = 0
-        For Each Regel In {
+        For Each Regel As (String, TextBox) In {
             ("Materiaal", Materiaal),
             ("Materieel", Materieel),
             ("Onderaanneming", Onderaanneming),

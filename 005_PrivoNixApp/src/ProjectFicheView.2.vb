@@ -26,7 +26,7 @@ Partial Public Class ProjectFicheView
         Dim verschilKleur As ValueReader(Of Double, String) =
             Function(v) If(v < -0.5, "#C53030", "#4E7A0F")
         Dim kolommen As New List(Of (Titel As String, Waarde As Func(Of Kostsoortcijfers, Double),
-                                     Totaal As Double, Vet As Boolean, Akkoord As Func(Of Double, String)))
+                                     Totaal As Double, Vet As Boolean, Akkoord As ValueReader(Of Double, String)))
         kolommen.Add(("Budget", Function(k) k.Budget, zichtbaar.Sum(Function(k) k.Budget), False, Nothing))
         kolommen.Add(("Geboekt", Function(k) k.Werkelijk, zichtbaar.Sum(Function(k) k.Werkelijk), False, Nothing))
         ' Ordered and to-make columns appear only when some row has a non-zero amount, so the
@@ -107,7 +107,7 @@ Partial Public Class ProjectFicheView
     End Function
 
     Private Function Urenkaart(p As ProjectKort) As Control
-        Dim kaart As New StackPanel With {.Spacing = 10}
+        Dim kaartPaneel As New StackPanel With {.Spacing = 10}
         ' Budgeted hours come from all cost types, including ones hidden in the cost table.
         Dim budgetUren = p.Kostsoorten.Sum(Function(k) k.BudgetUren)
         Dim gepresteerd = p.UrenGepresteerd
@@ -119,7 +119,7 @@ Partial Public Class ProjectFicheView
         Dim pctTekst = Kaart.CreateTextBlock(If(pct.HasValue, Fmt.Pct(pct, 0), "—"), "SectionTitle")
         Grid.SetColumn(pctTekst, 1)
         titelRij.Children.Add(pctTekst)
-        kaart.Children.Add(titelRij)
+        kaartPaneel.Children.Add(titelRij)
 
         ' De balk heeft voor de uren een eigen schaal (130 %, zodat een beetje overschrijding zichtbaar
         ' blijft); het streepje toont de % af volgens de projectleider op dezelfde balk.
@@ -127,33 +127,33 @@ Partial Public Class ProjectFicheView
                                          .Eindkost = If(p.PctLeider > 0, p.PctLeider.Value, 0), .Schaal = 130}
         ToolTip.SetTip(balk,
             "Balk: % van de begrote uren gepresteerd (rood boven 100 %). Streepje: % af volgens de projectleider.")
-        kaart.Children.Add(balk)
+        kaartPaneel.Children.Add(balk)
 
         ' Remaining hours are read only from the cost type with id 2; if it is absent the line
         ' shows "—".
         Dim resterend = p.Kostsoorten.FirstOrDefault(Function(k) k.KostsoortId = 2)?.ResterendeUren
-        kaart.Children.Add(Kaart.Regel("% af volgens de projectleider",
+        kaartPaneel.Children.Add(Kaart.Regel("% af volgens de projectleider",
                                        If(p.PctLeider > 0, Fmt.Pct(p.PctLeider, 0), "niet ingevuld"), Nothing))
-        kaart.Children.Add(Kaart.Regel("Resterende uren",
+        kaartPaneel.Children.Add(Kaart.Regel("Resterende uren",
             If(resterend.HasValue, resterend.Value.ToString("N1"), "—") & Vt(If(p.UrenLeider <> 0, " (projectleider)", " (berekend)")),
             "Inschatting van de projectleider als die ingevuld is, anders begroot min gepresteerd."))
-        If Not GeenKost Then kaart.Children.Add(Kaart.Regel("Gemiddelde uurkost tot nu",
+        If Not GeenKost Then kaartPaneel.Children.Add(Kaart.Regel("Gemiddelde uurkost tot nu",
             If(gepresteerd > 0, Fmt.Prijs(p.KostArbeid / gepresteerd), "—"), Nothing))
-        kaart.Children.Add(Kaart.Regel("Uren in regie e.a.", p.UrenRegie.ToString("N1"),
+        kaartPaneel.Children.Add(Kaart.Regel("Uren in regie e.a.", p.UrenRegie.ToString("N1"),
             "Uren buiten de offerte (regie, garantie, ...): TALTENIX telt ze bij de voorziene uren."))
 
         If _fiche.Medewerkers.Count > 0 Then
-            kaart.Children.Add(Kaart.CreateTextBlock("Wie werkte eraan", "FieldLabel"))
+            kaartPaneel.Children.Add(Kaart.CreateTextBlock("Wie werkte eraan", "FieldLabel"))
             ' With staff cost hidden, the bars turn grey.
             Dim persoonskost = GeenPersoneelskost
-            kaart.Children.Add(Balkenlijst.Maak(
+            kaartPaneel.Children.Add(Balkenlijst.Maak(
                 _fiche.Medewerkers.Take(6).
                     Select(Function(m) (m.Naam, m.Uren, If(persoonskost, "#8A919B", "#0A72C2"))).ToList,
                 "#0A72C2",
                 Function(v) v.ToString("N1") & Vt(" u"),
                 Nothing))
         End If
-        Return kaart
+        Return kaartPaneel
     End Function
 
 End Class

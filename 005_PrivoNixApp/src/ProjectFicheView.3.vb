@@ -146,14 +146,14 @@ Partial Public Class ProjectFicheView
         samenvatter.Margin = New Avalonia.Thickness(0, 0, 0, 6)
         Dim vullen As NoArgAction =
             Sub()
-                Dim term = zoek.Text.NaarKleineLetters
+                Dim term = zoek.Text.ToLower()
                 Dim getoond As List(Of T)
                 ' An empty term shows all rows. Otherwise both sides are lowered and matched as a
                 ' substring.
                 If term = "" Then
                     getoond = rijen.ToList()
                 Else
-                    getoond = rijen.Where(Function(w) tekst(w).NaarKleineLetters.Contains(term)).ToList()
+                    getoond = rijen.Where(Function(w) tekst(w).ToLower().Contains(term)).ToList()
                 End If
                 lijst.ItemsSource = getoond
                 Dim samen = samenvatting(getoond)
@@ -196,15 +196,15 @@ Partial Public Class ProjectFicheView
         Dim ga As Func(Of Control) = Nothing
         Select Case d.Soort
             ' The view is only built when this delegate is invoked.
-            Case "Factuur" : ga = Function() New ProjectFactuurView(d.Data)
-            Case "Creditnota" : ga = Function() New ProjectFactuurView(d.Data)
-            Case "Leveringsbon" : ga = Function() New ProjectLeveringsbonView(d.Data)
-            Case "Werkbon" : ga = Function() New ProjectBestelbonView(d.Data)
-            Case "Verkoopofferte" : ga = Function() New ProjectOfferteView(d.Data)
-            Case "Offerte", "Offerte meerwerk" : ga = Function() New ProjectOfferteAanvraagView(d.Data)
-            Case "Bestelbon" : ga = Function() New ProjectBestelbonAankoopView(d.Data)
-            Case "Orderbevestiging" : ga = Function() New ProjectOrderbevestigingView(d.Data)
-            Case "Werkvoorbereiding" : ga = Function() New ProjectWerkvoorbereidingView(d.Data)
+            Case "Factuur" : ga = Function() VerkoopdocumentView.Factuur(_diensten, d.Nummer)
+            Case "Creditnota" : ga = Function() VerkoopdocumentView.Factuur(_diensten, d.Nummer, Documenten.FactuurSoort.Creditnota)
+            Case "Leveringsbon" : ga = Function() VerkoopdocumentView.Leveringsbon(_diensten, d.Nummer)
+            Case "Werkbon" : ga = Function() VerkoopdocumentView.Werkbon(_diensten, d.Nummer)
+            Case "Verkoopofferte" : ga = Function() VerkoopdocumentView.Offerte(_diensten, d.Nummer)
+            Case "Offerte", "Offerte meerwerk" : ga = Function() New OfferteView(_diensten, d.Nummer, False)
+            Case "Bestelbon" : ga = Function() New BestelbonView(_diensten, d.Nummer)
+            Case "Orderbevestiging" : ga = Function() VerkoopdocumentView.Orderbevestiging(_diensten, d.Nummer)
+            Case "Werkvoorbereiding" : ga = Function() VerkoopdocumentView.Werkvoorbereiding(_diensten, d.Nummer)
         End Select
         ' An unknown Soort leaves ga as Nothing, so nothing opens.
         If ga IsNot Nothing Then _diensten.GaMetTerug(ga, Me)

@@ -158,9 +158,8 @@ Partial Public Class ProjectFicheView
     Private Function Stappen(docs As List(Of ProjectDocument)) As Control
         Dim c = _fiche.Kort
         Dim panel As New StackPanel With {.Spacing = 10}
-        Dim stap = Sub(tekst As String, knop As String, actie As Action)
-                       panel.Children.Add(Projectoverzicht.Stap(tekst, knop, actie))
-                   End Sub
+        Dim volgende As New NextStepsContext With {.Container = panel, .Card = c, .Owner = Me}
+        Dim stap As Action(Of String, String, Action) = AddressOf volgende.AddNoticeRow
 
         ' 1. verkocht en al uitgevoerd: wat nog niet gefactureerd is
         Dim teFactureren = (From d In docs
@@ -216,6 +215,11 @@ Partial Public Class ProjectFicheView
 #End Region
 
 #Region "Hulpmiddelen voor vervolgacties uit dit scherm"
+
+    Private Sub Bestellen()
+        Dim volgende As New NextStepsContext With {.Card = _fiche.Kort, .Owner = Me}
+        volgende.ShowBestelbon()
+    End Sub
 
     Private Function Nieuw(v As VerkoopdocumentView) As Control
         ' The new sales document starts with this project's customer already filled in.

@@ -41,12 +41,12 @@ Partial Public Class ProjectFicheView
             _keuzes = Await keuzesTaak
             ' Nothing means the project no longer exists.
             If _fiche Is Nothing Then
-                Content = Kaart.T(VertaalFuncties.VtF($"Project {_id} bestaat niet (meer)."), "Muted")
+                Content = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Project {_id} bestaat niet (meer)."), "Muted")
             Else
                 Bouw()
             End If
         Catch ex As Exception
-            Content = Kaart.T(VertaalFuncties.Vt("Laden mislukt: ") & ex.Message, "Muted")
+            Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Laden mislukt: ") & ex.Message, "Muted")
         Finally
             ' This runs on failure too, so anything waiting on _klaar never hangs.
             _klaar.TrySetResult(True)
@@ -80,13 +80,13 @@ Partial Public Class ProjectFicheView
         End Try
         Dim velden = ProjectBudgetVelden.Maak(budget, True)
 
-        Dim melding = Kaart.T("", "Muted")
+        Dim melding = Kaart.CreateTextBlock("", "Muted")
         melding.Foreground = Brushes.IndianRed
 
         Dim stapel As New StackPanel With {.Spacing = 8, .Width = 700}
         ' Bij een offerte dient dit budget enkel om de bestelbonnen na te kijken.
         If _fiche.Kort.HeeftOfferte Then
-            Dim toelichting As TextBlock = Kaart.T("Dit project heeft een offerte: de analyse gebruikt het budget van de offerte. Dit budget dient dan enkel om bestelbonnen na te kijken (zoals TALTENIX).", "Muted")
+            Dim toelichting As TextBlock = Kaart.CreateTextBlock("Dit project heeft een offerte: de analyse gebruikt het budget van de offerte. Dit budget dient dan enkel om bestelbonnen na te kijken (zoals TALTENIX).", "Muted")
             toelichting.TextWrapping = TextWrapping.Wrap
             stapel.Children.Add(toelichting)
         End If

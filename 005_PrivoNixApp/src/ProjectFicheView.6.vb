@@ -43,18 +43,19 @@ Partial Public Class ProjectFicheView
 
         Dim CostGrid As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True,
                                            .CanUserSortColumns = True, .SelectionMode = DataGridSelectionMode.Single}
-        Dim StatusText As TextBlock = Kaart.T(bericht, "Muted")
+        Dim StatusText As TextBlock = Kaart.CreateTextBlock(bericht, "Muted")
         Dim ingevenKnop As New Button With {.Content = "+  Kosten ingeven…", .IsVisible = MagIngeven}
         ingevenKnop.Classes.Add("Primary")
         ToolTip.SetTip(ingevenKnop, "Verkorte ingave: kosten die niet via een bestelbon, aankoopfactuur, werkbon of de voorraad komen (materiaal, materieel, onderaanneming, diversen).")
-        AddHandler ingevenKnop.Click, AddressOf OnShowCostsClicked
+        Dim kostenTab As New CostsTab With {.StatusText = StatusText, .CostGrid = CostGrid, .View = Me}
+        AddHandler ingevenKnop.Click, AddressOf kostenTab.OnShowCostsClicked
 
         ' This button uses the same MagIngeven right as the entry button, so both appear or hide
         ' together.
         Dim verwijderKnop As New Button With {.Content = "Kostlijn verwijderen", .IsVisible = MagIngeven}
         verwijderKnop.Classes.Add("Secondary")
         ToolTip.SetTip(verwijderKnop, "Enkel een kostlijn die met de hand ingegeven werd en nog niet gefactureerd is.")
-        AddHandler verwijderKnop.Click, AddressOf OnRemoveCostClicked
+        AddHandler verwijderKnop.Click, AddressOf kostenTab.OnRemoveCostClicked
 
         CostGrid.Columns.Add(Kolom.Tekst("Datum", "Datum", 100R, , "{0:dd/MM/yyyy}"))
         CostGrid.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Soort", "Soort", 115R)))
@@ -73,7 +74,7 @@ Partial Public Class ProjectFicheView
         ' Only lines marked Doorrekenen count towards the charge-on total, while cost sums every
         ' line. For example, costs of 10 and 20, with only the second charged on at a sale price
         ' of 30, give cost 30 and charge-on 30.
-        Dim zoeklijst As Control = Zoeklijst(Of ProjectKostLijn)(kosten, Function(r) $"{r.Soort} {r.Bron} {r.Document} {r.Omschrijving} {r.Validatie}",
+        Dim zoeklijst As Control = ProjectFicheView.Zoeklijst(Of ProjectKostLijn)(kosten, Function(r) $"{r.Soort} {r.Bron} {r.Document} {r.Omschrijving} {r.Validatie}",
                                                                  Function(l) VtF($"{l.Count} kostlijnen · kost {Fmt.Euro(l.Sum(Function(r) r.Kost))} · door te rekenen {Fmt.Euro(l.Where(Function(r) r.Doorrekenen).Sum(Function(r) r.Verkoop))}"),
                                                                  CostGrid)
 
@@ -98,7 +99,7 @@ Partial Public Class ProjectFicheView
     Private Async Function VulUrenAsync(bericht As String) As Task
         Dim uren As List(Of ProjectUurLijn) = Await _diensten.Projecten.UrenAsync(_id)
 
-        Dim basisbericht As TextBlock = Kaart.T(bericht, "Muted")
+        Dim basisbericht As TextBlock = Kaart.CreateTextBlock(bericht, "Muted")
 
         ' Hours entry is also offered to users without MagIngeven if _diensten.Mag(46, Wijzigen)
         ' grants it.
@@ -124,16 +125,22 @@ Partial Public Class ProjectFicheView
         grid.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Validatie", "Validatie", 110R)))
         grid.Columns.Add(Kolom.Lang("Opmerking", "Opmerking", 150R, , 2R))
 
-        Dim zoeklijst As Control = Zoeklijst(Of ProjectUurLijn)(uren, AddressOf JoinUurLijnFields,
-                                                                Function(l) Summarize(l, HideCosts),
+        Dim samenvatter As New HoursSummarizer With {.HideCosts = HideCosts}
+        Dim zoeklijst As Control = ProjectFicheView.Zoeklijst(Of ProjectUurLijn)(uren, AddressOf JoinUurLijnFields,
+                                                                AddressOf samenvatter.Summarize,
                                                                 grid)
 
         Dim zij As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
         zij.Children.Add(Balk(basisbericht, ingevenKnop))
-        Grid.SetRow(zoeklijst, 1)
+        Avalonia.Controls.Grid.SetRow(zoeklijst, 1)
         zij.Children.Add(zoeklijst)
 
         _urenVak.Content = zij
+    End Function
+
+    ''' <summary>De zoektekst van een urenlijn: medewerker, arbeid, document, validatie en opmerking.</summary>
+    Private Shared Function JoinUurLijnFields(r As ProjectUurLijn) As String
+        Return $"{r.Medewerker} {r.Arbeid} {r.Document} {r.Validatie} {r.Opmerking}"
     End Function
 
 #End Region 'Uren

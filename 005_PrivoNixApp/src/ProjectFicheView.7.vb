@@ -12,7 +12,7 @@ Partial Public Class ProjectFicheView
     Private ReadOnly _klaar As New TaskCompletionSource(Of Boolean)
 
     ' Meldregel.
-    Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
     ' Toolbar-knop Bewaren, om hem tijdens Laden uit te schakelen en na bewaren aan/uit te zetten.
     ' Lege vakken voor de KPI-reeks.
     Private ReadOnly _kostenVak As ContentControl = New ContentControl()
@@ -36,7 +36,8 @@ Partial Public Class ProjectFicheView
         raster.Columns.Add(Kolom.Tekst("Status", "Status", 130, 0, Nothing))
         raster.Columns.Add(Kolom.Badge(Of ProjectDocument)(VertaalFuncties.Vt("Toestand", "naast status"), Function(d) d.Toestand, 130))
         raster.Columns.Add(Kolom.Rechts("Open", "Open", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 110, False))
-        Dim openen As NoArgAction = Sub() OpenSelectedDocument(raster)
+        Dim documenten As New DocumentsClosure With {.DocumentGrid = raster, .Owner = Me}
+        Dim openen As NoArgAction = AddressOf documenten.OpenSelectedDocument
         EnterOpent.Aan(raster)
         AddHandler raster.DoubleTapped, Sub(s, e) openen()
 
@@ -72,9 +73,9 @@ Partial Public Class ProjectFicheView
         ' whether anything changed.
         _terug = Sub()
                      If _metTerug Then
-                         tn()
+                         diensten.Ga(tn)
                      Else
-                         terug?.Invoke(diensten.Key.IsGewijzigd)
+                         terug?.Invoke(_gewijzigd)
                      End If
                  End Sub
 

@@ -36,7 +36,7 @@ Partial Public Class ProjectFicheView
         ' Status, projectleider en werfleider staan onder de prognosevelden;
         ' de werfleider staat naast de projectleider
         _status = New ComboBox() With {.ItemsSource = Opties.Select(Function(x) x.Naam).ToList, .HorizontalAlignment = HorizontalAlignment.Stretch,
-                    .SelectedIndex = Math.Max(0, Opties.FindIndex(Function(x) x.Waarde = p.StatusId))}
+                    .SelectedIndex = Math.Max(0, Opties.FindIndex(Function(x) x.Waarde = p.StatusCode))}
         ' FindIndex gives -1 for an id that is not in the list. Math.Max turns that into index
         ' 0, "(geen)", and the same holds for the status and site leader boxes.
         _leider = New ComboBox() With {.ItemsSource = Mensen.Select(Function(x) x.Naam).ToList, .HorizontalAlignment = HorizontalAlignment.Stretch,
@@ -54,9 +54,8 @@ Partial Public Class ProjectFicheView
         ' Resterende uren leeg (0) = begroot min gepresteerd
         Dim Prognose As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,12,*,12,*"), .RowDefinitions = New RowDefinitions("Auto,Auto,Auto,Auto")}
         ' Fields sit in grid columns 0, 2 and 4; columns 1 and 3 are the 12-pixel gaps.
-        Dim Vak = New Action(Of String, String, Control, Integer, Integer)(Sub(naam, uitleg, veld, kolom, rij)
-                                                                               Prognose.Children.Add(Kaart.Veld(naam, uitleg, veld, kolom, rij))
-                                                                           End Sub)
+        Dim indeling As New DetailsLayout With {.Project = p, .DetailGrid = Prognose, .IsEditable = True}
+        Dim Vak = New Action(Of String, String, Control, Integer, Integer)(AddressOf indeling.AddField)
         Vak("% af (projectleider)", "Hoe ver staat het werk? Stuurt de voortgang voor de facturatie en de waarschuwing 'Uren lopen voor'.", _pct, 0, 0)
         Vak("Resterende uren", "Hoeveel uren nog nodig zijn. Leeg (0) = begroot min gepresteerd.", _uren, 2, 0)
         Vak("Bedrijfskost per uur", "Werkingskost per uur; telt mee in TALTENIX's eigen prognose.", _werking, 4, 0)
@@ -68,7 +67,7 @@ Partial Public Class ProjectFicheView
         ' Werf: het adres uit Werfadres; de afstand in km, enkele rit
         Dim werf As Routeadres = Werfadres()
         ' A missing address and an empty address both show "geen adres".
-        Dim werfLabel = Kaart.T(VertaalFuncties.Vt("Werf: ") & If(werf Is Nothing OrElse werf.IsLeeg, VertaalFuncties.Vt("geen adres"), werf.ToString), "FieldLabel")
+        Dim werfLabel = Kaart.CreateTextBlock(VertaalFuncties.Vt("Werf: ") & If(werf Is Nothing OrElse werf.IsLeeg, VertaalFuncties.Vt("geen adres"), werf.ToString), "FieldLabel")
         werfLabel.TextWrapping = TextWrapping.Wrap
         ToolTip.SetTip(werfLabel, "Het leveringsadres van het project (anders het adres van de klant). De afstand is in km van je bedrijf naar de werf, enkele rit.")
         werk.Children.Add(werfLabel)
@@ -85,16 +84,16 @@ Partial Public Class ProjectFicheView
                                   End Sub
         Dim knoppenrij As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 12}
         knoppenrij.Children.Add(_bewaar)
-        knoppenrij.Children.Add(Midden(Kaart.Los(_melding)))
+        knoppenrij.Children.Add(Midden(Kaart.Detach(_melding)))
         werk.Children.Add(knoppenrij)
         If Not heeftBewerken Then
-            werk.Children.Add(Kaart.T("Je hebt in TALTENIX geen recht om projecten te wijzigen.", "Muted"))
+            werk.Children.Add(Kaart.CreateTextBlock("Je hebt in TALTENIX geen recht om projecten te wijzigen.", "Muted"))
         End If
         ' Verwachte eindkost: geboekt, besteld en nog te maken samen
-        werk.Children.Add(Kaart.T("Verwachte eindkost", "FieldLabel"))
+        werk.Children.Add(Kaart.CreateTextBlock("Verwachte eindkost", "FieldLabel"))
         ' The three parts are sums over the cost types, so an empty list gives 0. The total is
         ' passed separately as VerwachteEindkost, not added up here.
-        werk.Children.Add(Kaart.Som({Tuple.Create("geboekt", p.Kost, "#E3A21A"),
+        werk.Children.Add(Kaart.SumRow({Tuple.Create("geboekt", p.Kost, "#E3A21A"),
                                      Tuple.Create("besteld", p.Kostsoorten.Sum(Function(k) k.Besteld), "#0A72C2"),
                                      Tuple.Create("nog te maken", p.Kostsoorten.Sum(Function(k) k.NogTeMaken), "#B8C0CA")}, "eindkost", p.VerwachteEindkost))
         Return werk

@@ -7,6 +7,9 @@ Partial Public Class ProjectFicheView
     Inherits UserControl
 
     Partial Friend NotInheritable Class AddProjectTabHandler
+        Public Owner As ProjectFicheView
+        Public Tabs As TabControl
+        Public Project As ProjectKort
 
         Friend Async Sub AddProjectTab()
             Await EigenTabbladen.VoegToeAsync(Owner._diensten, Tabs, "project", Nothing, Owner._id, AddressOf Owner.AsControl)

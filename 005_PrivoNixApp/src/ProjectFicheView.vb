@@ -60,6 +60,12 @@ Partial Public Class ProjectFicheView
         _afstand?.ToonMelding(tekst)
     End Sub
 
+    Public Event BestandenTotaal(sender As Object, aantal As Integer)
+
+    Private Sub MateriaalUitgifteKlik(sender As Object, e As RoutedEventArgs)
+        _diensten.GaMetTerug(Function() New ProjectMateriaalView(_diensten, _id), Me)
+    End Sub
+
     Private ReadOnly Property GeenKost As Boolean
         Get
             Return _diensten.KostprijzenVerborgen
@@ -131,8 +137,7 @@ Partial Public Class ProjectFicheView
             bestelbon.Classes.Add("Secondary")
             ToolTip.SetTip(bestelbon, "Een nieuwe bestelbon voor dit project (leveradres van het project).")
             ' _fiche.Adres is read when the button is clicked, not when it is built.
-            AddHandler bestelbon.Click, Sub() ProjectBestelbon.Krijg(_diensten, _id, _fiche.Adres) _
-                    .ContinueWith(Sub(t) Klaarkomen.Opgebeld(t))
+            AddHandler bestelbon.Click, Sub() Bestellen()
             acties.Children.Add(bestelbon)
         End If
         ' Write access on either right is enough for the stock issue button.
@@ -144,11 +149,12 @@ Partial Public Class ProjectFicheView
             acties.Children.Add(uitgifte)
         End If
         'Materiaal en materieel als componenten op een onderhoudscontract.
+        Dim bouwer As New AddProjectTabHandler With {.Owner = Me, .Project = k}
         If NaarOnderhoudscontract.CanManageContracts(_diensten) AndAlso k.KlantId > 0 Then
             Dim onderhoud = New Button With {.Content = "Naar onderhoudscontract…"}
             onderhoud.Classes.Add("Secondary")
             ToolTip.SetTip(onderhoud, "Het materiaal en materieel dat op dit project geboekt is, als componenten op een (nieuw) onderhoudscontract van de klant (Doorboeken › Onderhoud in TALTENIX).")
-            AddHandler onderhoud.Click, AddressOf NaarOnderhoudscontractKlik
+            AddHandler onderhoud.Click, AddressOf bouwer.OpenMaintenanceContract
             acties.Children.Add(onderhoud)
         End If
         acties.Children.Add(klant)
@@ -185,9 +191,10 @@ Partial Public Class ProjectFicheView
         bestandenTab.Content = New BestandenPaneel(_diensten, Mapsoort.Project, _id,
             Sub(aantal) RaiseEvent BestandenTotaal(Me, aantal))
         tabs.Items.Add(bestandenTab)
-        ' Post queues HerstelGewijzigd on the UI thread, so it runs after this method has finished
+        ' Post queues AddProjectTab (the own tabs) on the UI thread, so it runs after this method has finished
         ' and the tabs exist.
-        Avalonia.Threading.Dispatcher.UIThread.Post(AddressOf HerstelGewijzigd)
+        bouwer.Tabs = tabs
+        Avalonia.Threading.Dispatcher.UIThread.Post(AddressOf bouwer.AddProjectTab)
         ' Program.OpenTab counts from 1 and applies only when the same project is reopened; out of
         ' range falls back to the first tab. Example: OpenTab 3 selects index 2. Which tabs exist
         ' depends on rights and modules, so the same number can land on a different tab for

@@ -65,7 +65,7 @@ Public Module Projectoverzicht
                                    "Actieve externe projecten waarop de laatste 6 maanden nog uren of kosten geboekt werden. " &
                        "Klik voor de lijst.",
                                    "#5F6773", "#0A72C2"),
-                               Sub() toon.Invoke(Overzichtschermen.Lijstsoort.Lopend, ""),
+                               Sub() toon.Invoke(ProjectenView.FilterLopend, ""),
                                "Toon de lopende projecten"))
         ' The order of checks matters: a negative margin must be caught first so it shows red.
         ' Between zero and the target it is orange, and at or above the target it is green.
@@ -75,7 +75,7 @@ Public Module Projectoverzicht
                                    VtF($"{Fmt.Euro(marge)} op {Fmt.Euro(omzet)} omzet (actieve projecten, 2 jaar)"),
                                    VtF($"Verwachte omzet min verwachte eindkost, over de actieve projecten met activiteit in de laatste 2 jaar. De eindkost = geboekt + besteld + wat er volgens het budget nog te maken is. Doel: {inst.MargeDoel:0} %. Klik voor de projecten die aandacht vragen."),
                                    If(margePct < inst.MargeDoel, "#C53030", "#5F6773"), margeKleur),
-                               Sub() toon.Invoke(Overzichtschermen.Lijstsoort.Aandacht, ""),
+                               Sub() toon.Invoke(ProjectenView.FilterAandacht, ""),
                                "Toon de projecten die aandacht vragen"))
         kpis.Children.Add(Klik(Kaart.KpiCard("Nog te factureren", Fmt.Euro(nogTeFact),
                                    VtF($"{onderhanden.Count} projecten waar de facturatie aandacht vraagt"),
@@ -83,7 +83,7 @@ Public Module Projectoverzicht
                        "Klik voor de projecten waar de facturatie achterloopt " &
                        "of een staat of eindfactuur ontbreekt.",
                                    If(onderhanden.Count > 0, "#C53030", "#5F6773"), "#E3A21A"),
-                               Sub() toon.Invoke(Overzichtschermen.Lijstsoort.Facturatie, ""),
+                               Sub() toon.Invoke(ProjectenView.FilterFacturatie, ""),
                                "Toon de facturatie die aandacht vraagt"))
         ' This is the only KPI card without a click action, so it has no hand cursor and no
         ' tooltip from Klik.
@@ -106,7 +106,7 @@ Public Module Projectoverzicht
                         Function(p) p.Gezondheid = g.Item1).Count))).ToList()
         ' The values are project counts, so they are formatted without decimals.
         Dim gezondRing As Control = Ringgrafiek.Maak(gezondData, Function(v) v.ToString("0"),
-                  "projecten", Sub(i) toonFilter.Invoke(Overzichtschermen.Lijstsoort.Actief,
+                  "projecten", Sub(i) toonFilter.Invoke(ProjectenView.FilterActief,
                      "Gezondheid", gezondheid(i).Item1, Nothing), 150)
         Dim facturat = {("In orde", "#81C019"), ("Geen recente factuur", "#E3A21A"),
                      ("Facturatie loopt achter", "#C05621"),
@@ -115,7 +115,7 @@ Public Module Projectoverzicht
             .Select(Function(g) (g.Item1, g.Item2, CDbl(recent.Where(
                         Function(p) p.Facturatie = g.Item1).Count))).ToList()
         Dim facRing As Control = Ringgrafiek.Maak(facData, Function(v) v.ToString("0"),
-                  "projecten", Sub(i) toonFilter.Invoke(If(i = 0, Overzichtschermen.Lijstsoort.Actief, Overzichtschermen.Lijstsoort.Facturatie),
+                  "projecten", Sub(i) toonFilter.Invoke(If(i = 0, ProjectenView.FilterActief, ProjectenView.FilterFacturatie),
                      "Facturatie", facturat(i).Item1, Nothing), 150)
         pagina.Children.Add(Naast(
                         Kaartje("Gezondheid",
@@ -186,7 +186,7 @@ Public Module Projectoverzicht
             leiderPaneel = Balkenlijst.Maak(leiders.Select(Function(l) (l.Item1, l.Item2,
                                VtF($"{l.Item4} proj. · marge {Fmt.Pct(If(l.Item2 = 0, CType(Nothing, Double?), l.Item3 / l.Item2 * 100), 1)}"))).ToList(),
                            "#0A72C2", AddressOf Fmt.EuroKort,
-                           Sub(i) toonFilter.Invoke(Overzichtschermen.Lijstsoort.Actief, "Projectleider",
+                           Sub(i) toonFilter.Invoke(ProjectenView.FilterActief, "Projectleider",
                                If(leiders(i).Item1.StartsWith("("), "", leiders(i).Item1), Nothing))
         End If
 
@@ -231,7 +231,7 @@ Public Module Projectoverzicht
                                          "Actieve externe projecten waarop de laatste 6 maanden nog uren " &
                                          "of kosten geboekt werden. Klik voor de lijst.",
                                          "#5F6773", "#0A72C2"),
-                               Sub() toon.Invoke(Overzichtschermen.Lijstsoort.Lopend, ""),
+                               Sub() toon.Invoke(ProjectenView.FilterLopend, ""),
                                "Toon de lopende projecten"))
         ' The clamp per project is the same as on the full page, so the unbilled totals in both
         ' views agree.
@@ -241,7 +241,7 @@ Public Module Projectoverzicht
                                    "Verwachte omzet min wat gefactureerd is, over de actieve projecten. " &
                                    "Klik voor de projecten waar de facturatie achterloopt.",
                                    If(onderhanden.Count > 0, "#C53030", "#5F6773"), "#E3A21A"),
-                               Sub() toon.Invoke(Overzichtschermen.Lijstsoort.Facturatie, ""),
+                               Sub() toon.Invoke(ProjectenView.FilterFacturatie, ""),
                                "Toon de facturatie die aandacht vraagt"))
         pagina.Children.Add(kpis)
 
@@ -256,7 +256,7 @@ Public Module Projectoverzicht
         ' This keeps the same order rule as the full page: index 0, "In orde", opens the active
         ' list, and the other segments open the billing list.
         Dim ringen As Control = Ringgrafiek.Maak(facData, Function(v) v.ToString("0"),
-                  "projecten", Sub(i) toonFilter.Invoke(If(i = 0, Overzichtschermen.Lijstsoort.Actief, Overzichtschermen.Lijstsoort.Facturatie),
+                  "projecten", Sub(i) toonFilter.Invoke(If(i = 0, ProjectenView.FilterActief, ProjectenView.FilterFacturatie),
                      "Facturatie", facturat(i).Item1, Nothing), 150)
         Dim achterstand As List(Of ProjectKort) = recent _
             .Where(Function(x) x.Achterstand > 0 AndAlso x.Facturatie <> "In orde") _

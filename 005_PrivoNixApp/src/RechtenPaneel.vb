@@ -267,7 +267,7 @@ Public Class RechtenPaneel
             ' An empty answer means the save succeeded; any other text from the service is shown
             ' as it is.
             _melding.Text = If(boodschap = "",
-                VertaalFuncties.VtF($"Bewaard: {alle.Count(Function(r) r.Scherm > 0)} schermen met toegang. Geldt ook in TALTENIX") & If(_isGroep, VertaalFuncties.Vt(", voor alle leden"), "") & VertaalFuncties.Vt(", vanaf de volgende keer aanmelden."),
+                VertaalFuncties.VtF($"Bewaard: {Enumerable.Count(alle, Function(r) r.Scherm > 0)} schermen met toegang. Geldt ook in TALTENIX") & If(_isGroep, VertaalFuncties.Vt(", voor alle leden"), "") & VertaalFuncties.Vt(", vanaf de volgende keer aanmelden."),
                 boodschap)
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message

@@ -36,7 +36,7 @@ Partial Public Class RelatieFicheView
             End If
 
             ' A new record needs add rights and an existing one needs change rights.
-            _magBewaren = _diensten.Mag(Onderdeel.Relaties, If(_id = 0, Toegang.Toevoegen, Toegang.Wijzigen))
+            _magBewaren = _diensten.Mag(TaltenixMenu.Relaties, If(_id = 0, Toegang.Toevoegen, Toegang.Wijzigen))
 
             ' The start phone number only prefills a new record, so an existing number is never
             ' overwritten.
@@ -92,7 +92,7 @@ Partial Public Class RelatieFicheView
         End If
 
         ' This is Nothing when no payment term matches the record's id.
-        Dim standaardBetalingstermijn As String = _lijsten.Betalingstermijnen.FirstOrDefault(Function(z) z.Id = _fiche.Betalingstermijn)?.Tekst
+        Dim standaardBetalingstermijn As String = _lijsten.Betalingstermijnen.FirstOrDefault(Function(z) z.Waarde = _fiche.BetalingstermijnKlant)?.Tekst
 
         Dim overzichtPaneel As New RelatieOverzichtPaneel(_diensten, _fiche, standaardBetalingstermijn, Sub()
                                                                                                             tabsHuidigeBeeld.SelectedItem = Me.FindControl(Of TabItem)("TabDocumenten")
@@ -117,7 +117,7 @@ Partial Public Class RelatieFicheView
         TabContacten.IsEnabled = True
         TabAdressen.IsEnabled = True
 
-        Dim contactenMagBewerken = _diensten.Mag(Onderdeel.Relaties, Toegang.Wijzigen)
+        Dim contactenMagBewerken = _diensten.Mag(TaltenixMenu.Relaties, Toegang.Wijzigen)
         Dim overzichtContacten As New ContactpersonenPaneel(_diensten, _fiche.Id, _lijsten.Talen, contactenMagBewerken)
 
         AddHandler overzichtContacten.AantalGewijzigd, Sub(aantal As Integer)
@@ -143,17 +143,17 @@ Partial Public Class RelatieFicheView
         ' The flag makes sure custom tabs are added only once per view.
         If Not _eigenTabs Then
             _eigenTabs = True
-            Await EigenTabbladen.VoegToeAsync(_diensten, tabsHuidigeBeeld, "relatie", _fiche.Id, Nothing, AddressOf ToControl)
+            Await EigenTabbladen.VoegToeAsync(_diensten, tabsHuidigeBeeld, "relatie", _fiche.Id, Nothing, Function() Me)
         End If
 
-        If _fiche.IsKlant AndAlso _diensten.Mag(Onderdeel.Klantonderhoud, Toegang.Inzien) Then
+        If _fiche.IsKlant AndAlso _diensten.Mag(TaltenixMenu.Onderhoud, Toegang.Inzien) Then
             Dim TabOnderhoud As TabItem = Me.FindControl(Of TabItem)("TabOnderhoud")
 
             TabOnderhoud.IsVisible = True
             TabOnderhoud.Content = New KlantOnderhoudPaneel(_diensten, _fiche.Id, Me, Sub(aantal As Integer) TabOnderhoud.Header = If(aantal = 0, "Onderhoud (geen)", $"Onderhoud ({aantal})"))
         End If
 
-        If _fiche.IsKlant AndAlso _diensten.Mag(Onderdeel.Prijsafspraken, Toegang.Inzien) Then
+        If _fiche.IsKlant AndAlso _diensten.Mag(TaltenixMenu.Verkoopoffertes, Toegang.Inzien) Then
             Dim tabPrijsafspraak As TabItem = Me.FindControl(Of TabItem)("TabPrijsafspraak")
 
             tabPrijsafspraak.IsVisible = True

@@ -48,7 +48,7 @@ Partial Public Class RelatieFicheView
                 Return
             End If
             ' Land en btw-type komen uit het nummer
-            Dim l = _lijsten.Landen.FirstOrDefault(Function(k) k.Label = gegevens.Landcode)
+            Dim l = _lijsten.Landen.FirstOrDefault(Function(k) k.Code.Trim() = gegevens.Landcode)
             ' A country code missing from the list leaves the country choice unchanged.
             If l IsNot Nothing Then Kies("CmbLand", l.Waarde)
             Tekst("TxtBtw", gegevens.Btw)

@@ -83,6 +83,9 @@ Partial Public Class RelatieFicheView
                                  ficheId, 0,
                                  labelAfstand,
                                  Sub(nieuw, foute)
+                                     ' A km typed in the meantime is not overwritten.
+                                     If nieuw.HasValue AndAlso _afstand.Km.GetValueOrDefault() = labelAfstand Then _afstand.Km = nieuw
+                                     _afstand.ToonMelding(foute)
                                  End Sub)
             End If
 

@@ -66,14 +66,12 @@ Partial Public Class RelatieFicheView
         End If
         AddHandler Me.FindControl(Of Button)("BtnSnelBtw").Click,
             Async Sub(s, e)
-                Me.FindControl(Of TextBox)("TxtSnelBtw").Text = "Opzoeken..."
-                Me.FindControl(Of TextBox)("TxtSnelBtw").Text = Await BtwZoeker.Zoek(Lees("TxtNaam"), Lees("TxtStraat"), Lees("TxtGemeente"))
+                Await SnelAsync()
             End Sub
         AddHandler Me.FindControl(Of TextBox)("TxtSnelBtw").KeyDown,
             Async Sub(s, e)
                 If e.Key = Key.Enter Then
-                    Me.FindControl(Of TextBox)("TxtSnelBtw").Text = "Opzoeken..."
-                    Me.FindControl(Of TextBox)("TxtSnelBtw").Text = Await BtwZoeker.Zoek(Lees("TxtNaam"), Lees("TxtStraat"), Lees("TxtGemeente"))
+                    Await SnelAsync()
                 End If
             End Sub
         AddHandler Me.FindControl(Of Button)("BtnSnelOpen").Click,
@@ -83,11 +81,11 @@ Partial Public Class RelatieFicheView
             End Sub
         ' Knoppen
         AddHandler Me.FindControl(Of Button)("BtnTerug").Click, Sub() _diensten.Ga(New RelatiesView(_diensten))
-        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click, Async Sub(s, e) Await BewaarStap()
+        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click, Async Sub(s, e) Await BewaarAsync()
         AddHandler Me.FindControl(Of Button)("BtnKlantnr").Click,
             Async Sub(s, e)
                 Me.Melding("Klantnummer invullen...")
-                Dim klantNr As String = Await Me._diensten.Relaties.KlantnummerVoorstellen()
+                Dim klantNr As String = Await Me._diensten.Relaties.VolgendNummerAsync(False)
                 Tekst("TxtKlantnr", klantNr)
                 ' The number rows are recomputed because a row stays visible once its field
                 ' holds text.
@@ -97,7 +95,7 @@ Partial Public Class RelatieFicheView
         AddHandler Me.FindControl(Of Button)("BtnLevnr").Click,
             Async Sub(s, e)
                 Me.Melding("Leveranciersnummer invullen...")
-                Dim levNr As String = Await Me._diensten.Relaties.KlantnummerVoorstellen()
+                Dim levNr As String = Await Me._diensten.Relaties.VolgendNummerAsync(True)
                 Tekst("TxtLevnr", levNr)
                 ToonNummers()
                 Me.Melding("Leveranciersnummer ingevuld...")
@@ -113,63 +111,7 @@ Partial Public Class RelatieFicheView
         If _diensten IsNot Nothing Then
             ' Posting to the UI thread lets the constructor finish before the async load
             ' starts, so all handlers above are attached before the first data arrives.
-            Dispatcher.UIThread.Post(
-                Async Sub()
-                    ' The lists must be loaded before Vul runs, because VulVelden and the BTW
-                    ' helpers read _lijsten for every combo box.
-                    _lijsten = Await _diensten.Relaties.Keuzes()
-                    Dim f As RelatieFiche
-                    If _id = 0 Then
-                        f = New RelatieFiche()
-                        If Not String.IsNullOrWhiteSpace(_startBtw) Then f.Btw = _startBtw
-                    Else
-                        f = Await _diensten.Relaties.RelatieOphalen(_id)
-                    End If
-                    _fiche = f
-                    ' The argument tells the security check whether this is a new relation (id
-                    ' 0) or an existing one.
-                    _magBewaren = _diensten.Beveiliging.MagBewaren(_id = 0)
-                    Vul()
-                    ' Telefoon/GSM vooraf invullen als de relatie nog niet bestaat (uit "snel aanmaken")
-                    If _id = 0 AndAlso Not String.IsNullOrWhiteSpace(Me.StartTelefoon) Then
-                        ' A number starting with 06 or 04 goes into the GSM field; any other
-                        ' number goes into the first phone field.
-                        If Me.StartTelefoon.StartsWith("06") OrElse Me.StartTelefoon.StartsWith("04") Then
-                            Tekst("TxtGsm", Me.StartTelefoon)
-                        Else
-                            Tekst("TxtTel1", Me.StartTelefoon)
-                        End If
-                    End If
-
-                    ' ── Extensie-tabs: als er een uitbreidingsmodule is, daar de tabs invoegen ──
-                    Dim tabControl = Me.FindControl(Of TabControl)("PrincipalTabs")
-                    ' Extension tabs are added only for an existing relation, because the
-                    ' context is built with its id.
-                    If tabControl IsNot Nothing AndAlso _id > 0 Then
-                        Dim module_ = RelatieTabExtensie.Vind(_diensten)
-                        If module_ IsNot Nothing Then
-                            Dim ctx = New RelatieExtensieContext(_diensten, _id, Sub() TriggerBewaren())
-                            module_.Breidt(TabExtensionTarget.Principal, tabControl, ctx)
-                            _tabsGekoppeld = True
-                        End If
-                    End If
-
-                    ' ── Gevraagde starttab activeren ──
-                    If Not String.IsNullOrWhiteSpace(_startTab) Then
-                        Dim tc2 = Me.FindControl(Of TabControl)("PrincipalTabs")
-                        If tc2 IsNot Nothing Then
-                            For Each item In tc2.ItemsSource
-                                ' Tabs without a Tag are skipped, and the Tag must equal the
-                                ' requested name exactly.
-                                If TypeOf item Is TabItem AndAlso CType(item, TabItem).Tag?.Equals(_startTab) Then
-                                    tc2.SelectedItem = item
-                                    Exit For
-                                End If
-                            Next
-                        End If
-                    End If
-                End Sub)
-
+            Dispatcher.UIThread.Post(Async Sub() Await LaadAsync())
         End If
     End Sub
 

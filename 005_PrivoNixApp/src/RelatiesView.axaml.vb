@@ -57,7 +57,7 @@ Public Class RelatiesView : Inherits UserControl
         ' Overrides SelectionMode="Single" from the XAML so that several relations can be chosen
         ' for a group or a km calculation.
         gridRelaties.SelectionMode = DataGridSelectionMode.Extended
-        If _diensten IsNot Nothing AndAlso _diensten.Mag(Toegangsrecht.Relaties, Toegang.Schrijven) Then
+        If _diensten IsNot Nothing AndAlso _diensten.Mag(TaltenixMenu.Relaties, Toegang.Schrijven) Then
             Dim menu As New ContextMenu
             Dim groepItem As New MenuItem With {
                 .Header = "Aan een groep toevoegen…"
@@ -94,7 +94,7 @@ Public Class RelatiesView : Inherits UserControl
             End Sub
         With FindControl(Of Button)("BtnNieuw")
             .IsVisible = _diensten IsNot Nothing AndAlso
-                _diensten.Mag(Toegangsrecht.Relaties, Toegang.Toevoegen)
+                _diensten.Mag(TaltenixMenu.Relaties, Toegang.Toevoegen)
             AddHandler .Click, Sub(s, e) _diensten.Ga(New RelatieFicheView(_diensten, 0, "", ""))
         End With
         Dim nieuwBtw = FindControl(Of Button)("BtnNieuwBtw")

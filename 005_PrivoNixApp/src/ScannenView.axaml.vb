@@ -464,7 +464,7 @@ Public Class ScannenView
     End Sub
     ''' <summary>Een project via zijn barcode (PR@…) kiezen. Geeft door of het gelukt is.</summary>
     Private Async Function KiesProjectAsync(nummer As String) As Task(Of Boolean)
-        Dim projecten = Await _diensten.VoorraadProject.ProjectenAsync(nummer)
+        Dim projecten As List(Of (Id As String, Omschrijving As String)) = Await _diensten.VoorraadProject.ProjectenAsync(nummer)
         Dim gevonden = projecten.FirstOrDefault(Function(x) String.Equals(x.Id, nummer, StringComparison.OrdinalIgnoreCase))
         ' A default tuple has a Nothing Id, so that marks "not found". The Id match ignores case.
         If gevonden.Id Is Nothing Then Return False
@@ -660,7 +660,7 @@ Public Class ScannenView
         End If
         Dim onbekend = 0
         _voortgang.Bezig(0, "", VertaalFuncties.VtF($"{regels.Count} scans inlezen…"))
-        For Each regel In regels
+        For Each regel As ScanRegel In regels
             ' bij een gemengd bestand krijgt elke scan zijn eigen bestemming,
             ' anders geldt het doel bovenaan
             Dim doel = If(Not gemengd, "", If(regel.Werkbon <> "", "werkbon",

@@ -139,7 +139,7 @@ Public Class SjabloonEditor : Inherits Window
         Dim groep As String = ""
         ' An empty filter shows all fields. Otherwise code, explanation and example are matched
         ' without regard to case.
-        For Each item In _alle.Where(Function(v) filter = "" OrElse v.Code.Contains(filter, StringComparison.OrdinalIgnoreCase) OrElse v.Uitleg.Contains(filter, StringComparison.OrdinalIgnoreCase) OrElse v.Voorbeeld.Contains(filter, StringComparison.OrdinalIgnoreCase))
+        For Each item As LayoutVeld In _alle.Where(Function(v) filter = "" OrElse v.Code.Contains(filter, StringComparison.OrdinalIgnoreCase) OrElse v.Uitleg.Contains(filter, StringComparison.OrdinalIgnoreCase) OrElse v.Voorbeeld.Contains(filter, StringComparison.OrdinalIgnoreCase))
             ' A heading is added whenever the group changes, so the fields must arrive ordered by
             ' group. Otherwise the same heading repeats.
             If item.Groep <> groep Then

@@ -200,7 +200,7 @@ Public Class SubmappenPaneel
          {"Annuleren", "Aanmaken"}) <> 1 Then _melding.Text = "" : Exit Function
     _melding.Text = "Bezig…"
     Try
-      Dim klaar = Await _diensten.Bedrijfsinstellingen.OntbrekendeSubmappenAsync(Soort, False)
+      Dim klaar As (Aantal As Integer, Toe As Integer, Maplijn As String) = Await _diensten.Bedrijfsinstellingen.OntbrekendeSubmappenAsync(Soort, False)
       ' The message uses the counts from the second call, not the ones shown in the confirmation.
       _melding.Text = VtF($"{klaar.Toe} submappen aangemaakt in {klaar.Aantal} mappen.")
     Catch ex As Exception

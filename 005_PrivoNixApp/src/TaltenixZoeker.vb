@@ -101,7 +101,7 @@ Public Module TaltenixZoeker
             Try
                 Using uitvoer = hive.Rk.OpenSubKey(hive.Pad)
                     If uitvoer Is Nothing Then Continue For
-                    For Each sleutel In uitvoer.GetSubKeyNames()
+                    For Each sleutel As String In uitvoer.GetSubKeyNames()
                         Using invoer = uitvoer.OpenSubKey(sleutel)
                             Dim naam As String = TryCast(invoer?.GetValue("DisplayName"), String)
                             ' DisplayName must contain TALTENIX but not ERP.

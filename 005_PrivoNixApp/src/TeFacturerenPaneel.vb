@@ -41,7 +41,7 @@ Public Class TeFacturerenPaneel
         _knop.Classes.Add("Primary")
         _knop.IsEnabled = False
         ' Only users with Admin rights on Facturatie see the invoicing button.
-        _knop.IsVisible = _diensten.Mag(Inhoud.Facturatie, Aanmelding.Toegang.Admin)
+        _knop.IsVisible = _diensten.Mag(Aanmelding.TaltenixMenu.Facturen, Aanmelding.Toegang.Admin)
         _melding = New TextBlock With {.TextWrapping = TextWrapping.Wrap, .FontWeight = FontWeight.SemiBold}
         _meldingKader = New Border With {.IsVisible = False, .Margin = New Thickness(0, 0, 0, 10)}
         _meldingKader.Classes.Add("Uitleg")
@@ -79,7 +79,7 @@ Public Class TeFacturerenPaneel
                                         Tel()
                                     End Sub
         balk.Children.Add(allesKnop)
-        Dim coefKnop As New Button With {.Content = "Coëfficiënten…", .Margin = New Thickness(0, 0, 8, 0), .IsVisible = _diensten.Mag(Inhoud.Indexeringen, Aanmelding.Toegang.Beheerder)}
+        Dim coefKnop As New Button With {.Content = "Coëfficiënten…", .Margin = New Thickness(0, 0, 8, 0), .IsVisible = _diensten.Mag(IndexenView.MenuIndexen, Aanmelding.Toegang.Beheerder)}
         coefKnop.Classes.Add("Secondary")
         ToolTip.SetTip(coefKnop, "a en b van de indexatie p = Po × (a × Sn/So + b), voor alle contracten (zoals TALTENIX).")
         AddHandler coefKnop.Click, Async Sub(s, e) Await CoefficientenAsync()
@@ -115,7 +115,7 @@ Public Class TeFacturerenPaneel
         _knop.Content = If(gekozen.Count <> 0, VtF($"{gekozen.Count} factureren ({Fmt.Prijs(gekozen.Sum(Function(r) r.Rij.TeFactureren.GetValueOrDefault()))})"), "Factureren")
         _knop.IsEnabled = gekozen.Count > 0
         Dim per = _rijen.Where(Function(r) r.KanFactureren).ToList()
-        Dim stor = _rijen.Count(Function(r) Not r.KanFactureren)
+        Dim stor = _rijen.Where(Function(r) Not r.KanFactureren).Count()
         _som.Text = VtF($"{_rijen.Count} geplande facturen · {per.Count} te factureren voor {Fmt.Prijs(per.Sum(Function(r) r.Rij.TeFactureren.GetValueOrDefault()))} excl. btw") & If(stor > 0, VtF($" · {stor} met een opmerking"), "")
     End Sub
 

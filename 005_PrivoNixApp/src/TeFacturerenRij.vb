@@ -91,7 +91,7 @@ Public Class TeFacturerenRij
         Get
             Dim t = Rij.Opmerking
             ' Users who are not French, and empty remarks, get the stored text unchanged.
-            If Not IsFrans OrElse String.IsNullOrEmpty(t) Then Return t
+            If Not Vertaling.IsFrans OrElse String.IsNullOrEmpty(t) Then Return t
             Dim v = Vt(t)
             ' A translation of the whole remark wins; only when there is none is a known
             ' prefix tried.

@@ -110,11 +110,11 @@ Public Module UrenDialogen
         panel.Children.Add(regel)
         panel.Children.Add(Veld("Omschrijving", omsTb))
         Dim medewerkersWrap As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        medewerkersWrap.Children.Add(Kaart.T("Medewerkers", "FieldLabel"))
+        medewerkersWrap.Children.Add(Kaart.CreateTextBlock("Medewerkers", "FieldLabel"))
         medewerkersWrap.Children.Add(ploegCombo)
         panel.Children.Add(medewerkersWrap)
         panel.Children.Add(New ScrollViewer With {.Content = medePanel, .MaxHeight = 220})
-        Dim resultaatBox = Kaart.T("", "Muted") : resultaatBox.TextWrapping = TextWrapping.Wrap
+        Dim resultaatBox = Kaart.CreateTextBlock("", "Muted") : resultaatBox.TextWrapping = TextWrapping.Wrap
         panel.Children.Add(resultaatBox)
 
         ' The same panel is shown again on each pass, so all entries and the error text in
@@ -140,7 +140,7 @@ Public Module UrenDialogen
             Dim res = Await diensten.Uren.PloegAsync(lijn, medew, data2)
             ' An empty error text means the booking succeeded.
             If res.fout = "" Then
-                Await Dialoog.VraagAsync(vanaf, "Ploeg-ingave", VertaalFuncties.VtF($"{res.aantal} lijnen geboekt op {pid}."), "OK")
+                Await Dialoog.VraagAsync(vanaf, "Ploeg-ingave", VertaalFuncties.VtF($"{res.aangemaakt} lijnen geboekt op {pid}."), "OK")
                 Return True
             Else
                 resultaatBox.Text = res.fout
@@ -150,7 +150,7 @@ Public Module UrenDialogen
 
     Private Function Veld(label As String, c As Control) As Control
         Dim p As New StackPanel With {.Spacing = 3}
-        p.Children.Add(Kaart.T(label, "FieldLabel")) : p.Children.Add(c) : Return p
+        p.Children.Add(Kaart.CreateTextBlock(label, "FieldLabel")) : p.Children.Add(c) : Return p
     End Function
 
 End Module

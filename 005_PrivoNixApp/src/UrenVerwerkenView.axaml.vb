@@ -370,7 +370,7 @@ Public Class UrenVerwerkenView
                       l.Width = 190
                       l.VerticalAlignment = VerticalAlignment.Center
                       doos.Children.Add(l)
-                      For Each item In c
+                      For Each item As Control In c
                           item.VerticalAlignment = VerticalAlignment.Center
                           doos.Children.Add(item)
                       Next
@@ -500,7 +500,7 @@ Public Class UrenVerwerkenView
                            Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("62,62,62,62,*,150,32")}
                            Dim tijden = {(l.Van1, 0), (l.Tot1, 1), (l.Van2, 2), (l.Tot2, 3)}
                            Dim tijdVelden As New List(Of TextBox)
-                           For Each vt In tijden
+                           For Each vt As (TimeSpan?, Integer) In tijden
                                Dim t As New TextBox With {.Text = If(vt.Item1.HasValue, vt.Item1.Value.ToString("hh\:mm"), ""),
                                    .Watermark = If(vt.Item2 Mod 2 = 0, "van", "tot"), .Margin = New Thickness(0, 0, 4, 0)}
                                tijdVelden.Add(t)
@@ -601,7 +601,7 @@ Public Class UrenVerwerkenView
         Dim tikkingenPanel As New StackPanel With {.Spacing = 4}
         tikkingenPanel.Children.Add(Kaart.CreateTextBlock("Tikkingen", "FieldLabel"))
         If d.Tikkingen.Count = 0 Then tikkingenPanel.Children.Add(Kaart.CreateTextBlock("geen", "Muted"))
-        For Each t In d.Tikkingen
+        For Each t As Tikking In d.Tikkingen
             tikkingenPanel.Children.Add(Kaart.CreateTextBlock(
                 $"{t.Moment:HH\:mm}  {If(t.ProjectId <> "", t.ProjectId, Vt(If(t.Thuis, "thuis", If(t.OpFirma, "firma", "elders"))))}{If(t.IsPauze, Vt(" (pauze)"), "")}  {Left(t.Adres, 28)}"))
         Next

@@ -17,9 +17,9 @@ Public Class UrenView : Inherits UserControl
     Private ReadOnly _diensten As Diensten
     Private _maandag As Date
 
-    Private ReadOnly _weekTekst As TextBlock = Kaart.T("", "SectionTitle")
+    Private ReadOnly _weekTekst As TextBlock = Kaart.CreateTextBlock("", "SectionTitle")
     Private ReadOnly _grid As New DataGrid() With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Single, .IsReadOnly = True}
-    Private ReadOnly _melding As TextBlock = Kaart.T("", "Muted")
+    Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
 
     Private _rijen As New List(Of WeekRij)
 
@@ -33,8 +33,8 @@ Public Class UrenView : Inherits UserControl
         _maandag = UrenRegels.Maandag(If(maandag, Date.Today))
 
         Dim koptekst As New StackPanel() With {.Spacing = 4}
-        koptekst.Children.Add(Kaart.T("Uren", "PageTitle"))
-        Dim ondertitel As TextBlock = Kaart.T("Per week: wie heeft uren, wie mist er dagen, welke weken zijn afgesloten. Dubbelklik op een medewerker om zijn week te bekijken, aan te vullen en af te sluiten.", "PageSubtitle")
+        koptekst.Children.Add(Kaart.CreateTextBlock("Uren", "PageTitle"))
+        Dim ondertitel As TextBlock = Kaart.CreateTextBlock("Per week: wie heeft uren, wie mist er dagen, welke weken zijn afgesloten. Dubbelklik op een medewerker om zijn week te bekijken, aan te vullen en af te sluiten.", "PageSubtitle")
         ondertitel.TextWrapping = TextWrapping.Wrap
         koptekst.Children.Add(ondertitel)
         ' De koptekst naast de acties, niet er boven.
@@ -42,7 +42,7 @@ Public Class UrenView : Inherits UserControl
         kop.Children.Add(koptekst)
         Dim acties As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8, .VerticalAlignment = VerticalAlignment.Top}
         ' Alleen wie urenbeheer mag wijzigen mag uren boeken.
-        If _diensten.Mag(Aanmelding.Afdeling.Urenbeheer, Aanmelding.Toegang.Wijzigen) Then
+        If _diensten.Mag(Aanmelding.TaltenixMenu.Prestaties, Aanmelding.Toegang.Wijzigen) Then
             Dim ploeg As New Button() With {.Content = "Ploeg-ingave…"}
             ploeg.Classes.Add("Secondary")
             ToolTip.SetTip(ploeg, "Dezelfde uren op één project voor meerdere medewerkers en dagen.")
@@ -210,12 +210,12 @@ Public Class UrenView : Inherits UserControl
             ' new list through ItemsSource rather than by editing the old one.
             _rijen = stand.Select(Function(s) New WeekRij() With {.Stand = s}).ToList()
             _grid.ItemsSource = _rijen
-            Dim ontbrekend = stand.Count(Function(s) s.Ontbrekend > 0)
+            Dim ontbrekend = stand.Where(Function(s) s.Ontbrekend > 0).Count()
             ' The total is summed over all employees and shown with one decimal and thousands
             ' separators.
             _melding.Text = VtF($"{stand.Count} medewerkers · {stand.Sum(Function(s) s.Totaal):#,##0.#} u") &
                 If(ontbrekend > 0, VtF($" · {ontbrekend} met ontbrekende dagen"), "") &
-                VtF($" · {stand.Count(Function(s) s.Afgesloten)} afgesloten")
+                VtF($" · {stand.Where(Function(s) s.Afgesloten).Count()} afgesloten")
         Catch ex As Exception
             _melding.Text = Vt("Laden lukte niet: ") & ex.Message
         End Try

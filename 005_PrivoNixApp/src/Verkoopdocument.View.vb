@@ -9,6 +9,7 @@ Imports Avalonia.Interactivity
 Imports Avalonia.Layout
 Imports Avalonia.Media
 Imports Avalonia.Styling
+Imports Avalonia.VisualTree
 Imports PrivoNix.Documenten
 
 Partial Public Class VerkoopdocumentView
@@ -136,10 +137,11 @@ Partial Public Class VerkoopdocumentView
                                                                                                      ' that arrive while the drag runs cannot start a
                                                                                                      ' second drag.
                                                                                                      _sleepStart = Nothing
-                                                                                                     Dim gegevens As New DataTransfer
-                                                                                                     ' The payload carries only a text marker; the
-                                                                                                     ' dragged row itself is held in _sleepRij.
-                                                                                                     gegevens.Add(DataTransferItem.CreateText("lijnindex"))
+                                                                                                     Dim gegevens As New DataObject
+                                                                                                     ' The payload carries only a marker in SleepFormaat,
+                                                                                                     ' which the drop handler looks for; the dragged row
+                                                                                                     ' itself is held in _sleepRij.
+                                                                                                     gegevens.Set(SleepFormaat, "lijnindex")
                                                                                                      Dim gesleept = Await DragDrop.DoDragDrop(pe, gegevens, DragDropEffects.Move)
                                                                                                      ' A result of None means nothing accepted the drop,
                                                                                                      ' so the remembered row is dropped too.
@@ -160,13 +162,21 @@ Partial Public Class VerkoopdocumentView
     ' Maakt het raster tot een doel voor het slepen.
     Private Sub MaakSleepdoel(grid As DataGrid)
         DragDrop.SetAllowDrop(grid, True)
+        Dim slepen As New LijnDropHandler With {.Owner = Me, .DataGrid = grid, .LijnResolver = AddressOf LijnOnder}
         ' Direct plus Bubble lets drag events raised on the grid itself and on its cells both
         ' reach the handler.
-        grid.AddHandler(DragDrop.DragOverEvent, AddressOf OnDragOverLijn, RoutingStrategies.Direct Or RoutingStrategies.Bubble)
-        grid.AddHandler(DragDrop.DropEvent, AddressOf OnDropLijn, RoutingStrategies.Direct Or RoutingStrategies.Bubble)
+        grid.AddHandler(DragDrop.DragOverEvent, AddressOf slepen.OnDragOverLijn, RoutingStrategies.Direct Or RoutingStrategies.Bubble)
+        grid.AddHandler(DragDrop.DropEvent, AddressOf slepen.OnDropLijn, RoutingStrategies.Direct Or RoutingStrategies.Bubble)
         ' Alt+Pijl op/neer verplaatst de rij zonder de muis te gebruiken.
-        grid.AddHandler(KeyDownEvent, AddressOf OnKeyDownMoveLijn, RoutingStrategies.Tunnel)
+        grid.AddHandler(KeyDownEvent, AddressOf slepen.OnKeyDownMoveLijn, RoutingStrategies.Tunnel)
     End Sub
+
+    ' De lijn onder de muis, en of de muis op haar onderste helft staat (dan komt de gesleepte lijn erna).
+    Private Function LijnOnder(e As DragEventArgs) As (LijnRij, Boolean)
+        Dim rij = TryCast(e.Source, Visual)?.FindAncestorOfType(Of DataGridRow)(True)
+        If rij Is Nothing Then Return (Nothing, False)
+        Return (TryCast(rij.DataContext, LijnRij), e.GetPosition(rij).Y > rij.Bounds.Height / 2)
+    End Function
 
     ' --------------------------------------------------------------------- 
     '  Lijnen toevoegen: na het kiezen van een artikel / het tikken van
@@ -247,7 +257,7 @@ Partial Public Class VerkoopdocumentView
             Else
                 ToolTip.SetTip(onderLintje, "Verkoopprijs lager dan de kostprijs. Klik voor de marge per lijn (ook via ⚙ › Marge en kostprijzen…). Enkel op het scherm, niet op het document.")
                 AddHandler onderLintje.Click, Async Sub(s, e)
-                                                  Await ToonMargePerLijnAsync()
+                                                  Await MargeAsync()
                                               End Sub
             End If
             panelTotalen.Children.Add(onderLintje)

@@ -72,7 +72,7 @@ Partial Public Class VerkoopdocumentView
             ' If the document's address is not among the delivery addresses, the first one is
             ' picked. The selection is Nothing when the list is empty.
             cmbAdres.SelectedItem =
-                    If(adressen.FirstOrDefault(Function(v) v.Adres = bon.Adres),
+                    If(adressen.FirstOrDefault(Function(v) v.Volgnr = bon.LeveringsadresVolgnr),
                     adressen.FirstOrDefault())
             Me.FindControl(Of StackPanel)("PanelAdres").IsVisible = True
 
@@ -84,7 +84,7 @@ Partial Public Class VerkoopdocumentView
             ' appended when it is missing from the relation's list, so SelectedItem can still
             ' match it.
             Dim contacten = New List(Of String) From {""}
-            contacten.AddRange(c.Select(Function(p) p.Beschrijving))
+            contacten.AddRange(c.Select(Function(p) p.Naam))
             If bon.Contactpersoon <> "" AndAlso Not contacten.Contains(bon.Contactpersoon) Then
                 contacten.Add(bon.Contactpersoon)
             End If
@@ -102,7 +102,7 @@ Partial Public Class VerkoopdocumentView
             Dim cmbStatus = Me.FindControl(Of ComboBox)("CmbStatus")
             cmbStatus.SelectedItem = cmbStatus.ItemsSource.
                     Cast(Of PrivoNix.Relaties.Keuze).
-                    FirstOrDefault(Function(k) k.Omschrijving = bon.Status)
+                    FirstOrDefault(Function(k) k.Waarde = bon.Status)
 
             _bron.VulExtra(bon, _magBewaren)
 

@@ -42,15 +42,15 @@ Partial Public Class VerkoopdocumentView
         If Not _magBewaren OrElse _bon Is Nothing Then
             Return False
         End If
-        Dim btn = FindControl(Of Button)(Me, "BtnBewaar")
+        Dim btn = Me.FindControl(Of Button)("BtnBewaar")
         btn.IsEnabled = False
         Try
             ' Commit the cell still being edited so its value is in _lijnen before the VAT check
             ' and the save.
-            FindControl(Of DataGrid)(Me, "GridLijnen").CommitEdit()
+            Me.FindControl(Of DataGrid)("GridLijnen").CommitEdit()
             'Controleer of alle gevulde lijnen een btw-tarief hebben
-            Dim zònderBtwLijnen = _lijnen.Where(Function(p) p.ProductId > 0).
-                    Select(Function(p) (lijn:=p, Bedrag:=_eenheden.NaarGetal(p.Aantal))).
+            Dim zònderBtwLijnen = _lijnen.Where(Function(p) p.BtwCode = 0).
+                    Select(Function(p) (lijn:=p, Bedrag:=p.Lijn.Aantal)).
                     Where(Function(z) z.Bedrag <> 0).
                     Select(Function(z) (z.lijn, Omschrijving:=If(z.lijn.Omschrijving, ""))).
                     Where(Function(z) z.Omschrijving <> "" AndAlso z.Omschrijving <> ",").ToList()
@@ -106,7 +106,7 @@ Partial Public Class VerkoopdocumentView
         ' Without save rights an unsaved document keeps an empty number, so there is nothing to
         ' print; otherwise the PDF shows the stored version, not unsaved edits.
         If _bon.Nummer = "" Then Exit Function
-        Dim btn = FindControl(Of Button)(Me, "BtnPdf")
+        Dim btn = Me.FindControl(Of Button)("BtnPdf")
         btn.IsEnabled = False
         btn.Content = "PDF maken…"
         Try

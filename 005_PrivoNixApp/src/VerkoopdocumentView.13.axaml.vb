@@ -73,7 +73,7 @@ Partial Public Class VerkoopdocumentView
                                       ' reusing the one found while building the chip.
                                       Dim maker = OpenVoorHerkomst(stk)
                                       If maker Is Nothing Then Exit Sub
-                                      RaiseEvent OpenBestand(maker(), SchermMode.Aanpassen)
+                                      _diensten.GaMetTerug(maker, Me)
                                    End Sub
          wp.Children.Add(kaartje)
       Next

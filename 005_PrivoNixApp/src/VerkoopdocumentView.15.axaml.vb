@@ -12,6 +12,9 @@ Partial Public Class VerkoopdocumentView
     Inherits UserControl
 
     Partial Friend NotInheritable Class ContextMenuHandlers
+        Public View As VerkoopdocumentView
+        Public LineGrid As DataGrid
+        Public MainGrid As DataGrid
 
         Friend Async Sub OnOpenLijnClick(s As Object, e As RoutedEventArgs)
             Await View.OpenLijnAsync(TryCast(LineGrid.SelectedItem, LijnRij))

@@ -213,8 +213,8 @@ Partial Public Class VerkoopdocumentView
         End Sub
 
         Friend Sub OnKeyDownMoveLijn(s As Object, e As KeyEventArgs)
-            ' Ctrl+Up moves the selected row one place earlier, Ctrl+Down one place later.
-            If e.KeyModifiers.HasFlag(KeyModifiers.Control) AndAlso (e.Key = Key.Up OrElse e.Key = Key.Down) Then
+            ' Alt+Up moves the selected row one place earlier, Alt+Down one place later.
+            If e.KeyModifiers.HasFlag(KeyModifiers.Alt) AndAlso (e.Key = Key.Up OrElse e.Key = Key.Down) Then
                 Dim lijn = TryCast(DataGrid.SelectedItem, LijnRij)
                 If lijn IsNot Nothing Then
                     e.Handled = True

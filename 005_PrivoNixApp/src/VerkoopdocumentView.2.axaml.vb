@@ -132,7 +132,7 @@ Partial Public Class VerkoopdocumentView
         ' point that is no longer in the table inserts at the top.
         plaats = Math.Max(0, Math.Min(plaats, Me._lijnen.Count))
         Dim nieuwe As New List(Of LijnRij)
-        For Each item In lijnen
+        For Each item As (Lijn As Documenten.DocumentLijn, Prijsbron As String) In lijnen
             Dim lijn = Lijnklembord.NieuweLijn(item.Lijn, verkoop)
             Dim rij = New LijnRij(lijn) With {
                 .Prijsbron = If(lijn.IsTekstlijn, "tekstlijn", item.Prijsbron)

@@ -24,13 +24,13 @@ Partial Public Class VerkoopdocumentView
             Dim raak As EventHandler(Of Avalonia.VisualTreeAttachmentEventArgs) = Nothing
             raak = Sub(s, e)
                        RemoveHandler zoeker.AttachedToVisualTree, raak
-                       zoeker.GeefFocus()
+                       zoeker.Focus2()
                    End Sub
             AddHandler zoeker.AttachedToVisualTree, raak
         Else
             ' The box is already attached. Posting at Background priority sets focus after the
             ' visibility changes above have been processed.
-            Dispatcher.UIThread.Post(Sub() zoeker.GeefFocus(), DispatcherPriority.Background)
+            Dispatcher.UIThread.Post(Sub() zoeker.Focus2(), DispatcherPriority.Background)
         End If
         ToonProjectknopAsync()
     End Sub
@@ -66,15 +66,16 @@ Partial Public Class VerkoopdocumentView
                     End Sub
                 kS.Children.Add(vink)
             End Sub
-        had("actief", Function() b.Actief, Sub(v) b.Actief = v, "Actief",
+        had("actief", Function() b.IsActief, Sub(v) b.IsActief = v, "Actief",
             "Actief (vinkje in TALTENIX). Passieve documenten staan niet meer in de lijsten (tenzij je ‘Ook passieve’ aanvinkt).", False, Nothing)
         Dim fac = TryCast(b, Factuur)
         If fac Is Nothing Then Return kS
         ' A paid invoice drops the status badge; the Betaald checkbox shows that state instead.
         If fac.IsBetaald Then kS.Children.Remove(bd)
+        Dim staat As New BadgeState With {.FactuurDoc = fac, .View = Me}
         had("betaald", Function() fac.IsBetaald, Sub(v) fac.IsBetaald = v, "Betaald",
             "Betaald (vinkje in TALTENIX). Wordt ook gezet als de betalingen het totaal dekken.", False,
-            AddressOf DoeBetaald)
+            AddressOf staat.ToggleBetaaldAsync)
         had("afgedrukt", Function() fac.IsAfgedrukt, Sub(v) fac.IsAfgedrukt = v, "Afgedrukt",
             "Afgedrukt (vinkje in TALTENIX). Wijzigen mag nog.", False, Nothing)
         had("verstuurd", Function() fac.IsVerstuurd, Sub(v) fac.IsVerstuurd = v, "Verstuurd",
@@ -82,14 +83,14 @@ Partial Public Class VerkoopdocumentView
         had("afgewerkt", Function() fac.IsAfgewerkt, Sub(v) fac.IsAfgewerkt = v, "Afgewerkt",
             "Afgewerkt (vinkje in TALTENIX).", False, Nothing)
         If fac.Soort = FactuurSoort.Verkoop Then
-            had("aanmanen", Function() fac.NietAanmanen, Sub(v) fac.NietAanmanen = v, "Niet aanmanen",
+            had("aanmanen", Function() Not fac.Aanmanen, Sub(v) fac.Aanmanen = Not v, "Niet aanmanen",
                 "Aan: deze factuur komt nooit in de aanmaningen (in TALTENIX: ‘Aanmaning afdrukken’ uit).", False, Nothing)
         End If
         ' Peppol and bookkeeping have no setter and are marked read-only, so they are always
         ' disabled and only show the state.
-        had("peppol", Function() fac.IsVerstuurdViaPeppol, Nothing, "Peppol",
+        had("peppol", Function() fac.IsNaarPeppol, Nothing, "Peppol",
             "Via Peppol verstuurd: niet meer te wijzigen; zo blijft ze ook te raadplegen en af te drukken.", True, Nothing)
-        had("boekhouding", Function() fac.IsOpgegevenBoekhouding, Nothing, "Boekhouding",
+        had("boekhouding", Function() fac.IsGeboekt, Nothing, "Boekhouding",
             "Doorgeboekt naar het boekhoudpakket (fl_booked_in_cubic): niet meer te wijzigen.", True, Nothing)
         Return kS
     End Function
@@ -141,7 +142,7 @@ Partial Public Class VerkoopdocumentView
         Next
         toonKeuze()
         Dim inhoud = New StackPanel() With {.Spacing = 8, .Margin = New Avalonia.Thickness(6), .Width = 420}
-        inhoud.Children.Add(Kaart.T("Prijsbepaling van dit document", New String() {"SectionTitle"}))
+        inhoud.Children.Add(Kaart.CreateTextBlock("Prijsbepaling van dit document", New String() {"SectionTitle"}))
         inhoud.Children.Add(radios(0))
         inhoud.Children.Add(radios(1))
         Dim rij1 = New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8, .Margin = New Avalonia.Thickness(26, 0, 0, 0)}
@@ -153,12 +154,12 @@ Partial Public Class VerkoopdocumentView
         rij2.Children.Add(New TextBlock() With {.Text = "% op de kostprijs", .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center})
         inhoud.Children.Add(rij2)
         inhoud.Children.Add(radios(3))
-        Dim toelichting = Kaart.T("Nieuwe lijnen krijgen meteen deze prijs. " &
+        Dim toelichting = Kaart.CreateTextBlock("Nieuwe lijnen krijgen meteen deze prijs. " &
             "Bestaande lijnen pas als je herrekent; gefactureerde lijnen blijven zoals ze zijn.", New String() {"Muted"})
         toelichting.TextWrapping = Avalonia.Media.TextWrapping.Wrap
         inhoud.Children.Add(toelichting)
         If Not String.IsNullOrWhiteSpace(pb.Afspraak) Then
-            Dim afspr = Kaart.T(VtF($"Deze klant heeft prijsafspraak {pb.Afspraak}: artikels die erin staan, krijgen de afgesproken prijs, enkel bij Verkoopprijs (zoals in TALTENIX)."), New String() {"Muted"})
+            Dim afspr = Kaart.CreateTextBlock(VtF($"Deze klant heeft prijsafspraak {pb.Afspraak}: artikels die erin staan, krijgen de afgesproken prijs, enkel bij Verkoopprijs (zoals in TALTENIX)."), New String() {"Muted"})
             afspr.TextWrapping = Avalonia.Media.TextWrapping.Wrap
             inhoud.Children.Add(afspr)
         End If
@@ -177,11 +178,8 @@ Partial Public Class VerkoopdocumentView
                         Return New Prijsbepaling() With {.Wijze = gekozenWijze(),
                             .Prijstype = [type].SelectedIndex + 1, .Kortingsgroep = groepje.SelectedIndex, .FactorMateriaal = ZetGetal(factor.Text, 100)}
                     End Function
-        AddHandler toepassen.Click, Sub(s, e)
-                                        Dim nieuw = nemen()
-                                        NaPrijsverandering(nieuw)
-                                        hamburger.Hide()
-                                    End Sub
+        Dim staat As New PricingState(Nothing) With {.Owner = Me, .Flyout = hamburger, .GetPrijsbepaling = Function() nemen()}
+        AddHandler toepassen.Click, AddressOf staat.OnPrijsbepalingClick
         AddHandler alleenNieuwe.Click, Sub(s, e)
                                            Dim nieuw = nemen()
                                            ' Enkel voor nieuwe lijnen: de bon krijgt de keuze, enkel nieuwe lijnen de prijs.
@@ -194,7 +192,7 @@ Partial Public Class VerkoopdocumentView
         Dim klantZoeker = Me.FindControl(Of ZoekVak)("KlantZoeker")
         klantZoeker.Watermark = "Zoek de klant: naam, klantnummer, gemeente, btw-nummer…"
         klantZoeker.Snel = Async Function(t As String, annuleer As CancellationToken) As Task(Of IList)
-                               Return Await KlantenTypen(t, annuleer)
+                               Return Await ZoekRelatieNummer(t, annuleer)
                            End Function
         klantZoeker.Weergave = Function(o)
                                    Dim k = CType(o, RelatieKort)
@@ -204,14 +202,14 @@ Partial Public Class VerkoopdocumentView
                                End Function
         ' The result is awaited inside an Async Sub, so an exception there is not returned to the
         ' search box.
-        AddHandler klantZoeker.Gekozen, Async Sub(o) Await KlantGekozen(o)
+        AddHandler klantZoeker.Gekozen, Async Sub(o) Await KlantGekozenAsync(o)
         Dim artikelZoeker = Me.FindControl(Of ZoekVak)("ArtikelZoeker")
         artikelZoeker.Watermark = "Artikel: code of omschrijving (leeg = wat deze klant vaak krijgt)  ·  Enter zonder keuze = tekstlijn"
         artikelZoeker.Snel = Async Function(t As String, annuleer As CancellationToken) As Task(Of IList)
-                                 Return Await ArtikelenTypen(t, annuleer)
+                                 Return Await ZoekArtikelenSnelAsync(t, annuleer)
                              End Function
         artikelZoeker.Traag = Async Function(t As String, annuleer As CancellationToken) As Task(Of IList)
-                                  Return Await ArtikelenHybride(t, annuleer)
+                                  Return Await ZoekArtikelenInOmschrijvingAsync(t, annuleer)
                               End Function
         artikelZoeker.Weergave = Function(o)
                                      Dim a = CType(o, Artikel)
@@ -227,7 +225,7 @@ Partial Public Class VerkoopdocumentView
             .Margin = New Avalonia.Thickness(0, 0, 2, 0), .Background = Avalonia.Media.Brushes.Transparent,
             .BorderThickness = New Avalonia.Thickness(0), .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center}
         ToolTip.SetTip(blader, "Bibliotheek: kies uit de catalogi (per leverancier) en hun groepen (Ctrl+B)")
-        AddHandler blader.Click, Async Sub(s, e) Await ToonBibliotheekAsync()
+        AddHandler blader.Click, Async Sub(s, e) Await BibliotheekAsync()
         artikelZoeker.RechtsInVak = blader
     End Sub
 
@@ -257,6 +255,12 @@ Partial Public Class VerkoopdocumentView
         ' Quantity 0 is what marks a text line.
         If Not LijnRij.LeesGetal(Velden.Lees(Me, "TxtAantal"), x) OrElse x = 0 Then Return 1
         Return x
+    End Function
+
+    ''' <summary>Het getal in de tekst, of <paramref name="standaard"/> als er geen leesbaar getal staat.</summary>
+    Private Shared Function ZetGetal(tekst As String, standaard As Double) As Double
+        Dim x As Double
+        Return If(LijnRij.LeesGetal(tekst, x), x, standaard)
     End Function
 
     Private Sub VoegArtikelToe(ByVal a As Artikel, Optional ByVal aantal As Double = 0)
@@ -292,8 +296,8 @@ Partial Public Class VerkoopdocumentView
         If tekst = "" Then
             Dim grid = Me.FindControl(Of DataGrid)("GridLijnen")
             ' Editing starts at Background priority, so the grid has taken up the new row first.
-            ' The row's index is looked up when the posted call runs.
-            Dispatcher.UIThread.Post(Sub() StartBewerken(grid, _rijen.IndexOf(lijn)), DispatcherPriority.Background)
+            Dim bewerk As New EditOmschrijvingHandler With {.DataGrid = grid, .Lijn = lijn}
+            Dispatcher.UIThread.Post(AddressOf bewerk.StartEditOmschrijving, DispatcherPriority.Background)
         End If
     End Sub
 

@@ -139,7 +139,7 @@ Partial Public Class VerkoopdocumentView
             knop.Foreground = Thema.Borstel("#0A72C2")
         End If
         ToolTip.SetTip(knop, If(_mijnWeergave, VertaalFuncties.Vt("Mijn weergave van de lijnen (jouw kolommen, volgorde en breedtes). Klik om te wisselen of de kolommen te kiezen."), VertaalFuncties.Vt("Standaardweergave van de lijnen. Klik voor Mijn weergave: zelf kolommen kiezen, verslepen en breder maken.")))
-        AddHandler knop.Click, Sub(s As Object, e As RoutedEventArgs) ToonWeergaveMenu(knop)
+        AddHandler knop.Click, Sub(s As Object, e As RoutedEventArgs) WeergaveMenu(knop)
 
         Dim menuKolom As New DataGridTemplateColumn() With {
             .Header = knop,
@@ -167,7 +167,7 @@ Partial Public Class VerkoopdocumentView
                 ToolTip.SetTip(verwijderKnop, "Lijn verwijderen (Delete; met Ctrl+klik of Shift+klik meerdere lijnen tegelijk)")
                 AddHandler verwijderKnop.Click,
                     Async Sub(s As Object, e As RoutedEventArgs)
-                        Await VerwijderLijnAsync(r)
+                        Await VerwijderAsync(r)
                     End Sub
                 Return verwijderKnop
             End Function, False)
@@ -262,7 +262,7 @@ Partial Public Class VerkoopdocumentView
     ''' </summary>
     Private Sub KoppelLijnweergave()
         Dim grid As DataGrid = Me.FindControl(Of DataGrid)("GridLijnen")
-        AddHandler grid.ColumnReordered, Sub(s As Object, e As DataGridColumnEventArgs) KolomVolgordeGewijzigd(grid)
+        AddHandler grid.ColumnReordered, Sub(s As Object, e As DataGridColumnEventArgs) VolgordeGewijzigd(grid)
         AddHandler grid.CellEditEnded, Sub(s As Object, e As DataGridCellEditEndedEventArgs) KolomBreedte.Opnieuw(DirectCast(s, DataGrid))
         ' Tunnel routing lets header presses reach KopGedrukt before the grid handles them.
         grid.AddHandler(InputElement.PointerPressedEvent, New EventHandler(Of PointerPressedEventArgs)(AddressOf KopGedrukt), RoutingStrategies.Tunnel, False)

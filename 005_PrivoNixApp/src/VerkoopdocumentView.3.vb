@@ -181,6 +181,12 @@ Partial Public Class VerkoopdocumentView
         Return _bladeren.BladerAsync(vooruit)
     End Function
 
+    ''' <summary>Het vorige of volgende nummer in de reeks van dit document, als (sleutel, tekst); "" als er geen is.</summary>
+    Private Async Function OpVolgendNummer(vooruit As Boolean) As Task(Of (String, String))
+        Dim nummer = Await PrivoNix.Data.Documenten.Documentnummers.BuurAsync(_diensten.Database, MijnReeks(), _bon?.Nummer, vooruit)
+        Return (nummer, nummer)
+    End Function
+
     ''' <summary>Of de gebruiker het nummer mag kiezen: bij facturen en creditnota's enkel een administrator.</summary>
     Private Function MagNummerKiezen() As Boolean
         Select Case MijnReeks()
@@ -250,7 +256,8 @@ Partial Public Class VerkoopdocumentView
         Dim kortingsfactor = 1 - If(_bon?.KlantkortingPct, 0) / 100
         Return _lijnen.Select(Function(r) r.Lijn).
             Where(Function(l) Not l.IsTekstlijn AndAlso l.Aantal <> 0).
-            Select(Function(l) New Margecontrole.Rij(l.ArtikelId, l.Omschrijving, l.Aantal, l.PrijsPer * kortingsfactor)).ToList()
+            Select(Function(l) New Margecontrole.Rij With {.Code = l.Artikelcode, .Omschrijving = l.Omschrijving, .Aantal = l.Aantal,
+                                                          .Kost = l.Kostprijs, .Verkoop = l.Eenheidsprijs * kortingsfactor}).ToList()
     End Function
 
 #End Region

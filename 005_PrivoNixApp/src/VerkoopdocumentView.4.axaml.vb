@@ -239,7 +239,7 @@ Partial Public Class VerkoopdocumentView
         If Not x.IsTekstlijn AndAlso Not x.IsDoorgeboekt Then
             ' -1 is the fallback when no code matches, so an unknown type never counts as a
             ' zero-VAT line. Text lines and posted lines are never zero-VAT.
-            Return If(_bron.BtwCodes.FirstOrDefault(Function(b) b.Type = x.BtwType)?.Percentage, -1.0) = 0.0
+            Return If(_bron.BtwCodes.FirstOrDefault(Function(b) b.Code = x.BtwCode)?.Percentage, -1.0) = 0.0
         End If
         Return False
     End Function
@@ -269,20 +269,20 @@ Partial Public Class VerkoopdocumentView
                 .VerticalAlignment = VerticalAlignment.Center}
             ' Posted lines and read-only documents cannot change their VAT.
             keuze.IsEnabled = Not r.Lijn.IsDoorgeboekt AndAlso _magBewaren
-            ' A type with no matching code leaves the box without a selection.
-            keuze.SelectedItem = btwCodes.FirstOrDefault(Function(b) b.Type = r.BtwType)
+            ' A line code with no matching VAT code leaves the box without a selection.
+            keuze.SelectedItem = btwCodes.FirstOrDefault(Function(b) b.Code = r.BtwCode)
             ToolTip.SetTip(keuze, "Btw van deze lijn")
             AddHandler keuze.SelectionChanged, Sub(s, ev)
                                                    Dim code = TryCast(keuze.SelectedItem, BtwCode)
-                                                   ' A cleared selection leaves the line's VAT type
+                                                   ' A cleared selection leaves the line's VAT code
                                                    ' unchanged.
-                                                   If code IsNot Nothing Then r.BtwType = code.Type
+                                                   If code IsNot Nothing Then r.BtwCode = code.Code
                                                End Sub
-            ' Keeps the box in step when BtwType is changed elsewhere, for example by a bulk
+            ' Keeps the box in step when BtwCode is changed elsewhere, for example by a bulk
             ' change.
             AddHandler r.PropertyChanged, Sub(s, ev)
-                                              If ev.PropertyName = "BtwType" Then
-                                                  keuze.SelectedItem = btwCodes.FirstOrDefault(Function(b) b.Type = r.BtwType)
+                                              If ev.PropertyName = "BtwCode" Then
+                                                  keuze.SelectedItem = btwCodes.FirstOrDefault(Function(b) b.Code = r.BtwCode)
                                               End If
                                           End Sub
             cel = keuze
@@ -319,8 +319,8 @@ Partial Public Class VerkoopdocumentView
     End Function
 
     Private Function HaalBtwPercentage(x As LijnRij) As (LijnRij, Double?)
-        ' The percentage is Nothing when no code matches the type.
-        Return (x, _bron.BtwCodes.FirstOrDefault(Function(b) b.Type = x.BtwType)?.Percentage)
+        ' The percentage is Nothing when no VAT code matches the line's code.
+        Return (x, _bron.BtwCodes.FirstOrDefault(Function(b) b.Code = x.BtwCode)?.Percentage)
     End Function
 
     Private Function ControleerBtwCombinatie(x As (LijnRij, Double?)) As (LijnRij, String)

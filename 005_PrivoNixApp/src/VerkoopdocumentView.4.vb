@@ -63,7 +63,7 @@ Partial Public Class VerkoopdocumentView
         hulp.TextWrapping = TextWrapping.Wrap
         hulp.Margin = New Thickness(0, 0, 0, 8)
         panel.Children.Add(hulp)
-        For Each sleutel In BeschikbareSleutels()
+        For Each sleutel As String In BeschikbareSleutels()
             Dim verplicht As Boolean = VerplichteSleutels.Contains(sleutel)
             Dim cb As New CheckBox With {.Content = Vt(KolomTitel(sleutel)) & If(verplicht, Vt(" (altijd)"), ""), .IsChecked = m.Contains(sleutel), .IsEnabled = Not verplicht}
             vakjes.Add((sleutel, cb)) : panel.Children.Add(cb)
@@ -75,7 +75,7 @@ Partial Public Class VerkoopdocumentView
         Dim breedtes As Dictionary(Of String, Integer) = _weergave.Kolommen.ToDictionary(Function(k) k.Item1, Function(k) k.Item2)
         _weergave.Kolommen.Clear()
         ' Bestaande kolommen houden hun plaats; nieuw aangevinkte komen achteraan.
-        For Each sleutel In m.Where(Function(s) gekozen.Contains(s)).Concat(gekozen.Where(Function(s) Not m.Contains(s)))
+        For Each sleutel As String In m.Where(Function(s) gekozen.Contains(s)).Concat(gekozen.Where(Function(s) Not m.Contains(s)))
             _weergave.Kolommen.Add((sleutel, breedtes.GetValueOrDefault(sleutel)))
         Next
         _mijnWeergave = True

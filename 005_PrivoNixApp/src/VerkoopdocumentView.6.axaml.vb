@@ -60,7 +60,10 @@ Partial Public Class VerkoopdocumentView
                 Dim soort = _bron.PdfSoort.Value, nummer = _bon.Nummer
                 Dim foutmelding = Await Ondertekenen.LatenTekenenAsync(Me, _diensten, soort, nummer,
                     _bon.Naam, _bon.ReferentieKlant,
-                    Function() _pdfVerstuurd(soort, nummer))
+                    Async Function()
+                        Dim af = Await _diensten.Afdrukken.PdfAsync(soort, nummer, Documentopties.Afdrukopties(soort))
+                        Return (af.PdfPad, af.Fout)
+                    End Function)
                 If foutmelding <> "" Then
                     FindControl(Of TextBlock)("TxtMelding").Text = foutmelding
                     FindControl(Of Border)("KaartMelding").IsVisible = True
@@ -92,7 +95,7 @@ Partial Public Class VerkoopdocumentView
                         mb = Await _diensten.Versturen.VoorstelAsync(soort, _bon.Nummer)
                     If mb IsNot Nothing Then
                         Dim nakijk = Await MailDialoog.NakijkenAsync(Me, mb)
-                        If nakijk <> MailDialoog.MailKeuze.Geen Then
+                        If nakijk <> MailDialoog.MailKeuze.Annuleren Then
                             Melding("PDF maken…")
                             Dim af = Await _diensten.Afdrukken.PdfAsync(soort, _bon.Nummer, Documentopties.Afdrukopties(soort))
                             If af.Fout <> "" Then

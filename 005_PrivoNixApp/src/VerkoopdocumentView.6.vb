@@ -10,6 +10,12 @@ Partial Public Class VerkoopdocumentView
   Inherits UserControl
   Implements IHerkenbaar
 
+  ''' <summary>Btw-type van een klant of lijn (relation.vat_type); 0 is niet ingevuld.</summary>
+  Private Enum BtwType
+    Nvt = 0
+    Hoog_Normaal = 1
+  End Enum
+
   Private Async Function OpenLijnAsync(r As LijnRij) As Task
 
     If r Is Nothing OrElse _bon Is Nothing OrElse _bron Is Nothing Then Return

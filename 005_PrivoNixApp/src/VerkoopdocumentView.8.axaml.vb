@@ -17,13 +17,13 @@ Partial Public Class VerkoopdocumentView
         FindControl(Of DataGrid)("GridLijnen").CommitEdit()
         Dim Services = _diensten
         Dim soorten As New List(Of (Naam As String, Nummer As Integer, Bouw As Func(Of VerkoopdocumentView)))
-        soorten.Add(("Factuur", 14, Function() Services.NieuweFactuur()))
-        soorten.Add(("Leveringsbon", 34, Function() Services.NieuweLeveringsbon()))
-        soorten.Add(("Verkoopofferte", 51, Function() Services.NieuweVerkoopOfferte()))
-        soorten.Add(("Orderbevestiging", 36, Function() Services.NieuweOrderbevestiging()))
-        soorten.Add(("Werkbon", 71, Function() Services.NieuweWerkbon()))
+        soorten.Add(("Factuur", 14, Function() Factuur(Services, "")))
+        soorten.Add(("Leveringsbon", 34, Function() Leveringsbon(Services, "")))
+        soorten.Add(("Verkoopofferte", 51, Function() Offerte(Services, "")))
+        soorten.Add(("Orderbevestiging", 36, Function() Orderbevestiging(Services, "")))
+        soorten.Add(("Werkbon", 71, Function() Werkbon(Services, "")))
         ' Only document types the user has rights to are offered; the list may become empty.
-        soorten = soorten.Where(Function(s) VerkoopdocumentAan.Ja(GebruikerApp.GebruikersNummer, verkDoc.DocumentRechten(s.Nummer))).ToList
+        soorten = soorten.Where(Function(s) Services.Mag(s.Nummer, Aanmelding.Toegang.Toevoegen)).ToList
         ' Stop here, because the later index into soorten needs at least one entry.
         If soorten.Count = 0 Then Melding("Je mag in TALTENIX geen nieuwe documenten maken.") : Return
         ' The type of the current document is preselected; an unknown source gives an empty

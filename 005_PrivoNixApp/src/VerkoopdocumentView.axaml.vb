@@ -32,6 +32,7 @@ Partial Public Class VerkoopdocumentView
     Private _lijnKeuzes As LijnKeuzes
     Private _tabs As Paneeltabs
     Private _startpaneelGekozen As Boolean
+    Private _doelgetroffen As Object
     Private _herkomst As List(Of Herkomst)
     Private _herkomstVan As String
     Private _taalMetDeHand As Boolean
@@ -186,15 +187,15 @@ Partial Public Class VerkoopdocumentView
             Dim mailKnop = New Button With {.Content = "✉  Afspraak mailen naar klant en technieker", .Margin = New Thickness(0, 0, 8, 0)}
             mailKnop.Classes.Add("Primary")
             AddHandler mailKnop.Click, Async Sub(o As Object, e As RoutedEventArgs)
-                Await MailFuncties.Detecteren(_bon) : Await MailFuncties.Schrijven(_bon)
+                Await Afspraakmail.ToonAsync(Me, _diensten, _bon.Nummer)
             End Sub
             Dim terugKnop = New Button With {.Content = "←  Terug naar de planning"}
             terugKnop.Classes.Add("Terug")
             AddHandler terugKnop.Click, Async Sub(o As Object, e As RoutedEventArgs)
                 ' Leaving is cancelled when pending changes cannot be dealt with, so the user
                 ' stays on the bon.
-                If Not Await MagWegEnWijzigingenVerwerken() Then Exit Sub
-                MainWindow.VeiligeNavigatie(_terugNaar)
+                If Not Await MagWeggaanAsync() Then Exit Sub
+                _diensten.Ga(_terugNaar)
             End Sub
             knoppen.Children.Add(mailKnop) : knoppen.Children.Add(terugKnop)
             inhoud.Children.Add(knoppen)

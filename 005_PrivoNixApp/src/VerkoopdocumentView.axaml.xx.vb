@@ -36,11 +36,8 @@ Partial Public Class VerkoopdocumentView
         Dim klantAdres = Me.FindControl(Of TextBlock)("TxtKlantAdres")
         klantAdres.TextWrapping = TextWrapping.NoWrap
         klantAdres.TextTrimming = TextTrimming.CharacterEllipsis
-        AddHandler klantAdres.PropertyChanged,
-            Sub(s, e)
-                If Not e.IsEffectiveValueChange Then Return
-                TipZetten(klantAdres, CType(e.NewValue, String)?.Trim())
-            End Sub
+        Dim kopScope As New CompactHeaderScope(Nothing) With {.Owner = Me, .TextBlock = klantAdres}
+        AddHandler klantAdres.PropertyChanged, AddressOf kopScope.OnTextPropertyChanged
 
         Plaats(kop, klant, 0, 0, 1)
 
@@ -134,7 +131,8 @@ Partial Public Class VerkoopdocumentView
 
         ' Extra tekstvelden, naast elkaar
         Dim mogelijk = _bron.ExtraTekstvelden()
-        For Each t In mogelijk
+        kopScope.NamedTextBoxes = mogelijk
+        For Each t As (String, TextBox) In mogelijk
             teksten.ColumnDefinitions.Add(New ColumnDefinition(16, GridUnitType.Pixel))
             teksten.ColumnDefinitions.Add(New ColumnDefinition(1, GridUnitType.Star))
             Dim z As New StackPanel With {.Spacing = 6}
@@ -146,7 +144,7 @@ Partial Public Class VerkoopdocumentView
             teksten.Children.Add(z)
         Next
 
-        _tabs.Voeg("teksten", teksten, Function() _bron.SamenvattingTeksten(), Nothing)
+        _tabs.Voeg("teksten", teksten, Function() kopScope.BuildTekstenHeader(), Nothing)
 
         ' --- Extra: als tabblad, anders weg ---
         If _bron.ExtraAlsTabblad Then
@@ -305,7 +303,7 @@ Partial Public Class VerkoopdocumentView
         Dim gekozen = GekozenLijnen()
         Dim aangevinkt = Me.FindControl(Of DataGrid)("GridLijnen").SelectedItems _
             .OfType(Of LijnRij)().Count()
-        Dim open = _lijnen.Count(Function(r) r.Lijn.Volgnr > 0 AndAlso Not r.Lijn.IsDoorgeboekt)
+        Dim open = _lijnen.Where(Function(r) r.Lijn.Volgnr > 0 AndAlso Not r.Lijn.IsDoorgeboekt).Count()
         ' The partial action needs at least two open lines but not all of them. With 5 open lines
         ' and 3 chosen it shows; with all 5 chosen it hides, as the full action already covers
         ' every line.

@@ -67,12 +67,10 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       End Function
     If bron IsNot Nothing Then bron.Werfadres = werfadres
     If diensten IsNot Nothing Then
-      ' The address is passed as a function, so it is built from _adres only when called, not
-      ' during construction.
+      ' The address is passed as a function, so it is built from the chosen delivery address
+      ' only when called, not during construction.
       Dim knoppen = Kaartlinks.Knoppen(diensten,
-                                       Function() _adres.Straat &
-                                                  " " & _adres.Postcode &
-                                                  " " & _adres.Gemeente)
+                                       Function() Kaartlinks.Adresregel(werfadres()))
       Me.FindControl(Of StackPanel)("KaartKnoppen").Children.Add(knoppen)
     End If
     Dim gridLijnen = Me.FindControl(Of DataGrid)("GridLijnen")
@@ -83,7 +81,8 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
     AddHandler Me.FindControl(Of Button)("BtnInvoegStop").Click,
       Sub() ZetInvoegpunt(Nothing)
 
-    AddHandler gridLijnen.DoubleTapped, AddressOf OnRowTapped
+    Dim lijnmenu As New ContextMenuHandlers With {.View = Me, .LineGrid = gridLijnen, .MainGrid = gridLijnen}
+    AddHandler gridLijnen.DoubleTapped, AddressOf lijnmenu.OnRowTapped
 
     AddHandler gridLijnen.LoadingRow,
       Sub(sender As System.Object, e As DataGridRowEventArgs)
@@ -116,11 +115,11 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
     End If
     AddHandler Me.FindControl(Of Button)("BtnBtwNazicht").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await BtwNazichtAsync
+        Await BtwNakijkenAsync(False, True)
       End Sub
     AddHandler Me.FindControl(Of Button)("BtnBewaar").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await BewaarAsync(Bewaar.OpSlot)
+        Await BewaarAsync()
       End Sub
     AddHandler Me.FindControl(Of Button)("BtnAndereKlant").Click,
       Sub(sender As System.Object, e As RoutedEventArgs) KiesKlant
@@ -128,7 +127,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       AddressOf OpenRelatie
     AddHandler Me.FindControl(Of Button)("BtnProject").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await KiesProjectAsync
+        Await ProjectAsync()
       End Sub
     AddHandler Me.FindControl(Of Button)("BtnToevoegen").Click,
       Sub() Me.FindControl(Of ZoekVak)("ArtikelZoeker").Focus2
@@ -137,33 +136,33 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       Sub() TekstlijnToevoegen
     AddHandler Me.FindControl(Of Button)("BtnPdf").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await MaakPdfAsync
+        Await PdfAsync()
       End Sub
     AddHandler Me.FindControl(Of Button)("BtnActie").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await DoorboekAsync
+        Await ActieAsync(False)
       End Sub
     AddHandler Me.FindControl(Of Button)("BtnActie2").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await Doorboek2Async
+        Await ActieAsync(True)
       End Sub
     ' The same grid as gridLijnen; the menu and selection handlers attach to the lines grid.
     Dim gridKeuze = Me.FindControl(Of DataGrid)("GridLijnen")
     AddHandler gridKeuze.SelectionChanged, AddressOf ToonKeuze
     AddHandler Me.FindControl(Of Button)("BtnKeuzeActie").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await DoorboekKeuzeAsync
+        Await KeuzeActieAsync()
       End Sub
     AddHandler Me.FindControl(Of Button)("BtnKeuzeWissen").Click,
-      AddressOf ClearSelection
+      Sub() gridKeuze.SelectedItems.Clear()
     AddHandler Me.FindControl(Of Button)("BtnSelectieAanpassen").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
         Await SelectieAanpassenAsync
       End Sub
-    Dim mnuInvoegen As New MenuItem
+    Dim mnuInvoegen As New MenuItem With {.Header = _bron?.LijnKnopTekst, .IsVisible = _bron?.LijnKnopTekst <> ""}
     AddHandler mnuInvoegen.Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await InvoegenAsync
+        Await LijnKnopAsync()
       End Sub
 
     gridKeuze.ContextMenu = New ContextMenu
@@ -177,7 +176,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
                              ).DataContext, LijnRij))
         ' Nothing to open when the menu item's DataContext is not a line.
         If lijn Is Nothing Then Exit Sub
-        OpenDoorboekDetail(lijn)
+        OpenLijnAsync(lijn)
       End Sub
 
     Dim mnuHoger As New MenuItem With {.Header = "Omhoog (Alt+↑)"}
@@ -195,7 +194,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
 
     AddHandler mnuKopieer.Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await KopieerAsync
+        Await KopieerGekozenAsync()
       End Sub
     AddHandler mnuPlak.Click, Sub() PlakLijnen
     AddHandler mnuDupliceer.Click, Sub() DupliceerGekozen
@@ -208,9 +207,9 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       Async Sub(sender As System.Object, e As RoutedEventArgs)
         Await SelectieAanpassenAsync
       End Sub
-    AddHandler mnuHoger.Click, AddressOf MoveUp
-    AddHandler mnuLager.Click, AddressOf MoveDown
-    AddHandler mnuInvoegstop.Click, Sub() ZetInvoegpunt(Nothing)
+    AddHandler mnuHoger.Click, Sub() Verschuif(gridKeuze.SelectedItem, _lijnen.IndexOf(gridKeuze.SelectedItem) - 1)
+    AddHandler mnuLager.Click, Sub() Verschuif(gridKeuze.SelectedItem, _lijnen.IndexOf(gridKeuze.SelectedItem) + 1)
+    AddHandler mnuInvoegstop.Click, Sub() InvoegenBovenGekozen()
 
     gridKeuze.ContextMenu.Items.Add(New Separator)
     gridKeuze.ContextMenu.Items.Add(mnuLijnOpenen)
@@ -228,16 +227,13 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
 
     AddHandler Me.FindControl(Of Button)("BtnVersturen").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await VerstuurEmailAsync
+        Await VersturenAsync()
       End Sub
     AddHandler Me.FindControl(Of Button)("BtnTekenen").Click,
       Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await TekenenAsync
+        Await LatenTekenenAsync()
       End Sub
-    AddHandler Me.FindControl(Of Button)("BtnBestanden").Click,
-      Async Sub(sender As System.Object, e As RoutedEventArgs)
-        Await BestandenAsync
-      End Sub
+    AddHandler Me.FindControl(Of Button)("BtnBestanden").Click, AddressOf OnBestandenTonen
 
     AddHandler Me.FindControl(Of ScrollViewer)("InhoudScroll").SizeChanged,
       Sub(sender As System.Object, e As SizeChangedEventArgs) PasHoogteAan()
@@ -249,7 +245,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
         ' bubbling.
         Select Case True
           Case e.IsCopy
-            Await KopieerAsync
+            Await KopieerGekozenAsync()
             e.Handled = True
 
           Case e.KeyModifiers = KeyModifiers.Control AndAlso
@@ -264,7 +260,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
           ' Ctrl+Enter opent de gekozen lijn
           Case e.IsCtrlEnter
             ' Uses the same source as the context menu item; TryCast can pass Nothing here.
-            OpenDoorboekDetail(TryCast(mnuLijnOpenen.DataContext, LijnRij))
+            Await OpenLijnAsync(TryCast(mnuLijnOpenen.DataContext, LijnRij))
             e.Handled = True
 
           Case e.IsPageDown
@@ -347,7 +343,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
                      VtF($"{Vt(_bron.LijnKnopTekst).TrimEnd("…"c)} toevoegen (Ctrl+U)"))
       AddHandler btnExtraLijn.Click,
         Async Sub(s As Object, e As RoutedEventArgs)
-          Await _bron.VoegLijnToeAsync
+          Await LijnKnopAsync()
           Gewijzigd
         End Sub
 
@@ -392,12 +388,12 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
                                  "vorige versie.",
                        .Actie = AddressOf GeschiedenisAsync})
       End If
-      For Each actie In acties
+      For Each actie As Bronactie In acties
         ' Each closure keeps its own action and hands it this view.
         Dim a = actie
         alleActies.Add(New Documentactie With {.Tekst = a.Tekst,
                                                .Uitleg = a.Uitleg,
-                                               .Actie = Function() a.Actie(Me)})
+                                               .Actie = Function() BronactieAsync(a)})
       Next
       If _bron.NaarProjectMogelijk Then
         ' de lijnen naar het project (de nacalculatie)
@@ -446,6 +442,14 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
           Await LaadAsync()
         End Sub)
     End If
+  End Sub
+
+  ''' <summary>Geeft elk item van het lijnenmenu de gekozen lijn mee, net voor het menu opengaat.</summary>
+  Private Sub UpdateMenus(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Dim lijn = TryCast(Me.FindControl(Of DataGrid)("GridLijnen").SelectedItem, LijnRij)
+    For Each item As MenuItem In DirectCast(sender, ContextMenu).Items.OfType(Of MenuItem)
+      item.DataContext = lijn
+    Next
   End Sub
 
 End Class

@@ -40,13 +40,13 @@ Public Class VerkoopoffertesModule
         End Get
     End Property
 
-    Public Function Zichtbaar(diensten As PrivoNix.Aanmelding.Diensten) As Boolean Implements IModule.Zichtbaar
+    Public Function Zichtbaar(diensten As Diensten) As Boolean Implements IModule.Zichtbaar
         ' Visibility is checked against MenuId, so changing that number changes which permission
         ' grants read access to this entry.
         Return diensten.Mag(MenuId, PrivoNix.Aanmelding.Toegang.Lezen)
     End Function
 
-    Public Function MaakScherm(diensten As PrivoNix.Aanmelding.Diensten) As Avalonia.Controls.Control Implements IModule.MaakScherm
+    Public Function MaakScherm(diensten As Diensten) As Avalonia.Controls.Control Implements IModule.MaakScherm
         ' Each call builds a new view and passes it the services it received.
         Return New VerkoopoffertesView(diensten)
     End Function

@@ -312,7 +312,7 @@ Public Class VerlofView
 
         Dim doorvink As New WrapPanel()
 
-        For Each vink In vinkjes
+        For Each vink As CheckBox In vinkjes
             doorvink.Children.Add(vink)
         Next
 
@@ -327,7 +327,7 @@ Public Class VerlofView
 
                                                        Case 1, 2
 
-                                                           For Each vink In vinkjes
+                                                           For Each vink As CheckBox In vinkjes
 
                                                                vink.IsChecked = snelkeuze.SelectedIndex = 1
                                                            Next
@@ -337,7 +337,7 @@ Public Class VerlofView
                                                            ' people outside it are unticked.
                                                            Dim tot As List(Of Integer) = k.Ploegen(snelkeuze.SelectedIndex - 3).Medewerkers
 
-                                                           For Each vink In vinkjes
+                                                           For Each vink As CheckBox In vinkjes
 
                                                                vink.IsChecked = tot.Contains(CInt(vink.Tag))
                                                            Next
@@ -531,7 +531,7 @@ Public Class VerlofView
                                VertaalFuncties.VtF($"{r.Aantal} dagen geboekt ({r.Uren.ToString("0.##", Be)} u)"),
                                VertaalFuncties.VtF($"{r.Aantal} dag geboekt ({r.Uren.ToString("0.##", Be)} u)")) &
                             If(r.Dagen.Any(Function(x) Not x.Geboekt AndAlso x.Reden <> "weekend"),
-                               VertaalFuncties.VtF($", {r.Dagen.Count(Function(x) Not x.Geboekt AndAlso x.Reden <> "weekend")} overgeslagen"), "") & "."
+                               VertaalFuncties.VtF($", {r.Dagen.Where(Function(x) Not x.Geboekt AndAlso x.Reden <> "weekend").Count()} overgeslagen"), "") & "."
 
             ' The detail dialog only appears when a working day was skipped, so the reason stays
             ' visible after the form closes.

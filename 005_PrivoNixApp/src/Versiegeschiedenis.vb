@@ -37,7 +37,7 @@ Public Module Versiegeschiedenis
         panel.Children.Add(New TextBlock() With {
             .Text = $"{v.Tijd:dd/MM/yyyy HH:mm} · {If(v.Wie <> "", v.Wie, "?")} · {BronTekst(v.Bron)}",
             .FontWeight = FontWeight.SemiBold})
-        Dim samenvatting = Kaart.T(v.Samenvatting, "Muted")
+        Dim samenvatting = Kaart.CreateTextBlock(v.Samenvatting, "Muted")
         samenvatting.TextWrapping = TextWrapping.Wrap
         samenvatting.FontSize = 12
         panel.Children.Add(samenvatting)
@@ -132,8 +132,8 @@ Public Module Versiegeschiedenis
             .Value = gesorteerd.Count - 1}
 
         Dim eerste As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,*")}
-        Dim eersteTekst = Kaart.T(gesorteerd.First().Tijd.ToString("dd/MM/yyyy HH:mm"), "Muted")
-        Dim laatsteTekst = Kaart.T("nu", "Muted")
+        Dim eersteTekst = Kaart.CreateTextBlock(gesorteerd.First().Tijd.ToString("dd/MM/yyyy HH:mm"), "Muted")
+        Dim laatsteTekst = Kaart.CreateTextBlock("nu", "Muted")
         laatsteTekst.HorizontalAlignment = HorizontalAlignment.Right
         eerste.Children.Add(eersteTekst)
         Grid.SetColumn(laatsteTekst, 1)
@@ -143,7 +143,7 @@ Public Module Versiegeschiedenis
         lijst.ItemsSource = versies.Select(Function(v) _
             New ListBoxItem() With {.Tag = v, .Content = Regel(v)}).ToList()
 
-        Dim inhoud = Kaart.T("", "FieldLabel")
+        Dim inhoud = Kaart.CreateTextBlock("", "FieldLabel")
         inhoud.TextWrapping = TextWrapping.Wrap
         Dim bijlage As New StackPanel() With {.Spacing = 4}
         Dim terugzetten As New Button() With {.Content = "Terugzetten naar deze versie",
@@ -151,7 +151,7 @@ Public Module Versiegeschiedenis
         terugzetten.Classes.Add("Secondary")
         ToolTip.SetTip(terugzetten, If(terugzettingFout <> "", terugzettingFout,
             "Het document wordt weer zoals in deze versie (kop, lijnen en teksten). De huidige stand blijft in de geschiedenis staan, zodat je ook dit ongedaan kan maken."))
-        Dim terugzetText = Kaart.T(If(terugzettingFout <> "",
+        Dim terugzetText = Kaart.CreateTextBlock(If(terugzettingFout <> "",
             Vt("Terugzetten kan niet: ") & Vt(terugzettingFout),
             "Kies een versie op de tijdlijn of in de lijst; rechts zie je wat er sindsdien veranderde."), "Muted")
         terugzetText.TextWrapping = TextWrapping.Wrap
@@ -171,10 +171,10 @@ Public Module Versiegeschiedenis
                 terugzetten.IsEnabled = (terugzettingFout = "" AndAlso Not isLaatste)
 
                 If isLaatste Then
-                    bijlage.Children.Add(Kaart.T("Dit is de huidige stand.", "Muted"))
+                    bijlage.Children.Add(Kaart.CreateTextBlock("Dit is de huidige stand.", "Muted"))
                     Return
                 End If
-                bijlage.Children.Add(Kaart.T("Laden…", "Muted"))
+                bijlage.Children.Add(Kaart.CreateTextBlock("Laden…", "Muted"))
 
                 Try
                     Dim verschil As List(Of VersieVerschil)
@@ -183,19 +183,19 @@ Public Module Versiegeschiedenis
                     ' text is added.
                     bijlage.Children.Clear()
                     If verschil.Count = 0 Then
-                        bijlage.Children.Add(Kaart.T("Geen verschil met nu.", "Muted"))
+                        bijlage.Children.Add(Kaart.CreateTextBlock("Geen verschil met nu.", "Muted"))
                         Return
                     End If
-                    bijlage.Children.Add(Kaart.T(VtF($"Sindsdien veranderd ({verschil.Count}): toen → nu"), "Muted"))
+                    bijlage.Children.Add(Kaart.CreateTextBlock(VtF($"Sindsdien veranderd ({verschil.Count}): toen → nu"), "Muted"))
 
                     ' Output is capped at 60 groups of 20 fields, so at most 1200 change lines
                     ' are added, however large the difference is.
                     For Each groep In verschil.GroupBy(Function(x) x.Waar).Take(60)
-                        Dim groepskop = Kaart.T(groep.Key, "FieldLabel")
+                        Dim groepskop = Kaart.CreateTextBlock(groep.Key, "FieldLabel")
                         groepskop.Margin = New Thickness(0, 6, 0, 0)
                         bijlage.Children.Add(groepskop)
                         For Each x In groep.Take(20)
-                            Dim tekst = Kaart.T($"{Vt(x.Veld)}: {Kort(x.Toen)}  →  {Kort(x.Nu)}")
+                            Dim tekst = Kaart.CreateTextBlock($"{Vt(x.Veld)}: {Kort(x.Toen)}  →  {Kort(x.Nu)}")
                             tekst.TextWrapping = TextWrapping.Wrap
                             tekst.Margin = New Thickness(12, 0, 0, 0)
                             bijlage.Children.Add(tekst)
@@ -203,7 +203,7 @@ Public Module Versiegeschiedenis
                     Next
                 Catch ex As Exception
                     bijlage.Children.Clear()
-                    bijlage.Children.Add(Kaart.T(Vt("Vergelijken lukte niet: ") & ex.Message, "Muted"))
+                    bijlage.Children.Add(Kaart.CreateTextBlock(Vt("Vergelijken lukte niet: ") & ex.Message, "Muted"))
                 End Try
             End Function
 

@@ -30,10 +30,10 @@ Public Class VoorraadFicheView
         ' none.
         AddHandler terug.Click, Sub(s, e) _diensten.Ga(If(_terugNaar, Lijstschermen.OpLijst(New VoorraadView(_diensten))))
         Dim kopTekst As New StackPanel With {.Spacing = 4}
-        kopTekst.Children.Add(Kaart.T($"{f.Code} · {f.Omschrijving}", "PageTitle"))
+        kopTekst.Children.Add(Kaart.CreateTextBlock($"{f.Code} · {f.Omschrijving}", "PageTitle"))
         ' Empty parts are filtered out so no doubled " · " separators appear. The purchase price
         ' is left out when cost prices are hidden.
-        kopTekst.Children.Add(Kaart.T(String.Join(" · ",
+        kopTekst.Children.Add(Kaart.CreateTextBlock(String.Join(" · ",
                                                   {VtF($"{f.Totaal:#,##0.##} {f.Eenheid} in voorraad"),
                                                    If(_diensten.KostprijzenVerborgen, "", VtF($"aankoopprijs {Fmt.Prijs(f.Aankoopprijs)}")),
                                                    If(f.Leverancier <> "", Vt("leverancier ") & f.Leverancier & If(f.RefLeverancier <> "", $" ({f.RefLeverancier})", ""), ""),
@@ -77,10 +77,10 @@ Public Class VoorraadFicheView
         ' Per locatie: met de nodige rechten de knoppen Bij / af en Verplaatsen, aansturend
         ' op de gekozen locatie hieronder (de eerste zolang er niets gekozen is).
         Dim perLoc As New DockPanel With {.LastChildFill = False}
-        perLoc.Children.Add(Kaart.T("Per locatie", "SectionTitle"))
+        perLoc.Children.Add(Kaart.CreateTextBlock("Per locatie", "SectionTitle"))
         ' The buttons appear when either of the two permissions allows Toevoegen.
         If _diensten.Mag(55, Erp.Aanmelding.Toegang.Toevoegen) OrElse _diensten.Mag(54, Erp.Aanmelding.Toegang.Toevoegen) Then
-            Kaart.T("", "Muted")
+            Kaart.CreateTextBlock("", "Muted")
             ' De BijAf-/verplaats-dialoog op de gekozen locatie (de eerste zolang er niets
             ' gekozen is), waarna het fiche herladen wordt als de dialoog iets deed.
             Dim doeBijAfOpGekozen = Async Function(werk As Func(Of Erp.Voorraad.VoorraadRij, Task(Of String))) As Task
@@ -114,9 +114,9 @@ Public Class VoorraadFicheView
             Dim res As New StackPanel With {.Spacing = 2, .Margin = New Thickness(0, 0, 0, 12)}
             ' The title carries the total reserved quantity. For example, reservations of 2 and
             ' 3.5 give 5.5.
-            res.Children.Add(Kaart.T(VtF($"Reservaties ({f.Reservaties.Sum(Function(r) r.Aantal):#,##0.##})"), "SectionTitle"))
+            res.Children.Add(Kaart.CreateTextBlock(VtF($"Reservaties ({f.Reservaties.Sum(Function(r) r.Aantal):#,##0.##})"), "SectionTitle"))
             For Each r As Erp.Voorraad.Reservatie In f.Reservaties
-                res.Children.Add(Kaart.T(VtF($"{r.Aantal:#,##0.##} op {r.Locatie}{If(r.Plaats <> "", " " & r.Plaats, "")} · {If(r.DocumentType = 7, Vt("werkbon"), Vt("document"))} {r.Document}") &
+                res.Children.Add(Kaart.CreateTextBlock(VtF($"{r.Aantal:#,##0.##} op {r.Locatie}{If(r.Plaats <> "", " " & r.Plaats, "")} · {If(r.DocumentType = 7, Vt("werkbon"), Vt("document"))} {r.Document}") &
                                          If(r.Project <> "", VtF($" · project {r.Project}"), "") &
                                          If(r.Klant <> "", $" · {r.Klant}", "") &
                                          If(r.Tot.HasValue, VtF($" · tot {r.Tot.Value:dd/MM/yyyy}"), "")))
@@ -124,7 +124,7 @@ Public Class VoorraadFicheView
             Grid.SetRow(res, 3) : hoofdGrid.Children.Add(res)
         End If
 
-        Dim histTitel = Kaart.T(VtF($"Historiek (laatste {hist.Count})"), "SectionTitle")
+        Dim histTitel = Kaart.CreateTextBlock(VtF($"Historiek (laatste {hist.Count})"), "SectionTitle")
         Grid.SetRow(histTitel, 4) : hoofdGrid.Children.Add(histTitel)
         beweg.Margin = New Thickness(0, 4, 0, 0)
         Grid.SetRow(beweg, 5) : hoofdGrid.Children.Add(beweg)
@@ -138,7 +138,7 @@ Public Class VoorraadFicheView
             f = Await _diensten.Voorraadbeheer.FicheAsync(_artId, _artType)
             ' An unknown article shows a message and skips the history fetch and Bouw.
             If f Is Nothing Then
-                Content = Kaart.T("Dit artikel staat niet (meer) in de voorraad.", "Muted")
+                Content = Kaart.CreateTextBlock("Dit artikel staat niet (meer) in de voorraad.", "Muted")
                 Exit Function
             End If
             ' History is capped at 500 movements. The section title shows the actual count, so it
@@ -146,7 +146,7 @@ Public Class VoorraadFicheView
             hist = Await _diensten.Voorraadbeheer.HistoriekAsync(_artId, _artType, 500)
             Bouw(f, hist)
         Catch ex As Exception
-            Content = Kaart.T(Vt("Laden mislukt: ") & ex.Message, "Muted")
+            Content = Kaart.CreateTextBlock(Vt("Laden mislukt: ") & ex.Message, "Muted")
         Finally
             ' Runs on every path, including the not-found and failed ones, so Geladen completes
             ' after the first load. Reloads after a dialog call this again, and TrySetResult then

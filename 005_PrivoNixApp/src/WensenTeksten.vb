@@ -92,7 +92,7 @@ Public NotInheritable Class WensenTeksten
 
     ''' <summary>De statusetiket van een wens, met de versie waarin ze gebeurt.</summary>
     Public Shared Function StatusBadge(w As Wens) As Border
-        Dim kleuren = Kleuren(w.Status)
+        Dim kleuren = WensenTeksten.Kleuren(w.Status)
         Return Badge(StatusMetVersie(w), kleuren.Sterk, kleuren.Zacht)
     End Function
 

@@ -284,7 +284,7 @@ Public Class WensenView
         stack.Children.Add(rij)
 
         If ex.Probleem = WensenProbleem.NietIngesteld Then
-            For Each regel In {"Hier dien je wensen in voor de ERP en zie je wat andere klanten vroegen, en wat Taltenix ermee doet.",
+            For Each regel As String In {"Hier dien je wensen in voor de ERP en zie je wat andere klanten vroegen, en wat Taltenix ermee doet.",
                                VtF($"1.  Vraag een sleutel aan Taltenix ({"support@leverancier.example"})."),
                                "2.  Vul ze één keer in bij Beheer › Bedrijfsinstellingen › Extensies › Wensen en ideeën. Dan heeft iedereen van jullie bedrijf ze."}
                 Dim regelTekst = Kaart.CreateTextBlock(regel, "Body")

@@ -289,6 +289,12 @@ Partial Public Class WerkbonBron
     Return If(t.HasValue, t.Value.ToString("hh\:mm"), "")
   End Function
 
+  ' Een leesbaar uur komt netjes als uu:mm in het veld; onleesbare tekst blijft staan.
+  Private Shared Sub MaakUurOp(veld As TextBox)
+    Dim uur = LeesUur(veld.Text)
+    If uur.HasValue Then veld.Text = UurTekst(uur)
+  End Sub
+
   ' de lijnknop voegt uren toe
   Public Overrides Function LijnKnopAsync(vanaf As Control, doc As Verkoopdocument) As Task(Of DocumentLijn)
     Return UrenAsync(vanaf, doc, Nothing)

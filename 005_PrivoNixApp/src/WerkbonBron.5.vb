@@ -42,7 +42,7 @@ Partial Public Class WerkbonBron
         Dim overgeslagen As New List(Of String)
         Dim toegevoegd = 0
 
-        For Each bestand In bestanden
+        For Each bestand As IStorageFile In bestanden
             ' A failure on one file is recorded with its name and the loop carries on with the
             ' rest.
             Try

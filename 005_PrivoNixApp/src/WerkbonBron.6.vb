@@ -8,6 +8,21 @@ Imports Avalonia.Media
 Partial Public Class WerkbonBron
     Inherits DocumentBron
 
+    ' De werknemer van de aanmelder (zijn voorkeur in het ERP).
+    Private Function IsStandaardTechnieker(w As Werknemer) As Boolean
+        Return w.Id = _voorkeuren.WerknemerId
+    End Function
+
+    ' De eerste technieker op de werkbon.
+    Private Function IsEersteGekozen(w As Werknemer) As Boolean
+        Return _gekozen.Count > 0 AndAlso w.Id = _gekozen(0)
+    End Function
+
+    ' Het contract van de laatste urenlijn.
+    Private Function IsLaatsteContract(c As Contract) As Boolean
+        Return c.Id = _laatsteContract
+    End Function
+
     ''' <summary>
     ''' Een dialoog om één urenregel te maken of te wijzigen.
     ''' </summary>
@@ -74,7 +89,7 @@ Partial Public Class WerkbonBron
                                                     Dim gekozen As Werknemer = werknemerOf.Invoke()
                                                     If gekozen IsNot Nothing Then
                                                         arbeidKeuze.SelectedItem = If(_lijsten.Arbeid.FirstOrDefault(Function(a As Arbeid) a.Id = gekozen.ArbeidId), arbeidKeuze.SelectedItem)
-                                                        vervoerKeuze.SelectedIndex = Math.Max(0, Array.FindIndex(WerkbonRegels.Vervoersoorten, Function(v As (Integer, String)) v.Item1 = gekozen.Vervoer))
+                                                        vervoerKeuze.SelectedIndex = Math.Max(0, Array.FindIndex(WerkbonRegels.Vervoersoorten, Function(v As (Integer, String)) v.Item1 = gekozen.StandaardVervoer))
                                                     End If
                                                     toonPrijs.Invoke()
                                                 End Sub
@@ -92,7 +107,7 @@ Partial Public Class WerkbonBron
         End If
         If werknemerOf.Invoke() IsNot Nothing Then
             arbeidKeuze.SelectedItem = If(_lijsten.Arbeid.FirstOrDefault(Function(a As Arbeid) a.Id = werknemerOf.Invoke().ArbeidId), _lijsten.Arbeid.FirstOrDefault())
-            vervoerKeuze.SelectedIndex = Math.Max(0, Array.FindIndex(WerkbonRegels.Vervoersoorten, Function(v As (Integer, String)) v.Item1 = werknemerOf.Invoke().Vervoer))
+            vervoerKeuze.SelectedIndex = Math.Max(0, Array.FindIndex(WerkbonRegels.Vervoersoorten, Function(v As (Integer, String)) v.Item1 = werknemerOf.Invoke().StandaardVervoer))
         End If
 
         ' wijzigen: de waarden van de bestaande regel tonen

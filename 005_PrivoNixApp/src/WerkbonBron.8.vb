@@ -120,7 +120,7 @@ Partial Public Class WerkbonBron
         AddHandler _km.TextChanged, Sub(s, e) gewijzigd()
         AddHandler _forfait.TextChanged, Sub(s, e) gewijzigd()
         AddHandler _kmFactureren.IsCheckedChanged, Sub(s, e) gewijzigd()
-        _staat = Kaart.T("", "Muted")
+        _staat = Kaart.CreateTextBlock("", "Muted")
         _staat.TextWrapping = TextWrapping.Wrap
         ' de verplaatsing: de km en het vast bedrag
         Dim verplaatsing = New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 6}
@@ -152,7 +152,7 @@ Partial Public Class WerkbonBron
                                       .RowDefinitions = New RowDefinitions("Auto,Auto")}
         Dim voegToe = Sub(titel As String, inhoud As Control, kolom As Integer)
                           Dim vak = New StackPanel() With {.Spacing = 4}
-                          vak.Children.Add(Kaart.T(titel, "Muted"))
+                          vak.Children.Add(Kaart.CreateTextBlock(titel, "Muted"))
                           vak.Children.Add(inhoud)
                           Grid.SetColumn(vak, kolom)
                           raster.Children.Add(vak)

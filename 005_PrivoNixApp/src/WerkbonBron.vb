@@ -92,7 +92,7 @@ Partial Public Class WerkbonBron
 
 	Private _lijnenBij As New List(Of Integer)
 
-	Public Property Vooraf As (Datum As Date, AanwArt As TimeSpan?, AanwK As TimeSpan?, Conctrct As Integer)?
+	Public Property Vooraf As (Datum As Date, Start As TimeSpan?, Eind As TimeSpan?, PersoneelId As Integer)?
 
 	Private Const OptieBestand = "WorkdocSettings.xml"
 	Private Const OptieScherm = "FWorkDoc"
@@ -168,7 +168,7 @@ Partial Public Class WerkbonBron
 
 	Public Overrides ReadOnly Property DoorboekSoort As SqlDocumentacties.Soort?
 		Get
-			Return SqlDocumentacties.Soort.Uitvoering
+			Return SqlDocumentacties.Soort.Werkbon
 		End Get
 	End Property
 
@@ -274,6 +274,11 @@ Partial Public Class WerkbonBron
 
 	Public Overrides Function ToevoegbalkExtra() As Control
 		Return _afboeken
+	End Function
+
+	' De naam van een gekozen werknemer; "" als hij niet in de lijst staat.
+	Private Function WerknemerNaam(id As Integer) As String
+		Return If(_lijsten.Werknemers.FirstOrDefault(Function(w) w.Id = id)?.Naam, "")
 	End Function
 
 	''' <summary>

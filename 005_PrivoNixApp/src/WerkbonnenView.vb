@@ -81,8 +81,8 @@ Public Class WerkbonnenView
         bovenknoppen.Children.Add(nieuw)
 
         Dim titel As New StackPanel With {.Spacing = 4}
-        titel.Children.Add(Kaart.T("Werkbonnen", "PageTitle"))
-        Dim uitleg = Kaart.T("Wat moet er gebeuren, wie doet het, en wat werd er " &
+        titel.Children.Add(Kaart.CreateTextBlock("Werkbonnen", "PageTitle"))
+        Dim uitleg = Kaart.CreateTextBlock("Wat moet er gebeuren, wie doet het, en wat werd er " &
             "gebruikt en gepresteerd? Dubbelklik of Enter opent de werkbon; kies er een " &
             "of meer en klik Factureren.", "PageSubtitle")
         uitleg.TextWrapping = TextWrapping.Wrap

@@ -5,6 +5,7 @@ Imports Avalonia.Layout
 Imports Avalonia.Media
 Imports Avalonia.Threading
 Imports PrivoNix.Aanmelding
+Imports PrivoNix.Gebruikers
 ''' <summary>
 ''' Fiche van één werknemer. De titel toont het nummer, de functie, de afdeling, de anciënniteit
 ''' en de foto. Kaartjes tonen de uren, het verlof, de open werkbonnen, de laatste werkdag en de
@@ -34,7 +35,7 @@ Public Class WerknemerView
         _diensten = diensten : _id = id
         ' A new record needs write access, and an existing one needs edit access. Without it,
         ' the save button is hidden.
-        _mag = _diensten.Mag(Recht.Personeel, If(id = 0, Toegang.Schrijven, Toegang.Bewerken))
+        _mag = _diensten.Mag(TaltenixMenu.Personeel, If(id = 0, Toegang.Schrijven, Toegang.Bewerken))
         _bewaar.Classes.Add("Primary") : _bewaar.IsVisible = _mag
         AddHandler _bewaar.Click, Async Sub(s, e) Await BewaarAsync()
         Me.Content = _inhoud
@@ -330,7 +331,7 @@ Public Class WerknemerView
             ' date) and after the creation date. With no creation date, the comparison is
             ' against Date.MinValue, so any date passes.
             Dim keuring As Date? = If(TypeOf medisch Is Date AndAlso (Not TypeOf inDienst Is Date OrElse CDate(medisch) > CDate(inDienst)) AndAlso
-                CDate(medisch).Date > If(_fiche.AangemaaktOp, Nothing).Date, CType(CDate(medisch), Date?), Nothing)
+                CDate(medisch).Date > If(_fiche.AangemaaktOp, Date.MinValue).Date, CType(CDate(medisch), Date?), Nothing)
             ' Any date before today plus 31 days counts as soon, including dates already past.
             ' From 1 March, a date of 31 March turns the card red, but 1 April does not.
             Dim binnenkort = keuring.HasValue AndAlso keuring.Value.Date < Date.Today.AddDays(31)

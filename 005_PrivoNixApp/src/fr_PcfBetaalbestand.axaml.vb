@@ -5,6 +5,7 @@ Imports PrivoNix.Componenten
 Imports PrivoNix.Contract
 Imports PrivoNix.Data
 Imports PrivoNix.Util
+Imports PrivoNix.Documenten
 
 Public Class TeBetalenRij
     Implements INotifyPropertyChanged

@@ -274,3 +274,68 @@ CREATE OR REPLACE VIEW sys.parameters AS
 CREATE OR REPLACE VIEW sys.databases AS
   SELECT v.naam::citext AS name, v.id AS database_id, 0 AS state, 0::smallint AS is_read_only
   FROM (VALUES ('master', 1), ('tempdb', 2), ('model', 3), ('msdb', 4), (public.tsql_basisdb(), 5), (public.tsql_basisdb() || 'SYSTEM', 6)) AS v (naam, id);
+
+-- The host database's stored procedures that the program calls by name (RPC: the executor runs the function of the
+-- same schema and name with lower-cased named arguments). Written from their callers; they read the tables as the
+-- program itself reads them (SqlProjecten.Analyse, UblFactuur).
+
+-- VAT of a document per VAT code, on the line amounts after the customer and payment discount (as UblFactuur reckons it);
+-- document types: 0 invoice (with its type), 1 delivery note, 4 sales estimate
+CREATE OR REPLACE FUNCTION taltenix.spcollecttotalspervatcode(documentid text, documenttype integer, datefrom timestamp, dateto timestamp, country integer,
+  "type" integer, round2decimals integer DEFAULT 0) RETURNS TABLE (vatcode integer, percentage numeric, totexcl numeric, totvat numeric) LANGUAGE plpgsql STABLE AS $$
+BEGIN
+  RETURN QUERY
+  WITH kop AS (
+    SELECT coalesce(k.customer_discount, 0) AS kk, coalesce(k.payment_discount, 0) AS bk, 0::numeric AS rk FROM taltenix.invoice AS k WHERE $2 = 0 AND k.id = $1 AND k."type" = $6
+    UNION ALL SELECT coalesce(k.customer_discount, 0), coalesce(k.payment_discount, 0), coalesce(k.returning_costs, 0) FROM taltenix.delivery AS k WHERE $2 = 1 AND k.id = $1
+    UNION ALL SELECT coalesce(k.customer_discount, 0), coalesce(k.payment_discount, 0), 0 FROM taltenix.sales_estimate AS k WHERE $2 = 4 AND k.id = $1),
+  lijn AS (
+    SELECT l.vat_code, coalesce(l.quantity, 0) AS q, coalesce(l.unit_price, 0) AS p, coalesce(l.auvibel, 0) + coalesce(l.recupel_excl, 0) + coalesce(l.bebat, 0) AS b
+    FROM taltenix.invoice_line AS l WHERE $2 = 0 AND l.invoice_id = $1 AND l."type" = $6
+    UNION ALL SELECT l.vat_code, coalesce(l.quantity, 0), coalesce(l.unit_price, 0), coalesce(l.auvibel, 0) + coalesce(l.recupel_excl, 0) + coalesce(l.bebat, 0)
+    FROM taltenix.delivery_line AS l WHERE $2 = 1 AND l.invoice_id = $1
+    UNION ALL SELECT l.vat_code, coalesce(l.quantity, 0), coalesce(l.unit_price, 0), coalesce(l.auvibel, 0) + coalesce(l.recupel_excl, 0) + coalesce(l.bebat, 0)
+    FROM taltenix.sales_estimate_line AS l WHERE $2 = 4 AND l.invoice_id = $1),
+  per AS (
+    SELECT l.vat_code AS c, round(sum(CASE WHEN coalesce($7, 0) <> 0 THEN round(l.q * l.p, 2) ELSE l.q * l.p END * (1 - kop.kk / 100) * (1 - kop.bk / 100) * (1 - kop.rk / 100) + l.q * l.b), 2) AS excl
+    FROM lijn AS l CROSS JOIN kop GROUP BY l.vat_code)
+  SELECT per.c, coalesce(v.percentage, 0), per.excl, round(per.excl * coalesce(v.percentage, 0) / 100, 2)
+  FROM per LEFT JOIN taltenix_sys.vat_code AS v ON v.id = per.c ORDER BY 1;
+END $$;
+
+-- a project's result per cost kind: estimate (linked estimates), extra sales (invoiceable follow-up), cost (follow-up), profit and profit %
+CREATE OR REPLACE FUNCTION taltenix.spprojecttotals(projectid text) RETURNS TABLE (
+  estimatematerial numeric, estimatelab numeric, estimateequipment numeric, estimatesubcontract numeric, estimateextra numeric, estimatetransport numeric,
+  prjsalesmaterial numeric, prjsaleslab numeric, prjsalesequipment numeric, prjsalessubcontract numeric, prjsalesextra numeric, prjsalestransport numeric,
+  prjcostmaterial numeric, prjcostlab numeric, prjcostequipment numeric, prjcostsubcontract numeric, prjcostextra numeric, prjcosttransport numeric,
+  profitmaterial numeric, profitlabor numeric, profitequipment numeric, profitsubcontract numeric, profitextra numeric, profittransport numeric,
+  profitpercmaterial numeric, profitperclab numeric, profitpercequipment numeric, profitpercsubcontract numeric, profitpercextra numeric, profitperctransport numeric,
+  estimatetotprice numeric, prjsalestotal numeric, prjcosttotal numeric, profittotal numeric, profitperctotal numeric) LANGUAGE plpgsql STABLE AS $$
+DECLARE e numeric[]; s numeric[]; k numeric[]; w numeric[] := '{}'; pc numeric[] := '{}'; et numeric; st numeric; kt numeric; i integer; uv numeric; tv numeric; uk numeric; tk numeric;
+BEGIN
+  -- kinds in order: material (and element), labour, equipment, subcontract, extra (diversen), transport
+  SELECT ARRAY[coalesce(sum(ei.total_costprice_material * (1 + coalesce(ei.factor_material, 0) / 100)), 0), coalesce(sum(ei.total_costprice_labor * (1 + coalesce(ei.factor_labor, 0) / 100)), 0),
+               coalesce(sum(ei.total_costprice_equipment * (1 + coalesce(ei.factor_equipment, 0) / 100)), 0), coalesce(sum(ei.total_costprice_subcontract * (1 + coalesce(ei.factor_subcontract, 0) / 100)), 0),
+               coalesce(sum(ei.extra_cost), 0), 0]
+    INTO e FROM taltenix.project_estimates AS pe JOIN taltenix.estimate_item AS ei ON ei.estimate_id = pe.estimate_id WHERE pe.project_id = $1;
+  SELECT coalesce(sum(es.total_price), 0) INTO et FROM taltenix.project_estimates AS pe JOIN taltenix.estimate AS es ON es.id = pe.estimate_id WHERE pe.project_id = $1;
+  SELECT ARRAY[coalesce(sum(f.total_salesprice) FILTER (WHERE f.invoice = 1 AND f.art_type IN (1, 5)), 0), 0, coalesce(sum(f.total_salesprice) FILTER (WHERE f.invoice = 1 AND f.art_type = 3), 0),
+               coalesce(sum(f.total_salesprice) FILTER (WHERE f.invoice = 1 AND f.art_type = 4), 0), coalesce(sum(f.total_salesprice) FILTER (WHERE f.invoice = 1 AND coalesce(f.art_type, 0) NOT IN (1, 3, 4, 5)), 0), 0],
+         ARRAY[coalesce(sum(f.total_costprice) FILTER (WHERE f.art_type IN (1, 5)), 0), 0, coalesce(sum(f.total_costprice) FILTER (WHERE f.art_type = 3), 0),
+               coalesce(sum(f.total_costprice) FILTER (WHERE f.art_type = 4), 0), coalesce(sum(f.total_costprice) FILTER (WHERE coalesce(f.art_type, 0) NOT IN (1, 3, 4, 5)), 0), 0]
+    INTO s, k FROM taltenix.followup_cost AS f WHERE f.project_id = $1;
+  SELECT coalesce(sum(l.total_salesprice) FILTER (WHERE l.invoice = 1), 0), coalesce(sum(l.total_transport_salesprice) FILTER (WHERE l.invoice = 1), 0),
+         coalesce(sum(l.total_costprice), 0), coalesce(sum(l.total_transport_costprice), 0)
+    INTO uv, tv, uk, tk FROM taltenix.followup_labor_analytical AS l WHERE l.project_id = $1;
+  s[2] := uv; s[6] := tv; k[2] := uk; k[6] := tk;
+  FOR i IN 1..6 LOOP
+    e[i] := round(e[i], 4);
+    w[i] := e[i] + s[i] - k[i];
+    pc[i] := CASE WHEN e[i] + s[i] <> 0 THEN round(w[i] / (e[i] + s[i]) * 100, 2) ELSE 0 END;
+  END LOOP;
+  st := s[1] + s[2] + s[3] + s[4] + s[5] + s[6];
+  kt := k[1] + k[2] + k[3] + k[4] + k[5] + k[6];
+  RETURN QUERY SELECT e[1], e[2], e[3], e[4], e[5], e[6], s[1], s[2], s[3], s[4], s[5], s[6], k[1], k[2], k[3], k[4], k[5], k[6],
+    w[1], w[2], w[3], w[4], w[5], w[6], pc[1], pc[2], pc[3], pc[4], pc[5], pc[6],
+    et, st, kt, et + st - kt, CASE WHEN et + st <> 0 THEN round((et + st - kt) / (et + st) * 100, 2) ELSE 0 END;
+END $$;

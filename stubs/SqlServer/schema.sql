@@ -331,6 +331,13 @@ CREATE TABLE taltenix."system" (
   fl_invoice_setflsentmanually integer,
   fl_invoice_transferinvoiceid integer,
   fl_invoice_vatrequired integer,
+  fl_invoice_accountrequired integer,
+  fl_invoice_remarknotpassing integer,
+  fl_delivery_remarknotpassing integer,
+  fl_delivery_statetomemo integer,
+  fl_salesestimate_remarknotpassing integer,
+  fl_estimate_statetomemo integer,
+  fl_order_remarkrequired integer,
   fl_maintenance_createdirnamenr integer,
   fl_multiple_invoices integer,
   fl_ordercustomer_transferordercustomerid integer,
@@ -750,7 +757,7 @@ CREATE TABLE taltenix."order" (
   memo integer,
   name citext,
   order_contact citext,
-  order_type integer,
+  order_type citext,
   origin citext,
   param1 citext,
   param2 citext,
@@ -2519,9 +2526,16 @@ CREATE TABLE taltenix.location_position (
 );
 
 CREATE TABLE taltenix.revision_values (
+  al numeric(18,4),
+  cu numeric(18,4),
+  e310 numeric(18,4),
+  e340 numeric(18,4),
+  fp numeric(18,4),
   i numeric(18,4),
   i2021 numeric(18,4),
   "month" integer,
+  pl numeric(18,4),
+  s numeric(18,4),
   ts_crea timestamp(3),
   ts_modif timestamp(3),
   user_crea citext,
@@ -2761,8 +2775,48 @@ CREATE TABLE taltenix.workdoc_pictures (
 );
 
 CREATE TABLE taltenix.project_revision (
+  a numeric(18,4),
+  a1 numeric(18,4),
+  al numeric(18,4),
+  "as" numeric(18,4),
+  b numeric(18,4),
+  b1 numeric(18,4),
+  b2 numeric(18,4),
+  b3 numeric(18,4),
+  b4 numeric(18,4),
+  b5 numeric(18,4),
+  b6 numeric(18,4),
+  c numeric(18,4),
+  c1 numeric(18,4),
+  cu numeric(18,4),
+  d numeric(18,4),
+  e numeric(18,4),
+  e310 numeric(18,4),
+  e340 numeric(18,4),
+  f numeric(18,4),
+  fp numeric(18,4),
+  i numeric(18,4),
+  i2021 numeric(18,4),
+  isti1 numeric(18,4),
+  isti2 numeric(18,4),
+  isti3 numeric(18,4),
+  isti4 numeric(18,4),
+  isti5 numeric(18,4),
+  isti6 numeric(18,4),
+  istilabel1 citext,
+  istilabel2 citext,
+  istilabel3 citext,
+  istilabel4 citext,
+  istilabel5 citext,
+  istilabel6 citext,
   j0 numeric(18,4),
+  pl numeric(18,4),
+  pl1 numeric(18,4),
   project_id citext,
+  s numeric(18,4),
+  s0 numeric(18,4),
+  s1 numeric(18,4),
+  ts_crea timestamp(3),
   ts_modif timestamp(3),
   type_revision integer,
   user_crea citext,
@@ -3110,13 +3164,13 @@ CREATE TABLE taltenix.invoice_overdue_docs (
 );
 
 CREATE TABLE taltenix.project_totals (
-  finished_projectleader citext,
+  finished_projectleader numeric(18,4),
   project_id citext,
   ts_crea timestamp(3),
   ts_modif timestamp(3),
   user_crea citext,
   user_modif citext,
-  working_expense citext
+  working_expense numeric(18,4)
 );
 
 CREATE TABLE taltenix.project_revision_250 (
@@ -3333,6 +3387,7 @@ CREATE TABLE taltenix_sys.vat_type (
 
 CREATE TABLE taltenix_sys.menu (
   id integer,
+  descr_l1 citext,
   hide integer,
   mod_id integer
 );

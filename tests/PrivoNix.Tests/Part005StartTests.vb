@@ -30,7 +30,7 @@ Public Class Part005StartTests
         Dim r = Await d.Aanmelding.AanmeldenAsync("admin", "admin")
         Assert.NotNull(r.Gebruiker)
         Assert.Equal("admin", r.Gebruiker.Login)
-        ' Signed in, the menu holds the modules this user may see; signed out it holds none of the guarded ones.
+        ' Signed in, the menu holds the modules this user may see.
         d.Gebruiker = r.Gebruiker
         Dim menu = Modules.Alle.Where(Function(m) m.Zichtbaar(d)).Select(Function(m) m.Sleutel).ToList()
         Assert.Contains("Start", menu)

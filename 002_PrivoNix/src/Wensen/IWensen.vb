@@ -60,6 +60,16 @@ Namespace Wensen
       Tijdelijk = Onbereikbaar
    End Enum
 
+   ''' <summary>
+   ''' De soort van een reactie (WensReactie.Soort): vrije tekst, een statuswijziging, of het
+   ''' samenvoegen naar een andere wens. Soort 2 is het publiceren (zie WensenTeksten.Geschiedenis).
+   ''' </summary>
+   Public Enum WensReactieSoort
+      Normaal = 0
+      Statuswijziging = 1
+      SamenvoegenNaar = 3
+   End Enum
+
    Public Interface IWensen
 
       Function IsIngesteldAsync() As Task(Of Boolean)

@@ -38,7 +38,7 @@ Namespace Dashboards
       Dim metData = def.Info
 
       ' Periode
-      Dim periode = If(pl.DatumVeld <> "", Periodes.Bereik(inst.Periode, inst.Van, inst.Tot, ctx.Vandaag),
+      Dim periode As (Van As Date?, Tot As Date?) = If(pl.DatumVeld <> "", Periodes.Bereik(inst.Periode, inst.Van, inst.Tot, ctx.Vandaag),
         (Nothing, Nothing))
 
       Dim res As New TegelResultaat() With {.Formaat = pl.Maat1.Formaat,

@@ -146,7 +146,7 @@ Public Class OpenRouteService
         End Using
     End Function
 
-    Public Async Function SearchAsync(adres As Routeadres) As Threading.Tasks.Task(Of Plaats)
+    Public Async Function ZoekAsync(adres As Routeadres) As Threading.Tasks.Task(Of Plaats)
         If adres Is Nothing OrElse adres.IsLeeg Then Throw New RouteFout(Vt("Er is geen adres ingevuld."), 0)
 
         Dim plaats As Plaats = Nothing

@@ -1,0 +1,2 @@
+''' <summary>Een functie zonder argumenten die een waarde geeft.</summary>
+Public Delegate Function ResultFunc(Of T)() As T

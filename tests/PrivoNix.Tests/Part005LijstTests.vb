@@ -1,0 +1,163 @@
+Imports System.Text.Json
+Imports Dapper
+Imports ExcelDataReader
+Imports PrivoNix.App
+Imports PrivoNix.Data.Relaties
+Imports PrivoNix.Lijsten
+Imports PrivoNix.Relaties
+
+''' <summary>
+''' The relations screens and the shared list machinery (issue 10) against the SQL Server stand-in: a relation saved
+''' the way RelatieFicheView saves it (SqlRelaties: NieuwAsync, BewaarAsync, HaalAsync), the Relaties list and its
+''' filter (SqlRelaties.ZoekAsync, RelatiesView), and a view of that list filtered and written to Excel by
+''' WeergaveExport (EigenWeergave's automatic export), read back with ExcelDataReader.
+''' </summary>
+Public Class Part005LijstTests
+
+    Private Shared Function Uniek() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 10)
+    End Function
+
+    ''' <summary>The stand-in ships no VAT rates (host reference data): one 21 % rate, made once, that the relations
+    ''' of these tests are given as the fiche's VAT-rate list would.</summary>
+    Private Shared ReadOnly Tarief As New Lazy(Of Task(Of Integer))(
+        Async Function()
+            Dim db = StandIn.Database()
+            Dim id = 700000 + Random.Shared.Next(100000)
+            Using c = Await db.OpenAsync()
+                Await c.ExecuteAsync($"INSERT INTO {db.SchemaPrefix}vat_code (id, country, percentage) VALUES (@id, 1, 21)", New With {id})
+            End Using
+            Return id
+        End Function)
+
+    Private Shared Function StandInDiensten() As Diensten
+        Dim poort = If(Environment.GetEnvironmentVariable("PRIVONIX_SQLPORT"), "14333")
+        Return New Diensten(New Instellingen With {.Server = $"127.0.0.1,{poort}", .Database = "DEMO",
+                                                   .WindowsAanmelding = False, .SqlGebruiker = "sa"})
+    End Function
+
+    ''' <summary>A new relation as the fiche makes it: the defaults of NieuwAsync, the fields filled in, then saved.</summary>
+    Private Shared Async Function BewaarNieuweAsync(relaties As SqlRelaties, naam As String, gemeente As String,
+                                                    Optional klant As Boolean = True, Optional leverancier As Boolean = False,
+                                                    Optional archief As Boolean = False) As Task(Of Integer)
+        Dim f = Await relaties.NieuwAsync()
+        f.BtwCode = Await Tarief.Value
+        f.Naam = naam : f.Gemeente = gemeente : f.Straat = "Kerkstraat 1" : f.Postcode = "2440"
+        f.IsKlant = klant : f.IsLeverancier = leverancier : f.Gearchiveerd = archief
+        f.Klantnummer = If(klant, "K" & Uniek(), "") : f.Leveranciersnummer = If(leverancier, "L" & Uniek(), "")
+        Dim r = Await relaties.BewaarAsync(f)
+        Assert.Equal("", r.Fout)
+        Return r.Id
+    End Function
+
+    <Fact>
+    Public Async Function EenRelatieWordtBewaardGewijzigdEnTeruggevonden() As Task
+        Dim relaties As New SqlRelaties(StandIn.Database())
+        Dim naam = "Bouwwerken " & Uniek()
+
+        Dim nieuw = Await relaties.NieuwAsync()
+        Assert.True(nieuw.IsKlant)
+        nieuw.BtwCode = Await Tarief.Value
+        nieuw.Naam = naam : nieuw.Straat = "Markt 3" : nieuw.Postcode = "2440" : nieuw.Gemeente = "Geel"
+        nieuw.Email = "info@bouw.be" : nieuw.Klantnummer = "K" & Uniek()
+        Dim eerste = Await relaties.BewaarAsync(nieuw)
+        Assert.Equal("", eerste.Fout)
+        Assert.True(eerste.Id > 0)
+
+        ' Saved again from the reloaded fiche (its GewijzigdOp), as the fiche does after Bewaren.
+        Dim fiche = Await relaties.HaalAsync(eerste.Id)
+        Assert.Equal(naam, fiche.Naam)
+        Assert.Equal("Markt 3", fiche.Straat)
+        Assert.Equal("info@bouw.be", fiche.Email)
+        fiche.Gemeente = "Mol" : fiche.IsLeverancier = True : fiche.Leveranciersnummer = "L" & Uniek()
+        Assert.Equal("", (Await relaties.BewaarAsync(fiche)).Fout)
+
+        Dim terug = Await relaties.HaalAsync(eerste.Id)
+        Assert.Equal("Mol", terug.Gemeente)
+        Assert.True(terug.IsLeverancier AndAlso terug.IsKlant)
+        Dim gevonden = Assert.Single(Await relaties.ZoekAsync(naam, RelatieFilter.Alle, False, 50))
+        Assert.Equal(eerste.Id, gevonden.Id)
+    End Function
+
+    <Fact>
+    Public Async Function EenIntussenGewijzigdeRelatieWordtNietOverschreven() As Task
+        Dim relaties As New SqlRelaties(StandIn.Database())
+        Dim id = Await BewaarNieuweAsync(relaties, "Dakwerken " & Uniek(), "Geel")
+        Dim mijne = Await relaties.HaalAsync(id)
+        Dim andere = Await relaties.HaalAsync(id)
+        andere.Gemeente = "Mol"
+        Assert.Equal("", (Await New SqlRelaties(StandIn.Database("collega")).BewaarAsync(andere)).Fout)
+
+        mijne.Gemeente = "Dessel"
+        Dim r = Await relaties.BewaarAsync(mijne)
+        Assert.Contains("intussen gewijzigd door collega", r.Fout)
+        Assert.Equal("Mol", (Await relaties.HaalAsync(id)).Gemeente)
+    End Function
+
+    <Fact>
+    Public Async Function EenKlantnummerInGebruikWordtGeweigerd() As Task
+        Dim relaties As New SqlRelaties(StandIn.Database())
+        Dim id = Await BewaarNieuweAsync(relaties, "Eerste " & Uniek(), "Geel")
+        Dim tweede = Await relaties.NieuwAsync()
+        tweede.BtwCode = Await Tarief.Value
+        tweede.Naam = "Tweede " & Uniek() : tweede.Klantnummer = (Await relaties.HaalAsync(id)).Klantnummer
+        Dim r = Await relaties.BewaarAsync(tweede)
+        Assert.StartsWith($"Het klantnummer {tweede.Klantnummer} is al in gebruik", r.Fout)
+        Assert.Equal(0, r.Id)
+    End Function
+
+    <Fact>
+    Public Async Function DeRelatielijstFiltertOpSoortArchiefEnAlleWoorden() As Task
+        Dim relaties As New SqlRelaties(StandIn.Database())
+        Dim gemeente = "Gem" & Uniek()
+        Dim klant = Await BewaarNieuweAsync(relaties, "Klant Peeters", gemeente)
+        Dim leverancier = Await BewaarNieuweAsync(relaties, "Groothandel Peeters", gemeente, klant:=False, leverancier:=True)
+        Dim oud = Await BewaarNieuweAsync(relaties, "Oud Peeters", gemeente, archief:=True)
+
+        Dim ids = Async Function(tekst As String, filter As RelatieFilter, archief As Boolean) _
+            (Await relaties.ZoekAsync(tekst, filter, archief, 100)).Select(Function(r) r.Id).OrderBy(Function(x) x).ToArray()
+        Assert.Equal({klant, leverancier}, Await ids(gemeente, RelatieFilter.Alle, False))
+        Assert.Equal({klant}, Await ids(gemeente, RelatieFilter.Klanten, False))
+        Assert.Equal({leverancier}, Await ids(gemeente, RelatieFilter.Leveranciers, False))
+        Assert.Equal({klant, oud}, Await ids(gemeente, RelatieFilter.Klanten, True))
+        ' Every word must match somewhere: the name and the town together.
+        Assert.Equal({leverancier}, Await ids("groothandel " & gemeente, RelatieFilter.Alle, True))
+    End Function
+
+    <Fact>
+    Public Async Function EenGefilterdeWeergaveVanDeRelatiesGaatNaarExcel() As Task
+        Dim d = StandInDiensten()
+        Dim relaties As New SqlRelaties(StandIn.Database())
+        Dim gemeente = "Gem" & Uniek(), elders = "Gem" & Uniek()
+        Dim naamA = "Aannemer " & Uniek(), naamB = "Bakkerij " & Uniek()
+        Await BewaarNieuweAsync(relaties, naamA, gemeente)
+        Await BewaarNieuweAsync(relaties, naamB, gemeente, klant:=False, leverancier:=True)
+        Await BewaarNieuweAsync(relaties, "Chocolatier " & Uniek(), elders)
+
+        ' The view as EigenWeergave keeps it: its columns, a filter on a column's shown text, and the sorting.
+        Dim weergave As New WeergaveInstelling With {.Naam = "Per gemeente", .Periode = "", .Sorteer = "Naam", .Aflopend = True}
+        weergave.Kolommen.AddRange({New WeergaveKolomKeuze With {.Sleutel = "Naam"}, New WeergaveKolomKeuze With {.Sleutel = "Gemeente"},
+                                    New WeergaveKolomKeuze With {.Sleutel = "Klant"}})
+        weergave.Filters("Gemeente") = New List(Of String) From {gemeente.ToUpperInvariant()}
+        Dim map = IO.Path.Combine(IO.Path.GetTempPath(), "privonix-test-" & Uniek())
+        Dim export As New GeplandeExport With {.Naam = "Per gemeente", .Scherm = "Relaties", .Formaat = "xlsx", .Manifest = False,
+                                               .Map = map, .Weergave = JsonSerializer.Serialize(weergave)}
+
+        Dim uit = Await WeergaveExport.MaakAsync(d, export)
+        Assert.Equal(2, uit.Records)
+        Assert.Equal(".xlsx", IO.Path.GetExtension(uit.Pad))
+
+        Dim rijen As New List(Of Object())
+        Using s = IO.File.OpenRead(uit.Pad), lezer = ExcelReaderFactory.CreateReader(s)
+            While lezer.Read()
+                rijen.Add(Enumerable.Range(0, lezer.FieldCount).Select(Function(i) lezer.GetValue(i)).ToArray())
+            End While
+        End Using
+        IO.Directory.Delete(map, True)
+        Assert.Equal(New Object() {"Naam", "Gemeente", "Klant"}, rijen(0))
+        Assert.Equal(New Object() {naamB, gemeente, ""}, rijen(1))
+        Assert.Equal(New Object() {naamA, gemeente, "ja"}, rijen(2))
+        Assert.Equal(3, rijen.Count)
+    End Function
+
+End Class
