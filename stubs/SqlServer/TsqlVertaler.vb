@@ -295,7 +295,11 @@ Friend Class TsqlVertaler
         Dim eenheid = Function() If(args.Count > 0, Lit(Toks(args(0).A).Waarde.ToLowerInvariant()), "'day'")
         Dim r As String
         Select Case w
-            Case "ISNULL" : r = "COALESCE(" & alle() & ")"
+            Case "ISNULL"
+                ' ISNULL(CAST(x AS bit), 1): a replacement 0/1 goes as an untyped literal, so it takes the first argument's type (boolean too)
+                Dim los = args.Count = 2 AndAlso args(1).B = args(1).A + 1 AndAlso Toks(args(1).A).Soort = TS.Getal AndAlso (Toks(args(1).A).Tekst = "0" OrElse Toks(args(1).A).Tekst = "1") _
+                    AndAlso Not (args(0).B = args(0).A + 1 AndAlso Toks(args(0).A).Soort = TS.Var)
+                r = "COALESCE(" & If(los, arg(0) & ", '" & Toks(args(1).A).Tekst & "'", alle()) & ")"
             Case "GETDATE" : r = "getdate()"
             Case "SYSDATETIME" : r = "statement_timestamp()::timestamp"
             Case "GETUTCDATE", "SYSUTCDATETIME" : r = "(statement_timestamp() AT TIME ZONE 'UTC')"

@@ -121,6 +121,9 @@ CREATE OR REPLACE FUNCTION public.tsql_format(v double precision, patroon text, 
 
 -- strings
 CREATE OR REPLACE FUNCTION public.len(text) RETURNS integer LANGUAGE sql IMMUTABLE AS $$SELECT length(rtrim($1, ' '))$$;
+-- LTRIM/RTRIM of a number trim its text (T-SQL converts implicitly)
+CREATE OR REPLACE FUNCTION public.ltrim(integer) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT $1::text';
+CREATE OR REPLACE FUNCTION public.rtrim(integer) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT $1::text';
 CREATE OR REPLACE FUNCTION public.datalength(text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT 2 * length($1)';
 CREATE OR REPLACE FUNCTION public.datalength(bytea) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT octet_length($1)';
 CREATE OR REPLACE FUNCTION public.charindex(zoek text, tekst text, start integer DEFAULT 1) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
@@ -338,4 +341,216 @@ BEGIN
   RETURN QUERY SELECT e[1], e[2], e[3], e[4], e[5], e[6], s[1], s[2], s[3], s[4], s[5], s[6], k[1], k[2], k[3], k[4], k[5], k[6],
     w[1], w[2], w[3], w[4], w[5], w[6], pc[1], pc[2], pc[3], pc[4], pc[5], pc[6],
     et, st, kt, et + st - kt, CASE WHEN et + st <> 0 THEN round((et + st - kt) / (et + st) * 100, 2) ELSE 0 END;
+END $$;
+
+-- The host database's stock procedures (ERP.*) that SqlVoorraadbeheer calls by name, on the tables the stock screens read;
+-- each does what the program's own inline version does (SqlVoorraadbeheer.11-.14, SqlVoorraad.BoekAsync).
+
+-- the current cost price of an article: its stock row, else the library (as SqlVoorraadbeheer.KostprijsAsync)
+CREATE OR REPLACE FUNCTION erp.voorraad_kostprijs(art integer, soort integer) RETURNS numeric LANGUAGE plpgsql STABLE AS $$
+BEGIN RETURN coalesce((SELECT s.costprice FROM taltenix.stock AS s WHERE s.art_id = art AND s.art_type = soort),
+  CASE soort WHEN 1 THEN (SELECT m.costprice FROM taltenix.material AS m WHERE m.id = art)
+             WHEN 3 THEN (SELECT e.costprice FROM taltenix.equipment AS e WHERE e.id = art)
+             WHEN 5 THEN (SELECT e.costprice_material FROM taltenix.element AS e WHERE e.id = art) END, 0); END $$;
+
+-- an article first in stock gets its stock row from the library; true when made here (as SqlVoorraad.NieuwInVoorraadAsync)
+CREATE OR REPLACE FUNCTION erp.voorraad_nieuw(art integer, soort integer) RETURNS boolean LANGUAGE plpgsql AS $$
+BEGIN
+  IF EXISTS (SELECT 1 FROM taltenix.stock AS s WHERE s.art_id = art AND s.art_type = soort) THEN RETURN false; END IF;
+  IF soort = 1 THEN
+    INSERT INTO taltenix.stock (art_id, art_type, material_id, call_id, descr_l1, descr_l2, descr_l3, descr_l4, ref, group_id, costprice, unit,
+      minimum, maximum, reorder_qty, ordered, supplier_id, supp_ref, catalog_id, catalog_price, discount, vendor_id, fl_active, ts_crea, ts_modif)
+    SELECT m.id, 1, m.id, m.call_id, m.descr_l1, m.descr_l2, m.descr_l3, m.descr_l4, m.ref, m.group_id, m.costprice, m.unit, 0, 0, coalesce(m.unitpack, 0), 0, m.supplier_id,
+      (SELECT ms.supp_ref FROM taltenix.mat_supplier AS ms WHERE ms.mat_id = m.id AND ms.supplier_id = m.supplier_id LIMIT 1),
+      m.catalog_id, m.catalog_price, m.discount, m.vendor_id, 1, getdate(), getdate()
+    FROM taltenix.material AS m WHERE m.id = art;
+    UPDATE taltenix.material SET fl_stock = 1 WHERE id = art;
+  ELSIF soort IN (3, 4, 5) THEN
+    INSERT INTO taltenix.stock (art_id, art_type, call_id, descr_l1, descr_l2, descr_l3, descr_l4, ref, group_id, costprice, unit,
+      minimum, maximum, reorder_qty, ordered, supplier_id, fl_active, ts_crea, ts_modif)
+    SELECT a.id, soort, a.call_id, a.descr_l1, a.descr_l2, a.descr_l3, a.descr_l4, a.ref, a.group_id, a.costprice, a.unit, 0, 0, 0, 0, 0, 1, getdate(), getdate()
+    FROM (SELECT id, call_id, descr_l1, descr_l2, descr_l3, descr_l4, ref, group_id, costprice, unit FROM taltenix.equipment WHERE soort = 3
+          UNION ALL SELECT id, call_id, descr_l1, descr_l2, descr_l3, descr_l4, ref, group_id, costprice, unit FROM taltenix.subcontract WHERE soort = 4
+          UNION ALL SELECT id, call_id, descr_l1, descr_l2, descr_l3, descr_l4, ref, group_id, costprice, unit FROM taltenix.element WHERE soort = 5) AS a
+    WHERE a.id = art;
+  END IF;
+  IF NOT FOUND THEN RAISE EXCEPTION 'Artikel % (soort %) bestaat niet (meer) in de bibliotheek: niets geboekt.', art, soort; END IF;
+  RETURN true;
+END $$;
+
+-- a min/max row for the location where those are kept per location (as SqlVoorraad.ZorgStockLocAsync)
+CREATE OR REPLACE FUNCTION erp.voorraad_stockloc(art integer, soort integer, loc integer) RETURNS void LANGUAGE plpgsql AS $$
+BEGIN INSERT INTO taltenix.stock_loc (art_id, art_type, location_id, minimum, maximum, fl_under_minimum_mark, fl_over_maximum_mark)
+SELECT art, soort, loc, 0, 0, 0, 0
+WHERE EXISTS (SELECT 1 FROM taltenix."system" WHERE coalesce(fl_stock_minmaxperlocation, 0) <> 0)
+  AND NOT EXISTS (SELECT 1 FROM taltenix.stock_loc AS s WHERE s.art_id = art AND s.art_type = soort AND s.location_id = loc); END $$;
+
+-- one stock movement at a location and place with its history row (as SqlVoorraad.BoekAsync)
+CREATE OR REPLACE FUNCTION erp.voorraad_boek(art integer, soort integer, loc integer, pos citext, bron integer, doc citext, prijs numeric, aantal numeric)
+RETURNS void LANGUAGE plpgsql AS $$
+DECLARE eerste boolean; na numeric; hid integer;
+BEGIN
+  IF coalesce(art, 0) = 0 OR coalesce(soort, 0) = 0 OR coalesce(aantal, 0) = 0 THEN RETURN; END IF;
+  pos := left(coalesce(pos, ''), 20);
+  eerste := erp.voorraad_nieuw(art, soort);
+  SELECT coalesce(sum(coalesce(s.qty_on_stock, 0)), 0) + aantal INTO na FROM taltenix.stock_location AS s
+  WHERE s.art_id = art AND s.art_type = soort AND s.location_id = loc AND (pos = '' OR coalesce(s."position", '') = pos);
+  SELECT coalesce(max(h.id), 0) + 1 INTO hid FROM taltenix.stock_history AS h;
+  INSERT INTO taltenix.stock_history (id, art_id, art_type, costprice, current_quantity, "date", document_date, document_id, location_id, "position",
+    project_id_source, project_id_target, quantity, relation_id, source, supplier_id, ts_crea, ts_modif)
+  VALUES (hid, art, soort, prijs, na, getdate(), getdate(), coalesce(doc, ''), loc, pos, '', '', aantal, 0, bron, 0, getdate(), getdate());
+  UPDATE taltenix.parameter SET value_lng = hid + 1 WHERE "key" = 'stock_history' AND coalesce(value_lng, 0) <= hid;
+  UPDATE taltenix.stock_location AS s SET qty_on_stock = coalesce(s.qty_on_stock, 0) + aantal, ts_modif = getdate()
+  WHERE s.art_id = art AND s.art_type = soort AND s.location_id = loc AND coalesce(s."position", '') = pos;
+  IF NOT FOUND THEN
+    INSERT INTO taltenix.stock_location (art_id, art_type, location_id, "position", qty_on_stock, qty_on_reservation, fl_default, fl_prefered, ts_crea, ts_modif)
+    VALUES (art, soort, loc, pos, aantal, 0, eerste::integer, eerste::integer, getdate(), getdate());
+  END IF;
+  IF eerste THEN PERFORM erp.voorraad_stockloc(art, soort, loc); END IF;
+END $$;
+
+-- ERP.STOCKMUTEREN: stock in (positive) or out (negative) at the cost price; mut is the kind of movement (history source, 1 when
+-- not given), the remark goes in the history's document field (as SqlVoorraadbeheer.VoorraadStort)
+CREATE OR REPLACE FUNCTION erp.stockmuteren(artid integer, arttype integer, locatieid integer, plaats citext, aantal double precision,
+  mut integer DEFAULT 0, opmerking citext DEFAULT '') RETURNS void LANGUAGE plpgsql AS $$
+BEGIN
+  PERFORM erp.voorraad_boek(artid, arttype, locatieid, plaats, CASE WHEN coalesce(mut, 0) > 0 THEN mut ELSE 1 END, opmerking,
+    erp.voorraad_kostprijs(artid, arttype), aantal::numeric);
+END $$;
+
+-- ERP.STOCKVERPLAATSEN: out at one place, in at the other, at the same cost price (as SqlVoorraadbeheer.VoorraadVerplaats)
+CREATE OR REPLACE FUNCTION erp.stockverplaatsen(artid integer, arttype integer, vanlocatieid integer, vanplaats citext, naarlocatieid integer,
+  naarplaats citext, aantal double precision, document citext DEFAULT '') RETURNS void LANGUAGE plpgsql AS $$
+DECLARE prijs numeric := erp.voorraad_kostprijs(artid, arttype);
+BEGIN
+  IF aantal < 0 THEN RAISE EXCEPTION 'Positieve waarde verwacht.'; END IF;
+  IF aantal < 0.0000001 THEN RETURN; END IF;
+  PERFORM erp.voorraad_boek(artid, arttype, vanlocatieid, vanplaats, 1, document, prijs, -aantal::numeric);
+  PERFORM erp.voorraad_boek(artid, arttype, naarlocatieid, naarplaats, 1, document, prijs, aantal::numeric);
+END $$;
+
+-- ERP.STOCKTELLING: the counted quantity becomes the stock of the place; the history keeps the count (source 11), or a
+-- first booking (source 1) where the article did not lie there (as SqlVoorraadbeheer.CountContext)
+CREATE OR REPLACE FUNCTION erp.stocktelling(artid integer, arttype integer, locatieid integer, plaats citext, geteld double precision,
+  geboekt double precision DEFAULT 0, opmerking citext DEFAULT '') RETURNS void LANGUAGE plpgsql AS $$
+DECLARE pos citext := left(coalesce(plaats, ''), 20); nieuw boolean; prijs numeric; bestond boolean; hid integer;
+BEGIN
+  nieuw := erp.voorraad_nieuw(artid, arttype);
+  prijs := erp.voorraad_kostprijs(artid, arttype);
+  UPDATE taltenix.stock_location AS s SET qty_on_stock = geteld, ts_modif = getdate()
+  WHERE s.art_id = artid AND s.art_type = arttype AND s.location_id = locatieid AND coalesce(s."position", '') = pos;
+  bestond := FOUND;
+  IF NOT bestond THEN
+    INSERT INTO taltenix.stock_location (art_id, art_type, location_id, "position", qty_on_stock, qty_on_reservation, fl_default, fl_prefered, ts_crea, ts_modif)
+    VALUES (artid, arttype, locatieid, pos, geteld, 0, nieuw::integer, nieuw::integer, getdate(), getdate());
+    PERFORM erp.voorraad_stockloc(artid, arttype, locatieid);
+  END IF;
+  SELECT coalesce(max(h.id), 0) + 1 INTO hid FROM taltenix.stock_history AS h;
+  INSERT INTO taltenix.stock_history (id, art_id, art_type, costprice, current_quantity, "date", document_date, document_id, location_id, "position",
+    project_id_source, project_id_target, quantity, relation_id, source, supplier_id, ts_crea, ts_modif)
+  VALUES (hid, artid, arttype, prijs, geteld, getdate(), getdate(), '', locatieid, pos, '', '', CASE WHEN bestond THEN 0 ELSE geteld END, 0,
+    CASE WHEN bestond THEN 11 ELSE 1 END, 0, getdate(), getdate());
+  UPDATE taltenix.parameter SET value_lng = hid + 1 WHERE "key" = 'stock_history' AND coalesce(value_lng, 0) <= hid;
+END $$;
+
+-- ERP.PLAATSWIJZIGEN: all stock of an article at one place of a location moves to another place there; a reservation
+-- blocks it (as SqlVoorraadbeheer.PositieVerplaats)
+CREATE OR REPLACE FUNCTION erp.plaatswijzigen(artid integer, arttype integer, locatieid integer, vanplaats citext, naarpos citext)
+RETURNS citext LANGUAGE plpgsql AS $$
+DECLARE r record; prijs numeric;
+BEGIN
+  vanplaats := coalesce(vanplaats, ''); naarpos := coalesce(naarpos, '');
+  SELECT coalesce(s.qty_on_stock, 0) AS q, coalesce(s.qty_on_reservation, 0) AS res, coalesce(s.fl_default, 0) AS std, coalesce(s.fl_prefered, 0) AS vk INTO r
+  FROM taltenix.stock_location AS s
+  WHERE s.art_id = artid AND s.art_type = arttype AND s.location_id = locatieid AND coalesce(s."position", '') = vanplaats FOR UPDATE;
+  IF NOT FOUND THEN RETURN 'Dit artikel ligt niet (meer) op deze plaats.'; END IF;
+  IF r.res > 0.0000001 OR EXISTS (SELECT 1 FROM taltenix.stock_reservation AS v
+      WHERE v.art_id = artid AND v.art_type = arttype AND v.location_id = locatieid AND coalesce(v."position", '') = vanplaats) THEN
+    RETURN 'Er is iets gereserveerd op deze plaats. Geef de reservatie eerst vrij, of verplaats een deel met Verplaatsen…';
+  END IF;
+  -- places that differ only in case are the same place: the row is renamed
+  IF vanplaats = naarpos OR (abs(r.q) <= 0.0000001 AND NOT EXISTS (SELECT 1 FROM taltenix.stock_location AS s
+      WHERE s.art_id = artid AND s.art_type = arttype AND s.location_id = locatieid AND coalesce(s."position", '') = naarpos)) THEN
+    UPDATE taltenix.stock_location AS s SET "position" = naarpos, ts_modif = getdate()
+    WHERE s.art_id = artid AND s.art_type = arttype AND s.location_id = locatieid AND coalesce(s."position", '') = vanplaats;
+    RETURN '';
+  END IF;
+  IF abs(r.q) > 0.0000001 THEN
+    prijs := erp.voorraad_kostprijs(artid, arttype);
+    PERFORM erp.voorraad_boek(artid, arttype, locatieid, vanplaats, 1, '', prijs, -r.q);
+    PERFORM erp.voorraad_boek(artid, arttype, locatieid, naarpos, 1, '', prijs, r.q);
+  END IF;
+  UPDATE taltenix.stock_location AS s SET fl_default = CASE WHEN r.std <> 0 THEN 1 ELSE s.fl_default END, fl_prefered = CASE WHEN r.vk <> 0 THEN 1 ELSE s.fl_prefered END
+  WHERE s.art_id = artid AND s.art_type = arttype AND s.location_id = locatieid AND coalesce(s."position", '') = naarpos;
+  DELETE FROM taltenix.stock_location AS s WHERE s.art_id = artid AND s.art_type = arttype AND s.location_id = locatieid AND coalesce(s."position", '') = vanplaats;
+  RETURN '';
+END $$;
+
+-- ERP.LOCATIEBEWAREN: a location saved by its name (trimmed, case ignored): the one of that name is kept, else a new one is
+-- made; ookplaatsen gives its places the location's exclude-minimum flag. The location table keeps no head-office, phone,
+-- fax, e-mail or pick-up data, so those are taken and not stored (as SqlVoorraadbeheer.LocatieSaveContext)
+CREATE OR REPLACE FUNCTION erp.locatiebewaren(naam citext, hoofdkantoor integer DEFAULT 0, telefoon citext DEFAULT NULL, fax citext DEFAULT NULL,
+  email citext DEFAULT NULL, terafhaling integer DEFAULT 0, ookplaatsen integer DEFAULT 0) RETURNS TABLE (id integer, fout citext) LANGUAGE plpgsql AS $$
+DECLARE n citext := trim(coalesce(naam, '')); lid integer; aantal integer;
+BEGIN
+  IF n = '' THEN RETURN QUERY SELECT 0, 'Geef de locatie een naam.'::citext; RETURN; END IF;
+  LOCK TABLE taltenix.location IN SHARE ROW EXCLUSIVE MODE;
+  SELECT count(*), min(l.id) INTO aantal, lid FROM taltenix.location AS l WHERE upper(trim(l.location)) = upper(n);
+  IF aantal > 1 THEN RETURN QUERY SELECT 0, ('Er is al een locatie ''' || n || '''.')::citext; RETURN; END IF;
+  IF aantal = 0 THEN
+    SELECT coalesce(max(l.id), 0) + 1 INTO lid FROM taltenix.location AS l;
+    INSERT INTO taltenix.location (id, location, fl_default, fl_prefered, fl_exclude_minimum_stock, fl_isvehicle, ts_crea, ts_modif)
+    VALUES (lid, n, 0, 0, 0, 0, getdate(), getdate());
+  ELSE
+    UPDATE taltenix.location AS l SET location = n, ts_modif = getdate() WHERE l.id = lid;
+  END IF;
+  IF coalesce(ookplaatsen, 0) <> 0 THEN
+    UPDATE taltenix.location_position AS p SET fl_exclude_minimum_stock = (SELECT l.fl_exclude_minimum_stock FROM taltenix.location AS l WHERE l.id = lid)
+    WHERE p.location_id = lid;
+  END IF;
+  RETURN QUERY SELECT lid, ''::citext;
+END $$;
+
+-- ERP.LOCATIEVERWIJDEREN: any stock row (also with quantity 0) keeps the location; else it goes with its places
+-- (as SqlVoorraadbeheer.DeleteLocationOperation)
+CREATE OR REPLACE FUNCTION erp.locatieverwijderen(id integer) RETURNS citext LANGUAGE plpgsql AS $$
+DECLARE n integer;
+BEGIN
+  SELECT count(*) INTO n FROM taltenix.stock_location AS s WHERE s.location_id = $1;
+  IF n > 0 THEN RETURN 'Locatie nog in gebruik: ' || n || ' voorraadrij(en) (ook met aantal 0). Verplaats of verwijder die eerst.'; END IF;
+  DELETE FROM taltenix.location_position AS p WHERE p.location_id = $1;
+  DELETE FROM taltenix.location AS l WHERE l.id = $1;
+  RETURN '';
+END $$;
+
+-- ERP.LOCATIEPLAATSBEWAREN: a place of a location saved by its name, like a location (as SqlVoorraadbeheer.LocationPositionSaver)
+CREATE OR REPLACE FUNCTION erp.locatieplaatsbewaren(locatieid integer, naam citext) RETURNS TABLE (id integer, fout citext) LANGUAGE plpgsql AS $$
+DECLARE n citext := left(trim(coalesce(naam, '')), 40); pid integer; aantal integer;
+BEGIN
+  IF n = '' THEN RETURN QUERY SELECT 0, 'Geef de plaats een naam.'::citext; RETURN; END IF;
+  IF coalesce(locatieid, 0) = 0 THEN RETURN QUERY SELECT 0, 'Selecteer eerst een locatie.'::citext; RETURN; END IF;
+  LOCK TABLE taltenix.location_position IN SHARE ROW EXCLUSIVE MODE;
+  SELECT count(*), min(p.id) INTO aantal, pid FROM taltenix.location_position AS p WHERE p.location_id = locatieid AND upper(trim(p.descr)) = upper(n);
+  IF aantal > 1 THEN RETURN QUERY SELECT 0, ('Er is al een plaats ''' || n || ''' op deze locatie.')::citext; RETURN; END IF;
+  IF aantal = 0 THEN
+    SELECT coalesce(max(p.id), 0) + 1 INTO pid FROM taltenix.location_position AS p;
+    INSERT INTO taltenix.location_position (id, location_id, descr, fl_exclude_minimum_stock, ts_crea, ts_modif) VALUES (pid, locatieid, n, 0, getdate(), getdate());
+  ELSE
+    UPDATE taltenix.location_position AS p SET ts_modif = getdate() WHERE p.id = pid;
+  END IF;
+  RETURN QUERY SELECT pid, ''::citext;
+END $$;
+
+-- ERP.LOCATIEPLAATSVERWIJDEREN: a place goes unless stock or a reservation lies on it; one already gone counts as removed
+-- (as SqlVoorraadbeheer.PlaatsDeleteContext)
+CREATE OR REPLACE FUNCTION erp.locatieplaatsverwijderen(id integer) RETURNS citext LANGUAGE plpgsql AS $$
+DECLARE loc integer; n citext; bezet integer;
+BEGIN
+  SELECT p.location_id, trim(coalesce(p.descr, '')) INTO loc, n FROM taltenix.location_position AS p WHERE p.id = $1 FOR UPDATE;
+  IF NOT FOUND THEN RETURN ''; END IF;
+  SELECT (SELECT count(*) FROM taltenix.stock_location AS s WHERE s.location_id = loc AND s."position" = n AND coalesce(s.qty_on_stock, 0) <> 0)
+       + (SELECT count(*) FROM taltenix.stock_reservation AS r WHERE r.location_id = loc AND r."position" = n) INTO bezet;
+  IF bezet > 0 THEN RETURN 'Op plaats ''' || n || ''' ligt nog voorraad of een reservatie (' || bezet || '). Verplaats die eerst.'; END IF;
+  DELETE FROM taltenix.location_position AS p WHERE p.id = $1;
+  RETURN '';
 END $$;
