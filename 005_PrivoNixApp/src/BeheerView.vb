@@ -19,9 +19,9 @@ Public Class BeheerView
         _diensten = diensten
         _lijsten = diensten.Beheer.KeuzelijstenAsync()
         For Each d In BeheerDefinities.Alle.Where(Function(x) diensten.Mag(x.MenuId, Toegang.Lezen))
-            _tabs.Items.Add(New TabItem With {.Header = d.Titel, .Tag = d})
+            _tabs.Items.Add(New TabItem With {.Header = d.Titel, .Tag = d, .FontSize = 14})
         Next
-        If diensten.Mag(TaltenixMenu.Boekhoudkoppeling, Toegang.Lezen) Then _tabs.Items.Add(New TabItem With {.Header = "Boekhoudkoppeling"})
+        If diensten.Mag(TaltenixMenu.Boekhoudkoppeling, Toegang.Lezen) Then _tabs.Items.Add(New TabItem With {.Header = "Boekhoudkoppeling", .FontSize = 14})
         Dim gevraagd = _tabs.Items.OfType(Of TabItem).FirstOrDefault(Function(t) String.Equals(CStr(t.Header), titel, StringComparison.OrdinalIgnoreCase))
         If gevraagd IsNot Nothing Then Vul(gevraagd, openId) : _tabs.SelectedItem = gevraagd
         AddHandler _tabs.SelectionChanged, Sub() Vul(TryCast(_tabs.SelectedItem, TabItem), 0)

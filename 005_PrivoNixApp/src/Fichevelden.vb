@@ -48,7 +48,7 @@ Public Class Fichevelden
         Dim paneel As New StackPanel With {.Spacing = 5}
         Dim invoer As Control
         Select Case v.Soort
-            Case VeldSoort.Keuze
+            Case VeldSoort.Vink
                 Dim ck As New CheckBox With {.Content = v.Label, .IsChecked = (_fiche.Getal(v.Kolom) <> 0),
                     .Margin = New Thickness(0, 18, 0, 0)}
                 AddHandler ck.IsCheckedChanged, Sub() Zet(v.Kolom, ck.IsChecked.GetValueOrDefault())
@@ -137,7 +137,7 @@ Public Class Fichevelden
         _invoer(v.Kolom) = invoer
         If String.IsNullOrEmpty(invoer.Name) Then invoer.Name = "Veld_" & v.Kolom
         ' A checkbox carries its own label, so only other kinds get a label above them.
-        If v.Soort <> VeldSoort.Keuze Then paneel.Children.Add(Kaart.CreateTextBlock(Vt(v.Label) & If(v.Verplicht, " *", ""), "FieldLabel"))
+        If v.Soort <> VeldSoort.Vink Then paneel.Children.Add(Kaart.CreateTextBlock(Vt(v.Label) & If(v.Verplicht, " *", ""), "FieldLabel"))
         paneel.Children.Add(invoer)
         If v.Uitleg <> "" Then
             Dim uitleg = Kaart.CreateTextBlock(v.Uitleg, "Muted")

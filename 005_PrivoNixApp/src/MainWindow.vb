@@ -217,6 +217,7 @@ Partial Public Class MainWindow
         ' may switch databases.
         _diensten?.SluitVensters()
         _diensten = If(inst.IsIngesteld, New Diensten(inst), Nothing)
+        EigenWeergave.Diensten = _diensten
         If _diensten IsNot Nothing Then
             Dim warmup As New DatabaseWarmup()
             warmup.Owner = Me

@@ -172,8 +172,9 @@ Partial Public Class OfferteView
                         Dim waarde As Double
                         ' Input that does not parse as a number (current culture) is silently
                         ' ignored and nothing is redrawn. On success the setter writes to the line
-                        ' and the whole panel is rebuilt, so this text box is replaced.
-                        If Double.TryParse(vak.Text, waarde) Then s(r, waarde) : ToonDetail()
+                        ' through the row, which recalculates it and rebuilds the whole panel, so
+                        ' this text box is replaced.
+                        If Double.TryParse(vak.Text, waarde) Then rij.ZetComponent(Sub(x) s(x, waarde))
                     End Sub
                     v = vak
                 Else

@@ -17,7 +17,7 @@ Partial Public Class OfferteView
         Dim terug0 As New Button With {.Content = Lijstschermen.TerugTekst(_terugNaar),
             .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(0, 0, 12, 0)}
         terug0.Classes.Add("Terug")
-        AddHandler terug0.Click, Sub(s, e) DoeTerug()
+        AddHandler terug0.Click, Async Sub(s, e) Await TerugNaarNaastenNumeriek(Nothing)
         Dim ttop As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 10}
         ttop.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Offerte {_offerte.Id}"), "PageTitle"))
         ' If no status matches, FirstOrDefault returns a default tuple whose Item2 is Nothing. In

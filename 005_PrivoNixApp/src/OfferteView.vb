@@ -176,10 +176,18 @@ Partial Public Class OfferteView
         Return _keuzes IsNot Nothing
     End Function
 
-    ''' <summary>Terug naar het scherm van daarnet, anders naar de lijst van de offertes. Het verlaten bewaart.</summary>
+    ''' <summary>Na het laden: lukte dat niet (geen verbinding, dus geen keuzelijsten), dan terug. Een geladen
+    ''' offerte blijft staan.</summary>
     Private Sub DoeTerug()
-        _diensten?.Ga(If(_terugNaar, Lijstschermen.OpLijst(New OffertesView(_diensten))))
+        If _keuzes Is Nothing Then Call TerugNaarNaastenNumeriek(Nothing)
     End Sub
+
+    ''' <summary>Naar doel, anders naar het scherm van daarnet, anders naar de lijst van de offertes. Het verlaten
+    ''' bewaart (DetachedFromVisualTree).</summary>
+    Private Function TerugNaarNaastenNumeriek(doel As Control) As Task
+        _diensten?.Ga(If(doel, If(_terugNaar, Lijstschermen.OpLijst(New OffertesView(_diensten)))))
+        Return Task.CompletedTask
+    End Function
     ''' <summary>
     ''' This completes with True after a successful load and with False once loading has failed
     ''' outside shared mode.

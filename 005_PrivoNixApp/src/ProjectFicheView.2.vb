@@ -144,11 +144,11 @@ Partial Public Class ProjectFicheView
 
         If _fiche.Medewerkers.Count > 0 Then
             kaartPaneel.Children.Add(Kaart.CreateTextBlock("Wie werkte eraan", "FieldLabel"))
-            ' With staff cost hidden, the bars turn grey.
-            Dim persoonskost = GeenPersoneelskost
+            ' With staff cost hidden, each bar shows the hours without the cost.
+            Dim persoonskost As New MedewerkerMapper With {.HideCost = GeenPersoneelskost}
             kaartPaneel.Children.Add(Balkenlijst.Maak(
                 _fiche.Medewerkers.Take(6).
-                    Select(Function(m) (m.Naam, m.Uren, If(persoonskost, "#8A919B", "#0A72C2"))).ToList,
+                    Select(Function(m) persoonskost.FormatRow(m)).ToList,
                 "#0A72C2",
                 Function(v) v.ToString("N1") & Vt(" u"),
                 Nothing))

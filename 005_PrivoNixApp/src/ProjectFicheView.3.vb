@@ -146,7 +146,7 @@ Partial Public Class ProjectFicheView
         samenvatter.Margin = New Avalonia.Thickness(0, 0, 0, 6)
         Dim vullen As NoArgAction =
             Sub()
-                Dim term = zoek.Text.ToLower()
+                Dim term = If(zoek.Text, "").ToLower()
                 Dim getoond As List(Of T)
                 ' An empty term shows all rows. Otherwise both sides are lowered and matched as a
                 ' substring.

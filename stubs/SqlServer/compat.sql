@@ -41,7 +41,8 @@ EXCEPTION WHEN others THEN RETURN NULL;
 END $$;
 
 -- dates
-CREATE OR REPLACE FUNCTION public.getdate() RETURNS timestamp(3) LANGUAGE sql STABLE AS 'SELECT statement_timestamp()::timestamp(3)';
+-- GETDATE() is a SQL Server datetime: 1/300 second steps, so what it stores compares equal to what the client reads back
+CREATE OR REPLACE FUNCTION public.getdate() RETURNS timestamp(3) LANGUAGE sql STABLE AS $$SELECT (date_trunc('second', statement_timestamp()) + round(extract(microseconds FROM statement_timestamp())::numeric % 1000000 * 0.0003) / 300 * interval '1 second')::timestamp(3)$$;
 CREATE OR REPLACE FUNCTION public.tsql_interval(unit text, n double precision) RETURNS interval LANGUAGE sql IMMUTABLE AS $$
 SELECT CASE lower(unit)
   WHEN 'year' THEN make_interval(years => trunc(n)::int) WHEN 'yy' THEN make_interval(years => trunc(n)::int) WHEN 'yyyy' THEN make_interval(years => trunc(n)::int)

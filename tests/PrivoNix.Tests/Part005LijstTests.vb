@@ -148,6 +148,7 @@ Public Class Part005LijstTests
         Assert.Equal(".xlsx", IO.Path.GetExtension(uit.Pad))
 
         Dim rijen As New List(Of Object())
+        Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)   ' as Tabelbestand does before reading
         Using s = IO.File.OpenRead(uit.Pad), lezer = ExcelReaderFactory.CreateReader(s)
             While lezer.Read()
                 rijen.Add(Enumerable.Range(0, lezer.FieldCount).Select(Function(i) lezer.GetValue(i)).ToArray())

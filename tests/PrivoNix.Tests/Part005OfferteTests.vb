@@ -117,9 +117,9 @@ Public Class Part005OfferteTests
         a.FactorMateriaal = 10 : a.FactorArbeid = 20
         Dim b = Post(10, 0, 0, 5)
         b.FactorMateriaal = 50
-        Dim variant = Post(1000, 0, 0, 1)
-        variant.IsVariant = True
-        Dim lijnen As New List(Of OfferteLijn) From {titel, a, b, variant}
+        Dim variantPost = Post(1000, 0, 0, 1)
+        variantPost.IsVariant = True
+        Dim lijnen As New List(Of OfferteLijn) From {titel, a, b, variantPost}
 
         Offerteberekening.BerekenAlles(lijnen, Enumerable.Empty(Of ElementMiddel)().ToLookup(Function(m) m.CompositionId))
         Dim t = Offerteberekening.Totalen(lijnen)
@@ -136,7 +136,7 @@ Public Class Part005OfferteTests
     Private Shared Async Function KlantAsync(naam As String) As Task(Of Integer)
         Using c = Await StandIn.Database().OpenAsync()
             Dim id = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.relation")
-            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer, street, zipcode, city, country, fl_active) VALUES (@id, @naam, @ref, 1, N'Kerkstraat 1', N'9000', N'Gent', 1, 1)",
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer, street, zipcode, city, country) VALUES (@id, @naam, @ref, 1, N'Kerkstraat 1', N'9000', N'Gent', 1)",
                                  New With {id, naam, .ref = $"K{id}"})
             Return id
         End Using
@@ -148,19 +148,22 @@ Public Class Part005OfferteTests
         Dim id = Await offertes.NieuwAsync(Await KlantAsync("Offerteklant"), "Renovatie badkamer", New NieuweOfferteOpties)
         Assert.True((Await offertes.VergrendelAsync(id, False)).Gelukt)
         Dim o = Await offertes.HaalAsync(id)
-        o.Lijnen.Add(New OfferteLijn With {.Titel = "T", .Omschrijving = "Sanitair", .Aantal = 1})
+        o.GeldigTot = Date.Today.AddDays(30) : o.Opvolgen = Date.Today.AddDays(14)
+        ' New lines have SeqNr -1 (no stored row yet), as the screen's "+ Titel" and "+ Post" make them.
+        o.Lijnen.Add(New OfferteLijn With {.SeqNr = -1, .Titel = "T", .Omschrijving = "Sanitair", .Aantal = 1})
         ' The quantity typed as a formula, as in the quote grid.
-        Dim lavabo As New OfferteRij(New OfferteLijn With {.Titel = "P", .Omschrijving = "Lavabo", .Eenheid = "st",
+        Dim lavabo As New OfferteRij(New OfferteLijn With {.SeqNr = -1, .Titel = "P", .Omschrijving = "Lavabo", .Eenheid = "st",
                                                            .KostMateriaal = 100, .Norm = 1.5, .Uurkost = 40, .FactorMateriaal = 10, .FactorArbeid = 20})
         lavabo.Aantal = "=2*3"
         o.Lijnen.Add(lavabo.Lijn)
-        o.Lijnen.Add(New OfferteLijn With {.Titel = "P", .Omschrijving = "Kraan", .Eenheid = "st", .Aantal = 2, .KostMateriaal = 50, .FactorMateriaal = 30})
+        o.Lijnen.Add(New OfferteLijn With {.SeqNr = -1, .Titel = "P", .Omschrijving = "Kraan", .Eenheid = "st", .Aantal = 2, .KostMateriaal = 50, .FactorMateriaal = 30})
         Offerteberekening.BerekenAlles(o.Lijnen, o.Middelen.ToLookup(Function(m) m.CompositionId))
 
         Assert.Equal("", Await offertes.BewaarAsync(o))
         Await offertes.OntgrendelAsync(id)
         Dim terug = Await offertes.HaalAsync(id)
 
+        Assert.Equal(Date.Today.AddDays(30), terug.GeldigTot.GetValueOrDefault())
         Assert.Equal({"T", "P", "P"}, terug.Lijnen.Select(Function(l) l.Titel))
         Assert.Equal({"Sanitair", "Lavabo", "Kraan"}, terug.Lijnen.Select(Function(l) l.Omschrijving))
         Dim lavaboTerug = terug.Lijnen(1)
