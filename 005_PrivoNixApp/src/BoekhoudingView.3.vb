@@ -197,7 +197,7 @@ Partial Public Class BoekhoudingView
             _bedrijf.IsVisible = _koppelingen.Count > 1
             ' Keeps the company that was selected before the reload. Otherwise it picks the first
             ' one with a package, then simply the first, and Nothing when the list is empty.
-            _bedrijf.SelectedItem = If(_koppelingen.FirstOrDefault(Function(k) k.Bedrijf = bedrijfId), If(_koppelingen.FirstOrDefault(Function(k) k.Pakket <> 0), _koppelingen.FirstOrDefault()))
+            _bedrijf.SelectedItem = If(_koppelingen.FirstOrDefault(Function(k) If(k.Bedrijf = bedrijfId, False)), If(_koppelingen.FirstOrDefault(Function(k) k.Pakket <> 0), _koppelingen.FirstOrDefault()))
         Catch ex As Exception
             ' On failure the whole view is replaced by the message, so the tabs are gone until the
             ' control is rebuilt.

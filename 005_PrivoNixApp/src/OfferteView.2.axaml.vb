@@ -174,7 +174,7 @@ Partial Public Class OfferteView
                         ' ignored and nothing is redrawn. On success the setter writes to the line
                         ' through the row, which recalculates it and rebuilds the whole panel, so
                         ' this text box is replaced.
-                        If Double.TryParse(vak.Text, waarde) Then rij.ZetComponent(Sub(x) s(x, waarde))
+                        If Double.TryParse(vak.Text, waarde) Then rij.ZetComponent(Sub(l) s(l, waarde))
                     End Sub
                     v = vak
                 Else

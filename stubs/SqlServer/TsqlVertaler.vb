@@ -428,13 +428,14 @@ Friend Class TsqlVertaler
         End While
         delen.Add((s, b))
         Dim sb As New StringBuilder
+        Dim unie As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)   ' the first part's aliases name the union's columns
         For k = 0 To delen.Count - 1
             If k > 0 Then sb.Append(" " & ops(k - 1) & " ")
             Dim d = delen(k)
             If Toks(d.A).IsSym("(") AndAlso M(d.A) = d.B - 1 Then
                 sb.Append("(" & Query(d.A + 1, d.B - 1, False) & ")")
             Else
-                Dim sel = SelectDeel(d.A, d.B, top)
+                Dim sel = SelectDeel(d.A, d.B, top, unie, k = 0)
                 If delen.Count > 1 AndAlso sel.Contains(" LIMIT ") Then sel = "(" & sel & ")"
                 sb.Append(sel)
             End If
@@ -461,7 +462,7 @@ Friend Class TsqlVertaler
 
     Public IntoDoel As String
 
-    Private Function SelectDeel(a As Integer, b As Integer, top As Boolean) As String
+    Private Function SelectDeel(a As Integer, b As Integer, top As Boolean, unie As Dictionary(Of String, String), eerste As Boolean) As String
         Dim i = a + 1
         Dim kop = "SELECT "
         If i < b AndAlso Toks(i).Iss("DISTINCT", "ALL") Then kop &= Toks(i).Waarde & " " : i += 1
@@ -491,21 +492,21 @@ Friend Class TsqlVertaler
         Dim orde = Zoek(staart, einde, "ORDER")
         Dim offset = Zoek(orde, einde, "OFFSET")
         ' select list
-        Dim aliassen As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim aliassen = If(eerste, unie, New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase))
         Dim items As New List(Of String)
         For Each it In Komma(i, lijstEind)
             items.Add(SelectItem(it.A, it.B, top, aliassen))
         Next
         Dim sb As New StringBuilder
         If xml Then
-            Dim ordeTekst = If(orde < einde, " ORDER BY " & OrderBy(orde + 2, offset, aliassen), "")
+            Dim ordeTekst = If(orde < einde, " ORDER BY " & OrderBy(orde + 2, offset, unie), "")
             sb.Append(kop & "string_agg(CAST(" & String.Join(" || ", items) & " AS text), ''" & ordeTekst & ")")
             If staart < orde Then sb.Append(" " & Expr(staart, orde))
             Return sb.ToString()
         End If
         sb.Append(kop & String.Join(", ", items))
         If staart < orde Then sb.Append(" " & Expr(staart, orde))
-        If orde < einde Then sb.Append(" ORDER BY " & OrderBy(orde + 2, offset, aliassen))
+        If orde < einde Then sb.Append(" ORDER BY " & OrderBy(orde + 2, offset, unie))
         If limiet IsNot Nothing Then sb.Append(" LIMIT (" & limiet & ")")
         If offset < einde Then sb.Append(" " & Expr(offset, einde))
         Return sb.ToString()

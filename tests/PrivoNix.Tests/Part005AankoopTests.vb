@@ -11,15 +11,13 @@ Imports PrivoNix.Voorraad
 ''' </summary>
 Public Class Part005AankoopTests
 
-    ''' <summary>A new id for a table whose id the program does not number itself.</summary>
-    Private Shared Async Function NieuwIdAsync(tabel As String) As Task(Of Integer)
-        Using c = Await StandIn.Database().OpenAsync()
-            Return Await c.ExecuteScalarAsync(Of Integer)($"SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.{tabel}")
-        End Using
+    ''' <summary>An id for a row a test writes itself, in a range of its own so tests running side by side do not meet.</summary>
+    Private Shared Function NieuwId() As Integer
+        Return 7000000 + Random.Shared.Next(1000000)
     End Function
 
     Private Shared Async Function LeverancierAsync(naam As String, Optional iban As String = "", Optional btw As String = "") As Task(Of Integer)
-        Dim id = Await NieuwIdAsync("relation")
+        Dim id = NieuwId()
         Using c = Await StandIn.Database().OpenAsync()
             Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref_supp, tp_supplier, iban1, bic1, vat, country) VALUES (@id, @naam, @ref, 1, @iban, @bic, @btw, 1)",
                                  New With {id, naam, .ref = $"L{id}", iban, .bic = If(iban = "", "", "GEBABEBB"), btw})
@@ -28,7 +26,7 @@ Public Class Part005AankoopTests
     End Function
 
     Private Shared Async Function ArtikelAsync(code As String, prijs As Double) As Task(Of Integer)
-        Dim id = Await NieuwIdAsync("material")
+        Dim id = NieuwId()
         Using c = Await StandIn.Database().OpenAsync()
             Await c.ExecuteAsync("INSERT INTO TALTENIX.material (id, call_id, descr_l1, unit, costprice) VALUES (@id, @code, @code, N'st', @prijs)",
                                  New With {id, code, prijs})
@@ -37,13 +35,10 @@ Public Class Part005AankoopTests
     End Function
 
     ''' <summary>The default stock location (TALTENIX.location with fl_default), made once.</summary>
-    Private Shared Async Function StandaardLocatieAsync() As Task(Of Integer)
+    Private Shared Async Function StandaardLocatieAsync() As Task
         Using c = Await StandIn.Database().OpenAsync()
-            Dim id = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MIN(id), 0) FROM TALTENIX.location WHERE fl_default = 1")
-            If id <> 0 Then Return id
-            id = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.location")
-            Await c.ExecuteAsync("INSERT INTO TALTENIX.location (id, location, fl_default) VALUES (@id, N'Magazijn', 1)", New With {id})
-            Return id
+            If Await c.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.location WHERE fl_default = 1") > 0 Then Return
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.location (id, location, fl_default) VALUES (@id, N'Magazijn', 1)", New With {.id = NieuwId()})
         End Using
     End Function
 
@@ -51,9 +46,10 @@ Public Class Part005AankoopTests
     Public Async Function EenBestelbonKomtBinnenInDeVoorraad() As Task
         Dim db = StandIn.Database()
         Dim leverancier = Await LeverancierAsync("Groothandel Ontvangst")
-        Dim kabel = Await ArtikelAsync($"KAB-{Guid.NewGuid():N}".Substring(0, 12), 1.5)
-        Dim buis = Await ArtikelAsync($"BUI-{Guid.NewGuid():N}".Substring(0, 12), 4)
-        Dim locatie = Await StandaardLocatieAsync()
+        Dim kabelCode = $"KAB-{Guid.NewGuid():N}".Substring(0, 12), buisCode = $"BUI-{Guid.NewGuid():N}".Substring(0, 12)
+        Dim kabel = Await ArtikelAsync(kabelCode, 1.5)
+        Dim buis = Await ArtikelAsync(buisCode, 4)
+        Await StandaardLocatieAsync()
         Dim bonnen As New SqlBestelbonnen(db)
 
         Dim bon = Await bonnen.NieuwAsync(leverancier)
@@ -67,19 +63,23 @@ Public Class Part005AankoopTests
         Dim ontvangen = Await bonnen.OntvangAsync(bewaard.Item1, geladen.Lijnen.Select(Function(l) New Ontvangst With {.SeqNr = l.SeqNr, .Aantal = l.Besteld}), OntvangstNaar.Voorraad)
 
         Assert.Equal((2, ""), ontvangen)
-        Dim voorraad = Await New SqlVoorraadbeheer(db).ZoekAsync("", VoorraadFilter.Alle, locatie, 1000)
-        Assert.Equal(100, voorraad.Single(Function(r) r.ArtId = kabel).Aantal)
-        Assert.Equal(20, voorraad.Single(Function(r) r.ArtId = buis).Aantal)
+        ' The stock overview (VoorraadView's list) searched on the article code, over all locations.
+        Dim beheer As New SqlVoorraadbeheer(db)
+        Assert.Equal(100, (Await beheer.ZoekAsync(kabelCode, VoorraadFilter.Alle, 0, 50)).Where(Function(r) r.ArtId = kabel).Sum(Function(r) r.Aantal))
+        Assert.Equal(20, (Await beheer.ZoekAsync(buisCode, VoorraadFilter.Alle, 0, 50)).Where(Function(r) r.ArtId = buis).Sum(Function(r) r.Aantal))
         Dim na = Await bonnen.HaalAsync(bewaard.Item1)
         Assert.All(na.Lijnen, Sub(l) Assert.Equal(l.Besteld, l.Geleverd))
     End Function
 
     ''' <summary>The company's bank account the payment file pays from (invoice_companies.bankrelation1), made once.</summary>
-    Private Shared Async Function BedrijfsrekeningAsync() As Task
+    Private Shared Async Function BedrijfsrekeningAsync(betalen As SqlBetaalbestanden) As Task(Of Bankrekening)
+        Const Iban = "BE68 5390 0754 7034"
         Using c = Await StandIn.Database().OpenAsync()
-            If Await c.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.invoice_companies") > 0 Then Return
-            Await c.ExecuteAsync("INSERT INTO TALTENIX.invoice_companies (id, name, bankrelation1) VALUES (1, N'Demobedrijf', N'BE68 5390 0754 7034')")
+            If Await c.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.invoice_companies WHERE bankrelation1 = @Iban", New With {Iban}) = 0 Then
+                Await c.ExecuteAsync("INSERT INTO TALTENIX.invoice_companies (id, name, bankrelation1) SELECT ISNULL(MAX(id), 0) + 1, N'Demobedrijf', @Iban FROM TALTENIX.invoice_companies", New With {Iban})
+            End If
         End Using
+        Return (Await betalen.RekeningenAsync()).Single(Function(r) r.Iban = Iban.Replace(" ", ""))
     End Function
 
     ''' <summary>A purchase invoice entered as AankoopfactuurIngaveView saves it: one account line, 21% VAT.</summary>
@@ -97,17 +97,16 @@ Public Class Part005AankoopTests
     <Fact>
     Public Async Function EenGoedgekeurdeFactuurKomtMetHaarBedragInHetSepaBestand() As Task
         Dim db = StandIn.Database()
-        Await BedrijfsrekeningAsync()
+        Dim betalen As New SqlBetaalbestanden(db)
+        Dim rekening = Await BedrijfsrekeningAsync(betalen)
         Dim leverancier = Await LeverancierAsync("Groothandel Betaling", "BE71 0961 2345 6769")
         Dim facturen As New SqlAankoopfacturen(db)
         Dim id = Await AankoopfactuurAsync(facturen, leverancier, $"F-{Guid.NewGuid():N}".Substring(0, 12), 1000)
 
         ' "Goedgekeurd voor betaling" as the invoice screen sets it.
         Assert.Equal((1, ""), Await facturen.VlaggenAsync({id}, True, Nothing))
-        Dim betalen As New SqlBetaalbestanden(db)
         Dim teBetalen = (Await betalen.TeBetalenAsync()).Single(Function(t) t.Id = id)
         Assert.Equal(1210, teBetalen.Bedrag, 2)
-        Dim rekening = (Await betalen.RekeningenAsync()).First()
         Dim bestand = Await betalen.MaakAsync({id}, New BetaalbestandOpties With {.Rekening = rekening})
 
         Assert.Equal("", bestand.Fout)
@@ -174,7 +173,7 @@ Public Class Part005AankoopTests
     <Fact>
     Public Async Function EenUblFactuurWordtEenAankoopfactuur() As Task
         Dim db = StandIn.Database()
-        Dim btw = "BE0" & (Await NieuwIdAsync("relation") + 400000000).ToString()
+        Dim btw = "BE0" & (NieuwId() + 400000000).ToString()
         Dim nummer = $"U-{Guid.NewGuid():N}".Substring(0, 12)
         Dim pad = IO.Path.Combine(IO.Path.GetTempPath(), $"{nummer}.xml")
         IO.File.WriteAllText(pad, UblFactuur(nummer, btw))
@@ -220,15 +219,15 @@ Public Class Part005AankoopTests
     <Fact>
     Public Async Function EenCreditnotaWordtVerrekendMetDeFactuurVanDezelfdeLeverancier() As Task
         Dim db = StandIn.Database()
-        Await BedrijfsrekeningAsync()
+        Dim betalen As New SqlBetaalbestanden(db)
+        Dim rekening = Await BedrijfsrekeningAsync(betalen)
         Dim leverancier = Await LeverancierAsync("Groothandel Verrekening", "BE71 0961 2345 6769")
         Dim facturen As New SqlAankoopfacturen(db)
         Dim factuur = Await AankoopfactuurAsync(facturen, leverancier, $"F-{Guid.NewGuid():N}".Substring(0, 12), 1000)
         Dim creditnota = Await AankoopfactuurAsync(facturen, leverancier, $"C-{Guid.NewGuid():N}".Substring(0, 12), 200, 2)
         Await facturen.VlaggenAsync({factuur, creditnota}, True, Nothing)
-        Dim betalen As New SqlBetaalbestanden(db)
 
-        Dim bestand = Await betalen.MaakAsync({factuur, creditnota}, New BetaalbestandOpties With {.Rekening = (Await betalen.RekeningenAsync()).First(), .Verrekenen = True})
+        Dim bestand = Await betalen.MaakAsync({factuur, creditnota}, New BetaalbestandOpties With {.Rekening = rekening, .Verrekenen = True})
 
         Assert.Equal("", bestand.Fout)
         ' One transfer: 1210 for the invoice less 242 for the credit note.

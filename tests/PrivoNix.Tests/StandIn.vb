@@ -1,5 +1,8 @@
 Imports PrivoNix.Data
 
+' The tests share the stand-in's one database: they run one after the other.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The database the tests run against: the SQL Server stand-in that `stubs/start` starts (port PRIVONIX_SQLPORT,
 ''' default 14333), reached through Microsoft.Data.SqlClient exactly as the program reaches SQL Server.

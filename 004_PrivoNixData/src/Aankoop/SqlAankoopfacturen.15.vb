@@ -119,36 +119,12 @@ Namespace Aankoop
         Public Async Function VlaggenAsync(ids As IEnumerable(Of Integer), betaling As Boolean?, boekhouding As Boolean?) As Task(Of (Integer, String)) Implements IAankoopfacturen.VlaggenAsync
             If IsNothing(betaling) AndAlso IsNothing(boekhouding) Then Return (0, "")
 
-            Dim rijenBijgewerkt As Integer = 0
-
-            Dim vervolg = Await InTransactieAsync(
-                Async Function(cn, transactie)
-                    If Not IsNothing(betaling) Then
-                        ' Counts affected rows per statement, so an invoice changed by both
-                        ' updates counts twice. The paid <> @betaling filter keeps unchanged
-                        ' invoices out of the count.
-                        rijenBijgewerkt += Await cn.ExecuteAsync("UPDATE TALTENIX.purchase SET paid = @betaling WHERE id IN @ids AND paid <> @betaling", New With {
-                            .ids = ids,
-                            .betaling = betaling
-                            }, transactie)
-                    End If
-                    If Not IsNothing(boekhouding) Then
-                        ' CASE turns the booking date into 0 when null and 1 otherwise, so only
-                        ' invoices whose booked state differs are touched. An invoice already
-                        ' booked keeps its original date when booking is set again.
-                        rijenBijgewerkt += Await cn.ExecuteAsync("UPDATE TALTENIX.purchase SET _date = @boekingsDatum WHERE id IN @ids AND (CASE WHEN _date IS NULL THEN 0 ELSE 1 END) <> @boekhouding", New With {
-                            .ids = ids,
-                            .boekhouding = boekhouding,
-                            .boekingsDatum = If(boekhouding.Value, CType(Date.Today, Date?), Nothing)
-                            }, transactie)
-                    End If
-
-                    Return ""
-                End Function
-                )
+            ' Only invoices whose flags really change are written, logged and counted.
+            Dim vlaggen As New ApprovalFlagSync(Nothing) With {.Ids = ids, .ApprovePayment = betaling, .ApproveAccountancy = boekhouding, .Owner = Me}
+            Dim vervolg = Await InTransactieAsync(AddressOf vlaggen.SyncApprovalFlagsAsync)
 
             ' After a rollback, nothing was saved, so report 0.
-            Return (If(vervolg = "", rijenBijgewerkt, 0), vervolg)
+            Return (If(vervolg = "", vlaggen.ChangeCount, 0), vervolg)
         End Function
     End Class
 End Namespace

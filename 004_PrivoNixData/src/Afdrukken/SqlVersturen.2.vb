@@ -130,7 +130,7 @@ ELSE
         Public Property res1 As String
         Public Property res2 As String
         Public Property relref As String
-        Public Property Extra As List(Of (String, String))
+        Public Property Extra As New List(Of (String, String))
     End Class
 
 End Class
