@@ -171,7 +171,8 @@ Public Class HtmlEditor
 
 
     Protected Overrides Function CreateNativeControlCore(parent As IPlatformHandle) As IPlatformHandle
-        If Not OperatingSystem.IsWindows() Then Return MyBase.CreateNativeControlCore(parent)
+        ' Without Windows there is no child window: WebView2 fails to start and the fallback shows.
+        If Not OperatingSystem.IsWindows() Then Dispatcher.UIThread.Post(Async Sub() Await StartAsync()) : Return MyBase.CreateNativeControlCore(parent)
         ' A plain child window hosts the WebView2 controller. Its 10×10 size is replaced by
         ' PasGrootteAan.
         _hwnd = CreateWindowEx(0, "Static", "", WS_CHILD Or WS_VISIBLE Or WS_CLIPCHILDREN, 0, 0, 10, 10, parent.Handle, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero)

@@ -1715,6 +1715,7 @@ CREATE TABLE taltenix.stock_reservation (
 );
 
 CREATE TABLE taltenix.estimate_item (
+  remark citext,
   art_id integer,
   art_type integer,
   calculation_id integer,
@@ -3181,6 +3182,7 @@ CREATE TABLE taltenix.project_revision_250 (
 );
 
 CREATE TABLE taltenix.estimate_lock (
+  datum timestamp(3),
   estimate_id citext,
   name citext,
   ts_modif timestamp(3),
@@ -3425,7 +3427,7 @@ CREATE TABLE taltenix_sys.security (
 
 CREATE TABLE taltenix_sys.zipcode (
   city citext,
-  country integer,
+  country citext,
   zipcode citext
 );
 

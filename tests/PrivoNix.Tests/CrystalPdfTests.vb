@@ -33,8 +33,31 @@ Public Class CrystalPdfTests
         Directory.Delete(map, True)
     End Sub
 
+    <Fact>
+    Public Sub OntbrekendeLayoutEnGeenOpdrachtGevenHunFoutcode()
+        Dim map = Directory.CreateTempSubdirectory("crystalpdf").FullName
+        Dim opdracht = Path.Combine(map, "opdracht.json")
+        File.WriteAllText(opdracht, JsonSerializer.Serialize(New With {.Rpt = Path.Combine(map, "weg.rpt"), .Pdf = Path.Combine(map, "x.pdf")}))
+        Assert.Equal((1, "Lay-out niet gevonden"), Draai(opdracht))
+        Assert.Equal(2, Draai().Item1)
+        Directory.Delete(map, True)
+    End Sub
+
+    ''' <summary>Runs the exe under mono; gives its exit code and the start of its Fout.</summary>
+    Private Shared Function Draai(ParamArray args As String()) As (Integer, String)
+        Dim start As New ProcessStartInfo("mono") With {.RedirectStandardOutput = True, .RedirectStandardError = True}
+        start.ArgumentList.Add(Exe())
+        For Each a In args : start.ArgumentList.Add(a) : Next
+        Using proces = Process.Start(start)
+            Dim uit = proces.StandardOutput.ReadToEnd()
+            proces.WaitForExit()
+            Dim fout = If(uit.StartsWith("{"), JsonDocument.Parse(uit).RootElement.GetProperty("Fout").GetString(), "")
+            Return (proces.ExitCode, fout.Split(":"c)(0))
+        End Using
+    End Function
+
     ''' <summary>The exe as 003's build leaves it (003_PrivoNixCrystalPdf/src/bin/&lt;configuration&gt;/net48), the newest if there are several.</summary>
-    Private Shared Function Exe() As String
+    Friend Shared Function Exe() As String
         Dim map = New DirectoryInfo(AppContext.BaseDirectory)
         Do Until Directory.Exists(Path.Combine(map.FullName, "003_PrivoNixCrystalPdf"))
             map = map.Parent

@@ -21,7 +21,7 @@ INSERT INTO TALTENIX.report (report, [language], [default], path, [file]) VALUES
         File.WriteAllText(Path.Combine(map, layout),
             "{""Tabellen"": [{""Naam"": ""invoice"", ""Locatie"": ""Oud.dbo.invoice"", ""Velden"": [""id""]}], ""Formules"": {""lblTitle"": ""''"", ""Company"": ""''""}, ""Parameters"": [""pContractor""]}")
 
-        Dim uit = Await New CrystalAfdrukken(db, Exe()) With {.LayoutMap = map}.PdfAsync(DocumentSoort.Factuur, nummer)
+        Dim uit = Await New CrystalAfdrukken(db, CrystalPdfTests.Exe()) With {.LayoutMap = map}.PdfAsync(DocumentSoort.Factuur, nummer)
 
         Assert.Equal("", uit.Fout)
         Assert.Equal(Path.Combine(map, layout), uit.Layout)
@@ -32,16 +32,6 @@ INSERT INTO TALTENIX.report (report, [language], [default], path, [file]) VALUES
         Assert.Contains("Formula {@Company} = 'DEMO'", pdf)
         File.Delete(uit.PdfPad)
         Directory.Delete(map, True)
-    End Function
-
-    ''' <summary>The exe as 003's build leaves it (003_PrivoNixCrystalPdf/src/bin/&lt;configuration&gt;/net48), the newest if there are several.</summary>
-    Private Shared Function Exe() As String
-        Dim map = New DirectoryInfo(AppContext.BaseDirectory)
-        Do Until Directory.Exists(Path.Combine(map.FullName, "003_PrivoNixCrystalPdf"))
-            map = map.Parent
-        Loop
-        Return Directory.GetFiles(Path.Combine(map.FullName, "003_PrivoNixCrystalPdf", "src", "bin"), "TaltenixCrystalPdf.exe", SearchOption.AllDirectories) _
-            .OrderByDescending(Function(f) File.GetLastWriteTimeUtc(f)).First()
     End Function
 
 End Class

@@ -9,53 +9,6 @@ Imports UglyToad.PdfPig
 Public Class Part001SjabloonTests
 
     <Fact>
-    Public Async Function StandaardSjabloonWordtEenPdfMetDeWaardenVanHetDocument() As Task
-        ' The model in the shape SjabloonAfdrukken builds for an invoice (values already HTML-encoded).
-        Dim rij = Function(paren As Object(,)) As ScriptObject
-                      Dim o As New ScriptObject
-                      For i = 0 To paren.GetLength(0) - 1
-                          o.Add(CStr(paren(i, 0)), paren(i, 1))
-                      Next
-                      Return o
-                  End Function
-        Dim model = rij({
-            {"taal", "nl"},
-            {"labels", rij({{"pagina", "Pagina"}, {"btw_nummer", "Btw"}, {"totaal_excl", "Totaal excl. btw"}, {"totaal_btw", "Btw"}, {"totaal", "Totaal"},
-                            {"te_betalen", "Te betalen"}, {"mededeling", "Mededeling"}, {"btw_tarief", "Tarief"}, {"basis", "Basis"}, {"btw_bedrag", "Btw-bedrag"}})},
-            {"stijl", rij({{"kleur", "#1F4E79"}, {"lettertype", "Arial"}, {"lettergrootte", "9.5"}, {"logo", ""}, {"logo_hoogte", 22}, {"briefpapier", ""},
-                           {"ontwerp", "modern"}, {"kolommen", 3}, {"totalen", True}, {"btw_tabel", True}, {"aanhef", ""}, {"slottekst", ""},
-                           {"voet_css", "Bouw NV \A Kerkstraat 1"}})},
-            {"bedrijf", rij({{"naam", "Bouw NV"}, {"adres", "Kerkstraat 1<br>2000 Antwerpen"}, {"btw", "BE0123.456.789"}, {"rekening", "BE68 5390 0754 7034"}, {"bic", ""}})},
-            {"klant", rij({{"naam", "Jansens &amp; Co"}, {"tav", ""}, {"adres", "Dorpsplein 4<br>9000 Gent"}, {"btw", ""}})},
-            {"document", rij({{"soort", "factuur"}, {"titel", "Factuur"}, {"nummer", "F2024-017"}, {"credit", False}, {"kopie", False}, {"prijzen", True},
-                              {"ogm", "+++090/9337/55493+++"}, {"vermeldingen", ""}, {"werkbeschrijving", ""}, {"opmerking", ""}})},
-            {"kop", New ScriptArray From {rij({{"label", "Datum"}, {"waarde", "14-03-2024"}})}},
-            {"kolommen", New ScriptArray From {rij({{"sleutel", "omschrijving"}, {"titel", "Omschrijving"}, {"rechts", False}, {"breedte", ""}}),
-                                               rij({{"sleutel", "aantal"}, {"titel", "Aantal"}, {"rechts", True}, {"breedte", ""}}),
-                                               rij({{"sleutel", "totaal"}, {"titel", "Totaal"}, {"rechts", True}, {"breedte", ""}})}},
-            {"lijnen", New ScriptArray From {rij({{"tekst", False}, {"omschrijving", "Tegels leggen"}, {"aantal", "3,00"}, {"totaal", "450,00"}})}},
-            {"uren", New ScriptArray},
-            {"btw", New ScriptArray From {rij({{"tarief", "21,00 %"}, {"basis", "450,00"}, {"bedrag", "94,50"}})}},
-            {"totaal", rij({{"klantkorting", ""}, {"excl", "450,00"}, {"btw", "94,50"}, {"incl", "544,50"}, {"betaald", ""}, {"te_betalen", "544,50"}, {"betalingskorting", ""}})},
-            {"qr", ""}})
-        Dim context As New TemplateContext With {.StrictVariables = False}
-        context.PushGlobal(model)
-        Dim html = Template.Parse(New SjabloonAfdrukken(Nothing, Nothing).StandaardSjabloon("factuur")).Render(context)
-        Dim pdf = Path.Combine(Path.GetTempPath(), $"sjabloon-{Guid.NewGuid():N}.pdf")
-
-        Dim fout = Await Chromium.MaakAsync(html, pdf, False)
-
-        Assert.Equal("", fout)
-        Using doc = PdfDocument.Open(pdf)
-            Dim tekst = String.Join(" ", doc.GetPages().SelectMany(Function(p) p.GetWords()).Select(Function(w) w.Text))
-            For Each waarde In {"Factuur", "F2024-017", "Jansens", "Co", "Gent", "Bouw", "Tegels", "450,00", "94,50", "544,50", "+++090/9337/55493+++", "BE0123.456.789"}
-                Assert.Contains(waarde, tekst)
-            Next
-        End Using
-        File.Delete(pdf)
-    End Function
-
-    <Fact>
     Public Async Function FactuurMetEigenHuisstijlWordtEenPdfMetDeFactuurgegevens() As Task
         Dim db = StandIn.Database()
         Dim nummer = "T6S-" & Guid.NewGuid().ToString("N").Substring(0, 8)

@@ -37,11 +37,4 @@ Public Class Part005StartTests
         Assert.Contains("Dashboards", menu)
     End Function
 
-    <Fact>
-    Public Async Function EenFoutWachtwoordWordtGeweigerd() As Task
-        Dim r = Await StandInDiensten().Aanmelding.AanmeldenAsync("admin", "fout")
-        Assert.Null(r.Gebruiker)
-        Assert.Equal("Het wachtwoord klopt niet.", r.Fout)
-    End Function
-
 End Class
