@@ -180,10 +180,10 @@ Partial Public Class BeheerPaneel
                 Return False
             End If
             If herlaad Then
-                ' Search first so the list contains the saved record, then open it by the returned
-                ' id.
-                Await ZoekAsync(resultaat.Id)
+                ' Open the saved record by the returned id first, then search so the list contains
+                ' it: the grid selects its row later, and that row is then already the open one.
                 Await OpenAsync(resultaat.Id)
+                Await ZoekAsync(resultaat.Id)
                 Melding("Bewaard.")
             Else
                 ' Without a reload, a fresh snapshot makes the card count as unchanged.

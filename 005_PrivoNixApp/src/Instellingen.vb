@@ -249,6 +249,30 @@ Public Class Instellingen
         File.WriteAllText(Pad, JsonSerializer.Serialize(Me, New JsonSerializerOptions With {.WriteIndented = True}))
     End Sub
 
+    ''' <summary>Bewaart deze instellingen en maakt ze de huidige.</summary>
+    Public Sub Opslaan()
+        Bewaar()
+        Huidig = Me
+    End Sub
+
+    ''' <summary>
+    ''' True als deze instellingen de database bereiken en die de tabel heeft; lukt de verbinding
+    ''' niet, dan False.
+    ''' </summary>
+    Public Function BestaatAlsDatabaseEnTabel(tabel As String) As Boolean
+        Try
+            Using verbinding As New SqlConnection(ConnectionString())
+                verbinding.Open()
+                Using opdracht As New SqlCommand("SELECT CASE WHEN OBJECT_ID(@tabel) IS NULL THEN 0 ELSE 1 END", verbinding)
+                    opdracht.Parameters.AddWithValue("@tabel", tabel)
+                    Return CInt(opdracht.ExecuteScalar()) = 1
+                End Using
+            End Using
+        Catch
+            Return False
+        End Try
+    End Function
+
     ''' <summary>
     ''' Onthoudt alleen de laatst gebruikte login. In-place bijgewerkt (zonder de
     ''' overige instellingen te herscheppen) zodat alleen LaatsteLogin wijzigt.

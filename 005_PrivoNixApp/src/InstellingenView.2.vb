@@ -14,11 +14,12 @@ Partial Public Class InstellingenView
     ''' <summary>
     ''' Leest de HubSpot-token uit het BingoSync-bestand appsettings.json
     ''' en neemt die over in dit scherm.
+    ''' Geeft de token terug; Nothing als er geen gekozen is.
     ''' </summary>
-    Private Async Function HubspotUitBingoSyncAsync() As Task
+    Private Async Function HubspotUitBingoSyncAsync() As Task(Of String)
         Dim uitleg = Me.FindControl(Of TextBlock)("TxtHubspotStaat")
         Dim tl = TopLevel.GetTopLevel(Me)
-        If tl Is Nothing Then Return
+        If tl Is Nothing Then Return Nothing
 
         Dim bestanden = Await tl.StorageProvider.OpenFilePickerAsync(
             New FilePickerOpenOptions() With {
@@ -28,7 +29,7 @@ Partial Public Class InstellingenView
                     New FilePickerFileType("appsettings.json") With {
                         .Patterns = New String() {"*.json"}}}})
         ' A cancelled picker gives no files; nothing changes and the status text stays as it was.
-        If bestanden Is Nothing OrElse bestanden.Count = 0 Then Return
+        If bestanden Is Nothing OrElse bestanden.Count = 0 Then Return Nothing
 
         Try
             Using stream As Stream = Await bestanden(0).OpenReadAsync()
@@ -39,7 +40,7 @@ Partial Public Class InstellingenView
                     If Not doc.RootElement.TryGetProperty("HubspotApiKey", token) OrElse
                             String.IsNullOrWhiteSpace(token.GetString()) Then
                         uitleg.Text = "In dat bestand staat geen HubspotApiKey."
-                        Return
+                        Return Nothing
                     End If
                     ' The token is only held in memory here; Save stores it.
                     _hubspotUitBingo = token.GetString()
@@ -48,6 +49,7 @@ Partial Public Class InstellingenView
             Me.FindControl(Of CheckBox)("ChkHubspot").IsChecked = True
             uitleg.Text = "Token gevonden in BingoSync. Klik op Bewaren om het " &
                 "(versleuteld) te bewaren."
+            Return _hubspotUitBingo
         Catch ex As Exception
             ' Invalid JSON and read errors end up here.
             uitleg.Text = "Lezen lukte niet: " & ex.Message

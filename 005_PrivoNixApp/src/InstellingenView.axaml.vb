@@ -25,6 +25,11 @@ Partial Public Class InstellingenView
     ''' </summary>
     Private _hubspotUitBingo As String
 
+    ''' <summary>
+    ''' Runs the tests and the save of this screen and reports how they went.
+    ''' </summary>
+    Private ReadOnly Donker As New Donker(Me)
+
     Public Sub New()
         ' Parameterless constructor for the XAML loader. With no window, every action that
         ' goes through _venster does nothing.
@@ -72,7 +77,7 @@ Partial Public Class InstellingenView
         Next
         verversThema()
 
-        ' Button order does not matter, but each number must match the value Taal uses for
+        ' Button order does not matter, but each number must match the value ErpTaal uses for
         ' that language.
         Dim taalKnoppen = {(0, "BtnTaalTaltenix"), (1, "BtnTaalNl"), (2, "BtnTaalFr")}
         Dim verversTaal = Sub()
@@ -144,7 +149,30 @@ Partial Public Class InstellingenView
             If(i.CloudServer = "", "Niet ingevuld: de testmodus kan dan niets terugzetten.",
             If(i.CloudWindowsAanmelding OrElse i.CloudWachtwoordVersleuteld <> "",
                "Ingevuld.", "Wachtwoord ontbreekt."))
-        AddHandler Me.FindControl(Of Button)("BtnCloudTest").Click, AddressOf OnTestCloudClick
+        AddHandler Me.FindControl(Of Button)("BtnCloudTest").Click,
+            Async Sub()
+                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtCloudServer", "TxtCloudDatabase"},
+                    Sub(p)
+                        ' The cloud values go into Server and Database of a fresh
+                        ' Instellingen, because TaltenixDbContext connects with those fields.
+                        ' An empty password field is encrypted as empty here, not replaced by
+                        ' the stored one.
+                        Dim s As New Instellingen() With {
+                            .Server = p("TxtCloudServer"),
+                            .Database = p("TxtCloudDatabase"),
+                            .SqlGebruiker = p("TxtCloudGebruiker"),
+                            .SqlWachtwoordVersleuteld = Instellingen.Versleutel(p("TxtCloudWachtwoord")),
+                            .CloudWindowsAanmelding = p("ChkCloudWindows") = "True",
+                            .WindowsAanmelding = Instellingen.Huidig.WindowsAanmelding
+                        }
+                        Using db As New PrivoNix.Data.TaltenixDbContext(s)
+                            ' Identification runs before the query, so a failure there shows
+                            ' up as a test failure too.
+                            PrivoNix.Data.Bewaren.ControleerIdentificatie(db)
+                            db.Sql.QuerySingle(Of Integer)("SELECT 1")
+                        End Using
+                    End Sub)
+            End Sub
 
         ' Hubspot
         Me.FindControl(Of CheckBox)("ChkHubspot").IsChecked = i.Hubspot.Aan
@@ -158,9 +186,26 @@ Partial Public Class InstellingenView
         Me.FindControl(Of TextBlock)("TxtSlackStaat").Text =
             $"{If(i.SlackTokenVersleuteld <> "", "Token ingevuld. ", "Nog geen token. ")}" &
             $"{If(i.SlackWebhookVersleuteld <> "", "Webhook ingevuld.", "")}"
-        AddHandler Me.FindControl(Of Button)("BtnSlackTest").Click, AddressOf OnTestSlackClick
-        AddHandler Me.FindControl(Of Button)("BtnSlackMeldingen").Click, AddressOf OnSlackMeldingenButtonClick
-        AddHandler Me.FindControl(Of Button)("BtnSlackUitleg").Click, AddressOf OnSlackUitlegButtonClick
+        AddHandler Me.FindControl(Of Button)("BtnSlackTest").Click,
+            Async Sub()
+                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtSlackToken", "TxtSlackWebhook"},
+                    Async Function(p)
+                        Await SlackVanScherm().TestAsync()
+                    End Function)
+            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnSlackMeldingen").Click,
+            Async Sub()
+                Dim geplaatst = Await SlackMeldingenAsync()
+                ' An empty string means nothing was placed, so no reminder is shown.
+                If geplaatst <> "" Then
+                    Await Donker.ZegIets(geplaatst & vbLf &
+                                         "Vergeet niet op de knop 'Bewaren' te drukken.")
+                End If
+            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnSlackUitleg").Click,
+            Async Sub()
+                Await Donker.ZegIets(SlackUitleg)
+            End Sub
 
         ' The status refers to the database loaded at open, since each company has its own
         ' token.
@@ -168,7 +213,17 @@ Partial Public Class InstellingenView
             $"{If(i.Hubspot.TokenVersleuteld <> "", "Token ingevuld", "Nog geen token")} voor {i.Database} (elk bedrijf heeft een eigen token)."
 
         ' Hubspot Bingo
-        AddHandler Me.FindControl(Of Button)("BtnHubspotBingo").Click, AddressOf OnHubspotImportButtonClick
+        AddHandler Me.FindControl(Of Button)("BtnHubspotBingo").Click,
+            Async Sub()
+                Dim gekozen = Await HubspotUitBingoSyncAsync()
+                ' Nothing means the window was cancelled, and the earlier choice stays.
+                If gekozen IsNot Nothing Then
+                    ' Niet meteen bewaren: dat gebeurt pas met 'Bewaren'.
+                    _hubspotUitBingo = gekozen
+                    Await Donker.ZegIets("De Hubspot Bingo is opgezet." & vbLf &
+                                         "Vergeet niet op de knop 'Bewaren' te drukken.")
+                End If
+            End Sub
 
         ' Windows-aanmelding vs SQL-aanmelding
         Dim chkWindows = CType(Me.FindControl(Of CheckBox)("ChkWindows"), CheckBox)
@@ -177,9 +232,43 @@ Partial Public Class InstellingenView
         AddHandler chkWindows.IsCheckedChanged,
             Sub() Me.FindControl(Of StackPanel)("PanelSql").IsVisible = Not chkWindows.IsChecked
 
-        AddHandler Me.FindControl(Of Button)("BtnTest").Click, AddressOf OnTestButtonClick
+        AddHandler Me.FindControl(Of Button)("BtnTest").Click,
+            Async Sub()
+                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtServer", "TxtDatabase"},
+                    Async Function(p)
+                        Dim s As New Instellingen() With {
+                            .Server = p("TxtServer"),
+                            .Database = p("TxtDatabase"),
+                            .SqlGebruiker = p("TxtGebruiker"),
+                            .SqlWachtwoordVersleuteld = Instellingen.Versleutel(p("TxtWachtwoord")),
+                            .WindowsAanmelding = p("ChkWindows") = "True"
+                        }
+                        Using db As New PrivoNix.Data.TaltenixDbContext(s)
+                            Await db.KanVerbindenAsync()
+                        End Using
+                    End Function)
+            End Sub
 
-        AddHandler Me.FindControl(Of Button)("BtnTestomgeving").Click, AddressOf OnTestEnvironmentButtonClick
+        AddHandler Me.FindControl(Of Button)("BtnTestomgeving").Click,
+            Async Sub()
+                ' Await is not allowed inside Catch in Visual Basic, so the error is kept and
+                ' shown after the Try.
+                Dim fout As Exception = Nothing
+                Try
+                    ' Uses the saved settings, not the screen. Unsaved edits are ignored until
+                    ' Bewaren.
+                    Await Alfa.MaakTestomgevingAsync(Instellingen.Huidig.Server, Instellingen.Huidig.SqlGebruiker,
+                                                     Instellingen.Ontsleutel(Instellingen.Huidig.SqlWachtwoordVersleuteld), Instellingen.Huidig.LayoutMap,
+                                                     TestProfiel(Instellingen.Huidig.Database))
+                    Await Donker.ZegIets("De testomgeving staat." & vbLf &
+                                         "Open de instellingen en bewaar, om te wisselen.")
+                Catch ex As Exception
+                    fout = ex
+                End Try
+                If fout IsNot Nothing Then
+                    Await Donker.Foutmelding(fout)
+                End If
+            End Sub
 
         ' Opzetten via TALTENIX
         AddHandler Me.FindControl(Of Button)("BtnTaltenixZoeken").Click,
@@ -193,7 +282,22 @@ Partial Public Class InstellingenView
             End Sub
 
         ' Bewaren
-        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click, AddressOf OnSaveButtonClick
+        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click,
+            Async Sub()
+                Await Donker.DoeHetState(
+                    Function() Ingevuld(),
+                    Async Function(s)
+                        s.Opslaan()
+
+                        ' The F5 hint is shown only when the saved connection reaches a
+                        ' database with the Klant table.
+                        Return If(s.BestaatAlsDatabaseEnTabel(Tabel.Klant),
+                                  "Bewaard." & vbLf & vbLf &
+                                  "Vernieuw het beeld (F5) om een eventuele andere omgeving of database te laden.",
+                                  "Bewaard.")
+
+                    End Function)
+            End Sub
     End Sub
 
     Private Function Ingevuld() As Instellingen

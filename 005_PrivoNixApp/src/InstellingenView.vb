@@ -52,13 +52,14 @@ Partial Public Class InstellingenView
 
     ''' <summary>
     ''' Opent het scherm om van elke gebeurtenis een Slack-kanaal of de webhook te kiezen.
+    ''' Geeft terug wat bewaard is; leeg als er niets bewaard is.
     ''' </summary>
-    Private Async Function SlackMeldingenAsync() As Task
+    Private Async Function SlackMeldingenAsync() As Task(Of String)
         Dim txtStaat = Me.FindControl(Of TextBlock)("TxtSlackStaat")
         Dim dienst = Me._venster?.Diensten
         If dienst Is Nothing Then
             txtStaat.Text = "Meld eerst aan: de meldingen worden in de database van het bedrijf bewaard."
-            Return
+            Return ""
         End If
 
         Dim slack = Me.SlackVanScherm()
@@ -70,7 +71,7 @@ Partial Public Class InstellingenView
                 txtStaat.Text = "Kanalen lezen lukte niet: " & ex.Message
                 ' If reading channels fails, the dialog does not open. Otherwise stored channels
                 ' would all show as no longer visible.
-                Return
+                Return ""
             End Try
         End If
 
@@ -83,7 +84,7 @@ Partial Public Class InstellingenView
         ' channel, either because there is no token or because the token sees none.
         If keuzes.Count = 1 Then
             txtStaat.Text = "Vul eerst een bot-token of een webhook in."
-            Return
+            Return ""
         End If
 
         Dim huidig = Await dienst.SlackInstellingen.MeldingenAsync()
@@ -121,7 +122,7 @@ Partial Public Class InstellingenView
 
         Dim gekozen = Await Dialoog.ToonAsync(Me, "Slack-meldingen (voor het hele bedrijf)", rooster, 620, New String() {"Annuleren", "Bewaren"})
         ' Index 1 is "Bewaren". Any other result, including closing the dialog, saves nothing.
-        If gekozen <> 1 Then Return
+        If gekozen <> 1 Then Return ""
 
         ' Enkel wat echt een kanaal of de webhook toegewezen kreeg gaat in de database.
         Dim toegewezen = New Dictionary(Of String, (Code As String, Tekst As String))()
@@ -135,6 +136,7 @@ Partial Public Class InstellingenView
         Await dienst.SlackInstellingen.BewaarMeldingenAsync(toegewezen)
         SlackMeldingen.Vergeet()
         txtStaat.Text = String.Format("Meldingen bewaard: {0} van de {1} gebeurtenissen gaan naar Slack.", toegewezen.Count, SlackGebeurtenis.Alle.Count)
+        Return txtStaat.Text
     End Function
 
 #End Region

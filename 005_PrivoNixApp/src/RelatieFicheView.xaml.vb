@@ -4,6 +4,7 @@ Imports Avalonia.Input
 Imports Avalonia.Interactivity
 Imports Avalonia.Markup.Xaml
 Imports Avalonia.Threading
+Imports PrivoNix.Aanmelding
 Imports PrivoNix.Favorieten
 Imports PrivoNix.Relaties
 
@@ -111,7 +112,60 @@ Partial Public Class RelatieFicheView
         If _diensten IsNot Nothing Then
             ' Posting to the UI thread lets the constructor finish before the async load
             ' starts, so all handlers above are attached before the first data arrives.
-            Dispatcher.UIThread.Post(Async Sub() Await LaadAsync())
+            Dispatcher.UIThread.Post(
+                Async Sub()
+                    ' The lists must be loaded before Vul runs, because VulVelden and the BTW
+                    ' helpers read _lijsten for every combo box.
+                    _lijsten = Await _diensten.Relaties.KeuzelijstenAsync()
+                    Dim f As RelatieFiche
+                    If _id = 0 Then
+                        f = New RelatieFiche()
+                        If Not String.IsNullOrWhiteSpace(_startBtw) Then f.Btw = _startBtw
+                    Else
+                        f = Await _diensten.Relaties.HaalAsync(_id)
+                    End If
+                    _fiche = f
+                    ' The argument tells the security check whether this is a new relation (id
+                    ' 0) or an existing one.
+                    _magBewaren = _diensten.Mag(TaltenixMenu.Relaties, If(_id = 0, Toegang.Toevoegen, Toegang.Wijzigen))
+                    Vul()
+                    ' Telefoon/GSM vooraf invullen als de relatie nog niet bestaat (uit "snel aanmaken")
+                    If _id = 0 AndAlso Not String.IsNullOrWhiteSpace(Me.StartTelefoon) Then
+                        ' A number starting with 06 or 04 goes into the GSM field; any other
+                        ' number goes into the first phone field.
+                        If Me.StartTelefoon.StartsWith("06") OrElse Me.StartTelefoon.StartsWith("04") Then
+                            Tekst("TxtGsm", Me.StartTelefoon)
+                        Else
+                            Tekst("TxtTel1", Me.StartTelefoon)
+                        End If
+                    End If
+
+                    ' ── Extensie-tabs: als er een uitbreidingsmodule is, daar de tabs invoegen ──
+                    Dim tabControl = Me.FindControl(Of TabControl)("Tabs")
+                    ' MaakPanelenAsync fills the tabs, own (extension) tabs included. Those are
+                    ' built with the relation's id, so a new relation gets them once it is saved.
+                    If tabControl IsNot Nothing Then
+                        tabControl.IsVisible = True
+                        Await MaakPanelenAsync()
+                    End If
+                    If _id = 0 Then ToonSnel()
+
+                    ' ── Gevraagde starttab activeren ──
+                    If Not String.IsNullOrWhiteSpace(_startTab) Then
+                        Dim tc2 = Me.FindControl(Of TabControl)("Tabs")
+                        If tc2 IsNot Nothing Then
+                            For Each item As Object In tc2.Items
+                                ' Tabs without a Tag are skipped, and the Tag must equal the
+                                ' requested name exactly.
+                                If TypeOf item Is TabItem AndAlso CType(item, TabItem).Tag?.Equals(_startTab) Then
+                                    tc2.SelectedItem = item
+                                    Exit For
+                                End If
+                            Next
+                        End If
+                    End If
+                End Sub)
+
         End If
     End Sub
 

@@ -1,7 +1,6 @@
 ' SQL Server stand-in (not SQL Server): runs a T-SQL batch for a TDS session on PostgreSQL. The batch's
 ' control flow (IF/ELSE, BEGIN..END, DECLARE/SET/SELECT @v, @@ROWCOUNT, RETURN, THROW, EXEC sp_executesql,
 ' BEGIN TRAN/COMMIT) is interpreted here; every other statement is rewritten by TsqlVertaler and sent to PostgreSQL.
-Imports System.Data
 Imports System.Runtime.CompilerServices
 Imports Npgsql
 Imports NpgsqlTypes
@@ -58,9 +57,14 @@ Public Class TsqlUitvoerder
     End Function
 #End Region
 
+    Private Shared ReadOnly LegeLijst As New Text.RegularExpressions.Regex("\b(NOT\s+)?IN\s*\(\s*SELECT\s+@\w+\s+WHERE\s+1\s*=\s*0\s*\)", Text.RegularExpressions.RegexOptions.IgnoreCase)
+
     Private Sub Batch(sessie As TdsSessie, sql As String, parameters As IList(Of TdsParameter), uit As List(Of TdsResultaat), ct As Threading.CancellationToken)
         Dim c As New Ctx With {.Sessie = sessie, .Staat = Staten.GetOrCreateValue(sessie), .Uit = uit, .Ct = ct}
-        c.T = TsqlLexer.Lees(If(sql, ""))
+        ' Dapper writes an empty list as IN (SELECT @p WHERE 1 = 0); the NULL @p has no type in PostgreSQL, so compare
+        ' with an empty array instead (same result: IN an empty set is false, NOT IN is true).
+        sql = LegeLijst.Replace(If(sql, ""), Function(m) If(m.Groups(1).Success, "<> ALL ('{}')", "= ANY ('{}')"))
+        c.T = TsqlLexer.Lees(sql)
         c.M = TsqlVertaler.Paren(c.T)
         If parameters IsNot Nothing Then
             For Each p In parameters
