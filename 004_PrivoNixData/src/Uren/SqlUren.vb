@@ -58,6 +58,7 @@ IF OBJECT_ID(N'TALTENIX.erp_cloudregistratie', N'U') IS NULL
 
         Private ReadOnly _db As TaltenixDatabase
         Private _tabellenKlaar As Boolean
+        Private ReadOnly _tabellenSlot As New Threading.SemaphoreSlim(1, 1)
 
         Public Property GebruikerNaam As String = ""
 
@@ -80,8 +81,14 @@ IF OBJECT_ID(N'TALTENIX.erp_cloudregistratie', N'U') IS NULL
             Dim c = Await _db.OpenAsync()
             ' The erp_ tables are created on the first open per instance; the guards make a repeat harmless.
             If Not _tabellenKlaar Then
-                Await c.ExecuteAsync(Tabellen)
-                _tabellenKlaar = True
+                ' One at a time: screens open several connections at once on a new database.
+                Await _tabellenSlot.WaitAsync()
+                Try
+                    If Not _tabellenKlaar Then Await c.ExecuteAsync(Tabellen)
+                    _tabellenKlaar = True
+                Finally
+                    _tabellenSlot.Release()
+                End Try
             End If
             Return c
         End Function
