@@ -50,10 +50,15 @@ Public NotInheritable Class AppZoeken
         vak.Watermark = "Zoeken… (Ctrl+K)"
         vak.Snel = Function(tekst, annuleer) ZoekAsync(d, tekst, annuleer)
         vak.Weergave = AddressOf Weergave
+        ' Koppel runs again at each sign-in: the choice is handled once per box, with the Diensten of the last Koppel.
+        Dim gekoppeld = vak.Tag IsNot Nothing
+        vak.Tag = d
+        If gekoppeld Then Return
         AddHandler vak.Gekozen,
             Sub(item As Object)
                 Dim f = TryCast(item, Favoriet)
                 If f Is Nothing Then Return
+                d = DirectCast(vak.Tag, Diensten)
                 vak.Leeg()
                 If hoofdvenster AndAlso vak.LaatsteToetsen.HasFlag(KeyModifiers.Control) Then
                     d.NieuwVenster(Sub() Favorietenlijst.Openen(d, f))

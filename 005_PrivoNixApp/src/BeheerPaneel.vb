@@ -81,7 +81,7 @@ Partial Public Class BeheerPaneel
         ' Een klik op een rij opent de kaart.
         AddHandler _grid.SelectionChanged, Async Sub(s, e)
                                                ' A cleared selection or a row of another type
-                                               ' reaches ToonFicheAsync as Nothing.
+                                               ' makes RijGekozenAsync stop without opening a fiche.
                                                Await RijGekozenAsync()
                                            End Sub
 

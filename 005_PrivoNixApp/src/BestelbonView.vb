@@ -119,8 +119,9 @@ Partial Public Class BestelbonView
             {.Watermark = "Zoek de leverancier: naam, leveranciersnummer, gemeente…",
              .MaxWidth = 640, .HorizontalAlignment = HorizontalAlignment.Left}
         ' An empty query lists the first 50 suppliers; otherwise the search is also capped at
-        ' 50 hits.
+        ' 50 hits. GeldigeAsync runs before every query.
         zoek.Snel = Async Function(t, annuleer)
+                        Await _diensten.GeldigeAsync()
                         Dim l As New List(Of Object)()
                         For Each r As Relaties.RelatieKort In Await _diensten.Relaties.ZoekAsync(t, Relaties.RelatieFilter.Leverancier, False, 50, annuleer)
                             l.Add(r)

@@ -65,7 +65,19 @@ Partial Public Class BoekhoudingView
         Dim excel = Knop("PDF bekijken", False)
         AddHandler excel.Click,
             Async Sub(s, e)
-                Await ToonAankoopPdfAsync()
+                Dim openDlog = New OpenFileDialog()
+                openDlog.AllowMultiple = False
+                openDlog.Directory = Omgeving.SnelToegang
+                openDlog.Filters.Add(New FileDialogFilter() With {.Name = "stdocs-bestanden", .Extensions = New List(Of String) From {"pdf"}})
+                Dim bestanden = Await openDlog.ShowAsync(TryCast(TopLevel.GetTopLevel(Me), Window))
+                ' Cancelling the dialog gives Nothing or an empty array. Both end the handler.
+                If bestanden Is Nothing OrElse bestanden.Length = 0 Then
+                    Exit Sub
+                End If
+
+                Dim pad = bestanden(0)
+                Await ToonPdfVenster("Pakket", pad, Sub()
+                                                    End Sub)
             End Sub
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
@@ -81,6 +93,17 @@ Partial Public Class BoekhoudingView
         _aMelding.Text = "Klik op 'Ophalen uit het pakket'. Daarna staan ze in de aankoopfacturen, klaar voor de goedkeuring."
 
         Return Paneel(werkbalk, _aGrid, onderPaneel)
+    End Function
+
+    ''' <summary>Opent de gekozen PDF met het standaardprogramma van het systeem en roept daarna <paramref name="na"/> op.</summary>
+    Private Function ToonPdfVenster(titel As String, pad As String, na As Action) As Task
+        Try
+            Process.Start(New ProcessStartInfo(pad) With {.UseShellExecute = True})
+            na?.Invoke()
+        Catch ex As Exception
+            _aMelding.Text = Vt("De PDF tonen lukte niet: ") & ex.Message
+        End Try
+        Return Task.CompletedTask
     End Function
 
     Private Sub VinkAankopen(regel As Func(Of KiesRij(Of PakketAankoop), Boolean))
@@ -135,7 +158,44 @@ Partial Public Class BoekhoudingView
         vervlecht.IsVisible = _magDoen AndAlso _diensten.Mag(11, Toegang.Veranderen)
         AddHandler vervlecht.Click,
             Async Sub(s, e)
-                Await KoppelRelatieAsync()
+                Dim keuzes = KeuzesUit(Of PakketRelatie)(_rGrid)
+                ' The confirmation and the updates are reached only with at least one chosen pair.
+                If keuzes.Count = 0 Then
+                    Await Dialoog.VraagAsync(Me, "Niets gekozen",
+                        "Vink eerst ten minste één paar (pakketcode – TALTENIX-relatie) aan.", "OK")
+                    Exit Sub
+                End If
+                ' Only an explicit Doorgaan goes on. Any other answer, including closing the box,
+                ' stops before anything is written.
+                If Await Dialoog.VraagAsync(Me, "Code als klantnummer overnemen",
+                        $"De pakketcode wordt het klantnummer van de gekozen TALTENIX-relaties ({keuzes.Count}). Doorgaan?",
+                        "Annuleren", "Doorgaan") <> 1 Then
+                    Exit Sub
+                End If
+
+                Dim gedaan = 0
+                For Each kz In keuzes
+                    Dim r = CType(kz.Item, PakketRelatie)
+                    ' Each pair is handled on its own. A call that throws drops only that pair,
+                    ' and the loop goes on with the next.
+                    Try
+                        ' The service skips a code that already hangs at another relation (never
+                        ' twice) and a relation that no longer exists; only the customer number
+                        ' takes the package code. Such pairs answer with a message and are not
+                        ' counted, so the reported number can be lower than the number chosen.
+                        If Await _diensten.Boekhouding.KoppelRelatieAsync(Koppeling.Bedrijf, r.RelatieId, r.Code) <> "" Then
+                            Continue For
+                        End If
+                        gedaan += 1
+                    Catch
+                        ' weg met deze rij
+                    End Try
+                Next
+                ' The relations are reloaded after the updates, so the new customer numbers
+                ' show up without restarting.
+                Await LaadRelatiesAsync()
+                _rMelding.Text = $"{gedaan} relaties vervlochten: de pakketcode staat nu als klantnummer in TALTENIX."
+                Await Dialoog.VraagAsync(Me, "Vervlochten", _rMelding.Text, "OK")
             End Sub
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
@@ -153,7 +213,9 @@ Partial Public Class BoekhoudingView
         Dim vergelijken = Knop($"Vergelijken met {pak}", True)
         AddHandler vergelijken.Click,
             Async Sub(s, e)
-                Await VergelijkAsync()
+                ' An empty date picker falls back to the current calendar year, from 1 January to
+                ' 31 December, so a comparison always has a closed period.
+                Await Vergelijk(If(_compareFrom.SelectedDate, New Date(Date.Today.Year, 1, 1)), If(_compareTo.SelectedDate, New Date(Date.Today.Year, 12, 31)), pak)
             End Sub
         AddHandler _cEnkel.IsCheckedChanged, Sub(s, e) ToonVergelijking()
         Dim uitleg = Kaart.CreateTextBlock(VtF($"Zet de facturen en creditnota's van de periode in TALTENIX naast die in {pak}: staat elke factuur erin, met hetzelfde bedrag, ") &
@@ -194,13 +256,29 @@ Partial Public Class BoekhoudingView
                 Await VinkjeWegAsync()
             End Sub
         Dim excel = Knop("Excel")
-        AddHandler excel.Click, Async Sub(s, e) Await TabelExport.ExporteerAsync(_cGrid, Nothing, "Vergelijking met " & pak)
+        AddHandler excel.Click, Async Sub(s, e) Await VergelijkingNaarExcel(pak)
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         onderPaneel.Children.Add(Rij(doorgeboekt, terugdraaien, excel))
         onderPaneel.Children.Add(Ouder.Los(_cMelding))
 
         Return Paneel(werkbalk, _cGrid, onderPaneel)
+    End Function
+
+    ''' <summary>Zet de gegeven periode in de datumvakken en vergelijkt; zonder datums geldt de periode die er al staat.</summary>
+    Private Async Function Vergelijk(Optional van As Date? = Nothing, Optional tot As Date? = Nothing, Optional pak As String = Nothing) As Task
+        If van.HasValue Then _compareFrom.SelectedDate = van
+        If tot.HasValue Then _compareTo.SelectedDate = tot
+        Await VergelijkAsync()
+    End Function
+
+    Private Function VergelijkingNaarExcel(pak As String) As Task
+        Return TabelExport.ExporteerAsync(_cGrid, Nothing, "Vergelijking met " & pak)
+    End Function
+
+    ''' <summary>De gekozen rijen van het overzicht die van soort <typeparamref name="T"/> zijn.</summary>
+    Private Shared Function KeuzesUit(Of T)(grid As DataGrid) As List(Of KiesRij(Of T))
+        Return grid.SelectedItems.OfType(Of T).Select(Function(x) New KiesRij(Of T)(x)).ToList
     End Function
 
     Private Sub ToonVergelijking()

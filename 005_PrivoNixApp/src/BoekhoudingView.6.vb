@@ -43,7 +43,7 @@ Partial Public Class BoekhoudingView
     Private ReadOnly _oGrid As New DataGrid With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Extended, .IsReadOnly = True, .CanUserSortColumns = True}
     Private ReadOnly _oMelding As TextBlock = Kaart.CreateTextBlock("", "Muted")
 
-    Private ReadOnly _cGrid As New DataGrid With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Single, .IsReadOnly = True, .CanUserSortColumns = True}
+    Private ReadOnly _cGrid As New DataGrid With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Extended, .IsReadOnly = True, .CanUserSortColumns = True}
     ''' <summary>
     ''' The default range starts on the first day of the previous month. For example, any day in
     ''' month 5 gives the first day of month 4.

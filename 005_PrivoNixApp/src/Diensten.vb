@@ -1037,6 +1037,17 @@ Public Class Diensten
         Return Gebruiker Is Nothing OrElse Gebruiker.Licentie.Heeft(m)
     End Function
 
+    ''' <summary>
+    ''' Kijkt na of de licentie van de aangemelde gebruiker de module Aankoop bevat; zo niet, dan
+    ''' een uitzondering met de reden.
+    ''' </summary>
+    Public Function GeldigeAsync() As Task
+        If Not HeeftModule(PrivoNix.Aanmelding.TaltenixModule.Aankoop) Then
+            Throw New InvalidOperationException(VertaalFuncties.Vt("De module Aankoop zit niet in je licentie van TALTENIX."))
+        End If
+        Return Task.CompletedTask
+    End Function
+
     Public Function MagDetail(menuId As Integer, nodig As Aanmelding.Toegang) As Boolean
         ' With no signed-in user, every detail right is refused.
         Return Gebruiker IsNot Nothing AndAlso Gebruiker.MagDetail(menuId, nodig)

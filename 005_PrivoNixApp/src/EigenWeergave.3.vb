@@ -279,10 +279,32 @@ Partial Public Class EigenWeergave
             labelKolom = volgorde.Select(Function(k) Index(k)).FirstOrDefault(Function(i) i >= 0, 0)
         End If
         Dim totalenCols = _geladenKolommen.Count
-        Dim som As New GroupingState(Nothing) With {.ColumnKeys = volgorde, .HiddenColumns = totalenSet, .GroupColumn = gi,
-            .ColumnCount = totalenCols, .AggregateColumns = totalenIdx.Select(Function(x) (x.Index, x.Soort)).ToList(), .LabelColumn = labelKolom}
         Dim totaal = Function(niveau As Integer, groep As String, tekst As String,
-                              bronnen As IEnumerable(Of WeergaveTabelRij)) som.BuildSummaryRow(niveau, groep, tekst, bronnen)
+                              bronnen As IEnumerable(Of WeergaveTabelRij)) As WeergaveTabelRij
+
+                         Dim t As Decimal? = Nothing
+                         Dim teksten As New List(Of String)()
+                         For i = 0 To totalenCols - 1
+                             If totalenSet.Contains(i) Then
+                                 teksten.Add(Nothing)
+                             Else
+                                 teksten.Add("")
+                             End If
+                         Next
+                         If labelKolom < teksten.Count Then teksten(labelKolom) = tekst
+                         For Each si In totalenIdx
+                             teksten(si.Index) = WeergaveTotaal.Bereken(bronnen.Select(Function(r) r.Waarden(si.Index)), si.Soort)
+                         Next
+
+                         Dim rij As New WeergaveTabelRij() With {
+                              .Sleutel = "",
+                              .Soort = niveau,
+                              .Groep = groep,
+                              .Teksten = teksten.ToArray()
+                          }
+                         rij.Waarden = Enumerable.Range(0, totalenCols).Select(Function(i) If(totalenSet.Contains(i), CObj(WeergaveTotaal.Som(bronnen.Select(Function(r) r.Waarden(i)))), Nothing)).ToArray()
+                         Return rij
+                     End Function
 
         Dim resultaat As New List(Of WeergaveTabelRij)()
 

@@ -282,6 +282,9 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub Aangemeld(g As Gebruiker)
+        ' Aanmelden again (Enter, a click) while the first sign-in still loads signs in only once: a second
+        ' AangemeldAsync would show Mijn werk over what the start parameters opened.
+        If _diensten.Gebruiker IsNot Nothing Then Return
         AangemeldAsync(g)
     End Sub
 
@@ -336,7 +339,9 @@ Partial Public Class MainWindow
         If Program.NieuweRelatieBtw <> "" Then
             d.Ga(New RelatieFicheView(d, 0, Program.NieuweRelatieBtw))
         ElseIf Program.OpenRelatie <> 0 Then
-            d.OpenRelatie(Program.OpenRelatie)
+            ' --tab counts the fiche's tabs from 0 (Overzicht); the fiche takes the tab's name.
+            d.Ga(New RelatieFicheView(d, Program.OpenRelatie, "", {"TabOverzicht", "TabAlgemeen", "TabContacten", "TabAdressen", "TabDocumenten",
+                 "TabBestanden", "TabOnderhoud", "TabPrijsafspraak", "TabTickets", "TabDeals"}.ElementAtOrDefault(Program.OpenTab)))
         ElseIf Program.OpenFactuur <> "" Then
             d.Ga(VerkoopdocumentView.Factuur(d, Program.OpenFactuur))
         ElseIf Program.OpenBon <> "" Then

@@ -7,13 +7,17 @@ Partial Public Class OfferteView
 
     ' ---------- factoren toepassen op de geselecteerde posten: verkoopprijs, uren, diverse kosten ----------
 
+    ' De marge van een verkoopprijs op zijn kost in %: (verkoopprijs - kost) / kost × 100.
+    Friend Shared ReadOnly Verkoopmarge As CostResolver(Of Double, Double, Double) =
+        Function(sp, kost) If(kost <> 0, Offerteberekening.R((sp - kost) / kost * 100, 2), 0.0)
+
     ' Standaard vaste verkoopprijsfactoren uit de bibliotheek.
     Private Async Function VerkoopprijzenToepassenAsync(posten As List(Of OfferteRij), nr As Integer) As Task
         Dim vp As Dictionary(Of String, ArtikelVerkoopprijs)
 
         Try
-            ' This filter matches the test in the lambda below, so every post that looks up a
-            ' price has had one requested. On a failed read, no post changes.
+            ' Only posts with an article get a price requested; PriceTypeClosure below gives the
+            ' others their cost price. On a failed read, no post changes.
             vp = Await _diensten.Offertes.VerkoopprijzenAsync(
                 posten.Where(Function(rw) Not rw.Lijn.IsElement AndAlso
                                           rw.Lijn.ArtType >= 1 AndAlso
@@ -25,8 +29,7 @@ Partial Public Class OfferteView
             Return
         End Try
 
-        Dim marge As CostResolver(Of Double, Double, Double) =
-            Function(sp, kost) If(kost <> 0, Offerteberekening.R((sp - kost) / kost * 100, 2), 0.0)
+        Dim marge As CostResolver(Of Double, Double, Double) = Verkoopmarge
 
         Dim verkoopprijsFactor As New PriceTypeClosure With {.PriceType = nr, .SalesPrices = vp, .FactorCalculator = marge}
 
@@ -78,10 +81,9 @@ Partial Public Class OfferteView
             _melding.Text = "Er zijn geen posten met een totaal om de kosten over te verdelen."
             Return
         End If
-        ' Adds to the existing ExtraKost rather than replacing it, so applying twice stacks the
-        ' costs. Example: kosten 100, totTotaal 1000, a post with Totaal 250 gets +25.
-        Dim verdeling As New ExtraCostAllocClosure With {.TotalCost = totTotaal, .ExtraCostShare = kosten}
-        Await ToepassenMetVoorbeeldAsync("Diverse kosten verdelen", arti, AddressOf verdeling.AllocateExtraCost,
+        ' Adds to the existing ExtraKost (per unit) rather than replacing it, so applying twice stacks
+        ' the costs. Example: kosten 100, totTotaal 1000, a post with Totaal 250 gets +25 over its quantity.
+        Await ToepassenMetVoorbeeldAsync("Diverse kosten verdelen", arti, Sub(l) l.ExtraKost = l.ExtraKost + kosten * l.Totaal / totTotaal / l.Aantal,
                                          Nothing,
                                          VtF($"{Fmt.Euro(kosten)} diverse kosten, verdeeld volgens het totaal van elke post (als extra kost)."))
     End Function

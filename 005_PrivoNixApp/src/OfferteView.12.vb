@@ -20,7 +20,7 @@ Partial Public Class OfferteView
             Dim regels = _inst.Kolommen.ToDictionary(Function(k) k.Sleutel)
             Dim alles = _inst.Kolommen.Select(Function(k) New KolomRegel(k)).Where(Function(k) k IsNot Nothing).ToList
             ' Saved columns come first in their saved order, then every known column not yet
-            ' saved. ToDictionary throws if two saved columns share a Naam.
+            ' saved. ToDictionary throws if two saved columns share a Sleutel.
             alles.AddRange((From d In Werkbladkolommen.Alle Where Not regels.ContainsKey(d.Sleutel)).Select(Function(d) New KolomRegel(d)))
 
             Dim kolommen As New StackPanel With {.Spacing = 2}

@@ -80,9 +80,17 @@ Partial Public Class OfferteView
         Dim vakjeMemo As New CheckBox With {.Content = "Statuswijziging bijhouden in memo (voor iedereen)",
                                             .IsChecked = _statusNaarMemo, .IsEnabled = _mag}
         ToolTip.SetTip(vakjeMemo, "Bij bewaren met een andere status komt er een regel onderaan het memo: datum ; gebruiker ; oude status -> nieuwe status. Geldt voor het hele bedrijf, zoals in TALTENIX.")
-        ' Bewaart voor het hele bedrijf (bedrijfsinstelling); lukt dat niet, dan springt het vinkje terug.
-        Dim memoKeuze As New OptionsCapture(Nothing) With {.StatusText = bijschrift, .StatusToggle = vakjeMemo, .View = Me}
-        AddHandler vakjeMemo.Click, AddressOf memoKeuze.OnOptionToggled
+        AddHandler vakjeMemo.Click, Async Sub(sender, e)
+                                        ' The field is set before writing, so the rest of this
+                                        ' view uses the new value even if the write fails.
+                                        _statusNaarMemo = vakjeMemo.IsChecked.GetValueOrDefault()
+                                        ' As the company setting fl_estimate_statetomemo (which
+                                        ' loading reads) this applies to the whole company, not
+                                        ' just this user on this pc. That is why the checkbox is
+                                        ' disabled unless _mag is set.
+                                        Await _diensten.Bedrijfsinstellingen.BewaarAsync(New Dictionary(Of String, String) From {
+                                            {"Bedrijf:fl_estimate_statetomemo", If(_statusNaarMemo, "1", "0")}})
+                                    End Sub
         opties.Children.Add(vakjeMemo)
 
         ' De bedrijfsopties voor offertes: alleen voor wie het beheer mag.
@@ -164,8 +172,8 @@ Partial Public Class OfferteView
         ' Geschiedenis: alle versies van deze offerte, ook wijzigingen in TALTENIX.
         Dim geschiedenis As New MenuItem With {.Header = "Geschiedenis (wie wijzigde wat)…"}
         ToolTip.SetTip(geschiedenis, "Alle versies van deze offerte, ook wijzigingen in TALTENIX: wie, wanneer, wat er veranderde, en terugzetten naar een vorige versie.")
-        ' This item is built directly instead of through items, so it gets no icon or
-        ' MaakActieItem styling.
+        ' This item is built directly instead of through items, so it stays enabled when the
+        ' lines may not be changed.
         AddHandler geschiedenis.Click, Async Sub(s, e)
                                            Await GeschiedenisAsync()
                                        End Sub

@@ -96,6 +96,11 @@ Partial Public Class OfferteView
         End If
     End Function
 
+    ' Een mislukte blokactie komt in de meldingsregel (op de UI-thread).
+    Private Sub VangFout(t As Task)
+        If t.IsFaulted Then Avalonia.Threading.Dispatcher.UIThread.Post(Sub() _melding.Text = t.Exception.GetBaseException().Message)
+    End Sub
+
     Private Sub VoegBlokknoppenToe(werk As Panel, magToevoegen As Boolean, magWeg As Boolean)
         _magToevoegen = magToevoegen
         _magWeg = magWeg
@@ -103,13 +108,15 @@ Partial Public Class OfferteView
             Function(tekst As String, uitleg As String, magHet As Boolean, aktie As Func(Of Task)) As Button
                 Dim knop As New Button With {.Content = tekst}
                 ToolTip.SetTip(knop, uitleg)
-                AddHandler knop.Click, Async Sub()
+                AddHandler knop.Click, Sub()
                                            ' The permission is fixed when the button is built, so
                                            ' a disallowed button stays clickable but does nothing.
                                            If Not magHet Then Return
                                            Try
-                                               ' A failure of the action shows in the message line.
-                                               Await aktie()
+                                               ' Failures inside the running task go to VangFout.
+                                               ' Exceptions thrown before the task exists are
+                                               ' caught below.
+                                               Call aktie().ContinueWith(AddressOf VangFout)
                                            Catch ex As Exception
                                                _melding.Text = ex.Message
                                            End Try

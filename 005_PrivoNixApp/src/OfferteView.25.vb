@@ -40,9 +40,27 @@ Partial Public Class OfferteView
                            rij.Children.Add(prijs)
                            Return rij
                        End Function
-        ' A choice empties the box and inserts the article under the chosen line.
-        Dim toevoegen As New ArtikelAddHandler With {.Zoek = szk, .Owner = Me}
-        AddHandler szk.Gekozen, AddressOf toevoegen.AddArtikel
+        AddHandler szk.Gekozen, Async Sub(k)
+                                    Dim kand = CType(k, ElementKandidaat)
+
+                                    ' While _schort is set, a choice inserts nothing, but the box
+                                    ' is still cleared below.
+                                    If Not _schort Then
+                                        Dim lijn As OfferteLijn = Nothing
+                                        Dim doel = TryCast(_grid.SelectedItem, OfferteRij)
+                                        ' Only a non-post row serves as the anchor; with no
+                                        ' selection or a post selected, the line reference stays
+                                        ' Nothing.
+                                        If doel IsNot Nothing AndAlso Not doel.Lijn.IsPost Then lijn = doel.Lijn
+                                        ' Een enkel materiaal is een kale regel; alleen een zelfstandig arbeidsitem of onderaanneming komt
+                                        ' als eigen mini-blok, net als een element. Voor post en calc is dat hetzelfde; het bewaarmoment
+                                        ' maakt ze onderscheiden.
+                                        Await VoegArtikelToeAsync(kand)
+                                    End If
+                                    ' The query is cleared after every choice, so the next search
+                                    ' starts empty.
+                                    szk.Tekst = ""
+                                End Sub
         Return szk
     End Function
 

@@ -46,9 +46,8 @@ Partial Public Class OfferteView
         ToonDetail()
         ' Only the first four entries of d are read, one per column name. For example, d = {2, 0,
         ' -1.5, 0} gives "name0 +2.0 %-punt, name2 −1.5 %-punt" (decimal separator per culture).
-        Dim opslag As New OpslagState With {.Punten2 = d}
-        Dim delen = String.Join(", ", Enumerable.Range(0, 4).Where(Function(i) opslag.HasPunten(i)).
-            Select(Function(i) opslag.FormatPunten(i)))
+        Dim delen = String.Join(", ", Enumerable.Range(0, 4).Where(Function(i) d(i) <> 0).
+            Select(Function(i) $"{Vt(OpslagSoorten(i)).ToLowerInvariant()} {Punten(d(i))}"))
         _melding.Text = VtF($"Opslag aangepast ({delen}) op {aantal} posten. Ctrl+Z maakt het ongedaan. Niet bewaard.")
         Return aantal
     End Function

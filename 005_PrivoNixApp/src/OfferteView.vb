@@ -42,6 +42,7 @@ Partial Public Class OfferteView
     Private _kopTaalStil As Boolean
     Private _omsVak As TextBox
     Private _voorlopig As Integer
+    Private _schort As Boolean    ' zolang gezet voegt een keuze in het artikelzoekvak niets in
     Private Const AfdrukBestand As String = "EstimateSettings.xml"
     Private Const AfdrukScherm As String = "FEstimatePrint"
     Private Const AfdrukGroep As String = "PrintSettings"

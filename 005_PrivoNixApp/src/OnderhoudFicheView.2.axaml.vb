@@ -97,7 +97,7 @@ Partial Public Class OnderhoudFicheView
         End Sub
         Friend Async Sub AddSelectedElementAsync(ByVal o As Object)
             Dim k As ElementKandidaat = DirectCast(o, ElementKandidaat)
-            SearchBox.Leeg()
+            SearchBox?.Leeg()
             ' The contract has to be saved before a component can reference its Id. If saving
             ' fails, nothing is added.
             If (Not Await View.EerstBewarenAsync()) Then

@@ -12,7 +12,9 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
     ''' is chosen and all six numbers parse.
     ''' </summary>
     Private Async Function ComponentBewerkenAsync(m As OnderhoudComponent) As Task
-        Dim form As New ComponentFormData With {.Culture = Globalization.CultureInfo.GetCultureInfo("nl-BE"), .ElementId = m.ChildId, .ElementType = m.Type}
+        Dim elementId = m.ChildId
+        Dim elementType = m.Type
+        Dim form As New ComponentFormData With {.Culture = Globalization.CultureInfo.GetCultureInfo("nl-BE"), .ElementId = elementId, .ElementType = elementType}
         Dim bewerkCode As TextBox = DelegateCache.Instance.CreateTextBox(m.Code)
         Dim bewerkOmschrijving As TextBox = DelegateCache.Instance.CreateTextBox(m.Omschrijving)
         Dim bewerkAantal As TextBox = form.CreateAmountBox(m.Aantal, "0.###")
@@ -51,10 +53,15 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
 
         Dim nieuw As Boolean = m.Nieuw
         Dim vorm As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,12,*,12,*")}
-        form.FormGrid = vorm
-        ' Only column 0 opens a new row. Columns 1 and 2 join the current row, so call order
-        ' decides the layout.
-        Dim AddFormRow As Action(Of String, Control, Integer, Boolean) = AddressOf form.AddFormRow
+        ' Starts at -1 so the first column-0 row becomes row 0, the only row without the 18 top
+        ' margin.
+        Dim rij As Integer = -1
+        Dim AddFormRow = Sub(tekst As String, invoer As Control, kolom As Integer, chrome As Boolean)
+                             ' Only column 0 opens a new row. Columns 1 and 2 join the current
+                             ' row, so call order decides the layout.
+                             If kolom = 0 Then rij += 1
+                             VeldWijzer(vorm, tekst, If(rij = 0, 0, 18), rij, kolom, invoer, chrome)
+                         End Sub
 
         Dim elt As String = If(m.ElementId = 0 AndAlso m.ElementCode = "", "geen (los middel)", m.Element)
         AddFormRow("Element", Kaart.CreateTextBlock(elt, New String() {""}), 0, True)
@@ -127,6 +134,25 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
             Await HerlaadAsync(VtF($"{m.Middel} bewaard."))
         Catch ex As Exception : Melding(Vt("Component bewaren lukte niet: ") & Vt(ex.Message)) : End Try
     End Function
+
+    ''' <summary>
+    ''' Zet een veld in het raster van het bewerkvenster: het label met <paramref name="marge"/>
+    ''' erboven en het invoerveld eronder, in kolom kolom*2 van formulierrij <paramref name="rij"/>
+    ''' (twee rasterrijen per formulierrij). Een veld met chrome loopt over alle kolommen.
+    ''' </summary>
+    Private Shared Sub VeldWijzer(vorm As Grid, tekst As String, marge As Double, rij As Integer, kolom As Integer,
+                                  invoer As Control, chrome As Boolean)
+        While vorm.RowDefinitions.Count < rij * 2 + 2
+            vorm.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
+        End While
+        Dim label = Kaart.CreateTextBlock(tekst, "FieldLabel")
+        label.Margin = New Avalonia.Thickness(0, marge, 0, 2)
+        Grid.SetRow(label, rij * 2) : Grid.SetColumn(label, kolom * 2)
+        vorm.Children.Add(label)
+        Grid.SetRow(invoer, rij * 2 + 1) : Grid.SetColumn(invoer, kolom * 2)
+        If chrome Then Grid.SetColumnSpan(invoer, 5)
+        vorm.Children.Add(invoer)
+    End Sub
 
 
 #End Region

@@ -90,16 +90,18 @@ Partial Public Class OnderhoudFicheView
         tabel.Columns.Add(Kolom.Tekst("Vervangen op", "VervangenOp", 110, 0, "{0:dd/MM/yyyy}"))
         tabel.Columns.Add(Kolom.Tekst("Serienummer", "Serienummer", 110, 0, Nothing))
         tabel.Columns.Add(Kolom.Badge(Of OnderhoudComponent)(VertaalFuncties.Vt("Werkbon", "badge"), Function(m) If(m.Werkbon, "Werkbon", ""), 90))
-        Dim scope As New ComponentenPaneelScope With {.ComponentGrid = tabel, .View = Me, .TotalAmount = rijen.Sum(Function(m) m.Totaal)}
         If _mag Then
             ' Double-tap editing is only wired when editing is allowed; the action row below
             ' is hidden in that case as well.
-            AddHandler tabel.DoubleTapped, AddressOf scope.OnComponentTapped
+            AddHandler tabel.DoubleTapped, Async Sub() Await WijzigComponent(tabel)
         End If
 
         Dim acties As New WrapPanel With {.Margin = New Thickness(0, 8, 0, 8), .IsVisible = _mag}
-        scope.ButtonPanel = acties
-        Dim actieknop As Func(Of String, String, Button) = AddressOf scope.CreateButton
+        Dim actieknop = Function(tekst As String, uitleg As String) As Button
+                            Dim k As Button = Toolbar.Knop(tekst, Nothing, Nothing, uitleg)
+                            acties.Children.Add(k)
+                            Return k
+                        End Function
         Dim toevoegen = actieknop("+ Middel", "Een middel zonder element: een artikel (materiaal of materieel) of vrije tekst.")
         AddHandler toevoegen.Click, Async Sub(s, e)
                                         voegToe(s, e)
@@ -108,28 +110,38 @@ Partial Public Class OnderhoudFicheView
         ' componenten bij, met hun prijzen.
         Dim elementKeuze As New ZoekVak With {.Watermark = "+ Element uit de bibliotheek (code of omschrijving)…",
             .Width = 340, .Margin = New Thickness(0, 0, 8, 6)}
-        ' The search receives the typed text, the contract name and the cancellation token of
-        ' the search box.
-        elementKeuze.Snel = AddressOf elementenZoekerAsync
+        ' The search receives the typed text and the cancellation token of the search box.
+        elementKeuze.Snel = Async Function(t, annuleer) Await elementenZoekerAsync(t, annuleer)
         ' The cost price is left out of each candidate line when cost prices are hidden for
         ' this user.
         elementKeuze.Weergave = Function(o) Kandidaat(DirectCast(o, ElementKandidaat), _diensten.KostprijzenVerborgen)
         ToolTip.SetTip(elementKeuze, "Zoals in TALTENIX: het materiaal en materieel van het element komen er als componenten bij, met hun prijzen.")
-        scope.SearchBox = elementKeuze
-        AddHandler elementKeuze.Gekozen, AddressOf scope.AddSelectedElementAsync
+        AddHandler elementKeuze.Gekozen, Async Sub(o) Await ElementToevoegen(o)
         acties.Children.Add(elementKeuze)
         Dim wijzigen = actieknop("Wijzigen", "De gekozen component wijzigen (of dubbelklik).")
-        AddHandler wijzigen.Click, AddressOf scope.OnEditComponentClicked
+        AddHandler wijzigen.Click, Async Sub() Await WijzigComponent(tabel)
         Dim verwijderen = actieknop("Verwijderen", "De gekozen component verwijderen.")
-        AddHandler verwijderen.Click, AddressOf scope.OnDeleteComponentClicked
+        AddHandler verwijderen.Click, Async Sub() Await VerwijderComponent(tabel)
         Dim totaal = rijen.Sum(Function(m) m.Totaal)
-        ' The sum in the caption and the amount the button takes over are fixed when the panel is
-        ' built; every change to the components rebuilds the panel.
+        ' The sum in the caption is fixed when the panel is built; the click handler sums the
+        ' components again.
         Dim berekenen = actieknop(VertaalFuncties.VtF($"Factuurbedrag = som ({Fmt.Prijs(totaal)})"),
                                   "TALTENIX 'Bereken factuurbedrag': som van aantal × verkoopprijs van de componenten als bedrag per factuur. Daarna nog bewaren.")
         ' With no components there is nothing to take over, so the button starts disabled.
         berekenen.IsEnabled = rijen.Count > 0
-        AddHandler berekenen.Click, AddressOf scope.ApplyTotalAmount
+        AddHandler berekenen.Click, Sub()
+                                        ' An empty list leaves the amount unchanged instead of
+                                        ' setting it to zero.
+                                        If _contract.Componenten.Count = 0 Then Exit Sub
+                                        _contract.Bedrag = Math.Round(_contract.Componenten.Sum(Function(m) m.Totaal), 2)
+                                        ' At most two decimals are shown, e.g. 1234.5 becomes
+                                        ' "1234.5" and 80 becomes "80".
+                                        _bedrag.Text = _contract.Bedrag.ToString("0.##", Globalization.CultureInfo.CurrentCulture)
+                                        Melding(VertaalFuncties.VtF($"Bedrag per factuur op {Fmt.Prijs(_contract.Bedrag)} gezet (som van de componenten). Vergeet niet te bewaren."))
+                                        ' The amount is only changed in memory; the contract
+                                        ' is marked as changed and still has to be saved.
+                                        Gewijzigd()
+                                    End Sub
 
         Dim paneel As New StackPanel
         paneel.Children.Add(acties)
@@ -148,6 +160,24 @@ Partial Public Class OnderhoudFicheView
             paneel.Children.Add(voetnoot)
         End If
         Return paneel
+    End Function
+
+    ''' <summary>Wijzigt de component die in de tabel gekozen is; zonder keuze gebeurt er niets.</summary>
+    Private Async Function WijzigComponent(tabel As DataGrid) As Task
+        Dim m = TryCast(tabel.SelectedItem, OnderhoudComponent)
+        If m IsNot Nothing Then Await ComponentBewerkenAsync(m)
+    End Function
+
+    ''' <summary>Verwijdert de gekozen component van de tabel, na bevestiging (ComponentenPaneelScope doet het werk).</summary>
+    Private Function VerwijderComponent(tabel As DataGrid) As Task
+        Call New ComponentenPaneelScope With {.ComponentGrid = tabel, .View = Me}.OnDeleteComponentClicked(tabel, Nothing)
+        Return Task.CompletedTask
+    End Function
+
+    ''' <summary>Voegt het materiaal en materieel van het gekozen element toe (ComponentenPaneelScope doet het werk).</summary>
+    Private Function ElementToevoegen(o As Object) As Task
+        Call New ComponentenPaneelScope With {.View = Me}.AddSelectedElementAsync(o)
+        Return Task.CompletedTask
     End Function
 
     ''' <summary>

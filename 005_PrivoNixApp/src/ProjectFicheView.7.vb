@@ -36,8 +36,7 @@ Partial Public Class ProjectFicheView
         raster.Columns.Add(Kolom.Tekst("Status", "Status", 130, 0, Nothing))
         raster.Columns.Add(Kolom.Badge(Of ProjectDocument)(VertaalFuncties.Vt("Toestand", "naast status"), Function(d) d.Toestand, 130))
         raster.Columns.Add(Kolom.Rechts("Open", "Open", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 110, False))
-        Dim documenten As New DocumentsClosure With {.DocumentGrid = raster, .Owner = Me}
-        Dim openen As NoArgAction = AddressOf documenten.OpenSelectedDocument
+        Dim openen As NoArgAction = Sub() OpenDocument(TryCast(raster.SelectedItem, ProjectDocument))
         EnterOpent.Aan(raster)
         AddHandler raster.DoubleTapped, Sub(s, e) openen()
 
@@ -68,8 +67,8 @@ Partial Public Class ProjectFicheView
 
         Dim tn = diensten.NeemTerug()
         _metTerug = tn IsNot Nothing
-        ' When NeemTerug supplies a handler, it always wins and the optional callback is never
-        ' called. Otherwise the callback gets diensten.Key.IsGewijzigd, so the caller learns
+        ' When NeemTerug supplies a screen, going back to it always wins and the callback is never
+        ' called. Otherwise the callback gets _gewijzigd, so the caller learns
         ' whether anything changed.
         _terug = Sub()
                      If _metTerug Then

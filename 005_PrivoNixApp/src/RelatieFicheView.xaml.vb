@@ -119,7 +119,7 @@ Partial Public Class RelatieFicheView
                     _lijsten = Await _diensten.Relaties.KeuzelijstenAsync()
                     Dim f As RelatieFiche
                     If _id = 0 Then
-                        f = New RelatieFiche()
+                        f = Await _diensten.Relaties.NieuwAsync()
                         If Not String.IsNullOrWhiteSpace(_startBtw) Then f.Btw = _startBtw
                     Else
                         f = Await _diensten.Relaties.HaalAsync(_id)

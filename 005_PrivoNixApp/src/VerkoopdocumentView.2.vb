@@ -178,8 +178,11 @@ Partial Public Class VerkoopdocumentView
                         Return New Prijsbepaling() With {.Wijze = gekozenWijze(),
                             .Prijstype = [type].SelectedIndex + 1, .Kortingsgroep = groepje.SelectedIndex, .FactorMateriaal = ZetGetal(factor.Text, 100)}
                     End Function
-        Dim staat As New PricingState(Nothing) With {.Owner = Me, .Flyout = hamburger, .GetPrijsbepaling = Function() nemen()}
-        AddHandler toepassen.Click, AddressOf staat.OnPrijsbepalingClick
+        AddHandler toepassen.Click, Sub(s, e)
+                                        Dim nieuw = nemen()
+                                        NaPrijsverandering(nieuw)
+                                        hamburger.Hide()
+                                    End Sub
         AddHandler alleenNieuwe.Click, Sub(s, e)
                                            Dim nieuw = nemen()
                                            ' Enkel voor nieuwe lijnen: de bon krijgt de keuze, enkel nieuwe lijnen de prijs.
@@ -262,6 +265,14 @@ Partial Public Class VerkoopdocumentView
         Dim x As Double
         Return If(LijnRij.LeesGetal(tekst, x), x, standaard)
     End Function
+
+    ''' <summary>De bon krijgt de nieuwe prijsbepaling; daarna worden de lijnen herrekend.</summary>
+    Private Async Sub NaPrijsverandering(nieuw As Prijsbepaling)
+        _bon.Prijsbepaling = nieuw
+        Gewijzigd()
+        ToonPrijsbepaling()
+        Await HerrekenLijnenAsync()
+    End Sub
 
     Private Sub VoegArtikelToe(ByVal a As Artikel, Optional ByVal aantal As Double = 0)
         If _bon Is Nothing Then Return

@@ -36,8 +36,12 @@ Partial Public Class VerkoopdocumentView
         Dim klantAdres = Me.FindControl(Of TextBlock)("TxtKlantAdres")
         klantAdres.TextWrapping = TextWrapping.NoWrap
         klantAdres.TextTrimming = TextTrimming.CharacterEllipsis
+        AddHandler klantAdres.PropertyChanged,
+            Sub(s, e)
+                If e.Property IsNot TextBlock.TextProperty Then Return
+                ToolTip.SetTip(klantAdres, CType(e.NewValue, String)?.Trim())
+            End Sub
         Dim kopScope As New CompactHeaderScope(Nothing) With {.Owner = Me, .TextBlock = klantAdres}
-        AddHandler klantAdres.PropertyChanged, AddressOf kopScope.OnTextPropertyChanged
 
         Plaats(kop, klant, 0, 0, 1)
 

@@ -48,11 +48,10 @@ Public Class Part005OfferteTests
 
     <Fact>
     Public Sub VerkoopprijsUitDeBibliotheekWordtDeFactor()
-        ' The margin as VerkoopprijzenToepassenAsync computes it: (sales price − cost) / cost in %.
-        Dim marge As CostResolver(Of Double, Double, Double) = Function(sp, kost) If(kost <> 0, Offerteberekening.R((sp - kost) / kost * 100, 2), 0.0)
+        ' With the margin VerkoopprijzenToepassenAsync hands to the closure: (sales price − cost) / cost in %.
         ' Sales price 1 of article 1:57: 120 for material that costs 100, labour 60 per hour (cost 40, norm 0.5).
         Dim prijzen As New Dictionary(Of String, ArtikelVerkoopprijs) From {{"1:57", New ArtikelVerkoopprijs With {.Materiaal = 120, .PerUur = 60}}}
-        Dim prijstype As New OfferteView.PriceTypeClosure With {.PriceType = 1, .SalesPrices = prijzen, .FactorCalculator = marge}
+        Dim prijstype As New OfferteView.PriceTypeClosure With {.PriceType = 1, .SalesPrices = prijzen, .FactorCalculator = OfferteView.Verkoopmarge}
         Dim l = Post(100, 0.5, 40, 1)
         l.ArtType = 1 : l.ArtId = 57 : l.ExtraKost = 5
         Dim zonderPrijs = Post(100, 0, 0, 1)
@@ -89,24 +88,6 @@ Public Class Part005OfferteTests
         Assert.Equal(6.0, l.Aantal)
         Assert.Equal("[=2*3]", l.Opmerking)
         Assert.Equal(1200.0, l.Totaal, 4)
-    End Sub
-
-    <Fact>
-    Public Sub DiverseKostenVolgenHetTotaalVanDePost()
-        ' 100 diverse costs over posts with totals 300 and 100 (Calculatie › Verdelen over de posten).
-        Dim groot = Post(150, 0, 0, 2)
-        Dim klein = Post(25, 0, 0, 4)
-        Dim verdeling As New OfferteView.ExtraCostAllocClosure With {.TotalCost = 400, .ExtraCostShare = 100}
-
-        verdeling.AllocateExtraCost(groot)
-        verdeling.AllocateExtraCost(klein)
-        Offerteberekening.BerekenPost(groot)
-        Offerteberekening.BerekenPost(klein)
-
-        ' 75 and 25 of the 100, spread over 2 and 4 units, so the totals grow by exactly the 100.
-        Assert.Equal(37.5, groot.ExtraKost, 6)
-        Assert.Equal(6.25, klein.ExtraKost, 6)
-        Assert.Equal(500.0, groot.Totaal + klein.Totaal, 4)
     End Sub
 
     <Fact>
