@@ -366,11 +366,8 @@ Partial Public Class MainWindow
         ElseIf Program.OpenAankoopfactuur <> "" Then
             d.Ga(New AankoopfactuurView(d, CInt(Val(Program.OpenAankoopfactuur))))
         ElseIf Program.OpenBeheer <> "" Then
-            ' The Beheer screen by its title (Materiaal, Arbeid, Elementen, ...).
-            Dim definitie = Erp.Beheer.BeheerDefinities.Alle.FirstOrDefault(
-                Function(b) String.Equals(b.Titel, Program.OpenBeheer, StringComparison.OrdinalIgnoreCase))
-            If definitie Is Nothing Then Return False
-            d.Ga(New BeheerPaneel(d, definitie, d.Beheer.KeuzelijstenAsync(), Program.OpenId))
+            ' Artikels en elementen, on the tab with this title (Materiaal, Arbeid, Elementen, ..., Boekhoudkoppeling).
+            d.Ga(New BeheerView(d, Program.OpenBeheer, Program.OpenId))
         Else
             Return False
         End If

@@ -72,10 +72,9 @@ Partial Public Class VerkoopdocumentView
         If fac Is Nothing Then Return kS
         ' A paid invoice drops the status badge; the Betaald checkbox shows that state instead.
         If fac.IsBetaald Then kS.Children.Remove(bd)
-        Dim staat As New BadgeState With {.FactuurDoc = fac, .View = Me}
         had("betaald", Function() fac.IsBetaald, Sub(v) fac.IsBetaald = v, "Betaald",
             "Betaald (vinkje in TALTENIX). Wordt ook gezet als de betalingen het totaal dekken.", False,
-            AddressOf staat.ToggleBetaaldAsync)
+            AddressOf DoeBetaald)
         had("afgedrukt", Function() fac.IsAfgedrukt, Sub(v) fac.IsAfgedrukt = v, "Afgedrukt",
             "Afgedrukt (vinkje in TALTENIX). Wijzigen mag nog.", False, Nothing)
         had("verstuurd", Function() fac.IsVerstuurd, Sub(v) fac.IsVerstuurd = v, "Verstuurd",
@@ -264,6 +263,14 @@ Partial Public Class VerkoopdocumentView
     Private Shared Function ZetGetal(tekst As String, standaard As Double) As Double
         Dim x As Double
         Return If(LijnRij.LeesGetal(tekst, x), x, standaard)
+    End Function
+
+    ''' <summary>
+    ''' Betaald uitzetten op een factuur waarop al betaald is, vraagt eerst bevestiging (BadgeState
+    ''' doet het werk).
+    ''' </summary>
+    Private Function DoeBetaald(nieuw As Boolean) As Task(Of Boolean)
+        Return New BadgeState With {.FactuurDoc = TryCast(_bon, Factuur), .View = Me}.ToggleBetaaldAsync(nieuw)
     End Function
 
     ''' <summary>De bon krijgt de nieuwe prijsbepaling; daarna worden de lijnen herrekend.</summary>
