@@ -8,7 +8,7 @@ Public Class Part001CrystalTests
     <Fact>
     Public Async Function FactuurGaatAlsOpdrachtNaarCrystalPdf() As Task
         Dim db = StandIn.Database()
-        Dim nummer = "T6C-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim nummer = "0T6C-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim layout As String
         Using cn = Await db.OpenAsync()
             Await cn.ExecuteAsync("IF NOT EXISTS (SELECT 1 FROM TALTENIX.report WHERE report = 1 AND [language] = 1)

@@ -11,7 +11,7 @@ Public Class Part001SjabloonTests
     <Fact>
     Public Async Function FactuurMetEigenHuisstijlWordtEenPdfMetDeFactuurgegevens() As Task
         Dim db = StandIn.Database()
-        Dim nummer = "T6S-" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim nummer = "0T6S-" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Using cn = Await db.OpenAsync()
             Await cn.ExecuteAsync("INSERT INTO TALTENIX.invoice (id, type, name, street, zipcode, city, [date], date_expiration, [language], total_price_vat_excl, total_price, total_paid, OGM)
 VALUES (@nummer, 1, N'Jansens & Co', N'Dorpsplein 4', N'BE-9000', N'Gent', '2024-03-14', '2024-04-13', 1, 450, 544.5, 0, N'090/9337/55493')", New With {nummer})

@@ -99,7 +99,7 @@ Public Class Part004StandInTests
     Public Async Function ProeftotalenRekenenDeBtwPerTarief() As Task
         ' the host's procedure TALTENIX.spCollectTotalsPerVatcode, called by name (RPC) after a sys.parameters probe
         Dim db = StandIn.Database("proef")
-        Dim n = Uniek(), factuur = "PT" & n
+        Dim n = Uniek(), factuur = "0PT" & n
         Using conn = Await db.OpenAsync()
             Await conn.ExecuteAsync($"
 INSERT INTO {db.Sys}vat_code (id, country, percentage) VALUES (@n, 1, 21), (@n + 1, 1, 6);

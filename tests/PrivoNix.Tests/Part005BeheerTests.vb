@@ -27,7 +27,7 @@ Public Class Part005BeheerTests
     ''' <summary>A customer with one open invoice that fell due <paramref name="dagenTeLaat"/> days ago.</summary>
     Private Shared Async Function KlantMetFactuurAsync(email As String, bedrag As Double, dagenTeLaat As Integer,
                                                        Optional niveau As Integer = 0) As Task(Of (Relatie As Integer, Factuur As String))
-        Dim id = NieuwId(), nummer = $"T16{id}"
+        Dim id = NieuwId(), nummer = $"0T16{id}"
         Using c = Await StandIn.Database().OpenAsync()
             Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, email) VALUES (@id, @naam, @email)",
                                  New With {id, .naam = $"Klant {id}", email})
