@@ -616,7 +616,21 @@ Public Class TsqlUitvoerder
         Try
             Return PgEenmaal(c, sql, params, intern)
         Catch ex As TdsFout When ex.Data.Contains("onbepaald") AndAlso params.Any(Function(p) p.NpgsqlDbType = NpgsqlDbType.Unknown)
-            ' a string parameter whose type PostgreSQL cannot infer (@p IS NULL, CONCAT(@p)): send strings as citext
+            ' a string parameter whose type PostgreSQL cannot infer (@p IS NULL, CONCAT(@p)). A NULL one's IS [NOT] NULL
+            ' test is known already, so its other uses may give it their type (SET date_x = @p); else send strings as citext
+            Dim zonder = sql
+            For n = 1 To params.Count
+                If params(n - 1).NpgsqlDbType = NpgsqlDbType.Unknown AndAlso params(n - 1).Value Is DBNull.Value Then
+                    zonder = Text.RegularExpressions.Regex.Replace(zonder, "\$" & n & "(?!\d)\s+IS\s+(NOT\s+)?NULL\b",
+                        Function(m) If(m.Groups(1).Success, "FALSE", "TRUE"), Text.RegularExpressions.RegexOptions.IgnoreCase)
+                End If
+            Next
+            If zonder <> sql Then
+                Try
+                    Return PgEenmaal(c, zonder, params, intern)
+                Catch ex2 As TdsFout When ex2.Data.Contains("onbepaald")
+                End Try
+            End If
             For Each p In params.Where(Function(x) x.NpgsqlDbType = NpgsqlDbType.Unknown)
                 p.DataTypeName = "citext"
             Next
