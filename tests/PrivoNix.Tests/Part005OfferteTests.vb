@@ -129,9 +129,11 @@ Public Class Part005OfferteTests
         Dim id = Await offertes.NieuwAsync(Await KlantAsync("Offerteklant"), "Renovatie badkamer", New NieuweOfferteOpties)
         Assert.True((Await offertes.VergrendelAsync(id, False)).Gelukt)
         Dim o = Await offertes.HaalAsync(id)
+        ' A new quote opens with its first title, which the user names.
+        Assert.Equal("T", Assert.Single(o.Lijnen).Titel)
+        o.Lijnen(0).Omschrijving = "Sanitair"
         o.GeldigTot = Date.Today.AddDays(30) : o.Opvolgen = Date.Today.AddDays(14)
-        ' New lines have SeqNr -1 (no stored row yet), as the screen's "+ Titel" and "+ Post" make them.
-        o.Lijnen.Add(New OfferteLijn With {.SeqNr = -1, .Titel = "T", .Omschrijving = "Sanitair", .Aantal = 1})
+        ' New lines have SeqNr -1 (no stored row yet), as the screen's "+ Post" makes them.
         ' The quantity typed as a formula, as in the quote grid.
         Dim lavabo As New OfferteRij(New OfferteLijn With {.SeqNr = -1, .Titel = "P", .Omschrijving = "Lavabo", .Eenheid = "st",
                                                            .KostMateriaal = 100, .Norm = 1.5, .Uurkost = 40, .FactorMateriaal = 10, .FactorArbeid = 20})

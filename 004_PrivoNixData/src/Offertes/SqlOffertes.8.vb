@@ -152,7 +152,7 @@ Namespace Offertes
 
         ''' <summary>
         ''' Maakt binnen de transactie een nieuwe offerte aan met de gegevens van de klant en de
-        ''' gekozen prijsopties, en geeft het nummer terug: het volgende na het hoogste, of het jaar
+        ''' gekozen prijsopties, haar rekengegevens en een eerste titel, en geeft het nummer terug: het volgende na het hoogste, of het jaar
         ''' gevolgd door 000001 voor de eerste.
         ''' </summary>
         Private Async Function NieuwInTransactieAsync(conn As SqlConnection, tr As SqlTransaction, klantId As Integer, omschrijving As String, opties As NieuweOfferteOpties) As Task(Of String)
@@ -169,7 +169,9 @@ FROM TALTENIX.relation WHERE id = @klantId", New With {klantId}, tr)
 INSERT INTO TALTENIX.estimate (id, [date], descr, relation_id, relation_ref, name, title, street, zipcode, city, currency, vat, tel, fax, vat_type, vat_code, [language],
     status, fl_active, fl_apply_salesprice, standard_salesprice, fl_apply_pricetype_relation, fl_lock_price, fl_print_pics, ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@id, CAST(GETDATE() AS date), @descr, @klantId, @Ref, @Naam, @Titel, @Straat, @Postcode, @Gemeente, @Munt, @Btw, @Tel, @Fax, @BtwType, @BtwCode, @Taal,
-    0, 1, @verkoopprijs, @standaard, @prijstype, @vergrendelen, @fotos, GETDATE(), @wie, GETDATE(), @wie)",
+    0, 1, @verkoopprijs, @standaard, @prijstype, @vergrendelen, @fotos, GETDATE(), @wie, GETDATE(), @wie);
+INSERT INTO TALTENIX.estimate_calculation (estimate_id, labor_c_price, labor_id, ts_crea, user_crea) VALUES (@id, 0, 0, GETDATE(), @wie);
+INSERT INTO TALTENIX.estimate_item (estimate_id, seq_nr, title, descr, quantity, fl_approved, fl_print, vat_code, ts_crea, user_crea) VALUES (@id, 0, N'T', N'', 1, 1, 1, @BtwCode, GETDATE(), @wie)",
                 New With {id, .descr = Kort(omschrijving, 100), klantId, k.Ref, k.Naam, k.Titel, k.Straat, k.Postcode, k.Gemeente, k.Munt, k.Btw, k.Tel, k.Fax,
                           k.BtwType, k.BtwCode, k.Taal, .verkoopprijs = opties.Verkoopprijs <> 0, .standaard = opties.Verkoopprijs, .prijstype = opties.PrijstypeKlant,
                           .vergrendelen = opties.PrijsVergrendelen, .fotos = opties.FotosAfdrukken, .wie = Kort(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), 30)}, tr)
