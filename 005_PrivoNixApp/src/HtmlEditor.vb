@@ -87,15 +87,20 @@ Public Class HtmlEditor
                                               _html = If(_terugval.Text, "")
                                               RaiseEvent Gewijzigd()
                                           End Sub
-        ' If the parent is not a Panel, nothing replaces the control.
+        ' If the parent is neither a Panel nor a Border (Decorator), nothing replaces the control.
         Dim paneel = TryCast(Parent, Panel)
-        If paneel IsNot Nothing Then
-            Dim i = paneel.Children.IndexOf(Me)
+        Dim kader = TryCast(Parent, Decorator)
+        If paneel IsNot Nothing OrElse kader IsNot Nothing Then
             _terugval.Height = Height
             _terugval.MinHeight = MinHeight
             ToolTip.SetTip(_terugval, VtF($"De visuele editor is niet beschikbaar op deze pc (WebView2 ontbreekt: {reden}). Je kunt de HTML hier rechtstreeks aanpassen."))
+            If kader IsNot Nothing Then
+                kader.Child = _terugval
+                Return
+            End If
             ' Removing and inserting at the same index keeps the fallback at this control's place
             ' among its siblings.
+            Dim i = paneel.Children.IndexOf(Me)
             paneel.Children.RemoveAt(i)
             paneel.Children.Insert(i, _terugval)
         End If

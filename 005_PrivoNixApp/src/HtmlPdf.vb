@@ -34,6 +34,13 @@ Public Module HtmlPdf
     ''' </remarks>
     Public Async Function BewaarAsync(html As String, pad As String, Optional liggend As Boolean = False) As Task
 
+        ' Off Windows there is no WebView2: the program's own headless Chromium makes the PDF.
+        If Not OperatingSystem.IsWindows() Then
+            Dim fout = Await PrivoNix.Afdrukken.Chromium.MaakAsync(html, pad, False)
+            If fout <> "" Then Throw New InvalidOperationException(fout)
+            Return
+        End If
+
         ' WebView2 needs a window handle to host its controller. The predefined Static class needs
         ' no class registration.
         Dim hwnd = CreateWindowEx(0, "Static", "", WS_POPUP, 0, 0, 1200, 900, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero, IntPtr.Zero)

@@ -149,30 +149,7 @@ Partial Public Class InstellingenView
             If(i.CloudServer = "", "Niet ingevuld: de testmodus kan dan niets terugzetten.",
             If(i.CloudWindowsAanmelding OrElse i.CloudWachtwoordVersleuteld <> "",
                "Ingevuld.", "Wachtwoord ontbreekt."))
-        AddHandler Me.FindControl(Of Button)("BtnCloudTest").Click,
-            Async Sub()
-                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtCloudServer", "TxtCloudDatabase"},
-                    Sub(p)
-                        ' The cloud values go into Server and Database of a fresh
-                        ' Instellingen, because TaltenixDbContext connects with those fields.
-                        ' An empty password field is encrypted as empty here, not replaced by
-                        ' the stored one.
-                        Dim s As New Instellingen() With {
-                            .Server = p("TxtCloudServer"),
-                            .Database = p("TxtCloudDatabase"),
-                            .SqlGebruiker = p("TxtCloudGebruiker"),
-                            .SqlWachtwoordVersleuteld = Instellingen.Versleutel(p("TxtCloudWachtwoord")),
-                            .CloudWindowsAanmelding = p("ChkCloudWindows") = "True",
-                            .WindowsAanmelding = Instellingen.Huidig.WindowsAanmelding
-                        }
-                        Using db As New PrivoNix.Data.TaltenixDbContext(s)
-                            ' Identification runs before the query, so a failure there shows
-                            ' up as a test failure too.
-                            PrivoNix.Data.Bewaren.ControleerIdentificatie(db)
-                            db.Sql.QuerySingle(Of Integer)("SELECT 1")
-                        End Using
-                    End Sub)
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnCloudTest").Click, AddressOf OnTestCloudClick
 
         ' Hubspot
         Me.FindControl(Of CheckBox)("ChkHubspot").IsChecked = i.Hubspot.Aan
@@ -186,13 +163,7 @@ Partial Public Class InstellingenView
         Me.FindControl(Of TextBlock)("TxtSlackStaat").Text =
             $"{If(i.SlackTokenVersleuteld <> "", "Token ingevuld. ", "Nog geen token. ")}" &
             $"{If(i.SlackWebhookVersleuteld <> "", "Webhook ingevuld.", "")}"
-        AddHandler Me.FindControl(Of Button)("BtnSlackTest").Click,
-            Async Sub()
-                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtSlackToken", "TxtSlackWebhook"},
-                    Async Function(p)
-                        Await SlackVanScherm().TestAsync()
-                    End Function)
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnSlackTest").Click, AddressOf OnTestSlackClick
         AddHandler Me.FindControl(Of Button)("BtnSlackMeldingen").Click,
             Async Sub()
                 Dim geplaatst = Await SlackMeldingenAsync()
@@ -282,22 +253,7 @@ Partial Public Class InstellingenView
             End Sub
 
         ' Bewaren
-        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click,
-            Async Sub()
-                Await Donker.DoeHetState(
-                    Function() Ingevuld(),
-                    Async Function(s)
-                        s.Opslaan()
-
-                        ' The F5 hint is shown only when the saved connection reaches a
-                        ' database with the Klant table.
-                        Return If(s.BestaatAlsDatabaseEnTabel(Tabel.Klant),
-                                  "Bewaard." & vbLf & vbLf &
-                                  "Vernieuw het beeld (F5) om een eventuele andere omgeving of database te laden.",
-                                  "Bewaard.")
-
-                    End Function)
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnBewaar").Click, AddressOf OnSaveButtonClick
     End Sub
 
     Private Function Ingevuld() As Instellingen

@@ -334,7 +334,7 @@ Public Module Mailprogramma
         '     en het bestand naar het onderwerp noemen.
         Dim eml = Directory.GetFiles(map, "*.eml").First
         ' Removes the From line and the sender and receiver headers that carry the address set
-        ' above.
+        ' above. The receivers include the Bcc addresses, which are written as a Bcc header.
         Dim regels = File.ReadAllLines(eml).Where(
             Function(r) Not r.StartsWith("From: ", StringComparison.OrdinalIgnoreCase) AndAlso
                  Not r.StartsWith("X-Sender: ", StringComparison.OrdinalIgnoreCase) AndAlso
@@ -344,6 +344,7 @@ Public Module Mailprogramma
             ' Without a valid sender the file has no From header at all.
             regels = {"From: " & adr}.Concat(regels)
         End If
+        If Adressen(m.Bcc).Any Then regels = {"Bcc: " & String.Join("," & Environment.NewLine & " ", Adressen(m.Bcc))}.Concat(regels)
         Dim pad = IO.Path.Combine(map, Bestandsnaam(m.Onderwerp) & ".eml")
         File.WriteAllLines(pad, regels)
         File.Delete(eml)

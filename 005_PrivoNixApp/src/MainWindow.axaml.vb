@@ -17,9 +17,17 @@ Partial Public Class MainWindow
         Dim d = _diensten
         If d?.Gebruiker Is Nothing Then Exit Sub
 
-        ' Posting defers the recording until the content change has finished. The captured d keeps
-        ' the services that were current at this point.
-        Dispatcher.UIThread.Post(Sub() Favorietenlijst.NoteerRecent(d, Favorietenlijst.VoorScherm(d, scherm, "")))
+        ' A screen knows its record only once it has loaded it, so the recording waits for the
+        ' first layout pass in which the screen identifies itself. The captured d keeps the
+        ' services that were current at this point.
+        Dim noteer As EventHandler = Nothing
+        noteer = Sub(s, e)
+                     Dim f = Favorietenlijst.VoorScherm(d, scherm, "")
+                     If f Is Nothing Then Exit Sub
+                     RemoveHandler scherm.LayoutUpdated, noteer
+                     Favorietenlijst.NoteerRecent(d, f)
+                 End Sub
+        AddHandler scherm.LayoutUpdated, noteer
     End Sub
 
     Private Sub MenuRechtsklik(knop As Button, m As IModule)

@@ -64,6 +64,7 @@ Partial Public Class MainWindow
 
         Me.FindControl(Of ContentControl)("IcoonChat").Content = Iconen.Maak("chat", 19, "#0A72C2")
         Me.FindControl(Of Button)("BtnVenster").Content = Iconen.Maak("venster", 17, "")
+        AddHandler Me.FindControl(Of Button)("BtnVenster").Click, Sub(s, e) _diensten?.NieuwVenster(Nothing)
 
         Dim favKnop = Me.FindControl(Of Button)("BtnFavorieten")
         With favKnop

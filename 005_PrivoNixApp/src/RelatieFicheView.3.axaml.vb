@@ -134,6 +134,7 @@ Partial Public Class RelatieFicheView
         TabContacten.Content = overzichtContacten
         TabAdressen.Content = overzichtAdressen
         Me.FindControl(Of TabItem)("TabDocumenten").Content = New RelatieDocumentenPaneel(_diensten, _fiche.Id)
+        Me.FindControl(Of TabItem)("TabDocumenten").IsEnabled = True
         Dim TabBestanden As TabItem = Me.FindControl(Of TabItem)("TabBestanden")
         TabBestanden.IsEnabled = True
         TabBestanden.Content = New BestandenPaneel(_diensten, Mapsoort.Relatie, _fiche.Id.ToString(), Sub(aantal As Integer)

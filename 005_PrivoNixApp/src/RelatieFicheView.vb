@@ -57,6 +57,7 @@ Partial Public Class RelatieFicheView
             Dim eerstBewaard = _fiche.Id = 0
 
             _fiche = Await _diensten.Relaties.HaalAsync(resultaat.Id)
+            _id = resultaat.Id
 
             Vul()
             If eerstBewaard Then

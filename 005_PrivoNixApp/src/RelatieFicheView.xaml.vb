@@ -14,7 +14,7 @@ Partial Public Class RelatieFicheView
     Implements IHerkenbaar
 
     Private ReadOnly _diensten As Diensten
-    Private ReadOnly _id As Integer
+    Private _id As Integer
     Private _fiche As RelatieFiche
     Private _lijsten As RelatieKeuzelijsten
     Private _magBewaren As Boolean

@@ -131,7 +131,7 @@ Namespace Documenten
         ''' separator.
         ''' </summary>
         Private Shared Function MetSlash(p As String) As String
-            If Not p.EndsWith("\") AndAlso Not p.EndsWith("/") Then Return p & "\"
+            If Not p.EndsWith("\") AndAlso Not p.EndsWith("/") Then Return p & Path.DirectorySeparatorChar
             Return p
         End Function
 
@@ -142,7 +142,7 @@ Namespace Documenten
             ' included, becomes "_". Trailing dots are removed because Windows does not keep them
             ' on folder names.
             Dim verboden = Path.GetInvalidFileNameChars.Where(Function(c) c <> "\"c).ToHashSet
-            Return New String(s.Select(Function(c) If(verboden.Contains(c), "_"c, c)).ToArray).Trim.TrimEnd("."c)
+            Return New String(s.Select(Function(c) If(verboden.Contains(c), "_"c, If(c = "\"c, Path.DirectorySeparatorChar, c))).ToArray).Trim.TrimEnd("."c)
         End Function
 
         Private Class ProjectRij
@@ -647,7 +647,7 @@ FROM TALTENIX.employee WHERE CAST(id AS nvarchar(20)) = @id", New With {.id = id
                     diepte += 1
                 Loop
 
-                lijst.Add(String.Join("\", stap))
+                lijst.Add(String.Join(Path.DirectorySeparatorChar, stap))
             Next
 
             ' Sorting puts a parent before its children. CreateDirectory at 726 makes missing

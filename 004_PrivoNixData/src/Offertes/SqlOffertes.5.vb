@@ -33,7 +33,7 @@ END", New With {.id = id, .ik = ik, .nu = door, .naam = naam})
                 ' Read the holder again so success reflects what was actually stored, not what was
                 ' attempted.
                 door = Await db.ExecuteScalarAsync(Of String)("SELECT ISNULL(user_open, N'') FROM TALTENIX.estimate WHERE id = @id", New With {.id = id})
-                Return New Vergrendeling With {.Gelukt = door.Equals(ik, StringComparison.OrdinalIgnoreCase), .Door = door}
+                Return New Vergrendeling With {.Gelukt = String.Equals(door, ik, StringComparison.OrdinalIgnoreCase), .Door = door}
             End If
         End Using
     End Function
