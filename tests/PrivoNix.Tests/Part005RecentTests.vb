@@ -51,6 +51,8 @@ Public Class Part005RecentTests
             Await Task.Delay(100)
         Next
         Assert.Equal({eerste.Sleutel, tweede.Sleutel}, bewaard.Take(2))
+        Await d.Favorieten.WisRecentAsync(eerste.Sleutel)
+        Await d.Favorieten.WisRecentAsync(tweede.Sleutel)
     End Function
 
 End Class
