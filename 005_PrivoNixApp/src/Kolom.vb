@@ -172,14 +172,15 @@ Public Module Kolom
         Return kolom
     End Function
 
-    ''' Bewerkbare tekstkolom met een TwoWay-binding.
+    ''' Bewerkbare tekstkolom met een TwoWay-binding, die de waarde terugschrijft
+    ''' wanneer de celbewerking eindigt (niet bij elke toets).
     ''' Met rechts worden de cellen en de kop rechts uitgelijnd.
     Public Function Bewerkbaar(header As String, pad As String, breedte As Double,
                                 Optional rechts As Boolean = False,
                                 Optional minBreedte As Double = 0) As DataGridTextColumn
         Dim columnelem = New DataGridTextColumn With {.Header = header}
         columnelem.Binding = New Binding(pad) With {
-            .Mode = BindingMode.TwoWay
+            .Mode = BindingMode.TwoWay, .UpdateSourceTrigger = UpdateSourceTrigger.LostFocus
         }
         ' Without this the cells cannot be edited and the TwoWay binding never writes back.
         columnelem.IsReadOnly = False

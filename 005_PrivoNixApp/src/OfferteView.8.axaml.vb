@@ -93,7 +93,7 @@ Partial Public Class OfferteView
             Function(b, bereik)
                 Dim paneel As New StackPanel
                 paneel.Children.Add(New TextBlock With {.Text = b.Naam})
-                paneel.Children.Add(Kaart.CreateTextBlock(VtF($"{b.Lijnen.Count} lijnen, {b.Lijnen.Where(Function(l) l.IsPost).Count()} posten"), "Muted"))
+                paneel.Children.Add(Kaart.CreateTextBlock(VtF($"{b.AantalLijnen} lijnen, {b.AantalPosten} posten"), "Muted"))
                 Return paneel
             End Function, False)
 

@@ -22,7 +22,7 @@ Partial Public Class OfferteView
             Dim ArbeidComboBox As New ComboBox With {.ItemsSource = _keuzes.Arbeid.Select(Function(a) a.Item2).ToList(), .MinWidth = 260}
             ' FindIndex gives -1 when no hour code matches, which leaves the combo box with no
             ' selection.
-            ArbeidComboBox.SelectedIndex = _keuzes.Arbeid.FindIndex(Function(a) a.Item1 = CalcGetal("labor_c_type"))
+            ArbeidComboBox.SelectedIndex = _keuzes.Arbeid.FindIndex(Function(a) a.Item1 = CalcGetal("labor_id"))
             Dim ArbeidTextBox = GetalVak(CalcGetal("labor_c_price"), 110)
             AddHandler ArbeidComboBox.SelectionChanged, Sub()
                                                             Dim rij = If(ArbeidComboBox.SelectedIndex >= 0, _keuzes.Arbeid(ArbeidComboBox.SelectedIndex).ToTuple(), Nothing)
@@ -89,9 +89,9 @@ Partial Public Class OfferteView
             bepaling.Children.Add(Projectoverzicht.Kaartje("Calculatiemethoden", "Op alle posten of op de gekozen posten, zoals in TALTENIX.", delenFactor))
 
             Dim kostsoorten As (String, String)() = {("company", "Algemene bedrijfskosten"), ("transport", "Transport"), ("calculation", "Calculatie"), ("design", "Ontwerp"), ("insurance", "Verzekering"), ("management", "Werfleiding"), ("building_site1", "Werfkosten 1"), ("building_site2", "Werfkosten 2"), ("building_site3", "Werfkosten 3"), ("building_site4", "Werfkosten 4"), ("any1", "Diversen 1"), ("any2", "Diversen 2"), ("any3", "Diversen 3")}
-            ' Each tuple holds the key, the label, an amount box starting at 0 and a text box
-            ' filled from CalcTekst by key.
-            Dim ExtraCostRows = kostsoorten.Select(Function(c) (c.Item1, c.Item2, GetalVak(0, 80), New TextBox With {.Text = CalcTekst(c.Item1)})).ToList()
+            ' Each tuple holds the key, the label, an amount box with the stored amount and a text
+            ' box with the stored description (key & "_descr"), the names SaveChanges writes.
+            Dim ExtraCostRows = kostsoorten.Select(Function(c) (c.Item1, c.Item2, GetalVak(CalcGetal(c.Item1), 80), New TextBox With {.Text = CalcTekst(c.Item1 & "_descr")})).ToList()
             Dim kostbox As New StackPanel With {.Spacing = 4}
             For Each k In ExtraCostRows
                 kostbox.Children.Add(CalcRij(k.Item2, k.Item3, k.Item4))
@@ -114,7 +114,7 @@ Partial Public Class OfferteView
                                                 ' label in kostsoorten must keep exactly that text.
                                                 ' If no row matches, nothing is written.
                                                 Dim idx = ExtraCostRows.FindIndex(Function(k) k.Item2 = "Transport")
-                                                If idx >= 0 Then ExtraCostRows(idx).Item4.Text = bedrag.ToString("0.####", Globalization.CultureInfo.CurrentCulture)
+                                                If idx >= 0 Then ExtraCostRows(idx).Item3.Text = bedrag.ToString("0.####", Globalization.CultureInfo.CurrentCulture)
                                             Else
                                                 ' This message is shown when the distance or the
                                                 ' number of people is 0 or negative.
@@ -173,7 +173,7 @@ Partial Public Class OfferteView
                                                         CurrentOfferte.PrijsBlokkeren = PriceBlockCheck.IsChecked.GetValueOrDefault()
                                                         CurrentOfferte.FotosAfdrukken = FourthCheckBox.IsChecked.GetValueOrDefault()
                                                     End Sub
-            standaardOvernemen.Invoke()
+            calc.SaveChanges()
 
             ' The flag reads the first radio button after the dialog has closed. The quote is
             ' saved only when "Factoren per soort" is still chosen at that moment. Otherwise

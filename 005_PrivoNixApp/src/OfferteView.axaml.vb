@@ -172,6 +172,8 @@ Partial Public Class OfferteView
             linieRij.Children.Add(blijn)
         Next
         Dim zoeker = ArtikelZoeker(magToevoegen)
+        ' First, as it sets _magToevoegen, which BibliotheekKnop reads.
+        VoegBlokknoppenToe(linieRij, magToevoegen, magVerwijderen)
         ' Werkbladknop vooraan, daarachter de analyse, de stappen en de
         ' bibliotheek.
         Dim lijnblokken As New List(Of Control) From {WerkbladKnop()}
@@ -188,7 +190,6 @@ Partial Public Class OfferteView
         For i = 0 To lijnblokken.Count - 1
             linieRij.Children.Insert(i, lijnblokken(i))
         Next
-        VoegBlokknoppenToe(linieRij, magToevoegen, magVerwijderen)
 
 
         linieRij.Children.Add(ActiesKnop(magWijzigen))

@@ -2390,6 +2390,11 @@ CREATE TABLE taltenix.element (
   PRIMARY KEY (id)
 );
 
+-- issue 24: an element's remark (and its translations) is a text id in TALTENIX.txt, as the
+-- quote reads it (Teksten.LeesAsync) and Beheer deletes it.
+ALTER TABLE taltenix.element ALTER COLUMN remark TYPE integer USING NULL,
+  ADD COLUMN remark_l2 integer, ADD COLUMN remark_l3 integer, ADD COLUMN remark_l4 integer;
+
 CREATE TABLE taltenix.estimate_element_tree (
   art_id integer,
   art_type integer,
@@ -2888,6 +2893,23 @@ CREATE TABLE taltenix.estimate_calculation (
   user_crea citext,
   user_modif citext
 );
+
+-- issue 24: the Calculatie dialog's own columns (crew size, the extra cost rows with their
+-- descriptions, the factors), which the quote reads and saves by name.
+ALTER TABLE taltenix.estimate_calculation
+  ADD COLUMN qty_employees integer, ADD COLUMN sales_price integer, ADD COLUMN fl_factor_total_price integer,
+  ADD COLUMN factor_material numeric(18,4), ADD COLUMN factor_labor numeric(18,4), ADD COLUMN factor_equipment numeric(18,4),
+  ADD COLUMN factor_subcontract numeric(18,4), ADD COLUMN factor_unitprice numeric(18,4), ADD COLUMN factor_qty_labor numeric(18,4),
+  ADD COLUMN additional_hours numeric(18,4),
+  ADD COLUMN factor_total_1 numeric(18,4), ADD COLUMN factor_total_1_descr citext, ADD COLUMN factor_total_2 numeric(18,4),
+  ADD COLUMN factor_total_2_descr citext, ADD COLUMN factor_total_3 numeric(18,4), ADD COLUMN factor_total_3_descr citext,
+  ADD COLUMN company numeric(18,4), ADD COLUMN company_descr citext, ADD COLUMN transport numeric(18,4), ADD COLUMN transport_descr citext,
+  ADD COLUMN calculation numeric(18,4), ADD COLUMN calculation_descr citext, ADD COLUMN design numeric(18,4), ADD COLUMN design_descr citext,
+  ADD COLUMN insurance numeric(18,4), ADD COLUMN insurance_descr citext, ADD COLUMN management numeric(18,4), ADD COLUMN management_descr citext,
+  ADD COLUMN building_site1 numeric(18,4), ADD COLUMN building_site1_descr citext, ADD COLUMN building_site2 numeric(18,4),
+  ADD COLUMN building_site2_descr citext, ADD COLUMN building_site3 numeric(18,4), ADD COLUMN building_site3_descr citext,
+  ADD COLUMN building_site4 numeric(18,4), ADD COLUMN building_site4_descr citext, ADD COLUMN any1 numeric(18,4), ADD COLUMN any1_descr citext,
+  ADD COLUMN any2 numeric(18,4), ADD COLUMN any2_descr citext, ADD COLUMN any3 numeric(18,4), ADD COLUMN any3_descr citext;
 
 CREATE TABLE taltenix.maintenance_indexes (
   a numeric(18,4),

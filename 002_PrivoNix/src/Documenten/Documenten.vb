@@ -396,9 +396,9 @@ Public Class FactuurKort
     Public ReadOnly Property Openstaand As Double
         Get
             ' A paid invoice always shows 0, even when Betaald differs from TotaalIncl. Otherwise
-            ' the difference is returned, for example 121 incl minus 50 paid gives 71. An
-            ' overpayment gives a negative amount.
-            Return If(IsBetaald, 0.0, TotaalIncl - Betaald)
+            ' the difference is returned, for example 121 incl minus 50 paid gives 71, and a credit
+            ' note's with its sign (−71). An overpayment gives the opposite sign.
+            Return If(IsBetaald, 0.0, If(Soort = FactuurSoort.Creditnota, -1, 1) * (TotaalIncl - Betaald))
         End Get
     End Property
 

@@ -271,7 +271,7 @@ WHERE report = @Report AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige 
 
                 Case 34
                     Dim nr = Await dbc.ExecuteScalarAsync(Of String)("SELECT TOP (1) id FROM TALTENIX.sales_estimate ORDER BY ts_crea DESC")
-                    Return (If(nr, ""), If(nr IsNot Nothing, DocumentSoort.Offerte, CType(Nothing, DocumentSoort?)))
+                    Return (If(nr, ""), If(nr IsNot Nothing, DocumentSoort.Verkoopofferte, CType(Nothing, DocumentSoort?)))
 
                 Case 8
                     Dim nr = Await dbc.ExecuteScalarAsync(Of String)("SELECT TOP (1) id FROM TALTENIX.[order] ORDER BY ts_crea DESC")

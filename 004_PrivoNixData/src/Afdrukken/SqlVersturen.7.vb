@@ -20,7 +20,7 @@ Namespace Afdrukken
 
             Dim factuurAchtig = soort = DocumentSoort.factuur OrElse soort = DocumentSoort.ontvangen_factuur
             Dim werkdocument = soort = DocumentSoort.werkdocument
-            Dim offerteAchtig = soort = DocumentSoort.offerte
+            Dim offerteAchtig = soort = DocumentSoort.Verkoopofferte
             Dim orderAchtig = soort = DocumentSoort.order
             Dim ordercustomerAchtig = soort = DocumentSoort.ordercustomer OrElse soort = DocumentSoort.orderFactuur
             ' Issued and received invoices share the invoice table and differ only by the type

@@ -77,7 +77,7 @@ Namespace Afdrukken
             Select Case soort
                 Case DocumentSoort.Afspraak, DocumentSoort.WerkbonTechnieker : Return -1
                 Case DocumentSoort.Bestelbon : Return 2
-                Case DocumentSoort.Offerte : Return 4
+                Case DocumentSoort.Offerte, DocumentSoort.Verkoopofferte : Return 4
                 Case DocumentSoort.Leveringsbon : Return 1
                 Case DocumentSoort.Werkbon,
                      DocumentSoort.Aanmaning,
@@ -337,7 +337,7 @@ Namespace Afdrukken
                 Return prijsopvraag(Math.Max(0, Math.Min(3, taal - 1)))
             End If
 
-            If soort = DocumentSoort.Offerte Then
+            If soort = DocumentSoort.Offerte OrElse soort = DocumentSoort.Verkoopofferte Then
                 Dim offerte As String() = {"Offerte", "Offre", "Offer", "Angebot"}
                 Return offerte(Math.Max(0, Math.Min(3, taal - 1)))
             End If

@@ -103,6 +103,8 @@ UPDATE d SET project_id = COALESCE(NULLIF(d.project_id, N''), NULLIF(LTRIM(RTRIM
 FROM TALTENIX.{bron} AS d JOIN TALTENIX.invoice AS f ON f.id = @nummer AND f.type = @soort WHERE d.id = @document",
                 New With {nummer, .soort = CInt(soort), document},
                 tx)
+                ' A delivery note made from an invoice is invoiced already: its lines are carried over to that invoice.
+                If naar <> 1 Then Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET transfer_type = 3, transfer_id = @nummer WHERE invoice_id = @document; UPDATE TALTENIX.delivery SET fl_transfered = 1 WHERE id = @document", New With {nummer, document}, tx)
 
                 tx.Commit()
             End Using

@@ -35,10 +35,10 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
             result.Fout = "De offerte heeft geen klant (relatie): kies eerst een klant in de offerte."
             Return result
         End If
-        ' The quote may only be used when it is not locked or is locked by the current user,
-        ' stored either as the bare user name or as the user name followed by "@".
-        If kop.Bezet <> "" AndAlso Not kop.Bezet.StartsWith(_db.Gebruiker & "@", StringComparison.OrdinalIgnoreCase) AndAlso
-            Not kop.Bezet.Equals(_db.Gebruiker, StringComparison.OrdinalIgnoreCase) Then
+        ' The quote may only be used when it is not locked or is locked by the current user, under
+        ' the name the quote's lock is written with (SqlOffertes.Wie), either bare or followed by "@".
+        If kop.Bezet <> "" AndAlso Not kop.Bezet.StartsWith(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker) & "@", StringComparison.OrdinalIgnoreCase) AndAlso
+            Not kop.Bezet.Equals(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), StringComparison.OrdinalIgnoreCase) Then
             result.Fout = $"De offerte is in gebruik door {kop.Bezet}."
             Return result
         End If
