@@ -368,9 +368,10 @@ Public Class ZoekVak
                     If bezig.IsCancellationRequested Then Return
                     ' Toon replaces ItemsSource, so the index is saved first and restored
                     ' afterwards. The slow results are appended after the quick ones, so the saved
-                    ' index still points at the same item.
+                    ' index still points at the same item. An article the quick search already
+                    ' shows (same kind and Id) is not listed again.
                     Dim keuze = _lijst.SelectedIndex
-                    totaal.AddRange(overig)
+                    totaal.AddRange(overig.Where(Function(o) Not totaal.Any(Function(t) t.GetType() Is o.GetType() AndAlso t.Id = o.Id)).ToList())
                     Toon(totaal, If(totaal.Count = 0, NietsGevonden, ""))
                     If keuze >= 0 Then _lijst.SelectedIndex = keuze
                 ElseIf totaal.Count = 0 Then
