@@ -17,7 +17,7 @@ Public Class Part005VerkoopTests
         End Using
     End Function
 
-    Private Shared Async Function KlantAsync(naam As String) As Task(Of Integer)
+    Friend Shared Async Function KlantAsync(naam As String) As Task(Of Integer)
         Dim id = Await NieuwIdAsync("relation")
         Using c = Await StandIn.Database().OpenAsync()
             Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer, street, zipcode, city, country, vat_type) VALUES (@id, @naam, @ref, 1, N'Kerkstraat 1', N'9000', N'Gent', 1, 1)",
@@ -39,7 +39,7 @@ Public Class Part005VerkoopTests
     End Function
 
     ''' <summary>A line of an article with this code (TALTENIX.material, made once per code) at 21 % unless told.</summary>
-    Private Shared Async Function LijnAsync(code As String, aantal As Double, prijs As Double, Optional btwPct As Double = 21) As Task(Of DocumentLijn)
+    Friend Shared Async Function LijnAsync(code As String, aantal As Double, prijs As Double, Optional btwPct As Double = 21) As Task(Of DocumentLijn)
         Dim id As Integer
         Using c = Await StandIn.Database().OpenAsync()
             id = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MIN(id), 0) FROM TALTENIX.material WHERE call_id = @code", New With {code})
