@@ -127,12 +127,11 @@ Public Class AfstandenView
 
     Private Async Function LaadAsync() As Task
         Dim adressen = Await New SqlAfstanden(_d.Database).AdressenAsync(_ids, _metAdressen.IsChecked.GetValueOrDefault(), False)
-        ' At least two addresses are needed, because the info text below reads adressen(0) and
-        ' adressen(1).
-        If adressen.Count < 2 Then _info.Text = VertaalFuncties.Vt("Te weinig adressen om van de afstand te spreken.") : _regels.Clear() : TelGekozen() : Return
+        ' One address is enough; the info text below reads adressen(0) and adressen(1) only when both exist.
+        If adressen.Count = 0 Then _info.Text = VertaalFuncties.Vt("Te weinig adressen om van de afstand te spreken.") : _regels.Clear() : TelGekozen() : Return
 
         Dim gevuld = adressen.Any(Function(a) a.Afstand <> 0)
-        Dim tekst = VertaalFuncties.VtF($"Onderweg op {adressen(0).AlsRouteadres()} → {adressen(1).AlsRouteadres()}: de km die de auto van het bedrijf rijdt van die ene naar die andere, enkele rit (24,5 km wil dus 49 km rijden zeggen, heen en weer).")
+        Dim tekst = If(adressen.Count < 2, "", VertaalFuncties.VtF($"Onderweg op {adressen(0).AlsRouteadres()} → {adressen(1).AlsRouteadres()}: de km die de auto van het bedrijf rijdt van die ene naar die andere, enkele rit (24,5 km wil dus 49 km rijden zeggen, heen en weer)."))
         If gevuld Then tekst &= " " & VertaalFuncties.Vt("Bij de gele punten is de afstand al bewaard en telt mee in de te berekenen kilometers.")
         _info.Text = tekst
         _regels.Clear()

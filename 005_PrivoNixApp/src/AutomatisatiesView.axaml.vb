@@ -639,9 +639,10 @@ Public Class AutomatisatiesView
 
         ' The dialog reopens with the same form after a refused delete or a validation error, so
         ' everything the user entered stays.
+        Dim scroll As New ScrollViewer With {.Content = formulier, .MaxHeight = 660}
         Do
             Dim knoppen = If(r.Id = 0, {"Annuleren", "Bewaren"}, {"Verwijderen", "Annuleren", "Bewaren"})
-            Dim keuze = Await Dialoog.ToonAsync(Me, If(r.Id = 0, "Nieuwe regel", "Regel bewerken"), New ScrollViewer With {.Content = formulier, .MaxHeight = 660}, 920, knoppen)
+            Dim keuze = Await Dialoog.ToonAsync(Me, If(r.Id = 0, "Nieuwe regel", "Regel bewerken"), scroll, 920, knoppen)
             ' A negative result (dialog closed) counts as Annuleren.
             Dim knop = If(keuze < 0, "Annuleren", knoppen(keuze))
             If knop = "Annuleren" Then Return

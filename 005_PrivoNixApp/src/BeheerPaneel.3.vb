@@ -67,11 +67,14 @@ Partial Public Class BeheerPaneel
                 Dim cmb As New ComboBox With {.HorizontalAlignment = HorizontalAlignment.Stretch}
                 Await VulKeuzeAsync(cmb, v, f)
                 AddHandler cmb.SelectionChanged,
-                    Sub(s, e)
+                    Async Sub(s, e)
                         If _vullen Then Return
                         Dim k = TryCast(cmb.SelectedItem, Keuze)
                         If k Is Nothing Then Return
                         Gewijzigd(v, k.Waarde)
+                        ' Another catalogue offers its own groups.
+                        Dim groep As Control = Nothing
+                        If v.Kolom = "catalog_id" AndAlso _velden.TryGetValue("group_id", groep) Then Await VulKeuzeAsync(DirectCast(groep, ComboBox), _definitie.Veld("group_id"), _fiche)
                     End Sub
                 invoer = cmb
             Case VeldSoort.Relatie

@@ -90,9 +90,11 @@ Partial Public Class BoekhoudingView
 
         _iLink.Classes.Add("Secondary")
         ToolTip.SetTip(_iLink, "Opent de link uit de melding in je browser (en zet ze op het klembord).")
+        ' The button outlives a rebuild of this tab: one subscription, and detached from the old row.
+        RemoveHandler _iLink.Click, AddressOf OnCopyLinkClick
         AddHandler _iLink.Click, AddressOf OnCopyLinkClick
 
-        Kolom.Children.Add(Rij(Doet, Test, _iLink))
+        Kolom.Children.Add(Rij(Doet, Test, Ouder.Los(_iLink)))
         Kolom.Children.Add(Ouder.Los(_iMelding))
 
         Dim Scroll As New ScrollViewer With {.Padding = New Thickness(0, 0, 14, 0)}

@@ -21,11 +21,26 @@ Public Class ChatView
     Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private _lijst As New List(Of ChatGesprek)
     Private _gesprekId As Integer
+    ' A private conversation with a colleague (IChat.PriveAsync) is started from here.
+    Private ReadOnly _prive As New ComboBox With {.PlaceholderText = "Nieuw gesprek met…", .MinWidth = 260, .HorizontalAlignment = HorizontalAlignment.Right}
 
     Public Sub New(d As Diensten)
         _d = d
         Dim rooster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*"), .RowDefinitions = New RowDefinitions("Auto,*")}
         rooster.Children.Add(Kaart.CreateTextBlock("Chat", "PageTitle"))
+        Grid.SetColumn(_prive, 1)
+        rooster.Children.Add(_prive)
+        AddHandler _prive.SelectionChanged,
+            Async Sub(s, e)
+                Dim ander = TryCast(_prive.SelectedItem, ComboBoxItem)?.Tag
+                If ander Is Nothing Then Return
+                _prive.SelectedItem = Nothing
+                Try
+                    Await LaadGesprekkenAsync(Await _d.Chat.PriveAsync(_d.Gebruiker.Id, CInt(ander)))
+                Catch ex As Exception
+                    _melding.Text = ex.Message
+                End Try
+            End Sub
 
         Grid.SetRow(_gesprekken, 1)
         _gesprekken.Margin = New Thickness(0, 12, 16, 0)
@@ -77,6 +92,11 @@ Public Class ChatView
             ' The conversation with everyone always exists, so there is always someone to write to.
             Await _d.Chat.IedereenAsync(_d.Gebruiker.Id)
             _lijst = Await _d.Chat.GesprekkenAsync(_d.Gebruiker.Id)
+            If _prive.Items.Count = 0 Then
+                For Each g In (Await _d.Chat.GebruikersAsync()).Where(Function(x) x.Id <> _d.Gebruiker.Id)
+                    _prive.Items.Add(New ComboBoxItem With {.Content = If(g.Naam <> "", g.Naam, g.Login), .Tag = g.Id})
+                Next
+            End If
         Catch ex As Exception
             _melding.Text = ex.Message
             Return

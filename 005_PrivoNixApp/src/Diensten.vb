@@ -972,7 +972,7 @@ Public Class Diensten
         _Codes = New Data.Beheer.SqlCodes(Database)
         _DatabaseControle = New Data.Beheer.SqlDatabaseControle(Database)
         _EigenTabellen = New Data.Eigen.SqlEigenTabellen(Database)
-        _EigenKnoppen = New Data.Eigen.SqlEigenKnoppen(Database)
+        _EigenKnoppen = New Data.Eigen.SqlEigenKnoppen(Database) With {.LokaalHttpToegestaan = Instellingen.Huidig.LokaalHttpToegestaan}
         ' Dashboards takes EigenTabellen, Projecten and Bedrijfsinstellingen by value, so it must
         ' stay below 898, 818 and 832.
         _Dashboards = New Data.Dashboards.SqlDashboards(Database, EigenTabellen, Projecten, Bedrijfsinstellingen)

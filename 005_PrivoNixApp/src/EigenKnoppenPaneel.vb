@@ -203,17 +203,19 @@ Public Class EigenKnoppenPaneel
                 knop.Classes.Add("Ghost")
                 pijlen.Children.Add(knop)
             Next
-            ' The handlers capture i and nu from this build. That holds only because every
+            ' The handlers capture plaats (a copy of i: the loop variable itself is shared by
+            ' all iterations) and nu from this build. That holds only because every
             ' change rebuilds the whole panel. For example, moving the third step up removes
             ' index 2, inserts it at index 1, and then everything is renumbered.
+            Dim plaats = i
             AddHandler omhoog.Click, Sub()
-                                         k.Stappen.RemoveAt(i)
-                                         k.Stappen.Insert(i - 1, nu)
+                                         k.Stappen.RemoveAt(plaats)
+                                         k.Stappen.Insert(plaats - 1, nu)
                                          VulStappen(paneel, k)
                                      End Sub
             AddHandler omlaag.Click, Sub()
-                                         k.Stappen.RemoveAt(i)
-                                         k.Stappen.Insert(i + 1, nu)
+                                         k.Stappen.RemoveAt(plaats)
+                                         k.Stappen.Insert(plaats + 1, nu)
                                          VulStappen(paneel, k)
                                      End Sub
             AddHandler weg.Click, Sub()

@@ -156,13 +156,7 @@ Partial Public Class EigenWeergave
 
         If _grid.ContextMenu Is Nothing Then _grid.ContextMenu = New ContextMenu()
         Dim kopMenu As ContextMenu = _grid.ContextMenu
-        AddHandler kopMenu.Opening, Sub(s, e)
-                                        Dim g = TryCast(TryCast(kopMenu.PlacementTarget, Control)?.DataContext, WeergaveTabelRij)
-                                        If g Is Nothing OrElse g.Soort <> 1 Then
-                                            e.Cancel = True
-                                            Return
-                                        End If
-                                    End Sub
+        AddHandler kopMenu.Opening, AddressOf New GroupMenuBuilder(Nothing) With {.TargetMenu = kopMenu, .View = Me}.OnContextMenuOpening
 
         AddHandler _grid.LoadingRow, Sub(s, e) OpmaakRij(e.Row)
         AddHandler _grid.Tapped, AddressOf OnGroupRowTapped

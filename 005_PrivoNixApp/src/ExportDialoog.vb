@@ -240,12 +240,13 @@ Public Module ExportDialoog
 
         ' The dialog is shown again after a validation message, a test or a cancelled delete.
         ' The controls keep what was typed. It only leaves on Sluiten, a delete or a save.
+        Dim scroll As New ScrollViewer() With {.Content = veldkaart, .MaxHeight = 640}
         Do
             ' Verwijderen alleen bij een bestaande export
             Dim knoppen = If(nieuw, {"Sluiten", "Proef", "Bewaren en nu uitvoeren", "Bewaren"},
                              {"Sluiten", "Verwijderen", "Proef", "Bewaren en nu uitvoeren", "Bewaren"})
             Dim keuze = Await Dialoog.ToonAsync(vanaf, "Datapush (automatisch exporteren)",
-                New ScrollViewer() With {.Content = veldkaart, .MaxHeight = 640}, 760, knoppen)
+                scroll, 760, knoppen)
             ' 0 is Sluiten, and any negative result is treated the same way.
             If keuze <= 0 Then Return False
             ' The button is looked up by text because the list differs: for an existing export

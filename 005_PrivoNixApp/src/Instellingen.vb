@@ -70,6 +70,10 @@ Public Class Instellingen
     ''' </summary>
     Public Property AutomatisatiesUitvoeren As Boolean
 
+    ' issue 23: where IEigenKnoppen.LokaalHttpToegestaan comes from, per computer.
+    ''' <summary>Of eigen knoppen een webhook met http:// naar deze computer (127.0.0.1, localhost) mogen sturen.</summary>
+    Public Property LokaalHttpToegestaan As Boolean
+
     ''' <summary>
     ''' HubSpot, per bedrijf (server + database): ieder bedrijf heeft een eigen
     ''' aanmelding. De token wordt onder Windows versleuteld bewaard.

@@ -263,9 +263,10 @@ Public Class LoonexportView
         stapel.Children.Add(Veld("Voorbeeld", voorbeeld))
         stapel.Children.Add(fout)
         toonVoorbeeld()
+        Dim scroll As New ScrollViewer With {.Content = stapel, .MaxHeight = 680}
         Do
             If Await Dialoog.ToonAsync(Me, "Formaat voor het sociaal secretariaat",
-                                       New ScrollViewer With {.Content = stapel, .MaxHeight = 680}, 820, "Annuleren", "Bewaren") <> 1 Then Exit Do
+                                       scroll, 820, "Annuleren", "Bewaren") <> 1 Then Exit Do
             toonVoorbeeld()
             If fout.Text <> "" Then Continue Do
             Await _diensten.LoonExport.BewaarLoonProfielAsync(bouwProfiel())

@@ -65,10 +65,10 @@ Public Class MappenPaneel
     Private Shared Function PlaatsTekst(p As Bewaarplaats) As String
         ' Any other value, including Geen, is shown as "Niet bewaren".
         Select Case p
-            Case Bewaarplaats.Dossier : Return "In de map van het dossier"
-            Case Bewaarplaats.Project : Return "In de map van het project"
+            Case Bewaarplaats.Dossier, Bewaarplaats.DossierVanDocument : Return "In de map van het dossier"
+            Case Bewaarplaats.Project, Bewaarplaats.VerzamelmapVanDocument : Return "In de map van het project"
             Case Bewaarplaats.Relatie : Return "In de map van de klant / leverancier"
-            Case Bewaarplaats.Werkbon : Return "In de map van de werkbon"
+            Case Bewaarplaats.Werkbon, Bewaarplaats.DocumentOfDossier : Return "In de map van de werkbon"
             Case Else : Return "Niet bewaren"
         End Select
     End Function

@@ -83,24 +83,9 @@ Partial Public Class RelatieFicheView
         ' Knoppen
         AddHandler Me.FindControl(Of Button)("BtnTerug").Click, Sub() _diensten.Ga(New RelatiesView(_diensten))
         AddHandler Me.FindControl(Of Button)("BtnBewaar").Click, Async Sub(s, e) Await BewaarAsync()
-        AddHandler Me.FindControl(Of Button)("BtnKlantnr").Click,
-            Async Sub(s, e)
-                Me.Melding("Klantnummer invullen...")
-                Dim klantNr As String = Await Me._diensten.Relaties.VolgendNummerAsync(False)
-                Tekst("TxtKlantnr", klantNr)
-                ' The number rows are recomputed because a row stays visible once its field
-                ' holds text.
-                ToonNummers()
-                Me.Melding("Klantnummer ingevuld...")
-            End Sub
-        AddHandler Me.FindControl(Of Button)("BtnLevnr").Click,
-            Async Sub(s, e)
-                Me.Melding("Leveranciersnummer invullen...")
-                Dim levNr As String = Await Me._diensten.Relaties.VolgendNummerAsync(True)
-                Tekst("TxtLevnr", levNr)
-                ToonNummers()
-                Me.Melding("Leveranciersnummer ingevuld...")
-            End Sub
+        ' The handlers that also cover "no number in use yet".
+        AddHandler Me.FindControl(Of Button)("BtnKlantnr").Click, AddressOf OpAdresVraagNummer
+        AddHandler Me.FindControl(Of Button)("BtnLevnr").Click, AddressOf OpBtwVraagNummer
 
         AddHandler FindControl(Of CheckBox)("ChkKlant").IsCheckedChanged, Sub() ToonNummers()
         AddHandler FindControl(Of CheckBox)("ChkLeverancier").IsCheckedChanged, Sub() ToonNummers()

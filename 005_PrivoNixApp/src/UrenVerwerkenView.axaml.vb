@@ -421,9 +421,10 @@ Public Class UrenVerwerkenView
         Dim fout = Kaart.CreateTextBlock("", "Muted")
         formulier.Children.Add(fout)
 
+        Dim scroll As New ScrollViewer With {.Content = formulier, .MaxHeight = 640}
         Do
             If Await Dialoog.ToonAsync(Me, "Regels om uren te verwerken",
-                New ScrollViewer With {.Content = formulier, .MaxHeight = 640}, 820,
+                scroll, 820,
                 "Annuleren", "Bewaren") <> 1 Then Return
             Dim leesTijd = Function(tb As TextBox, standaard As TimeSpan) UrenWeekView.LeesTijd(tb.Text).GetValueOrDefault(standaard)
             Dim getal As Double

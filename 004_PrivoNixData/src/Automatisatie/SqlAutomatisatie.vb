@@ -563,71 +563,14 @@ FROM TALTENIX.erp_auto_log ORDER BY id DESC", New With {.maximum = maximum})
         ' -------------------------------------------------------------------------------------------
 
         Public Async Function TaakMakenAsync(t As ErpTaak) As Task Implements IAutomatisatie.TaakMakenAsync
-            Dim voor = If(t.Voor, "").Trim()
-            Dim taak As New PrivoNix.Taken.Taak With {.Omschrijving = t.Tekst, .Memo = $"Gemaakt door de automatisatie ‘{t.Regel}’ ({t.Soort} {t.DocumentId})."}
-            ' The employee name is limited to 25 characters.
-            taak.Medewerker1 = If(voor.Length > 25, voor.Substring(0, 25).Trim(), voor)
-            taak.Status = 1
-            taak.Prioriteit = 2
-            taak.Categorie = 2
-            taak.Einddatum = Date.Today
-
-            ' Zoek de medewerker op zijn login of naam; een onbekende naam blijft als tekst staan.
+            ' The task goes to erp_taak, the one place TakenAsync lists and TaakGedaanAsync closes
+            ' it (Mijn taken). Texts are cut to the column widths.
             Using db = Await OpenAsync()
-                ' Group accounts are skipped. A match on login wins over a match on the name or
-                ' its first 15 characters. A user without a name is shown by login.
-                Dim m = Await db.QueryFirstOrDefaultAsync(Of (Id As Integer, Naam As String))($"
-SELECT TOP (1) id, LTRIM(RTRIM(ISNULL(NULLIF(name, N''), login))) FROM {_db.SchemaPrefix}[user]
-WHERE ISNULL([group], 0) = 0 AND (LTRIM(RTRIM(login)) = @voor OR LTRIM(RTRIM(name)) = @voor OR LEFT(LTRIM(RTRIM(name)), 15) = @voor)
-ORDER BY CASE WHEN LTRIM(RTRIM(login)) = @voor THEN 0 ELSE 1 END", New With {.voor = voor})
-                ' With no match, the tuple stays at its default, Id 0, and the typed name is kept.
-                If m.Id <> 0 Then
-                    taak.InternId = m.Id
-                    taak.Medewerker1 = If(m.Naam.Length > 25, m.Naam.Substring(0, 25).Trim(), m.Naam)
-                End If
-
-                ' De koppeling van de taak met het document, en via het document met het project
-                ' en de relatie.
-                Dim doc = If(t.DocumentId, "")
-                ' A maintenance-visit key has the form contract id, '|', date, so the part before
-                ' '|' is the contract.
-                If t.Soort = "onderhoud" AndAlso doc.Contains("|"c) Then doc = doc.Substring(0, doc.IndexOf("|"c)) ' Een beurt hoort bij zijn contract.
-                ' Unlike DefVan, this lookup is case-sensitive and gives Nothing for an unknown
-                ' soort. In that case only the memo refers to the document.
-                Dim def = Defs.FirstOrDefault(Function(x) x.Sleutel = t.Soort)
-                Select Case t.Soort
-                    Case "project" : taak.ProjectId = doc
-                    Case "offerte" : taak.OfferteId = doc
-                    Case "werkbon" : taak.Werkbon = doc
-                    Case "dossier" : taak.DossierId = doc
-                    Case "onderhoud" : taak.OnderhoudId = doc
-                End Select
-                If def IsNot Nothing AndAlso doc <> "" Then
-                    Dim expr As String = Nothing
-                    ' A failed project lookup is ignored, and the task is saved without a project.
-                    If t.Soort <> "project" AndAlso def.Verwant.TryGetValue("project", expr) Then
-                        Try
-                            taak.ProjectId = If(Await db.ExecuteScalarAsync(Of String)($"SELECT TOP (1) {expr} FROM {def.Tabel} AS d WHERE d.id = @id", New With {.id = doc}), "")
-                        Catch
-                        End Try
-                    End If
-
-                    Try
-                        ' Maintenance contracts keep their relation in rel_id; the other tables
-                        ' use relation_id.
-                        Dim relKolom = If(t.Soort = "onderhoud", "d.rel_id", "d.relation_id")
-                        ' De relatie van het document.
-                        taak.RelatieId = Await db.ExecuteScalarAsync(Of Integer)($"SELECT TOP (1) ISNULL({relKolom}, 0) FROM {def.Tabel} AS d WHERE d.id = @id", New With {.id = doc})
-                    Catch
-                    End Try
-                End If
+                Await db.ExecuteAsync("
+INSERT INTO TALTENIX.erp_taak (voor, tekst, soort, doc_id, regel, ts_crea) VALUES (@voor, @tekst, @soort, @doc, @regel, GETDATE())",
+                    New With {.voor = Kort(If(t.Voor, "").Trim(), 30), .tekst = Kort(t.Tekst, 1000), .soort = Kort(t.Soort, 30),
+                              .doc = Kort(t.DocumentId, 50), .regel = Kort(t.Regel, 200)})
             End Using
-
-            ' The task is saved through SqlTaken under the name "Automatisatie", not in erp_taak.
-            Dim opslag = New PrivoNix.Data.Taken.SqlTaken(_db) With {.GebruikerNaam = "Automatisatie"}
-            Dim resultaat = Await opslag.BewaarAsync(taak)
-            ' A non-empty Fout from saving is raised as an exception.
-            If resultaat.Fout <> "" Then Throw New InvalidOperationException(resultaat.Fout)
         End Function
 
         Public Async Function TakenAsync(voor As String) As Task(Of List(Of ErpTaak)) Implements IAutomatisatie.TakenAsync

@@ -209,7 +209,7 @@ WHERE id = @Id AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS NULL)
                         End If
                     Next
 
-                Case BeheerSoort.arbeidsgroep
+                Case BeheerSoort.arbeidsgroep, BeheerSoort.Groep
                     waarden("type_id") = CSng(groepType)
                     If groepType <> 1 Then waarden("catalog_id") = 0
 

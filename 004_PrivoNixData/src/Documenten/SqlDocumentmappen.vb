@@ -215,22 +215,20 @@ Namespace Documenten
 
         ''' <summary>
         ''' A settings key is this prefix plus a rule's Sleutel, for example
-        ''' "PrivoNix\Bewaren\WerkbonnenFormaat".
+        ''' "PrivoNix\Bewaren\VerstuurdeFacturen".
         ''' </summary>
         Private Const Voorvoegsel As String = "PrivoNix\Bewaren\"
 
         ' sleutel, titel, mogelijk
         Private Shared ReadOnly Regels As (String, String, PrivoNix.Documenten.Bewaarplaats())() = {
-            ("DossierformaatDossier", "Het dossiernummer", {Bewaarplaats.DossierVanDocument}),
-            ("DossierformaatRelatie", "Klant", {Bewaarplaats.DossierVanDocument, Bewaarplaats.DossierVanContact}),
-            ("DossierformaatProject", "Het projectnummer", {Bewaarplaats.DossierVanDocument}),
-            ("DossierformaatWerknemer", "Het taaknummer", {Bewaarplaats.DossierVanDocument}),
-            ("VerzamelformaatDossier", "Het subdossier", {Bewaarplaats.DossierVanDocument}),
-            ("VerzamelformaatRelatie", "Klant", {Bewaarplaats.VerzamelmapVanContact}),
-            ("VerzamelformaatProject", "Het subproject", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
-            ("WerkbonnenFormaat", "Project", {Bewaarplaats.DocumentOfDossier, Bewaarplaats.DossierVanProject, Bewaarplaats.VerzamelmapVanProject}),
-            ("MaintenanceFormaat", "Onderhoud", {Bewaarplaats.DossierVanDocument, Bewaarplaats.DossierVanProject, Bewaarplaats.VerzamelmapVanProject}),
-            ("NaamNrNaamEquip", "Materieel", {Bewaarplaats.DossierVanDocument})
+            ("VerstuurdeOffertes", "Verstuurde offertes en orderbevestigingen", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
+            ("VerstuurdeFacturen", "Verstuurde facturen", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
+            ("VerstuurdeBestelbonnen", "Verstuurde bestelbonnen", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
+            ("VerstuurdeWerkbonnen", "Verstuurde werkbonnen", {Bewaarplaats.DocumentOfDossier, Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
+            ("VerstuurdeLeveringsbonnen", "Verstuurde leveringsbonnen", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
+            ("VerstuurdeOrderbevestigingen", "Verstuurde orderbevestigingen (intracursus)", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
+            ("Orderbevestigingen", "Ontvangen orderbevestigingen", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument}),
+            ("GetekendeOffertes", "Getekende offertes", {Bewaarplaats.DossierVanDocument, Bewaarplaats.VerzamelmapVanDocument})
         }
 
         ''' <summary>Alle vaste koppelingen tussen een bronreferentie en een <c>Bewaarplaats</c>, met de huidige keuze uit <c>settings</c> (zonder opgeslagen keuze de standaard).</summary>
