@@ -563,34 +563,100 @@ FROM TALTENIX.erp_auto_log ORDER BY id DESC", New With {.maximum = maximum})
         ' -------------------------------------------------------------------------------------------
 
         Public Async Function TaakMakenAsync(t As ErpTaak) As Task Implements IAutomatisatie.TaakMakenAsync
-            ' The task goes to erp_taak, the one place TakenAsync lists and TaakGedaanAsync closes
-            ' it (Mijn taken). Texts are cut to the column widths.
+            Dim voor = If(t.Voor, "").Trim()
+            Dim taak As New PrivoNix.Taken.Taak With {.Omschrijving = t.Tekst, .Memo = $"Gemaakt door de automatisatie ‘{t.Regel}’ ({t.Soort} {t.DocumentId})."}
+            ' The employee name is limited to 25 characters.
+            taak.Medewerker1 = If(voor.Length > 25, voor.Substring(0, 25).Trim(), voor)
+            taak.Status = 1
+            taak.Prioriteit = 2
+            taak.Categorie = 2
+            taak.Einddatum = Date.Today
+
+            ' Zoek de medewerker op zijn login of naam; een onbekende naam blijft als tekst staan.
             Using db = Await OpenAsync()
-                Await db.ExecuteAsync("
-INSERT INTO TALTENIX.erp_taak (voor, tekst, soort, doc_id, regel, ts_crea) VALUES (@voor, @tekst, @soort, @doc, @regel, GETDATE())",
-                    New With {.voor = Kort(If(t.Voor, "").Trim(), 30), .tekst = Kort(t.Tekst, 1000), .soort = Kort(t.Soort, 30),
-                              .doc = Kort(t.DocumentId, 50), .regel = Kort(t.Regel, 200)})
+                ' Group accounts are skipped. A match on login wins over a match on the name or
+                ' its first 15 characters. A user without a name is shown by login.
+                Dim m = Await db.QueryFirstOrDefaultAsync(Of (Id As Integer, Naam As String))($"
+SELECT TOP (1) id, LTRIM(RTRIM(ISNULL(NULLIF(name, N''), login))) FROM {_db.SchemaPrefix}[user]
+WHERE ISNULL([group], 0) = 0 AND (LTRIM(RTRIM(login)) = @voor OR LTRIM(RTRIM(name)) = @voor OR LEFT(LTRIM(RTRIM(name)), 15) = @voor)
+ORDER BY CASE WHEN LTRIM(RTRIM(login)) = @voor THEN 0 ELSE 1 END", New With {.voor = voor})
+                ' With no match, the tuple stays at its default, Id 0, and the typed name is kept.
+                If m.Id <> 0 Then
+                    taak.InternId = m.Id
+                    taak.Medewerker1 = If(m.Naam.Length > 25, m.Naam.Substring(0, 25).Trim(), m.Naam)
+                End If
+
+                ' De koppeling van de taak met het document, en via het document met het project
+                ' en de relatie.
+                Dim doc = If(t.DocumentId, "")
+                ' A maintenance-visit key has the form contract id, '|', date, so the part before
+                ' '|' is the contract.
+                If t.Soort = "onderhoud" AndAlso doc.Contains("|"c) Then doc = doc.Substring(0, doc.IndexOf("|"c)) ' Een beurt hoort bij zijn contract.
+                ' Unlike DefVan, this lookup is case-sensitive and gives Nothing for an unknown
+                ' soort. In that case only the memo refers to the document.
+                Dim def = Defs.FirstOrDefault(Function(x) x.Sleutel = t.Soort)
+                Select Case t.Soort
+                    Case "project" : taak.ProjectId = doc
+                    Case "offerte" : taak.OfferteId = doc
+                    Case "werkbon" : taak.Werkbon = doc
+                    Case "dossier" : taak.DossierId = doc
+                    Case "onderhoud" : taak.OnderhoudId = doc
+                End Select
+                If def IsNot Nothing AndAlso doc <> "" Then
+                    Dim expr As String = Nothing
+                    ' A failed project lookup is ignored, and the task is saved without a project.
+                    If t.Soort <> "project" AndAlso def.Verwant.TryGetValue("project", expr) Then
+                        Try
+                            taak.ProjectId = If(Await db.ExecuteScalarAsync(Of String)($"SELECT TOP (1) {expr} FROM {def.Tabel} AS d WHERE d.id = @id", New With {.id = doc}), "")
+                        Catch
+                        End Try
+                    End If
+
+                    Try
+                        ' Maintenance contracts keep their relation in rel_id; the other tables
+                        ' use relation_id.
+                        Dim relKolom = If(t.Soort = "onderhoud", "d.rel_id", "d.relation_id")
+                        ' De relatie van het document.
+                        taak.RelatieId = Await db.ExecuteScalarAsync(Of Integer)($"SELECT TOP (1) ISNULL({relKolom}, 0) FROM {def.Tabel} AS d WHERE d.id = @id", New With {.id = doc})
+                    Catch
+                    End Try
+                End If
             End Using
+
+            ' The task is saved through SqlTaken under the name "Automatisatie"; TakenAsync lists it from there.
+            Dim opslag = New PrivoNix.Data.Taken.SqlTaken(_db) With {.GebruikerNaam = "Automatisatie"}
+            Dim resultaat = Await opslag.BewaarAsync(taak)
+            ' A non-empty Fout from saving is raised as an exception.
+            If resultaat.Fout <> "" Then Throw New InvalidOperationException(resultaat.Fout)
         End Function
 
+        ''' <summary>
+        ''' The tasks an automation made are the TALTENIX tickets TaakMakenAsync saved under the name "Automatisatie": the
+        ''' open ones for the user with login voor (intern user, or the name or login as employee), or all with voor "".
+        ''' </summary>
         Public Async Function TakenAsync(voor As String) As Task(Of List(Of ErpTaak)) Implements IAutomatisatie.TakenAsync
-            Using db = Await _db.OpenAsync()
-                ' The table's existence is checked rather than created, so reading tasks never
-                ' creates tables. If the table is absent, the list is empty.
-                If (Await db.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.erp_taak', N'U') IS NULL THEN 0 ELSE 1 END")) = 0 Then Return New List(Of ErpTaak)
-                Dim rijen = Await db.QueryAsync(Of ErpTaak)("
-SELECT id AS Id, voor AS Voor, tekst AS Tekst, ISNULL(soort, N'') AS Soort, ISNULL(doc_id, N'') AS DocumentId, ts_crea AS Gemaakt, ISNULL(regel, N'') AS Regel
-FROM TALTENIX.erp_taak WHERE gedaan = 0 AND (@voor = N'' OR voor = @voor) ORDER BY ts_crea", New With {.voor = If(voor, "")})
-                Return rijen.ToList()
-            End Using
+            voor = If(voor, "").Trim()
+            Dim ik As (Id As Integer, Naam As String) = (0, "")
+            If voor <> "" Then
+                Using db = Await _db.OpenAsync()
+                    ik = Await db.QueryFirstOrDefaultAsync(Of (Id As Integer, Naam As String))(
+                        $"SELECT TOP (1) id, LTRIM(RTRIM(ISNULL(name, N''))) FROM {_db.SchemaPrefix}[user] WHERE LTRIM(RTRIM(login)) = @voor", New With {voor})
+                End Using
+            End If
+            Dim taken = Await New PrivoNix.Data.Taken.SqlTaken(_db).LijstAsync(
+                New PrivoNix.Taken.TaakFilter With {.Wie = If(voor = "", PrivoNix.Taken.TaakWie.Iedereen, PrivoNix.Taken.TaakWie.Mijn)}, ik.Id, If(ik.Naam, ""), voor)
+            ' Rule, kind and document come back from the memo TaakMakenAsync wrote.
+            Return taken.Where(Function(t) t.AangemaaktDoor = "Automatisatie").Select(
+                Function(t)
+                    Dim m = Text.RegularExpressions.Regex.Match(t.Memo, "automatisatie ‘(.*)’ \((\S*) ?(.*)\)\.")
+                    Return New ErpTaak With {.Id = CInt(Val(t.Id)), .Voor = If(t.InternNaam <> "", t.InternNaam, t.Medewerker1), .Tekst = t.Omschrijving,
+                        .Soort = m.Groups(2).Value, .DocumentId = m.Groups(3).Value, .Gemaakt = t.AangemaaktOp.GetValueOrDefault(), .Regel = m.Groups(1).Value}
+                End Function).ToList()
         End Function
 
+        ''' <summary>Closes the ticket, as Taken › Afgewerkt does, in the name of door.</summary>
         Public Async Function TaakGedaanAsync(id As Integer, door As String) As Task Implements IAutomatisatie.TaakGedaanAsync
-            Using db = Await OpenAsync()
-                ' An unknown id changes nothing, and door is cut to the column's 30 characters.
-                Await db.ExecuteAsync("UPDATE TALTENIX.erp_taak SET gedaan = 1, ts_gedaan = GETDATE(), door = @door WHERE id = @id",
-                    New With {.id = id, .door = Kort(door, 30)})
-            End Using
+            Await New PrivoNix.Data.Taken.SqlTaken(_db) With {.GebruikerNaam = Kort(door, 15)}.AfwerkenAsync(CStr(id), True)
         End Function
 
         ''' <summary>
