@@ -636,15 +636,15 @@ ORDER BY CASE WHEN LTRIM(RTRIM(login)) = @voor THEN 0 ELSE 1 END", New With {.vo
         ''' </summary>
         Public Async Function TakenAsync(voor As String) As Task(Of List(Of ErpTaak)) Implements IAutomatisatie.TakenAsync
             voor = If(voor, "").Trim()
-            Dim ik As (Id As Integer, Naam As String) = (0, "")
+            Dim ik As (Id As Integer, Naam As String) = (0, Nothing)
             If voor <> "" Then
                 Using db = Await _db.OpenAsync()
                     ik = Await db.QueryFirstOrDefaultAsync(Of (Id As Integer, Naam As String))(
-                        $"SELECT TOP (1) id, LTRIM(RTRIM(ISNULL(name, N''))) FROM {_db.SchemaPrefix}[user] WHERE LTRIM(RTRIM(login)) = @voor", New With {voor})
+                        $"SELECT TOP (1) id, LTRIM(RTRIM(ISNULL(NULLIF(name, N''), login))) FROM {_db.SchemaPrefix}[user] WHERE LTRIM(RTRIM(login)) = @voor", New With {voor})
                 End Using
             End If
             Dim taken = Await New PrivoNix.Data.Taken.SqlTaken(_db).LijstAsync(
-                New PrivoNix.Taken.TaakFilter With {.Wie = If(voor = "", PrivoNix.Taken.TaakWie.Iedereen, PrivoNix.Taken.TaakWie.Mijn)}, ik.Id, If(ik.Naam, ""), voor)
+                New PrivoNix.Taken.TaakFilter With {.Wie = If(voor = "", PrivoNix.Taken.TaakWie.Iedereen, PrivoNix.Taken.TaakWie.Mijn)}, ik.Id, If(ik.Naam, voor), voor)
             ' Rule, kind and document come back from the memo TaakMakenAsync wrote.
             Return taken.Where(Function(t) t.AangemaaktDoor = "Automatisatie").Select(
                 Function(t)
