@@ -623,31 +623,40 @@ ORDER BY CASE WHEN LTRIM(RTRIM(login)) = @voor THEN 0 ELSE 1 END", New With {.vo
                 End If
             End Using
 
-            ' The task is saved through SqlTaken under the name "Automatisatie", not in erp_taak.
+            ' The task is saved through SqlTaken under the name "Automatisatie"; TakenAsync lists it from there.
             Dim opslag = New PrivoNix.Data.Taken.SqlTaken(_db) With {.GebruikerNaam = "Automatisatie"}
             Dim resultaat = Await opslag.BewaarAsync(taak)
             ' A non-empty Fout from saving is raised as an exception.
             If resultaat.Fout <> "" Then Throw New InvalidOperationException(resultaat.Fout)
         End Function
 
+        ''' <summary>
+        ''' The tasks an automation made are the TALTENIX tickets TaakMakenAsync saved under the name "Automatisatie": the
+        ''' open ones for the user with login voor (intern user, or the name or login as employee), or all with voor "".
+        ''' </summary>
         Public Async Function TakenAsync(voor As String) As Task(Of List(Of ErpTaak)) Implements IAutomatisatie.TakenAsync
-            Using db = Await _db.OpenAsync()
-                ' The table's existence is checked rather than created, so reading tasks never
-                ' creates tables. If the table is absent, the list is empty.
-                If (Await db.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.erp_taak', N'U') IS NULL THEN 0 ELSE 1 END")) = 0 Then Return New List(Of ErpTaak)
-                Dim rijen = Await db.QueryAsync(Of ErpTaak)("
-SELECT id AS Id, voor AS Voor, tekst AS Tekst, ISNULL(soort, N'') AS Soort, ISNULL(doc_id, N'') AS DocumentId, ts_crea AS Gemaakt, ISNULL(regel, N'') AS Regel
-FROM TALTENIX.erp_taak WHERE gedaan = 0 AND (@voor = N'' OR voor = @voor) ORDER BY ts_crea", New With {.voor = If(voor, "")})
-                Return rijen.ToList()
-            End Using
+            voor = If(voor, "").Trim()
+            Dim ik As (Id As Integer, Naam As String) = (0, Nothing)
+            If voor <> "" Then
+                Using db = Await _db.OpenAsync()
+                    ik = Await db.QueryFirstOrDefaultAsync(Of (Id As Integer, Naam As String))(
+                        $"SELECT TOP (1) id, LTRIM(RTRIM(ISNULL(NULLIF(name, N''), login))) FROM {_db.SchemaPrefix}[user] WHERE LTRIM(RTRIM(login)) = @voor", New With {voor})
+                End Using
+            End If
+            Dim taken = Await New PrivoNix.Data.Taken.SqlTaken(_db).LijstAsync(
+                New PrivoNix.Taken.TaakFilter With {.Wie = If(voor = "", PrivoNix.Taken.TaakWie.Iedereen, PrivoNix.Taken.TaakWie.Mijn)}, ik.Id, If(ik.Naam, voor), voor)
+            ' Rule, kind and document come back from the memo TaakMakenAsync wrote.
+            Return taken.Where(Function(t) t.AangemaaktDoor = "Automatisatie").Select(
+                Function(t)
+                    Dim m = Text.RegularExpressions.Regex.Match(t.Memo, "automatisatie ‘(.*)’ \((\S*) ?(.*)\)\.")
+                    Return New ErpTaak With {.Id = CInt(Val(t.Id)), .Voor = If(t.InternNaam <> "", t.InternNaam, t.Medewerker1), .Tekst = t.Omschrijving,
+                        .Soort = m.Groups(2).Value, .DocumentId = m.Groups(3).Value, .Gemaakt = t.AangemaaktOp.GetValueOrDefault(), .Regel = m.Groups(1).Value}
+                End Function).ToList()
         End Function
 
+        ''' <summary>Closes the ticket, as Taken › Afgewerkt does, in the name of door.</summary>
         Public Async Function TaakGedaanAsync(id As Integer, door As String) As Task Implements IAutomatisatie.TaakGedaanAsync
-            Using db = Await OpenAsync()
-                ' An unknown id changes nothing, and door is cut to the column's 30 characters.
-                Await db.ExecuteAsync("UPDATE TALTENIX.erp_taak SET gedaan = 1, ts_gedaan = GETDATE(), door = @door WHERE id = @id",
-                    New With {.id = id, .door = Kort(door, 30)})
-            End Using
+            Await New PrivoNix.Data.Taken.SqlTaken(_db) With {.GebruikerNaam = Kort(door, 15)}.AfwerkenAsync(CStr(id), True)
         End Function
 
         ''' <summary>
