@@ -140,7 +140,10 @@ Public Class BestelvoorstelView
         Catch ex As Exception
             Me._melding.Text = Vt("Maken lukte niet: ") & ex.Message
         Finally
+            ' Tel rewrites the message as well, so the result or error shown above is kept.
+            Dim melding = Me._melding.Text
             Me.Tel()
+            Me._melding.Text = melding
         End Try
     End Function
 

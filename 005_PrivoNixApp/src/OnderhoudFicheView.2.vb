@@ -173,16 +173,15 @@ Partial Public Class OnderhoudFicheView
         ToolTip.SetTip(vullen, If(facturen,
                                "Geplande facturen toevoegen na de laatste, tot het einde van de duurtijd, met het huidige bedrag per factuur (TALTENIX: Toepassen).",
                                "Geplande beurten toevoegen na de laatste, tot het einde van de duurtijd (TALTENIX: Toepassen)."))
-        AddHandler vullen.Click, Async Sub()
-                                 End Sub
+        Dim handlers As New AsyncEventHandlers With {.IsFacturen = facturen, .Owner = Me}
+        AddHandler vullen.Click, AddressOf handlers.OnSaveAndReloadClicked
         balk.Children.Add(vullen)
 
         Dim wissen As New Button() With {.Content = "Geplande verwijderen vanaf…"}
         wissen.Classes.Add("Secondary")
         ToolTip.SetTip(wissen,
                        "Nog niet gefactureerde (of nog zonder werkbon) rijen vanaf een datum verwijderen, bv. na een opzegging.")
-        AddHandler wissen.Click, Async Sub()
-                                 End Sub
+        AddHandler wissen.Click, AddressOf handlers.OnDeletePlannedClicked
         balk.Children.Add(wissen)
         Return balk
     End Function

@@ -152,6 +152,8 @@ Public Class UrenView : Inherits UserControl
         ' A constructor cannot await, so the first load is posted to run after construction.
         ' LaadAsync catches its own errors and shows them in _melding.
         Dispatcher.UIThread.Post(Async Sub() Await LaadAsync())
+        ' Back from a week, leave or the overview ("← Terug"), the week is loaded again.
+        Lijstschermen.VernieuwBijTerugkeer(Me, _grid, Function(r) TryCast(r, WeekRij)?.Stand.MedewerkerId.ToString(), Async Sub() Await LaadAsync())
     End Sub
 
     Private Sub Open()

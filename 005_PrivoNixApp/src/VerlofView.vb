@@ -527,6 +527,7 @@ Public Class VerlofView
                 Continue Do
             End If
 
+            Await LaadAsync()
             _melding.Text = If(r.Aantal <> 1,
                                VertaalFuncties.VtF($"{r.Aantal} dagen geboekt ({r.Uren.ToString("0.##", Be)} u)"),
                                VertaalFuncties.VtF($"{r.Aantal} dag geboekt ({r.Uren.ToString("0.##", Be)} u)")) &
@@ -540,8 +541,6 @@ Public Class VerlofView
                 ToonResultaat(detail, r, proef:=False)
                 Await Dialoog.ToonAsync(Me, "Afwezigheid geboekt", New ScrollViewer With {.Content = detail, .MaxHeight = 400}, 640, "OK")
             End If
-
-            Await LaadAsync()
             Return
         Loop
     End Function
@@ -579,9 +578,9 @@ Public Class VerlofView
         If beurt <> 1 Then Return
 
         Dim resultaat As AfwezigheidResultaat = Await _diensten.Verlof.AfwezigheidAsync(invoer, False)
-        _melding.Text = If(resultaat.Fout <> "", resultaat.Fout, VertaalFuncties.VtF($"{resultaat.Aantal} feestdagen geboekt."))
-
+        ' The reload clears the message, so the message is set after it.
         Await LaadAsync()
+        _melding.Text = If(resultaat.Fout <> "", resultaat.Fout, VertaalFuncties.VtF($"{resultaat.Aantal} feestdagen geboekt."))
     End Function
 
     ''' <summary>Afwezigheid wissen: de invoer voor een periode terug weghalen, voor een medewerker, de ploeg of de hele werkplaats.</summary>
@@ -615,8 +614,8 @@ Public Class VerlofView
         If(TryCast(codekeuze.SelectedItem, Looncode)?.Id, 0))
         ' Item2 holds an error text when not empty. Otherwise Item1 is the number of removed
         ' lines.
-        _melding.Text = If(r.Item2 <> "", r.Item2, VertaalFuncties.VtF($"{r.Item1} lijnen gewist."))
         Await LaadAsync()
+        _melding.Text = If(r.Item2 <> "", r.Item2, VertaalFuncties.VtF($"{r.Item1} lijnen gewist."))
     End Function
 
     ''' <summary>Verlofsoorten beheren: welke looncodes een saldo hebben en hoeveel jaarrecht (in uren) elke medewerker standaard krijgt.</summary>

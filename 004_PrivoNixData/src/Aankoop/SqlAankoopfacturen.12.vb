@@ -56,7 +56,7 @@ WHERE c.object_id = OBJECT_ID(N'TALTENIX.order_line') AND c.is_computed = 0
                 Dim CopiedColumns As List(Of String) = columns.Where(Function(k) Not NietKopieren.Contains(k, StringComparer.OrdinalIgnoreCase)).ToList
 
                 Dim UseAbsoluteQuantities = PurchaseHeader.Type = 2
-                Dim Formatter = Function(k As String) If(UseAbsoluteQuantities AndAlso k.StartsWithI("decimal"), "orderprice", $"ol.[{k}]")
+                Dim Formatter = Function(k As String) ", " & If(UseAbsoluteQuantities AndAlso k.StartsWithI("decimal"), "orderprice", $"ol.[{k}]")
 
                 ' The quantity to book is the delivered quantity minus the quantity already
                 ' invoiced, floored at 0. Type 2 invoices count negatively. For example, with 10

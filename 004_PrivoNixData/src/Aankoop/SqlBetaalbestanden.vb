@@ -124,7 +124,7 @@ SELECT CAST(SCOPE_IDENTITY() AS int);",
                 ' For id 57 the XML file id is "PRIVONIX" followed by yyyyMMdd and "-57". The file
                 ' name is betaling-57-yyyyMMdd.xml, using the same timestamp.
                 Dim bestandsId = $"PRIVONIX{nu:yyyyMMdd}-{resultaat.Id}"
-                resultaat.Inhoud = Betaalbestand.Xml(resultaat.Overschrijvingen, opties, If(bedrijfsnaam, ""), bestandsId, nu)
+                resultaat.Inhoud = Betaalbestand.Xml(resultaat.Overschrijvingen, opties, If(bedrijfsnaam, opties.Rekening.BedrijfNaam), bestandsId, nu)
                 resultaat.Bestandsnaam = $"betaling-{resultaat.Id}-{nu:yyyyMMdd}.xml"
 
                 Await conn.ExecuteAsync("UPDATE TALTENIX.erp_betaalbestand SET bestandsnaam = @n, inhoud = @i WHERE id = @id",
@@ -256,14 +256,16 @@ WHERE l.bestand_id = @id AND b.betaald IS NULL AND b.ingetrokken IS NULL AND ISN
 
     ''' <summary>
     ''' De bankrekeningen waarmee betaald kan worden: de rekeningnummers die als
-    ''' bankrelation bij de bedrijven van de groep staan geregistreerd. Bij ieder
+    ''' bankrelation bij de bedrijven van de groep staan geregistreerd (zonder facturatiebedrijven: bij het bedrijf zelf, [system]). Bij ieder
     ''' rekeningnummer wordt de gekende BIC uit de instellingen meegenomen.
     ''' </summary>
     Public Async Function RekeningenAsync() As Task(Of List(Of Bankrekening)) _
             Implements IBetaalbestanden.RekeningenAsync
         Using conn = Await _db.OpenAsync()
             Dim bedrijven = Await conn.QueryAsync(Of (Id As Integer, Naam As String, Iban1 As String, Iban2 As String)) _
-                    ("SELECT id, LTRIM(RTRIM(ISNULL(name, N''))), ISNULL(bankrelation1, N''), ISNULL(bankrelation2, N'') FROM TALTENIX.invoice_companies ORDER BY id")
+                    ("SELECT id, LTRIM(RTRIM(ISNULL(name, N''))), ISNULL(bankrelation1, N''), ISNULL(bankrelation2, N'') FROM TALTENIX.invoice_companies " &
+                     "UNION ALL SELECT 0, LTRIM(RTRIM(ISNULL(name, N''))), ISNULL(bankrelation1, N''), ISNULL(bankrelation2, N'') FROM TALTENIX.[system] " &
+                     "WHERE NOT EXISTS (SELECT 1 FROM TALTENIX.invoice_companies) ORDER BY 1")
 
             Dim rekeningen As New List(Of Bankrekening)
             For Each bedrijf In bedrijven

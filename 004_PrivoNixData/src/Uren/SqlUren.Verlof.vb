@@ -78,9 +78,9 @@ INSERT INTO TALTENIX.erp_verlofrecht (jaar, employee_id, looncode, uren) VALUES 
         End Function
 
         ''' <summary>
-        ''' Per medewerker en dag van de periode (of de opgegeven dagen) de dagtaak uit het uurrooster,
-        ''' of de opgegeven uren; weekends, feestdagen, dagen met uren, afgesloten weken en
-        ''' vergrendelde maanden worden overgeslagen. Zonder proef worden de dagen geboekt.
+        ''' Per medewerker en dag van de periode (of de opgegeven dagen) de eigen dagtaak van de
+        ''' personeelsfiche, anders die uit het uurrooster, of de opgegeven uren; weekends, feestdagen,
+        ''' dagen buiten de dienst, dagen met uren, afgesloten weken en vergrendelde maanden worden overgeslagen. Zonder proef worden de dagen geboekt.
         ''' </summary>
         Public Async Function AfwezigheidAsync(invoer As AfwezigheidInvoer, proef As Boolean) As Task(Of AfwezigheidResultaat) Implements IVerlof.AfwezigheidAsync
             Dim r As New AfwezigheidResultaat
@@ -94,7 +94,10 @@ INSERT INTO TALTENIX.erp_verlofrecht (jaar, employee_id, looncode, uren) VALUES 
                 Dim regels = Await InstellingAsync(Of VerwerkRegels)(c, VerwerkSleutel)
                 Dim feest = Feestdagen(dagen.First(), dagen.Last())
                 Dim p = New With {.ids = mensen, .van = dagen.First(), .tot = dagen.Last().AddDays(7)}
-                Dim namen = (Await c.QueryAsync(Of (Integer, String))("SELECT id, LTRIM(RTRIM(ISNULL(name, N''))) FROM TALTENIX.employee WHERE id IN @ids", p)).ToDictionary(Function(x) x.Item1, Function(x) x.Item2)
+                ' Name and the days in service (in_dienst, uit_dienst) of the employee's file.
+                Dim namen = (Await c.QueryAsync(Of (Integer, String, Date?, Date?))("SELECT id, LTRIM(RTRIM(ISNULL(name, N''))), CAST(in_dienst AS date), CAST(uit_dienst AS date) FROM TALTENIX.employee WHERE id IN @ids", p)).ToDictionary(Function(x) x.Item1)
+                ' The employee's own hours (personnel file) win over the company's working day.
+                Dim dagtaken = Await DagtakenAsync(c), eigen As Double
                 Dim bezet = (Await c.QueryAsync(Of (Integer, Date, Boolean))("
 SELECT employee_id, CAST([date] AS date), CAST(MAX(CASE WHEN ISNULL(fl_approved, 0) <> 0 THEN 1 ELSE 0 END) AS bit)
 FROM TALTENIX.followup_labor_analytical WHERE employee_id IN @ids AND [date] >= DATEADD(day, -7, @van) AND [date] < @tot GROUP BY employee_id, CAST([date] AS date)", p)).ToList()
@@ -103,13 +106,16 @@ FROM TALTENIX.followup_labor_analytical WHERE employee_id IN @ids AND [date] >= 
                 Dim omschrijving = If(invoer.Omschrijving <> "", invoer.Omschrijving,
                     If((Await LooncodesAsync(c)).FirstOrDefault(Function(l) l.Id = invoer.Looncode)?.Naam, ""))
                 For Each mw In mensen
+                    Dim fiche = namen.GetValueOrDefault(mw)
                     For Each d In dagen
-                        Dim dag As New AfwezigheidDag With {.MedewerkerId = mw, .Naam = namen.GetValueOrDefault(mw, ""), .Datum = d,
-                            .Uren = Math.Round(If(invoer.UrenPerDag, Dagtaak.Uren(RoosterVan(regels, d))) / If(invoer.HalveDag, 2, 1), 2)}
+                        Dim dag As New AfwezigheidDag With {.MedewerkerId = mw, .Naam = If(fiche.Item2, ""), .Datum = d,
+                            .Uren = Math.Round(If(invoer.UrenPerDag, If(dagtaken.TryGetValue((mw, (d.DayOfWeek + 6) Mod 7), eigen), eigen, Dagtaak.Uren(RoosterVan(regels, d)))) / If(invoer.HalveDag, 2, 1), 2)}
                         If d.DayOfWeek = DayOfWeek.Saturday OrElse d.DayOfWeek = DayOfWeek.Sunday Then
                             dag.Reden = "weekend"
                         ElseIf feest.ContainsKey(d) AndAlso Not invoer.OokFeestdagen Then
                             dag.Reden = "feestdag"
+                        ElseIf d < fiche.Item3.GetValueOrDefault(Date.MinValue) OrElse d > fiche.Item4.GetValueOrDefault(Date.MaxValue) Then
+                            dag.Reden = "niet in dienst"
                         ElseIf bezet.Any(Function(b) b.Item1 = mw AndAlso b.Item2 = d) Then
                             dag.Reden = "er staan al uren"
                         ElseIf dicht.Contains((mw, UrenRegels.Maandag(d))) Then

@@ -12,7 +12,7 @@ Namespace Voorraad
 
     ''' <summary>
     ''' Maak van een bestelvoorstel één bestelbon per leverancier. Rijen zonder
-    ''' leverancier of zonder voorstel worden overgeslagen. Een artikel wordt binnen
+    ''' leverancier of zonder voorstel en zonder getypt aantal worden overgeslagen. Een artikel wordt binnen
     ''' één bestelbon maar één keer besteld; de bestelde artikels worden daarna in de
     ''' voorraad als besteld gemarkeerd.
     ''' </summary>
@@ -23,7 +23,7 @@ Namespace Voorraad
       ' Alles selecteren waarvoor een bestelling aangemaakt moet worden.
       Dim partijen As List(Of (rij As BestelvoorstelRij, lev As Integer)) = If(rijen, Enumerable.Empty(Of BestelvoorstelRij)()).
         Select(Function(r) (rij:=r, lev:=(New SupplierPicker(Nothing) With {.PreferredSupplierId = leverancierId}).PickSupplier(r).Item2)).
-        Where(Function(p) p.lev <> 0 AndAlso p.rij.Voorstel > 0).
+        Where(Function(p) p.lev <> 0 AndAlso (p.rij.Voorstel > 0 OrElse GetyptAantal(p.rij) > 0)).
         ToList
 
       ' A null input or one with no usable rows returns this message.
@@ -109,6 +109,12 @@ WHERE s.art_id = @ArtId AND s.art_type = @ArtType",
       Next
 
       Return (aangemaakt, "")
+    End Function
+
+    ''' <summary>Het getypte aantal van een rij (huidige cultuur), 0 als het leeg of onleesbaar is.</summary>
+    Private Shared Function GetyptAantal(rij As BestelvoorstelRij) As Double
+      Dim aantal As Double
+      Return If(Double.TryParse(If(rij.AantalTekst, "").Trim, Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture, aantal), aantal, 0)
     End Function
 #End Region
   End Class

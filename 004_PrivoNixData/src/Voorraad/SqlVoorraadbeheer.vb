@@ -183,8 +183,12 @@ CASE WHEN o.Aantal <= 0 THEN 1
             End If
 
             Return MetIdAsync(
-                Function(c, tx)
-                    Return c.QuerySingleAsync(Of (Id As Integer, Fout As String))(
+                Async Function(c, tx)
+                    ' The full save (by id, with the flags, the one default and the places' flag) goes first;
+                    ' the host's procedure then keeps its own data under the saved name.
+                    Dim bewaard = Await New LocatieSaveContext With {.Location = l, .Text = naam, .Parent = Me, .IsActive = ookPlaatsen}.SaveAsync(c, tx)
+                    If bewaard.Melding <> "" Then Return bewaard
+                    Return Await c.QuerySingleAsync(Of (Id As Integer, Fout As String))(
                         "ERP.LOCATIEBEWAREN" _
                       , New With {naam,
                             .hoofdkantoor = If(l Is Nothing, False, l.IsHoofdkantoor),
