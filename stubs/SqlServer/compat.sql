@@ -56,6 +56,8 @@ SELECT CASE lower(unit)
   ELSE make_interval(days => trunc(n)::int) END $$;
 CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS 'SELECT $3 + public.tsql_interval($1, $2)';
 CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d date) RETURNS date LANGUAGE sql IMMUTABLE AS 'SELECT ($3 + public.tsql_interval($1, $2))::date';
+-- issue 19: an untyped date (a NULL parameter, a string literal) resolves to this one, not to both above (the Kasboek list)
+CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d text) RETURNS timestamp LANGUAGE sql IMMUTABLE AS 'SELECT $3::timestamp + public.tsql_interval($1, $2)';
 CREATE OR REPLACE FUNCTION public.datepart(unit text, d timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
 SELECT CASE lower(unit)
   WHEN 'year' THEN extract(year FROM d) WHEN 'yy' THEN extract(year FROM d) WHEN 'yyyy' THEN extract(year FROM d)
