@@ -267,7 +267,7 @@ WHERE report = @Report AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige 
                     Dim nr = Await dbc.ExecuteScalarAsync(Of String)("SELECT TOP (1) id FROM TALTENIX.delivery ORDER BY ts_crea DESC")
                     ' Without CType the If operator types Nothing as DocumentSoort, which gives
                     ' the enum's zero value instead of a null soort when no row is found.
-                    Return (If(nr, ""), If(nr IsNot Nothing, DocumentSoort.Bestelbon, CType(Nothing, DocumentSoort?)))
+                    Return (If(nr, ""), If(nr IsNot Nothing, DocumentSoort.Leveringsbon, CType(Nothing, DocumentSoort?)))
 
                 Case 34
                     Dim nr = Await dbc.ExecuteScalarAsync(Of String)("SELECT TOP (1) id FROM TALTENIX.sales_estimate ORDER BY ts_crea DESC")
@@ -275,7 +275,7 @@ WHERE report = @Report AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige 
 
                 Case 8
                     Dim nr = Await dbc.ExecuteScalarAsync(Of String)("SELECT TOP (1) id FROM TALTENIX.[order] ORDER BY ts_crea DESC")
-                    Return (If(nr, ""), If(nr IsNot Nothing, DocumentSoort.Opdracht, CType(Nothing, DocumentSoort?)))
+                    Return (If(nr, ""), If(nr IsNot Nothing, DocumentSoort.Bestelbon, CType(Nothing, DocumentSoort?)))
 
                 Case 67
                     Dim nr = Await dbc.ExecuteScalarAsync(Of String)("SELECT TOP (1) id FROM TALTENIX.workdoc WHERE ISNULL(name, N'') <> N'xxx' ORDER BY ts_crea DESC")
