@@ -48,4 +48,6 @@ Public Interface ITsqlUitvoerder
     Function VoerUit(sessie As TdsSessie, sql As String, parameters As IList(Of TdsParameter), Optional ct As Threading.CancellationToken = Nothing) As List(Of TdsResultaat)
     ''' <summary>RPC by procedure name (ERP.STOCKMUTEREN, TALTENIX.spProjectTotals ...), parameters by name.</summary>
     Function VoerProcedureUit(sessie As TdsSessie, naam As String, parameters As IList(Of TdsParameter), Optional ct As Threading.CancellationToken = Nothing) As List(Of TdsResultaat)
+    ''' <summary>A bulk load's rows (columns by name) into the table of the session's last INSERT BULK; gives the row count.</summary>
+    Function VoerBulkUit(sessie As TdsSessie, kolommen As IList(Of String), rijen As List(Of Object()), Optional ct As Threading.CancellationToken = Nothing) As Integer
 End Interface

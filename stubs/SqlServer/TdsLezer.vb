@@ -1,5 +1,6 @@
 ' SQL Server stand-in (not SQL Server): reads the payload of a client's TDS request — ALL_HEADERS, strings and the
-' typed parameters of an RPC call (TYPE_INFO plus value, PLP included) — into TdsParameter values.
+' typed parameters of an RPC call (TYPE_INFO plus value, PLP included) — into TdsParameter values, and the rows of a
+' bulk load (COLMETADATA plus ROW tokens).
 
 Friend Class TdsLezer
 
@@ -84,96 +85,135 @@ Friend Class TdsLezer
         Loop
     End Function
 
+    ''' <summary>A TYPE_INFO: the (nullable) type, its length, precision and scale, and its T-SQL name.</summary>
+    Public Class Soort
+        Public T, Max, Precisie, Schaal As Integer
+        Public Vast As Boolean
+        Public SqlType As String
+    End Class
+
     ''' <summary>One RPC parameter: name, status, TYPE_INFO and value (DBNull.Value for NULL).</summary>
     Public Function Parameter() As TdsParameter
-        Dim p As New TdsParameter With {.Naam = BVarchar().TrimStart("@"c), .Waarde = DBNull.Value}
+        Dim p As New TdsParameter With {.Naam = BVarchar().TrimStart("@"c)}
         U8()
-        Dim t As Integer = U8(), max, n, schaal As Integer, data As Byte() = Nothing
+        Dim s = TypeInfo(p.Naam)
+        p.SqlType = s.SqlType
+        p.Waarde = Waarde(s)
+        Return p
+    End Function
+
+    ''' <summary>A TYPE_INFO (RPC parameter or COLMETADATA column).</summary>
+    Public Function TypeInfo(Optional naam As String = "") As Soort
+        Dim s As New Soort With {.T = U8()}
+        Dim t = s.T
         If Vast.ContainsKey(t) Then
             Dim v = Vast(t)
-            t = v.Item1 : max = v.Item2 : n = max
+            t = v.Item1 : s.T = t : s.Max = v.Item2 : s.Vast = True
         ElseIf t = &H26 OrElse t = &H68 OrElse t = &H6D OrElse t = &H6E OrElse t = &H6F OrElse t = &H24 Then
-            max = U8() : n = U8()
+            s.Max = U8()
         End If
         Select Case t
-            Case &H1F
-                p.SqlType = "int"
-            Case &H26
-                p.SqlType = {"", "tinyint", "smallint", "", "int", "", "", "", "bigint"}(max)
-                If n > 0 Then p.Waarde = If(n = 1, CObj(U8()), If(n = 2, CObj(CShort(Getal(2) << 48 >> 48)), If(n = 4, CObj(I32()), Getal(8))))
-            Case &H68
-                p.SqlType = "bit"
-                If n > 0 Then p.Waarde = U8() <> 0
-            Case &H6D
-                p.SqlType = If(max = 4, "real", "float")
-                If n > 0 Then p.Waarde = If(n = 4, CObj(BitConverter.ToSingle(Bytes(4), 0)), BitConverter.ToDouble(Bytes(8), 0))
-            Case &H6E
-                p.SqlType = If(max = 4, "smallmoney", "money")
-                If n > 0 Then p.Waarde = If(n = 4, I32(), (CLng(I32()) << 32) Or Getal(4)) / 10000D
-            Case &H6F
-                p.SqlType = If(max = 4, "smalldatetime", "datetime")
-                If n = 4 Then p.Waarde = New DateTime(1900, 1, 1).AddDays(U16()).AddMinutes(U16())
-                If n = 8 Then p.Waarde = New DateTime(1900, 1, 1).AddDays(I32()).AddMilliseconds(Math.Floor(Getal(4) / 0.3 + 0.5))
-            Case &H24
-                p.SqlType = "uniqueidentifier"
-                If n > 0 Then p.Waarde = New Guid(Bytes(16))
+            Case &H1F : s.SqlType = "int"
+            Case &H26 : s.SqlType = {"", "tinyint", "smallint", "", "int", "", "", "", "bigint"}(s.Max)
+            Case &H68 : s.SqlType = "bit"
+            Case &H6D : s.SqlType = If(s.Max = 4, "real", "float")
+            Case &H6E : s.SqlType = If(s.Max = 4, "smallmoney", "money")
+            Case &H6F : s.SqlType = If(s.Max = 4, "smalldatetime", "datetime")
+            Case &H24 : s.SqlType = "uniqueidentifier"
             Case &H6A, &H6C, &H37, &H3F
-                U8()
-                Dim precisie = U8()
-                schaal = U8() : n = U8()
-                p.SqlType = $"decimal({precisie},{schaal})"
-                If n > 0 Then
-                    Dim positief = U8() = 1, m = Bytes(n - 1)
-                    Array.Resize(m, 16)
-                    p.Waarde = New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), Not positief, CByte(schaal))
-                End If
-            Case &H28
-                p.SqlType = "date"
-                If U8() > 0 Then p.Waarde = New DateTime(Getal(3) * TimeSpan.TicksPerDay)
+                s.Max = U8() : s.Precisie = U8() : s.Schaal = U8()
+                s.SqlType = $"decimal({s.Precisie},{s.Schaal})"
+            Case &H28 : s.SqlType = "date"
             Case &H29, &H2A, &H2B
-                schaal = U8() : n = U8()
-                p.SqlType = {"time", "datetime2", "datetimeoffset"}(t - &H29) & $"({schaal})"
-                If n > 0 Then
-                    Dim tijd = Getal(n - {0, 3, 5}(t - &H29)) * CLng(10 ^ (7 - schaal))
-                    If t = &H29 Then p.Waarde = TimeSpan.FromTicks(tijd)
-                    If t = &H2A Then p.Waarde = New DateTime(Getal(3) * TimeSpan.TicksPerDay + tijd)
-                    If t = &H2B Then
-                        Dim utc = Getal(3) * TimeSpan.TicksPerDay + tijd, minuten = CShort(Getal(2) << 48 >> 48)
-                        p.Waarde = New DateTimeOffset(utc, TimeSpan.Zero).ToOffset(TimeSpan.FromMinutes(minuten))
-                    End If
-                End If
+                s.Schaal = U8()
+                s.SqlType = {"time", "datetime2", "datetimeoffset"}(t - &H29) & $"({s.Schaal})"
             Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
-                max = U16()
+                s.Max = U16()
                 If t <> &HA5 AndAlso t <> &HAD Then Bytes(5)
-                If max = &HFFFF Then
+                Dim lengte = If(s.Max = &HFFFF, "max", If(t = &HE7 OrElse t = &HEF, s.Max \ 2, s.Max).ToString())
+                s.SqlType = $"{If(t = &HE7, "nvarchar", If(t = &HEF, "nchar", If(t = &HA7, "varchar", If(t = &HAF, "char", If(t = &HA5, "varbinary", "binary")))))}({lengte})"
+            Case &H63, &H23, &H22
+                I32()
+                If t <> &H22 Then Bytes(5)
+                s.SqlType = If(t = &H63, "ntext", If(t = &H23, "text", "image"))
+            Case &HF1
+                If U8() <> 0 Then BVarchar() : BVarchar() : Tekst(U16())
+                s.SqlType = "xml"
+            Case Else
+                Throw New TdsFout(8016, $"The incoming RPC parameter or column ""{naam}"" has data type 0x{t:X2}, which this stand-in does not read.")
+        End Select
+        Return s
+    End Function
+
+    ''' <summary>One value of that type (RPC parameter or ROW column), DBNull.Value for NULL.</summary>
+    Public Function Waarde(s As Soort) As Object
+        Dim t = s.T, n As Integer, data As Byte() = Nothing
+        Select Case t
+            Case &H1F : Return DBNull.Value
+            Case &H26, &H68, &H6D, &H6E, &H6F, &H24, &H6A, &H6C, &H37, &H3F, &H28, &H29, &H2A, &H2B
+                n = If(s.Vast, s.Max, U8())
+                If n = 0 Then Return DBNull.Value
+        End Select
+        Select Case t
+            Case &H26 : Return If(n = 1, CObj(U8()), If(n = 2, CObj(CShort(Getal(2) << 48 >> 48)), If(n = 4, CObj(I32()), Getal(8))))
+            Case &H68 : Return U8() <> 0
+            Case &H6D : Return If(n = 4, CObj(BitConverter.ToSingle(Bytes(4), 0)), BitConverter.ToDouble(Bytes(8), 0))
+            Case &H6E : Return If(n = 4, I32(), (CLng(I32()) << 32) Or Getal(4)) / 10000D
+            Case &H6F
+                If n = 4 Then Return New DateTime(1900, 1, 1).AddDays(U16()).AddMinutes(U16())
+                Return New DateTime(1900, 1, 1).AddDays(I32()).AddMilliseconds(Math.Floor(Getal(4) / 0.3 + 0.5))
+            Case &H24 : Return New Guid(Bytes(16))
+            Case &H6A, &H6C, &H37, &H3F
+                Dim positief = U8() = 1, m = Bytes(n - 1)
+                Array.Resize(m, 16)
+                Return New Decimal(BitConverter.ToInt32(m, 0), BitConverter.ToInt32(m, 4), BitConverter.ToInt32(m, 8), Not positief, CByte(s.Schaal))
+            Case &H28 : Return New DateTime(Getal(3) * TimeSpan.TicksPerDay)
+            Case &H29, &H2A, &H2B
+                Dim tijd = Getal(n - {0, 3, 5}(t - &H29)) * CLng(10 ^ (7 - s.Schaal))
+                If t = &H29 Then Return TimeSpan.FromTicks(tijd)
+                If t = &H2A Then Return New DateTime(Getal(3) * TimeSpan.TicksPerDay + tijd)
+                Dim utc = Getal(3) * TimeSpan.TicksPerDay + tijd, minuten = CShort(Getal(2) << 48 >> 48)
+                Return New DateTimeOffset(utc, TimeSpan.Zero).ToOffset(TimeSpan.FromMinutes(minuten))
+            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
+                If s.Max = &HFFFF Then
                     data = Plp()
                 Else
                     n = U16()
                     If n <> &HFFFF Then data = Bytes(n)
                 End If
-                Dim lengte = If(max = &HFFFF, "max", If(t = &HE7 OrElse t = &HEF, max \ 2, max).ToString())
-                p.SqlType = $"{If(t = &HE7, "nvarchar", If(t = &HEF, "nchar", If(t = &HA7, "varchar", If(t = &HAF, "char", If(t = &HA5, "varbinary", "binary")))))}({lengte})"
             Case &H63, &H23, &H22
-                I32()
-                If t <> &H22 Then Bytes(5)
                 n = I32()
                 If n <> -1 Then data = Bytes(n)
-                p.SqlType = If(t = &H63, "ntext", If(t = &H23, "text", "image"))
-            Case &HF1
-                If U8() <> 0 Then BVarchar() : BVarchar() : Tekst(U16())
-                data = Plp()
-                p.SqlType = "xml"
-            Case Else
-                Throw New TdsFout(8016, $"The incoming RPC parameter ""{p.Naam}"" has data type 0x{t:X2}, which this stand-in does not read.")
+            Case &HF1 : data = Plp()
         End Select
-        If data IsNot Nothing Then
-            Select Case t
-                Case &HE7, &HEF, &H63, &HF1 : p.Waarde = Encoding.Unicode.GetString(data)
-                Case &HA7, &HAF, &H23 : p.Waarde = Encoding.GetEncoding(1252).GetString(data)
-                Case Else : p.Waarde = data
-            End Select
-        End If
-        Return p
+        If data Is Nothing Then Return DBNull.Value
+        Select Case t
+            Case &HE7, &HEF, &H63, &HF1 : Return Encoding.Unicode.GetString(data)
+            Case &HA7, &HAF, &H23 : Return Encoding.GetEncoding(1252).GetString(data)
+            Case Else : Return data
+        End Select
+    End Function
+
+    ''' <summary>A bulk load (packet type 7): COLMETADATA, then ROW tokens up to DONE. Fills in the columns' names, gives the rows.</summary>
+    Public Function BulkRijen(namen As List(Of String)) As List(Of Object())
+        Dim rijen As New List(Of Object())
+        If U8() <> &H81 Then Throw New TdsFout(4804, "The bulk load data does not start with COLMETADATA.")
+        Dim n = U16(), soorten As New List(Of Soort)
+        For i = 0 To n - 1
+            I32() : U16()                                    ' user type, flags
+            Dim s = TypeInfo()
+            If s.T = &H63 OrElse s.T = &H23 OrElse s.T = &H22 Then Throw New TdsFout(4816, "Bulk load of text, ntext or image columns is not supported by this stand-in.")
+            soorten.Add(s)
+            namen.Add(BVarchar())
+        Next
+        Do While Not Klaar AndAlso U8() = &HD1               ' ROW tokens up to DONE
+            Dim rij(n - 1) As Object
+            For i = 0 To n - 1
+                rij(i) = Waarde(soorten(i))
+            Next
+            rijen.Add(rij)
+        Loop
+        Return rijen
     End Function
 
     ''' <summary>The @params declaration of sp_executesql ("@a int,@b nvarchar(10) OUTPUT") as name -> type.</summary>

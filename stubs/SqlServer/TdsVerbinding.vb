@@ -1,6 +1,6 @@
 ' SQL Server stand-in (not SQL Server): one TDS client session on its own thread. PRELOGIN with TLS, LOGIN7 (any
 ' user, no password check), then SQL batches, RPC calls (sp_executesql and procedures by name), transaction-manager
-' requests, attention and pool resets. Each request is handed to the T-SQL executor on the session's own PostgreSQL
+' requests, bulk loads (after an INSERT BULK batch), attention and pool resets. Each request is handed to the T-SQL executor on the session's own PostgreSQL
 ' connection, on a worker task so that an attention can cancel it; the results go back as TDS tokens.
 
 Friend Class TdsVerbinding
@@ -176,13 +176,17 @@ Friend Class TdsVerbinding
             If (status And &H18) <> 0 Then Herstel((status And &H10) <> 0)
             dbVoor = _sessie.Database : trVoor = _sessie.Transactie
             Dim l As New TdsLezer(data)
-            l.SlaKoppenOver()
+            If type <> 7 Then l.SlaKoppenOver()                ' a bulk load has no ALL_HEADERS
             Select Case type
                 Case 1
                     sql = l.Tekst((data.Length - l.Pos) \ 2)
                     Resultaten(r, _uitvoerder.VoerUit(_sessie, sql, New List(Of TdsParameter)(), _cts.Token), False)
                 Case 3 : sql = Rpc(r, l)
                 Case &HE : Transactiebeheer(r, l) : trVoor = _sessie.Transactie
+                Case 7
+                    Dim namen As New List(Of String)
+                    Dim aantal = _uitvoerder.VoerBulkUit(_sessie, namen, l.BulkRijen(namen), _cts.Token)
+                    r.Done(&HFD, &H10, 0, aantal)
                 Case Else : Throw New TdsFout(4002, $"The incoming tabular data stream (TDS) has packet type 0x{type:X2}, which this stand-in does not handle.")
             End Select
         Catch ex As Exception

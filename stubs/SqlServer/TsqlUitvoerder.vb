@@ -5,7 +5,7 @@ Imports System.Runtime.CompilerServices
 Imports Npgsql
 Imports NpgsqlTypes
 
-Public Class TsqlUitvoerder
+Partial Public Class TsqlUitvoerder
     Implements ITsqlUitvoerder
 
     Friend Class Staat
@@ -14,6 +14,7 @@ Public Class TsqlUitvoerder
         Public Pad As String
         Public PadTx As NpgsqlTransaction    ' set inside this transaction: a rollback undoes it
         Public EigenTransactie As Boolean
+        Public Bulk As String                ' the table of the last INSERT BULK, for the bulk load that follows it
     End Class
     Private Shared ReadOnly Staten As New ConditionalWeakTable(Of TdsSessie, Staat)
 
@@ -61,6 +62,7 @@ Public Class TsqlUitvoerder
 
     Private Sub Batch(sessie As TdsSessie, sql As String, parameters As IList(Of TdsParameter), uit As List(Of TdsResultaat), ct As Threading.CancellationToken)
         Dim c As New Ctx With {.Sessie = sessie, .Staat = Staten.GetOrCreateValue(sessie), .Uit = uit, .Ct = ct}
+        If BulkBatch(c, If(sql, "")) Then Return
         ' Dapper writes an empty list as IN (SELECT @p WHERE 1 = 0); the NULL @p has no type in PostgreSQL, so compare
         ' with an empty array instead (same result: IN an empty set is false, NOT IN is true).
         sql = LegeLijst.Replace(If(sql, ""), Function(m) If(m.Groups(1).Success, "<> ALL ('{}')", "= ANY ('{}')"))
@@ -194,7 +196,16 @@ Public Class TsqlUitvoerder
                 Return New Knoop With {.Soort = w}
             Case "GO"
                 i += 1 : Return New Knoop With {.Soort = "NIETS"}
-            Case "WHILE", "BREAK", "CONTINUE", "WAITFOR", "BACKUP", "RESTORE", "DBCC", "GRANT", "DENY", "REVOKE"
+            Case "BACKUP", "RESTORE", "ALTER"
+                If w <> "ALTER" OrElse Tk(c, i + 1).Iss("DATABASE") Then
+                    ' up to the next ';': their WITH and SET options belong to them; ALTER DATABASE's options have no meaning here
+                    Dim tot = i
+                    While tot < c.T.Count AndAlso Not c.T(tot).IsSym(";") : tot = Na(c, tot) : End While
+                    Dim k As New Knoop With {.Soort = If(w = "ALTER", "NIETS", w), .A = i, .B = tot}
+                    i = tot
+                    Return k
+                End If
+            Case "WHILE", "BREAK", "CONTINUE", "WAITFOR", "DBCC", "GRANT", "DENY", "REVOKE"
                 Throw New TdsFout(50000, "SQL Server stand-in: " & w & " wordt niet ondersteund.")
             Case "ELSE", "END"
                 Throw New TdsFout(156, "Incorrect syntax near the keyword '" & w & "'.")
@@ -255,6 +266,8 @@ Public Class TsqlUitvoerder
                 If c.Sessie.Transactie IsNot Nothing Then c.Sessie.Transactie.Rollback() : c.Sessie.Transactie = Nothing
             Case "EXEC" : Exec(c, k.A + 1, k.B)
             Case "SQL" : VoerSql(c, k.A, k.B)
+            Case "BACKUP" : Backup(c, k.A, k.B)
+            Case "RESTORE" : Restore(c, k.A, k.B)
         End Select
     End Sub
 
@@ -363,8 +376,7 @@ Public Class TsqlUitvoerder
         Dim params As New List(Of NpgsqlParameter)
         Dim v = Vertaler(c, a, b, params)
         Dim tekst = String.Join(" ", c.T.Skip(a).Take(Math.Min(b - a, 400)).Select(Function(x) x.Waarde))
-        If tekst.Contains("SYS . DM_") OrElse tekst.StartsWith("CREATE DATABASE") OrElse tekst.StartsWith("ALTER DATABASE") OrElse tekst.StartsWith("DROP DATABASE") OrElse
-           tekst.StartsWith("CREATE LOGIN") OrElse tekst.StartsWith("CREATE USER") OrElse tekst.Contains("MSDB") OrElse tekst.Contains("MASTER_FILES") OrElse tekst.Contains("DATABASE_FILES") Then
+        If tekst.StartsWith("CREATE DATABASE") OrElse tekst.StartsWith("DROP DATABASE") OrElse tekst.StartsWith("CREATE LOGIN") OrElse tekst.StartsWith("CREATE USER") Then
             Throw New TdsFout(50000, "SQL Server stand-in: dit beheer (" & String.Join(" ", c.T.Skip(a).Take(3).Select(Function(x) x.Tekst)) & " ...) wordt niet ondersteund.")
         End If
         Dim opdrachten = v.Vertaal()
@@ -480,7 +492,9 @@ Public Class TsqlUitvoerder
                 Dim lt = TsqlLexer.Lees(van)
                 Dim v As New TsqlVertaler(lt, c.Sessie.Database, c.Sessie.Gebruiker, Function(t) "NULL")
                 Pg(c, "ALTER TABLE " & v.Expr(0, lt.Count) & " RENAME TO " & """" & naar.Trim("["c, "]"c).ToLowerInvariant() & """", New List(Of NpgsqlParameter), False)
-            Case "xp_delete_file", "sp_updatestats", "sp_configure", "xp_cmdshell", "sp_addlogin", "sp_adduser"
+            Case "sp_updatestats"
+                Pg(c, "ANALYZE", New List(Of NpgsqlParameter), True)
+            Case "xp_delete_file", "sp_configure", "xp_cmdshell", "sp_addlogin", "sp_adduser"
                 Throw New TdsFout(50000, "SQL Server stand-in: " & naam & " wordt niet ondersteund.")
             Case Else
                 Dim ps As New List(Of TdsParameter)

@@ -97,8 +97,14 @@ Friend Class TsqlVertaler
         Return "'" & s.Replace("'", "''") & "'"
     End Function
 
+    ''' <summary>The schema of a database's TALTENIX: DEMO -> taltenix, DEMOSYSTEM -> taltenix_sys, any other X -> tx_x and
+    ''' XSYSTEM -> tx_x_sys; master, tempdb, model and msdb use DEMO's (as public.tsql_schema in compat.sql).</summary>
     Public Shared Function Schema(db As String) As String
-        Return If(db IsNot Nothing AndAlso db.EndsWith("SYSTEM", StringComparison.OrdinalIgnoreCase), "taltenix_sys", "taltenix")
+        Dim d = If(db, "").ToLowerInvariant()
+        Dim systeem = d.EndsWith("system")
+        Dim b = If(systeem, d.Substring(0, d.Length - 6), d)
+        Dim s = If({"", "demo", "master", "tempdb", "model", "msdb"}.Contains(b), "taltenix", "tx_" & Text.RegularExpressions.Regex.Replace(b, "[^a-z0-9_]", "_"))
+        Return If(systeem, s & "_sys", s)
     End Function
 
     Private Shared Function Q(s As String) As String
@@ -182,6 +188,8 @@ Friend Class TsqlVertaler
         ' db.schema.table[.column]
         Dim db = If(d(0) Is Nothing, Database, d(0).Waarde)
         If db.Equals("tempdb", StringComparison.OrdinalIgnoreCase) Then Return DeelTekst(d(n - 1))
+        If db.Equals("msdb", StringComparison.OrdinalIgnoreCase) Then Return "msdb." & DeelTekst(d(n - 1))
+        If Deel(d(1)) = "SYS" AndAlso Deel(d(n - 1)) = "DATABASE_FILES" Then Return "sys.database_files(" & Lit(db) & ")"
         Return SchemaVan(Deel(d(1)), db) & "." & String.Join(".", d.Skip(2).Select(Function(x) DeelTekst(x)))
     End Function
 

@@ -56,6 +56,8 @@ SELECT CASE lower(unit)
   ELSE make_interval(days => trunc(n)::int) END $$;
 CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS 'SELECT $3 + public.tsql_interval($1, $2)';
 CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d date) RETURNS date LANGUAGE sql IMMUTABLE AS 'SELECT ($3 + public.tsql_interval($1, $2))::date';
+-- a date sent as an untyped parameter (a NULL DateTime?) or as text: T-SQL converts it to datetime
+CREATE OR REPLACE FUNCTION public.dateadd(unit text, n double precision, d text) RETURNS timestamp LANGUAGE sql IMMUTABLE AS 'SELECT $3::timestamp + public.tsql_interval($1, $2)';
 CREATE OR REPLACE FUNCTION public.datepart(unit text, d timestamp) RETURNS integer LANGUAGE sql IMMUTABLE AS $$
 SELECT CASE lower(unit)
   WHEN 'year' THEN extract(year FROM d) WHEN 'yy' THEN extract(year FROM d) WHEN 'yyyy' THEN extract(year FROM d)
@@ -175,6 +177,15 @@ CREATE OPERATOR public.!~~~ (LEFTARG = text, RIGHTARG = text, FUNCTION = public.
 CREATE OR REPLACE FUNCTION public.scope_identity() RETURNS numeric LANGUAGE plpgsql VOLATILE AS $$
 BEGIN RETURN lastval(); EXCEPTION WHEN others THEN RETURN NULL; END $$;
 
+-- databases: DEMO and DEMOSYSTEM are schemas taltenix and taltenix_sys; every other database X and XSYSTEM (made by
+-- RESTORE DATABASE) are schemas tx_x and tx_x_sys; master, tempdb, model and msdb use DEMO's (as TsqlVertaler.Schema)
+CREATE OR REPLACE FUNCTION public.tsql_schema(db text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+SELECT CASE WHEN b IN ('', 'demo', 'master', 'tempdb', 'model', 'msdb') THEN 'taltenix' ELSE 'tx_' || regexp_replace(b, '[^a-z0-9_]', '_', 'g') END
+  || CASE WHEN s THEN '_sys' ELSE '' END
+FROM (SELECT lower(coalesce(db, '')) ~ 'system$' AS s, regexp_replace(lower(coalesce(db, '')), 'system$', '') AS b) AS x $$;
+CREATE TABLE IF NOT EXISTS public.tsql_database (database_id integer PRIMARY KEY, name citext NOT NULL UNIQUE, create_date timestamp NOT NULL DEFAULT localtimestamp);
+INSERT INTO public.tsql_database (database_id, name) VALUES (5, 'DEMO'), (6, 'DEMOSYSTEM') ON CONFLICT DO NOTHING;
+
 -- names: a T-SQL object name ('TALTENIX.x', '[db].TALTENIX.x', 'tempdb..#t') for the session database -> schema, table
 CREATE OR REPLACE FUNCTION public.tsql_delen(naam text, db text, OUT schema_naam text, OUT tabel text) LANGUAGE plpgsql IMMUTABLE AS $$
 DECLARE d text[]; n int; s text; dbn text := coalesce(db, '');
@@ -186,7 +197,7 @@ BEGIN
   s := CASE WHEN n >= 2 THEN lower(d[n - 1]) ELSE '' END;
   IF n >= 3 AND d[n - 2] <> '' THEN dbn := d[n - 2]; END IF;
   IF left(tabel, 1) = '#' THEN schema_naam := 'pg_temp'; RETURN; END IF;
-  schema_naam := CASE WHEN s = 'taltenix' THEN CASE WHEN lower(dbn) LIKE '%system' THEN 'taltenix_sys' ELSE 'taltenix' END
+  schema_naam := CASE WHEN s = 'taltenix' THEN public.tsql_schema(dbn)
                       WHEN s IN ('', 'dbo') THEN 'public' ELSE s END;
 END $$;
 CREATE OR REPLACE FUNCTION public.object_id(naam text, soort text DEFAULT NULL, db text DEFAULT NULL) RETURNS integer LANGUAGE plpgsql STABLE AS $$
@@ -224,28 +235,30 @@ SELECT CASE id WHEN 56 THEN 'int' WHEN 127 THEN 'bigint' WHEN 52 THEN 'smallint'
   WHEN 36 THEN 'uniqueidentifier' WHEN 239 THEN 'nchar' WHEN 231 THEN 'nvarchar' END::citext $$;
 CREATE OR REPLACE FUNCTION public.object_name(id integer) RETURNS citext LANGUAGE sql STABLE AS 'SELECT relname::citext FROM pg_class WHERE oid = $1::bigint::oid';
 CREATE OR REPLACE FUNCTION public.schema_name(id integer DEFAULT NULL) RETURNS citext LANGUAGE sql STABLE AS
-  $$SELECT coalesce((SELECT CASE nspname WHEN 'public' THEN 'dbo' WHEN 'taltenix_sys' THEN 'TALTENIX' WHEN 'taltenix' THEN 'TALTENIX' ELSE nspname END FROM pg_namespace WHERE oid = $1::bigint::oid), 'dbo')::citext$$;
+  $$SELECT coalesce((SELECT CASE WHEN nspname = 'public' THEN 'dbo' WHEN nspname IN ('taltenix', 'taltenix_sys') OR nspname LIKE 'tx\_%' THEN 'TALTENIX' ELSE nspname END FROM pg_namespace WHERE oid = $1::bigint::oid), 'dbo')::citext$$;
 CREATE OR REPLACE FUNCTION public.schema_id(naam text DEFAULT NULL) RETURNS integer LANGUAGE sql STABLE AS
   $$SELECT oid::bigint::integer FROM pg_namespace WHERE nspname = CASE lower(coalesce(naam, 'dbo')) WHEN 'dbo' THEN 'public' ELSE lower(naam) END$$;
-CREATE OR REPLACE FUNCTION public.tsql_basisdb() RETURNS text LANGUAGE sql STABLE AS
-  $$SELECT regexp_replace(coalesce(current_setting('tsql.db', true), ''), 'SYSTEM$', '', 'i')$$;
 CREATE OR REPLACE FUNCTION public.db_id(naam text DEFAULT NULL) RETURNS integer LANGUAGE sql STABLE AS $$
-SELECT CASE WHEN naam IS NULL THEN CASE WHEN current_setting('tsql.db', true) ILIKE '%system' THEN 6 ELSE 5 END
-  WHEN lower(naam) = 'master' THEN 1 WHEN lower(naam) = 'tempdb' THEN 2 WHEN lower(naam) = 'model' THEN 3 WHEN lower(naam) = 'msdb' THEN 4
-  WHEN lower(naam) = lower(public.tsql_basisdb()) THEN 5 WHEN lower(naam) = lower(public.tsql_basisdb() || 'SYSTEM') THEN 6 END $$;
+SELECT CASE lower(coalesce(naam, current_setting('tsql.db', true), 'master')) WHEN 'master' THEN 1 WHEN 'tempdb' THEN 2 WHEN 'model' THEN 3 WHEN 'msdb' THEN 4
+  ELSE (SELECT d.database_id FROM public.tsql_database AS d WHERE d.name = coalesce(naam, current_setting('tsql.db', true))) END $$;
 CREATE OR REPLACE FUNCTION public.has_dbaccess(naam text) RETURNS integer LANGUAGE sql STABLE AS 'SELECT CASE WHEN public.db_id($1) IS NULL THEN NULL ELSE 1 END';
 CREATE OR REPLACE FUNCTION public.is_srvrolemember(rol text, login text DEFAULT NULL) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT 0';
 CREATE OR REPLACE FUNCTION public.is_member(rol text) RETURNS integer LANGUAGE sql IMMUTABLE AS 'SELECT 0';
 CREATE OR REPLACE FUNCTION public.serverproperty(naam text) RETURNS citext LANGUAGE sql STABLE AS $$
 SELECT CASE lower(naam) WHEN 'productversion' THEN '16.0.1000.6' WHEN 'edition' THEN 'Developer Edition (stand-in)' WHEN 'engineedition' THEN '3'
-  WHEN 'servername' THEN 'PRIVONIX' WHEN 'machinename' THEN 'PRIVONIX' WHEN 'collation' THEN 'Latin1_General_CI_AS' WHEN 'productlevel' THEN 'RTM' END::citext $$;
+  WHEN 'servername' THEN 'PRIVONIX' WHEN 'machinename' THEN 'PRIVONIX' WHEN 'collation' THEN 'Latin1_General_CI_AS' WHEN 'productlevel' THEN 'RTM'
+  WHEN 'productmajorversion' THEN '16' WHEN 'instancedefaultbackuppath' THEN current_setting('data_directory') || '/tsql-backup'
+  WHEN 'instancedefaultdatapath' THEN current_setting('data_directory') || '/tsql-data' WHEN 'instancedefaultlogpath' THEN current_setting('data_directory') || '/tsql-data' END::citext $$;
+-- every login may do everything here (LOGIN7 checks no password); a database that does not exist gives NULL
+CREATE OR REPLACE FUNCTION public.has_perms_by_name(naam text, klasse text, recht text) RETURNS integer LANGUAGE sql STABLE AS
+  $$SELECT CASE WHEN upper(klasse) = 'DATABASE' AND public.db_id(naam) IS NULL THEN NULL ELSE 1 END$$;
 CREATE OR REPLACE FUNCTION public.tsql_schemas() RETURNS name[] LANGUAGE sql STABLE AS $$
-SELECT CASE WHEN current_setting('tsql.db', true) ILIKE '%system' THEN ARRAY['taltenix_sys', 'public', 'sys']::name[]
-  ELSE ARRAY['taltenix', 'public', 'erp', 'sys']::name[] END || (SELECT array_agg(nspname) FROM pg_namespace WHERE oid = pg_my_temp_schema()) $$;
+SELECT ARRAY[public.tsql_schema(current_setting('tsql.db', true))]::name[] || CASE WHEN current_setting('tsql.db', true) ILIKE '%system' THEN ARRAY['public', 'sys']::name[]
+  ELSE ARRAY['public', 'erp', 'sys']::name[] END || (SELECT array_agg(nspname) FROM pg_namespace WHERE oid = pg_my_temp_schema()) $$;
 
 -- catalog views (sys.*) over pg_catalog, limited to the schemas of the session's database
 CREATE OR REPLACE VIEW sys.schemas AS
-  SELECT n.oid::bigint::integer AS schema_id, (CASE n.nspname WHEN 'public' THEN 'dbo' WHEN 'taltenix_sys' THEN 'TALTENIX' WHEN 'taltenix' THEN 'TALTENIX' ELSE n.nspname END)::citext AS name
+  SELECT n.oid::bigint::integer AS schema_id, public.schema_name(n.oid::bigint::integer) AS name
   FROM pg_namespace n WHERE n.nspname = ANY (public.tsql_schemas());
 CREATE OR REPLACE VIEW sys.objects AS
   SELECT c.oid::bigint::integer AS object_id, c.relname::citext AS name, c.relnamespace::bigint::integer AS schema_id,
@@ -274,10 +287,58 @@ CREATE OR REPLACE VIEW sys.indexes AS
   WHERE c.relnamespace::regnamespace::name = ANY (public.tsql_schemas());
 CREATE OR REPLACE VIEW sys.parameters AS
   SELECT p.oid::bigint::integer AS object_id, ('@' || a.naam)::citext AS name, a.nr::integer AS parameter_id
-  FROM pg_proc p, unnest(p.proargnames) WITH ORDINALITY AS a (naam, nr) WHERE p.pronamespace::regnamespace::name IN ('taltenix', 'taltenix_sys', 'erp');
+  FROM pg_proc p, unnest(p.proargnames) WITH ORDINALITY AS a (naam, nr) WHERE p.pronamespace::regnamespace::name IN ('taltenix', 'taltenix_sys', 'erp') OR p.pronamespace::regnamespace::name LIKE 'tx\_%';
+-- the databases: the server's own and those of public.tsql_database; WAL recycled at checkpoints (no archiving) is SIMPLE recovery
 CREATE OR REPLACE VIEW sys.databases AS
-  SELECT v.naam::citext AS name, v.id AS database_id, 0 AS state, 0::smallint AS is_read_only
-  FROM (VALUES ('master', 1), ('tempdb', 2), ('model', 3), ('msdb', 4), (public.tsql_basisdb(), 5), (public.tsql_basisdb() || 'SYSTEM', 6)) AS v (naam, id);
+  SELECT v.naam::citext AS name, v.id AS database_id, 0 AS state, 0::smallint AS is_read_only, 0 AS is_auto_close_on, 0 AS is_auto_shrink_on,
+         (CASE WHEN current_setting('archive_mode') = 'off' THEN 'SIMPLE' ELSE 'FULL' END)::citext AS recovery_model_desc, 160 AS compatibility_level,
+         (CASE WHEN current_setting('data_checksums') = 'on' THEN 'CHECKSUM' ELSE 'NONE' END)::citext AS page_verify_option_desc, v.create_date
+  FROM (SELECT * FROM (VALUES ('master', 1), ('tempdb', 2), ('model', 3), ('msdb', 4)) AS s (naam, id), (SELECT pg_postmaster_start_time()::timestamp AS create_date) AS t
+        UNION ALL SELECT d.name, d.database_id, d.create_date FROM public.tsql_database AS d) AS v;
+
+-- issue 20: files, back-ups and the dm_* views the maintenance screen reads, from PostgreSQL's own catalog and statistics
+-- files: one data file (the database's tables with their indexes, in 8 KB pages) and one log file (the server's WAL)
+CREATE OR REPLACE VIEW sys.master_files AS
+  SELECT d.database_id, f.file_id, f.type, (d.name || f.achter)::citext AS name, (current_setting('data_directory') || '/' || d.name || f.achter)::citext AS physical_name,
+         (CASE f.type WHEN 0 THEN (SELECT coalesce(sum(pg_total_relation_size(c.oid)), 0) FROM pg_class AS c
+                                   WHERE c.relkind IN ('r', 'p', 'm') AND c.relnamespace::regnamespace::name = public.tsql_schema(d.name))
+                 ELSE (SELECT coalesce(sum(w.size), 0) FROM pg_ls_waldir() AS w) END / 8192)::integer AS size
+  FROM public.tsql_database AS d, (VALUES (1, 0::smallint, ''), (2, 1::smallint, '_log')) AS f (file_id, type, achter);
+CREATE OR REPLACE FUNCTION sys.database_files(db text) RETURNS TABLE (file_id integer, type smallint, name citext, physical_name citext, size integer) LANGUAGE sql STABLE AS
+  $$SELECT f.file_id, f.type, f.name, f.physical_name, f.size FROM sys.master_files AS f WHERE f.database_id = public.db_id(db)$$;
+CREATE OR REPLACE VIEW sys.database_files AS SELECT * FROM sys.database_files(current_setting('tsql.db', true));
+-- msdb: the back-ups BACKUP DATABASE made (TsqlUitvoerder)
+CREATE SCHEMA IF NOT EXISTS msdb;
+CREATE TABLE IF NOT EXISTS msdb.backupset (backup_set_id integer GENERATED BY DEFAULT AS IDENTITY PRIMARY KEY, database_name citext NOT NULL, type citext NOT NULL,
+  backup_start_date timestamp, backup_finish_date timestamp, physical_device_name citext);
+CREATE OR REPLACE VIEW sys.dm_os_sys_info AS SELECT pg_postmaster_start_time()::timestamp AS sqlserver_start_time;
+CREATE OR REPLACE FUNCTION public.objectproperty(id integer, eigenschap text) RETURNS integer LANGUAGE sql STABLE AS $$
+SELECT CASE lower(eigenschap) WHEN 'isusertable' THEN (c.relkind IN ('r', 'p'))::integer WHEN 'isview' THEN (c.relkind = 'v')::integer END
+FROM pg_class AS c WHERE c.oid = id::bigint::oid AND c.relnamespace::regnamespace::name NOT IN ('pg_catalog', 'information_schema') $$;
+-- statistics: PostgreSQL keeps them per table (ANALYZE); rows and changes since the last one from pg_stat_user_tables
+CREATE OR REPLACE VIEW sys.stats AS
+  SELECT c.oid::bigint::integer AS object_id, 1 AS stats_id, c.relname::citext AS name FROM pg_class AS c
+  WHERE c.relkind IN ('r', 'p') AND c.relnamespace::regnamespace::name = ANY (public.tsql_schemas());
+CREATE OR REPLACE FUNCTION sys.dm_db_stats_properties(o integer, s integer) RETURNS TABLE (object_id integer, stats_id integer, last_updated timestamp, rows bigint,
+  modification_counter bigint) LANGUAGE sql STABLE AS
+  $$SELECT o, s, greatest(t.last_analyze, t.last_autoanalyze)::timestamp, t.n_live_tup, t.n_mod_since_analyze FROM pg_stat_user_tables AS t WHERE t.relid = o::bigint::oid$$;
+-- index fragmentation: pgstattuple's leaf fragmentation of each B-tree index of the database
+CREATE EXTENSION IF NOT EXISTS pgstattuple;
+CREATE OR REPLACE FUNCTION sys.dm_db_index_physical_stats(db integer, o integer, i integer, deel integer, modus text) RETURNS TABLE (database_id integer,
+  object_id integer, index_id integer, avg_fragmentation_in_percent double precision, page_count bigint) LANGUAGE sql STABLE AS $$
+SELECT db, x.indrelid::bigint::integer, x.indexrelid::bigint::integer,
+       CASE WHEN am.amname = 'btree' AND pg_relation_size(x.indexrelid) > 8192 THEN coalesce(nullif((public.pgstatindex(x.indexrelid::regclass)).leaf_fragmentation, 'NaN'), 0) ELSE 0 END,
+       pg_relation_size(x.indexrelid) / 8192
+FROM pg_index AS x JOIN pg_class AS t ON t.oid = x.indrelid JOIN pg_class AS ic ON ic.oid = x.indexrelid JOIN pg_am AS am ON am.oid = ic.relam
+WHERE t.relnamespace::regnamespace::name = public.tsql_schema((SELECT d.name FROM sys.databases AS d WHERE d.database_id = db))
+  AND (o IS NULL OR x.indrelid = o::bigint::oid) $$;
+-- missing indexes: PostgreSQL records no index a query would have wanted, so these views hold no rows
+CREATE OR REPLACE VIEW sys.dm_db_missing_index_details AS
+  SELECT 0 AS index_handle, 0 AS database_id, 0 AS object_id, ''::citext AS statement, ''::citext AS equality_columns, ''::citext AS inequality_columns,
+         ''::citext AS included_columns WHERE false;
+CREATE OR REPLACE VIEW sys.dm_db_missing_index_groups AS SELECT 0 AS index_group_handle, 0 AS index_handle WHERE false;
+CREATE OR REPLACE VIEW sys.dm_db_missing_index_group_stats AS
+  SELECT 0 AS group_handle, 0::bigint AS user_seeks, 0::bigint AS user_scans, 0::double precision AS avg_total_user_cost, 0::double precision AS avg_user_impact WHERE false;
 
 -- The host database's stored procedures that the program calls by name (RPC: the executor runs the function of the
 -- same schema and name with lower-cased named arguments). Written from their callers; they read the tables as the
