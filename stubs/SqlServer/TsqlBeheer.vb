@@ -1,7 +1,8 @@
 ' SQL Server stand-in (not SQL Server): the bulk copy (SqlBulkCopy's metadata batch, INSERT BULK and the bulk load's
 ' rows) and BACKUP DATABASE / RESTORE DATABASE for a TDS session. A database is a schema (TsqlVertaler.Schema): a back-up
-' is a pg_dump of that schema in the file named, a restore loads such a file into the schema of the database named
-' (replacing it) and lists that database in public.tsql_database; msdb.backupset keeps each back-up.
+' is a pg_dump of that schema (and of its ERP procedures' schema) in the file named, a restore loads such a file into the
+' schemas of the database named (replacing them) and lists that database in public.tsql_database; msdb.backupset keeps
+' each back-up.
 Imports System.Text.RegularExpressions
 Imports Npgsql
 
@@ -95,24 +96,29 @@ Partial Public Class TsqlUitvoerder
         Dim bestand = Schijf(c, a + 3, b)
         Dim begin = DateTime.Now
         Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(bestand)))
-        PgProgramma(c, "pg_dump", {"-n", TsqlVertaler.Schema(db), "-Fc", "-f", bestand})
+        ' a company database's back-up holds its ERP procedures too (they name its tables)
+        Dim schemas As New List(Of String) From {"-n", TsqlVertaler.Schema(db)}
+        If Not db.EndsWith("SYSTEM", StringComparison.OrdinalIgnoreCase) Then schemas.AddRange({"-n", TsqlVertaler.ErpSchema(db)})
+        PgProgramma(c, "pg_dump", schemas.Concat({"-Fc", "-f", bestand}).ToArray())
         Pg(c, "INSERT INTO msdb.backupset (database_name, type, backup_start_date, backup_finish_date, physical_device_name) VALUES ($1, 'D', $2, localtimestamp, $3)",
            New List(Of NpgsqlParameter) From {New NpgsqlParameter With {.Value = db}, New NpgsqlParameter With {.Value = begin}, New NpgsqlParameter With {.Value = bestand}}, False)
     End Sub
 
-    ''' <summary>The schema a back-up file holds (pg_restore -l).</summary>
-    Private Shared Function SchemaInBestand(c As Ctx, bestand As String) As String
+    ''' <summary>The schemas a back-up file holds (pg_restore -l): the database's, then its ERP procedures' if any.</summary>
+    Private Shared Function SchemasInBestand(c As Ctx, bestand As String) As List(Of String)
         If Not File.Exists(bestand) Then Throw New TdsFout(3201, $"Cannot open backup device '{bestand}'. Operating system error 2(The system cannot find the file specified.).")
-        Dim m = Regex.Match(PgProgramma(c, "pg_restore", {"-l", bestand}), "^\d+; \d+ \d+ SCHEMA - (\S+) ", RegexOptions.Multiline)
-        If Not m.Success Then Throw New TdsFout(3241, $"The media family on device '{bestand}' is incorrectly formed.")
-        Return m.Groups(1).Value
+        Dim r = Regex.Matches(PgProgramma(c, "pg_restore", {"-l", bestand}), "^\d+; \d+ \d+ SCHEMA - (\S+) ", RegexOptions.Multiline).
+            Select(Function(m) m.Groups(1).Value).OrderBy(Function(x) x = "erp" OrElse x.EndsWith("_erp")).ToList()
+        If r.Count = 0 Then Throw New TdsFout(3241, $"The media family on device '{bestand}' is incorrectly formed.")
+        Return r
     End Function
 
     ''' <summary>RESTORE FILELISTONLY FROM DISK = f (the data and log file of the back-up) and RESTORE DATABASE [db] FROM DISK = f
     ''' [WITH REPLACE, MOVE ...]: the back-up's schema, renamed to the database's, replaces that schema.</summary>
     Private Sub Restore(c As Ctx, a As Integer, b As Integer)
         Dim bestand = Schijf(c, a + 1, b)
-        Dim bron = SchemaInBestand(c, bestand)
+        Dim bronnen = SchemasInBestand(c, bestand)
+        Dim bron = bronnen(0)
         If Tk(c, a + 1).Iss("FILELISTONLY") Then
             Dim r As New TdsResultaat With {.Kolommen = New List(Of TdsKolom) From {New TdsKolom With {.Naam = "LogicalName", .ClrType = GetType(String)},
                 New TdsKolom With {.Naam = "PhysicalName", .ClrType = GetType(String)}, New TdsKolom With {.Naam = "Type", .ClrType = GetType(String)}}}
@@ -123,9 +129,13 @@ Partial Public Class TsqlUitvoerder
         End If
         If Not Tk(c, a + 1).Iss("DATABASE") Then Throw New TdsFout(50000, "SQL Server stand-in: enkel RESTORE DATABASE en RESTORE FILELISTONLY worden ondersteund.")
         Dim db = c.T(a + 2).Waarde
-        Dim doel = TsqlVertaler.Schema(db)
-        Dim woord As New Regex("(?<![\w$""])" & Regex.Escape(bron) & "(?![\w$])")
-        Dim sql As New StringBuilder("DROP SCHEMA IF EXISTS " & doel & " CASCADE;" & vbLf)
+        ' the file's schemas become the database's; a company database's names of its system database follow it
+        Dim paren As New Dictionary(Of String, String) From {{bron, TsqlVertaler.Schema(db)}}
+        If bronnen.Count > 1 Then paren(bronnen(1)) = TsqlVertaler.ErpSchema(db)
+        Dim sql As New StringBuilder(String.Concat(paren.Values.Select(Function(x) "DROP SCHEMA IF EXISTS " & x & " CASCADE;" & vbLf)))
+        If Not db.EndsWith("SYSTEM", StringComparison.OrdinalIgnoreCase) AndAlso Not paren.ContainsKey(bron & "_sys") Then paren(bron & "_sys") = TsqlVertaler.Schema(db & "SYSTEM")
+        Dim woord As New Regex("(?<![\w$""])(" & String.Join("|", paren.Keys.Select(Function(x) Regex.Escape(x))) & ")(?![\w$])")
+        Dim naar = Function(m As Match) paren(m.Value)
         Dim kopie = False                                     ' COPY's data lines stay as they are
         For Each regel In PgProgramma(c, "pg_restore", {"-f", "-", bestand}).Split(vbLf)
             If kopie Then
@@ -134,7 +144,7 @@ Partial Public Class TsqlUitvoerder
                 Continue For
             End If
             kopie = regel.StartsWith("COPY ") AndAlso regel.EndsWith("FROM stdin;")
-            sql.Append(woord.Replace(regel, doel)).Append(vbLf)
+            sql.Append(woord.Replace(regel, naar)).Append(vbLf)
         Next
         PgProgramma(c, "psql", {"-X", "-q", "-1", "-v", "ON_ERROR_STOP=1", "-f", "-"}, sql.ToString())
         Pg(c, "INSERT INTO public.tsql_database (database_id, name) SELECT max(database_id) + 1, $1 FROM public.tsql_database ON CONFLICT (name) DO NOTHING",

@@ -107,6 +107,12 @@ Friend Class TsqlVertaler
         Return If(systeem, s & "_sys", s)
     End Function
 
+    ''' <summary>The schema of a database's ERP procedures (compat.sql): erp for DEMO, tx_x_erp for a copy X (RESTORE DATABASE).</summary>
+    Public Shared Function ErpSchema(db As String) As String
+        Dim s = Schema(Text.RegularExpressions.Regex.Replace(If(db, ""), "SYSTEM$", "", Text.RegularExpressions.RegexOptions.IgnoreCase))
+        Return If(s = "taltenix", "erp", s & "_erp")
+    End Function
+
     Private Shared Function Q(s As String) As String
         Return """" & s.Replace("""", """""") & """"
     End Function
@@ -167,6 +173,7 @@ Friend Class TsqlVertaler
     Private Function SchemaVan(s As String, db As String) As String
         Select Case s
             Case "TALTENIX" : Return Schema(db)
+            Case "ERP" : Return ErpSchema(db)
             Case "DBO", "" : Return "public"
             Case Else : Return s.ToLowerInvariant()
         End Select
@@ -179,10 +186,10 @@ Friend Class TsqlVertaler
         If d(n - 1) IsNot Nothing AndAlso d(n - 1).Waarde.StartsWith("#") Then Return DeelTekst(d(n - 1))
         If eerste = "INSERTED" OrElse eerste = "DELETED" Then Return String.Join(".", d.Skip(1).Select(Function(x) DeelTekst(x)))
         If n = 2 Then
-            If eerste = "TALTENIX" OrElse eerste = "DBO" Then Return SchemaVan(eerste, Database) & "." & DeelTekst(d(1))
+            If eerste = "TALTENIX" OrElse eerste = "DBO" OrElse eerste = "ERP" Then Return SchemaVan(eerste, Database) & "." & DeelTekst(d(1))
             Return DeelTekst(d(0)) & "." & DeelTekst(d(1))
         End If
-        If eerste = "TALTENIX" OrElse eerste = "DBO" OrElse eerste = "SYS" OrElse eerste = "INFORMATION_SCHEMA" Then
+        If eerste = "TALTENIX" OrElse eerste = "DBO" OrElse eerste = "ERP" OrElse eerste = "SYS" OrElse eerste = "INFORMATION_SCHEMA" Then
             Return SchemaVan(eerste, Database) & "." & String.Join(".", d.Skip(1).Select(Function(x) DeelTekst(x)))
         End If
         ' db.schema.table[.column]
