@@ -1,5 +1,5 @@
 ' SQL Server stand-in (not SQL Server): the bulk copy (SqlBulkCopy's metadata batch, INSERT BULK and the bulk load's
-' rows) and BACKUP DATABASE / RESTORE DATABASE for a TDS session. A database is a schema (TsqlVertaler.Schema): a back-up
+' rows), CREATE DATABASE and BACKUP DATABASE / RESTORE DATABASE for a TDS session. A database is a schema (TsqlVertaler.Schema): a back-up
 ' is a pg_dump of that schema (and of its ERP procedures' schema) in the file named, a restore loads such a file into the
 ' schemas of the database named (replacing them) and lists that database in public.tsql_database; msdb.backupset keeps
 ' each back-up.
@@ -87,6 +87,14 @@ Partial Public Class TsqlUitvoerder
             Return cmd.ExecuteScalar() IsNot Nothing
         End Using
     End Function
+
+    ''' <summary>CREATE DATABASE [db]: its (empty) schema, listed in public.tsql_database.</summary>
+    Private Sub MaakDatabase(c As Ctx, db As String)
+        If BestaatDb(c, db) Then Throw New TdsFout(1801, $"Database '{db}' already exists. Choose a different database name.")
+        Pg(c, "CREATE SCHEMA IF NOT EXISTS " & TsqlVertaler.Schema(db), New List(Of NpgsqlParameter), False)
+        Pg(c, "INSERT INTO public.tsql_database (database_id, name) SELECT max(database_id) + 1, $1 FROM public.tsql_database",
+           New List(Of NpgsqlParameter) From {New NpgsqlParameter With {.Value = db}}, False)
+    End Sub
 
     ''' <summary>BACKUP DATABASE [db] TO DISK = @bestand [WITH ...]: pg_dump of the database's schema into that file.</summary>
     Private Sub Backup(c As Ctx, a As Integer, b As Integer)

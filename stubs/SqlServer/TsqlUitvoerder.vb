@@ -196,12 +196,12 @@ Partial Public Class TsqlUitvoerder
                 Return New Knoop With {.Soort = w}
             Case "GO"
                 i += 1 : Return New Knoop With {.Soort = "NIETS"}
-            Case "BACKUP", "RESTORE", "ALTER"
-                If w <> "ALTER" OrElse Tk(c, i + 1).Iss("DATABASE") Then
+            Case "BACKUP", "RESTORE", "ALTER", "CREATE"
+                If (w <> "ALTER" AndAlso w <> "CREATE") OrElse Tk(c, i + 1).Iss("DATABASE") Then
                     ' up to the next ';': their WITH and SET options belong to them; ALTER DATABASE's options have no meaning here
                     Dim tot = i
                     While tot < c.T.Count AndAlso Not c.T(tot).IsSym(";") : tot = Na(c, tot) : End While
-                    Dim k As New Knoop With {.Soort = If(w = "ALTER", "NIETS", w), .A = i, .B = tot}
+                    Dim k As New Knoop With {.Soort = If(w = "ALTER", "NIETS", If(w = "CREATE", "CREATEDB", w)), .A = i, .B = tot}
                     i = tot
                     Return k
                 End If
@@ -268,6 +268,7 @@ Partial Public Class TsqlUitvoerder
             Case "SQL" : VoerSql(c, k.A, k.B)
             Case "BACKUP" : Backup(c, k.A, k.B)
             Case "RESTORE" : Restore(c, k.A, k.B)
+            Case "CREATEDB" : MaakDatabase(c, c.T(k.A + 2).Waarde)
         End Select
     End Sub
 
@@ -376,7 +377,7 @@ Partial Public Class TsqlUitvoerder
         Dim params As New List(Of NpgsqlParameter)
         Dim v = Vertaler(c, a, b, params)
         Dim tekst = String.Join(" ", c.T.Skip(a).Take(Math.Min(b - a, 400)).Select(Function(x) x.Waarde))
-        If tekst.StartsWith("CREATE DATABASE") OrElse tekst.StartsWith("DROP DATABASE") OrElse tekst.StartsWith("CREATE LOGIN") OrElse tekst.StartsWith("CREATE USER") Then
+        If tekst.StartsWith("DROP DATABASE") OrElse tekst.StartsWith("CREATE LOGIN") OrElse tekst.StartsWith("CREATE USER") Then
             Throw New TdsFout(50000, "SQL Server stand-in: dit beheer (" & String.Join(" ", c.T.Skip(a).Take(3).Select(Function(x) x.Tekst)) & " ...) wordt niet ondersteund.")
         End If
         Dim opdrachten = v.Vertaal()

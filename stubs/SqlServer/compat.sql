@@ -292,7 +292,8 @@ CREATE OR REPLACE VIEW sys.parameters AS
 CREATE OR REPLACE VIEW sys.databases AS
   SELECT v.naam::citext AS name, v.id AS database_id, 0 AS state, 0::smallint AS is_read_only, 0 AS is_auto_close_on, 0 AS is_auto_shrink_on,
          (CASE WHEN current_setting('archive_mode') = 'off' THEN 'SIMPLE' ELSE 'FULL' END)::citext AS recovery_model_desc, 160 AS compatibility_level,
-         (CASE WHEN current_setting('data_checksums') = 'on' THEN 'CHECKSUM' ELSE 'NONE' END)::citext AS page_verify_option_desc, v.create_date
+         (CASE WHEN current_setting('data_checksums') = 'on' THEN 'CHECKSUM' ELSE 'NONE' END)::citext AS page_verify_option_desc, v.create_date,
+         (CASE WHEN current_setting('archive_mode') = 'off' THEN 3 ELSE 1 END)::smallint AS recovery_model
   FROM (SELECT * FROM (VALUES ('master', 1), ('tempdb', 2), ('model', 3), ('msdb', 4)) AS s (naam, id), (SELECT pg_postmaster_start_time()::timestamp AS create_date) AS t
         UNION ALL SELECT d.name, d.database_id, d.create_date FROM public.tsql_database AS d) AS v;
 
