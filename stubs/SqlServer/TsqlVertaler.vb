@@ -97,8 +97,20 @@ Friend Class TsqlVertaler
         Return "'" & s.Replace("'", "''") & "'"
     End Function
 
+    ''' <summary>The schema of a database's TALTENIX: DEMO -> taltenix, DEMOSYSTEM -> taltenix_sys, any other X -> tx_x and
+    ''' XSYSTEM -> tx_x_sys; master, tempdb, model and msdb use DEMO's (as public.tsql_schema in compat.sql).</summary>
     Public Shared Function Schema(db As String) As String
-        Return If(db IsNot Nothing AndAlso db.EndsWith("SYSTEM", StringComparison.OrdinalIgnoreCase), "taltenix_sys", "taltenix")
+        Dim d = If(db, "").ToLowerInvariant()
+        Dim systeem = d.EndsWith("system")
+        Dim b = If(systeem, d.Substring(0, d.Length - 6), d)
+        Dim s = If({"", "demo", "master", "tempdb", "model", "msdb"}.Contains(b), "taltenix", "tx_" & Text.RegularExpressions.Regex.Replace(b, "[^a-z0-9_]", "_"))
+        Return If(systeem, s & "_sys", s)
+    End Function
+
+    ''' <summary>The schema of a database's ERP procedures (compat.sql): erp for DEMO, tx_x_erp for a copy X (RESTORE DATABASE).</summary>
+    Public Shared Function ErpSchema(db As String) As String
+        Dim s = Schema(Text.RegularExpressions.Regex.Replace(If(db, ""), "SYSTEM$", "", Text.RegularExpressions.RegexOptions.IgnoreCase))
+        Return If(s = "taltenix", "erp", s & "_erp")
     End Function
 
     Private Shared Function Q(s As String) As String
@@ -161,6 +173,7 @@ Friend Class TsqlVertaler
     Private Function SchemaVan(s As String, db As String) As String
         Select Case s
             Case "TALTENIX" : Return Schema(db)
+            Case "ERP" : Return ErpSchema(db)
             Case "DBO", "" : Return "public"
             Case Else : Return s.ToLowerInvariant()
         End Select
@@ -173,15 +186,17 @@ Friend Class TsqlVertaler
         If d(n - 1) IsNot Nothing AndAlso d(n - 1).Waarde.StartsWith("#") Then Return DeelTekst(d(n - 1))
         If eerste = "INSERTED" OrElse eerste = "DELETED" Then Return String.Join(".", d.Skip(1).Select(Function(x) DeelTekst(x)))
         If n = 2 Then
-            If eerste = "TALTENIX" OrElse eerste = "DBO" Then Return SchemaVan(eerste, Database) & "." & DeelTekst(d(1))
+            If eerste = "TALTENIX" OrElse eerste = "DBO" OrElse eerste = "ERP" Then Return SchemaVan(eerste, Database) & "." & DeelTekst(d(1))
             Return DeelTekst(d(0)) & "." & DeelTekst(d(1))
         End If
-        If eerste = "TALTENIX" OrElse eerste = "DBO" OrElse eerste = "SYS" OrElse eerste = "INFORMATION_SCHEMA" Then
+        If eerste = "TALTENIX" OrElse eerste = "DBO" OrElse eerste = "ERP" OrElse eerste = "SYS" OrElse eerste = "INFORMATION_SCHEMA" Then
             Return SchemaVan(eerste, Database) & "." & String.Join(".", d.Skip(1).Select(Function(x) DeelTekst(x)))
         End If
         ' db.schema.table[.column]
         Dim db = If(d(0) Is Nothing, Database, d(0).Waarde)
         If db.Equals("tempdb", StringComparison.OrdinalIgnoreCase) Then Return DeelTekst(d(n - 1))
+        If db.Equals("msdb", StringComparison.OrdinalIgnoreCase) Then Return "msdb." & DeelTekst(d(n - 1))
+        If Deel(d(1)) = "SYS" AndAlso Deel(d(n - 1)) = "DATABASE_FILES" Then Return "sys.database_files(" & Lit(db) & ")"
         Return SchemaVan(Deel(d(1)), db) & "." & String.Join(".", d.Skip(2).Select(Function(x) DeelTekst(x)))
     End Function
 
