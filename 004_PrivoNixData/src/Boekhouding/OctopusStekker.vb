@@ -2,7 +2,7 @@ Namespace Boekhouding
 
     ''' <summary>
     ''' Octopus: verkoopfacturen en creditnota's als verkoopboekingen (met de PDF), de klant aangemaakt als hij nog
-    ''' niet in het dossier staat; relaties uit Octopus. Werkt met <see cref="OctopusVerbinding"/> en
+    ''' niet in het dossier staat; relaties uit Octopus; de aankoopboekingen met hun PDF uit Octopus. Werkt met <see cref="OctopusVerbinding"/> en
     ''' <see cref="OctopusRegels"/>.
     ''' </summary>
     Public Class OctopusStekker
@@ -29,6 +29,9 @@ WHERE invoice_id = @id AND [type] = @soort
   AND (ISNULL(unit_price, 0) + ISNULL(recupel_excl, 0) + ISNULL(auvibel, 0) + ISNULL(bebat, 0)) * ISNULL(quantity, 0) <> 0
 ORDER BY seq_nr"
 
+        ' Het dagboektype van de aankoopdagboeken in Octopus.
+        Private Const AankoopDagboektype As Integer = 1
+
         Public Sub New(ctx As StekkerContext)
             MyBase.New(ctx)
         End Sub
@@ -39,15 +42,16 @@ ORDER BY seq_nr"
             Dim b As New Erp.Boekhouding.PakketBeschrijving With {
                 .Soort = Erp.Boekhouding.Boekhoudpakket.Octopus,
                 .Naam = "Octopus",
-                .Kan = Erp.Boekhouding.Mogelijkheden.Verkoop Or Erp.Boekhouding.Mogelijkheden.Relaties,
+                .Kan = Erp.Boekhouding.Mogelijkheden.Verkoop Or Erp.Boekhouding.Mogelijkheden.Relaties Or Erp.Boekhouding.Mogelijkheden.Aankopen,
                 .Uitleg = "Verkoopfacturen en creditnota's als verkoopboeking in het Octopus-dossier, met de PDF. " &
                           "Een klant die nog niet in Octopus staat, wordt er aangemaakt met ons relatie-ID als extern ID. " &
-                          "Relaties: de relaties uit het dossier. Aankopen en openstaande posten leest deze koppeling niet."
+                          "Relaties: de relaties uit het dossier. Aankopen: de aankoopboekingen met hun PDF. Openstaande posten leest deze koppeling niet."
             }
             b.Velden = New List(Of Erp.Boekhouding.PakketVeld) From {
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.gebruiker", .Label = "Gebruiker"},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.wachtwoord", .Label = "Wachtwoord", .Geheim = True},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.dossier", .Label = "Dossier-ID"},
+                New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.url", .Label = "Adres van Octopus", .Uitleg = "Leeg: https://service.inaras.be."},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.dagboek", .Label = "Verkoopdagboek voor facturen",
                     .Uitleg = "De sleutel van het dagboek in Octopus. 'Verbinding testen' zegt welke er zijn."},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.dagboekcn", .Label = "Verkoopdagboek voor creditnota's"},
@@ -174,6 +178,53 @@ ORDER BY seq_nr"
                 End Try
             Next
             Return resultaten
+        End Function
+
+        ''' <summary>
+        ''' De aankoopboekingen die sinds <paramref name="vanaf"/> in Octopus gewijzigd of bijgekomen zijn, met de
+        ''' leverancier uit de relaties en of er een bestand bij zit. De externe ID is de sleutel van het document in
+        ''' Octopus (boekjaar/dagboektype/dagboek/volgnummer), waarmee <see cref="AankoopPdfAsync"/> het bestand vindt.
+        ''' </summary>
+        Public Overrides Async Function AankopenAsync(vanaf As Date, annuleer As Threading.CancellationToken) As Task(Of List(Of Erp.Boekhouding.PakketAankoop))
+            Dim lijst As New List(Of Erp.Boekhouding.PakketAankoop)
+            Try
+                Dim verbinding As New OctopusVerbinding(Ctx)
+                Dim relaties = (Await verbinding.AlleRelatiesAsync(annuleer)).GroupBy(Function(r) r.Id).ToDictionary(Function(g) g.Key, Function(g) g.First())
+                For Each bj In (Await verbinding.BoekjarenAsync(annuleer)).Where(Function(b) b.Periodes.Count = 0 OrElse b.Periodes.Max(Function(p) p.tot) >= vanaf.Date)
+                    Dim bestanden = Await verbinding.BoekingsbestandenAsync(bj.Id, vanaf, annuleer)
+                    For Each g In Await verbinding.GewijzigdeBoekingenAsync(bj.Id, AankoopDagboektype, vanaf, annuleer)
+                        Dim r As OctopusRelatie = Nothing
+                        relaties.TryGetValue(g.RelatieId, r)
+                        lijst.Add(New Erp.Boekhouding.PakketAankoop With {
+                            .ExternId = $"{g.BoekjaarId}/{g.DagboekType}/{g.DagboekNr}/{g.Volgnummer}",
+                            .Leverancier = If(r Is Nothing, "", Trim(r.Naam & " " & r.Voornaam)), .LeverancierBtw = If(r?.Btw, ""),
+                            .LeverancierCode = g.RelatieId.ToString(), .LeverancierId = If(r?.ExternId, 0),
+                            .Factuurnummer = If(g.Referentie <> "", g.Referentie, $"{g.DagboekNr}/{g.Volgnummer}"), .Omschrijving = g.Commentaar,
+                            .Datum = g.Documentdatum, .Vervaldatum = g.Vervaldatum, .Incl = Math.Abs(g.Documentbedrag), .IsCreditnota = g.Documentbedrag < 0,
+                            .HeeftPdf = bestanden.Any(Function(b) b.BoekjaarId = g.BoekjaarId AndAlso b.DagboekType = g.DagboekType AndAlso b.DagboekNr = g.DagboekNr AndAlso b.Volgnummer = g.Volgnummer)})
+                    Next
+                Next
+            Catch ex As Exception When Not TypeOf ex Is OperationCanceledException OrElse Not annuleer.IsCancellationRequested
+                Throw New InvalidOperationException(Uitleg(ex, annuleer), ex)
+            End Try
+            Return lijst
+        End Function
+
+        ''' <summary>
+        ''' Het bestand (een PDF eerst) bij een aankoopboeking, uit Octopus FileSync; Nothing als er geen bij zit.
+        ''' </summary>
+        Public Overrides Async Function AankoopPdfAsync(externId As String, annuleer As Threading.CancellationToken) As Task(Of Byte())
+            Dim d = If(externId, "").Split("/"c).Select(Function(x) Integer.Parse(x)).ToArray()
+            Try
+                Dim verbinding As New OctopusVerbinding(Ctx)
+                Dim bestanden = (Await verbinding.BoekingsbestandenAsync(d(0), Date.MinValue, annuleer)).
+                    Where(Function(b) b.DagboekType = d(1) AndAlso b.DagboekNr = d(2) AndAlso b.Volgnummer = d(3)).
+                    OrderBy(Function(b) If(b.Naam.EndsWith(".pdf", StringComparison.OrdinalIgnoreCase), 0, 1)).ToList()
+                If bestanden.Count = 0 Then Return Nothing
+                Return Await verbinding.DownloadAsync(d(0), d(1), d(2), d(3), bestanden(0).Naam, annuleer)
+            Catch ex As Exception When Not TypeOf ex Is OperationCanceledException OrElse Not annuleer.IsCancellationRequested
+                Throw New InvalidOperationException(Uitleg(ex, annuleer), ex)
+            End Try
         End Function
 
         ''' <summary>
