@@ -35,25 +35,16 @@ Partial Public Class BoekhoudingView
         _aGrid.ItemsSource = _aankopen
         EnterOpent.Aan(_aGrid)
 
-        AddHandler _aGrid.DoubleTapped,
-            Async Sub(s, e)
-                ' A double tap with no selected row, such as on an empty area, does nothing.
-                If _aGrid.SelectedItem Is Nothing Then
-                    Exit Sub
-                End If
-
-                Await ToonAankoopPdfAsync()
-            End Sub
+        RemoveHandler _aGrid.DoubleTapped, AddressOf AankoopDubbelgetikt
+        AddHandler _aGrid.DoubleTapped, AddressOf AankoopDubbelgetikt
 
         _purchaseImportButton.Classes.Clear()
         _purchaseImportButton.Classes.Add("Primary")
         ' All three conditions must hold: the view allows changes, the package offers the purchase
         ' import, and permission 79 with Toegang.Zetten is granted.
         _purchaseImportButton.IsVisible = _magDoen AndAlso kan.HasFlag(Mogelijkheden.AankoopVaPakket) AndAlso _diensten.Mag(79, Toegang.Zetten)
-        AddHandler _purchaseImportButton.Click,
-            Async Sub(s, e)
-                Await BinnenhalenAsync()
-            End Sub
+        RemoveHandler _purchaseImportButton.Click, AddressOf OnBinnenhalenClick
+        AddHandler _purchaseImportButton.Click, AddressOf OnBinnenhalenClick
 
         Dim vink = Knop("Alle nieuwe aanvinken", False)
         ' Only purchases with an empty journal are ticked: these are the ones counted as not yet
@@ -94,6 +85,19 @@ Partial Public Class BoekhoudingView
 
         Return Paneel(werkbalk, _aGrid, onderPaneel)
     End Function
+
+    Private Async Sub AankoopDubbelgetikt(s As Object, e As Avalonia.Input.TappedEventArgs)
+        ' A double tap with no selected row, such as on an empty area, does nothing.
+        If _aGrid.SelectedItem Is Nothing Then
+            Exit Sub
+        End If
+
+        Await ToonAankoopPdfAsync()
+    End Sub
+
+    Private Async Sub OnBinnenhalenClick(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+        Await BinnenhalenAsync()
+    End Sub
 
     ''' <summary>Opent de gekozen PDF met het standaardprogramma van het systeem en roept daarna <paramref name="na"/> op.</summary>
     Private Function ToonPdfVenster(titel As String, pad As String, na As Action) As Task

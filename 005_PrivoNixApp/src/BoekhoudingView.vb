@@ -153,6 +153,8 @@ Partial Public Class BoekhoudingView
     Private Function VerkoopTab(kan As Mogelijkheden) As Control
         Dim vernieuwen As Button = Knop("Vernieuwen")
         AddHandler vernieuwen.Click, AddressOf OnSalesFilterChanged
+        ' The tab is built again on every company choice and Bewaren; the view's own controls keep one handler.
+        RemoveHandler _salesIncludePosted.IsCheckedChanged, AddressOf OnSalesFetchRequested
         AddHandler _salesIncludePosted.IsCheckedChanged, AddressOf OnSalesFetchRequested
         Dim kop As StackPanel = Rij(Kaart.CreateTextBlock("Van", New String() {}), _salesFrom,
                                     Kaart.CreateTextBlock("tot", New String() {}), _salesTo,
@@ -178,6 +180,7 @@ Partial Public Class BoekhoudingView
         _salesPostButton.Classes.Add("Primary")
         ' Without _magDoen the post button stays hidden, though it is still built and counted.
         _salesPostButton.IsVisible = _magDoen
+        RemoveHandler _salesPostButton.Click, AddressOf OnPostRequested
         AddHandler _salesPostButton.Click, AddressOf OnPostRequested
 
         Dim allesAan As Button = Knop("Alles aanvinken")
