@@ -22,9 +22,10 @@ Public Class Octopus
     Private Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
 
     Private ReadOnly _opslag As New Opslag("octopus")
-    ' Issued tokens (not kept over a restart: the program signs in again on a 401).
-    Private ReadOnly _tokens As New Dictionary(Of String, (Gebruiker As String, Tot As Date))
-    Private ReadOnly _dossierTokens As New Dictionary(Of String, (Gebruiker As String, Dossier As String, Tot As Date))
+    ' Issued tokens, each for one of the two APIs (Rest or FileSync); not kept over a restart: the program signs in
+    ' again on a 401.
+    Private ReadOnly _tokens As New Dictionary(Of String, (Gebruiker As String, Api As String, Tot As Date))
+    Private ReadOnly _dossierTokens As New Dictionary(Of String, (Gebruiker As String, Api As String, Dossier As String, Tot As Date))
 
     Public ReadOnly Property Prefix As String = "/octopus/" Implements IDienst.Prefix
 
@@ -135,34 +136,34 @@ Public Class Octopus
         Return Tx(g("user"))
     End Function
 
-    Private Function GeefToken(gebruiker As String) As String
+    Private Function GeefToken(gebruiker As String, api As String) As String
         Dim t = Guid.NewGuid().ToString()
-        _tokens(t) = (gebruiker, Date.Now.AddMinutes(GeldigMinuten))
+        _tokens(t) = (gebruiker, api, Date.Now.AddMinutes(GeldigMinuten))
         Return t
     End Function
 
-    Private Function GebruikerVanToken(token As String) As String
-        Dim t As (Gebruiker As String, Tot As Date) = Nothing
-        If String.IsNullOrEmpty(token) OrElse Not _tokens.TryGetValue(token, t) OrElse t.Tot < Date.Now Then Throw New OctopusFout(401, "Token is invalid or expired.")
+    Private Function GebruikerVanToken(token As String, api As String) As String
+        Dim t As (Gebruiker As String, Api As String, Tot As Date) = Nothing
+        If String.IsNullOrEmpty(token) OrElse Not _tokens.TryGetValue(token, t) OrElse t.Api <> api OrElse t.Tot < Date.Now Then Throw New OctopusFout(401, "Token is invalid or expired.")
         Return t.Gebruiker
     End Function
 
     ''' <summary>Opens a dossier of the signed-in user: a new dossier token.</summary>
-    Private Function OpenDossier(ctx As HttpListenerContext) As String
-        Dim gebruiker = GebruikerVanToken(ctx.Request.Headers("Token"))
+    Private Function OpenDossier(ctx As HttpListenerContext, api As String) As String
+        Dim gebruiker = GebruikerVanToken(ctx.Request.Headers("Token"), api)
         Dim id = Tx(Query(ctx)("dossierId")).Trim()
         Dim d = _opslag.Lijst("dossiers").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("dossierId")) = id)
         If d Is Nothing Then Throw New OctopusFout(404, $"Dossier {id} does not exist.")
         If Not String.Equals(Tx(d("user")), gebruiker, StringComparison.OrdinalIgnoreCase) Then Throw New OctopusFout(403, $"User {gebruiker} has no access to dossier {id}.")
         Dim t = Guid.NewGuid().ToString()
-        _dossierTokens(t) = (gebruiker, id, Date.Now.AddMinutes(GeldigMinuten))
+        _dossierTokens(t) = (gebruiker, api, id, Date.Now.AddMinutes(GeldigMinuten))
         Return t
     End Function
 
     ''' <summary>The dossier a call under dossiers/{id}/ names, when its dossier token is for it.</summary>
-    Private Function Dossier(ctx As HttpListenerContext, id As String) As String
-        Dim t As (Gebruiker As String, Dossier As String, Tot As Date) = Nothing
-        If Not _dossierTokens.TryGetValue(ctx.Request.Headers("dossierToken") & "", t) OrElse t.Tot < Date.Now Then Throw New OctopusFout(401, "Dossier token is invalid or expired.")
+    Private Function Dossier(ctx As HttpListenerContext, id As String, api As String) As String
+        Dim t As (Gebruiker As String, Api As String, Dossier As String, Tot As Date) = Nothing
+        If Not _dossierTokens.TryGetValue(ctx.Request.Headers("dossierToken") & "", t) OrElse t.Api <> api OrElse t.Tot < Date.Now Then Throw New OctopusFout(401, "Dossier token is invalid or expired.")
         If t.Dossier <> id Then Throw New OctopusFout(403, $"The dossier token is not for dossier {id}.")
         Return id
     End Function
@@ -226,18 +227,18 @@ Public Class Octopus
         Dim q = Query(ctx)
         If pad = "authentication" AndAlso methode = "POST" Then
             If String.IsNullOrWhiteSpace(ctx.Request.Headers("softwareHouseUuid")) Then Throw New OctopusFout(400, "softwareHouseUuid header is required.")
-            Return New JsonObject From {{"token", GeefToken(Aanmelden(b))}}
+            Return New JsonObject From {{"token", GeefToken(Aanmelden(b), Rest)}}
         End If
-        If pad = "dossiers" AndAlso methode = "POST" Then Return New JsonObject From {{"Dossiertoken", OpenDossier(ctx)}}
+        If pad = "dossiers" AndAlso methode = "POST" Then Return New JsonObject From {{"Dossiertoken", OpenDossier(ctx, Rest)}}
         Dim d = pad.TrimEnd("/"c).Split("/"c)
         If d.Length < 3 OrElse d(0) <> "dossiers" Then Throw New OctopusFout(404, "Not found: " & pad)
-        Dim id = Dossier(ctx, d(1))
+        Dim id = Dossier(ctx, d(1), Rest)
         Dim dossierRij = Me.DossierRij(id)
-        Dim rest = String.Join("/", d.Skip(2))
-        If methode = "GET" AndAlso rest = "bookyears" Then Return dossierRij("bookyears").DeepClone()
-        If methode = "GET" AndAlso (rest = "accounts" OrElse rest = "vatcodes") Then
+        Dim onder = String.Join("/", d.Skip(2))
+        If methode = "GET" AndAlso onder = "bookyears" Then Return dossierRij("bookyears").DeepClone()
+        If methode = "GET" AndAlso (onder = "accounts" OrElse onder = "vatcodes") Then
             Boekjaar(dossierRij, Getal(q("bookyearId")))
-            Return dossierRij(rest).DeepClone()
+            Return dossierRij(onder).DeepClone()
         End If
         If methode = "GET" AndAlso d.Length = 5 AndAlso d(2) = "bookyears" AndAlso d(4) = "journals" Then
             Dim by = Getal(d(3))
@@ -251,7 +252,7 @@ Public Class Octopus
             Next
             Return uit
         End If
-        If methode = "GET" AndAlso rest.StartsWith("bookyears/", StringComparison.Ordinal) AndAlso rest.EndsWith("/bookings/modified", StringComparison.Ordinal) Then
+        If methode = "GET" AndAlso onder.StartsWith("bookyears/", StringComparison.Ordinal) AndAlso onder.EndsWith("/bookings/modified", StringComparison.Ordinal) Then
             Dim by = Getal(d(3))
             Boekjaar(dossierRij, by)
             Dim soort = Getal(q("journalTypeId"))
@@ -266,7 +267,7 @@ Public Class Octopus
             Next
             Return New JsonObject From {{"modifiedBookings", lijst}}
         End If
-        If rest = "relations" AndAlso methode = "GET" Then
+        If onder = "relations" AndAlso methode = "GET" Then
             Dim uit As New JsonArray()
             For Each r In Rijen("relaties", id).Where(Function(o) (q("relationId") Is Nothing OrElse Getal(o("relationIdentificationServiceData")("relationKey")("id")) = Getal(q("relationId"))) AndAlso
                                                         (q("extRelationId") Is Nothing OrElse Getal(o("relationIdentificationServiceData")("externalRelationId")) = Getal(q("extRelationId"))))
@@ -274,8 +275,8 @@ Public Class Octopus
             Next
             Return uit
         End If
-        If rest = "relations" AndAlso methode = "PUT" Then Return Zonder(Relatie(id, b.AsObject()), "dossier")
-        If rest = "buysellbookings" AndAlso methode = "POST" Then Return Boek(id, dossierRij, b.AsObject())
+        If onder = "relations" AndAlso methode = "PUT" Then Return Zonder(Relatie(id, b.AsObject()), "dossier")
+        If onder = "buysellbookings" AndAlso methode = "POST" Then Return Boek(id, dossierRij, b.AsObject())
         Throw New OctopusFout(404, "Not found: " & pad)
     End Function
 
@@ -360,12 +361,12 @@ Public Class Octopus
         Dim methode = ctx.Request.HttpMethod
         If pad = "authentication" AndAlso methode = "POST" Then
             If String.IsNullOrWhiteSpace(ctx.Request.Headers("softwareHouseUuid")) Then Throw New OctopusFout(400, "softwareHouseUuid header is required.")
-            Return New JsonObject From {{"token", GeefToken(Aanmelden(b))}}
+            Return New JsonObject From {{"token", GeefToken(Aanmelden(b), FileSync)}}
         End If
-        If pad = "authentication/connect" AndAlso methode = "POST" Then Return New JsonObject From {{"dossierToken", OpenDossier(ctx)}}
+        If pad = "authentication/connect" AndAlso methode = "POST" Then Return New JsonObject From {{"dossierToken", OpenDossier(ctx, FileSync)}}
         Dim d = pad.TrimEnd("/"c).Split("/"c)
         If d.Length <> 3 OrElse d(0) <> "dossiers" OrElse d(2) <> "bookingfiles" Then Throw New OctopusFout(404, "Not found: " & pad)
-        Dim id = Dossier(ctx, d(1))
+        Dim id = Dossier(ctx, d(1), FileSync)
         If methode = "GET" Then
             Dim q = Query(ctx)
             Dim by = Getal(q("bookyearId"))
