@@ -125,7 +125,9 @@ Partial Public Class BoekhoudingView
         For Each e As Control In c
             ' Centers mixed controls, such as labels, date pickers and buttons, on one line.
             e.VerticalAlignment = VerticalAlignment.Center
-            rijPaneel.Children.Add(e)
+            ' The view's own fields come back on every rebuild (another company, Bewaren), so they
+            ' leave their former row first.
+            rijPaneel.Children.Add(Ouder.Los(e))
         Next
         Return rijPaneel
     End Function
@@ -134,11 +136,11 @@ Partial Public Class BoekhoudingView
         ' The list takes all remaining height between the top and bottom rows, which size to their
         ' content.
         Dim g As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*,Auto")}
-        g.Children.Add(boven)
+        g.Children.Add(Ouder.Los(boven))
         Grid.SetRow(lijst, 1)
-        g.Children.Add(lijst)
+        g.Children.Add(Ouder.Los(lijst))
         Grid.SetRow(onder, 2)
-        g.Children.Add(onder)
+        g.Children.Add(Ouder.Los(onder))
         Return g
     End Function
 
@@ -151,6 +153,8 @@ Partial Public Class BoekhoudingView
     Private Function VerkoopTab(kan As Mogelijkheden) As Control
         Dim vernieuwen As Button = Knop("Vernieuwen")
         AddHandler vernieuwen.Click, AddressOf OnSalesFilterChanged
+        ' The tab is built again on every company choice and Bewaren; the view's own controls keep one handler.
+        RemoveHandler _salesIncludePosted.IsCheckedChanged, AddressOf OnSalesFetchRequested
         AddHandler _salesIncludePosted.IsCheckedChanged, AddressOf OnSalesFetchRequested
         Dim kop As StackPanel = Rij(Kaart.CreateTextBlock("Van", New String() {}), _salesFrom,
                                     Kaart.CreateTextBlock("tot", New String() {}), _salesTo,
@@ -176,6 +180,7 @@ Partial Public Class BoekhoudingView
         _salesPostButton.Classes.Add("Primary")
         ' Without _magDoen the post button stays hidden, though it is still built and counted.
         _salesPostButton.IsVisible = _magDoen
+        RemoveHandler _salesPostButton.Click, AddressOf OnPostRequested
         AddHandler _salesPostButton.Click, AddressOf OnPostRequested
 
         Dim allesAan As Button = Knop("Alles aanvinken")
