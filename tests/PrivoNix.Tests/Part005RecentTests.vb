@@ -38,6 +38,8 @@ Public Class Part005RecentTests
         tweede.Geladen = True
         For Each geopend In {eerste, tweede, eerste}
             Favorietenlijst.NoteerRecent(d, Favorietenlijst.VoorScherm(d, geopend, ""))
+            ' erp_recent keeps the time as datetime (1/300 s): screens opened within one tick would sort at random
+            Await Task.Delay(20)
         Next
         Dim recent = Favorietenlijst.Recent(d).Select(Function(f) f.Sleutel).ToList()
         Assert.Equal({eerste.Sleutel, tweede.Sleutel}, recent.Take(2))
