@@ -492,6 +492,9 @@ Partial Public Class TsqlUitvoerder
                 Dim van = Convert.ToString(arg("objname", 0)), naar = Convert.ToString(arg("newname", 1))
                 Dim lt = TsqlLexer.Lees(van)
                 Dim v As New TsqlVertaler(lt, c.Sessie.Database, c.Sessie.Gebruiker, Function(t) "NULL")
+                ' the table's indexes ("tabel$ix", TsqlVertaler.IndexNaam) go along, as their names hold per table in SQL Server
+                Pg(c, "SELECT public.tsql_indexen_hernoemen($1::text::regclass, $2)", New List(Of NpgsqlParameter) From {New NpgsqlParameter With {.Value = v.Expr(0, lt.Count), .NpgsqlDbType = NpgsqlDbType.Text},
+                   New NpgsqlParameter With {.Value = naar.Trim("["c, "]"c).ToLowerInvariant(), .NpgsqlDbType = NpgsqlDbType.Text}}, False)
                 Pg(c, "ALTER TABLE " & v.Expr(0, lt.Count) & " RENAME TO " & """" & naar.Trim("["c, "]"c).ToLowerInvariant() & """", New List(Of NpgsqlParameter), False)
             Case "sp_updatestats"
                 Pg(c, "ANALYZE", New List(Of NpgsqlParameter), True)

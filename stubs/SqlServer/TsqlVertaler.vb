@@ -936,9 +936,15 @@ Friend Class TsqlVertaler
                 k = LeesNaam(k, d)
                 Dim index = DeelTekst(d(d.Count - 1))
                 Dim schemaNaam = "taltenix"
+                ' DROP INDEX ix ON tabel, or the older DROP INDEX tabel.ix
+                Dim tabel As String = Nothing
                 If Toks(k).Iss("ON") Then
-                    Dim tabel As String = Nothing
                     NaamOp(k + 1, tabel)
+                ElseIf d.Count >= 2 Then
+                    tabel = MapNaam(d.Take(d.Count - 1).ToList())
+                End If
+                If tabel IsNot Nothing Then
+                    index = IndexNaam(tabel, d(d.Count - 1))
                     schemaNaam = If(tabel.Contains("."c), tabel.Substring(0, tabel.IndexOf("."c)), "public")
                     If tabel.StartsWith("""#") Then schemaNaam = "pg_temp"
                 Else
@@ -955,9 +961,9 @@ Friend Class TsqlVertaler
                 i += 1
             End While
             If Toks(i).Iss("INDEX") Then
-                Dim naam = Ident(Toks(i + 1))
                 Dim tabel As String = Nothing
                 Dim k = NaamOp(i + 3, tabel)
+                Dim naam = IndexNaam(tabel, Toks(i + 1))
                 Dim kols = Expr(k + 1, M(k))
                 k = M(k) + 1
                 Dim rest = ""
@@ -971,6 +977,11 @@ Friend Class TsqlVertaler
             End If
         End If
         Throw Fout("DDL wordt niet ondersteund: " & String.Join(" ", Toks.Skip(a).Take(Math.Min(5, b - a))))
+    End Function
+
+    ''' <summary>SQL Server's index names hold per table, PostgreSQL's per schema: index ix of table t is "t$ix" here (sys.indexes shows ix; sp_rename takes it along).</summary>
+    Private Shared Function IndexNaam(tabel As String, index As Tok) As String
+        Return Q(tabel.Substring(tabel.LastIndexOf("."c) + 1).Trim(""""c) & "$" & index.Waarde.ToLowerInvariant())
     End Function
 
     Private Function MaakTabel(i As Integer, b As Integer) As List(Of String)
@@ -987,7 +998,7 @@ Friend Class TsqlVertaler
                     If Toks(k).Iss("UNIQUE") Then uniek = True
                     k += 1
                 End While
-                extra.Add("CREATE " & If(uniek, "UNIQUE ", "") & "INDEX " & Ident(Toks(el.A + 1)) & " ON " & naam & " (" & Expr(k + 1, M(k)) & ")")
+                extra.Add("CREATE " & If(uniek, "UNIQUE ", "") & "INDEX " & IndexNaam(naam, Toks(el.A + 1)) & " ON " & naam & " (" & Expr(k + 1, M(k)) & ")")
             ElseIf Toks(el.A).Iss("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK") Then
                 delen.Add(Beperking(el.A, el.B))
             Else

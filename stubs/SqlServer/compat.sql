@@ -280,11 +280,28 @@ CREATE OR REPLACE VIEW sys.types AS
   FROM (VALUES (56, 'int'), (127, 'bigint'), (52, 'smallint'), (48, 'tinyint'), (104, 'bit'), (62, 'float'), (59, 'real'), (106, 'decimal'),
     (108, 'numeric'), (40, 'date'), (41, 'time'), (61, 'datetime'), (42, 'datetime2'), (43, 'datetimeoffset'), (165, 'varbinary'),
     (36, 'uniqueidentifier'), (239, 'nchar'), (231, 'nvarchar'), (167, 'varchar'), (175, 'char'), (99, 'ntext'), (35, 'text'), (34, 'image'), (189, 'timestamp')) AS v (id, naam);
+-- index names hold per table in SQL Server: the stand-in names index ix of table t "t$ix" (TsqlVertaler.IndexNaam) and shows ix
 CREATE OR REPLACE VIEW sys.indexes AS
-  SELECT i.indrelid::bigint::integer AS object_id, c.relname::citext AS name, i.indexrelid::bigint::integer AS index_id,
+  SELECT i.indrelid::bigint::integer AS object_id,
+         (CASE WHEN starts_with(c.relname, t.relname || '$') THEN substr(c.relname, length(t.relname) + 2) ELSE c.relname END)::citext AS name,
+         i.indexrelid::bigint::integer AS index_id,
          i.indisunique AS is_unique, i.indisprimary AS is_primary_key, (CASE WHEN i.indisprimary THEN 1 ELSE 2 END)::smallint AS type
-  FROM pg_index i JOIN pg_class c ON c.oid = i.indexrelid
+  FROM pg_index i JOIN pg_class c ON c.oid = i.indexrelid JOIN pg_class t ON t.oid = i.indrelid
   WHERE c.relnamespace::regnamespace::name = ANY (public.tsql_schemas());
+-- a table's rows (the KBO register's counts read them): one heap partition (index_id 0) a table, counted exactly
+CREATE OR REPLACE VIEW sys.partitions AS
+  SELECT c.oid::bigint::integer AS object_id, 0 AS index_id, 1 AS partition_number,
+         (xpath('/row/n/text()', query_to_xml(format('SELECT count(*) AS n FROM %I.%I', c.relnamespace::regnamespace::name, c.relname), false, true, '')))[1]::text::bigint AS rows
+  FROM pg_class c WHERE c.relkind IN ('r', 'p') AND c.relnamespace::regnamespace::name = ANY (public.tsql_schemas());
+-- sp_rename of a table takes its indexes' names along (called before the table's rename)
+CREATE OR REPLACE FUNCTION public.tsql_indexen_hernoemen(tabel regclass, nieuw text) RETURNS void LANGUAGE plpgsql AS $$
+DECLARE r record;
+BEGIN
+  FOR r IN SELECT c.relnamespace::regnamespace::name AS s, c.relname AS n, t.relname AS oud FROM pg_index i JOIN pg_class c ON c.oid = i.indexrelid
+           JOIN pg_class t ON t.oid = i.indrelid WHERE i.indrelid = tabel AND starts_with(c.relname, t.relname || '$') LOOP
+    EXECUTE format('ALTER INDEX %I.%I RENAME TO %I', r.s, r.n, nieuw || '$' || substr(r.n, length(r.oud) + 2));
+  END LOOP;
+END $$;
 CREATE OR REPLACE VIEW sys.parameters AS
   SELECT p.oid::bigint::integer AS object_id, ('@' || a.naam)::citext AS name, a.nr::integer AS parameter_id
   FROM pg_proc p, unnest(p.proargnames) WITH ORDINALITY AS a (naam, nr) WHERE p.pronamespace::regnamespace::name IN ('taltenix', 'taltenix_sys', 'erp') OR p.pronamespace::regnamespace::name LIKE 'tx\_%';
