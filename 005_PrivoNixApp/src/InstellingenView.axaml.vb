@@ -220,26 +220,7 @@ Partial Public Class InstellingenView
                     End Function)
             End Sub
 
-        AddHandler Me.FindControl(Of Button)("BtnTestomgeving").Click,
-            Async Sub()
-                ' Await is not allowed inside Catch in Visual Basic, so the error is kept and
-                ' shown after the Try.
-                Dim fout As Exception = Nothing
-                Try
-                    ' Uses the saved settings, not the screen. Unsaved edits are ignored until
-                    ' Bewaren.
-                    Await Alfa.MaakTestomgevingAsync(Instellingen.Huidig.Server, Instellingen.Huidig.SqlGebruiker,
-                                                     Instellingen.Ontsleutel(Instellingen.Huidig.SqlWachtwoordVersleuteld), Instellingen.Huidig.LayoutMap,
-                                                     TestProfiel(Instellingen.Huidig.Database))
-                    Await Donker.ZegIets("De testomgeving staat." & vbLf &
-                                         "Open de instellingen en bewaar, om te wisselen.")
-                Catch ex As Exception
-                    fout = ex
-                End Try
-                If fout IsNot Nothing Then
-                    Await Donker.Foutmelding(fout)
-                End If
-            End Sub
+        AddHandler Me.FindControl(Of Button)("BtnTestomgeving").Click, AddressOf OnTestEnvironmentButtonClick
 
         ' Opzetten via TALTENIX
         AddHandler Me.FindControl(Of Button)("BtnTaltenixZoeken").Click,
