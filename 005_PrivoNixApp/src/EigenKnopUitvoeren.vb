@@ -45,7 +45,7 @@ Public Module EigenKnopUitvoeren
             .Verkoopoffertes = offertes,
             .Projectkoppeling = If(automatisch, CType(New SqlProjectkoppeling(basis), IProjectkoppeling), d.Projectkoppeling),
             .Chat = If(automatisch, New SqlChat(basis), d.Chat),
-            .LokaalHttpToegestaan = d.EigenKnoppen.LokaalHttpToegestaan,
+            .LokaalHttpToegestaan = Instellingen.Huidig.LokaalHttpToegestaan,
             .Mail = AddressOf KnopMail,
             .Excel = AddressOf KnopExcel,
             .Pdf = Function(vraag, pad) EigenPdf.MaakAsync(basis, vraag, pad),

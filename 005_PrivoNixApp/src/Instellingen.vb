@@ -70,7 +70,7 @@ Public Class Instellingen
     ''' </summary>
     Public Property AutomatisatiesUitvoeren As Boolean
 
-    ' issue 23: where IEigenKnoppen.LokaalHttpToegestaan comes from, per computer.
+    ' issue 23: where SqlEigenKnoppen's and KnopDiensten' LokaalHttpToegestaan come from, per computer.
     ''' <summary>Of eigen knoppen een webhook met http:// naar deze computer (127.0.0.1, localhost) mogen sturen.</summary>
     Public Property LokaalHttpToegestaan As Boolean
 

@@ -27,9 +27,6 @@ Public Interface IEigenKnoppen
     ''' <summary>Laatste uitvoeringen van de knoppen van een bepaalde tabel.</summary>
     Function LogboekAsync(tabelId As Integer, Optional maximum As Integer = 500) As Task(Of List(Of KnopLogRegel))
 
-    ''' <summary>Of een webhook-stap ook met http naar een adres op deze computer mag.</summary>
-    Property LokaalHttpToegestaan As Boolean
-
 End Interface
 
 End Namespace

@@ -9,7 +9,7 @@ Public Class SqlEigenKnoppen
 
     Private ReadOnly _db As TaltenixDatabase
     Private _bestaat As Boolean
-    Public Property LokaalHttpToegestaan As Boolean Implements IEigenKnoppen.LokaalHttpToegestaan
+    Public Property LokaalHttpToegestaan As Boolean
 
     Private Shared ReadOnly JsonOpties As New JsonSerializerOptions With {
         .Encoder = System.Text.Encodings.Web.JavaScriptEncoder.UnsafeRelaxedJsonEscaping
