@@ -73,10 +73,10 @@ WHERE s.art_id = @ArtId AND s.art_type = @ArtType",
               New With {.lev = leverancierGroep.Key, .ArtId = rij.ArtId, .ArtType = rij.ArtType})
           End Using
 
-          Dim aantalteBestellen As Double
           ' The text is parsed in the current culture. If it is empty, unparsable, zero or
           ' negative, the proposed quantity is used instead.
-          If Not Double.TryParse((If(rij.AantalTekst, "")).Trim, Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture, aantalteBestellen) OrElse aantalteBestellen <= 0 Then
+          Dim aantalteBestellen As Double = GetyptAantal(rij)
+          If aantalteBestellen <= 0 Then
             aantalteBestellen = rij.Voorstel
           End If
 
