@@ -16,7 +16,7 @@ Public Class Part005BeheerTests
         Return 16000000 + Random.Shared.Next(1000000)
     End Function
 
-    Private Shared Async Function DienstenAsync() As Task(Of Diensten)
+    Friend Shared Async Function DienstenAsync() As Task(Of Diensten)
         Dim poort = If(Environment.GetEnvironmentVariable("PRIVONIX_SQLPORT"), "14333")
         Dim d As New Diensten(New Instellingen With {.Server = $"127.0.0.1,{poort}", .Database = "DEMO",
                                                     .WindowsAanmelding = False, .SqlGebruiker = "sa"})

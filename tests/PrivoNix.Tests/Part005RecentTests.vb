@@ -19,10 +19,7 @@ Public Class Part005RecentTests
 
     <Fact>
     Public Async Function EenSchermKomtInRecentZodraHetGeladenIs() As Task
-        Dim poort = If(Environment.GetEnvironmentVariable("PRIVONIX_SQLPORT"), "14333")
-        Dim d As New Diensten(New Instellingen With {.Server = $"127.0.0.1,{poort}", .Database = "DEMO",
-                                                     .WindowsAanmelding = False, .SqlGebruiker = "sa"})
-        d.Gebruiker = (Await d.Aanmelding.AanmeldenAsync("admin", "admin")).Gebruiker
+        Dim d = Await Part005BeheerTests.DienstenAsync()
         ' As the main window does: the modules this user sees decide which recent screens show.
         d.Modules = Function() Modules.Alle.Where(Function(m) m.Zichtbaar(d))
         Await Favorietenlijst.LaadAsync(d)
