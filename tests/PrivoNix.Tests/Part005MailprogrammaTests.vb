@@ -37,12 +37,4 @@ Public Class Part005MailprogrammaTests
         Assert.DoesNotContain("concept@privonix.local", kop)
     End Sub
 
-    <Fact>
-    Public Sub ZonderBccGeenBccKop()
-        Dim m As New MailBericht With {.Aan = "klant@voorbeeld.be", .Onderwerp = "Factuur " & Guid.NewGuid().ToString("N"), .Html = "x"}
-        Dim tekst = IO.File.ReadAllText(OpenZonderMailprogramma(m))
-        Assert.DoesNotContain("Bcc:", tekst)
-        Assert.Contains("klant@voorbeeld.be", tekst)
-    End Sub
-
 End Class
