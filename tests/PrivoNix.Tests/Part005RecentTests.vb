@@ -35,6 +35,8 @@ Public Class Part005RecentTests
         tweede.Geladen = True
         For Each geopend In {eerste, tweede, eerste}
             Favorietenlijst.NoteerRecent(d, Favorietenlijst.VoorScherm(d, geopend, ""))
+            ' Saved in the background: screens open one after the other, so each save ends before the next one starts.
+            Await Task.Delay(300)
         Next
         Dim recent = Favorietenlijst.Recent(d).Select(Function(f) f.Sleutel).ToList()
         Assert.Equal({eerste.Sleutel, tweede.Sleutel}, recent.Take(2))
