@@ -32,6 +32,10 @@ INSERT INTO TALTENIX.report (report, [language], [default], path, [file]) VALUES
         Assert.Contains("Formula {@Company} = 'DEMO'", pdf)
         File.Delete(uit.PdfPad)
         Directory.Delete(map, True)
+        ' The hand-made number goes again, so the program's numbering (MAX(id)) never continues from it on a fresh stand-in.
+        Using cn = Await db.OpenAsync()
+            Await cn.ExecuteAsync("DELETE FROM TALTENIX.invoice WHERE id = @nummer AND type = 1", New With {nummer})
+        End Using
     End Function
 
 End Class

@@ -34,6 +34,10 @@ VALUES (@nummer, 1, N'Jansens & Co', N'Dorpsplein 4', N'BE-9000', N'Gent', '2024
             Next
         End Using
         File.Delete(uit.PdfPad)
+        ' The hand-made number goes again, so the program's numbering (MAX(id)) never continues from it on a fresh stand-in.
+        Using cn = Await db.OpenAsync()
+            Await cn.ExecuteAsync("DELETE FROM TALTENIX.invoice_line WHERE invoice_id = @nummer AND type = 1; DELETE FROM TALTENIX.invoice WHERE id = @nummer AND type = 1", New With {nummer})
+        End Using
     End Function
 
     <Fact>

@@ -111,6 +111,10 @@ INSERT INTO TALTENIX.invoice_line (invoice_id, [type], seq_nr, quantity, unit_pr
         ' 150 − 10 % = 135 + 1 verwijderingsbijdrage; btw 21 % op 91 = 19,11 en 6 % op 45 = 2,70
         Assert.Equal(136.0, t.deeltotaal, 2)
         Assert.Equal(157.81, t.totaal, 2)
+        ' The hand-made number goes again, so the program's numbering (MAX(id)) never continues from it on a fresh stand-in.
+        Using conn = Await db.OpenAsync()
+            Await conn.ExecuteAsync("DELETE FROM TALTENIX.invoice_line WHERE invoice_id = @factuur AND type = 1; DELETE FROM TALTENIX.invoice WHERE id = @factuur AND type = 1", New With {factuur})
+        End Using
     End Function
 
 End Class

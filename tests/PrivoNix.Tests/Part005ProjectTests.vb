@@ -87,7 +87,7 @@ Public Class Part005ProjectTests
     Public Async Function EenVorderingMetPFormuleWordtHerzienEnGefactureerd() As Task
         Dim db = StandIn.Database()
         Dim project = Await ProjectAsync(Await KlantAsync("Klant Vordering"))
-        Dim offerte = "V" & project
+        Dim offerte = "0V" & project
         Using c = Await db.OpenAsync()
             Await c.ExecuteAsync("
 INSERT INTO TALTENIX.estimate (id, descr, [date], total_price, fl_approved) VALUES (@offerte, N'Ruwbouw', '2041-03-01', 2700, 1);
@@ -140,6 +140,10 @@ VALUES (@offerte, 1, N'1.1', N'P', N'Metselwerk', N'm2', 100, 25, 2500, 1, 0), (
         Assert.Equal("Vordering 1 is al gefactureerd.", (Await facturen.VorderingFacturerenAsync(project, 1)).Fout)
         Dim fout = Await Assert.ThrowsAsync(Of InvalidOperationException)(Function() vorderingen.BewaarVorderingAsync(bewaard))
         Assert.Contains("al gefactureerd", fout.Message)
+        ' The hand-made quote goes again, so the program's quote numbering (MAX(id)) never continues from it on a fresh stand-in.
+        Using c = Await db.OpenAsync()
+            Await c.ExecuteAsync("DELETE FROM TALTENIX.estimate_item WHERE estimate_id = @offerte; DELETE FROM TALTENIX.estimate WHERE id = @offerte", New With {offerte})
+        End Using
     End Function
 
     ''' <summary>A contract of 250 per quarter from 1 January 2040, saved with its invoice calendar filled.</summary>
