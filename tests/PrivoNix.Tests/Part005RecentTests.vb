@@ -19,10 +19,7 @@ Public Class Part005RecentTests
 
     <Fact>
     Public Async Function EenSchermKomtInRecentZodraHetGeladenIs() As Task
-        Dim poort = If(Environment.GetEnvironmentVariable("PRIVONIX_SQLPORT"), "14333")
-        Dim d As New Diensten(New Instellingen With {.Server = $"127.0.0.1,{poort}", .Database = "DEMO",
-                                                     .WindowsAanmelding = False, .SqlGebruiker = "sa"})
-        d.Gebruiker = (Await d.Aanmelding.AanmeldenAsync("admin", "admin")).Gebruiker
+        Dim d = Await Part005BeheerTests.DienstenAsync()
         ' As the main window does: the modules this user sees decide which recent screens show.
         d.Modules = Function() Modules.Alle.Where(Function(m) m.Zichtbaar(d))
         Await Favorietenlijst.LaadAsync(d)
@@ -38,8 +35,8 @@ Public Class Part005RecentTests
         tweede.Geladen = True
         For Each geopend In {eerste, tweede, eerste}
             Favorietenlijst.NoteerRecent(d, Favorietenlijst.VoorScherm(d, geopend, ""))
-            ' erp_recent keeps the time as datetime (1/300 s): screens opened within one tick would sort at random
-            Await Task.Delay(20)
+            ' Saved in the background: screens open one after the other, so each save ends before the next one starts.
+            Await Task.Delay(300)
         Next
         Dim recent = Favorietenlijst.Recent(d).Select(Function(f) f.Sleutel).ToList()
         Assert.Equal({eerste.Sleutel, tweede.Sleutel}, recent.Take(2))
