@@ -852,7 +852,7 @@ Public Class Diensten
         _RelatieDetails = New Data.Relaties.SqlRelatieDetails(Database)
         _Relatiedocumenten = New Data.Relaties.SqlRelatiedocumenten(Database)
 
-        _Bedrijfsgegevens = New Data.Relaties.ViesBedrijfsgegevens()
+        _Bedrijfsgegevens = New Data.Relaties.ViesBedrijfsgegevens(instellingen.ViesUrl)
 
         _Artikelen = New Data.Documenten.SqlArtikelen(Database)
         _Leveringsbonnen = New Data.Documenten.SqlLeveringsbonnen(Database)
@@ -868,6 +868,7 @@ Public Class Diensten
         _Dossiers = New Data.Dossiers.SqlDossiers(Database)
         _Projecten = New Data.Projecten.SqlProjecten(Database)
         _Vorderingen = New Data.Projecten.SqlVorderingen(Database)
+        Data.Projecten.IndexBronnen.Map = instellingen.IndexenUrl
         _Onderaanneming = New Data.Projecten.SqlOnderaanneming(Database)
 
         _Kasboek = New Data.Documenten.SqlKasboek(Database)
@@ -886,7 +887,7 @@ Public Class Diensten
         ' property value, not a lambda. Creating them before this line would pass Nothing.
         _Bedrijfsinstellingen = New Data.Beheer.SqlBedrijfsinstellingen(Database)
 
-        _Kbo = New Data.Kbo.SqlKbo(Database, Bedrijfsinstellingen)
+        _Kbo = New Data.Kbo.SqlKbo(Database, Bedrijfsinstellingen) With {.PortaalUrl = instellingen.KboUrl}
         _Favorieten = New Data.Beheer.SqlFavorieten(Database)
 
         _Documentacties = New Data.Documenten.SqlDocumentacties(Database)
@@ -936,6 +937,8 @@ Public Class Diensten
         ' Mappen is set on the same SqlDocumentmappen instance that Documentmappen exposes, so
         ' both see one folder service.
         CType(_Handtekeningen, Data.Documenten.SqlHandtekeningen).Mappen = mm
+        If instellingen.TekenenUrl <> "" Then CType(_Handtekeningen, Data.Documenten.SqlHandtekeningen).Url = instellingen.TekenenUrl
+        If instellingen.TaltenixMobileExportUrl <> "" Then CType(_TaltenixMobilePlanning, Data.Uren.TaltenixMobilePlanningLezer).Url = instellingen.TaltenixMobileExportUrl
         _UrenVerwerking = CType(_Uren, Uren.IUrenVerwerking)
         _UrenOverzicht = CType(_Uren, Uren.IUrenOverzicht)
         _Verlof = CType(_Uren, Uren.IVerlof)
@@ -985,6 +988,8 @@ Public Class Diensten
                 ' default stays.
                 Dim v As New Data.Peppol.PeppolVerbinding With {.TokenUrl = PrivoNix.App.Instellingen.Huidig.PeppolAanmelding()}
                 If PrivoNix.App.Instellingen.Huidig.PeppolUrl <> "" Then v.Url = PrivoNix.App.Instellingen.Huidig.PeppolUrl
+                ' The error explanation sits under the same address as the invoices.
+                If PrivoNix.App.Instellingen.Huidig.PeppolUrl <> "" Then v.FoutUrl = v.Url.TrimEnd("/"c) & "/parsepeppolerror"
                 Return v
             End Function)
 

@@ -43,6 +43,22 @@ Public Class Instellingen
     Public Property TaltenixMobileGebruiker As String = ""
     Public Property TaltenixMobileSleutelVersleuteld As String = ""
     Public Property TaltenixMobileWachtwoordVersleuteld As String = ""
+    ''' <summary>
+    ''' Adressen van ErpExport.ashx (planning en tikkingen) en van Tekenen.ashx (digitaal tekenen)
+    ''' op de TaltenixMobile-server. Leeg = het vaste adres in de code.
+    ''' </summary>
+    Public Property TaltenixMobileExportUrl As String = ""
+    Public Property TekenenUrl As String = ""
+
+    ''' <summary>
+    ''' Adressen van de diensten buiten het ERP: VIES (tot en met /rest-api), de KBO-portal
+    ''' (tot en met /kbo-open-data/), OpenRouteService en de map met de indexbestanden van de
+    ''' FOD Economie. Leeg = het vaste adres in de code.
+    ''' </summary>
+    Public Property ViesUrl As String = ""
+    Public Property KboUrl As String = ""
+    Public Property RouteUrl As String = ""
+    Public Property IndexenUrl As String = ""
 
     ''' <summary>
     ''' De cloud-database (Azure SQL). CloudServer/Database leeg = niet gebruikt.

@@ -14,7 +14,7 @@ Public NotInheritable Class RouteInstellingen
     Public Shared Async Function DienstAsync(ByVal bi As IBedrijfsinstellingen) As Task(Of Routes.OpenRouteService)
         Dim s As String = Await bi.ErpWaardeAsync(SleutelInstelling)
         ' The stored key is encrypted; the service gets the decrypted value.
-        Return New Routes.OpenRouteService(Bedrijfsgeheim.Ontsleutel(s), "")
+        Return New Routes.OpenRouteService(Bedrijfsgeheim.Ontsleutel(s), If(Instellingen.Huidig?.RouteUrl, ""))
     End Function
 
     Public Shared Async Function HeeftSleutelAsync(ByVal bi As IBedrijfsinstellingen) As Task(Of Boolean)

@@ -106,7 +106,7 @@ Public Class RouteSleutelPaneel
         Try
             Dim ors As OpenRouteService
             If If(_sleutel.Text, "").Trim() <> "" Then
-                ors = New OpenRouteService(_sleutel.Text.Trim(), "")
+                ors = New OpenRouteService(_sleutel.Text.Trim(), If(Instellingen.Huidig?.RouteUrl, ""))
             Else
                 ors = Await RouteInstellingen.DienstAsync(_d.Bedrijfsinstellingen)
             End If

@@ -252,7 +252,7 @@ Public Class TikkingImportView
                 bron = Await CType(Me._diensten.Uren, ITikkingen).LeesCloudAsync(c, m.Bedrijf, vanDt, totDt, "MAPPING")
             Else
                 ' Fallback: de export ophalen.
-                bron = Await CType(Me._diensten.Uren, ITikkingen).LeesExportAsync("https://www.tikkingen.example/Util/ErpExport.ashx", m, vanDt, totDt)
+                bron = Await CType(Me._diensten.Uren, ITikkingen).LeesExportAsync(If(Instellingen.Huidig.TaltenixMobileExportUrl <> "", Instellingen.Huidig.TaltenixMobileExportUrl, "https://www.tikkingen.example/Util/ErpExport.ashx"), m, vanDt, totDt)
             End If
             Dim bestand As TikkingImport = bron
             _bestand.Text = VertaalFuncties.VtF($"TaltenixMobile {m.Bedrijf}: {vanDt:dd/MM/yyyy} – {totDt:dd/MM/yyyy} ({If(c <> "", VertaalFuncties.Vt("clouddatabase"), "export")}, enkel gelezen)")

@@ -298,7 +298,7 @@ Public Class UrenVerwerkenView
                     verbinding.Bedrijf, _maandag, _maandag.AddDays(6), "MAPPING")
             Else
                 import = Await _diensten.Uren.LeesExportAsync(
-                    "https://www.tikkingen.example/Util/ErpExport.ashx", verbinding,
+                    If(Instellingen.Huidig.TaltenixMobileExportUrl <> "", Instellingen.Huidig.TaltenixMobileExportUrl, "https://www.tikkingen.example/Util/ErpExport.ashx"), verbinding,
                     _maandag, _maandag.AddDays(6))
             End If
             _tikkingen = import.Tikkingen

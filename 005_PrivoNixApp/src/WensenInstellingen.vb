@@ -42,7 +42,7 @@ Public NotInheritable Class WensenInstellingen
 
         Return New WensenVerbinding With {
             .Sleutel = sleutel,
-            .Url = If(String.IsNullOrWhiteSpace(url), "https://www.vendor-mobile.example/Util/Wensen.ashx", url.Trim())
+            .Url = If(String.IsNullOrWhiteSpace(url), HttpWensen.StandaardUrl, url.Trim())
         }
     End Function
 End Class

@@ -31,7 +31,7 @@ Public Class WensenSleutelPaneel
 
     Public Sub New(diensten As Diensten)
         _sleutel = New TextBox With {.PasswordChar = "●"c, .Watermark = "1A2B-3C4D-… (leeg = ongewijzigd)", .Width = 480, .HorizontalAlignment = HorizontalAlignment.Left, .FontFamily = New FontFamily("Consolas, Cascadia Mono, monospace")}
-        _adres = New TextBox With {.Watermark = "https://www.wensenportaal.example/Util/Wensen.ashx", .Width = 480, .HorizontalAlignment = HorizontalAlignment.Left}
+        _adres = New TextBox With {.Watermark = HttpWensen.StandaardUrl, .Width = 480, .HorizontalAlignment = HorizontalAlignment.Left}
         _staat = Kaart.CreateTextBlock("", "Muted")
         _melding = Kaart.CreateTextBlock("", "Muted")
         _wis = New Button With {.Content = "Sleutel wissen", .IsVisible = False}
@@ -86,7 +86,7 @@ Public Class WensenSleutelPaneel
         ' A key typed in but not yet saved takes precedence over the stored one, so a new key
         ' can be tested before saving. Nothing here is written to the database.
         If (_sleutel.Text IsNot Nothing AndAlso _sleutel.Text.Trim() <> "") Then v.Sleutel = _sleutel.Text.Trim()
-        v.Url = If(String.IsNullOrWhiteSpace(_adres.Text), "https://www.wensenportaal.example/Util/Wensen.ashx", _adres.Text.Trim())
+        v.Url = If(String.IsNullOrWhiteSpace(_adres.Text), HttpWensen.StandaardUrl, _adres.Text.Trim())
         Return v
     End Function
 
@@ -124,7 +124,7 @@ Public Class WensenSleutelPaneel
             ' The address is always written, even when the key box is blank; the default
             ' address is stored as empty, so an empty stored value keeps meaning the default
             ' server.
-            Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Url", If(adres = "https://www.wensenportaal.example/Util/Wensen.ashx", "", adres))
+            Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Url", If(adres = HttpWensen.StandaardUrl, "", adres))
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Niet bewaard: ") & ex.Message
             Return

@@ -31,7 +31,11 @@ Namespace Kbo
         ''' </summary>
         Private ReadOnly _http As HttpClient
 
-        Public Sub New()
+        ''' <summary>The address in use: <see cref="Basis"/>, or the one handed in.</summary>
+        Private ReadOnly _basis As String
+
+        Public Sub New(Optional basisUrl As String = "")
+            _basis = If(String.IsNullOrWhiteSpace(basisUrl), Basis, basisUrl.Trim().TrimEnd("/"c) & "/")
             ' De sessiecookie moet mee, net zoals in een gewone browser.
             _http = New HttpClient(New HttpClientHandler() With {
                 .CookieContainer = New CookieContainer(),
@@ -39,7 +43,7 @@ Namespace Kbo
                 .AllowAutoRedirect = True,
                 .AutomaticDecompression = DecompressionMethods.GZip Or DecompressionMethods.Deflate
             }) With {
-                .BaseAddress = New Uri(Basis), ' De tijdslimiet wisselt per procedure.
+                .BaseAddress = New Uri(_basis), ' De tijdslimiet wisselt per procedure.
                 .Timeout = Threading.Timeout.InfiniteTimeSpan
             }
             _http.DefaultRequestHeaders.UserAgent.ParseAdd(
@@ -83,7 +87,7 @@ Namespace Kbo
                 End Using
                 ' This is set on the default headers, so every later request from this client also
                 ' sends this Referer.
-                _http.DefaultRequestHeaders.Referrer = New Uri("https://kbopub.economie.fgov.be/kbo-open-data/login")
+                _http.DefaultRequestHeaders.Referrer = New Uri(_basis & "login")
 
                 ' De gegevens worden eerst in UTF-8 gestuurd. Bevatten de login of het wachtwoord
                 ' tekens buiten ASCII, dan wordt daarna ook Latin-1 geprobeerd.

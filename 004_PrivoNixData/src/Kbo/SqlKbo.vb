@@ -64,6 +64,9 @@ Namespace Kbo
             End Sub
         End Class
 
+        ''' <summary>Address of the KBO portal; empty = <see cref="KboPortaal.Basis"/>.</summary>
+        Public Property PortaalUrl As String = ""
+
         Public Sub New(db As TaltenixDatabase, instellingen As Erp.Beheer.IBedrijfsinstellingen)
             _db = db : _instellingen = instellingen
         End Sub

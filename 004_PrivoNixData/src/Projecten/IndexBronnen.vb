@@ -31,6 +31,14 @@ Namespace Projecten
 
     Private Shared ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(60)}
 
+    ''' <summary>The folder that replaces the FOD's files folder in the addresses above; empty keeps them.</summary>
+    Public Shared Property Map As String = ""
+
+    Private Shared Function Adres(url As String) As String
+      If String.IsNullOrWhiteSpace(Map) Then Return url
+      Return Map.Trim().TrimEnd("/"c) & url.Substring(url.LastIndexOf("/"c))
+    End Function
+
     Private Shared ReadOnly MaandKoppen As String() =
       {"Jan", "Feb", "Mrt", "Apr", "Mei", "Jun", "Jul", "Aug", "Sep", "Okt", "Nov", "Dec"}
 
@@ -443,7 +451,7 @@ Namespace Projecten
       vanaf = New Date(vanaf.Year, vanaf.Month, 1)
 
       Try
-        Dim be = Await Http.GetByteArrayAsync(UrlI2021)
+        Dim be = Await Http.GetByteArrayAsync(Adres(UrlI2021))
         Dim reeks = LeesI2021(be)
         For Each m In (From x In reeks
                        Where x.Key >= vanaf
@@ -467,11 +475,11 @@ Namespace Projecten
 
       Try
         Dim reeks2 As New List(Of (Maand As Date, Waarde As Double))()
-        reeks2.AddRange(LeesS(Await Http.GetByteArrayAsync(UrlS), loon))
+        reeks2.AddRange(LeesS(Await Http.GetByteArrayAsync(Adres(UrlS)), loon))
         ' De historiek enkel inlezen wanneer de lopende omzendbrieven niet tot de gevraagde maand teruggaan.
         If vanaf.Year < Date.Today.Year OrElse reeks2.Count = 0 OrElse
            reeks2.Min(Function(o) o.Maand) > vanaf Then
-          reeks2.AddRange(LeesS(Await Http.GetByteArrayAsync(UrlSHistoriek), loon))
+          reeks2.AddRange(LeesS(Await Http.GetByteArrayAsync(Adres(UrlSHistoriek)), loon))
         End If
         Dim map As SortedDictionary(Of Date, Double) = SPerMaand(reeks2, vanaf, New Date(Date.Today.Year, Date.Today.Month, 1))
 
@@ -494,12 +502,12 @@ Namespace Projecten
 
       If elek IsNot Nothing Then
         Try
-          Dim be = Await Http.GetByteArrayAsync(UrlElektriciens)
+          Dim be = Await Http.GetByteArrayAsync(Adres(UrlElektriciens))
           Dim reeks3 = LeesElektriciens(be, elek)
 
           ' Voor vroegere jaren ook de historiek inlezen.
           If vanaf.Year < Date.Today.Year Then
-            Dim be2 = Await Http.GetByteArrayAsync(UrlElektriciensHistoriek)
+            Dim be2 = Await Http.GetByteArrayAsync(Adres(UrlElektriciensHistoriek))
             For Each z In LeesElektriciens(be2, elek)
               If Not reeks3.ContainsKey(z.Key) Then reeks3(z.Key) = z.Value
             Next

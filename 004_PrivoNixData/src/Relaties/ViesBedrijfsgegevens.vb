@@ -16,6 +16,13 @@ Public Class ViesBedrijfsgegevens
 
     Private Shared ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(20)}
 
+    Private ReadOnly _adres As String
+
+    ''' <summary><paramref name="url"/> replaces the address up to /rest-api; empty keeps the fixed one.</summary>
+    Public Sub New(Optional url As String = "")
+        _adres = If(String.IsNullOrWhiteSpace(url), Adres, url.Trim().TrimEnd("/"c) & "/ms/{0}/vat/{1}")
+    End Sub
+
     Public Async Function ZoekOpBtwAsync(btw As String, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of Bedrijfsgegevens) _
         Implements IBedrijfsgegevens.ZoekOpBtwAsync
 
@@ -37,7 +44,7 @@ Public Class ViesBedrijfsgegevens
 
         ' VIES uses EL for Greece instead of the ISO code GR.
         Dim viesLand = If(r.Landcode = "GR", "EL", r.Landcode)
-        Dim url = String.Format(CultureInfo.InvariantCulture, Adres, viesLand, Uri.EscapeDataString(nummer.Substring(2)))
+        Dim url = String.Format(CultureInfo.InvariantCulture, _adres, viesLand, Uri.EscapeDataString(nummer.Substring(2)))
 
         For poging = 1 To 4
             Dim json As JsonElement
