@@ -11,3 +11,8 @@ INSERT INTO taltenix."system" (name, country) VALUES ('Demobedrijf', 1);
 -- TaltenixWachtwoord.Versleuteld("admin")
 INSERT INTO taltenix_sys."user" (id, login, name, password, administrator, fl_active, "language", "group")
 VALUES (1, 'admin', 'Beheerder', '(9,', 1, 1, 1, 0);
+
+-- issue 29: the TaltenixMobile sync tool's sign-in in this database (only ever read by the program; the host's
+-- sync tool writes it), for the stand-in's company DEMO of stubs/Webdiensten/Data/klanten.csv
+INSERT INTO taltenix.settings (setting_key, setting_value, ts_crea, user_crea)
+VALUES ('PrivoNix.Uren.Synctool', '{"Bedrijf":"DEMO","Sleutel":"DEMO-7F3K-22QX","Gebruiker":"sync","Wachtwoord":"Sync!2026"}', now(), 'sync');
