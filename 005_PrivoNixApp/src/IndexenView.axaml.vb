@@ -69,9 +69,9 @@ Public Class IndexenView
             r.IsEnabled = mag
         Next
         _grid.Columns.Add(Kolom.Tekst("Maand", "Naam", 160))
-        _grid.Columns.Add(Kolom.Bewerkbaar("Loonindex s (€/u)", "S", 160))
-        _grid.Columns.Add(Kolom.Bewerkbaar("I-2021", "I2021", 130))
-        _grid.Columns.Add(Kolom.Bewerkbaar("I (oud, tot 2022)", "I", 150))
+        _grid.Columns.Add(Kolom.Bewerkbaar("Loonindex s (€/u)", "StandardValue", 160))
+        _grid.Columns.Add(Kolom.Bewerkbaar("I-2021", "Value2021", 130))
+        _grid.Columns.Add(Kolom.Bewerkbaar("I (oud, tot 2022)", "InstrumentValue", 150))
         _grid.Columns.Add(Kolom.Lang("", "Bron", 120))
         _reeksGrid.Columns.Add(Kolom.Tekst("Maand", "Naam", 160))
         _reeksGrid.Columns.Add(Kolom.Bewerkbaar("Waarde", "Waarde", 160))
