@@ -1,4 +1,4 @@
-' Stand-in for the vendor's Peppol access point (token, invoice and credit-note upload and status, receiver
+' Stand-in for the vendor's Peppol access point (token from getlogontoken?login=&password=, invoice and credit-note upload and status, receiver
 ' lookup, error explanation), not that service. An upload is parsed as UBL 2.1 and checked against a set of the
 ' EN 16931 / Peppol BIS rules; what breaks one ends as "send-error" with its codes. Accounts: Data/klanten.csv;
 ' receivers on Peppol: the companies of Data/bedrijven.csv. Documents are kept in peppol.json.
@@ -30,7 +30,7 @@ Public Class Peppol
 
     Public Async Function BehandelAsync(ctx As HttpListenerContext, pad As String) As Task Implements IDienst.BehandelAsync
         Dim q = Http.Query(ctx)
-        If pad = "token" Then
+        If pad = "getlogontoken" Then
             Dim klant = Klanten.Aanmelding(q("login"), q("password"))
             If klant Is Nothing Then
                 Await Http.TekstAsync(ctx, 401, "")
@@ -133,8 +133,10 @@ Public Class Peppol
         End If
         Dim ubl = vraag.Root.Element("ubl")?.Elements().FirstOrDefault()
         Dim nummer = If(ubl Is Nothing, "", Waarde(ubl, "ID"))
-        Dim kop = If(frans, $"Peppol a refusé le document {nummer} :", $"Peppol weigerde document {nummer}:")
-        Await Http.TekstAsync(ctx, 200, kop & vbLf & String.Join(vbLf, codes.Select(Function(c) $"- {c}: {If(frans, Regels(c).Fr, Regels(c).Nl)}")))
+        Dim kop = If(frans, $"Peppol a refusé le document {nummer}", $"Peppol weigerde document {nummer}")
+        ' The program opens the explanation as an HTML page.
+        Await Http.TekstAsync(ctx, 200, $"<!DOCTYPE html><html><head><meta charset=""utf-8""><title>{kop}</title></head><body><h2>{kop}</h2><ul>" &
+            String.Concat(codes.Select(Function(c) $"<li><b>{c}</b>: {WebUtility.HtmlEncode(If(frans, Regels(c).Fr, Regels(c).Nl))}</li>")) & "</ul></body></html>", "text/html; charset=utf-8")
     End Function
 
     Public Shared Function LeesXml(tekst As String, ByRef melding As String) As XDocument
