@@ -67,7 +67,7 @@ Public Class TaltenixMobile
             Case "planning"
                 For Each a In Opslag.Lijst("afspraken").Where(Function(x) CStr(x("bedrijf")) = bedrijf AndAlso Moment(CStr(x("van")), "van") < tot AndAlso Moment(CStr(x("tot")), "tot") >= vanaf)
                     Dim m = Medewerker(bedrijf, CStr(a("medewerker")))
-                    Dim label = Van("label", bedrijf).FirstOrDefault(Function(l) l("id") = CStr(a("label")))
+                    Dim label = Van("label", bedrijf).FirstOrDefault(Function(l) l("id") = a("label").ToString())
                     rijen.Add(New JsonObject From {
                         {"Id", CInt(a("id"))}, {"CloudMedewerker", CInt(m("id"))}, {"Werknemer", m("naam")}, {"MedewerkerId", Erp(m)}, {"Firma", 0},
                         {"Van", CStr(a("van"))}, {"Tot", CStr(a("tot"))}, {"HeleDag", CBool(a("heledag"))}, {"Onderwerp", CStr(a("onderwerp"))},
