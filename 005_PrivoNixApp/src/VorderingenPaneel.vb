@@ -369,7 +369,7 @@ Public Class VorderingenPaneel
                                       Dim datum = If(offerteMaand.SelectedDate, Date.Today)
                                       Dim loonReeks = GekozenLoonReeks(kwartaalKeuze)
                                       Dim gevonden As New List(Of String), ontbrekend As New List(Of String)
-                                      For Each w In vakken.Where(Function(x) x.Item1.Soort = FormuleVeldSoort.Getal AndAlso x.Item1.Reeks <> "").ToList
+                                      For Each w In vakken.Where(Function(x) x.Item1.Soort = FormuleVeldSoort.Basis AndAlso x.Item1.Reeks <> "").ToList
                                           Dim reeks = If(w.Item1.Reeks = "LOON", loonReeks.Code, w.Item1.Reeks)
                                           Dim maand = datum.AddMonths(w.Item1.MaandVerschuiving)
                                           Dim waarde = Await _diensten.Vorderingen.ReeksWaardeAsync(reeks, maand.Year, maand.Month)
