@@ -36,8 +36,8 @@ Public Class Handtekeningen
                         pdf = Convert.FromBase64String(If(f("pdf"), ""))
                     Catch ex As FormatException
                     End Try
-                    If pdf Is Nothing OrElse pdf.Length < 5 OrElse Encoding.ASCII.GetString(pdf, 0, 5) <> "%PDF-" Then Return2(ctx, 400, "Geen PDF meegestuurd.") : Return
-                    If If(f("document"), "") = "" Then Return2(ctx, 400, "Geen document.") : Return
+                    If pdf Is Nothing OrElse pdf.Length < 5 OrElse Encoding.ASCII.GetString(pdf, 0, 5) <> "%PDF-" Then Weiger(ctx, 400, "Geen PDF meegestuurd.") : Return
+                    If If(f("document"), "") = "" Then Weiger(ctx, 400, "Geen document.") : Return
                     Dim dagen = Math.Max(1, Math.Min(365, If(Integer.TryParse(f("dagen"), Nothing), CInt(f("dagen")), 30)))
                     Dim a As New JsonObject From {
                         {"token", Convert.ToHexString(Security.Cryptography.RandomNumberGenerator.GetBytes(16)).ToLowerInvariant()},
@@ -59,7 +59,7 @@ Public Class Handtekeningen
                     Next
                 Case "opgehaald", "intrekken"
                     Dim a = van(f("token"))
-                    If a Is Nothing Then Return2(ctx, 404, "Onbekende token.") : Return
+                    If a Is Nothing Then Weiger(ctx, 404, "Onbekende token.") : Return
                     If f("actie") = "opgehaald" Then a("opgehaald") = Date.Now.ToString(Tijd)
                     If f("actie") = "intrekken" AndAlso CInt(a("status")) = 0 Then
                         a("status") = 3
@@ -67,14 +67,14 @@ Public Class Handtekeningen
                     End If
                     rijen.Add(New JsonObject From {{"token", f("token")}, {"status", CInt(a("status"))}})
                 Case Else
-                    Return2(ctx, 400, "Onbekende actie: " & f("actie")) : Return
+                    Weiger(ctx, 400, "Onbekende actie: " & f("actie")) : Return
             End Select
             Opslag.Bewaar()
         End SyncLock
         Await Http.JsonAsync(ctx, 200, New JsonObject From {{"ok", True}, {"rows", rijen}})
     End Function
 
-    Private Shared Sub Return2(ctx As HttpListenerContext, status As Integer, fout As String)
+    Private Shared Sub Weiger(ctx As HttpListenerContext, status As Integer, fout As String)
         Http.JsonAsync(ctx, status, New JsonObject From {{"ok", False}, {"error", fout}}).Wait()
     End Sub
 
