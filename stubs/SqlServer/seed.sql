@@ -130,3 +130,8 @@ INSERT INTO taltenix.report (report, "language", "default", type, path, file, pr
  (98, 1, 1, 1, '', 'vorderingstotaal.rpt', 0, 1), (141, 1, 1, 1, '', 'vorderingstotaal.rpt', 0, 1),
  (162, 1, 1, 1, '', 'vorderingstotaal.rpt', 0, 1), (31, 1, 1, 1, '', 'vorderingstotaalalle.rpt', 0, 1),
  (72, 1, 1, 1, '', 'vorderingstotaalalle.rpt', 0, 1);
+
+-- issue 29: the TaltenixMobile sync tool's sign-in in this database (only ever read by the program; the host's
+-- sync tool writes it), for the stand-in's company DEMO of stubs/Webdiensten/Data/klanten.csv
+INSERT INTO taltenix.settings (setting_key, setting_value, ts_crea, user_crea)
+VALUES ('PrivoNix.Uren.Synctool', '{"Bedrijf":"DEMO","Sleutel":"DEMO-7F3K-22QX","Gebruiker":"sync","Wachtwoord":"Sync!2026"}', now(), 'sync');
