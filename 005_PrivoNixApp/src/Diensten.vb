@@ -879,7 +879,7 @@ Public Class Diensten
             _hubspotToken = instellingen.HubspotToken()
             ' The token is read from the field on each call, not captured once here.
             ' LaadExtensiesAsync can later replace it or remove the link.
-            _hubspot = New Data.Relaties.HubspotKoppeling(Function() _hubspotToken, Nothing)
+            _hubspot = New Data.Relaties.HubspotKoppeling(Function() _hubspotToken, Nothing, instellingen.HubspotUrl)
         End If
 
         ' Bedrijfsinstellingen must exist before Kbo (834) and Dashboards (900). Both receive the
@@ -901,7 +901,7 @@ Public Class Diensten
             ' These lambdas read Instellingen.Huidig at call time, not the instellingen passed to
             ' this constructor. A later change to the current settings is picked up without
             ' rebuilding the link.
-            _Slack = New Data.Relaties.SlackKoppeling(Function() PrivoNix.App.Instellingen.Huidig.SlackToken(), Function() PrivoNix.App.Instellingen.Huidig.SlackWebhook(), Nothing)
+            _Slack = New Data.Relaties.SlackKoppeling(Function() PrivoNix.App.Instellingen.Huidig.SlackToken(), Function() PrivoNix.App.Instellingen.Huidig.SlackWebhook(), Nothing) With {.Adres = PrivoNix.App.Instellingen.Huidig.SlackUrl}
         End If
 
         _Offertes = New Data.Offertes.SqlOffertes(Database)
@@ -1093,7 +1093,7 @@ Public Class Diensten
             _hubspotToken = ""
         ElseIf lokaalToken <> _hubspotToken OrElse _hubspot Is Nothing Then
             _hubspotToken = lokaalToken
-            _hubspot = New Data.Relaties.HubspotKoppeling(Function() _hubspotToken, Nothing)
+            _hubspot = New Data.Relaties.HubspotKoppeling(Function() _hubspotToken, Nothing, Instellingen.HubspotUrl)
         End If
     End Function
 

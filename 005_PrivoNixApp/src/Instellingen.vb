@@ -79,6 +79,8 @@ Public Class Instellingen
         Public Property TokenVersleuteld As String = ""
     End Class
     Public Property HubspotPerBedrijf As Dictionary(Of String, HubspotBedrijf) = New Dictionary(Of String, HubspotBedrijf)
+    ''' <summary>Adres van de HubSpot-API; leeg: api.hubapi.com.</summary>
+    Public Property HubspotUrl As String = ""
 
     ''' <summary>De vlakke HubSpot-velden van vroeger; bij het laden overgezet naar <see cref="HubspotPerBedrijf"/>.</summary>
     Public Property HubspotAan As Boolean
@@ -114,6 +116,8 @@ Public Class Instellingen
     Public Property SlackAan As Boolean
     Public Property SlackTokenVersleuteld As String = ""
     Public Property SlackWebhookVersleuteld As String = ""
+    ''' <summary>Adres van Slack (Web-API onder api/, webhooks onder hooks/); leeg: slack.com.</summary>
+    Public Property SlackUrl As String = ""
     Public Function SlackToken() As String
         Return If(SlackTokenVersleuteld <> "", Ontsleutel(SlackTokenVersleuteld), "")
     End Function

@@ -400,7 +400,7 @@ Partial Public Class InstellingenView
         Return New PrivoNix.Data.Relaties.SlackKoppeling(
             Function() uitScherm.SlackToken,
             Function() uitScherm.SlackWebhook,
-            Nothing)
+            Nothing) With {.Adres = uitScherm.SlackUrl}
     End Function
 
     ''' <summary>

@@ -41,12 +41,15 @@ Namespace Relaties
             "subject", "content", "hs_pipeline", "hs_pipeline_stage", "hs_ticket_priority",
             "createdate", "hs_lastmodifieddate", "hubspot_owner_id"}
 
-        Public Sub New(token As Func(Of String), Optional handler As HttpMessageHandler = Nothing)
+        ''' <param name="adres">Het adres van de HubSpot-API; leeg is api.hubapi.com.</param>
+        Public Sub New(token As Func(Of String), Optional handler As HttpMessageHandler = Nothing, Optional adres As String = "")
             _token = token
             Dim client As HttpClient
             If handler IsNot Nothing Then
                 client = New HttpClient(handler)
                 client.BaseAddress = New Uri("https://api.hubapi.com/")
+            ElseIf Not String.IsNullOrWhiteSpace(adres) Then
+                client = New HttpClient With {.Timeout = Standaard.Timeout, .BaseAddress = New Uri(adres.Trim().TrimEnd("/"c) & "/")}
             Else
                 client = Standaard
             End If

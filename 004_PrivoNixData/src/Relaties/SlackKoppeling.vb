@@ -23,6 +23,21 @@ Public Class SlackKoppeling
     Private ReadOnly _token As Func(Of String)
     Private ReadOnly _webhook As Func(Of String)
 
+    ''' <summary>Het adres van Slack; leeg is slack.com (Web-API) en hooks.slack.com (webhooks).</summary>
+    Public Property Adres As String = ""
+
+    Private ReadOnly Property ApiAdres As String
+        Get
+            Return If(String.IsNullOrWhiteSpace(Adres), "https://slack.com/api/", Adres.Trim().TrimEnd("/"c) & "/api/")
+        End Get
+    End Property
+
+    Private ReadOnly Property WebhookAdres As String
+        Get
+            Return If(String.IsNullOrWhiteSpace(Adres), "https://hooks.slack.com/", Adres.Trim().TrimEnd("/"c) & "/hooks/")
+        End Get
+    End Property
+
     ''' <summary>Aan of uit te klikken: is er een token ingevuld?</summary>
     Public ReadOnly Property HeeftToken As Boolean Implements ISlack.HeeftToken
         Get
@@ -168,7 +183,7 @@ Public Class SlackKoppeling
         If String.IsNullOrWhiteSpace(token) Then
             Throw New SlackFout("geen_token", "Er is nog geen Slack-token ingevuld (Instellingen).")
         End If
-        Using verzoek As New HttpRequestMessage(HttpMethod.Post, "https://slack.com/api/" & methode)
+        Using verzoek As New HttpRequestMessage(HttpMethod.Post, ApiAdres & methode)
             verzoek.Headers.Authorization = New AuthenticationHeaderValue("Bearer", token.Trim())
             If json IsNot Nothing Then
                 ' When json is given, velden is ignored. With neither, an empty form body is sent.
@@ -357,10 +372,10 @@ Public Class SlackKoppeling
         ' Appending "" turns Nothing into "" before Trim.
         Dim url = (_webhook() & "").Trim()
         If url = "" Then Return "Er is geen Slack-webhook ingevuld (Instellingen)."
-        ' The comparison is ordinal and ignores case, so only hooks.slack.com addresses are posted
-        ' to.
-        If Not url.StartsWith("https://hooks.slack.com/", StringComparison.OrdinalIgnoreCase) Then
-            Return "De webhook moet met https://hooks.slack.com/ beginnen."
+        ' The comparison is ordinal and ignores case, so only webhook addresses of the Slack in use
+        ' are posted to.
+        If Not url.StartsWith(WebhookAdres, StringComparison.OrdinalIgnoreCase) Then
+            Return $"De webhook moet met {WebhookAdres} beginnen."
         End If
         Try
             Using content As New StringContent(JsonSerializer.Serialize(New With {.text = tekst}),
