@@ -167,6 +167,7 @@ Public Class BillitStekker : Inherits StekkerBasis
 				New PakketVeld With {.Sleutel = "billit.apikey", .Label = "API-sleutel", .Geheim = True, .Uitleg = "De API-sleutel uit Billit (gaat mee als header 'apikey')."},
 				New PakketVeld With {.Sleutel = "billit.partyid", .Label = "Party-ID", .Uitleg = "Het bedrijf in Billit (header 'partyID')."},
 				New PakketVeld With {.Sleutel = "billit.sandbox", .Label = "Sandbox (testomgeving van Billit)", .JaNee = True, .Standaard = "1", .Uitleg = "Aan: api.sandbox.billit.be (test). Uit: api.billit.be (echt). Staat standaard aan, zoals in TaltenixAccountingLink."},
+				New PakketVeld With {.Sleutel = "billit.url", .Label = "Adres van Billit", .Uitleg = "Leeg: het vaste adres volgens de sandbox-keuze."},
 				New PakketVeld With {.Sleutel = "billit.maanden", .Label = "Aantal maanden terug in de lijsten", .Standaard = "3", .Uitleg = "Zoals 'Default period' in TaltenixAccountingLink; een datum die je in het scherm kiest, gaat voor."}
 			}
 		}
@@ -184,6 +185,8 @@ Public Class BillitStekker : Inherits StekkerBasis
 	''' </summary>
 	Friend ReadOnly Property BasisUrl As String
 		Get
+			Dim adres As String = Ctx.Waarde("billit.url", "").Trim().TrimEnd("/"c)
+			If adres <> "" Then Return adres
 			Dim waarde As String = Ctx.Waarde("billit.sandbox", "1").Trim().ToLowerInvariant()
 			If waarde = "0" OrElse waarde = "false" OrElse waarde = "nee" Then
 				Return "https://api.billit.be"
