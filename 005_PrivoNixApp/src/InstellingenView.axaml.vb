@@ -190,7 +190,9 @@ Partial Public Class InstellingenView
             Async Sub()
                 Await Donker.TestNaarState(New HashSet(Of String) From {"TxtSlackToken", "TxtSlackWebhook"},
                     Async Function(p)
-                        Await SlackVanScherm().TestAsync()
+                        ' TestAsync gives its outcome back instead of throwing; a refusal is shown as a failure.
+                        Dim uitkomst = Await SlackVanScherm().TestAsync()
+                        If Not uitkomst.ok Then Throw New InvalidOperationException(uitkomst.fout)
                     End Function)
             End Sub
         AddHandler Me.FindControl(Of Button)("BtnSlackMeldingen").Click,

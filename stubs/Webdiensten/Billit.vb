@@ -25,13 +25,13 @@ Public Class Billit
                 antwoord = Account(lichaam, status)
             Else
                 Dim account = _opslag.Lijst("accounts").OfType(Of JsonObject)().FirstOrDefault(
-                    Function(a) CStr(a("apikey")) = ctx.Request.Headers("apikey") & "")
-                If account Is Nothing OrElse CStr(account("partyID")) <> (ctx.Request.Headers("partyID") & "").Trim() Then
+                    Function(a) Tx(a("apikey")) = ctx.Request.Headers("apikey") & "")
+                If account Is Nothing OrElse Tx(account("partyID")) <> (ctx.Request.Headers("partyID") & "").Trim() Then
                     status = 401
                     antwoord = Fout("Unauthorized", "De API-sleutel of de partyID is ongeldig.")
                 Else
                     Try
-                        antwoord = Api(ctx, pad, CStr(account("partyID")), lichaam, status)
+                        antwoord = Api(ctx, pad, Tx(account("partyID")), lichaam, status)
                     Catch ex As ArgumentException
                         status = 400
                         antwoord = Fout("BadRequest", ex.Message)
@@ -41,6 +41,11 @@ Public Class Billit
             _opslag.Bewaar()
         End SyncLock
         Await JsonAsync(ctx, status, antwoord)
+    End Function
+
+    ''' <summary>A JSON value as text (a string, number or boolean alike); Nothing when absent.</summary>
+    Private Shared Function Tx(n As JsonNode) As String
+        Return n?.ToString()
     End Function
 
     Private Shared Function Fout(code As String, tekst As String) As JsonObject
@@ -120,7 +125,7 @@ Public Class Billit
     Private Function Api(ctx As HttpListenerContext, pad As String, eigenaar As String, b As JsonNode, ByRef status As Integer) As JsonNode
         Dim d = pad.TrimEnd("/"c).Split("/"c)
         Dim methode = ctx.Request.HttpMethod
-        Dim Eigen = Function(n As String) _opslag.Lijst(n).OfType(Of JsonObject)().Where(Function(o) CStr(o("Eigenaar")) = eigenaar).ToList()
+        Dim Eigen = Function(n As String) _opslag.Lijst(n).OfType(Of JsonObject)().Where(Function(o) Tx(o("Eigenaar")) = eigenaar).ToList()
         If d.Length = 2 AndAlso d(0) = "v1" AndAlso (d(1) = "orders" OrElse d(1) = "parties") Then
             If methode = "POST" Then
                 If b Is Nothing Then Throw New ArgumentException("Lege aanvraag.")
@@ -131,7 +136,7 @@ Public Class Billit
                 Select(Function(o) CType(Toon(o), JsonNode)).ToList()
             Return Pagina(ctx, lijst)
         ElseIf d.Length = 3 AndAlso d(0) = "v1" AndAlso methode = "GET" Then
-            Dim o = Eigen(d(1)).FirstOrDefault(Function(x) CStr(x(If(d(1) = "orders", "OrderID", If(d(1) = "parties", "PartyID", "FileID")))) = d(2))
+            Dim o = Eigen(d(1)).FirstOrDefault(Function(x) Tx(x(If(d(1) = "orders", "OrderID", If(d(1) = "parties", "PartyID", "FileID")))) = d(2))
             If o Is Nothing Then status = 404 : Return Fout("NotFound", $"{d(1)} {d(2)} bestaat niet.")
             Return Toon(o)
         End If
@@ -150,7 +155,7 @@ Public Class Billit
         Dim f As New JsonObject From {{"FileID", Guid.NewGuid().ToString()}, {"FileName", naam}, {"MimeType",
             If(naam.ToLowerInvariant().EndsWith(".pdf"), "application/pdf", "application/octet-stream")}, {"FileContent", Convert.ToBase64String(bytes)}, {"Eigenaar", eigenaar}}
         _opslag.Lijst("files").Add(f)
-        Return New JsonObject From {{"FileID", CStr(f("FileID"))}, {"FileName", naam}}
+        Return New JsonObject From {{"FileID", Tx(f("FileID"))}, {"FileName", naam}}
     End Function
 
     Private Function NieuwePartij(p As JsonObject, eigenaar As String) As JsonNode
@@ -163,7 +168,7 @@ Public Class Billit
         If partij("DisplayName") Is Nothing Then partij("DisplayName") = partij("Name").ToString()
         Dim btw = partij("VATNumber")?.ToString()
         If Not String.IsNullOrEmpty(btw) AndAlso _opslag.Lijst("parties").OfType(Of JsonObject)().Any(
-            Function(x) CStr(x("Eigenaar")) = eigenaar AndAlso CStr(x("VATNumber")) = btw AndAlso CStr(x("PartyType")) = CStr(partij("PartyType"))) Then
+            Function(x) Tx(x("Eigenaar")) = eigenaar AndAlso Tx(x("VATNumber")) = btw AndAlso Tx(x("PartyType")) = Tx(partij("PartyType"))) Then
             Throw New ArgumentException($"Er bestaat al een partij met btw-nummer {btw}.")
         End If
         partij("PartyID") = NieuwId("partij")
@@ -179,14 +184,14 @@ Public Class Billit
         Dim datum As Date
         If Not Date.TryParse(Tekst("OrderDate"), CultureInfo.InvariantCulture, DateTimeStyles.None, datum) Then Throw New ArgumentException("OrderDate is verplicht.")
         If Tekst("OrderNumber") = "" Then Throw New ArgumentException("OrderNumber is verplicht.")
-        If _opslag.Lijst("orders").OfType(Of JsonObject)().Any(Function(x) CStr(x("Eigenaar")) = eigenaar AndAlso
-                CStr(x("OrderDirection")) = Tekst("OrderDirection") AndAlso CStr(x("OrderType")) = Tekst("OrderType") AndAlso CStr(x("OrderNumber")) = Tekst("OrderNumber")) Then
+        If _opslag.Lijst("orders").OfType(Of JsonObject)().Any(Function(x) Tx(x("Eigenaar")) = eigenaar AndAlso
+                Tx(x("OrderDirection")) = Tekst("OrderDirection") AndAlso Tx(x("OrderType")) = Tekst("OrderType") AndAlso Tx(x("OrderNumber")) = Tekst("OrderNumber")) Then
             Throw New ArgumentException($"Er bestaat al een {Tekst("OrderType")} met nummer {Tekst("OrderNumber")}.")
         End If
         ' The counterparty: CustomerID names an existing party, else CounterParty is made a party.
         Dim partij As JsonObject
         If o("CustomerID") IsNot Nothing Then
-            partij = _opslag.Lijst("parties").OfType(Of JsonObject)().FirstOrDefault(Function(x) CStr(x("Eigenaar")) = eigenaar AndAlso CStr(x("PartyID")) = Tekst("CustomerID"))
+            partij = _opslag.Lijst("parties").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("Eigenaar")) = eigenaar AndAlso Tx(x("PartyID")) = Tekst("CustomerID"))
             If partij Is Nothing Then Throw New ArgumentException($"CustomerID {Tekst("CustomerID")} bestaat niet.")
         ElseIf TypeOf o("CounterParty") Is JsonObject Then
             Dim cp = o("CounterParty").AsObject()

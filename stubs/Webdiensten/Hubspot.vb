@@ -40,13 +40,18 @@ Public Class Hubspot
         Await JsonAsync(ctx, status, If(antwoord, New JsonObject()))
     End Function
 
+    ''' <summary>A JSON value as text (a string, number or boolean alike); Nothing when absent.</summary>
+    Private Shared Function Tx(n As JsonNode) As String
+        Return n?.ToString()
+    End Function
+
     Private Shared Function Fout(tekst As String, soort As String) As JsonObject
         Return New JsonObject From {{"status", "error"}, {"message", tekst}, {"category", soort}, {"correlationId", Guid.NewGuid().ToString()}}
     End Function
 
     Private Function Aangemeld(ctx As HttpListenerContext) As Boolean
         Dim kop = ctx.Request.Headers("Authorization") & ""
-        Return kop.StartsWith("Bearer ") AndAlso _opslag.Lijst("tokens").Any(Function(t) CStr(t) = kop.Substring(7).Trim())
+        Return kop.StartsWith("Bearer ") AndAlso _opslag.Lijst("tokens").Any(Function(t) Tx(t) = kop.Substring(7).Trim())
     End Function
 
     Private Function NieuwId() As Long
@@ -81,21 +86,21 @@ Public Class Hubspot
                 Dim ticket = Zoek(Tekst("ticketId"))
                 Dim rekening = _opslag.Lijst("kanaalrekeningen").FirstOrDefault()
                 If ticket Is Nothing OrElse rekening Is Nothing OrElse Tekst("van") = "" Then status = 404 : Return Fout("ticket not found", "OBJECT_NOT_FOUND")
-                Dim draad = _opslag.Lijst("draden").OfType(Of JsonObject)().FirstOrDefault(Function(d) CStr(d("associatedTicketId")) = Tekst("ticketId"))
+                Dim draad = _opslag.Lijst("draden").OfType(Of JsonObject)().FirstOrDefault(Function(d) Tx(d("associatedTicketId")) = Tekst("ticketId"))
                 If draad Is Nothing Then
                     draad = New JsonObject From {{"id", NieuwId().ToString()}, {"status", "OPEN"}, {"associatedTicketId", Tekst("ticketId")},
-                        {"originalChannelId", CStr(rekening("channelId"))}, {"originalChannelAccountId", CStr(rekening("id"))},
+                        {"originalChannelId", Tx(rekening("channelId"))}, {"originalChannelAccountId", Tx(rekening("id"))},
                         {"createdAt", Nu()}, {"latestMessageTimestamp", Nu()}, {"berichten", New JsonArray()}}
                     _opslag.Lijst("draden").Add(draad)
                 End If
                 Dim bericht As New JsonObject From {{"id", Guid.NewGuid().ToString("N")}, {"type", "MESSAGE"}, {"direction", "INCOMING"},
                     {"createdAt", Nu()}, {"subject", Tekst("onderwerp")}, {"text", Tekst("tekst")}, {"richText", "<p>" & Tekst("tekst") & "</p>"},
-                    {"channelId", CStr(rekening("channelId"))}, {"channelAccountId", CStr(rekening("id"))},
+                    {"channelId", Tx(rekening("channelId"))}, {"channelAccountId", Tx(rekening("id"))},
                     {"senders", New JsonArray(Adres("", Tekst("naam"), Tekst("van")))},
-                    {"recipients", New JsonArray(Adres("TO", "Support", CStr(rekening("deliveryIdentifier")("value"))))}, {"attachments", New JsonArray()}}
+                    {"recipients", New JsonArray(Adres("TO", "Support", Tx(rekening("deliveryIdentifier")("value"))))}, {"attachments", New JsonArray()}}
                 draad("berichten").AsArray().Add(bericht)
                 draad("latestMessageTimestamp") = Nu()
-                Return New JsonObject From {{"threadId", CStr(draad("id"))}}
+                Return New JsonObject From {{"threadId", Tx(draad("id"))}}
         End Select
         status = 404
         Return Fout("unknown", "OBJECT_NOT_FOUND")
@@ -138,7 +143,7 @@ Public Class Hubspot
 
     Private Function Zoek(id As String, Optional soort As String = Nothing) As JsonObject
         Return _opslag.Lijst("objecten").OfType(Of JsonObject)().
-            FirstOrDefault(Function(o) CStr(o("id")) = id AndAlso (soort Is Nothing OrElse CStr(o("soort")) = soort))
+            FirstOrDefault(Function(o) Tx(o("id")) = id AndAlso (soort Is Nothing OrElse Tx(o("soort")) = soort))
     End Function
 
     ''' <summary>An object as HubSpot shows it: the asked properties (null when unset) plus the standard ones.</summary>
@@ -148,14 +153,14 @@ Public Class Hubspot
         For Each n In {"createdate", "hs_lastmodifieddate", "hs_object_id"}.Concat(If(gevraagd, {})).Distinct()
             props(n) = If(p(n)?.DeepClone(), Nothing)
         Next
-        Return New JsonObject From {{"id", CStr(o("id"))}, {"properties", props}, {"createdAt", p("createdate").DeepClone()},
+        Return New JsonObject From {{"id", Tx(o("id"))}, {"properties", props}, {"createdAt", p("createdate").DeepClone()},
             {"updatedAt", p("hs_lastmodifieddate").DeepClone()}, {"archived", False}}
     End Function
 
     Private Shared Function Namen(n As JsonNode) As List(Of String)
         If n Is Nothing Then Return New List(Of String)
-        If TypeOf n Is JsonArray Then Return n.AsArray().Select(Function(x) CStr(x)).ToList()
-        Return CStr(n).Split(","c, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries).ToList()
+        If TypeOf n Is JsonArray Then Return n.AsArray().Select(Function(x) Tx(x)).ToList()
+        Return Tx(n).Split(","c, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries).ToList()
     End Function
 
     Private Function Api(methode As String, pad As String, q As Specialized.NameValueCollection, b As JsonNode, ByRef status As Integer) As JsonNode
@@ -163,7 +168,7 @@ Public Class Hubspot
         If pad = "account-info/v3/details" Then
             Return New JsonObject From {{"portalId", _opslag.Data("portalId").DeepClone()}, {"timeZone", "Europe/Brussels"}, {"companyCurrency", "EUR"}}
         ElseIf pad = "crm/v3/owners" Then
-            Dim alle = _opslag.Lijst("eigenaars").OfType(Of JsonObject)().Where(Function(o) CStr(o("archived")).ToLower() = If(q("archived"), "false")).ToList()
+            Dim alle = _opslag.Lijst("eigenaars").OfType(Of JsonObject)().Where(Function(o) Tx(o("archived")).ToLower() = If(q("archived"), "false")).ToList()
             Return Pagina(alle.Select(Function(o) o.DeepClone()).ToList(), q("after"), If(q("limit"), "100"))
         ElseIf d.Length = 4 AndAlso pad.StartsWith("crm/v3/pipelines/") Then
             Dim p = _opslag.Data("pijplijnen")?(d(3))
@@ -179,8 +184,8 @@ Public Class Hubspot
             ' crm/v4/associations/{van}/{naar}/batch/read
             Dim res As New JsonArray
             For Each i In b("inputs").AsArray()
-                Dim lijst As New JsonArray(Koppelingen(CStr(i("id")), d(4)).Select(Function(x) CType(Koppelregel(x), JsonNode)).ToArray())
-                If lijst.Count > 0 Then res.Add(New JsonObject From {{"from", New JsonObject From {{"id", CStr(i("id"))}}}, {"to", lijst}})
+                Dim lijst As New JsonArray(Koppelingen(Tx(i("id")), d(4)).Select(Function(x) CType(Koppelregel(x), JsonNode)).ToArray())
+                If lijst.Count > 0 Then res.Add(New JsonObject From {{"from", New JsonObject From {{"id", Tx(i("id"))}}}, {"to", lijst}})
             Next
             Return New JsonObject From {{"status", "COMPLETE"}, {"results", res}}
         ElseIf pad.StartsWith("conversations/v3/conversations/") Then
@@ -199,7 +204,7 @@ Public Class Hubspot
     Private Function Koppelingen(id As String, naar As String) As List(Of String)
         Dim uit As New List(Of String)
         For Each k In _opslag.Lijst("koppelingen").OfType(Of JsonObject)()
-            Dim ander = If(CStr(k("a")) = id, CStr(k("b")), If(CStr(k("b")) = id, CStr(k("a")), Nothing))
+            Dim ander = If(Tx(k("a")) = id, Tx(k("b")), If(Tx(k("b")) = id, Tx(k("a")), Nothing))
             If ander IsNot Nothing AndAlso Zoek(ander, naar) IsNot Nothing AndAlso Not uit.Contains(ander) Then uit.Add(ander)
         Next
         Return uit
@@ -217,7 +222,7 @@ Public Class Hubspot
     Private Function Objecten(methode As String, d As String(), q As Specialized.NameValueCollection, b As JsonNode, ByRef status As Integer) As JsonNode
         Dim soort = d(0)
         If Not Soorten.Contains(soort) Then Throw New ArgumentException($"Unable to infer object type from: {soort}")
-        Dim alle = _opslag.Lijst("objecten").OfType(Of JsonObject)().Where(Function(o) CStr(o("soort")) = soort).ToList()
+        Dim alle = _opslag.Lijst("objecten").OfType(Of JsonObject)().Where(Function(o) Tx(o("soort")) = soort).ToList()
         If d.Length = 1 AndAlso methode = "POST" Then
             status = 201
             Return Toon(Maak(soort, b), b("properties")?.AsObject().Select(Function(p) p.Key))
@@ -225,17 +230,17 @@ Public Class Hubspot
             Dim gevonden = alle.Where(Function(o) Past(o, b("filterGroups"))).ToList()
             Dim sort = b("sorts")?.AsArray().FirstOrDefault()
             If sort IsNot Nothing Then
-                Dim veld = CStr(sort("propertyName"))
+                Dim veld = Tx(sort("propertyName"))
                 Dim Sleutel = Function(o As JsonObject) Vergelijkbaar(o("properties")(veld)?.ToString())
-                gevonden = If(CStr(sort("direction")) = "DESCENDING", gevonden.OrderByDescending(Sleutel, Vergelijker).ToList(), gevonden.OrderBy(Sleutel, Vergelijker).ToList())
+                gevonden = If(Tx(sort("direction")) = "DESCENDING", gevonden.OrderByDescending(Sleutel, Vergelijker).ToList(), gevonden.OrderBy(Sleutel, Vergelijker).ToList())
             End If
             Dim props = Namen(b("properties"))
-            Return Pagina(gevonden.Select(Function(o) CType(Toon(o, props), JsonNode)).ToList(), CStr(b("after")), If(b("limit")?.ToString(), "10"))
+            Return Pagina(gevonden.Select(Function(o) CType(Toon(o, props), JsonNode)).ToList(), Tx(b("after")), If(b("limit")?.ToString(), "10"))
         ElseIf d.Length = 3 AndAlso d(1) = "batch" AndAlso d(2) = "read" Then
             Dim props = Namen(b("properties"))
             Dim res As New JsonArray
             For Each i In b("inputs").AsArray()
-                Dim o = Zoek(CStr(i("id")), soort)
+                Dim o = Zoek(Tx(i("id")), soort)
                 If o IsNot Nothing Then res.Add(Toon(o, props))
             Next
             Return New JsonObject From {{"status", "COMPLETE"}, {"results", res}}
@@ -267,7 +272,7 @@ Public Class Hubspot
             If Leeg(n) Then Throw New ArgumentException($"Property values were not valid: {{""isValid"":false,""message"":""{n} is required"",""error"":""REQUIRED_FIELD"",""name"":""{n}""}}")
         Next
         If soort = "tickets" Then
-            Dim fase = _opslag.Data("pijplijnen")("tickets").AsArray().SelectMany(Function(x) x("stages").AsArray()).Any(Function(s) CStr(s("id")) = p("hs_pipeline_stage").ToString())
+            Dim fase = _opslag.Data("pijplijnen")("tickets").AsArray().SelectMany(Function(x) x("stages").AsArray()).Any(Function(s) Tx(s("id")) = p("hs_pipeline_stage").ToString())
             If Not fase Then Throw New ArgumentException($"{p("hs_pipeline_stage")} is not a valid pipeline stage ID")
         End If
     End Sub
@@ -282,7 +287,7 @@ Public Class Hubspot
         Controleer(soort, p)
         Dim doelen As New List(Of String)
         For Each a In If(b("associations")?.AsArray(), New JsonArray())
-            Dim doel = CStr(a("to")("id"))
+            Dim doel = Tx(a("to")("id"))
             If Zoek(doel) Is Nothing Then Throw New ArgumentException($"No object found with id {doel} to associate with")
             doelen.Add(doel)
         Next
@@ -299,7 +304,7 @@ Public Class Hubspot
     Private Shared ReadOnly Vergelijker As IComparer(Of Object) = Comparer(Of Object).Create(
         Function(x, y)
             If TypeOf x Is Double AndAlso TypeOf y Is Double Then Return CDbl(x).CompareTo(CDbl(y))
-            Return String.Compare(CStr(x), CStr(y), StringComparison.OrdinalIgnoreCase)
+            Return String.Compare(x.ToString(), y.ToString(), StringComparison.OrdinalIgnoreCase)
         End Function)
 
     ''' <summary>A property's text as something to compare: a number, a date as epoch milliseconds, else the text.</summary>
@@ -318,14 +323,14 @@ Public Class Hubspot
         Dim p = o("properties")
         Return groepen.AsArray().Any(Function(g) g("filters").AsArray().All(
             Function(f)
-                Dim w = p(CStr(f("propertyName")))?.ToString()
+                Dim w = p(Tx(f("propertyName")))?.ToString()
                 Dim waarde = f("value")?.ToString()
                 Dim c = Function() Vergelijker.Compare(Vergelijkbaar(w), Vergelijkbaar(waarde))
-                Select Case CStr(f("operator"))
+                Select Case Tx(f("operator"))
                     Case "EQ" : Return w IsNot Nothing AndAlso c() = 0
                     Case "NEQ" : Return w Is Nothing OrElse c() <> 0
-                    Case "IN" : Return w IsNot Nothing AndAlso f("values").AsArray().Any(Function(x) String.Equals(CStr(x), w, StringComparison.OrdinalIgnoreCase))
-                    Case "NOT_IN" : Return w Is Nothing OrElse Not f("values").AsArray().Any(Function(x) String.Equals(CStr(x), w, StringComparison.OrdinalIgnoreCase))
+                    Case "IN" : Return w IsNot Nothing AndAlso f("values").AsArray().Any(Function(x) String.Equals(Tx(x), w, StringComparison.OrdinalIgnoreCase))
+                    Case "NOT_IN" : Return w Is Nothing OrElse Not f("values").AsArray().Any(Function(x) String.Equals(Tx(x), w, StringComparison.OrdinalIgnoreCase))
                     Case "GT" : Return w IsNot Nothing AndAlso c() > 0
                     Case "GTE" : Return w IsNot Nothing AndAlso c() >= 0
                     Case "LT" : Return w IsNot Nothing AndAlso c() < 0
@@ -341,12 +346,12 @@ Public Class Hubspot
     Private Function Gesprekken(methode As String, d As String(), q As Specialized.NameValueCollection, b As JsonNode, ByRef status As Integer) As JsonNode
         ' d: threads | threads/{id}/messages | channel-accounts/{id}
         If d(0) = "channel-accounts" AndAlso d.Length = 2 Then
-            Dim r = _opslag.Lijst("kanaalrekeningen").OfType(Of JsonObject)().FirstOrDefault(Function(x) CStr(x("id")) = d(1))
+            Dim r = _opslag.Lijst("kanaalrekeningen").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("id")) = d(1))
             If r Is Nothing Then status = 404 : Return Fout("Channel account not found", "OBJECT_NOT_FOUND")
             Return r.DeepClone()
         ElseIf d(0) = "threads" AndAlso d.Length = 1 Then
             Dim draden = _opslag.Lijst("draden").OfType(Of JsonObject)().
-                Where(Function(x) q("associatedTicketId") Is Nothing OrElse CStr(x("associatedTicketId")) = q("associatedTicketId")).
+                Where(Function(x) q("associatedTicketId") Is Nothing OrElse Tx(x("associatedTicketId")) = q("associatedTicketId")).
                 Select(Function(x)
                            Dim t = x.DeepClone().AsObject()
                            t.Remove("berichten")
@@ -354,7 +359,7 @@ Public Class Hubspot
                        End Function).ToList()
             Return Pagina(draden, q("after"), If(q("limit"), "100"))
         ElseIf d(0) = "threads" AndAlso d.Length = 3 AndAlso d(2) = "messages" Then
-            Dim draad = _opslag.Lijst("draden").OfType(Of JsonObject)().FirstOrDefault(Function(x) CStr(x("id")) = d(1))
+            Dim draad = _opslag.Lijst("draden").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("id")) = d(1))
             If draad Is Nothing Then status = 404 : Return Fout($"Thread {d(1)} not found", "OBJECT_NOT_FOUND")
             If methode = "GET" Then
                 Return Pagina(draad("berichten").AsArray().Select(Function(x) x.DeepClone()).ToList(), q("after"), If(q("limit"), "100"))
@@ -372,11 +377,11 @@ Public Class Hubspot
         If Tekst("type") <> "MESSAGE" AndAlso Tekst("type") <> "COMMENT" Then fouten.Add("type must be MESSAGE or COMMENT")
         If Tekst("text") = "" Then fouten.Add("text is required")
         Dim afzender = If(Tekst("senderActorId").StartsWith("A-"), Tekst("senderActorId").Substring(2), "")
-        Dim eigenaar = _opslag.Lijst("eigenaars").OfType(Of JsonObject)().FirstOrDefault(Function(o) CStr(o("userId")) = afzender)
+        Dim eigenaar = _opslag.Lijst("eigenaars").OfType(Of JsonObject)().FirstOrDefault(Function(o) Tx(o("userId")) = afzender)
         If eigenaar Is Nothing Then fouten.Add($"senderActorId {Tekst("senderActorId")} is not a user of this account")
-        Dim rekening = _opslag.Lijst("kanaalrekeningen").OfType(Of JsonObject)().FirstOrDefault(Function(x) CStr(x("id")) = Tekst("channelAccountId"))
+        Dim rekening = _opslag.Lijst("kanaalrekeningen").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("id")) = Tekst("channelAccountId"))
         If Tekst("type") = "MESSAGE" Then
-            If rekening Is Nothing OrElse CStr(rekening("channelId")) <> Tekst("channelId") Then fouten.Add("channelId/channelAccountId do not match a channel account")
+            If rekening Is Nothing OrElse Tx(rekening("channelId")) <> Tekst("channelId") Then fouten.Add("channelId/channelAccountId do not match a channel account")
             If b("recipients") Is Nothing OrElse b("recipients").AsArray().Count = 0 Then fouten.Add("recipients are required")
         End If
         If fouten.Count > 0 Then

@@ -25,7 +25,7 @@ Public Class Slack
 
     Private Function Kanaal(id As String) As JsonObject
         Return _opslag.Lijst("kanalen").OfType(Of JsonObject)().
-            FirstOrDefault(Function(k) CStr(k("id")) = id OrElse CStr(k("name")) = id)
+            FirstOrDefault(Function(k) Tx(k("id")) = id OrElse Tx(k("name")) = id)
     End Function
 
     Private Function NieuwKanaal(naam As String, prive As Boolean) As JsonObject
@@ -38,7 +38,7 @@ Public Class Slack
     End Function
 
     Private Function Gebruiker(naam As String, Optional echteNaam As String = "", Optional bot As Boolean = False) As JsonObject
-        Dim g = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().FirstOrDefault(Function(u) CStr(u("name")) = naam)
+        Dim g = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().FirstOrDefault(Function(u) Tx(u("name")) = naam)
         If g Is Nothing Then
             g = New JsonObject From {{"id", If(bot, "B", "U") & Guid.NewGuid().ToString("N").Substring(0, 9).ToUpperInvariant()},
                 {"name", naam}, {"real_name", If(echteNaam = "", naam, echteNaam)}, {"is_bot", bot},
@@ -56,9 +56,9 @@ Public Class Slack
     Private Function Plaats(k As JsonObject, wie As JsonObject, tekst As String) As JsonObject
         Dim bericht As New JsonObject From {{"type", "message"}, {"ts", Tijdstempel()}, {"text", tekst}}
         If CBool(wie("is_bot")) Then
-            bericht("bot_id") = CStr(wie("id")) : bericht("username") = CStr(wie("real_name"))
+            bericht("bot_id") = Tx(wie("id")) : bericht("username") = Tx(wie("real_name"))
         Else
-            bericht("user") = CStr(wie("id"))
+            bericht("user") = Tx(wie("id"))
         End If
         k("berichten").AsArray().Add(bericht)
         _opslag.Bewaar()
@@ -77,12 +77,12 @@ Public Class Slack
                         Dim k = NieuwKanaal(If(Tekst("kanaal") = "", "algemeen", Tekst("kanaal")), False)
                         Dim token = "xoxb-" & Guid.NewGuid().ToString("N")
                         Dim hook = $"T{Guid.NewGuid().ToString("N").Substring(0, 8)}/B{Guid.NewGuid().ToString("N").Substring(0, 8)}/{Guid.NewGuid():N}".ToUpperInvariant()
-                        _opslag.Lijst("tokens").Add(New JsonObject From {{"token", token}, {"bot", CStr(bot("id"))}})
-                        _opslag.Lijst("webhooks").Add(New JsonObject From {{"pad", hook}, {"kanaal", CStr(k("id"))}, {"bot", CStr(bot("id"))}})
+                        _opslag.Lijst("tokens").Add(New JsonObject From {{"token", token}, {"bot", Tx(bot("id"))}})
+                        _opslag.Lijst("webhooks").Add(New JsonObject From {{"pad", hook}, {"kanaal", Tx(k("id"))}, {"bot", Tx(bot("id"))}})
                         antwoord = New JsonObject From {{"token", token}, {"webhook", $"http://{ctx.Request.Url.Authority}/slack/hooks/" & hook}}
                     End If
                 Case "kanaal"
-                    If Tekst("naam") <> "" Then antwoord = New JsonObject From {{"id", CStr(NieuwKanaal(Tekst("naam"), Tekst("prive") = "true")("id"))}}
+                    If Tekst("naam") <> "" Then antwoord = New JsonObject From {{"id", Tx(NieuwKanaal(Tekst("naam"), Tekst("prive") = "true")("id"))}}
                 Case "bericht"
                     Dim k = Kanaal(Tekst("kanaal"))
                     If k IsNot Nothing Then antwoord = Plaats(k, Gebruiker(If(Tekst("wie") = "", "collega", Tekst("wie"))), Tekst("tekst")).DeepClone().AsObject()
@@ -98,7 +98,7 @@ Public Class Slack
 
     ''' <summary>An incoming webhook: plain-text answers, as Slack gives them.</summary>
     Private Async Function WebhookAsync(ctx As HttpListenerContext, pad As String) As Task
-        Dim hook = _opslag.Lijst("webhooks").OfType(Of JsonObject)().FirstOrDefault(Function(w) "hooks/" & CStr(w("pad")) = pad)
+        Dim hook = _opslag.Lijst("webhooks").OfType(Of JsonObject)().FirstOrDefault(Function(w) "hooks/" & Tx(w("pad")) = pad)
         If hook Is Nothing Then
             Await TekstAsync(ctx, 404, "no_service")
             Return
@@ -118,8 +118,8 @@ Public Class Slack
             Return
         End If
         SyncLock _opslag
-            Dim bot = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().First(Function(u) CStr(u("id")) = CStr(hook("bot")))
-            Plaats(Kanaal(CStr(hook("kanaal"))), bot, tekst)
+            Dim bot = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().First(Function(u) Tx(u("id")) = Tx(hook("bot")))
+            Plaats(Kanaal(Tx(hook("kanaal"))), bot, tekst)
         End SyncLock
         Await TekstAsync(ctx, 200, "ok")
     End Function
@@ -149,14 +149,19 @@ Public Class Slack
         Dim token = kop.Substring(7).Trim()
         Dim antwoord As JsonObject
         SyncLock _opslag
-            Dim t = _opslag.Lijst("tokens").OfType(Of JsonObject)().FirstOrDefault(Function(x) CStr(x("token")) = token)
+            Dim t = _opslag.Lijst("tokens").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("token")) = token)
             If t Is Nothing Then
                 antwoord = Fout("invalid_auth")
             Else
-                antwoord = Voer(methode, CStr(t("bot")), Arg)
+                antwoord = Voer(methode, Tx(t("bot")), Arg)
             End If
         End SyncLock
         Await JsonAsync(ctx, 200, antwoord)
+    End Function
+
+    ''' <summary>A JSON value as text (a string, number or boolean alike); Nothing when absent.</summary>
+    Private Shared Function Tx(n As JsonNode) As String
+        Return n?.ToString()
     End Function
 
     Private Shared Function Fout(code As String) As JsonObject
@@ -165,11 +170,11 @@ Public Class Slack
 
     Private Function Voer(methode As String, bot As String, arg As Func(Of String, String)) As JsonObject
         Dim ok = New JsonObject From {{"ok", True}}
-        Dim Lid = Function(k As JsonObject) k("leden").AsArray().Any(Function(x) CStr(x) = bot)
+        Dim Lid = Function(k As JsonObject) k("leden").AsArray().Any(Function(x) Tx(x) = bot)
         Select Case methode
             Case "auth.test"
-                Dim b = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().First(Function(u) CStr(u("id")) = bot)
-                ok("team") = "PrivoNix (stand-in)" : ok("user") = CStr(b("name")) : ok("user_id") = bot
+                Dim b = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().First(Function(u) Tx(u("id")) = bot)
+                ok("team") = "PrivoNix (stand-in)" : ok("user") = Tx(b("name")) : ok("user_id") = bot
             Case "conversations.list"
                 Dim soorten = If(arg("types") = "", "public_channel", arg("types")).Split(","c)
                 Dim alle = _opslag.Lijst("kanalen").OfType(Of JsonObject)().
@@ -179,7 +184,7 @@ Public Class Slack
                 Dim limiet = If(arg("limit") = "", 100, Math.Min(1000, Integer.Parse(arg("limit"))))
                 Dim lijst As New JsonArray()
                 For Each k In alle.Skip(vanaf).Take(limiet)
-                    lijst.Add(New JsonObject From {{"id", CStr(k("id"))}, {"name", CStr(k("name"))},
+                    lijst.Add(New JsonObject From {{"id", Tx(k("id"))}, {"name", Tx(k("name"))},
                         {"is_private", CBool(k("is_private"))}, {"is_member", Lid(k)}})
                 Next
                 ok("channels") = lijst
@@ -205,15 +210,15 @@ Public Class Slack
                     Plaats(k, Gebruiker("slackbot"), $"<@{bot}> is bij het kanaal gekomen").Item("subtype") = "channel_join"
                 End If
                 _opslag.Bewaar()
-                ok("channel") = New JsonObject From {{"id", CStr(k("id"))}, {"name", CStr(k("name"))}}
+                ok("channel") = New JsonObject From {{"id", Tx(k("id"))}, {"name", Tx(k("name"))}}
             Case "chat.postMessage"
                 Dim k = Kanaal(arg("channel"))
                 If k Is Nothing Then Return Fout("channel_not_found")
                 If arg("text").Trim() = "" Then Return Fout("no_text")
                 If Not Lid(k) Then Return Fout("not_in_channel")
-                Dim b = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().First(Function(u) CStr(u("id")) = bot)
+                Dim b = _opslag.Lijst("gebruikers").OfType(Of JsonObject)().First(Function(u) Tx(u("id")) = bot)
                 Dim bericht = Plaats(k, b, arg("text"))
-                ok("channel") = CStr(k("id")) : ok("ts") = CStr(bericht("ts")) : ok("message") = bericht.DeepClone()
+                ok("channel") = Tx(k("id")) : ok("ts") = Tx(bericht("ts")) : ok("message") = bericht.DeepClone()
             Case "users.list"
                 Dim lijst As New JsonArray()
                 For Each u In _opslag.Lijst("gebruikers")
