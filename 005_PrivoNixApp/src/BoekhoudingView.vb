@@ -125,7 +125,9 @@ Partial Public Class BoekhoudingView
         For Each e As Control In c
             ' Centers mixed controls, such as labels, date pickers and buttons, on one line.
             e.VerticalAlignment = VerticalAlignment.Center
-            rijPaneel.Children.Add(e)
+            ' The view's own fields come back on every rebuild (another company, Bewaren), so they
+            ' leave their former row first.
+            rijPaneel.Children.Add(Ouder.Los(e))
         Next
         Return rijPaneel
     End Function
@@ -134,11 +136,11 @@ Partial Public Class BoekhoudingView
         ' The list takes all remaining height between the top and bottom rows, which size to their
         ' content.
         Dim g As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*,Auto")}
-        g.Children.Add(boven)
+        g.Children.Add(Ouder.Los(boven))
         Grid.SetRow(lijst, 1)
-        g.Children.Add(lijst)
+        g.Children.Add(Ouder.Los(lijst))
         Grid.SetRow(onder, 2)
-        g.Children.Add(onder)
+        g.Children.Add(Ouder.Los(onder))
         Return g
     End Function
 
