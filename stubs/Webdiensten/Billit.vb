@@ -196,8 +196,13 @@ Public Class Billit
         ElseIf TypeOf o("CounterParty") Is JsonObject Then
             Dim cp = o("CounterParty").AsObject()
             If cp("PartyType") Is Nothing Then cp("PartyType") = If(Tekst("OrderDirection") = "Cost", "Supplier", "Customer")
-            Dim id = CLng(NieuwePartij(cp, eigenaar))
-            partij = _opslag.Lijst("parties").OfType(Of JsonObject)().First(Function(x) CLng(x("PartyID")) = id)
+            ' A counterparty already known by its VAT number is that party; another is made one.
+            partij = _opslag.Lijst("parties").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("Eigenaar")) = eigenaar AndAlso
+                Not String.IsNullOrEmpty(Tx(cp("VATNumber"))) AndAlso Tx(x("VATNumber")) = Tx(cp("VATNumber")) AndAlso Tx(x("PartyType")) = Tx(cp("PartyType")))
+            If partij Is Nothing Then
+                Dim id = CLng(NieuwePartij(cp, eigenaar))
+                partij = _opslag.Lijst("parties").OfType(Of JsonObject)().First(Function(x) CLng(x("PartyID")) = id)
+            End If
         Else
             Throw New ArgumentException("CustomerID of CounterParty is verplicht.")
         End If
