@@ -57,6 +57,9 @@ Namespace Boekhouding
         ''' </summary>
         Private ReadOnly _log As Action(Of String)
 
+        ''' <summary>Het adres van Yuki in plaats van https://api.yukiworks.be/; leeg is dat vaste adres.</summary>
+        Public Property Adres As String = ""
+
         ''' <summary>
         ''' Maak een nieuwe Yuki-cliënt.
         ''' </summary>
@@ -205,6 +208,7 @@ Namespace Boekhouding
 
             ' The measured time covers sending and reading the body, not parsing.
             Dim duurtijd = System.Diagnostics.Stopwatch.StartNew()
+            If Not String.IsNullOrWhiteSpace(Adres) Then url = url.Replace("https://api.yukiworks.be/", Adres.Trim().TrimEnd("/"c) & "/")
             Using verzoek As New HttpRequestMessage(HttpMethod.Post, url)
                 ' UTF-8 without a byte order mark and text/xml as the content type, as a SOAP 1.1
                 ' request uses.

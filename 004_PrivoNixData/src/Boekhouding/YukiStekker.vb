@@ -140,6 +140,7 @@ ORDER BY seq_nr"
                               "'Verbinding testen' zegt welke er zijn."},
                 New PakketVeld With {.Sleutel = "yuki.domein", .Label = "Domein-ID",
                     .Uitleg = "Nodig voor relaties en aankopen. 'Verbinding testen' zegt welke domeinen er zijn."},
+                New PakketVeld With {.Sleutel = "yuki.url", .Label = "Adres van Yuki", .Uitleg = "Leeg: https://api.yukiworks.be/."},
                 New PakketVeld With {.Sleutel = "yuki.pdf", .Label = "De PDF van de factuur meesturen", .JaNee = True, .Standaard = "1"},
                 New PakketVeld With {.Sleutel = "yuki.klantnummerformaat", .Label = "Klantnummerformaat",
                     .Standaard = "K00000",
@@ -169,7 +170,7 @@ ORDER BY seq_nr"
         End Property
 
         Private Function NieuweSoap() As YukiSoap
-            Return New YukiSoap(Ctx.Http, Sleutel, Ctx.Log)
+            Return New YukiSoap(Ctx.Http, Sleutel, Ctx.Log) With {.Adres = Ctx.Waarde("yuki.url", "")}
         End Function
 
 #Region "Contacten en aankopen uit Yuki"
