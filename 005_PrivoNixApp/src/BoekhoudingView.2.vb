@@ -50,10 +50,8 @@ Partial Public Class BoekhoudingView
         ' All three conditions must hold: the view allows changes, the package offers the purchase
         ' import, and permission 79 with Toegang.Zetten is granted.
         _purchaseImportButton.IsVisible = _magDoen AndAlso kan.HasFlag(Mogelijkheden.AankoopVaPakket) AndAlso _diensten.Mag(79, Toegang.Zetten)
-        AddHandler _purchaseImportButton.Click,
-            Async Sub(s, e)
-                Await BinnenhalenAsync()
-            End Sub
+        RemoveHandler _purchaseImportButton.Click, AddressOf OnBinnenhalenClick
+        AddHandler _purchaseImportButton.Click, AddressOf OnBinnenhalenClick
 
         Dim vink = Knop("Alle nieuwe aanvinken", False)
         ' Only purchases with an empty journal are ticked: these are the ones counted as not yet
@@ -105,6 +103,10 @@ Partial Public Class BoekhoudingView
         End Try
         Return Task.CompletedTask
     End Function
+
+    Private Async Sub OnBinnenhalenClick(sender As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+        Await BinnenhalenAsync()
+    End Sub
 
     Private Sub VinkAankopen(regel As Func(Of KiesRij(Of PakketAankoop), Boolean))
         For Each r In _aankopen

@@ -39,6 +39,7 @@ Partial Public Class BoekhoudingView
         _lGrid.Columns.Add(Kolom.Badge(Of BoekhoudLogRegel)("", Function(l) l.Status, 90))
         _lGrid.Columns.Add(Kolom.Lang("Melding", "Melding", 200))
         EnterOpent.Aan(_lGrid)
+        RemoveHandler _lGrid.DoubleTapped, AddressOf ToonInhoud
         AddHandler _lGrid.DoubleTapped, AddressOf ToonInhoud
         Dim Inhoud As Button = Knop("Inhoud bekijken", False)
         AddHandler Inhoud.Click, AddressOf HaalSync
@@ -46,6 +47,7 @@ Partial Public Class BoekhoudingView
         Dim Kop As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         Kop.Children.Add(Rij(Inhoud))
         Kop.Children.Add(Ouder.Los(_lMelding))
+        RemoveHandler _tabs.SelectionChanged, AddressOf LogboekSelectieWijzig
         AddHandler _tabs.SelectionChanged, AddressOf LogboekSelectieWijzig
         Return Paneel(Rij(Vernieuw), _lGrid, Kop)
     End Function
@@ -90,6 +92,7 @@ Partial Public Class BoekhoudingView
 
         _iLink.Classes.Add("Secondary")
         ToolTip.SetTip(_iLink, "Opent de link uit de melding in je browser (en zet ze op het klembord).")
+        RemoveHandler _iLink.Click, AddressOf OnCopyLinkClick
         AddHandler _iLink.Click, AddressOf OnCopyLinkClick
 
         Kolom.Children.Add(Rij(Doet, Test, _iLink))

@@ -153,6 +153,7 @@ Partial Public Class BoekhoudingView
     Private Function VerkoopTab(kan As Mogelijkheden) As Control
         Dim vernieuwen As Button = Knop("Vernieuwen")
         AddHandler vernieuwen.Click, AddressOf OnSalesFilterChanged
+        RemoveHandler _salesIncludePosted.IsCheckedChanged, AddressOf OnSalesFetchRequested
         AddHandler _salesIncludePosted.IsCheckedChanged, AddressOf OnSalesFetchRequested
         Dim kop As StackPanel = Rij(Kaart.CreateTextBlock("Van", New String() {}), _salesFrom,
                                     Kaart.CreateTextBlock("tot", New String() {}), _salesTo,
@@ -178,6 +179,8 @@ Partial Public Class BoekhoudingView
         _salesPostButton.Classes.Add("Primary")
         ' Without _magDoen the post button stays hidden, though it is still built and counted.
         _salesPostButton.IsVisible = _magDoen
+        ' The tabs are built again after Bewaren or another company; the view's own controls keep one handler.
+        RemoveHandler _salesPostButton.Click, AddressOf OnPostRequested
         AddHandler _salesPostButton.Click, AddressOf OnPostRequested
 
         Dim allesAan As Button = Knop("Alles aanvinken")

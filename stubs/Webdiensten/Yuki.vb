@@ -217,9 +217,6 @@ Public Class Yuki
             If klant Is Nothing OrElse If(klant.Element(y + "FullName")?.Value, "").Trim() = "" Then fouten.Add("Contact/FullName is required.")
             Dim lijnen = f.Element(y + "InvoiceLines")?.Elements(y + "InvoiceLine").ToList()
             If lijnen Is Nothing OrElse lijnen.Count = 0 Then fouten.Add("At least one InvoiceLine is required.")
-            If _opslag.Lijst("verkopen").OfType(Of JsonObject)().Any(Function(v) Tx(v("administratie")) = Tx(a("administratie")) AndAlso Tx(v("Reference")) = referentie) Then
-                fouten.Add($"An invoice with reference {referentie} already exists.")
-            End If
             Dim excl, btw As Decimal
             For Each l In If(lijnen, New List(Of XElement))
                 Dim p = l.Element(y + "Product")
@@ -235,6 +232,11 @@ Public Class Yuki
                 If inclusief Then bedrag = bedrag / (1 + pct / 100D)
                 excl += Math.Round(bedrag, 2) : btw += Math.Round(bedrag * pct / 100D, 2)
             Next
+            ' An invoice and a credit note (negative total) are numbered apart; within each a reference is used once.
+            If _opslag.Lijst("verkopen").OfType(Of JsonObject)().Any(Function(v) Tx(v("administratie")) = Tx(a("administratie")) AndAlso
+                    Tx(v("Reference")) = referentie AndAlso (CDec(v("Excl")) < 0) = (excl < 0)) Then
+                fouten.Add($"An invoice with reference {referentie} already exists.")
+            End If
             Dim uit As New XElement("Invoice", New XElement("Reference", referentie))
             If fouten.Count > 0 Then
                 mislukt += 1
