@@ -183,7 +183,8 @@ Public Class Yuki
                               Dim d = Date.Parse(Tx(t("transactionDate")), CultureInfo.InvariantCulture)
                               Return d >= van AndAlso d <= tot
                           End Function).Skip(begin).Take(aantal)
-                Return New XElement("Transactions", lijst.Select(AddressOf Transactie))
+                ' The Transaction elements stand directly in the result.
+                Return lijst.Select(AddressOf Transactie).ToList()
             Case "DocumentBinaryData"
                 Dim d = _opslag.Lijst("documenten").OfType(Of JsonObject)().FirstOrDefault(Function(x) Tx(x("id")) = param("documentID").Trim())
                 If d Is Nothing Then Throw New SoapFout("Document not found.")
