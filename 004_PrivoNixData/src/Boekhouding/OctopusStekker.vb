@@ -48,6 +48,7 @@ ORDER BY seq_nr"
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.gebruiker", .Label = "Gebruiker"},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.wachtwoord", .Label = "Wachtwoord", .Geheim = True},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.dossier", .Label = "Dossier-ID"},
+                New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.url", .Label = "Adres van Octopus", .Uitleg = "Leeg: https://service.inaras.be/."},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.dagboek", .Label = "Verkoopdagboek voor facturen",
                     .Uitleg = "De sleutel van het dagboek in Octopus. 'Verbinding testen' zegt welke er zijn."},
                 New Erp.Boekhouding.PakketVeld With {.Sleutel = "octopus.dagboekcn", .Label = "Verkoopdagboek voor creditnota's"},

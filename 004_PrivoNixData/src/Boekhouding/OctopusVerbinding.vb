@@ -22,6 +22,8 @@ Namespace Boekhouding
 #End Region
 
         Private ReadOnly _ctx As StekkerContext
+        ''' <summary>RestUrl en FileSyncUrl op het adres in octopus.url (leeg: service.inaras.be).</summary>
+        Private ReadOnly _rest, _fileSync As String
         Private ReadOnly _gebruiker, _wachtwoord As String
         Private ReadOnly _t As Tokens
         Private _boekjaren As List(Of OctopusBoekjaar)
@@ -54,6 +56,9 @@ Namespace Boekhouding
 
         Friend Sub New(ctx As StekkerContext)
             _ctx = ctx
+            Dim adres = ctx.Waarde("octopus.url", "").Trim().TrimEnd("/"c)
+            _rest = If(adres = "", RestUrl, RestUrl.Replace("https://service.inaras.be", adres))
+            _fileSync = If(adres = "", FileSyncUrl, FileSyncUrl.Replace("https://service.inaras.be", adres))
             _gebruiker = ctx.Waarde("octopus.gebruiker", "").Trim
             _wachtwoord = ctx.Geheim("octopus.wachtwoord")
             _Dossier = ctx.Waarde("octopus.dossier", "").Trim
@@ -163,7 +168,7 @@ Namespace Boekhouding
         ''' </summary>
         Private Async Function AanmeldenAsync(ct As Threading.CancellationToken) As Task
             ControleerInstellingen()
-            Dim r As New HttpRequestMessage(HttpMethod.Post, RestUrl & "authentication")
+            Dim r As New HttpRequestMessage(HttpMethod.Post, _rest & "authentication")
             r.Headers.Add("softwareHouseUuid", SoftwareHouseId)
             r.Content = New StringContent(New OctopusJson().Begin().Name("user").Tekst(_gebruiker).Name("password").Tekst(_wachtwoord).Einde.ToString(), Text.Encoding.UTF8, "application/json")
             Dim antwoord = Await StuurAsync(r, ct)
@@ -208,7 +213,7 @@ Namespace Boekhouding
             Dim antwoord As (Status As Integer, Body As String) = Nothing
             Dim poging = 1
             Do
-                Dim r As New HttpRequestMessage(HttpMethod.Post, $"{RestUrl}dossiers?dossierId={Uri.EscapeDataString(Dossier)}&localeId={LocaleId}")
+                Dim r As New HttpRequestMessage(HttpMethod.Post, $"{_rest}dossiers?dossierId={Uri.EscapeDataString(Dossier)}&localeId={LocaleId}")
                 r.Headers.Add("softwareHouseUuid", SoftwareHouseId)
                 r.Headers.Add("Token", _t.Token)
                 r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
@@ -324,7 +329,7 @@ Namespace Boekhouding
                 ' On the second attempt the dossier is reopened even if its token still looks
                 ' fresh, because the service has just refused it with 401.
                 Dim dossierToken = Await DossierTokenAsync(poging = 2, ct)
-                Dim r As New HttpRequestMessage(methode, RestUrl & pad)
+                Dim r As New HttpRequestMessage(methode, _rest & pad)
                 r.Headers.Add("dossierToken", dossierToken)
                 r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
                 ' Without json the request has no body, as for a GET.
@@ -525,7 +530,7 @@ Namespace Boekhouding
                 ' The FileSync login token is separate from the REST one. It is reused for
                 ' reconnecting as long as it is within GeldigMinuten.
                 If vernieuw OrElse Verlopen(_t.FsToken, _t.FsTijd) Then
-                    Dim r As New HttpRequestMessage(HttpMethod.Post, FileSyncUrl & "authentication")
+                    Dim r As New HttpRequestMessage(HttpMethod.Post, _fileSync & "authentication")
                     r.Headers.Add("softwareHouseUuid", SoftwareHouseId)
                     r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
                     r.Content = New StringContent(New OctopusJson().Begin().Name("user").Tekst(_gebruiker).Name("password").Tekst(_wachtwoord).Einde.ToString(), Text.Encoding.UTF8, "application/json")
@@ -536,7 +541,7 @@ Namespace Boekhouding
                 End If
                 ' The connect step always runs at this point, so every refresh yields a new
                 ' FileSync dossier token.
-                Dim r2 As New HttpRequestMessage(HttpMethod.Post, $"{FileSyncUrl}authentication/connect?dossierId={Uri.EscapeDataString(Dossier)}")
+                Dim r2 As New HttpRequestMessage(HttpMethod.Post, $"{_fileSync}authentication/connect?dossierId={Uri.EscapeDataString(Dossier)}")
                 r2.Headers.Add("Token", _t.FsToken)
                 r2.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
                 Dim antwoord2 = Await StuurAsync(r2, ct)
@@ -581,7 +586,7 @@ Namespace Boekhouding
             ' GewijzigdeBoekingenAsync instead sends milliseconds and escapes only the space.
             Dim tijd = Uri.EscapeDataString(sinds.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
             Using antwoord = Await FileSyncAsync(Function(token)
-                                                     Dim r As New HttpRequestMessage(HttpMethod.Get, $"{FileSyncUrl}{DossierPad}bookingfiles?bookyearId={boekjaarId}&modifiedTimeStamp={tijd}")
+                                                     Dim r As New HttpRequestMessage(HttpMethod.Get, $"{_fileSync}{DossierPad}bookingfiles?bookyearId={boekjaarId}&modifiedTimeStamp={tijd}")
                                                      r.Headers.Add("dossierToken", token)
                                                      r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
                                                      Return r
@@ -613,7 +618,7 @@ Namespace Boekhouding
             ' content. fileSubDirectoryList is always an empty list.
             Dim aanvraag = New OctopusJson().Begin().Name("documentKey").Begin().Name("bookyearKey").Begin().Name("id").Getal(boekjaarId).Einde().Name("journalType").Getal(dagboekType).Name("journalSequenceNr").Getal(dagboekNr).Name("documentSequenceNr").Getal(volgnummer).Einde().Name("fileName").Tekst(bestandsnaam).Name("fileSubDirectoryList").BeginLijst().EindeLijst().Einde().ToString()
             Using antwoord = Await FileSyncAsync(Function(token)
-                                                     Dim r As New HttpRequestMessage(HttpMethod.Post, $"{FileSyncUrl}{DossierPad}bookingfiles")
+                                                     Dim r As New HttpRequestMessage(HttpMethod.Post, $"{_fileSync}{DossierPad}bookingfiles")
                                                      r.Headers.Add("dossierToken", token)
                                                      r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/octet-stream"))
                                                      r.Content = New StringContent(aanvraag, Text.Encoding.UTF8, "application/json")
