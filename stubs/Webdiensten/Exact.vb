@@ -298,7 +298,9 @@ Public Class Exact
             Return Function(r)
                        Dim w = r(veld)
                        If w Is Nothing Then Return op = "eq" AndAlso CStr(doel) = "null"
-                       Dim v = If(w.GetValueKind() = JsonValueKind.True OrElse w.GetValueKind() = JsonValueKind.False, w.ToString().ToLowerInvariant(), Waarde(w.ToString()))
+                       ' A quoted literal compares as text (codes keep their leading spaces), others as number or date.
+                       Dim v = If(w.GetValueKind() = JsonValueKind.True OrElse w.GetValueKind() = JsonValueKind.False, w.ToString().ToLowerInvariant(),
+                                  If(TypeOf doel Is String, CObj(w.ToString()), Waarde(w.ToString())))
                        Dim c = Vergelijk(v, doel)
                        Select Case op
                            Case "eq" : Return c = 0
@@ -448,6 +450,8 @@ Public Class Exact
                 Verplicht(o, "Name")
                 If Tx(o("Code")) <> "" AndAlso Reeks(div, "Accounts").Any(Function(a) Tx(a("Code")).Trim() = Tx(o("Code")).Trim()) Then Throw New ExactFout(400, $"Code bestaat al: {Tx(o("Code")).Trim()}")
                 If o("IsSupplier") Is Nothing Then o("IsSupplier") = False
+                ' Exact keeps a numeric code right-aligned in 18 positions.
+                If Regex.IsMatch(If(Tx(o("Code")), "").Trim(), "^\d+$") Then o("Code") = Tx(o("Code")).Trim().PadLeft(18)
             Case "Documents"
                 Verplicht(o, "Subject", "Type")
                 If Tx(o("Account")) <> "" Then Bestaat(div, "Accounts", Tx(o("Account")), "Relatie")
