@@ -35,15 +35,8 @@ Partial Public Class BoekhoudingView
         _aGrid.ItemsSource = _aankopen
         EnterOpent.Aan(_aGrid)
 
-        AddHandler _aGrid.DoubleTapped,
-            Async Sub(s, e)
-                ' A double tap with no selected row, such as on an empty area, does nothing.
-                If _aGrid.SelectedItem Is Nothing Then
-                    Exit Sub
-                End If
-
-                Await ToonAankoopPdfAsync()
-            End Sub
+        RemoveHandler _aGrid.DoubleTapped, AddressOf OnAankoopDubbel
+        AddHandler _aGrid.DoubleTapped, AddressOf OnAankoopDubbel
 
         _purchaseImportButton.Classes.Clear()
         _purchaseImportButton.Classes.Add("Primary")
@@ -103,6 +96,15 @@ Partial Public Class BoekhoudingView
         End Try
         Return Task.CompletedTask
     End Function
+
+    Private Async Sub OnAankoopDubbel(sender As Object, e As Avalonia.Input.TappedEventArgs)
+        ' A double tap with no selected row, such as on an empty area, does nothing.
+        If _aGrid.SelectedItem Is Nothing Then
+            Exit Sub
+        End If
+
+        Await ToonAankoopPdfAsync()
+    End Sub
 
     Private Async Sub OnBinnenhalenClick(sender As Object, e As Avalonia.Interactivity.RoutedEventArgs)
         Await BinnenhalenAsync()

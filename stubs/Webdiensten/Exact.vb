@@ -388,7 +388,7 @@ Public Class Exact
                 If Not String.IsNullOrEmpty(q("$top")) Then alle = alle.Take(Integer.Parse(q("$top"))).ToList()
                 Dim blad = If(s.Bulk, 1000, 60)
                 Dim van = If(String.IsNullOrEmpty(q("$skiptoken")), 0, Integer.Parse(q("$skiptoken")))
-                Dim velden = If(q("$select"), "*").Split(","c).Select(Function(x) x.Trim()).ToList()
+                Dim velden = If(q("$select"), "*").Split(","c).Select(Function(x) x.Trim()).Distinct().ToList()
                 Dim pagina = alle.Skip(van).Take(blad).Select(Function(r)
                                                                   If velden.Contains("*") Then
                                                                       Dim k = r.DeepClone().AsObject()
