@@ -480,7 +480,9 @@ Public Class Exact
                 End If
                 If Tx(o("InvoiceNumber")) = "" Then o("InvoiceNumber") = Reeks(div, setnaam).Count + 1
                 o("InvoiceID") = NieuweGuid() : o("Status") = 20
-                o("Type") = If(excl < 0, 8021, 8020)
+                If Tx(o("Type")) = "" Then o("Type") = If(excl < 0, 8021, 8020)
+                ' A credit note (8021) is a negative amount, whichever sign its lines carry.
+                If Tx(o("Type")) = "8021" AndAlso excl > 0 Then excl = -excl : bedragBtw = -bedragBtw
                 o("AmountDC") = excl + bedragBtw : o("VATAmountDC") = bedragBtw
                 o("InvoiceToName") = Tx(Bestaat(div, "Accounts", Tx(o("InvoiceTo")), "Klant")("Name"))
                 If o("InvoiceDate") IsNot Nothing Then o("InvoiceDate") = ExactDatum(DateTime.Parse(Tx(o("InvoiceDate")), CultureInfo.InvariantCulture))
