@@ -69,11 +69,11 @@ Partial Public Class HubspotKoppeling
         ' Item1 Nothing means no match, which returns "".
         Dim getroffen = _eigenaarsVol.FirstOrDefault(
             Function(o) verwachtEmail <> "" AndAlso
-                        String.Equals(o.Item2, verwachtEmail, StringComparison.OrdinalIgnoreCase))
+                        String.Equals(o.Email, verwachtEmail, StringComparison.OrdinalIgnoreCase))
         If getroffen.Item1 Is Nothing Then
             getroffen = _eigenaarsVol.FirstOrDefault(
                 Function(o) verwachtNaam <> "" AndAlso
-                            String.Equals(o.Item3, verwachtNaam, StringComparison.OrdinalIgnoreCase))
+                            String.Equals(o.Voornaam, verwachtNaam, StringComparison.OrdinalIgnoreCase))
         End If
         Return If(getroffen.Item1, "")
     End Function
