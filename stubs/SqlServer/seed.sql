@@ -135,3 +135,11 @@ INSERT INTO taltenix.report (report, "language", "default", type, path, file, pr
 -- sync tool writes it), for the stand-in's company DEMO of stubs/Webdiensten/Data/klanten.csv
 INSERT INTO taltenix.settings (setting_key, setting_value, ts_crea, user_crea)
 VALUES ('PrivoNix.Uren.Synctool', '{"Bedrijf":"DEMO","Sleutel":"DEMO-7F3K-22QX","Gebruiker":"sync","Wachtwoord":"Sync!2026"}', now(), 'sync');
+
+-- issue 26: the accounting packages' addresses (BOEK-SET of company 1) point at the web services' stand-in on its
+-- default port (stubs/start: PRIVONIX_WEBPORT 18090). Empty would mean each package's fixed address.
+INSERT INTO taltenix.settings (setting_key, setting_value) VALUES
+ ('PrivoNix\Boekhouding\1\exact.basisurl', 'http://127.0.0.1:18090/exact'),
+ ('PrivoNix\Boekhouding\1\billit.url', 'http://127.0.0.1:18090/billit'),
+ ('PrivoNix\Boekhouding\1\octopus.url', 'http://127.0.0.1:18090/octopus/'),
+ ('PrivoNix\Boekhouding\1\yuki.url', 'http://127.0.0.1:18090/yuki/');
