@@ -28,27 +28,24 @@ INSERT INTO TALTENIX.mat_supplier (mat_id, supplier_id, seq_nr, supp_mat_id, sup
         End Using
     End Function
 
+    ''' <summary>As the screen runs it: first the preview, which changes nothing, then the update.</summary>
     <Fact>
     Public Async Function DeArtikelsVolgenDeCatalogusMetHunMarge() As Task
         Dim db = StandIn.Database("prijzen")
         Dim n = Await KlaarzettenAsync(db)
-        Dim res = Await New SqlArtikelLeveranciers(db).PrijzenBijwerkenAsync(n, n, True, True)
+        Dim prijzen As New SqlArtikelLeveranciers(db)
+        Dim nakijken = Await prijzen.PrijzenBijwerkenAsync(n, n, True, False)
+        Assert.False(nakijken.Uitgevoerd)
+        Assert.Equal(10.8, Assert.Single(nakijken.Wijzigingen).NieuweKost)
+        Assert.Equal((9D, 18D, 0D, 27D), Await PrijzenAsync(db, n + 2))
+
+        Dim res = Await prijzen.PrijzenBijwerkenAsync(n, n, True, True)
         Assert.True(res.Uitgevoerd)
         Assert.Equal(1, res.Leveranciersprijzen)
         Dim w = Assert.Single(res.Wijzigingen)
         Assert.Equal((n + 2, 9.0, 10.8, 18.0, 21.6), (w.ArtikelId, w.OudeKost, w.NieuweKost, w.OudeVerkoop, w.NieuweVerkoop))
         ' every sales price keeps its ratio to the cost; a zero one stays zero
         Assert.Equal((10.8D, 21.6D, 0D, 32.4D), Await PrijzenAsync(db, n + 2))
-    End Function
-
-    <Fact>
-    Public Async Function NakijkenVerandertNiets() As Task
-        Dim db = StandIn.Database("prijzen")
-        Dim n = Await KlaarzettenAsync(db)
-        Dim res = Await New SqlArtikelLeveranciers(db).PrijzenBijwerkenAsync(n, n, True, False)
-        Assert.False(res.Uitgevoerd)
-        Assert.Equal(10.8, Assert.Single(res.Wijzigingen).NieuweKost)
-        Assert.Equal((9D, 18D, 0D, 27D), Await PrijzenAsync(db, n + 2))
     End Function
 
 End Class
