@@ -181,7 +181,7 @@ Public Class BillitStekker : Inherits StekkerBasis
 
 	''' <summary>
 	''' Only "0", "false" or "nee" select production, after trimming and lower-casing. Any other
-	''' value, including "no", keeps the sandbox.
+	''' value, including "no", keeps the sandbox. A filled billit.url goes before both.
 	''' </summary>
 	Friend ReadOnly Property BasisUrl As String
 		Get
