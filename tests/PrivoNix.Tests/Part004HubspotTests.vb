@@ -1,8 +1,8 @@
 Imports PrivoNix.Data.Relaties
 Imports PrivoNix.Relaties
 
-''' <summary>Rules on the HubSpot and Slack paths that are settled before anything is sent (issue 27).</summary>
-Public Class Part004HubspotSlackTests
+''' <summary>HubSpot: a ticket reply's rules, settled before anything is sent (issue 27).</summary>
+Public Class Part004HubspotTests
 
     <Fact>
     Public Async Function TicketantwoordZonderOntvangerInAanOfMetLegeTekstWordtNietVerstuurd() As Task
