@@ -78,7 +78,7 @@ Public Class KboPortaal
                 New String() {"ExtractType", If(volledig, "full", "update")}, New String() {"ExtractNumber", extract.ToString()}, New String() {"Version", "1.0.0"}})},
             {"code.csv", Csv("""Category"",""Code"",""Language"",""Description""",
                 vormen.Values.Distinct().SelectMany(Function(c) {({"JuridicalForm", c, "NL", vormen.First(Function(v) v.Value = c).Key})}).
-                Concat(bedrijven.Select(Function(b) New String() {"Nace2008", b("nace"), "NL", "Activiteit " & b("nace")})).Distinct(New RijVergelijker()))},
+                Concat(bedrijven.Select(Function(b) New String() {"Nace2025", b("nace"), "NL", "Activiteit " & b("nace")})).Distinct(New RijVergelijker()))},
             {"enterprise.csv", Csv("""EnterpriseNumber"",""Status"",""JuridicalSituation"",""TypeOfEnterprise"",""JuridicalForm"",""JuridicalFormCAC"",""StartDate""",
                 bedrijven.Select(Function(b) New String() {Nummer(b("nummer")), "AC", "000", "2", If(vormen.GetValueOrDefault(b("rechtsvorm")), ""), "", d(b("begindatum"))}))},
             {"establishment.csv", Csv("""EstablishmentNumber"",""StartDate"",""EnterpriseNumber""",
@@ -92,7 +92,7 @@ Public Class KboPortaal
                 bedrijven.SelectMany(Function(b) {("TEL", b("telefoon")), ("EMAIL", b("email")), ("WEB", b("website"))}.Where(Function(c) c.Item2 <> "").
                     Select(Function(c) New String() {Nummer(b("nummer")), "ENT", c.Item1, c.Item2})))},
             {"activity.csv", Csv("""EntityNumber"",""ActivityGroup"",""NaceVersion"",""NaceCode"",""Classification""",
-                bedrijven.Select(Function(b) New String() {Nummer(b("nummer")), "001", "2008", b("nace"), "MAIN"}))}}
+                bedrijven.Select(Function(b) New String() {Nummer(b("nummer")), "001", "2025", b("nace"), "MAIN"}))}}
         Using mem As New MemoryStream()
             Using archief As New ZipArchive(mem, ZipArchiveMode.Create, True)
                 For Each b In bestanden
