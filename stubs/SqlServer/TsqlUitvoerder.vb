@@ -606,9 +606,9 @@ Partial Public Class TsqlUitvoerder
         If waarde Is Nothing OrElse waarde Is DBNull.Value Then Return DBNull.Value
         Dim inv = Globalization.CultureInfo.InvariantCulture
         Select Case Basis(soort)
-            Case "int" : Return Convert.ToInt32(If(TypeOf waarde Is Boolean, If(CBool(waarde), 1, 0), waarde), inv)
-            Case "bigint" : Return Convert.ToInt64(waarde, inv)
-            Case "smallint", "tinyint" : Return Convert.ToInt16(waarde, inv)
+            Case "int" : Return Convert.ToInt32(If(TypeOf waarde Is Boolean, If(CBool(waarde), 1, 0), If(TypeOf waarde Is String, NaarGeheel(CStr(waarde), "int"), waarde)), inv)
+            Case "bigint" : Return Convert.ToInt64(If(TypeOf waarde Is String, NaarGeheel(CStr(waarde), "bigint"), waarde), inv)
+            Case "smallint", "tinyint" : Return Convert.ToInt16(If(TypeOf waarde Is String, NaarGeheel(CStr(waarde), "smallint"), waarde), inv)
             Case "bit"
                 If TypeOf waarde Is String Then Return If(CStr(waarde).Equals("true", StringComparison.OrdinalIgnoreCase) OrElse Val(waarde) <> 0, 1, 0)
                 Return If(Convert.ToBoolean(waarde, inv), 1, 0)
@@ -653,7 +653,59 @@ Partial Public Class TsqlUitvoerder
                 p.DataTypeName = "citext"
             Next
             Return PgEenmaal(c, sql, params, intern)
+        Catch ex As TdsFout When ex.Data.Contains("geheel")
+            Return Geheel(c, sql, params, intern, ex)
         End Try
+    End Function
+
+    ''' <summary>T-SQL converts a string implicitly to the integer type it is assigned to or compared with ('' is 0, ' 12 ' is
+    ''' 12, anything else error 245); PostgreSQL refuses ''. The literal the error points at, or the string parameters that
+    ''' PostgreSQL takes as integers, are converted so, and the statement runs again.</summary>
+    Private Function Geheel(c As Ctx, sql As String, params As List(Of NpgsqlParameter), intern As Boolean, fout As TdsFout) As TdsResultaat
+        Dim soort = CStr(fout.Data("geheel")), pos = CInt(fout.Data("positie")) - 1
+        If pos >= 0 AndAlso pos < sql.Length AndAlso sql(pos) = "'"c Then
+            Dim e = pos + 1
+            While e < sql.Length AndAlso (sql(e) <> "'"c OrElse (e + 1 < sql.Length AndAlso sql(e + 1) = "'"c))
+                e += If(sql(e) = "'"c, 2, 1)
+            End While
+            Dim w = NaarGeheel(sql.Substring(pos + 1, e - pos - 1).Replace("''", "'"), soort)
+            Return Pg(c, sql.Substring(0, pos) & w.ToString(Globalization.CultureInfo.InvariantCulture) & sql.Substring(e + 1), params, intern)
+        End If
+        ' a parameter: PostgreSQL's prepared statement tells the type it takes each one as
+        Dim typen As String()
+        Try
+            Using cmd As New NpgsqlCommand("PREPARE tsql_typen AS " & sql, c.Sessie.Verbinding, c.Sessie.Transactie)
+                cmd.ExecuteNonQuery()
+            End Using
+            Using cmd As New NpgsqlCommand("SELECT parameter_types::text[] FROM pg_prepared_statements WHERE name = 'tsql_typen'; DEALLOCATE tsql_typen", c.Sessie.Verbinding, c.Sessie.Transactie)
+                typen = CType(cmd.ExecuteScalar(), String())
+            End Using
+        Catch ex As PostgresException
+            Throw fout
+        End Try
+        Dim omgezet = False
+        For n = 0 To Math.Min(params.Count, typen.Length) - 1
+            Dim t = If(typen(n) = "integer", "int", typen(n))
+            If params(n).NpgsqlDbType = NpgsqlDbType.Unknown AndAlso TypeOf params(n).Value Is String AndAlso {"int", "bigint", "smallint"}.Contains(t) Then
+                params(n) = MaakParameter(NaarGeheel(CStr(params(n).Value), t), t) : omgezet = True
+            End If
+        Next
+        If Not omgezet Then Throw fout
+        Return Pg(c, sql, params, intern)
+    End Function
+
+    ''' <summary>A string as T-SQL converts it to int, bigint or smallint.</summary>
+    Friend Shared Function NaarGeheel(w As String, soort As String) As Long
+        Dim s = w.Trim(), n As Long
+        If s = "" Then Return 0
+        If Not Text.RegularExpressions.Regex.IsMatch(s, "^[+-]?[0-9]+$") Then
+            Throw New TdsFout(245, "Conversion failed when converting the nvarchar value '" & w & "' to data type " & soort & ".")
+        End If
+        Dim grens = If(soort = "int", Integer.MaxValue, If(soort = "smallint", CLng(Short.MaxValue), Long.MaxValue))
+        If Not Long.TryParse(s, Globalization.NumberStyles.AllowLeadingSign, Globalization.CultureInfo.InvariantCulture, n) OrElse n > grens OrElse n < -grens - 1 Then
+            Throw New TdsFout(248, "The conversion of the nvarchar value '" & w & "' overflowed an " & soort & " column.")
+        End If
+        Return n
     End Function
 
     Private Function PgEenmaal(c As Ctx, sql As String, params As List(Of NpgsqlParameter), intern As Boolean) As TdsResultaat
@@ -724,6 +776,8 @@ Partial Public Class TsqlUitvoerder
             End If
             Dim f = Vertaal(ex, sql)
             If ex.SqlState = "42P18" OrElse ex.SqlState = "42P08" Then f.Data("onbepaald") = True
+            Dim tekst = Text.RegularExpressions.Regex.Match(ex.MessageText, "^(?:invalid input syntax for type|value "".*"" is out of range for type) (integer|bigint|smallint)")
+            If (ex.SqlState = "22P02" OrElse ex.SqlState = "22003") AndAlso tekst.Success Then f.Data("geheel") = If(tekst.Groups(1).Value = "integer", "int", tekst.Groups(1).Value) : f.Data("positie") = ex.Position
             Throw f
         End Try
     End Function
