@@ -14,4 +14,13 @@ Public Class Part004BoekhoudkoppelingTests
         Assert.False(ExactStekker.NummerSluitAan(2, 260001, 250000))
     End Sub
 
+    <Fact>
+    Public Sub BillitAankoopKrijgtHetVolgendeJournaalAlsGetal()
+        ' The first purchase follows ISNULL(MAX(acc_journal), N'0'); the highest is text, its digits count as a number.
+        Assert.Equal("1", BillitStekker.VolgendJournaal("0"))
+        Assert.Equal("10", BillitStekker.VolgendJournaal("9"))
+        Assert.Equal("AK100", BillitStekker.VolgendJournaal("AK99"))
+        Assert.Throws(Of InvalidOperationException)(Function() BillitStekker.VolgendJournaal("AK"))
+    End Sub
+
 End Class
