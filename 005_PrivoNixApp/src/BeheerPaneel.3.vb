@@ -86,9 +86,11 @@ Partial Public Class BeheerPaneel
                                                   .HorizontalAlignment = HorizontalAlignment.Stretch}
                 AddHandler t.TextChanged, Sub(s, e)
                                               Dim tekst = If(t.Text, "").Trim()
-                                              ' Empty text stores 0. Any other text stores the
-                                              ' value the list gives for that text.
-                                              If tekst = "" Then Gewijzigd(v, 0) _
+                                              ' A unit is kept as its text (documents read and translate
+                                              ' material.unit as text). Otherwise empty text stores 0 and any
+                                              ' other text the value the list gives for that text.
+                                              If v.Lijst = "eenheid" Then Gewijzigd(v, tekst) _
+                                              Else If tekst = "" Then Gewijzigd(v, 0) _
                                               Else Gewijzigd(v, If(_lijsten.Van(v.Lijst).FirstOrDefault(Function(k) k.Tekst = tekst)?.Waarde, 0))
                                           End Sub
                 ' bij het openen alles selecteren, wegvegen is één toets
