@@ -887,7 +887,7 @@ Public Class Diensten
         ' property value, not a lambda. Creating them before this line would pass Nothing.
         _Bedrijfsinstellingen = New Data.Beheer.SqlBedrijfsinstellingen(Database)
 
-        _Kbo = New Data.Kbo.SqlKbo(Database, Bedrijfsinstellingen) With {.PortaalUrl = instellingen.KboUrl}
+        _Kbo = New Data.Kbo.SqlKbo(Database, Bedrijfsinstellingen)
         _Favorieten = New Data.Beheer.SqlFavorieten(Database)
 
         _Documentacties = New Data.Documenten.SqlDocumentacties(Database)

@@ -51,13 +51,10 @@ Public Class Instellingen
     Public Property TekenenUrl As String = ""
 
     ''' <summary>
-    ''' Adressen van de diensten buiten het ERP: VIES (tot en met /rest-api), de KBO-portal
-    ''' (tot en met /kbo-open-data/), OpenRouteService en de map met de indexbestanden van de
-    ''' FOD Economie. Leeg = het vaste adres in de code.
+    ''' Adressen van de diensten buiten het ERP: VIES (tot en met /rest-api) en de map met de
+    ''' indexbestanden van de FOD Economie. Leeg = het vaste adres in de code.
     ''' </summary>
     Public Property ViesUrl As String = ""
-    Public Property KboUrl As String = ""
-    Public Property RouteUrl As String = ""
     Public Property IndexenUrl As String = ""
 
     ''' <summary>

@@ -19,6 +19,7 @@ Public Class KboPaneel
     Private ReadOnly _mag As Boolean
     Private ReadOnly _login As TextBox
     Private ReadOnly _wachtwoord As TextBox
+    Private ReadOnly _adres As TextBox
     Private ReadOnly _database As TextBox
     Private ReadOnly _staat As TextBlock
     Private ReadOnly _melding As TextBlock
@@ -40,6 +41,7 @@ Public Class KboPaneel
         _login = New TextBox With {.Width = 320, .HorizontalAlignment = HorizontalAlignment.Left}
         _wachtwoord = New TextBox With {.PasswordChar = "●"c, .Width = 320, .HorizontalAlignment = HorizontalAlignment.Left,
             .Watermark = "(leeg = ongewijzigd)"}
+        _adres = New TextBox With {.Width = 320, .HorizontalAlignment = HorizontalAlignment.Left, .Watermark = PortalAdres}
         _database = New TextBox With {.Width = 320, .HorizontalAlignment = HorizontalAlignment.Left, .Watermark = "TaltenixKbo"}
         _staat = Kaart.CreateTextBlock("", "Muted")
         _melding = Kaart.CreateTextBlock("", "Muted")
@@ -100,6 +102,8 @@ Public Class KboPaneel
         inhoud.Children.Add(_login)
         inhoud.Children.Add(Kaart.CreateTextBlock("Wachtwoord", "FieldLabel"))
         inhoud.Children.Add(_wachtwoord)
+        inhoud.Children.Add(Kaart.CreateTextBlock("Adres (leeg = de KBO-portal van de FOD Economie)", "FieldLabel"))
+        inhoud.Children.Add(_adres)
         inhoud.Children.Add(Kaart.CreateTextBlock("Database (op dezelfde SQL Server)", "FieldLabel"))
         inhoud.Children.Add(_database)
         inhoud.Children.Add(_staat)
@@ -128,7 +132,7 @@ Public Class KboPaneel
     Private Sub ZetToegang()
         Dim heeftSleutel = _d.HeeftExtensie("KBO")
         Dim actief = _mag AndAlso heeftSleutel
-        For Each c As Control In New Control() {_login, _wachtwoord, _database, _bewaar, _laden, _afwerken}
+        For Each c As Control In New Control() {_login, _wachtwoord, _adres, _database, _bewaar, _laden, _afwerken}
             c.IsEnabled = actief
         Next
         _zonderSleutel.IsVisible = Not heeftSleutel
@@ -139,6 +143,7 @@ Public Class KboPaneel
         Try
             Dim i = Await _d.Kbo.InstellingenAsync()
             _login.Text = i.Login
+            _adres.Text = Await _d.Bedrijfsinstellingen.ErpWaardeAsync(Data.Kbo.SqlKbo.UrlSleutel)
             ' A stored empty name is shown as the default, so saving without editing stores
             ' TaltenixKbo.
             _database.Text = If(i.Database = "", "TaltenixKbo", i.Database)
@@ -206,6 +211,7 @@ Public Class KboPaneel
             Dim wachtwoord = If(_wachtwoord.Text, "")
             Await _d.Kbo.BewaarInstellingenAsync(database, _login.Text,
                 If(wachtwoord = "", Nothing, wachtwoord))
+            Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync(Data.Kbo.SqlKbo.UrlSleutel, If(_adres.Text, "").Trim())
             ' Cleared after saving. LeesAsync then shows through the watermark that a password
             ' is stored.
             _wachtwoord.Text = ""

@@ -10,11 +10,13 @@ Public NotInheritable Class RouteInstellingen
     Public Const SleutelInstelling As String = "Extensies\Route\Sleutel"
     Public Const VertrekInstelling As String = "Extensies\Route\Vertrek"
     Public Const VanzelfInstelling As String = "Extensies\Route\Vanzelf"
+    ''' <summary>Het adres van OpenRouteService (leeg = <see cref="Routes.OpenRouteService.StandaardUrl"/>).</summary>
+    Public Const AdresInstelling As String = "Extensies\Route\Url"
 
     Public Shared Async Function DienstAsync(ByVal bi As IBedrijfsinstellingen) As Task(Of Routes.OpenRouteService)
         Dim s As String = Await bi.ErpWaardeAsync(SleutelInstelling)
         ' The stored key is encrypted; the service gets the decrypted value.
-        Return New Routes.OpenRouteService(Bedrijfsgeheim.Ontsleutel(s), If(Instellingen.Huidig?.RouteUrl, ""))
+        Return New Routes.OpenRouteService(Bedrijfsgeheim.Ontsleutel(s), Await bi.ErpWaardeAsync(AdresInstelling))
     End Function
 
     Public Shared Async Function HeeftSleutelAsync(ByVal bi As IBedrijfsinstellingen) As Task(Of Boolean)

@@ -31,6 +31,11 @@ Public Class RouteSleutelPaneel
         .Width = 480,
         .HorizontalAlignment = HorizontalAlignment.Left
     }
+    Private ReadOnly _adres As New TextBox With {
+        .Watermark = OpenRouteService.StandaardUrl,
+        .Width = 480,
+        .HorizontalAlignment = HorizontalAlignment.Left
+    }
     Private ReadOnly _vanzelf As New CheckBox With {
         .Content = "Km vanzelf berekenen en bewaren als er een nieuw of gewijzigd adres " &
                    "bewaard wordt (relatie of leveringsadres)",
@@ -46,6 +51,7 @@ Public Class RouteSleutelPaneel
 
         _sleutel.IsEnabled = _mag
         _vertrek.IsEnabled = _mag
+        _adres.IsEnabled = _mag
         _vanzelf.IsEnabled = _mag
         ToolTip.SetTip(_vanzelf, "Na Bewaren zoekt de ERP de km op de achtergrond op en bewaart ze, " &
             "tenzij je ze zelf invulde of enkel de gemeente gevonden werd. Je ziet het onder het adres.")
@@ -89,6 +95,8 @@ Public Class RouteSleutelPaneel
         inhoud.Children.Add(Kaart.CreateTextBlock("Vertrekadres (leeg = het adres van je bedrijf in TALTENIX)", "FieldLabel"))
         inhoud.Children.Add(_vertrek)
         inhoud.Children.Add(_vanzelf)
+        inhoud.Children.Add(Kaart.CreateTextBlock("Adres (leeg = de server van OpenRouteService)", "FieldLabel"))
+        inhoud.Children.Add(_adres)
         inhoud.Children.Add(_staat)
         inhoud.Children.Add(knoppen)
         inhoud.Children.Add(_melding)
@@ -106,7 +114,7 @@ Public Class RouteSleutelPaneel
         Try
             Dim ors As OpenRouteService
             If If(_sleutel.Text, "").Trim() <> "" Then
-                ors = New OpenRouteService(_sleutel.Text.Trim(), If(Instellingen.Huidig?.RouteUrl, ""))
+                ors = New OpenRouteService(_sleutel.Text.Trim(), If(_adres.Text, ""))
             Else
                 ors = Await RouteInstellingen.DienstAsync(_d.Bedrijfsinstellingen)
             End If
@@ -146,6 +154,8 @@ Public Class RouteSleutelPaneel
                 "Extensies\Route\Vertrek", If(_vertrek.Text, "").Trim())
             Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync(
                 "Extensies\Route\Vanzelf", If(_vanzelf.IsChecked, "1", "0"))
+            Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync(
+                RouteInstellingen.AdresInstelling, If(_adres.Text, "").Trim())
         Catch fout As Exception
             _melding.Text = Vt("Niet bewaard: ") & fout.Message
             Return
@@ -180,6 +190,7 @@ Public Class RouteSleutelPaneel
             _vertrek.Text = Await _d.Bedrijfsinstellingen.ErpWaardeAsync("Extensies\Route\Vertrek")
             _vanzelf.IsChecked = (Await _d.Bedrijfsinstellingen.ErpWaardeAsync(
                 "Extensies\Route\Vanzelf")) <> "0"
+            _adres.Text = Await _d.Bedrijfsinstellingen.ErpWaardeAsync(RouteInstellingen.AdresInstelling)
             ' Leeg vertrekveld toont het bedrijfsadres als grijze suggestie.
             Dim suggestie = ""
             Try

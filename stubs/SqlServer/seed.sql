@@ -143,3 +143,10 @@ INSERT INTO taltenix.settings (setting_key, setting_value) VALUES
  ('PrivoNix\Boekhouding\1\billit.url', 'http://127.0.0.1:18090/billit'),
  ('PrivoNix\Boekhouding\1\octopus.url', 'http://127.0.0.1:18090/octopus/'),
  ('PrivoNix\Boekhouding\1\yuki.url', 'http://127.0.0.1:18090/yuki/');
+
+-- issue 28: the KBO portal's and OpenRouteService's addresses, keys beside their login and key (company settings),
+-- point at the web services' stand-in on its default port (stubs/start: PRIVONIX_WEBPORT 18090). Empty would mean
+-- the fixed address.
+INSERT INTO taltenix.settings (setting_key, setting_value) VALUES
+ ('PrivoNix\Extensies\Kbo\Url', 'http://127.0.0.1:18090/kbo/kbo-open-data/'),
+ ('PrivoNix\Extensies\Route\Url', 'http://127.0.0.1:18090/ors');

@@ -35,7 +35,7 @@ Partial Public Class SqlKbo
         Dim gebruiker = (Await _instellingen.ErpWaardeAsync(LoginSleutel)).Trim()
         Dim wachtwoord = Beheer.Bedrijfsgeheim.Ontsleutel(Await _instellingen.ErpWaardeAsync(WachtwoordSleutel))
 
-        Dim nieuw As New KboPortaal(PortaalUrl)
+        Dim nieuw As New KboPortaal(Await _instellingen.ErpWaardeAsync(UrlSleutel))
         ' A failed sign-in is disposed and rethrown, so it is never cached and the next call signs
         ' in again.
         Try

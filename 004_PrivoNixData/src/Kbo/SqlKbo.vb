@@ -13,6 +13,8 @@ Namespace Kbo
         Public Const LoginSleutel = "Extensies\Kbo\Login"
         ''' <summary>Bedrijfsinstelling: het wachtwoord</summary>
         Public Const WachtwoordSleutel = "Extensies\Kbo\Wachtwoord"
+        ''' <summary>Bedrijfsinstelling: het adres van de portal (leeg = <see cref="KboPortaal.Basis"/>)</summary>
+        Public Const UrlSleutel = "Extensies\Kbo\Url"
 
         Private ReadOnly _db As TaltenixDatabase
         Private ReadOnly _instellingen As Erp.Beheer.IBedrijfsinstellingen
@@ -63,9 +65,6 @@ Namespace Kbo
                 Me.Bestand = bestand : Me.Naam = naam : Me.Kolommen = kolommen : Me.Indexen = indexen : Me.Compressie = compressie : Me.VoorHetScherm = voorHetScherm
             End Sub
         End Class
-
-        ''' <summary>Address of the KBO portal; empty = <see cref="KboPortaal.Basis"/>.</summary>
-        Public Property PortaalUrl As String = ""
 
         Public Sub New(db As TaltenixDatabase, instellingen As Erp.Beheer.IBedrijfsinstellingen)
             _db = db : _instellingen = instellingen
