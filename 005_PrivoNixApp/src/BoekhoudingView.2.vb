@@ -74,11 +74,8 @@ Partial Public Class BoekhoudingView
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         _aVerder.Classes.Add("Secondary")
         ToolTip.SetTip(_aVerder, "Naar de aankoopfacturen zonder goedkeurder: daar wijs je de goedkeurders toe (de projectleider wordt voorgesteld).")
-        AddHandler _aVerder.Click,
-            Sub(s, e)
-                _diensten.ToonModule?.Invoke("Aankoopfacturen")
-                _diensten.Ga(New AankoopfacturenView(_diensten, AankoopfactuurFilter.ZonderGoedkeurder, ""))
-            End Sub
+        RemoveHandler _aVerder.Click, AddressOf OnVerderClick
+        AddHandler _aVerder.Click, AddressOf OnVerderClick
         onderPaneel.Children.Add(Rij(vink, ontvink, excel, _purchaseImportButton, _aVerder))
         onderPaneel.Children.Add(Ouder.Los(_aMelding))
         _aMelding.Text = "Klik op 'Ophalen uit het pakket'. Daarna staan ze in de aankoopfacturen, klaar voor de goedkeuring."
@@ -93,6 +90,11 @@ Partial Public Class BoekhoudingView
         End If
 
         Await ToonAankoopPdfAsync()
+    End Sub
+
+    Private Sub OnVerderClick(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+        _diensten.ToonModule?.Invoke("Aankoopfacturen")
+        _diensten.Ga(New AankoopfacturenView(_diensten, AankoopfactuurFilter.ZonderGoedkeurder, ""))
     End Sub
 
     Private Async Sub OnBinnenhalenClick(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)

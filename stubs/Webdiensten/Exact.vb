@@ -443,7 +443,7 @@ Public Class Exact
                       End Sub
         Dim Btw = Function(code As String) As Decimal
                       If div("btw")(If(code, "")) Is Nothing Then Throw New ExactFout(400, $"Btw-code bestaat niet: {code}")
-                      Return CDec(div("btw")(code).GetValue(Of Double)())
+                      Return Decimal.Parse(Tx(div("btw")(code)), NumberStyles.Float, CultureInfo.InvariantCulture)
                   End Function
         Select Case setnaam
             Case "Accounts"

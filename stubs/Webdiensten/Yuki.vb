@@ -218,7 +218,7 @@ Public Class Yuki
             If klant Is Nothing OrElse If(klant.Element(y + "FullName")?.Value, "").Trim() = "" Then fouten.Add("Contact/FullName is required.")
             Dim lijnen = f.Element(y + "InvoiceLines")?.Elements(y + "InvoiceLine").ToList()
             If lijnen Is Nothing OrElse lijnen.Count = 0 Then fouten.Add("At least one InvoiceLine is required.")
-            Dim excl, btw As Decimal
+            Dim excl As Decimal = 0, btw As Decimal = 0
             For Each l In If(lijnen, New List(Of XElement))
                 Dim p = l.Element(y + "Product")
                 Dim aantal, prijs, pct As Decimal
