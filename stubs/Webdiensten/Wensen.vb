@@ -116,6 +116,7 @@ Public Class Wensen
                 uit("reacties") = New JsonArray(w("reactielijst").AsArray().Select(Function(r)
                                                                                      Dim c = r.DeepClone().AsObject()
                                                                                      c("bedrijf") = KlantNaam(CInt(r("klant")))
+                                                                                     c("van") = If(CStr(r("van")) = "beheer", "taltenix", If(CInt(r("klant")) = wie, "eigen", "klant"))
                                                                                      c.Remove("klant")
                                                                                      Return CType(c, JsonNode)
                                                                                  End Function).ToArray())
