@@ -44,11 +44,11 @@ Partial Public Class PlanbordView
             End If
 
             ' Voeg de TaltenixMobile-planning toe aan het bord.
-            ' Selecteer de medewerkers van de planning die op dit bord staan.
+            ' Selecteer de medewerkers van de planning die nog niet op dit bord staan.
             Dim mobielFamilieLeden = bord.Medewerkers.Select(Function(m) m.Item1).ToHashSet
             Dim mobielFamilie = planning.Items.Select(Function(x) x.MedewerkerId).
                 Concat(planning.Borden.SelectMany(Function(b) b.Medewerkers)).
-                Where(Function(id) mobielFamilieLeden.Contains(id)).
+                Where(Function(id) Not mobielFamilieLeden.Contains(id)).
                 Distinct.
                 ToList
             If mobielFamilie.Any Then
