@@ -3499,3 +3499,13 @@ CREATE TABLE taltenix_sys."system" (
   workdoc_path citext,
   yearly_updatable_transportcost numeric(18,4)
 );
+
+-- The fixed subfolders per kind of folder (Bedrijfsinstellingen › Mappen › Vaste submappen):
+-- a tree of names (parent 0 = top), read and written by SqlBedrijfsinstellingen and SqlDocumentmappen.
+CREATE TABLE taltenix.dossier_paths (id integer PRIMARY KEY, name citext, parent integer, ts_crea timestamp(3), user_crea citext, ts_modif timestamp(3), user_modif citext);
+CREATE TABLE taltenix.relation_paths (LIKE taltenix.dossier_paths INCLUDING ALL);
+CREATE TABLE taltenix.project_paths (LIKE taltenix.dossier_paths INCLUDING ALL);
+CREATE TABLE taltenix.workdoc_paths (LIKE taltenix.dossier_paths INCLUDING ALL);
+CREATE TABLE taltenix.employee_paths (LIKE taltenix.dossier_paths INCLUDING ALL);
+CREATE TABLE taltenix.maintenance_paths (LIKE taltenix.dossier_paths INCLUDING ALL);
+CREATE TABLE taltenix.equipment_paths (LIKE taltenix.dossier_paths INCLUDING ALL);
