@@ -35,6 +35,6 @@ Public Enum Mogelijkheden
 	Vergelijken = 128
 	Binnenhalen = AankopenBinnenhalen
 	AankoopVaPakket = AankopenBinnenhalen
-	VerkoopAankopen = Verkoop Or Aankopen
+	VerkoopAankopen = Verkoop Or Relaties Or Aankopen Or AankopenBinnenhalen
 End Enum
 End Namespace
