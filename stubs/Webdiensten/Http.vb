@@ -40,6 +40,20 @@ Public Module Http
         Dim tekst = If(TypeOf waarde Is JsonNode, DirectCast(waarde, JsonNode).ToJsonString(JsonOpties), JsonSerializer.Serialize(waarde, JsonOpties))
         Return TekstAsync(ctx, status, tekst, "application/json; charset=utf-8")
     End Function
+
+    ''' <summary>A zip archive of text files (name, UTF-8 content without BOM), as the served xlsx and zip files are.</summary>
+    Public Function Zip(bestanden As IDictionary(Of String, String)) As Byte()
+        Using mem As New MemoryStream()
+            Using archief As New System.IO.Compression.ZipArchive(mem, System.IO.Compression.ZipArchiveMode.Create, True)
+                For Each b In bestanden
+                    Using s As New StreamWriter(archief.CreateEntry(b.Key).Open(), New UTF8Encoding(False))
+                        s.Write(b.Value)
+                    End Using
+                Next
+            End Using
+            Return mem.ToArray()
+        End Using
+    End Function
 End Module
 
 ''' <summary>What a service keeps: a JSON object in memory, saved to its own file in the data folder on each change.</summary>

@@ -70,16 +70,7 @@ Public Class Indexen
             {"xl/workbook.xml", "<?xml version=""1.0"" encoding=""UTF-8""?><workbook xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main"" xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships""><sheets><sheet name=""I-2021 (Nl)"" sheetId=""1"" r:id=""rId1""/></sheets></workbook>"},
             {"xl/_rels/workbook.xml.rels", "<?xml version=""1.0"" encoding=""UTF-8""?><Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/worksheet"" Target=""worksheets/sheet1.xml""/></Relationships>"},
             {"xl/worksheets/sheet1.xml", blad.Declaration?.ToString() & blad.ToString(SaveOptions.DisableFormatting)}}
-        Using mem As New MemoryStream()
-            Using zip As New ZipArchive(mem, ZipArchiveMode.Create, True)
-                For Each d In delen
-                    Using s As New StreamWriter(zip.CreateEntry(d.Key).Open(), New UTF8Encoding(False))
-                        s.Write(d.Value)
-                    End Using
-                Next
-            End Using
-            Return mem.ToArray()
-        End Using
+        Return Http.Zip(delen)
     End Function
 
 #End Region

@@ -93,16 +93,7 @@ Public Class KboPortaal
                     Select(Function(c) New String() {Nummer(b("nummer")), "ENT", c.Item1, c.Item2})))},
             {"activity.csv", Csv("""EntityNumber"",""ActivityGroup"",""NaceVersion"",""NaceCode"",""Classification""",
                 bedrijven.Select(Function(b) New String() {Nummer(b("nummer")), "001", "2025", b("nace"), "MAIN"}))}}
-        Using mem As New MemoryStream()
-            Using archief As New ZipArchive(mem, ZipArchiveMode.Create, True)
-                For Each b In bestanden
-                    Using s As New StreamWriter(archief.CreateEntry(b.Key).Open(), New UTF8Encoding(False))
-                        s.Write(b.Value)
-                    End Using
-                Next
-            End Using
-            Return mem.ToArray()
-        End Using
+        Return Http.Zip(bestanden)
     End Function
 
     Private Class RijVergelijker
