@@ -143,7 +143,7 @@ Public Enum DocumentSoort
     Vorderingstotaaloverzicht_alle = VorderingTotaalAlle
     Prijsopvraag = Prijsaanvraag
     PrijaanvraagVoorstel = Prijsaanvraag
-    Pakbon = Opdracht
-    Order = Opdracht
+    Pakbon = Bestelbon
+    Order = Bestelbon
 End Enum
 End Namespace

@@ -12,10 +12,10 @@ Public Enum Bewaarbron
 	Leveringsbon
 	Orderbevestiging
 
-	Bestelling
-	Onderhoud
 	Klant
-	Project
+	Bestelling = Bestelbon
+	Onderhoud = Leveringsbon
+	Project = GroteOfferte
 	Offerte = GroteOfferte
 	Verkoopoffertes = Verkoopofferte
 	Verkoopfacturen = Factuur

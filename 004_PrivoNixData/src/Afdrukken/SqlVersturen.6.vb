@@ -99,7 +99,7 @@ Namespace Afdrukken
 
                     End Using
 
-                ' Purchase orders share the order_customer table with customer orders.
+                ' Purchase orders (Pakbon is the same kind) are marked in [order] above, not here.
                 Case DocumentSoort.Bestelbon, DocumentSoort.Aankooporder
 
                     Using OrderCustomerConnection As SqlConnection = Await _db.OpenAsync
