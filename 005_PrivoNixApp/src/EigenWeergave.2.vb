@@ -29,6 +29,7 @@ Partial Public Class EigenWeergave
             Dim kolom = New DataGridTemplateColumn With {
                     .Header = def.Titel,
                     .Tag = sleutel,
+                    .SortMemberPath = expr,
                     .CanUserSort = True,
                     .CanUserResize = True,
                     .CanUserReorder = True,

@@ -183,9 +183,12 @@ Public Module TabelExport
         ' property gives an empty value instead of an error.
         For Each descriptor In pad.Split("."c)
             If blaad Is Nothing Then Return Nothing
-            Dim info = blaad.GetType.GetProperty(descriptor)
+            ' A segment such as Teksten[2] reads that element of the list.
+            Dim deel = descriptor.TrimEnd("]"c).Split("["c)
+            Dim info = blaad.GetType.GetProperty(deel(0))
             If info Is Nothing Then Return Nothing
             blaad = info.GetValue(blaad)
+            If deel.Length > 1 Then blaad = TryCast(blaad, IList)?(CInt(deel(1)))
         Next
 
         ' True becomes "ja" and false becomes an empty cell.
