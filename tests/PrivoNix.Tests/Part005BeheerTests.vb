@@ -60,6 +60,12 @@ VALUES (@nummer, 1, @id, @naam, @datum, @vervaldag, @bedrag, 0, 0, 1, @niveau, @
     Public Async Function EenRondeVoertDeTijdregelUitEnMaaktDeTaak() As Task
         Dim d = Await DienstenAsync()
         Dim factuur = Await KlantMetFactuurAsync("", 100, 0)
+        ' Invoices and credit notes are numbered per type: a credit note of another customer with the same number,
+        ' due the same day, is no invoice and does not stop the round (issue 34).
+        Using c = Await StandIn.Database().OpenAsync()
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.invoice (id, type, relation_id, [date], date_expiration, total_price, fl_paid) VALUES (@Factuur, 2, @ander, @vandaag, @vandaag, 50, 0)",
+                                 New With {factuur.Factuur, .ander = factuur.Relatie + 1, .vandaag = Date.Today})
+        End Using
         Dim voor = $"t16-{factuur.Relatie}"
         Dim regel As New AutoRegel With {
             .Naam = $"Test vervaldag {factuur.Relatie}", .Actief = True, .Proef = False, .Trigger = "tijd", .Soort = "factuur",
@@ -78,6 +84,7 @@ VALUES (@nummer, 1, @id, @naam, @datum, @vervaldag, @bedrag, 0, 0, 1, @niveau, @
             d.Automatisatie.VerwijderRegelAsync(regel.Id).GetAwaiter().GetResult()
             RuimOpAsync(factuur).GetAwaiter().GetResult()
             Using c = StandIn.Database().OpenAsync().GetAwaiter().GetResult()
+                c.Execute("DELETE FROM TALTENIX.invoice WHERE id = @Factuur AND type = 2", New With {factuur.Factuur})
                 c.Execute("DELETE FROM TALTENIX.ticket WHERE resource_1 = @voor", New With {voor})
             End Using
         End Try

@@ -155,7 +155,7 @@ Namespace Automatisatie
                     New DatumDef("opvolgen", "opvolgdatum", "d.date_followup"),
                     New DatumDef("aanbesteding", "aanbesteding", "d.date_tender")},
                 .Acties = {"opvolgen"}, .Opvolg = "date_followup"},
-                New SoortDefinition With {.Sleutel = "factuur", .Naam = "Factuur", .Tabel = "TALTENIX.invoice", .Waar = "1 = 1", .StatusKol = "status", .Code = 54,
+                New SoortDefinition With {.Sleutel = "factuur", .Naam = "Factuur", .Tabel = "TALTENIX.invoice", .Waar = "d.type = 1", .StatusKol = "status", .Code = 54,
                 .Toestand = "CASE WHEN ISNULL(d.fl_paid, 0) <> 0 THEN N'Betaald' ELSE N'Open' END", .Toestanden = {"Open", "Betaald"},
                 .Verwant = New Dictionary(Of String, String) From {{"project", "d.project_id"}, {"dossier", "d.dossier_id"}},
                 .Datums = New List(Of DatumDef) From {
@@ -407,7 +407,7 @@ WHERE NOT EXISTS (SELECT 1 FROM TALTENIX.erp_auto_toestand WHERE soort = @s AND 
 SELECT @soort AS Soort, d.id AS Id, {def.Klant} AS Klant, {def.Oms} AS Omschrijving, ISNULL(c.descr_l1, N'') AS Status, {def.Toestand} AS Toestand,
        ISNULL(d.user_modif, N'') AS Door, ISNULL({If(def.Sleutel = "project", "d.id", projectId)}, N'') AS ProjectId, ISNULL({dossierId}, N'') AS DossierId
 FROM {def.Tabel} AS d LEFT JOIN {_db.SchemaPrefix}code AS c ON c.code = {def.Code} AND c.value = d.{def.StatusKol}
-WHERE d.id = @id", New With {.soort = soort, .id = id})
+WHERE d.id = @id AND {def.Waar}", New With {.soort = soort, .id = id})
             End Using
         End Function
 
@@ -416,7 +416,7 @@ WHERE d.id = @id", New With {.soort = soort, .id = id})
             Dim expr As String = Nothing
             If Not def.Verwant.TryGetValue(doel, expr) Then Return "" ' Het document linkt geen rij ernaast.
             Using db = Await _db.OpenAsync()
-                Dim waarde = Await db.ExecuteScalarAsync(Of String)($"SELECT ISNULL({expr}, N'') FROM {def.Tabel} AS d WHERE d.id = @id", New With {.id = id})
+                Dim waarde = Await db.ExecuteScalarAsync(Of String)($"SELECT ISNULL({expr}, N'') FROM {def.Tabel} AS d WHERE d.id = @id AND {def.Waar}", New With {.id = id})
                 ' An unknown id and a NULL link both give the empty string; the value is trimmed.
                 Return If(waarde, "").Trim()
             End Using
@@ -607,7 +607,7 @@ ORDER BY CASE WHEN LTRIM(RTRIM(login)) = @voor THEN 0 ELSE 1 END", New With {.vo
                     ' A failed project lookup is ignored, and the task is saved without a project.
                     If t.Soort <> "project" AndAlso def.Verwant.TryGetValue("project", expr) Then
                         Try
-                            taak.ProjectId = If(Await db.ExecuteScalarAsync(Of String)($"SELECT TOP (1) {expr} FROM {def.Tabel} AS d WHERE d.id = @id", New With {.id = doc}), "")
+                            taak.ProjectId = If(Await db.ExecuteScalarAsync(Of String)($"SELECT TOP (1) {expr} FROM {def.Tabel} AS d WHERE d.id = @id AND {def.Waar}", New With {.id = doc}), "")
                         Catch
                         End Try
                     End If
@@ -617,7 +617,7 @@ ORDER BY CASE WHEN LTRIM(RTRIM(login)) = @voor THEN 0 ELSE 1 END", New With {.vo
                         ' use relation_id.
                         Dim relKolom = If(t.Soort = "onderhoud", "d.rel_id", "d.relation_id")
                         ' De relatie van het document.
-                        taak.RelatieId = Await db.ExecuteScalarAsync(Of Integer)($"SELECT TOP (1) ISNULL({relKolom}, 0) FROM {def.Tabel} AS d WHERE d.id = @id", New With {.id = doc})
+                        taak.RelatieId = Await db.ExecuteScalarAsync(Of Integer)($"SELECT TOP (1) ISNULL({relKolom}, 0) FROM {def.Tabel} AS d WHERE d.id = @id AND {def.Waar}", New With {.id = doc})
                     Catch
                     End Try
                 End If
