@@ -34,11 +34,16 @@ Namespace Uren
                 Dim w As New Weekverwerking With {.Maandag = maandag, .Regels = Await InstellingAsync(Of VerwerkRegels)(c, VerwerkSleutel)}
                 Dim lijnen = (Await LijnenAsync(c, "l.[date] >= @van AND l.[date] < @tot", New With {.van = maandag, .tot = maandag.AddDays(7)})).
                     ToLookup(Function(l) (l.MedewerkerId, l.Datum))
+                ' The employee's own hours (personnel file) win over the company's working day, as in AfwezigheidAsync:
+                ' the day ends that many hours after its start, plus the half-hour break Dagtaak.Uren takes from 6 h on.
+                Dim dagtaken = Await DagtakenAsync(c), eigen As Double
                 For Each m In Await MedewerkerLijstAsync(c)
                     w.Medewerkers.Add((m.Id, m.Naam))
                     For i = 0 To 6
                         Dim d = maandag.AddDays(i)
-                        Dim dag As New DagVoorstel With {.MedewerkerId = m.Id, .Naam = m.Naam, .Datum = d, .Rooster = RoosterVan(w.Regels, d),
+                        Dim rooster = RoosterVan(w.Regels, d)
+                        If Not rooster.IsLeeg AndAlso dagtaken.TryGetValue((m.Id, i), eigen) AndAlso eigen > 0 Then rooster.Einde = rooster.Begin + TimeSpan.FromHours(If(eigen >= 6, eigen + 0.5, eigen))
+                        Dim dag As New DagVoorstel With {.MedewerkerId = m.Id, .Naam = m.Naam, .Datum = d, .Rooster = rooster,
                             .Feestdag = If(feest.GetValueOrDefault(d), ""), .Tikkingen = tik((m.Id, d)).OrderBy(Function(t) t.Moment).ToList(),
                             .Bestaand = lijnen((m.Id, d)).ToList()}
                         dag.Voorstel = VoorstelBouwer.Maak(dag, w.Regels)
