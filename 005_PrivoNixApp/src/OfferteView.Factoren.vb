@@ -66,9 +66,9 @@ Partial Public Class OfferteView
             Dim LaborQtyFactorBox = GetalVak(CalcGetal("factor_qty_labor"), 80)
             Dim AdditionalHoursBox = GetalVak(CalcGetal("additional_hours"), 80)
             Dim open As New RadioButton With {.Content = "Open begroting (factoren op het totaal)", .GroupName = "methode"}
-            ' This builds three rows, read from keys factor1 to factor3. Their description
-            ' boxes start empty.
-            Dim ValueRows = Enumerable.Range(1, 3).Select(Function(i) (Factor:=GetalVak(CalcGetal("factor" & i), 80), Omschrijving:=New TextBox)).ToList()
+            ' This builds three rows, read from keys factor_total_1 to factor_total_3 and their
+            ' descriptions, the names "Methode toepassen" writes.
+            Dim ValueRows = Enumerable.Range(1, 3).Select(Function(i) (Factor:=GetalVak(CalcGetal($"factor_total_{i}"), 80), Omschrijving:=New TextBox With {.Text = CalcTekst($"factor_total_{i}_descr")})).ToList()
             Dim toepassen As New Button With {.Content = "Methode toepassen…"}
             toepassen.Classes.Add("Primary")
             Dim delenFactor As New StackPanel With {.Spacing = 6}
@@ -174,6 +174,7 @@ Partial Public Class OfferteView
                                                         CurrentOfferte.FotosAfdrukken = FourthCheckBox.IsChecked.GetValueOrDefault()
                                                     End Sub
             calc.SaveChanges()
+            calc.SaveFactors()
 
             ' The flag reads the first radio button after the dialog has closed. The quote is
             ' saved only when "Factoren per soort" is still chosen at that moment. Otherwise

@@ -1,0 +1,97 @@
+Imports Avalonia
+Imports Avalonia.Controls
+Imports Avalonia.Headless
+Imports Avalonia.Headless.XUnit
+Imports Avalonia.Interactivity
+Imports Avalonia.LogicalTree
+Imports Dapper
+Imports PrivoNix.App
+Imports PrivoNix.Data.Offertes
+Imports PrivoNix.Offertes
+
+<Assembly: AvaloniaTestApplication(GetType(Part005OfferteCalculatieTests))>
+
+''' <summary>
+''' The Calculatie dialog of a quote (issue 34): the factors per kind and the open budget's rows typed there are
+''' saved with the quote and show again when the quote is opened anew. The quote screen runs headless in a window
+''' with the dialog layer, against the SQL Server stand-in.
+''' </summary>
+Public Class Part005OfferteCalculatieTests
+
+    Public Shared Function BuildAvaloniaApp() As AppBuilder
+        Return AppBuilder.Configure(Of Global.PrivoNix.App.App)().UseHeadless(New AvaloniaHeadlessPlatformOptions)
+    End Function
+
+    ''' <summary>The quote screen in a window with a dialog layer, as the main window has it, once loaded.</summary>
+    Private Shared Async Function OpenAsync(d As Diensten, id As String) As Task(Of (Scherm As OfferteView, Laag As Grid))
+        Dim scherm As New OfferteView(d, id)
+        Dim laag As New Grid With {.IsVisible = False}
+        Dim venster As New Window
+        Dim namen As New NameScope
+        NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim basis As New Grid
+        basis.Children.Add(scherm)
+        basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Await scherm.Geladen
+        Return (scherm, laag)
+    End Function
+
+    Private Shared Sub Klik(binnen As ILogical, tekst As String)
+        binnen.GetLogicalDescendants().OfType(Of Button)().First(Function(b) tekst.Equals(b.Content)) _
+            .RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+    End Sub
+
+    ''' <summary>Opens the Calculatie dialog and gives its number boxes in their order on screen.</summary>
+    Private Shared Function Calculatie(s As (Scherm As OfferteView, Laag As Grid)) As List(Of TextBox)
+        Klik(s.Scherm, "Calculatie…")
+        Return s.Laag.GetLogicalDescendants().OfType(Of TextBox)().ToList()
+    End Function
+
+    <AvaloniaFact>
+    Public Async Function FactorenBlijvenNaBewarenEnHeropenen() As Task
+        Dim d = Await Part005BeheerTests.DienstenAsync()
+        Dim klant As Integer
+        Using c = Await StandIn.Database().OpenAsync()
+            klant = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.relation")
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer) VALUES (@klant, N'Calculatieklant', @ref, 1)", New With {klant, .ref = $"K{klant}"})
+        End Using
+        Dim id = Await New SqlOffertes(StandIn.Database()).NieuwAsync(klant, "Calculatie", New NieuweOfferteOpties)
+        Try
+            Dim s = Await OpenAsync(d, id)
+            ' Boxes 1-7: material, labour, equipment, subcontracting, unit price, hours %, extra hours; then the
+            ' open budget's three rows (factor, description).
+            Dim vakken = Calculatie(s)
+            For Each v In {(8, "5"), (9, "Risico"), (10, "2"), (11, "Algemeen"), (12, "8"), (13, "Winst")}
+                vakken(v.Item1).Text = v.Item2
+            Next
+            s.Laag.GetLogicalDescendants().OfType(Of RadioButton)().Last().IsChecked = True
+            Klik(s.Laag, "Methode toepassen…")
+            s.Laag.GetLogicalDescendants().OfType(Of RadioButton)().First().IsChecked = True
+            For i = 1 To 7
+                vakken(i).Text = CStr(i * 10)
+            Next
+            Klik(s.Laag, "Overnemen")
+            For wacht = 1 To 200
+                If s.Scherm.GetLogicalDescendants().OfType(Of TextBlock)().Any(Function(t) If(t.Text, "").StartsWith("Calculatie bewaard")) Then Exit For
+                Await Task.Delay(50)
+            Next
+
+            Dim terug = Calculatie(Await OpenAsync(d, id))
+            Assert.Equal({"10", "20", "30", "40", "50", "60", "70", "5", "Risico", "2", "Algemeen", "8", "Winst"},
+                         terug.Skip(1).Take(13).Select(Function(t) t.Text))
+        Finally
+            Dim db = StandIn.Database()
+            Using c = db.OpenAsync().GetAwaiter().GetResult()
+                For Each tabel In {"estimate_calculation", "estimate_item", "estimate_lock"}
+                    c.Execute($"DELETE FROM TALTENIX.{tabel} WHERE estimate_id = @id", New With {id})
+                Next
+                c.Execute($"DELETE FROM TALTENIX.estimate WHERE id = @id; DELETE FROM TALTENIX.relation WHERE id = @klant;
+DELETE FROM {db.Sys}erp_versie WHERE soort = N'offerte' AND nummer = @id", New With {id, klant})
+            End Using
+        End Try
+    End Function
+
+End Class
