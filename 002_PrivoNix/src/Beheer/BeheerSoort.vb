@@ -28,14 +28,14 @@ Public Enum BeheerSoort
     ' Andere namen voor dezelfde soort
     Material = Materiaal
     Artikels = Materiaal
-    Artikelen = Materiaal
+    Artikelen = Groep
     CatalogusArtikelen = Materiaal
     Labor = Arbeid
     Artikel = Arbeid
     Equipment = Materieel
     Subcontract = Onderaanneming
     Elementen = Element
-    Samenstellingen = Element
+    Samenstellingen = Groep
     Catalog = Catalogus
     Bibliotheek = Catalogus
     Group = Groep

@@ -12,7 +12,7 @@ Namespace Beheer
         Private Async Function ControleerAsync(d As BeheerDefinitie, f As BeheerFiche, groepType As Integer) As Task(Of String)
 
             ' Controleer verplichte velden
-            For Each v In d.Velden.Where(Function(x) x.Verplicht)
+            For Each v In d.Velden.Where(Function(x) x.Verplicht AndAlso Telt(x, groepType))
                 ' Choice-list fields count as empty at 0, and other fields at empty text.
                 If (v.Soort = VeldSoort.Keuzelijst AndAlso f.Geheel(v.Kolom) = 0) OrElse
                    (v.Soort <> VeldSoort.Keuzelijst AndAlso f.Tekst(v.Kolom) = "") Then
