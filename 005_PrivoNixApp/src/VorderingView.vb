@@ -729,7 +729,7 @@ Public Class VorderingView
                                     End Sub
                 menu.Items.Add(m)
             End Sub
-        punt("Schuldvordering", DocumentSoort.Vorderingsstaat, New AfdrukOpties())
+        punt("Schuldvordering", DocumentSoort.Schuldvordering, New AfdrukOpties())
         punt("Verletstaat", DocumentSoort.Verletstaat, New AfdrukOpties())
         For Each soort In {WerkSoort.Basis, WerkSoort.Meerwerk, WerkSoort.Extra}
             Dim s = soort
