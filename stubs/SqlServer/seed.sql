@@ -89,6 +89,12 @@ INSERT INTO taltenix_sys.vat_type (id, descr_l1, descr_l2, descr_l3, descr_l4) V
  (3, 'Medecontractant', 'Cocontractant', 'Reverse charge', 'Reverse Charge'),
  (4, 'Intracommunautair', 'Intracommunautaire', 'Intra-community', 'Innergemeinschaftlich');
 
+-- VAT codes (rates, Belgium) as the program's code numbers them: 1 = 0 %, 2 = 6 %, 4 = 12 %, 5 = 21 % (the accounting
+-- connectors' mappings, a maintenance contract's default 5). A rate made on screen takes the next number.
+INSERT INTO taltenix_sys.vat_code (id, country, percentage, date_valid_from, date_valid_until) VALUES
+ (1, 1, 0, '2000-01-01', '9999-12-31'), (2, 1, 6, '2000-01-01', '9999-12-31'), (4, 1, 12, '2000-01-01', '9999-12-31'),
+ (5, 1, 21, '2000-01-01', '9999-12-31');
+
 -- The company list of the system database (first-run setup): the demo company in database DEMO.
 INSERT INTO taltenix_sys.company (company, database, descr, archive) VALUES ('DEMO', 'DEMO', 'Demobedrijf', 0);
 
@@ -113,7 +119,7 @@ INSERT INTO taltenix_sys.zipcode (country, zipcode, city) VALUES
  ('BE', '9000', 'Gent'), ('BE', '3500', 'Hasselt');
 
 -- The defaults a new relation or document reads from the system database's [system] row.
-UPDATE taltenix_sys."system" SET country = 1, currency = 1, "language" = 1, vat_code = 1, vat_type = 1, payment_term = 4,
+UPDATE taltenix_sys."system" SET country = 1, currency = 1, "language" = 1, vat_code = 5, vat_type = 1, payment_term = 4,
     payment_term_supplier = 6, price_type = 1;
 
 -- The print layouts (Crystal): one row per document kind, language 1, type 1 (Crystal). The files are in

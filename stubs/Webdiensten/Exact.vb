@@ -106,7 +106,8 @@ Public Class Exact
             glLijst.Add(New JsonObject From {{"ID", id}, {"Code", r.Item1}, {"Description", r.Item2}})
         Next
         Dim artikel = NieuweGuid()
-        Dim btw As New JsonObject From {{"0", 0}, {"1", 0.21}, {"2", 0.06}, {"3", 0.12}, {"4", 0}, {"5", 0.21}, {"6", 0}, {"7", 0}}
+        ' The division's VAT codes the program sends for the host's codes 1, 2, 4 and 5 (0, 6, 12 and 21 %).
+        Dim btw As New JsonObject From {{"0", 0}, {"1", 0.06}, {"3", 0.12}, {"5", 0.21}}
         _opslag.Lijst("divisies").Add(New JsonObject From {{"divisie", divisie}, {"dagboeken", New JsonArray("700", "701", "600")},
             {"gl", glLijst}, {"btw", btw}, {"artikelen", New JsonArray(New JsonObject From {{"ID", artikel}, {"Code", "DIENST"}, {"GLRevenue", Tx(gl("700000"))}})},
             {"sets", New JsonObject}})

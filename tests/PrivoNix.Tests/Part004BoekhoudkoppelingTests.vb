@@ -1,4 +1,10 @@
+Imports System.Net
+Imports System.Net.Http
+Imports Dapper
+Imports PrivoNix.Boekhouding
 Imports PrivoNix.Data.Boekhouding
+Imports PrivoNix.Data.Documenten
+Imports PrivoNix.Documenten
 
 ''' <summary>The rules the accounting connectors post by (issue 26).</summary>
 Public Class Part004BoekhoudkoppelingTests
@@ -22,5 +28,42 @@ Public Class Part004BoekhoudkoppelingTests
         Assert.Equal("AK100", BillitStekker.VolgendJournaal("AK99"))
         Assert.Throws(Of InvalidOperationException)(Function() BillitStekker.VolgendJournaal("AK"))
     End Sub
+
+    ''' <summary>Answers Billit's party lookup with a party and keeps the posted order.</summary>
+    Private Class Billit : Inherits HttpMessageHandler
+        Public Order As String
+        Protected Overrides Async Function SendAsync(r As HttpRequestMessage, ct As Threading.CancellationToken) As Task(Of HttpResponseMessage)
+            Dim json = "[{""PartyID"": 41}]"
+            If r.RequestUri.AbsolutePath.EndsWith("/v1/orders") Then Order = Await r.Content.ReadAsStringAsync(ct) : json = "77"
+            Return New HttpResponseMessage(HttpStatusCode.OK) With {.Content = New StringContent(json)}
+        End Function
+    End Class
+
+    <Fact>
+    Public Async Function EenFactuurGaatNaarBillitMetHetBtwTariefVanElkeLijn() As Task
+        ' An invoice with a 21 % and a 6 % line, their VAT codes as the invoice editor lists them (the host's codes).
+        Dim db = StandIn.Database()
+        Dim facturen As New SqlFacturen(db)
+        Dim klant = Await Part005VerkoopTests.KlantAsync("Klant Billit")
+        Dim f = Await facturen.NieuwAsync(klant, FactuurSoort.Factuur)
+        f.Lijnen.Add(Await Part005VerkoopTests.LijnAsync("KABEL", 10, 2.5))
+        f.Lijnen.Add(Await Part005VerkoopTests.LijnAsync("BOEK", 3, 20, 6))
+        Dim nummer = (Await facturen.BewaarAsync(f)).Nummer
+        Dim billit As New Billit()
+        Dim k As New BoekhoudKoppeling With {.Pakket = Boekhoudpakket.Billit}
+        k.Waarden("billit.url") = "http://billit.test"
+        Dim ctx As New StekkerContext With {.Db = db, .Koppeling = k, .Http = New HttpClient(billit),
+            .FactuurPdfAsync = Function(id, soort) Task.FromResult(New Byte() {37, 80, 68, 70})}
+
+        Dim r = Assert.Single(Await New BillitStekker(ctx).VerkoopAsync({New Documentsleutel(nummer, 1)}, False, Nothing, Threading.CancellationToken.None))
+
+        Assert.True(r.Ok, r.Melding)
+        Dim lijnen = Text.Json.JsonDocument.Parse(billit.Order).RootElement.GetProperty("OrderLines").EnumerateArray()
+        Assert.Equal({21D, 6D}, lijnen.Select(Function(l) l.GetProperty("VATPercentage").GetDecimal()))
+        Using c = Await db.OpenAsync()
+            Await c.ExecuteAsync("DELETE FROM TALTENIX.invoice_line WHERE invoice_id = @nummer AND type = 1; DELETE FROM TALTENIX.invoice WHERE id = @nummer AND type = 1; DELETE FROM TALTENIX.relation WHERE id = @klant",
+                                 New With {nummer, klant})
+        End Using
+    End Function
 
 End Class

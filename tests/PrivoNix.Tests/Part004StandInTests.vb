@@ -102,10 +102,9 @@ Public Class Part004StandInTests
         Dim n = Uniek(), factuur = "0PT" & n
         Using conn = Await db.OpenAsync()
             Await conn.ExecuteAsync($"
-INSERT INTO {db.Sys}vat_code (id, country, percentage) VALUES (@n, 1, 21), (@n + 1, 1, 6);
 INSERT INTO TALTENIX.invoice (id, [type], [date], country, customer_discount, total_price_vat_excl, total_price, ts_crea) VALUES (@factuur, 1, '2024-03-05', 1, 10, 0, 0, GETDATE());
-INSERT INTO TALTENIX.invoice_line (invoice_id, [type], seq_nr, quantity, unit_price, vat_code, recupel_excl) VALUES (@factuur, 1, 1, 2, 50, @n, 0.5), (@factuur, 1, 2, 1, 50, @n + 1, 0);",
-                New With {n, factuur})
+INSERT INTO TALTENIX.invoice_line (invoice_id, [type], seq_nr, quantity, unit_price, vat_code, recupel_excl) VALUES (@factuur, 1, 1, 2, 50, 5, 0.5), (@factuur, 1, 2, 1, 50, 2, 0);",
+                New With {factuur})
         End Using
         Dim t = Await New SqlFacturen(db).ProefTotalenAsync(factuur, 1)
         ' 150 − 10 % = 135 + 1 verwijderingsbijdrage; btw 21 % op 91 = 19,11 en 6 % op 45 = 2,70

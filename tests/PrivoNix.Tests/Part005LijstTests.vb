@@ -18,16 +18,14 @@ Public Class Part005LijstTests
         Return Guid.NewGuid().ToString("N").Substring(0, 10)
     End Function
 
-    ''' <summary>The stand-in ships no VAT rates (host reference data): one 21 % rate, made once, that the relations
-    ''' of these tests are given as the fiche's VAT-rate list would.</summary>
+    ''' <summary>The host's 21 % VAT code (seeded reference data) that the relations of these tests are given as the
+    ''' fiche's VAT-rate list would.</summary>
     Private Shared ReadOnly Tarief As New Lazy(Of Task(Of Integer))(
         Async Function()
             Dim db = StandIn.Database()
-            Dim id = 700000 + Random.Shared.Next(100000)
             Using c = Await db.OpenAsync()
-                Await c.ExecuteAsync($"INSERT INTO {db.SchemaPrefix}vat_code (id, country, percentage) VALUES (@id, 1, 21)", New With {id})
+                Return Await c.ExecuteScalarAsync(Of Integer)($"SELECT MIN(id) FROM {db.SchemaPrefix}vat_code WHERE percentage = 21")
             End Using
-            Return id
         End Function)
 
     Private Shared Function StandInDiensten() As Diensten

@@ -46,11 +46,11 @@ Namespace Boekhouding
                 Case 1
                     code = "0"       '   Geen BTW
                 Case 2
-                    code = "1"    '   Hoogste tarief  --> 21
+                    code = "1"    '   6 %
                 Case 4
-                    code = "3"    '   0%
+                    code = "3"    '   12 %
                 Case 5
-                    code = "5"    '   Laagste tarief  --> 6%
+                    code = "5"    '   21 %
             End Select
 
             Select Case vatType
@@ -91,11 +91,11 @@ Namespace Boekhouding
                     Return inst.Rekening("IC")
                 Case "E"   ' OSS
                     Return inst.Rekening("EC")
-                Case "1"    '   Hoogste tarief  --> 21
+                Case "1"    '   6 %
                     Return inst.Rekening("6")
-                Case "3"    '    0%
+                Case "3"    '    12 %
                     Return inst.Rekening("12")
-                Case "5"    '   Laagste tarief  --> 6%
+                Case "5"    '   21 %
                     Return inst.Rekening("21")
                 Case Else
                     Return inst.Rekening("Standaard")
