@@ -54,22 +54,8 @@ Partial Public Class BoekhoudingView
         AddHandler ontvink.Click, Sub(s, e) VinkAankopen(Function(r) False)
 
         Dim excel = Knop("PDF bekijken", False)
-        AddHandler excel.Click,
-            Async Sub(s, e)
-                Dim openDlog = New OpenFileDialog()
-                openDlog.AllowMultiple = False
-                openDlog.Directory = Omgeving.SnelToegang
-                openDlog.Filters.Add(New FileDialogFilter() With {.Name = "stdocs-bestanden", .Extensions = New List(Of String) From {"pdf"}})
-                Dim bestanden = Await openDlog.ShowAsync(TryCast(TopLevel.GetTopLevel(Me), Window))
-                ' Cancelling the dialog gives Nothing or an empty array. Both end the handler.
-                If bestanden Is Nothing OrElse bestanden.Length = 0 Then
-                    Exit Sub
-                End If
-
-                Dim pad = bestanden(0)
-                Await ToonPdfVenster("Pakket", pad, Sub()
-                                                    End Sub)
-            End Sub
+        ' The selected purchase's PDF from the package, as a double tap shows it.
+        AddHandler excel.Click, Async Sub(s, e) Await ToonAankoopPdfAsync()
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         _aVerder.Classes.Add("Secondary")

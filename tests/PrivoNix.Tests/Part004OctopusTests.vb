@@ -2,6 +2,7 @@ Imports System.Net
 Imports System.Net.Http
 Imports PrivoNix.Boekhouding
 Imports PrivoNix.Data.Boekhouding
+Imports Dapper
 
 ''' <summary>Part 004: the Octopus connector's posting rule and its reading of purchases (issue 26).</summary>
 Public Class Part004OctopusTests
@@ -27,6 +28,7 @@ Public Class Part004OctopusTests
 
     ''' <summary>Answers the Octopus calls AankopenAsync makes; the modified bookings only for the purchase journal type.</summary>
     Private Class Octopus : Inherits HttpMessageHandler
+        Public Relaties As String = "[{""relationIdentificationServiceData"": {""relationKey"": {""id"": 7}, ""externalRelationId"": 5002}, ""name"": ""Claes"", ""vatNr"": ""BE0987654321"", ""supplier"": true}]"
         Protected Overrides Function SendAsync(r As HttpRequestMessage, ct As Threading.CancellationToken) As Task(Of HttpResponseMessage)
             Dim pad = r.RequestUri.AbsolutePath
             Dim json As String
@@ -35,7 +37,7 @@ Public Class Part004OctopusTests
             ElseIf pad.EndsWith("/dossiers") OrElse pad.EndsWith("/connect") Then
                 json = "{""dossierToken"": ""d""}"
             ElseIf pad.EndsWith("/relations") Then
-                json = "[{""relationIdentificationServiceData"": {""relationKey"": {""id"": 7}, ""externalRelationId"": 5002}, ""name"": ""Claes"", ""vatNr"": ""BE0987654321"", ""supplier"": true}]"
+                json = Relaties
             ElseIf pad.EndsWith("/bookyears") Then
                 json = "[{""bookyearKey"": {""id"": 2026}, ""periods"": [{""bookyearPeriod"": 1, ""startDate"": ""2026-01-01T00:00:00"", ""endDate"": ""2026-12-31T00:00:00""}]}]"
             ElseIf pad.EndsWith("/bookingfiles") Then
@@ -73,6 +75,43 @@ Public Class Part004OctopusTests
         ' Without a reference the number is the journal's and the document's.
         Assert.Equal("1/4", lijst(1).Factuurnummer)
         Assert.False(lijst(1).HeeftPdf)
+    End Function
+
+    <Fact>
+    Public Async Function RelatieKomtBijDeTaltenixRelatieVanHaarExternId() As Task
+        Dim db = StandIn.Database()
+        Dim prefix = "PrivoNix\Boekhouding\1\%"
+        Using c = Await db.OpenAsync()
+            Dim voor = (Await c.QueryAsync(Of (Sleutel As String, Waarde As String))("SELECT setting_key, setting_value FROM TALTENIX.settings WHERE setting_key LIKE @prefix", New With {prefix})).ToList()
+            Dim id = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.relation")
+            ' Octopus' own id of the relation (id + 700000) is the number of another customer, K<id + 700000>.
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref) VALUES (@id, N'Peeters Bouw', @a), (@b, N'Wouters', @bref)",
+                                 New With {id, .a = $"P-{id}", .b = id + 1, .bref = $"K{id + 700000}"})
+            Try
+                Dim octopus As New Octopus With {.Relaties = $"[{{""relationIdentificationServiceData"": {{""relationKey"": {{""id"": {id + 700000}}}, ""externalRelationId"": {id}}}, ""name"": ""Peeters Bouw"", ""client"": true}}]"}
+                Dim boekhouding As New SqlBoekhouding(db) With {.MaakStekker = Function(ctx)
+                                                                                    ctx.Http = New HttpClient(octopus)
+                                                                                    Return Stekkers.Maak(ctx)
+                                                                                End Function}
+                Dim k As New BoekhoudKoppeling With {.Bedrijf = 1, .Pakket = Boekhoudpakket.Octopus}
+                k.Waarden("octopus.gebruiker") = "test-" & Guid.NewGuid().ToString("N")
+                k.Waarden("octopus.dossier") = "10001"
+                k.Waarden("octopus.url") = "http://octopus.test/"
+                Await boekhouding.BewaarKoppelingAsync(k, New Dictionary(Of String, String) From {{"octopus.wachtwoord", "geheim"}})
+
+                Dim rel = (Await boekhouding.RelatiesAsync(1)).Single()
+
+                Assert.Equal($"P-{id}", rel.Code)
+                Assert.Equal(id, rel.RelatieId)
+                Assert.Equal("Peeters Bouw", rel.RelatieNaam)
+            Finally
+                c.Execute("DELETE FROM TALTENIX.relation WHERE id IN (@id, @b)", New With {id, .b = id + 1})
+                c.Execute("DELETE FROM TALTENIX.settings WHERE setting_key LIKE @prefix", New With {prefix})
+                For Each v In voor
+                    c.Execute("INSERT INTO TALTENIX.settings (setting_key, setting_value) VALUES (@s, @w)", New With {.s = v.Sleutel, .w = v.Waarde})
+                Next
+            End Try
+        End Using
     End Function
 
 End Class

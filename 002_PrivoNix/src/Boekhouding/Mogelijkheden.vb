@@ -31,10 +31,11 @@ Public Enum Mogelijkheden
 	' Verkopen staan ook in de verkoopmodule van het pakket zelf, niet enkel in de boekhouding
 	VerkoopInPakket = 64
 
-	' Vergelijken met wat in het pakket staat
-	Vergelijken = 128
+	' Vergelijken met wat in het pakket staat: de verkoopfacturen uit het pakket terug lezen, zoals Openstaand
+	Vergelijken = Openstaand
 	Binnenhalen = AankopenBinnenhalen
-	AankoopVaPakket = AankopenBinnenhalen
+	' Aankopen uit het pakket in TALTENIX zetten: Exact's beschrijving zegt dat met Aankopen
+	AankoopVaPakket = Aankopen
 	VerkoopAankopen = Verkoop Or Relaties Or Aankopen Or AankopenBinnenhalen
 End Enum
 End Namespace

@@ -104,9 +104,14 @@ ORDER BY seq_nr"
         End Function
 
         Public Overrides Async Function RelatiesAsync(annuleer As Threading.CancellationToken) As Task(Of List(Of Erp.Boekhouding.PakketRelatie))
-            ' Our relation id is Octopus' external relation id, so it links the relation right away.
+            ' Our relation id is Octopus' external relation id (a posted sale gives it), so it links the relation right away;
+            ' the code is that relation's customer number, which the relations are matched on (none without an external id).
+            Dim nummers As Dictionary(Of Integer, String)
+            Using conn = Await Ctx.Db.OpenAsync(annuleer)
+                nummers = (Await Dapper.SqlMapper.QueryAsync(Of (Id As Integer, Nummer As String))(conn, New Dapper.CommandDefinition("SELECT id, LTRIM(RTRIM(ISNULL(ref, N''))) FROM TALTENIX.relation", cancellationToken:=annuleer))).ToDictionary(Function(x) x.Id, Function(x) x.Nummer)
+            End Using
             Return (Await New OctopusVerbinding(Ctx).AlleRelatiesAsync(annuleer)).Select(Function(r) New Erp.Boekhouding.PakketRelatie With {
-                .Code = r.Id.ToString(), .Naam = Trim(r.Naam & " " & r.Voornaam), .Btw = r.Btw, .Straat = r.Straat, .Postcode = r.Postcode,
+                .Code = If(nummers.ContainsKey(r.ExternId), nummers(r.ExternId), ""), .Naam = Trim(r.Naam & " " & r.Voornaam), .Btw = r.Btw, .Straat = r.Straat, .Postcode = r.Postcode,
                 .Gemeente = r.Gemeente, .Email = r.Email, .IsKlant = r.Klant, .IsLeverancier = r.Leverancier, .RelatieId = r.ExternId}).ToList()
         End Function
 
