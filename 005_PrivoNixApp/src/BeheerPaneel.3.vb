@@ -22,7 +22,7 @@ Partial Public Class BeheerPaneel
         Dim onbewerkbaar = v.AlleenLezen _
                         OrElse (_metSamenstelling AndAlso v.Kolom.StartsWith("costprice", StringComparison.OrdinalIgnoreCase))
         Select Case v.Soort
-            Case VeldSoort.Lang, VeldSoort.Valuta
+            Case VeldSoort.Lang, VeldSoort.Getal, VeldSoort.Valuta
                 Dim t As New TextBox With {.Text = Formatteer(v, f.Getal(v.Kolom)),
                                            .TextAlignment = TextAlignment.Right}   ' getallen rechts
                 Dim g As Double

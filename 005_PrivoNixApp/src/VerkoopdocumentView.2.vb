@@ -63,6 +63,8 @@ Partial Public Class VerkoopdocumentView
                             If Not Await teBetalen(waarde) Then vink.IsChecked = zetten() : Return
                         End If
                         zetter(waarde)
+                        If Not b.GewijzigdeVinkjes.Contains(sleutel) Then b.GewijzigdeVinkjes.Add(sleutel)
+                        Gewijzigd()
                     End Sub
                 kS.Children.Add(vink)
             End Sub
