@@ -98,7 +98,7 @@ Public Class Fichevelden
                 ' The dropdown only opens on focus when editing is allowed.
                 AddHandler zb.GotFocus, Sub() If magWijzigen Then zb.IsDropDownOpen = True
                 invoer = zb
-            Case VeldSoort.Geld, VeldSoort.Prijs
+            Case VeldSoort.Geld, VeldSoort.Prijs, VeldSoort.Getal
                 Dim tb As New TextBox With {.Text = Formatteer(v, _fiche.Getal(v.Kolom)), .TextAlignment = TextAlignment.Right}
                 AddHandler tb.TextChanged,
                     Sub()
