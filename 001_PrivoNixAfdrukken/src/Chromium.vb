@@ -60,7 +60,6 @@ Public Module Chromium
         IO.Directory.CreateDirectory(tempdir)
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(uit))
         Dim inHtml = IO.Path.Combine(tempdir, $"layout-{Guid.NewGuid():N}.html")
-        IO.File.WriteAllText(inHtml, html, New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False))
         ' The polling loop counts any existing file at uit as output. A leftover file with a
         ' stable size would end the wait at once, so it must be gone before Chromium starts.
         If IO.File.Exists(uit) Then
@@ -70,6 +69,7 @@ Public Module Chromium
                 Return $"{IO.Path.GetFileName(uit)} is nog open in een ander programma."
             End Try
         End If
+        IO.File.WriteAllText(inHtml, html, New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False))
 
         ' This is taken before the Try, so Release in the Finally runs only after a successful
         ' wait, including on every early Return.
