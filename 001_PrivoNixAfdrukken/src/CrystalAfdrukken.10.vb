@@ -23,8 +23,10 @@ Partial Public Class CrystalAfdrukken
             Using proces = Process.Start(start)
                 ' Output is read to the end before waiting for exit, because waiting first could
                 ' leave the helper blocked on a full pipe.
-                Dim uitvoer = Await proces.StandardOutput.ReadToEndAsync()
-                Dim fout = Await proces.StandardError.ReadToEndAsync()
+                Dim uitvoerTaak = proces.StandardOutput.ReadToEndAsync()
+                Dim foutTaak = proces.StandardError.ReadToEndAsync()
+                Dim uitvoer = Await uitvoerTaak
+                Dim fout = Await foutTaak
                 Await proces.WaitForExitAsync()
 
                 ' Blank output becomes a result with Fout set, including any error-stream text.
