@@ -146,7 +146,7 @@ Partial Public Class CrystalAfdrukken
         'Subtotaal per btw
         With param.Subformules
             .Item("rpt_invoice_vat") = New Dictionary(Of String, String) From {
-                {"Cur", Tekst(factuur.currency.ToString, False)},
+                {"Cur", param.Formules.Item("Cur")},
                 {"CurRateNoDecimal", param.Formules.Item("CurRateNoDecimal")},
                 {"lblNetAmount", Label(247, factuur.language)},
                 {"lblVATAmount", Label(118, factuur.language)},
