@@ -51,7 +51,7 @@ Partial Public Class CrystalAfdrukken
         End If
         Dim bn = If(q.naam.Length > 70, q.naam.Substring(0, 70), q.naam)
         Dim iban = Betaalbestand.NormaalIban(q.rekening)
-        If iban.Length > RptOfferte Then iban = iban.Substring(0, RptOfferte)
+        If iban.Length > 34 Then iban = iban.Substring(0, 34)
         ' The invariant culture keeps a dot as separator: 1234.5 gives "EUR1234.50".
         Dim bedrag = "EUR" & fa.te_betalen.ToString("0.00", CultureInfo.InvariantCulture)
         ' The field order is fixed by the standard. The empty fifth field is the BIC and the empty
