@@ -38,11 +38,11 @@ Partial Public Class CrystalAfdrukken
     Dim bedragHerz = If(Tabel = "", "0",
                         $"CASE WHEN ISNULL(sp.revision, 0) <> 0 THEN ISNULL(h.{If(soort = 1, "HBedragB", "HBedragM")}, 0) ELSE 0 END")
     Dim VeldAftrek = If(soort = 1, "b_reduction", If(soort = 2, "m_reduction", "e_reduction"))
-    ' The report reads rpt_state_general_total, so the table is emptied and refilled with this
-    ' project's statements numbered up to Nr. The deduction percentage comes from the first
+    ' The report reads rpt_state_general_total, so this project's rows are emptied and refilled
+    ' with its statements numbered up to Nr. The deduction percentage comes from the first
     ' matching state row, or 0 if there is none.
     Await conn.ExecuteAsync($"
-DELETE FROM TALTENIX.rpt_state_general_total;
+DELETE FROM TALTENIX.rpt_state_general_total WHERE project_id = @ProjectId;
 INSERT INTO TALTENIX.rpt_state_general_total (project_id, relation_id, state_id, te_herzien, niet_te_herzien, herzienings_bedrag, aftrek_perc, btw_code, startdate, enddate, rma, rmb)
 SELECT sp.project_id, p.relation_id, sp.state_id, {velder}, {Velderl}, {bedragHerz},
        ISNULL((SELECT TOP (1) {VeldAftrek} FROM TALTENIX.state WHERE project_id = sp.project_id), 0), ISNULL(p.vat_code, 0), sp.startdate, sp.enddate, 0, 0
@@ -64,6 +64,7 @@ New With {.ProjectId = Registratie.ProjectId})) > 0
     Opdracht.Pdf = PdfPad($"{Registratie.ProjectId} - {TaltenixTeksten.Tekst(1239, loa)} {Registratie.Nr} - {TaltenixTeksten.Tekst(2640, loa)}-{SoortNaam(soort, loa)}")
     ' Statements are printed in statement-number order.
     Opdracht.Sortering = "{rpt_state_general_total.state_id}"
+    Opdracht.Selectie = $"{{rpt_state_general_total.project_id}}='{Registratie.ProjectId.Replace("'", "''")}'"
 
     AlgemeneFormules(Opdracht, loa, Registratie.Munt)
 
