@@ -181,8 +181,8 @@ WHERE {waar}"
         ' Each article is repeated Aantal times; a negative Aantal adds nothing.
         For Each a In artikels
             For i = 1 To Math.Max(0, a.Aantal)
-                gewone.Add(a)
                 If gewone.Count >= Maximum Then Exit For
+                gewone.Add(a)
             Next
         Next
 
