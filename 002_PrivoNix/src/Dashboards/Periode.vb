@@ -131,6 +131,7 @@ Public NotInheritable Class Periodes
             Case Kwartaal : Return (vanD.AddMonths(-3), totD.AddMonths(-3))
             Case Jaar, VorigJaar : Return (vanD.AddYears(-1), totD.AddYears(-1))
             Case Maanden12 : Return (vanD.AddMonths(-12), totD.AddMonths(-12))
+            Case Week : Return (vanD.AddDays(-7), totD.AddDays(-7))
             Case Else
                 ' Both ends are inclusive, so a 30-day range gives dagen = 30 and moves the whole
                 ' range 30 days back.
