@@ -59,6 +59,9 @@ Public Module Prijsregels
       Return u
     End If
 
+    ' Without article prices there is nothing to price; the result stays at zero.
+    If a Is Nothing Then Return u
+
     Select Case p.Wijze
       Case PrijsWijze.KostprijsPlusMarge
         ' Example: Kostprijs 10 with FactorMateriaal 25 gives 10 × 1.25 = 12.5.
