@@ -56,7 +56,7 @@ Namespace Documenten
 
         If soort IsNot Nothing Then
           Dim contractOpslag As Double
-          opslag = If(contract.Opslagen.TryGetValue(soort.Id, contractOpslag), contractOpslag, 0.0)
+          If contract.Opslagen.TryGetValue(soort.Id, contractOpslag) Then opslag = contractOpslag
         End If
       End If
 
