@@ -89,7 +89,7 @@ Public NotInheritable Class EigenRegels
                 ' become "naam" and "naam_2".
                 Dim basis = MaakSleutel(v.Label), k = basis, i = 2
                 While gezien.Contains(k)
-                    k = basis & "_" & i : i += 1
+                    k = Left(basis, 40 - ("_" & i).Length) & "_" & i : i += 1
                 End While
                 v.Sleutel = k : gezien.Add(k)
             End If
