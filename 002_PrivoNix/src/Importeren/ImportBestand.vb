@@ -251,13 +251,13 @@ Namespace Importeren
 
         ''' <summary>
         ''' Leest CSV of anders begrensde tekst tot rijen van velden. De scheider
-        ''' wordt afgeleid uit de eerste regel (het teken dat er het vaakst in
+        ''' wordt afgeleid uit de eerste niet-lege regel (het teken dat er het vaakst in
         ''' voorkomt). Aanhalingstekens en opmaak-spaties worden opgeruimd; de
         ''' koprij en lege voorrijen laat LeesTabel eruit.
         ''' </summary>
         Public Shared Function LeesCsv(ByVal tekst As String) As List(Of String())
             Dim inhoud = If(tekst, "")
-            Dim eersteRegel = inhoud.Split({vbLf}, 2, StringSplitOptions.None)(0)
+            Dim eersteRegel = If(inhoud.Split({vbLf}, StringSplitOptions.None).FirstOrDefault(Function(x) x.Trim <> ""), "")
             Dim scheiders As Char() = {";"c, ","c, ControlChars.Tab, "|"c}
             ' On a tie the earlier candidate wins, so a first line without any candidate gives
             ' ";". Example: "a;b,c,d" has one ";" and two ",", which gives ",".
