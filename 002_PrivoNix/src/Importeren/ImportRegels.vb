@@ -171,9 +171,9 @@ Public NotInheritable Class ImportRegels
         ' The percent sign is only stripped, so "21%" reads as 21, not 0.21.
         Dim t = (If(s, "")).Replace("€", "").Replace("%", "").Replace(" ", "").Replace(ChrW(160), "").Trim()
         If t = "" Then Return Nothing
-        ' A comma means Belgian notation: dot for thousands, comma for decimals, so "1.234,56"
-        ' reads as 1234.56.
-        If t.Contains(","c) Then
+        ' A comma with no dot after it means Belgian notation: dot for thousands, comma for
+        ' decimals, so "1.234,56" reads as 1234.56. A dot after the last comma means American.
+        If t.Contains(","c) AndAlso t.LastIndexOf("."c) < t.LastIndexOf(","c) Then
             Dim d As Decimal
             Return If(Decimal.TryParse(t, NumberStyles.Number, Nl, d), d, New Decimal?)
         End If
