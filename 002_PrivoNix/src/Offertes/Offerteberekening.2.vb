@@ -154,13 +154,13 @@ Public Module Offerteberekening
 			If m IsNot Nothing AndAlso m.Vast Then
 				If aantal <> 0 AndAlso elementAantal <> 0 Then
 					' Kostnorm materiaal, materieel en onderaanneming per eenheid
-					basisMateriaal += Offerteberekening.R(middelAantal * m.KostMateriaal.GetValueOrDefault() / aantal, 4)
-					basisMaterieel += Offerteberekening.R(middelAantal * m.KostMaterieel.GetValueOrDefault() / aantal, 4)
-					basisOnderaanneming += Offerteberekening.R(middelAantal * m.KostOnderaanneming.GetValueOrDefault() / aantal, 4)
+					basisMateriaal += Offerteberekening.R(middelAantal * m.KostMateriaal.GetValueOrDefault() / Math.Abs(aantal), 4)
+					basisMaterieel += Offerteberekening.R(middelAantal * m.KostMaterieel.GetValueOrDefault() / Math.Abs(aantal), 4)
+					basisOnderaanneming += Offerteberekening.R(middelAantal * m.KostOnderaanneming.GetValueOrDefault() / Math.Abs(aantal), 4)
 
-					verkoopMateriaal += Offerteberekening.R(middelAantal * m.KostMateriaal.GetValueOrDefault() / aantal * factorMateriaal(m, True), 6)
-					verkoopMaterieel += Offerteberekening.R(middelAantal * m.KostMaterieel.GetValueOrDefault() / aantal * factorMaterieel(m, True), 6)
-					verkoopOnderaanneming += Offerteberekening.R(middelAantal * m.KostOnderaanneming.GetValueOrDefault() / aantal * factorOnderaanneming(m, True), 6)
+					verkoopMateriaal += Offerteberekening.R(middelAantal * m.KostMateriaal.GetValueOrDefault() / Math.Abs(aantal) * factorMateriaal(m, True), 6)
+					verkoopMaterieel += Offerteberekening.R(middelAantal * m.KostMaterieel.GetValueOrDefault() / Math.Abs(aantal) * factorMaterieel(m, True), 6)
+					verkoopOnderaanneming += Offerteberekening.R(middelAantal * m.KostOnderaanneming.GetValueOrDefault() / Math.Abs(aantal) * factorOnderaanneming(m, True), 6)
 				End If
 
 			ElseIf e.Vast Then
