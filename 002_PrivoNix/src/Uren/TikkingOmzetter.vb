@@ -246,10 +246,11 @@ Public NotInheritable Class TikkingOmzetter
                 For Each air In werkblokken
                     ' This applies to trips as well. For example, 07:52 becomes 08:00 and 16:07
                     ' becomes 16:00.
+                    Dim overNacht = air.Tot < air.Van
                     air.Van = TimeSpan.FromMinutes(Math.Ceiling(air.Van.TotalMinutes / 15) * 15)
                     air.Tot = TimeSpan.FromMinutes(Math.Floor(air.Tot.TotalMinutes / 15) * 15)
-                    '-- eindtijd mag niet voor begintijd vallen
-                    If air.Tot < air.Van Then
+                    '-- eindtijd mag niet voor begintijd vallen (behalve bij overgang naar nieuwe dag)
+                    If Not overNacht AndAlso air.Tot < air.Van Then
                         air.Tot = air.Van
                     End If
                 Next
