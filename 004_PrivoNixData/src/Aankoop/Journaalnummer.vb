@@ -33,7 +33,7 @@ Namespace Aankoop
                     End If
                 Loop
                 vg = vg - 1
-                Return Formatteer(CLng(Getal(Links(oud, vg))) + 1, New String("0"c, Math.Max(vg - 1, 0))) & oud.Substring(vg)
+                Return Formatteer(CLng(Getal(Links(oud, vg))) + 1, New String("0"c, Math.Max(vg, 0))) & oud.Substring(vg)
             End If
             If oud.Trim() = "" Then
                 Return nu.ToString("yyyy", CultureInfo.InvariantCulture) & "000001"
