@@ -40,12 +40,13 @@ Namespace Aankoop
                     ' ISNULL in the first query turns a missing project into "", so reserved stock
                     ' is released only for orders without a project.
                     If row.Item1 = "" Then
-                        ' Only stock rows whose article and type (1 or 3) appear on a line of this
-                        ' order are reset.
+                        ' Only stock rows reserved by this order, whose article and type (1 or 3)
+                        ' appear on a line of this order, are reset.
                         Await connection.ExecuteAsync("
 UPDATE s SET ordered = 0, ordered_doc = N''
 FROM TALTENIX.stock AS s
-WHERE EXISTS (SELECT 1 FROM TALTENIX.order_line AS l WHERE l.invoice_id = @nummer AND l.art_type IN (1, 3) AND l.art_id = s.art_id AND l.art_type = s.art_type)",
+WHERE s.ordered_doc = @nummer
+  AND EXISTS (SELECT 1 FROM TALTENIX.order_line AS l WHERE l.invoice_id = @nummer AND l.art_type IN (1, 3) AND l.art_id = s.art_id AND l.art_type = s.art_type)",
                             New With {.nummer = nummer}, transaction)
 
                     End If
