@@ -105,7 +105,7 @@ OPTION (OPTIMIZE FOR (@zoek = N'', @like = N'%%', @max = 200));"
             Dim zoektekst = If(zoek, "").Trim
             Dim param As New DynamicParameters(New With {.zoek = zoektekst, .[like] = "%" & zoektekst & "%"})
             Dim deelfilters = Function(veld As String, prefix As String) As String
-                                  Return "WHERE " & KeuzeSql(filter) & LijstfilterSql.Waar(extra, FilterVelden, "b.Datum", param, prefix, veld, "b.Waarde", "b.Actief", "b.Nummer", "zoek")
+                                  Return "WHERE " & KeuzeSql(filter) & LijstfilterSql.Waar(extra, FilterVelden, "b.Datum", param, prefix, veld, "b.Waarde", "b.Actief", "b.Nummer", "zoek") & ZoekSql
                               End Function
 
             ' #b is filled once and both counts read from it. They get separate prefixes (ft, fs)
