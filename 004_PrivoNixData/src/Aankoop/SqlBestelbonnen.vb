@@ -177,7 +177,7 @@ Namespace Aankoop
 				New Data.Lijsten.WeergaveSql("Herkomst", "Herkomst", Erp.Lijsten.WeergaveSoort.Tekst, "ISNULL(o.origin, N'')", False, 200, "", False, False),
 				New Data.Lijsten.WeergaveSql("Ref", "Referentie", Erp.Lijsten.WeergaveSoort.Tekst, "ISNULL(o.ref, N'')", True, 150, "", False, False),
 				New Data.Lijsten.WeergaveSql("Status", "Status", Erp.Lijsten.WeergaveSoort.Tekst, "ISNULL(c22.descr_l1, N'')", True, 120, "", False, False),
-				New Data.Lijsten.WeergaveSql("Toestand", "Toestand", Erp.Lijsten.WeergaveSoort.Tekst, "CASE WHEN NOT " & BonOpen & " THEN N'Geleverd' WHEN CAST(o.delivery_date AS date) < CAST(GETDATE() AS date) THEN N'Te laat' ELSE N'Open' END", True, 100, "", False, False),
+				New Data.Lijsten.WeergaveSql("Toestand", "Toestand", Erp.Lijsten.WeergaveSoort.Tekst, "CASE WHEN NOT " & BonOpen & " THEN N'Geleverd' WHEN o.delivery_date > '19000101' AND CAST(o.delivery_date AS date) < CAST(GETDATE() AS date) THEN N'Te laat' ELSE N'Open' END", True, 100, "", False, False),
 				New Data.Lijsten.WeergaveSql("Totaal", "Totaal", Erp.Lijsten.WeergaveSoort.Getal, "ISNULL(o.total_price, 0)", True, 110, "", False, True),
 				New Data.Lijsten.WeergaveSql("Goedgekeurd", "Goedgekeurd", Erp.Lijsten.WeergaveSoort.Keuze, "CAST(ISNULL(o.fl_approved, 0) AS bit)", False, 100, "", False, False),
 				New Data.Lijsten.WeergaveSql("Verstuurd", "Verstuurd", Erp.Lijsten.WeergaveSoort.Keuze, "CAST(ISNULL(o.fl_sent, 0) AS bit)", False, 90, "", False, False),
