@@ -192,9 +192,14 @@ FROM TALTENIX.erp_betaalbestand WHERE ingetrokken IS NULL ORDER BY id DESC")).To
             Using tx = conn.BeginTransaction()
                 ' For an unknown id the default tuple comes back, so Datum is Nothing and payment
                 ' is booked on today's date.
-                Dim bestand = Await conn.QueryFirstOrDefaultAsync(Of (Datum As Date, Aangemaakt As Date)) _
-                        ("SELECT CAST(uitvoeringsdatum AS datetime), gemaakt FROM TALTENIX.erp_betaalbestand WHERE id = @id",
+                Dim bestand = Await conn.QueryFirstOrDefaultAsync(Of (Datum As Date, Aangemaakt As Date, Ingetrokken As Date?)) _
+                        ("SELECT CAST(uitvoeringsdatum AS datetime), gemaakt, ingetrokken FROM TALTENIX.erp_betaalbestand WITH (UPDLOCK) WHERE id = @id",
                          New With {.id = id}, tx)
+                ' A withdrawn file is never booked as paid.
+                If bestand.Ingetrokken IsNot Nothing Then
+                    tx.Rollback()
+                    Return 0
+                End If
 
                 ' Alle nog niet betaalde facturen die in dit bestand staan.
                 Dim facturen = (Await conn.QueryAsync(Of Integer)("
