@@ -291,7 +291,7 @@ Partial Public Class SqlOrderkoppeling
                 If Regex.IsMatch(tekst.Substring(Math.Max(0, t.Index - 40),
                                                  Math.Min(40, t.Index)).ToLowerInvariant,
                                  "(uw|votre|your|klant)\s*(ref|bestel|order|commande|po)|" &
-                                 "referentie|référence|bestelbon|po\s*(nr|n°|number)?") Then
+                                 "referentie|référence|bestelbon|\bpo(\s*(nr|n°|number)|\b)") Then
                     punten += 15 : Exit For
                 End If
             Next
