@@ -22,7 +22,7 @@ Namespace Aankoop
                     ' The first text line that contains a code wins and later lines are never
                     ' looked at. Codes are searched in a flattened copy that keeps only lowercase
                     ' letters and digits.
-                    If patronen.Any(Function(c) platR.Contains(c)) Then
+                    If patronen.Any(Function(c) Plat(c).Length > 0 AndAlso platR.Contains(Plat(c))) Then
                         bron = r : Exit For
                     End If
                 Next
@@ -118,9 +118,9 @@ Namespace Aankoop
                 Dim nr As String = lijn.SeqNr.ToString(Inv)
                 ' The match is tried by sequence number first, then by supplier code, then by
                 ' buyer code.
-                Dim l As PrivoNix.Aankoop.BevestigdeLijn = b.Lijnen.FirstOrDefault(Function(x) x.LijnId = nr)
-                If l Is Nothing Then l = b.Lijnen.FirstOrDefault(Function(x) x.CodeLeverancier = lijn.RefLeverancier)
-                If l Is Nothing Then l = b.Lijnen.FirstOrDefault(Function(x) x.CodeKoper = lijn.Code)
+                Dim l As PrivoNix.Aankoop.BevestigdeLijn = b.Lijnen.FirstOrDefault(Function(x) Not gebruikt.Contains(x) AndAlso x.LijnId = nr)
+                If l Is Nothing AndAlso Not String.IsNullOrWhiteSpace(lijn.RefLeverancier) Then l = b.Lijnen.FirstOrDefault(Function(x) Not gebruikt.Contains(x) AndAlso x.CodeLeverancier = lijn.RefLeverancier)
+                If l Is Nothing AndAlso Not String.IsNullOrWhiteSpace(lijn.Code) Then l = b.Lijnen.FirstOrDefault(Function(x) Not gebruikt.Contains(x) AndAlso x.CodeKoper = lijn.Code)
                 If l IsNot Nothing Then gebruikt.Add(l)
                 Dim r As New PrivoNix.Aankoop.BevestigingRij With {
                     .SeqNr = lijn.SeqNr,
