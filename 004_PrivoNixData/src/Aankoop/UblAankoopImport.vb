@@ -97,7 +97,7 @@ Namespace Aankoop
                             Else
                                 b = Verplicht(kind, "cac:Party/cbc:EndpointID", ns).InnerText
                                 If b <> "" AndAlso Char.IsDigit(b(0)) Then
-                                    b = "" & b
+                                    b = Optioneel(kind, "cac:Party/cac:PostalAddress/cac:Country/cbc:IdentificationCode", ns) & b
                                 End If
                             End If
                             doc.LeverancierBtw = b
@@ -1187,7 +1187,7 @@ Namespace Aankoop
         ''' Zoekt de leverancier met dit btw-nummer, met steeds strengere voorwaarden tot er precies één overblijft; 0 als er geen is.
         ''' </summary>
         Friend Shared Async Function LeverancierVoorBtwAsync(conn As SqlConnection, tx As SqlTransaction, btw As String) As Task(Of Integer)
-            Dim v = If(btw, "").Trim().Replace("BE", "").Replace(" ", "")
+            Dim v = If(btw, "").Trim().Replace(".", "").Replace("BE", "").Replace(" ", "")
             ' An empty number never matches a relation, so the caller creates a new supplier.
             If v = "" Then
                 Return 0
