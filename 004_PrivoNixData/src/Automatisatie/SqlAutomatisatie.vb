@@ -231,7 +231,12 @@ CREATE TABLE TALTENIX.erp_taak (id int IDENTITY(1, 1) NOT NULL CONSTRAINT PK_erp
         Private Async Function OpenAsync() As Task(Of SqlConnection)
             Dim db = Await _db.OpenAsync()
             If Not _tabellen Then
-                Await db.ExecuteAsync(MaakTabellen)
+                Try
+                    Await db.ExecuteAsync(MaakTabellen)
+                Catch
+                    db.Dispose()
+                    Throw
+                End Try
                 _tabellen = True
             End If
             Return db
