@@ -167,8 +167,10 @@ Namespace Beheer
                 ' The id is MAX+1, so the first folder in an empty table gets 1. The new id is
                 ' returned by the final SELECT.
                 Return Await conn.ExecuteScalarAsync(Of Integer)(
-                    vbLf & "DECLARE @id int = (SELECT ISNULL(MAX(id), 0) + 1 FROM " & tabelnaam & " WITH (UPDLOCK, HOLDLOCK));" & vbLf &
+                    vbLf & "SET XACT_ABORT ON; BEGIN TRANSACTION;" & vbLf &
+                    "DECLARE @id int = (SELECT ISNULL(MAX(id), 0) + 1 FROM " & tabelnaam & " WITH (UPDLOCK, HOLDLOCK));" & vbLf &
                     "INSERT INTO " & tabelnaam & " (id, name, parent, ts_crea, user_crea, ts_modif, user_modif) VALUES (@id, @n, @ouder, GETDATE(), @wie, GETDATE(), @wie);" & vbLf &
+                    "COMMIT TRANSACTION;" & vbLf &
                     "SELECT @id;",
                     New With {.n = n, .ouder = ouder, .wie = Wie()})
             End Using
@@ -559,8 +561,10 @@ Namespace Beheer
                     Return a.Id
                 Else
                     Return Await conn.ExecuteScalarAsync(Of Integer)(
-                        vbLf & "DECLARE @id smallint = (SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.activities WITH (UPDLOCK, HOLDLOCK));" & vbLf &
+                        vbLf & "SET XACT_ABORT ON; BEGIN TRANSACTION;" & vbLf &
+                        "DECLARE @id smallint = (SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.activities WITH (UPDLOCK, HOLDLOCK));" & vbLf &
                         "INSERT INTO TALTENIX.activities (id, activity, employee_id, ts_crea, user_crea, ts_modif, user_modif) VALUES (@id, @tekst, @GebruikerId, GETDATE(), @wie, GETDATE(), @wie);" & vbLf &
+                        "COMMIT TRANSACTION;" & vbLf &
                         "SELECT @id;",
                         New With {.tekst = activiteitTekst, .GebruikerId = a.GebruikerId, .wie = Wie()})
                 End If
@@ -611,7 +615,7 @@ SELECT value AS Waarde, LTRIM(RTRIM(descr_l1)) AS Tekst FROM {_db.SchemaPrefix}c
 SELECT id AS Waarde, LTRIM(RTRIM(descr_l1)) AS Tekst FROM {_db.SchemaPrefix}vat_type WHERE ISNULL(descr_l1, N'') <> N'' ORDER BY id;
 SELECT v.id AS Waarde, FORMAT(v.percentage, N'0.##', 'nl-BE') + N' %' AS Tekst
 FROM {_db.SchemaPrefix}vat_code AS v
-WHERE v.country = (SELECT TOP (1) ISNULL(country, 1) FROM {_db.SchemaPrefix}[system]) AND GETDATE() BETWEEN ISNULL(v.date_valid_from, '19000101') AND ISNULL(v.date_valid_until, '29991231')
+WHERE v.country = (SELECT TOP (1) ISNULL(country, 1) FROM {_db.SchemaPrefix}[system]) AND CAST(GETDATE() AS date) BETWEEN ISNULL(v.date_valid_from, '19000101') AND ISNULL(v.date_valid_until, '29991231')
 ORDER BY v.percentage, v.id;
 SELECT id AS Waarde, LTRIM(RTRIM(ISNULL(call_id, N'') + N' ' + ISNULL(descr_l1, N''))) AS Tekst FROM TALTENIX.labor ORDER BY call_id;
 SELECT id AS Waarde, LTRIM(RTRIM(ISNULL(descr_l1, call_id))) AS Tekst FROM TALTENIX.catalog ORDER BY descr_l1;"
