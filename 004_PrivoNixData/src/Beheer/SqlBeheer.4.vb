@@ -58,7 +58,7 @@ DELETE FROM TALTENIX.element_tree WHERE element_id = @id;", New With {.id = id},
         If soort = BeheerSoort.Group Then
             Dim groep = Await conn.QueryFirstOrDefaultAsync(Of (Double, String))("SELECT ISNULL(type_id, 0), ISNULL(call_id, N'') FROM TALTENIX.[group] WHERE id = @id", New With {.id = id})
             ' The group with code "0" is never deleted, even when it is empty.
-            If groep.Item2.Trim = "0" Then Return "Groep 0 is de standaardgroep van TALTENIX en blijft altijd bestaan."
+            If If(groep.Item2, "").Trim = "0" Then Return "Groep 0 is de standaardgroep van TALTENIX en blijft altijd bestaan."
             ' Choose yields Nothing for any index outside 1 to 5, such as the 0 from a NULL
             ' type_id. The group is then deletable without counting articles.
             Dim tabel = Choose(CInt(groep.Item1), "material", "labor", "equipment", "subcontract", "element")
