@@ -55,7 +55,12 @@ IF OBJECT_ID(N'TALTENIX.erp_recent', N'U') IS NULL
             ' Tables are checked only on the first open per instance, and the IF OBJECT_ID guards
             ' make a repeat run harmless.
             If _tabellenKlaar = False Then
-                Await c.ExecuteAsync(Tabellen)
+                Try
+                    Await c.ExecuteAsync(Tabellen)
+                Catch
+                    c.Dispose()
+                    Throw
+                End Try
                 _tabellenKlaar = True
             End If
             Return c
