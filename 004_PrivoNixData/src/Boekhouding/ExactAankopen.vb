@@ -175,9 +175,8 @@ Public Class ExactAankopen
             Dim excl = Dec(lijn.SelectSingleNode("cbc:LineExtensionAmount", ns), -1)
             Dim eh As Decimal
             If excl >= 0 Then
-                ' Quantities below 1 divide by 1. Excl 100 with quantity 4 gives 25, but with
-                ' quantity 0.5 it gives 100.
-                eh = excl / Math.Max(Aantal, 1)
+                ' Excl 100 with quantity 4 gives 25, and with quantity 0.5 it gives 200.
+                eh = excl / Aantal
             Else
                 ' terugval: Price/PriceAmount, gedeeld door BaseQuantity (standaard 1).
                 Dim aprijs = Dec(lijn.SelectSingleNode("cac:Price/cbc:PriceAmount", ns),
@@ -218,6 +217,7 @@ Public Class ExactAankopen
             ' lines are not part of them.
             p.Excl = Dec(totalen.SelectSingleNode("cbc:TaxExclusiveAmount", ns), p.Lijnen.Sum(Function(x) x.Eenheidsprijs * x.Aantal)) ' TotalExclBtw
             p.Incl = Dec(totalen.SelectSingleNode("cbc:TaxInclusiveAmount", ns), p.Excl + p.Lijnen.Sum(Function(x) x.BtwBedrag)) ' TotalInclBtw
+            p.Btw = p.Incl - p.Excl
         Else
             p.Excl = p.Lijnen.Sum(Function(x) x.Eenheidsprijs * x.Aantal)
             p.Btw = p.Lijnen.Sum(Function(x) x.BtwBedrag)
