@@ -139,6 +139,7 @@ Public Class ExactAanmelding
                     Return nieuw.Toegang
                 Case Antwoordsoort.NietVerlopen
                     If gebruiken.Toegang = "" Then Throw New ExactFout("Exact vernieuwt het token nog niet (not expired), maar er is geen toegangstoken.", 0)
+                    If gebruiken.Toegang = geweigerd Then Throw New ExactFout("Exact vernieuwt het token nog niet (not expired), maar het toegangstoken werd geweigerd. Probeer later opnieuw.", antwoord.Status)
                     ' Exact refuses to renew yet, so the old access key is kept and its time
                     ' reset. This happens in memory only, so later calls skip asking for up to 540
                     ' seconds.
