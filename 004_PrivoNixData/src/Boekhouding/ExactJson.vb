@@ -197,7 +197,8 @@ Namespace Boekhouding
 
                     ' Foutboodschap van exact zelf, OAuth, sessie, etc.
                     Dim fout, boodschap As JsonElement
-                    If json.RootElement.TryGetProperty("error", fout) Then
+                    If json.RootElement.ValueKind = JsonValueKind.Object AndAlso
+                       json.RootElement.TryGetProperty("error", fout) Then
 
                         ' OData vorm, met verschillende inhoud
                         If fout.ValueKind = JsonValueKind.Object AndAlso
