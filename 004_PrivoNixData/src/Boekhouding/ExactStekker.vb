@@ -681,7 +681,7 @@ Public Class ExactStekker
         ' de debiteuren in Exact vanaf de startdatum
         Dim rijen = Await Api.LijstAsync(Api.Url(inst.Divisie,
             "bulk/Cashflow/Receivables?$select=Document,EntryDate,EntryID,AmountDC,InvoiceNumber,EntryNumber,Journal,AccountName,AccountCode,DueDate,InvoiceDate,InvoiceNumber,IsFullyPaid,DocumentSubject,YourRef,OrderNumber,ID" &
-            $"&$filter=EntryDate gt datetime'{vanaf.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)}'"), annuleer)
+            $"&$filter=EntryDate ge datetime'{vanaf.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)}'"), annuleer)
 
         ' de facturen in TALTENIX, om het nummer en de soort te vinden
         Dim paar As List(Of (Id As String, Type As Integer))
