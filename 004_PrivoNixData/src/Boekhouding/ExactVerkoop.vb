@@ -28,7 +28,7 @@ Namespace Boekhouding
         Public Shared ReadOnly ProjectadresDivisies() As String = {"1029417", "1029411", "1109349", "1029408", "1010889"}
 
         Private Shared ReadOnly Iso As CultureInfo = CultureInfo.InvariantCulture
-        Private Shared ReadOnly EmailPatroon As New System.Text.RegularExpressions.Regex("^([\w\.\-]+)@([\w\-]+)((\.(\w){2,3})+)$")
+        Private Shared ReadOnly EmailPatroon As New System.Text.RegularExpressions.Regex("^([\w\.\-]+)@([\w\-]+)((\.(\w){2,})+)$")
 
 #Region "BtwCodeExact -> rapportering"
 
@@ -225,7 +225,7 @@ Namespace Boekhouding
             o.Add("Phone", Veilig(rel.Tel))
             o.Add("Fax", Veilig(rel.Fax))
             ' Only addresses matching the pattern are sent; anything else becomes null. A domain
-            ' ending of four or more letters, such as .info, does not match.
+            ' ending needs at least two characters.
             o.Add("Email", If(EmailPatroon.IsMatch(If(rel.Email, "")), Veilig(rel.Email), Nothing))
 
             ' Postcode aanpassen, land ligt vast
@@ -355,11 +355,11 @@ Namespace Boekhouding
 
                 ' Extra taks-lijnen
                 If inst.TaksenApart AndAlso groep.Taks <> 0 Then
-                    ' A tax line is only added for a positive amount, so zero or negative taxes
-                    ' produce no line.
+                    ' A tax line is only added for a nonzero amount, so zero taxes produce no
+                    ' line.
                     Dim taksItems() As (Naam As String, Bedrag As Double) = {("Auvibel", groep.Auvibel), ("Bebat", groep.Bebat), ("Recupel", groep.Recupel)}
                     For Each taks In taksItems
-                        If taks.Bedrag > 0 Then lines.Add(Takslijn(inst, f, teken, groep, taks.Naam, taks.Bedrag))
+                        If taks.Bedrag <> 0 Then lines.Add(Takslijn(inst, f, teken, groep, taks.Naam, taks.Bedrag))
                     Next
                 End If
             Next
@@ -606,7 +606,7 @@ FROM TALTENIX.relation WHERE id = @id",
                     ' Lijntekst - enkel indien het divisienr in de lijst aanwezig is
                     If ProjectadresDivisies.Contains(inst.Divisie) AndAlso f.Projectadres <> 0 Then
                         Dim adres = If(Await conn.ExecuteScalarAsync(Of String)("SELECT TOP (1) ISNULL(CAST(txt AS nvarchar(max)), N'') FROM TALTENIX.txt WHERE txt_id = @t", New With {.t = f.Projectadres}), "")
-                        Dim line1 = adres.Split(New String() {vbCrLf}, StringSplitOptions.None)(0)
+                        Dim line1 = adres.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)(0)
                         If line1 = "" Then line1 = adres.Split(New String() {vbLf}, StringSplitOptions.None)(0)
                         If line1.Length > 0 Then data.Lijntekst = line1
                     End If
