@@ -22,7 +22,7 @@ Partial Public Class SqlBoekhouding
                 If geheimen IsNot Nothing Then
                     ' Blank secrets are skipped, so leaving a secret field empty keeps the stored
                     ' secret.
-                    For Each kv In geheimen.Where(Function(x) Not String.IsNullOrEmpty(x.Value))
+                    For Each kv In geheimen.Where(Function(x) Not String.IsNullOrWhiteSpace(x.Value))
                         Await ZetAsync(conn, tx, prefix & "geheim." & kv.Key, Versleutel(kv.Value.Trim()))
                     Next
                 End If
