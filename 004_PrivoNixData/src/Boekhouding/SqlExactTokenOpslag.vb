@@ -147,8 +147,12 @@ SELECT @r;"
                 connectie.Dispose()
                 Throw
             End Try
-            ' A Slot is returned even when the lock was not granted; it then only closes the
-            ' connection and never calls sp_releaseapplock.
+            ' A Slot is returned only when the lock was granted; otherwise the connection is
+            ' closed here and an exception is thrown.
+            If vast < 0 Then
+                connectie.Dispose()
+                Throw New TimeoutException($"Slot op de Exact-tokens niet verkregen (sp_getapplock gaf {vast}).")
+            End If
             Return New Slot(connectie, vast >= 0)
         End Function
 
