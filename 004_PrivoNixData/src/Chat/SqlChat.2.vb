@@ -13,6 +13,7 @@ Partial Public Class SqlChat
 SELECT TOP (1) g.id FROM {SchemaPrefix}erp_chat_gesprek AS g
 WHERE g.soort = 1 AND EXISTS (SELECT 1 FROM {SchemaPrefix}erp_chat_lid WHERE gesprek_id = g.id AND user_id = @mijnId)
   AND EXISTS (SELECT 1 FROM {SchemaPrefix}erp_chat_lid WHERE gesprek_id = g.id AND user_id = @anderId)
+  AND NOT EXISTS (SELECT 1 FROM {SchemaPrefix}erp_chat_lid WHERE gesprek_id = g.id AND user_id NOT IN (@mijnId, @anderId))
 ORDER BY g.id", New With {.mijnId = mijnId, .anderId = anderId})
       If bestaand.HasValue Then
         ' Reusing a conversation sets every member back to active, so it shows up again for both
@@ -26,7 +27,7 @@ ORDER BY g.id", New With {.mijnId = mijnId, .anderId = anderId})
         Dim nieuw = Await db.ExecuteScalarAsync(Of Integer)(
           $"INSERT INTO {SchemaPrefix}erp_chat_gesprek (soort, naam, door_id) OUTPUT INSERTED.id VALUES (1, NULL, @mijnId)", New With {.mijnId = mijnId}, tx)
         Await db.ExecuteAsync(
-          $"INSERT INTO {SchemaPrefix}erp_chat_lid (gesprek_id, user_id, beheerder) VALUES (@nieuw, @mijnId, 1), (@nieuw, @anderId, 1)", New With {.nieuw = nieuw, .mijnId = mijnId, .anderId = anderId}, tx)
+          $"INSERT INTO {SchemaPrefix}erp_chat_lid (gesprek_id, user_id, beheerder) SELECT @nieuw, @mijnId, 1 UNION SELECT @nieuw, @anderId, 1", New With {.nieuw = nieuw, .mijnId = mijnId, .anderId = anderId}, tx)
         tx.Commit()
         Return nieuw
       End Using
