@@ -49,7 +49,10 @@ Namespace Dashboards
                 tonen = If(Not soort = "datum" AndAlso Not soort = "getal",
                          tonen.OrderByDescending(Function(t) t.Item2).
                                ThenBy(Function(t) t.Item1, System.StringComparer.CurrentCultureIgnoreCase).ToList,
-                         tonen.OrderBy(Function(t) t.Item1, System.StringComparer.Ordinal).ToList)
+                         If(soort = "getal",
+                            tonen.OrderBy(Function(t) Getal(t.Item1)).
+                                  ThenBy(Function(t) t.Item1, System.StringComparer.Ordinal).ToList,
+                            tonen.OrderBy(Function(t) t.Item1, System.StringComparer.Ordinal).ToList))
 
                 ' One slot is kept for "Overige", so the chart still shows maxN buckets: with Top
                 ' 10 and 14 keys, 9 keys plus "Overige".
@@ -207,6 +210,12 @@ Namespace Dashboards
             If TypeOf o Is Date Then Return CDate(o).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
             If TypeOf o Is Double Then Return CDbl(o).ToString(CultureInfo.InvariantCulture)
             Return Convert.ToString(o, CultureInfo.InvariantCulture).Trim
+        End Function
+
+        Private Shared Function Getal(s As String) As Double
+            Dim v As Double
+            If Double.TryParse(s, NumberStyles.Float, CultureInfo.InvariantCulture, v) Then Return v
+            Return Double.NegativeInfinity
         End Function
 
         Private Shared Function DatumVan(r As Dictionary(Of String, Object), veld As String) As Nullable(Of Date)
