@@ -14,17 +14,22 @@ Namespace Dashboards
         ''' </summary>
         Private Async Function OpenAsync(maken As Boolean, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of SqlConnection)
             Dim conn = Await _db.OpenAsync(annuleer)
-            ' Once _bestaat is True, no further check runs on any later call. A False result from
-            ' the check below is not cached, so the next call checks again.
-            If Not _bestaat Then
-                If maken Then
-                    Await conn.ExecuteAsync(MaakTabellen)
-                    _bestaat = True
-                Else
-                    ' The erp_dash_volg table alone stands for the whole set of tables.
-                    _bestaat = (Await conn.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.erp_dash_volg', N'U') IS NULL THEN 0 ELSE 1 END")) = 1
+            Try
+                ' Once _bestaat is True, no further check runs on any later call. A False result from
+                ' the check below is not cached, so the next call checks again.
+                If Not _bestaat Then
+                    If maken Then
+                        Await conn.ExecuteAsync(MaakTabellen)
+                        _bestaat = True
+                    Else
+                        ' The erp_dash_volg table alone stands for the whole set of tables.
+                        _bestaat = (Await conn.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.erp_dash_volg', N'U') IS NULL THEN 0 ELSE 1 END")) = 1
+                    End If
                 End If
-            End If
+            Catch
+                conn.Dispose()
+                Throw
+            End Try
             Return conn
         End Function
 
