@@ -162,10 +162,15 @@ Namespace Dashboards
             Await _instellingen.BewaarErpWaardeAsync(BiSleutel, If(database, "").Trim())
 
             ' Spoel toestand zodat de volgende BiAsync herzoekt.
-            _bi = Nothing
-            ' Clearing the BI catalogue makes the next DatasetsAsync reload it against the new
-            ' choice.
-            _biDefs = Nothing
+            Await _biSlot.WaitAsync()
+            Try
+                _bi = Nothing
+                ' Clearing the BI catalogue makes the next DatasetsAsync reload it against the new
+                ' choice.
+                _biDefs = Nothing
+            Finally
+                _biSlot.Release()
+            End Try
             WisCache()
 
         End Function
