@@ -196,8 +196,7 @@ Namespace Dashboards
             Dim resultaat As TegelResultaat = Await nieuw.Taak.WaitAsync(annuleer)
             ' A result that carries a message is not kept, so the next call tries again.
             If resultaat.Melding <> "" Then
-                Dim weg As CacheItem = Nothing
-                Me._cache.TryRemove(sleutel, weg)
+                Me._cache.TryRemove(New KeyValuePair(Of String, CacheItem)(sleutel, nieuw))
             End If
             Return resultaat
         End Function
