@@ -150,6 +150,7 @@ Namespace Documenten
             Public Property Descr As String = ""
             Public Property Datum As Date?
             Public Property Dossier As String = ""
+            Public Property DossierNaam As String = ""
             Public Property Ref As String = ""
             Public Property RefKlant As String = ""
             Public Property Projectleider As String = ""
@@ -283,10 +284,10 @@ Namespace Documenten
             Using conn
                 Using tx = conn.BeginTransaction
                     For Each r In regels
-                        ' Leading backslashes are trimmed because Path.Combine at 348 would treat
-                        ' "\x" as rooted and drop the record folder. Example: " \Offertes\ " is
-                        ' stored as "Offertes".
-                        Dim sub1 = If(r.Submap, "").Trim.Trim("\"c)
+                        ' Leading backslashes and slashes are trimmed because Path.Combine at 348
+                        ' would treat "\x" or "/x" as rooted and drop the record folder. Example:
+                        ' " \Offertes\ " is stored as "Offertes".
+                        Dim sub1 = If(r.Submap, "").Trim.Trim("\"c, "/"c)
                         ' A colon or ".." is refused so the subfolder cannot name a drive or climb
                         ' out of the record folder. Throwing here happens before Commit, so no
                         ' rule of this call is stored.
@@ -364,11 +365,11 @@ WHERE d.id = @nummer", New With {.nummer = nummer})
 
             ' Eerste mogelijk pad
             Select Case rij.Plaats
-                Case PrivoNix.Documenten.Bewaarplaats.DossierVanDocument
+                Case PrivoNix.Documenten.Bewaarplaats.DossierVanDocument, PrivoNix.Documenten.Bewaarplaats.DossierVanProject
                     mogelijk.Add((PrivoNix.Documenten.Mapsoort.Dossiers, nrid))
                     mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, prid))
 
-                Case PrivoNix.Documenten.Bewaarplaats.VerzamelmapVanDocument
+                Case PrivoNix.Documenten.Bewaarplaats.VerzamelmapVanDocument, PrivoNix.Documenten.Bewaarplaats.VerzamelmapVanProject
                     mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, prid))
                     mogelijk.Add((PrivoNix.Documenten.Mapsoort.Dossiers, nrid))
 
@@ -534,13 +535,14 @@ WHEN NOT MATCHED THEN INSERT (setting_key, setting_value, ts_crea, user_crea, ts
         Private Shared Async Function ProjectveldenAsync(conn As Microsoft.Data.SqlClient.SqlConnection, formaat As String, id As String) As Task(Of String)
             Dim r = Await conn.QueryFirstOrDefaultAsync(Of ProjectRij)("
 SELECT p.id AS Id, ISNULL(p.descr, N'') AS Descr, p.[date] AS Datum, ISNULL(p.dossier, N'') AS Dossier, ISNULL(p.ref, N'') AS Ref, ISNULL(p.ref_cust, N'') AS RefKlant,
-       ISNULL(pm.name, N'') AS Projectleider, ISNULL(ym.name, N'') AS Werfleider,
+       ISNULL(pm.name, N'') AS Projectleider, ISNULL(ym.name, N'') AS Werfleider, ISNULL(d.descr, N'') AS DossierNaam,
        ISNULL(r.name, N'') AS Klant, ISNULL(r.title, N'') AS Titel, ISNULL(r.street, N'') AS Straat, ISNULL(r.zipcode, N'') AS Postcode, ISNULL(r.city, N'') AS Gemeente,
        ISNULL(r.tel1, N'') AS Tel, ISNULL(r.fax, N'') AS Fax, ISNULL(r.vat, N'') AS Btw
 FROM TALTENIX.project AS p
 LEFT JOIN TALTENIX.relation AS r ON r.id = p.relation_id
 LEFT JOIN TALTENIX.relation AS pm ON pm.id = p.project_manager
 LEFT JOIN TALTENIX.relation AS ym ON ym.id = p.yard_manager
+LEFT JOIN TALTENIX.dossier AS d ON d.id = p.dossier
 WHERE p.id = @id", New With {.id = id})
 
             ' Without a matching project the raw id becomes the folder name, and the format is
@@ -559,7 +561,7 @@ WHERE p.id = @id", New With {.id = id})
                 ("@PROJECTID", r.Id),
                 ("@PROJECTNAME", r.Descr),
                 ("@DOSSIERID", r.Dossier),
-                ("@DOSSIERNAME", r.Dossier),
+                ("@DOSSIERNAME", r.DossierNaam),
                 ("@RELATIONNAME", r.Klant),
                 ("@RELATIONTITLE", r.Titel),
                 ("@STREET", r.Straat),
