@@ -108,7 +108,7 @@ WHERE k.relation_id = @RelatieId AND k.document_id = 1", New With {.relatieId = 
                 ' LEFT keeps the texts within the column widths. Without a term, the due date is
                 ' today plus 30 days. Currency 0 is stored as 1. The header is filled from the
                 ' relation row, so it is only inserted when that row exists.
-                Await conn.ExecuteAsync("
+                Dim kopRijen = Await conn.ExecuteAsync("
 INSERT INTO TALTENIX.invoice (id, type, invoice_company, fl_active, fl_printoverdue, fl_printed, fl_statistics, language, relation_id, name, street, zipcode, city, country,
     tel, fax, title, vat, relation_ref, fl_ref_is_ponr, contact_name, contact_email, payment_term, vat_type, vat_code, project_id, project_name, project_address,
     project_address_seq_nr, [date], date_expiration, currency, customer_discount, dossier_id, ref, ref_cust, resource_1, OGM,
@@ -122,6 +122,8 @@ FROM TALTENIX.relation AS r WHERE r.id = @RelatieId",
                                              .BtwType = kop.BtwType, .BtwCode = kop.BtwCode, .projectId = projectId, .ProjectNaam = kop.ProjectNaam, .werfadres = werfadres,
                                              .WerfadresVolgnr = kop.WerfadresVolgnr, .vandaag = vandaag, .verval = If(termijn > 0, PrivoNix.Documenten.FactuurRegels.Vervaldag(vandaag, termijn), vandaag.AddDays(30)),
                                              .munt = If(kop.Munt = 0, 1, kop.Munt), .dossier = dossier, .Ref = kop.Ref, .RefKlant = kop.RefKlant, .naam = If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), .ogm = PrivoNix.Documenten.FactuurRegels.Ogm(bedrijf, nummer, vandaag), .wie = _db.Gebruiker, .RelatieId = kop.RelatieId}, trans)
+
+                If kopRijen = 0 Then : Return New PrivoNix.Documenten.DocumentResultaat With {.Fout = "De klant van het project bestaat niet: vul die eerst in bij het project."} : End If
 
                 ' Te factureren werken van de vordering
                 Dim stap = Await conn.QuerySingleOrDefaultAsync(Of (Rekening As String, Factureren As Boolean, Prijstype As Integer, Fase As Integer, Validatie As Integer)) _
