@@ -313,7 +313,7 @@ LEFT JOIN TALTENIX.material AS m ON m.id = l.art_id AND ISNULL(l.art_type, 1) = 
 WHERE l.workdoc_id = @wb AND ISNULL(l.transfer_type, 0) {d.NogNiet}{d.MateriaalExtra.Replace("invoice", "l.invoice")} AND ISNULL(l.quantity, 0) <> 0{wml}"
                 Await conn.ExecuteAsync(
                     midden,
-                    New With {.nummer = kop, .soort = [type], .start = rubriekNummer, .wb = wb, .langeOmschr = betalingMode.Item2, .meerdere = meerdere, .gebruiker = gebruiker},
+                    New With {.nummer = kop, .soort = [type], .start = rubriekNummer, .wb = wb, .langeOmschr = (betalingMode.Item2 AndAlso d.IsFactuur), .meerdere = meerdere, .gebruiker = gebruiker},
                     tx
                 )
                 Await voegKopTotaalToe(
