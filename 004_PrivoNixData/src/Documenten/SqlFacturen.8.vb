@@ -70,7 +70,7 @@ UPDATE f SET
                                                      WHERE i.code = 54), 0) ELSE 0 END,
     ref = LEFT(@referentie, 255),
     contact_name = CASE WHEN @contactNaam <> N'' THEN LEFT(@contactNaam, 35) ELSE f.contact_name END,
-    contact_email = CASE WHEN @contactNaam <> N'' THEN LEFT(@contactEmail, 200) ELSE f.contact_email END
+    contact_email = CASE WHEN @contactNaam <> N'' OR @contactEmail <> N'' THEN LEFT(@contactEmail, 200) ELSE f.contact_email END
 FROM TALTENIX.invoice AS f WHERE f.id = @nummer AND f.type = @soort", _db.Sys, _db.Sys),
             New With {.vandaag = vandaag,
                       .verval = If(vervaldagen.Item1 > 0, FactuurRegels.Vervaldag(vandaag, vervaldagen.Item1), vandaag.AddDays(30)),
