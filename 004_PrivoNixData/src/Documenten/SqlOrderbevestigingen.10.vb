@@ -81,7 +81,7 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
 
         ' ----------------------------------------------------------------------------------
         ' Bouw kopgegevens uit offerte
-        RelatieHulp.Kort(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), GeldigDagen)
+        Dim gebruikerKort = RelatieHulp.Kort(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), GeldigDagen)
         Dim dossier = kop.DossierId
 
 
@@ -92,7 +92,7 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
             dossier = Await Dossiers.SqlDossiers.MaakMetAanvragerAsync(
                 conn, tx, kop.Omschrijving, kop.RelatieId, kop.Naam,
                 If(opties.ReferentieKlant <> "", opties.ReferentieKlant,
-                   kop.ReferentieKlant), kop.Werfadres, RelatieHulp.Kort(_db.Gebruiker, GeldigDagen))
+                   kop.ReferentieKlant), kop.Werfadres, gebruikerKort)
 
             Await conn.ExecuteAsync(
                     "UPDATE TALTENIX.estimate SET dossier_id = @dossier, dossier_seqnr = 1 WHERE id = @offerteId",
@@ -199,7 +199,7 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
                                 "ts_modif = GETDATE(), user_modif = @g" &
                                 " WHERE id = @offerteId",
                                 New With {.offerteId = offerteId,
-                                          .g = RelatieHulp.Kort(_db.Gebruiker, GeldigDagen)}, tx)
+                                          .g = gebruikerKort}, tx)
         End If
 
         ' -------------------------------------------------------
