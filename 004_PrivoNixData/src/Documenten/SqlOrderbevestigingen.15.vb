@@ -94,7 +94,7 @@ FROM TALTENIX.order_line_customer AS l WHERE l.invoice_id = @wv AND ISNULL(l.art
                 For Each m In mats
                     ' A failed TryGetValue leaves the zero default, so missing data reads as 0.
                     Dim info As (Voorraadartikel As Double, Gereserveerd As Double, IsVoorraad As Boolean) = Nothing
-                    infos.TryGetValue(m.ArtikelId, info)
+                    If m.ArtikelType = 1 Then infos.TryGetValue(m.ArtikelId, info)
                     Dim al As (Double, Double) = Nothing
                     besteld.TryGetValue((m.ArtikelId, m.ArtikelType), al)
                     plan.Materialen.Add(New PlanMateriaal With {
@@ -102,7 +102,7 @@ FROM TALTENIX.order_line_customer AS l WHERE l.invoice_id = @wv AND ISNULL(l.art
                         .Eenheid = m.Eenheid, .Nodig = m.Aantal, .IsVoorraadartikel = info.Item3,
                         .OpVoorraad = info.Item1, .GereserveerdAnders = info.Item2, .Kostprijs = m.Kostprijs,
                         .AlBesteld = al.Item1, .AlGereserveerd = al.Item2,
-                        .Leveranciers = leveranciers(m.ArtikelId).GroupBy(Function(x) x.Item2).Select(Function(g) g.First).Select(Function(x) New LeverancierPrijs With {.Id = x.Item2, .Naam = x.Item3, .Kostprijs = x.Item4, .Catalogusprijs = x.Item5, .Korting = x.Item6, .Ref = x.Item7, .TeBestellen = x.Item8}).ToList()})
+                        .Leveranciers = leveranciers(m.ArtikelId).Where(Function(x) m.ArtikelType = 1).GroupBy(Function(x) x.Item2).Select(Function(g) g.First).Select(Function(x) New LeverancierPrijs With {.Id = x.Item2, .Naam = x.Item3, .Kostprijs = x.Item4, .Catalogusprijs = x.Item5, .Korting = x.Item6, .Ref = x.Item7, .TeBestellen = x.Item8}).ToList()})
                 Next
 
                 Return plan
