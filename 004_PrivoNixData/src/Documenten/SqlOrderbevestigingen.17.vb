@@ -50,7 +50,7 @@ Namespace Documenten
                         Try
                             ' Controleer, dan maak alles
                             Dim werkvoorbereidingNr = Await conn.ExecuteScalarAsync(Of String)(
-                                "SELECT TOP (1) id FROM TALTENIX.order_customer WHERE ISNULL(fl_jobpreparation, 0) <> 0 AND ref = @r",
+                                "SELECT TOP (1) id FROM TALTENIX.order_customer WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL(fl_jobpreparation, 0) <> 0 AND ref = @r",
                                 New With {.r = $"Orderbevestiging {nummer}"}, transactie)
                             ' The duplicate check matches on the reference text set further down
                             ' and runs inside the same transaction as the insert.
