@@ -46,10 +46,21 @@ OUTER APPLY (SELECT TOP (1) s.location_id, ISNULL(s.position, N'') AS position, 
 WHERE l.invoice_id = @nummer AND ISNULL(l.art_type, 0) = 1 AND ISNULL(l.art_id, 0) <> 0 AND ISNULL(l.quantity, 0) - ISNULL(l.qty_delivered, 0) > 0.0001", New With {nummer, .doc = DocType}, tr)).ToList()
 
                 Dim aantal As Integer = 0
+                ' Per article, location and position: the total this order holds across its lines.
+                Dim gebruikt As New Dictionary(Of String, Double)
+                For Each r In rijen
+                    Dim sleutel = String.Format("{0}|{1}|{2}", r.ArtId, r.Locatie, r.Positie)
+                    Dim som As Double = 0
+                    gebruikt.TryGetValue(sleutel, som)
+                    gebruikt(sleutel) = som + r.Al
+                Next
                 For Each r In rijen
                     ' Vrij leaves out this order's own reservations. Example: Te 10, Vrij 4, Al 1
-                    ' gives doel 4 and bij 3. A negative Vrij counts as 0.
-                    Dim doel As Double = If(enkelVrij, Math.Min(r.Te, Math.Max(0.0, r.Vrij)), r.Te)
+                    ' gives doel 4 and bij 3. A negative Vrij counts as 0. What other lines of
+                    ' this order hold on the same spot is taken off Vrij.
+                    Dim sleutel = String.Format("{0}|{1}|{2}", r.ArtId, r.Locatie, r.Positie)
+                    Dim vrij As Double = r.Vrij - (gebruikt(sleutel) - r.Al)
+                    Dim doel As Double = If(enkelVrij, Math.Min(r.Te, Math.Max(0.0, vrij)), r.Te)
                     Dim bij As Double = doel - r.Al
                     ' An existing reservation is never lowered here. The "nothing free" message is
                     ' only added in free-only mode, when a location exists and nothing was
@@ -69,6 +80,7 @@ WHERE l.invoice_id = @nummer AND ISNULL(l.art_type, 0) = 1 AND ISNULL(l.art_id, 
 
                     ' The line's qty_reserved is set to this target total, not to the open
                     ' quantity.
+                    gebruikt(sleutel) += doel - r.Al
                     r.Te = doel
                     ' The relation is only stored when there is no project. The UPDATE key must
                     ' match what INSERT writes.
