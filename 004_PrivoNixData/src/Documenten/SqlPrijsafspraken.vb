@@ -231,7 +231,8 @@ FROM TALTENIX.relation AS r WHERE r.id = @relatieId", New With {.relatieId = rel
 
             ' Each attempt opens a fresh connection and transaction, and only a key conflict is
             ' retried. At the fifth attempt the filter no longer matches, so a fifth key conflict
-            ' reaches the caller.
+            ' reaches the caller. New lines get their number back to 0 when an attempt fails.
+            Dim nieuweLijnen = afspraak.Lijnen.Where(Function(x) x.Volgnr = 0).ToList
             Dim poging = 1
             Do
                 Using conn = Await _db.OpenAsync
@@ -242,6 +243,14 @@ FROM TALTENIX.relation AS r WHERE r.id = @relatieId", New With {.relatieId = rel
                             Return resultaat
                         Catch ex As Exception When Nummering.IsSleutelconflict(ex) AndAlso poging < 5
                             tx.Rollback()
+                            For Each lijn In nieuweLijnen
+                                lijn.Volgnr = 0
+                            Next
+                        Catch
+                            For Each lijn In nieuweLijnen
+                                lijn.Volgnr = 0
+                            Next
+                            Throw
                         End Try
                     End Using
                 End Using
