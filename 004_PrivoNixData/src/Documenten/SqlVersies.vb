@@ -558,6 +558,7 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
 
                 Case "offerte"
                     Dim oo = Await Dapper.SqlMapper.QueryFirstOrDefaultAsync(Of (String, Integer))(conn, "SELECT ISNULL(user_open, N''), (SELECT COUNT(*) FROM TALTENIX.estimate_item AS i WHERE i.estimate_id = e.id AND ISNULL(i.transfer_type, 0) <> 0) FROM TALTENIX.estimate AS e WHERE e.id = @nummer", New With {.nummer = nummer}, tx)
+                    If oo.Item1 Is Nothing Then oo.Item1 = ""
                     If oo.Item2 > 0 Then Return "Er zijn posten doorgeboekt; verwijder eerst die doorboeking."
                     ' open op deze computer of bij de eigen gebruiker belet niet
                     Dim eigen = oo.Item1.Trim().EndsWith("@" & Environment.MachineName, StringComparison.OrdinalIgnoreCase) OrElse
@@ -619,8 +620,9 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
                     Next
                     sets.Add("ts_modif = GETDATE()")
                     sets.Add("user_modif = @wie")
-                    Await Dapper.SqlMapper.ExecuteAsync(conn,
+                    Dim bijgewerkt = Await Dapper.SqlMapper.ExecuteAsync(conn,
                         $"UPDATE TALTENIX.{details.Kop} SET {String.Join(", ", sets)} WHERE {details.Waar}", p, tx)
+                    If bijgewerkt = 0 Then Return "Terugzetten kan niet: het document bestaat niet meer."
 
                     ' ---- De teksten (ruimtetekst) ----
                     For Each px In v.Teksten
