@@ -75,7 +75,7 @@ VALUES (@artId, @artType, @locatie, @positie, @aantal, 0, @eerste, @eerste, GETD
         ''' </summary>
         Friend Shared Async Function NieuwInVoorraadAsync(conn As SqlConnection, tx As SqlTransaction, artId As Integer, artType As Integer, leverancier As Integer, gebruiker As String) As Task(Of Boolean)
             If Await Dapper.SqlMapper.ExecuteScalarAsync(Of Integer)(conn,
-                "SELECT COUNT(*) FROM TALTENIX.stock WITH (UPDLOCK) WHERE art_id = @artId AND art_type = @artType",
+                "SELECT COUNT(*) FROM TALTENIX.stock WITH (UPDLOCK, HOLDLOCK) WHERE art_id = @artId AND art_type = @artType",
                 New With {artId, artType}, tx) > 0 Then
                 Return False
             End If
