@@ -87,6 +87,15 @@ UNION SELECT art_id FROM TALTENIX.workdoc_material WHERE transfer_type = 3 AND t
 
                 For Each lijn In lijnen
                     Dim v = geboekt.FirstOrDefault(Function(g) g.seq_nr = lijn.seq_nr)
+                    ' Article changed on a booked line: reverse the old booking and treat the line as new.
+                    If v IsNot Nothing AndAlso v.art_id <> lijn.art_id Then
+                        Await BoekAsync(dbc, trn, v.art_id, 1, v.location_id, v.position, 4, nummer,
+                                        invoiceId.Value, 0, -same * v.quantity, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
+                        Await dbc.ExecuteAsync("DELETE FROM TALTENIX.erp_factuur_voorraad WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq_nr", New With {.nummer = nummer, .s = sg, .seq_nr = v.seq_nr}, trn)
+                        geboekt.Remove(v)
+                        v = Nothing
+                        verwerkt += 1
+                    End If
                     ' Lines already booked are always re-evaluated; unbooked ones only when
                     ' nieuweLijnen is set and the credit rule admits the article.
                     If v Is Nothing AndAlso (Not nieuweLijnen OrElse Not credit(lijn.art_id)) Then Continue For
