@@ -134,7 +134,7 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.labor AS a ON a.id = @arbeid",
 UPDATE TALTENIX.workdoc_labor SET
     [date] = @datum, employee_id = @werknemer, hours = @uren, salesprice = @prijs, totalsalesprice = @totaal,
     h_from_1 = @van1, h_to_1 = @tot1, h_from_2 = @van2, h_to_2 = @tot2, contract_id = NULLIF(@contract, 0),
-    transport_type = @vervoer, distance = @km, km_salesprice = @kmprijs, km_totalsalesprice = @kmtotaal, fixtransport = @forfait, fl_kminvoice = @kmfact,
+    transport_type = @vervoer, distance = @km, totalkm = @km, km_salesprice = @kmprijs, km_totalsalesprice = @kmtotaal, fixtransport = @forfait, fl_kminvoice = @kmfact,
     -- Een lege omschrijving toont de arbeid; ongewijzigd blijft ze leeg, zoals TALTENIX ze liet.
     labor_descr = CASE WHEN ISNULL(labor_descr, N'') = N'' AND @descr = ISNULL((SELECT descr_l1 FROM TALTENIX.labor WHERE id = labor_id), N'Uren') THEN labor_descr ELSE @descr END,
     labor_descr_long = @lang, fl_printlonglabordescr = @langFactuur,
