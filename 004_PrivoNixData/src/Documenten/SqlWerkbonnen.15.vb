@@ -77,9 +77,13 @@ FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @naar",
         If doel.Rest.Item3 Then Return $"Werkbon {naar} is vergrendeld."
         If doel.Rest.Item4 Then Return $"Werkbon {naar} is al gefactureerd."
 
-        ' The result is unused; this only locks the source row for the transaction.
-        Await cn.ExecuteScalarAsync(Of String)("SELECT id FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @van",
-                                               New With {.van = van}, tr)
+        ' This locks the source row for the transaction and reads its state.
+        Dim bron = Await cn.QueryFirstOrDefaultAsync(Of (String, Boolean, Boolean))(
+          "SELECT id, CAST(ISNULL(fl_locked, 0) AS bit), CAST(ISNULL(fl_invoice, 0) AS bit) FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @van",
+          New With {.van = van}, tr)
+        If bron.Item1 Is Nothing Then Return $"Werkbon {van} bestaat niet."
+        If bron.Item2 Then Return $"Werkbon {van} is vergrendeld."
+        If bron.Item3 Then Return $"Werkbon {van} is al gefactureerd."
 
         If mat.Count > 0 Then
           Dim onmogelijk = Await cn.QueryFirstOrDefaultAsync(Of (Integer, String))(
