@@ -45,22 +45,29 @@ WHERE w.id = @werkbon",
         Dim patroon = (If(werkbon, "").Trim.TrimEnd("ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz".ToCharArray)) ' Strip de letters van het achtervoegsel uit de string.
         If patroon = "" Then patroon = (If(werkbon, "").Trim) ' Als er niets overbleef, neem dan het volledige nummer.
         ' Brackets escape the LIKE wildcards so the base is matched literally, and the trailing
-        ' "_" matches exactly one character: "1542B" gives "1542_", which finds "1542A" and
-        ' "1542C" but not "1542" or "1542ZA".
-        Dim reeks = Await conn.QueryAsync(Of String)("SELECT id FROM TALTENIX.workdoc WHERE id LIKE @patroon",
-                                                         New With {.patroon = patroon.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]") + "_"}, transaction:=tx)
+        ' "_" matches exactly one character: "1542B" gives "1542_" and "1542Z_", which find "1542A",
+        ' "1542C" and "1542ZA" but not "1542".
+        Dim basis = patroon.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]")
+        Dim reeks = Await conn.QueryAsync(Of String)("SELECT id FROM TALTENIX.workdoc WHERE id LIKE @patroon OR id LIKE @patroonZ",
+                                                         New With {.patroon = basis + "_", .patroonZ = basis + "Z_"}, transaction:=tx)
 
         ' Zoek de hoogste letter in de reeks.
-        ' We gaan er van uit dat het achtervoegsel maar één letter bevat.
+        ' Het achtervoegsel bevat één letter, of "Z" gevolgd door één letter.
         Dim hoogste = ChrW(0)
+        Dim hoogsteZ = ChrW(0)
         For Each id In reeks
             Dim vervolg = If(id, "").Trim
-            ' Only ids exactly one character longer than the base count, and lowercase suffixes
-            ' count as uppercase.
+            ' Only ids one character longer than the base, or two starting with "Z", count, and
+            ' lowercase suffixes count as uppercase.
             If vervolg.Length = patroon.Length + 1 Then
                 Dim teken = Char.ToUpperInvariant(vervolg.Chars(vervolg.Length - 1))
                 If teken >= "A"c AndAlso teken <= "Z"c Then
                     If teken > hoogste Then hoogste = teken
+                End If
+            ElseIf vervolg.Length = patroon.Length + 2 AndAlso Char.ToUpperInvariant(vervolg.Chars(patroon.Length)) = "Z"c Then
+                Dim teken = Char.ToUpperInvariant(vervolg.Chars(vervolg.Length - 1))
+                If teken >= "A"c AndAlso teken <= "Z"c Then
+                    If teken > hoogsteZ Then hoogsteZ = teken
                 End If
             End If
         Next
@@ -68,7 +75,9 @@ WHERE w.id = @werkbon",
         ' Gaps are not filled: with "1542A" and "1542C" present, the result is "1542D".
         If hoogste = ChrW(0) Then Return patroon & "A" ' We beginnen met een "A".
         If hoogste < "Z"c Then Return patroon & ChrW(AscW(hoogste) + 1) ' We verhogen de letter.
-        Return patroon & "ZA" ' Na "Z" volgt "ZA".
+        If hoogsteZ = ChrW(0) Then Return patroon & "ZA" ' Na "Z" volgt "ZA".
+        If hoogsteZ < "Z"c Then Return patroon & "Z" & ChrW(AscW(hoogsteZ) + 1) ' We verhogen de tweede letter.
+        Return patroon & "ZZA"
     End Function
 
     ''' <summary>Bereken een nieuw vrij werkbonnummer.</summary>
