@@ -25,9 +25,9 @@ ORDER BY c.column_id", New With {.tabel = "TALTENIX." & tabel}, tx)
 
       Dim kol = kolommen.ToList
       Dim doelkol = String.Join(", ", kol.Select(Function(k) "[" & k & "]"))
-      ' Only the keys of vast are used. A listed column takes the parameter @column, so p must
-      ' hold one for each key. Every other column is copied from the source row.
-      Dim selkol = String.Join(", ", kol.Select(Function(k) If(vast IsNot Nothing AndAlso vast.TryGetValue(k, Nothing), "@" & k, "w." & k)))
+      ' A listed column takes the SQL expression vast gives it, whose parameters p must hold.
+      ' Every other column is copied from the source row.
+      Dim selkol = String.Join(", ", kol.Select(Function(k) If(vast IsNot Nothing AndAlso vast.ContainsKey(k), vast(k), "w.[" & k & "]")))
       Await conn.ExecuteAsync($"INSERT INTO TALTENIX.{tabel} ({doelkol}) SELECT {selkol} FROM TALTENIX.{tabel} AS w WHERE {waar}", p, tx)
    End Function
 
