@@ -62,7 +62,7 @@ FROM TALTENIX.workdoc_material WHERE workdoc_id = @nummer ORDER BY seq_nr;
 SELECT l.seq_nr AS Volgnr, ISNULL(l.labor_id, 0) AS ArtikelId, 2 AS ArtikelType, CAST(1 AS bit) AS IsUren,
        ISNULL(l.employee_id, 0) AS WerknemerId, ISNULL(e.name, N'') AS WerknemerNaam,
        ISNULL(FORMAT(l.[date], 'dd/MM') + N' · ', N'') + ISNULL(e.name, N'')
-         + CASE WHEN ISNULL(l.distance, 0) <> 0 AND ISNULL(l.transport_type, 4) <> 4 THEN N' · ' + FORMAT(l.distance, '0.#') + N' km' ELSE N'' END AS Artikelcode,
+         + CASE WHEN ISNULL(l.distance, 0) <> 0 AND ISNULL(NULLIF(l.transport_type, 0), 4) <> 4 THEN N' · ' + FORMAT(l.distance, '0.#') + N' km' ELSE N'' END AS Artikelcode,
        CAST(l.[date] AS date) AS Datum, ISNULL(l.labor_type, 0) AS Uursoort, ISNULL(l.contract_id, 0) AS ContractId,
        COALESCE(NULLIF(l.labor_descr, N''), a.descr_l1, N'Uren') AS Omschrijving,
        ISNULL(CAST(l.labor_descr_long AS nvarchar(max)), N'') AS Toelichting, CAST(ISNULL(l.fl_printlonglabordescr, 0) AS bit) AS ToelichtingOpFactuur,
