@@ -502,6 +502,7 @@ IF OBJECT_ID(N'TALTENIX.erp_eigen_knop_gedaan', N'U') IS NOT NULL DELETE FROM TA
         ''' </summary>
         Private Async Function OpenAsync(maken As Boolean, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of SqlConnection)
             Dim conn = Await _db.OpenAsync(annuleer)
+            Try
             ' The result is cached per instance once it is true. While it is false and creating is
             ' not allowed, the check runs again on every call. Only erp_eigen_rij is checked to
             ' decide whether the tables exist.
@@ -517,6 +518,10 @@ IF OBJECT_ID(N'TALTENIX.erp_eigen_knop_gedaan', N'U') IS NOT NULL DELETE FROM TA
                     _bestaat = aantal = 1
                 End If
             End If
+            Catch
+                conn.Dispose()
+                Throw
+            End Try
             Return conn
         End Function
 
