@@ -91,10 +91,10 @@ Namespace Importeren
                     End If
                     ' Adding the saved contact lets a later element in the same record with the
                     ' same name or e-mail update it instead of creating a duplicate.
-                    If match Is Nothing Then cp.Volgnr = res.Volgnr : bestaande.Add(cp)
-                ElseIf match Is Nothing Then
+                    If match Is Nothing Then cp.Volgnr = res.Volgnr : bestaande.Add(cp) Else bestaande(bestaande.FindIndex(Function(c) c Is match)) = cp
+                Else
                     ' Voorvertoning
-                    bestaande.Add(cp)
+                    If match Is Nothing Then bestaande.Add(cp) Else bestaande(bestaande.FindIndex(Function(c) c Is match)) = cp
                 End If
 
                 If match Is Nothing Then s.Nieuw += 1 Else s.Bijgewerkt += 1
