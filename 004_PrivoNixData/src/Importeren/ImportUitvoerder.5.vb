@@ -148,7 +148,7 @@ Namespace Importeren
             Dim rijen = Elementen(p, r, "lijn")
             Dim aantal = 0
             If rijen.Count > 0 AndAlso Not nieuw Then
-                If rijen.Any(Function(x) WaardeFouten(p, huidigeRonde, x, "lijn").Count > 0) Then
+                If rijen.Any(Function(x) MappedValue(p, x, "lijn.artikelcode").Trim <> "" OrElse MappedValue(p, x, "lijn.omschrijving") <> "") Then
                     meldingen.Add("De lijnen zijn niet overgenomen: lijnen komen enkel op een nieuwe werkbon.")
                 End If
             ElseIf nieuw Then
