@@ -46,7 +46,12 @@ Partial Public Class ImportUitvoerder
             Dim vorigeRijNr As String = Nothing
             ' Gezien holds keys from earlier rows of the same file, so a repeated key counts as
             ' existing even when no stored row was found or nothing was written.
-            If bestaandeRij Is Nothing AndAlso ronde.Gezien.TryGetValue(sleutelControle, vorigeRijNr) Then geziene = True
+            If bestaandeRij Is Nothing AndAlso ronde.Gezien.TryGetValue(sleutelControle, vorigeRijNr) Then
+                geziene = True
+                Dim vorigeId As Long
+                If Long.TryParse(vorigeRijNr, vorigeId) Then _
+                    bestaandeRij = ronde.EigenRijen.FirstOrDefault(Function(x) x.Id = vorigeId)
+            End If
         End If
 
         Dim bestaat = bestaandeRij IsNot Nothing OrElse geziene
