@@ -226,6 +226,7 @@ FROM TALTENIX.erp_import_log WHERE @profielId = 0 OR profiel_id = @profielId ORD
     ''' <summary>De verbinding openen - en bij <paramref name="maken"/> bij het eerste gebruik de tabellen aanleggen.</summary>
     Private Async Function OpenAsync(maken As Boolean) As Task(Of SqlConnection)
         Dim db = Await _db.OpenAsync(Nothing)
+        Try
         If Not _bestaat Then
             If maken Then
                 ' Every statement in MaakTabellen is guarded by an existence check, so rerunning
@@ -239,6 +240,10 @@ FROM TALTENIX.erp_import_log WHERE @profielId = 0 OR profiel_id = @profielId ORD
 "SELECT CASE WHEN OBJECT_ID(N'TALTENIX.erp_import_log', N'U') IS NULL THEN 0 ELSE 1 END") = 1
             End If
         End If
+        Catch
+            db.Dispose()
+            Throw
+        End Try
         Return db
     End Function
 
