@@ -61,8 +61,9 @@ Namespace Kbo
 
         Dim bestaat = Await OpvolgingBestaatAsync(db)
         ' Without the follow-up table only "nooit" or no filter can be answered, and "nooit" then
-        ' adds no condition, so every company counts as never contacted.
-        If opvolg <> "" AndAlso opvolg <> "nooit" AndAlso Not bestaat Then Return ret
+        ' adds no condition, so every company counts as never contacted. Without codes the
+        ' selection would come from that same table, so the result is then empty.
+        If Not bestaat AndAlso (codes.Count = 0 OrElse (opvolg <> "" AndAlso opvolg <> "nooit")) Then Return ret
 
         ' Build query's
 
