@@ -89,9 +89,9 @@ Namespace Kbo
         End Function
 
         Private Shared Function OnderbrokenSql(prefix As String) As String
-            Dim eisT = String.Join(" AND ", Tabellen.Select(Function(t) "COL_LENGTH(N'dbo." & t.Naam & "', N'entiteit') IS NOT NULL"))
-            ' Returns 1 only when the column check holds and both _n tables contain at least one
-            ' row; otherwise it returns 0.
+            Dim eisT = String.Join(" AND ", Tabellen.Select(Function(t) "COL_LENGTH(N'" & prefix & t.Naam & "_n', N'" & t.Kolommen(0).Naam & "') IS NOT NULL"))
+            ' Returns 1 only when every _n table was made and both _n tables below contain at least
+            ' one row; otherwise it returns 0.
             Return $"IF {eisT}
     SELECT CASE WHEN EXISTS (SELECT 1 FROM {prefix}kbo_onderneming_n) AND EXISTS (SELECT 1 FROM {prefix}kbo_activiteit_n) THEN 1 ELSE 0 END
 ELSE
