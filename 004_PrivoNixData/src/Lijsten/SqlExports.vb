@@ -205,15 +205,20 @@ FROM {_db.SchemaPrefix}erp_export_log WHERE db = @db AND (@id = 0 OR export_id =
     Private Async Function OpenAsync() As Task(Of SqlConnection)
         Dim conn = Await _db.OpenAsync(Nothing)
         If Not _klaar Then
-            ' The setup SQL runs through sp_executesql in the system database, so the tables live
-            ' there and are shared by every ERP database; that is why every query filters on db.
-            Await conn.ExecuteAsync($"EXEC [{_db.SysteemDatabase.Replace("]", "]]")}].sys.sp_executesql @sql", New With {.sql = MaakTabel})
-            For Each stap In Bijwerken
-                Await conn.ExecuteAsync($"EXEC [{_db.SysteemDatabase.Replace("]", "]]")}].sys.sp_executesql @sql", New With {.sql = stap})
-            Next
-            ' This is set only after every step has succeeded, so a failed step is retried in full
-            ' on the next open.
-            _klaar = True
+            Try
+                ' The setup SQL runs through sp_executesql in the system database, so the tables live
+                ' there and are shared by every ERP database; that is why every query filters on db.
+                Await conn.ExecuteAsync($"EXEC [{_db.SysteemDatabase.Replace("]", "]]")}].sys.sp_executesql @sql", New With {.sql = MaakTabel})
+                For Each stap In Bijwerken
+                    Await conn.ExecuteAsync($"EXEC [{_db.SysteemDatabase.Replace("]", "]]")}].sys.sp_executesql @sql", New With {.sql = stap})
+                Next
+                ' This is set only after every step has succeeded, so a failed step is retried in full
+                ' on the next open.
+                _klaar = True
+            Catch
+                conn.Dispose()
+                Throw
+            End Try
         End If
         Return conn
     End Function
