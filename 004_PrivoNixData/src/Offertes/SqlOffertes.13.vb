@@ -25,7 +25,7 @@ Partial Public Class SqlOffertes
                 ' 141). UPDLOCK and HOLDLOCK keep the range locked until the insert, so two
                 ' concurrent saves cannot get the same id.
                 Return Await d.ExecuteScalarAsync(Of Integer)(
-                    $"{vbLf}DECLARE @id int = (SELECT ISNULL(MAX(id), 99) + 1 FROM {TekstTabel(eind)} WITH (UPDLOCK, HOLDLOCK));{vbLf}INSERT INTO {TekstTabel(eind)} (id, descr, text, ts_crea, user_crea) VALUES (@id, @descr, @tekst, GETDATE(), @wie);{vbLf}" &
+                    $"{vbLf}SET XACT_ABORT ON;{vbLf}BEGIN TRAN;{vbLf}DECLARE @id int = (SELECT ISNULL(MAX(id), 99) + 1 FROM {TekstTabel(eind)} WITH (UPDLOCK, HOLDLOCK));{vbLf}INSERT INTO {TekstTabel(eind)} (id, descr, text, ts_crea, user_crea) VALUES (@id, @descr, @tekst, GETDATE(), @wie);{vbLf}COMMIT;{vbLf}" &
                     "SELECT @id;",
                     New With {.descr = omschr, .tekst = If(t.Tekst, ""), .wie = user})
             End If
