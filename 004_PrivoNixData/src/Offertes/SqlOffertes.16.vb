@@ -21,6 +21,8 @@ Namespace Offertes
                 ' updated.
                 Return Await db.ExecuteScalarAsync(Of Integer)(
 "
+SET XACT_ABORT ON;
+BEGIN TRANSACTION;
 DECLARE @bestaand int = CASE WHEN @Id <> 0 AND EXISTS (SELECT 1 FROM TALTENIX.erp_omzetting WHERE id = @Id) THEN @Id
                              ELSE (SELECT id FROM TALTENIX.erp_omzetting WITH (UPDLOCK, HOLDLOCK) WHERE naam = @Naam) END;
 IF @bestaand IS NULL
@@ -32,6 +34,7 @@ END
 ELSE
     UPDATE TALTENIX.erp_omzetting SET naam = @Naam, zoek = @Zoek, vervang = @Vervang, paren = @Paren, aantal_paren = @Aantal, ts_modif = GETDATE(), user_modif = @wie
     WHERE id = @bestaand;
+COMMIT TRANSACTION;
 SELECT @bestaand;",
                     parameters)
             End Using
