@@ -143,8 +143,11 @@ WHERE o.level_nr = @Niveau AND ISNULL(o.parent_seqnr, 0) = @ParentSeqNr AND o.se
 
             ' The new Id is the highest Id plus 1, so 41 gives 42 and an empty table gives 1.
             Return Await conn.ExecuteScalarAsync(Of Integer)("
+SET XACT_ABORT ON;
+BEGIN TRANSACTION;
 DECLARE @nieuw int = (SELECT ISNULL(MAX([ID]), 0) + 1 FROM TALTENIX.estimate_formulas WITH (UPDLOCK, HOLDLOCK));
 INSERT INTO TALTENIX.estimate_formulas ([ID], [formula], ts_crea, user_crea, ts_modif, user_modif) VALUES (@nieuw, @Formule, GETDATE(), @wie, GETDATE(), @wie);
+COMMIT TRANSACTION;
 SELECT @nieuw;", New With {f.Formule, wie})
         End Using
 
