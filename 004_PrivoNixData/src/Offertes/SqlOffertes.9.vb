@@ -82,7 +82,7 @@ UPDATE TALTENIX.estimate SET project_id = @id WHERE id = @offerteId;
 INSERT INTO TALTENIX.project_contact (project_id, seq_nr, email, fax, [function], mobile, name, telbusiness)
 SELECT TOP (1) @id, 1, ISNULL(c.email, N''), ISNULL(c.fax, N''), ISNULL(c.[function], N''), ISNULL(c.mobile, N''), ISNULL(c.name, N''), ISNULL(c.telbusiness, N'')
 FROM TALTENIX.relation_contact AS c WHERE c.relation_id = @relatie AND @contact <> N'' AND c.name = @contact;",
-        New With {.id = id, .offerteId = offerteId, .werf = werfadresId, .login = Kort(_db.Gebruiker, 30),
+        New With {.id = id, .offerteId = offerteId, .werf = werfadresId, .login = login,
                   .relatie = offerte.RelatieId, .contact = offerte.Contact}, tr)
 
         Return id
