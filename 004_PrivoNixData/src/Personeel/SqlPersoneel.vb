@@ -166,7 +166,7 @@ Namespace Personeel
     Public Async Function VolgendNummerAsync() As Task(Of String) Implements IPersoneel.VolgendNummerAsync
       Using cn = Await _db.OpenAsync()
         Dim hoogste = Await cn.ExecuteScalarAsync(Of String)(
-          "SELECT MAX(call_id) FROM TALTENIX.employee WHERE ISNULL(call_id, N'') <> N''")
+          "SELECT TOP (1) call_id FROM TALTENIX.employee WHERE ISNULL(call_id, N'') <> N'' ORDER BY LEN(call_id) DESC, call_id DESC")
         ' With no numbers yet, numbering starts from "0".
         If hoogste Is Nothing Then hoogste = "0"
         Return Klantnummer.Volgende(hoogste)
@@ -449,7 +449,7 @@ ORDER BY e.name"
 
       Using cn = Await _db.OpenAsync()
         Dim rijen = Await cn.QueryAsync(Of WerknemerKort)(sql,
-          New With {.t = tekst, .p = "%" & tekst.Replace("[", "[[]").Replace("%", "[%]") & "%"})
+          New With {.t = tekst, .p = "%" & tekst.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]") & "%"})
         Return rijen.ToList()
       End Using
     End Function
