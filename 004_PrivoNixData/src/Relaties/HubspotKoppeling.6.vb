@@ -12,8 +12,8 @@ Partial Public Class HubspotKoppeling
 
   ''' <summary>Map van HubSpot ownerId naar naam (actief + gearchiveerd), met in-memory cache.</summary>
   Private Async Function EigenaarsAsync() As Task(Of Dictionary(Of String, String))
-    ' Once set, the map is never fetched again, not even after a failure, so it lives as long as
-    ' this instance.
+    ' Once set, the map is never fetched again, so it lives as long as this instance; a failed
+    ' read is not kept, so the next call tries again.
     If _eigenaars IsNot Nothing Then Return _eigenaars
     Dim m As New Dictionary(Of String, String)()
     Try
@@ -39,6 +39,8 @@ Partial Public Class HubspotKoppeling
         Loop While after IsNot Nothing
       Next
     Catch
+      _eigenaarsVol.Clear()
+      Return m
     End Try
     _eigenaars = m : Return m
   End Function
