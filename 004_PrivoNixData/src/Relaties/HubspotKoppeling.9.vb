@@ -40,7 +40,7 @@ Partial Public Class HubspotKoppeling
             ' Tuple order as used below: Item1 is the pipeline name, Item2 the stage name and
             ' Item3 the closed flag.
             Dim bekende = ("", t.FaseId, False)
-            fasen.TryGetValue(t.FaseId, bekende)
+            If Not fasen.TryGetValue(t.FaseId, bekende) Then bekende = ("", t.FaseId, False)
             t.Fase = bekende.Item2
             t.Pipeline = bekende.Item1
             t.IsGesloten = bekende.Item3
