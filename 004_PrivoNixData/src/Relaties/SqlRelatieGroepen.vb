@@ -162,6 +162,9 @@ FROM r JOIN TALTENIX.relation_contact AS c ON c.relation_id = r.id"
                     ' Marks the relation as reached, whether the address came from the relation
                     ' itself or from one of its contacts.
                     teGeldigerWijzeAangemaakt.Add(r.RelatieId)
+                Else
+                    ' The address is already mailed via another row, so this relation is reached too.
+                    teGeldigerWijzeAangemaakt.Add(r.RelatieId)
                 End If
             Next
         Next
