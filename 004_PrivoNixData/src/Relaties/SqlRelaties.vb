@@ -259,11 +259,11 @@ WHERE r.id = @id"
     ' Binnen een transactie houden UPDLOCK en HOLDLOCK het hoogste nummer vast tot de commit
     Private Shared Async Function VolgendNummerAsync(conn As SqlConnection, tx As SqlTransaction, leverancier As Boolean) As Task(Of String)
         Dim x = If(leverancier, "ref_supp", "ref")
-        ' MAX works on text here, so it is the textual maximum: "999" sorts above "1000". When no
-        ' relation has a number yet, m is Nothing and an empty string goes to
+        ' The longest number comes first and then the highest text, so "1000" sorts above "999".
+        ' When no relation has a number yet, m is Nothing and an empty string goes to
         ' Klantnummer.Volgende.
         Dim m = Await conn.ExecuteScalarAsync(Of String)(
-            $"SELECT MAX({x}) FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL({x}, N'') <> N''", transaction:=tx)
+            $"SELECT TOP (1) {x} FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL({x}, N'') <> N'' ORDER BY LEN({x}) DESC, {x} DESC", transaction:=tx)
         Return Klantnummer.Volgende(If(m, "").Trim)
     End Function
 
@@ -498,7 +498,7 @@ INSERT INTO TALTENIX.relation (
 VALUES (
     @Id, @name, @title, @tp_customer, @tp_supplier, @tp_subcontract, @tp_other, 0, 0, @tp_carrier,
     @ref, @ref_supp, @street, @zipcode, N'', @city, @country, ISNULL(@distance, 0), @language, @language, @munt,
-    @tel1, @tel2, N'', @mobile, @email, @internet, 0, N'', N'', 0,
+    @tel1, @tel2, N'', @mobile, @email, @internet, 0, N'', N'', N'',
     @vat, @vat_type, @btwklant, @btwcode, N'',
     0, N'', N'', 0, N'', N'', N'', N'', N'', N'',
     @payment_term, @payment_term_supplier, N'', N'', N'', N'', N'',
