@@ -289,7 +289,7 @@ WHERE id = @ticketId;",
         Public Async Function MijnAantalAsync(ikId As Integer, ikNaam As String) As Task(Of (open As Integer, overtijd As Integer, laatste As String)) Implements ITaken.MijnAantalAsync
             ' Counts come from LijstAsync, so they never exceed its 500-row cap. Titel is taken
             ' from the first row in its sort order.
-            Dim lijst = Await LijstAsync(New TaakFilter With {.Wie = TaakWie.Mij, .Staat = TaakStaat.Open}, ikId, ikNaam, "")
+            Dim lijst = Await LijstAsync(New TaakFilter With {.Wie = TaakWie.Mij, .Staat = TaakStaat.Open}, ikId, ikNaam, ikNaam)
             Return (lijst.Count, lijst.Where(Function(t) t.TeLaat).Count(), If(lijst.FirstOrDefault()?.Titel, ""))
         End Function
 
