@@ -70,7 +70,7 @@ UPDATE TALTENIX.location_position SET descr = @naam, fl_exclude_minimum_stock = 
 					' because moving them would leave two rows for one article.
 					Const sqlBestaatOudenNaam As String = "
 SELECT COUNT(*) FROM TALTENIX.stock_location AS a JOIN TALTENIX.stock_location AS b ON b.art_id = a.art_id AND b.art_type = a.art_type AND b.location_id = a.location_id
-WHERE a.location_id = @loc AND a.[position] = @oud AND b.[position] = @naam"
+WHERE a.location_id = @loc AND a.[position] = @oud AND b.[position] = @naam AND b.[position] <> a.[position]"
 
 					Dim aantalDoublureRecords = Await conn.ExecuteScalarAsync(Of Integer)(sqlBestaatOudenNaam, New With {.loc = huidigNaamEnLoc.Item2, .oud = huidigNaamEnLoc.Item1, .naam = Name}, tx)
 
