@@ -58,15 +58,13 @@ WHERE {conditie} AND ISNULL(s.fl_costprice_blocked, 0) = 0", params, tx, 300)
             End If
             If tbl.art_type = 1 AndAlso velden.RefLeverancier Then
               ' Voorkeur lever ref: uit bibliotheek
-              Await conn.ExecuteAsync(
+              Dim aantalRef = Await conn.ExecuteAsync(
                 $"
 UPDATE s SET s.supp_ref = ms.supp_ref
 FROM TALTENIX.stock AS s JOIN TALTENIX.mat_supplier AS ms ON ms.mat_id = s.art_id AND ms.supplier_id = s.supplier_id
 WHERE {conditie} AND ms.supp_ref IS NOT NULL", params, tx, 300)
               If veldenset = "" Then
-                resultaat.Bijgewerkt += Await conn.ExecuteScalarAsync(Of Integer)(
-                  $"SELECT COUNT(*) FROM TALTENIX.stock AS s WHERE {conditie}",
-                  params, tx)
+                resultaat.Bijgewerkt += aantalRef
               End If
             End If
             If tbl.art_type = 1 AndAlso velden.InVoorraadAanvinken Then
