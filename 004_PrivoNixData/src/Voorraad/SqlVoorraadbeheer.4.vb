@@ -91,7 +91,7 @@ INNER JOIN TALTENIX.location AS l ON l.id = sl.location_id
 WHERE ISNULL(s.fl_active, 1) = 1
   AND (s.call_id LIKE @begin OR s.call_id2 LIKE @begin OR s.ref LIKE @begin OR s.descr_l1 LIKE @patroon)
 ORDER BY CASE WHEN s.call_id = @t OR s.ref = @t THEN 0 ELSE 1 END, s.call_id, l.location, sl.[position]",
-New With {.maximum = Math.Max(1, maximum), .t = patroon, .begin = patroon & "%", .patroon = "%" & patroon & "%"}, commandTimeout:=30, flags:=CommandFlags.Buffered, cancellationToken:=annuleer))
+New With {.maximum = Math.Max(1, maximum), .t = If(tekst, "").Trim, .begin = patroon & "%", .patroon = "%" & patroon & "%"}, commandTimeout:=30, flags:=CommandFlags.Buffered, cancellationToken:=annuleer))
 
         Return lijst.ToList
       End Using
