@@ -157,6 +157,7 @@ Public Class AankoopBetalingenPaneel
                                             Dim fout = Await _diensten.Aankoopfacturen.ZetFactuurBetaaldAsync(_id, gebetaald.IsChecked.GetValueOrDefault())
                                             If fout <> "" Then
                                                 _melding.Text = fout
+                                                gebetaald.IsChecked = b.FactuurBetaald
                                                 Exit Sub
                                             End If
                                             Await _naWijziging()
