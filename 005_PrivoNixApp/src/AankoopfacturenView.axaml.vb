@@ -489,7 +489,7 @@ Public Class AankoopfacturenView
                 _tabs.SelectedIndex = 1
             End If
         Catch ex As Exception
-            _aantal.Text = VertaalFuncties.Vt("Goedkeurders laden lukte niet: ") & ex.Message
+            _actieMelding.Text = VertaalFuncties.Vt("Goedkeurders laden lukte niet: ") & ex.Message
         End Try
         ' Setting the filter and approver above triggered Herstart. Stopping the pending tick
         ' before searching directly avoids a second identical search.
