@@ -924,11 +924,12 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         _vullen = True : _project.Tekst = id : _vullen = False
         _projectNaam.Text = If(id <> "", naam, "")
         If _automatisch IsNot Nothing Then
-            _automatisch.ProjectId = id
+            Dim auto = _automatisch
+            auto.ProjectId = id
             ' An empty id skips the lookup and clears phase and cost type to 0.
             Dim standaard = If(id = "", ("", 0, 0), Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).ProjectStandaardAsync(id))
-            _automatisch.Fase = standaard.Item2
-            _automatisch.Kostsoort = standaard.Item3
+            auto.Fase = standaard.Item2
+            auto.Kostsoort = standaard.Item3
             VernieuwLijnen()
         ElseIf vorige <> id AndAlso _f.Lijnen.Any(Function(l) Not l.Vast AndAlso String.Equals(l.ProjectId, vorige, StringComparison.OrdinalIgnoreCase)) Then
             _melding.Text = "De lijnen houden hun eigen project, zoals in TALTENIX. Pas ze hieronder aan als dat nodig is."
@@ -937,14 +938,17 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
 
     Private Async Function LijnProjectAsync(id As String) As Task
         If _gekozen Is Nothing OrElse _gekozen.Vast Then Exit Function
+        Dim lijn = _gekozen
         ' The lookup runs before PasLijnAan, which may still refuse the change for locked lines or
         ' missing rights.
         Dim standaard = If(id = "", ("", 0, 0), Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).ProjectStandaardAsync(id))
+        Dim nu = _gekozen : _gekozen = lijn
         PasLijnAan(Sub(l)
                        l.ProjectId = id
                        l.Fase = standaard.Item2
                        l.Kostsoort = standaard.Item3
                    End Sub)
+        _gekozen = nu
         VulEditor()
         VernieuwLijnen()
     End Function
