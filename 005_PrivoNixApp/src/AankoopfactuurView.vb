@@ -3,6 +3,7 @@ Imports Avalonia.Controls
 Imports Avalonia.Layout
 Imports Avalonia.Media
 Imports Avalonia.Threading
+Imports System.Collections.ObjectModel
 Imports PrivoNix.Aankoop
 Imports PrivoNix.Aanmelding
 
@@ -333,7 +334,7 @@ Public Class AankoopfactuurView
         Dim paneel As New StackPanel() With {.Spacing = 10}
         ' This list is shared by every name box and filled later, only with full rights. Until
         ' then, or if loading fails, it stays empty.
-        Dim mensen As New List(Of String)
+        Dim mensen As New ObservableCollection(Of String)
         Dim raster As New Grid()
         For Each g In f.Goedkeuringen
             ' The 20 px spacer goes between blocks, not before the first. Three approvers give
@@ -474,7 +475,10 @@ Public Class AankoopfactuurView
                                              ' Only entries linked to a user or an employee are
                                              ' offered. Errors are swallowed, which leaves the
                                              ' list empty and turns off the local name check.
-                                             mensen.AddRange((Await _diensten.Aankoopfacturen.GoedkeurdersAsync()).Where(Function(x) x.GebruikerId <> 0 OrElse x.MedewerkerId <> 0).Select(Function(x) x.Naam))
+                                             Dim namen = (Await _diensten.Aankoopfacturen.GoedkeurdersAsync()).Where(Function(x) x.GebruikerId <> 0 OrElse x.MedewerkerId <> 0).Select(Function(x) x.Naam).ToList()
+                                             For Each n In namen
+                                                 mensen.Add(n)
+                                             Next
                                          Catch
                                          End Try
                                      End Sub)
@@ -627,6 +631,7 @@ Public Class AankoopfactuurView
         Dim res = Await _diensten.Aankoopfacturen.VlaggenAsync({_id}, betaling, boekhouding)
         If res.Item2 <> "" Then
             _goedMelding.Text = VertaalFuncties.Vt("Niet gelukt: ") & res.Item2
+            Await LaadAsync()
             Return
         End If
         Await LaadAsync()
