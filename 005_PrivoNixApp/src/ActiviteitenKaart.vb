@@ -62,7 +62,8 @@ Public Class ActiviteitenKaart
                                                     .IsEnabled = _mag,
                                                     .SelectedItem = _gebruikers?.FirstOrDefault(Function(g) g.Waarde = activiteit.GebruikerId)}
 
-        Dim bewaar = Async Function()
+        Dim vorige As Task = Task.CompletedTask
+        Dim bewaarNu = Async Function()
             ' A blank or whitespace-only name is never saved, and without rights nothing is saved.
             If Not _mag OrElse If(naam.Text, "").Trim = "" Then Exit Function
             Dim kozen = TryCast(verantwoordelijke.SelectedItem, Beheer.Optiekeuze)
@@ -70,6 +71,8 @@ Public Class ActiviteitenKaart
             ' unchanged is not saved again. A new row (Id 0) is always saved once its name is
             ' filled in.
             If activiteit.Id > 0 AndAlso naam.Text.Trim = activiteit.Activiteit AndAlso If(kozen?.Waarde, 0) = activiteit.GebruikerId Then Exit Function
+            Dim oudeNaam = activiteit.Activiteit
+            Dim oudeGebruiker = activiteit.GebruikerId
             Try
                 activiteit.Activiteit = naam.Text.Trim
                 ' No chosen user is stored as 0.
@@ -79,9 +82,16 @@ Public Class ActiviteitenKaart
                 activiteit.Id = Await _diensten.Bedrijfsinstellingen.BewaarActiviteitAsync(activiteit)
                 _melding.Text = VtF($"‘{activiteit.Activiteit}’ bewaard.")
             Catch ex As Exception
+                activiteit.Activiteit = oudeNaam
+                activiteit.GebruikerId = oudeGebruiker
                 _melding.Text = Vt("Niet bewaard: ") & ex.Message
             End Try
         End Function
+        ' Saves of one row run one after another, so a later save sees the Id of an earlier one.
+        Dim bewaar = Function() As Task
+                         vorige = vorige.ContinueWith(Function(t) bewaarNu(), TaskScheduler.FromCurrentSynchronizationContext()).Unwrap()
+                         Return vorige
+                     End Function
         AddHandler naam.LostFocus, Async Sub(s, e) Await bewaar()
         ' The starting choice is set before this handler is attached, so building the row does not
         ' save it.
