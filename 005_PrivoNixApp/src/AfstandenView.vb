@@ -174,9 +174,15 @@ Public Class AfstandenView
                 Dim adres = rij.Bron.AlsRouteadres()
                 Dim sleutel = adres.ToString() & "|" & adres.Land : Dim pin As Plaats = Nothing
                 If Not adverbinding.TryGetValue(sleutel, pin) Then
-                    ' A stop during this wait throws OperationCanceledException, which the outer
-                    ' Catch reports as "Gestopt." together with the count already done.
-                    If Not eerste Then Await Task.Delay(Wacht, tok)
+                    ' A stop during this wait ends the loop, so the rows found so far are still
+                    ' routed below.
+                    If Not eerste Then
+                        Try
+                            Await Task.Delay(Wacht, tok)
+                        Catch ex As OperationCanceledException
+                            Exit For
+                        End Try
+                    End If
                     eerste = False
                     Try
                         pin = Await ors.ZoekAsync(adres)
