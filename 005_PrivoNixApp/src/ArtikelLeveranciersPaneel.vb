@@ -211,11 +211,15 @@ Public Class ArtikelLeveranciersPaneel
 
     ''' <summary>
     ''' Parses a price typed in nl-BE notation. Spaces are removed first so "1 234,5" reads as
-    ''' 1234.5. Nothing or unreadable text gives 0, never an error.
+    ''' 1234.5. Without a comma, a dot that starts no group of three digits is the decimal point,
+    ''' so "12.50" reads as 12.5 and "1.250" as 1250.
+    ''' Nothing or unreadable text gives 0, never an error.
     ''' </summary>
     Private Shared Function Lees(t As String) As Double
         Dim waarde As Double
-        If Not Double.TryParse(If(t, "").Trim().Replace(" ", ""), Globalization.NumberStyles.Number, NL, waarde) Then Return 0
+        Dim s = If(t, "").Trim().Replace(" ", "")
+        If Not s.Contains(","c) AndAlso Not s.Split("."c).Skip(1).All(Function(g) g.Length = 3) Then s = s.Replace(".", ",")
+        If Not Double.TryParse(s, Globalization.NumberStyles.Number, NL, waarde) Then Return 0
         Return waarde
     End Function
 
@@ -322,7 +326,8 @@ Public Class ArtikelLeveranciersPaneel
                              ' Checked after the await so that a slower, older search never
                              ' overwrites the results of a newer one.
                              If Not cts.IsCancellationRequested Then resultaten.ItemsSource = rijen
-                         Catch
+                         Catch ex As Exception
+                             If Not cts.IsCancellationRequested Then status.Text = Vt("Zoeken lukte niet: ") & ex.Message
                          End Try
                      End Function
         AddHandler zoek.TextChanged,
