@@ -116,8 +116,8 @@ Public Module Automatisaties
     Public Function TaakplannerArgumenten() As String
         ' Met een profiel volstaat --profiel, anders gaan server en database mee via --server/--db.
         Return "--automatisaties " & If(Instellingen.Profiel <> "",
-            $"--profiel {Instellingen.Profiel}",
-            $"--server ""{Instellingen.Huidig.Server}"" --db {Instellingen.Huidig.Database}")
+            $"--profiel ""{Instellingen.Profiel}""",
+            $"--server ""{Instellingen.Huidig.Server}"" --db ""{Instellingen.Huidig.Database}""")
     End Function
 
     Public Function InTaakplanner() As String
