@@ -424,7 +424,7 @@ Public Class BedrijfsinstellingenView
     Next
     ' This rule reads the full _waarden, not only the changes. It therefore blocks any save
     ' while the QR option is on and the name or bank account 1 is empty.
-    If _waarden("Bedrijf:fl_invoice_printQRpaymentcode") = "1" AndAlso (_waarden("Bedrijf:name").Trim() = "" OrElse _waarden("Bedrijf:bankrelation1").Trim() = "") Then
+    If _waarden("Bedrijf:fl_invoice_printQRpaymentcode") = "1" AndAlso (If(_waarden("Bedrijf:name"), "").Trim() = "" OrElse If(_waarden("Bedrijf:bankrelation1"), "").Trim() = "") Then
       Return "Voor de QR-code op de factuur: vul eerst de naam van het bedrijf en bankrekening 1 in (Bedrijfsgegevens)."
     End If
     Return ""
@@ -438,6 +438,7 @@ Public Class BedrijfsinstellingenView
       _origineel = New Dictionary(Of String, String)(_waarden)
     Catch ex As Exception
       ' If either read fails, the option tabs show this message instead of fields.
+      _waarden = Nothing
       _laadFout = Vt("Laden lukte niet: ") & ex.Message
     End Try
   End Function
