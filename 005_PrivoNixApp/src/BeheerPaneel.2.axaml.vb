@@ -80,6 +80,7 @@ Partial Public Class BeheerPaneel
 
     Private Async Function BouwFicheAsync(f As BeheerFiche, samenstelling As List(Of ElementLijn)) As Task
         _vullen = True
+        Try
         _velden.Clear()
         _kaart.Children.Clear()
         Dim TypeId = If(_definitie.Soort = BeheerSoort.Typen, f.Geheel("type_id"), 0)
@@ -139,7 +140,9 @@ Partial Public Class BeheerPaneel
                 _kaart.Children.Add(Kaart.CreateTextBlock(VtF($"Aangemaakt {f.AangemaaktOp:dd/MM/yyyy} door {f.AangemaaktDoor} · nummer {f.Id}"), "Muted"))
             End If
         End If
-        _vullen = False
+        Finally
+            _vullen = False
+        End Try
     End Function
 
 End Class
