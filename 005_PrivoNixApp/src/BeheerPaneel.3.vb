@@ -40,7 +40,7 @@ Partial Public Class BeheerPaneel
                                         End Sub
                 invoer = t
             Case VeldSoort.Ja
-                Dim k As New CheckBox With {.Content = v.Label, _
+                Dim k As New CheckBox With {.Content = label, _
                                             .IsChecked = (f.Getal(v.Kolom) <> 0),
                                             .Margin = New Thickness(0, 18, 0, 0)}   ' uitgelijnd op invoervelden, niet op hun labels
                 AddHandler k.IsCheckedChanged,
