@@ -230,11 +230,14 @@ Partial Public Class BeheerPaneel
             Return True
         End If
 
-        ' With a comma present, every dot is a thousands separator and the comma is the
-        ' decimal point, so "1.234,56" becomes 1234.56. With no comma and several dots, all
+        ' With a comma and a later dot, the commas are thousands separators ("1,234.56"
+        ' becomes 1234.56). Otherwise, with a comma present, every dot is a thousands separator
+        ' and the comma is the decimal point, so "1.234,56" becomes 1234.56. With no comma and several dots, all
         ' dots are separators ("1.234.567" becomes 1234567). A single dot stays decimal, so
         ' "1.234" reads as 1.234.
-        If t.Contains(","c) Then
+        If t.Contains(","c) AndAlso t.LastIndexOf("."c) > t.LastIndexOf(","c) Then
+            t = t.Replace(",", "")
+        ElseIf t.Contains(","c) Then
             t = t.Replace(".", "").Replace(",", ".")
         ElseIf t.Count(Function(c) c = "."c) > 1 Then
             t = t.Replace(".", "")
