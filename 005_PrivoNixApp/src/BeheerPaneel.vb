@@ -117,8 +117,14 @@ Partial Public Class BeheerPaneel
                                 ' Control save.
                                 If e.Handled OrElse Not e.KeyModifiers.HasFlag(KeyModifiers.Control) Then Return
                                 If e.Key = Key.S Then
-                                    Await BewaarAsync()
                                     e.Handled = True
+                                    If _bewaarToets Then Return
+                                    _bewaarToets = True
+                                    Try
+                                        Await BewaarAsync()
+                                    Finally
+                                        _bewaarToets = False
+                                    End Try
                                 End If
                             End Sub
 
@@ -252,6 +258,7 @@ Partial Public Class BeheerPaneel
     Private _lijsten As BeheerKeuzelijsten
 
     Private _bezig As CancellationTokenSource
+    Private _bewaarToets As Boolean
     ''' <summary>
     ''' Row cap passed with every search.
     ''' </summary>
