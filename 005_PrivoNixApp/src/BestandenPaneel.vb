@@ -248,12 +248,12 @@ Public Class BestandenPaneel
                                   AddressOf KiesAsync))
         knoppen.Children.Add(knop("Nieuwe map", "Een submap in de map die je nu ziet.", AddressOf NieuweMapAsync))
         knoppen.Children.Add(knop("In Verkenner", "De map openen in de Verkenner van Windows.",
-                                  Function() As Task
+                                  Async Function() As Task
                                       ' The folder is created first so that Explorer opens an
                                       ' existing folder even when the case has no files yet.
+                                      Await MapKlaarAsync()
                                       IO.Directory.CreateDirectory(_huidig)
                                       Process.Start(New ProcessStartInfo(_huidig) With {.UseShellExecute = True})
-                                      Return Task.CompletedTask
                                   End Function))
 
         Dim balk As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto"), .Margin = New Thickness(0, 0, 0, 8)}
@@ -549,7 +549,9 @@ Public Class BestandenPaneel
                 ' The bitmap is decoded inside the Using block so the file can be closed
                 ' afterwards. Any error simply hides the preview.
                 Dim bmp = Bitmap.DecodeToWidth(stream, 560, BitmapInterpolationMode.HighQuality)
+                Dim oud = TryCast(TryCast(_voorbeeld.Child, Image)?.Source, Bitmap)
                 _voorbeeld.Child = New Image With {.Source = bmp, .Stretch = Stretch.Uniform, .VerticalAlignment = VerticalAlignment.Top}
+                oud?.Dispose()
                 _voorbeeld.IsVisible = True
             End Using
         Catch
@@ -673,7 +675,7 @@ Public Class BestandenPaneel
             Dim doel = IO.Path.Combine(IO.Path.GetDirectoryName(gekozen.Pad), naam)
             ' An existing file or folder with the target name stops the rename instead of being
             ' overwritten.
-            If IO.File.Exists(doel) OrElse IO.Directory.Exists(doel) Then
+            If Not PadGelijk(doel, gekozen.Pad) AndAlso (IO.File.Exists(doel) OrElse IO.Directory.Exists(doel)) Then
                 Throw New InvalidOperationException(VtF($"Er bestaat al iets met de naam {naam}."))
             End If
             If gekozen.IsMap Then
