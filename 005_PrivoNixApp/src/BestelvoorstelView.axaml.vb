@@ -96,7 +96,7 @@ Public Class BestelvoorstelView
     End Sub
 
     Private Sub Tel()
-        Dim gekozen = Me._rijen.Where(Function(r) r.Kiezen).ToList()
+        Dim gekozen = Me._rijen.Where(Function(r) r.Kiezen AndAlso r.LeverancierId <> 0).ToList()
         ' One order per distinct supplier: five ticked articles from two suppliers read "2
         ' bestelbon(nen) maken (5 artikels)".
         Dim aantalLeveranciers = gekozen.Select(Function(r) r.LeverancierId).Distinct().Count()
