@@ -85,6 +85,8 @@ Public Class BestelwagensPaneel
     ''' -1 means no van has been shown yet.
     ''' </summary>
     Private _getoond As Integer = -1
+    ' telt de laadbeurten van de rijen, zodat alleen de laatste zijn rijen toont
+    Private _laadNr As Integer
     Private ReadOnly _stappen As Stappen
     ' de wagenrijen per artikel, om een vorige stand van de rijen terug te zetten
     Private ReadOnly _wagenArtikels As New Dictionary(Of Integer, WagenRij)
@@ -261,10 +263,12 @@ Public Class BestelwagensPaneel
             Dim wagenLocaties = _lijst.Select(Function(w) w.LocatieId).ToHashSet
             ' Vans cannot be a source. The locations holding the most articles come first.
             Dim vans As List(Of Locatie) = _locaties.Where(Function(l) Not wagenLocaties.Contains(l.Id)).OrderByDescending(Function(l) l.AantalArtikels).ToList
+            Dim vorigeBron As Integer = If(TryCast(_van.SelectedItem, Locatie)?.Id, -1)
             _van.ItemsSource = vans
             _van.ItemTemplate = New FuncDataTemplate(Of Locatie)(Function(l, ns) New TextBlock With {.Text = If(l Is Nothing, "", l.Naam)})
-            ' A default source is picked only when none is selected.
-            If _van.SelectedItem Is Nothing Then _van.SelectedIndex = If(vans.Count > 0, 0, -1)
+            ' A default source is picked only when none is selected; the previous source is kept
+            ' when it is still among the choices.
+            If _van.SelectedItem Is Nothing Then _van.SelectedItem = If(vans.FirstOrDefault(Function(l) l.Id = vorigeBron), If(vans.Count > 0, vans(0), Nothing))
 
             If _lijst.Count = 0 Then
                 _titel.Text = "Nog geen bestelwagens"
@@ -272,6 +276,7 @@ Public Class BestelwagensPaneel
                 ' Without vans there is nothing to act on, so the buttons are hidden.
                 _knoppen.IsVisible = False
             Else
+                _knoppen.IsVisible = _mag
                 _wagens.SelectedItem = If(_lijst.FirstOrDefault(Function(w) w.LocatieId = teBeproeven),
                                        _lijst(0))
             End If
@@ -283,6 +288,8 @@ Public Class BestelwagensPaneel
     Private Async Function ToonWagenAsync() As Task
         Dim wagen = TryCast(_wagens.SelectedItem, Bestelwagen)
         If wagen Is Nothing Then Return
+        _laadNr += 1
+        Dim nr = _laadNr
         _titel.Text = $"{wagen.Naam}" & If(wagen.Techniekers <> "", $" — {wagen.Techniekers}", "")
         Try
             ' The default source is looked up only when another van is picked. If it differs from
@@ -293,6 +300,7 @@ Public Class BestelwagensPaneel
                 _voortgang.Verberg()
                 _getoond = wagen.LocatieId
                 Dim bronId = Await _diensten.VoorraadProject.BronVoorWagenAsync(wagen.LocatieId)
+                If nr <> _laadNr Then Return
 
                 ' If the default source is not among the choices, the current source is kept.
                 Dim bron = TryCast(_van.ItemsSource, List(Of Locatie))?.FirstOrDefault(Function(x) x.Id = bronId)
@@ -306,9 +314,12 @@ Public Class BestelwagensPaneel
             _stappen.Uit()
             ' Rows are fetched for the chosen source, with 0 when none is chosen. That is why a
             ' change of source reloads them.
-            _rijen = (Await _diensten.VoorraadProject.WagenAsync(wagen.LocatieId, If(TryCast(_van.SelectedItem, Locatie)?.Id, 0))).
+            Dim nieuweRijen = (Await _diensten.VoorraadProject.WagenAsync(wagen.LocatieId, If(TryCast(_van.SelectedItem, Locatie)?.Id, 0))).
                 Select(Function(x) New Rij With {.Wagen = x, .Minimum = x.Minimum, .Maximum = x.Maximum,
                                                  .Aanvullen = x.Voorstel}).ToList
+            ' A later load has started meanwhile; its rows are the ones to show.
+            If nr <> _laadNr Then Return
+            _rijen = nieuweRijen
             ToonRijen()
             _wagenArtikels.Clear() : _stappen.Begin()
             Dim aan = _rijen.Where(Function(r) r.Aanvullen > 0).Count
