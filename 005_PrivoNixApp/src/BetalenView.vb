@@ -24,6 +24,7 @@ Public Class BetalenView
     Private ReadOnly _melding As TextBlock
     Private ReadOnly _maak As Button
     Private ReadOnly _magBetalen As Boolean
+    Private _bezig As Boolean
 
     ''' <summary>
     ''' A fixed culture keeps euro amounts in one format whatever the machine's culture is.
@@ -188,7 +189,7 @@ Public Class BetalenView
                        VtF($"{gekozen.Count} gekozen · {som.ToString("€ #,##0.00", Nl)}")) &
                        If(problemen > 0, VtF($" · {problemen} met een probleem (bv. geen IBAN bij de leverancier)"), "")
         ' Making a file needs at least one chosen row and a paying account.
-        _maak.IsEnabled = gekozen.Count > 0 AndAlso _rekening.SelectedItem IsNot Nothing
+        _maak.IsEnabled = Not _bezig AndAlso gekozen.Count > 0 AndAlso _rekening.SelectedItem IsNot Nothing
     End Sub
 
     Private Async Function LaadAsync() As Task
@@ -232,6 +233,7 @@ Public Class BetalenView
             .Verrekenen = _verrekenen.IsChecked.GetValueOrDefault()}
         ' Disabled while the file is being made so a second click cannot start another one.
         ' Finally recalculates the enabled state from the current choice.
+        _bezig = True
         _maak.IsEnabled = False
         Try
             Dim resultaat = Await _diensten.Betaalbestanden.MaakAsync(ids, opties)
@@ -252,6 +254,7 @@ Public Class BetalenView
         Catch ex As Exception
             _melding.Text = Vt("Het betaalbestand maken lukte niet: ") & ex.Message
         Finally
+            _bezig = False
             TelGekozen()
         End Try
     End Function
