@@ -355,6 +355,8 @@ Public Class Bibliotheek
             If soort <> 1 Then keuzes.AddRange(Await _diensten.Beheer.GroepenAsync(soort, 0))
         Catch
         End Try
+        ' A newer choice of catalogue or soort loads its own groups; this result is outdated.
+        If catalogi <> If(TryCast(_catalogus.SelectedItem, Keuze)?.Waarde, 0) OrElse soort <> HuidigeSoort() Then Return
         ' Replacing the list and selecting index 0 would otherwise trigger a search from the
         ' groups handler.
         _vullen = True
