@@ -147,6 +147,8 @@ Public Class BtwTarievenPaneel
     ''' </summary>
     Private _alle As New List(Of BtwTariefFiche)
     Private _huidig As New BtwTariefFiche
+    ' True when the last LaadAsync could not read the rates.
+    Private _laadMislukt As Boolean
 
 #End Region
 
@@ -233,9 +235,11 @@ Public Class BtwTarievenPaneel
             _alle = Await _diensten.Bedrijfsinstellingen.BtwTarievenAsync()
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message
+            _laadMislukt = True
             Exit Function
         End Try
 
+        _laadMislukt = False
         ToonLijst(toon)
     End Function
 
@@ -293,7 +297,15 @@ Public Class BtwTarievenPaneel
             Dim toon = Await _diensten.Bedrijfsinstellingen.BewaarBtwTariefAsync(nodig)
             Gewijzigd = True
             Await LaadAsync(toon)
-            _melding.Text = If(nieuw, VertaalFuncties.VtF($"Toegevoegd als nr {toon}."), VertaalFuncties.Vt("Bewaard."))
+            If _laadMislukt Then
+                ' Stored, but the list could not be read again: keep the load message and
+                ' keep the stored rate in the form, so saving again updates it.
+                nodig.Id = toon
+                _huidig = nodig
+                _melding.Text = VertaalFuncties.Vt("Bewaard. ") & _melding.Text
+            Else
+                _melding.Text = If(nieuw, VertaalFuncties.VtF($"Toegevoegd als nr {toon}."), VertaalFuncties.Vt("Bewaard."))
+            End If
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
         Finally
