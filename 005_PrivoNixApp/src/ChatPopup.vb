@@ -192,7 +192,10 @@ Public Class ChatPopup
                                                              If(_b.GesprekSoort <> Gesprekssoort.Prive, CType(_b.Id, Integer?), Nothing))
                                  ' Sending counts as reading, so the conversation is marked
                                  ' read before the confirmation appears.
-                                 Await _d.Chat.GelezenAsync(_b.GesprekId, _d.Gebruiker.Id)
+                                 Try
+                                     Await _d.Chat.GelezenAsync(_b.GesprekId, _d.Gebruiker.Id)
+                                 Catch
+                                 End Try
                                  antwoordrij.IsVisible = False
                                  msg.Text = "✓ Verstuurd"
                                  msg.IsVisible = True
