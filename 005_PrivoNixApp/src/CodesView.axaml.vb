@@ -36,6 +36,7 @@ Public Class CodesView
   Private _alle As New List(Of Codesoort)
   Private _soort As Codesoort
   Private _huidig As Codewaarde
+  Private _laadNr As Integer
 
   Public Sub New(diensten As Diensten)
     _diensten = diensten
@@ -244,7 +245,11 @@ Public Class CodesView
   Private Async Function KiesSoortAsync(s As Codesoort,
                                         Optional toon As Integer = 0) As Task
     If s Is Nothing Then Return
+    _laadNr += 1
+    Dim nr = _laadNr
     _soort = s
+    ' The code in the form belongs to the previous category until the new codes are shown.
+    _huidig = Nothing
     _titel.Text = s.Naam
     _uitleg.Text = If(s.Aanpasbaar, "Klik op een code om ze te wijzigen.",
       "Deze soort ligt vast in TALTENIX: enkel bekijken.")
@@ -257,8 +262,9 @@ Public Class CodesView
       Return
     End Try
     ' The await above lets the user pick another category meanwhile. Results for a category that
-    ' is no longer current are dropped, so the grid never shows codes under the wrong title.
-    If _soort IsNot s Then Return
+    ' is no longer current, or from a load that a later one replaced, are dropped, so the grid
+    ' never shows codes under the wrong title.
+    If _soort IsNot s OrElse nr <> _laadNr Then Return
     _codes.ItemsSource = waarden
     ' toon 0 means no code is to be selected.
     Dim gekozen = If(toon <> 0, waarden.FirstOrDefault(Function(w) w.Waarde = toon), Nothing)
