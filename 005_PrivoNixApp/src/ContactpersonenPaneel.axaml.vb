@@ -19,6 +19,7 @@ Public Class ContactpersonenPaneel
 
     Private _lijst As New List(Of Contactpersoon)
     Private _huidig As Contactpersoon
+    Private _bezig As Boolean
 
     Public Event AantalGewijzigd(ByVal aantal As Integer)
 
@@ -161,12 +162,22 @@ Public Class ContactpersonenPaneel
         ' Index 1 is "Verwijderen"; any other answer cancels.
         If keuze <> 1 Then Exit Function
 
-        Await _diensten.RelatieDetails.VerwijderContactpersoonAsync(_relatieId, _huidig.Volgnr)
-        Await LaadAsync()
+        Try
+            Await _diensten.RelatieDetails.VerwijderContactpersoonAsync(_relatieId, _huidig.Volgnr)
+            Await LaadAsync()
+        Catch ex As Exception
+            Me.FindControl(Of TextBlock)("TxtMelding").Text = Vt("Verwijderen lukte niet: ") & ex.Message
+        End Try
     End Function
 
     Private Async Sub BewaarKlik(ByVal s As Object, ByVal e As RoutedEventArgs)
-        Await BewaarAsync()
+        If _bezig Then Exit Sub
+        _bezig = True
+        Try
+            Await BewaarAsync()
+        Finally
+            _bezig = False
+        End Try
     End Sub
 
     Private Async Sub VerwijderKlik(ByVal s As Object, ByVal e As RoutedEventArgs)
