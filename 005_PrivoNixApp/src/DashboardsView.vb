@@ -334,18 +334,19 @@ Public Class DashboardsView
         ' Followed and other people's boards are never saved, and the caller gets False
         ' without any message.
         If Not IsVanMij(_huidig) Then Return False
+        Dim huidig = _huidig
         Try
-            Dim bord = Await _d.Dashboards.BewaarBordAsync(_huidig, Ik, If(_d.Gebruiker?.Naam, ""), IsBeheerder)
+            Dim bord = Await _d.Dashboards.BewaarBordAsync(huidig, Ik, If(_d.Gebruiker?.Naam, ""), IsBeheerder)
             ' This must be read before Id is overwritten. Once the example is saved for the
             ' first time, its example message is cleared.
-            Dim nieuw = _huidig.Id = 0
+            Dim nieuw = huidig.Id = 0
             ' Server values are copied into the same object instead of swapping it, so
             ' references in _borden and the tabs stay valid.
-            _huidig.Id = bord.Id
-            _huidig.EigenaarId = bord.EigenaarId
-            _huidig.EigenaarNaam = bord.EigenaarNaam
-            _huidig.Standaard = bord.Standaard
-            _huidig.Gewijzigd = bord.Gewijzigd
+            huidig.Id = bord.Id
+            huidig.EigenaarId = bord.EigenaarId
+            huidig.EigenaarNaam = bord.EigenaarNaam
+            huidig.Standaard = bord.Standaard
+            huidig.Gewijzigd = bord.Gewijzigd
             If nieuw Then Meld("")
             BouwTabs()
             Return True
