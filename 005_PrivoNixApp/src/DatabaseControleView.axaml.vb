@@ -13,6 +13,7 @@ Public Class DatabaseControleView
     Private ReadOnly _lijst As New StackPanel With {.Spacing = 8}
     Private ReadOnly _kopTekst As TextBlock = Kaart.CreateTextBlock("", "PageSubtitle")
     Private ReadOnly _opnieuw As New Button With {.Content = "Opnieuw controleren", .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Top}
+    Private _laadNummer As Integer
 
     Public Sub New(ByVal diensten As Diensten)
         _diensten = diensten
@@ -196,13 +197,16 @@ Public Class DatabaseControleView
     End Function
 
     Private Async Function LaadAsync() As Task
-        ' Kept disabled during a load so two checks cannot fill the list at the same time. Finally
-        ' turns it back on, even when the check fails.
+        ' Kept disabled during a load so two checks cannot fill the list at the same time. Only the
+        ' newest load fills the list, and its Finally turns the button back on, even when the check fails.
+        _laadNummer += 1
+        Dim nummer = _laadNummer
         _opnieuw.IsEnabled = False
         _lijst.Children.Clear()
         _lijst.Children.Add(Kaart.Laden("Database nakijken… (de controle van de indexen kan bij een grote database even duren)"))
         Try
             Dim r = Await _diensten.DatabaseControle.ControleerAsync()
+            If nummer <> _laadNummer Then Return
             ' The header is updated only after a successful check. If the check fails, the
             ' previous text stays.
             _kopTekst.Text = VtF($"{r.Server} · {r.Versie} · {New Microsoft.Data.SqlClient.SqlConnectionStringBuilder(_diensten.Database.ConnectionString).InitialCatalog} en {_diensten.Database.SysteemDatabase}. ") &
@@ -210,10 +214,11 @@ Public Class DatabaseControleView
             Toon(r)
         Catch ex As Exception
             ' Clears the loading placeholder so that only the error remains.
+            If nummer <> _laadNummer Then Return
             _lijst.Children.Clear()
             _lijst.Children.Add(Kaart.CreateTextBlock(Vt("Nakijken mislukt: ") & ex.Message, "Muted"))
         Finally
-            _opnieuw.IsEnabled = True
+            If nummer = _laadNummer Then _opnieuw.IsEnabled = True
         End Try
     End Function
 End Class
