@@ -223,7 +223,13 @@ Public Class DatapushView
         ' The flag is flipped on the selected object and saved. The reload then shows "uit" or the
         ' schedule again.
         rij.Actief = Not rij.Actief
-        Await _diensten.Exports.BewaarAsync(rij)
+        Try
+            Await _diensten.Exports.BewaarAsync(rij)
+        Catch ex As Exception
+            rij.Actief = Not rij.Actief
+            _staat.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
+            Return
+        End Try
         Await LaadAsync()
     End Function
 
