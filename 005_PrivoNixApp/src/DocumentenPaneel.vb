@@ -364,7 +364,7 @@ Public Class DocumentenPaneel
         ' Picking the document that is already open does nothing. A cleared selection also
         ' returns here, for example after Filter replaces ItemsSource.
         If d Is Nothing OrElse (_doc IsNot Nothing AndAlso _doc.Report = d.Report) Then Return
-        If _gewijzigd Then
+        If _gewijzigd AndAlso _kaart.IsEnabled Then
             Dim antwoord = Await Dialoog.VraagAsync(Me, "Wijzigingen bewaren?",
                 VertaalFuncties.VtF($"De instellingen van {_doc.Naam} zijn nog niet bewaard."),
                 "Niet bewaren", "Bewaren")
