@@ -73,6 +73,8 @@ Public Module Documentopties
                                     magBedrijf As Boolean, knop As Button) As Task
         ' The same panel is reused on each opening, so it must be emptied first or checkboxes
         ' would pile up.
+        Dim beurt As New Object()
+        inhoud.Tag = beurt
         inhoud.Children.Clear()
         fout.Text = ""
         inhoud.Children.Add(Kaart.CreateTextBlock("Opties", "SectionTitle"))
@@ -92,6 +94,8 @@ Public Module Documentopties
                 fout.Text = VertaalFuncties.Vt("De opties van het bedrijf lezen lukte niet: ") & ex.Message
             End Try
         End If
+        ' A later opening has taken over this panel; only that one fills it.
+        If inhoud.Tag IsNot beurt Then Return
 
         ' Maakt de checkbox van een optie; een optie die niet in de ERP werkt,
         ' krijgt "≠ ERP" erbij en een tooltip die het verschil uitlegt.
