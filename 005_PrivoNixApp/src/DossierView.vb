@@ -391,16 +391,17 @@ Public Class DossierView
         ' a unchanged.
         If Await Dialoog.ToonAsync(Me, If(nieuw, "Aanvrager toevoegen", "Aanvrager wijzigen"), paneel, 520, "Annuleren", "OK") <> 1 Then Return False
         Dim gekozen = TryCast(SearchBox.SelectedItem, RelatieKeuze)
-        a.RelatieId = RelatieId
         ' The relation's name is used only while the chosen relation is still the linked one.
         ' Otherwise the trimmed text becomes the name.
-        a.Naam = If(gekozen IsNot Nothing AndAlso gekozen.Id = RelatieId, gekozen.Naam, If(SearchBox.Text, "").Trim())
+        Dim naam = If(gekozen IsNot Nothing AndAlso gekozen.Id = RelatieId, gekozen.Naam, If(SearchBox.Text, "").Trim())
+        ' With a blank name the caller gets False, so a new aanvrager is not added to the dossier.
+        If naam = "" Then Return False
+        a.RelatieId = RelatieId
+        a.Naam = naam
         a.Status = Waarde(_keuzes.AanvragerStatussen, StatusCombo)
         a.Ontvangen = OntvangenPicker.SelectedDate
         a.Omschrijving = If(OmschrijvingBox.Text, "")
         a.ReferentieKlant = If(ReferentieBox.Text, "")
-        ' With a blank name the caller gets False, so a new aanvrager is not added to the dossier.
-        If a.Naam = "" Then Return False
         _melding.Text = "Vergeet niet te bewaren."
         Return True
     End Function
