@@ -611,8 +611,11 @@ BegintOvernieuw:
             Next
             ' The warning appears only when an active automatic button exists and this pc does
             ' not run the automatisaties.
+            Dim waarschuwing = "Elke dag en datum lopen in de ronde van de automatisaties: zet op een pc ‘Op deze pc uitvoeren’ aan, of de geplande taak (Beheer › Automatisaties)."
             If knoppen.Any(Function(x) x.Actief AndAlso x.Automatisch) AndAlso Not Instellingen.Huidig.AutomatisatiesUitvoeren Then
-                _melding.Text = "Elke dag en datum lopen in de ronde van de automatisaties: zet op een pc ‘Op deze pc uitvoeren’ aan, of de geplande taak (Beheer › Automatisaties)."
+                _melding.Text = waarschuwing
+            ElseIf _melding.Text = waarschuwing Then
+                _melding.Text = ""
             End If
         Catch ex As Exception
             _lijst.Children.Clear()
