@@ -407,10 +407,10 @@ Public Class EigenRijView : Inherits UserControl
   End Function
 
   ' De naam van de gekoppelde relatie opzoeken als de rij alleen de sleutel
-  ' kent. Lukt dat niet, dan blijft het vak zoals het is.
+  ' kent. Lukt dat niet, dan toont het lege vak de sleutel.
   Private Async Function ZetRelatieNaamAsync() As Task
     Try
-      ' Any failure is swallowed, and the box keeps showing what it had.
+      ' On failure an empty box shows the raw key, so the link is kept.
       Dim r = If(_relatieId Is Nothing, Nothing, Await _diensten.Relaties.HaalAsync(_relatieId.Value))
       ' The name is only filled in while the box is still empty, so a choice made in the meantime
       ' is kept.
@@ -418,6 +418,10 @@ Public Class EigenRijView : Inherits UserControl
         _koppelVak.Tekst = r.Naam : _koppelNamen(KoppelId()) = r.Naam
       End If
     Catch ex As Exception
+      If _koppelVak IsNot Nothing AndAlso _koppelVak.Tekst = "" AndAlso _relatieId.HasValue Then
+        _koppelVak.Tekst = KoppelId() : _koppelNamen(KoppelId()) = _koppelVak.Tekst
+      End If
+      _melding.Text = Vt("Naam van de relatie opzoeken lukte niet: ") & ex.Message
     End Try
   End Function
 
