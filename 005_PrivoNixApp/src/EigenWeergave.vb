@@ -243,7 +243,7 @@ Partial Public Class EigenWeergave
         If v Is Nothing Then Return ""
         Select Case soort
             Case WeergaveSoort.Datum
-                Return If(TypeOf v Is Date, CType(v, Date).ToString("dd/MM/yyyy"),
+                Return If(TypeOf v Is Date, CType(v, Date).ToString("dd/MM/yyyy", BelgianCulture),
                           Convert.ToString(v, BelgianCulture))
             Case WeergaveSoort.Tijd
                 ' Tijdstip: het uur alleen als het ingevuld is, zonder seconden.
@@ -251,7 +251,7 @@ Partial Public Class EigenWeergave
                 Dim d = CType(v, Date)
                 ' Midnight counts as "no time entered", so a real time of 00:00 is shown as a date
                 ' only.
-                Return If(d.TimeOfDay = TimeSpan.Zero, d.ToString("dd/MM/yyyy"), d.ToString("dd/MM/yyyy HH:mm"))
+                Return If(d.TimeOfDay = TimeSpan.Zero, d.ToString("dd/MM/yyyy", BelgianCulture), d.ToString("dd/MM/yyyy HH:mm", BelgianCulture))
             Case WeergaveSoort.Getal
                 ' Nederlands leesformaat: duizendtallen met een punt, decimalen met een komma.
                 Return Convert.ToDouble(v, BelgianCulture).ToString("#,##0.##", BelgianCulture)
