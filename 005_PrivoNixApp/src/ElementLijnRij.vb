@@ -136,8 +136,11 @@ Implements INotifyPropertyChanged
             d = 0.0
             Return True
         End If
-        ' With a comma, dots are thousands and the comma is decimal: "1.234,5" gives 1234.5.
-        If s.Contains(","c) Then
+        ' A dot after the last comma makes commas thousands: "1,234.5" gives 1234.5.
+        ' Otherwise, with a comma, dots are thousands and the comma is decimal: "1.234,5" gives 1234.5.
+        If s.Contains(","c) AndAlso s.LastIndexOf("."c) > s.LastIndexOf(","c) Then
+            s = s.Replace(",", "")                      ' komma = duizendtal
+        ElseIf s.Contains(","c) Then
             s = s.Replace(".", "").Replace(","c, "."c)  ' punt = duizendtal
         ElseIf s.Count(Function(c) c = "."c) > 1 Then
             s = s.Replace(".", "")                      ' meerdere punten = duizendtal
