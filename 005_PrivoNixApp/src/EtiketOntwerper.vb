@@ -29,6 +29,10 @@ Public Class EtiketOntwerper
     Private _vullen As Boolean
     Private _gewijzigd As Boolean
     ''' <summary>
+    ''' Index in the selector of the design shown in the editor, as set by ToonKeuze.
+    ''' </summary>
+    Private _getoond As Integer
+    ''' <summary>
     ''' JSON of _o as last loaded or saved. After NieuwAsync it is "", so a new design always counts
     ''' as changed.
     ''' </summary>
@@ -376,6 +380,7 @@ Public Class EtiketOntwerper
         ' Clamped to the list. With an empty list this still sets 0, and _o below then comes from
         ' Standaard().
         _keuze.SelectedIndex = Math.Max(0, Math.Min(index, _ontwerpen.Count - 1))
+        _getoond = _keuze.SelectedIndex
         _vullen = False
         ' Edits go to the Kopie(), not to the entry in _ontwerpen. That entry only changes when
         ' the list is reloaded after a save or delete.
@@ -906,7 +911,7 @@ Public Class EtiketOntwerper
             "Je wijzigingen aan dit ontwerp zijn nog niet bewaard. Toch een ander ontwerp tonen?",
             "Terug", "Niet bewaren") <> 1 Then
             _vullen = True
-            _keuze.SelectedIndex = Math.Max(0, _ontwerpen.FindIndex(Function(o) o.Id = _o.Id AndAlso o.Id <> 0))
+            _keuze.SelectedIndex = _getoond
             _vullen = False
             Return
         End If
