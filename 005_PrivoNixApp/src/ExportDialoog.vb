@@ -333,11 +333,12 @@ Public Module ExportDialoog
                 End If
                 Continue Do
             End If
-            Dim wee = "", nu = ""
+            Dim wee = "", nu = "", bewaard = False
             Try
                 ' The export is saved before it is run, so the run always uses the stored
                 ' version.
                 Await d.Exports.BewaarAsync(item)
+                bewaard = True
                 If knop = "Bewaren en nu uitvoeren" Then
                     Dim uitvoer = Await WeergaveExport.VoerUitAsync(d, item)
                     wee = uitvoer.Item2
@@ -349,12 +350,12 @@ Public Module ExportDialoog
             Catch ex As Exception
                 wee = ex.Message
             End Try
-            ' With Bewaren the dialog reopens with the same values. After a failed run it
+            ' When the save fails the dialog reopens with the same values. After a failed run it
             ' closes with True.
             If wee <> "" Then
                 Await Dialoog.VraagAsync(vanaf, "Datapush (automatisch exporteren)",
-                    Vt(If(knop = "Bewaren", "Niet bewaard: ", "Bewaard, maar het uitvoeren lukte niet: ")) & wee, "OK")
-                If knop = "Bewaren" Then Continue Do
+                    Vt(If(Not bewaard, "Niet bewaard: ", "Bewaard, maar het uitvoeren lukte niet: ")) & wee, "OK")
+                If Not bewaard Then Continue Do
                 Return True
             End If
             Await Dialoog.VraagAsync(vanaf, "Datapush (automatisch exporteren)",
