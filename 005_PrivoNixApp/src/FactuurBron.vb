@@ -263,7 +263,7 @@ Private Shared ReadOnly FactuurOpties As New List(Of Documentoptie) From {New Do
         ' Wie de factuur mag schrijven stuurt haar ook weg en maakt ze terug
         ' vrij: wie ze enkel mag bekijken ziet de status en de uitleg, maar geen
         ' knoppen die iets doen.
-        Dim wijziging = Diensten.Mag(14, Toegang.Maken)
+        Dim wijziging = Diensten.Mag(14, Toegang.Schrijven)
         If t = PeppolToestand.NietVerstuurd Then
             If wijziging Then _peppolKnoppen.Children.Add(PeppolKnop("Via Peppol versturen…",
                 "De factuur als UBL, met de PDF erin, naar de klant op het Peppol-netwerk (zoals in TALTENIX).", AddressOf VerstuurPeppolAsync, True))
