@@ -13,7 +13,7 @@ Public Module Fmt
     ''' <summary>Prijs op euro, met twee decimalen en duizendtallen.</summary>
     Public Function Prijs(v As Double) As String
         ' As with Euro, the cutoff sits at half the last shown digit.
-        Return (If(v < -0.005, "−€ ", "€ ")) & Math.Abs(v).ToString("N2", Nl)
+        Return (If(v <= -0.005, "−€ ", "€ ")) & Math.Abs(v).ToString("N2", Nl)
     End Function
     ''' <summary>Kort bedrag op euro voor totalen en meters (k = duizend, mln of M = miljoen).</summary>
     Public Function EuroKort(v As Double) As String
