@@ -25,6 +25,8 @@ Public Class GebruikersView
     Private _werknemers As List(Of Relaties.Keuze)
     Private _alle As List(Of Gebruikers.GebruikerKort) = New List(Of Gebruikers.GebruikerKort)
     Private _tab As Integer
+    Private _tonen As Task
+    Private _kiesNaFilter As Integer?
 
     Public Sub New(diensten As Diensten)
         _diensten = diensten
@@ -86,11 +88,16 @@ Public Class GebruikersView
                                                     ' A cleared selection, while the list is being
                                                     ' refilled, loads nothing.
                                                     If r Is Nothing Then Exit Sub
-                                                    Await ToonAsync(r.Id)
+                                                    _tonen = ToonVeiligAsync(r.Id)
+                                                    Await _tonen
                                                 End Sub
             ' Changing the filter keeps the current record selected when it is still in the new
             ' filter.
-            AddHandler _filter.SelectionChanged, Sub(s, e) VulLijst(TryCast(_lijst.SelectedItem, Gebruikers.GebruikerKort)?.Id)
+            AddHandler _filter.SelectionChanged, Sub(s, e)
+                                                     Dim id = If(_kiesNaFilter, TryCast(_lijst.SelectedItem, Gebruikers.GebruikerKort)?.Id)
+                                                     _kiesNaFilter = Nothing
+                                                     VulLijst(id)
+                                                 End Sub
             ' links: filter + lijst
             Dim links As New DockPanel
             Dim rij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8, .Margin = New Thickness(0, 0, 0, 8)}
@@ -133,6 +140,7 @@ Public Class GebruikersView
         If kies.HasValue AndAlso Not lijst.Any(Function(x) x.Id = kies.Value) AndAlso _alle.Any(Function(x) x.Id = kies.Value) Then
             ' Setting the index fires the filter's SelectionChanged handler, which fills the list
             ' again. Exit Sub stops the list from being filled a second time here.
+            _kiesNaFilter = kies
             _filter.SelectedIndex = 2
             Exit Sub
         End If
@@ -161,6 +169,14 @@ Public Class GebruikersView
             Else
                 Await ToonAsync(ik)
             End If
+        Catch ex As Exception
+            _fiche.Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message, "Muted")
+        End Try
+    End Function
+
+    Private Async Function ToonVeiligAsync(id As Integer) As Task
+        Try
+            Await ToonAsync(id)
         Catch ex As Exception
             _fiche.Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message, "Muted")
         End Try
@@ -201,6 +217,9 @@ Public Class GebruikersView
         End If
         If _magBeheren Then
             Await LaadAsync(id)
+            ' The grid reports the new selection after a layout pass, so the fiche starts only then.
+            Await Avalonia.Threading.Dispatcher.UIThread.InvokeAsync(Function() True, Avalonia.Threading.DispatcherPriority.Background)
+            If _tonen IsNot Nothing Then Await _tonen
         Else
             Await ToonAsync(id)
         End If
