@@ -255,14 +255,18 @@ Public Class GoedkeuringView
         ' continues. Any other answer, including closing the dialog, stops here.
         If Await Dialoog.VraagAsync(Me, "Herinneringen versturen", VertaalFuncties.VtF($"{_klaar.Count} mail(s) versturen, {If(testAdres <> "", VertaalFuncties.VtF($"allemaal naar het testadres {testAdres}"), VertaalFuncties.Vt("naar de goedkeurders zelf"))}?"), "Annuleren", "Versturen") <> 1 Then Return
 
-        ' Sending runs synchronously on the UI thread. Each result item is read as (name,
-        ' sent, reason), and the reason is shown only for mails that were not sent.
-        Dim resultaat = GoedkeurHerinnering.Verstuur(_klaar, testAdres)
-        ' The last-sent time is written after every send attempt, whatever the individual
-        ' results were. The reload below then shows it in the "Laatst verstuurd" line.
-        Await _diensten.Aankoopfacturen.HerinneringVerstuurdAsync(Date.Now)
-        _melding.Text = String.Join(" · ", resultaat.Select(Function(x) VertaalFuncties.VtF($"{x.Item1}: {If(x.Item2, VertaalFuncties.Vt("verstuurd"), VertaalFuncties.VtF($"niet verstuurd ({x.Item3})"))}")))
-        Await LaadAsync()
+        Try
+            ' Sending runs synchronously on the UI thread. Each result item is read as (name,
+            ' sent, reason), and the reason is shown only for mails that were not sent.
+            Dim resultaat = GoedkeurHerinnering.Verstuur(_klaar, testAdres)
+            ' The last-sent time is written after every send attempt, whatever the individual
+            ' results were. The reload below then shows it in the "Laatst verstuurd" line.
+            Await _diensten.Aankoopfacturen.HerinneringVerstuurdAsync(Date.Now)
+            _melding.Text = String.Join(" · ", resultaat.Select(Function(x) VertaalFuncties.VtF($"{x.Item1}: {If(x.Item2, VertaalFuncties.Vt("verstuurd"), VertaalFuncties.VtF($"niet verstuurd ({x.Item3})"))}")))
+            Await LaadAsync()
+        Catch ex As Exception
+            _melding.Text = VertaalFuncties.Vt("Versturen lukte niet: ") & ex.Message
+        End Try
     End Function
 
     Private Async Function BewaarAsync() As Task        'de instellingen van de goedkeuring
@@ -309,18 +313,22 @@ Public Class GoedkeuringView
             _mailMelding.Text = "Niets gewijzigd."
             Return
         End If
-        Dim fout As New List(Of String)
-        For Each g In gewijzigd
-            Dim f = Await _diensten.Aankoopfacturen.BewaarEmailAsync(g, g.NieuwEmail)
-            ' A non-empty return value is an error message. Each address is saved separately,
-            ' so one failure does not stop the others.
-            If f <> "" Then fout.Add(f)
-        Next
-        _mailMelding.Text = If(fout.Count <> 0,
-                               String.Join(" ", fout.Select(Function(fx) VertaalFuncties.Vt(fx))),
-                               VertaalFuncties.VtF($"{gewijzigd.Count} e-mailadres(sen) bewaard."))
-        ' The reminders are reloaded only when every address was saved.
-        If fout.Count = 0 Then Await LaadHerinneringenAsync()
+        Try
+            Dim fout As New List(Of String)
+            For Each g In gewijzigd
+                Dim f = Await _diensten.Aankoopfacturen.BewaarEmailAsync(g, g.NieuwEmail)
+                ' A non-empty return value is an error message. Each address is saved separately,
+                ' so one failure does not stop the others.
+                If f <> "" Then fout.Add(f)
+            Next
+            _mailMelding.Text = If(fout.Count <> 0,
+                                   String.Join(" ", fout.Select(Function(fx) VertaalFuncties.Vt(fx))),
+                                   VertaalFuncties.VtF($"{gewijzigd.Count} e-mailadres(sen) bewaard."))
+            ' The reminders are reloaded only when every address was saved.
+            If fout.Count = 0 Then Await LaadHerinneringenAsync()
+        Catch ex As Exception
+            _mailMelding.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
+        End Try
     End Function
 
 End Class
