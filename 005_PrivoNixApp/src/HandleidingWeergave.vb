@@ -111,7 +111,7 @@ Public Class HandleidingWeergave
 
             ElseIf Regex.IsMatch(regel, "^\d+\.\s") Then     ' genummerde stap
                 Dim lijst As New StackPanel() With {.Spacing = 10}
-                While i < regels.Length AndAlso Regex.IsMatch(regels(i).Trim(), "^\d+\.\s") AndAlso Not regels(i).StartsWith(" ")
+                While i < regels.Length AndAlso Regex.IsMatch(regels(i).Trim(), "^\d+\.\s") AndAlso (lijst.Children.Count = 0 OrElse Not regels(i).StartsWith(" "))
                     Dim match = Regex.Match(regels(i).Trim(), "^(\d+)\.\s+(.*)$")
                     Dim delen As New List(Of String) From {match.Groups(2).Value}
                     i += 1
