@@ -70,10 +70,10 @@ Public Module HtmlPdf
                 instellingen.MarginBottom = 0.4
                 instellingen.MarginLeft = 0.4
                 instellingen.MarginRight = 0.4
-                ' 8.27 x 11.69 in is 210 x 297 mm, which is A4. Landscape swaps width and height
-                ' to match the orientation.
-                instellingen.PageWidth = If(liggend, 11.69, 8.27)
-                instellingen.PageHeight = If(liggend, 8.27, 11.69)
+                ' 8.27 x 11.69 in is 210 x 297 mm, which is A4. The size stays portrait; the
+                ' Orientation setting rotates it for landscape.
+                instellingen.PageWidth = 8.27
+                instellingen.PageHeight = 11.69
 
                 If Not Await controller.CoreWebView2.PrintToPdfAsync(pad, instellingen) Then Throw New InvalidOperationException(Vt("Afdrukken naar PDF lukte niet."))
             Finally
