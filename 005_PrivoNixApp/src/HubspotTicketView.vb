@@ -510,7 +510,7 @@ Public Class HubspotTicketView
             AddHandler toonVol.Click,
                 Sub(o, e)
                     tegengesteld = Not tegengesteld
-                    tekst.Text = If(tegengesteld, b.Volledig, b.Tekst)
+                    tekst.Text = If(tegengesteld, b.Volledig, If(b.Tekst <> "", b.Tekst, "(geen tekst)"))
                     toonVol.Content = If(tegengesteld, "Toon enkel het nieuwe", "Toon de volledige mail (met citaten)")
                 End Sub
             stapel.Children.Add(toonVol)
