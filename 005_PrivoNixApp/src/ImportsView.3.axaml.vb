@@ -166,9 +166,8 @@ Partial Public Class ImportsView
     Private Sub KeuzeMenu(knop As Control, keuzes As List(Of (Naam As String, Waarde As String)),
                           gekozen As Action(Of String))
         Dim menu As New MenuFlyout
-        ' With at most one choice the disabled hint is shown. Any single choice is still
-        ' listed below it.
-        If keuzes.Count <= 1 Then
+        ' With no choices the disabled hint is shown.
+        If keuzes.Count = 0 Then
             menu.Items.Add(New MenuItem With {.Header = "Kies eerst een voorbeeldbestand.", .IsEnabled = False})
         End If
         ' Only the first 150 choices are listed.
