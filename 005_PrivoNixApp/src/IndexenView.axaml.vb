@@ -218,6 +218,7 @@ Public Class IndexenView
     End Sub
     Private Async Function ReeksGewijzigdAsync() As Task
         If _vullen Then Exit Function
+        If Not Await BewaarAsync() Then Exit Function
         ToonUitleg()
         Await NaarJaarAsync(_jaar)
     End Function
