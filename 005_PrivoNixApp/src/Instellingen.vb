@@ -364,7 +364,8 @@ Public Class Instellingen
         Huidig.Weergave = keuze
         Try
             ' In-place bijwerken: alleen de weergave wijzigt.
-            Dim bewaard = If(File.Exists(Pad), JsonSerializer.Deserialize(Of Instellingen)(File.ReadAllText(Pad)), New Instellingen)
+            Dim bewaard = If(File.Exists(Pad), JsonSerializer.Deserialize(Of Instellingen)(File.ReadAllText(Pad)), Nothing)
+            If bewaard Is Nothing Then Return
             bewaard.Weergave = keuze : bewaard.Bewaar()
         Catch
         End Try
