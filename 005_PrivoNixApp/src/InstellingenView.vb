@@ -129,7 +129,8 @@ Partial Public Class InstellingenView
         For Each paar In keuzelijsten
             Dim bestemming = TryCast(paar.Value.SelectedItem, Keuze)
             If bestemming IsNot Nothing AndAlso bestemming.Code <> "" Then
-                toegewezen(paar.Key) = (bestemming.Code, bestemming.Tekst)
+                ' A marked entry keeps its stored label, without the added suffix.
+                toegewezen(paar.Key) = (bestemming.Code, If(keuzes.Any(Function(x) x.Code = bestemming.Code), bestemming.Tekst, huidig(paar.Key).kanaalNaam))
             End If
         Next
 
