@@ -31,6 +31,7 @@ Public Module Kaartlinks
                 strikt = id?.Adres
             End If
         Catch
+            Return strikt
         End Try
         _bedrijf = strikt
         _bedrijfDb = db
