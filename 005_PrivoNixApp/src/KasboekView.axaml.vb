@@ -44,7 +44,13 @@ Public Class KasboekView : Inherits UserControl
                 Dim Knop As New Button With {.Content = tekst, .IsEnabled = mag}
                 Knop.Classes.Add("Secondary")
                 ToolTip.SetTip(Knop, tip)
-                AddHandler Knop.Click, Async Sub(s2, e2) Await actie()
+                AddHandler Knop.Click, Async Sub(s2, e2)
+                                           Try
+                                               Await actie()
+                                           Catch El As Exception
+                                               Melding(El.Message)
+                                           End Try
+                                       End Sub
                 Knoppen.Children.Add(Knop)
                 Return Knop
             End Function
@@ -94,9 +100,9 @@ Public Class KasboekView : Inherits UserControl
         ' is read as "", which parses to nothing and gives 0.
         t = (If(t, "")).Replace("€", "").Replace(" ", "").Trim()
         Dim D As Double
-        ' Belgian notation is tried first; the invariant culture is only used when that parse
-        ' fails.
-        If Double.TryParse(t, System.Globalization.NumberStyles.Number, Be, D) Then Return D
+        ' Belgian notation is tried first when there is a comma or every dot starts a group of three
+        ' digits ("1.250"); otherwise ("12.50"), or when that parse fails, the invariant culture is used.
+        If (t.Contains(",") OrElse t.Split("."c).Skip(1).All(Function(g) g.Length = 3)) AndAlso Double.TryParse(t, System.Globalization.NumberStyles.Number, Be, D) Then Return D
         If Double.TryParse(t, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, D) Then Return D
         Return 0
     End Function
@@ -275,6 +281,13 @@ Public Class KasboekView : Inherits UserControl
         Inhoud.Children.Add(Eigen)
         Inhoud.Children.Add(Vandaar)
         If Await Dialoog.ToonAsync(Me, "Kassaldo rechtzetten", Inhoud, 440, "Annuleren", "Bewaren") <> 1 Then Return
+        Dim Tekst As String = (If(Eigen.Text, "")).Replace("€", "").Replace(" ", "").Trim()
+        Dim Gelezen As Double
+        If Not Double.TryParse(Tekst, System.Globalization.NumberStyles.Number, Be, Gelezen) AndAlso
+                Not Double.TryParse(Tekst, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, Gelezen) Then
+            Melding("Vul een geldig bedrag in.")
+            Return
+        End If
         Dim Fout As String = Await _diensten.Kasboek.KassaldoAsync(LeesBedrag(Eigen.Text), If(Vandaar.Text, ""))
         Me.Melding(If(Fout = "", "Kassaldo rechtgezet.", Fout))
         Await LaadAsync()
