@@ -182,6 +182,7 @@ Public Class KboPaneel
         _annuleer = New System.Threading.CancellationTokenSource()
         _afwerken.IsVisible = False
         _laden.IsEnabled = False
+        _stop.IsVisible = True
         Dim voortgang = New Progress(Of String)(Sub(t) _melding.Text = t)
         Try
             _melding.Text = VertaalFuncties.Vt("Afwerken gestart… Laat de ERP open tot het klaar is.")
@@ -194,6 +195,7 @@ Public Class KboPaneel
         Finally
             ' Restores Laden to the right alone, without the key check ZetToegang also uses.
             _laden.IsEnabled = _mag
+            _stop.IsVisible = False
             _annuleer.Dispose()
             _annuleer = Nothing
         End Try
@@ -244,6 +246,7 @@ Public Class KboPaneel
         ' its own errors, so a failed save does not stop the load.
         Await BewaarAsync()
         _annuleer = New System.Threading.CancellationTokenSource()
+        _afwerken.IsVisible = False
         _laden.IsEnabled = False
         _stop.IsVisible = True
         Dim voortgang = New Progress(Of String)(Sub(t) _melding.Text = t)
