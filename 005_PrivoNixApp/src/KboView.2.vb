@@ -38,9 +38,8 @@ Partial Public Class KboView
         Dim statusGekozen = False
         Dim voegVolgenEnStatusToe =
             Sub()
-                cVolgen.IsVisible = False
-                cVolgen.SelectedDate = Nothing
-                cStatus.IsVisible = False
+                cVolgen.IsVisible = True
+                cStatus.IsVisible = True
             End Sub
         AddHandler cUitkomst.SelectionChanged, Sub(sender, args) voegVolgenEnStatusToe()
         AddHandler cStatus.SelectionChanged, Sub(sender, args) statusGekozen = True
