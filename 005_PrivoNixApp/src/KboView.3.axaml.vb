@@ -66,10 +66,11 @@ Partial Public Class KboView
                     If resultaat.Fout <> "" Then fouten.Add(b.Naam & ": " & resultaat.Fout) : Continue For
                     opgemaakt.Add(resultaat.Id)
                     Try
-                        ' A failed link is ignored: the relation is already saved and stays in the
+                        ' A failed link is reported: the relation is already saved and stays in the
                         ' count and the group.
                         Await _services.Kbo.KoppelRelatieAsync(b, resultaat.Id)
-                    Catch
+                    Catch koppelFout As Exception
+                        fouten.Add(b.Naam & ": " & koppelFout.Message)
                     End Try
                 Catch ex As Exception
                     fouten.Add(b.Naam & ": " & ex.Message)
