@@ -79,7 +79,13 @@ Partial Public Class KboView
             For Each n In namen
                 Dim item As New MenuItem()
                 item.Header = n
-                AddHandler item.Click, Async Sub(s, e) Await _services.Kbo.WisKeuzeAsync(n)
+                AddHandler item.Click, Async Sub(s, e)
+                                           Try
+                                               Await _services.Kbo.WisKeuzeAsync(n)
+                                           Catch ex As Exception
+                                               _gekozenTekst.Text = Vt("Wissen lukte niet: ") & ex.Message
+                                           End Try
+                                       End Sub
                 wis.Items.Add(item)
             Next
             menu.Items.Add(wis)
