@@ -42,7 +42,7 @@ Partial Public Class KboView
     Private Sub FilterBoom()
         'Filterwoorden op activiteit: een knoop of een kind past wanneer al zijn
         'woorden voorkomen, een boom toont automatisch enkel wat eronder past
-        Dim woorden = (If(_zoekActiviteit.Text, "")).Trim().Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+        Dim woorden = (If(_zoekActiviteit.Text, "")).Trim().ToLowerInvariant().Split(" "c, StringSplitOptions.RemoveEmptyEntries)
         Dim filtert As Boolean = woorden.Length > 0
         Dim pastWoorden = Function(k As KboKnoop) woorden.All(Function(woord) k.Label.ToLowerInvariant().Contains(woord))
         Dim past As Func(Of KboKnoop, Boolean, Boolean) = Nothing
