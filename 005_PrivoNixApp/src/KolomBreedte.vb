@@ -170,9 +170,9 @@ Public Module KolomBreedte
                 Next
 
                 For Each opgave In benodigd
-                    ' Raises the minimum of fixed-width columns to their required width as
+                    ' Sets the minimum of fixed-width columns to their required width as
                     ' well, matching the lower bound Passen keeps.
-                    If opgave.Key.Width.IsAbsolute AndAlso opgave.Key.MinWidth < opgave.Value Then
+                    If opgave.Key.Width.IsAbsolute AndAlso opgave.Key.MinWidth <> opgave.Value Then
                         opgave.Key.MinWidth = opgave.Value
                     End If
                 Next
