@@ -89,7 +89,12 @@ Public Class KoppelingenPaneel
         Dim nieuw = k Is Nothing
         ' The statuses are fetched on the first edit only and reused for every later dialog of
         ' this panel.
-        If _statussen Is Nothing Then _statussen = Await _diensten.Bestelbonnen.StatussenAsync()
+        Try
+            If _statussen Is Nothing Then _statussen = Await _diensten.Bestelbonnen.StatussenAsync()
+        Catch ex As Exception
+            _melding.Text = Vt("Laden lukte niet: ") & ex.Message
+            Return
+        End Try
         Dim code As Leverancierskoppeling = If(k, New Leverancierskoppeling)
 
         Dim leverancier As New ZoekVak With {.Watermark = "Zoek de leverancier…",
@@ -190,10 +195,11 @@ Public Class KoppelingenPaneel
             fout = ex.Message
         End Try
         If fout = "" Then
-            ' The grid is reloaded only on success; after a failure the list stays as it was.
+            ' The grid is reloaded after saving; after a failure too, so it shows the stored values.
             Await LaadAsync()
         Else
             Await Dialoog.VraagAsync(Me, "Bewaren lukte niet", fout, {"Sluiten"})
+            Await LaadAsync()
         End If
     End Function
 End Class
