@@ -770,9 +770,9 @@ Namespace Aankoop
         ''' Het journaal van een eerder geïmporteerde factuur met dit nummer van deze leverancier, of "".
         ''' </summary>
         Private Shared Async Function AlGeimporteerdAsync(conn As SqlConnection, tx As SqlTransaction, factuurnummer As String, leverancierBtw As String) As Task(Of String)
-            ' Every "BE" in the number is removed, as is done on the column side, so
-            ' "BE0123456789" and "0123456789" compare equal.
-            Dim btw = If(leverancierBtw, "").Trim().Replace("BE", "")
+            ' Dots, spaces and every "BE" in the number are removed, as is done on the column side,
+            ' so "BE0123.456.789" and "0123456789" compare equal.
+            Dim btw = If(leverancierBtw, "").Trim().Replace(".", "").Replace(" ", "").Replace("BE", "")
             ' Lock hints are added only when there is a transaction. The listing reads without
             ' them.
             Dim slot = If(tx Is Nothing, "", " WITH (UPDLOCK, HOLDLOCK)")
