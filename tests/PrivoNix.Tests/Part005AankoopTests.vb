@@ -160,4 +160,9 @@ Public Class Part005AankoopTests
         Assert.Contains(">968.00<", Text.Encoding.UTF8.GetString(bestand.Inhoud))
     End Function
 
+    <Fact>
+    Public Sub HetVolgendeJournaalnummerHoudtDeVoorloopnullen()
+        Assert.Equal("0042/2025", Journaalnummer.Volgende("0041/2025"))
+    End Sub
+
 End Class
