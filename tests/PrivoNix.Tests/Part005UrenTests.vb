@@ -114,4 +114,15 @@ Public Class Part005UrenTests
         Await uren.OntgrendelAsync(maandag.Year, maandag.Month, "test")
     End Function
 
+    <Fact>
+    Public Sub EenNachtblokHoudtZijnUrenBijAfrondenOpKwartieren()
+        Dim nacht As New Tikking With {.Werknemer = "Nachtwerker", .MedewerkerId = 1, .ProjectId = "UREN1",
+                                       .Moment = New Date(2031, 3, 10, 22, 0, 0), .Tot = New Date(2031, 3, 11, 6, 0, 0)}
+
+        Dim blok = TikkingOmzetter.Zet({nacht}, New OmzetOpties With {.Kwartier = True}).Single()
+
+        Assert.Equal(8.0, blok.Uren)
+        Assert.True(blok.Kiezen)
+    End Sub
+
 End Class
