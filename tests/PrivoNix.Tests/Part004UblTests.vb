@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Dapper
 Imports PrivoNix.Aankoop
 Imports PrivoNix.Data.Aankoop
 
@@ -82,6 +83,25 @@ Public Class Part004UblTests
 
         Dim lijst = Await aankopen.UblLijstAsync(m)
         Assert.Equal((r.Journaal, f.Kort.LeverancierId), (lijst(0).Journaal, lijst(0).LeverancierId))
+        Dim nogEens = Await aankopen.UblImporterenAsync(pad, New UblImportOpties)
+        Assert.Equal($"Factuur F{b} van deze leverancier is al geïmporteerd (journaal {r.Journaal}).", nogEens.Fout)
+    End Function
+
+    <Fact>
+    Public Async Function EenBtwNummerMetPuntenVindtDeBestaandeLeverancier() As Task
+        Dim m = Map(), b = Btw(), id = 7000000 + Random.Shared.Next(1000000)
+        Using c = Await StandIn.Database().OpenAsync()
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref_supp, tp_supplier, vat, country) VALUES (@id, N'Bouwmaterialen Proef', @ref, 1, @btw, 1)",
+                                 New With {id, .ref = $"L{id}", .btw = "BE" & b})
+        End Using
+        Dim pad = Path.Combine(m, "factuur.xml")
+        ' The supplier writes its number as 0xxx.xxx.xxx.
+        File.WriteAllText(pad, Ubl("Invoice", "F" & b, $"{b.Substring(0, 4)}.{b.Substring(4, 3)}.{b.Substring(7)}"))
+        Dim aankopen As New SqlAankoopfacturen(StandIn.Database("proef"))
+
+        Dim r = Await aankopen.UblImporterenAsync(pad, New UblImportOpties)
+        Assert.Equal("", r.Fout)
+        Assert.Equal(id, (Await aankopen.HaalAsync(r.AankoopId)).Kort.LeverancierId)
         Dim nogEens = Await aankopen.UblImporterenAsync(pad, New UblImportOpties)
         Assert.Equal($"Factuur F{b} van deze leverancier is al geïmporteerd (journaal {r.Journaal}).", nogEens.Fout)
     End Function
