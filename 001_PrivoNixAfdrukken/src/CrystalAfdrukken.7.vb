@@ -100,7 +100,7 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {Me._db.Sys}code WHERE
         ' VAT.
         Dim btwPercentage = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Double?)(conn,
             $"SELECT TOP (1) percentage FROM {Me._db.Sys}vat_code WHERE id = @BtwCode
-              ORDER BY CASE WHEN GETDATE() BETWEEN date_valid_from AND date_valid_until THEN 0 ELSE 1 END, date_valid_from DESC",
+              ORDER BY CASE WHEN CAST(GETDATE() AS date) BETWEEN date_valid_from AND date_valid_until THEN 0 ELSE 1 END, date_valid_from DESC",
             New With {.BtwCode = bestelling.BtwCode})
         ' This holds the total including VAT: 945.00 at 21 % adds 198.45, giving 1143.45.
         Dim btw = excl + Math.Round(excl * btwPercentage.GetValueOrDefault / 100, 2, MidpointRounding.AwayFromZero)
