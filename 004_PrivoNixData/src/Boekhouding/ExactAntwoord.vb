@@ -59,7 +59,8 @@ Namespace Boekhouding
 
                     Dim d As JsonElement
 
-                    If parsed.RootElement.TryGetProperty("d", d) Then
+                    If parsed.RootElement.ValueKind = JsonValueKind.Object AndAlso
+                       parsed.RootElement.TryGetProperty("d", d) Then
 
                         Dim uitkomst As String = ExactJson.Tekst(d, veld)
 
