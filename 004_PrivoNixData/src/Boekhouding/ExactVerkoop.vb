@@ -269,9 +269,9 @@ Namespace Boekhouding
                     o.Add("VATLiability", "L")
             End Select
 
-            ' Only CRLF separates address lines, and lines after the third are dropped. A null
+            ' CRLF or LF separates address lines, and lines after the third are dropped. A null
             ' street gives one empty entry, which Veilig sends as null.
-            Dim straat = If(rel.Straat, "").Split(New String() {vbCrLf}, StringSplitOptions.None)
+            Dim straat = If(rel.Straat, "").Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
 
             ' Adres (extra lijnen, max 3)
             If straat.Length > 0 Then o.Add("AddressLine1", Veilig(straat(0)))
