@@ -66,4 +66,32 @@ Public Class Part004BoekhoudkoppelingTests
         End Using
     End Function
 
+    <Fact>
+    Public Sub ExactAankoopUitUblHoudtHetBtwBedragVanDeTotalen()
+        ' A supplier's UBL invoice: one line of 100 excl with 21 VAT, totals 100 excl and 121 incl.
+        Dim pad = IO.Path.Combine(IO.Path.GetTempPath(), $"ubl-{Guid.NewGuid():N}.xml")
+        IO.File.WriteAllText(pad,
+            "<Invoice xmlns=""urn:oasis:names:specification:ubl:schema:xsd:Invoice-2"" xmlns:cac=""urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"" xmlns:cbc=""urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2"">" &
+            "<cbc:ID>F2026-17</cbc:ID><cbc:IssueDate>2026-03-02</cbc:IssueDate><cbc:InvoiceTypeCode>380</cbc:InvoiceTypeCode>" &
+            "<cac:LegalMonetaryTotal><cbc:TaxExclusiveAmount currencyID=""EUR"">100.00</cbc:TaxExclusiveAmount><cbc:TaxInclusiveAmount currencyID=""EUR"">121.00</cbc:TaxInclusiveAmount></cac:LegalMonetaryTotal>" &
+            "<cac:InvoiceLine><cbc:InvoicedQuantity unitCode=""C62"">4</cbc:InvoicedQuantity><cbc:LineExtensionAmount currencyID=""EUR"">100.00</cbc:LineExtensionAmount>" &
+            "<cac:TaxTotal><cbc:TaxAmount currencyID=""EUR"">21.00</cbc:TaxAmount></cac:TaxTotal><cac:Item><cbc:Name>Kabelgoten</cbc:Name></cac:Item></cac:InvoiceLine></Invoice>")
+        Dim p As New ExactAankoopFactuur()
+        Try
+            ExactAankopen.LeesUbl(pad, p)
+        Finally
+            IO.File.Delete(pad)
+        End Try
+        Assert.Equal((100D, 21D, 121D), (p.Excl, p.Btw, p.Incl))
+    End Sub
+
+    <Fact>
+    Public Sub ExactFactuurMetTaksenApartTeltEenNegatieveTaksMee()
+        ' One 21 % group: net 100, a sold TV with 5 Auvibel and a taken-back fridge with -2 Recupel, so 103 in all.
+        Dim v As New ExactVerkoopData With {.Factuur = New ExactFactuur With {.Id = "260017", .Soort = 1}}
+        v.Groepen.Add(New ExactBtwGroep With {.BtwCode = 5, .BtwType = 1, .Bedrag = 100, .Taks = 3, .Auvibel = 5, .Recupel = -2})
+        Dim lijnen = ExactVerkoop.MaakFactuur(v, New ExactInstellingen With {.TaksenApart = True}, "klant", "")("SalesInvoiceLines").AsArray()
+        Assert.Equal(103.0, lijnen.Sum(Function(l) l("Quantity").GetValue(Of Double)() * l("UnitPrice").GetValue(Of Double)()), 4)
+    End Sub
+
 End Class
