@@ -1,6 +1,8 @@
 Imports Dapper
 Imports PrivoNix.Data.Voorraad
 Imports PrivoNix.Voorraad
+Imports PrivoNix.Data.Documenten
+Imports PrivoNix.Documenten
 
 ''' <summary>SqlVoorraadbeheer against the SQL Server stand-in: locations, places and stock movements through the host's ERP.* procedures.</summary>
 Public Class Part004VoorraadTests
@@ -32,6 +34,33 @@ Public Class Part004VoorraadTests
 
         ' a location with stock stays
         Assert.StartsWith("Locatie nog in gebruik", Await beheer.LocatieVerwijderAsync(loc.Id))
+    End Function
+
+    ''' <summary>An invoice line whose article is changed after booking: the old article is booked back, the new one out.</summary>
+    <Fact>
+    Public Async Function FactuurlijnMetAnderArtikelBoektHetOudeTerug() As Task
+        Dim db = StandIn.Database()
+        Dim oud = 6000000 + Random.Shared.Next(1000000), nieuw = oud + 1
+        Dim nummer = "FV" & oud
+        Using conn = Await db.OpenAsync()
+            Await conn.ExecuteAsync("
+INSERT INTO TALTENIX.material (id, call_id, descr_l1, unit) VALUES (@oud, N'OUD', N'Oud', N'st'), (@nieuw, N'NIEUW', N'Nieuw', N'st');
+INSERT INTO TALTENIX.stock_location (art_id, art_type, location_id, position, qty_on_stock, fl_default) VALUES (@oud, 1, 1, N'A1', 10, 1), (@nieuw, 1, 1, N'A1', 10, 1);
+INSERT INTO TALTENIX.invoice (id, type, relation_id) VALUES (@nummer, 1, 0);
+INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, art_id, art_type, quantity) VALUES (@nummer, 1, 1, @oud, 1, 2);", New With {oud, nieuw, nummer})
+        End Using
+        Dim voorraad As New SqlVoorraad(db)
+        Assert.Equal((1, ""), Await voorraad.FactuurVoorraadAsync(nummer, FactuurSoort.Factuur, True))
+
+        Using conn = Await db.OpenAsync()
+            Await conn.ExecuteAsync("UPDATE TALTENIX.invoice_line SET art_id = @nieuw WHERE invoice_id = @nummer AND type = 1 AND seq_nr = 1", New With {nieuw, nummer})
+        End Using
+        Assert.Equal("", (Await voorraad.FactuurVoorraadAsync(nummer, FactuurSoort.Factuur, True)).Item2)
+
+        Using conn = Await db.OpenAsync()
+            Dim geboekt = Await conn.QueryAsync(Of (Integer, Double))("SELECT art_id, SUM(quantity) FROM TALTENIX.stock_history WHERE document_id = @nummer GROUP BY art_id ORDER BY art_id", New With {nummer})
+            Assert.Equal({(oud, 0.0), (nieuw, -2.0)}, geboekt)
+        End Using
     End Function
 
 End Class
