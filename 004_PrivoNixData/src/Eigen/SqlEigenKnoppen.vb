@@ -115,6 +115,7 @@ IF NOT EXISTS (SELECT 1 FROM sys.indexes WHERE name = N'IX_erp_eigen_log_tabel')
 
     Private Async Function OpenAsync(maken As Boolean) As Task(Of SqlConnection)
         Dim conn = Await _db.OpenAsync()
+        Try
         ' Once True, existence is never checked again for the lifetime of this instance, so
         ' dropping the tables afterwards makes later queries fail.
         If Not _bestaat Then
@@ -130,6 +131,10 @@ IF NOT EXISTS (SELECT 1 FROM sys.indexes WHERE name = N'IX_erp_eigen_log_tabel')
                 _bestaat = await conn.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.erp_eigen_log', N'U') IS NULL THEN 0 ELSE 1 END") = 1
             End If
         End If
+        Catch
+            conn.Dispose()
+            Throw
+        End Try
         Return conn
     End Function
 

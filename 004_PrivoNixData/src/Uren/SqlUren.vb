@@ -86,6 +86,9 @@ IF OBJECT_ID(N'TALTENIX.erp_cloudregistratie', N'U') IS NULL
                 Try
                     If Not _tabellenKlaar Then Await c.ExecuteAsync(Tabellen)
                     _tabellenKlaar = True
+                Catch
+                    c.Dispose()
+                    Throw
                 Finally
                     _tabellenSlot.Release()
                 End Try
