@@ -62,4 +62,23 @@ Public Class Part004KboTests
         Assert.Contains("geen volledig bestand", fout.Message)
     End Function
 
+    ''' <summary>A full load broken off after every file was read in (its _n tables made, the register tables not for the
+    ''' screen dropped, as step 4 of a load leaves them) shows as interrupted, and Laden afwerken finishes it.</summary>
+    <Fact>
+    Public Async Function OnderbrokenLadingWordtGezienEnAfgewerkt() As Task
+        Dim kbo = Await KboAsync()
+        Await kbo.LaadVolledigAsync(Archief("""ExtractType"",""full"""), Nothing, Threading.CancellationToken.None)
+        Using c As New Microsoft.Data.SqlClient.SqlConnection(New Microsoft.Data.SqlClient.SqlConnectionStringBuilder(StandIn.ConnectionString) With {.InitialCatalog = "KBOTEST"}.ConnectionString)
+            Await c.OpenAsync()
+            For Each t In {"kbo_meta", "kbo_code", "kbo_onderneming", "kbo_vestiging", "kbo_bijkantoor", "kbo_naam", "kbo_adres", "kbo_contact", "kbo_activiteit"}
+                Await Dapper.SqlMapper.ExecuteAsync(c, $"SELECT * INTO dbo.{t}_n FROM dbo.{t};")
+                If t <> "kbo_meta" AndAlso t <> "kbo_code" Then Await Dapper.SqlMapper.ExecuteAsync(c, $"DROP TABLE dbo.{t};")
+            Next
+        End Using
+
+        Assert.True((Await kbo.StandAsync()).Onderbroken)
+        Dim stand = Await kbo.AfwerkenAsync(Nothing, Threading.CancellationToken.None)
+        Assert.Equal((True, False, 2), (stand.Geladen, stand.Onderbroken, stand.Ondernemingen))
+    End Function
+
 End Class
