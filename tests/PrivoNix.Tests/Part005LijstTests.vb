@@ -104,6 +104,15 @@ Public Class Part005LijstTests
         Assert.Equal(0, r.Id)
     End Function
 
+    ''' <summary>A new relation is stored with an empty remark, not with the number 0.</summary>
+    <Fact>
+    Public Async Function EenNieuweRelatieKrijgtEenLegeOpmerking() As Task
+        Dim id = Await BewaarNieuweAsync(New SqlRelaties(StandIn.Database()), "Opmerking " & Uniek(), "Geel")
+        Using c = Await StandIn.Database().OpenAsync()
+            Assert.Equal("", Await c.ExecuteScalarAsync(Of String)("SELECT ISNULL(CAST(remark AS nvarchar(max)), N'') FROM TALTENIX.relation WHERE id = @id", New With {id}))
+        End Using
+    End Function
+
     <Fact>
     Public Async Function DeRelatielijstFiltertOpSoortArchiefEnAlleWoorden() As Task
         Dim relaties As New SqlRelaties(StandIn.Database())
