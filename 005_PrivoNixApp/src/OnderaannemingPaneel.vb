@@ -57,7 +57,9 @@ Public Class OnderaannemingPaneel
     Private Shared Function Bedrag(t As String) As Double
         t = (If(t, "")).Replace("€", "").Replace("%", "").Replace(" ", "").Trim()
         Dim d As Double
-        If Double.TryParse(t, NumberStyles.Number, Be, d) Then Return d
+        ' A dot that starts no group of three digits is a decimal point ("12.50"), which nl-BE
+        ' would read as thousands; "1.250" stays Belgian.
+        If (t.Contains(",") OrElse t.Split("."c).Skip(1).All(Function(g) g.Length = 3)) AndAlso Double.TryParse(t, NumberStyles.Number, Be, d) Then Return d
         If Double.TryParse(t, NumberStyles.Number, CultureInfo.InvariantCulture, d) Then Return d
         Return 0
     End Function

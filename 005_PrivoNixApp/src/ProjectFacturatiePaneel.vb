@@ -118,7 +118,9 @@ Public Class ProjectFacturatiePaneel
     Private Shared Function LeesBedrag(t As String) As Double
         t = If(t, "").Replace("€", "").Replace(" ", "").Trim()
         Dim v As Double
-        If Double.TryParse(t, NumberStyles.Number, Be, v) Then Return v
+        ' A dot that starts no group of three digits is a decimal point ("12.50"), which nl-BE
+        ' would read as thousands; "1.250" stays Belgian.
+        If (t.Contains(",") OrElse t.Split("."c).Skip(1).All(Function(g) g.Length = 3)) AndAlso Double.TryParse(t, NumberStyles.Number, Be, v) Then Return v
         If Double.TryParse(t, NumberStyles.Number, CultureInfo.InvariantCulture, v) Then Return v
         Return 0
     End Function
