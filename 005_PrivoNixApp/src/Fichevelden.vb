@@ -178,16 +178,20 @@ Public Class Fichevelden
     End Function
 
     ''' <summary>Leest een ruwe waarde als getal. Staat er een komma in, dan geldt die als
-    ''' decimaalteken en vallen de punten weg; meer dan één punt geldt als duizendtallen.</summary>
+    ''' decimaalteken en vallen de punten weg, tenzij er een punt na de laatste komma staat; meer
+    ''' dan één punt geldt als duizendtallen.</summary>
     Public Shared Function LeesGetal(tekst As String, ByRef g As Double) As Boolean
         Dim s = If(tekst, "").Trim().Replace("€", "").Replace(" ", "")
         If s = "" Then
             g = 0
             Return True
         End If
-        ' With a comma, "1.234,56" gives 1234.56. Without one, several dots count as thousands, so
+        ' With a comma, "1.234,56" gives 1234.56, but a dot after the last comma makes the commas
+        ' thousands: "1,234.5" gives 1234.5. Without one, several dots count as thousands, so
         ' "1.234.567" gives 1234567, while a single dot stays decimal: "1.5" gives 1.5.
-        If s.Contains(","c) Then
+        If s.Contains(","c) AndAlso s.LastIndexOf("."c) > s.LastIndexOf(","c) Then
+            s = s.Replace(",", "")
+        ElseIf s.Contains(","c) Then
             s = s.Replace(".", "").Replace(","c, "."c)
         ElseIf s.Count(Function(c) c = "."c) > 1 Then
             s = s.Replace(".", "")

@@ -69,10 +69,14 @@ Public Class OfferteRij
         ' An empty cell counts as a valid 0, so clearing a numeric cell writes zero to the
         ' line.
         If ruw = "" Then waarde = 0 : Return True
-        ' With both separators present, dots are thousands separators and the comma is the
-        ' decimal point. A lone comma is always read as a decimal point, so "1,250" gives
-        ' 1.25.
-        If ruw.Contains(",") AndAlso ruw.Contains(".") Then ruw = ruw.Replace(".", "")
+        ' With both separators present, the last one is the decimal point and the other is
+        ' thousands: "1.250,56" and "1,250.56" both give 1250.56. A lone comma is always read as
+        ' a decimal point, so "1,250" gives 1.25.
+        If ruw.Contains(",") AndAlso ruw.LastIndexOf(".") > ruw.LastIndexOf(",") Then
+            ruw = ruw.Replace(",", "")
+        ElseIf ruw.Contains(",") AndAlso ruw.Contains(".") Then
+            ruw = ruw.Replace(".", "")
+        End If
         ' Invariant culture with Float style accepts a sign, an exponent and only "." as the
         ' decimal point, so the result does not depend on the user's culture.
         Return Double.TryParse(ruw.Replace(",", "."),
