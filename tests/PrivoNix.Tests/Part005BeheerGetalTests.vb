@@ -54,4 +54,20 @@ Public Class Part005BeheerGetalTests
         End Try
     End Function
 
+    ''' <summary>An element line's labour cost typed with a grouping comma, "1,234.5", counts as 1234.5 in cost and total.</summary>
+    <Fact>
+    Public Sub EenElementlijnLeestEenDuizendtalKomma()
+        Dim rij As New ElementLijnRij(New ElementLijn With {.Type = 1, .Aantal = 1, .Norm = 1})
+        rij.Loonkost = "1,234.5"
+        Assert.Equal(1234.5, rij.Lijn.Totaal, 4)
+    End Sub
+
+    ''' <summary>A fiche's number field reads "1,234.5" as 1234.5, as "1.234,5" is.</summary>
+    <Fact>
+    Public Sub EenFichegetalLeestEenDuizendtalKomma()
+        Dim g As Double
+        Assert.True(Fichevelden.LeesGetal("1,234.5", g))
+        Assert.Equal(1234.5, g, 4)
+    End Sub
+
 End Class
