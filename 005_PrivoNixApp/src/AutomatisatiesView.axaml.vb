@@ -230,7 +230,13 @@ Public Class AutomatisatiesView
                                        ' The displayed rule object is changed in place and saved.
                                        ' LaadAsync then rebuilds every card from the stored rules.
                                        r.Proef = False
-                                       Await _diensten.Automatisatie.BewaarRegelAsync(r)
+                                       Try
+                                           Await _diensten.Automatisatie.BewaarRegelAsync(r)
+                                       Catch ex As Exception
+                                           r.Proef = True
+                                           _staat.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
+                                           Return
+                                       End Try
                                        Await LaadAsync()
                                    End Sub
             knoppen.Children.Add(echt)
@@ -239,7 +245,13 @@ Public Class AutomatisatiesView
         schakel.Classes.Add("Ghost")
         AddHandler schakel.Click, Async Sub(s, e)
                                       r.Actief = Not r.Actief
-                                      Await _diensten.Automatisatie.BewaarRegelAsync(r)
+                                      Try
+                                          Await _diensten.Automatisatie.BewaarRegelAsync(r)
+                                      Catch ex As Exception
+                                          r.Actief = Not r.Actief
+                                          _staat.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
+                                          Return
+                                      End Try
                                       Await LaadAsync()
                                   End Sub
         knoppen.Children.Add(schakel)
