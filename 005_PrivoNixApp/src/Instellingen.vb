@@ -150,7 +150,8 @@ Public Class Instellingen
     Public Shared Sub BewaarOpenPaneel(soort As String, paneel As String)
         Huidig.OpenPaneel(soort) = paneel
         Try
-            Dim bewaard As Instellingen = If(System.IO.File.Exists(Pad), JsonSerializer.Deserialize(Of Instellingen)(File.ReadAllText(Pad)), New Instellingen)
+            Dim bewaard As Instellingen = If(System.IO.File.Exists(Pad), JsonSerializer.Deserialize(Of Instellingen)(File.ReadAllText(Pad)), Nothing)
+            If bewaard Is Nothing Then Return
             If bewaard.OpenPaneel Is Nothing Then bewaard.OpenPaneel = New Dictionary(Of String, String)
             bewaard.OpenPaneel(soort) = paneel
             bewaard.Bewaar()
@@ -326,7 +327,8 @@ Public Class Instellingen
     Public Shared Sub BewaarHandtekening(html As String)
         Huidig.Handtekening = If(html, "")
         Try
-            Dim bewaard = If(File.Exists(Pad), JsonSerializer.Deserialize(Of Instellingen)(File.ReadAllText(Pad)), New Instellingen())
+            Dim bewaard = If(File.Exists(Pad), JsonSerializer.Deserialize(Of Instellingen)(File.ReadAllText(Pad)), Nothing)
+            If bewaard Is Nothing Then Return
             bewaard.Handtekening = Huidig.Handtekening
             bewaard.Bewaar()
         Catch
