@@ -97,7 +97,12 @@ Partial Public Class KboView
 
     ''' <summary>Vinkt de codes van een bewaarde keuze aan en toont de bedrijven ervan.</summary>
     Private Async Function PasKeuzeToeAsync(naam As String) As Task
-        ZetKeuze(Await _services.Kbo.KeuzeAsync(naam))
+        Try
+            ZetKeuze(Await _services.Kbo.KeuzeAsync(naam))
+        Catch ex As Exception
+            _gekozenTekst.Text = Vt("Laden lukte niet: ") & ex.Message
+            Exit Function
+        End Try
         Gekozen()
     End Function
 
