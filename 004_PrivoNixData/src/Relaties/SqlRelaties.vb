@@ -302,7 +302,7 @@ SELECT value AS Waarde, descr_l1 AS Tekst FROM {_db.SchemaPrefix}code WHERE code
 SELECT id AS Waarde, descr_l1 AS Tekst FROM {_db.SchemaPrefix}vat_type WHERE ISNULL(descr_l1, N'') <> N'' ORDER BY id;
 SELECT value AS Waarde, descr_l1 AS Tekst FROM {_db.SchemaPrefix}code WHERE code = 23 AND ISNULL(descr_l1, N'') <> N'' ORDER BY value;
 SELECT id AS Waarde, ISNULL(country, 0) AS Land, ISNULL(percentage, 0) AS Percentage FROM {_db.SchemaPrefix}vat_code
-WHERE GETDATE() BETWEEN ISNULL(date_valid_from, '19000101') AND ISNULL(date_valid_until, '30000101') ORDER BY country, percentage, id;
+WHERE CAST(GETDATE() AS date) BETWEEN ISNULL(date_valid_from, '19000101') AND ISNULL(date_valid_until, '30000101') ORDER BY country, percentage, id;
 SELECT TOP (1) ISNULL(NULLIF(vat_code, 0), 1) FROM {_db.SchemaPrefix}[system];"
         Using conn = Await _db.OpenAsync
             ' The result sets are read in the order of the SELECTs above; adding or moving a
