@@ -1178,8 +1178,9 @@ Namespace Aankoop
         ''' </summary>
         Private Shared Async Function VolgendLeveranciersnummerAsync(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
             Dim hoogste = Await conn.ExecuteScalarAsync(Of String)(
-                "SELECT MAX(ref_supp) FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK)", Nothing, tx)
-            ' When there is no supplier number yet, "0" is passed.
+                "SELECT TOP (1) ref_supp FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL(ref_supp, N'') <> N'' ORDER BY LEN(ref_supp) DESC, ref_supp DESC", Nothing, tx)
+            ' The longest number comes first, so "10" sorts above "9". When there is no supplier
+            ' number yet, "0" is passed.
             Return Relaties.Klantnummer.Volgende(If(hoogste, "0"))
         End Function
 
