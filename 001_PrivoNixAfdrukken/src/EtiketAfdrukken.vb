@@ -350,11 +350,11 @@ WHERE {waar}"
         If vraag = "" Then Return New List(Of EtiketArtikel)()
         Using cn = Await _db.OpenAsync()
             ' LIKE matches from the start on both codes, an exact match on ref, or anywhere in
-            ' the description. "[" and "%" are bracketed so they match literally. Spaces in
+            ' the description. "[", "%" and "_" are bracketed so they match literally. Spaces in
             ' the description pattern become "%", so "rode lamp" also finds "rode led lamp".
             ' An exact code match sorts first, and at most @maximum rows come back.
             Dim rijen = Await cn.QueryAsync(Of ArtRij)(ArtikelSql("(m.call_id LIKE @begin OR m.call_id2 LIKE @begin OR m.ref = @t OR m.descr_l1 LIKE @patroon) ORDER BY CASE WHEN m.call_id = @t THEN 0 ELSE 1 END, m.call_id OFFSET 0 ROWS FETCH NEXT @maximum ROWS ONLY"),
-                New With {.t = vraag, .begin = vraag.Replace("[", "[[]").Replace("%", "[%]") & "%", .patroon = "%" & vraag.Replace("[", "[[]").Replace("%", "[%]").Replace(" ", "%") & "%", .maximum = maximum})
+                New With {.t = vraag, .begin = vraag.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]") & "%", .patroon = "%" & vraag.Replace("[", "[[]").Replace("%", "[%]").Replace("_", "[_]").Replace(" ", "%") & "%", .maximum = maximum})
             Return rijen.Select(Function(r) Artikel(r, prijs)).ToList()
         End Using
     End Function
