@@ -97,7 +97,7 @@ Namespace Aankoop
                             Else
                                 b = Verplicht(kind, "cac:Party/cbc:EndpointID", ns).InnerText
                                 If b <> "" AndAlso Char.IsDigit(b(0)) Then
-                                    b = "" & b
+                                    b = Optioneel(kind, "cac:Party/cac:PostalAddress/cac:Country/cbc:IdentificationCode", ns) & b
                                 End If
                             End If
                             doc.LeverancierBtw = b
@@ -770,9 +770,9 @@ Namespace Aankoop
         ''' Het journaal van een eerder geïmporteerde factuur met dit nummer van deze leverancier, of "".
         ''' </summary>
         Private Shared Async Function AlGeimporteerdAsync(conn As SqlConnection, tx As SqlTransaction, factuurnummer As String, leverancierBtw As String) As Task(Of String)
-            ' Every "BE" in the number is removed, as is done on the column side, so
-            ' "BE0123456789" and "0123456789" compare equal.
-            Dim btw = If(leverancierBtw, "").Trim().Replace("BE", "")
+            ' Dots, spaces and every "BE" in the number are removed, as is done on the column side,
+            ' so "BE0123.456.789" and "0123456789" compare equal.
+            Dim btw = If(leverancierBtw, "").Trim().Replace(".", "").Replace(" ", "").Replace("BE", "")
             ' Lock hints are added only when there is a transaction. The listing reads without
             ' them.
             Dim slot = If(tx Is Nothing, "", " WITH (UPDLOCK, HOLDLOCK)")
@@ -1178,8 +1178,9 @@ Namespace Aankoop
         ''' </summary>
         Private Shared Async Function VolgendLeveranciersnummerAsync(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
             Dim hoogste = Await conn.ExecuteScalarAsync(Of String)(
-                "SELECT MAX(ref_supp) FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK)", Nothing, tx)
-            ' When there is no supplier number yet, "0" is passed.
+                "SELECT TOP (1) ref_supp FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL(ref_supp, N'') <> N'' ORDER BY LEN(ref_supp) DESC, ref_supp DESC", Nothing, tx)
+            ' The longest number comes first, so "10" sorts above "9". When there is no supplier
+            ' number yet, "0" is passed.
             Return Relaties.Klantnummer.Volgende(If(hoogste, "0"))
         End Function
 
@@ -1187,7 +1188,7 @@ Namespace Aankoop
         ''' Zoekt de leverancier met dit btw-nummer, met steeds strengere voorwaarden tot er precies één overblijft; 0 als er geen is.
         ''' </summary>
         Friend Shared Async Function LeverancierVoorBtwAsync(conn As SqlConnection, tx As SqlTransaction, btw As String) As Task(Of Integer)
-            Dim v = If(btw, "").Trim().Replace("BE", "").Replace(" ", "")
+            Dim v = If(btw, "").Trim().Replace(".", "").Replace("BE", "").Replace(" ", "")
             ' An empty number never matches a relation, so the caller creates a new supplier.
             If v = "" Then
                 Return 0

@@ -259,11 +259,11 @@ WHERE r.id = @id"
     ' Binnen een transactie houden UPDLOCK en HOLDLOCK het hoogste nummer vast tot de commit
     Private Shared Async Function VolgendNummerAsync(conn As SqlConnection, tx As SqlTransaction, leverancier As Boolean) As Task(Of String)
         Dim x = If(leverancier, "ref_supp", "ref")
-        ' MAX works on text here, so it is the textual maximum: "999" sorts above "1000". When no
-        ' relation has a number yet, m is Nothing and an empty string goes to
+        ' The longest number comes first and then the highest text, so "1000" sorts above "999".
+        ' When no relation has a number yet, m is Nothing and an empty string goes to
         ' Klantnummer.Volgende.
         Dim m = Await conn.ExecuteScalarAsync(Of String)(
-            $"SELECT MAX({x}) FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL({x}, N'') <> N''", transaction:=tx)
+            $"SELECT TOP (1) {x} FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL({x}, N'') <> N'' ORDER BY LEN({x}) DESC, {x} DESC", transaction:=tx)
         Return Klantnummer.Volgende(If(m, "").Trim)
     End Function
 
@@ -302,7 +302,7 @@ SELECT value AS Waarde, descr_l1 AS Tekst FROM {_db.SchemaPrefix}code WHERE code
 SELECT id AS Waarde, descr_l1 AS Tekst FROM {_db.SchemaPrefix}vat_type WHERE ISNULL(descr_l1, N'') <> N'' ORDER BY id;
 SELECT value AS Waarde, descr_l1 AS Tekst FROM {_db.SchemaPrefix}code WHERE code = 23 AND ISNULL(descr_l1, N'') <> N'' ORDER BY value;
 SELECT id AS Waarde, ISNULL(country, 0) AS Land, ISNULL(percentage, 0) AS Percentage FROM {_db.SchemaPrefix}vat_code
-WHERE GETDATE() BETWEEN ISNULL(date_valid_from, '19000101') AND ISNULL(date_valid_until, '30000101') ORDER BY country, percentage, id;
+WHERE CAST(GETDATE() AS date) BETWEEN ISNULL(date_valid_from, '19000101') AND ISNULL(date_valid_until, '30000101') ORDER BY country, percentage, id;
 SELECT TOP (1) ISNULL(NULLIF(vat_code, 0), 1) FROM {_db.SchemaPrefix}[system];"
         Using conn = Await _db.OpenAsync
             ' The result sets are read in the order of the SELECTs above; adding or moving a
@@ -498,7 +498,7 @@ INSERT INTO TALTENIX.relation (
 VALUES (
     @Id, @name, @title, @tp_customer, @tp_supplier, @tp_subcontract, @tp_other, 0, 0, @tp_carrier,
     @ref, @ref_supp, @street, @zipcode, N'', @city, @country, ISNULL(@distance, 0), @language, @language, @munt,
-    @tel1, @tel2, N'', @mobile, @email, @internet, 0, N'', N'', 0,
+    @tel1, @tel2, N'', @mobile, @email, @internet, 0, N'', N'', N'',
     @vat, @vat_type, @btwklant, @btwcode, N'',
     0, N'', N'', 0, N'', N'', N'', N'', N'', N'',
     @payment_term, @payment_term_supplier, N'', N'', N'', N'', N'',
