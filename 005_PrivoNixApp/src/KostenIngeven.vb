@@ -298,6 +298,9 @@ Public Module KostenIngeven
             ' as the Lijn toevoegen button, so a filled-in but unadded line is booked along.
             If Not String.IsNullOrWhiteSpace(omschrijvingVak.Text) Then
                 toevoegAan.Invoke()
+                If Not String.IsNullOrWhiteSpace(omschrijvingVak.Text) Then
+                    Continue Do
+                End If
             End If
             If lijnen.Count = 0 Then
                 melding.Text = "Voeg eerst minstens één lijn toe."
