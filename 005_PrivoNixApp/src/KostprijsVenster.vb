@@ -52,12 +52,14 @@ Public Module KostprijsVenster
         voorbeeld.Columns.Add(Kolom.Tekst("Waarde", NameOf(PriceRow.Verschil), 110, 0, Nothing))
 
         Dim lastBerekening As List(Of PrivoNix.Voorraad.Prijswijziging) = Nothing
+        Dim berekeningVersie As Integer = 0
         Dim CalculateButton As New Button() With {.Content = "Berekenen"}
         CalculateButton.Classes.Add("Secondary")
 
         Dim _refresher =
             Sub()
                 lastBerekening = Nothing
+                berekeningVersie += 1
             End Sub
 
         ' Changing any input discards the previous result, so Apply never uses a preview computed
@@ -74,6 +76,7 @@ Public Module KostprijsVenster
                 ' calculation.
                 CalculateButton.IsEnabled = False
                 waarschuwingHoofd.Text = "Bezig…"
+                Dim versie = berekeningVersie
                 Try
                     ' Nothing as the item list means all stock items. An empty date falls back to
                     ' today.
@@ -81,7 +84,7 @@ Public Module KostprijsVenster
                             If(bereikGekozen.IsChecked, gekozen, Nothing),
                             If(FromDatePicker.SelectedDate, Date.Today), If(tot_.SelectedDate, Date.Today),
                             OverwriteBlockedCheckBox.IsChecked.GetValueOrDefault())
-                    lastBerekening = berekening
+                    If versie = berekeningVersie Then lastBerekening = berekening
                     ' The grid shows at most 500 rows. The count and value total below always use
                     ' the full result.
                     voorbeeld.ItemsSource = berekening.Take(500).Select(
