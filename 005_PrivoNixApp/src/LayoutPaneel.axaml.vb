@@ -58,7 +58,10 @@ Partial Public Class LayoutPaneel
                 .IsEnabled = _mag AndAlso keuze.Sleutel <> "omschrijving"
             }
             ToolTip.SetTip(breedte, "Breedte in mm (0 = vanzelf)")
-            AddHandler breedte.ValueChanged, Sub() keuze.Breedte = CInt(breedte.Value)
+            AddHandler breedte.ValueChanged, Sub()
+                                                 keuze.Breedte = CInt(If(breedte.Value, 0D))
+                                                 Gewijzigd()
+                                             End Sub
 
             ' Eigen titel van deze kolom, per taal (een document kan in een ander dan de eigen taal
             ' worden afgedrukt).
