@@ -272,10 +272,10 @@ Public Module Lijstacties
                     lijstMenu.Items.Remove(oud)
                 Next
                 Dim gekozen = geselecteerd()
+                menuVersie += 1
                 If gekozen.Count <> 0 Then
                     Dim wachten As New MenuItem With {.Header = "…", .IsEnabled = False, .Tag = Merk}
                     lijstMenu.Items.Insert(0, wachten)
-                    menuVersie += 1
                     Dim versie = menuVersie
                     ' Posted to the UI thread so Opening returns at once and the menu shows the
                     ' disabled "…" placeholder while the actions are built, which may await the
