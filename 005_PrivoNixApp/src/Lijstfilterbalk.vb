@@ -420,13 +420,14 @@ Public Class Lijstfilterbalk
                   New Dictionary(Of String, Lijstfilter))
       End If
     Catch
+      Return Nothing  ' niet leesbaar: Nothing, zodat het bestand niet overschreven wordt
     End Try
     Return New Dictionary(Of String, Lijstfilter)
   End Function
 
   Private Shared Function Lees(sleutel As String) As Lijstfilter
     Dim f As Lijstfilter = Nothing
-    If Alle.TryGetValue(sleutel, f) AndAlso f IsNot Nothing Then
+    If If(Alle(), New Dictionary(Of String, Lijstfilter)).TryGetValue(sleutel, f) AndAlso f IsNot Nothing Then
       ' een verse kopie: na het inlezen kunnen Periode, Enkel en Zonder Nothing zijn
       Dim kopie = New Lijstfilter With {
         .Periode = If(f.Periode, ""),
@@ -448,6 +449,7 @@ Public Class Lijstfilterbalk
   Private Shared Sub Bewaar(sleutel As String, f As Lijstfilter)
     Try
       Dim x = Alle()
+      If x Is Nothing Then Exit Sub
       x(sleutel) = f
       Dim pad = Instellingen.ProfielBestand("lijstfilters")
       IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(pad))
