@@ -102,8 +102,11 @@ Public Module LocatiesImport
         ' Starts empty so the import step has a list even if no sheet is selected.
         rijen = New List(Of PrivoNix.Voorraad.LocatieImportRegels.ImportRij)()
 
+        Dim generatie = 0
         Dim vernieuw =
             Async Function()
+                generatie += 1
+                Dim mijnGeneratie = generatie
                 Dim gekozen = TryCast(cboWerkblad.SelectedItem, Tabelbestand.Werkblad)
                 If gekozen Is Nothing Then Return
                 Dim resultaat = PrivoNix.Voorraad.LocatieImportRegels.HerkenLocaties(gekozen.Rijen)
@@ -145,6 +148,8 @@ Public Module LocatiesImport
                         End If
                     End If
                 Next
+                ' A later sheet choice has started its own preview; this one is outdated.
+                If mijnGeneratie <> generatie Then Return
                 rijen = resultaat.Item1
                 dg.ItemsSource = rijen
                 ' Only rows with a place count here. New locations are counted from the set.
