@@ -289,6 +289,7 @@ Public Class LocatiesView
             ' kies matches no location, nothing is selected and the fiche stays as it was.
             If l IsNot Nothing Then _locGrid.SelectedItem = l
         Catch ex As Exception
+            If Not _fiche.Children.Contains(_melding) Then _fiche.Children.Add(Ouder.Los(_melding))
             _melding.Text = Vt("Laden lukte niet: ") & ex.Message
         End Try
     End Function
@@ -296,12 +297,15 @@ Public Class LocatiesView
     Private Async Function LaadPlaatsenAsync(kies As Integer) As Task
         ' A new location has no plaatsen to load.
         If _huidig Is Nothing OrElse _huidig.Id = 0 Then Return
+        Dim loc As Locatie = _huidig
         Try
-            _plaatsen = Await _diensten.Voorraadbeheer.PlaatsenBeheerAsync(_huidig.Id)
+            Dim lijst As List(Of Plaats) = Await _diensten.Voorraadbeheer.PlaatsenBeheerAsync(loc.Id)
+            If _huidig IsNot loc Then Return
+            _plaatsen = lijst
             _plGrid.ItemsSource = _plaatsen
             _plGrid.SelectedItem = _plaatsen.FirstOrDefault(Function(p) p.Id = kies)
             ' Shown only after a successful load with no rows.
-            If _plaatsen.Count = 0 Then _plMelding.Text = "Nog geen plaatsen."
+            _plMelding.Text = If(_plaatsen.Count = 0, "Nog geen plaatsen.", "")
         Catch ex As Exception
             _plMelding.Text = Vt("Laden lukte niet: ") & ex.Message
         End Try
