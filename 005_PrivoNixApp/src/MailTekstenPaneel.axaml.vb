@@ -32,6 +32,8 @@ Public Class MailTekstenPaneel
     ' Het sjabloon zoals het voor de gekozen soort/taal/bedrijf geladen werd.
     Private _huidig As MailSjabloon
     Private _laden As Boolean
+    ' A selection changed while a load was running; LaadAsync loads again when it is done.
+    Private _opnieuw As Boolean
 
     ''' <summary>
     ''' Waarde is cast straight to DocumentSoort, so each value must match that enum. The list order
@@ -145,9 +147,9 @@ Public Class MailTekstenPaneel
         _btnAfzender.IsVisible = schrijven
         _afzender.IsReadOnly = Not schrijven
 
-        ' Every selection change reloads the text, but WisselAsync skips the reload while _laden
-        ' is set. Otherwise filling the company list, or a change made during a load, would start
-        ' a second load alongside the first.
+        ' Every selection change reloads the text, but while _laden is set WisselAsync only marks
+        ' that a reload is due, which LaadAsync does once it is done. Otherwise filling the company
+        ' list, or a change made during a load, would start a second load alongside the first.
         AddHandler _soort.SelectionChanged, Async Sub(s, e) Await WisselAsync()
         AddHandler _taal.SelectionChanged, Async Sub(s, e) Await WisselAsync()
         AddHandler _bedrijf.SelectionChanged, Async Sub(s, e) Await WisselAsync()
@@ -237,11 +239,16 @@ Public Class MailTekstenPaneel
     End Function
 
     Private Async Function WisselAsync() As Task
-        If Not _laden Then Await LaadAsync()
+        If _laden Then
+            _opnieuw = True
+        Else
+            Await LaadAsync()
+        End If
     End Function
 
     Private Async Function LaadAsync() As Task
         _laden = True
+        _opnieuw = False
         Try
             Dim keuze = Gekozen()
             ' Elke soort toont enkel de velden die erin kunnen vallen.
@@ -296,6 +303,7 @@ Public Class MailTekstenPaneel
         Finally
             _laden = False
         End Try
+        If _opnieuw Then Await LaadAsync()
     End Function
 
     Private Async Function BewaarAsync() As Task
