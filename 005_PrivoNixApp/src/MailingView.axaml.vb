@@ -50,6 +50,7 @@ Public Class MailingView
     Private ReadOnly _bijlagenLijst As New List(Of String)
     Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private _ontvangers As MailingOntvangers
+    Private _telNr As Integer                       ' nummer van de laatste telling
     Private ReadOnly _pauze As New DispatcherTimer() With {.Interval = TimeSpan.FromMilliseconds(400)}
 
     Private ReadOnly _groepLijst As New ListBox()
@@ -212,6 +213,9 @@ Public Class MailingView
 
     Private Sub Herteken()
         _telling.Text = "Tellen…"
+        ' Until the new count is done there is no valid list; a count still running is discarded.
+        _ontvangers = Nothing
+        _telNr += 1
         _pauze.Stop()
         _pauze.Start()
     End Sub
@@ -510,6 +514,8 @@ Public Class MailingView
 
 #End Region
     Private Async Function TelAsync() As Task
+        _telNr += 1
+        Dim nr As Integer = _telNr
         Dim g As MailingDoelgroep = Doelgroep()
         If g.Soort = "groepen" AndAlso g.GroepIds.Count = 0 Then
             ' This replaces the previous result with an empty one, so viewing, export and sending
@@ -526,7 +532,10 @@ Public Class MailingView
             Exit Function
         End If
         Try
-            _ontvangers = Await _diensten.RelatieGroepen.OntvangersAsync(g)
+            Dim resultaat As MailingOntvangers = Await _diensten.RelatieGroepen.OntvangersAsync(g)
+            ' A newer count or change started in the meantime; only its result counts.
+            If nr <> _telNr Then Exit Function
+            _ontvangers = resultaat
             Dim aantal As Integer = _ontvangers.Adressen.Count
             _telling.Text = If(aantal = 1,
                 VertaalFuncties.VtF($"{aantal:#,##0} e-mailadres"),
@@ -541,6 +550,7 @@ Public Class MailingView
                               VertaalFuncties.Vt("Niet erbij: ") & String.Join(", ", tussen) & ".") &
                            If(aantal > PerMail, VertaalFuncties.VtF($" Dat worden {Math.Ceiling(aantal / PerMail)} mails van maximaal {PerMail} adressen."), "")
         Catch ex As Exception
+            If nr <> _telNr Then Exit Function
             _telling.Text = "Tellen lukte niet"
             _uitleg.Text = ex.Message
         End Try
@@ -578,16 +588,20 @@ Public Class MailingView
         ' A cancelled picker gives Nothing, and a file without a local path also ends here.
         Dim pad As String = If(bestand?.TryGetLocalPath(), Nothing)
         If String.IsNullOrEmpty(pad) Then Exit Function
-        Dim xls As New ExcelBestand()
-        Dim blad = xls.NieuwBlad("Adressen")
-        blad.Rijen.Add(New Object() {"E-mail", "Naam", "Relatie", "Van"})
-        For Each a In _ontvangers.Adressen
-            blad.Rijen.Add(New Object() {a.Email, a.Naam, a.Relatie, a.Herkomst})
-        Next
-        ' The widths follow the order of the four header columns.
-        blad.Breedtes.AddRange({36.0, 32.0, 36.0, 10.0})
-        xls.Bewaar(pad)
-        _melding.Text = VertaalFuncties.VtF($"{_ontvangers.Adressen.Count} adressen bewaard in {pad}.")
+        Try
+            Dim xls As New ExcelBestand()
+            Dim blad = xls.NieuwBlad("Adressen")
+            blad.Rijen.Add(New Object() {"E-mail", "Naam", "Relatie", "Van"})
+            For Each a In _ontvangers.Adressen
+                blad.Rijen.Add(New Object() {a.Email, a.Naam, a.Relatie, a.Herkomst})
+            Next
+            ' The widths follow the order of the four header columns.
+            blad.Breedtes.AddRange({36.0, 32.0, 36.0, 10.0})
+            xls.Bewaar(pad)
+            _melding.Text = VertaalFuncties.VtF($"{_ontvangers.Adressen.Count} adressen bewaard in {pad}.")
+        Catch ex As Exception
+            _melding.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
+        End Try
     End Function
 
     Private Async Function BijlageAsync() As Task
@@ -666,7 +680,7 @@ Public Class MailingView
         ' This is an estimate of the addresses reached. Every batch except the last holds exactly
         ' PerMail addresses, so it is capped at the total. For example, 950 addresses with all
         ' three mails sent gives min(950, 1200) = 950; stopping after two mails gives 800.
-        Dim bereikt As Integer = Math.Min(_ontvangers.Adressen.Count, verstuurd * PerMail)
+        Dim bereikt As Integer = Math.Min(delen.Sum(Function(d) d.Length), verstuurd * PerMail)
         ' Only real sends of at least one mail are logged, with the untranslated target text. A
         ' logging failure is swallowed so it does not replace the send result in _melding.
         If verstuurd > 0 AndAlso Not tonen Then
