@@ -235,12 +235,13 @@ Public Module Mailprogramma
         ' Checked before the Try, so the returned name can also mention the new Outlook on the
         ' .eml path.
         Dim modernOutlook = NieuweOutlookAan()
+        Dim getoond As Boolean = False
 
         Try
             Dim soort = Type.GetTypeFromProgID("Outlook.Application")
 
             ' With the new Outlook in use, COM is skipped even when the classic one is registered.
-            ' Any COM error below falls through to the .eml path.
+            ' A COM error before the draft is shown falls through to the .eml path.
             If soort IsNot Nothing AndAlso Not modernOutlook Then
                 Dim ol = Outlook(soort)
                 Dim mail = ol.CreateItem(0)
@@ -252,6 +253,7 @@ Public Module Mailprogramma
                 ZetAfzender(ol, mail, m.Afzender)
                 ' Openen vóór het vullen van Body
                 mail.Display()
+                getoond = True
                 mail.HTMLBody = html & CStr(mail.HTMLBody)
                 For Each bijlage In bijlagen
                     If File.Exists(bijlage) Then
@@ -260,7 +262,7 @@ Public Module Mailprogramma
                 Next
                 Return "Outlook"
             End If
-        Catch
+        Catch When Not getoond
             ' Val terug op het .eml-mechanisme.
         End Try
 
