@@ -244,6 +244,9 @@ Public Class MappenPaneel
     ' 6 seconden.
     Private Shared Async Function ControleerAsync(vak As TextBox, toestand As TextBlock) As Task
         Dim pad = PrivoNix.Data.Documenten.SqlDocumentmappen.Variabele(If(vak.Text, "").Trim())
+        ' Only the most recent check of this status line may show its result.
+        Dim beurt As New Object()
+        toestand.Tag = beurt
         ' A path that is empty after trimming is reported as not set without touching the file
         ' system.
         If pad = "" Then
@@ -261,6 +264,7 @@ Public Class MappenPaneel
         Catch
             was = False
         End Try
+        If toestand.Tag IsNot beurt Then Exit Function
         toestand.Text = If(was, "✓ bereikbaar", "niet bereikbaar op deze pc")
         toestand.Foreground = Thema.Borstel(If(was, "#4E7A0F", "#C05621"))
     End Function
