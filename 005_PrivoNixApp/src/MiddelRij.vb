@@ -95,7 +95,7 @@ Public Class MiddelRij
             Return Middel.Eenheid
         End Get
         Set(v As String)
-            If If(v, "") <> Middel.Eenheid Then
+            If If(v, "").Trim() <> Middel.Eenheid Then
                 ' The unit is stored trimmed.
                 Middel.Eenheid = If(v, "").Trim()
                 Meld()
