@@ -238,15 +238,20 @@ Public Class MijnWerkView
                             ' Queries again on click instead of reusing the loaded list, then
                             ' opens only the first request. When nothing is left, the click
                             ' does nothing.
-                            Dim teVerwerken = Await _diensten.Handtekeningen.TeVerwerkenAsync()
-                            Dim eerste = teVerwerken.FirstOrDefault
-                            If eerste IsNot Nothing Then
-                                If eerste.Soort = Afdrukken.DocumentSoort.OfferteOnderhoud Then
-                                    _diensten.Ga(New OfferteView(_diensten, eerste.Nummer, False))
-                                Else
-                                    _diensten.Ga(VerkoopdocumentView.Offerte(_diensten, eerste.Nummer))
+                            Try
+                                Dim teVerwerken = Await _diensten.Handtekeningen.TeVerwerkenAsync()
+                                Dim eerste = teVerwerken.FirstOrDefault
+                                If eerste IsNot Nothing Then
+                                    If eerste.Soort = Afdrukken.DocumentSoort.OfferteOnderhoud Then
+                                        _diensten.Ga(New OfferteView(_diensten, eerste.Nummer, False))
+                                    Else
+                                        _diensten.Ga(VerkoopdocumentView.Offerte(_diensten, eerste.Nummer))
+                                    End If
                                 End If
-                            End If
+                            Catch ex As Exception
+                                _status.Text = "Openen lukte niet: " & ex.Message
+                                _status.IsVisible = True
+                            End Try
                         End Sub},
             New Taak With {.Titel = "Offertes op te volgen", .MenuId = 32,
                 .Uitleg = "Lopende offertes met een opvolgdatum: tijd om de klant te bellen.",
