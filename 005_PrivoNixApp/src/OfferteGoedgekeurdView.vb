@@ -176,11 +176,11 @@ Public Class OfferteGoedgekeurdView
     End Sub
 
     ''' <summary>
-    ''' A line is ordered only when it is ticked, has a quantity above 0 and has a LeverancierPrijs
-    ''' selected.
+    ''' A line is ordered only when the user may make purchase orders, and it is ticked, has a
+    ''' quantity above 0 and has a LeverancierPrijs selected.
     ''' </summary>
     Private Function Bestelling() As List(Of (Rij As MateriaalRij, Aantal As Double, Lev As LeverancierPrijs))
-        Return _rijen.Where(Function(r) r.Kies.IsChecked.GetValueOrDefault() AndAlso Getal(r.Aantal) > 0 AndAlso
+        Return _rijen.Where(Function(r) _diensten.Mag(35, Toegang.Bewerken) AndAlso r.Kies.IsChecked.GetValueOrDefault() AndAlso Getal(r.Aantal) > 0 AndAlso
                    TypeOf r.Lev.SelectedItem Is LeverancierPrijs) _
             .Select(Function(r) (r, Getal(r.Aantal), CType(r.Lev.SelectedItem, LeverancierPrijs))).ToList()
     End Function
