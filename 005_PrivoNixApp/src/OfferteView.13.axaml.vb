@@ -81,6 +81,7 @@ Partial Public Class OfferteView
         ' without saving.
         If Me._offerte Is Nothing OrElse Me._bewaar Is Nothing OrElse Not Me._bewaar.IsEnabled Then Exit Function
         Me._bewaar.IsEnabled = False
+        Dim opgeslagen = False
         Try
             ' Commit a cell edit that is still in progress (BeginEdit only enters
             ' edit mode; the value is written to the row on CommitEdit), otherwise
@@ -131,6 +132,7 @@ Partial Public Class OfferteView
             ' The flag is cleared right after the store succeeds, before the history and
             ' reload steps run.
             Me._gewijzigd = False
+            opgeslagen = True
 
             ' De versie-historiek enkel bij een geslaagde save vastleggen.
             Await Versiegeschiedenis.VastleggenAsync(Me._diensten, "offerte", Me._id, "ERP")
@@ -144,7 +146,7 @@ Partial Public Class OfferteView
                 Me._grid.SelectedIndex = doelRij
             End If
         Catch ex As Exception
-            Me._melding.Text = Vt("Niet bewaard: ") & ex.Message
+            Me._melding.Text = If(opgeslagen, Vt("Bewaard, maar bijwerken mislukt: "), Vt("Niet bewaard: ")) & ex.Message
         Finally
             ' _offerte is not Nothing here, because the early exit comes before Try.
             If Me._bewaar IsNot Nothing Then
