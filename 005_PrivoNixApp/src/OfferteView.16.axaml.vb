@@ -280,7 +280,7 @@ Partial Public Class OfferteView
             Else
                 ' The norm is raised by TotalNorm / TotalHours and Aantal cancels out. For
                 ' example norm 2, TotalHours 100, TotalNorm 20 gives 2 + 2 * 20 / 100 = 2.4.
-                norm = l.Norm + l.Aantal * l.Norm / TotalHours * TotalNorm / l.Aantal
+                norm = If(TotalHours <> 0 AndAlso l.Aantal <> 0, l.Norm + l.Aantal * l.Norm / TotalHours * TotalNorm / l.Aantal, l.Norm)
             End If
             Return norm
         End Function
