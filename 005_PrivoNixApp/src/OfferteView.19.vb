@@ -192,7 +192,7 @@ Partial Public Class OfferteView
 											melding.Text = VertaalFuncties.Vt("Kies eerst een standaardtekst.") : Return
 										End If
 										If Not (Await Dialoog.VraagAsync(Me.Vanaf, "Standaardtekst verwijderen?",
-											VertaalFuncties.Vt($"De standaardtekst ""{gekozen.Omschrijving}"" wordt weggegooid. De offertes waar hij in staat, veranderen niet."),
+											VertaalFuncties.VtF($"De standaardtekst ""{gekozen.Omschrijving}"" wordt weggegooid. De offertes waar hij in staat, veranderen niet."),
 											{"Annuleren", "Verwijderen"})).Equals(1) Then Return
 										Try
 											Await _diensten.Offertes.VerwijderStandaardtekstAsync(eind, gekozen.Id)
