@@ -32,6 +32,7 @@ Partial Public Class OfferteView
             Dim artikelen = Offertevervangen.Zoek(_offerLines, _owner._offerte.Middelen, _articleInfoByCode, zoek, velden)
             Dim wisselingen = Offertevervangen.Wissels(zoek, _secondInput.Text)
             Dim voorstellen = New Dictionary(Of String, VervangVoorstel)()
+            Dim fout As String = Nothing
             ' The button stays disabled while the lookup is awaited, so a second search can't
             ' start. Finally re-enables it even when the lookup throws.
             _actionButton.IsEnabled = False
@@ -43,7 +44,8 @@ Partial Public Class OfferteView
                     voorstellen = Await _owner._diensten.Offertes.VervangVoorstellenAsync(artikelen.Where(Function(a) a.Id > 0).Select(Function(a) (a.Type, a.Id)).ToList(), wisselingen)
                 End If
             Catch x As Exception
-                _summaryText.Text = VertaalFuncties.Vt("Voorstellen zoeken lukte niet: ") & x.Message
+                fout = VertaalFuncties.Vt("Voorstellen zoeken lukte niet: ") & x.Message
+                _summaryText.Text = fout
             Finally
                 _actionButton.IsEnabled = True
             End Try
@@ -76,6 +78,7 @@ Partial Public Class OfferteView
                 ' This counts both rule-based and library proposals.
                 Dim vasteVoorstellen = _extraControl.Where(Function(k) k.Naar IsNot Nothing).Count()
                 _summaryText.Text = VertaalFuncties.VtF($"{artikelen.Count} artikel{VerkoopTaal.PluralSuffix(artikelen.Count, "s")} gevonden, {vasteVoorstellen} met een vervanger. Kijk elk paar na: vink uit wat niet moet, of zoek een ander artikel.")
+                If fout IsNot Nothing Then _summaryText.Text &= " " & fout
             End If
             ' An existing name, typed or loaded from a rule, is never overwritten.
             If If(_statusTextBox.Text, "").Trim() = "" Then
