@@ -159,7 +159,7 @@ Partial Public Class OfferteView
         st.ButtonPanel = New WrapPanel With {.ItemSpacing = 8, .LineSpacing = 6}
         Dim knop As New TextTipToggleFunc(Of String, String, Boolean, Button)(AddressOf st.AddButton)
         With knop.Invoke("Berekenen", "Het resultaat voor deze offerte (of Enter in het vak).", True)
-            AddHandler .Click, AddressOf st.OnSaveClick
+            AddHandler .Click, AddressOf st.OnRecalculateClick
         End With
         With knop.Invoke("Nieuw", "Een nieuwe formule typen.", True)
             AddHandler .Click, AddressOf st.OnClearClick
