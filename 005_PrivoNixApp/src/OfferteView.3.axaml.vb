@@ -118,11 +118,11 @@ Partial Public Class OfferteView
             Dim hoeveelverschil = TaltenixGebruikersinstellingen.Lees(AfdrukBestand, "FEstimate", "ChangeSameArticlesQty", False, "UserSettings") AndAlso (vorig.aantal <> lijn.Aantal)
             'Start proces
             If teverwijderen OrElse uurverschil OrElse normverschil OrElse hoeveelverschil Then
-                Dim isZelfde As ItemFunc(Of OfferteLijn, Boolean) = Function(n As OfferteLijn) n.IsPost AndAlso n.Omschrijving = lijn.Omschrijving AndAlso n.Eenheid = lijn.Eenheid _
-                                                                               AndAlso (teverwijderen OrElse n.KostMateriaal <> lijn.KostMateriaal OrElse n.KostMaterieel <> lijn.KostMaterieel OrElse n.KostOnderaanneming <> lijn.KostOnderaanneming) _
-                                                                               AndAlso (uurverschil OrElse n.Uurkost <> lijn.Uurkost) _
-                                                                               AndAlso (normverschil OrElse n.Norm <> lijn.Norm) _
-                                                                               AndAlso (hoeveelverschil OrElse n.Aantal <> lijn.Aantal)
+                Dim isZelfde As ItemFunc(Of OfferteLijn, Boolean) = Function(n As OfferteLijn) n IsNot lijn AndAlso n.IsPost AndAlso n.Omschrijving = lijn.Omschrijving AndAlso n.Eenheid = lijn.Eenheid _
+                                                                               AndAlso (teverwijderen OrElse (n.KostMateriaal = lijn.KostMateriaal AndAlso n.KostMaterieel = lijn.KostMaterieel AndAlso n.KostOnderaanneming = lijn.KostOnderaanneming)) _
+                                                                               AndAlso (uurverschil OrElse n.Uurkost = lijn.Uurkost) _
+                                                                               AndAlso (normverschil OrElse n.Norm = lijn.Norm) _
+                                                                               AndAlso (hoeveelverschil OrElse n.Aantal = lijn.Aantal)
                 'Aanpassen via .ZetComponent (zie OfferteRij.ZetComponent).
                 Dim zelfde = _rijen.Where(Function(kandidaat) isZelfde(kandidaat.Lijn)).ToList()
                 If zelfde.Count Then
