@@ -306,7 +306,7 @@ Public Class OffertesView
         ' toont de lijst met het bijhorende filter.
         Dim uitkomsten As (String, String, Integer)() = {
             ("Gewonnen", "#81C019", 2), ("Verloren", "#D64545", 3), ("Geannuleerd", "#B8C0CA", 3),
-            ("Lopend", "#0A72C2", 4)}
+            ("Lopend", "#0A72C2", 0)}
         ' This counts the quotes (Item3) of every status row whose outcome (Item2) equals the
         ' label. Status rows with any other outcome are not included in the ring.
         Dim uitkomstStukken = uitkomsten.Select(Function(u) (u.Item1, u.Item2,
