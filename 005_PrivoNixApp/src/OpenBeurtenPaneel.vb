@@ -75,7 +75,13 @@ Public Class OpenBeurtenPaneel
         add(hele)
         _reeks.Classes.Add("Primary") : _reeks.IsVisible = mag
         ToolTip.SetTip(_reeks, "Voor elke aangevinkte beurt een werkbon, met de gegevens en componenten van het contract.")
-        AddHandler _reeks.Click, Async Sub(s, e) Await ReeksAsync()
+        AddHandler _reeks.Click, Async Sub(s, e)
+                                     Try
+                                         Await ReeksAsync()
+                                     Catch ex As Exception
+                                         _som.Text = VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message
+                                     End Try
+                                 End Sub
         add(_reeks)
 
         Dim toelichting = Kaart.CreateTextBlock("Beurten zonder werkbon van actieve contracten. Vink aan (of kies een route en klik op Alles aanvinken) en klik op Werkbonnen maken. Eén voor één kan ook op het planbord: Planning › In te plannen › Onderhoud, en slepen. Dubbelklik opent het contract.", "Muted")
