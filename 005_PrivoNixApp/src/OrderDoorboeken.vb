@@ -30,7 +30,7 @@ Public Module OrderDoorboeken
         Dim inhoud As New StackPanel With {.Spacing = 10}
         ' The title count is shown as at least 1, so a quote without titles still reads as one
         ' title. Amounts use nl-BE formatting, so 1234.5 shows as "1.234,50 €".
-        Dim tekst As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{v.Klant} · {v.Omschrijving}{Environment.NewLine}{v.Posten} posten in {Math.Max(1, v.Titels)} titel{VerkoopTaal.PluralSuffix(v.Titels, "s")}, {v.Totaal.ToString("N2", euro)} € excl. btw") &
+        Dim tekst As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{v.Klant} · {v.Omschrijving}{Environment.NewLine}{v.Posten} posten in {Math.Max(1, v.Titels)} titel{VerkoopTaal.PluralSuffix(Math.Max(1, v.Titels), "s")}, {v.Totaal.ToString("N2", euro)} € excl. btw") &
             If(v.NietMee > 0, VertaalFuncties.VtF($"{Environment.NewLine}{v.NietMee} posten gaan niet mee (niet goedgekeurd of variant)."), "") &
             If(v.AlDoorgeboekt > 0, VertaalFuncties.VtF($"{Environment.NewLine}{v.AlDoorgeboekt} posten zijn al doorgeboekt naar {v.AlNaar}: die gaan niet nog eens mee."), ""), "FieldLabel")
         tekst.TextWrapping = TextWrapping.Wrap
