@@ -291,17 +291,17 @@ Public NotInheritable Class OutlookMails
         Dim ol = OutlookMails.Outlook()
         Dim mails As New List(Of Object)
         Try
-            Dim inspector = ol.ActiveInspector
-            If inspector IsNot Nothing Then mails.Add(inspector.CurrentItem)
-        Catch
-        End Try
-        Try
             Dim sel = ol.ActiveExplorer?.Selection
             If sel IsNot Nothing Then
                 For i = 1 To CInt(sel.Count)
                     mails.Add(sel.Item(i))
                 Next
             End If
+        Catch
+        End Try
+        Try
+            Dim inspector = ol.ActiveInspector
+            If inspector IsNot Nothing Then mails.Add(inspector.CurrentItem)
         Catch
         End Try
         Dim opgeslagen As New List(Of String)
