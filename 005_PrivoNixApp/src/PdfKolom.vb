@@ -65,7 +65,7 @@ Public Module PdfKolom
                                                                                 ' as a program.
                                                                                 Process.Start(New ProcessStartInfo(r.PdfPad) With {
                                                                                   .UseShellExecute = True
-                                                                                })
+                                                                                })?.Dispose()
                                                                               End If
                                                                             Catch ex As Exception
                                                                               fout = ex.Message
