@@ -125,6 +125,7 @@ Partial Public Class LayoutPaneel
             ToonContext()
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message
+            Return
         Finally
             _laden = False
         End Try
