@@ -101,6 +101,7 @@ Partial Public Class PlanbordView
                     ' Both times must parse, otherwise nothing is saved and the board is not
                     ' reloaded.
                     If Not van2.HasValue OrElse Not tot2.HasValue Then Melding("Geef het uur als 08:00 tot 10:30.", True) : Return
+                    If tot2.Value < van2.Value Then Melding("Het einduur ligt voor het beginuur.", True) : Return
                     a.Van = dag + van2.Value : a.Tot = dag + tot2.Value
                 End If
                 Dim id = Await _diensten.TaltenixMobilePlanning.BewaarAfspraakAsync(v, a) : Melding(VtF($"Afspraak '{a.Onderwerp}' bewaard in TaltenixMobile (nr. {id})."), False)
