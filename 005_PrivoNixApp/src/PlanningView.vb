@@ -2,6 +2,7 @@ Imports Avalonia
 Imports Avalonia.Controls
 Imports Avalonia.Controls.Primitives
 Imports Avalonia.Input
+Imports Avalonia.Interactivity
 Imports Avalonia.Layout
 Imports Avalonia.Media
 Imports Avalonia.Threading
@@ -165,6 +166,11 @@ Public Class PlanningView
         Grid.SetRow(werkvlak, 2)
         onderdeel.Children.Add(werkvlak)
         Content = onderdeel
+
+        ' The keys are read on the way down, before a button can mark the press as handled.
+        Me.AddHandler(InputElement.PointerPressedEvent,
+            New EventHandler(Of PointerPressedEventArgs)(Sub(s, e) LaatsteModifiers = e.KeyModifiers),
+            RoutingStrategies.Tunnel)
 
         ' Loading is posted rather than awaited, so the constructor returns first. LaadAsync
         ' catches its own errors and shows them in _melding.
