@@ -189,7 +189,7 @@ Public Module PostEditor
             If Not CostsHidden Then Grid.Columns.Add(Kolom.Tekst("Kost", "Kost", 90, 0, Nothing))
 
             Dim SearchBox As New ZoekVak() With {.Watermark = "Middel toevoegen: zoek materiaal, arbeid, materieel, onderaanneming of een element…",
-                                                 .IsEnabled = bewerk}
+                                                 .IsEnabled = bewerk AndAlso diensten IsNot Nothing}
             SearchBox.Snel = Async Function(t, annuleer) Await diensten.Beheer.ElementKandidatenAsync(t, annuleer)
             SearchBox.Weergave = Function(o)
                                      Dim k = DirectCast(o, ElementKandidaat)
