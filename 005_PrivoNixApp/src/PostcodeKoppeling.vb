@@ -138,6 +138,7 @@ Public Class PostcodeKoppeling
             Exit Function
         End Try
 
+        If If(_postcode.Text, "").Trim() <> postcode Then Exit Function
         If gemeenten.Count <> 0 Then
             Dim huidig As String = If(_gemeente.Text, "").Trim()
             ' A municipality already matching one of the results is kept as typed.
@@ -170,6 +171,7 @@ Public Class PostcodeKoppeling
             Exit Function
         End Try
 
+        If If(_postcode.Text, "").Trim() <> "" Then Exit Function
         ' Only an exact, case-insensitive name counts. With exactly one hit the stored spelling
         ' replaces the typed one, e.g. "gent" becomes "Gent".
         Dim gevonden = gemeenten.Where(Function(x) String.Equals(x.Gemeente, gemeente, StringComparison.OrdinalIgnoreCase)).ToList()
