@@ -110,6 +110,7 @@ Public Module PrijsaanvraagVenster
                                .Text = o1.Naam & If(o1.Gemeente <> "", "  ·  " & o1.Gemeente, "")}
                          End Function
       AddHandler snelLev.Gekozen, Async Sub(o)
+                                     Try
                                      Dim aantal = Await d.Bestelbonnen.PrijsaanvraagToevoegenAsync(
                                         bestelbon, {DirectCast(o, RelatieKort).Id})
                                      ' The returned count is the number actually added, so 0 means
@@ -118,6 +119,9 @@ Public Module PrijsaanvraagVenster
                                                     VtF($"{DirectCast(o, RelatieKort).Naam} toegevoegd."))
                                      snelLev.Leeg()
                                      Await vernieuwen()
+                                     Catch ex As Exception
+                                        info.Text = Vt("Lukte niet: ") & ex.Message
+                                     End Try
                                   End Sub
 
       Dim groepen As New ComboBox With {.MinWidth = 220,
@@ -127,6 +131,7 @@ Public Module PrijsaanvraagVenster
       Dim groepToevoegen As New Button With {.Content = "Groep toevoegen"}
       groepToevoegen.Classes.Add("Secondary")
       AddHandler groepToevoegen.Click, Async Sub(s, e)
+                                          Try
                                           Dim k = TryCast(groepen.SelectedItem, Keuze)
                                           If k Is Nothing Then info.Text = "Kies eerst een groep." : Exit Sub
                                           Dim ids = Await d.Bestelbonnen.LeveranciersVanGroepAsync(k.Waarde)
@@ -137,6 +142,9 @@ Public Module PrijsaanvraagVenster
                                           info.Text = VtF($"{aantal} leverancier(s) van de groep toegevoegd") &
                                              If(ids.Count > aantal, VtF($" ({ids.Count - aantal} stonden er al bij)."), ".")
                                           Await vernieuwen()
+                                          Catch ex As Exception
+                                             info.Text = Vt("Lukte niet: ") & ex.Message
+                                          End Try
                                        End Sub
       Dim bereidToevoegen As New StackPanel With {.Orientation = Orientation.Horizontal,
                                                   .Spacing = 8, .IsVisible = magWijzigen}
@@ -294,9 +302,13 @@ Public Module PrijsaanvraagVenster
       Dim contact As New ComboBox With {.ItemsSource = contacten,
                                         .HorizontalAlignment = HorizontalAlignment.Stretch,
                                         .SelectedItem = If(contacten.FirstOrDefault(Function(c) c.Volgnr = p.ContactVolgnr), contacten.FirstOrDefault)}
-      Dim status As New ComboBox With {.ItemsSource = statussen,
+      Dim statusKeuzes As New List(Of Keuze)(statussen)
+      If Not statusKeuzes.Any(Function(s) s.Waarde = p.Status) Then
+         statusKeuzes.Add(New Keuze With {.Waarde = p.Status, .Tekst = p.StatusTekst})
+      End If
+      Dim status As New ComboBox With {.ItemsSource = statusKeuzes,
                                        .HorizontalAlignment = HorizontalAlignment.Stretch,
-                                       .SelectedItem = If(statussen.FirstOrDefault(Function(s) s.Waarde = p.Status), statussen(0))}
+                                       .SelectedItem = If(statusKeuzes.FirstOrDefault(Function(s) s.Waarde = p.Status), statusKeuzes(0))}
       Dim verstuurd As New CalendarDatePicker With {.SelectedDate = p.Verstuurd}
       Dim ontvangen As New CalendarDatePicker With {.SelectedDate = p.Ontvangen}
       Dim nuzo As New Button With {.Content = "vandaag"} : nuzo.Classes.Add("Ghost")
