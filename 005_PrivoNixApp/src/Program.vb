@@ -15,7 +15,7 @@ Module Program
     Public Sub Main(args As String())
         ' Flags are matched case-sensitively and each takes the following argument as its value.
         ' If a flag appears twice, the last one wins. "--db" is a short form of "--database".
-        For i As Integer = 0 To args.Length - 1
+        For i As Integer = 0 To args.Length - 2
             If args(i).Equals("--server") Then
                 ServerVoorSessie = args(i + 1)
             End If
