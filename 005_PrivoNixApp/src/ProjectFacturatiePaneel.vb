@@ -704,12 +704,13 @@ Public Class ProjectFacturatiePaneel
             Return
         End If
         Dim omschrijving = r.Lijn.Omschrijving
+        Dim zelfde = _planRijen.TakeWhile(Function(x) x IsNot r).Count(Function(x) Not x.Lijn.Gefactureerd AndAlso x.Lijn.Omschrijving = omschrijving)
         If _gewijzigd Then
             If Not Await BewaarAsync() Then Return
             ' Saving reloads the panel with new row objects, so the chosen line is found again by
-            ' its description. The first uninvoiced line with that exact text is taken; if none is
-            ' left, the method stops without a message.
-            r = _planRijen.FirstOrDefault(Function(x) Not x.Lijn.Gefactureerd AndAlso x.Lijn.Omschrijving = omschrijving)
+            ' its description and its position among the uninvoiced lines with that exact text; if
+            ' none is left, the method stops without a message.
+            r = _planRijen.Where(Function(x) Not x.Lijn.Gefactureerd AndAlso x.Lijn.Omschrijving = omschrijving).ElementAtOrDefault(zelfde)
             If r Is Nothing Then Return
         End If
         ' Volgnr is read only after any save, from the reloaded row, because the service receives
