@@ -278,7 +278,11 @@ Public Class ProjectMateriaalView
         ' With duplicate descriptions the first match wins. An unknown name leaves the id empty,
         ' which later counts as no project chosen.
         _projectId = _projecten.FirstOrDefault(Function(x) x.Omschrijving = naam).Nummer
-        Await ToonOpProjectAsync()
+        Try
+            Await ToonOpProjectAsync()
+        Catch ex As Exception
+            _melding.Text = Vt("Laden lukte niet: ") & ex.Message
+        End Try
     End Function
 
     ''' <summary>Wat er al op dit project ligt</summary>
