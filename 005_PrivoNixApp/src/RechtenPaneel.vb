@@ -123,12 +123,16 @@ Public Class RechtenPaneel
             AddHandler item.Click, Async Sub(o, e)
                                        ' The other user's rights are read at click time, so the
                                        ' copy reflects the latest saved state.
+                                       Try
                                        Dim bron = Await _diensten.Gebruikers.RechtenAsync(ander.Id)
                                        ' This expects one right per screen: ToDictionary throws if
                                        ' a MenuId occurs twice.
                                        Dim m = bron.ToDictionary(Function(x) x.MenuId)
                                        ZetRechten(Function(id) If(m.ContainsKey(id), (m(id).Scherm, m(id).Detail), (0, 0)),
                                                   VertaalFuncties.VtF($"De rechten van {ander.Naam} staan klaar. Klik op Bewaren om ze over te nemen."))
+                                       Catch ex As Exception
+                                           _melding.Text = VertaalFuncties.Vt("Rechten lezen lukte niet: ") & ex.Message
+                                       End Try
                                    End Sub
             uit.Items.Add(item)
         Next
