@@ -19,6 +19,7 @@ Public Class RelatieDocumentenPaneel
     Private ReadOnly _diensten As Diensten
     Private ReadOnly _relatieId As Integer
     Private _alle As List(Of Relatiedocument)      ' alle documenten van deze relatie
+    Private _laadt As Boolean                      ' True zolang een laadbeurt loopt
     Private ReadOnly _soort As New ComboBox With {.MinWidth = 200, .Margin = New Thickness(10, 0, 0, 0),
                                     .VerticalAlignment = VerticalAlignment.Stretch}
     Private ReadOnly _open As New CheckBox With {.Content = "Enkel wat nog openstaat",
@@ -39,7 +40,14 @@ Public Class RelatieDocumentenPaneel
         ' the built content. A failed load leaves _alle at Nothing, so the next attach tries
         ' again.
         AddHandler AttachedToVisualTree, Async Sub(s, e)
-                                             If _alle Is Nothing Then Await LaadAsync()
+                                             If _alle Is Nothing AndAlso Not _laadt Then
+                                                 _laadt = True
+                                                 Try
+                                                     Await LaadAsync()
+                                                 Finally
+                                                     _laadt = False
+                                                 End Try
+                                             End If
                                          End Sub
     End Sub
 
