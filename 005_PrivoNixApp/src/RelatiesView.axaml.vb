@@ -27,9 +27,11 @@ Public Class RelatiesView : Inherits UserControl
         _diensten = diensten
         AvaloniaXamlLoader.Load(Me)
         MaakKolommen()
-        Overzichtschermen.MetLijstEnEigen(CType(Content, Grid),
-            New EigenWeergave("Relaties", "relaties", _diensten.Relaties,
-                Sub(id As String) _diensten.Ga(New RelatieFicheView(_diensten, CInt(id), "", "")), ""))
+        If _diensten IsNot Nothing Then
+            Overzichtschermen.MetLijstEnEigen(CType(Content, Grid),
+                New EigenWeergave("Relaties", "relaties", _diensten.Relaties,
+                    Sub(id As String) _diensten.Ga(New RelatieFicheView(_diensten, CInt(id), "", "")), ""))
+        End If
 
         ' Debounce: stopping first makes the timer fire once per pause of 250 ms.
         AddHandler _pauze.Tick,
