@@ -488,6 +488,7 @@ Public Class ScannenView
         ' PR@ and WB@ barcodes only change the goal and add no line. They still return True, so a
         ' file import counts them as read.
         If z IsNot Nothing Then
+            Try
             Select Case z.Value.Item1
                 Case "project"
                     If Await KiesProjectAsync(z.Value.Item2) Then
@@ -508,6 +509,10 @@ Public Class ScannenView
                 Case Else
                     _melding.Text = VertaalFuncties.VtF($"Een barcode van een {VertaalFuncties.Vt(z.Value.Item1)} wordt in dit scherm niet verwerkt; open de {VertaalFuncties.Vt(z.Value.Item1)} zelf.")
             End Select
+            Catch ex As Exception
+                _melding.Text = VertaalFuncties.Vt("Opzoeken lukte niet: ") & ex.Message
+                Return False
+            End Try
             Return True
         End If
         Dim van = VanLocatieId()
@@ -525,11 +530,11 @@ Public Class ScannenView
         Dim gevonden As ScanArtikel = Nothing
         Try
             gevonden = Await _diensten.Scannen.ZoekCodeAsync(code, van)
+            If gevonden Is Nothing Then gevonden = Await OnbekendAsync(code, van)
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Opzoeken lukte niet: ") & ex.Message
             Return False
         End Try
-        If gevonden Is Nothing Then gevonden = Await OnbekendAsync(code, van)
         If gevonden Is Nothing Then Return False
         ' hetzelfde (artikel + locatie + plaats + doel): ophogen
         bestaand = _items.LastOrDefault(Function(l) l.Item.ArtId = gevonden.ArtId AndAlso
@@ -729,7 +734,7 @@ Public Class ScannenView
             Return
         End If
         ' lijnen met minder vrije voorraad dan je boekt (niet bij retour)
-        Dim tekorten = If(doel <> DoelRetour, aanwezig.Where(Function(l) l.DoelSoort <> "" OrElse doel <> DoelRetour).Count(Function(l) l.Aantal > l.Vrij + 0.0001), 0)
+        Dim tekorten = aanwezig.Where(Function(l) bestemming(l).Item1 <> "retour").Count(Function(l) l.Aantal > l.Vrij + 0.0001)
         Dim bevestig = VertaalFuncties.VtF($"{aanwezig.Count} lijn(en): {naar}.") &
                        If(tekorten > 0, VertaalFuncties.VtF($" Let op: bij {tekorten} lijn(en) ligt er minder dan je boekt (de voorraad wordt negatief, zoals TALTENIX toelaat)."), "")
         If Await Dialoog.VraagAsync(Me, "Verwerken?", bevestig,
