@@ -26,6 +26,7 @@ Public Class SjabloonEditor : Inherits Window
     Private _alle As New List(Of LayoutVeld)
     Private _wacht As System.Threading.CancellationTokenSource
     Private _png As String = ""
+    Private _laadFout As String = ""
     Property Resultaat As String
     Private ReadOnly _soort As DocumentSoort
 
@@ -123,13 +124,17 @@ Public Class SjabloonEditor : Inherits Window
                                    ' line reports it. The preview is still made.
                                    _alle = Await diensten.Huisstijlen.VeldenAsync(_soort, _nummer, _stijl)
                                Catch ex As Exception
-                                   _toestand.Text = Vt("Velden laden lukte niet: ") & ex.Message
+                                   _laadFout = Vt("Velden laden lukte niet: ") & ex.Message
+                                   _toestand.Text = _laadFout
                                End Try
                                ToonVelden()
                                ' The first preview starts without delay once the window is shown.
                                Vernieuw(0)
                            End Sub
-        AddHandler Closed, Sub() VerwijderStil(_png)
+        AddHandler Closed, Sub()
+                               _wacht?.Cancel()
+                               VerwijderStil(_png)
+                           End Sub
     End Sub
 
     ''' <summary>De velden, gegroepeerd en gefilterd; elk veld is ook de knop om het in te voegen (op klik, bij de cursor).</summary>
@@ -199,7 +204,7 @@ Public Class SjabloonEditor : Inherits Window
         ' A newer edit has superseded this run, so its image is dropped and its file removed. Only
         ' the latest request may update the window.
         If token.IsCancellationRequested Then VerwijderStil(uitkomst.Png) : Exit Function
-        _toestand.Text = "" : _fout.Text = uitkomst.Fout
+        _toestand.Text = _laadFout : _fout.Text = uitkomst.Fout
         If uitkomst.Fout <> "" Then
             Dim regel = Regex.Match(uitkomst.Fout, "\((\d+),(\d+)\)")
             If regel.Success Then
@@ -223,6 +228,7 @@ Public Class SjabloonEditor : Inherits Window
         End Try
         ' Only one preview file is kept at a time. The previous one is removed here, and the last
         ' one is removed when the window closes.
+        If token.IsCancellationRequested Then VerwijderStil(uitkomst.Png) : Exit Function
         VerwijderStil(_png) : _png = uitkomst.Png
     End Function
 
