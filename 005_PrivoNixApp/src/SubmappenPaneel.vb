@@ -20,6 +20,7 @@ Public Class SubmappenPaneel
   Private ReadOnly _boom As New StackPanel With {.Spacing = 4}
   Private ReadOnly _melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
   Private ReadOnly _nieuw As New TextBox With {.Watermark = "Naam van de nieuwe map, bv. 05 - Offertes", .MinWidth = 320}
+  Private _laadNr As Integer
 
   ''' <summary>
   ''' The order of this array is the order of the combo box items, and Soort looks up the selected
@@ -140,13 +141,17 @@ Public Class SubmappenPaneel
   End Function
 
   Private Async Function LaadAsync() As Task
+    _laadNr += 1
+    Dim nr As Integer = _laadNr
     Dim lijst As List(Of Submap)
     Try
       lijst = Await _diensten.Bedrijfsinstellingen.SubmappenAsync(Soort)
     Catch ex As Exception
+      If nr <> _laadNr Then Exit Function
       _boom.Children.Clear() : _boom.Children.Add(Kaart.CreateTextBlock(Vt("Laden lukte niet: ") & ex.Message, "Muted"))
       Exit Function
     End Try
+    If nr <> _laadNr Then Exit Function
     _boom.Children.Clear()
     If lijst.Count = 0 Then _boom.Children.Add(Kaart.CreateTextBlock("Nog geen vaste submappen voor deze soort.", "Muted"))
     Dim ids = lijst.Select(Function(x) x.Id).ToHashSet()
