@@ -13,6 +13,7 @@ Public Class TakenView
     Inherits UserControl
 
     Private ReadOnly _diensten As Diensten
+    Private _laadNummer As Integer
     Private ReadOnly _lijst As New StackPanel() With {.Spacing = 8}
     Private ReadOnly _alle As New CheckBox() With {
         .Content = "Ook de taken van anderen",
@@ -122,6 +123,8 @@ Public Class TakenView
     Private Async Function LaadAsync() As Task
         ' Clearing before the fetch means a failure or an empty result shows only its message,
         ' with no stale cards left over.
+        _laadNummer += 1
+        Dim nummer As Integer = _laadNummer
         _lijst.Children.Clear()
         Dim taken As List(Of ErpTaak)
         Try
@@ -132,8 +135,11 @@ Public Class TakenView
         Catch ex As Exception
             ' The function stops here so that an unassigned task list is never read after a
             ' failure.
-            _lijst.Children.Add(Kaart.CreateTextBlock("Laden mislukt: " & ex.Message, "Muted")) : Exit Function
+            If nummer = _laadNummer Then _lijst.Children.Add(Kaart.CreateTextBlock("Laden mislukt: " & ex.Message, "Muted"))
+            Exit Function
         End Try
+        ' A newer load has started meanwhile; only that one fills the list.
+        If nummer <> _laadNummer Then Exit Function
         If taken.Count = 0 Then
             _lijst.Children.Add(Kaart.Leeg("Geen open taken.", "klok")) : Exit Function
         End If
