@@ -482,6 +482,8 @@ Public Class TakenlijstView
                             End If
                             bewerkt.RelatieId = project.Kort.KlantId
                         Catch ex As Exception
+                            fout.Text = VertaalFuncties.VtF($"Project {bewerkt.ProjectId} kon niet opgehaald worden: {ex.Message}")
+                            Exit Sub
                         End Try
                     End If
 
