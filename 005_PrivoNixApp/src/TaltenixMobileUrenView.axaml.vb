@@ -141,7 +141,13 @@ Public Class TaltenixMobileUrenView
 	End Function
 
 	Private Async Function OphalenAsync() As Task
-		Dim verbinding = Await VerbindingAsync()
+		Dim verbinding As (TaltenixMobileVerbinding, String)
+		Try
+			verbinding = Await VerbindingAsync()
+		Catch ex As Exception
+			_melding.Text = VertaalFuncties.Vt("Ophalen lukte niet: ") & ex.Message
+			Return
+		End Try
 		Dim aanmelding = verbinding.Item1
 		If Not aanmelding.IsVolledig Then
 			_melding.Text = VertaalFuncties.VtF($"Geen aanmelding voor TaltenixMobile: de database {Instellingen.Huidig.Database} heeft geen instellingen van de synctool, en ook de ERP-instellingen zijn niet volledig.")
@@ -204,12 +210,16 @@ Public Class TaltenixMobileUrenView
 	VertaalFuncties.VtF($"{gekozen.Count} lijnen ({gekozen.Sum(Function(c) c.Uren):0.##} u) boeken als uren?") &
 	If(metMelding > 0, VertaalFuncties.VtF($" Bij {metMelding} ervan staat een melding."), ""), "Annuleren", "Boeken") <> 1 Then Return
 
-		Dim resultaat = Await _diensten.TaltenixMobile.BoekWachtlijstAsync(gekozen)
-		' Reload first. Tel inside LaadAsync overwrites _melding, so reloading after setting the
-		' booking result would wipe it.
-		Await LaadAsync()
-		_melding.Text = VertaalFuncties.VtF($"{resultaat.Item1} lijnen geboekt.") &
+		Try
+			Dim resultaat = Await _diensten.TaltenixMobile.BoekWachtlijstAsync(gekozen)
+			' Reload first. Tel inside LaadAsync overwrites _melding, so reloading after setting the
+			' booking result would wipe it.
+			Await LaadAsync()
+			_melding.Text = VertaalFuncties.VtF($"{resultaat.Item1} lijnen geboekt.") &
 	If(resultaat.Item2.Count > 0, VertaalFuncties.Vt(" Niet geboekt: ") & String.Join(" | ", resultaat.Item2.Take(5)), "")
+		Catch ex As Exception
+			_melding.Text = VertaalFuncties.Vt("Boeken lukte niet: ") & ex.Message
+		End Try
 	End Function
 
 	Private Async Function NegeerAsync(negeren As Boolean) As Task
@@ -221,8 +231,12 @@ Public Class TaltenixMobileUrenView
 			_melding.Text = "Duid eerst lijnen aan (Ctrl- of Shift-klik voor meerdere)."
 			Return
 		End If
-		Await _diensten.TaltenixMobile.NegeerAsync(gekozen.Select(Function(c) c.Id), negeren)
-		Await LaadAsync()
+		Try
+			Await _diensten.TaltenixMobile.NegeerAsync(gekozen.Select(Function(c) c.Id), negeren)
+			Await LaadAsync()
+		Catch ex As Exception
+			_melding.Text = VertaalFuncties.Vt("Bijwerken lukte niet: ") & ex.Message
+		End Try
 	End Function
 
 End Class
