@@ -174,6 +174,7 @@ Public Class TeFacturerenPaneel
     End Function
 
     Private Async Function CoefficientenAsync() As Task
+        Try
         Dim huidig = Await _diensten.Onderhoud.CoefficientenAsync()
         ' Nederlandse notatie in het veld (met komma) — zodat een losse punt
         ' niet stilletjes tegen de Belgische spelling indruist
@@ -204,6 +205,9 @@ Public Class TeFacturerenPaneel
         Melding(VtF($"Coëfficiënten bewaard: a = {a.ToString("0.###", nl)}, b = {b.ToString("0.###", nl)}") & If(Math.Abs(a + b - 1) > 0.0001, Vt(" (let op: a + b is niet 1)."), "."))
         ' Reloads because the amounts to bill depend on a and b.
         Await LaadAsync()
+        Catch ex As Exception
+            Melding(Vt("Coëfficiënten lukten niet: ") & ex.Message)
+        End Try
     End Function
 
 End Class
