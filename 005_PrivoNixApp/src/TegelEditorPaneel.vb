@@ -331,7 +331,7 @@ Friend Class TegelEditorPaneel
             Dim verplicht = DashboardHulp.ForceerMijn(_d, ds)
             _mijn.IsChecked = If(t.Mijn, True, verplicht)
             _mijn.IsEnabled = Not verplicht
-            If verplicht Then ToolTip.SetTip(_mijn, "Je mag in TALTENIX enkel je eigen documenten zien.")
+            ToolTip.SetTip(_mijn, If(verplicht, "Je mag in TALTENIX enkel je eigen documenten zien.", Nothing))
             _titel.Text = t.Titel
             _titel.Watermark = DashboardHulp.Titel(ds, New TegelInstelling With {
                                                        .Dataset = t.Dataset, .Vorm = t.Vorm, .Maat = t.Maat, .Groep = t.Groep})
