@@ -113,7 +113,7 @@ Public Class TegelView
         raster.Children.Add(_bewerkBalk)
         Child = raster
 
-        AddHandler kop.DoubleTapped, Sub(s, e) If Not alleenLezen Then _Actie?.Invoke(Me, "bewerk")
+        AddHandler kop.DoubleTapped, Sub(s, e) If Not Me.AlleenLezen Then _Actie?.Invoke(Me, "bewerk")
         ToonKop()
     End Sub
 
@@ -260,6 +260,7 @@ Public Class TegelView
             ToolTip.SetTip(_vak, "Klik om de lijst te openen.")
         Else
             _vak.Cursor = Cursor.Default
+            ToolTip.SetTip(_vak, Nothing)
         End If
     End Sub
 
@@ -282,7 +283,7 @@ Public Class TegelView
                       End Sub
         Dim ds = Dataset
         voegToe.Invoke("Opnieuw berekenen", Sub() Laad(True, True), True)
-        voegToe.Invoke("De lijst openen", Sub() DashboardHulp.OpenLijst(_d, ds, Tegel.Instelling, _resultaat, -1), ds?.Openen IsNot Nothing AndAlso _resultaat IsNot Nothing)
+        voegToe.Invoke("De lijst openen", Sub() DashboardHulp.OpenLijst(_d, ds, Tegel.Instelling, _resultaat, -1), ds?.Openen IsNot Nothing AndAlso _resultaat IsNot Nothing AndAlso _resultaat.Melding = "")
         ' Only enabled for a result without a message, because Kopieer reads the result without
         ' checking it.
         voegToe.Invoke("Cijfers kopiëren", Sub() Kopieer(), _resultaat IsNot Nothing AndAlso _resultaat.Melding = "")
