@@ -284,9 +284,15 @@ Public Class TikkingImportView
     Private Async Function OmzettenAsync() As Task
         ' _laden is true while StartAsync fills the combos and the checkbox, and each of those
         ' fires a change event. Without this guard every such event would rebuild the lines
-        ' from half-loaded options. With no punches yet there is nothing to rebuild, so the
-        ' grid keeps its rows.
-        If Me._laden OrElse Me._tikkingen.Count = 0 Then Return
+        ' from half-loaded options. With no punches there is nothing to convert, so the grid
+        ' and the counts are emptied.
+        If Me._laden Then Return
+        If Me._tikkingen.Count = 0 Then
+            Me._blokken = New List(Of Werkblok)
+            _grid.ItemsSource = Me._blokken
+            Tel()
+            Return
+        End If
         Try
             ' _blokken is replaced as a whole from the raw punches. Any change to the options
             ' or to a link therefore gives a fresh list and a rebind.
