@@ -28,6 +28,10 @@ Public Class UblImportView
     Private ReadOnly _map As New TextBox With {.Watermark = "Map met de UBL-bestanden (.xml), bv. \\server\boekhouding\aankoop"}
     Private ReadOnly _melding As TextBlock = CreateTextBlock("", "Muted")
     Private ReadOnly _importeer As New Button With {.Content = "Gekozen facturen importeren"}
+    ' Number of the latest read; an older read that finishes later adds no rows.
+    Private _leesNr As Integer
+    ' True while an import runs, so the import button stays disabled.
+    Private _bezig As Boolean
 
     Public Sub New(diensten As Diensten)
         _diensten = diensten
@@ -161,12 +165,14 @@ Public Class UblImportView
         ' The import button's count and its enabled state both come from this one place.
         Dim n = _rijen.Where(Function(r) r.Kiezen).Count()
         _importeer.Content = If(n = 0, "Gekozen facturen importeren", VtF($"{n} facturen importeren"))
-        _importeer.IsEnabled = n > 0
+        _importeer.IsEnabled = n > 0 AndAlso Not _bezig
     End Sub
 
     ' Lees de map in: één rij per UBL-bestand, eerst de nieuwe, dan geordend op leverancier. Een
     ' bestand dat er al in zit is alvast gemarkeerd.
     Private Async Function LeesAsync() As Task
+        _leesNr += 1
+        Dim nr = _leesNr
         Dim map = VolledigeMap()
         ' Clear the list and disable import before the checks, so an empty or missing folder
         ' leaves no old rows that could still be imported.
@@ -192,6 +198,7 @@ Public Class UblImportView
         _melding.Text = "Inlezen…"
         Try
             Dim ubls = Await _diensten.Aankoopfacturen.UblLijstAsync(map, Nothing)
+            If nr <> _leesNr Then Exit Function
             ' False sorts before True, so new files come first, then the ones already imported.
             ' Each group is ordered by supplier and then by invoice number.
             For Each u In ubls.OrderBy(Function(x) x.IsGeimporteerd).ThenBy(Function(x) x.Leverancier).ThenBy(Function(x) x.Factuurnummer)
@@ -218,6 +225,7 @@ Public Class UblImportView
         Dim gekozen = (From r In _rijen Where r.Kiezen).ToList()
         If gekozen.Count = 0 Then Exit Function
         ' Disable the button during the loop so a second click can't start an overlapping import.
+        _bezig = True
         _importeer.IsEnabled = False
         ' Read the options once, so every invoice in this batch uses the same settings even if
         ' they are saved meanwhile.
@@ -254,6 +262,7 @@ Public Class UblImportView
                 fout += 1
             End Try
         Next
+        _bezig = False
         TelGekozen()
         _melding.Text = VtF($"{ok} geïmporteerd") & If(fout > 0, VtF($", {fout} niet (zie de opmerking op de lijn)."), ".")
     End Function
