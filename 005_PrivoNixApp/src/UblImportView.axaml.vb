@@ -263,6 +263,10 @@ Public Class UblImportView
             End Try
         Next
         _bezig = False
+        ' The status badge is drawn once per cell, so the list is bound again to show each row's
+        ' new status.
+        _grid.ItemsSource = Nothing
+        _grid.ItemsSource = _rijen
         TelGekozen()
         _melding.Text = VtF($"{ok} geïmporteerd") & If(fout > 0, VtF($", {fout} niet (zie de opmerking op de lijn)."), ".")
     End Function

@@ -100,6 +100,8 @@ Public Class UblRij : Implements ComponentModel.INotifyPropertyChanged
         End Get
         Set(value As Boolean)
             _Mislukt = value
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(Mislukt)))
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(Toestand)))
         End Set
     End Property
 
