@@ -67,8 +67,10 @@ Public Module UrenDialogen
         Dim projectStandaard As ProjectStandaard = Nothing
         AddHandler projectCombo.SelectionChanged, Async Sub(s, e)
                                                       Dim gekozen = TryCast(projectCombo.SelectedItem, ProjectKeuze)
-                                                      If gekozen Is Nothing Then Return
-                                                      projectStandaard = Await diensten.Uren.ProjectStandaardAsync(gekozen.Id)
+                                                      If gekozen Is Nothing Then projectStandaard = Nothing : Return
+                                                      Dim std = Await diensten.Uren.ProjectStandaardAsync(gekozen.Id)
+                                                      If projectCombo.SelectedItem IsNot gekozen Then Return
+                                                      projectStandaard = std
                                                       ' Clamp the project's validation to a valid index:
                                                       ' with four entries, 7 becomes 3 and -2 becomes 0.
                                                       valCombo.SelectedIndex = Math.Max(0, Math.Min(UrenRegels.Validaties.Length - 1, projectStandaard.Validatie))
