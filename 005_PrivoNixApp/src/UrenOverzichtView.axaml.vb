@@ -23,6 +23,8 @@ Public Class UrenOverzichtView
     Private _maand As Integer
     Private _data As MaandUren
     Private _medewerker As Integer
+    Private _laadNummer As Integer
+    Private _geladenNummer As Integer
     Private ReadOnly _maandTekst As TextBlock = Kaart.CreateTextBlock("", "SectionTitle")
     Private ReadOnly _filter As New ComboBox With {.MinWidth = 220}
     Private ReadOnly _zoek As New TextBox With {.Watermark = "naam zoeken…", .Width = 180}
@@ -599,10 +601,14 @@ Public Class UrenOverzichtView
     Private Async Function LaadAsync() As Task
         ' The month label changes before loading, so it already shows the new month while the
         ' data is fetched.
+        _laadNummer += 1
+        Dim nummer = _laadNummer
         _maandTekst.Text = New Date(_jaar, _maand, 1).ToString("MMMM yyyy", UrenTaal.Datumcultuur())
         _melding.Text = "Laden…"
         Try
-            _data = Await _diensten.UrenOverzicht.MaandAsync(_jaar, _maand)
+            Dim geladen = Await _diensten.UrenOverzicht.MaandAsync(_jaar, _maand)
+            If nummer <> _laadNummer Then Return
+            _data = geladen
             Dim groepen As New List(Of String) From {"Alle medewerkers"}
             groepen.AddRange(_data.Ploegen.Select(Function(p) VertaalFuncties.Vt("Ploeg ") + p.Naam))
             ' Keep the chosen group when the new month has at least that many entries,
@@ -613,8 +619,15 @@ Public Class UrenOverzichtView
             _filter.ItemsSource = groepen
             _filter.SelectedIndex = If(bewaard >= 0 AndAlso bewaard < groepen.Count, bewaard, 0)
             _melding.Text = ""
+            _geladenNummer = nummer
             Toon()
         Catch uitz As Exception
+            If nummer <> _laadNummer Then Return
+            If _data IsNot Nothing Then
+                _jaar = _data.Eerste.Year
+                _maand = _data.Eerste.Month
+                _maandTekst.Text = _data.Eerste.ToString("MMMM yyyy", UrenTaal.Datumcultuur())
+            End If
             _melding.Text = VertaalFuncties.Vt("Laden lukte niet: ") + uitz.Message
         End Try
     End Function
@@ -780,6 +793,7 @@ Public Class UrenOverzichtView
 
     Friend Async Function ExportNaarAsync(ByVal pdfPad As String) As Task
         Await LaadAsync()
+        If _geladenNummer <> _laadNummer Then Throw New InvalidOperationException(_melding.Text)
         ' Reloads first so the export uses the current _jaar/_maand. Only the first 3 shown
         ' employees are included. The HTML is also written next to the PDF under the same
         ' name, and the Excel file goes to the same name with .xlsx, without a dialog and
