@@ -147,11 +147,14 @@ Public Class UrenVerwerkenView
 
         Dispatcher.UIThread.Post(
             Async Sub()
+                Dim keuzesFout = ""
                 Try
                     _keuzes = Await _diensten.Uren.KeuzesAsync()
-                Catch
+                Catch ex As Exception
+                    keuzesFout = Vt("Looncodes laden lukte niet: ") & ex.Message & " "
                 End Try
                 Await LaadAsync()
+                _melding.Text = keuzesFout & _melding.Text
             End Sub)
     End Sub
 
@@ -436,10 +439,10 @@ Public Class UrenVerwerkenView
             r.PauzeVan = leesTijd(pauzeVan, r.PauzeVan)
             r.PauzeTot = leesTijd(pauzeTot, r.PauzeTot)
             r.Ritten = Math.Max(0, ritten.SelectedIndex)
-            r.WerkLooncode = If(TryCast(werk.SelectedItem, Looncode)?.Id, 1)
-            r.LooncodeVerlof = If(TryCast(verlof.SelectedItem, Looncode)?.Id, 0)
-            r.LooncodeZiek = If(TryCast(ziek.SelectedItem, Looncode)?.Id, 0)
-            r.LooncodeFeestdag = If(TryCast(feestdag.SelectedItem, Looncode)?.Id, 0)
+            r.WerkLooncode = If(TryCast(werk.SelectedItem, Looncode)?.Id, r.WerkLooncode)
+            r.LooncodeVerlof = If(TryCast(verlof.SelectedItem, Looncode)?.Id, r.LooncodeVerlof)
+            r.LooncodeZiek = If(TryCast(ziek.SelectedItem, Looncode)?.Id, r.LooncodeZiek)
+            r.LooncodeFeestdag = If(TryCast(feestdag.SelectedItem, Looncode)?.Id, r.LooncodeFeestdag)
             r.StandaardProject = If(TryCast(standaardProject.SelectedItem, ProjectKeuze)?.Id, "").Trim()
             r.MaxUren = If(Double.TryParse(If(nakijken.Text, "").Replace(",", "."),
                 NumberStyles.Float, CultureInfo.InvariantCulture, getal), getal, 11)
