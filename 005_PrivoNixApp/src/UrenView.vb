@@ -206,8 +206,11 @@ Public Class UrenView : Inherits UserControl
         ' later year.
         _weekTekst.Text = VtF($"Week {ISOWeek.GetWeekOfYear(_maandag)} · {_maandag:dd/MM} – {_maandag.AddDays(6):dd/MM/yyyy}")
         _melding.Text = "Laden…"
+        Dim maandag = _maandag
         Try
-            Dim stand = Await _diensten.Uren.WeekoverzichtAsync(_maandag)
+            Dim stand = Await _diensten.Uren.WeekoverzichtAsync(maandag)
+            ' A newer load for another week has started meanwhile; its result takes precedence.
+            If maandag <> _maandag Then Return
             ' List(Of T) raises no change notifications, so the grid refreshes by getting a
             ' new list through ItemsSource rather than by editing the old one.
             _rijen = stand.Select(Function(s) New WeekRij() With {.Stand = s}).ToList()
@@ -219,6 +222,7 @@ Public Class UrenView : Inherits UserControl
                 If(ontbrekend > 0, VtF($" · {ontbrekend} met ontbrekende dagen"), "") &
                 VtF($" · {stand.Where(Function(s) s.Afgesloten).Count()} afgesloten")
         Catch ex As Exception
+            If maandag <> _maandag Then Return
             _melding.Text = Vt("Laden lukte niet: ") & ex.Message
         End Try
     End Function
