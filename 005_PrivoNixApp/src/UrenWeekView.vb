@@ -24,6 +24,8 @@ Public Class UrenWeekView
 
     Private _huidig As UrenLijn
     Private ReadOnly _mag As Boolean
+    ' Telt de laadbeurten: alleen de laatste mag het scherm vullen.
+    Private _laadBeurt As Integer
 
     Private ReadOnly _wie As New ComboBox With {.MinWidth = 240}
     Private ReadOnly _weekTekst As TextBlock = Kaart.CreateTextBlock("", "SectionTitle")
@@ -321,7 +323,10 @@ Public Class UrenWeekView
         _dag.ItemsSource = Enumerable.Range(0, 7).Select(Function(i) Dagnaam(_maandag.AddDays(i))).ToList()
 
         Try
+            _laadBeurt += 1
+            Dim beurt As Integer = _laadBeurt
             Dim week = Await _diensten.Uren.WeekAsync(_medewerker, _maandag)
+            If beurt <> _laadBeurt Then Exit Function
             _week = week
             ' Duplicate looncode Ids make ToDictionary throw. That ends in the load message below.
             Dim looncodes = _keuzes.Looncodes.ToDictionary(Function(x) x.Id)
@@ -608,7 +613,13 @@ Public Class UrenWeekView
         If Await Dialoog.VraagAsync(Me, "Lijn verwijderen",
                               VtF($"De lijn van {Dagnaam(_huidig.Datum)} ({_huidig.Uren:0.##} u {_huidig.ProjectId}) verwijderen?"),
                               "Annuleren", "Verwijderen") <> 1 Then Exit Function
-        Dim fout As String = Await _diensten.Uren.VerwijderAsync(_medewerker, _huidig.Datum, _huidig.Volgnr)
+        Dim fout As String
+        Try
+            fout = Await _diensten.Uren.VerwijderAsync(_medewerker, _huidig.Datum, _huidig.Volgnr)
+        Catch ex As Exception
+            _formMelding.Text = Vt("Verwijderen lukte niet: ") & ex.Message
+            Exit Function
+        End Try
         If fout <> "" Then
             _formMelding.Text = fout
             Exit Function
@@ -640,12 +651,16 @@ Public Class UrenWeekView
         If Await Dialoog.ToonAsync(Me, "Dag kopiëren", inhoud, 380,
                                    "Annuleren", "Kopiëren") <> 1 Then Exit Function
         ' Item1 is the number of copied lines and Item2 an error text.
-        Dim resultaat = Await _diensten.Uren.KopieerDagAsync(
-            _medewerker, _maandag.AddDays(van.SelectedIndex), _maandag.AddDays(naar.SelectedIndex))
-        Await LaadAsync()
-        ' Set after LaadAsync, which overwrites _melding.
-        _melding.Text = If(resultaat.Item2 <> "", resultaat.Item2,
-                           VtF($"{resultaat.Item1} lijn(en) gekopieerd."))
+        Try
+            Dim resultaat = Await _diensten.Uren.KopieerDagAsync(
+                _medewerker, _maandag.AddDays(van.SelectedIndex), _maandag.AddDays(naar.SelectedIndex))
+            Await LaadAsync()
+            ' Set after LaadAsync, which overwrites _melding.
+            _melding.Text = If(resultaat.Item2 <> "", resultaat.Item2,
+                               VtF($"{resultaat.Item1} lijn(en) gekopieerd."))
+        Catch ex As Exception
+            _melding.Text = Vt("Kopiëren lukte niet: ") & ex.Message
+        End Try
     End Function
 
     Private Async Function AfsluitenAsync() As Task
@@ -658,7 +673,13 @@ Public Class UrenWeekView
                                   "Annuleren", "Afsluiten") <> 1 Then Exit Function
         End If
         ' The third argument is True to close the week and False to reopen it.
-        Dim fout As String = Await _diensten.Uren.AfsluitenAsync(_medewerker, _maandag, open)
+        Dim fout As String
+        Try
+            fout = Await _diensten.Uren.AfsluitenAsync(_medewerker, _maandag, open)
+        Catch ex As Exception
+            _melding.Text = Vt("Afsluiten lukte niet: ") & ex.Message
+            Exit Function
+        End Try
         If fout <> "" Then
             _melding.Text = fout
             Exit Function
