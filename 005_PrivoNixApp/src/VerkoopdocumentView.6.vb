@@ -32,13 +32,15 @@ Partial Public Class VerkoopdocumentView
       Return
     End If
 
-    If _lijnKeuzes Is Nothing Then
+    Dim keuzes = _lijnKeuzes
+    If keuzes Is Nothing Then
       Try
-        _lijnKeuzes = Await _diensten.Artikelen.LijnKeuzesAsync()
-      Catch
-        ' On failure an empty LijnKeuzes is cached, so loading is not retried until the screen is
-        ' recreated.
-        _lijnKeuzes = New LijnKeuzes
+        keuzes = Await _diensten.Artikelen.LijnKeuzesAsync()
+        _lijnKeuzes = keuzes
+      Catch ex As Exception
+        ' On failure an empty LijnKeuzes is used for this line only, so loading is retried next time.
+        Melding(Vt("Keuzes laden lukte niet: ") & ex.Message)
+        keuzes = New LijnKeuzes
       End Try
     End If
 
@@ -50,7 +52,7 @@ Partial Public Class VerkoopdocumentView
       .Diensten = _diensten, .Rijen = _lijnen.ToList, .BtwTypen = _btwTypen, .BtwCodes = _bron.BtwCodes,
       .DocBtwType = If(_bon.BtwType = BtwType.Nvt, BtwType.Hoog_Normaal, _bon.BtwType),
       .MagWijzigen = MagLijn(Aanmelding.Toegang.Bewerken), .MetLotSerie = metLotSerie,
-      .MaxOmschrijving = If(metLotSerie, 0, 255), .Keuzes = _lijnKeuzes,
+      .MaxOmschrijving = If(metLotSerie, 0, 255), .Keuzes = keuzes,
       .Aanduiden = Sub(lr) grid.ScrollIntoView(lr, Nothing)
     }).ToonAsync(Me, r)
 
@@ -117,7 +119,9 @@ Partial Public Class VerkoopdocumentView
           tekst = VtF($"Project {v.HuidigProject}") & naam & pijl
           gekoppeld = True
         End If
-      Catch
+      Catch ex As Exception
+        tekst = Vt("Project: ophalen lukte niet")
+        Melding(Vt("Gekoppeld project ophalen lukte niet: ") & ex.Message)
       End Try
     End If
     ' Vergrendeld may be Nothing; it is treated as not locked.
