@@ -30,9 +30,11 @@ Partial Public Class VerkoopdocumentView
         If Not _magBewaren Then Exit Function 'geen (vernieuwde) controle als je niets mag wijzigen
         Dim controle As BtwControle
         Try
-            ' A failing check is not reported. The screen then simply opens without the VAT card.
+            ' A failing check is only reported when it was asked for explicitly. Otherwise the screen
+            ' simply opens without the VAT card.
             controle = Await CType(_diensten.Facturen, IBtwNazicht).BtwControleAsync(_bon.Nummer, factuurBron.SoortFactuur)
-        Catch
+        Catch ex As Exception
+            If altijd Then Melding(Vt("De btw-controle lukte niet: ") & ex.Message)
             Exit Function 'geen controle beschikbaar
         End Try
         If controle Is Nothing OrElse controle.Afwijkingen.Count = 0 Then Exit Function
@@ -129,11 +131,11 @@ Partial Public Class VerkoopdocumentView
             Try
                 ' Text can be Nothing, and it is passed on as an empty string.
                 controle = Await PrivoNix.Data.Documenten.Documentnummers.ControleerAsync(_diensten.Database, reeks, If(eigenVeld.Text, ""), bedrijf)
+                If controle.Nummer = "" Then controle.Fout = "Typ een nummer."
             Catch ex As Exception
                 ' An error while checking is shown in the dialog like any invalid number.
                 controle = New NummerControle With {.Fout = ex.Message}
             End Try
-            If controle.Nummer = "" Then controle.Fout = "Typ een nummer."
             If controle.Fout <> "" Then
                 fout.Text = controle.Fout
                 fout.IsVisible = True
