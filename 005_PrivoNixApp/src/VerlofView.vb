@@ -16,6 +16,7 @@ Public Class VerlofView
     Private _jaar As Integer = Date.Today.Year
     Private _data As VerlofJaar
     Private _regels As VerwerkRegels
+    Private _laadNr As Integer
     Private ReadOnly _jaarTekst As TextBlock = Kaart.CreateTextBlock("", "SectionTitle")
     Private ReadOnly _zoek As New TextBox With {.Watermark = "naam zoeken…", .Width = 180}
     Private ReadOnly _inhoud As New ContentControl
@@ -385,6 +386,8 @@ Public Class VerlofView
     End Sub
 
     Private Async Function LaadAsync() As Task
+        _laadNr += 1
+        Dim nr As Integer = _laadNr
         _jaarTekst.Text = _jaar.ToString
         _melding.Text = "Laden…"
 
@@ -393,10 +396,13 @@ Public Class VerlofView
             ' _regels. When loading fails, the table on screen is not cleared; only the message
             ' shows the error.
             _regels = Await _diensten.UrenVerwerking.VerwerkRegelsAsync()
-            _data = Await _diensten.Verlof.VerlofJaarAsync(_jaar)
+            Dim data As VerlofJaar = Await _diensten.Verlof.VerlofJaarAsync(_jaar)
+            If nr <> _laadNr Then Return
+            _data = data
             _melding.Text = ""
             Toon()
         Catch ex As Exception
+            If nr <> _laadNr Then Return
             _melding.Text = VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message
         End Try
     End Function
