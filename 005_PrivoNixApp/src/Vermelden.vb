@@ -102,8 +102,9 @@ Public Class Vermelden
 
         Dim treffers = (From c In _collegas Where Past(c.Naam, vermelding)).ToList()
         ' An exact name already followed by a space is a finished mention and does not reopen the
-        ' list.
-        If treffers.Count = 0 OrElse treffers.Any(Function(c) c.Naam.Equals(vermelding, StringComparison.OrdinalIgnoreCase) AndAlso tekst.Length > caret AndAlso tekst(caret) = " "c) Then
+        ' list; so is a chosen name that Kies left with the caret after its space.
+        If treffers.Count = 0 OrElse treffers.Any(Function(c) c.Naam.Equals(vermelding, StringComparison.OrdinalIgnoreCase) AndAlso tekst.Length > caret AndAlso tekst(caret) = " "c) OrElse
+           _gekozen.Any(Function(c) (c.Naam & " ").Equals(vermelding, StringComparison.OrdinalIgnoreCase)) Then
             Sluit()
             Exit Sub
 
