@@ -150,20 +150,20 @@ Public Module Vertaalhaak
                     Dim tekst As String = Nothing
 
                     If m IsNot Nothing AndAlso m.TryGetValue(p, tekst) Then
+                        ' The guard keeps the stored original, so a later switch back to
+                        ' French can retranslate it.
+                        _bezig = True
+
+                        Try
+                            o.SetCurrentValue(p, tekst)
+                        Finally
+                            _bezig = False
+                        End Try
+
                         If Vertaling.IsFrans Then
                             ' Passing the Dutch original clears the old entry and retranslates it
                             ' with the current table.
                             Pas(o, p, tekst)
-                        Else
-                            ' The guard keeps the stored original, so a later switch back to
-                            ' French can retranslate it.
-                            _bezig = True
-
-                            Try
-                                o.SetCurrentValue(p, tekst)
-                            Finally
-                                _bezig = False
-                            End Try
                         End If
                     ElseIf Vertaling.IsFrans Then
                         ' Values never translated yet, such as those set while Dutch was active,
