@@ -17,7 +17,13 @@ Public Module VoorraadDialogen
     Private Function LeesGetal(t As String, ByRef d As Double) As Boolean
         ' Spaces are removed first so digit grouping such as "1 250,5" still parses under the
         ' current culture.
-        If Double.TryParse((If(t, "")).Trim.Replace(" ", ""), Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture, d) Then Return True
+        ' The current culture's reading is only taken when each digit group after a group separator
+        ' has three digits, so "2.5" under a culture that groups with "." is read as 2.5.
+        Dim s = (If(t, "")).Trim.Replace(" ", "")
+        Dim nf = Globalization.CultureInfo.CurrentCulture.NumberFormat
+        Dim groepen = s.Split({nf.NumberDecimalSeparator}, StringSplitOptions.None)(0).Split({nf.NumberGroupSeparator}, StringSplitOptions.None)
+        If groepen.Skip(1).All(Function(g) g.Length = 3) AndAlso
+           Double.TryParse(s, Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture, d) Then Return True
         ' If the current culture rejects the text, commas become dots and it is read invariantly,
         ' so "2,5" can still give 2.5.
         Return Double.TryParse((If(t, "")).Trim.Replace(",", "."), Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, d)
