@@ -356,6 +356,7 @@ Public Class VoorraadView
 
     Private Sub ILijstScherm_ToonLijst(filter As Integer, zoek As String) Implements ILijstScherm.ToonLijst
         ToonLijst(CType(filter, Voorraad.VoorraadFilter), 0)
+        _zoek.Text = zoek
     End Sub
 
     ''' <summary>
