@@ -775,7 +775,12 @@ Public Class VorderingView
            _v.Nieuw Then
             'Een nieuwe vordering krijgt meteen een concept met de indexen
             'van haar maand.
-            Await ZetHerzieningAsync(False)
+            Try
+                Await ZetHerzieningAsync(False)
+            Catch ex As Exception
+                Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Laden mislukt: ") & ex.Message, "Muted")
+                Return
+            End Try
         End If
         Bouw()
     End Function
