@@ -127,9 +127,9 @@ Partial Module WeergaveExport
                 ' gives "0.333333". Differences below that do not count as a change.
                 Return Convert.ToDouble(v, Globalization.CultureInfo.InvariantCulture).ToString("0.######", Globalization.CultureInfo.InvariantCulture)
             Case Lijsten.WeergaveSoort.Datum
-                Return If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd"), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
+                Return If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
             Case Lijsten.WeergaveSoort.DatumTijd
-                Return If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd'T'HH:mm:ss"), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
+                Return If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd'T'HH:mm:ss", Globalization.CultureInfo.InvariantCulture), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))
             Case Lijsten.WeergaveSoort.JaNee
                 Return If(Convert.ToBoolean(v, Globalization.CultureInfo.InvariantCulture), "true", "false")
             Case Else
