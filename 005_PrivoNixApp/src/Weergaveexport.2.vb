@@ -30,7 +30,8 @@ Partial Module WeergaveExport
             ' The next run is computed from the time after the export, while nu records its start.
             ' A failed run is still reported, with an empty path and zero counts.
             Await d.Exports.GedaanAsync(e.Id, If(uit?.Pad, ""), storing, e.VolgendeNa(DateTime.Now), If(uit IsNot Nothing, uit.Records, 0), If(uit IsNot Nothing, uit.Verwijderd, 0), If(uit IsNot Nothing, uit.Toestand, Nothing), nu)
-        Catch
+        Catch ex As Exception
+            storing = If(storing = "", ex.Message, storing & "; " & ex.Message)
         End Try
         Return (uit, storing)
     End Function
