@@ -48,7 +48,7 @@ Friend Class WensDetailPaneel
     Friend Function Toont(id As Integer) As Boolean
         ' Id 0 (nothing chosen) counts as shown without any detail. Any other id counts only
         ' once its detail has loaded successfully.
-        Return _id = id AndAlso (id = 0 OrElse _detail IsNot Nothing)
+        Return _id = id AndAlso (id = 0 OrElse (_detail IsNot Nothing AndAlso _detail.Wens.Id = id))
     End Function
 
     Friend Sub Toon(id As Integer)
@@ -370,7 +370,7 @@ Friend Class WensDetailPaneel
                     ' The list is refreshed before the detail is reloaded, so both show the
                     ' new reply.
                     Await _v.VernieuwAsync()
-                    Await ToonAsync(w.Id)
+                    If _id = w.Id Then Await ToonAsync(w.Id)
                 Catch ex As WensenFout
                     Meld(WensenTeksten.Uitleg(ex))
                 End Try
@@ -479,7 +479,7 @@ Friend Class WensDetailPaneel
                     .Notitie = w.Notitie, .SamenvoegenMet = w.SamengevoegdMet,
                     .Door = _v.Ik})
             Await _v.VernieuwAsync()
-            Await ToonAsync(w.Id)
+            If _id = w.Id Then Await ToonAsync(w.Id)
         Catch ex As WensenFout
             Meld(WensenTeksten.Uitleg(ex))
         End Try
