@@ -185,7 +185,7 @@ Friend Class WensenLijst
         If filtersWissen Then _bezig = True : _zoek.Text = "" : _status.SelectedIndex = 0 : _bezig = False
         ' _gekozen is set before Vul so Vul keeps this wish selected when it passes the
         ' filters. Toon is then called with id even when the filters hide it.
-        _gekozen = id : Vul() : _detail.Toon(id) : Markeer()
+        _gekozen = id : Vul() : _gekozen = id : _detail.Toon(id) : Markeer()
         Dim rand As Avalonia.Controls.Border = Nothing
         ' Only cards in the current filtered list have an entry in _randen, so a hidden wish
         ' is not scrolled to.
