@@ -12,6 +12,9 @@ Imports PrivoNix.Documenten
 Partial Public Class WerkbonBron
   Inherits DocumentBron
 
+  ' de gewone tooltip van de mailknop, terug te zetten zodra de werkbon bewaard is
+  Private _afspraakMailTip As Object
+
   ' het tabblad "Extra": drie vrije velden en hun namen
   ' is een veldnaam gewijzigd (en dus te onthouden bij het bewaren)?
 
@@ -187,7 +190,10 @@ Partial Public Class WerkbonBron
       If _afspraakMail IsNot Nothing Then
         ' The mail needs a saved, not cancelled work order.
         _afspraakMail.IsEnabled = bon.Nummer <> "" AndAlso Not bon.IsGeannuleerd
-        If bon.Nummer = "" Then ToolTip.SetTip(_afspraakMail, "Eerst bewaren: de mail gebruikt de bewaarde werkbon.")
+        Dim eerstBewaren = "Eerst bewaren: de mail gebruikt de bewaarde werkbon."
+        Dim tip = Vertaalhaak.Nederlands(_afspraakMail, ToolTip.TipProperty)
+        If Not eerstBewaren.Equals(tip) Then _afspraakMailTip = tip
+        ToolTip.SetTip(_afspraakMail, If(bon.Nummer = "", eerstBewaren, _afspraakMailTip))
       End If
       ' de techniekers, in de opgeslagen volgorde; bij een nieuwe werkbon de eigen werknemer uit de voorkeuren
       _gekozen.Clear()
