@@ -33,7 +33,8 @@ Partial Public Class WerkbonBron
         Try
             Dim fouten As String = Await Diensten.Documentacties.WerkbonVlaggenAsync(nummer, Documentopties.Lees(WerkbonBron.WerkbonOpties, "AutomaticInOrder"), Documentopties.Lees(WerkbonBron.WerkbonOpties, "AutomaticToBeExecuted"))
             meldingen &= fouten
-        Catch
+        Catch ex As Exception
+            meldingen &= Vt(" Automatische werkbonstatus zetten lukte niet: ") & ex.Message
         End Try
         Return meldingen
     End Function
