@@ -129,6 +129,8 @@ Public Module WerkbonFacturatie
             doelpaneel.Children.Add(bon)
             doelpaneel.Children.Add(projectPaneel)
             paneel.Children.Add(doelpaneel)
+        Else
+            paneel.Children.Add(factuur)
         End If
 
         Dim kopWerkbonnummer = koppen.Invoke("Werkbonnummer", _laatste.KopWerkbonnummer),
