@@ -346,8 +346,18 @@ Public Class WerkbonnenView
         If gekozen.Count = 0 Then
             ' This ignores the filter combo box and always asks for finished, uninvoiced orders,
             ' but keeps the search text and column filters.
-            Dim alles = Await _diensten.Werkbonnen.ZoekAsync(If(_zoek.Text, ""), WerkbonFilter.AfgewerktNogTeFactureren,
-                100000, CancellationToken.None, _balk.Filter)
+            Dim alles As List(Of WerkbonKort) = Nothing
+            Dim ophaalfout = ""
+            Try
+                alles = Await _diensten.Werkbonnen.ZoekAsync(If(_zoek.Text, ""), WerkbonFilter.AfgewerktNogTeFactureren,
+                    100000, CancellationToken.None, _balk.Filter)
+            Catch ex As Exception
+                ophaalfout = ex.Message
+            End Try
+            If ophaalfout <> "" Then
+                Await Dialoog.VraagAsync(Me, "Factureren lukte niet", ophaalfout, "Sluiten")
+                Return
+            End If
             If alles.Count = 0 Then
                 Await Dialoog.VraagAsync(Me, "Niets te factureren",
                     VertaalFuncties.Vt("Er zijn geen afgewerkte werkbonnen die nog gefactureerd moeten worden") &
