@@ -30,6 +30,7 @@ Public Class WerknemerView
     Private ReadOnly _bewaar As Button = New Button With {.Content = "Bewaren"}
     Private _tab As Integer
     Private _bewaard As String
+    Private _foto As Avalonia.Media.Imaging.Bitmap
 
     Public Sub New(diensten As Diensten, id As Integer)
         _diensten = diensten : _id = id
@@ -86,18 +87,20 @@ Public Class WerknemerView
         Dim indienst = _fiche.Waarden.GetValueOrDefault("in_dienst")
         If Not TypeOf indienst Is Date OrElse _id = 0 Then Return ""
         Dim sinds = CDate(indienst)
-        ' Full years: subtract one when this year's day of year has not yet reached the start
-        ' day. For a start of 15/09/2015, on 01/03/2025 this gives 2025 - 2015 - 1 = 9.
-        Dim jaar = Date.Today.Year - sinds.Year - If(Date.Today.DayOfYear < sinds.DayOfYear, 1, 0)
+        ' Full years: subtract one when this year's anniversary of the start date has not yet
+        ' come. For a start of 15/09/2015, on 01/03/2025 this gives 2025 - 2015 - 1 = 9.
+        Dim jaar = Date.Today.Year - sinds.Year - If(Date.Today < sinds.Date.AddYears(Date.Today.Year - sinds.Year), 1, 0)
         Return VtF($"in dienst sinds {sinds:dd/MM/yyyy}") & If(jaar >= 1, VtF($" ({jaar} jaar)"), "")
     End Function
 
     Private Function Foto() As Control
+        _foto?.Dispose() : _foto = Nothing
         Dim w = _fiche.Tekst("picture")
         Try
             ' A missing or unreadable photo gives a header without a photo.
             If w = "" OrElse Not System.IO.File.Exists(w) Then Return Nothing
             Dim b As New Avalonia.Media.Imaging.Bitmap(w)
+            _foto = b
             Dim kader As New Border With {.Width = 64, .Height = 64, .CornerRadius = New CornerRadius(32), .ClipToBounds = True}
             kader.Child = New Image With {.Source = b, .Stretch = Avalonia.Media.Stretch.UniformToFill}
             Return kader
