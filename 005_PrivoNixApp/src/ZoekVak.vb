@@ -208,14 +208,12 @@ Public Class ZoekVak
     Public Shared Sub StopVorige(bron As System.Threading.CancellationTokenSource)
         Dim beter = bron
         If beter IsNot Nothing Then
-            ' Cancel runs on a pool thread, so cancellation callbacks never block the UI thread.
+            ' Cancel runs at once, so the earlier search sees it at its next check.
             ' Any exception from Cancel is swallowed.
-            Task.Run(Sub()
-                         Try
-                             beter.Cancel()
-                         Catch
-                         End Try
-                     End Sub)
+            Try
+                beter.Cancel()
+            Catch
+            End Try
         End If
     End Sub
 
@@ -374,8 +372,8 @@ Public Class ZoekVak
                     totaal.AddRange(overig.Where(Function(o) Not totaal.Any(Function(t) t.GetType() Is o.GetType() AndAlso t.Id = o.Id)).ToList())
                     Toon(totaal, If(totaal.Count = 0, NietsGevonden, ""))
                     If keuze >= 0 Then _lijst.SelectedIndex = keuze
-                ElseIf totaal.Count = 0 Then
-                    _status.Text = If(zoektekst = "", "", "Niets gevonden.")
+                ElseIf totaal.Count = 0 AndAlso zoektekst <> "" Then
+                    Toon(totaal, "Niets gevonden.")
                 End If
 
             Catch ex As OperationCanceledException
