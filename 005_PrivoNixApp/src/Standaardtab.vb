@@ -104,13 +104,15 @@ Public Module Standaardtab
 #Region "Opslag ({sleutel: kop})"
 
     ''' <summary>
-    ''' Any read or parse error, or JSON null, yields an empty table.
+    ''' A missing file or JSON null yields an empty table; a read or parse error yields Nothing, so
+    ''' Bewaar does not overwrite a file it could not read.
     ''' </summary>
     Private Function Alle() As Dictionary(Of String, String)
         Try
             Dim bestand = Instellingen.ProfielBestand("standaardtabs")
             If IO.File.Exists(bestand) Then Return If(JsonSerializer.Deserialize(Of Dictionary(Of String, String))(IO.File.ReadAllText(bestand)), New Dictionary(Of String, String))
         Catch
+            Return Nothing
         End Try
         Return New Dictionary(Of String, String)
     End Function
@@ -120,12 +122,13 @@ Public Module Standaardtab
     ''' </summary>
     Private Function Lees(sleutel As String) As String
         Dim k As String = Nothing
-        Return If(Alle().TryGetValue(sleutel, k), k & "", "")
+        Return If(If(Alle(), New Dictionary(Of String, String)).TryGetValue(sleutel, k), k & "", "")
     End Function
 
     Private Sub Bewaar(sleutel As String, kop As String)
         Try
             Dim tabel = Alle()
+            If tabel Is Nothing Then Exit Sub
             If kop = "" Then tabel.Remove(sleutel) Else tabel(sleutel) = kop
             Dim bestand = Instellingen.ProfielBestand("standaardtabs")
             ' Write errors are swallowed, so the choice is then silently not saved.
