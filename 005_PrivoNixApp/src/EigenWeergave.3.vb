@@ -64,6 +64,7 @@ Partial Public Class EigenWeergave
                     New Dictionary(Of String, WeergaveScherm)())
             End If
         Catch
+            Return Nothing
         End Try
 
         Return New Dictionary(Of String, WeergaveScherm)()
@@ -88,6 +89,7 @@ Partial Public Class EigenWeergave
         scherm.Actief = naam
         Try
             Dim alle = AlleSchermen()
+            If alle Is Nothing Then Exit Try
             alle(sleutel) = scherm
             Dim p = Instellingen.ProfielBestand("weergaven")
             Directory.CreateDirectory(Path.GetDirectoryName(p))
@@ -100,7 +102,7 @@ Partial Public Class EigenWeergave
 
     Private Shared Function LeesScherm(sleutel As String) As WeergaveScherm
         Dim scherm As WeergaveScherm = Nothing
-        If Not AlleSchermen().TryGetValue(sleutel, scherm) OrElse scherm Is Nothing Then scherm = New WeergaveScherm()
+        If Not If(AlleSchermen(), New Dictionary(Of String, WeergaveScherm)()).TryGetValue(sleutel, scherm) OrElse scherm Is Nothing Then scherm = New WeergaveScherm()
         If scherm.Weergaven Is Nothing Then scherm.Weergaven = New List(Of WeergaveInstelling)()
         scherm.Weergaven.RemoveAll(Function(w) w Is Nothing OrElse String.IsNullOrWhiteSpace(w.Naam))
         Return scherm
@@ -110,6 +112,7 @@ Partial Public Class EigenWeergave
 
         Try
             Dim alle = AlleSchermen()
+            If alle Is Nothing Then Exit Sub
             alle(_sleutel) = _scherm
             Dim p = Instellingen.ProfielBestand("weergaven")
             Directory.CreateDirectory(Path.GetDirectoryName(p))
