@@ -264,21 +264,24 @@ Public NotInheritable Class OutlookMails
 
     Private Shared Function Alle() As Dictionary(Of String, Koppeling)
         Try
-            ' A missing or unreadable file gives an empty set of links, keyed by ticket id.
+            ' A missing file gives an empty set of links, keyed by ticket id; an unreadable one gives
+            ' Nothing, so Koppel does not overwrite it.
             If IO.File.Exists(Bestand) Then Return JsonSerializer.Deserialize(Of Dictionary(Of String, Koppeling))(IO.File.ReadAllText(Bestand))
         Catch
+            Return Nothing
         End Try
         Return New Dictionary(Of String, Koppeling)
     End Function
 
     Public Shared Function KoppelingVan(ticketId As String) As Koppeling
         Dim k As Koppeling = Nothing
-        If Not Alle().TryGetValue(ticketId, k) Then Return Nothing
+        If Not If(Alle(), New Dictionary(Of String, Koppeling)).TryGetValue(ticketId, k) Then Return Nothing
         Return k
     End Function
 
     Public Shared Sub Koppel(ticketId As String, k As Koppeling)
         Dim alles = Alle()
+        If alles Is Nothing Then Exit Sub
         ' An existing link for the ticket is replaced, and the whole file is rewritten.
         alles(ticketId) = k
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Bestand))
