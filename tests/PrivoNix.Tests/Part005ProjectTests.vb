@@ -1,3 +1,7 @@
+Imports Avalonia.Controls
+Imports Avalonia.Headless.XUnit
+Imports Avalonia.Interactivity
+Imports Avalonia.LogicalTree
 Imports Dapper
 Imports PrivoNix.App
 Imports PrivoNix.Data.Documenten
@@ -81,6 +85,48 @@ Public Class Part005ProjectTests
         Assert.Equal(450, p.Verkoop, 2)
         Assert.Equal(-750, p.VerwachteMarge, 2)
         Assert.Equal("Verlieslatend", p.Gezondheid)
+    End Function
+
+    ''' <summary>Kosten ingeven (ProjectFicheView): with one line in the list and a typed line whose quantity is not a
+    ''' number, Doorboeken keeps the dialog open with the message, and nothing is booked yet.</summary>
+    <AvaloniaFact>
+    Public Async Function EenGetypteLijnDieNietKloptHoudtHetDoorboekenTegen() As Task
+        Dim d = Await Part005BeheerTests.DienstenAsync()
+        Dim project = Await ProjectAsync(Await KlantAsync("Klant Kosten"))
+        Dim laag As New Grid With {.IsVisible = False}
+        Dim venster As New Window
+        Dim namen As New NameScope
+        NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim scherm As New Border
+        Dim basis As New Grid
+        basis.Children.Add(scherm)
+        basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Dim knop = Function(tekst As String) laag.GetLogicalDescendants().OfType(Of Button)().FirstOrDefault(Function(b) tekst.Equals(b.Content))
+        Dim taak = KostenIngeven.ToonAsync(scherm, d, project)
+        For wacht = 1 To 200
+            If knop("Lijn toevoegen") IsNot Nothing OrElse taak.IsCompleted Then Exit For
+            Await Task.Delay(25)
+        Next
+        Dim vakken = laag.GetLogicalDescendants().OfType(Of TextBox)().ToList()
+        Dim i = vakken.FindIndex(Function(t) t.Watermark = "Omschrijving")
+        ' Omschrijving, aantal, eenheid, kost: in this order on the second row.
+        vakken(i).Text = "Kabel" : vakken(i + 1).Text = "2" : vakken(i + 3).Text = "10"
+        knop("Lijn toevoegen").RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        vakken(i).Text = "Buis" : vakken(i + 1).Text = "twee"
+        knop("Doorboeken naar het project").RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        For wacht = 1 To 40
+            If taak.IsCompleted Then Exit For
+            Await Task.Delay(25)
+        Next
+        Assert.False(taak.IsCompleted)
+        Assert.Contains(laag.GetLogicalDescendants().OfType(Of TextBlock)(), Function(t) t.Text = "Vul een aantal in.")
+        Assert.Equal("Buis", vakken(i).Text)
+        Assert.Equal(0, (Await New SqlProjecten(StandIn.Database()).HaalAsync(project)).Kort.Kost, 2)
+        knop("Annuleren").RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        Assert.Equal((0, ""), Await taak)
     End Function
 
     <Fact>
