@@ -77,8 +77,11 @@ Public Class OfferteRij
         ElseIf ruw.Contains(",") AndAlso ruw.Contains(".") Then
             ruw = ruw.Replace(".", "")
         End If
+        ' Where the culture groups thousands with ".", text such as "1.250" is read as 1250.
+        If Not ruw.Contains(",") AndAlso Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator = "." AndAlso
+            Text.RegularExpressions.Regex.IsMatch(ruw, "^[+-]?[1-9]\d{0,2}(\.\d{3})+$") Then ruw = ruw.Replace(".", "")
         ' Invariant culture with Float style accepts a sign, an exponent and only "." as the
-        ' decimal point, so the result does not depend on the user's culture.
+        ' decimal point, so the parse itself does not depend on the user's culture.
         Return Double.TryParse(ruw.Replace(",", "."),
         Globalization.NumberStyles.Float,
         Globalization.CultureInfo.InvariantCulture,
