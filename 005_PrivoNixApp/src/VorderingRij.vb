@@ -111,8 +111,9 @@ Public Class VorderingRij
         Set(ByVal t As String)
             Dim d As Double
 
-            ' Unreadable input is dropped: the stored value is kept and no event is raised.
-            If Not Lijn.IsPost OrElse Not Fichevelden.LeesGetal(t, d) Then Return
+            ' Unreadable input, or the shown text committed unchanged ("1.250" is 1250, not 1,25), is
+            ' dropped: the stored value is kept and no event is raised.
+            If Not Lijn.IsPost OrElse t = Nu OrElse Not Fichevelden.LeesGetal(t, d) Then Return
 
             Lijn.Nu = d
             Meld()
@@ -128,7 +129,7 @@ Public Class VorderingRij
         Set(ByVal t As String)
             Dim d As Double
 
-            If Not Lijn.IsPost OrElse Not Fichevelden.LeesGetal(t, d) Then Return
+            If Not Lijn.IsPost OrElse t = Cumul OrElse Not Fichevelden.LeesGetal(t, d) Then Return
 
             Lijn.ZetUitgevoerd(d)
             Meld()
