@@ -124,6 +124,29 @@ Public Class Part005OfferteTests
     End Function
 
     <Fact>
+    Public Sub EenAantalMetDuizendtalpuntBlijftBijOngewijzigdeCel()
+        ' In Dutch the grid shows 1250 as "1.250"; committing that cell text unchanged keeps 1250.
+        Dim cultuur = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("nl-BE")
+        Try
+            Dim rij As New OfferteRij(New OfferteLijn With {.Titel = "P", .Aantal = 1250})
+            Assert.Equal("1.250", rij.Aantal)
+            rij.Aantal = rij.Aantal
+            Assert.Equal(1250.0, rij.Lijn.Aantal)
+            Dim middel As New MiddelRij(New ElementMiddel With {.Aantal = 1250}, Nothing)
+            middel.Aantal = middel.Aantal
+            Assert.Equal(1250.0, middel.Middel.Aantal.GetValueOrDefault())
+            ' A single dot with other than three digits after it, or a leading 0, stays decimal.
+            rij.Aantal = "1.5"
+            Assert.Equal(1.5, rij.Lijn.Aantal)
+            rij.Aantal = "0.125"
+            Assert.Equal(0.125, rij.Lijn.Aantal)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = cultuur
+        End Try
+    End Sub
+
+    <Fact>
     Public Async Function EenOfferteBewarenEnHeropenen() As Task
         Dim offertes As New SqlOffertes(StandIn.Database())
         Dim id = Await offertes.NieuwAsync(Await KlantAsync("Offerteklant"), "Renovatie badkamer", New NieuweOfferteOpties)

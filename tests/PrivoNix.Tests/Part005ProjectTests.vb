@@ -209,6 +209,17 @@ VALUES (@offerte, 1, N'1.1', N'P', N'Metselwerk', N'm2', 100, 25, 2500, 1, 0), (
     End Function
 
     <Fact>
+    Public Sub EenVorderingsaantalMetDuizendtalpuntBlijftBijOngewijzigdeCel()
+        ' The claim grid shows 1250 as "1.250"; committing those cells unchanged keeps 1250.
+        Dim rij As New VorderingRij(New VorderingLijn With {.Titel = "P", .Hoeveelheid = 2000, .Nu = 1250})
+        Assert.Equal("1.250", rij.Nu)
+        rij.Nu = rij.Nu
+        Assert.Equal(1250.0, rij.Lijn.Nu)
+        rij.Cumul = rij.Cumul
+        Assert.Equal(1250.0, rij.Lijn.Uitgevoerd)
+    End Sub
+
+    <Fact>
     Public Async Function EenOnderhoudscontractWordtPerPeriodeGefactureerd() As Task
         Dim onderhoud As New SqlOnderhoud(StandIn.Database())
         Dim contract = Await ContractAsync(onderhoud, "Klant Onderhoud", False)
