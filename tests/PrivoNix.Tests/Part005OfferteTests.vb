@@ -185,4 +185,27 @@ Public Class Part005OfferteTests
         Assert.Equal(6 * 160 + 2 * 50, totalen.Kost, 4)
     End Function
 
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function LopendInDeUitkomstringToontDeLopendeOffertes() As Task
+        ' Overzicht › Uitkomst (12 maanden): a click on "Lopend" opens the list with the filter of the open quotes.
+        Dim scherm As New OffertesView(Await Part005BeheerTests.DienstenAsync())
+        Dim venster As New Avalonia.Controls.Window With {.Content = scherm}
+        venster.Show()
+        Dim alles = Function() Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm)
+        Dim lopend As Avalonia.Controls.Grid = Nothing
+        For wacht = 1 To 200
+            ' The ring's legend row: a clickable grid holding the label "Lopend".
+            lopend = alles().OfType(Of Avalonia.Controls.TextBlock)().Where(Function(t) t.Text = "Lopend").
+                Select(Function(t) TryCast(t.Parent, Avalonia.Controls.Grid)).FirstOrDefault(Function(g) g IsNot Nothing AndAlso g.Background IsNot Nothing)
+            If lopend IsNot Nothing Then Exit For
+            Await Task.Delay(50)
+        Next
+        Dim filter = alles().OfType(Of Avalonia.Controls.ComboBox)().First(Function(c) TypeOf c.ItemsSource Is String() AndAlso CType(c.ItemsSource, String()).Contains("Alle offertes"))
+        filter.SelectedIndex = 2
+        lopend.RaiseEvent(New Avalonia.Input.PointerPressedEventArgs(lopend, New Avalonia.Input.Pointer(Avalonia.Input.Pointer.GetNextFreeId(), Avalonia.Input.PointerType.Mouse, True),
+            venster, New Avalonia.Point(1, 1), 0UL, New Avalonia.Input.PointerPointProperties(Avalonia.Input.RawInputModifiers.None, Avalonia.Input.PointerUpdateKind.LeftButtonPressed),
+            Avalonia.Input.KeyModifiers.None))
+        Assert.Equal(CInt(OffertesFilter.Lopend), filter.SelectedIndex)
+    End Function
+
 End Class
