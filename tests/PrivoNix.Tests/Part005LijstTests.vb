@@ -168,4 +168,74 @@ Public Class Part005LijstTests
         Assert.Equal(3, rijen.Count)
     End Function
 
+    ''' <summary>Relations whose postcode lookups wait until the test answers them, one per postcode.</summary>
+    Private Class TraagPostcodes
+        Implements IRelaties
+        Public ReadOnly Vragen As New Dictionary(Of String, TaskCompletionSource(Of List(Of PostcodeGemeente)))
+        Public Function PostcodesAsync(land As Integer, postcode As String, gemeente As String) As Task(Of List(Of PostcodeGemeente)) Implements IRelaties.PostcodesAsync
+            Vragen(postcode) = New TaskCompletionSource(Of List(Of PostcodeGemeente))
+            Return Vragen(postcode).Task
+        End Function
+        Public Function ZoekAsync(tekst As String, filter As RelatieFilter, inclusiefArchief As Boolean, maximum As Integer, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of RelatieKort)) Implements IRelaties.ZoekAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function MetBtwAsync(btw As String) As Task(Of List(Of RelatieKort)) Implements IRelaties.MetBtwAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function MetTelefoonAsync(nummer As String) As Task(Of List(Of Beller)) Implements IRelaties.MetTelefoonAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function KeuzelijstenAsync() As Task(Of RelatieKeuzelijsten) Implements IRelaties.KeuzelijstenAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function NieuwAsync() As Task(Of RelatieFiche) Implements IRelaties.NieuwAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function HaalAsync(id As Integer) As Task(Of RelatieFiche) Implements IRelaties.HaalAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function VolgendNummerAsync(leverancier As Boolean) As Task(Of String) Implements IRelaties.VolgendNummerAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function BewaarAsync(fiche As RelatieFiche) As Task(Of BewaarResultaat) Implements IRelaties.BewaarAsync
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function EenVerbeterdePostcodeKrijgtDeGemeenteVanDeNieuwePostcode() As Task
+        ' 9000 is typed and quickly corrected to 9030; the lookup of 9000 answers last.
+        Dim postcode As New Avalonia.Controls.TextBox With {.Name = "TxtPostcode"}
+        Dim gemeente As New Avalonia.Controls.AutoCompleteBox With {.Name = "TxtGemeente"}
+        Dim land As New Avalonia.Controls.ComboBox With {.Name = "CmbLand", .ItemsSource = {New Keuze With {.Waarde = 1, .Tekst = "België", .Code = "BE"}}, .SelectedIndex = 0}
+        Dim scherm As New Avalonia.Controls.StackPanel
+        Dim namen As New Avalonia.Controls.NameScope
+        Avalonia.Controls.NameScope.SetNameScope(scherm, namen)
+        For Each c As Avalonia.Controls.Control In {postcode, gemeente, land}
+            scherm.Children.Add(c) : namen.Register(c.Name, c)
+        Next
+        Call New Avalonia.Controls.Window With {.Content = scherm}.Show()
+        ' The screen is idle before the typing starts: the municipality box has its template and has taken over its
+        ' inner text box's (empty) text.
+        Avalonia.Threading.Dispatcher.UIThread.RunJobs()
+        Dim relaties As New TraagPostcodes
+        PostcodeKoppeling.Koppel(relaties, scherm)
+        postcode.Focus()
+        postcode.Text = "9000"
+        Await Task.Delay(50)
+        postcode.Text = "9030"
+        Await Task.Delay(50)
+        relaties.Vragen("9030").SetResult(New List(Of PostcodeGemeente) From {New PostcodeGemeente With {.Postcode = "9030", .Gemeente = "Mariakerke"}})
+        For wacht = 1 To 40
+            If gemeente.Text <> "" Then Exit For
+            Await Task.Delay(50)
+        Next
+        relaties.Vragen("9000").SetResult(New List(Of PostcodeGemeente) From {New PostcodeGemeente With {.Postcode = "9000", .Gemeente = "Gent"}})
+        For wacht = 1 To 20
+            If gemeente.Text <> "Mariakerke" Then Exit For
+            Await Task.Delay(50)
+        Next
+        Assert.Equal("Mariakerke", gemeente.Text)
+    End Function
+
 End Class
