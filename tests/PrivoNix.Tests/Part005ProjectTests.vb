@@ -9,6 +9,7 @@ Imports PrivoNix.Data.Onderhoud
 Imports PrivoNix.Data.Personeel
 Imports PrivoNix.Data.Projecten
 Imports PrivoNix.Data.Uren
+Imports PrivoNix.Documenten
 Imports PrivoNix.Onderhoud
 Imports PrivoNix.Projecten
 Imports PrivoNix.Uren
@@ -266,6 +267,51 @@ VALUES (@offerte, 1, N'1.1', N'P', N'Metselwerk', N'm2', 100, 25, 2500, 1, 0), (
 
         Assert.Equal((New Date(2040, 4, 1), 270.0), (res.Facturen.Single().Item2, res.Facturen.Single().Item4))
         Assert.Equal(270, Await FactuurExclAsync(res.Facturen.Single().Item3), 2)
+    End Function
+
+    ''' <summary>Two plan lines with the same text (as "+ Lijn" makes after a removal): the later one, edited and chosen, is
+    ''' the one "Factuur maken…" offers after the save, with its own amount.</summary>
+    <AvaloniaFact>
+    Public Async Function DeGekozenVanTweeGelijkePlanlijnenWordtGefactureerd() As Task
+        Dim project = Await ProjectAsync(Await KlantAsync("Klant Deelfactuur"))
+        Dim facturen As New SqlFacturen(StandIn.Database())
+        Dim plan = Await facturen.FacturenplanAsync(project)
+        plan.Lijnen = New List(Of Planlijn) From {New Planlijn With {.Omschrijving = "Deelfactuur 2", .Datum = Date.Today, .Bedrag = 100},
+                                                  New Planlijn With {.Omschrijving = "Deelfactuur 2", .Datum = Date.Today, .Bedrag = 200}}
+        Assert.Equal("", Await facturen.BewaarFacturenplanAsync(plan))
+
+        Dim paneel As New ProjectFacturatiePaneel(Await Part005BeheerTests.DienstenAsync(), project)
+        Dim laag As New Grid With {.IsVisible = False}
+        Dim venster As New Window
+        Dim namen As New NameScope
+        NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim basis As New Grid
+        basis.Children.Add(paneel)
+        basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Dim tabel As DataGrid = Nothing
+        For wacht = 1 To 200
+            tabel = paneel.GetLogicalDescendants().OfType(Of DataGrid)().FirstOrDefault()
+            If tabel IsNot Nothing Then Exit For
+            Await Task.Delay(50)
+        Next
+        ' The second line gets 250 and is chosen; then Factuur maken… (which saves first).
+        Dim rijen = tabel.ItemsSource.Cast(Of Object)().ToList()
+        rijen(1).BedragTekst = "250"
+        tabel.SelectedIndex = 1
+        paneel.GetLogicalDescendants().OfType(Of Button)().First(Function(b) "Factuur maken…".Equals(b.Content)) _
+            .RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        Dim vraag As TextBlock = Nothing
+        For wacht = 1 To 200
+            vraag = laag.GetLogicalDescendants().OfType(Of TextBlock)().FirstOrDefault(Function(t) If(t.Text, "").StartsWith("Er komt een factuur"))
+            If vraag IsNot Nothing Then Exit For
+            Await Task.Delay(50)
+        Next
+        Assert.Contains(Fmt.Prijs(250), vraag.Text)
+        laag.GetLogicalDescendants().OfType(Of Button)().First(Function(b) "Annuleren".Equals(b.Content)) _
+            .RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
     End Function
 
 End Class
