@@ -27,6 +27,7 @@ Public Class GoedkeuringView
     Private _lijst As New List(Of Aankoop.Goedkeurder)
     Private _instellingen As New Aankoop.GoedkeurInstellingen
     Private _klaar As List(Of Aankoop.Herinnering)
+    Private _laadNummer As Integer
 
     Public Sub New(diensten As Diensten)
         _frequentie = New ComboBox With {.ItemsSource = {"Geen herinneringen", "Dagelijks (werkdagen)", "Wekelijks"}, .MinWidth = 200}
@@ -203,8 +204,13 @@ Public Class GoedkeuringView
     Private Async Function LaadHerinneringenAsync() As Task
         ' Old rows are cleared before the await, so the list stays empty until the new
         ' reminders arrive.
+        _laadNummer += 1
+        Dim nummer As Integer = _laadNummer
         _herinneringen.Children.Clear()
-        _klaar = Await _diensten.Aankoopfacturen.HerinneringenAsync()
+        Dim klaar = Await _diensten.Aankoopfacturen.HerinneringenAsync()
+        ' A newer load has started meanwhile; only that one fills the list.
+        If nummer <> _laadNummer Then Return
+        _klaar = klaar
         If _klaar.Count = 0 Then
             _herinneringen.Children.Add(Kaart.CreateTextBlock("Niemand heeft recente facturen die op hem wachten.", "Muted"))
             Return
