@@ -655,10 +655,15 @@ Public Class ScannenView
         ' bestemmingen(0) always exists because regels holds at least one line. Both prefixes are
         ' 8 characters long, so Substring(8) yields the number: "project|P1" gives "P1".
         If Not gemengd AndAlso bestemmingen(0).StartsWith("project|") Then
-            If Await KiesProjectAsync(bestemmingen(0).Substring(8)) Then
-                ' 2 is DoelRetour and 0 is DoelProject, the same rule as a scanned PR@ barcode.
-                If _doel.SelectedIndex <> 2 Then _doel.SelectedIndex = 0
-            End If
+            Try
+                If Await KiesProjectAsync(bestemmingen(0).Substring(8)) Then
+                    ' 2 is DoelRetour and 0 is DoelProject, the same rule as a scanned PR@ barcode.
+                    If _doel.SelectedIndex <> 2 Then _doel.SelectedIndex = 0
+                End If
+            Catch ex As Exception
+                _melding.Text = VertaalFuncties.Vt("Opzoeken lukte niet: ") & ex.Message
+                Return
+            End Try
         ElseIf Not gemengd AndAlso bestemmingen(0).StartsWith("werkbon|") Then
             _doel.SelectedIndex = 1
             _werkbon.Text = bestemmingen(0).Substring(8)
