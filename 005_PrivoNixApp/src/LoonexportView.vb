@@ -16,6 +16,7 @@ Public Class LoonexportView
     Private _maand As Integer
     Private _profiel As LoonProfiel
     Private _data As LoonMaand
+    Private _laadNummer As Integer
     Private ReadOnly _maandTekst As TextBlock
     Private ReadOnly _inhoud As ContentControl
     Private ReadOnly _melding As TextBlock
@@ -108,14 +109,23 @@ Public Class LoonexportView
     End Function
 
     Private Async Function LaadAsync() As Task
+        _laadNummer += 1
+        Dim nummer = _laadNummer
         _maandTekst.Text = New Date(_jaar, _maand, 1).ToString("MMMM yyyy", UrenTaal.Datumcultuur)
         _melding.Text = "Laden…"
         Try
             _profiel = Await _diensten.LoonExport.LoonProfielAsync()
-            _data = Await _diensten.LoonExport.LoonMaandAsync(_jaar, _maand, _profiel)
+            Dim geladen = Await _diensten.LoonExport.LoonMaandAsync(_jaar, _maand, _profiel)
+            If nummer <> _laadNummer Then Return
+            _data = geladen
             _melding.Text = ""
             Toon()
         Catch ex As Exception
+            If nummer <> _laadNummer Then Return
+            If _data IsNot Nothing Then
+                _jaar = _data.Jaar : _maand = _data.Maand
+                _maandTekst.Text = New Date(_jaar, _maand, 1).ToString("MMMM yyyy", UrenTaal.Datumcultuur)
+            End If
             _melding.Text = VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message
         End Try
     End Function
