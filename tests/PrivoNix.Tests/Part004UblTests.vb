@@ -6,7 +6,7 @@ Imports PrivoNix.Data.Aankoop
 ''' <summary>UblAankoopImport (through SqlAankoopfacturen) reading UBL purchase invoices written here (issue 4).</summary>
 Public Class Part004UblTests
 
-    Private Shared Function Ubl(soort As String, nummer As String, btw As String, Optional totalen As Boolean = True) As String
+    Friend Shared Function Ubl(soort As String, nummer As String, btw As String, Optional totalen As Boolean = True) As String
         Dim lijn = If(soort = "Invoice", "InvoiceLine", "CreditNoteLine")
         Dim aantal = If(soort = "Invoice", "InvoicedQuantity", "CreditedQuantity")
         Return $"<?xml version=""1.0"" encoding=""UTF-8""?>

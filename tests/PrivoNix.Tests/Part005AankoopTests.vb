@@ -160,6 +160,37 @@ Public Class Part005AankoopTests
         Assert.Contains(">968.00<", Text.Encoding.UTF8.GetString(bestand.Inhoud))
     End Function
 
+    ''' <summary>UblImportView: reading the folder twice in a row (Inlezen clicked again before the first read is done) lists each file once (issue 42).</summary>
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function TweeKeerInlezenToontElkBestandEenKeer() As Task
+        Dim map = IO.Path.Combine(IO.Path.GetTempPath(), "proef-ubl-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(map)
+        IO.File.WriteAllText(IO.Path.Combine(map, "factuur.xml"), Part004UblTests.Ubl("Invoice", "F1", "0" & (100000000 + Random.Shared.Next(800000000)).ToString()))
+        Dim bewaard = PrivoNix.App.TaltenixGebruikersinstellingen.LeesTekst("PurchaseSettings.xml", "FPurchasesImportUBL", "UBLDirectory", "UserSettings")
+        Dim scherm As New PrivoNix.App.UblImportView(Await Part005BeheerTests.DienstenAsync())
+        Dim venster As New Avalonia.Controls.Window With {.Content = scherm}
+        venster.Show()
+        Try
+            Dim knoppen = Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm).OfType(Of Avalonia.Controls.Button)().ToList()
+            Dim inlezen = knoppen.First(Function(b) "Inlezen".Equals(b.Content))
+            Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm).OfType(Of Avalonia.Controls.TextBox)().First().Text = map
+            Dim grid = Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm).OfType(Of Avalonia.Controls.DataGrid)().Single()
+            Dim rijen = CType(grid.ItemsSource, ICollection(Of PrivoNix.App.UblRij))
+
+            inlezen.RaiseEvent(New Avalonia.Interactivity.RoutedEventArgs(Avalonia.Controls.Button.ClickEvent))
+            inlezen.RaiseEvent(New Avalonia.Interactivity.RoutedEventArgs(Avalonia.Controls.Button.ClickEvent))
+            For wacht = 1 To 100
+                Await Task.Delay(50)
+                If rijen.Count > 0 AndAlso wacht > 20 Then Exit For
+            Next
+
+            Assert.Equal(1, rijen.Count)
+        Finally
+            venster.Close()
+            PrivoNix.App.TaltenixGebruikersinstellingen.ZetTekst("PurchaseSettings.xml", "FPurchasesImportUBL", "UBLDirectory", If(bewaard, ""), "UserSettings")
+        End Try
+    End Function
+
     <Fact>
     Public Sub HetVolgendeJournaalnummerHoudtDeVoorloopnullen()
         Assert.Equal("0042/2025", Journaalnummer.Volgende("0041/2025"))

@@ -125,4 +125,34 @@ Public Class Part005UrenTests
         Assert.True(blok.Kiezen)
     End Sub
 
+    ''' <summary>TikkingImportView: a second file without punches empties the lines of the first, so they can no longer be booked (issue 42).</summary>
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function EenTweedeBestandZonderTikkingenMaaktDeLijnenLeeg() As Task
+        Dim naam = $"Tikker {Guid.NewGuid():N}".Substring(0, 16)
+        Dim mw = Await WerknemerAsync(naam)
+        Dim project = Await ProjectAsync()
+        Dim dag = MaandagIn(2034)
+        Dim pad = IO.Path.Combine(IO.Path.GetTempPath(), $"tikkingen-{Guid.NewGuid():N}.csv")
+        IO.File.WriteAllLines(pad, {
+            "Werknemer;MedewerkerId;Tijdstip;Project",
+            $"{naam};{mw};{dag:dd/MM/yyyy} 07:52;{project}",
+            $"{naam};{mw};{dag:dd/MM/yyyy} 16:07;{project}"})
+        Dim leeg = IO.Path.Combine(IO.Path.GetTempPath(), $"tikkingen-{Guid.NewGuid():N}.csv")
+        IO.File.WriteAllLines(leeg, {"Werknemer;MedewerkerId;Tijdstip;Project"})
+        ' Not shown: the grid's rows are not drawn, only its ItemsSource is read.
+        Dim scherm As New PrivoNix.App.TikkingImportView(Await Part005BeheerTests.DienstenAsync())
+        Dim pauze = Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm).OfType(Of Avalonia.Controls.TextBox)().First(Function(t) t.Width = 60)
+        For wacht = 1 To 200
+            If pauze.Text <> "" Then Exit For
+            Await Task.Delay(50)
+        Next
+        Dim grid = Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm).OfType(Of Avalonia.Controls.DataGrid)().Single()
+
+        Await scherm.LeesAsync(pad)
+        Assert.NotEmpty(CType(grid.ItemsSource, IEnumerable(Of Werkblok)))
+        Await scherm.LeesAsync(leeg)
+
+        Assert.Empty(CType(grid.ItemsSource, IEnumerable(Of Werkblok)))
+    End Function
+
 End Class
