@@ -18,6 +18,7 @@ Public Class IndexenView
     Private ReadOnly _diensten As Diensten
     Private ReadOnly _terugNaar As Control
     Private _jaar As Integer = Date.Today.Year
+    Private _laadNr As Integer
     Private ReadOnly _rijen As New List(Of IndexRij)
     Private ReadOnly _reeksRijen As New List(Of ReeksRij)
     Private ReadOnly _grid As New DataGrid With {
@@ -249,9 +250,13 @@ Public Class IndexenView
         If _gewijzigd AndAlso Not Await BewaarAsync() Then Exit Function
         _jaar = jaar
         _jaarTekst.Text = jaar.ToString()
+        _laadNr += 1
+        Dim nr As Integer = _laadNr
         Dim reeks = GekozenReeks
         If reeks Is Nothing Then
             Dim tabel = Await _diensten.Vorderingen.IndexenAsync(jaar, jaar)
+            ' A newer load (another year or series) has started meanwhile; its rows take precedence.
+            If nr <> _laadNr Then Exit Function
             _rijen.Clear()
             ' Always 12 rows. Months without stored values get an empty row so they can be filled
             ' in.
@@ -268,6 +273,7 @@ Public Class IndexenView
             _grid.ItemsSource = _rijen
         Else
             Dim stand = Await _diensten.Vorderingen.ReeksWaardenAsync(reeks.Code, jaar, jaar)
+            If nr <> _laadNr Then Exit Function
             _reeksRijen.Clear()
             For m = 1 To 12
                 Dim gevonden = stand.FirstOrDefault(Function(g) g.Maand = m)
