@@ -14,7 +14,7 @@ Public Module VoorraadDialogen
         Return p
     End Function
 
-    Private Function LeesGetal(t As String, ByRef d As Double) As Boolean
+    Friend Function LeesGetal(t As String, ByRef d As Double) As Boolean
         ' Spaces are removed first so digit grouping such as "1 250,5" still parses under the
         ' current culture.
         ' The current culture's reading is only taken when each digit group after a group separator

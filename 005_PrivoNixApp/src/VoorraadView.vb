@@ -735,7 +735,7 @@ Public Class VoorraadView
             Dim geteld As Double
             ' The first value that is not a number stops everything. Nothing is booked until every
             ' filled-in count parses.
-            If Not Double.TryParse(rij.GeteldTekst.Trim(), System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.CurrentCulture, geteld) Then
+            If Not VoorraadDialogen.LeesGetal(rij.GeteldTekst, geteld) Then
                 fout = VertaalFuncties.VtF($"'{rij.GeteldTekst}' bij {rij.Code} is geen getal.")
                 Exit For
             End If
