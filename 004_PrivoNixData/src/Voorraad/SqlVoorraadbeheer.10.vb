@@ -114,7 +114,13 @@ WHERE s.art_id = @ArtId AND s.art_type = @ArtType",
     ''' <summary>Het getypte aantal van een rij (huidige cultuur), 0 als het leeg of onleesbaar is.</summary>
     Private Shared Function GetyptAantal(rij As BestelvoorstelRij) As Double
       Dim aantal As Double
-      Return If(Double.TryParse(If(rij.AantalTekst, "").Trim, Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture, aantal), aantal, 0)
+      Dim s = If(rij.AantalTekst, "").Trim
+      Dim nf = Globalization.CultureInfo.CurrentCulture.NumberFormat
+      ' A group separator not followed by three digits is a decimal mark: "2.5" under a culture that
+      ' groups with "." is 2.5, not 25.
+      If s.Split({nf.NumberDecimalSeparator}, StringSplitOptions.None)(0).Split({nf.NumberGroupSeparator}, StringSplitOptions.None).Skip(1).Any(Function(g) g.Length <> 3) Then _
+        s = s.Replace(nf.NumberGroupSeparator, nf.NumberDecimalSeparator)
+      Return If(Double.TryParse(s, Globalization.NumberStyles.Number, Globalization.CultureInfo.CurrentCulture, aantal), aantal, 0)
     End Function
 #End Region
   End Class
