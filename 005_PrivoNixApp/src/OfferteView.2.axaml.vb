@@ -170,11 +170,11 @@ Partial Public Class OfferteView
                         .Padding = New Thickness(4, 2)}
                     AddHandler vak.LostFocus, Sub(o, e)
                         Dim waarde As Double
-                        ' Input that does not parse as a number (current culture) is silently
-                        ' ignored and nothing is redrawn. On success the setter writes to the line
-                        ' through the row, which recalculates it and rebuilds the whole panel, so
-                        ' this text box is replaced.
-                        If Double.TryParse(vak.Text, waarde) Then rij.ZetComponent(Sub(l) s(l, waarde))
+                        ' Empty input or input that does not parse as a number is silently
+                        ' ignored and nothing is redrawn; "2.5" reads as 2.5, as "2,5" does. On
+                        ' success the setter writes to the line through the row, which recalculates
+                        ' it and rebuilds the whole panel, so this text box is replaced.
+                        If If(vak.Text, "").Trim <> "" AndAlso OfferteRij.LeesGetal(vak.Text, waarde) Then rij.ZetComponent(Sub(l) s(l, waarde))
                     End Sub
                     v = vak
                 Else
