@@ -490,10 +490,10 @@ Friend Class WensDetailPaneel
         If _detail Is Nothing Then Exit Function
         If Await WensenDialogen.BeoordeelAsync(_v, _detail) Then
             ' The id is read before awaiting, so the reload targets the wish that was
-            ' reviewed.
+            ' reviewed, and only while it is still the chosen one.
             Dim id = _detail.Wens.Id
             Await _v.VernieuwAsync()
-            Await ToonAsync(id)
+            If _id = id Then Await ToonAsync(id)
         End If
     End Function
 
