@@ -306,8 +306,17 @@ Public Class LeveringsbonnenView
         ' filter bar still apply, but the combo box choice does not.
         Dim alleOpen = gekozen.Count = 0
         If alleOpen Then
-            gekozen = Await _diensten.Leveringsbonnen.ZoekAsync(
-                    If(FindControl(Of TextBox)("TxtZoek").Text, ""), BonFilter.TeFactureren, 100000, CancellationToken.None, _balk.Filter)
+            Dim ophaalfout = ""
+            Try
+                gekozen = Await _diensten.Leveringsbonnen.ZoekAsync(
+                        If(FindControl(Of TextBox)("TxtZoek").Text, ""), BonFilter.TeFactureren, 100000, CancellationToken.None, _balk.Filter)
+            Catch ex As Exception
+                ophaalfout = ex.Message
+            End Try
+            If ophaalfout <> "" Then
+                Await Dialoog.VraagAsync(Me, "Factureren lukte niet", ophaalfout, "Sluiten")
+                Exit Function
+            End If
             If gekozen.Count = 0 Then
                 Await Dialoog.VraagAsync(Me, "Niets te factureren", "Er zijn geen afgewerkte bonnen die nog gefactureerd moeten worden. Kies anders zelf bonnen in de lijst (Ctrl+klik of Shift+klik).", "Sluiten")
                 Exit Function
