@@ -238,4 +238,36 @@ Public Class Part005LijstTests
         Assert.Equal("Mariakerke", gemeente.Text)
     End Function
 
+    ''' <summary>An incremental export run again under a display culture with another calendar (Thai) finds no row
+    ''' changed: its fingerprints take dates in invariant form (issue 42).</summary>
+    <Fact>
+    Public Async Function EenIncrementeleExportZietNaEenAndereCultuurGeenWijziging() As Task
+        Dim d = StandInDiensten()
+        Dim gemeente = "Gem" & Uniek()
+        Await BewaarNieuweAsync(New SqlRelaties(StandIn.Database()), "Aannemer " & Uniek(), gemeente)
+        Dim weergave As New WeergaveInstelling With {.Naam = "Nieuwe relaties", .Periode = ""}
+        weergave.Kolommen.AddRange({New WeergaveKolomKeuze With {.Sleutel = "Naam"}, New WeergaveKolomKeuze With {.Sleutel = "Gemeente"},
+                                    New WeergaveKolomKeuze With {.Sleutel = "Datum"}})
+        weergave.Filters("Gemeente") = New List(Of String) From {gemeente}
+        Dim map = IO.Path.Combine(IO.Path.GetTempPath(), "privonix-test-" & Uniek())
+        Dim export As New GeplandeExport With {.Naam = "Nieuwe relaties " & Uniek(), .Scherm = "Relaties", .Formaat = "csv", .Manifest = False,
+                                               .Incrementeel = True, .Actief = False, .Map = map, .Weergave = JsonSerializer.Serialize(weergave)}
+        Await d.Exports.BewaarAsync(export)
+        Dim cultuur = Globalization.CultureInfo.CurrentCulture
+        Try
+            Dim eerste = Await WeergaveExport.VoerUitAsync(d, export)
+            Assert.Equal("", eerste.storing)
+            Assert.Equal(1, eerste.uitkomst.Nieuw)
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("th-TH")
+            Dim tweede = Await WeergaveExport.VoerUitAsync(d, export)
+            Assert.Equal("", tweede.storing)
+            Assert.Equal(0, tweede.uitkomst.Gewijzigd)
+            Assert.Equal(0, tweede.uitkomst.Records)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = cultuur
+            d.Exports.VerwijderAsync(export.Id).GetAwaiter().GetResult()
+            If IO.Directory.Exists(map) Then IO.Directory.Delete(map, True)
+        End Try
+    End Function
+
 End Class
