@@ -8,7 +8,7 @@ Imports PrivoNix.App
 ''' Mentioning a colleague in a HubSpot ticket note (issue 42): once "@Jan" is chosen, the list does not reopen for "Jan
 ''' Peeters", so the next Enter keeps the finished mention.
 ''' </summary>
-Public Class Part005HubspotMend42fTests
+Public Class Part005HubspotTests
 
     <AvaloniaFact>
     Public Sub EenGekozenNaamBlijftStaanAlsEenLangereNaamErmeeBegint()
