@@ -264,21 +264,24 @@ Public NotInheritable Class OutlookMails
 
     Private Shared Function Alle() As Dictionary(Of String, Koppeling)
         Try
-            ' A missing or unreadable file gives an empty set of links, keyed by ticket id.
+            ' A missing file gives an empty set of links, keyed by ticket id; an unreadable one gives
+            ' Nothing, so Koppel does not overwrite it.
             If IO.File.Exists(Bestand) Then Return JsonSerializer.Deserialize(Of Dictionary(Of String, Koppeling))(IO.File.ReadAllText(Bestand))
         Catch
+            Return Nothing
         End Try
         Return New Dictionary(Of String, Koppeling)
     End Function
 
     Public Shared Function KoppelingVan(ticketId As String) As Koppeling
         Dim k As Koppeling = Nothing
-        If Not Alle().TryGetValue(ticketId, k) Then Return Nothing
+        If Not If(Alle(), New Dictionary(Of String, Koppeling)).TryGetValue(ticketId, k) Then Return Nothing
         Return k
     End Function
 
     Public Shared Sub Koppel(ticketId As String, k As Koppeling)
         Dim alles = Alle()
+        If alles Is Nothing Then Exit Sub
         ' An existing link for the ticket is replaced, and the whole file is rewritten.
         alles(ticketId) = k
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Bestand))
@@ -291,17 +294,17 @@ Public NotInheritable Class OutlookMails
         Dim ol = OutlookMails.Outlook()
         Dim mails As New List(Of Object)
         Try
-            Dim inspector = ol.ActiveInspector
-            If inspector IsNot Nothing Then mails.Add(inspector.CurrentItem)
-        Catch
-        End Try
-        Try
             Dim sel = ol.ActiveExplorer?.Selection
             If sel IsNot Nothing Then
                 For i = 1 To CInt(sel.Count)
                     mails.Add(sel.Item(i))
                 Next
             End If
+        Catch
+        End Try
+        Try
+            Dim inspector = ol.ActiveInspector
+            If inspector IsNot Nothing Then mails.Add(inspector.CurrentItem)
         Catch
         End Try
         Dim opgeslagen As New List(Of String)

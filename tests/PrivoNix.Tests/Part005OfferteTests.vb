@@ -124,6 +124,29 @@ Public Class Part005OfferteTests
     End Function
 
     <Fact>
+    Public Sub EenAantalMetDuizendtalpuntBlijftBijOngewijzigdeCel()
+        ' In Dutch the grid shows 1250 as "1.250"; committing that cell text unchanged keeps 1250.
+        Dim cultuur = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("nl-BE")
+        Try
+            Dim rij As New OfferteRij(New OfferteLijn With {.Titel = "P", .Aantal = 1250})
+            Assert.Equal("1.250", rij.Aantal)
+            rij.Aantal = rij.Aantal
+            Assert.Equal(1250.0, rij.Lijn.Aantal)
+            Dim middel As New MiddelRij(New ElementMiddel With {.Aantal = 1250}, Nothing)
+            middel.Aantal = middel.Aantal
+            Assert.Equal(1250.0, middel.Middel.Aantal.GetValueOrDefault())
+            ' A single dot with other than three digits after it, or a leading 0, stays decimal.
+            rij.Aantal = "1.5"
+            Assert.Equal(1.5, rij.Lijn.Aantal)
+            rij.Aantal = "0.125"
+            Assert.Equal(0.125, rij.Lijn.Aantal)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = cultuur
+        End Try
+    End Sub
+
+    <Fact>
     Public Async Function EenOfferteBewarenEnHeropenen() As Task
         Dim offertes As New SqlOffertes(StandIn.Database())
         Dim id = Await offertes.NieuwAsync(Await KlantAsync("Offerteklant"), "Renovatie badkamer", New NieuweOfferteOpties)
@@ -160,6 +183,29 @@ Public Class Part005OfferteTests
         Dim totalen = Offerteberekening.Totalen(terug.Lijnen)
         Assert.Equal(6 * 182 + 2 * 65, totalen.Verkoop, 4)
         Assert.Equal(6 * 160 + 2 * 50, totalen.Kost, 4)
+    End Function
+
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function LopendInDeUitkomstringToontDeLopendeOffertes() As Task
+        ' Overzicht › Uitkomst (12 maanden): a click on "Lopend" opens the list with the filter of the open quotes.
+        Dim scherm As New OffertesView(Await Part005BeheerTests.DienstenAsync())
+        Dim venster As New Avalonia.Controls.Window With {.Content = scherm}
+        venster.Show()
+        Dim alles = Function() Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm)
+        Dim lopend As Avalonia.Controls.Grid = Nothing
+        For wacht = 1 To 200
+            ' The ring's legend row: a clickable grid holding the label "Lopend".
+            lopend = alles().OfType(Of Avalonia.Controls.TextBlock)().Where(Function(t) t.Text = "Lopend").
+                Select(Function(t) TryCast(t.Parent, Avalonia.Controls.Grid)).FirstOrDefault(Function(g) g IsNot Nothing AndAlso g.Background IsNot Nothing)
+            If lopend IsNot Nothing Then Exit For
+            Await Task.Delay(50)
+        Next
+        Dim filter = alles().OfType(Of Avalonia.Controls.ComboBox)().First(Function(c) TypeOf c.ItemsSource Is String() AndAlso CType(c.ItemsSource, String()).Contains("Alle offertes"))
+        filter.SelectedIndex = 2
+        lopend.RaiseEvent(New Avalonia.Input.PointerPressedEventArgs(lopend, New Avalonia.Input.Pointer(Avalonia.Input.Pointer.GetNextFreeId(), Avalonia.Input.PointerType.Mouse, True),
+            venster, New Avalonia.Point(1, 1), 0UL, New Avalonia.Input.PointerPointProperties(Avalonia.Input.RawInputModifiers.None, Avalonia.Input.PointerUpdateKind.LeftButtonPressed),
+            Avalonia.Input.KeyModifiers.None))
+        Assert.Equal(CInt(OffertesFilter.Lopend), filter.SelectedIndex)
     End Function
 
 End Class

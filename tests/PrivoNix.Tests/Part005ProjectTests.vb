@@ -1,3 +1,7 @@
+Imports Avalonia.Controls
+Imports Avalonia.Headless.XUnit
+Imports Avalonia.Interactivity
+Imports Avalonia.LogicalTree
 Imports Dapper
 Imports PrivoNix.App
 Imports PrivoNix.Data.Documenten
@@ -5,6 +9,7 @@ Imports PrivoNix.Data.Onderhoud
 Imports PrivoNix.Data.Personeel
 Imports PrivoNix.Data.Projecten
 Imports PrivoNix.Data.Uren
+Imports PrivoNix.Documenten
 Imports PrivoNix.Onderhoud
 Imports PrivoNix.Projecten
 Imports PrivoNix.Uren
@@ -81,6 +86,48 @@ Public Class Part005ProjectTests
         Assert.Equal(450, p.Verkoop, 2)
         Assert.Equal(-750, p.VerwachteMarge, 2)
         Assert.Equal("Verlieslatend", p.Gezondheid)
+    End Function
+
+    ''' <summary>Kosten ingeven (ProjectFicheView): with one line in the list and a typed line whose quantity is not a
+    ''' number, Doorboeken keeps the dialog open with the message, and nothing is booked yet.</summary>
+    <AvaloniaFact>
+    Public Async Function EenGetypteLijnDieNietKloptHoudtHetDoorboekenTegen() As Task
+        Dim d = Await Part005BeheerTests.DienstenAsync()
+        Dim project = Await ProjectAsync(Await KlantAsync("Klant Kosten"))
+        Dim laag As New Grid With {.IsVisible = False}
+        Dim venster As New Window
+        Dim namen As New NameScope
+        NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim scherm As New Border
+        Dim basis As New Grid
+        basis.Children.Add(scherm)
+        basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Dim knop = Function(tekst As String) laag.GetLogicalDescendants().OfType(Of Button)().FirstOrDefault(Function(b) tekst.Equals(b.Content))
+        Dim taak = KostenIngeven.ToonAsync(scherm, d, project)
+        For wacht = 1 To 200
+            If knop("Lijn toevoegen") IsNot Nothing OrElse taak.IsCompleted Then Exit For
+            Await Task.Delay(25)
+        Next
+        Dim vakken = laag.GetLogicalDescendants().OfType(Of TextBox)().ToList()
+        Dim i = vakken.FindIndex(Function(t) t.Watermark = "Omschrijving")
+        ' Omschrijving, aantal, eenheid, kost: in this order on the second row.
+        vakken(i).Text = "Kabel" : vakken(i + 1).Text = "2" : vakken(i + 3).Text = "10"
+        knop("Lijn toevoegen").RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        vakken(i).Text = "Buis" : vakken(i + 1).Text = "twee"
+        knop("Doorboeken naar het project").RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        For wacht = 1 To 40
+            If taak.IsCompleted Then Exit For
+            Await Task.Delay(25)
+        Next
+        Assert.False(taak.IsCompleted)
+        Assert.Contains(laag.GetLogicalDescendants().OfType(Of TextBlock)(), Function(t) t.Text = "Vul een aantal in.")
+        Assert.Equal("Buis", vakken(i).Text)
+        Assert.Equal(0, (Await New SqlProjecten(StandIn.Database()).HaalAsync(project)).Kort.Kost, 2)
+        knop("Annuleren").RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        Assert.Equal((0, ""), Await taak)
     End Function
 
     <Fact>
@@ -163,6 +210,17 @@ VALUES (@offerte, 1, N'1.1', N'P', N'Metselwerk', N'm2', 100, 25, 2500, 1, 0), (
     End Function
 
     <Fact>
+    Public Sub EenVorderingsaantalMetDuizendtalpuntBlijftBijOngewijzigdeCel()
+        ' The claim grid shows 1250 as "1.250"; committing those cells unchanged keeps 1250.
+        Dim rij As New VorderingRij(New VorderingLijn With {.Titel = "P", .Hoeveelheid = 2000, .Nu = 1250})
+        Assert.Equal("1.250", rij.Nu)
+        rij.Nu = rij.Nu
+        Assert.Equal(1250.0, rij.Lijn.Nu)
+        rij.Cumul = rij.Cumul
+        Assert.Equal(1250.0, rij.Lijn.Uitgevoerd)
+    End Sub
+
+    <Fact>
     Public Async Function EenOnderhoudscontractWordtPerPeriodeGefactureerd() As Task
         Dim onderhoud As New SqlOnderhoud(StandIn.Database())
         Dim contract = Await ContractAsync(onderhoud, "Klant Onderhoud", False)
@@ -209,6 +267,51 @@ VALUES (@offerte, 1, N'1.1', N'P', N'Metselwerk', N'm2', 100, 25, 2500, 1, 0), (
 
         Assert.Equal((New Date(2040, 4, 1), 270.0), (res.Facturen.Single().Item2, res.Facturen.Single().Item4))
         Assert.Equal(270, Await FactuurExclAsync(res.Facturen.Single().Item3), 2)
+    End Function
+
+    ''' <summary>Two plan lines with the same text (as "+ Lijn" makes after a removal): the later one, edited and chosen, is
+    ''' the one "Factuur maken…" offers after the save, with its own amount.</summary>
+    <AvaloniaFact>
+    Public Async Function DeGekozenVanTweeGelijkePlanlijnenWordtGefactureerd() As Task
+        Dim project = Await ProjectAsync(Await KlantAsync("Klant Deelfactuur"))
+        Dim facturen As New SqlFacturen(StandIn.Database())
+        Dim plan = Await facturen.FacturenplanAsync(project)
+        plan.Lijnen = New List(Of Planlijn) From {New Planlijn With {.Omschrijving = "Deelfactuur 2", .Datum = Date.Today, .Bedrag = 100},
+                                                  New Planlijn With {.Omschrijving = "Deelfactuur 2", .Datum = Date.Today, .Bedrag = 200}}
+        Assert.Equal("", Await facturen.BewaarFacturenplanAsync(plan))
+
+        Dim paneel As New ProjectFacturatiePaneel(Await Part005BeheerTests.DienstenAsync(), project)
+        Dim laag As New Grid With {.IsVisible = False}
+        Dim venster As New Window
+        Dim namen As New NameScope
+        NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim basis As New Grid
+        basis.Children.Add(paneel)
+        basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Dim tabel As DataGrid = Nothing
+        For wacht = 1 To 200
+            tabel = paneel.GetLogicalDescendants().OfType(Of DataGrid)().FirstOrDefault()
+            If tabel IsNot Nothing Then Exit For
+            Await Task.Delay(50)
+        Next
+        ' The second line gets 250 and is chosen; then Factuur maken… (which saves first).
+        Dim rijen = tabel.ItemsSource.Cast(Of Object)().ToList()
+        rijen(1).BedragTekst = "250"
+        tabel.SelectedIndex = 1
+        paneel.GetLogicalDescendants().OfType(Of Button)().First(Function(b) "Factuur maken…".Equals(b.Content)) _
+            .RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+        Dim vraag As TextBlock = Nothing
+        For wacht = 1 To 200
+            vraag = laag.GetLogicalDescendants().OfType(Of TextBlock)().FirstOrDefault(Function(t) If(t.Text, "").StartsWith("Er komt een factuur"))
+            If vraag IsNot Nothing Then Exit For
+            Await Task.Delay(50)
+        Next
+        Assert.Contains(Fmt.Prijs(250), vraag.Text)
+        laag.GetLogicalDescendants().OfType(Of Button)().First(Function(b) "Annuleren".Equals(b.Content)) _
+            .RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
     End Function
 
 End Class
