@@ -17,7 +17,7 @@ Partial Public Class CrystalAfdrukken
         ' The caller gets Nothing when the number does not exist.
         If rij Is Nothing Then Return Nothing
         Dim taal = rij.language
-        Dim rapport = Await BasisAsync(conn, 7, taal)
+        Dim rapport = Await BasisAsync(conn, RptLeveringsbon, taal)
         rapport.Pdf = PdfPad($"{rij.id}-{TaltenixTeksten.Tekst(1021, taal)}-{rij.name}")
         ' Single quotes in the id are doubled because the id sits inside a quoted literal in
         ' the selection formula.

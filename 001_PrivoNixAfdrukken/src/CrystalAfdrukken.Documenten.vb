@@ -15,7 +15,7 @@ Partial Public Class CrystalAfdrukken
 		End If
 
 		Dim taal As Integer = rij.language
-		Dim resultaat As CrystalOpdracht = Await BasisAsync(conn, 8, taal)
+		Dim resultaat As CrystalOpdracht = Await BasisAsync(conn, RptBestelbon, taal)
 		resultaat.Pdf = PdfPad(String.Format("{0}-{1}-{2}", rij.id, TaltenixTeksten.Tekst(1623, taal), rij.name))
 		' Single quotes are doubled so an id containing one stays inside the quoted literal.
 		' The doubled braces yield literal braces.
@@ -79,7 +79,7 @@ Partial Public Class CrystalAfdrukken
 		Dim taal As Integer = rij.language
 		' The same title text id drives both the PDF file name and lblTitle.
 		Dim titel As Integer = If(werkvoorbereiding, 2699, 1632)
-		Dim resultaat As CrystalOpdracht = Await BasisAsync(conn, 9, taal)
+		Dim resultaat As CrystalOpdracht = Await BasisAsync(conn, RptKlantorder, taal)
 		resultaat.Pdf = PdfPad(String.Format("{0}-{1}-{2}", rij.id, TaltenixTeksten.Tekst(titel, taal), rij.name))
 		resultaat.Selectie = String.Format("{{rpt_order_cust.id}}='{0}'", rij.id.Replace("'", "''"))
 		resultaat.Sortering = "{rpt_order_cust.seqnr}"

@@ -57,24 +57,24 @@ Partial Public Class CrystalAfdrukken
         Dim factuur As FactuurRij = Await FactuurRijAsync(conn, nummer, type)
         If factuur Is Nothing Then Return Nothing
 
-        Dim param As CrystalOpdracht = Await BasisAsync(conn, 1, factuur.language)
+        Dim opdracht As CrystalOpdracht = Await BasisAsync(conn, RptFactuur, factuur.language)
 
         'Kop met gegevens van bedrijf
         Dim bedrijf As Bedrijf = Await AnderBedrijfAsync(conn, factuur.bedrijf)
         ' The header is only overwritten when the invoice is issued by a company other than
         ' the main one.
-        If bedrijf IsNot Nothing Then ZetBedrijfInHoofding(param, bedrijf)
+        If bedrijf IsNot Nothing Then ZetBedrijfInHoofding(opdracht, bedrijf)
 
         ' Uses the same title text as lblTitle: 933 for type 1, otherwise 414.
-        param.Pdf = PdfPad($"{factuur.id}-{TaltenixTeksten.Tekst(If(type = 1, 933, 414), factuur.language)}-{factuur.name}")
+        opdracht.Pdf = PdfPad($"{factuur.id}-{TaltenixTeksten.Tekst(If(type = 1, 933, 414), factuur.language)}-{factuur.name}")
 
         ' Single quotes are doubled because the id sits inside a quoted string in the
         ' selection formula, so O'1 becomes O''1.
         Dim id As String = factuur.id.Replace("'", "''")
         ' Lines are filtered on type too, so lines of another document type with the same id
         ' stay out.
-        param.Selectie = $"{{invoice.id}}='{id}' AND {{invoice.type}}= {type} AND {{invoice_line.type}} = {type}"
-        param.Sortering = "{invoice_line.seq_nr}"
+        opdracht.Selectie = $"{{invoice.id}}='{id}' AND {{invoice.type}}= {type} AND {{invoice_line.type}} = {type}"
+        opdracht.Sortering = "{invoice_line.seq_nr}"
 
         'Teksten voor de berekeningen
         Dim vat As String
@@ -87,7 +87,7 @@ Partial Public Class CrystalAfdrukken
         End If
         Dim country As Integer = Await conn.ExecuteScalarAsync(Of Integer)($"SELECT ISNULL(country, 1) FROM {_db.Sys}[system]")
 
-        With param.Formules
+        With opdracht.Formules
             'Berekening en niet-vertaalde teksten
             Dim cur As Integer = If(factuur.currency = 0, 1, factuur.currency)
             .Item("Cur") = Tekst(cur.ToString, False)
@@ -96,7 +96,7 @@ Partial Public Class CrystalAfdrukken
             .Item("Language") = factuur.language.ToString
             .Item("License") = Tekst("-", False)
             .Item("Version") = Tekst("ERP", False)
-            .Item("Company") = Tekst(param.Database, False)
+            .Item("Company") = Tekst(opdracht.Database, False)
             .Item("Code") = "4"
 
             'Vertaalde teksten voor titels van kolommen
@@ -132,22 +132,22 @@ Partial Public Class CrystalAfdrukken
             .Item("QRCodeOK") = If(qr <> "", "1", "0")
             If qr <> "" Then
                 'Qr betalingstekst
-                param.QrTekst = qr
-                param.QrBestand = IO.Path.Combine(IO.Path.GetTempPath, "qrpaymentcode.jpg")
+                opdracht.QrTekst = qr
+                opdracht.QrBestand = IO.Path.Combine(IO.Path.GetTempPath, "qrpaymentcode.jpg")
             End If
 
         End With
 
         'Data bovenaan de factuur
-        With param.Parameters
+        With opdracht.Parameters
             .Item("pContractor") = Await VermeldingenAsync(conn, factuur, type)
         End With
 
         'Subtotaal per btw
-        With param.Subformules
+        With opdracht.Subformules
             .Item("rpt_invoice_vat") = New Dictionary(Of String, String) From {
-                {"Cur", param.Formules.Item("Cur")},
-                {"CurRateNoDecimal", param.Formules.Item("CurRateNoDecimal")},
+                {"Cur", opdracht.Formules.Item("Cur")},
+                {"CurRateNoDecimal", opdracht.Formules.Item("CurRateNoDecimal")},
                 {"lblNetAmount", Label(247, factuur.language)},
                 {"lblVATAmount", Label(118, factuur.language)},
                 {"lblVATTarif", Label(120, factuur.language)},
@@ -155,7 +155,7 @@ Partial Public Class CrystalAfdrukken
         }
         End With
 
-        Return param
+        Return opdracht
 
     End Function
 

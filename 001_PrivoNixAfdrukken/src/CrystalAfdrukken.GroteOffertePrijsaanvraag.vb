@@ -75,17 +75,17 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
         Next
 
         ' ---- CrystalOpdracht ----
-        Dim str = Await BasisAsync(conn, 5, Taal)
+        Dim rapport = Await BasisAsync(conn, RptGroteOfferte, Taal)
         ' Example: estimate 123 for a customer named X gives "123-<estimate text>-X".
-        str.Pdf = PdfPad($"{rij.id}-{TaltenixTeksten.Tekst(1068, Taal)}-{rij.name}")
+        rapport.Pdf = PdfPad($"{rij.id}-{TaltenixTeksten.Tekst(1068, Taal)}-{rij.name}")
 
-        Dim prices As Boolean = OfferteAfdruk.Aan(opties, "PrintPrint")
+        Dim allesAfdrukken As Boolean = OfferteAfdruk.Aan(opties, "PrintPrint")
         ' Quotes are doubled for the report formula literal. With the PrintPrint option on, every
         ' row prints; otherwise only rows with fl_print set.
-        str.Selectie =
+        rapport.Selectie =
             $"trimright({{rpt_estimate_item.estimate_id}})='{rij.id.Trim().Replace("'", "''")}'" &
-            If(prices, "", " AND {rpt_estimate_item.fl_print}=true")
-        str.Sortering = "{rpt_estimate_item.seq_nr}"
+            If(allesAfdrukken, "", " AND {rpt_estimate_item.fl_print}=true")
+        rapport.Sortering = "{rpt_estimate_item.seq_nr}"
 
         ' ---- De Formules ----
         Dim formulesBasis = New Dictionary(Of String, String)
@@ -101,7 +101,7 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
         ' Currency 0 also covers a NULL currency, which the query mapped to 0; both mean currency
         ' 1.
         Dim Cur As Integer = If(rij.currency = 0, 1, rij.currency)
-        With str.Formules
+        With rapport.Formules
             ' Copied first so the assignments below override any shared name.
             For Each kp In formulesBasis : .Item(kp.Key) = kp.Value : Next
 
@@ -112,7 +112,7 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
             .Item("Language") = Taal.ToString()
             .Item("License") = Tekst("-", False)
             .Item("Version") = Tekst("ERP", False)
-            .Item("Company") = Tekst(str.Database, False)
+            .Item("Company") = Tekst(rapport.Database, False)
             .Item("Code") = Tekst("4", False)
 
             For Each kp In {
@@ -139,7 +139,7 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
             ' Each subreport gets its own copy of formulesBasis. The initializer uses Add, so a
             ' key that formulesBasis already holds, such as a Keuzes formula named Cur, throws
             ' instead of overriding.
-            str.Subformules("estimate_overview") = New Dictionary(Of String, String)(formulesBasis) From {
+            rapport.Subformules("estimate_overview") = New Dictionary(Of String, String)(formulesBasis) From {
                 {"Cur", .Item("Cur")},
                 {"CurRateNoDecimal", schaal},
                 {"lblTitleDescr", Label(1733, Taal)},
@@ -151,17 +151,17 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
                 {"lblTitleOverview", Label(1738, Taal)}
             }
 
-            str.Subformules("estimate_element") = New Dictionary(Of String, String)(formulesBasis) From {
+            rapport.Subformules("estimate_element") = New Dictionary(Of String, String)(formulesBasis) From {
                 {"CurRateNoDecimal", schaal}
             }
 
-            str.Subformules("estimate_variant") = New Dictionary(Of String, String)(formulesBasis) From {
+            rapport.Subformules("estimate_variant") = New Dictionary(Of String, String)(formulesBasis) From {
                 {"CurRateNoDecimal", schaal},
                 {"lblVariant", Label(2976, Taal)},
                 {"lblTotalExclVat", Label(1752, Taal)}
             }
 
-            str.Subformules("Estimate_VAT") = New Dictionary(Of String, String)(formulesBasis) From {
+            rapport.Subformules("Estimate_VAT") = New Dictionary(Of String, String)(formulesBasis) From {
                 {"CurRateNoDecimal", schaal},
                 {"lblEndTotals", Label(1734, Taal)},
                 {"lblEndTotalVATExcl", Label(1735, Taal)},
@@ -171,14 +171,14 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
             }
 
             ' Adds labels to the existing Header.rpt entry, keeping whatever it already holds.
-            With str.Subformules("Header.rpt")
+            With rapport.Subformules("Header.rpt")
                 .Item("lblTel") = Label(1728, Taal)
                 .Item("lblFax") = Label(936, Taal)
                 .Item("lblAttendee") = Label(1745, Taal)
             End With
 
             ' Footer.rpt is replaced outright and gets none of the option formulas.
-            str.Subformules("Footer.rpt") = New Dictionary(Of String, String) From {
+            rapport.Subformules("Footer.rpt") = New Dictionary(Of String, String) From {
                 {"lblEstimateID", Label(1723, Taal)},
                 {"lblRelationName", Label(994, Taal)},
                 {"lblPage", Label(1731, Taal)},
@@ -188,7 +188,7 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
 
         End With
 
-        Return str
+        Return rapport
 
     End Function
 
@@ -205,8 +205,8 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {_db.Sys}code WHERE co
 
         Dim nummer = d(0).Trim()
         Dim Leverancier As Integer : Integer.TryParse(d(1), Leverancier)
-        Dim Cont As Integer
-        If d.Length > 2 Then Integer.TryParse(d(2), Cont)
+        Dim contact As Integer
+        If d.Length > 2 Then Integer.TryParse(d(2), contact)
 
         ' Language falls back from the supplier's relation to the order, then to 1. A language of
         ' 0 counts as unset.
@@ -220,24 +220,24 @@ WHERE o.id = @nummer", New With {.nummer = nummer, .leverancier = Leverancier})
         If rij.id Is Nothing Then Return Nothing
 
         Dim Taal = rij.Taal
-        Dim str = Await BasisAsync(conn, RptPrijsaanvraag, Taal)
-        str.Pdf = PdfPad($"{rij.id}-{TaltenixTeksten.Tekst(2641, Taal)}-{rij.name}")
+        Dim rapport = Await BasisAsync(conn, RptPrijsaanvraag, Taal)
+        rapport.Pdf = PdfPad($"{rij.id}-{TaltenixTeksten.Tekst(2641, Taal)}-{rij.name}")
 
         ' Supplier and contact are integers and go in unquoted. The contact filter is added only
         ' when a non-zero contact was given.
-        str.Selectie = $"{{order1.id}}='{rij.id.Replace("'", "''")}' AND {{order_suppliers.supplier_id}}={Leverancier}" &
-                    If(Cont <> 0, $" AND {{relation_contact.seq_nr}}={Cont}", "")
+        rapport.Selectie = $"{{order1.id}}='{rij.id.Replace("'", "''")}' AND {{order_suppliers.supplier_id}}={Leverancier}" &
+                    If(contact <> 0, $" AND {{relation_contact.seq_nr}}={contact}", "")
 
-        With str.Formules
+        With rapport.Formules
             .Item("Language") = Taal.ToString()
             .Item("License") = Tekst("-", False)
             .Item("Version") = Tekst("ERP", False)
-            .Item("Company") = Tekst(str.Database, False)
+            .Item("Company") = Tekst(rapport.Database, False)
             For Each kp In Labels : .Item(kp.Item1) = Label(kp.Item2, Taal) : Next
             .Item("PriceRequest") = Label(2641, Taal)
         End With
 
-        Return str
+        Return rapport
 
     End Function
 

@@ -49,7 +49,7 @@ Partial Public Class CrystalAfdrukken
             q.naam = If(naam, "").Trim
             q.rekening = rekening.Trim
         End If
-        Dim bn = If(q.naam.Length > 70, q.naam.Substring(0, 70), q.naam)
+        Dim begunstigde = If(q.naam.Length > 70, q.naam.Substring(0, 70), q.naam)
         Dim iban = Betaalbestand.NormaalIban(q.rekening)
         If iban.Length > 34 Then iban = iban.Substring(0, 34)
         ' The invariant culture keeps a dot as separator: 1234.5 gives "EUR1234.50".
@@ -58,7 +58,7 @@ Partial Public Class CrystalAfdrukken
         ' ninth is the purpose.
         Dim fields As New List(Of String) From {
             "BCD", "002", "1", "SCT", "",
-            bn, iban, bedrag,
+            begunstigde, iban, bedrag,
             ""}
         ' Only a reference in the form ###/####/##### goes into the structured-reference field.
         ' Otherwise that field stays empty and the invoice id is sent as free text.

@@ -20,19 +20,19 @@ Partial Public Class CrystalAfdrukken
     ' Only types 1 to 3 are known; any other value falls back to 1.
     soort = If(soort >= 1 AndAlso soort <= 3, soort, 1)
 
-    Dim Registratie = Await VorderingKopAsync(conn, nummer, soort)
+    Dim Vordering = Await VorderingKopAsync(conn, nummer, soort)
 
-    If Registratie Is Nothing Then Return Nothing
+    If Vordering Is Nothing Then Return Nothing
 
-    Dim loa As Integer = Registratie.Taal
+    Dim taal As Integer = Vordering.Taal
 
     'bereken alle_herzieningen en alle_vast
-    Dim Tabel As String = If(soort = 3, "", Herzieningstabel(Registratie.Formule))
+    Dim Tabel As String = If(soort = 3, "", Herzieningstabel(Vordering.Formule))
 
     ' Type 1 uses the B columns and type 2 the M columns. Type 3 uses ETotalNow, has no
     ' non-revisable part and no revision table, so both of those columns become 0.
-    Dim velder = If(soort = 1, "ISNULL(sp.BTotalNowRev, 0)", If(soort = 2, "ISNULL(sp.MTotalNowRev, 0)", "ISNULL(sp.ETotalNow, 0)"))
-    Dim Velderl = If(soort = 1, "ISNULL(sp.BTotalNowNoRev, 0)", If(soort = 2, "ISNULL(sp.MTotalNowNoRev, 0)", "0"))
+    Dim veldTeHerzien = If(soort = 1, "ISNULL(sp.BTotalNowRev, 0)", If(soort = 2, "ISNULL(sp.MTotalNowRev, 0)", "ISNULL(sp.ETotalNow, 0)"))
+    Dim veldNietTeHerzien = If(soort = 1, "ISNULL(sp.BTotalNowNoRev, 0)", If(soort = 2, "ISNULL(sp.MTotalNowNoRev, 0)", "0"))
     ' A revision amount only counts for statements whose revision flag is non-zero; without a
     ' revision table it is 0.
     Dim bedragHerz = If(Tabel = "", "0",
@@ -44,33 +44,33 @@ Partial Public Class CrystalAfdrukken
     Await conn.ExecuteAsync($"
 DELETE FROM TALTENIX.rpt_state_general_total WHERE project_id = @ProjectId;
 INSERT INTO TALTENIX.rpt_state_general_total (project_id, relation_id, state_id, te_herzien, niet_te_herzien, herzienings_bedrag, aftrek_perc, btw_code, startdate, enddate, rma, rmb)
-SELECT sp.project_id, p.relation_id, sp.state_id, {velder}, {Velderl}, {bedragHerz},
+SELECT sp.project_id, p.relation_id, sp.state_id, {veldTeHerzien}, {veldNietTeHerzien}, {bedragHerz},
        ISNULL((SELECT TOP (1) {VeldAftrek} FROM TALTENIX.state WHERE project_id = sp.project_id), 0), ISNULL(p.vat_code, 0), sp.startdate, sp.enddate, 0, 0
 FROM TALTENIX.state_project AS sp
 JOIN TALTENIX.project AS p ON p.id = sp.project_id
 {If(Tabel = "", "", $"LEFT JOIN TALTENIX.{Tabel} AS h ON h.project_id = sp.project_id AND h.state_id = sp.state_id")}
 WHERE sp.project_id = @ProjectId AND sp.state_id <= @Nr;",
-                         New With {.ProjectId = Registratie.ProjectId, .Nr = Registratie.Nr})
+                         New With {.ProjectId = Vordering.ProjectId, .Nr = Vordering.Nr})
 
     'bepaal of het report RptTotaalAlleNietHerzien moet geprint worden
-    Dim HasIncoherentState = (Await conn.ExecuteScalarAsync(Of Integer)(
+    Dim HeeftNietTeHerzien = (Await conn.ExecuteScalarAsync(Of Integer)(
 "SELECT COUNT(*) FROM TALTENIX.state_project WHERE project_id = @ProjectId AND (ISNULL(BTotalNowNoRev, 0) <> 0 OR ISNULL(MTotalNowNoRev, 0) <> 0)",
-New With {.ProjectId = Registratie.ProjectId})) > 0
+New With {.ProjectId = Vordering.ProjectId})) > 0
 
     ' The count covers every statement of the project, not only those up to Nr. One non-zero
     ' non-revisable total is enough to switch to the non-revised layout.
-    Dim Opdracht = Await BasisAsync(conn, If(HasIncoherentState, RptTotaalAlleNietHerzien, RptTotaalAlle), loa)
+    Dim Opdracht = Await BasisAsync(conn, If(HeeftNietTeHerzien, RptTotaalAlleNietHerzien, RptTotaalAlle), taal)
 
-    Opdracht.Pdf = PdfPad($"{Registratie.ProjectId} - {TaltenixTeksten.Tekst(1239, loa)} {Registratie.Nr} - {TaltenixTeksten.Tekst(2640, loa)}-{SoortNaam(soort, loa)}")
+    Opdracht.Pdf = PdfPad($"{Vordering.ProjectId} - {TaltenixTeksten.Tekst(1239, taal)} {Vordering.Nr} - {TaltenixTeksten.Tekst(2640, taal)}-{SoortNaam(soort, taal)}")
     ' Statements are printed in statement-number order.
     Opdracht.Sortering = "{rpt_state_general_total.state_id}"
-    Opdracht.Selectie = $"{{rpt_state_general_total.project_id}}='{Registratie.ProjectId.Replace("'", "''")}'"
+    Opdracht.Selectie = $"{{rpt_state_general_total.project_id}}='{Vordering.ProjectId.Replace("'", "''")}'"
 
-    AlgemeneFormules(Opdracht, loa, Registratie.Munt)
+    AlgemeneFormules(Opdracht, taal, Vordering.Munt)
 
     Dim fx = Opdracht.Formules
 
-    fx("Currency") = Tekst(Await MuntTekstAsync(conn, Registratie.Munt))
+    fx("Currency") = Tekst(Await MuntTekstAsync(conn, Vordering.Munt))
     fx("Type") = Tekst(soort.ToString)
 
     Dim labels = {
@@ -95,7 +95,7 @@ New With {.ProjectId = Registratie.ProjectId})) > 0
       }
 
     For Each Couple In labels
-      fx(Couple.Item1) = Label(Couple.Item2, loa)
+      fx(Couple.Item1) = Label(Couple.Item2, taal)
     Next
 
     Return Opdracht
@@ -108,27 +108,27 @@ New With {.ProjectId = Registratie.ProjectId})) > 0
   Private Async Function VerletstaatAsync(conn As SqlConnection, nummer As String) As Task(Of CrystalOpdracht)
 
     'vraag het documentnr
-    Dim Registratie = Await VorderingKopAsync(conn, nummer, 1)
+    Dim Vordering = Await VorderingKopAsync(conn, nummer, 1)
 
-    If Registratie Is Nothing Then Return Nothing
+    If Vordering Is Nothing Then Return Nothing
 
-    Dim loa As Integer = Registratie.Taal
+    Dim taal As Integer = Vordering.Taal
 
     'druk het report
-    Dim Opdracht = Await BasisAsync(conn, RptVerletstaat, loa)
+    Dim Opdracht = Await BasisAsync(conn, RptVerletstaat, taal)
 
-    Opdracht.Pdf = PdfPad($"{Registratie.ProjectId} - {TaltenixTeksten.Tekst(1239, loa)} {Registratie.Nr} - {TaltenixTeksten.Tekst(1643, loa)}")
+    Opdracht.Pdf = PdfPad($"{Vordering.ProjectId} - {TaltenixTeksten.Tekst(1239, taal)} {Vordering.Nr} - {TaltenixTeksten.Tekst(1643, taal)}")
     ' Single quotes in the project id are doubled so the value stays inside the quoted literal
     ' of the selection formula.
-    Opdracht.Selectie = $"{{state_project.project_id}}='{Registratie.ProjectId.Replace("'", "''")}'"
+    Opdracht.Selectie = $"{{state_project.project_id}}='{Vordering.ProjectId.Replace("'", "''")}'"
 
-    AlgemeneFormules(Opdracht, loa, Registratie.Munt)
+    AlgemeneFormules(Opdracht, taal, Vordering.Munt)
 
     Dim fx = Opdracht.Formules
 
-    fx("Currency") = Tekst(Await MuntTekstAsync(conn, Registratie.Munt))
-    fx("Project") = Tekst(Registratie.ProjectId.Trim)
-    fx("StateId") = Tekst(Registratie.Nr.ToString)
+    fx("Currency") = Tekst(Await MuntTekstAsync(conn, Vordering.Munt))
+    fx("Project") = Tekst(Vordering.ProjectId.Trim)
+    fx("StateId") = Tekst(Vordering.Nr.ToString)
 
     Dim labels = {
       ("lblTitle", 2428),
@@ -150,7 +150,7 @@ New With {.ProjectId = Registratie.ProjectId})) > 0
       }
 
     For Each Couple In labels
-      fx(Couple.Item1) = Label(Couple.Item2, loa)
+      fx(Couple.Item1) = Label(Couple.Item2, taal)
     Next
 
     Return Opdracht
@@ -190,12 +190,12 @@ New With {.report = report, .taal = taal})
 
     ' A set LayoutMap replaces the stored path completely. Environment variables are expanded
     ' only in the stored path.
-    Dim layo As String = If(LayoutMap <> "", LayoutMap, Environment.ExpandEnvironmentVariables(rapport.path))
+    Dim layoutPad As String = If(LayoutMap <> "", LayoutMap, Environment.ExpandEnvironmentVariables(rapport.path))
 
     Dim SqlBuilder As New SqlConnectionStringBuilder(_db.ConnectionString)
 
     Dim Opdracht As New CrystalOpdracht With {
-      .Rpt = Path.Combine(layo, rapport.file),
+      .Rpt = Path.Combine(layoutPad, rapport.file),
       .Server = SqlBuilder.DataSource,
       .Database = SqlBuilder.InitialCatalog,
       .SysteemDatabase = _db.SysteemDatabase
@@ -203,8 +203,8 @@ New With {.report = report, .taal = taal})
 
     ' With integrated security the login stays empty, so no user or password is passed to the
     ' report.
-    Opdracht.Gebruiker = If(SqlBuilder.IntegratedSecurity, "", CType(SqlBuilder.UserID, String))
-    Opdracht.Wachtwoord = If(SqlBuilder.IntegratedSecurity, "", CType(SqlBuilder.Password, String))
+    Opdracht.Gebruiker = If(SqlBuilder.IntegratedSecurity, "", SqlBuilder.UserID)
+    Opdracht.Wachtwoord = If(SqlBuilder.IntegratedSecurity, "", SqlBuilder.Password)
     Opdracht.Systeemtabellen = Systeemtabellen.ToList
 
     'subformules
@@ -240,7 +240,7 @@ New With {.report = report, .taal = taal})
     Next
 
     'logo
-    Dim LogoRpt As String = System.IO.Path.Combine(layo, "logo.rpt")
+    Dim LogoRpt As String = System.IO.Path.Combine(layoutPad, "logo.rpt")
     ' LogoRpt is only set when logo.rpt exists next to the layout. Otherwise it keeps its
     ' default.
     If File.Exists(LogoRpt) Then Opdracht.LogoRpt = LogoRpt

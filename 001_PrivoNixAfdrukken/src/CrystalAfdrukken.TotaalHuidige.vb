@@ -41,10 +41,10 @@ FROM TALTENIX.state_project AS sp LEFT JOIN TALTENIX.{Herziening} AS h ON h.proj
 WHERE sp.project_id = @ProjectId AND sp.state_id = @Nr", New With {.ProjectId = Vordering.ProjectId, .Nr = Vordering.Nr})).GetValueOrDefault()
         End If
 
-        Dim BMkPq As (BMk As Double, MMk As Double) = (0.0, 0.0)
+        Dim VorigePk As (BMk As Double, MMk As Double) = (0.0, 0.0)
         If Soort <> 3 AndAlso Vordering.Formule = 2 Then
             ' With no row the default tuple (0, 0) is used.
-            BMkPq = Await conn.QuerySingleOrDefaultAsync(Of (BMk As Double, MMk As Double))("
+            VorigePk = Await conn.QuerySingleOrDefaultAsync(Of (BMk As Double, MMk As Double))("
 SELECT CASE WHEN ISNULL(sp.revision, 0) <> 0 THEN ISNULL(h.BMk_prev, 0) ELSE 0 END, CASE WHEN ISNULL(sp.revision, 0) <> 0 THEN ISNULL(h.MMk_prev, 0) ELSE 0 END
 FROM TALTENIX.state_project AS sp LEFT JOIN TALTENIX.state_Pk AS h ON h.project_id = sp.project_id AND h.state_id = sp.state_id
 WHERE sp.project_id = @ProjectId AND sp.state_id = @Nr", New With {.ProjectId = Vordering.ProjectId, .Nr = Vordering.Nr})
@@ -54,20 +54,20 @@ WHERE sp.project_id = @ProjectId AND sp.state_id = @Nr", New With {.ProjectId = 
         ' it is 0 when there is none.
         Dim RmaPrev = (Await conn.ExecuteScalarAsync(Of Double?)("SELECT TOP (1) rma FROM TALTENIX.state_project WHERE project_id = @ProjectId AND ISNULL(rma, 0) <> 0 ORDER BY state_id DESC", New With {.ProjectId = Vordering.ProjectId})).GetValueOrDefault()
 
-        Dim Titel = Await conn.ExecuteScalarAsync(Of Boolean?)("SELECT final_state FROM TALTENIX.state_project WHERE project_id = @ProjectId AND state_id = @Nr", New With {.ProjectId = Vordering.ProjectId, .Nr = Vordering.Nr})
+        Dim Eindstaat = Await conn.ExecuteScalarAsync(Of Boolean?)("SELECT final_state FROM TALTENIX.state_project WHERE project_id = @ProjectId AND state_id = @Nr", New With {.ProjectId = Vordering.ProjectId, .Nr = Vordering.Nr})
 
 
         Dim Architect = Await ArchitectAsync(conn, Vordering.ProjectId)
 
         Dim Comp = Await conn.QuerySingleOrDefaultAsync(Of (String, String))("SELECT TOP (1) ISNULL(name, N''), ISNULL(city, N'') FROM TALTENIX.[system]")
 
-        Dim Info = Await BasisAsync(conn, Rpt, Taal)
+        Dim Opdracht = Await BasisAsync(conn, Rpt, Taal)
 
-        Info.Pdf = PdfPad($"{Vordering.ProjectId} - {TaltenixTeksten.Tekst(1239, Taal)} {Vordering.Nr} - {TaltenixTeksten.Tekst(2639, Taal)}-{SoortNaam(Soort, Taal)}")
+        Opdracht.Pdf = PdfPad($"{Vordering.ProjectId} - {TaltenixTeksten.Tekst(1239, Taal)} {Vordering.Nr} - {TaltenixTeksten.Tekst(2639, Taal)}-{SoortNaam(Soort, Taal)}")
 
-        AlgemeneFormules(Info, Taal, Vordering.Munt)
+        AlgemeneFormules(Opdracht, Taal, Vordering.Munt)
 
-        With Info.Formules
+        With Opdracht.Formules
             .Item("Currency") = Tekst(Await MuntTekstAsync(conn, Vordering.Munt), False)
 
             .Item("Project") = Tekst(Vordering.ProjectId, False)
@@ -78,11 +78,11 @@ WHERE sp.project_id = @ProjectId AND sp.state_id = @Nr", New With {.ProjectId = 
             ' Amounts go to the report as whole-number text scaled by 100,000,000 in invariant
             ' culture; 0.1234 becomes "12340000", with no locale decimal separator.
             .Item("PKHc") = Tekst(Math.Round(PKHc * 100_000_000).ToString(CultureInfo.InvariantCulture), False)
-            .Item("BMk_prev") = Tekst(Math.Round(BMkPq.BMk * 100_000_000).ToString(CultureInfo.InvariantCulture), False)
-            .Item("MMk_prev") = Tekst(Math.Round(BMkPq.MMk * 100_000_000).ToString(CultureInfo.InvariantCulture), False)
+            .Item("BMk_prev") = Tekst(Math.Round(VorigePk.BMk * 100_000_000).ToString(CultureInfo.InvariantCulture), False)
+            .Item("MMk_prev") = Tekst(Math.Round(VorigePk.MMk * 100_000_000).ToString(CultureInfo.InvariantCulture), False)
             .Item("RmaPrev") = Tekst(Math.Round(RmaPrev * 100_000_000).ToString(CultureInfo.InvariantCulture), False)
             ' No row or a null flag counts as not final.
-            .Item("lblTitel") = Label(If(Titel.GetValueOrDefault(), 2401, 2402), Taal)
+            .Item("lblTitel") = Label(If(Eindstaat.GetValueOrDefault(), 2401, 2402), Taal)
 
             Dim Labels() As (Naam As String, Code As Integer) = {
                 ("lblProject", 1119), ("lblState", 1239), ("lblPeriod", 1422), ("lblProjectDescr", 2399),
@@ -99,11 +99,11 @@ WHERE sp.project_id = @ProjectId AND sp.state_id = @Nr", New With {.ProjectId = 
             Next
 
             ' The subreport gets a copy of the formulas made here, so later changes to
-            ' Info.Formules do not reach it; layout 98 gets no subreport entry.
-            If Rpt <> 98 Then Info.Subformules("StateTotalsRevision.rpt") = New Dictionary(Of String, String)(Info.Formules)
+            ' Opdracht.Formules do not reach it; layout 98 gets no subreport entry.
+            If Rpt <> 98 Then Opdracht.Subformules("StateTotalsRevision.rpt") = New Dictionary(Of String, String)(Opdracht.Formules)
         End With
 
-        Return Info
+        Return Opdracht
 
     End Function
 

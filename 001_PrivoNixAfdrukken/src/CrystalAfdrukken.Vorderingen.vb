@@ -62,30 +62,29 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {Me._db.Sys}code WHERE
 
     Private Async Function SchuldvorderingAsync(conn As Microsoft.Data.SqlClient.SqlConnection, nummer As String) As Task(Of CrystalOpdracht)
         ' The claim always reads the kind 1 header.
-        Dim bestelling = Await VorderingKopAsync(conn, nummer, 1)
-        If bestelling Is Nothing Then Return Nothing
-        Dim vtaal As Integer = bestelling.Taal
+        Dim vordering = Await VorderingKopAsync(conn, nummer, 1)
+        If vordering Is Nothing Then Return Nothing
+        Dim vtaal As Integer = vordering.Taal
 
         ' This throws when the statement has no state_project row.
         Dim waarden = Await Dapper.SqlMapper.QuerySingleAsync(Of (Double, Double, Double))(conn,
             "SELECT ISNULL(BTotalNowRev, 0) + ISNULL(BTotalNowNoRev, 0), ISNULL(MTotalNowRev, 0) + ISNULL(MTotalNowNoRev, 0), ISNULL(ETotalNow, 0)
              FROM TALTENIX.state_project WHERE project_id = @ProjectId AND state_id = @Nr",
-            New With {.ProjectId = bestelling.ProjectId, .Nr = bestelling.Nr})
+            New With {.ProjectId = vordering.ProjectId, .Nr = vordering.Nr})
 
-        Dim tabel = Herzieningstabel(bestelling.Formule)
+        Dim tabel = Herzieningstabel(vordering.Formule)
         Dim herzieningsWaarden As (Double, Double) = (0, 0)
         ' Without a revision table both revision amounts stay 0. A missing row also gives 0.
         If tabel <> "" Then
             herzieningsWaarden = Await Dapper.SqlMapper.QuerySingleOrDefaultAsync(Of (Double, Double))(conn,
                 $"SELECT ISNULL(HBedragB, 0), ISNULL(HBedragM, 0) FROM TALTENIX.{tabel} WHERE project_id = @ProjectId AND state_id = @Nr",
-                New With {.ProjectId = bestelling.ProjectId, .Nr = bestelling.Nr})
+                New With {.ProjectId = vordering.ProjectId, .Nr = vordering.Nr})
         End If
 
         ' This looks up by project only. A missing row means no reduction.
-        Dim totaalVerhogingen = Await Dapper.SqlMapper.QuerySingleOrDefaultAsync(Of (Double, Double, Double))(conn,
+        Dim percentages = Await Dapper.SqlMapper.QuerySingleOrDefaultAsync(Of (Double, Double, Double))(conn,
             "SELECT ISNULL(b_reduction, 0), ISNULL(m_reduction, 0), ISNULL(e_reduction, 0) FROM TALTENIX.state WHERE project_id = @ProjectId",
-            New With {.ProjectId = bestelling.ProjectId})
-        Dim percentages = totaalVerhogingen
+            New With {.ProjectId = vordering.ProjectId})
 
 
         ' Totalen berekenen
@@ -101,9 +100,9 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {Me._db.Sys}code WHERE
         Dim btwPercentage = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Double?)(conn,
             $"SELECT TOP (1) percentage FROM {Me._db.Sys}vat_code WHERE id = @BtwCode
               ORDER BY CASE WHEN CAST(GETDATE() AS date) BETWEEN date_valid_from AND date_valid_until THEN 0 ELSE 1 END, date_valid_from DESC",
-            New With {.BtwCode = bestelling.BtwCode})
+            New With {.BtwCode = vordering.BtwCode})
         ' This holds the total including VAT: 945.00 at 21 % adds 198.45, giving 1143.45.
-        Dim btw = excl + Math.Round(excl * btwPercentage.GetValueOrDefault / 100, 2, MidpointRounding.AwayFromZero)
+        Dim inclBtw = excl + Math.Round(excl * btwPercentage.GetValueOrDefault / 100, 2, MidpointRounding.AwayFromZero)
         Dim typeTitel As New List(Of String)
         ' Labour also heads the title when all three parts are zero, so the title is never empty.
         If bArbeid <> 0 OrElse (mMateriaal = 0 AndAlso eMaterieel = 0) Then typeTitel.Add(TaltenixTeksten.Tekst(810, vtaal))
@@ -115,14 +114,14 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {Me._db.Sys}code WHERE
             "SELECT TOP (1) ISNULL(name, N''), ISNULL(street, N''), ISNULL(zipcode, N''), ISNULL(city, N'') FROM TALTENIX.[system]")
 
         Dim opdr = Await BasisAsync(conn, RptSchuldvordering, vtaal)
-        opdr.Pdf = PdfPad($"{bestelling.ProjectId} - {TaltenixTeksten.Tekst(1239, vtaal)} {bestelling.Nr} - {TaltenixTeksten.Tekst(1713, vtaal)}")
+        opdr.Pdf = PdfPad($"{vordering.ProjectId} - {TaltenixTeksten.Tekst(1239, vtaal)} {vordering.Nr} - {TaltenixTeksten.Tekst(1713, vtaal)}")
         ' Single quotes are doubled so the project id stays inside the selection formula's string.
-        opdr.Selectie = $"{{state_project.project_id}}='{bestelling.ProjectId.Replace("'", "''")}' AND {{state_project.state_id}} = {bestelling.Nr}"
-        AlgemeneFormules(opdr, vtaal, bestelling.Munt)
+        opdr.Selectie = $"{{state_project.project_id}}='{vordering.ProjectId.Replace("'", "''")}' AND {{state_project.state_id}} = {vordering.Nr}"
+        AlgemeneFormules(opdr, vtaal, vordering.Munt)
         With opdr.Formules
-            .Item("Currency") = Tekst(Await MuntTekstAsync(conn, bestelling.Munt), False)
-            .Item("Project") = Tekst(bestelling.ProjectId.Trim, False)
-            .Item("StateId") = Tekst(bestelling.Nr.ToString, False)
+            .Item("Currency") = Tekst(Await MuntTekstAsync(conn, vordering.Munt), False)
+            .Item("Project") = Tekst(vordering.ProjectId.Trim, False)
+            .Item("StateId") = Tekst(vordering.Nr.ToString, False)
             ' With no system row the tuple holds Nothing, so each field falls back to an empty
             ' string.
             .Item("CompName") = Tekst(If(systeem.Item1, ""), False)
@@ -130,7 +129,7 @@ SELECT value, descr_l1, descr_l2, descr_l3, descr_l4 FROM {Me._db.Sys}code WHERE
             .Item("CompStreet") = Tekst(If(systeem.Item2, ""), False)
             .Item("CompZipcode") = Tekst(If(systeem.Item3, ""), False)
             ' The amount in words includes VAT.
-            .Item("StringPrice") = Tekst(BedragInLetters(btw, vtaal), False)
+            .Item("StringPrice") = Tekst(BedragInLetters(inclBtw, vtaal), False)
             ' The total goes over as whole millionths in invariant culture: 945.00 becomes
             ' "945000000".
             .Item("TotalExcl") = Tekst(Math.Round(excl * 1000000).ToString(Globalization.CultureInfo.InvariantCulture), False)

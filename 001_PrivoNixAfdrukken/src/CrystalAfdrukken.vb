@@ -399,23 +399,23 @@ Partial Public Class CrystalAfdrukken
         ' hyphens, dots and backslashes before it is joined to the share path. The probe runs
         ' on a worker task so that a hanging network path cannot block this call. With a set
         ' LayoutMap the layout is probed there instead.
-        Dim defaultFrm = Task.Run(Function() If(LayoutMap <> "", File.Exists(opdracht.Rpt), opdracht.Rpt.Length <= 50 AndAlso
+        Dim bereikbaar = Task.Run(Function() If(LayoutMap <> "", File.Exists(opdracht.Rpt), opdracht.Rpt.Length <= 50 AndAlso
                                              Regex.IsMatch(opdracht.Rpt, "^[A-Z a-z 0-9 _ \-\. \\]*$") AndAlso
                                              File.Exists("\\fileserver.example\Database\Erp_Layout\" & opdracht.Rpt)))
 
         ' The probe gets 5 seconds. Result is read only once the probe has finished, because
         ' OrElse short-circuits. If it times out, the worker task keeps running in the
         ' background and its answer is ignored.
-        If Await Task.WhenAny(defaultFrm, Task.Delay(5000)) IsNot defaultFrm OrElse Not defaultFrm.Result Then
+        If Await Task.WhenAny(bereikbaar, Task.Delay(5000)) IsNot bereikbaar OrElse Not bereikbaar.Result Then
             Return New AfdrukResultaat With {.Layout = opdracht.Rpt, .Fout = $"De lay-out {opdracht.Rpt} is niet bereikbaar vanaf deze pc (tabel report in TALTENIX)."}
         End If
 
-        Dim rd = Await VoerUitAsync(opdracht)
+        Dim resultaat = Await VoerUitAsync(opdracht)
 
         Return New AfdrukResultaat With {
-            .PdfPad = rd.Pdf,
-            .AantalPaginas = rd.Paginas,
-            .Fout = rd.Fout,
+            .PdfPad = resultaat.Pdf,
+            .AantalPaginas = resultaat.Paginas,
+            .Fout = resultaat.Fout,
             .Layout = opdracht.Rpt
         }
 

@@ -18,8 +18,7 @@ SELECT ISNULL(r.name, N''), ISNULL(r.street, N''), ISNULL(r.zipcode, N''), ISNUL
 FROM TALTENIX.project AS p JOIN TALTENIX.relation AS r ON r.id = p.architect_id
 WHERE p.id = @projectId AND ISNULL(p.architect_id, 0) <> 0"
     Dim param = New With {.ProjectId = projectId}
-    Dim row = Await conn.QuerySingleOrDefaultAsync(Of (String, String, String, String, String, String, String))(Sql, param)
-    Return row
+    Return Await conn.QuerySingleOrDefaultAsync(Of (String, String, String, String, String, String, String))(Sql, param)
 
   End Function
 
@@ -33,27 +32,27 @@ WHERE p.id = @projectId AND ISNULL(p.architect_id, 0) <> 0"
     ' kind.
     soort = If(soort >= 1 AndAlso soort <= 3, soort, 1)
 
-    Dim data = Await VorderingKopAsync(conn, nummer, soort)
+    Dim vordering = Await VorderingKopAsync(conn, nummer, soort)
     ' Returns Nothing when no header matches the number and kind, so callers must check for
     ' Nothing.
-    If data Is Nothing Then Return Opdracht
-    Dim Taal = data.Taal
+    If vordering Is Nothing Then Return Opdracht
+    Dim Taal = vordering.Taal
 
-    Dim Architect = Await ArchitectAsync(conn, data.ProjectId)
+    Dim Architect = Await ArchitectAsync(conn, vordering.ProjectId)
     ' With an empty system table this is a default tuple of Nothing values. The If(..., "") calls
     ' below turn those into empty strings.
     Dim comp = Await conn.QuerySingleOrDefaultAsync(Of (String, String, String, String, String, String, String, String, String))(
       "SELECT TOP (1) ISNULL(name, N''), ISNULL(city, N''), ISNULL(street, N''), ISNULL(zipcode, N''), ISNULL(tel, N''), ISNULL(fax, N''), ISNULL(email, N''), ISNULL(VAT, N''), ISNULL(registrationnr, N'') FROM TALTENIX.[system]")
 
     Opdracht = Await BasisAsync(conn, RptVoorblad, Taal)
-    Opdracht.Pdf = PdfPad($"{data.ProjectId} - {TaltenixTeksten.Tekst(1239, Taal)} {data.Nr} - {TaltenixTeksten.Tekst(1507, Taal)}-{SoortNaam(soort, Taal)}")
+    Opdracht.Pdf = PdfPad($"{vordering.ProjectId} - {TaltenixTeksten.Tekst(1239, Taal)} {vordering.Nr} - {TaltenixTeksten.Tekst(1507, Taal)}-{SoortNaam(soort, Taal)}")
     Opdracht.Sortering = "{state_project.state_id}"
 
-    AlgemeneFormules(Opdracht, Taal, data.Munt)
+    AlgemeneFormules(Opdracht, Taal, vordering.Munt)
     With Opdracht.Formules
-      .Item("Currency") = Tekst(Await MuntTekstAsync(conn, data.Munt), False)
-      .Item("Project") = Tekst(data.ProjectId, False)
-      .Item("StateId") = Tekst(data.Nr.ToString, False)
+      .Item("Currency") = Tekst(Await MuntTekstAsync(conn, vordering.Munt), False)
+      .Item("Project") = Tekst(vordering.ProjectId, False)
+      .Item("StateId") = Tekst(vordering.Nr.ToString, False)
       ' The If(..., "") covers the case where the project has no architect row.
       .Item("ArName") = Tekst(If(Architect.Naam, ""), False)
       .Item("ArStreet") = Tekst(If(Architect.Straat, ""), False)
