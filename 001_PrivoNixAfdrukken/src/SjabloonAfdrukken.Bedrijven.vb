@@ -12,16 +12,16 @@ Partial Public Class SjabloonAfdrukken
     ''' </summary>
     ''' <returns>Lijst van naam/nummer</returns>
     Public Async Function BedrijvenAsync() As Task(Of List(Of LayoutBedrijfKeuze)) Implements IHuisstijlen.BedrijvenAsync
-        Dim iden As New List(Of LayoutBedrijfKeuze)
+        Dim keuzes As New List(Of LayoutBedrijfKeuze)
         Using db = Await _db.OpenAsync(Nothing)
             Dim ids = Await db.QueryAsync(Of Integer)("SELECT id FROM TALTENIX.invoice_companies ORDER BY 1")
             For Each id In ids
                 ' One open connection serves every company in the loop, instead of one connection
                 ' per id.
-                iden.Add(Keuze(id, Await BedrijfGegevensAsync(db, id, True)))
+                keuzes.Add(Keuze(id, Await BedrijfGegevensAsync(db, id, True)))
             Next
         End Using
-        Return iden
+        Return keuzes
 
     End Function
     ''' <summary>
@@ -45,7 +45,7 @@ Partial Public Class SjabloonAfdrukken
         ' Without a key no setting can be tied to this IBAN, so nothing is stored or cleared.
         If sleutel = "" Then Exit Function
 
-        Dim normIban = Betaalbestand.NormaalIban(bic)
+        Dim normBic = Betaalbestand.NormaalIban(bic)
         ' A missing user is stored as an empty name, and longer names are cut to their first 15
         ' characters before going into user_crea and user_modif.
         Dim gebruiker = If(_db.Gebruiker, "")
@@ -53,7 +53,7 @@ Partial Public Class SjabloonAfdrukken
 
         Using db = Await _db.OpenAsync(Nothing)
             ' An empty normalised value deletes the setting instead of storing an empty one.
-            If normIban = "" Then
+            If normBic = "" Then
                 Await db.ExecuteAsync(
                     "DELETE FROM TALTENIX.settings WHERE setting_key = @sleutel",
                     New With {.sleutel = sleutel})
@@ -66,7 +66,7 @@ IF EXISTS (SELECT 1 FROM TALTENIX.settings WHERE setting_key = @sleutel)
     UPDATE TALTENIX.settings SET setting_value = @waarde, ts_modif = GETDATE(), user_modif = @wie WHERE setting_key = @sleutel
 ELSE
     INSERT INTO TALTENIX.settings (setting_key, setting_value, ts_crea, user_crea, ts_modif, user_modif) VALUES (@sleutel, @waarde, GETDATE(), @wie, GETDATE(), @wie)",
-                    New With {.sleutel = sleutel, .waarde = normIban, .wie = gebruiker})
+                    New With {.sleutel = sleutel, .waarde = normBic, .wie = gebruiker})
             End If
         End Using
     End Function

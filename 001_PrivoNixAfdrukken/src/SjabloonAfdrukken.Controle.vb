@@ -108,7 +108,7 @@ FROM TALTENIX.invoice AS i WHERE i.id = @nummer AND i.type = 1",
 
           ' Rounds before formatting so midpoints go away from zero.
           Dim bedrag = Math.Round(details.Bedrag, 2, MidpointRounding.AwayFromZero)
-          If Not tekstVrij.Contains(clean(CDbl(bedrag).ToString("N2", Documenttaal.Cultuur(details.Taal)))) Then onvermeld.Add("het totaal")
+          If Not tekstVrij.Contains(clean(bedrag.ToString("N2", Documenttaal.Cultuur(details.Taal)))) Then onvermeld.Add("het totaal")
 
           If onvermeld.Count > 0 Then
             controleFouten.Add($"Op factuur {nummer} ontbreekt {String.Join(", ", onvermeld)}.")

@@ -95,8 +95,8 @@ Partial Public Class SjabloonAfdrukken
 
         ' Eén chromium-proces zet de html om naar pdf of png (A4 = 794 × 1123 CSS-pixels,
         ' schaal 1.5). Een lege tekst betekent geen fout.
-        Dim bestand = Await Chromium.MaakAsync(html, naar_pad, png, 794, 1123, 1.5)
-        If bestand <> "" Then Return New AfdrukResultaat() With {.Layout = "eigen lay-out", .Fout = bestand}
+        Dim chromiumFout = Await Chromium.MaakAsync(html, naar_pad, png, 794, 1123, 1.5)
+        If chromiumFout <> "" Then Return New AfdrukResultaat() With {.Layout = "eigen lay-out", .Fout = chromiumFout}
 
         ' The page count stays 1 for a png, or when the PDF cannot be opened.
         Dim pages = 1
@@ -138,9 +138,9 @@ Partial Public Class SjabloonAfdrukken
         ' An IBAN that yields no key returns "" without querying.
         If sleutel = "" Then Return ""
 
-        Dim voorstel = Await conn.ExecuteScalarAsync(Of String)(
+        Dim bic = Await conn.ExecuteScalarAsync(Of String)(
             "SELECT setting_value FROM TALTENIX.settings WHERE setting_key = @sleutel", New With {.sleutel = sleutel})
-        Return If(voorstel, "").Trim
+        Return If(bic, "").Trim
     End Function
 
     Public Async Function PdfAsync(soort As DocumentSoort, nummer As String, Optional opties As AfdrukOpties = Nothing) As Task(Of AfdrukResultaat) Implements IAfdrukken.PdfAsync

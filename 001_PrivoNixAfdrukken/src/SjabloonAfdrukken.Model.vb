@@ -64,7 +64,6 @@ Partial Public Class SjabloonAfdrukken
                  UrenSql(taal),
                  New With {.nummer = nummer})).ToList(),
              New List(Of DocUur))
-        Dim uren As List(Of DocUur) = urenLijst
 
         ' Teamleden en handtekening - alleen voor een werkbon.
         ' Enkel PNG- of JPEG-handtekeningen worden getoond.
@@ -81,14 +80,13 @@ Partial Public Class SjabloonAfdrukken
             Dim handtekeningBytes = Await conn.ExecuteScalarAsync(Of Byte())(
                 "SELECT signature FROM TALTENIX.workdoc WHERE id = @nummer",
                 New With {.nummer = nummer})
-            Dim handtekeningData = handtekeningBytes
             ' A signature is shown only when it is longer than 8 bytes and starts with the PNG
             ' (0x89 0x50) or JPEG (0xFF 0xD8) signature bytes. Anything else leaves the image
             ' empty.
-            If handtekeningData IsNot Nothing AndAlso handtekeningData.Length > 8 Then
-                If (handtekeningData(0) = &H89 AndAlso handtekeningData(1) = &H50) OrElse
-                   (handtekeningData(0) = &HFF AndAlso handtekeningData(1) = &HD8) Then
-                    handtekeningImg = $"data:{Mime(handtekeningData)};base64,{Convert.ToBase64String(handtekeningData)}"
+            If handtekeningBytes IsNot Nothing AndAlso handtekeningBytes.Length > 8 Then
+                If (handtekeningBytes(0) = &H89 AndAlso handtekeningBytes(1) = &H50) OrElse
+                   (handtekeningBytes(0) = &HFF AndAlso handtekeningBytes(1) = &HD8) Then
+                    handtekeningImg = $"data:{Mime(handtekeningBytes)};base64,{Convert.ToBase64String(handtekeningBytes)}"
                 End If
             End If
         End If
@@ -184,9 +182,9 @@ Partial Public Class SjabloonAfdrukken
 
         ' Lijnen voor het sjabloon.
         Dim lijnen As New Scriban.Runtime.ScriptArray()
-        Dim lijnenTekst As Double = 0
+        Dim lijnenSom As Double = 0
         Dim basisPerPct As New SortedDictionary(Of Double, Double)
-        Dim zonderPrijsLijnen As New List(Of DocumentLijn)
+        Dim prijsLijnen As New List(Of DocumentLijn)
         Dim tarief As New Dictionary(Of Integer, Double)
 
         ' Leverancierscode in de artikelkolom wanneer er geen aparte kolom voor is.
@@ -220,13 +218,13 @@ Partial Public Class SjabloonAfdrukken
                          Math.Round(row.quantity * row.heffing, 2, MidpointRounding.AwayFromZero)
             ' The line sum also counts text lines. Under the default rule their price and levy are
             ' 0, so they add nothing.
-            lijnenTekst += bedrag
+            lijnenSom += bedrag
             If Not lijnTekst Then
                 ' Only priced lines feed the VAT bases and the calculation lines. Bases are keyed
                 ' by rate in a SortedDictionary, so invoice VAT rows come out in ascending rate
                 ' order.
                 Dim basis As Double = 0 : basisPerPct.TryGetValue(row.pct, basis) : basisPerPct(row.pct) = basis + bedrag
-                zonderPrijsLijnen.Add(New DocumentLijn With {.Aantal = row.quantity, .Eenheidsprijs = row.unit_price,
+                prijsLijnen.Add(New DocumentLijn With {.Aantal = row.quantity, .Eenheidsprijs = row.unit_price,
                                                       .Bijdragen = row.heffing, .BtwCode = row.vat_code})
                 ' If several lines share a VAT code, the last rate seen for that code is kept.
                 tarief(row.vat_code) = row.pct
@@ -257,7 +255,7 @@ Partial Public Class SjabloonAfdrukken
         ' Geregistreerde uren.
         Dim urenData As New Scriban.Runtime.ScriptArray()
         Dim uur_documentLijnen As New List(Of DocumentLijn)
-        For Each row In uren
+        For Each row In urenLijst
             ' The period is filled only when both start and end times are known.
             Dim periode As String = If(row.van.HasValue AndAlso row.tot.HasValue,
                                        $"{uur.Invoke(row.van)} – {uur.Invoke(row.tot)}", "")
@@ -303,27 +301,27 @@ Partial Public Class SjabloonAfdrukken
             betaald = kop.betaald
         ElseIf isBestelbon Then
             ' Bestelbon: enkel de som van de lijnen, zonder btw.
-            totaalExcl = Math.Round(lijnenTekst, 2, MidpointRounding.AwayFromZero)
+            totaalExcl = Math.Round(lijnenSom, 2, MidpointRounding.AwayFromZero)
             ' A purchase order has no VAT, so incl equals excl and betaald stays 0.
             totaalIncl = totaalExcl
         Else
             ' Andere documenten: totalen berekend uit de lijnen en de uren.
-            Dim pr = PrivoNix.Documenten.Rekenen.Totalen(zonderPrijsLijnen, btwCodes, kop.customer_discount)
+            Dim lijnenTotaal = PrivoNix.Documenten.Rekenen.Totalen(prijsLijnen, btwCodes, kop.customer_discount)
             Dim urenTotaal = PrivoNix.Documenten.Rekenen.Totalen(uur_documentLijnen, btwCodes, 0)
             ' Lines and hours at the same rate merge into one VAT row, and rows are sorted by
             ' rate.
-            For Each br In pr.PerTarief.Concat(urenTotaal.PerTarief).GroupBy(Function(r) r.Percentage).OrderBy(Function(gr) gr.Key)
+            For Each br In lijnenTotaal.PerTarief.Concat(urenTotaal.PerTarief).GroupBy(Function(r) r.Percentage).OrderBy(Function(gr) gr.Key)
                 Dim btwRij As New Scriban.Runtime.ScriptObject
                 btwRij.Add("tarief", $"{getal(br.Key)} %")
                 btwRij.Add("basis", f(br.Sum(Function(r) r.Basis)))
                 btwRij.Add("bedrag", f(br.Sum(Function(r) r.Btw)))
                 btwRijen.Add(btwRij)
             Next
-            totaalExcl = pr.Excl + urenTotaal.Excl
-            totaalIncl = pr.Incl + urenTotaal.Incl
-            ' After this line the hours amounts are part of lijnenTekst. The customer discount in
+            totaalExcl = lijnenTotaal.Excl + urenTotaal.Excl
+            totaalIncl = lijnenTotaal.Incl + urenTotaal.Incl
+            ' After this line the hours amounts are part of lijnenSom. The customer discount in
             ' the totals subtracts them again.
-            lijnenTekst += uur_documentLijnen.Sum(Function(r) r.Eenheidsprijs)
+            lijnenSom += uur_documentLijnen.Sum(Function(r) r.Eenheidsprijs)
         End If
 
         ' betaald is set only for invoices, so on other documents the amount due equals the incl
@@ -383,7 +381,7 @@ Partial Public Class SjabloonAfdrukken
         ' For example, project 12 with name "X" gives "12 – X". Without a name, only the id
         ' remains.
         Dim project As String = Trim($"{kop.project_id}{If(kop.project_name = "", "", $" – {kop.project_name}")}")
-        Dim projectAdres As String = Tekstje(kop.project_address)
+        Dim projectAdres As String = PlatteTekst(kop.project_address)
         ' Afspraak (werkbon): datum en tijdvenster.
         Dim afspraak As String = ""
         ' A start time of exactly midnight counts as no appointment time. The end time is added
@@ -540,8 +538,8 @@ Partial Public Class SjabloonAfdrukken
             {"vermeldingen", Meerdere(vermeldingen)},
             {"opmerking_kop", Meerdere(kop.opmerking_kop)},
             {"afspraak", HtmlEncodeOrEmpty(afspraak)}, {"technieker", HtmlEncodeOrEmpty(technieker)}, {"einddatum", d(kop.einddatum)},
-            {"werkbeschrijving", Meerdere(Tekstje(kop.werkbeschrijving))},
-            {"opmerking", Meerdere(Tekstje(kop.opmerking))},
+            {"werkbeschrijving", Meerdere(PlatteTekst(kop.werkbeschrijving))},
+            {"opmerking", Meerdere(PlatteTekst(kop.opmerking))},
             {"handtekening", handtekeningImg}, {"handtekening_naam", HtmlEncodeOrEmpty(kop.handtekening_naam)},
             {"prijzen", Not prijzenVerbergen}})
         model.Add("kop", kop_Lijst)
@@ -553,9 +551,9 @@ Partial Public Class SjabloonAfdrukken
         ' lines of 500.00 plus hours of 100.00 at 5 % give 25.00. In the payment discount label,
         ' "{0}" is replaced by the number of days.
         model.Add("totaal", New Scriban.Runtime.ScriptObject From {
-            {"lijnen", f(lijnenTekst)},
+            {"lijnen", f(lijnenSom)},
             {"klantkorting", If(kop.customer_discount <> 0 AndAlso Not isBestelbon,
-                                f(Math.Round((lijnenTekst - uur_documentLijnen.Sum(Function(r) r.Eenheidsprijs)) * kop.customer_discount / 100, 2, MidpointRounding.AwayFromZero)), "")},
+                                f(Math.Round((lijnenSom - uur_documentLijnen.Sum(Function(r) r.Eenheidsprijs)) * kop.customer_discount / 100, 2, MidpointRounding.AwayFromZero)), "")},
             {"klantkorting_pct", $"{getal(kop.customer_discount)} %"},
             {"betalingskorting", If(kop.payment_discount <> 0 AndAlso isFactuur,
                                     $"{labels("betalingskorting").ToString().Replace("{0}", kop.delay.ToString(CultureInfo.InvariantCulture))}: {getal(kop.payment_discount)} %", "")},

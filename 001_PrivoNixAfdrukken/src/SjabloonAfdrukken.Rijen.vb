@@ -32,7 +32,7 @@ Partial Public Class SjabloonAfdrukken
    ''' Null gives an empty string. RTF is recognised after leading whitespace in any letter case and
    ''' converted to plain text before trimming.
    ''' </summary>
-   Private Shared Function Tekstje(s As String) As String
+   Private Shared Function PlatteTekst(s As String) As String
       Dim tekst As String = If(s, "")
       If tekst.TrimStart().StartsWith("{\rtf", StringComparison.OrdinalIgnoreCase) Then
          tekst = PrivoNix.Data.Afdrukken.SqlVersturen.RtfNaarTekst(tekst)

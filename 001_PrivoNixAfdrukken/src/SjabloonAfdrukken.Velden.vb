@@ -60,7 +60,7 @@ Partial Public Class SjabloonAfdrukken
                   If(item.Key = "kop", "v",
                   If(item.Key = "uren", "u",
                   "x")))))
-            Dim type = If(
+            Dim groep = If(
                item.Key = "lijnen", "Per lijn: {{ for l in lijnen }} … {{ end }}",
                If(
                   item.Key = "btw", "Per btw-tarief: {{ for b in btw }} … {{ end }}",
@@ -78,7 +78,7 @@ Partial Public Class SjabloonAfdrukken
                                                lijst.FirstOrDefault)
             If voorbeeld IsNot Nothing Then
                For Each subitem In voorbeeld
-                  toevoegen(type, korte & "." & subitem.Key, subitem.Value)
+                  toevoegen(groep, korte & "." & subitem.Key, subitem.Value)
                Next
             End If
          Else
