@@ -180,17 +180,17 @@ Public Module Offerteberekening
 
 					' Costs taken from the part are rounded to 6 decimals and those from the
 					' element to 4; sales values are rounded two decimals finer.
-					Dim afk = If(m IsNot Nothing AndAlso m.KostMateriaal IsNot Nothing, 6, 4)
-					Dim afm = If(m IsNot Nothing AndAlso m.KostMaterieel IsNot Nothing, 6, 4)
-					Dim afo = If(m IsNot Nothing AndAlso m.KostOnderaanneming IsNot Nothing, 6, 4)
+					Dim afrMateriaal = If(m IsNot Nothing AndAlso m.KostMateriaal IsNot Nothing, 6, 4)
+					Dim afrMaterieel = If(m IsNot Nothing AndAlso m.KostMaterieel IsNot Nothing, 6, 4)
+					Dim afrOnderaanneming = If(m IsNot Nothing AndAlso m.KostOnderaanneming IsNot Nothing, 6, 4)
 
-					basisMateriaal += R(stukBasisMateriaal / divisor, afk)
-					basisMaterieel += R(stukBasisMaterieel / divisor, afm)
-					basisOnderaanneming += R(stukBasisOnderaanneming / divisor, afo)
+					basisMateriaal += R(stukBasisMateriaal / divisor, afrMateriaal)
+					basisMaterieel += R(stukBasisMaterieel / divisor, afrMaterieel)
+					basisOnderaanneming += R(stukBasisOnderaanneming / divisor, afrOnderaanneming)
 
-					verkoopMateriaal += R((stukBasisMateriaal / divisor) * factorMateriaal(e, False), If(afk = 4, 6, 8))
-					verkoopMaterieel += R(stukBasisMaterieel / divisor * factorMaterieel(e, False), If(afm = 4, 6, 8))
-					verkoopOnderaanneming += R((stukBasisOnderaanneming / divisor) * factorOnderaanneming(e, False), If(afo = 4, 6, 8))
+					verkoopMateriaal += R((stukBasisMateriaal / divisor) * factorMateriaal(e, False), If(afrMateriaal = 4, 6, 8))
+					verkoopMaterieel += R(stukBasisMaterieel / divisor * factorMaterieel(e, False), If(afrMaterieel = 4, 6, 8))
+					verkoopOnderaanneming += R((stukBasisOnderaanneming / divisor) * factorOnderaanneming(e, False), If(afrOnderaanneming = 4, 6, 8))
 				End If
 
 			ElseIf e.ArtType = ArtType.Leiding AndAlso kostisVast(e) Then
@@ -338,23 +338,23 @@ Public Module Offerteberekening
 			If m IsNot Nothing AndAlso m.Vast Then
 				If aantal <> 0 AndAlso elementAantal <> 0 Then
 					' middelen tellen
-					Dim basisisMateriaal = m.KostMateriaal.GetValueOrDefault()
-					Dim basisisMaterieel = m.KostMaterieel.GetValueOrDefault()
-					Dim basisisOnderaanneming = m.KostOnderaanneming.GetValueOrDefault()
+					Dim middelKostMateriaal = m.KostMateriaal.GetValueOrDefault()
+					Dim middelKostMaterieel = m.KostMaterieel.GetValueOrDefault()
+					Dim middelKostOnderaanneming = m.KostOnderaanneming.GetValueOrDefault()
 
-					Dim afgewerkt = m.Norm.GetValueOrDefault() * middelAantal * m.Uurkost
+					Dim middelArbeid = m.Norm.GetValueOrDefault() * middelAantal * m.Uurkost
 
-					basisMateriaal += Offerteberekening.R(middelAantal * basisisMateriaal, 6)
-					basisMaterieel += Offerteberekening.R(middelAantal * basisisMaterieel, 6)
-					basisOnderaanneming += Offerteberekening.R(middelAantal * basisisOnderaanneming, 6)
+					basisMateriaal += Offerteberekening.R(middelAantal * middelKostMateriaal, 6)
+					basisMaterieel += Offerteberekening.R(middelAantal * middelKostMaterieel, 6)
+					basisOnderaanneming += Offerteberekening.R(middelAantal * middelKostOnderaanneming, 6)
 					' Fixed labour is divided by the quantity inside the loop, while materials
 					' wait for the divisor at the end.
-					kostNormArbeid += Offerteberekening.R(afgewerkt / aantal, 4)
+					kostNormArbeid += Offerteberekening.R(middelArbeid / aantal, 4)
 
-					verkoopMateriaal += Offerteberekening.R(middelAantal * basisisMateriaal * factorMateriaal(m), 6)
-					verkoopMaterieel += Offerteberekening.R(middelAantal * basisisMaterieel * factorMaterieel(m), 6)
-					verkoopOnderaanneming += Offerteberekening.R(middelAantal * basisisOnderaanneming * factorOnderaanneming(m), 6)
-					kostArbeid += Offerteberekening.R((afgewerkt / aantal) * factorArbeid, 10)
+					verkoopMateriaal += Offerteberekening.R(middelAantal * middelKostMateriaal * factorMateriaal(m), 6)
+					verkoopMaterieel += Offerteberekening.R(middelAantal * middelKostMaterieel * factorMaterieel(m), 6)
+					verkoopOnderaanneming += Offerteberekening.R(middelAantal * middelKostOnderaanneming * factorOnderaanneming(m), 6)
+					kostArbeid += Offerteberekening.R((middelArbeid / aantal) * factorArbeid, 10)
 				End If
 
 			ElseIf e.Vast Then
@@ -439,10 +439,10 @@ Public Module Offerteberekening
 
 			ElseIf e.Vast Then
 				If aantal <> 0 Then
-					Dim stukNormMachineVast = If(m IsNot Nothing AndAlso m.Norm IsNot Nothing, m.Norm.Value, e.Norm.GetValueOrDefault())
+					Dim stukNormArbeid = If(m IsNot Nothing AndAlso m.Norm IsNot Nothing, m.Norm.Value, e.Norm.GetValueOrDefault())
 
-					normArbeid += middelAantal * stukNormMachineVast * elementAantal / aantal
-					kostUrenArbeid += stukNormMachineVast * middelAantal * elementAantal * e.Uurkost / aantal
+					normArbeid += middelAantal * stukNormArbeid * elementAantal / aantal
+					kostUrenArbeid += stukNormArbeid * middelAantal * elementAantal * e.Uurkost / aantal
 				End If
 
 			ElseIf e.ArtType = ArtType.Leiding AndAlso kostisVast(e) Then
