@@ -105,8 +105,8 @@ LEFT JOIN {3}erp_chat_gelezen AS r ON r.bericht_id = b.id AND r.user_id = l.user
 WHERE b.id = @berichtId
 ORDER BY CASE WHEN r.op IS NULL THEN 1 ELSE 0 END, r.op, 1", Me.SchemaPrefix, Me.SchemaPrefix, Me.SchemaPrefix, Me.SchemaPrefix)
 
-            Dim mee As IEnumerable(Of (String, DateTime?)) = Await conn.QueryAsync(Of (String, DateTime?))(sql, New With {berichtId})
-            Return mee.Select(Function(x) (x.Item1, x.Item2)).ToList
+            Dim rijen As IEnumerable(Of (String, DateTime?)) = Await conn.QueryAsync(Of (String, DateTime?))(sql, New With {berichtId})
+            Return rijen.Select(Function(x) (x.Item1, x.Item2)).ToList
         End Using
     End Function
 

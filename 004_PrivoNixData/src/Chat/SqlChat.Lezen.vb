@@ -36,13 +36,12 @@ FROM {SchemaPrefix}erp_chat_reactie AS r LEFT JOIN {SchemaPrefix}[user] AS u ON 
       ' Inner TOP with ORDER BY Id DESC takes the newest @aantal messages older than @voorId, and
       ' the outer ORDER BY puts them back oldest-first. voorId 0 means no upper bound, so the
       ' newest page.
-      Dim rij = Await conn.QueryAsync(Of ChatBericht)(
+      Dim rijen = Await conn.QueryAsync(Of ChatBericht)(
        $"
 SELECT * FROM (SELECT TOP (@aantal) x.* FROM ({BerichtSelect}
 WHERE b.gesprek_id = @gesprekId AND b.gesprek_id IN ({MijnGesprekken}) AND (@voorId = 0 OR b.id < @voorId)) AS x ORDER BY x.Id DESC) AS y ORDER BY y.Id", New With {.gesprekId = gesprekId, .mijnId = mijnId, .voorId = voorId, .aantal = aantal})
 
-      Dim l = rij.ToList()
-      Return Await MetReactiesAsync(conn, l, mijnId)
+      Return Await MetReactiesAsync(conn, rijen.ToList(), mijnId)
     End Using
   End Function
 
@@ -50,12 +49,11 @@ WHERE b.gesprek_id = @gesprekId AND b.gesprek_id IN ({MijnGesprekken}) AND (@voo
     Using conn = Await OpenAsync()
       ' At most 200 rows, oldest first. If 200 come back, the caller must call again with the last
       ' Id as naId.
-      Dim rij = Await conn.QueryAsync(Of ChatBericht)(
+      Dim rijen = Await conn.QueryAsync(Of ChatBericht)(
        $"
 SELECT TOP (200) x.* FROM ({BerichtSelect} WHERE b.id > @naId AND b.gesprek_id IN ({MijnGesprekken})) AS x ORDER BY x.Id", New With {.mijnId = mijnId, .naId = naId})
 
-      Dim l = rij.ToList()
-      Return Await MetReactiesAsync(conn, l, mijnId)
+      Return Await MetReactiesAsync(conn, rijen.ToList(), mijnId)
     End Using
   End Function
 

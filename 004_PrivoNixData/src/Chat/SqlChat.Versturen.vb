@@ -36,7 +36,7 @@ Partial Public Class SqlChat
             Throw New InvalidOperationException(
                 $"De bijlage is te groot (max. {10} MB).")
 
-        Dim bericht As Integer
+        Dim berichtId As Integer
         Using db = Await OpenAsync()
             Dim lid = Await db.ExecuteScalarAsync(Of Integer)(
                 $"SELECT COUNT(*) FROM {SchemaPrefix}erp_chat_lid WHERE gesprek_id = @gesprekId AND user_id = @vanId AND actief = 1",
@@ -73,20 +73,20 @@ INSERT INTO {SchemaPrefix}erp_chat_bijlage (naam, soort, grootte, hash, data, do
                     End If
                 End If
 
-                bericht = Await NieuwBerichtAsync(db, tx, gesprekId, vanId, tekst,
+                berichtId = Await NieuwBerichtAsync(db, tx, gesprekId, vanId, tekst,
                                                  bijlageId, antwoordOp)
                 tx.Commit()
             End Using
         End Using
 
-        Return Await BerichtAsync(bericht, vanId)
+        Return Await BerichtAsync(berichtId, vanId)
     End Function
 
     Public Async Function VerstuurBijlageAsync(
             gesprekId As Integer, vanId As Integer,
             bijlageId As Integer) As Task(Of ChatBericht) _
             Implements IChat.VerstuurBijlageAsync
-        Dim bericht As Integer
+        Dim berichtId As Integer
         Using db = Await OpenAsync()
             Dim lid = Await db.ExecuteScalarAsync(Of Integer)(
                 $"SELECT COUNT(*) FROM {SchemaPrefix}erp_chat_lid WHERE gesprek_id = @gesprekId AND user_id = @vanId AND actief = 1",
@@ -95,13 +95,13 @@ INSERT INTO {SchemaPrefix}erp_chat_bijlage (naam, soort, grootte, hash, data, do
                 Throw New InvalidOperationException("Je zit niet (meer) in dit gesprek.")
 
             Using tx = db.BeginTransaction
-                bericht = Await NieuwBerichtAsync(db, tx, gesprekId, vanId, "",
+                berichtId = Await NieuwBerichtAsync(db, tx, gesprekId, vanId, "",
                                                   bijlageId, Nothing)
                 tx.Commit()
             End Using
         End Using
 
-        Return Await BerichtAsync(bericht, vanId)
+        Return Await BerichtAsync(berichtId, vanId)
     End Function
 
 #End Region
