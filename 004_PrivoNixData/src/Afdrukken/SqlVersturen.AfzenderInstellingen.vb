@@ -114,8 +114,6 @@ ELSE
 
         If a Is Nothing Then
             a = ""
-        Else
-            a = CType(a, String)
         End If
 
         Return a

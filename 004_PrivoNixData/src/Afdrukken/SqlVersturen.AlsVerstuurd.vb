@@ -137,12 +137,12 @@ Namespace Afdrukken
 
                             ' A missing system row or a null setting comes back as Nothing and
                             ' counts as false, so invoices are then flagged automatically.
-                            Dim probeerBuitensteHandtekening = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Boolean?)(
+                            Dim handmatigVerstuurd = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Boolean?)(
                                 cnn:=DocumentConnection,
                                 sql:="SELECT TOP (1) CAST(fl_invoice_setflsentmanually AS bit) FROM TALTENIX.[system]"
                             )
 
-                            If Not probeerBuitensteHandtekening.GetValueOrDefault() Then
+                            If Not handmatigVerstuurd.GetValueOrDefault() Then
 
                                 ' Credit notes match type 2 and every other kind reaching this
                                 ' point matches type 1. An id with no matching row updates nothing

@@ -15,14 +15,14 @@ Partial Public Class SqlVersturen
         Dim delen = (If(sleutel, "")).Split("|"c)
         If delen.Length < 2 Then Return Nothing
 
-        Dim datum     As String = delen(0).Trim()
+        Dim nummer    As String = delen(0).Trim()
         ' A supplier number that does not parse is looked up as 0.
         Dim leverancier As Integer : Integer.TryParse(delen(1), leverancier)
         ' Contact stays 0 when the key has no third part or it does not parse. The join then skips
         ' contacts, and the supplier's own address is used.
         Dim contact   As Integer : If delen.Length > 2 Then Integer.TryParse(delen(2), contact)
 
-        Dim basis = Await VoorstelAsync(DocumentSoort.Prijsaanvraag, datum)
+        Dim basis = Await VoorstelAsync(DocumentSoort.Prijsaanvraag, nummer)
         If basis Is Nothing Then Return Nothing
 
         Using db = Await _db.OpenAsync()
@@ -46,7 +46,7 @@ SELECT id, 1 AS type, @naam AS naam, @leverancier AS relatie, @taal AS taal, @co
        N'' AS ogm, ISNULL(total_price, 0) AS excl, ISNULL(total_price, 0) AS incl, ISNULL(ref, N'') AS ref, ISNULL(ref_cust, N'') AS ref_cust,
        ISNULL(project_id, N'') AS project_id, ISNULL(project_name, N'') AS project_name, N'' AS termijn, N'' AS straat, N'' AS postcode, N'' AS gemeente,
        N'' AS tel, N'' AS btw, ISNULL(remark1, N'') AS opm1, ISNULL(remark2, N'') AS opm2, ISNULL(resource_1, N'') AS res1, ISNULL(resource_2, N'') AS res2, N'' AS relref
-FROM TALTENIX.[order] WHERE id = @nummer", New With {Key .nummer = datum, Key .naam = info.naam, Key .leverancier = leverancier, Key .taal = taal, Key .contactNaam = info.contactNaam})
+FROM TALTENIX.[order] WHERE id = @nummer", New With {Key .nummer = nummer, Key .naam = info.naam, Key .leverancier = leverancier, Key .taal = taal, Key .contactNaam = info.contactNaam})
             If doc Is Nothing Then Return Nothing
 
             ' Sjabloon in de documenttaal; val terug op de standaardmail bij ontbreken

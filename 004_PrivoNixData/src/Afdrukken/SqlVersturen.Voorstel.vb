@@ -72,8 +72,7 @@ FROM TALTENIX.estimate AS e LEFT JOIN {_db.Sys}vat_code AS v ON v.id = e.vat_cod
                 ' shared template and no specific sender.
                 Dim bedrijf = If(facturatiebedrijf.Item1 > 0 AndAlso Await MeerdereBedrijvenAsync(verb), facturatiebedrijf.Item1, 0)
                 Dim taal = rij.taal
-                Dim termijn = Await BetalingstermijnInTaalAsync(verb, _db.Sys, rij.termijn, taal)
-                rij.termijn = termijn
+                rij.termijn = Await BetalingstermijnInTaalAsync(verb, _db.Sys, rij.termijn, taal)
 
                 ' Recipient lookup order: the document's own contact address, then the named
                 ' contact of the relation, then the relation's address.

@@ -425,7 +425,7 @@ Namespace Afdrukken
                 Char.IsLetter(postcode(1)) Then _
                 postcode = postcode.Substring(2)
 
-            Dim c As New List(Of (s As String, v As String)) From {
+            Dim vervangingen As New List(Of (s As String, v As String)) From {
                 ("@RELATIONNAME", d.naam), ("@RELATIONREF", d.ref_cust), ("@CONTACTNAME", d.contact),
                 ("@PROJECTNAME", d.project_name), ("@PROJECTID", d.project_id), ("@PAYMENTTERM", d.termijn),
                 ("@TOTALEXCL", money(d.excl)), ("@TOTALINCL", money(d.incl)), ("@VATNUMBER", d.btw),
@@ -437,19 +437,19 @@ Namespace Afdrukken
             ' OrderByDescending is a stable sort. An Extra entry with the same token as a built-in
             ' one therefore comes later, and finds the token already replaced, so Extra cannot
             ' override built-in fields.
-            If d.Extra IsNot Nothing Then c.AddRange(d.Extra)
+            If d.Extra IsNot Nothing Then vervangingen.AddRange(d.Extra)
 
-            Dim e = tekst
+            Dim resultaat = tekst
 
             ' Longer tokens are replaced first, so a token that begins with a shorter one, such as
             ' @TELEFOON with @TEL, is replaced whole.
-            For Each veld In c.OrderByDescending(Function(x) x.s.Length)
+            For Each veld In vervangingen.OrderByDescending(Function(x) x.s.Length)
                 ' Only the inserted values are HTML-encoded; the template keeps its markup. Null
                 ' values become empty strings. Matching is ordinal and case-sensitive.
-                e = e.Replace(veld.s, If(Not html, If(veld.v, ""), WebUtility.HtmlEncode(If(veld.v, ""))))
+                resultaat = resultaat.Replace(veld.s, If(Not html, If(veld.v, ""), WebUtility.HtmlEncode(If(veld.v, ""))))
             Next
 
-            Return e
+            Return resultaat
         End Function
 
         ''' <summary>
