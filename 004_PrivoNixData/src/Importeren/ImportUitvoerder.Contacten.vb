@@ -25,7 +25,7 @@ Namespace Importeren
             End If
 
             For Each el In elementen
-                Dim f1 As List(Of String) = WaardeFouten(p, ronde, el, "contact")
+                Dim fouten As List(Of String) = WaardeFouten(p, ronde, el, "contact")
                 Dim naam = MappedValue(p, el, "contact.naam")
                 Dim email = MappedValue(p, el, "contact.email").Trim()
                 ' Elements with no contact column at all are skipped without a message.
@@ -34,8 +34,8 @@ Namespace Importeren
                     s.Meldingen.Add("Een contactpersoon zonder naam is overgeslagen.")
                     Continue For
                 End If
-                If f1.Count > 0 Then
-                    s.Meldingen.Add($"Contactpersoon {naam} overgeslagen: {String.Join(" ", f1)}")
+                If fouten.Count > 0 Then
+                    s.Meldingen.Add($"Contactpersoon {naam} overgeslagen: {String.Join(" ", fouten)}")
                     Continue For
                 End If
 

@@ -96,10 +96,10 @@ Partial Public Class ImportUitvoerder
             If {"klantnummer", "klantbtw", "klantemail", "klantid", "klantnaam"}.Any(
                 AddressOf p.Gekoppeld) OrElse nieuw Then
 
-                Dim rk = Await KlantAsync(p, ronde, r)
-                If rk.Item3 <> "" Then Return Fout(r, sleutel, rk.Item3)
-                nieuweRij.RelatieId = rk.Item1
-                relatieProject = rk.Item2
+                Dim klant = Await KlantAsync(p, ronde, r)
+                If klant.Item3 <> "" Then Return Fout(r, sleutel, klant.Item3)
+                nieuweRij.RelatieId = klant.Item1
+                relatieProject = klant.Item2
 
             End If
 
@@ -108,8 +108,8 @@ Partial Public Class ImportUitvoerder
             Dim projStam = MappedValue(p, r, "projectkoppeling").Trim
             If projStam <> "" Then
                 Dim gevonden As String
-                Using txn = Await _services.Database.OpenAsync(Threading.CancellationToken.None)
-                    gevonden = Await txn.QueryFirstOrDefaultAsync(Of String) _
+                Using conn = Await _services.Database.OpenAsync(Threading.CancellationToken.None)
+                    gevonden = Await conn.QueryFirstOrDefaultAsync(Of String) _
                         (sql:="SELECT id FROM TALTENIX.project WHERE id = @project",
                          param:=New With {.project = projStam})
                 End Using
@@ -128,15 +128,15 @@ Partial Public Class ImportUitvoerder
             If bewaard.Item2 <> "" Then fouten.Add(bewaard.Item2) : Continue For
             ' Relatie-keuze teruggeven als relatie-id
             If v.Soort = "klant" Then
-                Dim relatie_id = Await ZoekKlantAsync("klantnummer", w)
+                Dim klantTreffer = Await ZoekKlantAsync("klantnummer", w)
                 ' The fallback to customer id is only tried when the trimmed value is plain
                 ' digits, with no sign or separators.
-                If relatie_id.Item1 = 0 AndAlso Integer.TryParse(w.Trim, NumberStyles.None, CultureInfo.InvariantCulture, Nothing) Then _
-                    relatie_id = Await ZoekKlantAsync("klantid", w)
+                If klantTreffer.Item1 = 0 AndAlso Integer.TryParse(w.Trim, NumberStyles.None, CultureInfo.InvariantCulture, Nothing) Then _
+                    klantTreffer = Await ZoekKlantAsync("klantid", w)
                 ' Errors are collected and the loop goes on, so one row reports all field errors
                 ' together.
-                If relatie_id.Item1 = 0 Then fouten.Add($"'{v.Label}': {relatie_id.Item3}") : Continue For
-                nieuweRij.Waarden(v.Sleutel) = relatie_id.Item1.ToString(CultureInfo.InvariantCulture)
+                If klantTreffer.Item1 = 0 Then fouten.Add($"'{v.Label}': {klantTreffer.Item3}") : Continue For
+                nieuweRij.Waarden(v.Sleutel) = klantTreffer.Item1.ToString(CultureInfo.InvariantCulture)
             Else
                 nieuweRij.Waarden(v.Sleutel) = bewaard.Item1
             End If
@@ -146,8 +146,8 @@ Partial Public Class ImportUitvoerder
         If fouten.Count > 0 Then Return Fout(r, sleutel, String.Join(" ", fouten))
         ' Row rules run only after relations and fields are filled in, because they check the
         ' complete row.
-        Dim e = EigenRegels.ControleRij(tabel, nieuweRij)
-        If e <> "" Then Return Fout(r, sleutel, e)
+        Dim regelFout = EigenRegels.ControleRij(tabel, nieuweRij)
+        If regelFout <> "" Then Return Fout(r, sleutel, regelFout)
 
         ' Of er een verschil is opdat 'gewijzigd' meer betekent dan alleen 'bestaat al'
         Dim wijziging = nieuw OrElse EigenHandtekening(nieuweRij) <> handtekening
@@ -195,15 +195,15 @@ Partial Public Class ImportUitvoerder
         Optional naamInLog As String = "") As Task(Of ImportUitkomst)
 
         ' Started before reading, so the logged duration includes reading the file.
-        Dim w = Diagnostics.Stopwatch.StartNew
+        Dim klok = Diagnostics.Stopwatch.StartNew
         Dim uitkomst As ImportUitkomst
         Try
-            Dim r = LeesBestand(p, pad)
-            uitkomst = Await VerwerkAsync(p, r, True)
+            Dim records = LeesBestand(p, pad)
+            uitkomst = Await VerwerkAsync(p, records, True)
         Catch ex As Exception
             uitkomst = New ImportUitkomst With {.Melding = "Het bestand kon niet gelezen worden: " & ex.Message}
         End Try
-        Await LogAsync(p, If(naamInLog <> "", naamInLog, Path.GetFileName(pad)), bron, uitkomst, CInt(w.ElapsedMilliseconds))
+        Await LogAsync(p, If(naamInLog <> "", naamInLog, Path.GetFileName(pad)), bron, uitkomst, CInt(klok.ElapsedMilliseconds))
         Return uitkomst
     End Function
 

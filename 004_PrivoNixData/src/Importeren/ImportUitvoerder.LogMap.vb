@@ -15,9 +15,9 @@ Namespace Importeren
             ' Only the first ten error rows go into the message text; Details holds the rest.
             Dim rijmeldingen As List(Of String) = u.Rijen.Where(Function(x) x.Actie = MapFout).Take(10).
                     Select(Function(x) $"Rij {x.Nummer}: {x.Melding}").ToList()
-            Dim m2 = u.Rijen.Where(Function(x) x.Actie = MapFout).
+            Dim detailRijen = u.Rijen.Where(Function(x) x.Actie = MapFout).
                 Concat(u.Rijen.Where(Function(x) x.Actie <> MapFout).Take(2000)).OrderBy(Function(x) x.Nummer)
-            Dim rijendetail As String = JsonSerializer.Serialize(m2.Select(Function(x) New With {x.Nummer, x.Sleutel, x.Actie, x.Wat, x.Melding, x.Id}), JsonOpties)
+            Dim rijendetail As String = JsonSerializer.Serialize(detailRijen.Select(Function(x) New With {x.Nummer, x.Sleutel, x.Actie, x.Wat, x.Melding, x.Id}), JsonOpties)
             Try
                 Await _services.Profielen.LogAsync(New ImportLogRegel With {
                     .Tijd = Date.Now, .ProfielId = p.Id, .Profiel = p.Naam, .Bestand = bestand, .Bron = bron,
@@ -57,10 +57,10 @@ Namespace Importeren
             Dim bestanden As List(Of String)
             Try
                 If Directory.Exists(padBezig) Then
-                    For Each f1 In Directory.GetFiles(padBezig).Where(Function(x) File.GetLastWriteTime(x) < Date.Now.AddMinutes(-30)).ToList()
+                    For Each achtergebleven In Directory.GetFiles(padBezig).Where(Function(x) File.GetLastWriteTime(x) < Date.Now.AddMinutes(-30)).ToList()
                         Directory.CreateDirectory(padFout)
-                        Dim bestand = Path.GetFileName(f1), ander = VrijePlaats(padFout, bestand)
-                        File.Move(f1, ander)
+                        Dim bestand = Path.GetFileName(achtergebleven), ander = VrijePlaats(padFout, bestand)
+                        File.Move(achtergebleven, ander)
                         Dim fout As New ImportUitkomst() With {
                             .Melding = "Het inlezen werd onderbroken (de pc of de ERP stopte). Kijk na wat er al ingelezen is voor je het opnieuw in de map zet."
                         }
@@ -69,17 +69,17 @@ Namespace Importeren
                         Await MeldAsync(p, bestand, ander, fout)
                         u.Bestanden += 1 : u.MetFout += 1
                         u.Uitkomsten.Add((bestand, fout))
-                    Next f1
+                    Next achtergebleven
                 End If
 
                 ' Patterns may be split by semicolons, commas or spaces, and an empty pattern
                 ' means all files. Distinct keeps a file that matches two patterns from being
                 ' imported twice.
-                Dim wc = p.Patroon.Split(New Char() {";"c, ","c, " "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) x.Trim()).
+                Dim kandidaten = p.Patroon.Split(New Char() {";"c, ","c, " "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(x) x.Trim()).
                     DefaultIfEmpty("*.*").SelectMany(Function(x) Directory.EnumerateFiles(map, x)).Distinct(StringComparer.OrdinalIgnoreCase)
                 ' Result notes and hidden files are skipped. The oldest files go first, with at
                 ' most maximum per run.
-                bestanden = wc.Where(Function(x) Not x.EndsWith(".resultaat.txt", StringComparison.OrdinalIgnoreCase) AndAlso (File.GetAttributes(x) And FileAttributes.Hidden) = 0).
+                bestanden = kandidaten.Where(Function(x) Not x.EndsWith(".resultaat.txt", StringComparison.OrdinalIgnoreCase) AndAlso (File.GetAttributes(x) And FileAttributes.Hidden) = 0).
                     OrderBy(Function(x) File.GetLastWriteTime(x)).Take(maximum).ToList()
             Catch ex As Exception
                 u.Melding = $"De map {map} kon niet gelezen worden: {ex.Message}" : Return u
@@ -94,34 +94,34 @@ Namespace Importeren
                     Continue For
                 End Try
                 Dim uitkomst As ImportUitkomst
-                Dim pn As String
+                Dim padInBezig As String
                 Try
                     Directory.CreateDirectory(padBezig)
-                    pn = Path.Combine(padBezig, bestand)
-                    If File.Exists(pn) Then pn = VrijePlaats(padBezig, bestand)
+                    padInBezig = Path.Combine(padBezig, bestand)
+                    If File.Exists(padInBezig) Then padInBezig = VrijePlaats(padBezig, bestand)
                     ' Resetting the write time makes the 30-minute check count from the move, not
                     ' from the file's own age.
-                    File.Move(b, pn) : File.SetLastWriteTime(pn, Date.Now)
+                    File.Move(b, padInBezig) : File.SetLastWriteTime(padInBezig, Date.Now)
                 Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
                     Continue For
                 End Try
-                uitkomst = Await BestandAsync(p, pn, "map", bestand)
+                uitkomst = Await BestandAsync(p, padInBezig, "map", bestand)
                 u.Bestanden += 1 : If uitkomst.IsFout Then u.MetFout += 1
                 u.Uitkomsten.Add((bestand, uitkomst))
-                Dim nrm = If(uitkomst.IsFout, padFout, padVerwerkt)
+                Dim doelMap = If(uitkomst.IsFout, padFout, padVerwerkt)
                 ' If the move below fails, the report points at the busy copy. A later run moves
                 ' that copy to the error folder as an interrupted import.
-                Dim pd = pn
+                Dim eindPad = padInBezig
                 Try
-                    Directory.CreateDirectory(nrm)
-                    pd = VrijePlaats(nrm, bestand)
-                    File.Move(pn, pd)
-                    File.WriteAllText(pd & ".resultaat.txt", Resultaattekst(p, bestand, uitkomst), New UTF8Encoding(True))
+                    Directory.CreateDirectory(doelMap)
+                    eindPad = VrijePlaats(doelMap, bestand)
+                    File.Move(padInBezig, eindPad)
+                    File.WriteAllText(eindPad & ".resultaat.txt", Resultaattekst(p, bestand, uitkomst), New UTF8Encoding(True))
                 Catch ex As Exception
-                    u.Melding = $"{bestand} is ingelezen maar kon niet naar {nrm}: {ex.Message}"
+                    u.Melding = $"{bestand} is ingelezen maar kon niet naar {doelMap}: {ex.Message}"
                 End Try
                 If Not uitkomst.IsFout Then Continue For
-                Await MeldAsync(p, bestand, pd, uitkomst)
+                Await MeldAsync(p, bestand, eindPad, uitkomst)
             Next b
             Return u
         End Function

@@ -30,35 +30,35 @@ Namespace Importeren
             ' Zoek de relatie op de sleutelwaarde
             Dim RelationId = 0
             Dim FoundInRound = False
-            Dim BtwKey = ""
+            Dim RondeSleutel = ""
             If Profiel.Sleutel <> "" AndAlso Key <> "" Then
 
                 ' VAT keys are normalised so different notations of one number match. Other keys
                 ' are only trimmed.
-                BtwKey = If(Profiel.Sleutel = "btw", BtwNummer(Key, ""), Key.Trim)
+                RondeSleutel = If(Profiel.Sleutel = "btw", BtwNummer(Key, ""), Key.Trim)
                 ' An earlier row with the same key counts as found. Its stored id may be empty
                 ' when that row saved nothing, leaving RelationId at 0 with FoundInRound true.
-                Dim gz As String = Nothing : If Round.Gezien.TryGetValue(BtwKey, gz) Then
-                    FoundInRound = True : Integer.TryParse(gz, RelationId)
+                Dim gezienId As String = Nothing : If Round.Gezien.TryGetValue(RondeSleutel, gezienId) Then
+                    FoundInRound = True : Integer.TryParse(gezienId, RelationId)
                 Else
-                    Dim g = Await ZoekRelatieAsync(Profiel.Sleutel, Key)
+                    Dim gevonden = Await ZoekRelatieAsync(Profiel.Sleutel, Key)
                     ' A lookup error ends the row, because the relation cannot be identified.
-                    If g.Item2 <> "" Then Return Fout(Record, Key, g.Item2)
-                    RelationId = g.Item1
+                    If gevonden.Item2 <> "" Then Return Fout(Record, Key, gevonden.Item2)
+                    RelationId = gevonden.Item1
                 End If
 
             End If
 
             ' Bij het toevoegen worden enkel nieuwe toegevoegd: een bestaande relatie wordt
             ' overgeslagen.  Bij het bijwerken worden enkel bestaande relaties bijgewerkt.
-            Dim nieuw = RelationId <> 0 OrElse FoundInRound
-            If nieuw AndAlso Profiel.Modus = "toevoegen" Then
+            Dim bestaat = RelationId <> 0 OrElse FoundInRound
+            If bestaat AndAlso Profiel.Modus = "toevoegen" Then
                 Return New ImportRijUitkomst With {
                     .Nummer = Record.Nummer, .Sleutel = Key, .Actie = "overgeslagen",
                     .Id = If(RelationId <> 0, RelationId.ToString(CultureInfo.InvariantCulture), ""),
                     .Melding = If(FoundInRound, "Staat al in een rij erboven.",
                              $"Bestaat al (relatie {RelationId}); enkel nieuwe worden toegevoegd.")}
-            ElseIf Not nieuw AndAlso Profiel.Modus = "bijwerken" Then
+            ElseIf Not bestaat AndAlso Profiel.Modus = "bijwerken" Then
                 Return New ImportRijUitkomst With {
                     .Nummer = Record.Nummer, .Sleutel = Key, .Actie = "overgeslagen",
                     .Melding = If(Key = "", "De sleutel is leeg.", "Niet gevonden; enkel bestaande worden bijgewerkt.")}
@@ -72,48 +72,48 @@ Namespace Importeren
 
             ' Only a relation found neither in the database nor in an earlier row counts as new.
             ' This drives the VAT defaults and the "nieuw" outcome.
-            Dim haalNieuw = RelationId = 0 AndAlso Not FoundInRound
+            Dim isNieuw = RelationId = 0 AndAlso Not FoundInRound
 
             ' The signature and VAT number are taken before any mapped field is applied, so later
             ' comparisons see only what this row changed.
             Dim Signature = Handtekening(Relatie)
-            Dim btwEnig = Relatie.Btw
+            Dim oudeBtw = Relatie.Btw
 
             Dim Messages As New List(Of String)
-            If haalNieuw AndAlso LegeSleutel(Profiel, Round, Key) <> "" Then
+            If isNieuw AndAlso LegeSleutel(Profiel, Round, Key) <> "" Then
                 Messages.Add(LegeSleutel(Profiel, Round, Key))
             End If
 
-            Dim wt = Function(veld As String, ja As Action(Of String)) _
+            Dim vul = Function(veld As String, ja As Action(Of String)) _
                         VulAan(Profiel, Record, Relatie, ke, Errors, veld, ja)
-            wt("naam", Sub(w) Relatie.Naam = w)
-            wt("titel", Sub(w) Relatie.Titel = w)
-            wt("soort", Sub(w) ZetSoort(Relatie, w))
-            wt("klant", Sub(w) Relatie.IsKlant = w)
-            wt("leverancier", Sub(w) Relatie.IsLeverancier = w)
-            wt("klantnummer", Sub(w) Relatie.Klantnummer = w)
-            wt("leveranciersnummer", Sub(w) Relatie.Leveranciersnummer = w)
-            wt("land", Sub(w) Relatie.Land = w)
-            wt("straat", Sub(w) Relatie.Straat = w)
-            wt("postcode", Sub(w) Relatie.Postcode = w)
-            wt("gemeente", Sub(w) Relatie.Gemeente = w)
-            wt("telefoon", Sub(w) Relatie.Telefoon1 = w)
-            wt("telefoon2", Sub(w) Relatie.Telefoon2 = w)
-            wt("gsm", Sub(w) Relatie.Gsm = w)
-            wt("email", Sub(w) Relatie.Email = w)
-            wt("website", Sub(w) Relatie.Website = w)
+            vul("naam", Sub(w) Relatie.Naam = w)
+            vul("titel", Sub(w) Relatie.Titel = w)
+            vul("soort", Sub(w) ZetSoort(Relatie, w))
+            vul("klant", Sub(w) Relatie.IsKlant = w)
+            vul("leverancier", Sub(w) Relatie.IsLeverancier = w)
+            vul("klantnummer", Sub(w) Relatie.Klantnummer = w)
+            vul("leveranciersnummer", Sub(w) Relatie.Leveranciersnummer = w)
+            vul("land", Sub(w) Relatie.Land = w)
+            vul("straat", Sub(w) Relatie.Straat = w)
+            vul("postcode", Sub(w) Relatie.Postcode = w)
+            vul("gemeente", Sub(w) Relatie.Gemeente = w)
+            vul("telefoon", Sub(w) Relatie.Telefoon1 = w)
+            vul("telefoon2", Sub(w) Relatie.Telefoon2 = w)
+            vul("gsm", Sub(w) Relatie.Gsm = w)
+            vul("email", Sub(w) Relatie.Email = w)
+            vul("website", Sub(w) Relatie.Website = w)
             Dim CountryCode = Landcode(ke, Relatie.Land)
-            Dim btwNr = wt("btw", Sub(w) Relatie.Btw = w)
-            wt("btwtype", Sub(w) Relatie.BtwType = CInt(w))
-            wt("btwtarief", Sub(w) Relatie.BtwCode = CInt(w))
-            wt("taal", Sub(w) Relatie.Taal = w)
-            wt("termijnklant", Sub(w) Relatie.BetalingstermijnKlant = CInt(w))
-            wt("termijnleverancier", Sub(w) Relatie.BetalingstermijnLeverancier = CInt(w))
-            wt("gearchiveerd", Sub(w) Relatie.Gearchiveerd = Boolean.Parse(w))
-            wt("geblokkeerd", Sub(w) Relatie.Geblokkeerd = Boolean.Parse(w))
+            Dim btwNr = vul("btw", Sub(w) Relatie.Btw = w)
+            vul("btwtype", Sub(w) Relatie.BtwType = CInt(w))
+            vul("btwtarief", Sub(w) Relatie.BtwCode = CInt(w))
+            vul("taal", Sub(w) Relatie.Taal = w)
+            vul("termijnklant", Sub(w) Relatie.BetalingstermijnKlant = CInt(w))
+            vul("termijnleverancier", Sub(w) Relatie.BetalingstermijnLeverancier = CInt(w))
+            vul("gearchiveerd", Sub(w) Relatie.Gearchiveerd = Boolean.Parse(w))
+            vul("geblokkeerd", Sub(w) Relatie.Geblokkeerd = Boolean.Parse(w))
             CountryCode = Landcode(ke, Relatie.Land)
 
-            If haalNieuw Then
+            If isNieuw Then
                 ' A new relation without a mapped VAT number gets the country code as its VAT
                 ' value.
                 If Not btwNr OrElse Relatie.Btw = "" Then Relatie.Btw = CountryCode
@@ -132,7 +132,7 @@ Namespace Importeren
             ' True only for a real VAT number, meaning more than the bare country code, that
             ' differs from the stored one (case-insensitive). The rule check and both duplicate
             ' checks depend on it, so an unchanged number is never re-checked.
-            Dim BtwChanged = Relatie.Btw <> "" AndAlso Not Relatie.Btw.Equals(CountryCode, StringComparison.OrdinalIgnoreCase) AndAlso Not Relatie.Btw.Equals(btwEnig, StringComparison.OrdinalIgnoreCase)
+            Dim BtwChanged = Relatie.Btw <> "" AndAlso Not Relatie.Btw.Equals(CountryCode, StringComparison.OrdinalIgnoreCase) AndAlso Not Relatie.Btw.Equals(oudeBtw, StringComparison.OrdinalIgnoreCase)
             Dim btwRegelFout = RelatieRegels.BtwFout(Relatie.BtwType, Relatie.Btw, Relatie.Land, CountryCode, BtwChanged)
             If btwRegelFout <> "" Then Errors.Add(btwRegelFout)
             ' The type and rate combination is checked only when a VAT code with exactly this
@@ -152,19 +152,19 @@ Namespace Importeren
             If BtwChanged Then
 
                 ' Het btw-nummer staat al in een eerdere rij van dit bestand
-                Dim mg As Integer : If Round.BtwGezien.TryGetValue(Relatie.Btw, mg) Then
+                Dim eerdereRij As Integer : If Round.BtwGezien.TryGetValue(Relatie.Btw, eerdereRij) Then
                     ' A VAT number repeated in the file is accepted only when this row's key was
                     ' already seen, meaning the same relation appears again.
-                    If BtwKey = "" OrElse Not Round.Gezien.ContainsKey(BtwKey) Then
-                        Return Fout(Record, Key, $"Het btw-nummer {Relatie.Btw} staat ook in rij {mg} van dit bestand.")
+                    If RondeSleutel = "" OrElse Not Round.Gezien.ContainsKey(RondeSleutel) Then
+                        Return Fout(Record, Key, $"Het btw-nummer {Relatie.Btw} staat ook in rij {eerdereRij} van dit bestand.")
                     End If
                 End If
 
                 ' Het btw-nummer is al in gebruik bij een andere relatie
-                Dim mt = Await _services.Relaties.MetBtwAsync(Relatie.Btw)
+                Dim metBtw = Await _services.Relaties.MetBtwAsync(Relatie.Btw)
                 ' The relation itself is excluded, so re-importing its own number is allowed.
-                Dim bt = mt.Where(Function(t) t.Id <> Relatie.Id).ToList
-                If bt.Count > 0 Then Return Fout(Record, Key, $"Het btw-nummer {Relatie.Btw} is al in gebruik bij {bt(0).Naam} ({If(bt(0).Nummer = "", bt(0).Id.ToString(CultureInfo.InvariantCulture), bt(0).Nummer)}).")
+                Dim anderen = metBtw.Where(Function(t) t.Id <> Relatie.Id).ToList
+                If anderen.Count > 0 Then Return Fout(Record, Key, $"Het btw-nummer {Relatie.Btw} is al in gebruik bij {anderen(0).Naam} ({If(anderen(0).Nummer = "", anderen(0).Id.ToString(CultureInfo.InvariantCulture), anderen(0).Nummer)}).")
 
             End If
 
@@ -175,15 +175,15 @@ Namespace Importeren
                 Using Connection = Await _services.Database.OpenAsync(CancellationToken.None)
                     ' Column names come only from the fixed list above. The value and id are
                     ' passed as parameters.
-                    Dim e = Await Connection.QueryFirstOrDefaultAsync(Of String)(
+                    Dim gebruiktDoor = Await Connection.QueryFirstOrDefaultAsync(Of String)(
                              $"SELECT TOP (1) name FROM TALTENIX.relation WHERE {s.Item1} = @w AND id <> @id",
                              New With {.w = s.Item2.Trim, .id = Relatie.Id})
-                    If e IsNot Nothing Then Return Fout(Record, Key, $"Het {s.Item3} {s.Item2} is al in gebruik bij {e}.")
+                    If gebruiktDoor IsNot Nothing Then Return Fout(Record, Key, $"Het {s.Item3} {s.Item2} is al in gebruik bij {gebruiktDoor}.")
                 End Using
             Next
 
             ' Enkel bewaren als de relatie nieuw is of gewijzigd werd
-            Dim Changed = haalNieuw OrElse Handtekening(Relatie) <> Signature
+            Dim Changed = isNieuw OrElse Handtekening(Relatie) <> Signature
 
             Dim Result As New ImportRijUitkomst With {.Nummer = Record.Nummer, .Sleutel = Key}
 
@@ -202,26 +202,26 @@ Namespace Importeren
             Dim ContactResult = Await ContactenAsync(Profiel, Round, Record, SavedId, Relatie, Overwrite)
 
             ' Werk de leveringadressen bij
-            Dim dk = Await AdressenAsync(Profiel, Round, Record, SavedId, Relatie, Overwrite)
+            Dim AdresResult = Await AdressenAsync(Profiel, Round, Record, SavedId, Relatie, Overwrite)
 
             Messages.AddRange(ContactResult.Meldingen)
-            Messages.AddRange(dk.Meldingen)
+            Messages.AddRange(AdresResult.Meldingen)
 
             ' Toon additionele gewijzigde entiteiten
-            Dim lm As New List(Of String)
-            If ContactResult.Nieuw + ContactResult.Bijgewerkt > 0 Then lm.Add($"contactpersonen: {ContactResult.Nieuw} nieuw, {ContactResult.Bijgewerkt} bijgewerkt")
-            If dk.Nieuw + dk.Bijgewerkt > 0 Then lm.Add($"leveringsadressen: {dk.Nieuw} nieuw, {dk.Bijgewerkt} bijgewerkt")
+            Dim aantallen As New List(Of String)
+            If ContactResult.Nieuw + ContactResult.Bijgewerkt > 0 Then aantallen.Add($"contactpersonen: {ContactResult.Nieuw} nieuw, {ContactResult.Bijgewerkt} bijgewerkt")
+            If AdresResult.Nieuw + AdresResult.Bijgewerkt > 0 Then aantallen.Add($"leveringsadressen: {AdresResult.Nieuw} nieuw, {AdresResult.Bijgewerkt} bijgewerkt")
             ' The contact and address counts go in front of the other messages.
-            If lm.Count > 0 Then Messages.Insert(0, $"{String.Join("; ", lm)}.")
+            If aantallen.Count > 0 Then Messages.Insert(0, $"{String.Join("; ", aantallen)}.")
 
-            Result.Actie = If(haalNieuw, "nieuw", If(Changed OrElse ContactResult.Nieuw + ContactResult.Bijgewerkt + dk.Nieuw + dk.Bijgewerkt > 0, "bijgewerkt", "ongewijzigd"))
+            Result.Actie = If(isNieuw, "nieuw", If(Changed OrElse ContactResult.Nieuw + ContactResult.Bijgewerkt + AdresResult.Nieuw + AdresResult.Bijgewerkt > 0, "bijgewerkt", "ongewijzigd"))
             Result.Id = If(SavedId <> 0, SavedId.ToString(CultureInfo.InvariantCulture), "")
-            Dim na = If(Relatie.Klantnummer <> "", Relatie.Klantnummer, Relatie.Leveranciersnummer)
-            Result.Wat = $"Relatie {If(SavedId <> 0, SavedId.ToString(CultureInfo.InvariantCulture) & " ", "")}{Relatie.Naam}{If(na <> "", $" ({na})", "")}"
+            Dim nummer = If(Relatie.Klantnummer <> "", Relatie.Klantnummer, Relatie.Leveranciersnummer)
+            Result.Wat = $"Relatie {If(SavedId <> 0, SavedId.ToString(CultureInfo.InvariantCulture) & " ", "")}{Relatie.Naam}{If(nummer <> "", $" ({nummer})", "")}"
             Result.Melding = String.Join(" ", Messages)
             ' Recorded after the row finishes, so later rows with the same key or VAT number find
             ' this one.
-            If BtwKey <> "" Then Round.Gezien(BtwKey) = If(SavedId <> 0, SavedId.ToString(CultureInfo.InvariantCulture), "")
+            If RondeSleutel <> "" Then Round.Gezien(RondeSleutel) = If(SavedId <> 0, SavedId.ToString(CultureInfo.InvariantCulture), "")
             If BtwChanged Then Round.BtwGezien(Relatie.Btw) = Record.Nummer
 
             Return Result

@@ -44,7 +44,7 @@ Namespace Importeren
             If _services.Profielen Is Nothing Then Return ""
             Dim profs = (Await _services.Profielen.ProfielenAsync).Where(Function(x) x.Actief).ToList
             Dim bestanden = 0, metFout = 0
-            Dim vorigeMeldingen As New List(Of String)
+            Dim meldingen As New List(Of String)
             For Each p In profs
                 ' Profiles whose turn cannot be claimed are skipped this round.
                 Dim beurt = Await _services.Profielen.BeurtOpeisenAsync(p.Id, p.ElkeMinuten)
@@ -52,17 +52,17 @@ Namespace Importeren
                 Dim stand = Await MapAsync(p, 100)
                 bestanden += stand.Bestanden
                 metFout += stand.MetFout
-                If stand.Melding <> "" Then vorigeMeldingen.Add($"{p.Naam}: {stand.Melding}")
+                If stand.Melding <> "" Then meldingen.Add($"{p.Naam}: {stand.Melding}")
             Next
             ' Messages alone still give a summary, even when no file was handled.
-            If bestanden = 0 AndAlso vorigeMeldingen.Count = 0 Then Return ""
+            If bestanden = 0 AndAlso meldingen.Count = 0 Then Return ""
             ' With 3 files, 1 failing and one message, this gives "imports: 3 bestand(en), 1 met
             ' een fout — A: msg".
             Return "imports: " &
                 If(bestanden > 0, $"{bestanden} bestand(en)" &
                     If(metFout > 0, $", {metFout} met een fout", ""), "") &
-                If(vorigeMeldingen.Count > 0,
-                    If(bestanden > 0, " — ", "") & String.Join(" ", vorigeMeldingen), "")
+                If(meldingen.Count > 0,
+                    If(bestanden > 0, " — ", "") & String.Join(" ", meldingen), "")
         End Function
 
     End Class

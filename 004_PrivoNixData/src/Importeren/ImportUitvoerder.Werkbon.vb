@@ -20,12 +20,12 @@ Namespace Importeren
             End If
 
             '—klant/relatie:
-            Dim gevonden = (p.Sleutel <> "nummer" OrElse p.Modus <> "bijwerken")
+            Dim klantZoeken = (p.Sleutel <> "nummer" OrElse p.Modus <> "bijwerken")
             Dim klant As (id As Integer, naam As String, fout As String) = (0, "", "")
             ' The customer is looked up whenever the key is a customer field or the row is not an
             ' update by order number. On "nummer"+"bijwerken" it stays (0, "", ""), so the
             ' other-customer check further down is skipped.
-            If {"klantnummer", "klantbtw", "klantemail", "klantid", "klantnaam"}.Any(Function(s) p.Sleutel = s) OrElse gevonden Then
+            If {"klantnummer", "klantbtw", "klantemail", "klantid", "klantnaam"}.Any(Function(s) p.Sleutel = s) OrElse klantZoeken Then
                 klant = Await KlantAsync(p, huidigeRonde, r)
                 If klant.fout <> "" Then Return Fout(r, sleutelraw, klant.fout)
             End If
@@ -95,7 +95,7 @@ Namespace Importeren
             End If
 
             '—de handtekening van voor de wijzigingen:
-            Dim wasHand = WerkbonHandtekening(bon)
+            Dim oudeHandtekening = WerkbonHandtekening(bon)
 
             Dim meldingen As New List(Of String)
             If nieuw AndAlso LegeSleutel(p, huidigeRonde, sleutelraw) <> "" Then meldingen.Add(LegeSleutel(p, huidigeRonde, sleutelraw))
@@ -153,18 +153,18 @@ Namespace Importeren
                 End If
             ElseIf nieuw Then
                 For Each w In rijen
-                    Dim lf = WaardeFouten(p, huidigeRonde, w, "lijn")
+                    Dim lijnFouten = WaardeFouten(p, huidigeRonde, w, "lijn")
                     ' One invalid line fails the whole row before anything is saved.
-                    If lf.Count > 0 Then Return Fout(r, sleutelraw, $"Lijn {w.Nummer}: {String.Join(" ", lf)}")
+                    If lijnFouten.Count > 0 Then Return Fout(r, sleutelraw, $"Lijn {w.Nummer}: {String.Join(" ", lijnFouten)}")
 
                     Dim code = MappedValue(p, w, "lijn.artikelcode").Trim
                     Dim omschr = MappedValue(p, w, "lijn.omschrijving")
-                    Dim aant = MappedValue(p, w, "lijn.aantal")
+                    Dim aantalTekst = MappedValue(p, w, "lijn.aantal")
                     Dim prijs = MappedValue(p, w, "lijn.prijs")
                     ' A line with neither code nor description is skipped and not counted.
                     If code = "" AndAlso omschr = "" Then Continue For
                     ' Without a usable quantity, an article line gets 1 and a free line gets 0.
-                    Dim aantGetal = ImportRegels.Getal(aant) : Dim aantal1 = CDbl(If(aantGetal, If(code <> "", 1D, 0D)))
+                    Dim aantalGetal = ImportRegels.Getal(aantalTekst) : Dim lijnAantal = CDbl(If(aantalGetal, If(code <> "", 1D, 0D)))
                     Dim regel As DocumentLijn = Nothing
                     If code <> "" Then
                         Dim gevondenArtikel As Artikel = Nothing
@@ -173,20 +173,20 @@ Namespace Importeren
                         If Not huidigeRonde.Artikels.TryGetValue(code, gevondenArtikel) Then
                             '—eerst exact op de code (hoogstens 20), dan de snelle zoekopdracht
                             '  met de prijsbepaling van de werkbon:
-                            Dim klokkort As List(Of Integer)
+                            Dim exacteIds As List(Of Integer)
                             Using conn = Await _services.Database.OpenAsync()
                                 ' Exact matches on either call code or ref, at most 20.
-                                klokkort = (Await conn.QueryAsync(Of Integer)(
+                                exacteIds = (Await conn.QueryAsync(Of Integer)(
                                     "SELECT TOP (20) id FROM TALTENIX.material WHERE call_id = @code OR call_id2 = @code OR ref = @code",
                                     New With {.code = code})).ToList()
                             End Using
-                            If klokkort.Count > 0 Then
+                            If exacteIds.Count > 0 Then
                                 ' The quick search applies the order's price setting. Taking its
                                 ' first hit among the exact matches gives prices for this
                                 ' customer. With no overlap in its 50 results, the line becomes a
                                 ' free line.
                                 Dim mogelijk = Await _services.Artikelen.ZoekSnelAsync(code, bon.RelatieId, 50, Nothing, bon.Prijsbepaling, 0)
-                                gevondenArtikel = mogelijk.FirstOrDefault(Function(x) klokkort.Contains(x.Id))
+                                gevondenArtikel = mogelijk.FirstOrDefault(Function(x) exacteIds.Contains(x.Id))
                             End If
                             huidigeRonde.Artikels(code) = gevondenArtikel
 
@@ -195,7 +195,7 @@ Namespace Importeren
                         If gevondenArtikel IsNot Nothing Then
                             regel = New DocumentLijn() With {.ArtikelId = gevondenArtikel.Id, .ArtikelType = 1, .Artikelcode = gevondenArtikel.Artikelcode}
                             regel.Omschrijving = If(omschr <> "", omschr, gevondenArtikel.Omschrijving)
-                            regel.Aantal = aantal1
+                            regel.Aantal = lijnAantal
                             regel.Eenheid = gevondenArtikel.Eenheid
 
                             regel.Eenheidsprijs = gevondenArtikel.Prijs
@@ -218,7 +218,7 @@ Namespace Importeren
 
                         End If
                     End If
-                    If regel Is Nothing Then regel = New DocumentLijn() With {.Omschrijving = omschr, .Aantal = aantal1}
+                    If regel Is Nothing Then regel = New DocumentLijn() With {.Omschrijving = omschr, .Aantal = lijnAantal}
                     Dim eenheid = MappedValue(p, w, "lijn.eenheid")
                     If eenheid <> "" Then regel.Eenheid = Kort(eenheid.Trim, 10)
                     ' An explicit price replaces the article price and clears standard price and
@@ -240,7 +240,7 @@ Namespace Importeren
             Dim projNr = MappedValue(p, r, "project").Trim
 
             '—bewaren: een nieuwe bewaren, anders enkel als er echt iets veranderd is.
-            Dim gewijzigd = nieuw OrElse WerkbonHandtekening(bon) <> wasHand
+            Dim gewijzigd = nieuw OrElse WerkbonHandtekening(bon) <> oudeHandtekening
             Dim werkbonNummer = bon.Nummer
             If schrijven Then
                 ' A row repeated from above is saved even when this row changed nothing.
@@ -274,8 +274,8 @@ Namespace Importeren
                 Using conn = Await _services.Database.OpenAsync()
                     ' In a preview nothing is written; this only checks that the project id
                     ' exists.
-                    Dim naam = Await conn.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.project WHERE id = @project", New With {.project = projNr})
-                    If naam = 0 Then meldingen.Add($"Project {projNr} bestaat niet: niet gekoppeld.")
+                    Dim aantalProjecten = Await conn.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.project WHERE id = @project", New With {.project = projNr})
+                    If aantalProjecten = 0 Then meldingen.Add($"Project {projNr} bestaat niet: niet gekoppeld.")
                 End Using
             End If
 

@@ -159,8 +159,8 @@ Namespace Importeren
             Dim genormaliseerd = ImportRegels.Normaal(t)
             ' The normalised cell text is compared, ignoring case, with the country name as it is
             ' stored in the list.
-            Dim maar = k.Landen.FirstOrDefault(Function(x) x.Tekst.Equals(genormaliseerd, StringComparison.OrdinalIgnoreCase))
-            If maar IsNot Nothing Then Return maar.Waarde
+            Dim opTekst = k.Landen.FirstOrDefault(Function(x) x.Tekst.Equals(genormaliseerd, StringComparison.OrdinalIgnoreCase))
+            If opTekst IsNot Nothing Then Return opTekst.Waarde
 
             Dim alternatieveCode = ""
             Select Case genormaliseerd
