@@ -1,6 +1,6 @@
 Imports PrivoNix.Data.Routes
 
-''' <summary>The distances (issue 28): how OpenRouteService's refusals are told to the user.</summary>
+''' <summary>The distances: how OpenRouteService's refusals are told to the user.</summary>
 Public Class Part004AfstandenTests
 
     <Fact>

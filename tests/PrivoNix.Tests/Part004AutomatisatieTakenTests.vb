@@ -3,7 +3,7 @@ Imports PrivoNix.Automatisatie
 Imports PrivoNix.Data.Automatisatie
 
 ''' <summary>
-''' The tasks automations make (issue 23): one place, the TALTENIX ticket, which is what Mijn taken lists for the
+''' The tasks automations make: one place, the TALTENIX ticket, which is what Mijn taken lists for the
 ''' employee and what Gedaan closes.
 ''' </summary>
 Public Class Part004AutomatisatieTakenTests

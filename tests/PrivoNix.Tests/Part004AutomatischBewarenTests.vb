@@ -4,7 +4,7 @@ Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Documenten
 
 ''' <summary>
-''' Automatisch bewaren (issue 23): the rule saved in the company settings under a sent document's key is the one the
+''' Automatisch bewaren: the rule saved in the company settings under a sent document's key is the one the
 ''' sending code looks up, so a sent invoice is filed; without a dossier or project it goes to its customer's folder.
 ''' </summary>
 Public Class Part004AutomatischBewarenTests

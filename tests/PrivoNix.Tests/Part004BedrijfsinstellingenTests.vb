@@ -2,7 +2,7 @@ Imports Dapper
 Imports PrivoNix.Beheer
 Imports PrivoNix.Data.Beheer
 
-''' <summary>SqlBedrijfsinstellingen (issue 19) against the SQL Server stand-in: company settings save in both [system] rows.</summary>
+''' <summary>SqlBedrijfsinstellingen against the SQL Server stand-in: company settings save in both [system] rows.</summary>
 Public Class Part004BedrijfsinstellingenTests
 
     <Fact>

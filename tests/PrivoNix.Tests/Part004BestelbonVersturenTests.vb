@@ -2,7 +2,7 @@ Imports Dapper
 Imports PrivoNix.Afdrukken
 Imports PrivoNix.Data.Afdrukken
 
-''' <summary>Versturen of a purchase order (issue 32): the proposal BestelbonView asks for is read from TALTENIX.[order].</summary>
+''' <summary>Versturen of a purchase order: the proposal BestelbonView asks for is read from TALTENIX.[order].</summary>
 Public Class Part004BestelbonVersturenTests
 
     <Fact>

@@ -3,7 +3,7 @@ Imports PrivoNix.Data.Aankoop
 Imports PrivoNix.Data.Voorraad
 Imports PrivoNix.Voorraad
 
-''' <summary>The order proposal (BestelvoorstelView, issue 25) against the SQL Server stand-in: ticked rows made into purchase orders.</summary>
+''' <summary>The order proposal (BestelvoorstelView) against the SQL Server stand-in: ticked rows made into purchase orders.</summary>
 Public Class Part004BestelvoorstelTests
 
     ''' <summary>A supplier and an article with stock in a location of its own; the proposal's row of it, with nothing proposed.</summary>

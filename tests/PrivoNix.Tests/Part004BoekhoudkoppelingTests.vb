@@ -6,7 +6,7 @@ Imports PrivoNix.Data.Boekhouding
 Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Documenten
 
-''' <summary>The rules the accounting connectors post by (issue 26).</summary>
+''' <summary>The rules the accounting connectors post by.</summary>
 Public Class Part004BoekhoudkoppelingTests
 
     <Fact>

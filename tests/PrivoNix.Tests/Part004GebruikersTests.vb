@@ -4,7 +4,7 @@ Imports PrivoNix.Data.Aanmelding
 Imports PrivoNix.Data.Gebruikers
 Imports PrivoNix.Gebruikers
 
-''' <summary>SqlGebruikers (issue 5) against the SQL Server stand-in; the sign-in reads what it writes.</summary>
+''' <summary>SqlGebruikers against the SQL Server stand-in; the sign-in reads what it writes.</summary>
 Public Class Part004GebruikersTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports PrivoNix.Data.Relaties
 Imports PrivoNix.Relaties
 
-''' <summary>HubSpot: a ticket reply's rules, settled before anything is sent (issue 27).</summary>
+''' <summary>HubSpot: a ticket reply's rules, settled before anything is sent.</summary>
 Public Class Part004HubspotTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports PrivoNix.Data.Voorraad
 Imports PrivoNix.Voorraad
 
-''' <summary>Locations as LocatiesView saves them (issue 25) against the SQL Server stand-in: the full save with its flags.</summary>
+''' <summary>Locations as LocatiesView saves them against the SQL Server stand-in: the full save with its flags.</summary>
 Public Class Part004LocatiesTests
 
     <Fact>

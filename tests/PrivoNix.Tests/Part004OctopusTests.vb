@@ -4,7 +4,7 @@ Imports PrivoNix.Boekhouding
 Imports PrivoNix.Data.Boekhouding
 Imports Dapper
 
-''' <summary>Part 004: the Octopus connector's posting rule and its reading of purchases (issue 26).</summary>
+''' <summary>Part 004: the Octopus connector's posting rule and its reading of purchases.</summary>
 Public Class Part004OctopusTests
 
     <Fact>

@@ -2,7 +2,7 @@ Imports Dapper
 Imports PrivoNix.Data.Projecten
 Imports PrivoNix.Projecten
 
-''' <summary>SqlOnderaanneming (issue 5) against the SQL Server stand-in: a subcontractor's claims on a project.</summary>
+''' <summary>SqlOnderaanneming against the SQL Server stand-in: a subcontractor's claims on a project.</summary>
 Public Class Part004OnderaannemingTests
 
     <Fact>

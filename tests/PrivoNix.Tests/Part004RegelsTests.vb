@@ -2,7 +2,7 @@ Imports System.IO
 Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Data.Kbo
 
-''' <summary>Rules in 004 that jobs rest on and that need no database (issue 4).</summary>
+''' <summary>Rules in 004 that jobs rest on and that need no database.</summary>
 Public Class Part004RegelsTests
 
     <Fact>

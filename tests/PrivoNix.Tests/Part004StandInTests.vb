@@ -7,7 +7,7 @@ Imports PrivoNix.Data.Chat
 Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Favorieten
 
-''' <summary>The real 004 classes against the SQL Server stand-in (issue 9): sign-in, numbering and one class per kind of T-SQL construct.</summary>
+''' <summary>The real 004 classes against the SQL Server stand-in: sign-in, numbering and one class per kind of T-SQL construct.</summary>
 Public Class Part004StandInTests
 
     Private Shared Function Uniek() As Integer

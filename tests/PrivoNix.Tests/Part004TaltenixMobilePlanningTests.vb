@@ -1,7 +1,7 @@
 Imports PrivoNix.Data.Uren
 Imports PrivoNix.Uren
 
-''' <summary>The planning board's TaltenixMobile appointments (issue 29): which days an appointment takes.</summary>
+''' <summary>The planning board's TaltenixMobile appointments: which days an appointment takes.</summary>
 Public Class Part004TaltenixMobilePlanningTests
 
     <Fact>

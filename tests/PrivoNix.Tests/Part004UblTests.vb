@@ -3,7 +3,7 @@ Imports Dapper
 Imports PrivoNix.Aankoop
 Imports PrivoNix.Data.Aankoop
 
-''' <summary>UblAankoopImport (through SqlAankoopfacturen) reading UBL purchase invoices written here (issue 4).</summary>
+''' <summary>UblAankoopImport (through SqlAankoopfacturen) reading UBL purchase invoices written here.</summary>
 Public Class Part004UblTests
 
     Friend Shared Function Ubl(soort As String, nummer As String, btw As String, Optional totalen As Boolean = True) As String

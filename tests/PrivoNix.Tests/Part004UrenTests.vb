@@ -2,7 +2,7 @@ Imports Dapper
 Imports PrivoNix.Data.Uren
 Imports PrivoNix.Uren
 
-''' <summary>SqlUren (issue 5) against the SQL Server stand-in: hours in followup_labor_analytical.</summary>
+''' <summary>SqlUren against the SQL Server stand-in: hours in followup_labor_analytical.</summary>
 Public Class Part004UrenTests
 
     <Fact>

@@ -2,7 +2,7 @@ Imports Dapper
 Imports PrivoNix.Data.Uren
 Imports PrivoNix.Uren
 
-''' <summary>Leave and holidays (VerlofView, issue 25) against the SQL Server stand-in: the employee's own hours, only while in service.</summary>
+''' <summary>Leave and holidays (VerlofView) against the SQL Server stand-in: the employee's own hours, only while in service.</summary>
 Public Class Part004VerlofTests
 
     <Fact>

@@ -5,7 +5,7 @@ Imports PrivoNix.Data.Voorraad
 Imports PrivoNix.Voorraad
 
 ''' <summary>
-''' Purchasing and stock (issue 13) against the SQL Server stand-in, through the classes the screens use: a purchase
+''' Purchasing and stock against the SQL Server stand-in, through the classes the screens use: a purchase
 ''' order received into stock (BestelbonView's receive buttons), the SEPA payment file (BetalenView), the UBL import
 ''' (UblImportView). Each test makes its own supplier, articles and invoices.
 ''' </summary>
@@ -160,7 +160,7 @@ Public Class Part005AankoopTests
         Assert.Contains(">968.00<", Text.Encoding.UTF8.GetString(bestand.Inhoud))
     End Function
 
-    ''' <summary>UblImportView: reading the folder twice in a row (Inlezen clicked again before the first read is done) lists each file once (issue 42).</summary>
+    ''' <summary>UblImportView: reading the folder twice in a row (Inlezen clicked again before the first read is done) lists each file once.</summary>
     <Avalonia.Headless.XUnit.AvaloniaFact>
     Public Async Function TweeKeerInlezenToontElkBestandEenKeer() As Task
         Dim map = IO.Path.Combine(IO.Path.GetTempPath(), "proef-ubl-" & Guid.NewGuid().ToString("N"))

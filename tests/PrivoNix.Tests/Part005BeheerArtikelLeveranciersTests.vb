@@ -6,7 +6,7 @@ Imports Dapper
 Imports PrivoNix.App
 
 ''' <summary>
-''' An article's suppliers (ArtikelLeveranciersPaneel, issue 40): a gross price typed by hand as "12.50" and saved with
+''' An article's suppliers (ArtikelLeveranciersPaneel): a gross price typed by hand as "12.50" and saved with
 ''' Bewaren reaches mat_supplier.catalog_price as 12.5, not with the dot read as a thousands separator (1250).
 ''' </summary>
 Public Class Part005BeheerArtikelLeveranciersTests

@@ -7,7 +7,7 @@ Imports PrivoNix.App
 Imports PrivoNix.Beheer
 
 ''' <summary>
-''' Beheer's plain number fields (issue 37): a Dutch decimal typed in a group's "Factor verkoopprijs 1" and saved with
+''' Beheer's plain number fields: a Dutch decimal typed in a group's "Factor verkoopprijs 1" and saved with
 ''' Bewaren reaches the database as that number, not with the comma read as a thousands separator.
 ''' </summary>
 Public Class Part005BeheerGetalTests

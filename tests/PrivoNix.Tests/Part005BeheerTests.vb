@@ -5,7 +5,7 @@ Imports PrivoNix.Documenten
 Imports PrivoNix.Eigen
 
 ''' <summary>
-''' Administration and the command-line jobs (issue 16) against the SQL Server stand-in, through the code the jobs and
+''' Administration and the command-line jobs against the SQL Server stand-in, through the code the jobs and
 ''' screens run: one automation round (--automatisaties), an own table that gets a row and a menu entry, and the
 ''' selection of the automatic payment reminders (--aanmaningen --proef). Each test makes its own rows.
 ''' </summary>
@@ -61,7 +61,7 @@ VALUES (@nummer, 1, @id, @naam, @datum, @vervaldag, @bedrag, 0, 0, 1, @niveau, @
         Dim d = Await DienstenAsync()
         Dim factuur = Await KlantMetFactuurAsync("", 100, 0)
         ' Invoices and credit notes are numbered per type: a credit note of another customer with the same number,
-        ' due the same day, is no invoice and does not stop the round (issue 34).
+        ' due the same day, is no invoice and does not stop the round.
         Using c = Await StandIn.Database().OpenAsync()
             Await c.ExecuteAsync("INSERT INTO TALTENIX.invoice (id, type, relation_id, [date], date_expiration, total_price, fl_paid) VALUES (@Factuur, 2, @ander, @vandaag, @vandaag, 50, 0)",
                                  New With {factuur.Factuur, .ander = factuur.Relatie + 1, .vandaag = Date.Today})

@@ -5,7 +5,7 @@ Imports Avalonia.Threading
 Imports PrivoNix.App
 
 ''' <summary>
-''' Mentioning a colleague in a HubSpot ticket note (issue 42): once "@Jan" is chosen, the list does not reopen for "Jan
+''' Mentioning a colleague in a HubSpot ticket note: once "@Jan" is chosen, the list does not reopen for "Jan
 ''' Peeters", so the next Enter keeps the finished mention.
 ''' </summary>
 Public Class Part005HubspotTests

@@ -7,7 +7,7 @@ Imports PrivoNix.Lijsten
 Imports PrivoNix.Relaties
 
 ''' <summary>
-''' The relations screens and the shared list machinery (issue 10) against the SQL Server stand-in: a relation saved
+''' The relations screens and the shared list machinery against the SQL Server stand-in: a relation saved
 ''' the way RelatieFicheView saves it (SqlRelaties: NieuwAsync, BewaarAsync, HaalAsync), the Relaties list and its
 ''' filter (SqlRelaties.ZoekAsync, RelatiesView), and a view of that list filtered and written to Excel by
 ''' WeergaveExport (EigenWeergave's automatic export), read back with ExcelDataReader.
@@ -239,7 +239,7 @@ Public Class Part005LijstTests
     End Function
 
     ''' <summary>An incremental export run again under a display culture with another calendar (Thai) finds no row
-    ''' changed: its fingerprints take dates in invariant form (issue 42).</summary>
+    ''' changed: its fingerprints take dates in invariant form.</summary>
     <Fact>
     Public Async Function EenIncrementeleExportZietNaEenAndereCultuurGeenWijziging() As Task
         Dim d = StandInDiensten()

@@ -2,7 +2,7 @@ Imports PrivoNix.Afdrukken
 Imports PrivoNix.App
 
 ''' <summary>
-''' The mail draft without Outlook (issue 21): Mailprogramma.Open writes an unsent .eml and hands it to the
+''' The mail draft without Outlook: Mailprogramma.Open writes an unsent .eml and hands it to the
 ''' default mail program. The written file keeps every recipient, the Bcc addresses included.
 ''' </summary>
 Public Class Part005MailprogrammaTests

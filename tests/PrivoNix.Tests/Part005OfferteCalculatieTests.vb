@@ -12,7 +12,7 @@ Imports PrivoNix.Offertes
 <Assembly: AvaloniaTestApplication(GetType(Part005OfferteCalculatieTests))>
 
 ''' <summary>
-''' The Calculatie dialog of a quote (issue 34): the factors per kind and the open budget's rows typed there are
+''' The Calculatie dialog of a quote: the factors per kind and the open budget's rows typed there are
 ''' saved with the quote and show again when the quote is opened anew. The quote screen runs headless in a window
 ''' with the dialog layer, against the SQL Server stand-in.
 ''' </summary>

@@ -5,7 +5,7 @@ Imports PrivoNix.App
 Imports PrivoNix.Offertes
 
 ''' <summary>
-''' A formula typed in the Aantal cell of a priced quote (issue 24): the quote grid's editable column (Kolom.Bewerkbaar)
+''' A formula typed in the Aantal cell of a priced quote: the quote grid's editable column (Kolom.Bewerkbaar)
 ''' bound to an OfferteRij, as the cell's editing box gets it. The line takes the value when the edit ends, not on each
 ''' keystroke, and the formula is noted in the line's remark once.
 ''' </summary>

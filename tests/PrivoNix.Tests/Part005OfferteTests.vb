@@ -4,7 +4,7 @@ Imports PrivoNix.Data.Offertes
 Imports PrivoNix.Offertes
 
 ''' <summary>
-''' The priced quotes (issue 12): the calculation the quote screen runs (factors per kind, sales prices from the
+''' The priced quotes: the calculation the quote screen runs (factors per kind, sales prices from the
 ''' library, a typed unit price as target, diverse costs, the title subtotals and the margin), and a quote saved and
 ''' reopened through SqlOffertes against the SQL Server stand-in.
 ''' </summary>

@@ -15,7 +15,7 @@ Imports PrivoNix.Projecten
 Imports PrivoNix.Uren
 
 ''' <summary>
-''' Projects, progress claims and maintenance contracts (issue 14) against the SQL Server stand-in, through the classes
+''' Projects, progress claims and maintenance contracts against the SQL Server stand-in, through the classes
 ''' the screens use: a project with costs and hours and its expected result (ProjectFicheView), a progress claim with a
 ''' P revision formula entered in the claim grid and invoiced (VorderingView), maintenance contracts invoiced for a
 ''' period (TeFacturerenPaneel). Each test makes its own customer; index values sit in months no other test uses.

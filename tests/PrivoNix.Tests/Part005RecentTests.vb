@@ -2,7 +2,7 @@ Imports PrivoNix.App
 Imports PrivoNix.Favorieten
 
 ''' <summary>
-''' Recent items (issue 22): a screen is noted as recent by its own recognition, which it has only once its record
+''' Recent items: a screen is noted as recent by its own recognition, which it has only once its record
 ''' is loaded; noting it again moves it to the front instead of adding a second row.
 ''' </summary>
 Public Class Part005RecentTests

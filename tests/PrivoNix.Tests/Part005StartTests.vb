@@ -1,7 +1,7 @@
 Imports PrivoNix.App
 
 ''' <summary>
-''' The start of the program (issue 8): the module registry, and the sign-in as the program does it (settings
+''' The start of the program: the module registry, and the sign-in as the program does it (settings
 ''' with SQL sign-in, Diensten, SqlAanmelding) against the SQL Server stand-in (seed user admin / admin).
 ''' </summary>
 Public Class Part005StartTests

@@ -4,7 +4,7 @@ Imports PrivoNix.Data.Uren
 Imports PrivoNix.Uren
 
 ''' <summary>
-''' Staff and hours (issue 15) against the SQL Server stand-in, through the classes the screens use: clockings from a
+''' Staff and hours against the SQL Server stand-in, through the classes the screens use: clockings from a
 ''' file made into hours by the processing rules (UrenVerwerkenView), the week close (UrenView) and the payroll export
 ''' (LoonexportView). Each test makes its own employee and works in a month of its own.
 ''' </summary>
@@ -125,7 +125,7 @@ Public Class Part005UrenTests
         Assert.True(blok.Kiezen)
     End Sub
 
-    ''' <summary>TikkingImportView: a second file without punches empties the lines of the first, so they can no longer be booked (issue 42).</summary>
+    ''' <summary>TikkingImportView: a second file without punches empties the lines of the first, so they can no longer be booked.</summary>
     <Avalonia.Headless.XUnit.AvaloniaFact>
     Public Async Function EenTweedeBestandZonderTikkingenMaaktDeLijnenLeeg() As Task
         Dim naam = $"Tikker {Guid.NewGuid():N}".Substring(0, 16)

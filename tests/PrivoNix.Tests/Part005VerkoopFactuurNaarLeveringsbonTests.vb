@@ -2,7 +2,7 @@ Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Documenten
 
 ''' <summary>
-''' An invoice's lines carried to a new delivery note (Factuur › Naar een leveringsbon…, issue 24), through the calls
+''' An invoice's lines carried to a new delivery note (Factuur › Naar een leveringsbon…), through the calls
 ''' FactuurNaarDocument makes: the delivery note is invoiced already and is not offered for invoicing again.
 ''' </summary>
 Public Class Part005VerkoopFactuurNaarLeveringsbonTests

@@ -6,7 +6,7 @@ Imports Dapper
 Imports PrivoNix.App
 
 ''' <summary>
-''' The cash book screen, under Verkoop (issue 40): an expense typed with a decimal point, "12.50", is booked as 12.50, not with the
+''' The cash book screen, under Verkoop: an expense typed with a decimal point, "12.50", is booked as 12.50, not with the
 ''' dot read as a thousands separator.
 ''' </summary>
 Public Class Part005VerkoopKasboekTests

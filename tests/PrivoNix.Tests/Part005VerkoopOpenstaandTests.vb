@@ -3,7 +3,7 @@ Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Documenten
 
 ''' <summary>
-''' The invoice list's open total against the Facturen tile (issue 24): a credit note lowers both by what it credits.
+''' The invoice list's open total against the Facturen tile: a credit note lowers both by what it credits.
 ''' </summary>
 Public Class Part005VerkoopOpenstaandTests
 

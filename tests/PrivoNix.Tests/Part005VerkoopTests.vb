@@ -3,7 +3,7 @@ Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Documenten
 
 ''' <summary>
-''' The sales documents (issue 11) against the SQL Server stand-in, through the classes the document editor and its
+''' The sales documents against the SQL Server stand-in, through the classes the document editor and its
 ''' actions call: an invoice with two article lines and its totals, a delivery note, a work order and an order
 ''' confirmation invoiced into an invoice (Leveringsbonnen/Werkbonnen "factureren", the line selection of a bon or an
 ''' order), a sales quote converted into an order confirmation and into an invoice. Each test makes its own customer.

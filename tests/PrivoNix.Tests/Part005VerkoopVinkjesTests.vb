@@ -8,7 +8,7 @@ Imports PrivoNix.Data.Documenten
 Imports PrivoNix.Documenten
 
 ''' <summary>
-''' A sales document's header tick boxes (issue 37): "Betaald" ticked on an invoice's screen and saved with Bewaren
+''' A sales document's header tick boxes: "Betaald" ticked on an invoice's screen and saved with Bewaren
 ''' reaches the invoice in the database. The invoice screen runs headless in a window, against the SQL Server stand-in.
 ''' </summary>
 Public Class Part005VerkoopVinkjesTests

@@ -7,7 +7,7 @@ Imports PrivoNix.Data.Voorraad
 Imports PrivoNix.Voorraad
 
 ''' <summary>
-''' The stock screens (issue 42): after a location without plaatsen, a location with plaatsen no longer says "Nog geen
+''' The stock screens: after a location without plaatsen, a location with plaatsen no longer says "Nog geen
 ''' plaatsen." (LocatiesView); an amount typed with a decimal point under Dutch settings, "2.5", is booked as 2.5 in the
 ''' "Voorraad bij of af" dialog, not with the dot read as a thousands separator; the list opened with a search text keeps it.
 ''' </summary>
