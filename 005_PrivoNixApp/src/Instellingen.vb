@@ -83,7 +83,7 @@ Public Class Instellingen
     ''' </summary>
     Public Property AutomatisatiesUitvoeren As Boolean
 
-    ' issue 23: where SqlEigenKnoppen's and KnopDiensten' LokaalHttpToegestaan come from, per computer.
+    ' Where SqlEigenKnoppen's and KnopDiensten' LokaalHttpToegestaan come from, per computer.
     ''' <summary>Of eigen knoppen een webhook met http:// naar deze computer (127.0.0.1, localhost) mogen sturen.</summary>
     Public Property LokaalHttpToegestaan As Boolean
 

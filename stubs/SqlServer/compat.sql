@@ -314,7 +314,7 @@ CREATE OR REPLACE VIEW sys.databases AS
   FROM (SELECT * FROM (VALUES ('master', 1), ('tempdb', 2), ('model', 3), ('msdb', 4)) AS s (naam, id), (SELECT pg_postmaster_start_time()::timestamp AS create_date) AS t
         UNION ALL SELECT d.name, d.database_id, d.create_date FROM public.tsql_database AS d) AS v;
 
--- issue 20: files, back-ups and the dm_* views the maintenance screen reads, from PostgreSQL's own catalog and statistics
+-- Files, back-ups and the dm_* views the maintenance screen reads, from PostgreSQL's own catalog and statistics
 -- files: one data file (the database's tables with their indexes, in 8 KB pages) and one log file (the server's WAL)
 CREATE OR REPLACE VIEW sys.master_files AS
   SELECT d.database_id, f.file_id, f.type, (d.name || f.achter)::citext AS name, (current_setting('data_directory') || '/' || d.name || f.achter)::citext AS physical_name,

@@ -2394,7 +2394,7 @@ CREATE TABLE taltenix.element (
   PRIMARY KEY (id)
 );
 
--- issue 24: an element's remark (and its translations) is a text id in TALTENIX.txt, as the
+-- An element's remark (and its translations) is a text id in TALTENIX.txt, as the
 -- quote reads it (Teksten.LeesAsync) and Beheer deletes it.
 ALTER TABLE taltenix.element ALTER COLUMN remark TYPE integer USING NULL,
   ADD COLUMN remark_l2 integer, ADD COLUMN remark_l3 integer, ADD COLUMN remark_l4 integer;
@@ -2898,7 +2898,7 @@ CREATE TABLE taltenix.estimate_calculation (
   user_modif citext
 );
 
--- issue 24: the Calculatie dialog's own columns (crew size, the extra cost rows with their
+-- The Calculatie dialog's own columns (crew size, the extra cost rows with their
 -- descriptions, the factors), which the quote reads and saves by name.
 ALTER TABLE taltenix.estimate_calculation
   ADD COLUMN qty_employees integer, ADD COLUMN sales_price integer, ADD COLUMN fl_factor_total_price integer,

@@ -12,7 +12,7 @@ INSERT INTO taltenix."system" (name, country) VALUES ('Demobedrijf', 1);
 INSERT INTO taltenix_sys."user" (id, login, name, password, administrator, fl_active, "language", "group")
 VALUES (1, 'admin', 'Beheerder', '(9,', 1, 1, 1, 0);
 
--- The host's reference data that the program reads and none of its screens writes (issue 19). Plainest form: only the
+-- The host's reference data that the program reads and none of its screens writes. Plainest form: only the
 -- kinds and values the code reads. Descriptions: descr_l1 Dutch, l2 French, l3 English, l4 German (the document languages).
 
 -- Code kinds (system database). Values of a kind are made in the Codes screen; only the kinds must exist.
@@ -137,12 +137,12 @@ INSERT INTO taltenix.report (report, "language", "default", type, path, file, pr
  (162, 1, 1, 1, '', 'vorderingstotaal.rpt', 0, 1), (31, 1, 1, 1, '', 'vorderingstotaalalle.rpt', 0, 1),
  (72, 1, 1, 1, '', 'vorderingstotaalalle.rpt', 0, 1);
 
--- issue 29: the TaltenixMobile sync tool's sign-in in this database (only ever read by the program; the host's
+-- The TaltenixMobile sync tool's sign-in in this database (only ever read by the program; the host's
 -- sync tool writes it), for the stand-in's company DEMO of stubs/Webdiensten/Data/klanten.csv
 INSERT INTO taltenix.settings (setting_key, setting_value, ts_crea, user_crea)
 VALUES ('PrivoNix.Uren.Synctool', '{"Bedrijf":"DEMO","Sleutel":"DEMO-7F3K-22QX","Gebruiker":"sync","Wachtwoord":"Sync!2026"}', now(), 'sync');
 
--- issue 26: the accounting packages' addresses (BOEK-SET of company 1) point at the web services' stand-in on its
+-- The accounting packages' addresses (BOEK-SET of company 1) point at the web services' stand-in on its
 -- default port (stubs/start: PRIVONIX_WEBPORT 18090). Empty would mean each package's fixed address.
 INSERT INTO taltenix.settings (setting_key, setting_value) VALUES
  ('PrivoNix\Boekhouding\1\exact.basisurl', 'http://127.0.0.1:18090/exact'),
@@ -150,7 +150,7 @@ INSERT INTO taltenix.settings (setting_key, setting_value) VALUES
  ('PrivoNix\Boekhouding\1\octopus.url', 'http://127.0.0.1:18090/octopus/'),
  ('PrivoNix\Boekhouding\1\yuki.url', 'http://127.0.0.1:18090/yuki/');
 
--- issue 28: the KBO portal's and OpenRouteService's addresses, keys beside their login and key (company settings),
+-- The KBO portal's and OpenRouteService's addresses, keys beside their login and key (company settings),
 -- point at the web services' stand-in on its default port (stubs/start: PRIVONIX_WEBPORT 18090). Empty would mean
 -- the fixed address.
 INSERT INTO taltenix.settings (setting_key, setting_value) VALUES
