@@ -6,7 +6,7 @@ Public Module Chromium
     Private Const TeLang = "Het maken van de PDF duurde te lang."
 
     ''' <summary>Er draait steeds maar één Chromium tegelijk.</summary>
-    Private ReadOnly Een As New Threading.SemaphoreSlim(1, 1)
+    Private ReadOnly EenTegelijk As New Threading.SemaphoreSlim(1, 1)
 
     ''' <summary>Pad naar msedge.exe/chrome/chromium. Leeg als niets geïnstalleerd is.</summary>
     Public Function Programma() As String
@@ -41,12 +41,12 @@ Public Module Chromium
     ''' Of alleen een foto van de eerste pagina, als <paramref name="png"/>.</summary>
     ''' <returns>Een kort foutbericht bij een probleem, anders een lege tekst.</returns>
     Public Async Function MaakAsync(html As String, uit As String, png As Boolean, Optional breedtePx As Integer = 794, Optional hoogtePx As Integer = 1123, Optional schaal As Double = 1.5) As Task(Of String)
-        Dim akker = Await MaakEenKeerAsync(html, uit, png, breedtePx, hoogtePx, schaal, wachten:=25)
+        Dim fout = Await MaakEenKeerAsync(html, uit, png, breedtePx, hoogtePx, schaal, wachten:=25)
         ' Only a timeout gets a second try, with 45 s instead of 25. Any other message is
         ' returned as is.
-        If akker = TeLang Then Return Await MaakEenKeerAsync(html, uit, png, breedtePx, hoogtePx, schaal, wachten:=45)
+        If fout = TeLang Then Return Await MaakEenKeerAsync(html, uit, png, breedtePx, hoogtePx, schaal, wachten:=45)
 
-        Return akker
+        Return fout
     End Function
 
     ''' <summary>Vult <paramref name="uit"/> uit <paramref name="html"/>. <paramref name="wachten"/> is het aantal seconden dat Chromium mag doen over het renderen.</summary>
@@ -73,14 +73,14 @@ Public Module Chromium
 
         ' This is taken before the Try, so Release in the Finally runs only after a successful
         ' wait, including on every early Return.
-        Await Een.WaitAsync
+        Await EenTegelijk.WaitAsync
         ' Each run gets its own profile folder, so instances never share one profile.
         Dim gebruikersmap = IO.Path.Combine(tempdir, $"chromium-{Guid.NewGuid():N}")
         Try
             Dim procesInfo As New ProcessStartInfo(chromium) With {.UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True, .RedirectStandardOutput = True}
-            For Each opdracht In {"--headless", "--disable-gpu", "--no-first-run", "--no-default-browser-check", "--disable-extensions", "--hide-scrollbars",
+            For Each argument In {"--headless", "--disable-gpu", "--no-first-run", "--no-default-browser-check", "--disable-extensions", "--hide-scrollbars",
                                   "--user-data-dir=" & gebruikersmap}
-                procesInfo.ArgumentList.Add(opdracht)
+                procesInfo.ArgumentList.Add(argument)
             Next
             ' Als root start Chromium alleen zonder sandbox.
             If Environment.UserName = "root" Then procesInfo.ArgumentList.Add("--no-sandbox")
@@ -99,7 +99,7 @@ Public Module Chromium
             Using proces = Process.Start(procesInfo)
                 Dim fouten = proces.StandardError.ReadToEndAsync ' stdout/err moet gelezen worden, of de buffer loopt vol en het proces blokkeert.
                 proces.StandardOutput.ReadToEndAsync ' fire and forget
-                Dim auGrootte = DateTime.Now.AddSeconds(wachten)
+                Dim uiterlijk = DateTime.Now.AddSeconds(wachten)
                 Dim vorigeGrootte As Long = -1
                 Do
                     Await Task.Delay(150)
@@ -119,12 +119,12 @@ Public Module Chromium
                         If grootte > 0 AndAlso grootte = vorigeGrootte AndAlso (proces.HasExited OrElse fouten.IsCompleted) Then Exit Do
                         vorigeGrootte = grootte
 
-                    ElseIf proces.HasExited AndAlso fouten.IsCompleted AndAlso DateTime.Now > auGrootte.AddSeconds(15 - wachten) Then
+                    ElseIf proces.HasExited AndAlso fouten.IsCompleted AndAlso DateTime.Now > uiterlijk.AddSeconds(15 - wachten) Then
                         ' Een stilgevallen proces zonder geschreven bestand? Dan staat de reden in stderr.
                         Return "Het maken van de PDF lukte niet. " & (Await fouten).Trim
                     End If
 
-                    If DateTime.Now > auGrootte Then
+                    If DateTime.Now > uiterlijk Then
                         Try
                             ' Kill(True) also ends the child processes.
                             If Not proces.HasExited Then proces.Kill(True)
@@ -136,7 +136,7 @@ Public Module Chromium
             End Using
             Return ""
         Finally
-            Een.Release()
+            EenTegelijk.Release()
             Try
                 IO.File.Delete(inHtml)
             Catch

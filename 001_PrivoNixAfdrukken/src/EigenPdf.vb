@@ -83,12 +83,12 @@ FROM TALTENIX.relation WHERE id = @id", New With {.id = vraag.RelatieId})
         End Using
 
         ' A missing row becomes an empty Adres, so templates see "" instead of null.
-        Dim huidig = MaakHtml(vraag, stijl, If(bedrijf, New Adres), If(klant, New Adres))
+        Dim resultaat = MaakHtml(vraag, stijl, If(bedrijf, New Adres), If(klant, New Adres))
         ' A template error comes back in place of the path, so callers get either a file path
         ' or a message from the same string.
-        If huidig.fout <> "" Then Return huidig.fout
+        If resultaat.fout <> "" Then Return resultaat.fout
         ' 794 × 1123 matches A4 at 96 px per inch (210 mm × 96 / 25.4 ≈ 794).
-        Return Await Chromium.MaakAsync(huidig.html, uit, False, 794, 1123, 1.5)
+        Return Await Chromium.MaakAsync(resultaat.html, uit, False, 794, 1123, 1.5)
     End Function
 
     ''' <summary>
@@ -120,10 +120,9 @@ FROM TALTENIX.relation WHERE id = @id", New With {.id = vraag.RelatieId})
     End Function
 
     Private Shared Function AdresObject(a As Adres) As ScriptObject
-        Dim adres As New ScriptObject From {
+        Return New ScriptObject From {
             {"naam", H(a.Naam)}, {"straat", H(a.Straat)}, {"postcode", H(a.Postcode)},
             {"gemeente", H(a.Gemeente)}, {"tel", H(a.Tel)}, {"email", H(a.Email)}, {"btw", H(a.Btw)}}
-        Return adres
     End Function
 
     Private Shared Function MaakHtml(vraag As EigenPdfVraag, stijl As Huisstijl, bedrijf As Adres, klant As Adres) As (html As String, fout As String)

@@ -134,9 +134,9 @@ WHERE {waar}"
         a.Waarden("prijs_incl") = If(inclusief = 0, "", Euro(inclusief))
         a.Waarden("prijs_eenheid") = If(inclusief = 0, "", Euro(inclusief) & If(r.Eenheid.Trim() <> "", " / " & r.Eenheid.Trim(), ""))
         ' Gross prices exist only when a catalog price is set.
-        Dim excl2 = If(r.Advies = 0, 0, r.Advies + r.Bijdragen)
-        a.Waarden("brutoprijs_excl") = If(excl2 = 0, "", Euro(excl2))
-        a.Waarden("brutoprijs_incl") = If(excl2 = 0, "", Euro(excl2 * (1 + r.Btw / 100)))
+        Dim brutoExcl = If(r.Advies = 0, 0, r.Advies + r.Bijdragen)
+        a.Waarden("brutoprijs_excl") = If(brutoExcl = 0, "", Euro(brutoExcl))
+        a.Waarden("brutoprijs_incl") = If(brutoExcl = 0, "", Euro(brutoExcl * (1 + r.Btw / 100)))
         a.Waarden("kostprijs_excl") = If(r.Kost = 0, "", Euro(r.Kost))
         a.Waarden("kostprijs_incl") = If(r.Kost = 0, "", Euro(r.Kost * (1 + r.Btw / 100)))
         a.Waarden("leverancier") = r.Leverancier.Trim()
@@ -155,8 +155,8 @@ WHERE {waar}"
     Private Shared Function Bestandsnaam(s As String) As String
         ' Characters not allowed in file names become "_", and the result is cut to 40
         ' characters.
-        Dim g = New String(If(s, "").Select(Function(c) If(System.IO.Path.GetInvalidFileNameChars.Contains(c), "_"c, c)).ToArray()).Trim()
-        Return If(g.Length <= 40, g, g.Substring(0, 40))
+        Dim naam = New String(If(s, "").Select(Function(c) If(System.IO.Path.GetInvalidFileNameChars.Contains(c), "_"c, c)).ToArray()).Trim()
+        Return If(naam.Length <= 40, naam, naam.Substring(0, 40))
     End Function
 
     ''' <summary>Een millimeter als CSS-maat, op een honderdste na.</summary>
@@ -177,16 +177,16 @@ WHERE {waar}"
     Public Shared Function Html(ontwerp As PrivoNix.Etiketten.EtiketOntwerp, artikels As List(Of EtiketArtikel), start As Integer, voorbeeld As Boolean) As String
         Dim f = ontwerp.Formaat
         ' Elk artikel van zijn aantal: zegt het veld acht, zijn er dan acht etiketten.
-        Dim gewone = New List(Of EtiketArtikel)()
+        Dim etiketArtikels = New List(Of EtiketArtikel)()
         ' Each article is repeated Aantal times; a negative Aantal adds nothing.
         For Each a In artikels
             For i = 1 To Math.Max(0, a.Aantal)
-                If gewone.Count >= Maximum Then Exit For
-                gewone.Add(a)
+                If etiketArtikels.Count >= Maximum Then Exit For
+                etiketArtikels.Add(a)
             Next
         Next
 
-        Dim plekken = PrivoNix.Etiketten.Etiketvel.Plekken(f, start, gewone.Count)
+        Dim plekken = PrivoNix.Etiketten.Etiketvel.Plekken(f, start, etiketArtikels.Count)
         ' Pagina is zero-based. There is always at least one page, even without labels.
         Dim bladzijdes = If(plekken.Count = 0, 1, plekken.Max(Function(p) p.Pagina) + 1)
         ' Een voorbeeld beperken tot de eerste bladzijde; afdrukken alleen tot het laatste etiket.
@@ -237,7 +237,7 @@ WHERE {waar}"
                 For Each el In ontwerp.Elementen
                     ' The label at plekken(i) shows gewone(i), so Plekken must return its
                     ' places in the same order and count as gewone.
-                    uitvoer.Append(Element(el, gewone(i)))
+                    uitvoer.Append(Element(el, etiketArtikels(i)))
                 Next
                 uitvoer.Append("</div>")
             Next
@@ -279,10 +279,10 @@ WHERE {waar}"
             Case Else
                 Dim tekst = TekstInhoud(el, a)
                 If tekst.Trim() = "" Then Return ""
-                Dim uit = If(el.Uitlijning = "rechts", "right", If(el.Uitlijning = "midden", "center", "left"))
+                Dim tekstUitlijning = If(el.Uitlijning = "rechts", "right", If(el.Uitlijning = "midden", "center", "left"))
                 ' The font size is clamped to 4–72 pt.
-                Dim gt = Math.Max(4, Math.Min(72, el.Grootte)).ToString("0.#", Globalization.CultureInfo.InvariantCulture)
-                Return $"<div class=""el"" style=""{kader};font-size:{gt}pt;font-weight:{If(el.Vet, 700, 400)};text-align:{uit}"">" &
+                Dim lettergrootte = Math.Max(4, Math.Min(72, el.Grootte)).ToString("0.#", Globalization.CultureInfo.InvariantCulture)
+                Return $"<div class=""el"" style=""{kader};font-size:{lettergrootte}pt;font-weight:{If(el.Vet, 700, 400)};text-align:{tekstUitlijning}"">" &
                        WebUtility.HtmlEncode(tekst).Replace(vbCrLf, "<br>").Replace(vbLf, "<br>") & "</div>"
         End Select
     End Function
@@ -327,12 +327,12 @@ WHERE {waar}"
                 Else
                     ' Each horizontal run of dark modules becomes one rectangle. A run at x
                     ' 3–5 on row 7 gives "M3 7h3v1h-3z".
-                    Dim e = x
-                    While e < n AndAlso zwart(e, y)
-                        e += 1
+                    Dim eind = x
+                    While eind < n AndAlso zwart(eind, y)
+                        eind += 1
                     End While
-                    svg.Append($"M{x} {y}h{e - x}v1h-{e - x}z")
-                    x = e
+                    svg.Append($"M{x} {y}h{eind - x}v1h-{eind - x}z")
+                    x = eind
                 End If
             End While
         Next
@@ -375,14 +375,14 @@ ORDER BY ISNULL(sl.position, N''), m.call_id",
     End Function
 
     Public Async Function VanBestelbonAsync(nummer As String, perStuk As Boolean, prijs As Integer) As Task(Of List(Of EtiketArtikel)) Implements PrivoNix.Etiketten.IEtiketten.VanBestelbonAsync
-        Dim pos As List(Of (ArtId As Integer, Aantal As Double, LocatieId As Integer, Plaats As String))
+        Dim lijnen As List(Of (ArtId As Integer, Aantal As Double, LocatieId As Integer, Plaats As String))
         Using cn = Await _db.OpenAsync()
-            pos = (Await cn.QueryAsync(Of (ArtId As Integer, Aantal As Double, LocatieId As Integer, Plaats As String))("
+            lijnen = (Await cn.QueryAsync(Of (ArtId As Integer, Aantal As Double, LocatieId As Integer, Plaats As String))("
 SELECT l.art_id, ISNULL(l.quantity, 0), ISNULL(l.location_id, 0), ISNULL(l.position, N'')
 FROM TALTENIX.order_line AS l WHERE l.invoice_id = @nummer AND ISNULL(l.art_type, 0) = 1 AND ISNULL(l.art_id, 0) > 0 ORDER BY l.seq_nr",
                 New With {.nummer = nummer})).ToList()
         End Using
-        Dim vragen = pos.Select(Function(l) New EtiketVraag With {
+        Dim vragen = lijnen.Select(Function(l) New EtiketVraag With {
                         .ArtId = l.ArtId, .LocatieId = l.LocatieId, .Plaats = l.Plaats,
                         .Aantal = If(perStuk, CInt(Math.Max(1, Math.Min(999, Math.Ceiling(l.Aantal)))), 1)}).ToList()
         Return Await ArtikelsAsync(vragen, prijs)

@@ -38,24 +38,24 @@ Public NotInheritable Class Streepjescode
     ''' <summary>De streepjescode als SVG van <paramref name="breedte"/> × <paramref name="hoogte"/> mm, met de tekst eronder als <paramref name="metTekst"/>.</summary>
     ''' <returns>Een lege tekst als er niets te coderen is.</returns>
     Public Shared Function Svg(code As String, breedte As Double, hoogte As Double, metTekst As Boolean, kleur As String) As String
-        Dim bk = Kies(code)
-        If bk.Patroon = "" OrElse breedte <= 0 OrElse hoogte <= 0 Then Return ""
+        Dim gekozen = Kies(code)
+        If gekozen.Patroon = "" OrElse breedte <= 0 OrElse hoogte <= 0 Then Return ""
         ' Witte marge voor en na de balken, in modules: EAN-13 11 en 7, Code 128 10 en 10.
-        Dim begin = If(bk.Soort = "EAN-13", 11, 10), staart = If(bk.Soort = "EAN-13", 7, 10)
-        Dim module1 = breedte / (begin + bk.Patroon.Length + staart)
+        Dim begin = If(gekozen.Soort = "EAN-13", 11, 10), staart = If(gekozen.Soort = "EAN-13", 7, 10)
+        Dim moduleBreedte = breedte / (begin + gekozen.Patroon.Length + staart)
         ' Met tekst gaat 22 % van de hoogte naar de leesbare code onder de balken.
         Dim balk = If(metTekst, hoogte * 0.78, hoogte)
         Dim g = Function(d As Double) d.ToString("0.####", CultureInfo.InvariantCulture)
         Dim uit As New StringBuilder()
         uit.Append($"<svg xmlns=""http://www.w3.org/2000/svg"" width=""{g(breedte)}mm"" height=""{g(hoogte)}mm"" viewBox=""0 0 {g(breedte)} {g(hoogte)}"" shape-rendering=""crispEdges""><path fill=""{kleur}"" d=""")
         Dim k = 0
-        While k < bk.Patroon.Length
-            If bk.Patroon(k) = "1"c Then
+        While k < gekozen.Patroon.Length
+            If gekozen.Patroon(k) = "1"c Then
                 Dim m = k
-                While m < bk.Patroon.Length AndAlso bk.Patroon(m) = "1"c
+                While m < gekozen.Patroon.Length AndAlso gekozen.Patroon(m) = "1"c
                     m += 1
                 End While
-                uit.Append($"M{g((begin + k) * module1)} 0h{g((m - k) * module1)}v{g(balk)}h-{g((m - k) * module1)}z")
+                uit.Append($"M{g((begin + k) * moduleBreedte)} 0h{g((m - k) * moduleBreedte)}v{g(balk)}h-{g((m - k) * moduleBreedte)}z")
                 k = m
             Else
                 k += 1
@@ -63,7 +63,7 @@ Public NotInheritable Class Streepjescode
         End While
         uit.Append(""" />")
         If metTekst Then
-            uit.Append($"<text x=""{g(breedte / 2)}"" y=""{g(hoogte * 0.97)}"" font-size=""{g(hoogte * 0.22 * 0.8)}"" text-anchor=""middle"" font-family=""Consolas, 'Courier New', monospace"" fill=""{kleur}"">{Net.WebUtility.HtmlEncode(bk.Tekst)}</text>")
+            uit.Append($"<text x=""{g(breedte / 2)}"" y=""{g(hoogte * 0.97)}"" font-size=""{g(hoogte * 0.22 * 0.8)}"" text-anchor=""middle"" font-family=""Consolas, 'Courier New', monospace"" fill=""{kleur}"">{Net.WebUtility.HtmlEncode(gekozen.Tekst)}</text>")
         End If
         uit.Append("</svg>")
         Return uit.ToString()
