@@ -65,12 +65,12 @@ Module Program
                 For Each obj In sectie.ReportObjects
                     If obj.Kind = crSubreportObject Then
                         Dim naam As String = obj.SubreportName
-                        Dim sub_ = rpt.OpenSubreport(naam)
-                        ZetLocatie(sub_, o, naam)
-                        Dim subF As Dictionary(Of String, String) = Nothing
+                        Dim subrapport = rpt.OpenSubreport(naam)
+                        ZetLocatie(subrapport, o, naam)
+                        Dim subFormules As Dictionary(Of String, String) = Nothing
                         ' Subformules is looked up per subreport name, so it must not be Nothing
                         ' when the layout has subreports.
-                        If o.Subformules.TryGetValue(naam, subF) Then ZetFormules(sub_, subF, naam)
+                        If o.Subformules.TryGetValue(naam, subFormules) Then ZetFormules(subrapport, subFormules, naam)
                     End If
                 Next
             Next
@@ -109,7 +109,7 @@ Module Program
             Dim naam As String = tab.Name
             ' Only the last dot-separated part of the old location is kept. For example,
             ' "Oud.dbo.Klant" becomes "Klant", and the new location is "<db>.TALTENIX.Klant".
-            Dim eigenaar = CStr(tab.Location).Split("."c).Last()
+            Dim kaleNaam = CStr(tab.Location).Split("."c).Last()
             ' Tables named in Systeemtabellen use SysteemDatabase; all others use Database.
             Dim db As String = If(o.Systeemtabellen.Contains(naam), o.SysteemDatabase, o.Database)
             ' Integrated security is only attempted when no user name is given.
@@ -122,7 +122,7 @@ Module Program
                 End Try
             End If
             tab.SetLogOnInfo(o.Server, db, o.Gebruiker, o.Wachtwoord)
-            tab.Location = db & ".TALTENIX." & eigenaar
+            tab.Location = db & ".TALTENIX." & kaleNaam
             _log.Add($"{wat}: {naam} → {tab.Location}")
         Next
     End Sub
