@@ -64,10 +64,10 @@ Namespace Documenten
         Public Function Afwijkingen(kopType As Integer, kopCode As Integer, lijnen As IEnumerable(Of BtwLijn),
             typen As IDictionary(Of Integer, String), tarieven As IList(Of BtwTarief)) As List(Of BtwAfwijking)
             Dim resultaat As New List(Of BtwAfwijking)
-            Dim code6 = tarieven.FirstOrDefault(Function(x) x.Code = kopCode)
+            Dim kopTarief = tarieven.FirstOrDefault(Function(x) x.Code = kopCode)
 
             ' Land van de klant (bepaalt welk percentage voor een type geldig is)
-            Dim land = If(code6?.Land, 1)
+            Dim land = If(kopTarief?.Land, 1)
 
             ' Tarieven kunnen in de tarieflijst ontbreken. Voorgestelde codes zijn dan de
             ' bestaande die daadwerkelijk overeenkomt met het percentage van het type, en
@@ -122,7 +122,7 @@ Namespace Documenten
                             If Not (Math.Abs(codePercentage.Value - typePercentage.Value) < 0.001 OrElse
                                (voorstelType = 13 AndAlso Math.Abs(codePercentage.Value - 12) < 0.001)) Then
 
-                                voorstelCode = If(code6 IsNot Nothing AndAlso Relaties.RelatieRegels.BtwCombinatieFout(voorstelType, "", code6.Percentage) = "", kopCode, tariefCode(typePercentage.Value))
+                                voorstelCode = If(kopTarief IsNot Nothing AndAlso Relaties.RelatieRegels.BtwCombinatieFout(voorstelType, "", kopTarief.Percentage) = "", kopCode, tariefCode(typePercentage.Value))
                                 aanbevolen = True
                                 redenen.Add($"{codePercentage.Value:0.##} % kan niet bij ‘{naamType(voorstelType)}’")
 
@@ -132,8 +132,8 @@ Namespace Documenten
 
                             ' Bestaande factuurlijnen zonder verantwoord type kunnen wijzen op een
                             ' mogelijk verkeerd gebruikt percentage
-                            If code6 IsNot Nothing AndAlso voorstelType = kopType AndAlso
-                               Math.Abs(codePercentage.Value - code6.Percentage) > 0.001 Then
+                            If kopTarief IsNot Nothing AndAlso voorstelType = kopType AndAlso
+                               Math.Abs(codePercentage.Value - kopTarief.Percentage) > 0.001 Then
 
                                 ' Kan dit gebruikt tarief beschouwd worden als een te zeldzaam
                                 ' voorkomend percentage voor het huidige type?
@@ -145,7 +145,7 @@ Namespace Documenten
                                     aanbevolen = True
                                     redenen.Add($"{codePercentage.Value:0.##} % hoorde bij ‘{naamType(lijn.BtwType)}’")
                                 Else
-                                    redenen.Add($"ander tarief dan de klant ({codePercentage.Value:0.##} % i.p.v. {code6.Percentage:0.##} %), misschien bewust")
+                                    redenen.Add($"ander tarief dan de klant ({codePercentage.Value:0.##} % i.p.v. {kopTarief.Percentage:0.##} %), misschien bewust")
                                 End If
                             End If
 

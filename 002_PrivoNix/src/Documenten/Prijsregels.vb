@@ -78,20 +78,20 @@ Public Module Prijsregels
         Dim v = (If(p.Prijstype = 2, a.Verkoopprijs1,
                   If(p.Prijstype = 3, a.Verkoopprijs2,
                     If(p.Prijstype = 4, a.Verkoopprijs3, a.Catalogusprijs))))
-        Dim Uitl = If(p.Prijstype >= 2 AndAlso p.Prijstype <= 4,
+        Dim prijsUitleg = If(p.Prijstype >= 2 AndAlso p.Prijstype <= 4,
           Prijsbepaling.Prijstypes(p.Prijstype).ToLowerInvariant, "adviesprijs")
 
         ' A zero sales price for types 2 and up falls back to the list price. This only happens
         ' when that list price is non-zero, and the explanation text says so.
         If v = 0 AndAlso p.Prijstype >= 2 AndAlso a.Catalogusprijs <> 0 Then
           v = a.Catalogusprijs
-          Uitl &= " niet ingevuld: adviesprijs"
+          prijsUitleg &= " niet ingevuld: adviesprijs"
         End If
         u.Standaardprijs = R4(v)
 
         ' groepskorting
         u.Korting = If(p.Kortingsgroep > 0, a.GroepKorting(p.Kortingsgroep), 0)
-        u.Uitleg = Uitl & If(u.Korting = 0, "", $" − {u.Korting.ToString("0.##", c)} % (kortingsgroep {p.Kortingsgroep})")
+        u.Uitleg = prijsUitleg & If(u.Korting = 0, "", $" − {u.Korting.ToString("0.##", c)} % (kortingsgroep {p.Kortingsgroep})")
 
       ' Korting stays 0 in this branch and the cost-based branches, so Prijs equals
       ' Standaardprijs.

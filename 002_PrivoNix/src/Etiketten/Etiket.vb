@@ -63,7 +63,7 @@ Public Class EtiketOntwerp
         ' EtiketFormaat.Voorbeelden. The first example is used as the sheet format.
         Dim vel = EtiketFormaat.Voorbeelden(0).Kopie()
         ' First throws when no example format is a label-printer format.
-        Dim reken = EtiketFormaat.Voorbeelden.First(Function(f) f.Printer).Kopie()
+        Dim printerFormaat = EtiketFormaat.Voorbeelden.First(Function(f) f.Printer).Kopie()
         Return New List(Of EtiketOntwerp) From {
             New EtiketOntwerp With {
                 .Naam = VertaalFuncties.Vt("Rek: artikel met prijs (A4 3 × 8)"),
@@ -75,7 +75,7 @@ Public Class EtiketOntwerp
                     E("streepjescode", "ean", 3, 19, 64, 15, 9)}},
             New EtiketOntwerp With {
                 .Naam = VertaalFuncties.Vt("Magazijn: code en plaats (labelprinter 62 × 29)"),
-                .Formaat = reken,
+                .Formaat = printerFormaat,
                 .Elementen = New List(Of EtiketElement) From {
                     E("veld", "code", 2, 1.5, 38, 6, 12, True),
                     E("veld", "omschrijving", 2, 8, 38, 8, 7.0),

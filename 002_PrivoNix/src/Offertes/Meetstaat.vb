@@ -262,12 +262,12 @@ Namespace Offertes
 
                 ' A quantity that cannot be read is kept as text in Opmerking. The line is still
                 ' treated as priced.
-                Dim ho = Inhoud.Invoke(r, MeetstaatVeld.Hoeveelheid)
-                Dim h_ = Getal(ho)
-                If h_.HasValue Then
-                    lijn.Hoeveelheid = h_.Value
-                ElseIf ho <> "" Then
-                    lijn.Opmerking = $"hoeveelheid ""{ho}"" is geen getal"
+                Dim hoeveelheidTekst = Inhoud.Invoke(r, MeetstaatVeld.Hoeveelheid)
+                Dim hoeveelheidGetal = Getal(hoeveelheidTekst)
+                If hoeveelheidGetal.HasValue Then
+                    lijn.Hoeveelheid = hoeveelheidGetal.Value
+                ElseIf hoeveelheidTekst <> "" Then
+                    lijn.Opmerking = $"hoeveelheid ""{hoeveelheidTekst}"" is geen getal"
                 End If
                 Dim e = Getal(Inhoud.Invoke(r, MeetstaatVeld.Eenheidsprijs))
                 If e.HasValue Then
@@ -275,9 +275,9 @@ Namespace Offertes
                 End If
                 ' A unit price alone does not make a line priced. Any quantity text, unit or
                 ' measurement type does.
-                Dim prijs = h_.HasValue OrElse lijn.Eenheid <> "" OrElse
+                Dim prijs = hoeveelheidGetal.HasValue OrElse lijn.Eenheid <> "" OrElse
                     lijn.Meettype <> "" OrElse
-                    ho <> ""
+                    hoeveelheidTekst <> ""
                 lijn.Soort = If(prijs, "P", "?")
                 ' Zonder omschrijving wordt de positie getoond.
                 If lijn.Omschrijving = "" Then

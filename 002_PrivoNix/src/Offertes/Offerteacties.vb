@@ -46,7 +46,7 @@ Public Module Offerteacties
         ' Materialized once because the lines are enumerated twice.
         Dim l = lijnen.ToList()
         ' Zero-quantity elements are included here, so their middelen are not looked up below.
-        Dim ersteNullen = l.Where(Function(lijn) lijn.IsPost AndAlso lijn.Aantal = 0).ToList()
+        Dim postenZonderAantal = l.Where(Function(lijn) lijn.IsPost AndAlso lijn.Aantal = 0).ToList()
         ' Only elements with a nonzero quantity and a nonzero CompositionId have their middelen
         ' examined.
         Dim uitTeElementeren = l.Where(Function(x) x.IsPost AndAlso x.IsElement AndAlso x.Aantal <> 0 AndAlso x.CompositionId <> 0).
@@ -63,7 +63,7 @@ Public Module Offerteacties
             Dim nullenHoofd = nullOpStap.Where(Function(m) m.Niveau = 1).Select(Function(m) m.SeqNr).ToHashSet()
             middelenVerwijderd.AddRange(g.Where(Function(m) nullOpStap.Contains(m) OrElse (m.Niveau = 2 AndAlso nullenHoofd.Contains(m.ParentSeqNr))))
         Next
-        Return (ersteNullen, middelenVerwijderd)
+        Return (postenZonderAantal, middelenVerwijderd)
     End Function
 
     ''' <summary>

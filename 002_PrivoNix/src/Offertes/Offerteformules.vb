@@ -115,13 +115,13 @@ Public Module Rekenformule
                 Return w
             End If
             Dim start As Integer = Plek
-            Dim decs As Boolean = False
+            Dim heeftDecimaal As Boolean = False
             While Plek < _s.Length
                 Dim c As Char = _s(Plek)
                 If Char.IsDigit(c) Then
                     Plek += 1
-                ElseIf (c = ","c OrElse c = "."c) AndAlso Not decs Then
-                    decs = True
+                ElseIf (c = ","c OrElse c = "."c) AndAlso Not heeftDecimaal Then
+                    heeftDecimaal = True
                     Plek += 1
                 Else
                     Exit While
@@ -172,7 +172,7 @@ Public Module Offerteformules
             Next
             Return bijZonderheid
         End If
-        Dim pervariant = If(middelen, Enumerable.Empty(Of ElementMiddel)()).ToLookup(Function(m) m.CompositionId)
+        Dim middelenPerComposition = If(middelen, Enumerable.Empty(Of ElementMiddel)()).ToLookup(Function(m) m.CompositionId)
         Dim isPostOfVerw = Function(soort As Integer) soort = 1 OrElse soort = 0
         For Each lijn In lijnen
             ' Unapproved lines and variants are skipped, including their bill of materials.
@@ -183,7 +183,7 @@ Public Module Offerteformules
                 optellen(lijn.Code, lijn.Aantal)
             End If
             If lijn.CompositionId = 0 Then Continue For
-            Dim composition = pervariant(lijn.CompositionId).ToList()
+            Dim composition = middelenPerComposition(lijn.CompositionId).ToList()
             If lijn.ArtType = 0 Then
                 'Samenstelling: variabele hoeveelheden maal het aantal van de regel, vaste hoeveelheden zoals ze staan.
                 For Each m In composition.Where(Function(x) isPostOfVerw(x.ArtType))
@@ -238,15 +238,15 @@ Public Module Offerteformules
                     Return False
                 End If
                 Dim code As String = omschrijving.Substring(i + 1, einde - i - 1).Trim()
-                Dim hoev As Double
-                Dim bekend As Boolean = hoeveelheden IsNot Nothing AndAlso hoeveelheden.TryGetValue(Sleutel(code), hoev)
-                ' TryGetValue leaves hoev at 0 when the code is unknown, so an unknown code still
+                Dim hoeveelheidCode As Double
+                Dim bekend As Boolean = hoeveelheden IsNot Nothing AndAlso hoeveelheden.TryGetValue(Sleutel(code), hoeveelheidCode)
+                ' TryGetValue leaves hoeveelheidCode at 0 when the code is unknown, so an unknown code still
                 ' takes part in the calculation as 0. The text marks it as not in the quotation.
-                uitleglijn.Add(String.Format("{0} = {1}{2}", code, hoev.ToString("#,##0.###", Globalization.CultureInfo.CurrentCulture), If(bekend, "", " (niet in de offerte)")))
+                uitleglijn.Add(String.Format("{0} = {1}{2}", code, hoeveelheidCode.ToString("#,##0.###", Globalization.CultureInfo.CurrentCulture), If(bekend, "", " (niet in de offerte)")))
                 ' Each quantity is wrapped in parentheses so a negative value stays one operand,
                 ' e.g. 2^[X] with X = -1 becomes 2^(-1) = 0.5. The invariant "0.###" style format
                 ' never writes E notation, which the parser could not read.
-                versie.Append("(").Append(hoev.ToString("0.############", Globalization.CultureInfo.InvariantCulture)).Append(")")
+                versie.Append("(").Append(hoeveelheidCode.ToString("0.############", Globalization.CultureInfo.InvariantCulture)).Append(")")
                 i = einde + 1
             ElseIf c = "]"c Then
                 uitleg = "Er staat een ] zonder [."

@@ -123,13 +123,13 @@ Namespace Offertes
                     ' totaal aantal van dit artikel in het element = aantal van het sub-bestanddeel (niveau 2)
                     ' vermenigvuldigd met het aantal van het bovenliggende bestanddeel (niveau 1), vermenigvuldigd
                     ' met het aantal van het element - tenzij een van die bestanddelen 'vast' is
-                    Dim father = alleMiddelen.FirstOrDefault(Function(x) x.CompositionId = m.CompositionId AndAlso x.Niveau = 1 AndAlso x.SeqNr = m.ParentSeqNr)
+                    Dim ouder = alleMiddelen.FirstOrDefault(Function(x) x.CompositionId = m.CompositionId AndAlso x.Niveau = 1 AndAlso x.SeqNr = m.ParentSeqNr)
                     ' A parent without a quantity makes the total 0. A missing parent leaves the
                     ' quantity unmultiplied.
-                    If father IsNot Nothing Then aantal *= father.Aantal.GetValueOrDefault()
+                    If ouder IsNot Nothing Then aantal *= ouder.Aantal.GetValueOrDefault()
                     ' Example: sub-component 2, parent 3, element 4 gives 24. If the sub-component
                     ' or its parent is fixed, it gives 6.
-                    If Not m.Vast AndAlso Not (father IsNot Nothing AndAlso father.Vast) Then aantal *= l.Aantal
+                    If Not m.Vast AndAlso Not (ouder IsNot Nothing AndAlso ouder.Vast) Then aantal *= l.Aantal
                 ElseIf Not m.Vast Then
                     ' Fixed components count once per element, whatever the element's quantity.
                     aantal *= l.Aantal
@@ -256,7 +256,7 @@ Namespace Offertes
                     If info IsNot Nothing AndAlso soort >= 1 AndAlso id > 0 AndAlso info.TryGetValue(ArtikelSleutel(soort, id), i) Then Return i.Omschrijving
                     Return ""
                 End Function
-            Dim kap As Func(Of String, Integer, String) =
+            Dim afkappen As Func(Of String, Integer, String) =
                 Function(s, lengte) If(s Is Nothing, "", If(s.Length <= lengte, s, s.Substring(0, lengte)))
 
             Dim elementen = lijnen.Where(Function(l) l.IsPost AndAlso l.IsElement AndAlso l.CompositionId <> 0).
@@ -277,7 +277,7 @@ Namespace Offertes
                 Dim nieuw = doel.Middel
                 ' Component descriptions are always capped at 255, post descriptions only when
                 ' max255 is set.
-                m.Omschrijving = kap(NieuweOmschrijving(m.Omschrijving, oudeNaam(m.ArtType, m.ArtId), nieuw.Omschrijving, wissels), 255)
+                m.Omschrijving = afkappen(NieuweOmschrijving(m.Omschrijving, oudeNaam(m.ArtType, m.ArtId), nieuw.Omschrijving, wissels), 255)
                 m.ArtType = nieuw.ArtType : m.ArtId = nieuw.ArtId : m.Code = nieuw.Code : m.Eenheid = nieuw.Eenheid
                 m.KostMateriaal = nieuw.KostMateriaal : m.KostMaterieel = nieuw.KostMaterieel
                 m.KostOnderaanneming = nieuw.KostOnderaanneming : m.Norm = nieuw.Norm : m.Uurkost = nieuw.Uurkost : m.ArbeidId = nieuw.ArbeidId
@@ -296,7 +296,7 @@ Namespace Offertes
                 ' if its components were replaced in step 1.
                 If Not doelen.TryGetValue(Sleutel(lijn.ArtType, lijn.ArtId, lijn.Code, lijn.Omschrijving), doel) OrElse doel.Post Is Nothing Then Continue For
                 Dim p = doel.Post.Lijn
-                Dim herbOm = NieuweOmschrijving(lijn.Omschrijving, oudeNaam(lijn.ArtType, lijn.ArtId), p.Omschrijving, wissels)
+                Dim vervangenOmschrijving = NieuweOmschrijving(lijn.Omschrijving, oudeNaam(lijn.ArtType, lijn.ArtId), p.Omschrijving, wissels)
                 If p.ArtType = 5 Then
                     If Not lijn.IsElement OrElse lijn.CompositionId = 0 Then
                         ' Temporary ids are negative and strictly decreasing: voorlopig 3 gives
@@ -327,7 +327,7 @@ Namespace Offertes
                 lijn.LeverancierId = p.LeverancierId : lijn.Leverancier = p.Leverancier : lijn.Merk = p.Merk : lijn.Referentie = p.Referentie : lijn.Url = p.Url
                 If afbeeldingOvernemen Then lijn.AfbeeldingId = p.AfbeeldingId
                 ' Een eigen omschrijving blijft behouden, op de wissels na.
-                lijn.Omschrijving = If(max255, kap(herbOm, 255), herbOm)
+                lijn.Omschrijving = If(max255, afkappen(vervangenOmschrijving, 255), vervangenOmschrijving)
                 ' An empty unit keeps the post's current unit.
                 If p.Eenheid <> "" Then lijn.Eenheid = p.Eenheid
                 lijn.KostMateriaal = p.KostMateriaal : lijn.KostMaterieel = p.KostMaterieel

@@ -58,8 +58,8 @@ Namespace Onderhoud
             ' Bufferregel
             If c.Buffer > 0 Then
 
-                Dim teBuffer = CInt(c.Buffer)
-                Return datum.Date >= vervangen.AddMonths(-teBuffer) AndAlso datum.Date <= vervangen.AddMonths(teBuffer)
+                Dim bufferMaanden = CInt(c.Buffer)
+                Return datum.Date >= vervangen.AddMonths(-bufferMaanden) AndAlso datum.Date <= vervangen.AddMonths(bufferMaanden)
 
             End If
 

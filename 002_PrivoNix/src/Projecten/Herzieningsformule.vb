@@ -315,31 +315,31 @@ Namespace Projecten
         ''' in wat hij weet: de coëfficiënten, de vaste constante en de basiswaarden.
         ''' </summary>
         Public Shared Function Velden(code As Integer) As List(Of FormuleVeld)
-            Dim ontwikkelaar = FormuleVeldSoort.Coefficient
+            Dim coefficient = FormuleVeldSoort.Coefficient
             Dim vast = FormuleVeldSoort.Vast
             Dim basis = FormuleVeldSoort.Basis
             Dim lijst As New List(Of FormuleVeld)
 
             Select Case code
                 Case P
-                    lijst.Add(Fv("a", "a (loon)", ontwikkelaar, 0, "Aandeel van de lonen, bv. 0,40"))
-                    lijst.Add(Fv("b", "b (materiaal)", ontwikkelaar, 0, "Aandeel van de materialen, bv. 0,40"))
+                    lijst.Add(Fv("a", "a (loon)", coefficient, 0, "Aandeel van de lonen, bv. 0,40"))
+                    lijst.Add(Fv("b", "b (materiaal)", coefficient, 0, "Aandeel van de materialen, bv. 0,40"))
                     lijst.Add(Fv("c", "c (vast)", vast, 0, "Vast deel, minstens 0,20"))
                     lijst.Add(Fv("s", "S (loonindex bij de offerte)", basis, 1, "Loonindex van de maand van de offerte, bv. 36,588", "LOON"))
                     lijst.Add(Fv("i2021", "I (I-2021 bij de offerte)", basis, 1, "Index I-2021 van de maand vóór de offerte, bv. 141,64", "I2021", -1))
                     lijst.Add(Fv("i", "I oud (vóór 2023)", basis, 1, "Enkel voor offertes van vóór 2023: de oude I-index. Anders leeg laten.", "I_OUD"))
 
                 Case F240
-                    lijst.Add(Fv("a", "a (loon)", ontwikkelaar, 0))
-                    lijst.Add(Fv("b", "b (kabels e310)", ontwikkelaar, 0))
-                    lijst.Add(Fv("c", "c (kabels e340)", ontwikkelaar, 0))
+                    lijst.Add(Fv("a", "a (loon)", coefficient, 0))
+                    lijst.Add(Fv("b", "b (kabels e310)", coefficient, 0))
+                    lijst.Add(Fv("c", "c (kabels e340)", coefficient, 0))
                     lijst.Add(Fv("d", "d (vast)", vast, 0))
                     lijst.Add(Fv("s", "S (loonindex)", basis, 1, "Loonindex van de maand van de offerte", "LOON"))
                     lijst.Add(Fv("e310", "E310", basis, 1, "Index e310 van de maand van de offerte", "E310"))
                     lijst.Add(Fv("e340", "E340", basis, 1, "Index e340 van de maand van de offerte", "E340"))
 
                 Case F240Isti
-                    lijst.Add(Fv("a", "a (loon)", ontwikkelaar, 0))
+                    lijst.Add(Fv("a", "a (loon)", coefficient, 0))
                     lijst.Add(Fv("c", "c (vast)", vast, 0))
                     lijst.Add(Fv("s", "S (loonindex)", basis, 0, "Loonindex van de maand van de offerte", "LOON"))
                     For i = 1 To 6
@@ -347,12 +347,12 @@ Namespace Projecten
                         ' number of the isti term.
                         lijst.Add(Fv($"istilabel{i}", $"Naam ISTI {i}", FormuleVeldSoort.Tekst, i,
                                            "Bv. het nummer van de ISTI-index (max. 10 tekens)"))
-                        lijst.Add(Fv($"b{i}", $"b{i}", ontwikkelaar, i))
+                        lijst.Add(Fv($"b{i}", $"b{i}", coefficient, i))
                         lijst.Add(Fv($"isti{i}", $"ISTI{i} (basis)", basis, i, "De ISTI-index bij de offerte"))
                     Next
 
                 Case F250
-                    lijst.Add(Fv("a", "a (loon)", ontwikkelaar, 0))
+                    lijst.Add(Fv("a", "a (loon)", coefficient, 0))
                     lijst.Add(Fv("c", "c (vast)", vast, 0))
                     lijst.Add(Fv("s", "S (loonindex)", basis, 0, "Loonindex van de maand van de offerte", "LOON"))
                     ' NieuweHerziening reads this exact key. An empty value or only spaces falls
@@ -363,16 +363,16 @@ Namespace Projecten
                 Case AB
                     Dim faseA = "Fase a"
                     Dim faseB = "Fase b"
-                    lijst.Add(Fv("a", "a (loon)", ontwikkelaar, 0, "", "", 0, faseA))
-                    lijst.Add(Fv("b", "b (pl)", ontwikkelaar, 0, "", "", 0, faseA))
+                    lijst.Add(Fv("a", "a (loon)", coefficient, 0, "", "", 0, faseA))
+                    lijst.Add(Fv("b", "b (pl)", coefficient, 0, "", "", 0, faseA))
                     lijst.Add(Fv("c", "c (vast)", vast, 0, "", "", 0, faseA))
                     lijst.Add(Fv("s", "S", basis, 1, "Loonindex bij de offerte", "LOON", 0, faseA))
                     lijst.Add(Fv("pl", "PL", basis, 1, "Index pl bij de offerte", "PL", 0, faseA))
-                    lijst.Add(Fv("a1", "a1 (loon)", ontwikkelaar, 2, "", "", 0, faseB))
-                    lijst.Add(Fv("b1", "b1 (fp)", ontwikkelaar, 2, "", "", 0, faseB))
-                    lijst.Add(Fv("c1", "c1 (cu)", ontwikkelaar, 2, "", "", 0, faseB))
-                    lijst.Add(Fv("d", "d (al)", ontwikkelaar, 3, "", "", 0, faseB))
-                    lijst.Add(Fv("e", "e (pl)", ontwikkelaar, 3, "", "", 0, faseB))
+                    lijst.Add(Fv("a1", "a1 (loon)", coefficient, 2, "", "", 0, faseB))
+                    lijst.Add(Fv("b1", "b1 (fp)", coefficient, 2, "", "", 0, faseB))
+                    lijst.Add(Fv("c1", "c1 (cu)", coefficient, 2, "", "", 0, faseB))
+                    lijst.Add(Fv("d", "d (al)", coefficient, 3, "", "", 0, faseB))
+                    lijst.Add(Fv("e", "e (pl)", coefficient, 3, "", "", 0, faseB))
                     lijst.Add(Fv("f", "f (vast)", vast, 3, "", "", 0, faseB))
                     lijst.Add(Fv("s1", "S1", basis, 4, "Loonindex bij de offerte", "LOON", 0, faseB))
                     lijst.Add(Fv("fp", "FP", basis, 4, "", "FP", 0, faseB))
@@ -484,9 +484,9 @@ Namespace Projecten
 
             ' Typebestek 101 Pk wordt apart gecontroleerd
             If Code = Pk Then
-                Dim ak = Waarde("as")
+                Dim asWaarde = Waarde("as")
                 ' Both bounds are allowed, so 0 and 1 give no warning.
-                If ak < 0 OrElse ak > 1 Then lijst.Add($"As moet tussen 0 en 1 liggen (nu {ak.ToString("0.####", nl)}).")
+                If asWaarde < 0 OrElse asWaarde > 1 Then lijst.Add($"As moet tussen 0 en 1 liggen (nu {asWaarde.ToString("0.####", nl)}).")
                 If Waarde("j0") <= 0 Then lijst.Add("J0 (het aantal werkdagen van het project) ontbreekt.")
                 If Waarde("s0") <= 0 Then lijst.Add("S0 (de loonindex bij de offerte) ontbreekt.")
                 Return lijst

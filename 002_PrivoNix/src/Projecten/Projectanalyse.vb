@@ -211,12 +211,12 @@ Public Module Projectanalyse
     ''' een staat of factuur geboekt is.
     ''' </summary>
     Public Function Koppeling(alle As IEnumerable(Of ProjectKort)) As Double
-        Dim enOffertes As List(Of ProjectKort) = alle.Where(Function(p) Not p.Intern AndAlso p.Verkoop > 0 AndAlso p.Kost > 0).ToList
+        Dim metOmzetEnKost As List(Of ProjectKort) = alle.Where(Function(p) Not p.Intern AndAlso p.Verkoop > 0 AndAlso p.Kost > 0).ToList
         ' With no qualifying projects the score is 1, so the low-score exemption never applies.
-        If enOffertes.Count = 0 Then Return 1
+        If metOmzetEnKost.Count = 0 Then Return 1
         ' Any nonzero invoiced amount counts, including a negative one. Example: 3 of 4 linked
         ' gives 0,75.
-        Return enOffertes.Average(Function(p) If(p.Staten > 0 OrElse p.Gefactureerd <> 0, 1.0, 0.0))
+        Return metOmzetEnKost.Average(Function(p) If(p.Staten > 0 OrElse p.Gefactureerd <> 0, 1.0, 0.0))
     End Function
 
 End Module

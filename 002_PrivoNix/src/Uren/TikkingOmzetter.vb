@@ -175,12 +175,12 @@ Public NotInheritable Class TikkingOmzetter
             Next
 
             '-- tikkingen zonder eindtijd
-            Dim tegemeldeStarts = (From t In dag Where t.Tot Is Nothing Order By t.Moment).ToList
+            Dim teMeldenStarts = (From t In dag Where t.Tot Is Nothing Order By t.Moment).ToList
 
             '-- opeenvolgende tikkingen op hetzelfde project samenvoegen tot een projectblok
             '-- Item1 = project, Item2 = van, Item3 = tot, Item4 = aantal tikkingen, Item5 = of er geen werfmelding is
             Dim projectBlokken As New List(Of (String, Date, Date, Integer, Boolean))
-            For Each teMelden In tegemeldeStarts
+            For Each teMelden In teMeldenStarts
                 ' VB compares Nothing as equal to "", so a missing ProjectId becomes "" and Item1
                 ' is never Nothing.
                 Dim project = If(teMelden.ProjectId <> "", teMelden.ProjectId, "")

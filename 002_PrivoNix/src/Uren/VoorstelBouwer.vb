@@ -63,11 +63,11 @@ Namespace Uren
       Dim roosterBegin As TimeSpan = d.Rooster.Begin
       ' The schedule midpoint decides whether a single clock-in is an arrival or a departure; e.g.
       ' 07:30–16:00 gives 11:45.
-      Dim middernacht As TimeSpan = roosterBegin + TimeSpan.FromTicks((d.Rooster.Einde - d.Rooster.Begin).Ticks \ 2)
+      Dim roosterMidden As TimeSpan = roosterBegin + TimeSpan.FromTicks((d.Rooster.Einde - d.Rooster.Begin).Ticks \ 2)
 
       ' Projecten toewijzen. Bij maar één tikking op een werf wordt het vertrek aangevuld met de aankomst
       ' op de volgende werf, of voor de laatste werf de aankomst of het vertrek uit het uurrooster
-      Dim a0 As New List(Of (projectId As String, van As TimeSpan, tot As TimeSpan))
+      Dim toegewezen As New List(Of (projectId As String, van As TimeSpan, tot As TimeSpan))
 
       For i As Integer = 0 To lijst.Count - 1
         Dim t As (projectId As String, van As TimeSpan, tot As TimeSpan, n As Integer) = lijst(i)
@@ -86,7 +86,7 @@ Namespace Uren
                 ' or on any site after the first; it then gets the schedule end, never earlier
                 ' than itself, as departure. Otherwise it is a departure and gets the schedule
                 ' start as arrival.
-                If t.van < middernacht OrElse i > 0 Then
+                If t.van < roosterMidden OrElse i > 0 Then
                   vertrek = If(d.Rooster.Einde > t.van, d.Rooster.Einde, t.van)
                   d.Meldingen.Add($"{t.projectId}: vertrek aangevuld uit het uurrooster ({vertrek:hh\:mm})")
                 Else
@@ -99,15 +99,15 @@ Namespace Uren
         End If
 
         ' Bij ritten: aansluiten op het vertrek van de vorige werf
-        If r.Ritten = 1 AndAlso a0.Count > 0 AndAlso a0.Last().tot < aankomst Then
-          aankomst = a0.Last().tot
+        If r.Ritten = 1 AndAlso toegewezen.Count > 0 AndAlso toegewezen.Last().tot < aankomst Then
+          aankomst = toegewezen.Last().tot
         End If
 
-        a0.Add((t.projectId, aankomst, vertrek))
+        toegewezen.Add((t.projectId, aankomst, vertrek))
       Next
 
       ' Afronden op kwartieren...
-      For Each t0 In a0
+      For Each t0 In toegewezen
         Dim van As TimeSpan = t0.van
         Dim tot As TimeSpan = t0.tot
         If r.Kwartier Then

@@ -54,7 +54,7 @@ Namespace Voorraad
         ''' </summary>
         Public Function HerkenLocaties(rijen As List(Of String())) As (rijen As List(Of ImportRij), Opmerking As String)
             Dim ingelezen As New List(Of ImportRij)()
-            Dim beunr = -1, locatieKolom = -1, plaatsKolom = -1, wagenKolom = -1, minimumKolom = -1
+            Dim kopRij = -1, locatieKolom = -1, plaatsKolom = -1, wagenKolom = -1, minimumKolom = -1
             ' Only the first ten rows are searched. The first row with a location or place title
             ' becomes the header row. The vehicle and minimum columns are looked up only in that
             ' same row. With no rows the loop does not run.
@@ -63,7 +63,7 @@ Namespace Voorraad
                 Dim l = Array.FindIndex(r, Function(c) Kop(c, LocatieKoppen))
                 Dim p = Array.FindIndex(r, Function(c) Kop(c, PlaatsKoppen))
                 If l >= 0 OrElse p >= 0 Then
-                    beunr = i
+                    kopRij = i
                     locatieKolom = l
                     plaatsKolom = p
                     wagenKolom = Array.FindIndex(r, Function(c) Kop(c, VoertuigKoppen))
@@ -72,7 +72,7 @@ Namespace Voorraad
                 End If
             Next
             Dim opm As String
-            If beunr < 0 Then
+            If kopRij < 0 Then
                 locatieKolom = 0 ' geen titels: de eerste kolom is de locatie ...
                 ' A place column is assumed only if at least one row has a second cell.
                 plaatsKolom = If(rijen.Any(Function(r) r.Length > 1), 1, -1) ' ... de tweede de plaats
@@ -82,7 +82,7 @@ Namespace Voorraad
                 ' If the titles name only a place, the first column becomes the location. If the
                 ' place is itself the first column, there is no location and nothing is read.
                 If locatieKolom < 0 Then locatieKolom = If(plaatsKolom = 0, -1, 0) ' zonder titel: de eerste kolom (is dat de plaats, dan is er geen locatie)
-                opm = $"Herkend in rij {beunr + 1}: " & String.Join(", ",
+                opm = $"Herkend in rij {kopRij + 1}: " & String.Join(", ",
                                 {If(locatieKolom >= 0, $"locatie = kolom {locatieKolom + 1}", "geen kolom locatie"),
                                          If(plaatsKolom >= 0, $"plaats = kolom {plaatsKolom + 1}", "geen kolom plaats"),
                                          If(wagenKolom >= 0, $"voertuig = kolom {wagenKolom + 1}", ""),
@@ -92,19 +92,19 @@ Namespace Voorraad
                 Return (ingelezen, opm & " Er is geen kolom met de locatie: geef een kolom met als titel ‘Locatie’.")
 
             ' Holds the last location that was filled in. Rows with an empty location inherit it.
-            Dim doorvoor = ""
+            Dim vorigeLocatie = ""
             Dim veld As Func(Of String(), Integer, String) =
                 Function(r, k) If(k < 0 OrElse k >= r.Length, "", If(r(k), "").Trim())
-            ' This starts right after the header row. Without titles, beunr is -1, so it starts at
+            ' This starts right after the header row. Without titles, kopRij is -1, so it starts at
             ' the first row.
-            For i = beunr + 1 To rijen.Count - 1
+            For i = kopRij + 1 To rijen.Count - 1
                 Dim r = rijen(i)
                 Dim locatie = veld(r, locatieKolom)
                 Dim plaats = veld(r, plaatsKolom)
                 If locatie = "" AndAlso plaats = "" Then Continue For ' een lege rij
                 ' Example: rows {"Depot A", "R1"} and {"", "R2"} give two rows, both with location
                 ' "Depot A".
-                If locatie = "" Then locatie = doorvoor Else doorvoor = locatie
+                If locatie = "" Then locatie = vorigeLocatie Else vorigeLocatie = locatie
                 If locatie = "" Then Continue For ' een rij zonder naam van de locatie erboven
                 ' Wat and Nieuw keep their defaults here.
                 ingelezen.Add(New ImportRij With {
