@@ -43,7 +43,7 @@ Namespace Documenten
                         Await BoekAsync(conn,
                                         transactie,
                                         artikel.artikel_id,
-                                        1,
+                                        ArtikelSoort.iMat,
                                         lijn.LocatieId,
                                         lijn.Positie,
                                         document,

@@ -12,10 +12,10 @@ Partial Class SqlVoorraad
     ''' <param name="soort">In de regel factuur. Deze kan echter ook 2=retour zijn in welk geval de lijnen met omgekeerd teken worden geboekt</param>
     ''' <param name="nieuweLijnen">Ook lijnen verwerken die nog niet geboekt werden</param>
     Async Function FactuurVoorraadAsync(nummer As String, soort As FactuurSoort, nieuweLijnen As Boolean) As Task(Of (Integer, String)) Implements IVoorraad.FactuurVoorraadAsync
-        Dim sg As Integer = soort
+        Dim soortNr As Integer = soort
         ' Sign applied to every booking: an invoice line of 5 books -5 (stock out), a credit note
         ' line of 5 books +5.
-        Dim same As Integer = If(soort = FactuurSoort.retour, 1, -1)   'vermenigvuldiger op basis van soort factuur: retour = +1, anders -1
+        Dim teken As Integer = If(soort = FactuurSoort.retour, 1, -1)   'vermenigvuldiger op basis van soort factuur: retour = +1, anders -1
         Dim geboekt As List(Of Geboekt)
 
         Using dbc = Await _db.OpenAsync,
@@ -27,14 +27,14 @@ Partial Class SqlVoorraad
                 ' UPDLOCK holds the invoice row until commit or rollback, so a second run for the
                 ' same document waits here. Nothing means no row; ISNULL keeps an existing row
                 ' from reading as Nothing.
-                Dim invoiceId = Await dbc.ExecuteScalarAsync(Of Integer?)("SELECT ISNULL(relation_id, 0) FROM TALTENIX.invoice WITH (UPDLOCK) WHERE id = @nummer AND type = @s", New With {.nummer = nummer, .s = sg}, trn)
-                If Not invoiceId.HasValue Then Return (0, "de factuur bestaat niet")
+                Dim relatieId = Await dbc.ExecuteScalarAsync(Of Integer?)("SELECT ISNULL(relation_id, 0) FROM TALTENIX.invoice WITH (UPDLOCK) WHERE id = @nummer AND type = @s", New With {.nummer = nummer, .s = soortNr}, trn)
+                If Not relatieId.HasValue Then Return (0, "de factuur bestaat niet")
 
                 ' The tracking table may not exist yet; it is created further down, inside this
                 ' transaction.
                 Dim bestaat As Boolean = Await dbc.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.erp_factuur_voorraad') IS NULL THEN 0 ELSE 1 END", , trn) = 1
                 If bestaat Then
-                    Dim bestaand = Await dbc.QueryAsync(Of Geboekt)("SELECT seq_nr, art_id, location_id, position, quantity FROM TALTENIX.erp_factuur_voorraad WHERE invoice_id = @nummer AND type = @s", New With {.nummer = nummer, .s = sg}, trn)
+                    Dim bestaand = Await dbc.QueryAsync(Of Geboekt)("SELECT seq_nr, art_id, location_id, position, quantity FROM TALTENIX.erp_factuur_voorraad WHERE invoice_id = @nummer AND type = @s", New With {.nummer = nummer, .s = soortNr}, trn)
                     geboekt = bestaand.ToList
                 Else
                     geboekt = New List(Of Geboekt)
@@ -44,7 +44,7 @@ Partial Class SqlVoorraad
                 If Not bestaat AndAlso Not nieuweLijnen Then Return (0, "")
 
                 lijnen = (Await dbc.QueryAsync(Of FactuurLijn)("SELECT seq_nr, art_id, ISNULL(quantity, 0) AS quantity, ISNULL(costprice, 0) AS costprice FROM TALTENIX.invoice_line
-                             WHERE invoice_id = @nummer AND type = @s AND ISNULL(art_type, 0) = 1 AND ISNULL(art_id, 0) <> 0", New With {.nummer = nummer, .s = sg}, trn)).ToList
+                             WHERE invoice_id = @nummer AND type = @s AND ISNULL(art_type, 0) = 1 AND ISNULL(art_id, 0) <> 0", New With {.nummer = nummer, .s = soortNr}, trn)).ToList
                 lijnplaats = New Dictionary(Of Integer, (loc As Integer, pos As String))
                 Dim credit As Func(Of Integer, Boolean)
                 If soort = FactuurSoort.retour Then   'credit: plaatsen overnemen van de onderliggende geboekte factuurlijnen
@@ -77,9 +77,9 @@ UNION SELECT art_id FROM TALTENIX.workdoc_material WHERE transfer_type = 3 AND t
                 'geboekte regels waarvan de factuurlijn niet meer bestaat terugboeken en verwijderen
                 For Each v In geboekt.Where(Function(g) Not lijnen.Any(Function(li) li.seq_nr = g.seq_nr)).ToList
                     ' Undoes the earlier booking: an invoice booked at -5 is reversed with +5.
-                    Await BoekAsync(dbc, trn, v.art_id, 1, v.location_id, v.position, 4, nummer,
-                                    invoiceId.Value, 0, -same * v.quantity, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
-                    Await dbc.ExecuteAsync("DELETE FROM TALTENIX.erp_factuur_voorraad WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq_nr", New With {.nummer = nummer, .s = sg, .seq_nr = v.seq_nr}, trn)
+                    Await BoekAsync(dbc, trn, v.art_id, ArtikelSoort.iMat, v.location_id, v.position, BronFactuur, nummer,
+                                    relatieId.Value, 0, -teken * v.quantity, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
+                    Await dbc.ExecuteAsync("DELETE FROM TALTENIX.erp_factuur_voorraad WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq_nr", New With {.nummer = nummer, .s = soortNr, .seq_nr = v.seq_nr}, trn)
                     ' Removing here is allowed because the loop runs over a ToList snapshot.
                     geboekt.Remove(v)
                     verwerkt += 1
@@ -89,9 +89,9 @@ UNION SELECT art_id FROM TALTENIX.workdoc_material WHERE transfer_type = 3 AND t
                     Dim v = geboekt.FirstOrDefault(Function(g) g.seq_nr = lijn.seq_nr)
                     ' Article changed on a booked line: reverse the old booking and treat the line as new.
                     If v IsNot Nothing AndAlso v.art_id <> lijn.art_id Then
-                        Await BoekAsync(dbc, trn, v.art_id, 1, v.location_id, v.position, 4, nummer,
-                                        invoiceId.Value, 0, -same * v.quantity, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
-                        Await dbc.ExecuteAsync("DELETE FROM TALTENIX.erp_factuur_voorraad WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq_nr", New With {.nummer = nummer, .s = sg, .seq_nr = v.seq_nr}, trn)
+                        Await BoekAsync(dbc, trn, v.art_id, ArtikelSoort.iMat, v.location_id, v.position, BronFactuur, nummer,
+                                        relatieId.Value, 0, -teken * v.quantity, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
+                        Await dbc.ExecuteAsync("DELETE FROM TALTENIX.erp_factuur_voorraad WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq_nr", New With {.nummer = nummer, .s = soortNr, .seq_nr = v.seq_nr}, trn)
                         geboekt.Remove(v)
                         v = Nothing
                         verwerkt += 1
@@ -131,8 +131,8 @@ SELECT TOP (1) x.l, x.p FROM (
                         If loc.loc = 0 Then Continue For
 
                         'voorraad boeken met kostprijs lijn
-                        Await BoekAsync(dbc, trn, lijn.art_id, 1, loc.loc, loc.pos, 4, nummer,
-                                        invoiceId.Value, lijn.costprice, same * delta, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
+                        Await BoekAsync(dbc, trn, lijn.art_id, ArtikelSoort.iMat, loc.loc, loc.pos, BronFactuur, nummer,
+                                        relatieId.Value, lijn.costprice, teken * delta, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
 
                         ' A rollback also undoes this table creation.
                         If Not bestaat Then
@@ -152,7 +152,7 @@ UPDATE TALTENIX.erp_factuur_voorraad SET quantity = @q, ts_modif = GETDATE(), us
 IF @@ROWCOUNT = 0
     INSERT INTO TALTENIX.erp_factuur_voorraad (invoice_id, type, seq_nr, art_id, location_id, position, quantity, ts_modif, user_modif)
     VALUES (@nummer, @s, @seq_nr, @art_id, @loc, LEFT(@pos, 20), @q, GETDATE(), @wie);",
-                            New With {.nummer = nummer, .s = sg, .seq_nr = lijn.seq_nr, .art_id = lijn.art_id, .loc = loc.loc, .pos = loc.pos, .q = lijn.quantity,
+                            New With {.nummer = nummer, .s = soortNr, .seq_nr = lijn.seq_nr, .art_id = lijn.art_id, .loc = loc.loc, .pos = loc.pos, .q = lijn.quantity,
                            .wie = Left(_db.Gebruiker, 50)}, trn)
                         verwerkt += 1
                     End If

@@ -30,27 +30,27 @@ Partial Public Class SqlVoorraad
         For Each p In ps
           ' UPDLOCK keeps the material row locked until commit. A concurrent pick of the same line
           ' therefore waits and reads the updated quantity_picked.
-          Dim x = Await conn.QuerySingleOrDefaultAsync(Of (Artikel As Integer, Plaats As Integer, Positie As String, Kostprijs As Double, Gereserveerd As Double, Gepickt As Double, Relatie As Integer, IsGereserveerd As Boolean))("
+          Dim materiaal = Await conn.QuerySingleOrDefaultAsync(Of (Artikel As Integer, Plaats As Integer, Positie As String, Kostprijs As Double, Gereserveerd As Double, Gepickt As Double, Relatie As Integer, IsGereserveerd As Boolean))("
 SELECT ISNULL(m.art_id, 0), ISNULL(m.location_id, 0), ISNULL(m.position, N''), ISNULL(m.costprice, 0), ISNULL(m.quantity_to_reserve, 0), ISNULL(m.quantity_picked, 0),
        ISNULL(w.relation_id, 0), CAST(ISNULL(m.fl_reserved, 0) AS bit)
 FROM TALTENIX.workdoc_material AS m WITH (UPDLOCK) INNER JOIN TALTENIX.workdoc AS w ON w.id = m.workdoc_id
 WHERE m.workdoc_id = @Werkbon AND m.seq_nr = @Volgnr", New With {p.Werkbon, p.Volgnr}, tx)
           ' A missing line also lands here: the default tuple has IsGereserveerd False.
-          If Not x.IsGereserveerd Then
+          If Not materiaal.IsGereserveerd Then
             tx.Rollback()
             Return (0, $"lijn {p.Volgnr} van werkbon {p.Werkbon} is niet (meer) gereserveerd")
           End If
 
           ' Picking is capped at the reserved remainder. For example, reserved 10, already picked
           ' 7 and asked 5 gives 3.
-          Dim nieuwPickings = Math.Min(p.Aantal, x.Gereserveerd - x.Gepickt)
+          Dim nieuwPickings = Math.Min(p.Aantal, materiaal.Gereserveerd - materiaal.Gepickt)
           If nieuwPickings <= 0 Then Continue For
 
           ' negatieve voorraadbeweging (picking) op de bron
-          Await BoekAsync(conn, tx, x.Artikel, 1, x.Plaats, x.Positie, VoorraadDocument.Werkbon, p.Werkbon, x.Relatie, x.Kostprijs, -nieuwPickings, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
+          Await BoekAsync(conn, tx, materiaal.Artikel, ArtikelSoort.iMat, materiaal.Plaats, materiaal.Positie, VoorraadDocument.Werkbon, p.Werkbon, materiaal.Relatie, materiaal.Kostprijs, -nieuwPickings, _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
 
           ' inkorting van de reservatie (verwijderd zodra er niets meer gereserveerd blijft)
-          Await ReservatieMinAsync(conn, tx, x.Artikel, p.Werkbon, x.Plaats, x.Positie, x.Relatie, nieuwPickings)
+          Await ReservatieMinAsync(conn, tx, materiaal.Artikel, p.Werkbon, materiaal.Plaats, materiaal.Positie, materiaal.Relatie, nieuwPickings)
 
           ' verhoging aantal gepickt in lijn
           Await conn.ExecuteAsync("
@@ -93,7 +93,7 @@ WHERE art_id = @artId AND art_type = 1 AND doc_id = @werkbon AND doc_type = @doc
 DELETE FROM TALTENIX.stock_reservation
 WHERE art_id = @artId AND art_type = 1 AND doc_id = @werkbon AND doc_type = @doc AND location_id = @locatie AND ISNULL(position, N'') = @positie AND relation_id = @relatie
   AND ISNULL(qty_reserved, 0) <= 0.0001;",
-      New With {.artId = artId, .werkbon = werkbon, .doc = 6, .locatie = locatie, .positie = Left(If(positie, ""), 20), .relatie = relatie, .aantal = aantal}, tx)
+      New With {.artId = artId, .werkbon = werkbon, .doc = DocWerkbon, .locatie = locatie, .positie = Left(If(positie, ""), 20), .relatie = relatie, .aantal = aantal}, tx)
 
   End Function
 
@@ -120,7 +120,7 @@ FROM TALTENIX.workdoc_material AS m INNER JOIN TALTENIX.workdoc AS w ON w.id = m
       ' never had one.
       If m.gepickt > 0 AndAlso m.locatie <> 0 Then
         ' indien gepickt vanop een locatie dan bestaat er een voorraadbeweging ("nulliseren")
-        Await BoekAsync(conn, tx, m.artId, 1, m.locatie, m.positie, VoorraadDocument.Werkbon, werkbon, m.relatie, m.kostprijs, m.gepickt, gebruiker, 0, False, Nothing, Nothing, "", "")
+        Await BoekAsync(conn, tx, m.artId, ArtikelSoort.iMat, m.locatie, m.positie, VoorraadDocument.Werkbon, werkbon, m.relatie, m.kostprijs, m.gepickt, gebruiker, 0, False, Nothing, Nothing, "", "")
       End If
 
     End If

@@ -34,14 +34,14 @@ Partial Public Class SqlVoorraad
                 Where(Function(l) Not bereikt.Contains(l.Volgnr) AndAlso Not bekendZet.Contains(l.Volgnr)).
                 ToList
 
-            Dim teReserveren = 0
+            Dim gereserveerd = 0
             Dim moetBestellen = 0
             For Each l In lijnen
                 ' Free stock must exceed the quantity: with 10 available, 4 reserved and 6 needed,
                 ' 6 > 6 fails and the line is ordered.
                 If l.LocatieId <> 0 AndAlso l.Beschikbaar - l.Gereserveerd > l.Aantal Then
                     Await ReserveerLijnAsync(conn, tx, werkbon, relatieId.Value, l)
-                    teReserveren += 1
+                    gereserveerd += 1
                 Else
                     Await conn.ExecuteAsync("
 UPDATE TALTENIX.workdoc_material SET [order] = 1, quantity_to_order = quantity, ts_modif = GETDATE(), user_modif = @gebruiker
@@ -55,20 +55,18 @@ WHERE workdoc_id = @werkbon AND seq_nr = @Volgnr",
             ' unchanged.
             tx.Commit()
 
-            Return (teReserveren, moetBestellen)
+            Return (gereserveerd, moetBestellen)
         End Using
     End Function
 
     Private Async Function ReserveerLijnAsync(conn As SqlConnection, tx As SqlTransaction, werkbon As String, relatieId As Integer, l As VoorraadLijn) As Task
-        Dim relatie As Integer? = relatieId
-
-        Dim acheId = Await conn.ExecuteScalarAsync(Of Integer)("SELECT art_id FROM TALTENIX.workdoc_material WHERE workdoc_id = @werkbon AND seq_nr = @Volgnr",
+        Dim artId = Await conn.ExecuteScalarAsync(Of Integer)("SELECT art_id FROM TALTENIX.workdoc_material WHERE workdoc_id = @werkbon AND seq_nr = @Volgnr",
                                                                New With {.werkbon = werkbon, .Volgnr = l.Volgnr}, tx)
 
         ' The same 20-character position is used in the lookup, the insert and the material line,
         ' so later runs find this reservation.
-        Dim param = New With {.art = acheId, .werkbon = werkbon, .doc = 6, .LocatieId = l.LocatieId, .positie = Left(l.Positie, 20),
-                          .relatie = relatie.Value, .Aantal = l.Aantal, .tot = Date.Today.AddDays(14), .gebruiker = _db.Gebruiker}
+        Dim param = New With {.art = artId, .werkbon = werkbon, .doc = DocWerkbon, .LocatieId = l.LocatieId, .positie = Left(l.Positie, 20),
+                          .relatie = relatieId, .Aantal = l.Aantal, .tot = Date.Today.AddDays(ReservatieDagen), .gebruiker = _db.Gebruiker}
 
         ' An existing reservation with the same key is increased and its end date moved on; a new
         ' row is inserted only when none matched.

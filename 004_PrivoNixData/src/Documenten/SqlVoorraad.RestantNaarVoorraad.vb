@@ -17,7 +17,7 @@ Partial Public Class SqlVoorraad
     Public Async Function RestantNaarVoorraadAsync(document As VoorraadDocument, nummer As String) As Task(Of (Integer, String)) Implements IVoorraad.RestantNaarVoorraadAsync
         ' Item1 is the header table, Item2 the line table and Item3 the line column that holds the
         ' document number.
-        Dim stockType = Bron(document)
+        Dim bronTabellen = Bron(document)
         Dim retour = document = VoorraadDocument.Terugneming
 
         Dim gebruiker As String
@@ -28,58 +28,58 @@ Partial Public Class SqlVoorraad
                 ' UPDLOCK holds the header row until commit or rollback, so two bookings of the
                 ' same document run one after the other. The constant 1 tells a missing row apart,
                 ' because the default tuple then has existing = 0.
-                Dim order = Await connection.QuerySingleOrDefaultAsync(Of (relationId As Integer, existing As Integer, hasReturnment As Boolean, isKilled As Boolean, recdate As Date?))(
+                Dim kop = Await connection.QuerySingleOrDefaultAsync(Of (relationId As Integer, existing As Integer, hasReturnment As Boolean, isKilled As Boolean, recdate As Date?))(
                     $"SELECT ISNULL(relation_id, 0), 1,
                                  {If(retour, "CAST(0 AS bit)", "CAST(ISNULL(fl_returnmentDoc, 0) AS bit)")},
                                  CAST(ISNULL({If(retour, "fl_canceled", "fl_cancelled")}, 0) AS bit), CAST([date] AS date)
-                          FROM TALTENIX.{stockType.Item1} WITH (UPDLOCK) WHERE id = @nummer",
+                          FROM TALTENIX.{bronTabellen.Item1} WITH (UPDLOCK) WHERE id = @nummer",
                     New With {Key .nummer = nummer},
                     transaction:=Transaction)
-                If order.existing = 0 Then Return (0, "het document bestaat niet")
+                If kop.existing = 0 Then Return (0, "het document bestaat niet")
 
                 ' For a Terugneming this flag is always false, because the query selects 0.
-                If order.hasReturnment Then Return (0, $"op een terugnamebon komen de goederen al terug in de voorraad")
-                If order.isKilled Then Return (0, $"de {If(retour, "werkbon", "leveringsbon")} is geannuleerd")
+                If kop.hasReturnment Then Return (0, $"op een terugnamebon komen de goederen al terug in de voorraad")
+                If kop.isKilled Then Return (0, $"de {If(retour, "werkbon", "leveringsbon")} is geannuleerd")
 
                 Dim lijnen = Await connection.QueryAsync(Of RestantLijn)(RestantSql(document, True), New With {Key .nummer = nummer}, transaction:=Transaction)
-                Dim aboeken = lijnen.ToList
+                Dim restanten = lijnen.ToList
 
                 '' Controle van de lijnen
-                If aboeken.Count = 0 Then Return (0, "er is geen restant: elke lijn is volledig doorgeboekt, of wacht nog op een levering of reservatie")
+                If restanten.Count = 0 Then Return (0, "er is geen restant: elke lijn is volledig doorgeboekt, of wacht nog op een levering of reservatie")
                 ' All lines are checked before anything is booked, so a missing location never
                 ' leaves a document half booked.
-                Dim zonderLocatie = aboeken.FirstOrDefault(Function(l) l.LocatieId = 0)
+                Dim zonderLocatie = restanten.FirstOrDefault(Function(l) l.LocatieId = 0)
                 If zonderLocatie IsNot Nothing Then Return (0, $"lijn {zonderLocatie.Volgnr} ({zonderLocatie.Artikelcode}) heeft geen voorraadlocatie: geef het artikel een standaardlocatie, of duid een standaardlocatie van de voorraad aan")
 
                 '' boek de levering
                 gebruiker = _db.Gebruiker
-                For Each lijn In aboeken
+                For Each lijn In restanten
 
 
                     ' QuerySingleAsync throws when the line is missing or its sequence number
                     ' occurs twice. The uncommitted transaction is then rolled back when it is
                     ' disposed.
                     Dim art = Await connection.QuerySingleAsync(Of (artId As Integer, artType As Integer, costPrice As Double))(
-                                $"SELECT art_id, art_type, ISNULL(costprice, 0) FROM TALTENIX.{stockType.Item2} WHERE {stockType.Item3} = @nummer AND seq_nr = @Volgnr",
+                                $"SELECT art_id, art_type, ISNULL(costprice, 0) FROM TALTENIX.{bronTabellen.Item2} WHERE {bronTabellen.Item3} = @nummer AND seq_nr = @Volgnr",
                                 New With {Key .nummer = nummer, Key .Volgnr = lijn.Volgnr},
                                 transaction:=Transaction)
                     Await BoekAsync(connection, Transaction,
                         art.artId, art.artType, lijn.LocatieId, lijn.Positie,
-                        CInt(document), nummer, order.relationId, art.costPrice, lijn.Restant, gebruiker,
+                        CInt(document), nummer, kop.relationId, art.costPrice, lijn.Restant, gebruiker,
                         0, False, Nothing, Nothing, "", "")
 
                     ' Quantity 10 with 6 delivered: a through-booked line gets delivered 10 and
                     ' backorder 0, while any other line gets quantity 6.
                     If lijn.IsDoorgeboekt Then
                         Await connection.ExecuteAsync($"
-UPDATE TALTENIX.{stockType.Item2} SET quantity_delivered = ISNULL(quantity, 0), backorder = 0, ts_modif = GETDATE(), user_modif = @gebruiker
-WHERE {stockType.Item3} = @nummer AND seq_nr = @Volgnr",
+UPDATE TALTENIX.{bronTabellen.Item2} SET quantity_delivered = ISNULL(quantity, 0), backorder = 0, ts_modif = GETDATE(), user_modif = @gebruiker
+WHERE {bronTabellen.Item3} = @nummer AND seq_nr = @Volgnr",
                             New With {Key .nummer = nummer, Key .Volgnr = lijn.Volgnr, Key .gebruiker = gebruiker},
                             transaction:=Transaction)
                     Else
                         Await connection.ExecuteAsync($"
-UPDATE TALTENIX.{stockType.Item2} SET quantity = ISNULL(quantity_delivered, 0), ts_modif = GETDATE(), user_modif = @gebruiker
-WHERE {stockType.Item3} = @nummer AND seq_nr = @Volgnr",
+UPDATE TALTENIX.{bronTabellen.Item2} SET quantity = ISNULL(quantity_delivered, 0), ts_modif = GETDATE(), user_modif = @gebruiker
+WHERE {bronTabellen.Item3} = @nummer AND seq_nr = @Volgnr",
                             New With {Key .nummer = nummer, Key .Volgnr = lijn.Volgnr, Key .gebruiker = gebruiker},
                             transaction:=Transaction)
                     End If
@@ -107,7 +107,7 @@ FROM TALTENIX.workdoc AS w WHERE w.id = @nummer",
                     ' start date or the document date is on or after it. A document without a date
                     ' counts as today. If the system table has no row, both values are null and
                     ' nothing is rounded.
-                    Dim roundTo2Decimals = (system.doRound.GetValueOrDefault AndAlso (Not system.dateMini.HasValue OrElse (order.recdate.GetValueOrDefault(Date.Today) >= system.dateMini.Value.Date)))
+                    Dim roundTo2Decimals = (system.doRound.GetValueOrDefault AndAlso (Not system.dateMini.HasValue OrElse (kop.recdate.GetValueOrDefault(Date.Today) >= system.dateMini.Value.Date)))
                     Await SqlLeveringsbonnen.TotalenAsync(connection, Transaction, nummer, roundTo2Decimals)
 
                     Await connection.ExecuteAsync(
@@ -120,7 +120,7 @@ FROM TALTENIX.workdoc AS w WHERE w.id = @nummer",
                 Transaction.Commit()
 
 
-                Return (aboeken.Count, "")
+                Return (restanten.Count, "")
             End Using
         End Using
     End Function

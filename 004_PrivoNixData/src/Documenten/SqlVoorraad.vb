@@ -157,11 +157,11 @@ ORDER BY l.seq_nr"
                     ' reservations for the same work order run one after the other. A missing row
                     ' gives Nothing. An existing row with no relation_id gives 0, which is not
                     ' Nothing.
-                    Dim loc = Await connection.ExecuteScalarAsync(Of Integer?)("SELECT ISNULL(relation_id, 0) FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @werkbon",
+                    Dim relatieId = Await connection.ExecuteScalarAsync(Of Integer?)("SELECT ISNULL(relation_id, 0) FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @werkbon",
                         New With {.werkbon = werkbon}, transaction)
                     ' There is no explicit rollback here. Disposing the uncommitted transaction at
                     ' the end of the Using block rolls it back and releases the lock.
-                    If loc Is Nothing Then Return (0, "de werkbon bestaat niet")
+                    If relatieId Is Nothing Then Return (0, "de werkbon bestaat niet")
 
                     ' slot:=True locks the selected lines until commit, so a parallel call cannot
                     ' pick the same lines. retour is left False: a location on the line counts
@@ -183,7 +183,7 @@ ORDER BY l.seq_nr"
                     ' All lines are reserved in the same transaction. If one call throws, Commit
                     ' is never reached and every earlier line is undone as well.
                     For Each lijn In lijnen
-                        Await ReserveerLijnAsync(connection, transaction, werkbon, loc.Value, lijn)
+                        Await ReserveerLijnAsync(connection, transaction, werkbon, relatieId.Value, lijn)
                     Next
 
                     transaction.Commit()
