@@ -31,7 +31,7 @@ Partial Public Class SqlLeveringsbonnen
         If betalingstermijn Is Nothing Then betalingstermijn = ""
         Dim adrestekst = Await AdrestekstAsync(conn, tx, bon, rel)
 
-        Dim melding As String = bon.Nummer
+        Dim nummer As String = bon.Nummer
         Dim param As New DynamicParameters
         param.Add("actief", bon.IsActief)
         ' fl_active is overwritten only when the active checkbox was changed. Otherwise the UPDATE
@@ -93,13 +93,13 @@ Partial Public Class SqlLeveringsbonnen
             If bon.GekozenNummer <> "" Then
                 Dim n = Await Documentnummers.ControleerAsync(_db, conn, tx, Nummerreeks.Leveringsbon, bon.GekozenNummer, 0)
                 If n.Fout <> "" Then Return New DocumentResultaat With {.Nummer = "", .Fout = n.Fout}
-                melding = n.Nummer
+                nummer = n.Nummer
             Else
                 ' UPDLOCK with HOLDLOCK keeps the key range locked until the transaction ends, so
                 ' two concurrent saves cannot derive the same next number.
-                melding = DocumentNummer.Volgende(Await conn.ExecuteScalarAsync(Of String)("SELECT MAX(id) FROM TALTENIX.delivery WITH (UPDLOCK, HOLDLOCK)", transaction:=tx), Date.MinValue)
+                nummer = DocumentNummer.Volgende(Await conn.ExecuteScalarAsync(Of String)("SELECT MAX(id) FROM TALTENIX.delivery WITH (UPDLOCK, HOLDLOCK)", transaction:=tx), Date.MinValue)
             End If
-            param.Add("nummer", melding)
+            param.Add("nummer", nummer)
             param.Add("adres", Await Teksten.BewaarAsync(conn, tx, 0, adrestekst, gebruiker))
 
             Await conn.ExecuteAsync("
@@ -126,9 +126,9 @@ VALUES (
         Else
             ' GetValueOrDefault passes 0 when no address text is linked, the same value used for a
             ' new note.
-            Dim locatieId = Await conn.ExecuteScalarAsync(Of Integer?)("SELECT project_address FROM TALTENIX.delivery WHERE id = @nummer", New With {.nummer = melding}, transaction:=tx)
-            param.Add("nummer", melding)
-            param.Add("adres", Await Teksten.BewaarAsync(conn, tx, locatieId.GetValueOrDefault, adrestekst, gebruiker))
+            Dim adresId = Await conn.ExecuteScalarAsync(Of Integer?)("SELECT project_address FROM TALTENIX.delivery WHERE id = @nummer", New With {.nummer = nummer}, transaction:=tx)
+            param.Add("nummer", nummer)
+            param.Add("adres", Await Teksten.BewaarAsync(conn, tx, adresId.GetValueOrDefault, adrestekst, gebruiker))
             ' Optimistic concurrency: the row is changed only when ts_modif still equals the value
             ' the note was read with (both NULL also matches) and the note has not been
             ' transferred. Otherwise no row is touched.
@@ -146,23 +146,23 @@ WHERE id = @nummer AND ISNULL(fl_transfered, 0) = 0
             If nAangepast <> 1 Then
                 ' ISNULL makes wie non-null for any existing row, so wie is Nothing only when no
                 ' row exists.
-                Dim gewijzigd = Await conn.QueryFirstOrDefaultAsync(Of (wie As String, wanneer As Date?))("SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.delivery WHERE id = @nummer", New With {.nummer = melding}, transaction:=tx)
-                Return New DocumentResultaat With {.Nummer = melding, .Fout = If(gewijzigd.wie Is Nothing, "Deze leveringsbon bestaat niet meer.", $"Deze leveringsbon werd intussen gewijzigd door {gewijzigd.wie} om {gewijzigd.wanneer:dd/MM/yyyy HH:mm}, of gefactureerd. Open hem opnieuw.")}
+                Dim gewijzigd = Await conn.QueryFirstOrDefaultAsync(Of (wie As String, wanneer As Date?))("SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.delivery WHERE id = @nummer", New With {.nummer = nummer}, transaction:=tx)
+                Return New DocumentResultaat With {.Nummer = nummer, .Fout = If(gewijzigd.wie Is Nothing, "Deze leveringsbon bestaat niet meer.", $"Deze leveringsbon werd intussen gewijzigd door {gewijzigd.wie} om {gewijzigd.wanneer:dd/MM/yyyy HH:mm}, of gefactureerd. Open hem opnieuw.")}
             End If
         End If
         ' Pricing and lines are stored after the header, so the note row exists for both insert
         ' and update.
-        Await Prijsbepalingen.BewaarAsync(conn, tx, "delivery", "id = @nummer", New With {.nummer = melding}, bon.Prijsbepaling)
+        Await Prijsbepalingen.BewaarAsync(conn, tx, "delivery", "id = @nummer", New With {.nummer = nummer}, bon.Prijsbepaling)
 
-        Dim fout = Await BewaarLijnenAsync(conn, tx, melding, bon, vatType, vatCode)
+        Dim fout = Await BewaarLijnenAsync(conn, tx, nummer, bon, vatType, vatCode)
         If fout <> "" Then Return New DocumentResultaat With {.Nummer = bon.Nummer, .Fout = fout}
 
         If bon.IsGeannuleerd Then
             ' Stock is returned only for lines still marked 1 or 2. Setting stock to 0 afterwards
             ' makes a repeated save of a cancelled note return nothing twice.
-            For Each seqNr As Integer In Await conn.QueryAsync(Of Integer)("SELECT seq_nr FROM TALTENIX.delivery_line WHERE invoice_id = @nummer AND ISNULL(stock, 0) IN (1, 2)", New With {.nummer = melding}, transaction:=tx)
-                Await SqlVoorraad.TerugInVoorraadAsync(conn, tx, "delivery_line", "invoice_id", "delivery", melding, seqNr, 3, gebruiker)
-                Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET stock = 0 WHERE invoice_id = @nummer AND seq_nr = @seq", New With {.nummer = melding, .seq = seqNr}, transaction:=tx)
+            For Each seqNr As Integer In Await conn.QueryAsync(Of Integer)("SELECT seq_nr FROM TALTENIX.delivery_line WHERE invoice_id = @nummer AND ISNULL(stock, 0) IN (1, 2)", New With {.nummer = nummer}, transaction:=tx)
+                Await SqlVoorraad.TerugInVoorraadAsync(conn, tx, "delivery_line", "invoice_id", "delivery", nummer, seqNr, VoorraadDocument.Leveringsbon, gebruiker)
+                Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET stock = 0 WHERE invoice_id = @nummer AND seq_nr = @seq", New With {.nummer = nummer, .seq = seqNr}, transaction:=tx)
             Next
         End If
 
@@ -171,13 +171,13 @@ WHERE id = @nummer AND ISNULL(fl_transfered, 0) = 0
         Dim afronden = sys.afronding.GetValueOrDefault AndAlso bon.Datum >= sys.sinds.GetValueOrDefault.Date
 
         If afronden Then
-            Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET unit_price = ROUND(unit_price, 2), st_sales_price = ROUND(st_sales_price, 2) WHERE invoice_id = @nummer", New With {.nummer = melding}, tx)
+            Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET unit_price = ROUND(unit_price, 2), st_sales_price = ROUND(st_sales_price, 2) WHERE invoice_id = @nummer", New With {.nummer = nummer}, tx)
         End If
 
         ' Totals are computed after rounding, so they use the rounded line prices.
-        Await TotalenAsync(conn, tx, melding, afronden)
+        Await TotalenAsync(conn, tx, nummer, afronden)
 
-        Return New DocumentResultaat With {.Nummer = melding}
+        Return New DocumentResultaat With {.Nummer = nummer}
     End Function
 
 End Class

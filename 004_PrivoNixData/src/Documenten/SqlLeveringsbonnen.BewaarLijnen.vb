@@ -21,7 +21,7 @@ Namespace Documenten
             ).ToDictionary(Function(l) l.seq_nr)
 
             ' Lees de relatie en of het om een retourbon gaat
-            Dim oudePartner = Await conn.QueryFirstOrDefaultAsync(Of (Integer, Boolean))(
+            Dim bonKop = Await conn.QueryFirstOrDefaultAsync(Of (Integer, Boolean))(
                 "SELECT ISNULL(relation_id, 0), CAST(ISNULL(fl_returnmentdoc, 0) AS bit) FROM TALTENIX.delivery WHERE id = @nummer",
                 New With {.nummer = nummer}, transaction:=tx)
             With bon
@@ -41,7 +41,7 @@ Namespace Documenten
                 Next
 
                 ' Bewaar de lijnen
-                Dim resultaat As New List(Of Integer)
+                Dim volgorde As New List(Of Integer)
                 For Each l In .Lijnen
                     Dim param As New DynamicParameters(New With {
                         .nummer = nummer, .art_id = l.ArtikelId, .art_type = If(l.ArtikelId = 0, 0, 1),
@@ -58,7 +58,7 @@ Namespace Documenten
                         Dim seq = Await Nummering.MaxPlusEenAsync(conn, tx, "TALTENIX.delivery_line", "seq_nr", 1,
                             "invoice_id = @nummer", New With {.nummer = nummer})
                         param.Add("seq", seq)
-                        resultaat.Add(seq)
+                        volgorde.Add(seq)
                         ' The single-row SELECT with a LEFT JOIN inserts the line even when there
                         ' is no article or the material row is missing. In that case the material
                         ' defaults fall back to empty or zero. New lines always get stock 0, so
@@ -87,7 +87,7 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @art_id A
                     If bestaande.TryGetValue(l.Volgnr, oud) Then
 
                         ' Bewaar de lijn
-                        resultaat.Add(l.Volgnr)
+                        volgorde.Add(l.Volgnr)
                         ' Invoiced lines keep their place in the order but are never changed.
                         If oud.transfer_type <> 0 Then Continue For
                         param.Add("seq", l.Volgnr)
@@ -95,12 +95,12 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @art_id A
                         ' tolerance keeps double rounding from booking a zero change.
                         Dim herberekeningVoorraad = oud.stock = 1 AndAlso oud.art_id <> 0 AndAlso oud.location_id <> 0 AndAlso Math.Abs(l.Aantal - oud.quantity) > 0.000001
                         If herberekeningVoorraad Then
-                            Dim vrijAantal As Double = l.Aantal - oud.quantity
+                            Dim verschil As Double = l.Aantal - oud.quantity
                             ' A normal note books the negated difference and a return note books
                             ' it as is. For example, quantity 5 changed to 8 books -3 on a normal
                             ' note and +3 on a return note.
                             Await SqlVoorraad.BoekAsync(conn, tx, oud.art_id, ArtikelSoort.iMat, oud.location_id, oud.position,
-                                VoorraadDocument.Leveringsbon, nummer, oudePartner.Item1, oud.costprice, If(oudePartner.Item2, vrijAantal, -vrijAantal), _db.Gebruiker)
+                                VoorraadDocument.Leveringsbon, nummer, bonKop.Item1, oud.costprice, If(bonKop.Item2, verschil, -verschil), _db.Gebruiker)
                         End If
                         ' The UPDATE changes the quantity of a stock line (1 or 2) only when it
                         ' was rebooked here. Reserved-stock lines, and stock lines without an
@@ -116,7 +116,7 @@ UPDATE TALTENIX.delivery_line SET
 WHERE invoice_id = @nummer AND seq_nr = @seq", param, transaction:=tx)
                     End If
                 Next
-                Await Lijnvolgorde.ZetAsync(conn, tx, "TALTENIX.delivery_line", "invoice_id = @nummer", New With {.nummer = nummer}, resultaat, Nothing, Lijnvolgorde.Leveringsbon)
+                Await Lijnvolgorde.ZetAsync(conn, tx, "TALTENIX.delivery_line", "invoice_id = @nummer", New With {.nummer = nummer}, volgorde, Nothing, Lijnvolgorde.Leveringsbon)
                 Return ""
             End With
         End Function

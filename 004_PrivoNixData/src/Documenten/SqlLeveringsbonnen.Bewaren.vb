@@ -38,8 +38,7 @@ WHERE r.id = @relatieId"
             kopRij.Postcode = RelatieHulp.PostcodeZonderLand(kopRij.Postcode, kopRij.Landcode)
             kopRij.Datum = Date.Today
 
-            Dim prijsbepaling = Await SqlArtikelen.StandaardPrijsbepalingAsync(bc, Nothing, relatieId, "")
-            kopRij.Prijsbepaling = prijsbepaling
+            kopRij.Prijsbepaling = Await SqlArtikelen.StandaardPrijsbepalingAsync(bc, Nothing, relatieId, "")
             b = kopRij
         End Using
 

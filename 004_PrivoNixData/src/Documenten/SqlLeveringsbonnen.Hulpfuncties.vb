@@ -19,19 +19,19 @@ Namespace Documenten
       Dim straat = rel.street
       ' A sequence number of zero keeps the customer's own address.
       If bon.LeveringsadresVolgnr <> 0 Then
-        Dim medaam As (String, String, String, String, String) =
+        Dim afleveradres As (String, String, String, String, String) =
               Await conn.QuerySingleOrDefaultAsync(Of (String, String, String, String, String))(
                     "SELECT ISNULL(name, N''), ISNULL(street, N''), ISNULL(zipcode, N''), ISNULL(city, N''), ISNULL(extra, N'')
                      FROM TALTENIX.relation_delivery WHERE relation_id = @RelatieId AND seq_nr = @LeveringsadresVolgnr",
                      New With {.RelatieId = bon.RelatieId, .LeveringsadresVolgnr = bon.LeveringsadresVolgnr}, tx)
         ' Every column is wrapped in ISNULL, so Item1 is Nothing only when no alternate address
         ' row exists; the customer's own address is kept then.
-        If medaam.Item1 IsNot Nothing Then
-          naam = medaam.Item1
-          straat = medaam.Item2
-          zipcode = medaam.Item3
-          city = medaam.Item4
-          extra = medaam.Item5
+        If afleveradres.Item1 IsNot Nothing Then
+          naam = afleveradres.Item1
+          straat = afleveradres.Item2
+          zipcode = afleveradres.Item3
+          city = afleveradres.Item4
+          extra = afleveradres.Item5
         End If
       End If
       ' Two leading letters are dropped from a zipcode longer than two characters, e.g. "AB1234"

@@ -28,13 +28,11 @@ Partial Public Class SqlLeveringsbonnen
             If oProject.Fout <> "" Then Return oProject
 
             ' Lines are read in seq_nr order, so cost numbers follow that order.
-            Dim rgLijninfo As List(Of Integer) = (Await cn.QueryAsync(Of Integer)($"SELECT l.seq_nr FROM TALTENIX.delivery_line AS l WHERE {BonNaarProject} ORDER BY l.seq_nr", New With {nummer}, tr)).ToList
+            Dim volgnummers As List(Of Integer) = (Await cn.QueryAsync(Of Integer)($"SELECT l.seq_nr FROM TALTENIX.delivery_line AS l WHERE {BonNaarProject} ORDER BY l.seq_nr", New With {nummer}, tr)).ToList
 
-            For Each iSeqNr As Integer In rgLijninfo
+            For Each seq As Integer In volgnummers
 
                 Dim nr As Integer = Await Nummering.VolgendeTellerAsync(cn, tr, "followup_cost", werknemer)
-
-                Dim seq As Integer = iSeqNr
 
                 ' Inserts before updating because the cost quantity is what remains: quantity 10,
                 ' delivered 4, backorder 1 gives 5, or -5 on a return note. The update then raises
@@ -59,7 +57,7 @@ WHERE invoice_id = @nummer AND seq_nr = @seq;",
             Next
 
             ' With no matching lines this is 0 and the empty transaction still commits.
-            oProject.Materiaal = rgLijninfo.Count
+            oProject.Materiaal = volgnummers.Count
 
             tr.Commit()
 

@@ -56,11 +56,11 @@ Namespace Documenten
         Public Async Function NaarProjectVoorbeeldAsync(nummer As String) As Task(Of WerkbonNaarProject) Implements ILeveringsbonnen.NaarProjectVoorbeeldAsync
 
             Using conn = Await _db.OpenAsync()
-                Dim tmp = Await BonNaarProjectKopAsync(conn, Nothing, nummer)
-                tmp.Materiaal = Await conn.ExecuteScalarAsync(Of Integer)(
+                Dim voorbeeld = Await BonNaarProjectKopAsync(conn, Nothing, nummer)
+                voorbeeld.Materiaal = Await conn.ExecuteScalarAsync(Of Integer)(
                     $"SELECT COUNT(*) FROM TALTENIX.delivery_line AS l WHERE {BonNaarProject}",
                     New With {.nummer = nummer})
-                Return tmp
+                Return voorbeeld
             End Using
 
         End Function
