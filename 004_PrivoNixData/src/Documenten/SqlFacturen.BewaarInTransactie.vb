@@ -17,11 +17,11 @@ Partial Public Class SqlFacturen
         Dim context As New ChangedFlagResolver With {.Factuur = f}
         Dim ingevenGebruiker = _db.Gebruiker
         ' An empty number marks a new document.
-        Dim nieuw = CType(f, Verkoopdocument).Nummer = ""
+        Dim nieuw = f.Nummer = ""
         Dim soort = CInt(f.Soort)
 
         ' Relatiegegevens
-        Dim rel = Await SqlLeveringsbonnen.LeesRelatieAsync(conn, tx, CType(f, Verkoopdocument).RelatieId)
+        Dim rel = Await SqlLeveringsbonnen.LeesRelatieAsync(conn, tx, f.RelatieId)
         If rel Is Nothing Then Return Fout(f, "Deze klant bestaat niet meer.")
 
         ' Bepaal btw-type en btw-code: die van de relatie tenzij ze niet bestaan
@@ -43,11 +43,11 @@ Partial Public Class SqlFacturen
             Dim btwVerplicht = Await conn.ExecuteScalarAsync(Of Boolean?)(
                 "SELECT TOP (1) CAST(ISNULL(fl_invoice_vatrequired, 0) AS bit) FROM TALTENIX.[system]", transaction:=tx)
             ' A non-blank VAT number on the invoice wins over the one on the customer.
-            Dim btwnr = If(Not String.IsNullOrWhiteSpace(CType(f, Verkoopdocument).Btw), CType(f, Verkoopdocument).Btw, If(rel.vat, "")).Trim
+            Dim btwnr = If(Not String.IsNullOrWhiteSpace(f.Btw), f.Btw, If(rel.vat, "")).Trim
             ' A VAT number of two characters or fewer counts as missing.
             If btwVerplicht.GetValueOrDefault() AndAlso btwnr.Length <= 2 Then
                 Return Fout(f,
-                    $"Het btw-nummer van {If(CType(f, Verkoopdocument).Naam <> "", CType(f, Verkoopdocument).Naam, "de klant")} ontbreekt. Het bedrijf " &
+                    $"Het btw-nummer van {If(f.Naam <> "", f.Naam, "de klant")} ontbreekt. Het bedrijf " &
                     "zette ‘Btw-nummer verplicht’ aan: vul het in op de klantfiche (of op de factuur), " &
                     "of zet het btw-type van de klant op particulier.")
             End If
@@ -67,12 +67,12 @@ Partial Public Class SqlFacturen
         End If
 
         ' Beheer invoice_company
-        Dim heeftFacturatiebedrijven = Await conn.ExecuteScalarAsync(Of Integer)(
+        Dim aantalBedrijven = Await conn.ExecuteScalarAsync(Of Integer)(
             $"SELECT COUNT(*) FROM {_db.Sys}code WHERE code = 61", transaction:=tx)
         ' With one billing company or none, the company is always stored as 0, whatever the form
         ' sent. With more than one, a choice is required.
-        Dim facturatiebedrijf = If(heeftFacturatiebedrijven <= 1, 0, f.Facturatiebedrijf)
-        If heeftFacturatiebedrijven > 1 AndAlso facturatiebedrijf = 0 Then _
+        Dim facturatiebedrijf = If(aantalBedrijven <= 1, 0, f.Facturatiebedrijf)
+        If aantalBedrijven > 1 AndAlso facturatiebedrijf = 0 Then _
             Return Fout(f, "Kies het facturatiebedrijf.")
 
         ' Adrestekst
@@ -84,22 +84,22 @@ Partial Public Class SqlFacturen
         ' UPDATE below does not touch them, so an existing invoice keeps the customer data from
         ' when it was created.
         kolommen.AddDynamicParams(New With {.soort = soort,
-            .datum = CType(f, Verkoopdocument).Datum.Date, .verval = f.Vervaldag.Date,
-            .relatie = CType(f, Verkoopdocument).RelatieId, .relref = rel.ref, .name = RelatieHulp.Kort(rel.name, 100),
+            .datum = f.Datum.Date, .verval = f.Vervaldag.Date,
+            .relatie = f.RelatieId, .relref = rel.ref, .name = RelatieHulp.Kort(rel.name, 100),
             .title = RelatieHulp.Kort(rel.title, 20), .street = RelatieHulp.Kort(rel.street, 255), .zipcode = rel.zipcode,
             .city = RelatieHulp.Kort(rel.city, 35), .country = rel.country, .currency = rel.currency,
-            .vat = If(Not String.IsNullOrWhiteSpace(CType(f, Verkoopdocument).Btw), CType(f, Verkoopdocument).Btw.Trim(), rel.vat),
+            .vat = If(Not String.IsNullOrWhiteSpace(f.Btw), f.Btw.Trim(), rel.vat),
             .tel = rel.tel1, .fax = rel.fax, .vat_type = btw_type, .vat_code = btw_code,
-            .language = Documenttaal.Kies(CType(f, Verkoopdocument).Taal, rel.language), .taal = CType(f, Verkoopdocument).Taal,
+            .language = Documenttaal.Kies(f.Taal, rel.language), .taal = f.Taal,
             .payment_term = RelatieHulp.Kort(betalingstermijn, 50), .payment_discount = rel.cash_discount,
             .resource_1 = RelatieHulp.Kort(GebruikerNaam, 25), .resource_2 = RelatieHulp.Kort(rel.resource_2, 25),
-            .price_type = rel.price_type, .seqnr = CType(f, Verkoopdocument).LeveringsadresVolgnr,
-            .contact = RelatieHulp.Kort(CType(f, Verkoopdocument).Contactpersoon, 35),
-            .email = RelatieHulp.Kort(If(CType(f, Verkoopdocument).Email, "").Trim(), 200),
-            .ref_cust = RelatieHulp.Kort(CType(f, Verkoopdocument).ReferentieKlant, 50),
-            .remark1 = RelatieHulp.Kort(CType(f, Verkoopdocument).Opmerking1, 100),
-            .remark2 = RelatieHulp.Kort(CType(f, Verkoopdocument).Opmerking2, 100), .status = CType(f, Verkoopdocument).Status,
-            .bedrijf = facturatiebedrijf, .gebruiker = ingevenGebruiker, .vorige = CType(f, Verkoopdocument).GewijzigdOp
+            .price_type = rel.price_type, .seqnr = f.LeveringsadresVolgnr,
+            .contact = RelatieHulp.Kort(f.Contactpersoon, 35),
+            .email = RelatieHulp.Kort(If(f.Email, "").Trim(), 200),
+            .ref_cust = RelatieHulp.Kort(f.ReferentieKlant, 50),
+            .remark1 = RelatieHulp.Kort(f.Opmerking1, 100),
+            .remark2 = RelatieHulp.Kort(f.Opmerking2, 100), .status = f.Status,
+            .bedrijf = facturatiebedrijf, .gebruiker = ingevenGebruiker, .vorige = f.GewijzigdOp
         })
 
         ' A flag column is overwritten only when the resolver returns 1 for it. Otherwise the
@@ -107,7 +107,7 @@ Partial Public Class SqlFacturen
         ' stale form.
         Dim gewijzigd As Func(Of String, Integer) = AddressOf context.GetChangedFlag
         kolommen.AddDynamicParams(New With {
-            .actief = CType(f, Verkoopdocument).IsActief, .afgewerkt = f.IsAfgewerkt, .aanmanen = f.Aanmanen,
+            .actief = f.IsActief, .afgewerkt = f.IsAfgewerkt, .aanmanen = f.Aanmanen,
             .betaald = f.IsBetaald, .afgedrukt = f.IsAfgedrukt, .verstuurd = f.IsVerstuurd,
             .zetActief = gewijzigd("actief"), .zetAfgewerkt = gewijzigd("afgewerkt"), .zetAanmanen = gewijzigd("aanmanen"),
             .zetBetaald = gewijzigd("betaald"), .zetAfgedrukt = gewijzigd("afgedrukt"), .zetVerstuurd = gewijzigd("verstuurd"),
@@ -116,18 +116,18 @@ Partial Public Class SqlFacturen
         })
 
 
-        Dim nummer = CType(f, Verkoopdocument).Nummer
+        Dim nummer = f.Nummer
         If nieuw Then
 
             ' Only an administrator may choose the number. The choice is checked against the
             ' credit note series (soort 2) or the invoice series, per billing company.
-            If CType(f, Verkoopdocument).GekozenNummer <> "" Then
+            If f.GekozenNummer <> "" Then
                 If Not Await Documentnummers.IsAdministratorAsync(_db, conn, tx) Then
                     Return Fout(f, $"Enkel een administrator kan zelf een {If(soort = 2, "creditnota", "factuur")}nummer kiezen. " &
                         $"Bewaar zonder gekozen nummer: dan krijgt ze het volgende.")
                 End If
                 Dim controle = Await Documentnummers.ControleerAsync(_db, conn, tx, If(soort = 2, Nummerreeks.CreditnotaVerkoop, Nummerreeks.FactuurVerkoop),
-                    CType(f, Verkoopdocument).GekozenNummer, facturatiebedrijf)
+                    f.GekozenNummer, facturatiebedrijf)
                 If controle.Fout <> "" Then Return Fout(f, controle.Fout)
                 nummer = controle.Nummer
             Else
@@ -136,7 +136,7 @@ Partial Public Class SqlFacturen
 
             kolommen.Add("nummer", nummer)
             ' A given OGM is kept. Otherwise one is built from billing company, number and date.
-            kolommen.Add("ogm", If(f.Ogm <> "", f.Ogm, FactuurRegels.Ogm(facturatiebedrijf, nummer, CType(f, Verkoopdocument).Datum)))
+            kolommen.Add("ogm", If(f.Ogm <> "", f.Ogm, FactuurRegels.Ogm(facturatiebedrijf, nummer, f.Datum)))
             ' Id 0 makes Teksten.BewaarAsync store a new text.
             kolommen.Add("adres", Await Teksten.BewaarAsync(conn, tx, 0, adres, ingevenGebruiker))
             kolommen.Add("memo", Await Teksten.BewaarAsync(conn, tx, 0, If(f.Memo, ""), ingevenGebruiker))
@@ -185,7 +185,7 @@ VALUES (
             kolommen.Add("memo", memoId)
             ' The UPDATE only stores this OGM when the stored one is empty, so an existing OGM is
             ' never replaced.
-            kolommen.Add("ogm", If(f.Ogm <> "", f.Ogm, FactuurRegels.Ogm(facturatiebedrijf, nummer, CType(f, Verkoopdocument).Datum)))
+            kolommen.Add("ogm", If(f.Ogm <> "", f.Ogm, FactuurRegels.Ogm(facturatiebedrijf, nummer, f.Datum)))
 
             ' Only language values 1 to 4 replace the stored language.
             Dim aantal = Await conn.ExecuteAsync("
@@ -221,28 +221,28 @@ WHERE id = @nummer AND type = @soort AND ISNULL(fl_booked_in_cubic, 0) = 0
 
         'Prijsbepalingen bewaren
         Await Prijsbepalingen.BewaarAsync(conn, tx, "invoice", "id = @nummer AND type = @soort", New With {.nummer = nummer, .soort = soort},
-            CType(f, Verkoopdocument).Prijsbepaling)
+            f.Prijsbepaling)
 
         ' Lijnen bewaren
         Dim lijnenFout = Await BewaarLijnenAsync(conn, tx, nummer, soort, f, btw_type, btw_code)
         If lijnenFout <> "" Then
-            Return New DocumentResultaat With {.Nummer = CType(f, Verkoopdocument).Nummer, .Fout = lijnenFout}
+            Return New DocumentResultaat With {.Nummer = f.Nummer, .Fout = lijnenFout}
         End If
 
         ' Afronden op 2 decimalen geldt vanaf de ingestelde datum
-        Dim oudDatum = Await conn.ExecuteScalarAsync(Of Date)(
+        Dim aangemaakt = Await conn.ExecuteScalarAsync(Of Date)(
                 "SELECT ts_crea FROM TALTENIX.invoice WHERE id = @nummer AND type = @soort", New With {.nummer = nummer, .soort = soort},
                  transaction:=tx)
         ' Rounding depends on the creation time, not the invoice date. An invoice created the day
         ' before the configured date is never rounded, even when edited later. With no date set,
         ' every invoice is rounded.
-        Dim afrondeFl =
+        Dim afronden =
             afronding.Item1.GetValueOrDefault() AndAlso
             (Not afronding.Item2.HasValue OrElse
-             oudDatum.Date >= afronding.Item2.Value.Date)
+             aangemaakt.Date >= afronding.Item2.Value.Date)
 
         ' This runs after the lines are saved, so newly added lines are rounded as well.
-        If afrondeFl Then
+        If afronden Then
             Await conn.ExecuteAsync(
                 "UPDATE TALTENIX.invoice_line " &
                 "SET unit_price = ROUND(unit_price, 2), st_sales_price = ROUND(st_sales_price, 2) " &
@@ -251,7 +251,7 @@ WHERE id = @nummer AND type = @soort AND ISNULL(fl_booked_in_cubic, 0) = 0
         End If
 
         ' Totals are computed after rounding, so they match the stored line prices.
-        Dim totalen = Await TotalenAsync(conn, tx, nummer, soort, afrondeFl)
+        Dim totalen = Await TotalenAsync(conn, tx, nummer, soort, afronden)
         Await conn.ExecuteAsync(
                 "UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl " &
                 "WHERE id = @nummer AND type = @soort",

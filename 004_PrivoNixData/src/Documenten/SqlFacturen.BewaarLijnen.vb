@@ -118,12 +118,12 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @art_id A
                         p, tx)
             Else
                 ' A Volgnr that is not stored is neither inserted nor updated.
-                Dim q As BestaandeLijn = Nothing
-                If bestaand.TryGetValue(l.Volgnr, q) Then
+                Dim oud As BestaandeLijn = Nothing
+                If bestaand.TryGetValue(l.Volgnr, oud) Then
                     gedaan.Add(l.Volgnr)
                     ' Protected lines stay in gedaan so their place in the order is kept, but they
                     ' are not changed.
-                    If q.transfer_type <> 0 Then Continue For
+                    If oud.transfer_type <> 0 Then Continue For
                     p.Add("seq", l.Volgnr)
                     Await conn.ExecuteAsync(
                             "

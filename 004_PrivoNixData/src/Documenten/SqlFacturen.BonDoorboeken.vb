@@ -12,8 +12,6 @@ Partial Public Class SqlFacturen
     Private Async Function BonDoorboekenAsync(conn As SqlConnection, tx As SqlTransaction, bon As String, bedrijfGekozen As Integer,
       meerdere As Boolean, doelen As Dictionary(Of (Integer, Integer), String), keuze As List(Of Integer), naarFactuur As String) As Task(Of (String, (Integer, Integer), String))
 
-        Dim geenDoel As (String, (Integer, Integer), String) = ("", (0, 0), "")
-
         ' UPDLOCK holds the delivery row until the transaction ends, so two billings of the same
         ' note run one after the other. A missing row comes back as a default tuple, and its
         ' Date.MinValue is caught below.
@@ -27,19 +25,19 @@ Partial Public Class SqlFacturen
 
         ' Nothing in keuze means all lines. An empty list matches no line, so the count below is
         ' zero.
-        Dim wb = If(keuze Is Nothing, "", If(keuze.Count = 0, " AND 1 = 0", " AND seq_nr IN (" & String.Join(",", keuze) & ")"))
+        Dim lijnFilter = If(keuze Is Nothing, "", If(keuze.Count = 0, " AND 1 = 0", " AND seq_nr IN (" & String.Join(",", keuze) & ")"))
         ' Only lines not yet transferred (transfer_type 3) count as open.
-        Dim gefactureerd As Integer = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Integer)(conn,
-            $"SELECT COUNT(*) FROM TALTENIX.delivery_line WHERE invoice_id = @bon AND ISNULL(transfer_type, 0) <> 3{wb}", New With {.bon = bon}, tx)
-        If gefactureerd = 0 Then Return ("", (0, 0), If(keuze Is Nothing, "al gefactureerd (of geen lijnen)", "de gekozen lijnen zijn al gefactureerd"))
+        Dim openLijnen As Integer = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Integer)(conn,
+            $"SELECT COUNT(*) FROM TALTENIX.delivery_line WHERE invoice_id = @bon AND ISNULL(transfer_type, 0) <> 3{lijnFilter}", New With {.bon = bon}, tx)
+        If openLijnen = 0 Then Return ("", (0, 0), If(keuze Is Nothing, "al gefactureerd (of geen lijnen)", "de gekozen lijnen zijn al gefactureerd"))
 
         ' Lines billed earlier mean the advance payments were already copied on an earlier run.
-        Dim ervaring As Integer = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Integer)(conn,
+        Dim eerderGefactureerd As Integer = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Integer)(conn,
             "SELECT COUNT(*) FROM TALTENIX.delivery_line WHERE invoice_id = @bon AND ISNULL(transfer_type, 0) = 3", New With {.bon = bon}, tx)
 
         ' A return note is billed as a credit note (type 2), anything else as an invoice (type 1).
-        Dim creditnota As Integer = If(info.Item2, 2, 1)
-        Dim klantSoort As (Integer, Integer) = (info.Item1, creditnota)
+        Dim soort As Integer = If(info.Item2, 2, 1)
+        Dim klantSoort As (Integer, Integer) = (info.Item1, soort)
         Dim gebruiker As String = _db.Gebruiker
 
         Dim instellingen = Await Dapper.SqlMapper.QuerySingleAsync(Of (Boolean, Boolean, Boolean, Boolean, Boolean, Boolean, Date?))(
@@ -60,14 +58,14 @@ Partial Public Class SqlFacturen
         ' An explicit target wins over doelen, but only after OpenDoelFoutAsync returns no error
         ' for it.
         If naarFactuur <> "" Then
-            Dim doelFout = Await KlantEnProjectAsync(conn, tx, "delivery", bon)
-            Dim fout = Await OpenDoelFoutAsync(conn, tx, If(creditnota = 2, OpCreditnota, 3), naarFactuur, doelFout.Item1, doelFout.Item2)
+            Dim klantProject = Await KlantEnProjectAsync(conn, tx, "delivery", bon)
+            Dim fout = Await OpenDoelFoutAsync(conn, tx, If(soort = 2, OpCreditnota, OpFactuur), naarFactuur, klantProject.Item1, klantProject.Item2)
             If fout <> "" Then Return ("", (0, 0), fout)
             doel = naarFactuur : doelOntbreekt = False
         End If
 
         If doelOntbreekt Then
-            Dim nummer As String = Await VolgendNummerAsync(conn, tx, creditnota, bedrijf)
+            Dim nummer As String = Await VolgendNummerAsync(conn, tx, soort, bedrijf)
             doel = nummer
 
             ' For example, an empty own ref with the invoice-id flag set gives just the delivery
@@ -75,20 +73,20 @@ Partial Public Class SqlFacturen
             Dim kopregel As String = If(instellingen.Item1, info.Item6, $"Leveringsbon {bon} ({info.Item4:d/MM/yyyy})")
             If instellingen.Item2 Then kopregel = If(kopregel <> "", kopregel & "/" & bon, bon)
 
-            Await MaakKopAsync(conn, tx, "delivery", bon, doel, creditnota, bedrijf, info.Item1, kopregel, instellingen.Item3, instellingen.Item4, meerdere, gebruiker)
+            Await MaakKopAsync(conn, tx, "delivery", bon, doel, soort, bedrijf, info.Item1, kopregel, instellingen.Item3, instellingen.Item4, meerdere, gebruiker)
         End If
 
         ' The separator line takes this number and the copied lines follow it. For example, with
         ' max 4 the header is 5 and the lines are 6, 7 and so on.
-        Dim regelNummer As Integer = Await Nummering.MaxPlusEenAsync(conn, tx, "TALTENIX.invoice_line", "seq_nr", 1, "invoice_id = @nummer AND type = @soort", New With {.nummer = doel, .soort = creditnota})
+        Dim regelNummer As Integer = Await Nummering.MaxPlusEenAsync(conn, tx, "TALTENIX.invoice_line", "seq_nr", 1, "invoice_id = @nummer AND type = @soort", New With {.nummer = doel, .soort = soort})
         Dim kopregelBon As String = $"Leveringsbon {bon} : {info.Item4:d/MM/yyyy} - {info.Item5}"
         Dim btw = Await Dapper.SqlMapper.QuerySingleAsync(Of (Integer, Integer))(conn,
-            "SELECT ISNULL(vat_type, 0), ISNULL(vat_code, 0) FROM TALTENIX.invoice WHERE id = @nummer AND type = @soort", New With {.nummer = doel, .soort = creditnota}, tx)
+            "SELECT ISNULL(vat_type, 0), ISNULL(vat_code, 0) FROM TALTENIX.invoice WHERE id = @nummer AND type = @soort", New With {.nummer = doel, .soort = soort}, tx)
         Await Dapper.SqlMapper.ExecuteAsync(conn,
             "
 INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, art_id, art_type, descr, vat_type, vat_code, ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@nummer, @soort, @start, 0, 0, @kopregel, @VatType, @VatCode, GETDATE(), @gebruiker, GETDATE(), @gebruiker)",
-            New With {.nummer = doel, .soort = creditnota, .start = regelNummer, .kopregel = kopregelBon, .VatType = btw.Item1, .VatCode = btw.Item2, .gebruiker = gebruiker}, tx)
+            New With {.nummer = doel, .soort = soort, .start = regelNummer, .kopregel = kopregelBon, .VatType = btw.Item1, .VatCode = btw.Item2, .gebruiker = gebruiker}, tx)
 
         ' The listed columns are set explicitly below and are excluded here so no column appears
         ' twice.
@@ -110,46 +108,46 @@ SELECT @nummer, @soort, @start + ROW_NUMBER() OVER (ORDER BY l.seq_nr),
 FROM TALTENIX.delivery_line AS l
 INNER JOIN TALTENIX.delivery AS d ON d.id = l.invoice_id
 LEFT JOIN TALTENIX.material AS m ON m.id = l.art_id AND ISNULL(l.art_type, 1) = 1
-WHERE l.invoice_id = @bon AND ISNULL(l.transfer_type, 0) <> 3{wb.Replace("seq_nr", "l.seq_nr")};
+WHERE l.invoice_id = @bon AND ISNULL(l.transfer_type, 0) <> 3{lijnFilter.Replace("seq_nr", "l.seq_nr")};
 
 UPDATE TALTENIX.delivery_line SET transfer_type = 3, transfer_id = @nummer, quantity_delivered = ISNULL(quantity, 0) - ISNULL(backorder, 0),
     ts_modif = GETDATE(), user_modif = @gebruiker
-WHERE invoice_id = @bon AND ISNULL(transfer_type, 0) <> 3{wb};
+WHERE invoice_id = @bon AND ISNULL(transfer_type, 0) <> 3{lijnFilter};
 UPDATE TALTENIX.delivery SET fl_transfered = CASE WHEN EXISTS (SELECT 1 FROM TALTENIX.delivery_line WHERE invoice_id = @bon AND ISNULL(transfer_type, 0) <> 3) THEN 0 ELSE 1 END,
     ts_modif = GETDATE(), user_modif = @gebruiker WHERE id = @bon;",
-            New With {.nummer = doel, .soort = creditnota, .start = regelNummer, .bon = bon, .langeOmschr = instellingen.Item5, .meerdere = meerdere, .gebruiker = gebruiker}, tx)
+            New With {.nummer = doel, .soort = soort, .start = regelNummer, .bon = bon, .langeOmschr = instellingen.Item5, .meerdere = meerdere, .gebruiker = gebruiker}, tx)
 
         ' Copying only on the first billing keeps payments from being duplicated on partial
         ' billings.
-        If ervaring = 0 Then
+        If eerderGefactureerd = 0 Then
             Await Dapper.SqlMapper.ExecuteAsync(conn, "
 INSERT INTO TALTENIX.invoice_payment (invoice_id, type, document, seq_nr, amount, [date], remark, paymenttype, ts_crea, user_crea, ts_modif, user_modif)
 SELECT @nummer, @soort, 0, ISNULL((SELECT MAX(seq_nr) FROM TALTENIX.invoice_payment WHERE invoice_id = @nummer AND type = @soort AND document = 0), 0)
        + ROW_NUMBER() OVER (ORDER BY p.seq_nr), p.amount, p.[date], p.remark, p.paymenttype, GETDATE(), @gebruiker, GETDATE(), @gebruiker
 FROM TALTENIX.invoice_payment AS p WHERE p.invoice_id = @bon AND p.document = 1",
-            New With {.nummer = doel, .soort = creditnota, .bon = bon, .gebruiker = gebruiker}, tx)
+            New With {.nummer = doel, .soort = soort, .bon = bon, .gebruiker = gebruiker}, tx)
         End If
 
         ' Recomputed from all payments on the invoice, not only the ones just copied.
         Await Dapper.SqlMapper.ExecuteAsync(conn, "
 UPDATE TALTENIX.invoice SET total_paid = ISNULL((SELECT SUM(amount) FROM TALTENIX.invoice_payment WHERE invoice_id = @nummer AND type = @soort AND document = 0), 0)
 WHERE id = @nummer AND type = @soort",
-            New With {.nummer = doel, .soort = creditnota}, tx)
+            New With {.nummer = doel, .soort = soort}, tx)
 
         Dim tsCrea As Date = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Date)(conn, "SELECT ts_crea FROM TALTENIX.invoice WHERE id = @nummer AND type = @soort",
-                                                                                    New With {.nummer = doel, .soort = creditnota}, tx)
+                                                                                    New With {.nummer = doel, .soort = soort}, tx)
         ' Rounding depends on the invoice's creation date, so an existing invoice created before
         ' the cutoff stays unrounded. No cutoff date means always.
         Dim afronden As Boolean = instellingen.Item6 AndAlso If(instellingen.Item7 Is Nothing, True, tsCrea.Date >= instellingen.Item7.Value.Date)
         If afronden Then
             Await Dapper.SqlMapper.ExecuteAsync(conn, "UPDATE TALTENIX.invoice_line SET unit_price = ROUND(unit_price, 2), st_sales_price = ROUND(st_sales_price, 2) WHERE invoice_id = @nummer AND type = @soort",
-            New With {.nummer = doel, .soort = creditnota}, tx)
+            New With {.nummer = doel, .soort = soort}, tx)
         End If
 
         ' Totals are computed after rounding so they match the stored prices.
-        Dim TotalenBedrag As (Double, Double) = Await TotalenAsync(conn, tx, doel, creditnota, afronden)
+        Dim totalen As (Double, Double) = Await TotalenAsync(conn, tx, doel, soort, afronden)
         Await Dapper.SqlMapper.ExecuteAsync(conn, "UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl WHERE id = @nummer AND type = @soort",
-        New With {.Excl = TotalenBedrag.Item1, .Incl = TotalenBedrag.Item2, .nummer = doel, .soort = creditnota}, tx)
+        New With {.Excl = totalen.Item1, .Incl = totalen.Item2, .nummer = doel, .soort = soort}, tx)
 
         ' The key matches the doelen lookup above.
         Return (doel, klantSoort, "")

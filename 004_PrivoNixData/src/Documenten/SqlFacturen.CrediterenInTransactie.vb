@@ -16,36 +16,36 @@ Namespace Documenten
         Private Async Function CrediterenInTransactieAsync(conn As Microsoft.Data.SqlClient.SqlConnection, tx As Microsoft.Data.SqlClient.SqlTransaction, factuur As String, gekozen As List(Of Integer)) As Task(Of DocumentResultaat)
             ' UPDLOCK holds the invoice row until the transaction ends, so two credits of the same
             ' invoice are serialized and cannot both pick the same open lines.
-            Dim regels = Await conn.QuerySingleOrDefaultAsync(Of (Relatie As Integer, Vestiging As Integer, Datum As Date))(
+            Dim kop = Await conn.QuerySingleOrDefaultAsync(Of (Relatie As Integer, Vestiging As Integer, Datum As Date))(
                 "SELECT ISNULL(relation_id, 0), ISNULL(invoice_company, 0), CAST([date] AS date) FROM TALTENIX.invoice WITH (UPDLOCK) WHERE id = @factuur AND type = 1",
                 New With {.factuur = factuur},
                 tx)
 
             ' With no matching row the tuple is default, so a default Datum means the invoice was
             ' not found.
-            If regels.Datum = Nothing Then
+            If kop.Datum = Nothing Then
                 Return New DocumentResultaat With {.Fout = $"Factuur {factuur} bestaat niet."}
             End If
 
             ' transfer_type 21 marks lines already credited; the update further down sets it.
-            Dim nieuweregels = (Await conn.QueryAsync(Of Integer)(
+            Dim openLijnen = (Await conn.QueryAsync(Of Integer)(
                 "SELECT seq_nr FROM TALTENIX.invoice_line WHERE invoice_id = @factuur AND type = 1 AND ISNULL(transfer_type, 0) <> 21 ORDER BY seq_nr",
                 New With {.factuur = factuur},
                 tx)).ToList
             ' Chosen numbers that are not open lines are silently dropped.
             If gekozen IsNot Nothing Then
-                nieuweregels = nieuweregels.Where(Function(x) gekozen.Contains(x)).ToList
+                openLijnen = openLijnen.Where(Function(x) gekozen.Contains(x)).ToList
             End If
             ' Also reached when none of the chosen lines is still open.
-            If nieuweregels.Count = 0 Then
+            If openLijnen.Count = 0 Then
                 Return New DocumentResultaat With {.Fout = "Alle lijnen van deze factuur zijn al gecrediteerd."}
             End If
 
             Dim gebruiker = _db.Gebruiker
 
-            Dim nummer = Await VolgendNummerAsync(conn, tx, 2, regels.Vestiging)
+            Dim nummer = Await VolgendNummerAsync(conn, tx, FactuurSoort.Creditnota, kop.Vestiging)
 
-            Dim beginregel = Await conn.QuerySingleAsync(Of (BankrekeningOpFactuur As Boolean, StatusKopieren As Boolean, AfrondenOpTweeDecimalen As Boolean, AfrondenOpTweeDecimalenVanaf As Date?))(
+            Dim instellingen = Await conn.QuerySingleAsync(Of (BankrekeningOpFactuur As Boolean, StatusKopieren As Boolean, AfrondenOpTweeDecimalen As Boolean, AfrondenOpTweeDecimalenVanaf As Date?))(
                 "SELECT TOP (1) CAST(ISNULL(fl_invoice_transferinvoiceid, 0) AS bit), CAST(ISNULL(fl_invoice_copystate, 0) AS bit),
                         CAST(ISNULL(fl_invoice_roundTo2Decimals, 0) AS bit), dt_invoice_roundTo2Decimals FROM TALTENIX.[system]",
                 Nothing,
@@ -64,13 +64,13 @@ FROM TALTENIX.invoice AS f WHERE f.id = @factuur AND f.type = 1",
 
             Dim betalingstermijn = Await conn.ExecuteScalarAsync(Of Integer)(
                 "SELECT ISNULL(payment_term, 0) FROM TALTENIX.relation WHERE id = @Relatie",
-                New With {.relatie = regels.Relatie},
+                New With {.relatie = kop.Relatie},
                 tx)
 
             Dim vandaag = Date.Today
             ' Without a reference here, the SQL keeps the copied ref and appends "/" plus the
             ' invoice number, e.g. ref "ABC" on invoice "F1" gives "ABC/F1".
-            Dim referentie = If(beginregel.BankrekeningOpFactuur, Nothing, $"Factuur {factuur} ({regels.Datum:d/MM/yyyy})")
+            Dim referentie = If(instellingen.BankrekeningOpFactuur, Nothing, $"Factuur {factuur} ({kop.Datum:d/MM/yyyy})")
 
             ' A payment term of 0 or a missing relation falls back to 30 days. Status is kept only
             ' when the copy-state flag is set.
@@ -84,29 +84,29 @@ UPDATE TALTENIX.invoice SET
     fl_booked_in_cubic = 0, fl_sent_to_peppol = 0, fl_transfered = 0, date_sent = NULL
 WHERE id = @nummer AND type = 2",
                 New With {.vandaag = vandaag, .verval = If(betalingstermijn > 0, FactuurRegels.Vervaldag(vandaag, betalingstermijn), vandaag.AddDays(30)), .referentie = referentie,
-                    .factuur = factuur, .statusKopie = beginregel.StatusKopieren, .naam = GebruikerNaam, .nummer = nummer},
+                    .factuur = factuur, .statusKopie = instellingen.StatusKopieren, .naam = GebruikerNaam, .nummer = nummer},
                 tx)
 
             ' Each linked text is re-saved with id 0 and the credit note points at the returned id
             ' instead of the invoice's.
             For Each koppeling In New String() {"project_address", "memo"}
-                Dim nummerkopie = Await conn.ExecuteScalarAsync(Of Integer?)(
+                Dim tekstId = Await conn.ExecuteScalarAsync(Of Integer?)(
                     $"SELECT {koppeling} FROM TALTENIX.invoice WHERE id = @nummer AND type = 2",
                     New With {.nummer = nummer},
                     tx)
-                If nummerkopie.GetValueOrDefault() > 0 Then
-                    Dim waarde = Await Teksten.LeesAsync(conn, tx, nummerkopie.Value)
-                    Dim kopienummer = Await Teksten.BewaarAsync(conn, tx, 0, waarde, gebruiker)
+                If tekstId.GetValueOrDefault() > 0 Then
+                    Dim waarde = Await Teksten.LeesAsync(conn, tx, tekstId.Value)
+                    Dim kopieId = Await Teksten.BewaarAsync(conn, tx, 0, waarde, gebruiker)
                     Await conn.ExecuteAsync(
                         $"UPDATE TALTENIX.invoice SET {koppeling} = @kopie WHERE id = @nummer AND type = 2",
-                        New With {.kopie = kopienummer, .nummer = nummer},
+                        New With {.kopie = kopieId, .nummer = nummer},
                         tx)
                 End If
             Next
 
             Await conn.ExecuteAsync(
                 "UPDATE TALTENIX.invoice SET OGM = @ogm WHERE id = @nummer AND type = 2",
-                New With {.ogm = FactuurRegels.Ogm(regels.Vestiging, nummer, vandaag), .nummer = nummer},
+                New With {.ogm = FactuurRegels.Ogm(kop.Vestiging, nummer, vandaag), .nummer = nummer},
                 tx)
 
             Dim lijnenvelden = Await GedeeldeKolommenAsync(conn, tx, "invoice_line", "invoice_line", New String() {"invoice_id", "type", "seq_nr", "transfer_type", "transfer_id", "ts_crea", "user_crea", "ts_modif", "user_modif"})
@@ -118,7 +118,7 @@ SELECT @nummer, 2, ROW_NUMBER() OVER (ORDER BY l.seq_nr), 0, N'', GETDATE(), @ge
 FROM TALTENIX.invoice_line AS l WHERE l.invoice_id = @factuur AND l.type = 1 AND l.seq_nr IN @lijnen;
 UPDATE TALTENIX.invoice_line SET transfer_type = 21, transfer_id = @nummer, ts_modif = GETDATE(), user_modif = @gebruiker
 WHERE invoice_id = @factuur AND type = 1 AND seq_nr IN @lijnen;",
-                New With {.nummer = nummer, .factuur = factuur, .lijnen = nieuweregels, .gebruiker = gebruiker},
+                New With {.nummer = nummer, .factuur = factuur, .lijnen = openLijnen, .gebruiker = gebruiker},
                 tx)
 
             Dim aangemaakt = Await conn.ExecuteScalarAsync(Of Date)(
@@ -127,9 +127,9 @@ WHERE invoice_id = @factuur AND type = 1 AND seq_nr IN @lijnen;",
                 tx)
             ' With the flag set and no start date, rounding always applies; otherwise it depends
             ' on the credit note's creation date.
-            Dim afronden = beginregel.AfrondenOpTweeDecimalen AndAlso (Not beginregel.AfrondenOpTweeDecimalenVanaf.HasValue OrElse aangemaakt.Date >= beginregel.AfrondenOpTweeDecimalenVanaf.Value.Date)
+            Dim afronden = instellingen.AfrondenOpTweeDecimalen AndAlso (Not instellingen.AfrondenOpTweeDecimalenVanaf.HasValue OrElse aangemaakt.Date >= instellingen.AfrondenOpTweeDecimalenVanaf.Value.Date)
             ' Totals are computed only after the lines exist.
-            Dim totaal = Await TotalenAsync(conn, tx, nummer, 2, afronden)
+            Dim totaal = Await TotalenAsync(conn, tx, nummer, FactuurSoort.Creditnota, afronden)
             Await conn.ExecuteAsync(
                 "UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl WHERE id = @nummer AND type = 2",
                 New With {.Excl = totaal.Item1, .Incl = totaal.Item2, .nummer = nummer},

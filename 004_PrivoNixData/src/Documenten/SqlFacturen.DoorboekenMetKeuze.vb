@@ -20,7 +20,7 @@ Partial Public Class SqlFacturen
     For Each bon In bonreferenties
 
       ' Opnieuw proberen bij een sleutelconflict in de nummering
-      For tel As Integer = 1 To 5
+      For poging As Integer = 1 To 5
         Using cn = Await _db.OpenAsync(Nothing)
           Using tx = cn.BeginTransaction
 
@@ -45,7 +45,7 @@ Partial Public Class SqlFacturen
 
               Exit For
 
-            Catch ex As Exception When Nummering.IsSleutelconflict(ex) AndAlso tel < 5
+            Catch ex As Exception When Nummering.IsSleutelconflict(ex) AndAlso poging < 5
               ' Only key conflicts in attempts one to four are retried; a fifth, or any other
               ' error, propagates and ends the whole run.
               tx.Rollback()

@@ -32,16 +32,16 @@ FROM TALTENIX.{2} AS d WHERE d.id = @bon",
             tx)
         ' If the relation is missing, the tuple stays at its default: term 0, a null customer
         ' number and PO flag False.
-        Dim vervaldagen = Await conn.QuerySingleOrDefaultAsync(Of (Integer, String, Boolean))(
+        Dim relatieGegevens = Await conn.QuerySingleOrDefaultAsync(Of (Integer, String, Boolean))(
             "SELECT ISNULL(payment_term, 0), ISNULL(ref, N''), CAST(ISNULL(fl_ref_is_ponr, 0) AS bit) FROM TALTENIX.relation WHERE id = @relatie",
             New With {.relatie = relatie}, tx)
         Dim vandaag = DateTime.Today
-        Dim referentieTxt As String = Nothing
+        Dim termijnTekst As String = Nothing
         ' A term of 0 leaves referentieTxt Nothing, so the update keeps the payment_term copied
         ' from the source.
-        If vervaldagen.Item1 > 0 Then referentieTxt = Await conn.ExecuteScalarAsync(Of String)(
+        If relatieGegevens.Item1 > 0 Then termijnTekst = Await conn.ExecuteScalarAsync(Of String)(
             $"SELECT LTRIM(RTRIM(descr_l1)) FROM {_db.Sys}code WHERE code = 23 AND value = @t",
-            New With {.t = vervaldagen.Item1}, tx)
+            New With {.t = relatieGegevens.Item1}, tx)
         ' With no contact link, both values are Nothing and become empty strings, so the copied
         ' contact fields stay. An empty contact email falls back to the relation's email.
         Dim contact = Await conn.QuerySingleOrDefaultAsync(Of (String, String))(
@@ -73,9 +73,9 @@ UPDATE f SET
     contact_email = CASE WHEN @contactNaam <> N'' OR @contactEmail <> N'' THEN LEFT(@contactEmail, 200) ELSE f.contact_email END
 FROM TALTENIX.invoice AS f WHERE f.id = @nummer AND f.type = @soort", _db.Sys, _db.Sys),
             New With {.vandaag = vandaag,
-                      .verval = If(vervaldagen.Item1 > 0, FactuurRegels.Vervaldag(vandaag, vervaldagen.Item1), vandaag.AddDays(30)),
-                      .termijn = referentieTxt, .PoNr = vervaldagen.Item3, .refVerplicht = refVerplicht,
-                      .klantnr = vervaldagen.Item2, .naam = GebruikerNaam, .meerdere = meerdere, .statusKopie = statusKopie,
+                      .verval = If(relatieGegevens.Item1 > 0, FactuurRegels.Vervaldag(vandaag, relatieGegevens.Item1), vandaag.AddDays(30)),
+                      .termijn = termijnTekst, .PoNr = relatieGegevens.Item3, .refVerplicht = refVerplicht,
+                      .klantnr = relatieGegevens.Item2, .naam = GebruikerNaam, .meerdere = meerdere, .statusKopie = statusKopie,
                       .referentie = referentie, .contactNaam = If(contact.Item1, ""), .contactEmail = If(contact.Item2, ""),
                       .nummer = nummer, .soort = soort},
             tx)
@@ -83,23 +83,22 @@ FROM TALTENIX.invoice AS f WHERE f.id = @nummer AND f.type = @soort", _db.Sys, _
         For Each kopieVeld In {"project_address", "memo"}
             ' Text ids copied from the source still point at the source's texts, so each one is
             ' duplicated and relinked. A null or 0 id means there is no text.
-            Dim tekst = Await conn.ExecuteScalarAsync(Of Integer?)(
+            Dim tekstId = Await conn.ExecuteScalarAsync(Of Integer?)(
                 $"SELECT {kopieVeld} FROM TALTENIX.invoice WHERE id = @nummer AND type = @soort",
                 New With {.nummer = nummer, .soort = soort}, tx)
-            If tekst.GetValueOrDefault() > 0 Then
-                Dim memo = Await Teksten.LeesAsync(conn, tx, tekst.Value)
-                Dim tekstNup = Await Teksten.BewaarAsync(conn, tx, 0, memo, gebruiker)
+            If tekstId.GetValueOrDefault() > 0 Then
+                Dim inhoud = Await Teksten.LeesAsync(conn, tx, tekstId.Value)
+                Dim kopieId = Await Teksten.BewaarAsync(conn, tx, 0, inhoud, gebruiker)
                 Await conn.ExecuteAsync(
                     $"UPDATE TALTENIX.invoice SET {kopieVeld} = @kopie WHERE id = @nummer AND type = @soort",
-                    New With {.kopie = tekstNup, .nummer = nummer, .soort = soort},
+                    New With {.kopie = kopieId, .nummer = nummer, .soort = soort},
                     tx)
             End If
         Next
-        Dim factDatum = vandaag
         ' This runs last, with the invoice number, company and today's date.
         Await conn.ExecuteAsync(
             "UPDATE TALTENIX.invoice SET OGM = @ogm WHERE id = @nummer AND type = @soort",
-            New With {.ogm = FactuurRegels.Ogm(bedrijf, nummer, factDatum), .nummer = nummer, .soort = soort}, tx)
+            New With {.ogm = FactuurRegels.Ogm(bedrijf, nummer, vandaag), .nummer = nummer, .soort = soort}, tx)
     End Function
 
     ''' <summary>

@@ -57,7 +57,7 @@ Namespace Documenten
                 k = Await KlantEnProjectAsync(conn, Nothing, boekTabel, bron)
                 ' When type 3 is asked for and the source delivery is flagged as a return, credit
                 ' notes are searched instead. A NULL flag counts as not a return.
-                If boekTabel = "delivery" AndAlso soort = 3 AndAlso Await conn.ExecuteScalarAsync(Of Boolean)("SELECT CAST(ISNULL(fl_returnmentDoc, 0) AS bit) FROM TALTENIX.delivery WHERE id = @bron", New With {.bron = bron}) Then
+                If boekTabel = "delivery" AndAlso soort = OpFactuur AndAlso Await conn.ExecuteScalarAsync(Of Boolean)("SELECT CAST(ISNULL(fl_returnmentDoc, 0) AS bit) FROM TALTENIX.delivery WHERE id = @bron", New With {.bron = bron}) Then
                     soort = OpCreditnota
                 End If
             End Using
@@ -72,11 +72,10 @@ Namespace Documenten
         ''' The table name is put straight into the SQL, so callers pass only fixed table names.
         ''' </summary>
         Friend Shared Async Function KlantEnProjectAsync(conn As SqlConnection, tx As SqlTransaction, tabel As String, nummer As String) As Task(Of (Integer, String))
-            Dim q As ValueTuple(Of Integer, String) = Await conn.QuerySingleOrDefaultAsync(Of (Integer, String))(
+            Return Await conn.QuerySingleOrDefaultAsync(Of (Integer, String))(
                                 $"SELECT ISNULL(relation_id, 0), ISNULL(project_id, N'') FROM TALTENIX.{tabel} WHERE id = @nummer",
                                 New With {.nummer = nummer},
                                 transaction:=tx)
-            Return q
         End Function
 
     End Class

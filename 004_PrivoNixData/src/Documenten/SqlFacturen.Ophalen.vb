@@ -62,31 +62,31 @@ FROM TALTENIX.invoice_line WHERE invoice_id = @nummer AND type = @soort ORDER BY
         Using cnn = Await _db.OpenAsync()
 
             'Uitvoeren en omzetten:
-            Using raderen = Await cnn.QueryMultipleAsync(q, New With {.nummer = nummer, .soort = CType(soort, Integer)})
+            Using lezer = Await cnn.QueryMultipleAsync(q, New With {.nummer = nummer, .soort = CType(soort, Integer)})
                 ' The header set comes first in the batch, so it must be read before the lines.
-                Dim fct As KopRij = (Await raderen.ReadAsync(Of KopRij)()).FirstOrDefault
+                Dim kop As KopRij = (Await lezer.ReadAsync(Of KopRij)()).FirstOrDefault
                 ' No invoice with this number and type: lines, pricing and memo are then not read.
-                If fct Is Nothing Then Return Nothing
+                If kop Is Nothing Then Return Nothing
 
                 ' Postcode netjes formatteren (landcode niet tonen).
-                fct.Postcode = RelatieHulp.PostcodeZonderLand(fct.Postcode, fct.Landcode)
+                kop.Postcode = RelatieHulp.PostcodeZonderLand(kop.Postcode, kop.Landcode)
 
-                With fct
+                With kop
                     ' Lines arrive ordered by seq_nr.
-                    .Lijnen = (Await raderen.ReadAsync(Of DocumentLijn)()).ToList
+                    .Lijnen = (Await lezer.ReadAsync(Of DocumentLijn)()).ToList
 
                     ' prijsbepaling
                     .Prijsbepaling = Await Prijsbepalingen.LeesApartAsync(_db, "invoice", "id = @nummer AND type = @soort", New With {.nummer = nummer, .soort = CInt(soort)})
                 End With
 
                 ' MemoId 0 means no memo, and Memo stays unset.
-                If fct.MemoId <> 0 Then
+                If kop.MemoId <> 0 Then
                     Using cn As SqlConnection = Await _db.OpenAsync()
-                        fct.Memo = Await Teksten.LeesAsync(cn, fct.MemoId)
+                        kop.Memo = Await Teksten.LeesAsync(cn, kop.MemoId)
                     End Using
                 End If
 
-                Return fct
+                Return kop
             End Using
         End Using
     End Function
@@ -125,7 +125,7 @@ WHERE r.id = @relatieId"
             ' Postcode netjes formatteren (landcode niet tonen).
             factuur.Postcode = RelatieHulp.PostcodeZonderLand(factuur.Postcode, factuur.Landcode)
             ' The query does not fill Soort, so it is taken from the argument.
-            factuur.Soort = CType(soort, FactuurSoort)
+            factuur.Soort = soort
             factuur.Datum = Today
             ' A new invoice always starts at 0 discount, overwriting the relation's cash_discount
             ' that the query read.

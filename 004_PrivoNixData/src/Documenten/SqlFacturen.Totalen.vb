@@ -43,10 +43,10 @@ Partial Public Class SqlFacturen
         Return (deeltotaal:=deeltotaal + inhoudingen, totaal:=deeltotaal + inhoudingen + btw)
     End Function
 
-    Public Async Function ProefTotalenAsync(nummer As String, soort As Integer) As Task(Of (deeltotaal As Double, totaal As Double, inhoudingen As Double, ant_no As Double, ogm As String, brandstof As String))
+    Public Async Function ProefTotalenAsync(nummer As String, soort As Integer) As Task(Of (deeltotaal As Double, totaal As Double, bewaardDeeltotaal As Double, bewaardTotaal As Double, ogm As String, bewaardeOgm As String))
         Using conn = Await _db.OpenAsync()
             Using tx = conn.BeginTransaction()
-                Dim fact = Await conn.QuerySingleAsync(Of (deeltotaal As Double, totaal As Double, brandstof As String, bedrijf As Integer, datum As Date, ts_crea As Date?)) _
+                Dim fact = Await conn.QuerySingleAsync(Of (deeltotaal As Double, totaal As Double, ogm As String, bedrijf As Integer, datum As Date, ts_crea As Date?)) _
                 ("SELECT ISNULL(total_price_vat_excl, 0), ISNULL(total_price, 0), ISNULL(OGM, N''), ISNULL(invoice_company, 0), CAST([date] AS date), ts_crea
                          FROM TALTENIX.invoice WHERE id = @nummer AND type = @soort", New With {nummer, soort}, tx)
 
@@ -55,21 +55,21 @@ Partial Public Class SqlFacturen
                 ("SELECT TOP (1) CAST(fl_invoice_roundTo2Decimals AS bit), dt_invoice_roundTo2Decimals FROM TALTENIX.[system]", , tx)
 
                 ' Geen afgerond totaal berekenen voor een bestaande factuur die van voor de afrondingsinstelling dateert
-                Dim r_afgerond As Boolean =
+                Dim afronden As Boolean =
                       rond.ok.GetValueOrDefault AndAlso fact.ts_crea.HasValue _
                   AndAlso (rond.ts_ok Is Nothing OrElse _
                            fact.ts_crea.Value.Date >= rond.ts_ok.Value.Date)
 
                 ' An invoice without a creation timestamp is never rounded. If no rounding date is
                 ' set, every timestamped invoice is rounded.
-                Dim totalen = Await SqlFacturen.TotalenAsync(conn, tx, nummer, soort, r_afgerond)
+                Dim totalen = Await SqlFacturen.TotalenAsync(conn, tx, nummer, soort, afronden)
 
                 ' The rollback keeps trial totals from ever saving anything done in this
                 ' transaction.
                 tx.Rollback()
                 ' The third and fourth values are the totals stored on the invoice, not
                 ' recalculated ones.
-                Return (totalen.deeltotaal, totalen.totaal, fact.deeltotaal, fact.totaal, PrivoNix.Documenten.FactuurRegels.Ogm(fact.bedrijf, nummer, fact.datum), fact.brandstof)
+                Return (totalen.deeltotaal, totalen.totaal, fact.deeltotaal, fact.totaal, PrivoNix.Documenten.FactuurRegels.Ogm(fact.bedrijf, nummer, fact.datum), fact.ogm)
             End Using
         End Using
     End Function

@@ -82,13 +82,13 @@ Partial Class SqlFacturen
 
             Dim nm As Integer = Await conn.ExecuteScalarAsync(Of Integer)($"SELECT COUNT(*) FROM TALTENIX.workdoc_material WHERE {wm}",
                 New With {
-                    .wb = DirectCast(wb, String)
+                    .wb = wb
                 },
                 tx
             )
             Dim nu As Integer = Await conn.ExecuteScalarAsync(Of Integer)($"SELECT COUNT(*) FROM TALTENIX.workdoc_labor WHERE {uw}",
                 New With {
-                    .wb = DirectCast(wb, String)
+                    .wb = wb
                 },
                 tx
             )
