@@ -25,11 +25,11 @@ Namespace Documenten
             Using verb As SqlConnection = Await _db.OpenAsync,
               t = verb.BeginTransaction()
                 ' lees het project
-                Dim heeftProject As (excists As Integer, heeftVoorschot As Boolean) = Await verb.QuerySingleOrDefaultAsync(Of (Integer, Boolean))("SELECT 1, CAST(ISNULL(fl_advance_transfered, 0) AS bit) FROM TALTENIX.project WITH (UPDLOCK) WHERE id = @ProjectId",
+                Dim projectRij As (bestaat As Integer, heeftVoorschot As Boolean) = Await verb.QuerySingleOrDefaultAsync(Of (Integer, Boolean))("SELECT 1, CAST(ISNULL(fl_advance_transfered, 0) AS bit) FROM TALTENIX.project WITH (UPDLOCK) WHERE id = @ProjectId",
                   New With {.ProjectId = plan.ProjectId}, t)
                 ' With no row the default tuple (0, False) comes back. Returning here skips
                 ' Commit, so disposing the transaction rolls it back.
-                If heeftProject.excists = 0 Then
+                If projectRij.bestaat = 0 Then
                     Return $"Project {plan.ProjectId} bestaat niet."
                 End If
 

@@ -48,18 +48,18 @@ Partial Public Class SqlFacturen
         Dim omschrijving As String = If(instelling.orderNummer, $"{If(kop.ref <> "", kop.ref & "/", "")}{order}",
                                                               $"{If(kop.werkVoorbereiding, "Werkvoorbereiding", "Orderbevestiging")} {order} ({kop.datum:d/MM/yyyy})")
         ' Every invoice and invoice_line statement below filters on this type.
-        Dim soort As Integer = 1
-        Dim nAantal As Integer = Await conn.ExecuteScalarAsync(Of Integer) _
+        Dim soort As Integer = FactuurSoort.Factuur
+        Dim aantalBedrijven As Integer = Await conn.ExecuteScalarAsync(Of Integer) _
                                  ($"SELECT COUNT(*) FROM {_db.Sys}code WHERE code = 61",
                                   Nothing, tx)
         ' When code 61 has at most one row, company 0 is used. Otherwise the chosen company is
         ' used, falling back to 1.
-        Dim bedrijf As Integer = If(nAantal <= 1, 0, If(bedrijfGekozen <> 0, bedrijfGekozen, 1))
+        Dim bedrijf As Integer = If(aantalBedrijven <= 1, 0, If(bedrijfGekozen <> 0, bedrijfGekozen, 1))
         Dim factuur As String
         If naarFactuur <> "" Then
             ' Overdracht naar een bestaand document: het bestaande factuur-nummer wordt behouden.
-            Dim kt = Await KlantEnProjectAsync(conn, tx, "order_customer", order)
-            Dim fout = Await OpenDoelFoutAsync(conn, tx, 3, naarFactuur, kt.Item1, kt.Item2)
+            Dim klantProject = Await KlantEnProjectAsync(conn, tx, "order_customer", order)
+            Dim fout = Await OpenDoelFoutAsync(conn, tx, OpFactuur, naarFactuur, klantProject.Item1, klantProject.Item2)
             If fout <> "" Then Return New DocumentResultaat With {.Fout = fout}
             factuur = naarFactuur
             ' The reference line copies the VAT type and code of the existing invoice header.
@@ -84,13 +84,13 @@ VALUES (@nummer, @soort, @seqKop, 0, 0, @tekst, @VatType, @VatCode, GETDATE(), @
                                instelling.klantRef, False, False, gebruiker)
         End If
         ' Enkel de gekozen lijnen doorgegeven naar factuur
-        Dim art = Await GedeeldeKolommenAsync(conn, tx, "invoice_line", "order_line_customer",
+        Dim gedeeldeKolommen = Await GedeeldeKolommenAsync(conn, tx, "invoice_line", "order_line_customer",
             New String() {"invoice_id", "type", "seq_nr", "account", "transfer_type", "transfer_id", "backorder", "stock", "quantity_delivered",
             "ts_crea", "user_crea", "ts_modif", "user_modif"})
         ' Both lists come from the same sequence in the same order, so each column lines up with
         ' its value. The excluded columns are filled explicitly in the INSERT.
-        Dim kolommen As String = String.Join(", ", art.Select(Function(k) $"[{k}]"))
-        Dim waarden As String = String.Join(", ", art.Select(Function(k) $"l.[{k}]"))
+        Dim kolommen As String = String.Join(", ", gedeeldeKolommen.Select(Function(k) $"[{k}]"))
+        Dim waarden As String = String.Join(", ", gedeeldeKolommen.Select(Function(k) $"l.[{k}]"))
         ' Subtracting one lets ROW_NUMBER, which starts at 1, land on the next free number. For
         ' example, if existing lines end at 7, seqStart is 7 and the copied lines get 8, 9 and so
         ' on.

@@ -33,7 +33,7 @@ Partial Public Class SqlFacturen
 
         ' Each attempt opens its own connection and transaction, so a failed attempt leaves
         ' nothing behind.
-        For pogingen = 1 To maxPogingen
+        For poging = 1 To maxPogingen
 
             Using verbinding = Await _db.OpenAsync()
 
@@ -58,7 +58,7 @@ Partial Public Class SqlFacturen
 
                         Return result
 
-                    Catch ex As Exception When Nummering.IsSleutelconflict(ex) AndAlso pogingen < maxPogingen
+                    Catch ex As Exception When Nummering.IsSleutelconflict(ex) AndAlso poging < maxPogingen
                         transactie.Rollback()
                     End Try
 

@@ -78,8 +78,8 @@ ORDER BY ISNULL(f.total_price, 0) - ISNULL(f.total_paid, 0) DESC;")
                 o.Maanden = (Await r.ReadAsync(Of FactuurMaand)()).ToList
                 ' The aging columns are unnamed and map by position: not yet due or no due date,
                 ' 1–30, 31–60, 61–90, over 90 days past due.
-                Dim ob = Await r.ReadSingleAsync(Of (Double, Double, Double, Double, Double))()
-                o.Ouderdom = New List(Of Double) From {ob.Item1, ob.Item2, ob.Item3, ob.Item4, ob.Item5}
+                Dim ouderdom = Await r.ReadSingleAsync(Of (Double, Double, Double, Double, Double))()
+                o.Ouderdom = New List(Of Double) From {ouderdom.Item1, ouderdom.Item2, ouderdom.Item3, ouderdom.Item4, ouderdom.Item5}
                 o.Klanten = (Await r.ReadAsync(Of OpenstaandeKlant)()).ToList
                 o.Grootste = (Await r.ReadAsync(Of FactuurKort)()).ToList
                 Return o

@@ -68,10 +68,10 @@ FROM TALTENIX.project WITH (UPDLOCK) WHERE id = @projectId",
 
             ' Met meer dan één bedrijf (code 61) krijgt de factuur het bedrijf van het project, anders 0
             Dim soortNummer = 1
-            Dim aantalSoorten = Await conn.ExecuteScalarAsync(Of Integer)($"SELECT COUNT(*) FROM {_db.Sys}code WHERE code = 61", transaction:=tx)
+            Dim aantalBedrijven = Await conn.ExecuteScalarAsync(Of Integer)($"SELECT COUNT(*) FROM {_db.Sys}code WHERE code = 61", transaction:=tx)
             ' One or no code 61 rows gives company 0; otherwise the project's company is used, or
             ' 1 when the project has none.
-            Dim bedrijf = If(aantalSoorten <= 1, 0, If(kop.Bedrijf <> 0, kop.Bedrijf, 1))
+            Dim bedrijf = If(aantalBedrijven <= 1, 0, If(kop.Bedrijf <> 0, kop.Bedrijf, 1))
             ' Must come after the company is chosen, because the number is drawn per type and
             ' company.
             Dim nummer = Await VolgendNummerAsync(conn, tx, soortNummer, bedrijf)
@@ -84,13 +84,13 @@ FROM TALTENIX.project WITH (UPDLOCK) WHERE id = @projectId",
             If termijn > 0 Then termijnTekst = Await conn.ExecuteScalarAsync(Of String)($"SELECT LTRIM(RTRIM(descr_l1)) FROM {_db.Sys}code WHERE code = 23 AND value = @termijn", New With {termijn}, tx)
 
             Dim vandaag = Date.Today
-            Dim volgnummerWerfadres = 0
+            Dim werfadresId = 0
             ' Het werfadres wordt als nieuwe tekst gekopieerd, zodat latere wijzigingen deze factuur niet raken
-            If kop.Werfadres > 0 Then volgnummerWerfadres = Await Teksten.BewaarAsync(conn, tx, 0, Await Teksten.LeesAsync(conn, tx, kop.Werfadres), _db.Gebruiker)
+            If kop.Werfadres > 0 Then werfadresId = Await Teksten.BewaarAsync(conn, tx, 0, Await Teksten.LeesAsync(conn, tx, kop.Werfadres), _db.Gebruiker)
 
             ' Naam en e-mail van het contact dat bij de klant aan facturen (document 1) gekoppeld is
             Dim dossier = Await conn.ExecuteScalarAsync(Of String)("SELECT ISNULL(dossier, N'') FROM TALTENIX.project WHERE id = @projectId", New With {projectId}, tx)
-            Dim interneContact = Await conn.QuerySingleOrDefaultAsync(Of (String, String))("
+            Dim contact = Await conn.QuerySingleOrDefaultAsync(Of (String, String))("
 SELECT TOP (1) ISNULL(c.name, N''), COALESCE(NULLIF(c.email, N''), r.email, N'')
 FROM TALTENIX.contact_link AS k
 INNER JOIN TALTENIX.relation_contact AS c ON c.relation_id = k.relation_id AND c.seq_nr = k.seq_nr
@@ -112,15 +112,15 @@ SELECT @nummer, @soort, @bedrijf, 1, 1, 0, 1, ISNULL(NULLIF(r.language, 0), 1), 
     LEFT(@naam, 25), @ogm, GETDATE(), @wie, GETDATE(), @wie
 FROM TALTENIX.relation AS r WHERE r.id = @RelatieId",
         New With {.nummer = nummer, .soort = soortNummer, .bedrijf = bedrijf,
-            .contactNaam = If(interneContact.Item1, ""), .contactEmail = If(interneContact.Item2, ""),
+            .contactNaam = If(contact.Item1, ""), .contactEmail = If(contact.Item2, ""),
             .termijnTekst = termijnTekst, .BtwType = kop.BtwType, .BtwCode = kop.BtwCode, .projectId = projectId,
-            .ProjectNaam = kop.ProjectNaam, .werfadres = volgnummerWerfadres, kop.WerfadresVolgnr, .vandaag = vandaag, .verval = If(termijn > 0, FactuurRegels.Vervaldag(vandaag, termijn), vandaag.AddDays(30)),
+            .ProjectNaam = kop.ProjectNaam, .werfadres = werfadresId, kop.WerfadresVolgnr, .vandaag = vandaag, .verval = If(termijn > 0, FactuurRegels.Vervaldag(vandaag, termijn), vandaag.AddDays(30)),
             .munt = If(kop.Munt = 0, 1, kop.Munt), .dossier = If(dossier, ""), kop.Ref, kop.RefKlant, .naam = If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker),
             .ogm = FactuurRegels.Ogm(bedrijf, nummer, vandaag), .wie = _db.Gebruiker, kop.RelatieId},
         tx)
 
-            Dim faktuur = New Projectfactuur With {.Nummer = nummer, .Soort = soortNummer, .Kop = kop, .Taal = relatieGegevens.Item1, .Datum = vandaag}
-            Return (faktuur, "")
+            Dim factuur = New Projectfactuur With {.Nummer = nummer, .Soort = soortNummer, .Kop = kop, .Taal = relatieGegevens.Item1, .Datum = vandaag}
+            Return (factuur, "")
         End Function
 
 End Class

@@ -96,13 +96,13 @@ Partial Public Class SqlFacturen
                 End If
 
                 ' Stuur door naar projectfactuurlijnen
-                Dim linekeys As List(Of Integer) = Await ProjectfactuurLijnenAsync(db, tx, document, projectId, regels)
+                Dim lijnnummers As List(Of Integer) = Await ProjectfactuurLijnenAsync(db, tx, document, projectId, regels)
 
                 ' Laatste regies updaten met factuurreferentie
                 For Each t In regelindex
                     ' Index is a position in regels, where position 0 is the project line, so
                     ' linekeys is read by that same position to get each row's invoice line id.
-                    Dim lijnId As Integer = linekeys(t.Index)
+                    Dim lijnId As Integer = lijnnummers(t.Index)
                     Select Case t.Rij.Soort
                         Case RegieSoort.Fatso
                             Await db.ExecuteAsync(

@@ -89,7 +89,7 @@ FROM TALTENIX.project_subinvoices WITH (UPDLOCK) WHERE project_id = @projectId A
             ' A blank description falls back to a default text in the invoice language.
             regels.Add(Sogregel(If(lijn.Omschrijving.Trim() = "", Tekst(pf.Taal, "Deelfactuur", "Facture partielle", "Partial invoice", "Teilrechnung"), lijn.Omschrijving.Trim), Rond2(lijn.Bedrag)))
 
-            Dim deb As Boolean = False  ' voorschot afgetrokken?
+            Dim voorschotAfgetrokken As Boolean = False  ' voorschot afgetrokken?
             If pf.Kop.VoorschotAftrekken AndAlso pf.Kop.Voorschot <> 0 Then
                 Dim bedrag = Await cn.ExecuteScalarAsync(Of Double)("SELECT ISNULL(contract_price, 0) FROM TALTENIX.project WHERE id = @projectId", New With {projectId}, trn)
                 ' The current line is excluded so that its amount is counted only once, as
@@ -103,7 +103,7 @@ FROM TALTENIX.project_subinvoices WITH (UPDLOCK) WHERE project_id = @projectId A
                     regels.Add(Sogregel(
                         Tekst(pf.Taal, "Voorschot reeds betaald", "Accompte déjà payé.", "Advance already paid", "Fortschritt bereits bezahlt"),
                         -Rond2(pf.Kop.Voorschot)))
-                    deb = True
+                    voorschotAfgetrokken = True
                 End If
             End If
 
@@ -111,7 +111,7 @@ FROM TALTENIX.project_subinvoices WITH (UPDLOCK) WHERE project_id = @projectId A
             Await ProjectfactuurAfsluitenAsync(cn, trn, pf)
 
             ' The flag is set only when the deduction line was actually added above.
-            If deb Then
+            If voorschotAfgetrokken Then
                 Await cn.ExecuteAsync(
                     "UPDATE TALTENIX.project SET fl_advance_deducted = 1 WHERE id = @projectId",
                 New With {projectId}, trn)
