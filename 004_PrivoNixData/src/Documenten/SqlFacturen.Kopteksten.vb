@@ -32,41 +32,41 @@ Partial Public Class SqlFacturen
 
             ' ISNULL and COALESCE make every string non-null, so the Trim calls below cannot fail.
             ' QuerySingleAsync throws when the work order does not exist.
-            Dim v = Await conn.QuerySingleAsync(Of (Einddatum As Date?, ProjectId As String, ProjectOmschrijving As String, Onderhoudscontract As String,
-                        Adres As Integer, ObnRef As String, UwRef As String, Werkomschrijving As Integer))(
+            Dim gegevens = Await conn.QuerySingleAsync(Of (Einddatum As Date?, ProjectId As String, ProjectOmschrijving As String, Onderhoudscontract As String,
+                        Adres As Integer, OnzeRef As String, UwRef As String, Werkomschrijving As Integer))(
                         "
 SELECT w.date_end, ISNULL(w.project_id, N''), COALESCE(NULLIF(w.project_name, N''), NULLIF(p.descr, N''), p.name, N''),
        ISNULL(CAST(w.maintenance_id AS nvarchar(30)), N''), ISNULL(w.project_address, 0), ISNULL(w.ref, N''), ISNULL(w.ref_cust, N''), ISNULL(w.workdescr, 0)
 FROM TALTENIX.workdoc AS w LEFT JOIN TALTENIX.project AS p ON p.id = w.project_id WHERE w.id = @wb", New With {.wb = wb}, tx)
 
             ' Dates in 1900 or earlier are treated as unset.
-            If o.KopEinddatum AndAlso v.Einddatum.HasValue AndAlso v.Einddatum.Value.Year > 1900 Then
-                kop &= String.Format(" - {0:d/MM/yyyy}", v.Einddatum.Value)
+            If o.KopEinddatum AndAlso gegevens.Einddatum.HasValue AndAlso gegevens.Einddatum.Value.Year > 1900 Then
+                kop &= String.Format(" - {0:d/MM/yyyy}", gegevens.Einddatum.Value)
             End If
 
             Dim delen As New List(Of String) From {kop}
-            If o.KopProject AndAlso (v.ProjectId.Trim() <> "" OrElse v.ProjectOmschrijving.Trim() <> "") Then
-                delen.Add(String.Format("{0} {1} {2}", If(frans, "Projet", "Project"), v.ProjectId.Trim(), v.ProjectOmschrijving.Trim()).TrimEnd)
+            If o.KopProject AndAlso (gegevens.ProjectId.Trim() <> "" OrElse gegevens.ProjectOmschrijving.Trim() <> "") Then
+                delen.Add(String.Format("{0} {1} {2}", If(frans, "Projet", "Project"), gegevens.ProjectId.Trim(), gegevens.ProjectOmschrijving.Trim()).TrimEnd)
             End If
             ' The contract id arrives as text; "0" means no contract.
-            If o.KopOnderhoudscontract AndAlso v.Onderhoudscontract.Trim <> "" AndAlso v.Onderhoudscontract.Trim <> "0" Then
-                delen.Add(String.Format("{0} {1}", If(frans, "Contrat d'entretien", "Onderhoudscontract"), v.Onderhoudscontract.Trim()))
+            If o.KopOnderhoudscontract AndAlso gegevens.Onderhoudscontract.Trim <> "" AndAlso gegevens.Onderhoudscontract.Trim <> "0" Then
+                delen.Add(String.Format("{0} {1}", If(frans, "Contrat d'entretien", "Onderhoudscontract"), gegevens.Onderhoudscontract.Trim()))
             End If
 
-            If o.KopProjectadres AndAlso v.Adres <> 0 Then
-                Dim w = If(Await Teksten.LeesAsync(conn, tx, v.Adres), "").Trim()
+            If o.KopProjectadres AndAlso gegevens.Adres <> 0 Then
+                Dim werfadres = If(Await Teksten.LeesAsync(conn, tx, gegevens.Adres), "").Trim()
                 ' CrLf is replaced before the lone Lf, so each line break becomes exactly one ", "
                 ' and the address stays on a single header line.
-                If w <> "" Then delen.Add(String.Format("{0} {1}", If(frans, "Adresse du chantier", "Werfadres"), w.Replace(vbCrLf, ", ").Replace(vbLf, ", ")))
+                If werfadres <> "" Then delen.Add(String.Format("{0} {1}", If(frans, "Adresse du chantier", "Werfadres"), werfadres.Replace(vbCrLf, ", ").Replace(vbLf, ", ")))
             End If
 
-            If o.KopOnzeReferentie AndAlso v.ObnRef.Trim <> "" Then delen.Add(String.Format("{0} {1}", If(frans, "Notre référence", "Onze referentie"), v.ObnRef.Trim()))
-            If o.KopUwReferentie AndAlso v.UwRef.Trim <> "" Then delen.Add(String.Format("{0} {1}", If(frans, "Votre référence", "Uw referentie"), v.UwRef.Trim()))
+            If o.KopOnzeReferentie AndAlso gegevens.OnzeRef.Trim <> "" Then delen.Add(String.Format("{0} {1}", If(frans, "Notre référence", "Onze referentie"), gegevens.OnzeRef.Trim()))
+            If o.KopUwReferentie AndAlso gegevens.UwRef.Trim <> "" Then delen.Add(String.Format("{0} {1}", If(frans, "Votre référence", "Uw referentie"), gegevens.UwRef.Trim()))
 
             If Not String.IsNullOrWhiteSpace(o.KopEigenTekst) Then delen.Add(o.KopEigenTekst.Trim())
 
-            If o.KopWerkomschrijving AndAlso v.Werkomschrijving <> 0 Then
-                Dim tekst = If(Await Teksten.LeesAsync(conn, tx, v.Werkomschrijving), "").Trim()
+            If o.KopWerkomschrijving AndAlso gegevens.Werkomschrijving <> 0 Then
+                Dim tekst = If(Await Teksten.LeesAsync(conn, tx, gegevens.Werkomschrijving), "").Trim()
                 If tekst <> "" Then delen.Add(tekst)
             End If
 

@@ -52,14 +52,14 @@ FROM TALTENIX.project WHERE id = @projectId", New With {.projectId = projectId},
                                          ("SELECT ISNULL(BTotalNowRev, 0), ISNULL(BTotalNowNoRev, 0), ISNULL(MTotalNowRev, 0), ISNULL(MTotalNowNoRev, 0), ISNULL(ETotalNow, 0)
                          FROM TALTENIX.state_project WHERE project_id = @projectId AND state_id = @nr",
                                              New With {.projectId = projectId, .nr = nr}, trans)
-                Dim hzn = Await conn.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(revision_formule, 0) FROM TALTENIX.project WHERE id = @projectId", New With {.projectId = projectId}, trans)
-                Dim hznTabel As String = Herzieningstabel(hzn)
+                Dim formule = Await conn.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(revision_formule, 0) FROM TALTENIX.project WHERE id = @projectId", New With {.projectId = projectId}, trans)
+                Dim tabel As String = Herzieningstabel(formule)
                 Dim herzieningBedragen As (B As Double, M As Double) = (0.0R, 0.0R)
                 ' An empty table name means the project has no revision formula, so the revision
                 ' stays 0. A formula without a row for this statement also yields (0, 0).
-                If hznTabel <> "" Then
+                If tabel <> "" Then
                     herzieningBedragen = Await conn.QuerySingleOrDefaultAsync(Of (B As Double, M As Double)) _
-                                         ($"SELECT ISNULL(HBedragB, 0), ISNULL(HBedragM, 0) FROM TALTENIX.{hznTabel} WHERE project_id = @projectId AND state_id = @nr",
+                                         ($"SELECT ISNULL(HBedragB, 0), ISNULL(HBedragM, 0) FROM TALTENIX.{tabel} WHERE project_id = @projectId AND state_id = @nr",
                                           New With {.projectId = projectId, .nr = nr}, trans)
                 End If
 
@@ -67,16 +67,15 @@ FROM TALTENIX.project WHERE id = @projectId", New With {.projectId = projectId},
                 Dim reductie = Await conn.QuerySingleOrDefaultAsync(Of (B_Reduction As Double, M_Reduction As Double, E_Reduction As Double)) _
                                ("SELECT ISNULL(b_reduction, 0), ISNULL(m_reduction, 0), ISNULL(e_reduction, 0) FROM TALTENIX.state WHERE project_id = @projectId",
                                 New With {.projectId = projectId}, trans)
-                Dim reducties = reductie
                 ' The reduction is a percentage. Example: 1000 revisable + 50 revision + 200
                 ' non-revisable at 10% gives 1250 × 0.9 = 1125. A reduction of 0 keeps the full
                 ' amount.
-                Dim netB = Rond2((vorderingsbedragen.B_Rev + herzieningBedragen.B + vorderingsbedragen.B_Geen_Rev) * (1 - (reducties.B_Reduction / 100)))
-                Dim netM = Rond2((vorderingsbedragen.M_Rev + herzieningBedragen.M + vorderingsbedragen.M_Geen_Rev) * (1 - (reducties.M_Reduction / 100)))
-                Dim netE = Rond2(vorderingsbedragen.E_Nu * (1 - (reducties.E_Reduction / 100)))
+                Dim netB = Rond2((vorderingsbedragen.B_Rev + herzieningBedragen.B + vorderingsbedragen.B_Geen_Rev) * (1 - (reductie.B_Reduction / 100)))
+                Dim netM = Rond2((vorderingsbedragen.M_Rev + herzieningBedragen.M + vorderingsbedragen.M_Geen_Rev) * (1 - (reductie.M_Reduction / 100)))
+                Dim netE = Rond2(vorderingsbedragen.E_Nu * (1 - (reductie.E_Reduction / 100)))
 
                 ' Factuurkop opbouwen en bewaren
-                Dim soort As Integer = 1
+                Dim soort As Integer = PrivoNix.Documenten.FactuurSoort.Factuur
                 Dim aantal = Await conn.ExecuteScalarAsync(Of Integer)(String.Format("SELECT COUNT(*) FROM {0}code WHERE code = 61", _db.Sys), transaction:=trans)
                 ' With at most one entry under code 61, the company is 0. Otherwise the project's
                 ' company is used, falling back to 1.
@@ -126,7 +125,7 @@ FROM TALTENIX.relation AS r WHERE r.id = @RelatieId",
                 If kopRijen = 0 Then : Return New PrivoNix.Documenten.DocumentResultaat With {.Fout = "De klant van het project bestaat niet: vul die eerst in bij het project."} : End If
 
                 ' Te factureren werken van de vordering
-                Dim stap = Await conn.QuerySingleOrDefaultAsync(Of (Rekening As String, Factureren As Boolean, Prijstype As Integer, Fase As Integer, Validatie As Integer)) _
+                Dim standaardwaarden = Await conn.QuerySingleOrDefaultAsync(Of (Rekening As String, Factureren As Boolean, Prijstype As Integer, Fase As Integer, Validatie As Integer)) _
                            ("SELECT TOP (1) ISNULL(account, N''), CAST(ISNULL(invoice, 0) AS bit), ISNULL(pricetype, 0), ISNULL(project_stage, 0), ISNULL(validationtype, 0)
                          FROM TALTENIX.followup_cost_standardvalues WHERE project_id = @projectId",
                             New With {.projectId = projectId}, trans)
@@ -143,7 +142,7 @@ FROM TALTENIX.relation AS r WHERE r.id = @RelatieId",
                 ' Only when the project has an advance that was transferred and not yet deducted;
                 ' VoorschotAftrekken already folds in those three flags.
                 If kop.VoorschotAftrekken AndAlso kop.Voorschot <> 0 Then
-                    Dim totEst = Await conn.ExecuteScalarAsync(Of Double)("SELECT ISNULL(SUM(total_price_estimate), 0) FROM TALTENIX.state_estimate WHERE project_id = @projectId", New With {.projectId = projectId}, trans)
+                    Dim offertesTotaal = Await conn.ExecuteScalarAsync(Of Double)("SELECT ISNULL(SUM(total_price_estimate), 0) FROM TALTENIX.state_estimate WHERE project_id = @projectId", New With {.projectId = projectId}, trans)
                     Dim vorigeFacturen = Await conn.ExecuteScalarAsync(Of Double)("
 SELECT ISNULL(SUM(ISNULL(BTotalNowRev, 0) + ISNULL(BTotalNowNoRev, 0) + ISNULL(MTotalNowRev, 0) + ISNULL(MTotalNowNoRev, 0) + ISNULL(ETotalNow, 0)), 0)
 FROM TALTENIX.state_project WHERE project_id = @projectId AND state_id < @nr", New With {.projectId = projectId, .nr = nr}, trans)
@@ -152,21 +151,21 @@ FROM TALTENIX.state_project WHERE project_id = @projectId AND state_id < @nr", N
                     ' earlier statements 65000 leaves 5000; with an advance of 10000 the line is
                     ' added. Earlier statements count their gross amounts, this one its net
                     ' amounts.
-                    If totEst - (netB + netM + netE) - vorigeFacturen < kop.Voorschot Then
+                    If offertesTotaal - (netB + netM + netE) - vorigeFacturen < kop.Voorschot Then
                         regels.Add((Tekst(taal, "Voorschot reeds betaald", "Accompte déjà payé.", "Advance already paid", "Fortschritt bereits bezahlt"), 1.0R, "sog", -kop.Voorschot))
                         voorschotOpgetrokken = True
                     End If
                 End If
                 ' Line numbers follow the list order, starting at 1.
                 Dim seq = 1
-                For Each rgl In regels
+                For Each regel In regels
                     Await conn.ExecuteAsync("
 INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, art_id, art_type, call_id, descr, quantity, unit, unit_price, costprice, catalog_price, discount,
     vat_code, vat_type, account, invoice, price_type, project_stage, validation_type, transfer_id, transfer_type, ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@nummer, @soort, @seq, 0, 0, N'', @Omschrijving, @Aantal, @Eenheid, @Prijs, 0, 0, 0,
     @BtwCode, @BtwType, NULLIF(@Rekening, N''), @Factureren, @Prijstype, @Fase, @Validatie, N'', 0, GETDATE(), @wie, GETDATE(), @wie)",
-                                           New With {.nummer = nummer, .soort = soort, .seq = seq, .Omschrijving = rgl.Omschrijving, .Aantal = rgl.Aantal, .Eenheid = rgl.Eenheid, .Prijs = rgl.Prijs,
-                                                     .BtwCode = kop.BtwCode, .BtwType = kop.BtwType, .Rekening = stap.Rekening, .Factureren = stap.Factureren, .Prijstype = stap.Prijstype, .Fase = stap.Fase, .Validatie = stap.Validatie, .wie = _db.Gebruiker}, trans)
+                                           New With {.nummer = nummer, .soort = soort, .seq = seq, .Omschrijving = regel.Omschrijving, .Aantal = regel.Aantal, .Eenheid = regel.Eenheid, .Prijs = regel.Prijs,
+                                                     .BtwCode = kop.BtwCode, .BtwType = kop.BtwType, .Rekening = standaardwaarden.Rekening, .Factureren = standaardwaarden.Factureren, .Prijstype = standaardwaarden.Prijstype, .Fase = standaardwaarden.Fase, .Validatie = standaardwaarden.Validatie, .wie = _db.Gebruiker}, trans)
                     seq += 1
                 Next
 

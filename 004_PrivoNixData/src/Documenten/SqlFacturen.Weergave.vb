@@ -29,7 +29,7 @@ Namespace Documenten
         ''' <summary>Wijzigt de BTW-tarieven van de lijnen van een factuur en herberekent de totaalbedragen op de factuurkop.</summary>
         Public Async Function BtwOvernemenAsync(nummer$, soort As FactuurSoort, lijnen As IEnumerable(Of BtwAfwijking)) As Task(Of String) Implements IFacturen.BtwOvernemenAsync
 
-            Dim stype% = CInt(soort)
+            Dim soortNr% = CInt(soort)
             Dim gewijzigd = lijnen.ToList()
             ' An empty string means success. Without changes, no connection is opened.
             If gewijzigd.Count = 0 Then Return ""
@@ -41,7 +41,7 @@ Namespace Documenten
                     Dim status = Await verb.QuerySingleOrDefaultAsync(Of (Doorgeboekt As Boolean, PeppolVerzonden As Boolean, TsCrea As Date?)) _
                         ($"
 SELECT CAST(ISNULL(fl_booked_in_cubic, 0) AS bit), CAST(CASE WHEN ISNULL(fl_sent_to_peppol, 0) <> 0 OR ISNULL(peppol_status, N'') <> N'' THEN 1 ELSE 0 END AS bit), ts_crea
-FROM TALTENIX.invoice WITH (UPDLOCK) WHERE id = @nummer AND type = @s", New With {nummer, .s = stype}, trx)
+FROM TALTENIX.invoice WITH (UPDLOCK) WHERE id = @nummer AND type = @s", New With {nummer, .s = soortNr}, trx)
                     ' Returning here disposes the transaction without a commit, so nothing is
                     ' written. The UPDLOCK holds the invoice row until the commit, so its status
                     ' cannot change between this check and the updates.
@@ -56,7 +56,7 @@ FROM TALTENIX.invoice WITH (UPDLOCK) WHERE id = @nummer AND type = @s", New With
 UPDATE TALTENIX.invoice_line SET vat_type = @t, vat_code = @c, ts_modif = GETDATE(), user_modif = @gebruiker
 WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq AND ISNULL(vat_type, 0) = @oudT AND ISNULL(vat_code, 0) = @oudC",
                             New With {.t = wijziging.VoorstelType, .c = wijziging.VoorstelCode,
-                                      .gebruiker = _db.Gebruiker, nummer, .s = stype, .seq = wijziging.Volgnr, .oudT = wijziging.HuidigType, .oudC = wijziging.HuidigCode}, trx)
+                                      .gebruiker = _db.Gebruiker, nummer, .s = soortNr, .seq = wijziging.Volgnr, .oudT = wijziging.HuidigType, .oudC = wijziging.HuidigCode}, trx)
                     Next
 
                     ' Haal de instellingen op voor het afronden van BTW-bedragen op de factuurkoppen
@@ -69,11 +69,11 @@ WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq AND ISNULL(vat_type, 
                                           (Not afronding.VanafDatum.HasValue OrElse status.TsCrea.Value.Date >= afronding.VanafDatum.Value.Date)
 
                     ' Haal het totaalbedrag op en schrijf dit naar de factuurkop
-                    Dim totalen = Await TotalenAsync(verb, trx, nummer, stype, gebruikAfgerond)
+                    Dim totalen = Await TotalenAsync(verb, trx, nummer, soortNr, gebruikAfgerond)
                     ' The totals are read inside the same transaction, so they already reflect the
                     ' new line rates.
                     Await verb.ExecuteAsync("UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl, ts_modif = GETDATE(), user_modif = @gebruiker WHERE id = @nummer AND type = @s",
-                        New With {.Excl = totalen.Item1, .Incl = totalen.Item2, .gebruiker = _db.Gebruiker, nummer, .s = stype}, trx)
+                        New With {.Excl = totalen.Item1, .Incl = totalen.Item2, .gebruiker = _db.Gebruiker, nummer, .s = soortNr}, trx)
 
                     ' The commit is only reached once both status checks have passed.
                     trx.Commit()
@@ -93,7 +93,7 @@ WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq AND ISNULL(vat_type, 
             Implements IFacturen.WerkbonnenDoorboekenAsync
 
             ' Bevraag eerst de nodige informatie voor het doorboeken via SQL
-            Dim pdfData As New Dictionary(Of (Integer, Integer), String)
+            Dim doelen As New Dictionary(Of (Integer, Integer), String)
             ' A null or blank number means no existing invoice is given. Surrounding spaces are
             ' ignored.
             Dim bestaand$ = bestaandeFactuur
@@ -106,7 +106,7 @@ WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq AND ISNULL(vat_type, 
                     ' Only the first work order supplies the customer and project used to validate
                     ' the target invoice.
                     Dim klantEnProject = Await KlantEnProjectAsync(verb, Nothing, "workdoc", eersteBon)
-                    Dim doelFout = Await OpenDoelFoutAsync(verb, Nothing, 3, bestaand, klantEnProject.Item1, klantEnProject.Item2)
+                    Dim doelFout = Await OpenDoelFoutAsync(verb, Nothing, OpFactuur, bestaand, klantEnProject.Item1, klantEnProject.Item2)
                     ' Any message refuses the whole booking. It is reported against the first work
                     ' order, and nothing is booked.
                     If doelFout <> "" Then
@@ -115,12 +115,12 @@ WHERE invoice_id = @nummer AND type = @s AND seq_nr = @seq AND ISNULL(vat_type, 
                         Return resultaat
                     End If
                     ' The existing invoice number is passed on under the key (customer, 1).
-                    pdfData((klantEnProject.Item1, 1)) = bestaand
+                    doelen((klantEnProject.Item1, 1)) = bestaand
                 End Using
             End If
 
             ' Missing options fall back to the defaults.
-            Return Await DoorboekenNaarAsync(werkbonnen, facturatiebedrijf, If(opties, New WerkbonFactuurOpties()), NaarFactuur, pdfData)
+            Return Await DoorboekenNaarAsync(werkbonnen, facturatiebedrijf, If(opties, New WerkbonFactuurOpties()), NaarFactuur, doelen)
 
         End Function
 

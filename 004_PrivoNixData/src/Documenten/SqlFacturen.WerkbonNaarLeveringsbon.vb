@@ -31,24 +31,24 @@ Partial Public Class SqlFacturen
 
         If Not String.IsNullOrWhiteSpace(bestaandeBon) Then
             Using db = Await _db.OpenAsync()
-                Dim klant = Await KlantEnProjectAsync(db, Nothing, "workdoc", werkbon)
+                Dim klantEnProject = Await KlantEnProjectAsync(db, Nothing, "workdoc", werkbon)
                 ' Checked before booking starts. On a mismatch nothing is booked.
-                Dim openDoel = Await OpenDoelFoutAsync(db, Nothing, 2, bestaandeBon, klant.Item1, klant.Item2)
-                If openDoel <> "" Then Return New DocumentResultaat With {.Fout = openDoel}
+                Dim doelFout = Await OpenDoelFoutAsync(db, Nothing, 2, bestaandeBon, klantEnProject.Item1, klantEnProject.Item2)
+                If doelFout <> "" Then Return New DocumentResultaat With {.Fout = doelFout}
 
                 ' Preseeding this key makes the booking fill the existing bon instead of creating
                 ' a new one.
-                doel((klant.Item1, 1)) = bestaandeBon
+                doel((klantEnProject.Item1, 1)) = bestaandeBon
             End Using
         End If
 
         ' Doorboeken naar leveringsbon
-        Dim db_result = Await DoorboekenNaarAsync({werkbon}, 0, If(opties, New WerkbonFactuurOpties), NaarLeveringsbon, doel)
+        Dim doorgeboekt = Await DoorboekenNaarAsync({werkbon}, 0, If(opties, New WerkbonFactuurOpties), NaarLeveringsbon, doel)
 
         ' Resultaat
-        Return If(db_result.Facturen.Count = 0,
-                  New DocumentResultaat With {.Fout = If(db_result.Overgeslagen.FirstOrDefault.Item2, "niet gelukt")},
-                  New DocumentResultaat With {.Nummer = db_result.Facturen(0).Item1})
+        Return If(doorgeboekt.Facturen.Count = 0,
+                  New DocumentResultaat With {.Fout = If(doorgeboekt.Overgeslagen.FirstOrDefault.Item2, "niet gelukt")},
+                  New DocumentResultaat With {.Nummer = doorgeboekt.Facturen(0).Item1})
     End Function
 
     ''' <summary>
@@ -70,7 +70,7 @@ Partial Public Class SqlFacturen
         Dim doelen = If(start, New Dictionary(Of (Integer, Integer), String)())
 
         For Each werkbon In lijst
-            For pogingen = 1 To 5
+            For poging = 1 To 5
                 Using db = Await _db.OpenAsync()
                     Using tr = db.BeginTransaction()
                         Try
@@ -92,7 +92,7 @@ Partial Public Class SqlFacturen
                             ' Leaves the retry loop after a commit or a skip, so a werkbon with a
                             ' reason to skip is never retried.
                             Exit For
-                        Catch ex As Exception When Nummering.IsSleutelconflict(ex) AndAlso pogingen < 5
+                        Catch ex As Exception When Nummering.IsSleutelconflict(ex) AndAlso poging < 5
                             tr.Rollback()
                         End Try
                     End Using
