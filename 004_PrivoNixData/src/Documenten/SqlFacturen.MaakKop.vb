@@ -37,7 +37,7 @@ FROM TALTENIX.{2} AS d WHERE d.id = @bon",
             New With {.relatie = relatie}, tx)
         Dim vandaag = DateTime.Today
         Dim termijnTekst As String = Nothing
-        ' A term of 0 leaves referentieTxt Nothing, so the update keeps the payment_term copied
+        ' A term of 0 leaves termijnTekst Nothing, so the update keeps the payment_term copied
         ' from the source.
         If relatieGegevens.Item1 > 0 Then termijnTekst = Await conn.ExecuteScalarAsync(Of String)(
             $"SELECT LTRIM(RTRIM(descr_l1)) FROM {_db.Sys}code WHERE code = 23 AND value = @t",

@@ -101,7 +101,7 @@ Partial Public Class SqlFacturen
                 ' Laatste regies updaten met factuurreferentie
                 For Each t In regelindex
                     ' Index is a position in regels, where position 0 is the project line, so
-                    ' linekeys is read by that same position to get each row's invoice line id.
+                    ' lijnnummers is read by that same position to get each row's invoice line id.
                     Dim lijnId As Integer = lijnnummers(t.Index)
                     Select Case t.Rij.Soort
                         Case RegieSoort.Fatso
