@@ -123,10 +123,10 @@ Partial Public Class SqlFacturen
             ' credit note series (soort 2) or the invoice series, per billing company.
             If f.GekozenNummer <> "" Then
                 If Not Await Documentnummers.IsAdministratorAsync(_db, conn, tx) Then
-                    Return Fout(f, $"Enkel een administrator kan zelf een {If(soort = 2, "creditnota", "factuur")}nummer kiezen. " &
+                    Return Fout(f, $"Enkel een administrator kan zelf een {If(soort = FactuurSoort.Creditnota, "creditnota", "factuur")}nummer kiezen. " &
                         $"Bewaar zonder gekozen nummer: dan krijgt ze het volgende.")
                 End If
-                Dim controle = Await Documentnummers.ControleerAsync(_db, conn, tx, If(soort = 2, Nummerreeks.CreditnotaVerkoop, Nummerreeks.FactuurVerkoop),
+                Dim controle = Await Documentnummers.ControleerAsync(_db, conn, tx, If(soort = FactuurSoort.Creditnota, Nummerreeks.CreditnotaVerkoop, Nummerreeks.FactuurVerkoop),
                     f.GekozenNummer, facturatiebedrijf)
                 If controle.Fout <> "" Then Return Fout(f, controle.Fout)
                 nummer = controle.Nummer

@@ -59,7 +59,7 @@ Partial Public Class SqlFacturen
         ' for it.
         If naarFactuur <> "" Then
             Dim klantProject = Await KlantEnProjectAsync(conn, tx, "delivery", bon)
-            Dim fout = Await OpenDoelFoutAsync(conn, tx, If(soort = 2, OpCreditnota, OpFactuur), naarFactuur, klantProject.Item1, klantProject.Item2)
+            Dim fout = Await OpenDoelFoutAsync(conn, tx, If(soort = FactuurSoort.Creditnota, OpCreditnota, OpFactuur), naarFactuur, klantProject.Item1, klantProject.Item2)
             If fout <> "" Then Return ("", (0, 0), fout)
             doel = naarFactuur : doelOntbreekt = False
         End If

@@ -13,7 +13,7 @@ Namespace Documenten
         Public Async Function OpenDoelenAsync(soort As Integer, relatieId As Integer, projectId As String) As Task(Of List(Of PrivoNix.Documenten.Doeldocument)) Implements PrivoNix.Documenten.IFacturen.OpenDoelenAsync
             Using conn = Await _db.OpenAsync(CancellationToken.None)
                 ' Newest first; the id breaks ties between documents of the same date.
-                Dim order = If(soort = 2, " ORDER BY d.[date] DESC, d.id DESC", " ORDER BY f.[date] DESC, f.id DESC")
+                Dim order = If(soort = PrivoNix.Documenten.Doorboekspoor.Leveringsbon, " ORDER BY d.[date] DESC, d.id DESC", " ORDER BY f.[date] DESC, f.id DESC")
                 Return (Await conn.QueryAsync(Of PrivoNix.Documenten.Doeldocument)(DoelSql(soort) & order, DoelParameters(soort, relatieId, projectId))).ToList
             End Using
         End Function
@@ -23,7 +23,7 @@ Namespace Documenten
         ''' gegevende parameters; maak foutboodschap. Geef "" indien ok.
         ''' </summary>
         Friend Shared Async Function OpenDoelFoutAsync(conn As SqlConnection, tx As SqlTransaction, soort As Integer, nummer As String, relatieId As Integer, projectId As String) As Task(Of String)
-            Dim alias_ = If(soort = 2, "d", "f")
+            Dim alias_ = If(soort = PrivoNix.Documenten.Doorboekspoor.Leveringsbon, "d", "f")
 
             ' Removing TOP (50) lets the count see every matching row, not just the first 50. The
             ' id filter is added to the same query as the list, so a target counts as open exactly
@@ -33,11 +33,11 @@ Namespace Documenten
                                                               transaction:=tx)
             If n > 0 Then Return ""
 
-            Dim tabel = If(soort = 2, "leveringsbon", If(soort = OpCreditnota, "creditnota", "factuur"))
+            Dim tabel = If(soort = PrivoNix.Documenten.Doorboekspoor.Leveringsbon, "leveringsbon", If(soort = OpCreditnota, "creditnota", "factuur"))
             ' A second lookup without the open conditions tells a missing document apart from one
             ' that is no longer open. Invoices and credit notes share one table: type 2 is a
             ' credit note, 1 an invoice.
-            n = Await conn.ExecuteScalarAsync(Of Integer)(If(soort = 2, "SELECT COUNT(*) FROM TALTENIX.delivery WHERE id = @nummer", "SELECT COUNT(*) FROM TALTENIX.invoice WHERE id = @nummer AND type = @type"),
+            n = Await conn.ExecuteScalarAsync(Of Integer)(If(soort = PrivoNix.Documenten.Doorboekspoor.Leveringsbon, "SELECT COUNT(*) FROM TALTENIX.delivery WHERE id = @nummer", "SELECT COUNT(*) FROM TALTENIX.invoice WHERE id = @nummer AND type = @type"),
                                                           New With {.nummer = nummer,
                                                                     .type = If(soort = OpCreditnota, 2, 1)},
                                                           transaction:=tx)
@@ -50,7 +50,7 @@ Namespace Documenten
         ''' Doe dit op basis van relatie en project, op basis van het gegevende leveringsdocument of rechtstreeks van een order of werkdokument.
         ''' </summary>
         Public Async Function OpenDoelenVoorAsync(soort As Integer, bronSoort As Integer, bron As String) As Task(Of List(Of PrivoNix.Documenten.Doeldocument)) Implements PrivoNix.Documenten.IFacturen.OpenDoelenVoorAsync
-            Dim boekTabel = If(bronSoort = 2, "delivery", If(bronSoort = 9, "workdoc", "order_customer"))
+            Dim boekTabel = If(bronSoort = PrivoNix.Documenten.Doorboekspoor.Leveringsbon, "delivery", If(bronSoort = PrivoNix.Documenten.Doorboekspoor.Werkbon, "workdoc", "order_customer"))
 
             Dim k As (Integer, String)
             Using conn = Await _db.OpenAsync(CancellationToken.None)

@@ -78,7 +78,7 @@ Partial Public Class SqlFacturen
         Dim nrs As List(Of Integer) = volgnummers.ToList
         ' Only naar = 1 targets customer orders; any other value targets delivery notes. Only
         ' these two literals reach the SQL.
-        Dim bron As String = If(naar = 1, "order_customer", "delivery")
+        Dim bron As String = If(naar = DOC.Doorboekspoor.Order, "order_customer", "delivery")
 
         Using conn = Await _db.OpenAsync
             Using tx = conn.BeginTransaction
@@ -104,7 +104,7 @@ FROM TALTENIX.{bron} AS d JOIN TALTENIX.invoice AS f ON f.id = @nummer AND f.typ
                 New With {nummer, .soort = CInt(soort), document},
                 tx)
                 ' A delivery note made from an invoice is invoiced already: its lines are carried over to that invoice.
-                If naar <> 1 Then Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET transfer_type = 3, transfer_id = @nummer WHERE invoice_id = @document; UPDATE TALTENIX.delivery SET fl_transfered = 1 WHERE id = @document", New With {nummer, document}, tx)
+                If naar <> DOC.Doorboekspoor.Order Then Await conn.ExecuteAsync("UPDATE TALTENIX.delivery_line SET transfer_type = 3, transfer_id = @nummer WHERE invoice_id = @document; UPDATE TALTENIX.delivery SET fl_transfered = 1 WHERE id = @document", New With {nummer, document}, tx)
 
                 tx.Commit()
             End Using

@@ -105,7 +105,7 @@ Partial Class SqlFacturen
                         CAST(ISNULL(fl_invoice_roundTo2Decimals, 0) AS bit), dt_invoice_roundTo2Decimals,
                         CAST(ISNULL(fl_delivery_roundTo2Decimals, 0) AS bit), dt_delivery_roundTo2Decimals
                  FROM TALTENIX.[system]", Nothing, tx)
-            Dim frans As Boolean = (bon.Item6 = 2)
+            Dim frans As Boolean = (bon.Item6 = Documenttaal.Frans)
             Dim bestaandNummer As String = Nothing
             Dim bestaandeKop As Boolean = doelen.TryGetValue(doel, bestaandNummer)
             Dim memoBron As String = $"{If(frans, "Bon de travail", "Werkbon")} {wb} ({bon.Item4:d/MM/yyyy})"
@@ -326,7 +326,7 @@ WHERE l.workdoc_id = @wb AND ISNULL(l.transfer_type, 0) {d.NogNiet}{d.MateriaalE
                 Await voegKopLijnToe(kopTekst & If(frans, " : travail", " : werk"))
 
                 ' Language 1 gets "Uur"; every other language gets "Heure".
-                Dim eenheidUren As String = If(bon.Item6 = 1, "Uur", "Heure")
+                Dim eenheidUren As String = If(bon.Item6 = Documenttaal.Nederlands, "Uur", "Heure")
 
                 Dim urenlijnen As List(Of UrenLijn) = Enumerable.ToList(Await conn.QueryAsync(Of UrenLijn)($"
 SELECT l.seq_nr AS Volgnr, CAST(l.[date] AS date) AS Datum, ISNULL(l.hours, 0) AS Uren, ISNULL(l.salesprice, 0) AS Prijs,
@@ -347,7 +347,7 @@ ORDER BY l.seq_nr",
 ))
 
                 ' Language 1 is Dutch, language 2 is French and any other language is English.
-                Dim omschrVerplaatsing As String = If(bon.Item6 = 1, "Vervoerskosten", If(frans, "Frais de Déplacement", "Transport Cost"))
+                Dim omschrVerplaatsing As String = If(bon.Item6 = Documenttaal.Nederlands, "Vervoerskosten", If(frans, "Frais de Déplacement", "Transport Cost"))
                 Dim verplaatsingTotaal As Double = 0
                 Dim verplaatsingLijn As UrenLijn = Nothing
 
@@ -542,7 +542,7 @@ VALUES ({lijnWaarden}, @nr, @artId, 0, @omschrijving, 1, @eenheid, @prijs, @prij
                                                            isFactuur As Boolean, lijnWaarden As String, seq As Integer, eenheid As String,
                                                            gebruiker As String) As Task
             Await conn.ExecuteAsync($"UPDATE TALTENIX.{tabel} SET transfer_type = @naar, transfer_id = @nummer, ts_modif = GETDATE(), user_modif = @gebruiker WHERE {waar}",
-                New With {wb, .naar = If(isFactuur, 3, 2), nummer, gebruiker}, tx)
+                New With {wb, .naar = If(isFactuur, Doorboekspoor.Factuur, Doorboekspoor.Leveringsbon), nummer, gebruiker}, tx)
         End Function
 
 End Class

@@ -33,7 +33,7 @@ Partial Public Class SqlFacturen
             Using db = Await _db.OpenAsync()
                 Dim klantEnProject = Await KlantEnProjectAsync(db, Nothing, "workdoc", werkbon)
                 ' Checked before booking starts. On a mismatch nothing is booked.
-                Dim doelFout = Await OpenDoelFoutAsync(db, Nothing, 2, bestaandeBon, klantEnProject.Item1, klantEnProject.Item2)
+                Dim doelFout = Await OpenDoelFoutAsync(db, Nothing, Doorboekspoor.Leveringsbon, bestaandeBon, klantEnProject.Item1, klantEnProject.Item2)
                 If doelFout <> "" Then Return New DocumentResultaat With {.Fout = doelFout}
 
                 ' Preseeding this key makes the booking fill the existing bon instead of creating

@@ -92,19 +92,19 @@ Namespace Documenten
         Private Shared ReadOnly NaarFactuur As New WerkbonDoel With {.IsFactuur = True, .Tabel = "invoice",
             .LijnTabel = "invoice_line", .LijnSleutel = "invoice_id, type", .LijnWaarden = "@nummer, @soort",
             .LijnWaar = "invoice_id = @nummer AND type = @soort", .KopWaar = "id = @nummer AND type = @soort",
-            .TransferType = 3, .NogNiet = "NOT IN (2, 3)", .MateriaalExtra = " AND ISNULL(invoice, 0) <> 0"}
+            .TransferType = Doorboekspoor.Factuur, .NogNiet = "NOT IN (2, 3)", .MateriaalExtra = " AND ISNULL(invoice, 0) <> 0"}
 
         ''' <summary>De leveringsbon.</summary>
         Private Shared ReadOnly NaarLeveringsbon As New WerkbonDoel With {.IsFactuur = False, .Tabel = "delivery",
             .LijnTabel = "delivery_line", .LijnSleutel = "invoice_id", .LijnWaarden = "@nummer",
-            .LijnWaar = "invoice_id = @nummer", .KopWaar = "id = @nummer", .TransferType = 2, .NogNiet = "= 0", .MateriaalExtra = ""}
+            .LijnWaar = "invoice_id = @nummer", .KopWaar = "id = @nummer", .TransferType = Doorboekspoor.Leveringsbon, .NogNiet = "= 0", .MateriaalExtra = ""}
 
         ''' <summary>De open doeldocumenten van het project, of anders van de relatie (hoogstens 50): leveringsbons
         ''' bij soort 2, anders facturen of creditnota's die nog niet verstuurd, geboekt of betaald zijn.</summary>
         Private Shared Function DoelSql(soort As Integer) As String
             ' Only soort 2 selects delivery notes; any other value, including OpCreditnota (21)
             ' and OpFactuur (3), queries the invoice table with the type from DoelParameters.
-            If soort = 2 Then
+            If soort = Doorboekspoor.Leveringsbon Then
                 ' The reference is the customer reference, or the own reference when that is NULL
                 ' or empty, or "" when both are missing. When @project is not empty, only the
                 ' project is compared and the relation is ignored.
@@ -251,9 +251,9 @@ Namespace Documenten
         Private Shared Function Tekst(taal As Integer, nl As String, fr As String, en As String, de As String) As String
             ' Language 1 and every unlisted value fall back to Dutch.
             Select Case taal
-                Case 2 : Return fr
-                Case 3 : Return en
-                Case 4 : Return de
+                Case Documenttaal.Frans : Return fr
+                Case Documenttaal.Engels : Return en
+                Case Documenttaal.Duits : Return de
                 Case Else : Return nl
             End Select
         End Function
