@@ -28,8 +28,8 @@ Partial Public Class SqlOrderbevestigingen
 
         ' A customer value of 0 means "not set": the VAT type then becomes 1, and the VAT code
         ' becomes the system default.
-        Dim btwpl As Integer = If(r.vat_type <> 0, r.vat_type, 1)
-        Dim htvia As Integer = If(r.vat_code <> 0, r.vat_code, sysvals.btw)
+        Dim btwType As Integer = If(r.vat_type <> 0, r.vat_type, 1)
+        Dim btwCode As Integer = If(r.vat_code <> 0, r.vat_code, sysvals.btw)
 
         Dim descr = Await conn.ExecuteScalarAsync(Of String)($"SELECT descr_l1 FROM {_db.Sys}code WHERE code = 23 AND value = @t", New With {.t = r.payment_term}, transaction:=tx)
 
@@ -44,7 +44,7 @@ Partial Public Class SqlOrderbevestigingen
         ' The order stays valid 30 days from its date, e.g. 01/03 gives 31/03.
         d.AddDynamicParams(New With {.datum = o.Datum.Date, .lever = o.Leverdatum, .geldig = o.Datum.Date.AddDays(30), .relatie = o.RelatieId,
                                          .relref = r.ref.Kort(50), .name = r.name.Kort(100), .title = r.title.Kort(20), .street = r.street.Kort(255), .zipcode = r.zipcode.Kort(15), .city = r.city.Kort(35), .country = r.country, .currency = r.currency,
-                                         .vat = r.vat.Kort(20), .tel = r.tel1.Kort(20), .fax = r.fax.Kort(20), .vat_type = btwpl, .vat_code = htvia,
+                                         .vat = r.vat.Kort(20), .tel = r.tel1.Kort(20), .fax = r.fax.Kort(20), .vat_type = btwType, .vat_code = btwCode,
                                          .language = Documenttaal.Kies(o.Taal, r.language), .taal = o.Taal, .payment_term = descr.Kort(GeldigDagen), .payment_discount = r.cash_discount,
                                          .resource_1 = If(Me.GebruikerNaam <> "", Me.GebruikerNaam, _db.Gebruiker).Kort(25), .resource_2 = r.resource_2.Kort(25), .price_type = r.price_type,
                                          .seqnr = o.LeveringsadresVolgnr, .contact = o.Contactpersoon.Kort(35), .email = o.Email.Kort(50), .ref_cust = o.ReferentieKlant.Kort(255), .ref = o.Referentie.Kort(255), .remark1 = o.Opmerking1.Kort(100), .remark2 = o.Opmerking2.Kort(100), .state = o.Status,
@@ -78,7 +78,7 @@ Partial Public Class SqlOrderbevestigingen
             ' A cancellation always clears fl_active, and a ticked "actief" box sets it directly.
             ' Un-cancelling reactivates the order; otherwise the stored value stays, with null
             ' counting as active. The language changes only for values 1 to 4.
-            Dim cmd = Await conn.ExecuteAsync("
+            Dim bijgewerkt = Await conn.ExecuteAsync("
 UPDATE TALTENIX.order_customer SET
     [date] = @datum, delivery_date = @lever, ref_cust = @ref_cust, ref = @ref, contact_name = @contact, contact_email = @email,
     remark1 = @remark1, remark2 = @remark2, state = @state, project_address = @adres, project_address_seq_nr = @seqnr, project_id = @project, project_name = @projectnaam,
@@ -90,7 +90,7 @@ WHERE id = @nummer AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS N
             ' The update matches only while ts_modif still equals the value read when the document
             ' was opened, so 0 rows means it was deleted or saved by someone else. ISNULL makes
             ' the user non-null for an existing row, so a null user means no row was found.
-            If cmd <> 1 Then
+            If bijgewerkt <> 1 Then
                 Dim controle = Await conn.QueryFirstOrDefaultAsync(Of (gebruiker As String, gewijzigd As DateTime?))(
                 "SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.order_customer WHERE id = @nummer", New With {.nummer = nummer}, transaction:=tx)
                 Return New DocumentResultaat With {.Nummer = nummer, .Fout = If(controle.gebruiker Is Nothing, "Deze orderbevestiging bestaat niet meer.", $"Deze orderbevestiging werd intussen gewijzigd door {controle.gebruiker} om {controle.gewijzigd:dd/MM/yyyy HH:mm}. Open ze opnieuw.")}
@@ -102,7 +102,7 @@ WHERE id = @nummer AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS N
 
         '--- Artikelen (details)
         If Not o.IsGeannuleerd Then
-            Dim errorText = Await BewaarLijnenAsync(conn, tx, nummer, o.Lijnen, btwpl, htvia, o.Leverdatum, Nothing)
+            Dim errorText = Await BewaarLijnenAsync(conn, tx, nummer, o.Lijnen, btwType, btwCode, o.Leverdatum, Nothing)
             If errorText <> "" Then Return New DocumentResultaat With {.Nummer = o.Nummer, .Fout = errorText}
         End If         '--- o.IsGeannuleerd
 

@@ -97,11 +97,11 @@ FROM TALTENIX.estimate_element_tree WHERE estimate_id = @id AND level_nr IN (1, 
                           New With {.id = kop.Id}, tx)).ToList
             ' A composition and level with no rows yields an empty sequence, so the loops below
             ' simply skip it.
-            Dim bkn = elementen.ToLookup(Function(b) (b.CompositionId, b.Niveau))
+            Dim perNiveau = elementen.ToLookup(Function(b) (b.CompositionId, b.Niveau))
 
             Dim totalen As New Dictionary(Of String, (DocumentLijn, Double, Double, Double))
 
-            Dim voege = Sub(soort As Integer, artikel As Integer, code As String, omschrijving As String, eenheid As String, aantalLijn As Double, eenheidsprijs As Double, kost As Double)
+            Dim voegToe = Sub(soort As Integer, artikel As Integer, code As String, omschrijving As String, eenheid As String, aantalLijn As Double, eenheidsprijs As Double, kost As Double)
 
                             ' The same article at a different unit price or cost stays a separate
                             ' line. Code, description and unit come from the first occurrence.
@@ -127,16 +127,16 @@ FROM TALTENIX.estimate_element_tree WHERE estimate_id = @id AND level_nr IN (1, 
                     If item.ArtType = ArtikelType.Assemblage AndAlso item.CompositionId <> 0 Then
                         ' item is een assemblage: neem componenten op:
 
-                        For Each sub1 In bkn((item.CompositionId, 1))
+                        For Each sub1 In perNiveau((item.CompositionId, 1))
                             If sub1.ArtType = ArtikelType.Assemblage Then
                                 ' sub-assemblage: neem onderdelen:
 
-                                For Each sub2 In From s2 In bkn((item.CompositionId, 2)) Where s2.Ouder = sub1.SeqNr
+                                For Each sub2 In From s2 In perNiveau((item.CompositionId, 2)) Where s2.Ouder = sub1.SeqNr
                                     ' A fixed part quantity ignores the parent and item
                                     ' quantities. With title 2, item 3, component 4 and part 5 the
                                     ' result is 2*4*5*3=120, or 2*5=10 when the part is fixed.
                                     Dim aantal2 = aantal * If(sub2.Vast, sub2.Aantal, sub1.Aantal * sub2.Aantal * If(sub1.Vast, 1.0, item.Aantal))
-                                    voege(sub2.ArtType, sub2.ArtId, sub2.Code, sub2.Omschrijving, sub2.Eenheid, aantal2, sub2.Prijs(item.Prijstype), sub2.Kost)
+                                    voegToe(sub2.ArtType, sub2.ArtId, sub2.Code, sub2.Omschrijving, sub2.Eenheid, aantal2, sub2.Prijs(item.Prijstype), sub2.Kost)
                                 Next
                             Else
 
@@ -145,7 +145,7 @@ FROM TALTENIX.estimate_element_tree WHERE estimate_id = @id AND level_nr IN (1, 
                                     ' niveau 1-component van een geassembleerd artikel:
 
                                     Dim aantal2 = aantal * sub1.Aantal * If(sub1.Vast, 1.0, item.Aantal)
-                                    voege(sub1.ArtType, sub1.ArtId, sub1.Code, sub1.Omschrijving, sub1.Eenheid, aantal2, sub1.Prijs(item.Prijstype), sub1.Kost)
+                                    voegToe(sub1.ArtType, sub1.ArtId, sub1.Code, sub1.Omschrijving, sub1.Eenheid, aantal2, sub1.Prijs(item.Prijstype), sub1.Kost)
 
                                 End If
 
@@ -156,7 +156,7 @@ FROM TALTENIX.estimate_element_tree WHERE estimate_id = @id AND level_nr IN (1, 
                         If item.ArtType <> ArtikelType.Specificatie Then
                             ' gewoon niveau-1-artikel:
 
-                            voege(item.ArtType, item.ArtId, item.Code, item.Omschrijving, item.Eenheid, aantal * item.Aantal, item.Eenheidsprijs, If(item.Aantal <> 0, item.Kost / item.Aantal, 0))
+                            voegToe(item.ArtType, item.ArtId, item.Code, item.Omschrijving, item.Eenheid, aantal * item.Aantal, item.Eenheidsprijs, If(item.Aantal <> 0, item.Kost / item.Aantal, 0))
                         End If
 
                     End If

@@ -79,8 +79,8 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
             ' numbers do no harm.
             Await conn.ExecuteAsync("UPDATE TALTENIX.estimate_item SET transfer_type = @doel, transfer_id = @nummer " &
                     "WHERE estimate_id = @offerteId AND seq_nr IN @seqs AND ISNULL(transfer_type, 0) = 0", New With {.doel = doel, .nummer = nummer, .offerteId = offerteId, .seqs = seqs}, transaction:=tx)
-            ' An empty statement from Select_ means this target type needs no second update.
-            Dim sql = Select_(doel)
+            ' An empty statement from ProjectEnDossierSql means this target type needs no second update.
+            Dim sql = ProjectEnDossierSql(doel)
             If sql <> String.Empty Then Await conn.ExecuteAsync(sql, New With {.nummer = nummer, .offerteId = offerteId}, tx)
             ' Both updates commit together; if either fails, disposing the uncommitted transaction
             ' rolls them back.

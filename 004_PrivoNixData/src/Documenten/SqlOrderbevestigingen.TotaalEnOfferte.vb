@@ -11,8 +11,8 @@ Namespace Documenten
         Implements IWeergavebron
 
         Friend Async Function TotaalAsync(ByVal conn As SqlConnection, ByVal tx As SqlTransaction, ByVal nummer As String) As Task
-            Dim tot As Double
-            Dim tim As Double
+            Dim excl As Double
+            Dim incl As Double
             ' One row always comes back, even for an unknown order: the totals are then 0 and the
             ' update changes no rows. The customer discount applies only to the net line amounts.
             ' The Auvibel, Recupel and Bebat fees are added without discount. VAT is rounded once
@@ -33,11 +33,11 @@ pct AS (
                    AND ISNULL(v.date_valid_from, '19000101') <= @datum AND ISNULL(v.date_valid_until, '99991231') >= @datum ORDER BY CASE WHEN v.country = @eigen THEN 0 ELSE 1 END), 0) AS p
     FROM lijnen AS l)
 SELECT ISNULL(SUM(netto + taks), 0), ISNULL(SUM(netto + taks + ROUND((netto + taks) * p / 100, 2)), 0) FROM pct;", New With {nummer}, tx)
-            tot = sel.Item1
-            tim = sel.Item2
+            excl = sel.Item1
+            incl = sel.Item2
 
             Await conn.ExecuteAsync("UPDATE TALTENIX.order_customer SET total_price_vat_excl = @excl, total_price = @incl WHERE id = @nummer",
-                                    New With {nummer, .excl = Math.Round(tot, 2), .incl = Math.Round(tim, 2)}, tx)
+                                    New With {nummer, .excl = Math.Round(excl, 2), .incl = Math.Round(incl, 2)}, tx)
         End Function
 
         '--- offerte lezen voor omzetten naar bevestiging ---
@@ -45,17 +45,17 @@ SELECT ISNULL(SUM(netto + taks), 0), ISNULL(SUM(netto + taks + ROUND((netto + ta
         Private Shared Async Function LeesOfferteAsync(ByVal conn As SqlConnection, ByVal tx As SqlTransaction, ByVal offerteId As String) As Task(Of (OfferteKop, List(Of OfferteItem)))
             Dim kop As OfferteKop
 
-            Dim sqk As String
+            Dim sqlKop As String
 
             ' UPDLOCK is added only inside a transaction. It holds the quote row until commit, so
             ' two conversions of the same quote run one after the other.
-            sqk = "
+            sqlKop = "
 SELECT id AS Id, ISNULL(descr, N'') AS Omschrijving, ISNULL(relation_id, 0) AS RelatieId, ISNULL(name, N'') AS Naam, LTRIM(RTRIM(ISNULL(project_id, N''))) AS ProjectId,
        LTRIM(RTRIM(ISNULL(dossier_id, N''))) AS DossierId, ISNULL(ref_cust, N'') AS ReferentieKlant, ISNULL(contact_name, N'') AS Contact, ISNULL(contact_email, N'') AS ContactEmail,
        ISNULL(project_address, 0) AS Werfadres, ISNULL(project_address_seq_nr, 0) AS WerfadresVolgnr, ISNULL(customer_discount, 0) AS Klantkorting, ISNULL(user_open, N'') AS Bezet
 FROM TALTENIX.estimate " & If(tx Is Nothing, "", "WITH (UPDLOCK) ") & "WHERE id = @offerteId"
 
-            kop = Await conn.QuerySingleOrDefaultAsync(Of OfferteKop)(sqk, New With {offerteId}, tx)
+            kop = Await conn.QuerySingleOrDefaultAsync(Of OfferteKop)(sqlKop, New With {offerteId}, tx)
 
             If kop Is Nothing Then
                 ' Callers must check the header, because the item list is Nothing as well.
@@ -64,8 +64,8 @@ FROM TALTENIX.estimate " & If(tx Is Nothing, "", "WITH (UPDLOCK) ") & "WHERE id 
                 Dim items As List(Of OfferteItem)
 
                 ' offerteregels
-                Dim sqi As String
-                sqi = "
+                Dim sqlItems As String
+                sqlItems = "
 SELECT seq_nr AS SeqNr, ISNULL(title, N'') AS Titel, ISNULL(estimate_position, N'') AS Positie, ISNULL(art_type, 0) AS ArtType, ISNULL(art_id, 0) AS ArtId,
        ISNULL(call_id, N'') AS Code, ISNULL(CAST(descr AS nvarchar(max)), N'') AS Omschrijving, ISNULL(quantity, 0) AS Aantal, ISNULL(unit, N'') AS Eenheid,
        ISNULL(unit_price, 0) AS Eenheidsprijs, ISNULL(total_price, 0) AS Totaal, ISNULL(total_costprice, 0) AS Kost, ISNULL(vat_code, 0) AS BtwCode,
@@ -74,7 +74,7 @@ SELECT seq_nr AS SeqNr, ISNULL(title, N'') AS Titel, ISNULL(estimate_position, N
        ISNULL(composition_id, 0) AS CompositionId, ISNULL(salesprice_type, 0) AS Prijstype, CAST(ISNULL(fl_fixed_quantity, 0) AS bit) AS VasteHoeveelheid
 FROM TALTENIX.estimate_item WHERE estimate_id = @offerteId ORDER BY seq_nr"
 
-                items = (Await conn.QueryAsync(Of OfferteItem)(sqi, New With {offerteId}, tx)).ToList
+                items = (Await conn.QueryAsync(Of OfferteItem)(sqlItems, New With {offerteId}, tx)).ToList
 
                 Return (kop, items)
             End If
@@ -85,27 +85,27 @@ FROM TALTENIX.estimate_item WHERE estimate_id = @offerteId ORDER BY seq_nr"
         ''' als deze offerte nog niet naar een werkvoorbereiding is omgezet.
         ''' </summary>
         Private Shared Async Function BestaandeWerkvoorbereidingAsync(ByVal conn As SqlConnection, ByVal tx As SqlTransaction, ByVal offerteId As String, ByVal items As List(Of OfferteItem)) As Task(Of String)
-            Dim dw As String
+            Dim werkvoorbereiding As String
             Dim doorgeboekte As OfferteItem
 
-            dw = ""
+            werkvoorbereiding = ""
             ' items must not be Nothing. The first line with transfer type 11 and a target wins,
             ' and later lines are ignored.
             doorgeboekte = items.FirstOrDefault(Function(i) i.Doorgeboekt = 11 AndAlso i.DoorgeboektNaar <> "")
             If doorgeboekte IsNot Nothing Then
-                dw = doorgeboekte.DoorgeboektNaar
+                werkvoorbereiding = doorgeboekte.DoorgeboektNaar
             Else
                 Dim gevonden As String
-                Dim sq As String
+                Dim sql As String
 
                 ' Reference fallback: work preparations whose ref starts with "Offerte <id> -".
                 ' When several match, the lowest id wins.
-                sq = "SELECT TOP (1) id FROM TALTENIX.order_customer WHERE ISNULL(fl_jobpreparation, 0) <> 0 AND ref LIKE @p ORDER BY id"
-                gevonden = Await conn.ExecuteScalarAsync(Of String)(sq, New With {.p = $"Offerte {offerteId} -%"}, tx)
-                dw = If(gevonden, "")
+                sql = "SELECT TOP (1) id FROM TALTENIX.order_customer WHERE ISNULL(fl_jobpreparation, 0) <> 0 AND ref LIKE @p ORDER BY id"
+                gevonden = Await conn.ExecuteScalarAsync(Of String)(sql, New With {.p = $"Offerte {offerteId} -%"}, tx)
+                werkvoorbereiding = If(gevonden, "")
             End If
 
-            Return dw
+            Return werkvoorbereiding
         End Function
 
     End Class

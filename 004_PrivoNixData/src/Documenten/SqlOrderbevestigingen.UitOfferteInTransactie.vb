@@ -23,7 +23,7 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
 
         Dim result As New OrderResultaat
 
-        Dim vpl As List(Of OfferteItem)
+        Dim teVerwerken As List(Of OfferteItem)
 
         Dim lezing = Await LeesOfferteAsync(conn, tx, offerteId)
         Dim kop = lezing.Item1
@@ -47,11 +47,11 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
         ' Filter het aanbod van posten op te verwerken posten
 
         If Not _wv Then
-            vpl = lezing.Item2.Where(AddressOf GaatMee).ToList
+            teVerwerken = lezing.Item2.Where(AddressOf GaatMee).ToList
         Else
             ' Work preparation takes only approved posts that are not variants. It ignores whether
             ' they were already transferred, which is checked separately below.
-            vpl = lezing.Item2.Where(Function(i) IsPost(i) AndAlso i.Goedgekeurd AndAlso
+            teVerwerken = lezing.Item2.Where(Function(i) IsPost(i) AndAlso i.Goedgekeurd AndAlso
                                                        Not i.IsVariant).ToList
         End If
 
@@ -59,15 +59,15 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
         ' Signaleer bestaande orderbevestiging  voor wv
         If _wv Then
             ' A quote can feed only one work preparation, so the run stops if one already exists.
-            Dim vbw = Await BestaandeWerkvoorbereidingAsync(conn, tx, offerteId, lezing.Item2)
-            If vbw <> "" Then
-                result.Fout = $"Uit deze offerte is al werkvoorbereiding {vbw} gemaakt."
+            Dim bestaande = Await BestaandeWerkvoorbereidingAsync(conn, tx, offerteId, lezing.Item2)
+            If bestaande <> "" Then
+                result.Fout = $"Uit deze offerte is al werkvoorbereiding {bestaande} gemaakt."
                 Return result
             End If
         End If
 
         ' Afbreken als er helemaal niets meegenomen moet worden
-        If vpl.Count = 0 Then
+        If teVerwerken.Count = 0 Then
 
             ' An empty selection is reported as an earlier transfer only for order confirmations;
             ' work preparation always gets the "no approved posts" message.
@@ -117,28 +117,28 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
         ' -----------------------------------------------------------------------------
         ' Maak orderbevestiging (nieuw kopdata)
 
-        Dim vbb1 As Orderbevestiging = Await NieuwKopUitRelatieAsync(conn, tx, kop.RelatieId)
+        Dim bevestiging As Orderbevestiging = Await NieuwKopUitRelatieAsync(conn, tx, kop.RelatieId)
         ' The customer may have been deleted after the quote was made.
-        If vbb1 Is Nothing Then
+        If bevestiging Is Nothing Then
             result.Fout = "De klant van de offerte bestaat niet meer."
             Return result
         End If
 
         ' Vul Tabel VoorboekBon
-        vbb1.LeveringsadresVolgnr = kop.WerfadresVolgnr
-        vbb1.Contactpersoon = kop.Contact
+        bevestiging.LeveringsadresVolgnr = kop.WerfadresVolgnr
+        bevestiging.Contactpersoon = kop.Contact
         If kop.ContactEmail <> "" Then
-            vbb1.Email = kop.ContactEmail
+            bevestiging.Email = kop.ContactEmail
         End If
-        vbb1.ReferentieKlant = If(opties.ReferentieKlant <> "", opties.ReferentieKlant, kop.ReferentieKlant)
-        vbb1.Referentie = $"Offerte {kop.Id} - {kop.Omschrijving}"
-        vbb1.ProjectId = project
-        vbb1.ProjectNaam = kop.Omschrijving
-        vbb1.DossierId = dossier
-        vbb1.Leverdatum = opties.Leverdatum
-        vbb1.KlantkortingPct = kop.Klantkorting
+        bevestiging.ReferentieKlant = If(opties.ReferentieKlant <> "", opties.ReferentieKlant, kop.ReferentieKlant)
+        bevestiging.Referentie = $"Offerte {kop.Id} - {kop.Omschrijving}"
+        bevestiging.ProjectId = project
+        bevestiging.ProjectNaam = kop.Omschrijving
+        bevestiging.DossierId = dossier
+        bevestiging.Leverdatum = opties.Leverdatum
+        bevestiging.KlantkortingPct = kop.Klantkorting
 
-        Dim meldingen As New Dictionary(Of DocumentLijn, String)
+        Dim posities As New Dictionary(Of DocumentLijn, String)
 
         ' Vul Tabel VoorboekBonLijn
         ' (offertelijn bij gevarieerde lijn, items bij geaggregeerde lijn)
@@ -146,10 +146,10 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
 
             ' The material list receives the sequence numbers of the selected posts so it can
             ' restrict itself to them.
-            vbb1.Lijnen =
+            bevestiging.Lijnen =
                 Await MateriaallijstAsync(
                     conn, tx, kop, lezing.Item2,
-                    vpl.Select(Function(i) i.SeqNr).ToHashSet)
+                    teVerwerken.Select(Function(i) i.SeqNr).ToHashSet)
 
         Else
 
@@ -165,11 +165,11 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
                                      i.Goedgekeurd AndAlso Not i.IsVariant, Kopie(i, 0), i)).ToList
             End If
 
-            vbb1.Lijnen = LijnenUitOfferte(kop, products, opties.PerTitel, meldingen, opties.ArtikelnrDoorboeken)
+            bevestiging.Lijnen = LijnenUitOfferte(kop, products, opties.PerTitel, posities, opties.ArtikelnrDoorboeken)
 
         End If
 
-        Dim resultBewaar = Await BewaarNieuwAsync(conn, tx, vbb1, meldingen)
+        Dim resultBewaar = Await BewaarNieuwAsync(conn, tx, bevestiging, posities)
 
         If resultBewaar.Fout <> "" Then
             result.Fout = resultBewaar.Fout
@@ -180,14 +180,14 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
         ' transfer_type with 1. Work preparation writes 11 only on lines that have no transfer
         ' type yet.
         result.Nummer = resultBewaar.Nummer
-        result.Lijnen = vbb1.Lijnen.Count
+        result.Lijnen = bevestiging.Lijnen.Count
 
         ' -------------------
         ' Markeer doorgeboekt
         Await conn.ExecuteAsync("UPDATE TALTENIX.estimate_item SET transfer_type = @tt, transfer_id = @nr " &
                                "WHERE estimate_id = @offerteId AND seq_nr IN @seqs AND (@tt = 1 OR ISNULL(transfer_type, 0) = 0)",
                                New With {.tt = If(_wv, 11, 1), .nr = result.Nummer,
-                                         .offerteId = offerteId, .seqs = vpl.Select(Function(i) i.SeqNr).ToList},
+                                         .offerteId = offerteId, .seqs = teVerwerken.Select(Function(i) i.SeqNr).ToList},
                                tx)
 
         ' --------------------------

@@ -22,10 +22,10 @@ Partial Public Class SqlOrderbevestigingen
 
         Dim offertes As New SqlVerkoopoffertes(_db)
 
-        Dim doel = Await offertes.HaalAsync(nummer)
-        If doel Is Nothing Then Return New OrderResultaat With {.Fout = "De verkoopofferte bestaat niet meer."}
+        Dim offerte = Await offertes.HaalAsync(nummer)
+        If offerte Is Nothing Then Return New OrderResultaat With {.Fout = "De verkoopofferte bestaat niet meer."}
 
-        Dim openLijnen = doel.Lijnen.Where(Function(l) Not l.IsDoorgeboekt).ToList()
+        Dim openLijnen = offerte.Lijnen.Where(Function(l) Not l.IsDoorgeboekt).ToList()
         ' Returns before any connection is opened when nothing is left to convert.
         If openLijnen.Count = 0 Then Return New OrderResultaat With {.Fout = "Alle lijnen van deze offerte zijn al omgezet."}
 
@@ -74,34 +74,34 @@ Partial Public Class SqlOrderbevestigingen
                             dossierId = Await Erp.Data.Dossiers.SqlDossiers.MaakMetAanvragerAsync(verbinding, tx,
                                     If(projInfo.ProjectNaam <> "", projInfo.ProjectNaam,
                                        $"Verkoopofferte {nummer}"),
-                                    doel.RelatieId, doel.Naam, doel.ReferentieKlant,
+                                    offerte.RelatieId, offerte.Naam, offerte.ReferentieKlant,
                                     projInfo.ProjectAdres, Erp.Data.Relaties.RelatieHulp.Kort(_db.Gebruiker, GeldigDagen))
                             Await verbinding.ExecuteAsync(
                                 "UPDATE TALTENIX.sales_estimate SET dossier_id = @dossier WHERE id = @nummer",
                                 New With {.dossier = dossierId, .nummer = nummer}, tx)
-                            resultaat.Meldingen.Add($"dossier {dossierId} gemaakt met {doel.Naam} als aanvrager")
+                            resultaat.Meldingen.Add($"dossier {dossierId} gemaakt met {offerte.Naam} als aanvrager")
                         End If
 
                         resultaat.DossierId = dossierId
                         resultaat.ProjectId = projInfo.ProjectId
 
-                        Dim doelBevestiging = Await NieuwKopUitRelatieAsync(verbinding, tx, doel.RelatieId)
+                        Dim doelBevestiging = Await NieuwKopUitRelatieAsync(verbinding, tx, offerte.RelatieId)
                         If doelBevestiging Is Nothing Then
                             tx.Rollback()
                             Return New OrderResultaat With {.Fout = "De klant van de offerte bestaat niet meer."}
                         End If
 
-                        doelBevestiging.LeveringsadresVolgnr = doel.LeveringsadresVolgnr
-                        doelBevestiging.Contactpersoon = doel.Contactpersoon
+                        doelBevestiging.LeveringsadresVolgnr = offerte.LeveringsadresVolgnr
+                        doelBevestiging.Contactpersoon = offerte.Contactpersoon
                         ' An empty quote e-mail keeps the address taken over from the customer
                         ' record.
-                        If doel.Email <> "" Then doelBevestiging.Email = doel.Email
+                        If offerte.Email <> "" Then doelBevestiging.Email = offerte.Email
                         ' A non-empty reference in the options overrides the quote's own customer
                         ' reference.
-                        doelBevestiging.ReferentieKlant = If(opties.ReferentieKlant <> "", opties.ReferentieKlant, doel.ReferentieKlant)
-                        doelBevestiging.Referentie = $"Offerte {nummer} ({doel.Datum:dd/MM/yyyy})"
-                        doelBevestiging.Opmerking1 = doel.Opmerking1
-                        doelBevestiging.Opmerking2 = doel.Opmerking2
+                        doelBevestiging.ReferentieKlant = If(opties.ReferentieKlant <> "", opties.ReferentieKlant, offerte.ReferentieKlant)
+                        doelBevestiging.Referentie = $"Offerte {nummer} ({offerte.Datum:dd/MM/yyyy})"
+                        doelBevestiging.Opmerking1 = offerte.Opmerking1
+                        doelBevestiging.Opmerking2 = offerte.Opmerking2
                         doelBevestiging.ProjectId = projInfo.ProjectId
                         doelBevestiging.ProjectNaam = projInfo.ProjectNaam
                         doelBevestiging.DossierId = dossierId
@@ -109,9 +109,9 @@ Partial Public Class SqlOrderbevestigingen
                         ' Tijdens dit doorboeken toegevoegde eigenschappen:
                         doelBevestiging.Leverdatum = opties.Leverdatum
 
-                        ' Kopieer enkele overige specifieke velden van `doel`:
-                        doelBevestiging.KlantkortingPct = doel.KlantkortingPct
-                        doelBevestiging.Prijsbepaling = doel.Prijsbepaling
+                        ' Kopieer enkele overige specifieke velden van `offerte`:
+                        doelBevestiging.KlantkortingPct = offerte.KlantkortingPct
+                        doelBevestiging.Prijsbepaling = offerte.Prijsbepaling
 
                         ' Only these fields are copied. Sequence numbers and transfer flags stay
                         ' on the quote lines.

@@ -242,7 +242,7 @@ VALUES (
             Return lijnen
         End Function
 
-        Private Shared Function Select_(doel As Integer) As String
+        Private Shared Function ProjectEnDossierSql(doel As Integer) As String
             Dim slotkoppeling = ""
             Select Case doel
                 Case 3 : slotkoppeling = "UPDATE f SET project_id = NULLIF(LTRIM(RTRIM(ISNULL(e.project_id, N''))), N''), dossier_id = NULLIF(LTRIM(RTRIM(ISNULL(e.dossier_id, N''))), N'')
