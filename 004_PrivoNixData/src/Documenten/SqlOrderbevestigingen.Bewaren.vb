@@ -42,10 +42,10 @@ Partial Public Class SqlOrderbevestigingen
         ' A null list of changed boxes counts as unchanged, giving 0.
         d.Add("zetActief", If(o.GewijzigdeVinkjes?.Contains("actief"), 1, 0))
         ' The order stays valid 30 days from its date, e.g. 01/03 gives 31/03.
-        d.AddDynamicParams(New With {.datum = o.Datum.Date, .lever = o.Leverdatum, .geldig = o.Datum.Date.AddDays(30), .relatie = o.RelatieId,
+        d.AddDynamicParams(New With {.datum = o.Datum.Date, .lever = o.Leverdatum, .geldig = o.Datum.Date.AddDays(GeldigDagen), .relatie = o.RelatieId,
                                          .relref = r.ref.Kort(50), .name = r.name.Kort(100), .title = r.title.Kort(20), .street = r.street.Kort(255), .zipcode = r.zipcode.Kort(15), .city = r.city.Kort(35), .country = r.country, .currency = r.currency,
                                          .vat = r.vat.Kort(20), .tel = r.tel1.Kort(20), .fax = r.fax.Kort(20), .vat_type = btwType, .vat_code = btwCode,
-                                         .language = Documenttaal.Kies(o.Taal, r.language), .taal = o.Taal, .payment_term = descr.Kort(GeldigDagen), .payment_discount = r.cash_discount,
+                                         .language = Documenttaal.Kies(o.Taal, r.language), .taal = o.Taal, .payment_term = descr.Kort(30), .payment_discount = r.cash_discount,
                                          .resource_1 = If(Me.GebruikerNaam <> "", Me.GebruikerNaam, _db.Gebruiker).Kort(25), .resource_2 = r.resource_2.Kort(25), .price_type = r.price_type,
                                          .seqnr = o.LeveringsadresVolgnr, .contact = o.Contactpersoon.Kort(35), .email = o.Email.Kort(50), .ref_cust = o.ReferentieKlant.Kort(255), .ref = o.Referentie.Kort(255), .remark1 = o.Opmerking1.Kort(100), .remark2 = o.Opmerking2.Kort(100), .state = o.Status,
                                          .project = o.ProjectId.Kort(15), .projectnaam = o.ProjectNaam.Kort(100), .dossier = o.DossierId.Kort(50), .korting = o.KlantkortingPct,

@@ -38,7 +38,7 @@ Namespace Documenten
 
 					' Dossier maken en de offerte als eerste aanvrager registreren
 					Dim dossierId = Await Dossiers.SqlDossiers.MaakMetAanvragerAsync(cn, tx, kop.Omschrijving,
-						 kop.RelatieId, kop.Naam, kop.ReferentieKlant, kop.Werfadres, _db.Gebruiker.Kort(GeldigDagen))
+						 kop.RelatieId, kop.Naam, kop.ReferentieKlant, kop.Werfadres, _db.Gebruiker.Kort(30))
 					' The new file's first applicant is this quotation, so the quotation is linked
 					' to sequence number 1.
 					Await cn.ExecuteAsync("UPDATE TALTENIX.estimate SET dossier_id = @d, dossier_seqnr = 1 WHERE id = @offerteId",
@@ -67,7 +67,7 @@ VALUES (@d, @seq, @r, @naam, 0, 0, 0, 1, CAST(GETDATE() AS date), @descr, @ref, 
 						 New With {
 						 .d = kop.DossierId, .seq = seqnr, .r = kop.RelatieId,
 						 .naam = kop.Naam.Kort(100), .descr = kop.Omschrijving.Kort(255), .ref = kop.ReferentieKlant.Kort(50),
-						 .wie = _db.Gebruiker.Kort(GeldigDagen)
+						 .wie = _db.Gebruiker.Kort(30)
 						 }, tx)
 					mededeling = $"{kop.Naam} toegevoegd als aanvrager van dossier {kop.DossierId}"
 				End If
@@ -92,7 +92,7 @@ VALUES (@d, @seq, @r, @naam, 0, 0, 0, 1, CAST(GETDATE() AS date), @descr, @ref, 
 				' is kept, and repeated calls change nothing.
 				Await cn.ExecuteAsync(
 					 "UPDATE TALTENIX.estimate SET fl_approved = 1, date_approved = ISNULL(date_approved, CAST(GETDATE() AS date)), ts_modif = GETDATE(), user_modif = @g WHERE id = @offerteId AND ISNULL(fl_approved, 0) = 0",
-					 New With {.offerteId = offerteId, .g = _db.Gebruiker.Kort(GeldigDagen)}
+					 New With {.offerteId = offerteId, .g = _db.Gebruiker.Kort(30)}
 				)
 			End Using
 

@@ -48,7 +48,7 @@ DELETE FROM TALTENIX.order_line_customer WHERE invoice_id = @nummer AND seq_nr =
                                                .vat_type = If(lijn.BtwType <> 0, lijn.BtwType, vatType),
                                                .positie = Kort(positie, 20),
                                                .lever = lever,
-                                               .gebruiker = Kort(_db.Gebruiker, GeldigDagen)
+                                               .gebruiker = Kort(_db.Gebruiker, 30)
                                            })
                 Lijndetail.Voeg(p, lijn)
                 If lijn.Volgnr = 0 Then

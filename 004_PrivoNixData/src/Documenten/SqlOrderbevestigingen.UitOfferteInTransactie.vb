@@ -81,7 +81,7 @@ Partial Public Class SqlOrderbevestigingen : Implements IOrderbevestigingen, IWe
 
         ' ----------------------------------------------------------------------------------
         ' Bouw kopgegevens uit offerte
-        Dim gebruikerKort = RelatieHulp.Kort(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), GeldigDagen)
+        Dim gebruikerKort = RelatieHulp.Kort(If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), 30)
         Dim dossier = kop.DossierId
 
 

@@ -75,7 +75,7 @@ Partial Public Class SqlOrderbevestigingen
                                     If(projInfo.ProjectNaam <> "", projInfo.ProjectNaam,
                                        $"Verkoopofferte {nummer}"),
                                     offerte.RelatieId, offerte.Naam, offerte.ReferentieKlant,
-                                    projInfo.ProjectAdres, Erp.Data.Relaties.RelatieHulp.Kort(_db.Gebruiker, GeldigDagen))
+                                    projInfo.ProjectAdres, Erp.Data.Relaties.RelatieHulp.Kort(_db.Gebruiker, 30))
                             Await verbinding.ExecuteAsync(
                                 "UPDATE TALTENIX.sales_estimate SET dossier_id = @dossier WHERE id = @nummer",
                                 New With {.dossier = dossierId, .nummer = nummer}, tx)
@@ -135,7 +135,7 @@ Partial Public Class SqlOrderbevestigingen
                             "ts_modif = GETDATE(), user_modif = @g " &
                             "WHERE invoice_id = @nummer AND seq_nr IN @s",
                             New With {.nr = nieuw.Nummer, .nummer = nummer, .s = openLijnen.Select(Function(l) l.Volgnr).ToList(),
-                                      .g = Erp.Data.Relaties.RelatieHulp.Kort(_db.Gebruiker, GeldigDagen)}, tx)
+                                      .g = Erp.Data.Relaties.RelatieHulp.Kort(_db.Gebruiker, 30)}, tx)
 
                         ' Commit comes only after the lines are marked, so the new order and the
                         ' transferred flags persist together or not at all.
