@@ -29,7 +29,7 @@ WHERE invoice_id = @nummer AND seq_nr = @Volgnr",
                 Next
 
                 ' Bon bijwerken (klant) en bron-verwijzing van de oorspronkelijke lijnen.
-                ' [ntaal2] Voor een werkvoorbereiding (_wv) de bron-code 11 i.p.v. order (1).
+                ' Voor een werkvoorbereiding (_wv) de bron-code 11 i.p.v. order (1).
                 Await db.ExecuteAsync("
 UPDATE b SET customer_id = o.relation_id, origin = LEFT(@soort + N': ' + o.id + N' - ' + ISNULL(o.name, N''), 80)
 FROM TALTENIX.[order] AS b JOIN TALTENIX.order_customer AS o ON o.id = @nummer WHERE b.id = @bestelbon;
@@ -52,7 +52,7 @@ UPDATE TALTENIX.order_line SET source_type = @bron, source_id = @nummer WHERE in
         Using db = Await _db.OpenAsync()
 
             ' Te leveren lijnen: artikelregels met nog te leveren hoeveelheid > 0, artikeltype 2 uitgezonderd.
-            ' [ntaal8] Sortering: op volgnummer (document-volgorde).
+            ' Sortering: op volgnummer (document-volgorde).
             Return (Await db.QueryAsync(Of TeLeverenLijn)("
 SELECT l.seq_nr AS Volgnr, ISNULL(l.art_type, 0) AS ArtType, ISNULL(l.art_id, 0) AS ArtId, ISNULL(l.call_id, N'') AS Code, ISNULL(CAST(l.descr AS nvarchar(max)), N'') AS Omschrijving,
        ISNULL(l.unit, N'') AS Eenheid, ISNULL(l.quantity, 0) AS Aantal, ISNULL(l.qty_delivered, 0) AS Geleverd, ISNULL(l.qty_reserved, 0) AS Gereserveerd,

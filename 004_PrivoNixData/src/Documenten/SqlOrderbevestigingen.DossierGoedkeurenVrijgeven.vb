@@ -55,7 +55,7 @@ Namespace Documenten
 					 New With {.d = kop.DossierId, .r = kop.RelatieId}, tx)
 				' Stays empty when the customer was already an applicant of the file.
 				Dim mededeling As String = ""
-				If Not seqnr IsNot Nothing Then
+				If seqnr Is Nothing Then
 					seqnr = Await Nummering.MaxPlusEenAsync(cn, tx, "TALTENIX.dossier_estimate_applicants", "Seqnr", 1,
 						 "Dossier_id = @d", New With {.d = kop.DossierId})
 					' Een seqnr ontbrak (een dossieroffertekoppeling bestaat niet).

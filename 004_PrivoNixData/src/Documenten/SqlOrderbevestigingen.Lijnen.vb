@@ -10,8 +10,6 @@ Namespace Documenten
 
         Private Async Function BewaarLijnenAsync(conn As SqlConnection, tx As SqlTransaction, nummer As String, lijnen As IEnumerable(Of DocumentLijn), vatType As Integer, vatCode As Integer, lever As Date?, Optional posities As Dictionary(Of DocumentLijn, String) = Nothing) As Task(Of String)
 
-            Dim result As String
-
             Dim bestaand = Await conn.QueryAsync(Of (Integer, Integer))("SELECT seq_nr, ISNULL(transfer_type, 0) FROM TALTENIX.order_line_customer WHERE invoice_id = @nummer", New With {.nummer = nummer}, tx)
             ' ToDictionary throws if one order holds the same seq_nr twice.
             Dim bestaandMap = bestaand.ToDictionary(Function(l) l.Item1)
@@ -93,9 +91,7 @@ WHERE invoice_id = @nummer AND seq_nr = @seq", p, tx)
             ' follow their lines.
             Await Lijnvolgorde.ZetAsync(conn, tx, "TALTENIX.order_line_customer", "invoice_id = @nummer", New With {.nummer = nummer}, volgorde, New String() {"TALTENIX.order_line_customer_supplier"}, Nothing)
 
-            result = ""
-
-            Return result
+            Return ""
 
         End Function
 
