@@ -25,21 +25,21 @@ Namespace Documenten
             ' An empty Nummer marks a new work order. Any other value means an update of an
             ' existing row.
             Dim nieuw = w.Nummer = ""
-            Dim r1 = Await SqlLeveringsbonnen.LeesRelatieAsync(conn, tx, w.RelatieId)
+            Dim klant = Await SqlLeveringsbonnen.LeesRelatieAsync(conn, tx, w.RelatieId)
             ' This check runs before any text or order row is written, so a deleted customer
             ' leaves nothing behind.
-            If r1 Is Nothing Then Return New DocumentResultaat With {.Nummer = w.Nummer, .Fout = "Deze klant bestaat niet meer."}
+            If klant Is Nothing Then Return New DocumentResultaat With {.Nummer = w.Nummer, .Fout = "Deze klant bestaat niet meer."}
 
             ' NULLIF plus ISNULL turns both a 0 and a NULL system value into 1.
-            Dim c = Await conn.QuerySingleAsync(Of (Integer, Integer))($"SELECT ISNULL(NULLIF(vat_code, 0), 1), ISNULL(NULLIF(currency, 0), 1) FROM {_db.Sys}[system]", transaction:=tx)
-            Dim vatType = If(r1.vat_type <> 0, r1.vat_type, 1)
+            Dim systeem = Await conn.QuerySingleAsync(Of (Integer, Integer))($"SELECT ISNULL(NULLIF(vat_code, 0), 1), ISNULL(NULLIF(currency, 0), 1) FROM {_db.Sys}[system]", transaction:=tx)
+            Dim vatType = If(klant.vat_type <> 0, klant.vat_type, 1)
             ' A customer VAT code of 0 falls back to the system default. A VAT type of 0 falls
             ' back to 1.
-            Dim vatCode = If(r1.vat_code <> 0, r1.vat_code, c.Item1)
+            Dim vatCode = If(klant.vat_code <> 0, klant.vat_code, systeem.Item1)
             ' Code table 23 gives the payment term text. If no row matches, the term is stored as
             ' an empty string.
-            Dim invoiceTerm = If(Await conn.ExecuteScalarAsync(Of String)($"SELECT descr_l1 FROM {_db.Sys}code WHERE code = 23 AND value = @t", New With {.t = r1.payment_term}, transaction:=tx), "")
-            Dim header = Await SqlLeveringsbonnen.AdrestekstAsync(conn, tx, w, r1)
+            Dim invoiceTerm = If(Await conn.ExecuteScalarAsync(Of String)($"SELECT descr_l1 FROM {_db.Sys}code WHERE code = 23 AND value = @t", New With {.t = klant.payment_term}, transaction:=tx), "")
+            Dim adres = Await SqlLeveringsbonnen.AdrestekstAsync(conn, tx, w, klant)
 
             Dim p As New DynamicParameters
             p.Add("actief", w.IsActief)
@@ -52,26 +52,26 @@ Namespace Documenten
             p.AddDynamicParams(New With {
                     .datum = w.Datum.Date,
                     .relatie = w.RelatieId,
-                    .relref = r1.ref,
-                    .name = Relaties.RelatieHulp.Kort(r1.name, 100),
-                    .title = Relaties.RelatieHulp.Kort(r1.title, 20),
-                    .street = Relaties.RelatieHulp.Kort(r1.street, 255),
-                    .zipcode = r1.zipcode,
-                    .city = Relaties.RelatieHulp.Kort(r1.city, 35),
-                    .country = r1.country,
-                    .currency = r1.currency,
-                    .vat = r1.vat,
-                    .tel = r1.tel1,
-                    .fax = r1.fax,
+                    .relref = klant.ref,
+                    .name = Relaties.RelatieHulp.Kort(klant.name, 100),
+                    .title = Relaties.RelatieHulp.Kort(klant.title, 20),
+                    .street = Relaties.RelatieHulp.Kort(klant.street, 255),
+                    .zipcode = klant.zipcode,
+                    .city = Relaties.RelatieHulp.Kort(klant.city, 35),
+                    .country = klant.country,
+                    .currency = klant.currency,
+                    .vat = klant.vat,
+                    .tel = klant.tel1,
+                    .fax = klant.fax,
                     .vat_type = vatType,
                     .vat_code = vatCode,
-                    .language = Documenttaal.Kies(w.Taal, r1.language),
+                    .language = Documenttaal.Kies(w.Taal, klant.language),
                     .taal = w.Taal,
                     .payment_term = invoiceTerm,
-                    .payment_discount = r1.cash_discount,
+                    .payment_discount = klant.cash_discount,
                     .resource_1 = Relaties.RelatieHulp.Kort(GebruikerNaam, 25),
-                    .resource_2 = Relaties.RelatieHulp.Kort(r1.resource_2, 25),
-                    .price_type = r1.price_type,
+                    .resource_2 = Relaties.RelatieHulp.Kort(klant.resource_2, 25),
+                    .price_type = klant.price_type,
                     .seqnr = w.LeveringsadresVolgnr,
                     .contact = Relaties.RelatieHulp.Kort(w.Contactpersoon, 35),
                     .email = Relaties.RelatieHulp.Kort(If(w.Email, "").Trim, 200),
@@ -101,7 +101,7 @@ Namespace Documenten
             p.Add("van", AlsUur(w.AfspraakVan), dbType:=DbType.DateTime)
             p.Add("tot", AlsUur(w.AfspraakTot), dbType:=DbType.DateTime)
             Dim nr = w.Nummer
-            Dim vgb As Integer
+            Dim identiteit As Integer
 
             If nieuw Then
                 ' A chosen number is checked against the work order series. On failure Nummer is
@@ -116,13 +116,13 @@ Namespace Documenten
 
                 ' The identity is fetched before the insert because the child rows saved below use
                 ' it too.
-                vgb = Await VolgendeIdentiteitAsync(conn, tx, "workdoc", "TALTENIX.workdoc")
+                identiteit = Await VolgendeIdentiteitAsync(conn, tx, "workdoc", "TALTENIX.workdoc")
                 p.Add("nummer", nr)
-                p.Add("identiteit", vgb)
+                p.Add("identiteit", identiteit)
                 p.Add("factureren", w.StandaardFactureren)
 
                 ' Text id 0 creates a new text record. The returned id is stored in the order.
-                p.Add("adres", Await Teksten.BewaarAsync(conn, tx, 0, header, gebruiker))
+                p.Add("adres", Await Teksten.BewaarAsync(conn, tx, 0, adres, gebruiker))
                 p.Add("werk", Await Teksten.BewaarAsync(conn, tx, 0, w.Opmerking1, gebruiker))
                 p.Add("opmerking", Await Teksten.BewaarAsync(conn, tx, 0, w.Opmerking2, gebruiker))
                 p.Add("intern", Await Teksten.BewaarAsync(conn, tx, 0, w.InterneOpmerking, gebruiker))
@@ -160,9 +160,9 @@ VALUES (
                 Dim ids = Await conn.QuerySingleOrDefaultAsync(Of (Integer, Integer, Integer, Integer, Integer))("SELECT ISNULL(id_identity, 0), ISNULL(project_address, 0), ISNULL(workdescr, 0), ISNULL(remark, 0), ISNULL(internal_remark, 0) FROM TALTENIX.workdoc WHERE id = @nummer", New With {
                         .nummer = nr
                     }, transaction:=tx)
-                vgb = ids.Item1
+                identiteit = ids.Item1
                 p.Add("nummer", nr)
-                p.Add("adres", Await Teksten.BewaarAsync(conn, tx, ids.Item2, header, gebruiker))
+                p.Add("adres", Await Teksten.BewaarAsync(conn, tx, ids.Item2, adres, gebruiker))
                 p.Add("werk", Await Teksten.BewaarAsync(conn, tx, ids.Item3, w.Opmerking1, gebruiker))
                 p.Add("opmerking", Await Teksten.BewaarAsync(conn, tx, ids.Item4, w.Opmerking2, gebruiker))
                 p.Add("intern", Await Teksten.BewaarAsync(conn, tx, ids.Item5, w.InterneOpmerking, gebruiker))
@@ -185,19 +185,19 @@ WHERE id = @nummer AND ISNULL(fl_invoice, 0) = 0 AND ISNULL(fl_locked, 0) = 0
                 ' A missing row yields a Nothing user. An existing row always yields a string
                 ' because of ISNULL.
                 If toegekend <> 1 Then
-                    Dim dus = Await conn.QueryFirstOrDefaultAsync(Of (String, Date?))("SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.workdoc WHERE id = @nummer", New With {.nummer = nr}, transaction:=tx)
-                    Return New DocumentResultaat With {.Nummer = nr, .Fout = If(dus.Item1 Is Nothing, "Deze werkbon bestaat niet meer.", $"Deze werkbon werd intussen gewijzigd door {dus.Item1} om {dus.Item2:dd/MM/yyyy HH:mm}, gefactureerd of geblokkeerd. Open hem opnieuw.")}
+                    Dim controle = Await conn.QueryFirstOrDefaultAsync(Of (String, Date?))("SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.workdoc WHERE id = @nummer", New With {.nummer = nr}, transaction:=tx)
+                    Return New DocumentResultaat With {.Nummer = nr, .Fout = If(controle.Item1 Is Nothing, "Deze werkbon bestaat niet meer.", $"Deze werkbon werd intussen gewijzigd door {controle.Item1} om {controle.Item2:dd/MM/yyyy HH:mm}, gefactureerd of geblokkeerd. Open hem opnieuw.")}
                 End If
             End If
 
-            Await BewaarWerknemersAsync(conn, tx, nr, vgb, w.Werknemers)
+            Await BewaarWerknemersAsync(conn, tx, nr, identiteit, w.Werknemers)
             Await Prijsbepalingen.BewaarAsync(conn, tx, "workdoc", "id = @nummer", New With {.nummer = nr}, w.Prijsbepaling)
-            Dim mt = Await BewaarMateriaalAsync(conn, tx, nr, vgb, w, vatType, vatCode)
+            Dim fout = Await BewaarMateriaalAsync(conn, tx, nr, identiteit, w, vatType, vatCode)
             ' Hours are saved only if materials succeeded, so the first error stops the save.
-            If mt = "" Then mt = Await BewaarUrenAsync(conn, tx, nr, vgb, w, vatType, vatCode)
+            If fout = "" Then fout = Await BewaarUrenAsync(conn, tx, nr, identiteit, w, vatType, vatCode)
             ' w.Nummer is returned, which is empty for a new order, even when a number was already
             ' assigned.
-            If mt <> "" Then Return New DocumentResultaat With {.Nummer = w.Nummer, .Fout = mt}
+            If fout <> "" Then Return New DocumentResultaat With {.Nummer = w.Nummer, .Fout = fout}
             ' Totals are recalculated after all lines are written, so they include them.
             Await TotaalAsync(conn, tx, nr)
 

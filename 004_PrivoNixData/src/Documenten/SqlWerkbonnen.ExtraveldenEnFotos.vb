@@ -40,7 +40,7 @@ LEFT JOIN {_db.[Sys]}code AS s ON s.code = 57 AND s.value = w.status",
         End Function
 
         Public Async Function BewaarExtraVeldNamenAsync(namen As String()) As Task Implements IWerkbonnen.BewaarExtraVeldNamenAsync
-            Dim wij = ExtraWaarden(namen)
+            Dim waarden = ExtraWaarden(namen)
             Using conn = Await _db.OpenAsync()
                 ' Update when the document's row exists, otherwise insert, so the read above finds
                 ' one row with all three labels.
@@ -49,7 +49,7 @@ IF EXISTS (SELECT 1 FROM TALTENIX.extra_fields_labels WHERE document = @doc)
     UPDATE TALTENIX.extra_fields_labels SET param1_descr_l1 = @a, param2_descr_l1 = @b, param3_descr_l1 = @c WHERE document = @doc;
 ELSE
     INSERT INTO TALTENIX.extra_fields_labels (document, param1_descr_l1, param2_descr_l1, param3_descr_l1) VALUES (@doc, @a, @b, @c);",
-                    New With {.doc = ExtraVeldenDocument, .a = wij(0), .b = wij(1), .c = wij(2)})
+                    New With {.doc = ExtraVeldenDocument, .a = waarden(0), .b = waarden(1), .c = waarden(2)})
             End Using
         End Function
 

@@ -36,41 +36,40 @@ SELECT contract_id, labor_type, ISNULL(percentage, 0) AS pct FROM TALTENIX.contr
 
         ' All result sets are read while the connection is open; the Using disposes the reader and
         ' the connection when the function returns.
-        Using cn = Await _db.OpenAsync(), salesResult = Await cn.QueryMultipleAsync(sql)
+        Using cn = Await _db.OpenAsync(), resultaten = Await cn.QueryMultipleAsync(sql)
 
             ' Lees de keuzelijsten in de volgorde van de query's.
             Dim totaal = New WerkbonKeuzelijsten()
             ' Statuses only include code-57 rows that have a non-empty description.
-            totaal.Statussen = (Await salesResult.ReadAsync(Of Keuze)).ToList()
-            totaal.BtwCodes = (Await salesResult.ReadAsync(Of BtwCode)).ToList()
-            totaal.Werknemers = (Await salesResult.ReadAsync(Of Werknemer)).ToList()
-            totaal.Arbeid = (Await salesResult.ReadAsync(Of Arbeid)).ToList()
-            totaal.Uursoorten = (Await salesResult.ReadAsync(Of Uursoort)).ToList()
+            totaal.Statussen = (Await resultaten.ReadAsync(Of Keuze)).ToList()
+            totaal.BtwCodes = (Await resultaten.ReadAsync(Of BtwCode)).ToList()
+            totaal.Werknemers = (Await resultaten.ReadAsync(Of Werknemer)).ToList()
+            totaal.Arbeid = (Await resultaten.ReadAsync(Of Arbeid)).ToList()
+            totaal.Uursoorten = (Await resultaten.ReadAsync(Of Uursoort)).ToList()
 
-            Dim result = totaal
-            result.Contracten = (Await salesResult.ReadAsync(Of Contract)).ToList()
+            totaal.Contracten = (Await resultaten.ReadAsync(Of Contract)).ToList()
 
             ' Vul per contract het uurtarief en de verplaatsingskost per werknemer in.
-            For Each koppeling In Await salesResult.ReadAsync(Of (contractId As Integer, employeeId As Integer, salesprice As Double, transport As Double))
+            For Each koppeling In Await resultaten.ReadAsync(Of (contractId As Integer, employeeId As Integer, salesprice As Double, transport As Double))
                 ' Dapper fills value tuples by column position, not by name, so the last two
                 ' SELECTs must keep their column order. Rows whose contract id matches no contract
                 ' are skipped.
-                Dim gevondenContract = result.Contracten.FirstOrDefault(Function(c) c.Id = koppeling.contractId)
+                Dim gevondenContract = totaal.Contracten.FirstOrDefault(Function(c) c.Id = koppeling.contractId)
                 If gevondenContract IsNot Nothing Then
                     gevondenContract.Werknemers(koppeling.employeeId) = (koppeling.salesprice, koppeling.transport)
                 End If
             Next
 
             ' Vul per contract de opslag per uursoort in.
-            For Each opslag In Await salesResult.ReadAsync(Of (contractId As Integer, laborTypeId As Integer, percentage As Double))
+            For Each opslag In Await resultaten.ReadAsync(Of (contractId As Integer, laborTypeId As Integer, percentage As Double))
                 ' A percentage of 0 comes from a null column.
-                Dim opslagContract = result.Contracten.FirstOrDefault(Function(c) c.Id = opslag.contractId)
+                Dim opslagContract = totaal.Contracten.FirstOrDefault(Function(c) c.Id = opslag.contractId)
                 If opslagContract IsNot Nothing Then
                     opslagContract.Opslagen(opslag.laborTypeId) = opslag.percentage
                 End If
             Next
 
-            Return result
+            Return totaal
 
         End Using
 

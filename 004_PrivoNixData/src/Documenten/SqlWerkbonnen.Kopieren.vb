@@ -99,7 +99,7 @@ WHERE w.id = @werkbon",
         End If
 
         ' Kijk of het nummer vrij is.
-        Dim runaway = 1
+        Dim pogingen = 1
         ' At most 50 numbers are tried; after that the last, already taken, number is returned.
         Do
             ' UPDLOCK and HOLDLOCK keep the checked key locked until the transaction ends, so a
@@ -111,8 +111,8 @@ WHERE w.id = @werkbon",
 
             ' Het nummer bestaat al; bereken het volgende nummer en ga verder.
             nummer = DocumentNummer.Volgende(nummer, Date.MinValue)
-            runaway += 1
-        Loop While runaway <= 50
+            pogingen += 1
+        Loop While pogingen <= 50
 
         ' Er was geen vrij nummer gevonden in 50 pogingen; geef toch het laatste nummer terug, de volgende actie zal wel foutgeven.
         Return nummer

@@ -20,7 +20,7 @@ Partial Public Class SqlWerkbonnen
         ' Doorgeboekte lijnen (transfer_type <> 0) worden overgeslagen
         ' Verwijderen van doorgeboekte regels wordt geblokkeerd met een foutmelding
 
-        Dim verkregenLijnen = (From l In w.Lijnen Where Not l.IsUren).ToList()
+        Dim materiaalLijnen = (From l In w.Lijnen Where Not l.IsUren).ToList()
         ' A null transfer_type or stock counts as 0. A duplicate seq_nr would make ToDictionary
         ' throw.
         Dim bestaandeLijnen = (Await conn.QueryAsync(Of BestaandeLijn)(
@@ -33,11 +33,11 @@ Partial Public Class SqlWerkbonnen
                                )).ToDictionary(Function(l) l.seq_nr)
 
         ' Volgnr 0 marks a new line, so it can never match an existing one.
-        Dim verkrijgbareIds = New HashSet(Of Integer)(From l In verkregenLijnen Where l.Volgnr <> 0 Select l.Volgnr)
+        Dim aanwezigeVolgnrs = New HashSet(Of Integer)(From l In materiaalLijnen Where l.Volgnr <> 0 Select l.Volgnr)
 
         ' Removals run before any insert or update, so a blocked removal returns before anything
         ' is added or changed.
-        For Each b In (From l In bestaandeLijnen.Values Where Not verkrijgbareIds.Contains(l.seq_nr))
+        For Each b In (From l In bestaandeLijnen.Values Where Not aanwezigeVolgnrs.Contains(l.seq_nr))
             If b.transfer_type <> 0 Then
                 Return $"Materiaallijn {b.seq_nr} is al doorgeboekt en kan niet verwijderd worden."
             End If
@@ -60,9 +60,9 @@ Partial Public Class SqlWerkbonnen
 
         Dim parameters As DynamicParameters
         Dim bestaand As BestaandeLijn   ' Bestaande lijn, indien lijn bestaat
-        Dim verkoopLijnen As New List(Of Integer) ' Volgnummers op te slaan als volgorde
+        Dim volgorde As New List(Of Integer) ' Volgnummers op te slaan als volgorde
 
-        For Each lijn In verkregenLijnen
+        For Each lijn In materiaalLijnen
             parameters = New DynamicParameters(New With {
                 .nummer = nummer,
                 .werkbon = identiteit,
@@ -96,7 +96,7 @@ Partial Public Class SqlWerkbonnen
                                     "TALTENIX.workdoc_material", "seq_nr", 1,
                                     "workdoc_id = @nummer",
                                     New With {.nummer = nummer}))
-                verkoopLijnen.Add(parameters.Get(Of Integer)("seq"))
+                volgorde.Add(parameters.Get(Of Integer)("seq"))
 
                 parameters.Add("identiteit",
                              Await VolgendeIdentiteitAsync(conn, tx,
@@ -129,7 +129,7 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @art_id A
 
                 ' Transferred lines are added to the order before being skipped, so they keep
                 ' their place.
-                verkoopLijnen.Add(lijn.Volgnr)
+                volgorde.Add(lijn.Volgnr)
 
                 If bestaand.transfer_type <> 0 Then Continue For
 
@@ -165,7 +165,7 @@ WHERE workdoc_id = @nummer AND seq_nr = @seq", parameters, tx)
         Next
 
         ' Runs after all changes, so removed lines are absent and new lines are included.
-        Await Lijnvolgorde.ZetAsync(conn, tx, "TALTENIX.workdoc_material", "workdoc_id = @nummer", New With {.nummer = nummer}, verkoopLijnen, Nothing, Lijnvolgorde.WerkbonMateriaal)
+        Await Lijnvolgorde.ZetAsync(conn, tx, "TALTENIX.workdoc_material", "workdoc_id = @nummer", New With {.nummer = nummer}, volgorde, Nothing, Lijnvolgorde.WerkbonMateriaal)
 
         Return ""
 

@@ -18,17 +18,17 @@ Namespace Documenten
 
             'Gebruiker bepalen
             Dim uname As String = If(GebruikerNaam = "", If(_db.Gebruiker, ""), GebruikerNaam)
-            Dim user As String = KortNP(uname, 15)
+            Dim user As String = KortVoorProject(uname, 15)
 
             'Overige parameters van KopNaarProject ophalen
-            Using l As SqlConnection = Await _db.OpenAsync(Nothing)
-                Using t = l.BeginTransaction()
+            Using conn As SqlConnection = Await _db.OpenAsync(Nothing)
+                Using tx = conn.BeginTransaction()
                     ' The UPDLOCK holds the work order row until commit or rollback, so two
                     ' transfers of the same work order run one after the other. The result is
                     ' discarded, and a missing id raises no error here.
-                    Await l.ExecuteScalarAsync(Of String)("SELECT id FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @wb", New With {.wb = werkbon}, transaction:=t)
+                    Await conn.ExecuteScalarAsync(Of String)("SELECT id FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @wb", New With {.wb = werkbon}, transaction:=tx)
 
-                    Dim p As KopNaarProject = Await KopNaarProjectAsync(l, t, werkbon)
+                    Dim p As KopNaarProject = Await KopNaarProjectAsync(conn, tx, werkbon)
 
                     Dim r = New PrivoNix.Documenten.WerkbonNaarProject With {.ProjectId = If(p?.ProjectId, ""), .Project = If(p?.Project, ""), .Fout = WaaromNiet(p)}
 
@@ -42,16 +42,16 @@ Namespace Documenten
                     Dim pid As String = p.ProjectId.Trim
 
                     'Materiaal kopieren
-                    Dim param = New DynamicParameters(New With {.wb = werkbon, .project = pid, .wie = user, .datum = p.Datum, .klant = KortNP(p.Klant, 100), .relatie = p.RelatieId,
+                    Dim param = New DynamicParameters(New With {.wb = werkbon, .project = pid, .wie = user, .datum = p.Datum, .klant = KortVoorProject(p.Klant, 100), .relatie = p.RelatieId,
                         .bron = 7, .regie = p.Validatie = 3 OrElse p.Factureren, .offerte = p.Offerte, .wbValidatie = p.Validatie, .prijstype = p.PriceType, .kortingsgroep = p.ReductionGroup})
                     If materiaal Then
                         ' The lines are read in seq_nr order, so the ids from the counter follow
                         ' line order.
-                        Dim recs = (Await l.QueryAsync(Of Integer)($"SELECT l.seq_nr FROM TALTENIX.workdoc_material AS l WHERE {MateriaalNaarProject} ORDER BY l.seq_nr", param, t)).ToList
+                        Dim recs = (Await conn.QueryAsync(Of Integer)($"SELECT l.seq_nr FROM TALTENIX.workdoc_material AS l WHERE {MateriaalNaarProject} ORDER BY l.seq_nr", param, tx)).ToList
                         For Each seq As Integer In recs
                             ' One counter value is drawn per line, inside the same transaction as
                             ' the insert.
-                            Dim id = Await Nummering.VolgendeTellerAsync(l, t, "followup_cost", user)
+                            Dim id = Await Nummering.VolgendeTellerAsync(conn, tx, "followup_cost", user)
                             ' Each line gets a copy of the shared parameters, so id and seq do not
                             ' carry over into param.
                             Dim ps = New DynamicParameters(param)
@@ -63,7 +63,7 @@ Namespace Documenten
                             ' running the transfer again copies nothing more. Validation types 1
                             ' and 2 are never invoiced, @regie forces invoicing, and any other
                             ' line keeps its own flag.
-                            Await l.ExecuteAsync("
+                            Await conn.ExecuteAsync("
 INSERT INTO TALTENIX.followup_cost (id, project_id, art_id, art_type, call_id, descr, quantity, costprice, total_costprice, salesprice, total_salesprice, unit,
     vat_code, vat_type, [date], document_date, document_id, document_seq_nr, invoice, project_date, project_stage, source, supplier_id, name, relation_id,
     fl_booked_to_invoice, transfer_invoice_id, recupel, recupel_excl, auvibel, bebat, validation_type, estimate_id, estimate_seq_nr, price_type, reduction_group,
@@ -85,29 +85,29 @@ CROSS APPLY (SELECT ISNULL(l.quantity, 0) - ISNULL(l.quantity_delivered, 0) - IS
 WHERE l.workdoc_id = @wb AND l.seq_nr = @seq;
 UPDATE TALTENIX.workdoc_material SET quantity_delivered = ISNULL(quantity, 0) - ISNULL(backorder, 0), transfer_type = 5, transfer_id = @project,
     ts_modif = GETDATE(), user_modif = @wie
-WHERE workdoc_id = @wb AND seq_nr = @seq;", ps, t)
+WHERE workdoc_id = @wb AND seq_nr = @seq;", ps, tx)
                         Next seq
                         ' This counts the selected lines, not the rows actually inserted.
                         r.Materiaal = recs.Count
                         If recs.Count > 0 Then
                             ' History is written only when at least one line was moved.
-                            Await GeschiedenisNaarProjectAsync(l, t, 19, werkbon, p.Identiteit, pid, user)
+                            Await GeschiedenisNaarProjectAsync(conn, tx, 19, werkbon, p.Identiteit, pid, user)
                         End If
                     End If
 
                     'Uren kopieren
                     If uren Then
                         'Itereer op uren
-                        Dim recs = (Await l.QueryAsync(Of (Integer, Integer, Date))($"SELECT l.seq_nr, l.employee_id, CAST(ISNULL(l.[date], GETDATE()) AS date) FROM TALTENIX.workdoc_labor AS l WHERE {UrenNaarProject} ORDER BY l.seq_nr", param, t)).ToList
-                        For Each rec As (seq As Integer, wknr As Integer, wkdat As Date) In recs
+                        Dim recs = (Await conn.QueryAsync(Of (Integer, Integer, Date))($"SELECT l.seq_nr, l.employee_id, CAST(ISNULL(l.[date], GETDATE()) AS date) FROM TALTENIX.workdoc_labor AS l WHERE {UrenNaarProject} ORDER BY l.seq_nr", param, tx)).ToList
+                        For Each rec As (seq As Integer, werknemer As Integer, datum As Date) In recs
                             ' This gives the next seqnr per employee per day: existing 1 and 2
                             ' give 3, and none gives 1. UPDLOCK with HOLDLOCK keeps that range
                             ' locked until commit, so a parallel transfer cannot take the same
                             ' number. The date is cast the same way as in the INSERT below, so
                             ' both refer to the same day.
-                            Dim nr As Integer = Await l.ExecuteScalarAsync(Of Integer)("
+                            Dim nr As Integer = Await conn.ExecuteScalarAsync(Of Integer)("
 SELECT ISNULL(MAX(seqnr), 0) + 1 FROM TALTENIX.followup_labor_analytical WITH (UPDLOCK, HOLDLOCK) WHERE employee_id = @Werknemer AND [date] = @Datum",
-                                New With {.Werknemer = rec.wknr, .Datum = rec.wkdat}, t)
+                                New With {.Werknemer = rec.werknemer, .Datum = rec.datum}, tx)
                             Dim ps = New DynamicParameters(param)
                             ps.Add("seq", rec.seq)
                             ps.Add("nr", nr)
@@ -120,7 +120,7 @@ SELECT ISNULL(MAX(seqnr), 0) + 1 FROM TALTENIX.followup_labor_analytical WITH (U
                             ' distance to 1, and its sales value counts only when fl_invoice is
                             ' set. Hours are left unchanged; only transfer_type 5 marks the line
                             ' as moved.
-                            Await l.ExecuteAsync($"
+                            Await conn.ExecuteAsync($"
 INSERT INTO TALTENIX.followup_labor_analytical ([date], employee_id, seqnr, project_id, project_stage, h_from_1, h_to_1, h_from_2, h_to_2, hours, labor_type, labor_id,
     labor_descr, labor_descr_long, fl_printlonglabordescr, contract_nr, validation_type, estimate_id, estimate_seq_nr, invoice, km_invoice, distance, transport_type,
     costprice, total_costprice, salesprice, total_salesprice, transport_costprice, transport_salesprice, total_transport_costprice, total_transport_salesprice,
@@ -150,25 +150,25 @@ CROSS APPLY (SELECT ROUND(ISNULL(e.grossWage, 0) * (1 + ISNULL(e.addition, 0) / 
                     CASE ISNULL(l.transport_type, 0) WHEN 1 THEN ISNULL(e.driver_cp, 0) WHEN 2 THEN ISNULL(e.passenger_cp, 0) WHEN 3 THEN ISNULL(e.owncar_cp, 0)
                                                      WHEN 5 THEN ISNULL(e.driver_wop_cp, 0) ELSE 0 END AS kmKost) AS k
 WHERE l.workdoc_id = @wb AND l.seq_nr = @seq;
-UPDATE TALTENIX.workdoc_labor SET transfer_type = 5, transfer_id = @project, ts_modif = GETDATE(), user_modif = @wie WHERE workdoc_id = @wb AND seq_nr = @seq;", ps, t)
+UPDATE TALTENIX.workdoc_labor SET transfer_type = 5, transfer_id = @project, ts_modif = GETDATE(), user_modif = @wie WHERE workdoc_id = @wb AND seq_nr = @seq;", ps, tx)
                         Next
                         ' This counts the selected labour lines.
                         r.Uren = recs.Count
                         If recs.Count > 0 Then
                             ' As with materials, history is written only when something was moved.
-                            Await GeschiedenisNaarProjectAsync(l, t, 20, werkbon, p.Identiteit, pid, user)
+                            Await GeschiedenisNaarProjectAsync(conn, tx, 20, werkbon, p.Identiteit, pid, user)
                         End If
                     End If
 
                     'Werkbon markeren als overgedragen
-                    Await l.ExecuteAsync("
+                    Await conn.ExecuteAsync("
 UPDATE TALTENIX.workdoc SET fl_transfered = CASE WHEN NOT EXISTS (SELECT 1 FROM TALTENIX.workdoc_material WHERE workdoc_id = @wb AND ISNULL(transfer_type, 0) = 0 AND ISNULL(quantity, 0) <> 0)
                                               AND NOT EXISTS (SELECT 1 FROM TALTENIX.workdoc_labor WHERE workdoc_id = @wb AND ISNULL(transfer_type, 0) = 0) THEN 1 ELSE ISNULL(fl_transfered, 0) END,
     ts_modif = GETDATE(), user_modif = @wie
-WHERE id = @wb", New With {.wb = werkbon, .wie = user}, t)
+WHERE id = @wb", New With {.wb = werkbon, .wie = user}, tx)
                     ' This is the only commit. Any earlier exception undoes all inserts, line
                     ' updates and history rows together.
-                    t.Commit()
+                    tx.Commit()
                     Return r
                 End Using
             End Using

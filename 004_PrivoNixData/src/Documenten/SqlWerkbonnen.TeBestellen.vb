@@ -35,7 +35,7 @@ ORDER BY c.column_id", New With {.tabel = "TALTENIX." & tabel}, tx)
       Using conn = Await _db.OpenAsync()
 
          ' Hoofding
-         Dim blip = Await conn.QueryFirstOrDefaultAsync(Of (Klant As Integer, Naam As String, Project As String, Datum As Date?, Geannuleerd As Boolean, Leveradres As String)) _
+         Dim kop = Await conn.QueryFirstOrDefaultAsync(Of (Klant As Integer, Naam As String, Project As String, Datum As Date?, Geannuleerd As Boolean, Leveradres As String)) _
             ("
 SELECT ISNULL(w.relation_id, 0), ISNULL(w.name, N''), LTRIM(RTRIM(ISNULL(w.project_id, N''))), CAST(w.[date] AS date), CAST(ISNULL(w.fl_canceled, 0) AS bit),
        ISNULL(CAST(t.txt AS nvarchar(max)), N'')
@@ -44,13 +44,13 @@ WHERE w.id = @werkbon", New With {.werkbon = werkbon})
 
          ' Naam is only Nothing when no row came back: the SQL turns a null name into an empty
          ' string.
-         If blip.Naam Is Nothing Then
+         If kop.Naam Is Nothing Then
             Return New WerkbonTeBestellen() With {.Fout = "De werkbon bestaat niet."}
          End If
 
-         Dim resultaat = New WerkbonTeBestellen With {.RelatieId = blip.Klant, .Naam = blip.Naam, .ProjectId = blip.Project, .Datum = blip.Datum, .Leveradres = blip.Leveradres.Trim}
+         Dim resultaat = New WerkbonTeBestellen With {.RelatieId = kop.Klant, .Naam = kop.Naam, .ProjectId = kop.Project, .Datum = kop.Datum, .Leveradres = kop.Leveradres.Trim}
 
-         If blip.Geannuleerd Then
+         If kop.Geannuleerd Then
             resultaat.Fout = "De werkbon is geannuleerd."
             Return resultaat
          End If

@@ -23,15 +23,15 @@ Partial Public Class SqlWerkbonnen
                                            vatType As Integer, vatCode As Integer) As Task(Of String)
 
         ' Alleen de uren-lijnen.
-        Dim lonen = w.Lijnen.Where(Function(l) l.IsUren).ToList()
+        Dim urenLijnen = w.Lijnen.Where(Function(l) l.IsUren).ToList()
 
-        Dim nietVerwijderbaar = Await conn.QueryAsync(Of BestaandeLijn)(
+        Dim bestaandeRijen = Await conn.QueryAsync(Of BestaandeLijn)(
             "SELECT seq_nr, ISNULL(transfer_type, 0) AS transfer_type, 0 AS stock FROM TALTENIX.workdoc_labor WHERE workdoc_id = @nummer",
             New With {nummer}, tx)
         ' This throws if a work order has duplicate seq_nr values.
-        Dim bestaande = nietVerwijderbaar.ToDictionary(Function(l) l.seq_nr)
+        Dim bestaande = bestaandeRijen.ToDictionary(Function(l) l.seq_nr)
         ' Zero is excluded, so new lines never protect an existing row from deletion.
-        Dim volgnrs = New HashSet(Of Integer)(lonen.
+        Dim volgnrs = New HashSet(Of Integer)(urenLijnen.
             Where(Function(l) l.Volgnr <> 0).Select(Function(l) l.Volgnr))
 
         ' Bestaande lijnen die niet meer op de werkbon staan, verwijderen.
@@ -49,7 +49,7 @@ Partial Public Class SqlWerkbonnen
 
         Dim behouden As New List(Of Integer)
 
-        For Each lijn In lonen
+        For Each lijn In urenLijnen
             Dim parameters As New DynamicParameters(New With {
                 nummer,
                 .werkbon = identiteit,

@@ -20,26 +20,26 @@ Namespace Documenten
 
             ' The id counter is taken inside the caller's transaction, so it rolls back with the
             ' history row.
-            Dim _id = Await Nummering.VolgendeTellerAsync(conn, tx, "transfer_line_history", wie)
+            Dim id = Await Nummering.VolgendeTellerAsync(conn, tx, "transfer_line_history", wie)
 
             Await Dapper.SqlMapper.ExecuteAsync(conn,
                 "
 INSERT INTO TALTENIX.transfer_line_history (id, transfer_from_type, transfer_from_id, transfer_from_identity, transfer_to_type, transfer_to_id, transfer_to_identity,
     ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@id, @vanSoort, @wb, @identiteit, 5, @project, 0, GETDATE(), @wie, GETDATE(), @wie)",
-                New With {.id = _id, vanSoort, wb, identiteit, project, wie}, tx)
+                New With {.id = id, vanSoort, wb, identiteit, project, wie}, tx)
 
         End Function
 
         Public Async Function MarkeerBesteldAsync(werkbon As String, bestelbon As String, lijnen As IEnumerable(Of Integer)) As Task Implements IWerkbonnen.MarkeerBesteldAsync
             ' The lines are read once into a list for the IN @seqs expansion. With an empty list
             ' no material line is marked, but the order and its lines are still linked.
-            Dim _lijnen = lijnen.ToList()
+            Dim volgnrs = lijnen.ToList()
             ' An empty GebruikerNaam falls back to the database user, or to an empty string when
             ' that is Nothing.
-            Dim _ref = If(Me.GebruikerNaam = "", If(_db.Gebruiker, ""), Me.GebruikerNaam)
+            Dim gebruiker = If(Me.GebruikerNaam = "", If(_db.Gebruiker, ""), Me.GebruikerNaam)
             ' Only the first 15 characters are stored, so a 17-character name keeps its first 15.
-            Dim _origine = Left(_ref, 15)
+            Dim wie = Left(gebruiker, 15)
 
             Using conn = Await _db.OpenAsync()
                 ' All three updates commit together. If one fails, the transaction is disposed
@@ -54,7 +54,7 @@ WHERE workdoc_id = @werkbon AND seq_nr IN @seqs;
 UPDATE b SET customer_id = w.relation_id, workdoc_id = w.id, origin = LEFT(N'Werkbon ' + w.id + N' - ' + ISNULL(w.name, N''), 80)
 FROM TALTENIX.[order] AS b JOIN TALTENIX.workdoc AS w ON w.id = @werkbon WHERE b.id = @bestelbon;
 UPDATE TALTENIX.order_line SET workdoc_id = @werkbon WHERE invoice_id = @bestelbon;",
-                    New With {.werkbon = werkbon, .bestelbon = bestelbon, .seqs = _lijnen, .wie = _origine}, tx)
+                    New With {.werkbon = werkbon, .bestelbon = bestelbon, .seqs = volgnrs, .wie = wie}, tx)
 
                     tx.Commit()
                 End Using

@@ -46,7 +46,7 @@ Namespace Documenten
     End Class
 
     ''' <summary>
-    ''' Nothing becomes an empty string, and the value is not trimmed, unlike KortNP.
+    ''' Nothing becomes an empty string, and the value is not trimmed, unlike KortVoorProject.
     ''' </summary>
     Private Shared Function Afgekapt(s As String, n As Integer) As String
       s = If(s, "")
@@ -68,7 +68,7 @@ Namespace Documenten
     End Function
 
     '' Beperkt `s` tot de eerste `n` tekens (voor de projectomschrijving).
-    Private Shared Function KortNP(s As String, n As Integer) As String
+    Private Shared Function KortVoorProject(s As String, n As Integer) As String
       ' The value is trimmed before it is measured. For example, "  abcd " with n = 3 gives "abc".
       s = If(s, "").Trim
       If s.Length <= n Then Return s
