@@ -49,7 +49,7 @@ Partial Public Class SqlWerkbonnen
             ElseIf b.stock = 1 AndAlso b.gereserveerd Then
                 Await SqlVoorraad.ReservatieWegAsync(conn, tx, nummer, b.seq_nr, _db.Gebruiker)
             ElseIf b.stock = 1 Then
-                Await SqlVoorraad.TerugInVoorraadAsync(conn, tx, "workdoc_material", "workdoc_id", "workdoc", nummer, b.seq_nr, 7, _db.Gebruiker)
+                Await SqlVoorraad.TerugInVoorraadAsync(conn, tx, "workdoc_material", "workdoc_id", "workdoc", nummer, b.seq_nr, VoorraadDocument.Werkbon, _db.Gebruiker)
             End If
 
             Await conn.ExecuteAsync("DELETE FROM TALTENIX.workdoc_material WHERE workdoc_id = @nummer AND seq_nr = @seq",
@@ -145,7 +145,7 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @art_id A
                                                                  tx)
                     ' Books the difference with its sign flipped. For example, going from 5 to 8
                     ' books -3, so three more leave stock.
-                    Await SqlVoorraad.BoekAsync(conn, tx, bestaand.art_id, 1, bestaand.location_id, bestaand.position, 7, nummer, relatie, bestaand.costprice, -(lijn.Aantal - bestaand.quantity), _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
+                    Await SqlVoorraad.BoekAsync(conn, tx, bestaand.art_id, 1, bestaand.location_id, bestaand.position, VoorraadDocument.Werkbon, nummer, relatie, bestaand.costprice, -(lijn.Aantal - bestaand.quantity), _db.Gebruiker, 0, False, Nothing, Nothing, "", "")
                 End If
 
                 parameters.Add("vrijAantal", If(vrijAantal, 1, 0))

@@ -43,7 +43,7 @@ Namespace Documenten
 
                     'Materiaal kopieren
                     Dim param = New DynamicParameters(New With {.wb = werkbon, .project = pid, .wie = user, .datum = p.Datum, .klant = KortVoorProject(p.Klant, 100), .relatie = p.RelatieId,
-                        .bron = 7, .regie = p.Validatie = 3 OrElse p.Factureren, .offerte = p.Offerte, .wbValidatie = p.Validatie, .prijstype = p.PriceType, .kortingsgroep = p.ReductionGroup})
+                        .bron = BronWerkbon, .regie = p.Validatie = 3 OrElse p.Factureren, .offerte = p.Offerte, .wbValidatie = p.Validatie, .prijstype = p.PriceType, .kortingsgroep = p.ReductionGroup})
                     If materiaal Then
                         ' The lines are read in seq_nr order, so the ids from the counter follow
                         ' line order.

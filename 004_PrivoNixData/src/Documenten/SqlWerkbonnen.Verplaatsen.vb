@@ -18,7 +18,7 @@ Partial Public Class SqlWerkbonnen
       ' If werkbon does not exist, the cross join with the empty source row returns no rows, so
       ' the list is empty. Cancelled, locked and invoiced work orders are left out, as
       ' VerplaatsLijnenAsync refuses them; finished ones stay in and carry IsAfgewerkt.
-      Dim lb = (Await cn.QueryAsync(Of WerkbonKort)(
+      Return (Await cn.QueryAsync(Of WerkbonKort)(
         "
 SELECT TOP (300) w.id AS Nummer, CAST(w.[date] AS date) AS Datum, ISNULL(w.name, N'') AS Klant, ISNULL(w.city, N'') AS Gemeente,
        LEFT(ISNULL(CAST(t.txt AS nvarchar(max)), N''), 120) AS Beschrijving, ISNULL(w.total_price, 0) AS Totaal,
@@ -29,8 +29,6 @@ CROSS JOIN (SELECT relation_id FROM TALTENIX.workdoc WHERE id = @werkbon) AS bro
 WHERE w.id <> @werkbon AND ISNULL(w.fl_canceled, 0) = 0 AND ISNULL(w.fl_locked, 0) = 0 AND ISNULL(w.fl_invoice, 0) = 0
 ORDER BY CASE WHEN w.relation_id = bron.relation_id THEN 0 ELSE 1 END, w.[date] DESC, w.id DESC",
         New With {.werkbon = werkbon})).ToList
-
-      Return lb
     End Using
   End Function
 

@@ -120,12 +120,12 @@ Namespace Documenten
     Private Shared Function Uur(d As Date?) As TimeSpan?
       ' A value whose time of day is exactly 00:00 also yields Nothing, so a midnight appointment
       ' reads as "no time". For example, 1899-12-30 08:30 gives 08:30:00.
-      If Not d.HasValue OrElse d.Value.TimeOfDay = TimeSpan.Zero Then Return CType(Nothing, TimeSpan?)
+      If Not d.HasValue OrElse d.Value.TimeOfDay = TimeSpan.Zero Then Return Nothing
       Return d.Value.TimeOfDay
     End Function
 
     Private Shared Function AlsUur(t As TimeSpan?) As Date?
-      If Not t.HasValue Then Return CType(Nothing, Date?)
+      If Not t.HasValue Then Return Nothing
       Dim basis As New Date(1899, 12, 30)
       ' Only the hours and minutes parts are kept; days and seconds are dropped. For example,
       ' 1.02:30:45 becomes 1899-12-30 02:30. A zero TimeSpan gives 1899-12-30 00:00, which Uur
