@@ -13,7 +13,7 @@ Namespace Aankoop
         Partial Friend NotInheritable Class AddPaymentScope
 
             Public Repository As SqlAankoopfacturen
-            Public Id5 As Integer
+            Public InvoiceId As Integer
             Public [Date] As Date
             Public Amount As Double
             Public Reference As String
@@ -22,7 +22,7 @@ Namespace Aankoop
             ''' Every refusal returns before any write.
             ''' </summary>
             Friend Async Function PayInvoiceAsync(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
-                Dim stand = Await Aankoopbetalingen.LeesAsync(conn, tx, Me.Id5)
+                Dim stand = Await Aankoopbetalingen.LeesAsync(conn, tx, Me.InvoiceId)
                 If stand Is Nothing Then Return "Deze aankoopfactuur bestaat niet meer."
 
                 Dim openstaand = Rond(stand.Totaal - stand.Betaald)
@@ -36,8 +36,8 @@ Namespace Aankoop
                 End If
 
                 Await Aankoopbetalingen.PasToeAsync(conn, tx, stand, Me.Amount, Me.Date, Me.Reference, Me.Repository.Login)
-                Await Aankoopbetalingen.RijAsync(conn, tx, Me.Id5, Me.Date, Me.Amount, Me.Reference, "ERP", Me.Repository.Login)
-                Await Aankoopbetalingen.MemoAsync(conn, tx, Me.Id5, $"Betaling: {Aankoopbetalingen.Euro(Me.Amount)} op {Me.Date:dd/MM/yyyy}" & If(Me.Reference <> "", $" ({Me.Reference})", "") & If(stand.FactuurBetaald, ", factuur betaald", $", nog open {Aankoopbetalingen.Euro(stand.Saldo)}"), Me.Repository.Login, Me.Repository.MemoNaam)
+                Await Aankoopbetalingen.RijAsync(conn, tx, Me.InvoiceId, Me.Date, Me.Amount, Me.Reference, "ERP", Me.Repository.Login)
+                Await Aankoopbetalingen.MemoAsync(conn, tx, Me.InvoiceId, $"Betaling: {Aankoopbetalingen.Euro(Me.Amount)} op {Me.Date:dd/MM/yyyy}" & If(Me.Reference <> "", $" ({Me.Reference})", "") & If(stand.FactuurBetaald, ", factuur betaald", $", nog open {Aankoopbetalingen.Euro(stand.Saldo)}"), Me.Repository.Login, Me.Repository.MemoNaam)
                 Return ""
             End Function
 
@@ -139,7 +139,7 @@ Namespace Aankoop
         Partial Friend NotInheritable Class PaidStatusUpdater
 
             Public InvoiceId As Integer
-            Public IsIncluded As Boolean
+            Public IsPaid As Boolean
             Public Owner As SqlAankoopfacturen
 
         End Class

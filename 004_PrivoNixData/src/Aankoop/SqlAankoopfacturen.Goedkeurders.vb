@@ -14,7 +14,7 @@ Partial Public Class SqlAankoopfacturen
 
     Public Async Function GoedkeurdersAsync() As Task(Of List(Of Goedkeurder)) Implements IAankoopfacturen.GoedkeurdersAsync
         Using cn = Await _db.OpenAsync()
-            Dim bronnen = Await cn.QueryAsync(Of (Id As Integer, Naam As String, Email As String))(
+            Dim gebruikers = Await cn.QueryAsync(Of (Id As Integer, Naam As String, Email As String))(
                 $"SELECT id, LTRIM(RTRIM(name)), LTRIM(RTRIM(ISNULL(email, N''))) FROM {_db.Sys}[user]
                       WHERE ISNULL(fl_active, 0) <> 0 AND ISNULL([group], 0) = 0 AND LTRIM(RTRIM(ISNULL(name, N''))) <> N''")
 
@@ -35,7 +35,7 @@ WHERE x.Naam <> N'' GROUP BY x.Naam")
             Dim cache As New Dictionary(Of String, Goedkeurder)(StringComparer.OrdinalIgnoreCase)
 
             ' Combineer users en medewerkers, met dezelfde naam:
-            For Each g In bronnen
+            For Each g In gebruikers
                 ' Users load first and keep their entry; a later user with the same name is
                 ' dropped.
                 If Not cache.ContainsKey(g.Naam) Then
@@ -125,28 +125,28 @@ WHERE x.Naam <> N'' GROUP BY x.Naam")
         Using cn = Await _db.OpenAsync()
             ' The key is cut by Sleutel.Length. Two keys equal apart from case make ToDictionary
             ' throw.
-            Dim d = (Await cn.QueryAsync(Of (String, String))("SELECT setting_key, ISNULL(setting_value, N'') FROM TALTENIX.settings WHERE setting_key LIKE @s",
+            Dim instellingen = (Await cn.QueryAsync(Of (String, String))("SELECT setting_key, ISNULL(setting_value, N'') FROM TALTENIX.settings WHERE setting_key LIKE @s",
                                                               New With {.s = "PrivoNix\Goedkeuring\%"})) _
                     .ToDictionary(Function(x) x.Item1.Substring(Sleutel.Length), Function(x) x.Item2, StringComparer.OrdinalIgnoreCase)
-            Dim s = Function(key As String) If(d.ContainsKey(key), d(key), Nothing)
+            Dim waarde = Function(key As String) If(instellingen.ContainsKey(key), instellingen(key), Nothing)
 
             Dim r As New GoedkeurInstellingen
 
-            If s("Financieel") IsNot Nothing Then r.Financieel = s("Financieel")
+            If waarde("Financieel") IsNot Nothing Then r.Financieel = waarde("Financieel")
             ' Any value other than "0", even empty, counts as true.
-            If s("Projectleider") IsNot Nothing Then r.Projectleider = s("Projectleider") <> "0"
+            If waarde("Projectleider") IsNot Nothing Then r.Projectleider = waarde("Projectleider") <> "0"
 
-            Dim d2 As Integer
-            If Integer.TryParse(s("Herinnering"), d2) Then r.Herinnering = d2
-            If Integer.TryParse(s("Weekdag"), d2) Then r.Weekdag = d2
+            Dim getal As Integer
+            If Integer.TryParse(waarde("Herinnering"), getal) Then r.Herinnering = getal
+            If Integer.TryParse(waarde("Weekdag"), getal) Then r.Weekdag = getal
             ' Zero or negative leaves the default.
-            If Integer.TryParse(s("MaxDagen"), d2) AndAlso d2 > 0 Then r.MaxDagen = d2
-            If s("TestAdres") IsNot Nothing Then r.TestAdres = s("TestAdres")
+            If Integer.TryParse(waarde("MaxDagen"), getal) AndAlso getal > 0 Then r.MaxDagen = getal
+            If waarde("TestAdres") IsNot Nothing Then r.TestAdres = waarde("TestAdres")
 
-            Dim dt As Date
+            Dim datum As Date
             ' Only the exact format is accepted, 24-hour time without seconds.
-            If Date.TryParseExact(s("LaatstVerstuurd"), "yyyy-MM-dd HH:mm", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt) Then
-                r.LaatstVerstuurd = dt
+            If Date.TryParseExact(waarde("LaatstVerstuurd"), "yyyy-MM-dd HH:mm", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, datum) Then
+                r.LaatstVerstuurd = datum
             End If
 
             Return r

@@ -18,12 +18,12 @@ Namespace Aankoop
                 End If
                 ' An unchanged paid flag returns success with no UPDATE and no memo, so repeated
                 ' calls add no log lines.
-                If betaalstand.FactuurBetaald = IsIncluded Then
+                If betaalstand.FactuurBetaald = IsPaid Then
                     Return ""
                 End If
 
                 Await conn.ExecuteAsync("UPDATE TALTENIX.purchase SET fl_paid = @betaald, ts_modif = GETDATE(), user_modif = @login WHERE id = @id",
-                                        New With {.betaald = IsIncluded,
+                                        New With {.betaald = IsPaid,
                                                   .login = Owner.Login,
                                                   .id = InvoiceId},
                                         transaction:=tx)
@@ -31,7 +31,7 @@ Namespace Aankoop
                 Await Aankoopbetalingen.MemoAsync(conn,
                                                   tx,
                                                   InvoiceId,
-                                                  String.Format("Factuur betaald: {0}", If(IsIncluded, "Aan", "Uit")),
+                                                  String.Format("Factuur betaald: {0}", If(IsPaid, "Aan", "Uit")),
                                                   Owner.Login,
                                                   Owner.MemoNaam)
                 Return ""

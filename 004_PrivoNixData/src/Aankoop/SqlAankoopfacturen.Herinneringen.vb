@@ -11,16 +11,16 @@ Namespace Aankoop
         Implements IAankoopfacturen, IWeergavebron
 
         Public Async Function HerinneringenAsync() As Task(Of List(Of Herinnering)) Implements IAankoopfacturen.HerinneringenAsync
-            Dim instl = Await GoedkeurInstellingenAsync()
+            Dim instellingen = Await GoedkeurInstellingenAsync()
             ' 1 for each active approver
-            Dim gds = Await GoedkeurdersAsync()
+            Dim goedkeurders = Await GoedkeurdersAsync()
             ' This ignores case so the names match the grouping below.
-            Dim lookup = gds.ToDictionary(Function(g) g.Naam, StringComparer.OrdinalIgnoreCase)
+            Dim lookup = goedkeurders.ToDictionary(Function(g) g.Naam, StringComparer.OrdinalIgnoreCase)
 
             Dim pending As List(Of (Naam As String, Id As Integer))
             Dim facturen As Dictionary(Of Integer, AankoopfactuurKort)
 
-            Using sql = Await _db.OpenAsync()
+            Using conn = Await _db.OpenAsync()
                 ' factuur belongs to approver
                 ' - groups 1-3
                 ' - not yet approved
@@ -34,14 +34,14 @@ SELECT * FROM #f;
 DROP TABLE #f;"
                 ' Results must be read in the order the script selects them: approver/invoice
                 ' pairs first, then the invoice rows. The timeout is in seconds.
-                Using multi = Await sql.QueryMultipleAsync(New CommandDefinition(script, New With {.dagen = instl.MaxDagen}, commandTimeout:=120))
+                Using multi = Await conn.QueryMultipleAsync(New CommandDefinition(script, New With {.dagen = instellingen.MaxDagen}, commandTimeout:=120))
                     pending = (Await multi.ReadAsync(Of (Naam As String, Id As Integer))()).Select(Function(x) (x.Item1, x.Item2)).ToList
                     ' The factuur
                     facturen = (Await multi.ReadAsync(Of AankoopfactuurKort)()).ToDictionary(Function(f) f.Id)
                 End Using
             End Using
 
-            Dim handle As New List(Of Herinnering)
+            Dim herinneringen As New List(Of Herinnering)
             ' This builds one mail per approver, sorted by name. One invoice can appear in the
             ' mails of up to three approvers.
             For Each gr In pending.GroupBy(Function(r) r.Naam, StringComparer.OrdinalIgnoreCase).OrderBy(Function(g) g.Key)
@@ -54,9 +54,9 @@ DROP TABLE #f;"
                 ' always finds the invoice.
                 mail.Facturen = (From id In gr Select facturen(id.Id)).OrderBy(Function(f) f.Datum).ToList
                 MaakMail(mail)
-                handle.Add(mail)
+                herinneringen.Add(mail)
             Next
-            Return handle
+            Return herinneringen
         End Function
 
         Public Async Function HerinneringNodigAsync(nu As Date) As Task(Of Boolean) Implements IAankoopfacturen.HerinneringNodigAsync
@@ -66,13 +66,13 @@ DROP TABLE #f;"
         End Function
 
         Public Async Function HerinneringVerstuurdAsync(nu As Date) As Task Implements IAankoopfacturen.HerinneringVerstuurdAsync
-            Using sql = Await _db.OpenAsync()
+            Using conn = Await _db.OpenAsync()
                 Dim trans As SqlTransaction = Nothing
                 Try
-                    trans = sql.BeginTransaction
+                    trans = conn.BeginTransaction
                     ' The time is stored in an invariant format to the minute, so seconds are
                     ' lost.
-                    Await ZetAsync(sql, trans, "LaatstVerstuurd", nu.ToString("yyyy-MM-dd HH:mm", CultureInfo.InvariantCulture))
+                    Await ZetAsync(conn, trans, "LaatstVerstuurd", nu.ToString("yyyy-MM-dd HH:mm", CultureInfo.InvariantCulture))
                     trans.Commit()
                 Finally
                     trans?.Dispose()

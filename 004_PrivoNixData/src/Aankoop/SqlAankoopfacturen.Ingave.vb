@@ -60,10 +60,10 @@ Namespace Aankoop
             End If
 
             ' Lege lijnen eruit (net zoals bij de verkoopfacturen)
-            Dim l = f.Lijnen.Where(Function(x) If(x.Rekening, "").Trim <> "" OrElse Not (Math.Abs(x.Bedrag) < 0.005) OrElse Not (Math.Abs(x.Btw) < 0.005)).ToList
+            Dim lijnen = f.Lijnen.Where(Function(x) If(x.Rekening, "").Trim <> "" OrElse Not (Math.Abs(x.Bedrag) < 0.005) OrElse Not (Math.Abs(x.Btw) < 0.005)).ToList
 
-            For r As Integer = 0 To l.Count - 1
-                If If(l(r).Rekening, "").Trim = "" Then
+            For r As Integer = 0 To lijnen.Count - 1
+                If If(lijnen(r).Rekening, "").Trim = "" Then
                     resultaat.Fout = $"Lijn {r + 1}: de rekening is niet ingevuld."
                     Return resultaat
                 End If
@@ -77,15 +77,15 @@ Namespace Aankoop
                     Using transactie = connectie.BeginTransaction
                         Try
 
-                            Dim s = Await SchrijfIngaveAsync(connectie, transactie, f, factuurnummer, l, resultaat)
+                            Dim fout = Await SchrijfIngaveAsync(connectie, transactie, f, factuurnummer, lijnen, resultaat)
 
                             ' An empty string from the write means success; any other text is the
                             ' error to report.
-                            If s = "" Then
+                            If fout = "" Then
                                 transactie.Commit()
                             Else
                                 transactie.Rollback()
-                                resultaat.Fout = s
+                                resultaat.Fout = fout
                                 ' The transaction was rolled back, so whatever the write put into
                                 ' the result is reset to match.
                                 resultaat.Meldingen.Clear()

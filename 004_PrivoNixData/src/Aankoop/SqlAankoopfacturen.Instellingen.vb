@@ -84,8 +84,8 @@ GROUP BY LTRIM(RTRIM(e.name)) ORDER BY MIN(x.volgorde), COUNT(*) DESC",
             ' Each entry is one line of the form "dd/MM/yyyy ; Wie ; tekst". Trailing whitespace
             ' of the old log is trimmed before the new line is added.
             Dim logTekst As String = Await Teksten.LeesAsync(conn, tx, txtId),
-                aan As String = String.Format("{0:dd/MM/yyyy} ; {1} ; {2}", Date.Now, Me.Wie, tekst),
-                nieuw As String = If(logTekst.Trim() = "", aan, logTekst.TrimEnd() & vbCrLf & aan),
+                regel As String = String.Format("{0:dd/MM/yyyy} ; {1} ; {2}", Date.Now, Me.Wie, tekst),
+                nieuw As String = If(logTekst.Trim() = "", regel, logTekst.TrimEnd() & vbCrLf & regel),
                 nieuwId As Integer = Await Teksten.BewaarAsync(conn, tx, txtId, nieuw, Me.Login)
 
             ' The purchase's remark is repointed to the id that BewaarAsync returns, within the

@@ -61,7 +61,7 @@ WHERE c.object_id = OBJECT_ID(N'TALTENIX.order_line') AND c.is_computed = 0
                 ' The quantity to book is the delivered quantity minus the quantity already
                 ' invoiced, floored at 0. Type 2 invoices count negatively. For example, with 10
                 ' delivered, 7 on normal invoices and 2 on type 2, the result is 10 − (7 − 2) = 5.
-                Dim wrd_in_beheer_als_gefactureerd = If(aantallenInvullen,
+                Dim teBoekenAantalSql = If(aantallenInvullen,
                     "CASE WHEN ISNULL(ol.quantity_delivered, 0) - ISNULL(x.Gefactureerd, 0) > 0 THEN ISNULL(ol.quantity_delivered, 0) - ISNULL(x.Gefactureerd, 0) ELSE 0 END",
                     "0")
 
@@ -77,7 +77,7 @@ WHERE c.object_id = OBJECT_ID(N'TALTENIX.order_line') AND c.is_computed = 0
                 If Await Connection.ExecuteAsync _
         ($"
 INSERT INTO TALTENIX.purchase_order_line (purchase_id, seq_nr, invoice_id, order_seq_nr, quantity_to_book, orderprice, [type]{String.Concat(CopiedColumns.Select(Function(k) $", [{k}]"))})
-SELECT @id, @seq + ROW_NUMBER() OVER (ORDER BY ol.seq_nr), ol.invoice_id, ol.seq_nr, {wrd_in_beheer_als_gefactureerd}, ISNULL(ol.costprice, 0), @soort{String.Concat(CopiedColumns.Select(Formatter))}
+SELECT @id, @seq + ROW_NUMBER() OVER (ORDER BY ol.seq_nr), ol.invoice_id, ol.seq_nr, {teBoekenAantalSql}, ISNULL(ol.costprice, 0), @soort{String.Concat(CopiedColumns.Select(Formatter))}
 FROM TALTENIX.order_line AS ol
 OUTER APPLY (SELECT SUM(CASE WHEN ISNULL(p.type, 1) = 2 THEN -1 ELSE 1 END * ISNULL(pol.quantity_to_book, 0)) AS Gefactureerd
              FROM TALTENIX.purchase_order_line AS pol INNER JOIN TALTENIX.purchase AS p ON p.id = pol.purchase_id

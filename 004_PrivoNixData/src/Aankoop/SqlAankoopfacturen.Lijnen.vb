@@ -30,7 +30,7 @@ Namespace Aankoop
 
             ' With nieuw there is nothing to read, so no rows are deleted or matched. Otherwise
             ' UPDLOCK holds the read rows until tx ends.
-            Dim lees As List(Of LijnRijDb) = If(Not nieuw,
+            Dim bestaandeRijen As List(Of LijnRijDb) = If(Not nieuw,
                     (Await conn.QueryAsync(Of LijnRijDb)(
                         String.Format(LijnenSql, "WITH (UPDLOCK)"), New With {.id = id},
                         tx)).ToList(),
@@ -38,13 +38,13 @@ Namespace Aankoop
 
             ' Elke bestaande lijnen moet er ofwel nog instaan (want "oud" word door de UI vermeld), ofwel is hij verwijderd.
             ' Sleutel 'rekening|seqnr' over rekening + volgnummer is voldoende om een lijn (niet) weg te laten in de invoerlijst
-            Dim lijnenInLee = lijnen.Where(Function(l) Not l.IsNieuw).ToList()
+            Dim oudeLijnen = lijnen.Where(Function(l) Not l.IsNieuw).ToList()
             ' Input lines are identified by their old account, so a line whose account was edited
             ' still matches its stored row.
-            Dim weglaatSleutels = New HashSet(Of String)(lijnenInLee.Select(Function(l) lijnSleutel.Invoke(l.OudeRekening, l.SeqNr)))
+            Dim behoudenSleutels = New HashSet(Of String)(oudeLijnen.Select(Function(l) lijnSleutel.Invoke(l.OudeRekening, l.SeqNr)))
 
-            For Each l In lees
-                If weglaatSleutels.Contains(lijnSleutel.Invoke(l.Rekening, l.SeqNr)) Then Continue For
+            For Each l In bestaandeRijen
+                If behoudenSleutels.Contains(lijnSleutel.Invoke(l.Rekening, l.SeqNr)) Then Continue For
                 ' Returns a message instead of throwing. Deletes already executed in this loop
                 ' remain pending in tx.
                 If l.Doorgeboekt <> 0 OrElse l.Verdeeld Then _
@@ -54,8 +54,8 @@ Namespace Aankoop
                              tx)
             Next
 
-            For Each lijn In lijnenInLee
-                Dim bestaande As LijnRijDb = lees.FirstOrDefault(Function(l) lijnSleutel.Invoke(l.Rekening, l.SeqNr) = lijnSleutel.Invoke(lijn.OudeRekening, lijn.SeqNr))
+            For Each lijn In oudeLijnen
+                Dim bestaande As LijnRijDb = bestaandeRijen.FirstOrDefault(Function(l) lijnSleutel.Invoke(l.Rekening, l.SeqNr) = lijnSleutel.Invoke(lijn.OudeRekening, lijn.SeqNr))
                 ' A non-new input line without a stored row means the invoice changed since it was
                 ' opened.
                 If bestaande Is Nothing Then _

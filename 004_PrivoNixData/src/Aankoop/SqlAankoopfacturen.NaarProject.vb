@@ -20,19 +20,19 @@ Namespace Aankoop
                     Try
                         ' UPDLOCK holds the invoice row until commit or rollback, so two bookings
                         ' of the same invoice run one after the other.
-                        Dim h = Await db.QueryFirstOrDefaultAsync(Of (leveranciersfactuur As String, factuurdatum As Date?, boekdatum As Date?, leverancier As Integer)) _
+                        Dim kop = Await db.QueryFirstOrDefaultAsync(Of (leveranciersfactuur As String, factuurdatum As Date?, boekdatum As Date?, leverancier As Integer)) _
                             ("SELECT ISNULL(acc_journal, N''), invoice_date, invoice_book_date, ISNULL(supplier_id, 0) FROM TALTENIX.purchase WITH (UPDLOCK) WHERE id = @id",
                              New With {.id = id}, txn)
                         ' ISNULL makes the journal at least N'', so Nothing only comes from the
                         ' default tuple when no row is found.
-                        If h.leveranciersfactuur Is Nothing Then Return (0, "de aankoopfactuur bestaat niet meer")
+                        If kop.leveranciersfactuur Is Nothing Then Return (0, "de aankoopfactuur bestaat niet meer")
 
                         Dim heeftLijn = Await db.ExecuteScalarAsync(Of Integer) _
                             ("SELECT COUNT(*) FROM TALTENIX.purchase_order_line WHERE purchase_id = @id",
                              New With {.id = id}, txn)
                         If heeftLijn > 0 Then Return (0, "deze factuur heeft artikellijnen: die gaan via de bestelbon naar het project (in TALTENIX), anders zou de kost dubbel tellen")
 
-                        Dim overges = 0
+                        Dim overgeboekt = 0
                         For Each lijn In teOverboeken
 
                             ' UPDLOCK stops two runs from both reading the same line as not yet
@@ -75,10 +75,10 @@ VALUES (@fid, 0, @Kostsoort, N'', @Omschrijving, 1, N'sog', @Rekening, CAST(GETD
 UPDATE TALTENIX.purchase_account_line SET transfer_type = 5, transfer_id = @ProjectId, ts_modif = GETDATE(), user_modif = @wie
 WHERE purchase_id = @id AND account = @Rekening AND seq_nr = @SeqNr;",
                                 New With {.fid = fid, .Kostsoort = rij.Kostsoort, .Omschrijving = rij.Omschrijving, .Rekening = lijn.Rekening,
-                                          .boekdatum = h.boekdatum, .datum = h.factuurdatum, .journaal = h.leveranciersfactuur, .kost = kost, .ProjectId = rij.ProjectId, .Btw = rij.Btw,
-                                          .validatie = standaard.validatie, .doorrekenen = standaard.doorrekenen, .Fase = rij.Fase, .leverancier = h.leverancier, .wie = Login, .id = id, .SeqNr = lijn.SeqNr},
+                                          .boekdatum = kop.boekdatum, .datum = kop.factuurdatum, .journaal = kop.leveranciersfactuur, .kost = kost, .ProjectId = rij.ProjectId, .Btw = rij.Btw,
+                                          .validatie = standaard.validatie, .doorrekenen = standaard.doorrekenen, .Fase = rij.Fase, .leverancier = kop.leverancier, .wie = Login, .id = id, .SeqNr = lijn.SeqNr},
                                 txn)
-                            overges += 1
+                            overgeboekt += 1
 
                         Next
 
@@ -86,13 +86,13 @@ WHERE purchase_id = @id AND account = @Rekening AND seq_nr = @SeqNr;",
                         ' nothing booked.
                         txn.Commit()
 
-                        Return (overges, "")
+                        Return (overgeboekt, "")
 
-                    Catch msg As SqlException
+                    Catch ex As SqlException
                         ' Only SqlException is caught here, and other exceptions propagate to the
                         ' caller.
                         txn.Rollback()
-                        Return (0, msg.Message)
+                        Return (0, ex.Message)
                     End Try
                 End Using
             End Using

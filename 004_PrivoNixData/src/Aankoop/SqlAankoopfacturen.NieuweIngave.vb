@@ -79,7 +79,7 @@ SELECT COALESCE(
                 Dim landsysteem = Await conn.QueryFirstAsync(Of (Land As Integer, BtwCode As Integer))(
                                 $"SELECT TOP (1) ISNULL(NULLIF(country, 0), 1), ISNULL(vat_code, 0) FROM {_db.Sys}[system]")
                 Dim dagboek = Await StandaardDagboekAsync(conn, Nothing, soort)
-                Dim vervaldatum = Today
+                Dim vandaag = Today
 
                 Dim btwCode = leverancier.BtwCode
                 ' The system VAT code only fills in for suppliers without one whose country is
@@ -93,9 +93,9 @@ SELECT COALESCE(
                     .LeverancierNummer = leverancier.Nummer.Trim,
                     .LeverancierBtw = leverancier.Btw.Trim,
                     .LeverancierLand = leverancier.Land,
-                    .Datum = vervaldatum,
-                    .Boekdatum = vervaldatum,
-                    .Vervaldatum = AankoopIngaveRegels.Vervaldag(vervaldatum, leverancier.Termijn),
+                    .Datum = vandaag,
+                    .Boekdatum = vandaag,
+                    .Vervaldatum = AankoopIngaveRegels.Vervaldag(vandaag, leverancier.Termijn),
                     .Dagboek = dagboek,
                     .Journaal = Await VolgendJournaalAsync(conn, Nothing, soort, dagboek, False)}
 

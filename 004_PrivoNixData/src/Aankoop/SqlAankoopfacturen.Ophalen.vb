@@ -52,15 +52,15 @@ FROM TALTENIX.purchase AS p LEFT JOIN TALTENIX.relation AS r ON r.id = p.supplie
 
                     ' Approval steps are added in a fixed order and numbered 1 to 3 through
                     ' Plaats. All three are always added, even when name and remark are empty.
-                    Dim goedkeuring As Integer = 0
+                    Dim plaats As Integer = 0
                     For Each j In {(koprij.Naam1, koprij.Goed1, koprij.Opm1),
                                    (koprij.Naam2, koprij.Goed2, koprij.Opm2),
                                    (koprij.Naam3, koprij.Goed3, koprij.Opm3)}
 
-                        goedkeuring += 1
+                        plaats += 1
 
                         .Goedkeuringen.Add(New Goedkeuring With {
-                            .Plaats = goedkeuring,
+                            .Plaats = plaats,
                             .Naam = j.Item1.Trim,
                             .Goed = j.Item2,
                             .Opmerking = j.Item3.Trim

@@ -116,30 +116,30 @@ ORDER BY {sortering};")
     Dim par = Parameters(zoek, goedkeurder)
     Dim whereF As String = WaarSql(filter, If(goedkeurder, "").Trim <> "")
     ' Each count passes its own field name and a distinct alias to the list filter.
-    Dim plf = Function(veld As String, c As String) $"WHERE {whereF}{LijstfilterSql.Waar(extra, FilterVelden, "f.Datum", par, c, veld, "f.Incl")}"
+    Dim metLijstfilter = Function(veld As String, c As String) $"WHERE {whereF}{LijstfilterSql.Waar(extra, FilterVelden, "f.Datum", par, c, veld, "f.Incl")}"
     ' Base rows, history included, are copied once into #f so the five counts reuse them instead
     ' of rebuilding Basis each time.
     Dim sql = $"
 SELECT * INTO #f FROM ({Basis(metNogNaarProject:=True)}) AS f;
 SELECT N'Soort' AS Veld, {SoortSql} AS Waarde, COUNT(*) AS Aantal FROM #f AS f
-{plf("Soort", "fs")}
+{metLijstfilter("Soort", "fs")}
 GROUP BY {SoortSql}
 UNION ALL
 SELECT N'Goedkeuring', {GoedkeuringSql}, COUNT(*) FROM #f AS f
-{plf("Goedkeuring", "fg")}
+{metLijstfilter("Goedkeuring", "fg")}
 GROUP BY {GoedkeuringSql}
 UNION ALL
 SELECT N'Betaling', {BetalingSql}, COUNT(*) FROM #f AS f
-{plf("Betaling", "fb")}
+{metLijstfilter("Betaling", "fb")}
 GROUP BY {BetalingSql}
 UNION ALL
 SELECT N'Status', f.Status, COUNT(*) FROM #f AS f
-{plf("Status", "fx")}
+{metLijstfilter("Status", "fx")}
 GROUP BY f.Status
 UNION ALL
 SELECT N'Goedkeurder', v.n, COUNT(DISTINCT f.Id) FROM #f AS f
 CROSS APPLY (VALUES (f.N1), (f.N2), (f.N3)) AS v(n)
-{plf("Goedkeurder", "fk")} AND v.n <> N''
+{metLijstfilter("Goedkeurder", "fk")} AND v.n <> N''
 GROUP BY v.n;
 DROP TABLE #f;"
 

@@ -234,7 +234,7 @@ FROM TALTENIX.purchase_account_line {0} WHERE purchase_id = @id ORDER BY account
         End Function
 
         Public Function BetalingToevoegenAsync(id As Integer, datum As Date, bedrag As Double, opmerking As String) As Task(Of String) Implements IAankoopfacturen.BetalingToevoegenAsync
-            Dim betaling As New AddPaymentScope With {.Repository = Me, .Id5 = id, .[Date] = datum, .Amount = bedrag, .Reference = opmerking}
+            Dim betaling As New AddPaymentScope With {.Repository = Me, .InvoiceId = id, .[Date] = datum, .Amount = bedrag, .Reference = opmerking}
             ' The check comes after rounding, so an amount that rounds to 0 or less is refused
             ' before any transaction starts.
             betaling.Amount = Rond(betaling.Amount)
@@ -249,7 +249,7 @@ FROM TALTENIX.purchase_account_line {0} WHERE purchase_id = @id ORDER BY account
         End Function
 
         Public Function ZetFactuurBetaaldAsync(id As Integer, betaald As Boolean) As Task(Of String) Implements IAankoopfacturen.ZetFactuurBetaaldAsync
-            Dim zetter As New PaidStatusUpdater With {.Owner = Me, .InvoiceId = id, .IsIncluded = betaald}
+            Dim zetter As New PaidStatusUpdater With {.Owner = Me, .InvoiceId = id, .IsPaid = betaald}
             Return InTransactieAsync(AddressOf zetter.UpdatePaidStatusAsync)
         End Function
 
