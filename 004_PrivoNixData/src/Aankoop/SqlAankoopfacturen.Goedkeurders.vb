@@ -126,7 +126,7 @@ WHERE x.Naam <> N'' GROUP BY x.Naam")
             ' The key is cut by Sleutel.Length. Two keys equal apart from case make ToDictionary
             ' throw.
             Dim instellingen = (Await cn.QueryAsync(Of (String, String))("SELECT setting_key, ISNULL(setting_value, N'') FROM TALTENIX.settings WHERE setting_key LIKE @s",
-                                                              New With {.s = "PrivoNix\Goedkeuring\%"})) _
+                                                              New With {.s = Sleutel & "%"})) _
                     .ToDictionary(Function(x) x.Item1.Substring(Sleutel.Length), Function(x) x.Item2, StringComparer.OrdinalIgnoreCase)
             Dim waarde = Function(key As String) If(instellingen.ContainsKey(key), instellingen(key), Nothing)
 

@@ -42,7 +42,7 @@ Namespace Aankoop
 
             resultaat.Id = f.Id
 
-            If f.Soort <> Boekhouding.Dagboeken.Verkoopfactuur AndAlso f.Soort <> Boekhouding.Dagboeken.Creditnota Then
+            If f.Soort <> Aankoopfactuursoort.Aankoopfactuur AndAlso f.Soort <> Aankoopfactuursoort.Crediteringsnota Then
                 resultaat.Fout = "Kies factuur of creditnota."
                 Return resultaat
             End If
