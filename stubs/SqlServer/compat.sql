@@ -424,7 +424,7 @@ BEGIN
 END $$;
 
 -- The host database's stock procedures (ERP.*) that SqlVoorraadbeheer calls by name, on the tables the stock screens read;
--- each does what the program's own inline version does (SqlVoorraadbeheer.11-.14, SqlVoorraad.BoekAsync).
+-- each does what the program's own inline version does (SqlVoorraadbeheer.LocatieBewerkingen, .PlaatsBewerkingen, .Voorraadbewegingen, .TellingEnLeverancier, SqlVoorraad.BoekAsync).
 
 -- the current cost price of an article: its stock row, else the library (as SqlVoorraadbeheer.KostprijsAsync)
 CREATE OR REPLACE FUNCTION erp.voorraad_kostprijs(art integer, soort integer) RETURNS numeric LANGUAGE plpgsql STABLE AS $$
