@@ -7,14 +7,14 @@ Partial Public Class SqlOrderkoppeling
     Implements IOrderkoppeling
 
     Public Async Function HistoriekAsync(nummer As String, Optional maximum As Integer = 200) As Task(Of List(Of BevestigingHistoriek)) Implements IOrderkoppeling.HistoriekAsync
-        Using Db As SqlConnection = Await _db.OpenAsync
+        Using conn As SqlConnection = Await _db.OpenAsync
             ' When the tables are absent, this returns an empty list instead of letting the query
             ' fail.
-            If Not Await BestaatAsync(Db) Then Return New List(Of BevestigingHistoriek)
+            If Not Await BestaatAsync(conn) Then Return New List(Of BevestigingHistoriek)
             ' An empty or Nothing nummer turns off the order filter and lists every order, newest
             ' first, capped at maximum rows. MetBestand reports whether a file exists without
             ' loading it.
-            Dim resultaat = Await Db.QueryAsync(Of BevestigingHistoriek)("
+            Dim resultaat = Await conn.QueryAsync(Of BevestigingHistoriek)("
 SELECT TOP (@maximum) b.id AS Id, b.order_id AS Bestelbon, ISNULL(r.name, N'') AS Leverancier, b.ontvangen AS Ontvangen, b.soort AS Soort,
        ISNULL(b.bestandsnaam, N'') AS Bestandsnaam, ISNULL(b.nummer_leverancier, N'') AS NummerLeverancier, CAST(b.antwoord AS int) AS Antwoord,
        b.leverdatum AS Leverdatum, ISNULL(b.samenvatting, N'') AS Samenvatting, ISNULL(b.user_crea, N'') AS Door,
@@ -26,21 +26,21 @@ WHERE @nummer = N'' OR b.order_id = @nummer ORDER BY b.ontvangen DESC", New With
     End Function
 
     Public Async Function BestandAsync(id As Integer) As Task(Of (String, Byte())) Implements IOrderkoppeling.BestandAsync
-        Using Db As SqlConnection = Await _db.OpenAsync
-            If Not Await BestaatAsync(Db) Then Return (Nothing, Nothing)
+        Using conn As SqlConnection = Await _db.OpenAsync
+            If Not Await BestaatAsync(conn) Then Return (Nothing, Nothing)
             ' A missing id gives the default tuple (Nothing, Nothing). A stored file with no name
             ' still gets the name 'bevestiging', but its data can be Nothing.
-            Return Await Db.QueryFirstOrDefaultAsync(Of (String, Byte()))("SELECT ISNULL(bestandsnaam, N'bevestiging'), bestand FROM TALTENIX.erp_bestel_bevestiging WHERE id = @id", New With {.id = id})
+            Return Await conn.QueryFirstOrDefaultAsync(Of (String, Byte()))("SELECT ISNULL(bestandsnaam, N'bevestiging'), bestand FROM TALTENIX.erp_bestel_bevestiging WHERE id = @id", New With {.id = id})
         End Using
     End Function
 
     Public Async Function KoppelingenAsync() As Task(Of List(Of Leverancierskoppeling)) Implements IOrderkoppeling.KoppelingenAsync
-        Using Db As SqlConnection = Await _db.OpenAsync
-            If Not Await BestaatAsync(Db) Then Return New List(Of Leverancierskoppeling)
+        Using conn As SqlConnection = Await _db.OpenAsync
+            If Not Await BestaatAsync(conn) Then Return New List(Of Leverancierskoppeling)
             ' The LEFT JOIN keeps linkages whose supplier relation no longer exists and labels
             ' them '(verwijderd)'. Their null names sort first. GewijzigdOp falls back to the
             ' creation time when the linkage was never modified.
-            Dim resultaat = Await Db.QueryAsync(Of Leverancierskoppeling)("
+            Dim resultaat = Await conn.QueryAsync(Of Leverancierskoppeling)("
 SELECT k.leverancier_id AS LeverancierId, ISNULL(r.name, N'(verwijderd)') AS Leverancier, CAST(k.kanaal AS int) AS Kanaal, ISNULL(k.email, N'') AS Email,
        ISNULL(k.klantnummer, N'') AS Klantnummer, ISNULL(k.peppol_id, N'') AS PeppolId, ISNULL(k.bevestigingsadres, N'') AS Bevestigingsadres,
        k.status_na_bevestiging AS StatusNaBevestiging, ISNULL(k.opmerking, N'') AS Opmerking, ISNULL(k.ts_modif, k.ts_crea) AS GewijzigdOp,
@@ -51,16 +51,15 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
     End Function
 
     Public Async Function KoppelingAsync(leverancierId As Integer) As Task(Of Leverancierskoppeling) Implements IOrderkoppeling.KoppelingAsync
-        Using Db As SqlConnection = Await _db.OpenAsync
+        Using conn As SqlConnection = Await _db.OpenAsync
             ' Nothing here and from an unknown leverancierId look the same to the caller.
-            If Not Await BestaatAsync(Db) Then Return Nothing
-            Dim resultaat = Await Db.QueryFirstOrDefaultAsync(Of Leverancierskoppeling)("
+            If Not Await BestaatAsync(conn) Then Return Nothing
+            Return Await conn.QueryFirstOrDefaultAsync(Of Leverancierskoppeling)("
 SELECT k.leverancier_id AS LeverancierId, ISNULL(r.name, N'(verwijderd)') AS Leverancier, CAST(k.kanaal AS int) AS Kanaal, ISNULL(k.email, N'') AS Email,
        ISNULL(k.klantnummer, N'') AS Klantnummer, ISNULL(k.peppol_id, N'') AS PeppolId, ISNULL(k.bevestigingsadres, N'') AS Bevestigingsadres,
        k.status_na_bevestiging AS StatusNaBevestiging, ISNULL(k.opmerking, N'') AS Opmerking, ISNULL(k.ts_modif, k.ts_crea) AS GewijzigdOp,
        ISNULL(ISNULL(k.user_modif, k.user_crea), N'') AS GewijzigdDoor
 FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON r.id = k.leverancier_id WHERE k.leverancier_id = @leverancierId", New With {.leverancierId = leverancierId})
-            Return resultaat
         End Using
     End Function
 

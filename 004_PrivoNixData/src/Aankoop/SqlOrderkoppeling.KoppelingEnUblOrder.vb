@@ -57,14 +57,14 @@ SELECT ISNULL(name, N'') AS Naam, ISNULL(street, N'') AS Straat, ISNULL(zipcode,
 
 			' With no relation row, the tuple's strings stay Nothing, which is why each item is
 			' wrapped in If(..., "").
-			Dim auto = Await conn.QueryFirstOrDefaultAsync(Of (String, String, String))("SELECT ISNULL(glnnr, N''), ISNULL(peppol_schemeID, N''), ISNULL(ref_supp, N'') FROM TALTENIX.relation WHERE id = @leverancierId", New With {.leverancierId = leverancierId})
+			Dim relatie = Await conn.QueryFirstOrDefaultAsync(Of (String, String, String))("SELECT ISNULL(glnnr, N''), ISNULL(peppol_schemeID, N''), ISNULL(ref_supp, N'') FROM TALTENIX.relation WHERE id = @leverancierId", New With {.leverancierId = leverancierId})
 			' Standaardwaarden: het eigen bedrijf.
 			ZetEndpoint(klant, "", "", "")
 			' Het endpoint van de leverancier komt uit de koppeling, met terugval op de gegevens van de relatie; ons klantnummer idem.
-			ZetEndpoint(lv, If(k?.PeppolId, ""), If(auto.Item1, ""), If(auto.Item2, ""))
+			ZetEndpoint(lv, If(k?.PeppolId, ""), If(relatie.Item1, ""), If(relatie.Item2, ""))
 			' The link's customer number wins; if there is no link or it is empty, the relation's
 			' ref_supp is used.
-			klant.Id = If(k Is Nothing OrElse k.Klantnummer = "", If(auto.Item3, ""), k.Klantnummer)
+			klant.Id = If(k Is Nothing OrElse k.Klantnummer = "", If(relatie.Item3, ""), k.Klantnummer)
 			Return (klant, lv)
 		End Function
 

@@ -11,10 +11,10 @@ Partial Public Class SqlOrderkoppeling
 	''' erp_bestel_bevestiging. Alles in één transactie.
 	''' </summary>
 	Public Async Function VerwerkAsync(nummer As String, b As PrivoNix.Aankoop.Leveranciersbevestiging, rijen As IEnumerable(Of PrivoNix.Aankoop.BevestigingRij), inhoud As Byte()) As Task(Of String) Implements PrivoNix.Aankoop.IOrderkoppeling.VerwerkAsync
-		Dim mgrRijen = rijen.ToList
-		Dim nvTotaal = 0
-		Dim nvAantal = 0
-		Dim nvPrijs = 0
+		Dim alleRijen = rijen.ToList
+		Dim datums = 0
+		Dim aantallen = 0
+		Dim prijzen = 0
 
 		Using conn As SqlConnection = Await _db.OpenAsync()
 			Await conn.ExecuteAsync(MaakTabellen)
@@ -30,20 +30,20 @@ Partial Public Class SqlOrderkoppeling
 				End If
 				If kop.Blokkade Then Throw New InvalidOperationException("Deze bestelbon is in TALTENIX geblokkeerd.")
 
-				For Each r In mgrRijen
+				For Each r In alleRijen
 					If r.NeemDatum AndAlso r.NieuweLeverdatum IsNot Nothing Then
-						nvTotaal += Await conn.ExecuteAsync("UPDATE TALTENIX.order_line SET delivery_date = @d, ts_modif = GETDATE(), user_modif = @wie WHERE invoice_id = @nummer AND seq_nr = @seq", New With {.d = r.NieuweLeverdatum.Value, .wie = Wie, .nummer = nummer, .seq = r.SeqNr}, tx)
+						datums += Await conn.ExecuteAsync("UPDATE TALTENIX.order_line SET delivery_date = @d, ts_modif = GETDATE(), user_modif = @wie WHERE invoice_id = @nummer AND seq_nr = @seq", New With {.d = r.NieuweLeverdatum.Value, .wie = Wie, .nummer = nummer, .seq = r.SeqNr}, tx)
 					End If
 
 					' Quantity and price change only on lines that have no deliveries, backorders
 					' or transfers yet; date updates ignore this filter.
 					Dim opvraagFilter = " AND ISNULL(quantity_delivered, 0) = 0 AND ISNULL(backorder, 0) = 0 AND ISNULL(transfer_id, N'') = N'' AND ISNULL(transfer_type, 0) = 0"
 					If r.NeemAantal AndAlso r.Bevestigd IsNot Nothing Then
-						nvAantal += Await conn.ExecuteAsync("UPDATE TALTENIX.order_line SET quantity = @a, ts_modif = GETDATE(), user_modif = @wie WHERE invoice_id = @nummer AND seq_nr = @seq" & opvraagFilter, New With {.a = r.Bevestigd.Value, .wie = Wie, .nummer = nummer, .seq = r.SeqNr}, tx)
+						aantallen += Await conn.ExecuteAsync("UPDATE TALTENIX.order_line SET quantity = @a, ts_modif = GETDATE(), user_modif = @wie WHERE invoice_id = @nummer AND seq_nr = @seq" & opvraagFilter, New With {.a = r.Bevestigd.Value, .wie = Wie, .nummer = nummer, .seq = r.SeqNr}, tx)
 					End If
 
 					If r.NeemPrijs AndAlso r.BevestigdePrijs IsNot Nothing Then
-						nvPrijs += Await conn.ExecuteAsync("UPDATE TALTENIX.order_line SET costprice = @p, ts_modif = GETDATE(), user_modif = @wie WHERE invoice_id = @nummer AND seq_nr = @seq" & opvraagFilter, New With {.p = r.BevestigdePrijs.Value, .wie = Wie, .nummer = nummer, .seq = r.SeqNr}, tx)
+						prijzen += Await conn.ExecuteAsync("UPDATE TALTENIX.order_line SET costprice = @p, ts_modif = GETDATE(), user_modif = @wie WHERE invoice_id = @nummer AND seq_nr = @seq" & opvraagFilter, New With {.p = r.BevestigdePrijs.Value, .wie = Wie, .nummer = nummer, .seq = r.SeqNr}, tx)
 					End If
 				Next
 
@@ -59,12 +59,12 @@ UPDATE o SET
     total_price = ISNULL((SELECT SUM(ISNULL(l.quantity, 0) * ISNULL(l.costprice, 0)) FROM TALTENIX.order_line AS l WHERE l.invoice_id = o.id), 0),
     status = CASE WHEN ISNULL(@status, 0) > 0 AND @antwoord <> 3 THEN @status ELSE o.status END,
     ts_modif = GETDATE(), user_modif = @wie
-FROM TALTENIX.[order] AS o WHERE o.id = @nummer", New With {.datums = nvTotaal, .status = antwoord, .antwoord = CInt(b.Antwoord), .wie = Wie, .nummer = nummer}, tx)
+FROM TALTENIX.[order] AS o WHERE o.id = @nummer", New With {.datums = datums, .status = antwoord, .antwoord = CInt(b.Antwoord), .wie = Wie, .nummer = nummer}, tx)
 
-				Dim samenvatting = Samenvat(b, mgrRijen, nvTotaal, nvAantal, nvPrijs)
+				Dim samenvatting = Samenvat(b, alleRijen, datums, aantallen, prijzen)
 
 				' Max over no dates gives Nothing, so the confirmation's own date is used.
-				Dim leverdatum = mgrRijen.Where(
+				Dim leverdatum = alleRijen.Where(
 					Function(r) r.NeemDatum AndAlso r.NieuweLeverdatum IsNot Nothing
 				).Select(
 					Function(r) r.NieuweLeverdatum

@@ -6,7 +6,7 @@ Imports Dapper
 
 Namespace Aankoop
 
-    ''' <summary>SQL-gestuurde orderkoppeling (stap 1 + 2). Configuratie =
+    ''' <summary>SQL-gestuurde orderkoppeling. Configuratie =
     ''' TALTENIX.erp_leverancier_koppeling, bevestigingen = TALTENIX.erp_bestel_bevestiging
     ''' (audit). UBL-opbouw UIT, parse/match volgen.</summary>
     Partial Public Class SqlOrderkoppeling
