@@ -85,16 +85,16 @@ WHERE r.id = @LeverancierId", New With {.leverancierId = b.LeverancierId}, tx)
           postcode = leverancier.Landcode.Trim() & postcode
         End If
 
-        Dim date0 As Date = If(b.Datum, Date.Today).Date
+        Dim bonDatum As Date = If(b.Datum, Date.Today).Date
         ' With no term, 4 is used for the due date only. The term text below still reads the
         ' original value. Term 18 means 120 days after the order date, then moved to the last day
         ' of that month.
         Dim termijn As Integer = If(leverancier.Termijn > 0, leverancier.Termijn, 4)
-        Dim vervaldag As Date = If(termijn = 18, LaatsteDagVanMaand(date0.AddDays(120)),
-              FactuurRegels.Vervaldag(date0, termijn))
+        Dim vervaldag As Date = If(termijn = 18, LaatsteDagVanMaand(bonDatum.AddDays(120)),
+              FactuurRegels.Vervaldag(bonDatum, termijn))
 
         ' Term 1 gets a fixed text. Other positive terms use the code-table description.
-        Dim librevue As String = If(leverancier.Termijn = 1, "Tegen remboursement", If(leverancier.Termijn > 0, leverancier.TermijnTekst, ""))
+        Dim betaaltermijn As String = If(leverancier.Termijn = 1, "Tegen remboursement", If(leverancier.Termijn > 0, leverancier.TermijnTekst, ""))
 
         ' UPDLOCK and HOLDLOCK keep the MAX range locked until commit, so two new orders cannot
         ' read the same highest id and get the same number.
@@ -118,7 +118,7 @@ WHERE r.id = @LeverancierId", New With {.leverancierId = b.LeverancierId}, tx)
           .vat_type = If(leverancier.BtwType <> 0, leverancier.BtwType, 1),
           .vat_code = If(leverancier.BtwCode <> 0, leverancier.BtwCode, vatCode),
           .language = leverancier.Taal,
-          .payment_term = RelatieHulp.Kort(librevue, 50),
+          .payment_term = RelatieHulp.Kort(betaaltermijn, 50),
           .account = RelatieHulp.Kort(leverancier.Rekening, 50),
           .payment_discount = leverancier.Korting,
           .resource_1 = RelatieHulp.Kort(If(GebruikerNaam <> "", GebruikerNaam, Me.Wie), 25),
@@ -152,24 +152,24 @@ VALUES (
 
         ' UPDLOCK holds this order row until the transaction ends, so a second save of the same
         ' order waits here and then fails the timestamp check instead of overwriting.
-        Dim r2 = Await conn.QueryFirstOrDefaultAsync(Of (Date?, Boolean, Integer, Integer, Boolean, Double))(
+        Dim bestaand = Await conn.QueryFirstOrDefaultAsync(Of (Date?, Boolean, Integer, Integer, Boolean, Double))(
           "SELECT ts_modif, CAST(ISNULL(fl_locked, 0) AS bit), ISNULL(project_address, 0), 1, CAST(ISNULL(fl_approved, 0) AS bit),
                             ISNULL((SELECT SUM(ISNULL(l.quantity, 0) * ISNULL(l.costprice, 0)) FROM TALTENIX.order_line AS l WHERE l.invoice_id = [order].id), 0) FROM TALTENIX.[order] WITH (UPDLOCK) WHERE id = @nummer", New With {Key .nummer = nr}, tx)
         ' Item4 is the constant 1 from the query. It is only 0 in the default tuple returned when
         ' no row matches, which means the order is gone.
-        If r2.Item4 = 0 Then Return (nr, "Deze bestelbon bestaat niet meer.")
-        If r2.Item2 Then Return (nr, "Deze bestelbon is in TALTENIX geblokkeerd.")
+        If bestaand.Item4 = 0 Then Return (nr, "Deze bestelbon bestaat niet meer.")
+        If bestaand.Item2 Then Return (nr, "Deze bestelbon is in TALTENIX geblokkeerd.")
         ' Both values null counts as equal. Otherwise the stored ts_modif must match the one the
         ' user loaded.
-        If Not Nullable.Equals(r2.Item1, b.GewijzigdOp) Then Return (nr, "Iemand anders wijzigde deze bestelbon intussen. Open hem opnieuw.")
+        If Not Nullable.Equals(bestaand.Item1, b.GewijzigdOp) Then Return (nr, "Iemand anders wijzigde deze bestelbon intussen. Open hem opnieuw.")
         ' On an existing order, approval rights matter only when the approved flag changes. A new
         ' order is checked when it is created approved.
-        If b.Goedgekeurd <> r2.Item5 AndAlso Not r.MagGoedkeuren Then Return (nr, "Je mag in TALTENIX geen bestelbonnen goedkeuren.")
+        If b.Goedgekeurd <> bestaand.Item5 AndAlso Not r.MagGoedkeuren Then Return (nr, "Je mag in TALTENIX geen bestelbonnen goedkeuren.")
         ' This is the line total before BewaarLijnenAsync replaces the lines. New orders pass 0.
-        budgetPrijs = r2.Item6
+        budgetPrijs = bestaand.Item6
         p.AddDynamicParams(New With {
           .nummer = nr,
-          .adres = Await Teksten.BewaarAsync(conn, tx, r2.Item3, Adres(b.Leveradres), Me.Login)
+          .adres = Await Teksten.BewaarAsync(conn, tx, bestaand.Item3, Adres(b.Leveradres), Me.Login)
         })
 
         Await conn.ExecuteAsync(

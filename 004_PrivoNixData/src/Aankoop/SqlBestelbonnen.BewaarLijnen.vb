@@ -46,7 +46,7 @@ Namespace Aankoop
 
                 ' A line with a project gets target 1, and one without gets target 3. Location and
                 ' position only apply to target 3.
-                Dim lijnTransferType As Integer =
+                Dim lijnDoel As Integer =
                     If(lijnProject <> "", 1, 3)
 
                 ' The line date falls back to the order date with the time dropped. It stays null
@@ -68,10 +68,10 @@ Namespace Aankoop
                                                  .leverdatum = lijnLeverdatum,
                                                  .refLev = RelatieHulp.Kort(r.RefLeverancier, 50),
                                                  .project = lijnProject,
-                                                 .doel = lijnTransferType,
+                                                 .doel = lijnDoel,
                                                  .wie = Login,
-                                                 .locatie = If(lijnTransferType = 3, r.Locatie, 0),
-                                                 .positie = If(lijnTransferType <> 3, "", RelatieHulp.Kort(If(r.Positie, ""), 20))
+                                                 .locatie = If(lijnDoel = 3, r.Locatie, 0),
+                                                 .positie = If(lijnDoel <> 3, "", RelatieHulp.Kort(If(r.Positie, ""), 20))
                                                 })
 
                 If r.SeqNr <> 0 Then

@@ -38,14 +38,14 @@ GROUP BY gr.id, gr.descr_l1 ORDER BY gr.descr_l1")).ToList
         ''' </summary>
         Public Async Function BestelBijAsync(bestelbon As String, leverancierId As Integer, contactVolgnr As Integer) As Task(Of String) Implements IBestelbonnen.BestelBijAsync
 
-            Using db As SqlConnection = Await _db.OpenAsync, dbt = db.BeginTransaction
+            Using db As SqlConnection = Await _db.OpenAsync, tx = db.BeginTransaction
 
                 ' UPDLOCK keeps the order row locked until commit, so no receipt can be booked
                 ' between this check and the update. A missing order yields (False, 0) and is
                 ' reported after the update.
                 Dim heeftOntvangst = Await db.QuerySingleOrDefaultAsync(Of (Boolean, Integer))("
 SELECT CAST(ISNULL(fl_sent, 0) AS bit), (SELECT COUNT(*) FROM TALTENIX.order_line WHERE invoice_id = o.id AND ISNULL(transfer_type, 0) <> 0)
-FROM TALTENIX.[order] AS o WITH (UPDLOCK) WHERE o.id = @bestelbon", New With {.bestelbon = bestelbon}, dbt)
+FROM TALTENIX.[order] AS o WITH (UPDLOCK) WHERE o.id = @bestelbon", New With {.bestelbon = bestelbon}, tx)
                 ' A line counts as received when its transfer_type is nonzero.
                 If heeftOntvangst.Item2 > 0 Then Return "Er is al iets ontvangen op deze bestelbon; maak een nieuwe bestelbon voor deze leverancier."
 
@@ -62,12 +62,12 @@ UPDATE o SET relation_id = r.id, relation_ref = LEFT(ISNULL(r.ref_supp, N''), 50
     fl_sent = 0, ts_modif = GETDATE(), user_modif = @wie
 FROM TALTENIX.[order] AS o JOIN TALTENIX.relation AS r ON r.id = @leverancierId
 LEFT JOIN TALTENIX.relation_contact AS c ON c.relation_id = r.id AND c.seq_nr = @contactVolgnr AND @contactVolgnr <> 0
-WHERE o.id = @bestelbon", New With {.bestelbon = bestelbon, .leverancierId = leverancierId, .contactVolgnr = contactVolgnr, .wie = Login}, dbt)
+WHERE o.id = @bestelbon", New With {.bestelbon = bestelbon, .leverancierId = leverancierId, .contactVolgnr = contactVolgnr, .wie = Login}, tx)
                 ' The inner join gives 0 rows when either the order or the supplier is missing.
                 ' Returning here skips the commit, so the transaction is rolled back.
                 If n = 0 Then Return "Deze bestelbon of leverancier bestaat niet meer."
 
-                dbt.Commit()
+                tx.Commit()
 
             End Using
 

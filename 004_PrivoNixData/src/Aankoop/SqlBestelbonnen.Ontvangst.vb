@@ -58,14 +58,14 @@ FROM TALTENIX.order_line WITH (UPDLOCK) WHERE invoice_id = @nummer ORDER BY seq_
                     ' Only lines whose SeqNr was marked are processed. Marked numbers with no
                     ' matching line are ignored.
                     For Each lijn In lijnenIn.Where(Function(x) aantallen.ContainsKey(x.SeqNr))
-                        Dim naarProject = aantallen(lijn.SeqNr)
+                        Dim aangeduid = aantallen(lijn.SeqNr)
                         Dim teOntvangen = lijn.Besteld - lijn.Geleverd
                         ' Only lines with a non-negative ordered quantity are bounded. The
                         ' 0.000001 margin absorbs floating-point error. Example: ordered 10,
                         ' delivered 4, so at most 6 can be received and 7 is refused.
-                        If lijn.Besteld >= 0 AndAlso (naarProject < 0 OrElse naarProject > teOntvangen + 0.000001) Then Return (0, $"lijn {lijn.SeqNr} ({lijn.Code}): je kan hoogstens {teOntvangen:0.###} ontvangen")
+                        If lijn.Besteld >= 0 AndAlso (aangeduid < 0 OrElse aangeduid > teOntvangen + 0.000001) Then Return (0, $"lijn {lijn.SeqNr} ({lijn.Code}): je kan hoogstens {teOntvangen:0.###} ontvangen")
                         ' Example: ordered 10, delivered 4, receiving 2 gives a backorder of 4.
-                        lijn.Backorder = Math.Max(0, teOntvangen - naarProject)
+                        lijn.Backorder = Math.Max(0, teOntvangen - aangeduid)
 
                         ' Example: 10 - 4 - 4 = 2 to book, which equals the received quantity.
                         Dim teBoeken = lijn.Besteld - lijn.Geleverd - lijn.Backorder

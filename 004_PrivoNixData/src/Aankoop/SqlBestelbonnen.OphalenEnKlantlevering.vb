@@ -10,7 +10,7 @@ Namespace Aankoop
             ' One batch with two result sets: the order header, then its lines by seq_nr. Dates on
             ' or before 1900-01-01 come back as Nothing. Weight per unit is nonzero only for
             ' material lines (a null art_type counts as 1) with fl_useweight set.
-            Dim klad =
+            Dim sql =
                 String.Format(
                     "
 SELECT o.id AS Nummer, CAST(o.[date] AS date) AS Datum, ISNULL(o.relation_id, 0) AS LeverancierId, " +
@@ -45,7 +45,7 @@ FROM TALTENIX.order_line AS ol WHERE ol.invoice_id = @nummer ORDER BY ol.seq_nr;
             ' Lines are read only after the header is found, so the reads below must stay in the
             ' same order as the two SELECTs.
             Using connectie = Await _db.OpenAsync
-                Using resultaat = Await connectie.QueryMultipleAsync(klad, New With {.nummer = nummer})
+                Using resultaat = Await connectie.QueryMultipleAsync(sql, New With {.nummer = nummer})
                     Dim bestelbon = Await resultaat.ReadFirstOrDefaultAsync(Of Bestelbon)
                     ' An unknown number returns Nothing, and the line set is left unread.
                     If bestelbon Is Nothing Then Return Nothing

@@ -64,8 +64,8 @@ New With {.bestelbon = bestelbon, .leverancierId = leverancierId})
 SELECT seq_nr AS Volgnr, ISNULL(name, N'') AS Naam, ISNULL(email, N'') AS Email FROM TALTENIX.relation_contact
 WHERE relation_id = @leverancierId AND ISNULL(name, N'') <> N'' ORDER BY seq_nr",
 New With {.leverancierId = leverancierId})).ToList
-            Dim hoofdEmail As String = CStr(Await conn.ExecuteScalarAsync(Of String)(
-                "SELECT email FROM TALTENIX.relation WHERE id = @leverancierId", New With {.leverancierId = leverancierId}))
+            Dim hoofdEmail As String = Await conn.ExecuteScalarAsync(Of String)(
+                "SELECT email FROM TALTENIX.relation WHERE id = @leverancierId", New With {.leverancierId = leverancierId})
             If hoofdEmail Is Nothing Then hoofdEmail = ""
             ' The main address goes first with Volgnr 0 and an empty name, the same as "no
             ' contact" in the saved requests.

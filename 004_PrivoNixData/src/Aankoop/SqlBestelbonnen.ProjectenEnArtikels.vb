@@ -17,11 +17,11 @@ Namespace Aankoop
                 As Task(Of List(Of BestelProject)) Implements IBestelbonnen.ZoekProjectenAsync
 
             Dim zoek = If(tekst, "").Trim()
-            Using cnt = Await _db.OpenAsync(annuleer)
+            Using conn = Await _db.OpenAsync(annuleer)
                 ' Projects with a NULL active flag count as active. After that, ID prefix matches
                 ' come first, then the newest. An empty search returns every project up to
                 ' @maximum.
-                Dim prjs = Await cnt.QueryAsync(Of BestelProject)(New CommandDefinition("
+                Dim projecten = Await conn.QueryAsync(Of BestelProject)(New CommandDefinition("
 SELECT TOP (@maximum) p.id AS Id, ISNULL(p.descr, N'') AS Omschrijving, ISNULL(r.name, N'') AS Klant,
        CAST(ISNULL(p.fl_active, 1) AS bit) AS Actief, CAST(ISNULL(p.fl_locked, 0) AS bit) AS Geblokkeerd
 FROM TALTENIX.project AS p LEFT JOIN TALTENIX.relation AS r ON r.id = p.relation_id
@@ -29,7 +29,7 @@ WHERE @zoek = N'' OR p.id LIKE @begin OR p.descr LIKE @like OR r.name LIKE @like
 ORDER BY CASE WHEN ISNULL(p.fl_active, 1) = 1 THEN 0 ELSE 1 END, CASE WHEN p.id LIKE @begin THEN 0 ELSE 1 END, p.ts_crea DESC, p.id DESC",
                     New With {.maximum = maximum, .zoek = zoek, .begin = zoek & "%", .[like] = "%" & zoek & "%"},
                     commandTimeout:=60, cancellationToken:=annuleer))
-                Return prjs.ToList()
+                Return projecten.ToList()
             End Using
         End Function
 
@@ -124,27 +124,27 @@ OUTER APPLY (SELECT TOP (1) x.mat_id, x.catalog_price, x.discount, x.cost_price,
 ORDER BY k.Volgorde, m.call_id;
 DROP TABLE #kandidaat;"
 
-            Using cnt = Await _db.OpenAsync(annuleer)
-                Dim arts = Await cnt.QueryAsync(Of BestelArtikel)(New CommandDefinition(sql, p, commandTimeout:=timeout, cancellationToken:=annuleer))
-                Dim als = arts.ToList()
+            Using conn = Await _db.OpenAsync(annuleer)
+                Dim gevonden = Await conn.QueryAsync(Of BestelArtikel)(New CommandDefinition(sql, p, commandTimeout:=timeout, cancellationToken:=annuleer))
+                Dim artikels = gevonden.ToList()
 
                 ' De eenheden in de taal van de leverancier.
-                If leverancierId <> 0 AndAlso als.Count > 0 Then
+                If leverancierId <> 0 AndAlso artikels.Count > 0 Then
                     ' A language of 0 or NULL counts as 1.
-                    Dim lang = Await cnt.ExecuteScalarAsync(Of Integer)(
+                    Dim lang = Await conn.ExecuteScalarAsync(Of Integer)(
                         "SELECT ISNULL(NULLIF(language, 0), 1) FROM TALTENIX.relation WHERE id = @leverancierId",
                         New With {.leverancierId = leverancierId})
 
                     ' Units are stored in language 1 and translated from it.
                     If PrivoNix.Documenten.Documenttaal.OfNederlands(lang) <> 1 Then
-                        Dim vert = Await PrivoNix.Data.Documenten.SqlArtikelen.EenhedenAsync(cnt, _db.Sys, Nothing)
-                        For Each a In als
+                        Dim vert = Await PrivoNix.Data.Documenten.SqlArtikelen.EenhedenAsync(conn, _db.Sys, Nothing)
+                        For Each a In artikels
                             a.Eenheid = PrivoNix.Documenten.Documenttaal.VertaalEenheid(a.Eenheid, 1, lang, vert)
                         Next
                     End If
                 End If
 
-                Return als
+                Return artikels
             End Using
         End Function
     End Class

@@ -30,7 +30,7 @@ Partial Public Class SqlBestelbonnen
     Private Async Function RechtenAsync(conn As SqlConnection, tx As SqlTransaction) As Task(Of BestelRechten)
 
         ' gebruikersprofiel ophalen
-        Dim gp = Await conn.QueryFirstOrDefaultAsync(Of (budget As Double, fl_needpermissionorder As Boolean,
+        Dim profiel = Await conn.QueryFirstOrDefaultAsync(Of (budget As Double, fl_needpermissionorder As Boolean,
                                               amount_deliveryorder As Double, fl_givepermissionorder As Boolean,
                                               teller As Integer, aankoopprijs As Boolean
                                               ))($"
@@ -38,10 +38,10 @@ SELECT TOP (1) ISNULL(budget_order, 0), CAST(ISNULL(fl_needpermissionorder, 0) A
        CAST(ISNULL(costprice_docs, 0) AS bit)
 FROM {_db.Sys}[user] WHERE [login] = @login", New With {.login = _db.Gebruiker}, tx)
 
-        Return New BestelRechten With {.Budget = gp.budget,
-                                       .GoedkeuringVanaf = If(gp.fl_needpermissionorder, gp.amount_deliveryorder, CType(Nothing, Double?)),
-                                       .MagGoedkeuren = gp.fl_givepermissionorder,
-                                       .PrijzenVerborgen = gp.aankoopprijs}
+        Return New BestelRechten With {.Budget = profiel.budget,
+                                       .GoedkeuringVanaf = If(profiel.fl_needpermissionorder, profiel.amount_deliveryorder, CType(Nothing, Double?)),
+                                       .MagGoedkeuren = profiel.fl_givepermissionorder,
+                                       .PrijzenVerborgen = profiel.aankoopprijs}
 
     End Function
 
