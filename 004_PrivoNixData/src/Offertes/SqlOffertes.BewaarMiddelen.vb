@@ -20,12 +20,12 @@ Partial Public Class SqlOffertes
 
         ' kolomnamen ophalen van de estimate_elements tabel, om fouten te voorkomen
         ' nuttig wanneer aan de tabel kolommen toegevoegd worden
-        Dim styp = Await conn.QueryAsync(Of String)(
+        Dim kolomnamen = Await conn.QueryAsync(Of String)(
             "SELECT name FROM sys.columns WHERE object_id = OBJECT_ID('TALTENIX.estimate_element_tree') ORDER BY column_id",
             Nothing, tr)
         ' The column order here fixes the order of bron, updB and insB, so the three lists line up
         ' by position.
-        Dim ltyp = styp.ToList
+        Dim kolommen = kolomnamen.ToList
 
         ' update
         Dim updmap As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
@@ -52,9 +52,9 @@ Partial Public Class SqlOffertes
         ' A mapped column gets its new value. In updB every other column keeps the old row's
         ' value. In insB the update map wins, then the insert defaults apply, and anything left
         ' becomes NULL.
-        Dim bron = String.Join(", ", ltyp.Select(Function(k) $"[{k}]"))
-        Dim updB = String.Join(", ", ltyp.Select(Function(k) If(updmap.ContainsKey(k), updmap(k), $"o.[{k}]")))
-        Dim insB = String.Join(", ", ltyp.Select(Function(k) If(updmap.ContainsKey(k), updmap(k), If(insmap.ContainsKey(k), insmap(k), "NULL"))))
+        Dim bron = String.Join(", ", kolommen.Select(Function(k) $"[{k}]"))
+        Dim updB = String.Join(", ", kolommen.Select(Function(k) If(updmap.ContainsKey(k), updmap(k), $"o.[{k}]")))
+        Dim insB = String.Join(", ", kolommen.Select(Function(k) If(updmap.ContainsKey(k), updmap(k), If(insmap.ContainsKey(k), insmap(k), "NULL"))))
 
         ' WHERE 1 = 0 copies only the structure, giving #oudm the same columns as the tree table.
         ' A leftover #oudm from an earlier failed call on this connection is dropped first.
@@ -63,7 +63,7 @@ Partial Public Class SqlOffertes
 
         ' The old rows are saved before the delete so the insert below can copy their unmapped
         ' columns.
-        Dim __ = Await conn.ExecuteAsync(
+        Await conn.ExecuteAsync(
             "
 INSERT INTO #oudm SELECT * FROM TALTENIX.estimate_element_tree WHERE estimate_id = @id AND composition_id = @compositie AND level_nr IN (1, 2);
 DELETE FROM TALTENIX.estimate_element_tree WHERE estimate_id = @id AND composition_id = @compositie AND level_nr IN (1, 2);",
@@ -72,10 +72,10 @@ DELETE FROM TALTENIX.estimate_element_tree WHERE estimate_id = @id AND compositi
         Dim wie = If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker)
         ' Level 2 rows under a level 1 row of ArtType 5 are not written back, even though the
         ' delete above removed them.
-        Dim codes = (From m In middelen Where m.Niveau = 1 AndAlso m.ArtType = 5).Select(Function(m) m.SeqNr).ToHashSet
+        Dim elementSeqNrs = (From m In middelen Where m.Niveau = 1 AndAlso m.ArtType = 5).Select(Function(m) m.SeqNr).ToHashSet
 
         ' Level 1 rows are written before level 2 rows, then by parent and sequence number.
-        For Each i In middelen.Where(Function(m) m.Niveau = 1 OrElse (m.Niveau = 2 AndAlso Not codes.Contains(m.ParentSeqNr))).OrderBy(Function(x) x.Niveau).ThenBy(Function(x) x.ParentSeqNr).ThenBy(Function(x) x.SeqNr)
+        For Each i In middelen.Where(Function(m) m.Niveau = 1 OrElse (m.Niveau = 2 AndAlso Not elementSeqNrs.Contains(m.ParentSeqNr))).OrderBy(Function(x) x.Niveau).ThenBy(Function(x) x.ParentSeqNr).ThenBy(Function(x) x.SeqNr)
             Dim prms As New DynamicParameters
             Dim param As New With {i.CompositionId, .Niveau = i.Niveau, i.SeqNr, i.ArtType, i.ArtId, i.Aantal, i.Vast, i.ArbeidId,
                        i.FctMateriaal1, i.FctMateriaal2, i.FctMateriaal3, i.FctMaterieel1, i.FctMaterieel2,
@@ -112,11 +112,11 @@ WHERE o.level_nr = @Niveau AND ISNULL(o.parent_seqnr, 0) = @ParentSeqNr AND o.se
                 If nNew = 1 Then Continue For
             End If
 
-            Dim _x = Await conn.ExecuteAsync($"INSERT INTO TALTENIX.estimate_element_tree ({bron}) SELECT {insB}", prms, tr)
+            Await conn.ExecuteAsync($"INSERT INTO TALTENIX.estimate_element_tree ({bron}) SELECT {insB}", prms, tr)
 
         Next
 
-        Dim __x = Await conn.ExecuteAsync("DROP TABLE #oudm;", Nothing, tr)
+        Await conn.ExecuteAsync("DROP TABLE #oudm;", Nothing, tr)
     End Function
 
     ''' <summary>

@@ -29,9 +29,9 @@ Namespace Offertes
                         If meta.Vergrendeld Then Return "De offerte is vergrendeld in TALTENIX"
 
                         '--- 1) Bouw ‘delta’-informatie op ---
-                        Dim gewijzigdeSeq As HashSet(Of Integer) = o.GewijzigdeElementen
+                        Dim gewijzigdeCompositieIds As HashSet(Of Integer) = o.GewijzigdeElementen
                         ' A missing set is treated as no changed elements.
-                        If gewijzigdeSeq Is Nothing Then gewijzigdeSeq = New HashSet(Of Integer)
+                        If gewijzigdeCompositieIds Is Nothing Then gewijzigdeCompositieIds = New HashSet(Of Integer)
 
                         'We analyseren eerst de compositielijst, om de nieuwe compositieIds te kennen (moeten geldige ID’s zijn; dat lukt niet met de opgegeven negatieve nummers)
                         Dim nieuweComposId = Await conn.ExecuteScalarAsync(Of Integer) _
@@ -58,14 +58,14 @@ Namespace Offertes
                         Next
 
                         'Actualiseer lijst van gewijzigde elementen met de nieuwe ID’s, behoud enkel geldige (positieve) ID’s
-                        gewijzigdeSeq = gewijzigdeSeq.Select(Function(c)
+                        gewijzigdeCompositieIds = gewijzigdeCompositieIds.Select(Function(c)
                                                                  Dim nieuw As Integer
                                                                  If oudNieuw.TryGetValue(c, nieuw) Then Return nieuw
                                                                  Return c
                                                              End Function).Where(Function(c) c > 0).ToHashSet
                         ' The caller's set is replaced: temporary ids are mapped to their new ids,
                         ' and zero and negative ids are left out.
-                        o.GewijzigdeElementen = gewijzigdeSeq
+                        o.GewijzigdeElementen = gewijzigdeCompositieIds
                         'Verwijder middelen die nog geen geldig compositie-ID kregen
                         o.Middelen.RemoveAll(Function(m) m.CompositionId < 0)
 
@@ -85,9 +85,9 @@ Namespace Offertes
                         ' Changed elements use the edited resources, so the recalculation sees a
                         ' complete set either way.
                         Dim huidigeEnNieuweMiddelen As IEnumerable(Of ElementMiddel) = (
-                            From b As ElementMiddel In bestaandeMiddelen Where Not gewijzigdeSeq.Contains(b.CompositionId)
+                            From b As ElementMiddel In bestaandeMiddelen Where Not gewijzigdeCompositieIds.Contains(b.CompositionId)
                             ).Concat(
-                            From w In o.Middelen Where gewijzigdeSeq.Contains(w.CompositionId))
+                            From w In o.Middelen Where gewijzigdeCompositieIds.Contains(w.CompositionId))
                         ' A lookup returns an empty sequence for a missing key, so a changed
                         ' element without resources passes an empty list at the save below.
                         Dim middelenPerCompo = huidigeEnNieuweMiddelen.ToLookup(Function(m) m.CompositionId)
@@ -136,7 +136,7 @@ Namespace Offertes
                                 {"transfer_id", "N''"}, {"URL", "@Url"}, {"vendor", "@Merk"}, {"ts_crea", "GETDATE()"}, {"user_crea", "@wieKort"}}
                         ' kolomnaam is checked before lijnParameters, so a column named in both,
                         ' such as fl_locked or art_type, takes the kolomnaam value.
-                        Dim lijnKolomwaardeKommaMetPVC As String = String.Join(", ", kolommen.Select(Function(k)
+                        Dim nieuweLijnKolomwaardeKomma As String = String.Join(", ", kolommen.Select(Function(k)
                                                                                                           Dim waarde As String = Nothing
                                                                                                           If kolomnaam.TryGetValue(k, waarde) OrElse lijnParameters.TryGetValue(k, waarde) Then Return waarde
                                                                                                           Return "NULL"
@@ -177,7 +177,7 @@ Namespace Offertes
                             ' A negative SeqNr marks a line with no stored row, which gets its
                             ' defaults from lijnParameters instead.
                             If lijn.SeqNr < 0 Then
-                                Await conn.ExecuteAsync($"INSERT INTO TALTENIX.estimate_item ({kolommenKomma}) SELECT {lijnKolomwaardeKommaMetPVC}", parameters, trn)
+                                Await conn.ExecuteAsync($"INSERT INTO TALTENIX.estimate_item ({kolommenKomma}) SELECT {nieuweLijnKolomwaardeKomma}", parameters, trn)
                             Else
                                 Await conn.ExecuteAsync($"INSERT INTO TALTENIX.estimate_item ({kolommenKomma}) SELECT {kolomwaardeKomma} FROM #oud AS o WHERE o.seq_nr = @Oud", parameters, trn)
                             End If
@@ -185,7 +185,7 @@ Namespace Offertes
                         Next
 
                         'Bewaar de middelen van de gewijzigde elementen, verwijder daarna de middelen waarvan het element verdwenen is uit estimate_item
-                        For Each composId As Integer In gewijzigdeSeq
+                        For Each composId As Integer In gewijzigdeCompositieIds
                             ' Only changed elements get their resources rewritten. Those of the
                             ' other elements stay as stored.
                             Await BewaarMiddelenAsync(conn, trn, o.Id, composId, middelenPerCompo(composId).ToList)

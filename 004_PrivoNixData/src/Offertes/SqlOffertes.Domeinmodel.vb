@@ -20,9 +20,9 @@ Partial Public Class SqlOffertes : Implements IOffertes, Global.PrivoNix.Lijsten
         Dim artikelMiddelen As New List(Of ElementMiddel)
         ' Only level-2 rows of the element's own list are used; they are renumbered as level 1
         ' here.
-        Dim ms = (Await NieuweMiddelenAsync(5, elementId, taal)).Where(Function(x) x.Niveau = 2).ToList
+        Dim elementMiddelen = (Await NieuweMiddelenAsync(Erp.Beheer.BeheerSoort.Element, elementId, taal)).Where(Function(x) x.Niveau = 2).ToList
         Dim seqNr As Integer = 0
-        For Each m In ms
+        For Each m In elementMiddelen
             m.Niveau = 1
             m.SeqNr = seqNr
             m.ParentSeqNr = 0
@@ -32,14 +32,14 @@ Partial Public Class SqlOffertes : Implements IOffertes, Global.PrivoNix.Lijsten
             ' linked by ParentSeqNr. Example: top items 0 and 1, where item 1 is an element with
             ' two children, giving children 0 and 1 with ParentSeqNr 1.
             If m.ArtType = Erp.Beheer.BeheerSoort.Element Then
-                Dim y As Integer = 0
-                For Each n In (Await NieuweMiddelenAsync(5, m.ArtId, taal)).Where(Function(x) x.Niveau = 2)
+                Dim kindSeqNr As Integer = 0
+                For Each n In (Await NieuweMiddelenAsync(Erp.Beheer.BeheerSoort.Element, m.ArtId, taal)).Where(Function(x) x.Niveau = 2)
                     n.Niveau = 2
-                    n.SeqNr = y
+                    n.SeqNr = kindSeqNr
                     n.ParentSeqNr = seqNr
                     n.IsNieuw = True
                     artikelMiddelen.Add(n)
-                    y += 1
+                    kindSeqNr += 1
                 Next
             End If
             seqNr += 1
@@ -61,9 +61,9 @@ Partial Public Class SqlOffertes : Implements IOffertes, Global.PrivoNix.Lijsten
             If id <> 0 Then Return (1, CInt(id))
             ' Lookup order decides the kind when a code exists in several tables: element 5,
             ' equipment 3, subcontract 4.
-            For Each kvp In {(5, "element"), (3, "equipment"), (4, "subcontract")}
-                Dim artId As Integer? = Await db.ExecuteScalarAsync(Of Integer?)($"SELECT TOP (1) id FROM TALTENIX.{kvp.Item2} WHERE call_id = @c ORDER BY id", New With {.c = c})
-                If artId <> 0 Then Return (kvp.Item1, CInt(artId))
+            For Each soortTabel In {(5, "element"), (3, "equipment"), (4, "subcontract")}
+                Dim artId As Integer? = Await db.ExecuteScalarAsync(Of Integer?)($"SELECT TOP (1) id FROM TALTENIX.{soortTabel.Item2} WHERE call_id = @c ORDER BY id", New With {.c = c})
+                If artId <> 0 Then Return (soortTabel.Item1, CInt(artId))
             Next
             ' This yields (0, 0).
             Return Nothing

@@ -181,49 +181,49 @@ FROM TALTENIX.element AS a LEFT JOIN TALTENIX.[group] AS g ON g.id = a.group_id 
 
                 ' Bepaal de verkoopprijs: basis is de standaard verkoopprijs in de kop.
                 ' Prijs volgens klant overschrijft die, een standaard buiten 1-3 werkt niet.
-                Dim type2 As Integer = 0
+                Dim prijstype As Integer = 0
                 Dim kortinggroep As Integer = 0
                 ' The standard sales price only counts when the quote enables sales prices and the
                 ' value is 1–3.
-                If kop.Verkoopprijs AndAlso kop.Standaard >= 1 AndAlso kop.Standaard <= 3 Then type2 = kop.Standaard
+                If kop.Verkoopprijs AndAlso kop.Standaard >= 1 AndAlso kop.Standaard <= 3 Then prijstype = kop.Standaard
                 If kop.PrijstypeKlant Then
                     ' When the customer price type applies, it replaces the standard even if that
                     ' was set. Customer types 2–4 map to sales price 1–3 (type 3 gives sales price
                     ' 2). Any other type gives 0, which means cost price with the group factors.
-                    type2 = If(kop.KlantPrijstype >= 2 AndAlso kop.KlantPrijstype <= 4, kop.KlantPrijstype - 1, 0)
+                    prijstype = If(kop.KlantPrijstype >= 2 AndAlso kop.KlantPrijstype <= 4, kop.KlantPrijstype - 1, 0)
                     kortinggroep = kop.Kortinggroep
                 End If
 
                 ' Without a sales price, the cost and the group factors stay as copied from the
                 ' article. The explanation text only notes whether the group had any factor.
-                If type2 = 0 Then
+                If prijstype = 0 Then
                     post.Uitleg = If(lijn.FactorMateriaal <> 0 OrElse lijn.FactorArbeid <> 0 OrElse lijn.FactorMaterieel <> 0 OrElse lijn.FactorOnderaanneming <> 0,
                                      "kostprijs × factoren van de groep", "kostprijs (geen factoren in de groep)")
                 Else
-                    Dim expKorting As Double = artikel.Korting(kortinggroep)
-                    lijn.Prijstype = type2
-                    ' The array is indexed by type2, so type2 1 picks Vp1. Slot 0 is never read
-                    ' here, because this branch runs only when type2 is 1–3.
-                    Dim toDouble = Function(Vp1 As Double, Vp2 As Double, Vp3 As Double) {0, Vp1, Vp2, Vp3}(type2)
+                    Dim kortingPercent As Double = artikel.Korting(kortinggroep)
+                    lijn.Prijstype = prijstype
+                    ' The array is indexed by prijstype, so prijstype 1 picks Vp1. Slot 0 is never read
+                    ' here, because this branch runs only when prijstype is 1–3.
+                    Dim kiesPrijs = Function(Vp1 As Double, Vp2 As Double, Vp3 As Double) {0, Vp1, Vp2, Vp3}(prijstype)
                     ' The discount is a percentage: a price of 100 with 15 % discount becomes 85.
-                    Dim kortDouble = Function(Vp As Double) Vp * (1 - expKorting / 100)
+                    Dim metKorting = Function(Vp As Double) Vp * (1 - kortingPercent / 100)
                     ' This yields the markup over cost as a percentage: sales 120 on cost 100
                     ' gives 20. A zero cost gives factor 0 instead of dividing by zero.
                     Dim factor = Function(SP As Double, kost As Double) If(kost <> 0, Offerteberekening.R((SP - kost) / kost * 100, 2), 0)
                     ' Bij materiaal wordt de arbeidsprijs op 4 decimalen afgerond in plaats van verminderd met de korting
-                    Dim mm As Double = kortDouble(toDouble(artikel.Vp1M, artikel.Vp2M, artikel.Vp3M))
-                    Dim aa As Double = If(type = 1, Offerteberekening.R(toDouble(artikel.Vp1A, artikel.Vp2A, artikel.Vp3A), 4), kortDouble(toDouble(artikel.Vp1A, artikel.Vp2A, artikel.Vp3A)))
-                    Dim ee As Double = kortDouble(toDouble(artikel.Vp1E, artikel.Vp2E, artikel.Vp3E))
-                    Dim ss As Double = kortDouble(toDouble(artikel.Vp1S, artikel.Vp2S, artikel.Vp3S))
+                    Dim verkoopMateriaal As Double = metKorting(kiesPrijs(artikel.Vp1M, artikel.Vp2M, artikel.Vp3M))
+                    Dim verkoopArbeid As Double = If(type = 1, Offerteberekening.R(kiesPrijs(artikel.Vp1A, artikel.Vp2A, artikel.Vp3A), 4), metKorting(kiesPrijs(artikel.Vp1A, artikel.Vp2A, artikel.Vp3A)))
+                    Dim verkoopMaterieel As Double = metKorting(kiesPrijs(artikel.Vp1E, artikel.Vp2E, artikel.Vp3E))
+                    Dim verkoopOnderaanneming As Double = metKorting(kiesPrijs(artikel.Vp1S, artikel.Vp2S, artikel.Vp3S))
                     ' These factors replace the group factors copied into the line, so the line
                     ' calculation reproduces the chosen sales price from the cost.
-                    lijn.FactorMateriaal = factor(mm, lijn.KostMateriaal)
-                    lijn.FactorArbeid = factor(aa, lijn.KostArbeid)
-                    lijn.FactorMaterieel = factor(ee, lijn.KostMaterieel)
-                    lijn.FactorOnderaanneming = factor(ss, lijn.KostOnderaanneming)
+                    lijn.FactorMateriaal = factor(verkoopMateriaal, lijn.KostMateriaal)
+                    lijn.FactorArbeid = factor(verkoopArbeid, lijn.KostArbeid)
+                    lijn.FactorMaterieel = factor(verkoopMaterieel, lijn.KostMaterieel)
+                    lijn.FactorOnderaanneming = factor(verkoopOnderaanneming, lijn.KostOnderaanneming)
                     ' This produces a text such as "verkoopprijs 2, 10 % korting (kortinggroep 3)
                     ' volgens de klant". The discount part is omitted when the discount is 0.
-                    post.Uitleg = $"verkoopprijs {type2}" + If(expKorting <> 0, $", {expKorting:0.##} % korting (kortinggroep {kortinggroep})", "") + If(kop.PrijstypeKlant, " volgens de klant", "")
+                    post.Uitleg = $"verkoopprijs {prijstype}" + If(kortingPercent <> 0, $", {kortingPercent:0.##} % korting (kortinggroep {kortinggroep})", "") + If(kop.PrijstypeKlant, " volgens de klant", "")
                 End If
 
                 ' Een gewone post wordt hier berekend, een element niet

@@ -16,12 +16,12 @@ Namespace Offertes
       ' Text is cut to 50 characters, so texts sharing their first 50 characters map to the same
       ' code.
       If t.Length > 50 Then t = t.Substring(0, 50)
-      Using sys As SqlConnection = Await _db.OpenAsync
+      Using conn As SqlConnection = Await _db.OpenAsync
         ' Serializable isolation with UPDLOCK and HOLDLOCK keeps the range lock until commit, so
         ' two callers with the same new text cannot both miss the lookup and insert.
-        Using trans As SqlTransaction = sys.BeginTransaction(IsolationLevel.Serializable)
+        Using trans As SqlTransaction = conn.BeginTransaction(IsolationLevel.Serializable)
           ' When several descriptions match, the lowest value wins.
-          Dim id As Integer? = Await sys.ExecuteScalarAsync(Of Integer?)(
+          Dim id As Integer? = Await conn.ExecuteScalarAsync(Of Integer?)(
             $"
 SELECT TOP (1) value FROM {_db.Sys}code WITH (UPDLOCK, HOLDLOCK)
 WHERE code = 20 AND (descr_l1 = @t OR descr_l2 = @t OR descr_l3 = @t OR descr_l4 = @t) ORDER BY value", New With {.t = t}, trans)
@@ -30,7 +30,7 @@ WHERE code = 20 AND (descr_l1 = @t OR descr_l2 = @t OR descr_l3 = @t OR descr_l4
             ' example, existing values 1 to 7 give 8. The same text is stored in all four
             ' descriptions. It is declared smallint, so the insert fails once the next value
             ' passes 32767.
-            id = Await sys.ExecuteScalarAsync(Of Integer)(
+            id = Await conn.ExecuteScalarAsync(Of Integer)(
               $"
 DECLARE @nieuw smallint = ISNULL((SELECT MAX(value) FROM {_db.Sys}code WITH (UPDLOCK, HOLDLOCK) WHERE code = 20), 0) + 1;
 INSERT INTO {_db.Sys}code (code, value, descr_l1, descr_l2, descr_l3, descr_l4, ts_crea, user_crea) VALUES (20, @nieuw, @t, @t, @t, @t, GETDATE(), @wie);
@@ -48,11 +48,11 @@ SELECT @nieuw;", New With {.t = t, .wie = Kort(If(_db.Gebruiker, ""), 15)}, tran
 #Region "Offertes"
 
     Public Async Function HaalAsync(id As String) As Task(Of Offerte) Implements PrivoNix.Offertes.IOffertes.HaalAsync
-      Using sys As SqlConnection = Await _db.OpenAsync
+      Using conn As SqlConnection = Await _db.OpenAsync
         ' With no linked relation, the quote's own name is used, and a language of 0 or null
         ' becomes 1.
         Dim res As Offerte =
-          Await sys.QueryFirstOrDefaultAsync(Of Offerte)(
+          Await conn.QueryFirstOrDefaultAsync(Of Offerte)(
             "
 SELECT e.id AS Id, ISNULL(e.relation_id, 0) AS KlantId, ISNULL(COALESCE(r.name, e.name), N'') AS Klant, ISNULL(r.ref, N'') AS KlantNummer,
        LTRIM(CONCAT(ISNULL(e.street, N''), N' ', ISNULL(e.zipcode, N''), N' ', ISNULL(e.city, N''))) AS Adres,
@@ -71,30 +71,30 @@ FROM TALTENIX.estimate AS e LEFT JOIN TALTENIX.relation AS r ON r.id = e.relatio
         ' An unknown id returns Nothing before any lines or texts are loaded.
         If res Is Nothing Then Return Nothing
         ' lijnen, aanvullers en tekst
-        res.Lijnen = (Await SqlOfferteLijnen.LijnenAsync(sys, id)).Cast(Of OfferteLijn).ToList
-        res.Middelen = (Await SqlOfferteLijnen.MiddelenAsync(sys, id)).Cast(Of ElementMiddel).ToList
+        res.Lijnen = (Await SqlOfferteLijnen.LijnenAsync(conn, id)).Cast(Of OfferteLijn).ToList
+        res.Middelen = (Await SqlOfferteLijnen.MiddelenAsync(conn, id)).Cast(Of ElementMiddel).ToList
         ' QuerySingleAsync throws if the quote row is gone by this second read.
-        Dim params As (beginTekst As Integer, eindTekst As Integer, wordBegin As String, wordEind As String,
+        Dim instellingen As (beginTekst As Integer, eindTekst As Integer, wordBegin As String, wordEind As String,
                        verkoopPrijs As Boolean, stdZonderTypeRelatie As Integer,
                        typeRelatie As Boolean, prijsBlokkeren As Boolean, FotosAfdrukken As Boolean) =
-        Await sys.QuerySingleAsync(Of (Integer, Integer, String, String, Boolean, Integer, Boolean, Boolean, Boolean))(
+        Await conn.QuerySingleAsync(Of (Integer, Integer, String, String, Boolean, Integer, Boolean, Boolean, Boolean))(
           "
 SELECT ISNULL(textstart, 0), ISNULL(textend, 0), ISNULL(word_text_start, N''), ISNULL(word_text_end, N''), CAST(ISNULL(fl_apply_salesprice, 0) AS bit),
        ISNULL(standard_salesprice, 0), CAST(ISNULL(fl_apply_pricetype_relation, 0) AS bit), CAST(ISNULL(fl_lock_price, 0) AS bit), CAST(ISNULL(fl_print_pics, 0) AS bit)
 FROM TALTENIX.estimate WHERE id = @id", New With {.id = id})
         ' A text id of 0 means no text and gives an empty string.
-        res.BeginTekst = If(params.beginTekst = 0, "", Await Teksten.LeesAsync(sys, params.beginTekst))
-        res.EindTekst = If(params.eindTekst = 0, "", Await Teksten.LeesAsync(sys, params.eindTekst))
+        res.BeginTekst = If(instellingen.beginTekst = 0, "", Await Teksten.LeesAsync(conn, instellingen.beginTekst))
+        res.EindTekst = If(instellingen.eindTekst = 0, "", Await Teksten.LeesAsync(conn, instellingen.eindTekst))
         res.BeginTekstBewaard = res.BeginTekst
         res.EindTekstBewaard = res.EindTekst
-        res.WordBegin = params.wordBegin
-        res.WordEind = params.wordEind
-        res.VerkoopprijsToepassen = params.verkoopPrijs
-        res.StandaardVerkoopprijs = params.stdZonderTypeRelatie
-        res.PrijstypeKlant = params.typeRelatie
-        res.PrijsBlokkeren = params.prijsBlokkeren
-        res.FotosAfdrukken = params.FotosAfdrukken
-        Using dr As DbDataReader = Await sys.ExecuteReaderAsync("SELECT TOP (1) * FROM TALTENIX.estimate_calculation WHERE estimate_id = @id", New With {.id = id})
+        res.WordBegin = instellingen.wordBegin
+        res.WordEind = instellingen.wordEind
+        res.VerkoopprijsToepassen = instellingen.verkoopPrijs
+        res.StandaardVerkoopprijs = instellingen.stdZonderTypeRelatie
+        res.PrijstypeKlant = instellingen.typeRelatie
+        res.PrijsBlokkeren = instellingen.prijsBlokkeren
+        res.FotosAfdrukken = instellingen.FotosAfdrukken
+        Using dr As DbDataReader = Await conn.ExecuteReaderAsync("SELECT TOP (1) * FROM TALTENIX.estimate_calculation WHERE estimate_id = @id", New With {.id = id})
           If dr.Read Then
             For k As Integer = 0 To dr.FieldCount - 1
               ' Each column name becomes a key and DBNull becomes Nothing. With no calculation

@@ -36,14 +36,14 @@ Partial Public Class SqlOffertes
 		Dim taalKolom = $"descr_l{Math.Max(1, Math.Min(4, taal))}"
 
 		' Materialised once because it is filtered again for every library table.
-		Dim aLis = artikels.ToList()
+		Dim artikelLijst = artikels.ToList()
 
 		Using conn = Await _db.OpenAsync()
 			' Elk Bibliotheektabellen-element heeft eigen vorm. Elke query dus apart opstellen:
 			For Each artikeltype In Bibliotheektabellen
 				' Alleen verschillende waarden uitvoeren
-				Dim artId = (From a In aLis Where a.soort = artikeltype.Item1 Select a.Id).Distinct.ToList()
-				If artId.Count > 0 Then
+				Dim artIds = (From a In artikelLijst Where a.soort = artikeltype.Item1 Select a.Id).Distinct.ToList()
+				If artIds.Count > 0 Then
 					' An empty or blank text in the chosen language falls back to descr_l1.
 					' Without a relation or vendor column, the join is left out and the field is
 					' empty.
@@ -65,10 +65,10 @@ WHERE x.id IN @deel]]>.Value, taalKolom,
 							   If(artikeltype.Item4 = "", "", $"LEFT JOIN TALTENIX.vendor AS v ON v.id = {artikeltype.Item4}"))
 
 					' Neem elke 1000 records
-					For iStart = 0 To artId.Count - 1 Step 1000
+					For iStart = 0 To artIds.Count - 1 Step 1000
 						' Dapper expands the list into one parameter per Id, and SQL Server
 						' accepts at most 2100. 2500 Ids give three queries of 1000, 1000 and 500.
-						For Each v In Await conn.QueryAsync(Of ArtikelInfo)(query, New With {.deel = artId.Skip(iStart).Take(1000).ToList()})
+						For Each v In Await conn.QueryAsync(Of ArtikelInfo)(query, New With {.deel = artIds.Skip(iStart).Take(1000).ToList()})
 							v.Type = artikeltype.Item1
 							' The key includes the type, so equal Ids from different tables stay
 							' separate.

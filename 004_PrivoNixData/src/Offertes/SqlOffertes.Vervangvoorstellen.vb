@@ -35,11 +35,11 @@ Namespace Offertes
                 ' dropped, and at most 300 articles are processed per call.
                 For Each artikel In artikels.Where(Function(a) a.soort >= 1 AndAlso a.soort <= 5 AndAlso a.id > 0).Distinct().Take(300)
 
-                    ' First throws if no library table has this constant, so every type from 1 to
+                    ' First throws if no library table has this type, so every type from 1 to
                     ' 5 must be present.
-                    Dim bibliotheektabel = Bibliotheektabellen.First(Function(a) a.constante = artikel.soort)
+                    Dim bibliotheektabel = Bibliotheektabellen.First(Function(a) a.soort = artikel.soort)
 
-                    Dim rij As (artikel_code As String, omschrijving As String, merk As Integer, leverancier As Integer, eenheid As Integer) = Await db.QueryFirstOrDefaultAsync(Of (String, String, Integer, Integer, Integer)) _
+                    Dim rij As (artikel_code As String, omschrijving As String, merk As Integer, leverancier As Integer, categorie As Integer) = Await db.QueryFirstOrDefaultAsync(Of (String, String, Integer, Integer, Integer)) _
                         ($"
 SELECT ISNULL(CAST(x.call_id AS nvarchar(100)), N''), ISNULL(CAST(x.descr_l1 AS nvarchar(max)), N''),
        {If(bibliotheektabel.kol_brand = "", "0", $"ISNULL({bibliotheektabel.kol_brand}, 0)")}, {If(bibliotheektabel.kol_suppl = "", "0", $"ISNULL({bibliotheektabel.kol_suppl}, 0)")},
@@ -65,14 +65,14 @@ FROM TALTENIX.{bibliotheektabel.tabel} AS x WHERE x.id = @Id", New With {.Id = a
                         selectief = $"{bibliotheektabel.kol_brand} = @Merk"
                     ElseIf rij.leverancier <> 0 Then
                         selectief = $"{bibliotheektabel.kol_suppl} = @Lev"
-                    ElseIf rij.eenheid <> 0 Then
+                    ElseIf rij.categorie <> 0 Then
                         selectief = $"{bibliotheektabel.kol_base} = @Cat"
                     Else
                         ' Type 1 with no grouping value gets no description search. Other types
                         ' then search the whole table.
                         selectief = If(artikel.soort = 1, "1 = 0", "1 = 1")
                     End If
-                    Dim params = New With {.Id = artikel.id, .Merk = rij.merk, .Lev = rij.leverancier, .Cat = rij.eenheid, .doelCode = nieuweCode}
+                    Dim params = New With {.Id = artikel.id, .Merk = rij.merk, .Lev = rij.leverancier, .Cat = rij.categorie, .doelCode = nieuweCode}
 
                     ' One parameter set is shared by both queries, including values a query does
                     ' not use.
@@ -117,7 +117,7 @@ FROM TALTENIX.{bibliotheektabel.tabel} AS x WHERE x.id = @Id", New With {.Id = a
                         Else
                             ' A candidate in the same category gets a 0.02 bonus.
                             score = Math.Min(0.99, Offertevervangen.Gelijkenis(nieuweOmschrijving, kandidaat.Omschrijving) +
-                                             If(rij.eenheid <> 0 AndAlso kandidaat.Categorie = rij.eenheid, 0.02, 0.0))
+                                             If(rij.categorie <> 0 AndAlso kandidaat.Categorie = rij.categorie, 0.02, 0.0))
                         End If
 
                         ' The strict comparison keeps the earlier candidate on a tie. A row

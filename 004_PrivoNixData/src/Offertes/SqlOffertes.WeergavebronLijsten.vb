@@ -18,15 +18,15 @@ Partial Public Class SqlOffertes
             })
 
         ' Each field gets its own alias; both UNION branches share one parameter set.
-        Dim uif = Function(veld As String, tabelAlias As String) FilterKeuzeSql(filter, extra, param, veld, tabelAlias)
+        Dim filterWaar = Function(veld As String, tabelAlias As String) FilterKeuzeSql(filter, extra, param, veld, tabelAlias)
 
         Dim sql = $"
 SELECT N'Uitkomst' AS Veld, o.UitkomstSql AS Waarde, COUNT(*) AS Aantal FROM ({Basis()}) AS o
-{uif("Uitkomst", "fu")}
+{filterWaar("Uitkomst", "fu")}
 GROUP BY o.UitkomstSql
 UNION ALL
 SELECT N'Status', o.Status, COUNT(*) FROM ({Basis()}) AS o
-{uif("Status", "fs")}
+{filterWaar("Status", "fs")}
 GROUP BY o.Status"
 
         Using con = Await _db.OpenAsync(annuleer)
@@ -41,8 +41,8 @@ GROUP BY o.Status"
     Public Async Function FormulesAsync() As Task(Of List(Of OfferteFormule)) Implements IOffertes.FormulesAsync
         Using con = Await _db.OpenAsync()
             ' A NULL formula is returned as an empty string, never Nothing.
-            Dim qr = Await con.QueryAsync(Of OfferteFormule)("SELECT [ID] AS Id, ISNULL(CAST([formula] AS nvarchar(max)), N'') AS Formule FROM TALTENIX.estimate_formulas ORDER BY [ID]")
-            Return qr.ToList()
+            Dim formules = Await con.QueryAsync(Of OfferteFormule)("SELECT [ID] AS Id, ISNULL(CAST([formula] AS nvarchar(max)), N'') AS Formule FROM TALTENIX.estimate_formulas ORDER BY [ID]")
+            Return formules.ToList()
         End Using
     End Function
 

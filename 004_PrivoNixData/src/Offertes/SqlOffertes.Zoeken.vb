@@ -15,10 +15,10 @@ Partial Public Class SqlOffertes
         Implements IOffertes.ZoekAsync
 
         ' A Nothing search is treated as empty, so the pattern becomes "%%".
-        Dim zoek2 = If(zoek, "").Trim()
+        Dim zoektekst = If(zoek, "").Trim()
         ' Max goes in as a parameter, which is why TOP is written as TOP (@max). Like is bracketed
         ' because it is a VB keyword.
-        Dim p As New DynamicParameters(New With {max, .zoek = zoek2, .[like] = "%" & zoek2 & "%"})
+        Dim p As New DynamicParameters(New With {max, .zoek = zoektekst, .[like] = "%" & zoektekst & "%"})
         Dim waar As String = FilterSql(filter) & LijstfilterSql.Waar(extra, FilterVelden, "o.Datum", p, "f", "",
             "o.Totaal", "o.Actief", "o.Id", "zoek")
 

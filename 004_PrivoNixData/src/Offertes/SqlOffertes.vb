@@ -205,7 +205,7 @@ CASE WHEN LOWER(ISNULL(c21.descr_l1, N'')) LIKE N'%cancel%' OR LOWER(ISNULL(c21.
     ''' Bibliotheektabellen per soort (1 materiaal tot 5 element), met de kolommen voor leverancier,
     ''' verkoper en catalogus (leeg = niet gebruikt) en de uitdrukking voor de kostprijs.
     ''' </summary>
-    Private Shared ReadOnly Bibliotheektabellen As (constante As Integer, tabel As String, kol_suppl As String, kol_brand As String, kol_base As String, kol_price As String)() = {
+    Private Shared ReadOnly Bibliotheektabellen As (soort As Integer, tabel As String, kol_suppl As String, kol_brand As String, kol_base As String, kol_price As String)() = {
       (1, "material",   "x.supplier_id",   "x.vendor_id",   "x.catalog_id", "ISNULL(x.costprice, 0)"),
       (2, "labor", "", "", "", "ISNULL(x.labor_c_price, 0)"),
       (3, "equipment",  "x.supplier_id", "", "", "ISNULL(x.costprice, 0)"),
