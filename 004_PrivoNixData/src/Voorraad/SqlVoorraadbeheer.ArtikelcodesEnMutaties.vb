@@ -25,12 +25,12 @@ Namespace Voorraad
                 '   1. In voorraad
                 '   2. Stamcatalogus
                 '   3. Alle kandidaten
-                Const subject = "
+                Const selectKop = "
 SELECT t.Code, t.Prio, m.id AS Id, ISNULL(m.descr_l1, N'') AS Omschrijving, ISNULL(m.unit, N'') AS Eenheid,
        CAST(CASE WHEN EXISTS (SELECT 1 FROM TALTENIX.stock AS s WHERE s.art_id = m.id AND s.art_type = 1) THEN 1 ELSE 0 END AS bit) AS InVoorraad,
        CAST(CASE WHEN m.catalog_id = @stam THEN 1 ELSE 0 END AS bit) AS Stam
 FROM ("
-                Const q1 = "
+                Const codeBronnen = "
     SELECT id, call_id AS Code, 1 AS Prio FROM TALTENIX.material WHERE call_id IN @deel
     UNION ALL SELECT id, call_id2, 2 FROM TALTENIX.material WHERE call_id2 IN @deel AND ISNULL(call_id2, N'') <> N''
     UNION ALL SELECT id, ref, 3 FROM TALTENIX.material WHERE ref IN @deel AND ISNULL(ref, N'') NOT IN (N'', N'0000000000000')
@@ -41,7 +41,7 @@ FROM ("
                     Dim deel = lijst.Skip(i).Take(900).ToList
                     ' If no default catalogue is set, catalog_id is compared with -1 instead of
                     ' NULL.
-                    treffers.AddRange(Await db.QueryAsync(Of CodeTreffer)(subject & q1, New With {deel, .stam = stam.GetValueOrDefault(-1)}, commandTimeout:=120))
+                    treffers.AddRange(Await db.QueryAsync(Of CodeTreffer)(selectKop & codeBronnen, New With {deel, .stam = stam.GetValueOrDefault(-1)}, commandTimeout:=120))
                 Next
             End Using
 

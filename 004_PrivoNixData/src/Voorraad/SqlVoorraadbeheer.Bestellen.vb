@@ -100,10 +100,10 @@ WHERE s.art_id = @ArtId AND s.art_type = @ArtType",
         ' Stock is flagged only after the order is saved, so a failed save marks nothing for this
         ' supplier.
         Using db As SqlConnection = Await _db.OpenAsync
-          For Each sid In besteldeArtikels
-            Dim art() As String = sid.Split(":"c)
+          For Each sleutel In besteldeArtikels
+            Dim typeEnId() As String = sleutel.Split(":"c)
             Await db.ExecuteAsync("UPDATE TALTENIX.stock SET ordered = 1, ordered_doc = @nummer, ts_modif = GETDATE(), user_modif = @wie WHERE art_type = @t AND art_id = @a",
-            New With {.nummer = resultaat.nummer, .wie = _db.Gebruiker, .t = CInt(art(0)), .a = CInt(art(1))})
+            New With {.nummer = resultaat.nummer, .wie = _db.Gebruiker, .t = CInt(typeEnId(0)), .a = CInt(typeEnId(1))})
           Next
         End Using
       Next

@@ -30,21 +30,21 @@ Partial Public Class SqlVoorraadbeheer
       resultaat.Fout = "Vink aan wat je wil overnemen."
       Return resultaat
     End If
-    Dim leg = If(artikels Is Nothing, Nothing, artikels.ToList())
-    Dim vandaag As String = Left(If(_db.Gebruiker, ""), 15)
+    Dim artikelLijst = If(artikels Is Nothing, Nothing, artikels.ToList())
+    Dim wie As String = Left(If(_db.Gebruiker, ""), 15)
     Using conn = Await _db.OpenAsync()
       Using tx = conn.BeginTransaction()
         For Each tbl In Bibliotheken
-          Dim art_ids = Filter(leg, tbl.art_type)
-          If art_ids IsNot Nothing AndAlso art_ids.Count = 0 Then Continue For
+          Dim artIdStukken = Filter(artikelLijst, tbl.art_type)
+          If artIdStukken IsNot Nothing AndAlso artIdStukken.Count = 0 Then Continue For
           ' Welke kolommen hebben we?
           Dim kolommen = Await KolommenAsync(conn, tx, tbl.tabel)
           Dim veldenset = Zet(velden, tbl.art_type, kolommen)
-          For Each deel In If(art_ids, New List(Of List(Of Integer)) From {Nothing})
+          For Each deel In If(artIdStukken, New List(Of List(Of Integer)) From {Nothing})
             Dim conditie As String = $"s.art_type = {tbl.art_type}" & If(deel Is Nothing, "", " AND s.art_id IN @deel")
             Dim params = New With {
               .deel = deel,
-              .wie = vandaag
+              .wie = wie
             }
             resultaat.Geblokkeerd += Await conn.ExecuteScalarAsync(Of Integer)(
               $"SELECT COUNT(*) FROM TALTENIX.stock AS s JOIN TALTENIX.{tbl.tabel} AS m ON m.id = s.art_id WHERE {conditie} AND ISNULL(s.fl_costprice_blocked, 0) <> 0",

@@ -18,7 +18,7 @@ Partial Public Class SqlVoorraadbeheer
         Dim filter = artikels?.ToList()
         Dim rijen As New List(Of GewogenRij)
 
-        Using vdb = Await _db.OpenAsync()
+        Using conn = Await _db.OpenAsync()
 
             For Each b In Bibliotheken
 
@@ -36,7 +36,7 @@ Partial Public Class SqlVoorraadbeheer
                     ' The end date is inclusive: order dates before the day after tot pass, and
                     ' .Date drops any time part. Only items with a nonzero purchased quantity come
                     ' back.
-                    rijen.AddRange(Await vdb.QueryAsync(Of GewogenRij)(
+                    rijen.AddRange(Await conn.QueryAsync(Of GewogenRij)(
                                    $"
 SELECT s.art_id AS ArtId, s.art_type AS ArtType, COALESCE(NULLIF(s.call_id, N''), NULLIF(m.call_id, N''), N'') AS Code,
        ISNULL(COALESCE(NULLIF(s.descr_l1, N''), m.descr_l1), N'') AS Omschrijving, ISNULL(s.costprice, 0) AS Oud,
@@ -80,12 +80,12 @@ WHERE {waar} AND ISNULL(i.q, 0) <> 0",
     Public Async Function KostprijzenToepassenAsync(wijzigingen As IEnumerable(Of Erp.Voorraad.Prijswijziging)) As Task(Of Integer) Implements Erp.Voorraad.IVoorraadActies.KostprijzenToepassenAsync
 
         Dim teller = 0
-        Using vdb = Await _db.OpenAsync()
-            Using tx = vdb.BeginTransaction()
+        Using conn = Await _db.OpenAsync()
+            Using tx = conn.BeginTransaction()
                 For Each p In wijzigingen
                     ' Items without a stock row add 0 to the count. The user name is cut to 15
                     ' characters.
-                    teller += Await vdb.ExecuteAsync($"UPDATE TALTENIX.stock SET costprice = @Nieuw, ts_modif = GETDATE(), user_modif = @wie WHERE art_id = @ArtId AND art_type = @ArtType",
+                    teller += Await conn.ExecuteAsync($"UPDATE TALTENIX.stock SET costprice = @Nieuw, ts_modif = GETDATE(), user_modif = @wie WHERE art_id = @ArtId AND art_type = @ArtType",
                                               New With {p.Nieuw, .wie = Left(If(_db.Gebruiker, ""), 15), p.ArtId, p.ArtType}, tx)
                 Next
                 ' Nothing is kept unless every update succeeds. An exception skips the commit, and
@@ -105,17 +105,17 @@ WHERE {waar} AND ISNULL(i.q, 0) <> 0",
     ''' <returns>Aantal (aan te passen) locaties.</returns>
     Public Async Function StandaardlocatieAutomatischAsync(alleenTellen As Boolean) As Task(Of Integer) Implements Erp.Voorraad.IVoorraadActies.StandaardlocatieAutomatischAsync
 
-        Using vdb = Await _db.OpenAsync()
+        Using conn = Await _db.OpenAsync()
             ' Same conditions as the update below, so the count is what an update would change at
             ' that moment.
             If alleenTellen Then
-                Return Await vdb.ExecuteScalarAsync(Of Integer)($"SELECT COUNT(*)
+                Return Await conn.ExecuteScalarAsync(Of Integer)($"SELECT COUNT(*)
 FROM TALTENIX.stock_location AS sl
 WHERE ISNULL(sl.fl_default, 0) = 0
   AND NOT EXISTS (SELECT 1 FROM TALTENIX.stock_location AS x WHERE x.art_id = sl.art_id AND x.art_type = sl.art_type AND ISNULL(x.fl_default, 0) <> 0)
   AND 1 = (SELECT COUNT(*) FROM TALTENIX.stock_location AS y WHERE y.art_id = sl.art_id AND y.art_type = sl.art_type)")
             End If
-            Return Await vdb.ExecuteAsync($"UPDATE sl SET sl.fl_default = 1, sl.ts_modif = GETDATE(), sl.user_modif = @wie
+            Return Await conn.ExecuteAsync($"UPDATE sl SET sl.fl_default = 1, sl.ts_modif = GETDATE(), sl.user_modif = @wie
 FROM TALTENIX.stock_location AS sl
 WHERE ISNULL(sl.fl_default, 0) = 0
   AND NOT EXISTS (SELECT 1 FROM TALTENIX.stock_location AS x WHERE x.art_id = sl.art_id AND x.art_type = sl.art_type AND ISNULL(x.fl_default, 0) <> 0)

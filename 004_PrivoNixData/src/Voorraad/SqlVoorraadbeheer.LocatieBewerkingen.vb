@@ -20,16 +20,16 @@ Namespace Voorraad
             Public Location As Locatie
             Public Text As String
             Public Parent As SqlVoorraadbeheer
-            Public IsActive As Boolean
+            Public OokPlaatsen As Boolean
 
             ' Runs inside a transaction provided by TransactieAsync.
             Friend Async Function SaveAsync(conn As SqlConnection, tx As SqlTransaction) As Task(Of (Id As Integer, Melding As String))
                 ' Re-validate uniqueness inside the transaction to avoid TOCTOU races.
-                Const strUniekIntern = "SELECT COUNT(*) FROM TALTENIX.location WITH (UPDLOCK, HOLDLOCK) WHERE UPPER(LTRIM(RTRIM(location))) = UPPER(@naam) AND id <> @Id"
+                Const sqlUniek = "SELECT COUNT(*) FROM TALTENIX.location WITH (UPDLOCK, HOLDLOCK) WHERE UPPER(LTRIM(RTRIM(location))) = UPPER(@naam) AND id <> @Id"
                 ' Stored names are trimmed and both sides are uppercased, so "Magazijn " matches
                 ' "MAGAZIJN".
-                Dim aantalTx = Await conn.ExecuteScalarAsync(Of Integer)(strUniekIntern, New With {.naam = Text, .id = Location.Id}, tx)
-                If aantalTx > 0 Then
+                Dim aantal = Await conn.ExecuteScalarAsync(Of Integer)(sqlUniek, New With {.naam = Text, .id = Location.Id}, tx)
+                If aantal > 0 Then
                     Return (0, $"Er is al een locatie '{Text}'.")
                 End If
 
@@ -65,7 +65,7 @@ Namespace Voorraad
                 End If
 
                 ' Als de vrijstellingsvlag wijzigt, propageer naar bestaande plaatsrijen.
-                If IsActive Then
+                If OokPlaatsen Then
                     Await conn.ExecuteAsync("UPDATE TALTENIX.location_position SET fl_exclude_minimum_stock = @z WHERE location_id = @id",
                                         New With {.id = id, .z = Location.ZonderMinimum}, tx)
                 End If
@@ -88,10 +88,10 @@ Namespace Voorraad
                 ' Hertoets de bezetting strikt onder UPDLOCK,HOLDLOCK: een voorraadrij voor deze
                 ' locatie (ook met aantal 0) blokkeert het verwijderen, zodat een gelijktijdige
                 ' toevoeging niet tussenglipt.
-                Dim rec = Await conn.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.stock_location WITH (UPDLOCK, HOLDLOCK) WHERE location_id = @id", New With {.id = LocationId}, tx)
+                Dim voorraadrijen = Await conn.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.stock_location WITH (UPDLOCK, HOLDLOCK) WHERE location_id = @id", New With {.id = LocationId}, tx)
                 ' Any stock row blocks the delete, even one with quantity 0, because the locked
                 ' count includes every row for this location.
-                If rec > 0 Then Return $"Locatie nog in gebruik: {rec} voorraadrij(en) (ook met aantal 0). Verplaats of verwijder die eerst."
+                If voorraadrijen > 0 Then Return $"Locatie nog in gebruik: {voorraadrijen} voorraadrij(en) (ook met aantal 0). Verplaats of verwijder die eerst."
 
                 ' Position rows are removed before the location itself, in the same transaction,
                 ' so a failure leaves both in place.

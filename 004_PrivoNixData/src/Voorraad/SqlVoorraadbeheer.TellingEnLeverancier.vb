@@ -70,9 +70,9 @@ UPDATE TALTENIX.parameter SET value_lng = @id + 1 WHERE [key] = N'stock_history'
             ''' <summary>
             ''' With Nothing, PreferredSupplierId stays 0, meaning no preferred supplier.
             ''' </summary>
-            Public Sub New(arg0 As SupplierPicker)
-                If arg0 IsNot Nothing Then
-                    PreferredSupplierId = arg0.PreferredSupplierId
+            Public Sub New(other As SupplierPicker)
+                If other IsNot Nothing Then
+                    PreferredSupplierId = other.PreferredSupplierId
                 End If
             End Sub
 

@@ -18,7 +18,7 @@ Namespace Voorraad
         ''' </summary>
         Public Function PositieVerplaats(locatieId As Integer, artType As Integer, artId As Integer,
                                          van As String, naar As String) As Task(Of String)
-            Dim abort = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
+            Dim werk = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
 
                               Dim key = New With {artId, artType, locatieId, van, naar}
 
@@ -33,13 +33,13 @@ FROM TALTENIX.stock_location WITH (UPDLOCK) WHERE art_id = @artId AND art_type =
                                   key, tx)
                               If Not stock.HasValue Then Return "Dit artikel ligt niet (meer) op deze plaats."
 
-                              Dim res = Await conn.ExecuteScalarAsync(Of Integer)(
+                              Dim reservaties = Await conn.ExecuteScalarAsync(Of Integer)(
                                   "
 SELECT COUNT(*) FROM TALTENIX.stock_reservation WHERE art_id = @artId AND art_type = @artType AND location_id = @locatieId AND ISNULL([position], N'') = @van",
                                   key, tx)
                               ' Either a reservation record or a reserved quantity on the row
                               ' blocks the move. Amounts below 0.0000001 count as zero.
-                              If res > 0 OrElse stock.Value.reserved > 0.0000001 Then
+                              If reservaties > 0 OrElse stock.Value.reserved > 0.0000001 Then
                                   Return "Er is iets gereserveerd op deze plaats. Geef de reservatie eerst vrij, of verplaats een deel met Verplaatsen…"
                               End If
 
@@ -94,13 +94,13 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
 
                           End Function
 
-            Return _db.TransactieAsync(abort)
+            Return _db.TransactieAsync(werk)
 
         End Function
 
         Public Function VoorraadStort(mutatie As VoorraadMutatie) As Task(Of String)
 
-            Dim abort = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
+            Dim werk = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
 
                             ' The stored cost price is looked up only when the mutation carries
                             ' none.
@@ -111,7 +111,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
 
                         End Function
 
-            Return _db.TransactieAsync(abort)
+            Return _db.TransactieAsync(werk)
 
         End Function
 
@@ -122,7 +122,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
             If aantal < 0 Then Return Task.FromResult("Positieve waarde verwacht.")
             If aantal < 0.0000001 Then Return Task.FromResult("")
 
-            Dim abort = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
+            Dim werk = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
 
                             Dim prijs = Await KostprijsAsync(conn, tx, artId, artType)
                             ' Both bookings use the same cost price, so only quantity moves
@@ -134,7 +134,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
 
                         End Function
 
-            Return _db.TransactieAsync(abort)
+            Return _db.TransactieAsync(werk)
 
         End Function
 
@@ -145,7 +145,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
         ''' </summary>
         Public Function VoorraadTellingBewaar(telling As List(Of VoorraadTelling)) As Task(Of String)
 
-            Dim abort = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
+            Dim werk = Async Function(conn As SqlConnection, tx As SqlTransaction) As Task(Of String)
 
                             For Each x In telling
                                 ' Pending supply is cleared only where the stock on hand already
@@ -160,7 +160,7 @@ DELETE FROM TALTENIX.stock_location WHERE art_id = @artId AND art_type = @artTyp
 
                         End Function
 
-            Return _db.TransactieAsync(abort)
+            Return _db.TransactieAsync(werk)
 
         End Function
     End Class

@@ -10,31 +10,31 @@ Partial Public Class SqlVoorraadbeheer
     Public Async Function ZoekAsync(tekst As String, filter As VoorraadFilter, locatieId As Integer,
                                     max As Integer, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of VoorraadRij)) Implements IVoorraadbeheer.ZoekAsync
 
-        Dim v As String
+        Dim waar As String
         ' Toestand codes are 1 no stock, 2 below minimum, 3 above maximum and 4 no movement, the
         ' same codes used in OnderMinimumAsync and OverzichtAsync.
         Select Case filter
             Case VoorraadFilter.OnderMinimum
-                v = $"{Toestand} = 2"
+                waar = $"{Toestand} = 2"
             Case VoorraadFilter.GeenVoorraad
-                v = $"{Toestand} = 1"
+                waar = $"{Toestand} = 1"
             Case VoorraadFilter.BovenMaximum
-                v = $"{Toestand} = 3"
+                waar = $"{Toestand} = 3"
             Case VoorraadFilter.ZonderBeweging
-                v = $"{Toestand} = 4"
+                waar = $"{Toestand} = 4"
             Case VoorraadFilter.Gereserveerd
-                v = "o.Gereserveerd <> 0"
+                waar = "o.Gereserveerd <> 0"
             Case VoorraadFilter.NegatieveVoorraad
-                v = "o.Aantal < 0"
+                waar = "o.Aantal < 0"
             ' Any other filter leaves the state unrestricted; locatieId 0 means all locations.
             Case Else
-                v = "1 = 1"
+                waar = "1 = 1"
         End Select
         ' OPTIMIZE FOR compiles the plan for the unfiltered case (no text, all locations, 500
         ' rows), whatever values are actually passed.
         Dim opdracht = $"
 SELECT TOP (@max) * FROM ({Basis}) AS o
-WHERE {v} AND o.Actief = 1 AND (@locatieId = 0 OR o.LocatieId = @locatieId)
+WHERE {waar} AND o.Actief = 1 AND (@locatieId = 0 OR o.LocatieId = @locatieId)
   AND (@tekst = N'' OR o.Code LIKE @begin OR o.Code2 LIKE @begin OR o.Ean LIKE @begin OR o.Omschrijving LIKE @patroon
        OR o.Locatie LIKE @begin OR o.Plaats LIKE @begin OR o.Leverancier LIKE @patroon OR o.RefLeverancier LIKE @begin)
 ORDER BY o.Code, o.Locatie, o.Plaats
@@ -58,12 +58,12 @@ OPTION (OPTIMIZE FOR (@tekst = N'', @begin = N'%', @patroon = N'%%', @locatieId 
 
     Public Async Function OnderMinimumAsync() As Task(Of Integer) Implements IVoorraadbeheer.OnderMinimumAsync
 
-        Dim a As Integer
+        Dim aantal As Integer
         Using con As SqlConnection = Await _db.OpenAsync(Nothing)
-            Dim o = $"SELECT COUNT(*) FROM ({Licht}) AS o WHERE o.Actief = 1 AND {Toestand} = 2"
-            a = Await con.ExecuteScalarAsync(Of Integer)(New CommandDefinition(o, commandTimeout:=120))
+            Dim sql = $"SELECT COUNT(*) FROM ({Licht}) AS o WHERE o.Actief = 1 AND {Toestand} = 2"
+            aantal = Await con.ExecuteScalarAsync(Of Integer)(New CommandDefinition(sql, commandTimeout:=120))
         End Using
-        Return a
+        Return aantal
 
     End Function
 

@@ -186,7 +186,7 @@ CASE WHEN o.Aantal <= 0 THEN 1
                 Async Function(c, tx)
                     ' The full save (by id, with the flags, the one default and the places' flag) goes first;
                     ' the host's procedure then keeps its own data under the saved name.
-                    Dim bewaard = Await New LocatieSaveContext With {.Location = l, .Text = naam, .Parent = Me, .IsActive = ookPlaatsen}.SaveAsync(c, tx)
+                    Dim bewaard = Await New LocatieSaveContext With {.Location = l, .Text = naam, .Parent = Me, .OokPlaatsen = ookPlaatsen}.SaveAsync(c, tx)
                     If bewaard.Melding <> "" Then Return bewaard
                     Return Await c.QuerySingleAsync(Of (Id As Integer, Fout As String))(
                         "ERP.LOCATIEBEWAREN" _

@@ -24,9 +24,9 @@ Namespace Voorraad
 
 					' With no filter (Nothing), loop once with a Nothing batch so the query drops
 					' the IN clause and covers every article of this type.
-					For Each kaar In If(deel, New List(Of List(Of Integer)) From {Nothing})
+					For Each stuk In If(deel, New List(Of List(Of Integer)) From {Nothing})
 						Dim filterTekst = $"s.art_type = {bib.Item1}" &
-							If(kaar Is Nothing, "", " AND s.art_id IN @deel")
+							If(stuk Is Nothing, "", " AND s.art_id IN @deel")
 						Dim rijen = Await conn.QueryAsync(Of Prijswijziging)(
 $"
 SELECT s.art_id AS ArtId, s.art_type AS ArtType, COALESCE(NULLIF(m.call_id, N''), NULLIF(s.call_id, N''), N'') AS Code,
@@ -34,7 +34,7 @@ SELECT s.art_id AS ArtId, s.art_type AS ArtType, COALESCE(NULLIF(m.call_id, N'')
        ISNULL(s.costprice, 0) AS Oud, ISNULL(m.costprice, 0) AS Nieuw,
        ISNULL((SELECT SUM(qty_on_stock) FROM TALTENIX.stock_location AS sl WHERE sl.art_id = s.art_id AND sl.art_type = s.art_type), 0) AS InVoorraad
 FROM TALTENIX.stock AS s JOIN TALTENIX.{bib.Item2} AS m ON m.id = s.art_id
-WHERE {filterTekst} AND ISNULL(s.fl_costprice_blocked, 0) = 0 AND ABS(ISNULL(s.costprice, 0) - ISNULL(m.costprice, 0)) > 0.00001", New With {.deel = kaar}, Nothing, 300)
+WHERE {filterTekst} AND ISNULL(s.fl_costprice_blocked, 0) = 0 AND ABS(ISNULL(s.costprice, 0) - ISNULL(m.costprice, 0)) > 0.00001", New With {.deel = stuk}, Nothing, 300)
 						resultaat.AddRange(rijen)
 					Next
 				Next
@@ -65,23 +65,23 @@ FROM TALTENIX.location_position AS p WHERE p.location_id = @locatieId ORDER BY p
 		Private Async Function MetIdAsync(werk As Func(Of SqlConnection, SqlTransaction, Task(Of (Integer, String))) _
 				) As Task(Of (Integer, String))
 			Using conn = Await _db.OpenAsync(CancellationToken.None)
-				Using db = conn.BeginTransaction()
+				Using tx = conn.BeginTransaction()
 					Try
-						Dim id = Await werk(conn, db)
+						Dim uitkomst = Await werk(conn, tx)
 
 						' An empty message commits; any other message rolls back, yet the id is
 						' still returned.
-						If id.Item2 = "" Then
-							db.Commit()
+						If uitkomst.Item2 = "" Then
+							tx.Commit()
 						Else
-							db.Rollback()
+							tx.Rollback()
 						End If
 
-						Return (id.Item1, id.Item2)
-					Catch sql As SqlException
-						db.Rollback()
+						Return (uitkomst.Item1, uitkomst.Item2)
+					Catch ex As SqlException
+						tx.Rollback()
 
-						Return (0, sql.Message)
+						Return (0, ex.Message)
 					End Try
 				End Using
 			End Using
