@@ -7,11 +7,11 @@ Partial Public Class SqlVorderingen : Implements IVorderingen
     Public Async Function DossierAsync(projectId As String) As Task(Of Vorderingsdossier) Implements IVorderingen.DossierAsync
         Using cnx = Await _db.OpenAsync
             Dim dossier As New Vorderingsdossier With {.ProjectId = projectId}
-            Dim naam = Await cnx.QueryFirstOrDefaultAsync(Of (String, Integer))(
+            Dim project = Await cnx.QueryFirstOrDefaultAsync(Of (String, Integer))(
                 "SELECT ISNULL(NULLIF(descr, N''), ISNULL(name, N'')), ISNULL(revision_formule, 0) " &
                 "FROM TALTENIX.project WHERE id = @projectId", New With {projectId})
             ' With no project row the tuple is default, so Item1 is Nothing and Item2 is 0.
-            dossier.ProjectNaam = If(naam.Item1, "")
+            dossier.ProjectNaam = If(project.Item1, "")
             Dim toestand As (Actief As Boolean, AftrekBasis As Double, AftrekMeerwerk As Double, AftrekExtra As Double) = Await cnx.QueryFirstOrDefaultAsync(Of (Boolean, Double, Double, Double))(
                 "SELECT CAST(ISNULL(fl_active, 1) AS bit), ISNULL(b_reduction, 0), ISNULL(m_reduction, 0), " &
                 "ISNULL(e_reduction, 0) FROM TALTENIX.state WHERE project_id = @projectId", New With {projectId})
@@ -25,7 +25,7 @@ Partial Public Class SqlVorderingen : Implements IVorderingen
                 dossier.AftrekMeerwerk = toestand.AftrekMeerwerk
                 dossier.AftrekExtra = toestand.AftrekExtra
             End If
-            dossier.Formule = Await LeesFormuleAsync(cnx, Nothing, projectId, naam.Item2)
+            dossier.Formule = Await LeesFormuleAsync(cnx, Nothing, projectId, project.Item2)
             ' Bedrag prefers the billed price in state_estimate over the quote's own total.
             dossier.Offertes = (Await cnx.QueryAsync(Of ProjectOfferte)(
                 "

@@ -20,7 +20,7 @@ Partial Public Class SqlVorderingen
 
     ' Only formula 4 keeps both phases in one row, so only there does fl_phase_a pick the phase;
     ' every other formula is always phase A.
-    Dim faseA = (code <> 4 OrElse Getal(rij, "fl_phase_a") <> 0)
+    Dim faseA = (code <> Herzieningsformule.AB OrElse Getal(rij, "fl_phase_a") <> 0)
 
     Dim herz As New Herziening With {
       .Code = code,
@@ -63,7 +63,7 @@ Partial Public Class SqlVorderingen
       herz.Termen.Add(h)
     Next
 
-    If code = 6 Then
+    If code = Herzieningsformule.F250 Then
       Dim templateX = Await conn.ExecuteScalarAsync(Of String)(
         "SELECT TOP 1 X_text_value FROM TALTENIX.project_revision WHERE project_id = @projectId AND type_revision = 6",
         New With {.projectId = projectId}, tx)
@@ -91,7 +91,7 @@ Partial Public Class SqlVorderingen
       Next
     End If
 
-    If code = 2 Then
+    If code = Herzieningsformule.Pk Then
       ' The outer SELECT always returns one row, so J0 is 0 when no formula-2 revision exists.
       herz.J0 = Await conn.ExecuteScalarAsync(Of Double)(
         "SELECT ISNULL((SELECT TOP 1 j0 FROM TALTENIX.project_revision WHERE project_id = @projectId AND type_revision = 2), 0)",
@@ -169,17 +169,17 @@ Partial Public Class SqlVorderingen
       veld("HBedragM", h.BedragMeerwerk)
     Else
       veld(StaatVast(h.Code, h.FaseA), h.Vast)
-      If h.Code = 4 Then
+      If h.Code = Herzieningsformule.AB Then
         veld("fl_phase_a", h.FaseA)
 
         ' The row also holds the other phase's columns. They are filled from a new revision built
         ' from the formula, with current values set to 0.
-        Dim formule = Await LeesFormuleAsync(conn, tx, pid, 4)
-        Dim defHerz = formule.NieuweHerziening(Not h.FaseA)
-        Dim towerTermen = StaatTermen(4, Not h.FaseA)
-        veld(StaatVast(4, Not h.FaseA), defHerz.Vast)
-        For Each t In defHerz.Termen
-          Dim ti = towerTermen(t.Sleutel)
+        Dim formule = Await LeesFormuleAsync(conn, tx, pid, Herzieningsformule.AB)
+        Dim andereFase = formule.NieuweHerziening(Not h.FaseA)
+        Dim andereFaseTermen = StaatTermen(Herzieningsformule.AB, Not h.FaseA)
+        veld(StaatVast(Herzieningsformule.AB, Not h.FaseA), andereFase.Vast)
+        For Each t In andereFase.Termen
+          Dim ti = andereFaseTermen(t.Sleutel)
           veld(ti.Coef, t.Coef)
           veld(ti.Basis, t.Basis)
           veld(ti.Huidig, 0.0)
@@ -205,7 +205,7 @@ INSERT INTO TALTENIX.{tabel} ({String.Join("", kolommen.Select(Function(k) $"[{k
 VALUES ({String.Join("", kolommen.Select(Function(k, n) $"@p{n}, "))}GETDATE(), @wie, GETDATE(), @wie)",
       waarden, tx)
 
-    If h.Code = 6 Then
+    If h.Code = Herzieningsformule.F250 Then
       ' Only terms with Id above 0 go to state_250_bx, and the insert is skipped when there are
       ' none.
       Dim bxRows = h.Termen.Where(Function(t) t.Id > 0).

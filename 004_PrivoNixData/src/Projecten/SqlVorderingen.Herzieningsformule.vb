@@ -85,7 +85,7 @@ Partial Public Class SqlVorderingen
         pars.Add("wie", Wie)
         Dim kolommen As New List(Of String)
         For Each velddefinitie As FormuleVeld In velden
-            ' Parameters are named by position (@p0, @p1, ...), so set0 and pars0 must be built
+            ' Parameters are named by position (@p0, @p1, ...), so setLijst and parameterLijst must be built
             ' from the same kolommen order.
             Dim p As String = "p" & kolommen.Count ' @p0, @p1, ...
             If velddefinitie.Soort = FormuleVeldSoort.Tekst Then ' String is beperkt tot 10 tekens
@@ -97,25 +97,25 @@ Partial Public Class SqlVorderingen
         Next
 
         ' Maak de sql-update- en insert-queries aan
-        Dim set0 As String = String.Join(", ", kolommen.Select(Function(k, i) $"[{k}] = @p{i}"))
+        Dim setLijst As String = String.Join(", ", kolommen.Select(Function(k, i) $"[{k}] = @p{i}"))
         ' Each entry ends in ", " so the fixed audit columns can follow directly. With no fields,
-        ' cols and pars0 are empty and the INSERT stays valid.
+        ' cols and parameterLijst are empty and the INSERT stays valid.
         Dim cols As String = String.Join("", kolommen.Select(Function(k) $"[{k}], "))
-        Dim pars0 As String = String.Join("", kolommen.Select(Function(k, i) $"@p{i}, "))
+        Dim parameterLijst As String = String.Join("", kolommen.Select(Function(k, i) $"@p{i}, "))
 
         ' Creation stamps are written only on insert; an update touches only the modification
         ' columns.
         Await conn.ExecuteAsync(
             vbLf & "IF EXISTS (SELECT 1 FROM TALTENIX.project_revision WHERE project_id = @projectId AND type_revision = @code)" &
-            vbLf & $"    UPDATE TALTENIX.project_revision SET {set0}{If(set0 = "", "", ", ")}ts_modif = GETDATE(), user_modif = @wie WHERE project_id = @projectId AND type_revision = @code" &
+            vbLf & $"    UPDATE TALTENIX.project_revision SET {setLijst}{If(setLijst = "", "", ", ")}ts_modif = GETDATE(), user_modif = @wie WHERE project_id = @projectId AND type_revision = @code" &
             vbLf & "ELSE" &
             vbLf & $"    INSERT INTO TALTENIX.project_revision (project_id, type_revision, {cols}ts_crea, user_crea, ts_modif, user_modif)" &
-            vbLf & $"    VALUES (@projectId, @code, {pars0}GETDATE(), @wie, GETDATE(), @wie);",
+            vbLf & $"    VALUES (@projectId, @code, {parameterLijst}GETDATE(), @wie, GETDATE(), @wie);",
             pars,
             transaction:=tx)
 
         ' Coëfficientenlijst voor R250: bewaar de rijen in project_revision_250
-        If code = 6 Then
+        If code = Herzieningsformule.F250 Then
             ' 1. Wis bestaande rijen voor dit project
             Await conn.ExecuteAsync(
                 "DELETE FROM TALTENIX.project_revision_250 WHERE project_id = @projectId",

@@ -11,7 +11,7 @@ Partial Public Class SqlVorderingen
     Private Shared Async Function VulVorigeHerzieningAsync(conn As SqlConnection, tx As SqlTransaction, v As Vordering, code As Integer) As Task
         '-- Vorige herziening
         Dim vorig = If(v.Nr = 0, Integer.MaxValue, v.Nr) ' in nulde staat moeten de hoeveelheden van de nulde staat zelf
-        If code = 2 Then
+        If code = Herzieningsformule.Pk Then
             ' When the table does not exist, PkVorig is left untouched.
             If Await TabelBestaatAsync(conn, tx, "state_Pk") Then
                 ' LEFT JOIN keeps states without a state_Pk row in the day count, but they add 0
@@ -50,7 +50,7 @@ WHERE pk.project_id = @ProjectId AND pk.state_id = (SELECT MAX(state_id) FROM TA
         End If
 
         ' Vorige fase.
-        If code = 4 Then
+        If code = Herzieningsformule.AB Then
             If Await TabelBestaatAsync(conn, tx, "state_ab") Then
                 ' A NULL flag counts as phase A, and with no earlier state the result is Nothing,
                 ' which also becomes True.
@@ -78,7 +78,7 @@ SELECT [Year] AS Jaar, [month] AS Maand, NULLIF(S, 0) AS S, NULLIF(I, 0) AS I, N
     End Function
 
     Public Async Function BewaarIndexenAsync(maanden As IEnumerable(Of IndexMaand)) As Task Implements IVorderingen.BewaarIndexenAsync
-        Dim rijen = maanden.Select(Function(m) New With {m.Jaar, m.Maand, .S = CType(m.S, Double?), .I = CType(m.I, Double?), .I2021 = CType(m.I2021, Double?), .wie = Wie}).ToList
+        Dim rijen = maanden.Select(Function(m) New With {m.Jaar, m.Maand, .S = m.S, .I = m.I, .I2021 = m.I2021, .wie = Wie}).ToList
         ' With no rows, no connection is opened.
         If rijen.Count = 0 Then
             Exit Function

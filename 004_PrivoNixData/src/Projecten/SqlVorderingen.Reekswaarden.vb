@@ -13,13 +13,13 @@ Namespace Projecten
 
             Dim elektriciens = Await ElektriciensreeksAsync()
 
-            Dim res = Await IndexBronnen.ZoekAsync(vanaf, loon, huidig, elektriciens)
+            Dim ophaling = Await IndexBronnen.ZoekAsync(vanaf, loon, huidig, elektriciens)
 
             ' Of everything found, only the ELEK_149 series is stored; other series are only
             ' returned.
-            Await VulHuidigAsync(res.Gevonden.Where(Function(g) g.Reeks = "ELEK_149"))
+            Await VulHuidigAsync(ophaling.Gevonden.Where(Function(g) g.Reeks = "ELEK_149"))
 
-            Return res
+            Return ophaling
         End Function
 
         Private Shared Async Function IndexTabelBestaatAsync(conn As SqlConnection) As Task(Of Boolean)
@@ -53,19 +53,19 @@ Namespace Projecten
                 If kolom IsNot Nothing Then
                     ' Months whose column is null or zero are left out, so the list can have gaps.
                     ' Huidig repeats Waarde and Bron is empty because this table keeps no source.
-                    Dim revValuesRes = Await conn.QueryAsync(Of GevondenIndex)($"
+                    Dim revisiewaarden = Await conn.QueryAsync(Of GevondenIndex)($"
 SELECT [Year] AS Jaar, [month] AS Maand, @reeks AS Reeks, {kolom} AS Waarde, {kolom} AS Huidig, N'' AS Bron FROM TALTENIX.revision_values
 WHERE [Year] BETWEEN @vanJaar AND @totJaar AND ISNULL({kolom}, 0) <> 0 ORDER BY [Year], [month]", New With {.reeks = reeks, .vanJaar = vanJaar, .totJaar = totJaar})
-                    Return revValuesRes.ToList()
+                    Return revisiewaarden.ToList()
                 End If
 
                 ' A missing index table gives an empty list, not an error.
                 If Not Await IndexTabelBestaatAsync(conn) Then Return New List(Of GevondenIndex)
 
-                Dim indexRes = Await conn.QueryAsync(Of GevondenIndex)("
+                Dim indexwaarden = Await conn.QueryAsync(Of GevondenIndex)("
 SELECT jaar AS Jaar, maand AS Maand, reeks AS Reeks, waarde AS Waarde, waarde AS Huidig, ISNULL(bron, N'') AS Bron FROM TALTENIX.erp_indexwaarde
 WHERE reeks = @reeks AND jaar BETWEEN @vanJaar AND @totJaar ORDER BY jaar, maand", New With {.reeks = reeks, .vanJaar = vanJaar, .totJaar = totJaar})
-                Return indexRes.ToList()
+                Return indexwaarden.ToList()
             End Using
         End Function
 

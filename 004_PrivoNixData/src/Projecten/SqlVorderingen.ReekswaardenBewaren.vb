@@ -34,16 +34,16 @@ Namespace Projecten
                 If lijst.Any(Function(g) TaltenixKolom(g.Reeks) Is Nothing) _
                     Then Await con.ExecuteAsync(MaakIndexTabel)
 
-                Using tra = con.BeginTransaction()
+                Using tx = con.BeginTransaction()
                     For Each w In lijst
                         ' A NaN value means remove: it is stored as NULL or its row is deleted.
-                        Dim niet_burgerlijk = Double.IsNaN(w.Waarde)
+                        Dim verwijderen = Double.IsNaN(w.Waarde)
                         Dim kolom = TaltenixKolom(w.Reeks)
                         Dim p As New With {
                         w.Reeks,
                         w.Jaar,
                         w.Maand,
-                        .waarde = If(Not niet_burgerlijk, CType(w.Waarde, Double?), CType(Nothing, Double?)),
+                        .waarde = If(Not verwijderen, CType(w.Waarde, Double?), CType(Nothing, Double?)),
                         .bron = Kort(w.Bron, 200),
                         .wie = Wie
                         }
@@ -55,22 +55,22 @@ Namespace Projecten
 IF EXISTS (SELECT 1 FROM TALTENIX.revision_values WHERE [Year] = @Jaar AND [month] = @Maand)
     UPDATE TALTENIX.revision_values SET {kolom} = @waarde, ts_modif = GETDATE(), user_modif = @wie WHERE [Year] = @Jaar AND [month] = @Maand
 ELSE IF @waarde IS NOT NULL
-    INSERT INTO TALTENIX.revision_values ([Year], [month], {kolom}, ts_crea, user_crea, ts_modif, user_modif) VALUES (@Jaar, @Maand, @waarde, GETDATE(), @wie, GETDATE(), @wie)", p, tra)
-                        ElseIf niet_burgerlijk Then
+    INSERT INTO TALTENIX.revision_values ([Year], [month], {kolom}, ts_crea, user_crea, ts_modif, user_modif) VALUES (@Jaar, @Maand, @waarde, GETDATE(), @wie, GETDATE(), @wie)", p, tx)
+                        ElseIf verwijderen Then
                             ' Other series keep one row per series, year and month, so removing
                             ' deletes that row.
-                            Await con.ExecuteAsync("DELETE FROM TALTENIX.erp_indexwaarde WHERE reeks = @Reeks AND jaar = @Jaar AND maand = @Maand", p, tra)
+                            Await con.ExecuteAsync("DELETE FROM TALTENIX.erp_indexwaarde WHERE reeks = @Reeks AND jaar = @Jaar AND maand = @Maand", p, tx)
                         Else
                             Await con.ExecuteAsync("
 IF EXISTS (SELECT 1 FROM TALTENIX.erp_indexwaarde WHERE reeks = @Reeks AND jaar = @Jaar AND maand = @Maand)
     UPDATE TALTENIX.erp_indexwaarde SET waarde = @waarde, bron = @bron, ts_modif = GETDATE(), user_modif = @wie WHERE reeks = @Reeks AND jaar = @Jaar AND maand = @Maand
 ELSE
-    INSERT INTO TALTENIX.erp_indexwaarde (reeks, jaar, maand, waarde, bron, ts_crea, user_crea, ts_modif, user_modif) VALUES (@Reeks, @Jaar, @Maand, @waarde, @bron, GETDATE(), @wie, GETDATE(), @wie)", p, tra)
+    INSERT INTO TALTENIX.erp_indexwaarde (reeks, jaar, maand, waarde, bron, ts_crea, user_crea, ts_modif, user_modif) VALUES (@Reeks, @Jaar, @Maand, @waarde, @bron, GETDATE(), @wie, GETDATE(), @wie)", p, tx)
                         End If
                     Next
                     ' Nothing is kept unless every value succeeds; disposing the transaction
                     ' uncommitted rolls it back.
-                    tra.Commit()
+                    tx.Commit()
                 End Using
             End Using
         End Function

@@ -35,32 +35,32 @@ Partial Public Class SqlVorderingen
                         "WHERE project_id = @pid",
                         New With {.pid = projId}, transaction:=tx)
                 Else
-                    Dim aant = Await cn.ExecuteScalarAsync(Of Integer)(
+                    Dim gefactureerd = Await cn.ExecuteScalarAsync(Of Integer)(
                         "SELECT COUNT(*) FROM TALTENIX.state_project " &
                         "WHERE project_id = @pid AND state_id = @nr AND ISNULL(fl_invoiced, 0) <> 0",
                         New With {.pid = projId, .nr = nr}, transaction:=tx)
 
                     ' Only an existing claim is checked. An invoiced claim can never be saved
                     ' again.
-                    If aant > 0 Then Throw New InvalidOperationException(String.Format(
+                    If gefactureerd > 0 Then Throw New InvalidOperationException(String.Format(
                         "Vordering {0} is al gefactureerd en kan niet meer gewijzigd worden.", nr))
                 End If
 
                 '
                 ' Controleer de herzieningsformule van het project
                 '
-                Dim frm As Integer = Await cn.ExecuteScalarAsync(Of Integer)(
+                Dim formuleCode As Integer = Await cn.ExecuteScalarAsync(Of Integer)(
                     "SELECT ISNULL(revision_formule, 0) FROM TALTENIX.project WHERE id = @pid",
                     New With {.pid = projId}, transaction:=tx)
 
                 ' The index values were taken under the formula stored on the project. If another
                 ' user changed it since, recalculating would mix formulas, so the save is refused.
-                If v.Herziening IsNot Nothing AndAlso v.Herziening.Code <> frm Then
+                If v.Herziening IsNot Nothing AndAlso v.Herziening.Code <> formuleCode Then
                     Throw New InvalidOperationException("De herzieningsformule van het project werd intussen gewijzigd. Open de vordering opnieuw en neem de indexen opnieuw.")
                 ElseIf v.Herziening?.IsPk Then
                     ' The previous revision data must be filled in before the recalculation below
                     ' uses it.
-                    Await VulVorigeHerzieningAsync(cn, tx, v, frm)
+                    Await VulVorigeHerzieningAsync(cn, tx, v, formuleCode)
                 End If
 
                 v.HerrekenHerziening()
@@ -84,9 +84,9 @@ Partial Public Class SqlVorderingen
                 d.AftrekMeerwerk = t.Item2
                 d.AftrekExtra = t.Item3
 
-                ' vst(0), vst(1) and vst(2) are stored below as the B, M and E totals. The
+                ' totalen(0), totalen(1) and totalen(2) are stored below as the B, M and E totals. The
                 ' reductions must be set before this call.
-                Dim vst = v.Totalen(d)
+                Dim totalen = v.Totalen(d)
 
                 '
                 ' Bewaar de lijnen
@@ -123,15 +123,15 @@ VALUES (@pid, @nr, @seq, @eid, @eseq, @pos, @type, @title, @descr, @unit, @art, 
                 '
                 ' Bewaar de vordering zelf
                 '
-                Dim paraM = New With {.pid = projId, .nr = nr,
+                Dim kopParameters = New With {.pid = projId, .nr = nr,
                     .van = v.Van.Date, .tot = v.Tot.Date, .datum = v.Datum.Date,
                     .wd = v.Werkdagen, .fd = v.Feestdagen, .bw = v.Weerverlet,
                     .su = v.Schorsing, .ho = v.Verlof, .dv = v.Divers, .td = v.Totaaldagen,
-                    .bRev = vst(0).NuHerzienbaar, .bNoRev = vst(0).NuNietHerzienbaar,
-                    .mRev = vst(1).NuHerzienbaar, .mNoRev = vst(1).NuNietHerzienbaar,
-                    .eNu = vst(2).Nu,
-                    .bCum = Vordering.Rond(vst(0).Cumul), .mCum = Vordering.Rond(vst(1).Cumul),
-                    .totaal = Vordering.Rond(vst.Sum(Function(x) x.Excl)),
+                    .bRev = totalen(0).NuHerzienbaar, .bNoRev = totalen(0).NuNietHerzienbaar,
+                    .mRev = totalen(1).NuHerzienbaar, .mNoRev = totalen(1).NuNietHerzienbaar,
+                    .eNu = totalen(2).Nu,
+                    .bCum = Vordering.Rond(totalen(0).Cumul), .mCum = Vordering.Rond(totalen(1).Cumul),
+                    .totaal = Vordering.Rond(totalen.Sum(Function(x) x.Excl)),
                     .rev = (v.Herziening IsNot Nothing), .ok = v.Goedgekeurd, .fs = v.Eindstaat, .st = CInt(v.Status),
                     .rm = Kort(v.Opmerking, 30), .wie = Wie}
 
@@ -147,7 +147,7 @@ INSERT INTO TALTENIX.state_project (project_id, state_id, startdate, enddate, [d
     closed, fl_invoiced, revision_material, revision_rma, ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@pid, @nr, @van, @tot, @datum, @wd, @fd, @bw, @su, @ho, @dv, @td, @bRev, @bNoRev, @mRev, @mNoRev, @eNu, @bCum, @mCum, @totaal, @rev, @ok, @fs, @st, @rm,
     0, 0, 0, 0, GETDATE(), @wie, GETDATE(), @wie)",
-                                          paraM, transaction:=tx)
+                                          kopParameters, transaction:=tx)
 
                 Else
 
@@ -157,7 +157,7 @@ UPDATE TALTENIX.state_project SET startdate = @van, enddate = @tot, [date] = @da
     ETotalNow = @eNu, BTotCum = @bCum, MTotCum = @mCum, total_price = @totaal, revision = @rev, ok = @ok, final_state = @fs, status = @st, remark = @rm,
     ts_modif = GETDATE(), user_modif = @wie
 WHERE project_id = @pid AND state_id = @nr",
-                                           paraM, transaction:=tx)
+                                           kopParameters, transaction:=tx)
                 End If
 
                 ' The stored revision is always cleared. A claim that no longer has a revision

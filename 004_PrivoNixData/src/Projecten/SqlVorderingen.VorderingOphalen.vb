@@ -8,8 +8,8 @@ Partial Public Class SqlVorderingen
 
 
 	Public Async Function VorderingAsync(projectId As String, nr As Int32) As Task(Of Vordering) Implements IVorderingen.VorderingAsync
-		Using vcn As SqlConnection = Await _db.OpenAsync()
-			Dim lvr As KopRij = Await vcn.QueryFirstOrDefaultAsync(Of KopRij)(
+		Using conn As SqlConnection = Await _db.OpenAsync()
+			Dim kop As KopRij = Await conn.QueryFirstOrDefaultAsync(Of KopRij)(
 				"
 SELECT startdate AS Van, enddate AS Tot, [date] AS Datum, ISNULL(work_days, 0) AS Werkdagen, ISNULL(feastdays, 0) AS Feestdagen,
        ISNULL(bad_weather, 0) AS Weerverlet, ISNULL(suspension, 0) AS Schorsing, ISNULL(holidays, 0) AS Verlof, ISNULL(divers, 0) AS Divers,
@@ -19,71 +19,71 @@ FROM TALTENIX.state_project WHERE project_id = @projectId AND state_id = @nr",
 				New With {.projectId = projectId, .nr = nr})
 
 			' An unknown project or claim number yields Nothing, not an empty claim.
-			If lvr Is Nothing Then Return Nothing
-			Dim rslt As New Vordering With {
+			If kop Is Nothing Then Return Nothing
+			Dim resultaat As New Vordering With {
 				.ProjectId = projectId,
 				.Nr = nr,
-				.Van = If(lvr.Van, DateTime.Today),
-				.Tot = If(lvr.Tot, DateTime.Today),
-				.Datum = If(lvr.Datum, DateTime.Today),
-				.Werkdagen = lvr.Werkdagen,
-				.Feestdagen = lvr.Feestdagen,
-				.Weerverlet = lvr.Weerverlet,
-				.Schorsing = lvr.Schorsing,
-				.Verlof = lvr.Verlof,
-				.Divers = lvr.Divers,
-				.Goedgekeurd = lvr.Goedgekeurd,
-				.Eindstaat = lvr.Eindstaat,
-				.Gefactureerd = lvr.Gefactureerd,
-				.Afgesloten = lvr.Afgesloten,
-				.Status = lvr.Status,
-				.Opmerking = lvr.Opmerking
+				.Van = If(kop.Van, DateTime.Today),
+				.Tot = If(kop.Tot, DateTime.Today),
+				.Datum = If(kop.Datum, DateTime.Today),
+				.Werkdagen = kop.Werkdagen,
+				.Feestdagen = kop.Feestdagen,
+				.Weerverlet = kop.Weerverlet,
+				.Schorsing = kop.Schorsing,
+				.Verlof = kop.Verlof,
+				.Divers = kop.Divers,
+				.Goedgekeurd = kop.Goedgekeurd,
+				.Eindstaat = kop.Eindstaat,
+				.Gefactureerd = kop.Gefactureerd,
+				.Afgesloten = kop.Afgesloten,
+				.Status = kop.Status,
+				.Opmerking = kop.Opmerking
 			}
 
-			Dim r As List(Of LijnRij) = Await LijnenAsync(vcn, projectId, nr)
-			rslt.Lijnen = r.Select(AddressOf NaarLijn).ToList()
-			Await VorigeAsync(vcn, rslt)
+			Dim r As List(Of LijnRij) = Await LijnenAsync(conn, projectId, nr)
+			resultaat.Lijnen = r.Select(AddressOf NaarLijn).ToList()
+			Await VorigeAsync(conn, resultaat)
 
 			' A project without a revision formula reads as 0.
-			Dim nr_herziening As Int32 = Await vcn.ExecuteScalarAsync(Of Int32)(
+			Dim formuleCode As Int32 = Await conn.ExecuteScalarAsync(Of Int32)(
 				"SELECT ISNULL(revision_formule, 0) FROM TALTENIX.project WHERE id = @projectId",
 				New With {.projectId = projectId})
-			Await VulVorigeHerzieningAsync(vcn, Nothing, rslt, nr_herziening)
+			Await VulVorigeHerzieningAsync(conn, Nothing, resultaat, formuleCode)
 
 			' Herziening stays unset unless the claim is marked as revised.
-			If lvr.Herzien Then
-				rslt.Herziening = Await LeesHerzieningAsync(vcn, Nothing, projectId, nr, nr_herziening)
+			If kop.Herzien Then
+				resultaat.Herziening = Await LeesHerzieningAsync(conn, Nothing, projectId, nr, formuleCode)
 			End If
 
-			Return rslt
+			Return resultaat
 		End Using
 	End Function
 
 	Public Async Function NieuweVorderingAsync(projectId As String) As Task(Of Vordering) Implements IVorderingen.NieuweVorderingAsync
-		Using vcn As SqlConnection = Await _db.OpenAsync()
-			Dim lvr As (nr As Int32, einde As DateTime?) = Await vcn.QueryFirstOrDefaultAsync(Of (Int32, DateTime?))(
+		Using conn As SqlConnection = Await _db.OpenAsync()
+			Dim laatste As (nr As Int32, einde As DateTime?) = Await conn.QueryFirstOrDefaultAsync(Of (Int32, DateTime?))(
 				"SELECT TOP 1 state_id, enddate FROM TALTENIX.state_project WHERE project_id = @projectId ORDER BY state_id DESC",
 				New With {.projectId = projectId})
 
-			Dim rslt As New Vordering With {
+			Dim resultaat As New Vordering With {
 				.ProjectId = projectId,
 				.Datum = DateTime.Today
 			}
 			' With no earlier claim the tuple comes back as its default, so nr is 0; the lines of
 			' claim 1 then serve as the template, with every quantity and percentage reset.
-			If lvr.nr = 0 Then
-				Dim r As List(Of LijnRij) = Await LijnenAsync(vcn, projectId, 1)
-				rslt.Lijnen = r.Select(AddressOf NaarLijn).ToList()
-				For Each l As VorderingLijn In rslt.Lijnen
+			If laatste.nr = 0 Then
+				Dim r As List(Of LijnRij) = Await LijnenAsync(conn, projectId, 1)
+				resultaat.Lijnen = r.Select(AddressOf NaarLijn).ToList()
+				For Each l As VorderingLijn In resultaat.Lijnen
 					l.Vorig = 0
 					l.Nu = 0
 					l.PercLeveringVorig = 0
 					l.PercLeveringNu = 0
 				Next
-				rslt.Van = New Date(DateTime.Today.Year, DateTime.Today.Month, 1)
+				resultaat.Van = New Date(DateTime.Today.Year, DateTime.Today.Month, 1)
 			Else
-				Dim r As List(Of LijnRij) = Await LijnenAsync(vcn, projectId, lvr.nr)
-				rslt.Lijnen = r.Select(Function(l As LijnRij)
+				Dim r As List(Of LijnRij) = Await LijnenAsync(conn, projectId, laatste.nr)
+				resultaat.Lijnen = r.Select(Function(l As LijnRij)
 										   Dim vl As VorderingLijn = NaarLijn(l)
 										   ' The last claim's executed quantity becomes this
 										   ' draft's previous figure, and the current period
@@ -96,22 +96,22 @@ FROM TALTENIX.state_project WHERE project_id = @projectId AND state_id = @nr",
 									   End Function).ToList()
 				' The new period starts the day after the last claim ended, or on the first of the
 				' current month if that end date is empty.
-				rslt.Van = If(lvr.einde Is Nothing,
+				resultaat.Van = If(laatste.einde Is Nothing,
 					New Date(DateTime.Today.Year, DateTime.Today.Month, 1),
-					lvr.einde.Value.Date.AddDays(1))
+					laatste.einde.Value.Date.AddDays(1))
 			End If
 			' Tot is the last day of Van's month: a Van on the 16th of a 30-day month gives Tot on
 			' the 30th.
-			rslt.Tot = New Date(rslt.Van.Year, rslt.Van.Month, 1).AddMonths(1).AddDays(-1)
-			rslt.Werkdagen = Vordering.TelWerkdagen(rslt.Van, rslt.Tot)
-			Await VorigeAsync(vcn, rslt)
+			resultaat.Tot = New Date(resultaat.Van.Year, resultaat.Van.Month, 1).AddMonths(1).AddDays(-1)
+			resultaat.Werkdagen = Vordering.TelWerkdagen(resultaat.Van, resultaat.Tot)
+			Await VorigeAsync(conn, resultaat)
 
-			Dim nr_herziening As Int32 = Await vcn.ExecuteScalarAsync(Of Int32)(
+			Dim formuleCode As Int32 = Await conn.ExecuteScalarAsync(Of Int32)(
 				"SELECT ISNULL(revision_formule, 0) FROM TALTENIX.project WHERE id = @projectId",
 				New With {.projectId = projectId})
-			Await VulVorigeHerzieningAsync(vcn, Nothing, rslt, nr_herziening)
+			Await VulVorigeHerzieningAsync(conn, Nothing, resultaat, formuleCode)
 
-			Return rslt
+			Return resultaat
 		End Using
 	End Function
 
