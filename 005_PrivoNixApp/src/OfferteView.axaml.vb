@@ -14,20 +14,20 @@ Partial Public Class OfferteView
     Private Sub Bouw(bewerk As Boolean, slot As Offertes.Vergrendeling)
         ' Kop: terug, titel met status en ondertitel, de knoppenrij en
         ' rechts bewaren.
-        Dim terug0 As New Button With {.Content = Lijstschermen.TerugTekst(_terugNaar),
+        Dim terugKnop As New Button With {.Content = Lijstschermen.TerugTekst(_terugNaar),
             .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(0, 0, 12, 0)}
-        terug0.Classes.Add("Terug")
-        AddHandler terug0.Click, Async Sub(s, e) Await TerugNaarNaastenNumeriek(Nothing)
-        Dim ttop As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 10}
-        ttop.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Offerte {_offerte.Id}"), "PageTitle"))
+        terugKnop.Classes.Add("Terug")
+        AddHandler terugKnop.Click, Async Sub(s, e) Await TerugAsync(Nothing)
+        Dim titelRij As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 10}
+        titelRij.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Offerte {_offerte.Id}"), "PageTitle"))
         ' If no status matches, FirstOrDefault returns a default tuple whose Item2 is Nothing. In
         ' VB, Nothing <> "" is False, so no badge is added.
         Dim statuslabel = _keuzes.Statussen.FirstOrDefault(Function(s) s.Item1 = _offerte.StatusCode).Item2
         If statuslabel <> "" Then
-            Dim bs = Kaart.Badge(PrivoNix.Offertes.Offerteuitkomst.Van(statuslabel))
-            bs.VerticalAlignment = VerticalAlignment.Center
-            ToolTip.SetTip(bs, statuslabel)
-            ttop.Children.Add(bs)
+            Dim badge = Kaart.Badge(PrivoNix.Offertes.Offerteuitkomst.Van(statuslabel))
+            badge.VerticalAlignment = VerticalAlignment.Center
+            ToolTip.SetTip(badge, statuslabel)
+            titelRij.Children.Add(badge)
         End If
         ' Empty parts are dropped so the separator never appears twice or at an end. For example,
         ' if KlantNummer is "" and there is no project, the line starts "Klant · Adres ·
@@ -39,7 +39,7 @@ Partial Public Class OfferteView
         }.Where(Function(x) x.Trim() <> "")), "PageSubtitle")
         subtitel.TextWrapping = Avalonia.Media.TextWrapping.Wrap
         Dim blok As New StackPanel() With {.Spacing = 3}
-        blok.Children.Add(ttop)
+        blok.Children.Add(titelRij)
         blok.Children.Add(subtitel)
 
         _bewaar = New Button With {.Content = "Bewaren (Ctrl+S)", .IsEnabled = bewerk,
@@ -50,33 +50,33 @@ Partial Public Class OfferteView
         Dim totalenrij As New WrapPanel() With {.ItemSpacing = 8, .LineSpacing = 8, .Margin = New Thickness(0, 12, 0, 0)}
         Dim scope As New BouwScope With {.Offerte = _offerte, .Owner = Me}
         If _offerte.KlantId <> 0 Then
-            Dim bklant As New Button With {.Content = "Klant ⧉"}
-            bklant.Classes.Add("Secondary")
-            ToolTip.SetTip(bklant, "De klantenfiche in een nieuw venster (bv. als de klant belt). De offerte blijft open.")
-            AddHandler bklant.Click, AddressOf scope.OpenRelatie
-            totalenrij.Children.Add(bklant)
+            Dim klantKnop As New Button With {.Content = "Klant ⧉"}
+            klantKnop.Classes.Add("Secondary")
+            ToolTip.SetTip(klantKnop, "De klantenfiche in een nieuw venster (bv. als de klant belt). De offerte blijft open.")
+            AddHandler klantKnop.Click, AddressOf scope.OpenRelatie
+            totalenrij.Children.Add(klantKnop)
         End If
         If _offerte.ProjectId <> "" Then
-            Dim bproject As New Button With {.Content = "Project"}
-            bproject.Classes.Add("Secondary")
-            AddHandler bproject.Click, AddressOf scope.OpenProject
-            totalenrij.Children.Add(bproject)
+            Dim projectKnop As New Button With {.Content = "Project"}
+            projectKnop.Classes.Add("Secondary")
+            AddHandler projectKnop.Click, AddressOf scope.OpenProject
+            totalenrij.Children.Add(projectKnop)
         End If
         ' Conversion is offered only while no project is linked and the quote can be edited.
         ' Otherwise the Project button above takes its place.
         If _offerte.ProjectId = "" AndAlso bewerk Then
-            Dim bomzetten As New Button With {.Content = "Omzetten naar project"}
-            bomzetten.Classes.Add("Secondary")
-            ToolTip.SetTip(bomzetten, "Zoals TALTENIX: een nieuw project met de gegevens van deze offerte, met de offerte als basisofferte.")
-            AddHandler bomzetten.Click, Async Sub(s, e) Await NaarProjectAsync()
-            totalenrij.Children.Add(bomzetten)
+            Dim omzettenKnop As New Button With {.Content = "Omzetten naar project"}
+            omzettenKnop.Classes.Add("Secondary")
+            ToolTip.SetTip(omzettenKnop, "Zoals TALTENIX: een nieuw project met de gegevens van deze offerte, met de offerte als basisofferte.")
+            AddHandler omzettenKnop.Click, Async Sub(s, e) Await NaarProjectAsync()
+            totalenrij.Children.Add(omzettenKnop)
         End If
         If bewerk AndAlso _diensten.Mag(36, Aanmelding.Toegang.Toevoegen) Then
-            Dim bvinken As New Button With {.Content = "Goedgekeurd…"}
-            bvinken.Classes.Add("Secondary")
-            ToolTip.SetTip(bvinken, "De klant keurde de offerte goed: één scherm met alles wat er dan moet gebeuren (dossier, project, orderbevestiging, werkvoorbereiding, reserveren, bestellen, mail aan de klant), met de voorraad per artikel.")
-            AddHandler bvinken.Click, Async Sub(s, e) Await GoedgekeurdAsync()
-            totalenrij.Children.Add(bvinken)
+            Dim goedgekeurdKnop As New Button With {.Content = "Goedgekeurd…"}
+            goedgekeurdKnop.Classes.Add("Secondary")
+            ToolTip.SetTip(goedgekeurdKnop, "De klant keurde de offerte goed: één scherm met alles wat er dan moet gebeuren (dossier, project, orderbevestiging, werkvoorbereiding, reserveren, bestellen, mail aan de klant), met de voorraad per artikel.")
+            AddHandler goedgekeurdKnop.Click, Async Sub(s, e) Await GoedgekeurdAsync()
+            totalenrij.Children.Add(goedgekeurdKnop)
         End If
         _pdf = New Button With {.Content = "PDF"}
         _pdf.Classes.Add("Secondary")
@@ -89,17 +89,17 @@ Partial Public Class OfferteView
         ToolTip.SetTip(_versturen, "Per e-mail met de PDF als bijlage, met de mailtekst van de offertes in TALTENIX.")
         AddHandler _versturen.Click, Async Sub(s, e) Await VersturenAsync()
         totalenrij.Children.Add(_versturen)
-        Dim bteken As New Button With {.Content = "Laten tekenen…"}
-        bteken.Classes.Add("Secondary")
-        ToolTip.SetTip(bteken, "De klant digitaal laten tekenen: een mail met een link waar hij de offerte bekijkt en tekent (of weigert). Het resultaat komt hier en bij Mijn werk.")
-        AddHandler bteken.Click, Async Sub(s, e) Await LatenTekenenAsync()
-        totalenrij.Children.Add(bteken)
+        Dim tekenKnop As New Button With {.Content = "Laten tekenen…"}
+        tekenKnop.Classes.Add("Secondary")
+        ToolTip.SetTip(tekenKnop, "De klant digitaal laten tekenen: een mail met een link waar hij de offerte bekijkt en tekent (of weigert). Het resultaat komt hier en bij Mijn werk.")
+        AddHandler tekenKnop.Click, Async Sub(s, e) Await LatenTekenenAsync()
+        totalenrij.Children.Add(tekenKnop)
 
         ' De kop: links terug, in het midden de titel, rechts bewaren.
         Dim kopraster As New Grid With {.Margin = New Thickness(0, 0, 0, 8),
             .ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"),
             .RowDefinitions = New RowDefinitions("Auto,Auto")}
-        kopraster.Children.Add(terug0)
+        kopraster.Children.Add(terugKnop)
         Grid.SetColumn(blok, 1)
         kopraster.Children.Add(blok)
         Grid.SetColumn(_bewaar, 2)
@@ -130,11 +130,11 @@ Partial Public Class OfferteView
             If slot IsNot Nothing AndAlso Not slot.Gelukt AndAlso slot.ZelfdeGebruiker Then
                 ' Eigen slot (TALTENIX of een andere pc onder dezelfde naam):
                 ' overnemen zoals in TALTENIX.
-                Dim bover As New Button With {.Content = "Toch openen (het is je eigen naam)"}
-                bover.Classes.Add("Secondary")
-                ToolTip.SetTip(bover, "Zoals TALTENIX: staat de offerte op je eigen naam open (bv. niet netjes afgesloten, of een andere pc), dan kan je ze overnemen.")
-                AddHandler bover.Click, Sub(s, e) _diensten.Ga(New OfferteView(_diensten, _id, True))
-                bandPaneel.Children.Add(bover)
+                Dim overnemenKnop As New Button With {.Content = "Toch openen (het is je eigen naam)"}
+                overnemenKnop.Classes.Add("Secondary")
+                ToolTip.SetTip(overnemenKnop, "Zoals TALTENIX: staat de offerte op je eigen naam open (bv. niet netjes afgesloten, of een andere pc), dan kan je ze overnemen.")
+                AddHandler overnemenKnop.Click, Sub(s, e) _diensten.Ga(New OfferteView(_diensten, _id, True))
+                bandPaneel.Children.Add(overnemenKnop)
             End If
             meldBand.Child = bandPaneel
             nieuweKop.Children.Add(meldBand)
@@ -163,13 +163,13 @@ Partial Public Class OfferteView
             linieRij.Children.Add(b)
         Next
         For Each h In {("↑", -1), ("↓", 1)}
-            Dim blijn As New Button With {.Content = h.Item1, .MinWidth = 36, .IsEnabled = magWijzigen}
-            blijn.Classes.Add("Secondary")
+            Dim pijlKnop As New Button With {.Content = h.Item1, .MinWidth = 36, .IsEnabled = magWijzigen}
+            pijlKnop.Classes.Add("Secondary")
             ' -1 moves the selected line up, +1 moves it down.
             Dim kant = h.Item2
-            ToolTip.SetTip(blijn, If(kant < 0, "Lijn omhoog (Alt+↑)", "Lijn omlaag (Alt+↓)"))
-            AddHandler blijn.Click, Sub(s, e) Verplaats(kant)
-            linieRij.Children.Add(blijn)
+            ToolTip.SetTip(pijlKnop, If(kant < 0, "Lijn omhoog (Alt+↑)", "Lijn omlaag (Alt+↓)"))
+            AddHandler pijlKnop.Click, Sub(s, e) Verplaats(kant)
+            linieRij.Children.Add(pijlKnop)
         Next
         Dim zoeker = ArtikelZoeker(magToevoegen)
         ' First, as it sets _magToevoegen, which BibliotheekKnop reads.
@@ -197,11 +197,11 @@ Partial Public Class OfferteView
 
         linieRij.Children.Add(OptiesKnop())
 
-        Dim bverwijder As New Button With {.Content = "Verwijderen", .IsEnabled = magVerwijderen}
-        bverwijder.Classes.Add("Secondary")
-        ToolTip.SetTip(bverwijder, "De gekozen lijnen verwijderen (Delete). Terugzetten: Ctrl+Z.")
-        AddHandler bverwijder.Click, Async Sub(s, e) Await VerwijderAsync()
-        linieRij.Children.Add(bverwijder)
+        Dim verwijderKnop As New Button With {.Content = "Verwijderen", .IsEnabled = magVerwijderen}
+        verwijderKnop.Classes.Add("Secondary")
+        ToolTip.SetTip(verwijderKnop, "De gekozen lijnen verwijderen (Delete). Terugzetten: Ctrl+Z.")
+        AddHandler verwijderKnop.Click, Async Sub(s, e) Await VerwijderAsync()
+        linieRij.Children.Add(verwijderKnop)
         linieRij.Children.Add(New TextBlock() With {.Text = "Aantal en eenheidsprijs pas je aan in de tabel; de berekening rechts.",
             .VerticalAlignment = VerticalAlignment.Center, .Foreground = Thema.Borstel("#5F6773"), .Margin = New Thickness(10, 0, 0, 0)})
 

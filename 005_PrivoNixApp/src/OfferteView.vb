@@ -70,6 +70,7 @@ Partial Public Class OfferteView
     Private _tekstKnop As Button
     Private _prijzenTekst As TextBlock
     Private Const MaxStappen As Integer = 40
+    Private Const Vensterverschuiving As Integer = 40
     Private ReadOnly _ongedaan As New List(Of String)
     Private ReadOnly _opnieuw As New List(Of String)
     Private _huidigeStand As String
@@ -180,12 +181,12 @@ Partial Public Class OfferteView
     ''' <summary>Na het laden: lukte dat niet (geen verbinding, dus geen keuzelijsten), dan terug. Een geladen
     ''' offerte blijft staan.</summary>
     Private Sub DoeTerug()
-        If _keuzes Is Nothing Then Call TerugNaarNaastenNumeriek(Nothing)
+        If _keuzes Is Nothing Then Call TerugAsync(Nothing)
     End Sub
 
     ''' <summary>Naar doel, anders naar het scherm van daarnet, anders naar de lijst van de offertes. Het verlaten
     ''' bewaart (DetachedFromVisualTree).</summary>
-    Private Function TerugNaarNaastenNumeriek(doel As Control) As Task
+    Private Function TerugAsync(doel As Control) As Task
         _diensten?.Ga(If(doel, If(_terugNaar, Lijstschermen.OpLijst(New OffertesView(_diensten)))))
         Return Task.CompletedTask
     End Function
