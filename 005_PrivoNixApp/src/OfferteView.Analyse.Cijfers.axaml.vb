@@ -86,7 +86,7 @@ Partial Public Class OfferteView
         ''' <summary>Alle titels en groepen openklappen.</summary>
         Private Sub ExpandTitleRows(s As Object, e As RoutedEventArgs)
             ' Opens title lines and lines whose Titel is "S".
-            For Each t In _offerte2._rijen.Where(Function(k) k.Lijn.IsTitel OrElse k.Lijn.Titel = "S")
+            For Each t In _scherm._rijen.Where(Function(k) k.Lijn.IsTitel OrElse k.Lijn.Titel = "S")
                 _open.Add(Sleutel(t))
             Next
             Bouw()
@@ -134,7 +134,7 @@ Partial Public Class OfferteView
             Dim stopBron = _prijsStop
             Bouw()
             Try
-                Dim plan = Await _offerte2.PrijsplanAsync(_offerte2._rijen.Where(Function(x) x.Lijn.IsPost).ToList(), New HashSet(Of Integer) From {1, 2, 3, 4, 5}, False, True, AddressOf ReportPriceProgress, stopBron.Token)
+                Dim plan = Await _scherm.PrijsplanAsync(_scherm._rijen.Where(Function(x) x.Lijn.IsPost).ToList(), New HashSet(Of Integer) From {1, 2, 3, 4, 5}, False, True, AddressOf ReportPriceProgress, stopBron.Token)
                 _prijsplan = plan.Item1
                 _prijsNietGevonden = plan.Item2
                 _prijsTijd = DateTime.Now
@@ -164,12 +164,12 @@ Partial Public Class OfferteView
             If _versiesBezig Then Return
             _versiesBezig = True
             Try
-                _versies = Await _offerte2._diensten.Versies.LijstAsync("offerte", _offerte2._id)
+                _versies = Await _scherm._diensten.Versies.LijstAsync("offerte", _scherm._id)
                 If _versies.Count > 0 Then
                     ' With unsaved changes or only one saved version, entry 0 is loaded, otherwise
                     ' entry 1. The Count = 1 check keeps index 1 in range, and Count > 0 guards
                     ' index 0.
-                    Dim versie = If(_offerte2._gewijzigd OrElse _versies.Count = 1, _versies(0), _versies(1))
+                    Dim versie = If(_scherm._gewijzigd OrElse _versies.Count = 1, _versies(0), _versies(1))
                     Await LaadVersie(versie.Id)
                     ' Returns without the rebuild below, because LaadVersie rebuilds itself.
                     ' Finally still clears _versiesBezig, and only after the awaited load ends.
@@ -196,7 +196,7 @@ Partial Public Class OfferteView
             ' version's lines under the new _versieId.
             _versieLijnen = Nothing
             Try
-                _versieLijnen = Await _offerte2._diensten.Versies.OfferteLijnenAsync(_offerte2._id, id)
+                _versieLijnen = Await _scherm._diensten.Versies.OfferteLijnenAsync(_scherm._id, id)
             Catch ex As Exception
                 _versieFout = ex.Message
             End Try

@@ -63,7 +63,7 @@ Partial Public Class OfferteView
                 Dim open = _open.Contains(sleutel)
                 ' Type 0 is tested first because free-entry items also carry group 0. A group
                 ' missing from the cache shows "…".
-                Dim gnaam = If(g.Item1 = 0, "(zelf ingegeven posten, zonder artikel)",
+                Dim groepNaam = If(g.Item1 = 0, "(zelf ingegeven posten, zonder artikel)",
                                If(g.Item2 = 0, "(geen groep)", If(_groepNamen.ContainsKey(g.Item2), _groepNamen(g.Item2), "…")))
                 Dim c = g.Cijfers
 
@@ -71,14 +71,14 @@ Partial Public Class OfferteView
                 Dim r As New Grid With {.ColumnDefinitions = New ColumnDefinitions(GroepKolommen), .MinHeight = 30, .Background = Brushes.Transparent, .Cursor = New Cursor(StandardCursorType.Hand)}
                 Dim links As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6, .Margin = New Thickness(6, 0)}
                 links.Children.Add(New TextBlock With {.Text = If(open, "▾", "▸"), .Width = 12, .VerticalAlignment = VerticalAlignment.Center, .Foreground = Thema.Borstel("#5F6773")})
-                links.Children.Add(New TextBlock With {.Text = gnaam, .VerticalAlignment = VerticalAlignment.Center, .TextTrimming = TextTrimming.CharacterEllipsis, .FontWeight = FontWeight.SemiBold})
+                links.Children.Add(New TextBlock With {.Text = groepNaam, .VerticalAlignment = VerticalAlignment.Center, .TextTrimming = TextTrimming.CharacterEllipsis, .FontWeight = FontWeight.SemiBold})
                 r.Children.Add(links)
                 r.Children.Add(Cel(If(g.Item1 = 0, "—", BeheerDefinities.TypeNaam(g.Item1)), 1, False, False, True))
                 r.Children.Add(Cel(c.Posten.ToString(Globalization.CultureInfo.CurrentCulture), 2, True, False, False))
                 r.Children.Add(Cel(Fmt.Euro(c.Verkoop), 3, True, True, False))
                 r.Children.Add(Cel(Fmt.Euro(c.Kost), 4, True, False, False))
                 r.Children.Add(Cel(Fmt.Euro(c.Winst), 5, True, False, False))
-                Dim mtg = MargeTekst(c.Marge, c.Winst) : mtg.Margin = New Thickness(6, 0) : Grid.SetColumn(mtg, 6) : r.Children.Add(mtg)
+                Dim margeVak = MargeTekst(c.Marge, c.Winst) : margeVak.Margin = New Thickness(6, 0) : Grid.SetColumn(margeVak, 6) : r.Children.Add(margeVak)
                 r.Children.Add(Cel(If(c.Uren <> 0, c.Uren.ToString("#,##0.#", Globalization.CultureInfo.CurrentCulture), ""), 7, True, False, False))
                 ' aandeel in de totale verkoop als balk
                 Dim aandeel = If(totaalVerkoop <> 0, c.Verkoop / totaalVerkoop, 0)
@@ -110,24 +110,24 @@ Partial Public Class OfferteView
                         ' g.Posten holds rows only, so the figures are looked up by reference in
                         ' the original list. If the same row appears twice, the first match's
                         ' figures are used.
-                        Dim pc = posten.First(Function(q) q.r Is p).c
-                        Dim pr As New Grid With {.ColumnDefinitions = New ColumnDefinitions(GroepKolommen), .MinHeight = 26, .Background = Brushes.Transparent, .Cursor = New Cursor(StandardCursorType.Hand)}
+                        Dim postCijfers = posten.First(Function(q) q.r Is p).c
+                        Dim postRij As New Grid With {.ColumnDefinitions = New ColumnDefinitions(GroepKolommen), .MinHeight = 26, .Background = Brushes.Transparent, .Cursor = New Cursor(StandardCursorType.Hand)}
                         ' Line breaks are flattened so the description stays on one trimmed line.
-                        pr.Children.Add(New TextBlock With {.Margin = New Thickness(30, 0, 6, 0), .Text = $"{p.Positie}  {p.Omschrijving.Replace(vbCr, " ").Replace(vbLf, " ")}", .VerticalAlignment = VerticalAlignment.Center, .TextTrimming = TextTrimming.CharacterEllipsis})
-                        pr.Children.Add(Cel(p.Code, 1, False, False, True))
-                        pr.Children.Add(Cel(p.Aantal, 2, True, False, False))
-                        pr.Children.Add(Cel(Fmt.Euro(pc.Verkoop), 3, True, False, False))
-                        pr.Children.Add(Cel(Fmt.Euro(pc.Kost), 4, True, False, False))
-                        pr.Children.Add(Cel(Fmt.Euro(pc.Winst), 5, True, False, False))
-                        Dim mt2 = MargeTekst(pc.Marge, pc.Winst) : mt2.Margin = New Thickness(6, 0) : Grid.SetColumn(mt2, 6) : pr.Children.Add(mt2)
-                        pr.Children.Add(Cel(If(pc.Uren <> 0, pc.Uren.ToString("#,##0.#", Globalization.CultureInfo.CurrentCulture), ""), 7, True, False, False))
-                        ToolTip.SetTip(pr, "Klik: deze post kiezen in de offerte en het werkblad.")
-                        Dim pp = p ' lus-variabele apart vastleggen voor de lambda
-                        AddHandler pr.PointerPressed, Sub(ss, e)
-                                                          _offerte2.GaNaarLijn(pp)
+                        postRij.Children.Add(New TextBlock With {.Margin = New Thickness(30, 0, 6, 0), .Text = $"{p.Positie}  {p.Omschrijving.Replace(vbCr, " ").Replace(vbLf, " ")}", .VerticalAlignment = VerticalAlignment.Center, .TextTrimming = TextTrimming.CharacterEllipsis})
+                        postRij.Children.Add(Cel(p.Code, 1, False, False, True))
+                        postRij.Children.Add(Cel(p.Aantal, 2, True, False, False))
+                        postRij.Children.Add(Cel(Fmt.Euro(postCijfers.Verkoop), 3, True, False, False))
+                        postRij.Children.Add(Cel(Fmt.Euro(postCijfers.Kost), 4, True, False, False))
+                        postRij.Children.Add(Cel(Fmt.Euro(postCijfers.Winst), 5, True, False, False))
+                        Dim postMarge = MargeTekst(postCijfers.Marge, postCijfers.Winst) : postMarge.Margin = New Thickness(6, 0) : Grid.SetColumn(postMarge, 6) : postRij.Children.Add(postMarge)
+                        postRij.Children.Add(Cel(If(postCijfers.Uren <> 0, postCijfers.Uren.ToString("#,##0.#", Globalization.CultureInfo.CurrentCulture), ""), 7, True, False, False))
+                        ToolTip.SetTip(postRij, "Klik: deze post kiezen in de offerte en het werkblad.")
+                        Dim post = p ' lus-variabele apart vastleggen voor de lambda
+                        AddHandler postRij.PointerPressed, Sub(ss, e)
+                                                          _scherm.GaNaarLijn(post)
                                                           e.Handled = True
                                                       End Sub
-                        sp.Children.Add(pr)
+                        sp.Children.Add(postRij)
                     Next
                 End If
             Next
@@ -136,13 +136,13 @@ Partial Public Class OfferteView
             If groepen.Count > 12 Then
                 ' This button appears only when there are more than 12 groups, and its label
                 ' reflects the current mode.
-                Dim ko As New Button With {.Content = If(_alleGroepen, "Enkel de 12 grootste groepen", VtF($"Alle {groepen.Count} groepen tonen")), .Margin = New Thickness(0, 8, 0, 0)}
-                ko.Classes.Add("Secondary")
-                AddHandler ko.Click, Sub(s, e)
+                Dim meerKnop As New Button With {.Content = If(_alleGroepen, "Enkel de 12 grootste groepen", VtF($"Alle {groepen.Count} groepen tonen")), .Margin = New Thickness(0, 8, 0, 0)}
+                meerKnop.Classes.Add("Secondary")
+                AddHandler meerKnop.Click, Sub(s, e)
                                          _alleGroepen = Not _alleGroepen
                                          Bouw()
                                      End Sub
-                sp.Children.Add(ko)
+                sp.Children.Add(meerKnop)
             End If
             Return sp
         End Function
@@ -162,7 +162,7 @@ Partial Public Class OfferteView
             r.Children.Add(t)
             ToolTip.SetTip(r, "Klik: deze post kiezen in de offerte en het werkblad.")
             AddHandler r.PointerPressed, Sub(s, e)
-                                             _offerte2.GaNaarLijn(x)
+                                             _scherm.GaNaarLijn(x)
                                              e.Handled = True
                                          End Sub
             Return r

@@ -46,8 +46,8 @@ Partial Public Class OfferteView
 
             ' — kop —
             Dim kop As New StackPanel() With {.Spacing = 2}
-            kop.Children.Add(Kaart.CreateTextBlock(VtF($"Analyse van offerte {_offerte2._offerte.Id}"), "PageTitle"))
-            Dim ondertitel = Kaart.CreateTextBlock(VtF($"{_offerte2._offerte.Klant} · enkel wat meetelt (geen varianten of niet goedgekeurde posten) · rekent mee terwijl je werkt · klik op een titel om open te klappen, op een post om ze in de offerte te kiezen"), "PageSubtitle")
+            kop.Children.Add(Kaart.CreateTextBlock(VtF($"Analyse van offerte {_scherm._offerte.Id}"), "PageTitle"))
+            Dim ondertitel = Kaart.CreateTextBlock(VtF($"{_scherm._offerte.Klant} · enkel wat meetelt (geen varianten of niet goedgekeurde posten) · rekent mee terwijl je werkt · klik op een titel om open te klappen, op een post om ze in de offerte te kiezen"), "PageSubtitle")
             ondertitel.TextWrapping = TextWrapping.Wrap
             kop.Children.Add(ondertitel)
             _inhoud.Children.Add(kop)
@@ -134,28 +134,28 @@ Partial Public Class OfferteView
             Dim per As New StackPanel() With {.Spacing = 0}
             Dim knoppen As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8}
             knoppen.Margin = New Thickness(0, 0, 0, 8)
-            Dim openAll = New Button() With {.Content = "Alles openklappen"}
-            openAll.Classes.Add("Secondary")
-            AddHandler openAll.Click, Sub(s, e)
+            Dim allesOpen = New Button() With {.Content = "Alles openklappen"}
+            allesOpen.Classes.Add("Secondary")
+            AddHandler allesOpen.Click, Sub(s, e)
                                           ' Only titles and rows whose Titel is "S" can be
                                           ' opened, so only their keys go into the open set.
-                                          For Each r In _offerte2._rijen.Where(Function(k) k.Lijn.IsTitel OrElse k.Lijn.Titel = "S")
+                                          For Each r In _scherm._rijen.Where(Function(k) k.Lijn.IsTitel OrElse k.Lijn.Titel = "S")
                                               ' The open state is stored by key rather than by
                                               ' control, so it survives the rebuild that follows.
                                               _open.Add(Sleutel(r))
                                           Next
                                           Bouw()
                                       End Sub
-            Dim digAll = New Button() With {.Content = "Alles dichtklappen"}
-            digAll.Classes.Add("Secondary")
-            AddHandler digAll.Click, Sub(s, e)
+            Dim allesDicht = New Button() With {.Content = "Alles dichtklappen"}
+            allesDicht.Classes.Add("Secondary")
+            AddHandler allesDicht.Click, Sub(s, e)
                                          ' Emptying the set closes every node at the next
                                          ' rebuild.
                                          _open.Clear()
                                          Bouw()
                                      End Sub
-            knoppen.Children.Add(openAll)
-            knoppen.Children.Add(digAll)
+            knoppen.Children.Add(allesOpen)
+            knoppen.Children.Add(allesDicht)
             per.Children.Add(knoppen)
             per.Children.Add(BoomKop())
             For Each k In knopen

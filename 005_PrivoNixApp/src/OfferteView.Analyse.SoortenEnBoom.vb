@@ -44,13 +44,13 @@ Partial Public Class OfferteView
                 Dim marge = If(s.Item2 = 0, CType(Nothing, Double?), winst / s.Item2 * 100)
                 Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("150,110,110,110,70,*"),
                                          .MinHeight = 28}
-                Dim soortels As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8,
+                Dim soortLabel As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8,
                                                     .Margin = New Thickness(6, 0)}
-                soortels.Children.Add(New Border With {.Width = 10, .Height = 10, .CornerRadius = New CornerRadius(5),
+                soortLabel.Children.Add(New Border With {.Width = 10, .Height = 10, .CornerRadius = New CornerRadius(5),
                                                        .Background = Thema.Borstel(_soortKleuren(s.Item1)),
                                                        .VerticalAlignment = VerticalAlignment.Center})
-                soortels.Children.Add(New TextBlock With {.Text = s.Item1, .VerticalAlignment = VerticalAlignment.Center})
-                rij.Children.Add(soortels)
+                soortLabel.Children.Add(New TextBlock With {.Text = s.Item1, .VerticalAlignment = VerticalAlignment.Center})
+                rij.Children.Add(soortLabel)
                 rij.Children.Add(Cel(Fmt.Euro(s.Item2), 1, True, False, False))
                 rij.Children.Add(Cel(Fmt.Euro(s.Item3), 2, True, False, False))
                 rij.Children.Add(Cel(Fmt.Euro(winst), 3, True, False, False))
@@ -78,15 +78,15 @@ Partial Public Class OfferteView
                 ' Only categories with positive sales get a segment, so every star weight is above
                 ' zero. A negative weight is not a valid grid length, and a zero one would be an
                 ' invisible segment with a tooltip.
-                Dim met = soorten.Where(Function(s) s.Item2 > 0).ToList()
+                Dim metVerkoop = soorten.Where(Function(s) s.Item2 > 0).ToList()
                 Dim kosten As New Grid With {.Height = 16, .Margin = New Thickness(6, 8, 6, 0),
                                            .ColumnDefinitions = New ColumnDefinitions(
-                                               String.Join(",", met.Select(Function(s) $"{(s.Item2 / verkoop).ToString(CultureInfo.InvariantCulture)}*")))}
+                                               String.Join(",", metVerkoop.Select(Function(s) $"{(s.Item2 / verkoop).ToString(CultureInfo.InvariantCulture)}*")))}
                 ' Column index i matches position i in the filtered list, so the segment colour
                 ' and tooltip line up with their column.
-                For i = 0 To met.Count - 1
-                    Dim deel As New Border With {.Background = Thema.Borstel(_soortKleuren(met(i).Item1))}
-                    ToolTip.SetTip(deel, VtF($"{Vt(met(i).Item1)}: {Fmt.Euro(met(i).Item2)} ({Fmt.Pct(met(i).Item2 / verkoop * 100, 1)})"))
+                For i = 0 To metVerkoop.Count - 1
+                    Dim deel As New Border With {.Background = Thema.Borstel(_soortKleuren(metVerkoop(i).Item1))}
+                    ToolTip.SetTip(deel, VtF($"{Vt(metVerkoop(i).Item1)}: {Fmt.Euro(metVerkoop(i).Item2)} ({Fmt.Pct(metVerkoop(i).Item2 / verkoop * 100, 1)})"))
                     Grid.SetColumn(deel, i)
                     kosten.Children.Add(deel)
                 Next
@@ -199,7 +199,7 @@ Partial Public Class OfferteView
             rijVak.Children.Add(aandeelPaneel)
             If ispost Then
                 ToolTip.SetTip(rijVak, "Klik: deze post kiezen in de offerte en het werkblad.")
-                AddHandler rijVak.PointerPressed, Sub() _offerte2.GaNaarLijn(k.Rij)
+                AddHandler rijVak.PointerPressed, Sub() _scherm.GaNaarLijn(k.Rij)
             Else
                 ToolTip.SetTip(rijVak, If(open, "Klik om dicht te klappen.", "Klik om open te klappen: subtitels en posten."))
                 AddHandler rijVak.PointerPressed, Sub()
@@ -229,7 +229,7 @@ Partial Public Class OfferteView
             _groepenLaden = True
             Dispatcher.UIThread.Post(Async Sub()
                                          Try
-                                             For Each groep As KeyValuePair(Of Integer, String) In Await _offerte2._diensten.Beheer.GroepNamenAsync(ids)
+                                             For Each groep As KeyValuePair(Of Integer, String) In Await _scherm._diensten.Beheer.GroepNamenAsync(ids)
                                                  _groepNamen(groep.Key) = groep.Value
                                              Next
                                          Catch

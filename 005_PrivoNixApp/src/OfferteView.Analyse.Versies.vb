@@ -62,15 +62,15 @@ Partial Public Class OfferteView
                 Return vak
             End If
 
-            Dim nieuw = _offerte2._rijen.Select(Function(x) x.Lijn).ToList()
-            Dim tNu = Offerteberekening.Totalen(_versieLijnen)
+            Dim nieuw = _scherm._rijen.Select(Function(x) x.Lijn).ToList()
+            Dim tToen = Offerteberekening.Totalen(_versieLijnen)
             Dim tNieuw = Offerteberekening.Totalen(nieuw)
-            Dim aandeelNu, aandeelNieuw As Double?
-            ' tNu holds the totals of the saved version and tNieuw those of the open quote.
+            Dim margeToen, margeNieuw As Double?
+            ' tToen holds the totals of the saved version and tNieuw those of the open quote.
             ' The margin stays empty at zero sales to avoid dividing by zero. For example,
             ' sales 1000 and cost 750 give 25.
-            aandeelNu = If(tNu.Verkoop = 0, New Double?, (tNu.Verkoop - tNu.Kost) / tNu.Verkoop * 100)
-            aandeelNieuw = If(tNieuw.Verkoop = 0, New Double?, (tNieuw.Verkoop - tNieuw.Kost) / tNieuw.Verkoop * 100)
+            margeToen = If(tToen.Verkoop = 0, New Double?, (tToen.Verkoop - tToen.Kost) / tToen.Verkoop * 100)
+            margeNieuw = If(tNieuw.Verkoop = 0, New Double?, (tNieuw.Verkoop - tNieuw.Kost) / tNieuw.Verkoop * 100)
 
             Dim cijfers = New WrapPanel With {
                 .Orientation = Orientation.Horizontal,
@@ -79,18 +79,18 @@ Partial Public Class OfferteView
             ' A difference below half a cent shows nothing, so rounding noise never reads as
             ' +0,00. The sign is written separately and the amount is formatted as an absolute
             ' value.
-            Dim tot As Double = tNieuw.Verkoop - tNu.Verkoop
-            cijfers.Children.Add(Vergelijking("Verkoop", Fmt.Euro(tNu.Verkoop), Fmt.Euro(tNieuw.Verkoop),
-                If(Math.Abs(tot) < 0.005, "",
-                   $"{If(tot >= 0, "+", "−")}{Fmt.Euro(Math.Abs(tot))}"), True))
-            cijfers.Children.Add(Vergelijking("Kost", Fmt.Euro(tNu.Kost), Fmt.Euro(tNieuw.Kost), "", True))
+            Dim verkoopVerschil As Double = tNieuw.Verkoop - tToen.Verkoop
+            cijfers.Children.Add(Vergelijking("Verkoop", Fmt.Euro(tToen.Verkoop), Fmt.Euro(tNieuw.Verkoop),
+                If(Math.Abs(verkoopVerschil) < 0.005, "",
+                   $"{If(verkoopVerschil >= 0, "+", "−")}{Fmt.Euro(Math.Abs(verkoopVerschil))}"), True))
+            cijfers.Children.Add(Vergelijking("Kost", Fmt.Euro(tToen.Kost), Fmt.Euro(tNieuw.Kost), "", True))
             ' The last argument is True when profit stayed equal or rose.
-            cijfers.Children.Add(Vergelijking("Winst", Fmt.Euro(tNu.Verkoop - tNu.Kost),
-                Fmt.Euro(tNieuw.Verkoop - tNieuw.Kost), "", tNieuw.Verkoop - tNieuw.Kost >= tNu.Verkoop - tNu.Kost))
-            cijfers.Children.Add(Vergelijking("Marge", If(aandeelNu IsNot Nothing, Fmt.Pct(aandeelNu, 1), "—"),
-                If(aandeelNieuw IsNot Nothing, Fmt.Pct(aandeelNieuw, 1), "—"), "",
-                Not IsLaag(aandeelNieuw, tNieuw.Verkoop - tNieuw.Kost)))
-            cijfers.Children.Add(Vergelijking("Uren", tNu.Uren.ToString("#,##0.#", CultureInfo.CurrentCulture),
+            cijfers.Children.Add(Vergelijking("Winst", Fmt.Euro(tToen.Verkoop - tToen.Kost),
+                Fmt.Euro(tNieuw.Verkoop - tNieuw.Kost), "", tNieuw.Verkoop - tNieuw.Kost >= tToen.Verkoop - tToen.Kost))
+            cijfers.Children.Add(Vergelijking("Marge", If(margeToen IsNot Nothing, Fmt.Pct(margeToen, 1), "—"),
+                If(margeNieuw IsNot Nothing, Fmt.Pct(margeNieuw, 1), "—"), "",
+                Not IsLaag(margeNieuw, tNieuw.Verkoop - tNieuw.Kost)))
+            cijfers.Children.Add(Vergelijking("Uren", tToen.Uren.ToString("#,##0.#", CultureInfo.CurrentCulture),
                 tNieuw.Uren.ToString("#,##0.#", CultureInfo.CurrentCulture), "", True))
             vak.Children.Add(cijfers)
 
@@ -99,9 +99,9 @@ Partial Public Class OfferteView
             Dim perTitelVorige = PerTitel(_versieLijnen).
                 ToDictionary(Function(t) t.Item1,
                              Function(t) t)
-            Dim perTitelontwerp = PerTitel(nieuw)
-            Dim perTitelLijst As New List(Of (Titel As String, OmschrijvingToen As Cijfers, OmschrijvingNu As Cijfers))
-            For Each titel In perTitelontwerp
+            Dim perTitelNu = PerTitel(nieuw)
+            Dim perTitelLijst As New List(Of (Titel As String, CijfersToen As Cijfers, CijfersNu As Cijfers))
+            For Each titel In perTitelNu
                 ' Item1 is the key, Item2 the shown title and Item3 the figures. A Nothing
                 ' "toen" marks a new title, and a Nothing "nu" marks a removed one.
                 Dim oud As (String, String, Cijfers) = Nothing
@@ -109,7 +109,7 @@ Partial Public Class OfferteView
                               If(perTitelVorige.TryGetValue(titel.Item1, oud), oud.Item3, Nothing),
                               titel.Item3))
             Next
-            Dim bestaand = perTitelontwerp.Select(Function(x) x.Item1).ToHashSet()
+            Dim bestaand = perTitelNu.Select(Function(x) x.Item1).ToHashSet()
             ' Titles that exist only in the saved version are added after the current titles,
             ' with no current figures.
             For Each titel In perTitelVorige.Values.Where(Function(x) Not bestaand.Contains(x.Item1))
@@ -117,11 +117,11 @@ Partial Public Class OfferteView
             Next
             ' A title counts as changed when one side is missing or when sales or cost moved
             ' by at least a cent.
-            Dim perTitelMetWijziging = New List(Of (Titel As String, OmschrijvingToen As Cijfers, OmschrijvingNu As Cijfers))(
-                    perTitelLijst.Where(Function(t) t.OmschrijvingToen Is Nothing OrElse
-                                                       t.OmschrijvingNu Is Nothing OrElse
-                                                       Math.Abs(t.OmschrijvingToen.Verkoop - t.OmschrijvingNu.Verkoop) >= 0.01 OrElse
-                                                       Math.Abs(t.OmschrijvingToen.Kost - t.OmschrijvingNu.Kost) >= 0.01))
+            Dim perTitelMetWijziging = New List(Of (Titel As String, CijfersToen As Cijfers, CijfersNu As Cijfers))(
+                    perTitelLijst.Where(Function(t) t.CijfersToen Is Nothing OrElse
+                                                       t.CijfersNu Is Nothing OrElse
+                                                       Math.Abs(t.CijfersToen.Verkoop - t.CijfersNu.Verkoop) >= 0.01 OrElse
+                                                       Math.Abs(t.CijfersToen.Kost - t.CijfersNu.Kost) >= 0.01))
 
             Dim perTitelKop = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Per titel ({perTitelMetWijziging.Count} van {perTitelLijst.Count} gewijzigd)"), "FieldLabel")
             perTitelKop.Margin = New Thickness(0, 6, 0, 0)
@@ -139,37 +139,37 @@ Partial Public Class OfferteView
                 vak.Children.Add(koppen)
                 For Each titel In perTitelMetWijziging
                     Dim rij = New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,120,120,120,150"), .MinHeight = 26}
-                    rij.Children.Add(Cel($"{titel.Titel}{If(titel.OmschrijvingToen Is Nothing, "  (nieuw)", If(titel.OmschrijvingNu Is Nothing, "  (weg)", ""))}", 0, False, False, False))
-                    rij.Children.Add(Cel(If(titel.OmschrijvingToen Is Nothing, "—", Fmt.Euro(titel.OmschrijvingToen.Verkoop)), 1, True, False, True))
-                    rij.Children.Add(Cel(If(titel.OmschrijvingNu Is Nothing, "—", Fmt.Euro(titel.OmschrijvingNu.Verkoop)), 2, True, True, False))
+                    rij.Children.Add(Cel($"{titel.Titel}{If(titel.CijfersToen Is Nothing, "  (nieuw)", If(titel.CijfersNu Is Nothing, "  (weg)", ""))}", 0, False, False, False))
+                    rij.Children.Add(Cel(If(titel.CijfersToen Is Nothing, "—", Fmt.Euro(titel.CijfersToen.Verkoop)), 1, True, False, True))
+                    rij.Children.Add(Cel(If(titel.CijfersNu Is Nothing, "—", Fmt.Euro(titel.CijfersNu.Verkoop)), 2, True, True, False))
                     ' A missing side counts as 0, so a new title with 500 sales shows +500.
-                    Dim delta = (If(titel.OmschrijvingNu?.Verkoop, 0.0) - If(titel.OmschrijvingToen?.Verkoop, 0.0))
+                    Dim delta = (If(titel.CijfersNu?.Verkoop, 0.0) - If(titel.CijfersToen?.Verkoop, 0.0))
                     Dim verschilCel = Cel($"{If(delta >= 0, "+", "−")}{Fmt.Euro(Math.Abs(delta))}", 3, True, False, False)
                     verschilCel.Foreground = Thema.Borstel(If(delta >= 0, "#2F7D32", "#C53030"))
                     rij.Children.Add(verschilCel)
-                    rij.Children.Add(Cel($"{If(titel.OmschrijvingToen?.Marge IsNot Nothing, Fmt.Pct(titel.OmschrijvingToen?.Marge, 1), "—")} → {If(titel.OmschrijvingNu?.Marge IsNot Nothing, Fmt.Pct(titel.OmschrijvingNu?.Marge, 1), "—")}", 4, True, False, False))
+                    rij.Children.Add(Cel($"{If(titel.CijfersToen?.Marge IsNot Nothing, Fmt.Pct(titel.CijfersToen?.Marge, 1), "—")} → {If(titel.CijfersNu?.Marge IsNot Nothing, Fmt.Pct(titel.CijfersNu?.Marge, 1), "—")}", 4, True, False, False))
                     vak.Children.Add(rij)
                 Next
             End If
 
             'Vergelijkingsmateriaal: post per post
-            Dim perPostsleutel = PostSleutels(_versieLijnen)
-            Dim perPostsleutelontwerp = PostSleutels(nieuw)
+            Dim perPostsleutelToen = PostSleutels(_versieLijnen)
+            Dim perPostsleutelNu = PostSleutels(nieuw)
             'De titelfactoren van deze en vorige versie
             Dim factorenNieuw = Offerteberekening.Titelfactoren(nieuw),
                 factorenVorige = Offerteberekening.Titelfactoren(_versieLijnen)
             Dim wijziging As New List(Of (Tekst As String, Soort As String, Bedrag As Double, Rij As OfferteRij))
-            For Each item As KeyValuePair(Of String, (Lijn As OfferteLijn, Titel As String)) In perPostsleutelontwerp
+            For Each item As KeyValuePair(Of String, (Lijn As OfferteLijn, Titel As String)) In perPostsleutelNu
                 Dim nu = item.Value.Item1
                 ' The quote row is matched on position and unit price. The first match wins.
                 ' With no match, post stays Nothing and the row is not clickable.
-                Dim post = _offerte2._rijen.FirstOrDefault(Function(x) x.Lijn.Positie = nu.Positie And x.Lijn.Eenheidsprijs = nu.Eenheidsprijs)
+                Dim post = _scherm._rijen.FirstOrDefault(Function(x) x.Lijn.Positie = nu.Positie And x.Lijn.Eenheidsprijs = nu.Eenheidsprijs)
                 ' Titelfactoren is indexed by the position of the line in its own list, so it
                 ' must give one factor per line in the same order. IndexOf finds the first
                 ' equal line. A Totaal of 200 with factor 1.5 counts as 300 sales.
                 Dim verkoopNu As Double = nu.Totaal * factorenNieuw(nieuw.IndexOf(nu))
                 Dim vorige As (OfferteLijn, String) = Nothing
-                If Not perPostsleutel.TryGetValue(item.Key, vorige) Then
+                If Not perPostsleutelToen.TryGetValue(item.Key, vorige) Then
                     wijziging.Add(($"{nu.Positie}  {nu.Omschrijving}", "nieuw", verkoopNu, post))
                 Else
                     Dim toen = vorige.Item1
@@ -197,7 +197,7 @@ Partial Public Class OfferteView
             Next
             ' Posts whose key is gone from the open quote have no row to select. Their lost
             ' sales count as a negative amount.
-            For Each item As KeyValuePair(Of String, (Lijn As OfferteLijn, Titel As String)) In perPostsleutel.Where(Function(x) Not perPostsleutelontwerp.ContainsKey(x.Key))
+            For Each item As KeyValuePair(Of String, (Lijn As OfferteLijn, Titel As String)) In perPostsleutelToen.Where(Function(x) Not perPostsleutelNu.ContainsKey(x.Key))
                 Dim vervallenLijn As OfferteLijn = item.Value.Item1
                 wijziging.Add(($"{vervallenLijn.Positie}  {vervallenLijn.Omschrijving}",
                                "weg",
@@ -226,7 +226,7 @@ Partial Public Class OfferteView
                 If verschil.Rij IsNot Nothing Then
                     rij.Cursor = New Cursor(StandardCursorType.Hand)
                     ToolTip.SetTip(rij, "Klik: deze post kiezen in de offerte en het werkblad.")
-                    AddHandler rij.PointerPressed, Sub() _offerte2.GaNaarLijn(verschil.Rij)
+                    AddHandler rij.PointerPressed, Sub() _scherm.GaNaarLijn(verschil.Rij)
                 End If
                 vak.Children.Add(rij)
             Next

@@ -31,7 +31,7 @@ Partial Public Class OfferteView
     Partial Private Class Analyse
         Inherits Window
 
-        Private ReadOnly _offerte2 As OfferteView
+        Private ReadOnly _scherm As OfferteView
         ''' <summary>De lopende prijsberekening; wordt afgebroken als het venster sluit.</summary>
         Private _prijsStop As System.Threading.CancellationTokenSource
 
@@ -66,7 +66,7 @@ Partial Public Class OfferteView
             toon.Children.Add(uitleg)
 
             ' per soort: (verkoop, kost) uit de totalen, zo te zien wat de schuiver verandert
-            Dim bases = {
+            Dim verkoopEnKost = {
                 (totaal.VerkoopMat, totaal.KostMat),
                 (totaal.VerkoopArb, totaal.KostArb),
                 (totaal.VerkoopMatl, totaal.KostMatl),
@@ -77,11 +77,11 @@ Partial Public Class OfferteView
             For i = 0 To 3
                 ' A category without cost is hidden, unless it still carries a shift; then it
                 ' stays visible so the shift can be seen and moved back.
-                If bases(i).Item2 = 0 AndAlso _delta(i) = 0 Then Continue For
+                If verkoopEnKost(i).Item2 = 0 AndAlso _delta(i) = 0 Then Continue For
                 ' VB shares one loop variable across iterations. Without this copy, every handler
                 ' below would see the final value 4 and index out of range.
                 Dim soort = i
-                Dim bestaandeOpslag = Opslag(bases(i).Item1, bases(i).Item2)
+                Dim bestaandeOpslag = Opslag(verkoopEnKost(i).Item1, verkoopEnKost(i).Item2)
 
                 Dim kolom = New StackPanel With {.Spacing = 4, .Width = 230}
                 kolom.Children.Add(New TextBlock With {
@@ -90,14 +90,14 @@ Partial Public Class OfferteView
                 kolom.Children.Add(Kaart.CreateTextBlock(If(bestaandeOpslag.HasValue,
                     VTF($"nu gemiddeld {Fmt.Pct(bestaandeOpslag, 1)}"), "geen kost"), "Muted"))
                 Dim percentLabel = New TextBlock With {.FontWeight = FontWeight.SemiBold}
-                Dim toon_ = New Action(Sub()
+                Dim toonPercentage = New Action(Sub()
                                            ' Without cost there is no current markup, so only the
                                            ' points are shown. Otherwise it shows the new markup,
                                            ' e.g. 25 % with +5 gives 30 %.
                                            percentLabel.Text = If(bestaandeOpslag Is Nothing,
                                                $"+{_delta(soort):0.0} %", $"→ {Fmt.Pct(bestaandeOpslag + _delta(soort), 1)}")
                                        End Sub)
-                toon_()
+                toonPercentage()
 
                 ' These bounds match the clamp in ZoekDoelmarge. Snapping keeps values on 0.5
                 ' steps.
@@ -110,7 +110,7 @@ Partial Public Class OfferteView
                 ' The label updates at once; the result card waits for the debounce.
                 AddHandler schuif.ValueChanged, Sub(s, e)
                                                     _delta(soort) = schuif.Value
-                                                    toon_()
+                                                    toonPercentage()
                                                     WatAlsLater()
                                                 End Sub
                 kolom.Children.Add(schuif)
@@ -198,7 +198,7 @@ Partial Public Class OfferteView
             End If
 
             ' de kost per soort nu
-            Dim totaal = Offerteberekening.Totalen(_offerte2._rijen.Select(Function(x) x.Lijn).ToList())
+            Dim totaal = Offerteberekening.Totalen(_scherm._rijen.Select(Function(x) x.Lijn).ToList())
             Dim kostVan() As Double = {totaal.KostMateriaal, totaal.KostArbeid,
                                        totaal.KostMaterieel, totaal.KostOnderaanneming}
             ' Only checked categories with cost can move the sale; unchecked ones stay out of the
@@ -211,14 +211,14 @@ Partial Public Class OfferteView
 
             ' de verkoopstijging per procentpunt van de aangevinkte soorten, gemeten tussen
             ' 0 en 10 procentpunt
-            Dim een = CType(_delta.Clone(), Double())
-            For Each i In soorten : een(i) = 0 : Next
-            Dim nulligNaast = CType(een.Clone(), Double())
-            For Each i In soorten : nulligNaast(i) = 10 : Next
-            Dim nul = _offerte2.OpslagVoorbeeld(een)
+            Dim opNul = CType(_delta.Clone(), Double())
+            For Each i In soorten : opNul(i) = 0 : Next
+            Dim opTien = CType(opNul.Clone(), Double())
+            For Each i In soorten : opTien(i) = 10 : Next
+            Dim bijNul = _scherm.OpslagVoorbeeld(opNul)
             ' The sale gain per point is measured over 10 points and then taken as linear. For
             ' example, a sale 2,000 higher at +10 than at 0 gives 200 per point.
-            Dim stijgingBij1 = (_offerte2.OpslagVoorbeeld(nulligNaast).Verkoop - nul.Verkoop) / 10
+            Dim stijgingBij1 = (_scherm.OpslagVoorbeeld(opTien).Verkoop - bijNul.Verkoop) / 10
             ' If there is no gain, the division below would blow up. That happens when the checked
             ' categories only hold locked prices.
             If stijgingBij1 <= 0.000001 Then
@@ -231,11 +231,11 @@ Partial Public Class OfferteView
             ' kost / (1 − doelmarge) is de verkoop die de doelmarge geeft; het verschil met de
             ' verkoop nu, gedeeld door de stijging per procentpunt, is de opslag die de
             ' aangevinkte soorten daarvoor samen nodig hebben.
-            Dim slaat = Math.Round((nul.Kost / (1 - doel / 100) - nul.Verkoop) / stijgingBij1, 1)
+            Dim nodig = Math.Round((bijNul.Kost / (1 - doel / 100) - bijNul.Verkoop) / stijgingBij1, 1)
             For Each i In soorten
                 ' Every checked category gets the same shift, clamped to the slider range of −30
                 ' to 60. Once clamped, the target margin is not reached.
-                _delta(i) = Math.Max(-30, Math.Min(60, slaat))
+                _delta(i) = Math.Max(-30, Math.Min(60, nodig))
             Next
             ' Rebuild so the sliders show the new shifts.
             Bouw()
@@ -251,7 +251,7 @@ Partial Public Class OfferteView
             If _watAlsUitkomst Is Nothing Then Return
             ' Totals are taken from the current rows on each call, so edits to the quote show up
             ' at the next redraw.
-            Dim totaal = Offerteberekening.Totalen(_offerte2._rijen.Select(Function(x) x.Lijn).ToList())
+            Dim totaal = Offerteberekening.Totalen(_scherm._rijen.Select(Function(x) x.Lijn).ToList())
             Dim toon As New StackPanel With {.Spacing = 8, .Margin = New Thickness(0, 4, 0, 0)}
             ' With no shift at all, the preview would equal the quote, so only a hint is shown.
             If _delta.All(Function(x) x = 0) Then
@@ -259,7 +259,7 @@ Partial Public Class OfferteView
                 _watAlsUitkomst.Content = toon
                 Return
             End If
-            Dim watAls = _offerte2.OpslagVoorbeeld(_delta)
+            Dim watAls = _scherm.OpslagVoorbeeld(_delta)
 
             ' Margin is on sales: 125 sale on 100 cost gives 20 %, where the markup is 25 %. With
             ' no sale it is Nothing and shows as "—".
@@ -289,14 +289,14 @@ Partial Public Class OfferteView
                            ("Onderaanneming", totaal.VerkoopOnderaanneming, watAls.VerkoopOnderaanneming, totaal.KostOnderaanneming)}.
                 Where(Function(s) s.Item4 <> 0).
                 Select(Function(s)
-                           Dim vantoe = If(s.Item2 <> 0, (s.Item2 - s.Item4) / s.Item2 * 100, 0.0)
+                           Dim margeNu = If(s.Item2 <> 0, (s.Item2 - s.Item4) / s.Item2 * 100, 0.0)
                            Dim watAlsMarge = If(s.Item3 <> 0, (s.Item3 - s.Item4) / s.Item3 * 100, 0.0)
-                           Return $"{Vt(s.Item1)} {Fmt.Pct(vantoe, 1)} → {Fmt.Pct(watAlsMarge, 1)}"
+                           Return $"{Vt(s.Item1)} {Fmt.Pct(margeNu, 1)} → {Fmt.Pct(watAlsMarge, 1)}"
                        End Function)
             toon.Children.Add(Kaart.CreateTextBlock(Vt("Marge per soort: ") & String.Join("  ·  ", soorten), "Muted"))
 
             ' Only posts are counted, and only the locked ones.
-            Dim vergrendeld = _offerte2._rijen.Where(Function(x) x.Lijn.IsPost AndAlso x.Lijn.Vergrendeld).Count()
+            Dim vergrendeld = _scherm._rijen.Where(Function(x) x.Lijn.IsPost AndAlso x.Lijn.Vergrendeld).Count()
             If vergrendeld > 0 Then
                 toon.Children.Add(Kaart.CreateTextBlock(VTF(
                     $"{vergrendeld} post{VerkoopTaal.PluralSuffix(vergrendeld, "en")} met een vergrendelde prijs {If(vergrendeld = 1, Vt("blijft", "ww"), Vt("blijven", "ww"))} zoals {If(vergrendeld = 1, Vt("ze is", "ww"), Vt("ze zijn", "ww"))}."), "Muted"))
@@ -305,9 +305,9 @@ Partial Public Class OfferteView
             ' de slotkaart: de toegevoegde opslag de offerte in, of het terugzetten
             Dim knoppen As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
             ' Disabled when the quote may not be changed; the tooltip below gives the reason.
-            Dim toepassen As New Button With {.Content = "Toepassen op de posten", .IsEnabled = _offerte2.KanStappen}
+            Dim toepassen As New Button With {.Content = "Toepassen op de posten", .IsEnabled = _scherm.KanStappen}
             toepassen.Classes.Add("Primary")
-            ToolTip.SetTip(toepassen, If(_offerte2.KanStappen,
+            ToolTip.SetTip(toepassen, If(_scherm.KanStappen,
                 "Zet deze opslag op de posten van de offerte (één stap: Ctrl+Z maakt het ongedaan). " &
                 "Daarna nog bewaren.", "Je kan deze offerte niet wijzigen (rechten, vergrendeld of in gebruik)."))
             AddHandler toepassen.Click, Sub(s, e)
@@ -315,9 +315,9 @@ Partial Public Class OfferteView
                                             ' _delta in place. The posts get the shift and the
                                             ' sliders return to zero, since the shift now sits in
                                             ' the posts.
-                                            Dim in_ = CType(_delta.Clone(), Double())
+                                            Dim delta = CType(_delta.Clone(), Double())
                                             Array.Clear(_delta, 0, 4)
-                                            _offerte2.PasOpslagToeOpOfferte(in_)
+                                            _scherm.PasOpslagToeOpOfferte(delta)
                                         End Sub
             Dim terugzetten As New Button With {.Content = "Terugzetten"}
             terugzetten.Classes.Add("Secondary")

@@ -27,18 +27,18 @@ Partial Public Class OfferteView
             Dim laag = posten.Where(Function(p) p.Details.Verkoop <> 0 AndAlso IsLaag(p.Details.Marge, p.Details.Winst)).OrderBy(Function(p) p.Details.Marge.GetValueOrDefault()).ToList
             ' An empty list adds nothing, not even its header. Each section ends with an empty
             ' header row as a spacer.
-            Dim besluiten = Function(kop As String, lijst As List(Of (Lijn As OfferteRij, Details As Cijfers)), wat As Func(Of (Lijn As OfferteRij, Details As Cijfers), String), terRood As Boolean) As Boolean
+            Dim voegLijstToe = Function(kop As String, lijst As List(Of (Lijn As OfferteRij, Details As Cijfers)), wat As Func(Of (Lijn As OfferteRij, Details As Cijfers), String), inRood As Boolean) As Boolean
                                 If lijst.Count = 0 Then Return False
                                 stapel.Children.Add(KopRij(kop, lijst.Count.ToString))
                                 For Each p In lijst
-                                    stapel.Children.Add(PostRegel(p.Lijn, wat(p), terRood))
+                                    stapel.Children.Add(PostRegel(p.Lijn, wat(p), inRood))
                                 Next
                                 stapel.Children.Add(KopRij(""))
                                 Return True
                             End Function
-            besluiten(VertaalFuncties.VtF($"Marge onder {_drempel:0.#} % of verlies"), laag, Function(p) $"{Fmt.Pct(p.Details.Marge, 1)} · {Fmt.Euro(p.Details.Winst)}", True)
-            besluiten("Zonder verkoopprijs", geenPrijs, Function(p) "€ 0", True)
-            besluiten("Zonder kost (alles winst?)", gratis, Function(p) Fmt.Euro(p.Details.Verkoop), False)
+            voegLijstToe(VertaalFuncties.VtF($"Marge onder {_drempel:0.#} % of verlies"), laag, Function(p) $"{Fmt.Pct(p.Details.Marge, 1)} · {Fmt.Euro(p.Details.Winst)}", True)
+            voegLijstToe("Zonder verkoopprijs", geenPrijs, Function(p) "€ 0", True)
+            voegLijstToe("Zonder kost (alles winst?)", gratis, Function(p) Fmt.Euro(p.Details.Verkoop), False)
             ' The stack is only empty when all three lists were empty.
             If stapel.Children.Count = 0 Then stapel.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Niets: elke post heeft een prijs, een kost en een marge van minstens {_drempel:0.#} %."), "Muted"))
             Return stapel
@@ -74,7 +74,7 @@ Partial Public Class OfferteView
                 Dim lijn = p.Lijn
                 ToolTip.SetTip(rij, "Klik: deze post kiezen in de offerte en het werkblad.")
                 AddHandler rij.PointerPressed, Sub(s, e)
-                                                   _offerte2.GaNaarLijn(lijn)
+                                                   _scherm.GaNaarLijn(lijn)
                                                    ' Marking the press handled keeps it from also
                                                    ' reaching the parent controls.
                                                    e.Handled = True
@@ -87,9 +87,9 @@ Partial Public Class OfferteView
                 If totaal <> 0 Then
                     ' The share covers only the lines shown. For example, 60,000 of 80,000 is 75
                     ' %.
-                    Dim bp As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Deze {top.Count} posten zijn samen {Fmt.Pct(cumulatie / totaal * 100, 1)} van de verkoop."), "Muted")
-                    bp.Margin = New Thickness(0, 6, 0, 0)
-                    stapel.Children.Add(bp)
+                    Dim samenvatting As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Deze {top.Count} posten zijn samen {Fmt.Pct(cumulatie / totaal * 100, 1)} van de verkoop."), "Muted")
+                    samenvatting.Margin = New Thickness(0, 6, 0, 0)
+                    stapel.Children.Add(samenvatting)
                 End If
             End If
             Return stapel

@@ -31,11 +31,11 @@ Partial Public Class OfferteView
         ' With nothing to apply, the method returns 0 without changing anything or setting a
         ' notice.
         If Not KanStappen OrElse d.All(Function(x) x = 0) Then Return 0
-        Dim ruimteGewijzigd As New HashSet(Of Integer)
+        Dim gewijzigdeElementen As New HashSet(Of Integer)
         Dim aantal = PasOpslagToe(d, _rijen.Select(Function(x) x.Lijn).ToList,
-                                  _offerte.Middelen, ruimteGewijzigd)
-        For Each pk In ruimteGewijzigd
-            _offerte.GewijzigdeElementen.Add(pk)
+                                  _offerte.Middelen, gewijzigdeElementen)
+        For Each elementId In gewijzigdeElementen
+            _offerte.GewijzigdeElementen.Add(elementId)
         Next
         ' PasOpslagToe changed _offerte.Middelen, so the lookup by CompositionId is rebuilt;
         ' without this it would still hold the old resources.
@@ -258,7 +258,7 @@ Partial Public Class OfferteView
         Private _doelmarge As String = ""
 
         Public Sub New(o As OfferteView)
-            _offerte2 = o
+            _scherm = o
             Title = VtF($"Analyse · offerte {o._offerte.Id} · {o._offerte.Klant} · PRIVONIX")
             Width = 1320
             Height = 900
@@ -367,15 +367,15 @@ Partial Public Class OfferteView
         ' meetellende posten.
         Private Function Boom(ByRef totaal As Cijfers, posten As List(Of (OfferteRij, Cijfers))) As List(Of Knoop)
             ' The factors are indexed like _rijen, so factoren(i) belongs to row i.
-            Dim factoren = Offerteberekening.Titelfactoren(_offerte2._rijen.Select(Function(x) x.Lijn).ToList)
+            Dim factoren = Offerteberekening.Titelfactoren(_scherm._rijen.Select(Function(x) x.Lijn).ToList)
             Dim knopen As New List(Of Knoop)
             Dim titel As Knoop = Nothing
             Dim subtitel As Knoop = Nothing
             ' The total starts from zero on every call, but posten is only appended to, never
             ' cleared.
             totaal = New Cijfers
-            For i = 0 To _offerte2._rijen.Count - 1
-                Dim rij = _offerte2._rijen(i)
+            For i = 0 To _scherm._rijen.Count - 1
+                Dim rij = _scherm._rijen(i)
                 Dim lijn = rij.Lijn
                 If lijn.IsTitel Then
                     titel = New Knoop With {.Rij = rij, .Niveau = 0}
