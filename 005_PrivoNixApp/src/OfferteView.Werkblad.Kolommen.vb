@@ -17,11 +17,11 @@ Partial Public Class OfferteView
             ' from.
             LeesKolommenUitTabel()
 
-            Dim regels = _inst.Kolommen.ToDictionary(Function(k) k.Sleutel)
+            Dim bewaard = _inst.Kolommen.ToDictionary(Function(k) k.Sleutel)
             Dim alles = _inst.Kolommen.Select(Function(k) New KolomRegel(k)).Where(Function(k) k IsNot Nothing).ToList
             ' Saved columns come first in their saved order, then every known column not yet
             ' saved. ToDictionary throws if two saved columns share a Sleutel.
-            alles.AddRange((From d In Werkbladkolommen.Alle Where Not regels.ContainsKey(d.Sleutel)).Select(Function(d) New KolomRegel(d)))
+            alles.AddRange((From d In Werkbladkolommen.Alle Where Not bewaard.ContainsKey(d.Sleutel)).Select(Function(d) New KolomRegel(d)))
 
             Dim kolommen As New StackPanel With {.Spacing = 2}
             ' This is declared before it is assigned so the lambda can hand itself to each row,
@@ -45,7 +45,7 @@ Partial Public Class OfferteView
 
             ' This is a copy, so color picks reach _inst only on Toepassen and are dropped on
             ' cancel.
-            Dim kleur As New WerkbladInstelling With {
+            Dim kleuren As New WerkbladInstelling With {
                 .KleurTitel = _inst.KleurTitel,
                 .KleurSubtitel = _inst.KleurSubtitel,
                 .KleurPost = _inst.KleurPost,
@@ -54,14 +54,14 @@ Partial Public Class OfferteView
             }
             Dim kleurPaneel As New StackPanel With {.Spacing = 8, .Margin = New Thickness(24, 0, 0, 0), .Width = 290}
             kleurPaneel.Children.Add(Kaart.CreateTextBlock("Kleur per soort lijn", "SectionTitle"))
-            For Each kk In {("Titel", kleur.KleurTitel, CType(Sub(w) kleur.KleurTitel = w, Action(Of String))),
-                            ("Subtitel", kleur.KleurSubtitel, CType(Sub(w) kleur.KleurSubtitel = w, Action(Of String))),
-                            ("Post", kleur.KleurPost, CType(Sub(w) kleur.KleurPost = w, Action(Of String))),
-                            ("Element", kleur.KleurElement, CType(Sub(w) kleur.KleurElement = w, Action(Of String))),
-                            ("Tekst", kleur.KleurTekst, CType(Sub(w) kleur.KleurTekst = w, Action(Of String)))}
+            For Each soortKleur In {("Titel", kleuren.KleurTitel, CType(Sub(w) kleuren.KleurTitel = w, Action(Of String))),
+                            ("Subtitel", kleuren.KleurSubtitel, CType(Sub(w) kleuren.KleurSubtitel = w, Action(Of String))),
+                            ("Post", kleuren.KleurPost, CType(Sub(w) kleuren.KleurPost = w, Action(Of String))),
+                            ("Element", kleuren.KleurElement, CType(Sub(w) kleuren.KleurElement = w, Action(Of String))),
+                            ("Tekst", kleuren.KleurTekst, CType(Sub(w) kleuren.KleurTekst = w, Action(Of String)))}
                 Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
-                rij.Children.Add(New TextBlock With {.Text = kk.Item1, .VerticalAlignment = VerticalAlignment.Center})
-                Dim kleurKnop = Kleurkeuze(kk.Item2, kk.Item3)
+                rij.Children.Add(New TextBlock With {.Text = soortKleur.Item1, .VerticalAlignment = VerticalAlignment.Center})
+                Dim kleurKnop = Kleurkeuze(soortKleur.Item2, soortKleur.Item3)
                 Grid.SetColumn(kleurKnop, 1)
                 rij.Children.Add(kleurKnop)
                 kleurPaneel.Children.Add(rij)
@@ -111,19 +111,19 @@ Partial Public Class OfferteView
                 _inst = std
 
             ElseIf keuze = 2 Then
-                Dim afVink = alles.Where(Function(k) k.Zichtbaar).ToList
+                Dim zichtbaar = alles.Where(Function(k) k.Zichtbaar).ToList
                 ' The dialog is already closed here, so returning drops every edit made in it, and
                 ' nothing is saved.
-                If Not afVink.Any(AddressOf IsColumnAllowed) Then
+                If Not zichtbaar.Any(AddressOf IsColumnAllowed) Then
                     Await Dialoog.VraagAsync(Me.Inhoud, "Kolommen en kleuren", "Kies minstens één kolom.", "OK")
                     Return
                 End If
-                _inst.Kolommen = afVink.Select(Function(k) k.Keuze).ToList
-                _inst.KleurTitel = kleur.KleurTitel
-                _inst.KleurSubtitel = kleur.KleurSubtitel
-                _inst.KleurPost = kleur.KleurPost
-                _inst.KleurElement = kleur.KleurElement
-                _inst.KleurTekst = kleur.KleurTekst
+                _inst.Kolommen = zichtbaar.Select(Function(k) k.Keuze).ToList
+                _inst.KleurTitel = kleuren.KleurTitel
+                _inst.KleurSubtitel = kleuren.KleurSubtitel
+                _inst.KleurPost = kleuren.KleurPost
+                _inst.KleurElement = kleuren.KleurElement
+                _inst.KleurTekst = kleuren.KleurTekst
                 Dim drempelWaarde As Double
                 ' Unreadable text keeps the old threshold. Negative values are stored as 0.
                 If OfferteRij.LeesGetal(drempel.Text, drempelWaarde) Then _inst.MargeDrempel = Math.Max(0, drempelWaarde)

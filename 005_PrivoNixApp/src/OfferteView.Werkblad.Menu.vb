@@ -16,9 +16,9 @@ Partial Public Class OfferteView
         Inherits Window
 
         Private Sub BouwMenu()
-            Const vrml As Double = 3
+            Const tussenruimte As Double = 3
             Dim smal = _inst.MenuSmal
-            Dim paneel As New StackPanel With {.Spacing = vrml, .Width = If(smal, 46, 196)}
+            Dim paneel As New StackPanel With {.Spacing = tussenruimte, .Width = If(smal, 46, 196)}
 
             Dim titel = Sub(naam As String)
                             ' In the compact layout a group heading becomes a 1-pixel line,
@@ -160,17 +160,17 @@ Partial Public Class OfferteView
             sleep.CellTemplate = New FuncDataTemplate(Of OfferteRij)(Function(r, ns)
                                                                          ' The transparent background makes the whole cell
                                                                          ' react to the pointer, not just the glyph.
-                                                                         Dim vast As New Border With {.Background = Brushes.Transparent,
+                                                                         Dim greep As New Border With {.Background = Brushes.Transparent,
                                                                                                       .Cursor = New Cursor(StandardCursorType.SizeNorthSouth)}
-                                                                         vast.Child = New TextBlock With {.Text = "⠿", .FontSize = 15,
+                                                                         greep.Child = New TextBlock With {.Text = "⠿", .FontSize = 15,
                                                                                                           .Foreground = Thema.Borstel("#9AA3AE"),
                                                                                                           .HorizontalAlignment = HorizontalAlignment.Center,
                                                                                                           .VerticalAlignment = VerticalAlignment.Center}
-                                                                         ToolTip.SetTip(vast, "Slepen om te verplaatsen; een titel neemt alles eronder mee. Gekozen lijnen gaan samen.")
+                                                                         ToolTip.SetTip(greep, "Slepen om te verplaatsen; een titel neemt alles eronder mee. Gekozen lijnen gaan samen.")
                                                                          ' The move handler does nothing until _sleepStart
                                                                          ' has a value.
-                                                                         AddHandler vast.PointerPressed, AddressOf SleepBegin
-                                                                         AddHandler vast.PointerMoved, Async Sub(s, e)
+                                                                         AddHandler greep.PointerPressed, AddressOf SleepBegin
+                                                                         AddHandler greep.PointerMoved, Async Sub(s, e)
                                                                                                            If Not _sleepStart.HasValue Then Return
                                                                                                            Dim p = e.GetPosition(Me)
                                                                                                            ' The drag starts only once the pointer has moved at
@@ -201,8 +201,8 @@ Partial Public Class OfferteView
                                                                          ' Without this, a later move with the button up
                                                                          ' would still see the old start point and begin a
                                                                          ' drag.
-                                                                         AddHandler vast.PointerReleased, Sub() _sleepStart = Nothing
-                                                                         Return vast
+                                                                         AddHandler greep.PointerReleased, Sub() _sleepStart = Nothing
+                                                                         Return greep
                                                                      End Function)
             Return sleep
         End Function

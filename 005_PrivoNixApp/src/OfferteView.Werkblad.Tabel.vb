@@ -30,34 +30,34 @@ Partial Public Class OfferteView
         Private Function MaakKolom(def As WerkbladKolomDef) As DataGridColumn
             Select Case def.Soort
                 Case "oms"
-                    Dim c As New DescriptionColumnState()
-                    Dim e As DataGridTemplateColumn = _offerte.OmschrijvingKolom()
-                    e.IsReadOnly = Not _wijzigen
+                    Dim editor As New DescriptionColumnState()
+                    Dim omsKolom As DataGridTemplateColumn = _offerte.OmschrijvingKolom()
+                    omsKolom.IsReadOnly = Not _wijzigen
                     ' The description is limited to 255 characters when DescrMax255 is set,
                     ' and 0 is passed otherwise.
-                    c.MaxLength = If(OfferteOpties.Lees("DescrMax255"), 255, 0)
-                    e.CellEditingTemplate = New FuncDataTemplate(Of OfferteRij)(AddressOf c.CreateOmschrijvingEditor, False)
-                    Return e
+                    editor.MaxLength = If(OfferteOpties.Lees("DescrMax255"), 255, 0)
+                    omsKolom.CellEditingTemplate = New FuncDataTemplate(Of OfferteRij)(AddressOf editor.CreateOmschrijvingEditor, False)
+                    Return omsKolom
                 Case "vink"
                     Return Kolom.Vink(def.Kop, def.Pad, Sub()
                                                         End Sub, def.Breedte)
                 Case "marge"
-                    Dim d As New MargeCellFactory()
-                    d.RedThreshold = _inst.MargeDrempel
-                    d.BrushConverter = New FuncValueConverter(Of Double?, IBrush)(AddressOf d.PickBrush)
-                    Dim k As New DataGridTemplateColumn() With {
+                    Dim margeCel As New MargeCellFactory()
+                    margeCel.RedThreshold = _inst.MargeDrempel
+                    margeCel.BrushConverter = New FuncValueConverter(Of Double?, IBrush)(AddressOf margeCel.PickBrush)
+                    Dim margeKolom As New DataGridTemplateColumn() With {
                         .Header = def.Kop,
                         .Width = New DataGridLength(def.Breedte),
                         .IsReadOnly = True,
-                        .CellTemplate = New FuncDataTemplate(Of OfferteRij)(AddressOf d.CreateMargeCell, False)
+                        .CellTemplate = New FuncDataTemplate(Of OfferteRij)(AddressOf margeCel.CreateMargeCell, False)
                     }
-                    Return k
+                    Return margeKolom
                 Case Else
-                    Dim l As DataGridTextColumn = Kolom.Bewerkbaar(def.Kop, def.Pad, def.Breedte, def.Rechts, 0.0)
+                    Dim tekstKolom As DataGridTextColumn = Kolom.Bewerkbaar(def.Kop, def.Pad, def.Breedte, def.Rechts, 0.0)
                     ' A column is editable only when its definition allows it and the sheet
                     ' itself is editable.
-                    l.IsReadOnly = Not def.Bewerkbaar OrElse Not _wijzigen
-                    Return l
+                    tekstKolom.IsReadOnly = Not def.Bewerkbaar OrElse Not _wijzigen
+                    Return tekstKolom
             End Select
         End Function
 
@@ -247,42 +247,42 @@ Partial Public Class OfferteView
         End Sub
 
         Private Sub OpenBibliotheek()
-            Dim st As New BibliotheekState()
-            st.Sheet = Me
+            Dim staat As New BibliotheekState()
+            staat.Sheet = Me
             ' Only one library window exists per sheet. A second request brings the open one
             ' to the front.
             If _bibliotheek IsNot Nothing Then
                 _bibliotheek.Activate()
                 Return
             End If
-            st.Window = _offerte.NieuweBibliotheek()
-            st.InitialScreen = Screens.ScreenFromWindow(Me)
+            staat.Window = _offerte.NieuweBibliotheek()
+            staat.InitialScreen = Screens.ScreenFromWindow(Me)
             ' This is the first screen that IsDifferentScreen accepts, compared with the
             ' screen recorded just above. It is used only when no usable saved position
             ' exists.
-            Dim ander As Screen = Screens.All.FirstOrDefault(AddressOf st.IsDifferentScreen)
-            ' A saved position is used only if the point offset by MaxStappen from its
+            Dim ander As Screen = Screens.All.FirstOrDefault(AddressOf staat.IsDifferentScreen)
+            ' A saved position is used only if the point offset by Vensterverschuiving from its
             ' top-left corner lies in some screen's working area. Otherwise the library could
             ' open off-screen after a monitor change.
-            If _inst.BibX.HasValue AndAlso _inst.BibY.HasValue AndAlso Screens.All.Any(Function(sc) sc.WorkingArea.Contains(New PixelPoint(_inst.BibX.Value + OfferteView.MaxStappen, _inst.BibY.Value + OfferteView.MaxStappen))) Then
-                st.Window.WindowStartupLocation = WindowStartupLocation.Manual
-                st.Window.Position = New PixelPoint(_inst.BibX.Value, _inst.BibY.Value)
+            If _inst.BibX.HasValue AndAlso _inst.BibY.HasValue AndAlso Screens.All.Any(Function(sc) sc.WorkingArea.Contains(New PixelPoint(_inst.BibX.Value + OfferteView.Vensterverschuiving, _inst.BibY.Value + OfferteView.Vensterverschuiving))) Then
+                staat.Window.WindowStartupLocation = WindowStartupLocation.Manual
+                staat.Window.Position = New PixelPoint(_inst.BibX.Value, _inst.BibY.Value)
                 If _inst.BibBreedte.HasValue Then
-                    st.Window.Width = _inst.BibBreedte.Value
+                    staat.Window.Width = _inst.BibBreedte.Value
                 End If
                 If _inst.BibHoogte.HasValue Then
-                    st.Window.Height = _inst.BibHoogte.Value
+                    staat.Window.Height = _inst.BibHoogte.Value
                 End If
             ElseIf ander IsNot Nothing Then
-                st.Window.WindowStartupLocation = WindowStartupLocation.Manual
-                st.Window.Position = New PixelPoint(ander.WorkingArea.X + 30, ander.WorkingArea.Y + 30)
+                staat.Window.WindowStartupLocation = WindowStartupLocation.Manual
+                staat.Window.Position = New PixelPoint(ander.WorkingArea.X + 30, ander.WorkingArea.Y + 30)
             End If
-            AddHandler st.Window.Closing, AddressOf st.OnWindowClosing
+            AddHandler staat.Window.Closing, AddressOf staat.OnWindowClosing
             ' The reference is cleared on close, so the next request builds a new window.
-            AddHandler st.Window.Closed, Sub(s, e) _bibliotheek = Nothing
-            _bibliotheek = st.Window
+            AddHandler staat.Window.Closed, Sub(s, e) _bibliotheek = Nothing
+            _bibliotheek = staat.Window
             ' The library opens with this sheet as its owner.
-            st.Window.Show(Me)
+            staat.Window.Show(Me)
         End Sub
 
         Private Shared Function Kleurkeuze(huidig As String, gekozen As Action(Of String)) As Button

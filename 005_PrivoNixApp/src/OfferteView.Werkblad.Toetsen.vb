@@ -33,11 +33,11 @@ Partial Public Class OfferteView
             As Boolean
 
             ' VensterX and VensterY must have values. The point tested is the saved corner moved
-            ' by MaxStappen on both axes, so a window whose corner only just touches the screen
+            ' by Vensterverschuiving on both axes, so a window whose corner only just touches the screen
             ' does not count as fitting.
             Return sc.WorkingArea.Contains(New PixelPoint(_inst.VensterX.Value _
-                                                        + OfferteView.MaxStappen, _inst.VensterY.Value _
-                                                        + OfferteView.MaxStappen))
+                                                        + OfferteView.Vensterverschuiving, _inst.VensterY.Value _
+                                                        + OfferteView.Vensterverschuiving))
 
         End Function
 
@@ -121,7 +121,7 @@ Partial Public Class OfferteView
             As Task
 
             ' HasFlag is also true when Shift or Alt are held along with Control.
-            Dim andere = e.KeyModifiers.HasFlag(KeyModifiers.Control)
+            Dim metCtrl = e.KeyModifiers.HasFlag(KeyModifiers.Control)
             Dim inEditor = TypeOf e.Source Is TextBox
 
             ' While the dialog layer is shown, every key is left unhandled so the dialog receives
@@ -152,7 +152,7 @@ Partial Public Class OfferteView
                 e.Handled = True
                 Await BewaarAsync()
 
-            ElseIf andere _
+            ElseIf metCtrl _
             AndAlso (e.Key = Key.F OrElse e.Key = Key.K) Then
 
                 e.Handled = True
@@ -166,17 +166,17 @@ Partial Public Class OfferteView
             ElseIf inEditor Then
             ElseIf _offerte.StapToets(e) Then
                 e.Handled = True
-            ElseIf andere AndAlso e.Key = Key.C Then
+            ElseIf metCtrl AndAlso e.Key = Key.C Then
 
                 e.Handled = True
                 Await _offerte.KopieerAsync
 
-            ElseIf andere AndAlso e.Key = Key.X Then
+            ElseIf metCtrl AndAlso e.Key = Key.X Then
 
                 e.Handled = True
                 Await _offerte.KnipAsync
 
-            ElseIf andere AndAlso e.Key = Key.V Then
+            ElseIf metCtrl AndAlso e.Key = Key.V Then
 
                 e.Handled = True
                 Await _offerte.PlakAsync

@@ -250,7 +250,7 @@ Partial Public Class OfferteView
                 'De onthouden plek, als die nog op een scherm valt.
                 If _inst.VensterY IsNot Nothing AndAlso Screens.All.Any(
                    Function(sc) sc.WorkingArea.Contains(
-                       New PixelPoint(_inst.VensterX.Value + MaxStappen, _inst.VensterY.Value + MaxStappen))) Then
+                       New PixelPoint(_inst.VensterX.Value + Vensterverschuiving, _inst.VensterY.Value + Vensterverschuiving))) Then
                     WindowStartupLocation = WindowStartupLocation.Manual
                     Position = New PixelPoint(_inst.VensterX.Value, _inst.VensterY.Value)
                     ' If no size was saved, the default is 1400 × 850.
@@ -262,7 +262,7 @@ Partial Public Class OfferteView
             ' and the window's own size stay in force.
             If hoofdvenster IsNot Nothing Then 'anders iets verschoven ten opzichte van het hoofdvenster
                 WindowStartupLocation = WindowStartupLocation.Manual
-                Position = New PixelPoint(hoofdvenster.Position.X + MaxStappen, hoofdvenster.Position.Y + MaxStappen)
+                Position = New PixelPoint(hoofdvenster.Position.X + Vensterverschuiving, hoofdvenster.Position.Y + Vensterverschuiving)
                 Width = 1400 : Height = 850
             End If
 ' Reached from both paths, so a saved maximized state also applies when the position was not
@@ -282,7 +282,7 @@ Voort:      If _inst.Gemaximaliseerd Then WindowState = WindowState.Maximized
                 _inst.VensterBreedte = Bounds.Width : _inst.VensterHoogte = Bounds.Height
             ElseIf Me.Screens.ScreenFromWindow(Me) IsNot Nothing Then
                 Dim vak = Me.Screens.ScreenFromWindow(Me).WorkingArea
-                _inst.VensterX = vak.X + MaxStappen : _inst.VensterY = vak.Y + MaxStappen
+                _inst.VensterX = vak.X + Vensterverschuiving : _inst.VensterY = vak.Y + Vensterverschuiving
             End If
             ' Saved again on close because a pending timer save may not have fired yet.
             LeesKolommenUitTabel()
