@@ -84,7 +84,7 @@ Partial Public Class OfferteView
     '------------------------------------------------------------------
     'Huidige prijscomponenten van een post
     '------------------------------------------------------------------
-    Private Shared Function Stand(l As OfferteLijn) As (kmat As Double, kmat2 As Double, kmat3 As Double, uurkost As Double, norm As Double, aantal As Double)
+    Private Shared Function Stand(l As OfferteLijn) As (materiaal As Double, materieel As Double, onderaanneming As Double, uurkost As Double, norm As Double, aantal As Double)
         ' The order must match the tuple in _vorige and in ZelfdeArtikelsAanpassen.
         Return (l.KostMateriaal, l.KostMaterieel, l.KostOnderaanneming, l.Uurkost, l.Norm, l.Aantal)
     End Function
@@ -103,7 +103,7 @@ Partial Public Class OfferteView
         ' The previous state is read before the current one replaces it. The snapshot is
         ' refreshed even on the re-entrant path below, so the next edit always compares
         ' against the latest values.
-        Dim vorig As (kmat As Double, kmat2 As Double, kmat3 As Double, uurkost As Double, norm As Double, aantal As Double) = Nothing
+        Dim vorig As (materiaal As Double, materieel As Double, onderaanneming As Double, uurkost As Double, norm As Double, aantal As Double) = Nothing
         Dim heeftKost = _vorige.TryGetValue(rij, vorig)
         _vorige(rij) = Stand(rij.Lijn)
         'Enkel gedurende de rechtstreekse ombouw van een rij, vermijden dat een zelfde-post-aanpassing zélf weer "zelfde" posten gaat opzoeken!
@@ -112,14 +112,14 @@ Partial Public Class OfferteView
         ' only records its state.
         If heeftKost AndAlso rij.Lijn.IsPost AndAlso Not rij.Lijn.IsElement AndAlso OfferteOpties.Lees("ChangeSameArticles") Then
             'Bewaar lijn (van "rij") en wat er veranderd is
-            Dim lijn = rij.Lijn, teverwijderen = TaltenixGebruikersinstellingen.Lees(AfdrukBestand, "FEstimate", "ChangeSameArticlesCPMMO", False, "UserSettings") AndAlso (vorig.kmat <> lijn.KostMateriaal OrElse vorig.kmat2 <> lijn.KostMaterieel OrElse vorig.kmat3 <> lijn.KostOnderaanneming)
+            Dim lijn = rij.Lijn, kostverschil = TaltenixGebruikersinstellingen.Lees(AfdrukBestand, "FEstimate", "ChangeSameArticlesCPMMO", False, "UserSettings") AndAlso (vorig.materiaal <> lijn.KostMateriaal OrElse vorig.materieel <> lijn.KostMaterieel OrElse vorig.onderaanneming <> lijn.KostOnderaanneming)
             Dim uurverschil = TaltenixGebruikersinstellingen.Lees(AfdrukBestand, "FEstimate", "ChangeSameArticlesCPLabor", False, "UserSettings") AndAlso (vorig.uurkost <> lijn.Uurkost)
             Dim normverschil = TaltenixGebruikersinstellingen.Lees(AfdrukBestand, "FEstimate", "ChangeSameArticlesNorm", False, "UserSettings") AndAlso (vorig.norm <> lijn.Norm)
             Dim hoeveelverschil = TaltenixGebruikersinstellingen.Lees(AfdrukBestand, "FEstimate", "ChangeSameArticlesQty", False, "UserSettings") AndAlso (vorig.aantal <> lijn.Aantal)
             'Start proces
-            If teverwijderen OrElse uurverschil OrElse normverschil OrElse hoeveelverschil Then
+            If kostverschil OrElse uurverschil OrElse normverschil OrElse hoeveelverschil Then
                 Dim isZelfde As ItemFunc(Of OfferteLijn, Boolean) = Function(n As OfferteLijn) n IsNot lijn AndAlso n.IsPost AndAlso n.Omschrijving = lijn.Omschrijving AndAlso n.Eenheid = lijn.Eenheid _
-                                                                               AndAlso (teverwijderen OrElse (n.KostMateriaal = lijn.KostMateriaal AndAlso n.KostMaterieel = lijn.KostMaterieel AndAlso n.KostOnderaanneming = lijn.KostOnderaanneming)) _
+                                                                               AndAlso (kostverschil OrElse (n.KostMateriaal = lijn.KostMateriaal AndAlso n.KostMaterieel = lijn.KostMaterieel AndAlso n.KostOnderaanneming = lijn.KostOnderaanneming)) _
                                                                                AndAlso (uurverschil OrElse n.Uurkost = lijn.Uurkost) _
                                                                                AndAlso (normverschil OrElse n.Norm = lijn.Norm) _
                                                                                AndAlso (hoeveelverschil OrElse n.Aantal = lijn.Aantal)
@@ -132,7 +132,7 @@ Partial Public Class OfferteView
                     Try
                         For Each r As OfferteRij In zelfde
                             r.ZetComponent(Sub(n)
-                                               If teverwijderen Then n.KostMaterieel = lijn.KostMaterieel : n.KostOnderaanneming = lijn.KostOnderaanneming : n.KostMateriaal = lijn.KostMateriaal
+                                               If kostverschil Then n.KostMaterieel = lijn.KostMaterieel : n.KostOnderaanneming = lijn.KostOnderaanneming : n.KostMateriaal = lijn.KostMateriaal
                                                If uurverschil Then n.Uurkost = lijn.Uurkost
                                                If normverschil Then n.Norm = lijn.Norm
                                                ' A zero or negative quantity is never passed on to
@@ -286,7 +286,7 @@ Partial Public Class OfferteView
     End Function
 
     Private Function TekstBlok(titel As String, vak As TextBox, eind As Boolean, bewerk As Boolean) As Control
-        Dim lader As New StandaardtekstLoader With {.Owner = Me, .SearchBox = vak, .IsFiltered = eind}
+        Dim lader As New StandaardtekstLoader With {.Owner = Me, .TekstVak = vak, .Eind = eind}
         Dim kop As New DockPanel With {.Margin = New Thickness(0, 6, 0, 0)}
         ' The button is disabled when the text is not editable, matching the read-only box
         ' from TekstVak.
@@ -303,7 +303,7 @@ Partial Public Class OfferteView
         kop.Children.Add(titelBlok)
         Dim paneel As New StackPanel With {.Spacing = 4}
         paneel.Children.Add(kop)
-        paneel.Children.Add(lader.SearchBox)
+        paneel.Children.Add(lader.TekstVak)
         Return paneel
     End Function
 

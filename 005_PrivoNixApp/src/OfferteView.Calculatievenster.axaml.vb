@@ -263,12 +263,12 @@ Partial Public Class OfferteView
         ''' <summary>
         ''' A Nothing argument leaves every field at its default.
         ''' </summary>
-        Public Sub New(arg0 As HoursState)
-            If arg0 IsNot Nothing Then
-                FixedNormPercent = arg0.FixedNormPercent
-                TotalHours = arg0.TotalHours
-                TotalNorm = arg0.TotalNorm
-                NormCalculator = arg0.NormCalculator
+        Public Sub New(other As HoursState)
+            If other IsNot Nothing Then
+                FixedNormPercent = other.FixedNormPercent
+                TotalHours = other.TotalHours
+                TotalNorm = other.TotalNorm
+                NormCalculator = other.NormCalculator
             End If
         End Sub
 
@@ -337,37 +337,37 @@ Partial Public Class OfferteView
         Public MeetstaatRecognizer As MeetstaatHerkenning
         Public Grid As DataGrid
         Public StatusText As TextBlock
-        Public FirstCheck As CheckBox
+        Public NummerVink As CheckBox
         Public OpmerkingColumnBox As CheckBox
-        Public ButtonPanel As WrapPanel
+        Public KolomPaneel As WrapPanel
         Public ColumnPickers As List(Of ComboBox)
         Public RefreshAction As NoArgAction
         Public HeaderText As TextBlock
-        Public PriceLevelBox As ComboBox
-        Public ValueHolderTwo As NoArgAction
+        Public WerkbladKeuze As ComboBox
+        Public NaWerkbladKeuze As NoArgAction
         Public PickerChanged As NoArgAction
         Public CachedKindCounter As StringMapper(Of String, Integer)
 
         ''' <summary>
         ''' CachedKindCounter is not copied, so the copy starts without it.
         ''' </summary>
-        Public Sub New(arg0 As ImportPanel)
-            If arg0 IsNot Nothing Then
-                TablePath = arg0.TablePath
-                Werkbladen = arg0.Werkbladen
-                Sheet = arg0.Sheet
-                MeetstaatRecognizer = arg0.MeetstaatRecognizer
-                Grid = arg0.Grid
-                StatusText = arg0.StatusText
-                FirstCheck = arg0.FirstCheck
-                OpmerkingColumnBox = arg0.OpmerkingColumnBox
-                ButtonPanel = arg0.ButtonPanel
-                ColumnPickers = arg0.ColumnPickers
-                RefreshAction = arg0.RefreshAction
-                HeaderText = arg0.HeaderText
-                PriceLevelBox = arg0.PriceLevelBox
-                ValueHolderTwo = arg0.ValueHolderTwo
-                PickerChanged = arg0.PickerChanged
+        Public Sub New(other As ImportPanel)
+            If other IsNot Nothing Then
+                TablePath = other.TablePath
+                Werkbladen = other.Werkbladen
+                Sheet = other.Sheet
+                MeetstaatRecognizer = other.MeetstaatRecognizer
+                Grid = other.Grid
+                StatusText = other.StatusText
+                NummerVink = other.NummerVink
+                OpmerkingColumnBox = other.OpmerkingColumnBox
+                KolomPaneel = other.KolomPaneel
+                ColumnPickers = other.ColumnPickers
+                RefreshAction = other.RefreshAction
+                HeaderText = other.HeaderText
+                WerkbladKeuze = other.WerkbladKeuze
+                NaWerkbladKeuze = other.NaWerkbladKeuze
+                PickerChanged = other.PickerChanged
             End If
         End Sub
 

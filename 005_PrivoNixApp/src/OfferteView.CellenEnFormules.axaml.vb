@@ -102,7 +102,7 @@ Partial Public Class OfferteView
                 ' no formula was typed. A formula always triggers an update, so it is recorded
                 ' even when it gives the same value.
                 If Math.Abs(update.NewValue - Value) > 0.0000001 OrElse update.Formula <> "" Then
-                    Parent.Rij9.ZetComponent(AddressOf update.ApplyUpdate)
+                    Parent.Rij.ZetComponent(AddressOf update.ApplyUpdate)
                 End If
             End If
         End Sub
@@ -291,12 +291,12 @@ Partial Public Class OfferteView
         End Function
     End Class
 
-    Friend NotInheritable Class CompositionFilter2
+    Friend NotInheritable Class CompositionFilter
         Public SelectedElements As HashSet(Of ElementMiddel)
         Public CompositionIds As HashSet(Of Integer)
         Public Predicate As Func(Of OfferteRij, Boolean)
 
-        Public Sub New(other As CompositionFilter2)
+        Public Sub New(other As CompositionFilter)
             If other IsNot Nothing Then
                 SelectedElements = other.SelectedElements
                 CompositionIds = other.CompositionIds
@@ -335,7 +335,7 @@ Partial Public Class OfferteView
         Public ResultText As TextBlock
         Public MessageText As TextBlock
         Public Lines As List(Of OfferteLijn)
-        Public UseSelectionRadio As RadioButton
+        Public MateriaallijstRadio As RadioButton
         Public FormulaList As ListBox
         Public SelectedFormulaId As Integer
         Public ErrorText As TextBlock
@@ -355,7 +355,7 @@ Partial Public Class OfferteView
             End If
             ' Quantities come either from the selected lines only or from all lines, depending on
             ' the radio button.
-            Dim hoeveelheden As Dictionary(Of String, Double) = Offerteformules.Hoeveelheden(Lines, View._offerte.Middelen, UseSelectionRadio.IsChecked.GetValueOrDefault)
+            Dim hoeveelheden As Dictionary(Of String, Double) = Offerteformules.Hoeveelheden(Lines, View._offerte.Middelen, MateriaallijstRadio.IsChecked.GetValueOrDefault)
             Dim uitkomst As Double
             Dim melding As String = ""
             If Offerteformules.Reken(FormulaBox.Text, hoeveelheden, uitkomst, melding) Then

@@ -37,7 +37,7 @@ Partial Public Class OfferteView
         ' A MaxLength of 0 means no limit on the Avalonia TextBox. The option caps the description
         ' at 255 characters.
         _omsVak.MaxLength = If(OfferteOpties.Lees("DescrMax255"), 255, 0)
-        Dim detail As New DetailContext With {.Omschrijving2 = _omsVak, .Lijn6 = lijn, .Rij7 = rij, .Owner = Me}
+        Dim detail As New DetailContext With {.OmschrijvingVak = _omsVak, .Lijn = lijn, .Rij = rij, .Owner = Me}
         AddHandler _omsVak.LostFocus, AddressOf detail.OnOmschrijvingChanged
         stapel.Children.Add(_omsVak)
         If rij.MagBewerken Then
@@ -112,7 +112,7 @@ Partial Public Class OfferteView
             rijN.Children.Add(nLabel)
             Dim normVak = New TextBox With {.Text = l.Norm.ToString("0.####"), .TextAlignment = TextAlignment.Right,
                 .Padding = New Thickness(4, 2)}
-            Dim norm As New NormContext With {.Invoer = normVak, .Context = New CostContext With {.Lijn7 = l, .Rij8 = rij}}
+            Dim norm As New NormContext With {.Invoer = normVak, .Context = New CostContext With {.Lijn = l, .Rij = rij}}
             AddHandler normVak.LostFocus, AddressOf norm.OnNormInput
             AddHandler normVak.KeyDown, Sub(o, e)
                 ' Enter moves focus to the grid, which fires LostFocus on the box and so saves the
@@ -162,7 +162,7 @@ Partial Public Class OfferteView
 
         ' Builds one cell from a value, a number format, a setter on the line and a grid column.
         ' It is an editable box only when the line is adjustable, otherwise plain text.
-        Dim celt As Func(Of Double, String, Action(Of OfferteLijn, Double), Integer, Control) =
+        Dim maakCel As Func(Of Double, String, Action(Of OfferteLijn, Double), Integer, Control) =
             Function(x, f, s, c) As Control
                 Dim v As Control
                 If aanpasbaar Then
@@ -182,14 +182,14 @@ Partial Public Class OfferteView
                 End If
                 Grid.SetColumn(v, c) : Return v
             End Function
-        Dim kk = Sub(t As String, k As Double, f As Double, zk As Action(Of OfferteLijn, Double), zf As Action(Of OfferteLijn, Double))
+        Dim kostRegel = Sub(t As String, k As Double, f As Double, zk As Action(Of OfferteLijn, Double), zf As Action(Of OfferteLijn, Double))
                      i += 1
                      tabel.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
                      Dim naam = Kaart.CreateTextBlock(t)
                      Grid.SetRow(naam, i) : tabel.Children.Add(naam)
-                     Dim kostCel = celt(k, "0.00##", zk, 1)
+                     Dim kostCel = maakCel(k, "0.00##", zk, 1)
                      Grid.SetRow(kostCel, i) : tabel.Children.Add(kostCel)
-                     Dim factorCel = celt(f, "0.##", zf, 2)
+                     Dim factorCel = maakCel(f, "0.##", zf, 2)
                      Grid.SetRow(factorCel, i) : tabel.Children.Add(factorCel)
                      ' Sale per unit is the cost raised by the factor percentage. For example, a
                      ' cost of 10 with a factor of 25 gives 12.50. It is recalculated only when
@@ -197,41 +197,41 @@ Partial Public Class OfferteView
                      Dim verkoop = Kaart.CreateTextBlock((k * (1 + f / 100)).ToString("0.00"))
                      Grid.SetColumn(verkoop, 3) : Grid.SetRow(verkoop, i) : tabel.Children.Add(verkoop)
                  End Sub
-        kk("Materiaal", r.KostMateriaal, r.FactorMateriaal, Sub(x, d) x.KostMateriaal = d, Sub(x, d) x.FactorMateriaal = d)
+        kostRegel("Materiaal", r.KostMateriaal, r.FactorMateriaal, Sub(x, d) x.KostMateriaal = d, Sub(x, d) x.FactorMateriaal = d)
         ' Editing the labour cost does not store it directly: it sets the hourly cost to the cost
         ' divided by the norm. For example, 45 with a norm of 1.5 gives an hourly cost of 30. With
         ' a norm of 0 the edit is dropped.
-        kk("Arbeid", r.KostArbeid, r.FactorArbeid,
+        kostRegel("Arbeid", r.KostArbeid, r.FactorArbeid,
             Sub(x, d)
                 If x.Norm <> 0 Then
                     x.Uurkost = d / x.Norm
                 End If
             End Sub,
             Sub(x, d) x.FactorArbeid = d)
-        kk("Materieel", r.KostMaterieel, r.FactorMaterieel, Sub(x, d) x.KostMaterieel = d, Sub(x, d) x.FactorMaterieel = d)
-        kk("Onderaann.", r.KostOnderaanneming, r.FactorOnderaanneming, Sub(x, d) x.KostOnderaanneming = d, Sub(x, d) x.FactorOnderaanneming = d)
+        kostRegel("Materieel", r.KostMaterieel, r.FactorMaterieel, Sub(x, d) x.KostMaterieel = d, Sub(x, d) x.FactorMaterieel = d)
+        kostRegel("Onderaann.", r.KostOnderaanneming, r.FactorOnderaanneming, Sub(x, d) x.KostOnderaanneming = d, Sub(x, d) x.FactorOnderaanneming = d)
 
         stapel.Children.Add(tabel)
 
         ' Norm, uurkost en extra kost
-        Dim rij2 As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,72,*,68")}
+        Dim normRij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,72,*,68")}
         Dim lNorm = Kaart.CreateTextBlock("Norm (u)") : lNorm.VerticalAlignment = VerticalAlignment.Center
-        rij2.Children.Add(lNorm)
-        Dim norm As Control = celt(r.Norm, "0.####", Sub(x, d) x.Norm = d, 1)
-        Grid.SetColumn(norm, 1) : rij2.Children.Add(norm)
+        normRij.Children.Add(lNorm)
+        Dim norm As Control = maakCel(r.Norm, "0.####", Sub(x, d) x.Norm = d, 1)
+        Grid.SetColumn(norm, 1) : normRij.Children.Add(norm)
         Dim lUurkost = Kaart.CreateTextBlock("  Uurkost") : lUurkost.VerticalAlignment = VerticalAlignment.Center
-        Grid.SetColumn(lUurkost, 2) : rij2.Children.Add(lUurkost)
-        Dim uurkost As Control = celt(r.Uurkost, "0.00##", Sub(x, d) x.Uurkost = d, 3)
-        Grid.SetColumn(uurkost, 3) : rij2.Children.Add(uurkost)
-        stapel.Children.Add(rij2)
+        Grid.SetColumn(lUurkost, 2) : normRij.Children.Add(lUurkost)
+        Dim uurkost As Control = maakCel(r.Uurkost, "0.00##", Sub(x, d) x.Uurkost = d, 3)
+        Grid.SetColumn(uurkost, 3) : normRij.Children.Add(uurkost)
+        stapel.Children.Add(normRij)
 
-        Dim rij3 As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,68")}
-        Dim l3 = Kaart.CreateTextBlock("Extra kost (diversen)") : l3.VerticalAlignment = VerticalAlignment.Center
-        rij3.Children.Add(l3)
-        Dim extraKost As Control = celt(r.ExtraKost, "0.00##", Sub(x, d) x.ExtraKost = d, 1)
-        Grid.SetColumn(extraKost, 1) : rij3.Children.Add(extraKost)
-        ToolTip.SetTip(l3, "Wijzig je de eenheidsprijs met de hand, dan komt het verschil hier (zoals in TALTENIX).")
-        stapel.Children.Add(rij3)
+        Dim extraRij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,68")}
+        Dim lExtra = Kaart.CreateTextBlock("Extra kost (diversen)") : lExtra.VerticalAlignment = VerticalAlignment.Center
+        extraRij.Children.Add(lExtra)
+        Dim extraKost As Control = maakCel(r.ExtraKost, "0.00##", Sub(x, d) x.ExtraKost = d, 1)
+        Grid.SetColumn(extraKost, 1) : extraRij.Children.Add(extraKost)
+        ToolTip.SetTip(lExtra, "Wijzig je de eenheidsprijs met de hand, dan komt het verschil hier (zoals in TALTENIX).")
+        stapel.Children.Add(extraRij)
 
         stapel.Children.Add(New Border With {.Height = 1, .Background = Thema.Borstel("#E3E7EB")})
         stapel.Children.Add(Kaart.Regel("Eenheidsprijs", Fmt.Prijs(r.Eenheidsprijs), Nothing))

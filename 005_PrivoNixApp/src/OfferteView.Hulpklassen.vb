@@ -11,14 +11,14 @@ Partial Public Class OfferteView
     ''' <summary>Vergelijkt omzettingsparen met een te vervangen artikel</summary>
     Partial Friend NotInheritable Class ItemCapture
 
-        Public Artikel2 As VervangArtikel
+        Public Artikel As VervangArtikel
 
         Friend Function Matches(p As OmzettingPaar) As Boolean
             ' An id match needs a positive id and the same type. Otherwise the match falls
             ' back to the code, trimmed on both sides and compared without case. A blank
             ' VanCode never matches by code.
-            Return (Artikel2.Id > 0 AndAlso p.VanType = Artikel2.Type AndAlso p.VanId = Artikel2.Id) _
-                OrElse (p.VanCode.Trim() <> "" AndAlso p.VanCode.Trim().Equals(Artikel2.Code.Trim(), StringComparison.OrdinalIgnoreCase))
+            Return (Artikel.Id > 0 AndAlso p.VanType = Artikel.Type AndAlso p.VanId = Artikel.Id) _
+                OrElse (p.VanCode.Trim() <> "" AndAlso p.VanCode.Trim().Equals(Artikel.Code.Trim(), StringComparison.OrdinalIgnoreCase))
         End Function
 
     End Class
@@ -74,17 +74,17 @@ Partial Public Class OfferteView
     ''' <summary>Opslagpunten per soort</summary>
     Friend NotInheritable Class OpslagState
 
-        Public Punten2 As Double()
+        Public Verschuivingen As Double()
 
         Friend Function HasPunten(i As Integer) As Boolean
             ' The check is for exact zero only; tiny non-zero values still count as points.
-            Return Punten2(i) <> 0
+            Return Verschuivingen(i) <> 0
         End Function
 
         Friend Function FormatPunten(i As Integer) As String
             ' The translated kind name is lowercased and put before the formatted points,
             ' separated by one space.
-            Return String.Format("{0} {1}", VertaalFuncties.Vt(OpslagSoorten(i)).ToLowerInvariant(), Punten(Punten2(i)))
+            Return String.Format("{0} {1}", VertaalFuncties.Vt(OpslagSoorten(i)).ToLowerInvariant(), Punten(Verschuivingen(i)))
         End Function
 
     End Class
@@ -93,11 +93,11 @@ Partial Public Class OfferteView
     Friend NotInheritable Class BibliotheekRemover
 
         Public Kandidaat As ElementKandidaat
-        Public Hoeveelheid2 As Double
+        Public Hoeveelheid As Double
         Public View As OfferteView
 
         Friend Async Sub RemoveFromBibliotheek()
-            Await View.VoegUitBibliotheekToeAsync(Kandidaat, Hoeveelheid2)
+            Await View.VoegUitBibliotheekToeAsync(Kandidaat, Hoeveelheid)
         End Sub
 
     End Class
@@ -165,11 +165,11 @@ Partial Public Class OfferteView
     ''' <summary>Voegt een tekst toe</summary>
     Friend NotInheritable Class AddItemHandler
 
-        Public Tekst2 As String
+        Public Soort As String
         Public Parent As BouwScope
 
         Friend Sub InsertText(s As Object, e As RoutedEventArgs)
-            Parent.Owner.VoegToe(Tekst2)
+            Parent.Owner.VoegToe(Soort)
         End Sub
 
     End Class
@@ -205,7 +205,7 @@ Partial Public Class OfferteView
     Friend NotInheritable Class FormFieldBinder
 
         Public Offerte As Offerte
-        Public IsDirty As Boolean
+        Public Actief As Boolean
         Public Grid As Grid
         Public Owner As OfferteView
         Public PropertyChangedHandler As EventHandler(Of AvaloniaPropertyChangedEventArgs)
@@ -214,10 +214,10 @@ Partial Public Class OfferteView
             Return x.Item1 = Offerte.StatusCode
         End Function
 
-        Friend Sub OnPropertyChanged(o2 As Object, e As AvaloniaPropertyChangedEventArgs)
-            ' Changes are ignored until MarkDirty has been called. Filling the fields before
+        Friend Sub OnPropertyChanged(afzender As Object, e As AvaloniaPropertyChangedEventArgs)
+            ' Changes are ignored until Activeer has been called. Filling the fields before
             ' that does not set _gewijzigd.
-            If IsDirty Then
+            If Actief Then
                 ' Only these four property names count as user edits. Other property changes
                 ' on the same controls, such as layout or focus, do not.
                 If e.Property.Name = "Text" OrElse e.Property.Name = "SelectedIndex" OrElse e.Property.Name = "SelectedDate" OrElse e.Property.Name = "IsChecked" Then
@@ -226,8 +226,8 @@ Partial Public Class OfferteView
             End If
         End Sub
 
-        Friend Sub MarkDirty()
-            IsDirty = True
+        Friend Sub Activeer()
+            Actief = True
         End Sub
 
         Friend Sub AddField(label As String, c As Control, kol As Integer)
@@ -242,7 +242,7 @@ Partial Public Class OfferteView
         End Sub
 
         Friend Async Sub OnSelectionChangedAsync(afz As Object, args As SelectionChangedEventArgs)
-            If IsDirty Then
+            If Actief Then
                 Await Owner.KopTaalGewijzigdAsync()
             End If
         End Sub
@@ -252,11 +252,11 @@ Partial Public Class OfferteView
     ''' <summary>Kopieert de gegevens van een lijn</summary>
     Friend NotInheritable Class LijnCopier
 
-        Public Lijn5 As OfferteLijn
+        Public Lijn As OfferteLijn
         Public Bron As OfferteLijn
 
         Friend Function MatchesComposition(m As ElementMiddel) As Boolean
-            Return m.CompositionId = Lijn5.CompositionId
+            Return m.CompositionId = Lijn.CompositionId
         End Function
 
         Friend Sub CopyFrom(x As OfferteLijn)
@@ -284,21 +284,21 @@ Partial Public Class OfferteView
     ''' <summary>Detail van een lijn</summary>
     Friend NotInheritable Class DetailContext
 
-        Public Omschrijving2 As TextBox
-        Public Lijn6 As OfferteLijn
-        Public Rij7 As OfferteRij
+        Public OmschrijvingVak As TextBox
+        Public Lijn As OfferteLijn
+        Public Rij As OfferteRij
         Public Owner As OfferteView
 
         Friend Sub OnOmschrijvingChanged(o As Object, e As RoutedEventArgs)
             ' The edit is recorded only when the text differs from the stored description.
             ' Leaving the box unchanged does not mark the line as edited.
-            If Omschrijving2.Text <> Lijn6.Omschrijving Then
-                Rij7.OmschrijvingBewerk = Omschrijving2.Text
+            If OmschrijvingVak.Text <> Lijn.Omschrijving Then
+                Rij.OmschrijvingBewerk = OmschrijvingVak.Text
             End If
         End Sub
 
         Friend Async Sub OnOpenPost(o As Object, e As RoutedEventArgs)
-            Await Owner.OpenPostAsync(Rij7)
+            Await Owner.OpenPostAsync(Rij)
         End Sub
 
     End Class
@@ -311,8 +311,8 @@ Partial Public Class OfferteView
 
         Friend Sub OnVariantChanged(o As Object, e As RoutedEventArgs)
             ' An indeterminate (Nothing) check state is read as False.
-            If Checkbox.IsChecked.GetValueOrDefault() <> Parent.Lijn6.IsVariant Then
-                Parent.Rij7.IsVariant = Checkbox.IsChecked.GetValueOrDefault()
+            If Checkbox.IsChecked.GetValueOrDefault() <> Parent.Lijn.IsVariant Then
+                Parent.Rij.IsVariant = Checkbox.IsChecked.GetValueOrDefault()
             End If
         End Sub
 
@@ -333,10 +333,10 @@ Partial Public Class OfferteView
                 ' The tolerance of 1e-7 keeps rounding noise from counting as a new norm. A
                 ' non-empty formula is applied even when the value is unchanged, so that the
                 ' formula gets recorded.
-                If Math.Abs(ingave.Norm - Context.Lijn7.Norm) > 0.0000001 OrElse ingave.Formule <> "" Then
+                If Math.Abs(ingave.Norm - Context.Lijn.Norm) > 0.0000001 OrElse ingave.Formule <> "" Then
                     ' ApplyNorm uses the norm and formula from this ingave instance, so each
                     ' input applies its own values.
-                    Context.Rij8.ZetComponent(AddressOf ingave.ApplyNorm)
+                    Context.Rij.ZetComponent(AddressOf ingave.ApplyNorm)
                 End If
             End If
         End Sub
@@ -346,8 +346,8 @@ Partial Public Class OfferteView
     ''' <summary>Lijn en rij van een kostencomponent</summary>
     Friend NotInheritable Class CostContext
 
-        Public Lijn7 As OfferteLijn
-        Public Rij8 As OfferteRij
+        Public Lijn As OfferteLijn
+        Public Rij As OfferteRij
 
     End Class
 
@@ -370,7 +370,7 @@ Partial Public Class OfferteView
         Public GridRow As Integer
         Public Grid As Grid
         Public Enabled As Boolean
-        Public Rij9 As OfferteRij
+        Public Rij As OfferteRij
         Public CellFactory As ValueFormatFunc(Of Double, String, Action(Of OfferteLijn, Double), Integer, Control)
         Public Owner As OfferteView
 

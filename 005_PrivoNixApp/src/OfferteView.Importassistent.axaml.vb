@@ -36,7 +36,7 @@ Partial Public Class OfferteView
             StatusText.Text = tekst & opmerkingen
             ' The checkbox only makes sense when some column is mapped to Nummer; the same holds
             ' for Opmerking below.
-            FirstCheck.IsVisible = MeetstaatRecognizer.Kolommen.Contains(PrivoNix.Offertes.MeetstaatVeld.Nummer)
+            NummerVink.IsVisible = MeetstaatRecognizer.Kolommen.Contains(PrivoNix.Offertes.MeetstaatVeld.Nummer)
             OpmerkingColumnBox.IsVisible = MeetstaatRecognizer.Kolommen.Contains(PrivoNix.Offertes.MeetstaatVeld.Opmerking)
         End Sub
 
@@ -50,7 +50,7 @@ Partial Public Class OfferteView
         Friend Sub BuildColumnPickers()
             ' Both lists are cleared together so that ColumnPickers(c) stays the picker of column
             ' c; the selection handler depends on that alignment.
-            ButtonPanel.Children.Clear()
+            KolomPaneel.Children.Clear()
             ColumnPickers.Clear()
             ' KopRij is -1 when no header row was found; the column names then fall back to
             ' letters.
@@ -88,7 +88,7 @@ Partial Public Class OfferteView
                 AddHandler keuze.Picker.SelectionChanged, AddressOf keuze.OnFieldSelectionChanged
                 ColumnPickers.Add(keuze.Picker)
                 paneel.Children.Add(keuze.Picker)
-                ButtonPanel.Children.Add(paneel)
+                KolomPaneel.Children.Add(paneel)
                 kolom.Index += 1
             Loop
             ' KopRij is zero-based, so row 0 is shown as row 1.
@@ -100,11 +100,11 @@ Partial Public Class OfferteView
         End Sub
 
         Friend Sub SelectWorksheet()
-            Sheet = TryCast(PriceLevelBox.SelectedItem, Tabelbestand.Werkblad)
+            Sheet = TryCast(WerkbladKeuze.SelectedItem, Tabelbestand.Werkblad)
             ' Recognition reruns only when the selection really is a worksheet.
             If Sheet IsNot Nothing Then
                 MeetstaatRecognizer = PrivoNix.Offertes.Meetstaat.Herken(Sheet.Rijen)
-                ValueHolderTwo()
+                NaWerkbladKeuze()
             End If
         End Sub
 
@@ -198,7 +198,7 @@ Partial Public Class OfferteView
 
     Friend NotInheritable Class ArticleChoiceHandler
         Public SearchBox As ZoekVak
-        Public Offer As OfferteRij
+        Public Rij As OfferteRij
         Public View As OfferteView
 
         Friend Async Sub HandleArticleChosen(x As Object)
@@ -206,7 +206,7 @@ Partial Public Class OfferteView
             ' being built.
             SearchBox.Leeg()
             ' DirectCast throws when the chosen item is not an ElementKandidaat.
-            Await View.OnderbouwAsync(Offer, DirectCast(x, PrivoNix.Beheer.ElementKandidaat))
+            Await View.OnderbouwAsync(Rij, DirectCast(x, PrivoNix.Beheer.ElementKandidaat))
         End Sub
     End Class
 

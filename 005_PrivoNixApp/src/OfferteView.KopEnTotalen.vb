@@ -103,9 +103,9 @@ Partial Public Class OfferteView
         Dim talen As List(Of Keuze) = Documenttaal.Talen()
         _kopTaal = New ComboBox() With {.ItemsSource = talen.Select(Function(x) TaalKeuze(x.Tekst)).ToList(), .HorizontalAlignment = HorizontalAlignment.Stretch, .SelectedIndex = Documenttaal.OfNederlands(binder.Offerte.Taal) - 1, .IsEnabled = bewerk, .Tag = talen}
         ToolTip.SetTip(_kopTaal, "De taal van de offerte: nieuwe posten en middelen krijgen de omschrijving van hun artikel in deze taal, en de afdruk is in deze taal. Bij een andere taal kan je ook de bestaande omschrijvingen laten vertalen.")
-        ' The dirty flag is reset after the initial values are filled in and before any handler is
+        ' The Actief flag is reset after the initial values are filled in and before any handler is
         ' attached.
-        binder.IsDirty = False
+        binder.Actief = False
 
         Dim velden As Control() = {_omschrijving, _ref, _status, _geldig, _opvolgen, _goedgekeurd}
         For Each veld As Control In velden
@@ -115,7 +115,7 @@ Partial Public Class OfferteView
         ' PropertyChanged.
         AddHandler _kopTaal.SelectionChanged, AddressOf binder.OnSelectionChangedAsync
         ' At Background priority, this runs only after pending higher-priority dispatcher work.
-        Dispatcher.UIThread.Post(New Action(AddressOf binder.MarkDirty), DispatcherPriority.Background)
+        Dispatcher.UIThread.Post(New Action(AddressOf binder.Activeer), DispatcherPriority.Background)
 
         ' There are eleven columns: six fields at columns 0, 2, 4, 6, 8 and 10 with 12-pixel gaps,
         ' and the description is twice as wide.

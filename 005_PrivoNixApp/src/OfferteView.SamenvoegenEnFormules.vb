@@ -36,8 +36,8 @@ Partial Public Class OfferteView
         Dim prijsVoor = posten.Sum(Function(x) x.Lijn.Totaal)
 
         ' A MaxLength of 0 means no length limit on the description.
-        Dim vakBesch = New TextBox With {.Text = "Nieuwe post", .MaxLength = If(OfferteOpties.Lees("DescrMax255"), 255, 0)}
-        AddHandler vakBesch.AttachedToVisualTree, Sub(s, e) CType(s, TextBox).SelectAll()
+        Dim omschrijvingVak = New TextBox With {.Text = "Nieuwe post", .MaxLength = If(OfferteOpties.Lees("DescrMax255"), 255, 0)}
+        AddHandler omschrijvingVak.AttachedToVisualTree, Sub(s, e) CType(s, TextBox).SelectAll()
         ' Standaard blijft de prijs behouden; het verschil komt in de extra kost.
         Dim vinkBehoud = New CheckBox With {
             .Content = VtF($"Prijs behouden ({Fmt.Euro(prijsVoor)}): het verschil komt in de extra kost van het element"),
@@ -55,7 +55,7 @@ Partial Public Class OfferteView
             inhoud.Children.Add(Kaart.CreateTextBlock(VtF($"Opgelet: {nietMee} van deze posten {If(nietMee = 1, Vt("is", "ww"), Vt("zijn", "ww"))} variant of niet goedgekeurd. Als middel tellen ze wel mee."), "Muted"))
         End If
         inhoud.Children.Add(Kaart.CreateTextBlock("Omschrijving van het element", "FieldLabel"))
-        inhoud.Children.Add(vakBesch)
+        inhoud.Children.Add(omschrijvingVak)
         inhoud.Children.Add(vinkBehoud)
         inhoud.Children.Add(Kaart.CreateTextBlock("Ctrl+Z maakt het ongedaan; bewaard wordt pas als je bewaart.", "Muted"))
         For Each blok In inhoud.Children.OfType(Of TextBlock)()
@@ -69,14 +69,14 @@ Partial Public Class OfferteView
         If antw <> 1 OrElse Not _rijen.Contains(basis) Then Return
 
         ' Taken before any row or resource changes, and handed to NaWijziging afterwards.
-        Dim opDo = VolgtNummering()
+        Dim volgdeNummering = VolgtNummering()
         ' Negatieve voorlopige id: geen botsing met echte nummers in de DB.
         _voorlopig = Math.Min(_voorlopig, 0) - 1
         Dim nieuwId = _voorlopig
-        Dim beschr = If(vakBesch.Text, "").Trim
+        Dim omschrijving = If(omschrijvingVak.Text, "").Trim
         ' A blank description falls back to "Nieuwe post", so the element never gets an empty
         ' text.
-        Dim nieuweMiddelen = Offerteacties.SamenvoegenAlsMiddelen(basis.Lijn, posten.Select(Function(x) x.Lijn).ToList, nieuwId, If(beschr = "", "Nieuwe post", beschr), vinkBehoud.IsChecked.GetValueOrDefault)
+        Dim nieuweMiddelen = Offerteacties.SamenvoegenAlsMiddelen(basis.Lijn, posten.Select(Function(x) x.Lijn).ToList, nieuwId, If(omschrijving = "", "Nieuwe post", omschrijving), vinkBehoud.IsChecked.GetValueOrDefault)
         _offerte.Middelen.AddRange(nieuweMiddelen)
         _offerte.GewijzigdeElementen.Add(nieuwId)
         ' The lookup is rebuilt because the new resources were added to the list. A stale lookup
@@ -96,7 +96,7 @@ Partial Public Class OfferteView
         ' handler is removed so only the new row reports changes.
         _rijen(_rijen.IndexOf(basis)) = nieuw
         OnthoudStand()
-        NaWijziging(opDo)
+        NaWijziging(volgdeNummering)
         _grid.SelectedItems.Clear()
         _grid.SelectedItem = nieuw
         _grid.ScrollIntoView(nieuw, Nothing)
@@ -112,11 +112,11 @@ Partial Public Class OfferteView
     ''' voor alle offertes en wordt ook in TALTENIX bewaard.
     ''' </summary>
     Private Async Function FormulesVensterAsync() As Task
-        Dim st As New FormulaActions() With {.View = Me}
+        Dim venster As New FormulaActions() With {.View = Me}
         ' Without a quote there are no lines to resolve article codes against.
         If _offerte Is Nothing Then Return
         Try
-            st.Formulas = Await _diensten.Offertes.FormulesAsync()
+            venster.Formulas = Await _diensten.Offertes.FormulesAsync()
         Catch ex As Exception
             _melding.Text = Vt("Formules lezen lukte niet: ") & ex.Message
             Return
@@ -129,90 +129,90 @@ Partial Public Class OfferteView
             If Not gekozen.Lijn.IsPost OrElse Not gekozen.MagBewerken OrElse Not _magVerplaatsen Then gekozen = Nothing
         End If
 
-        st.Lines = _rijen.Select(Function(x) x.Lijn).ToList
-        st.FormulaList = New ListBox With {.Height = 150, .ItemsSource = st.Formulas}
-        st.FormulaBox = New TextBox With {.Watermark = "naam = ([CODE1] + [CODE2]) / 8 + [CODE3]"}
+        venster.Lines = _rijen.Select(Function(x) x.Lijn).ToList
+        venster.FormulaList = New ListBox With {.Height = 150, .ItemsSource = venster.Formulas}
+        venster.FormulaBox = New TextBox With {.Watermark = "naam = ([CODE1] + [CODE2]) / 8 + [CODE3]"}
         Dim perPost As New RadioButton With {
             .Content = "Posten met dat artikelnummer (""Element"" in TALTENIX)",
             .IsChecked = True,
             .GroupName = "formulesoort"}
-        st.UseSelectionRadio = New RadioButton With {
+        venster.MateriaallijstRadio = New RadioButton With {
             .Content = "Materiaallijst: ook het materiaal in de middelen van elementen (""Materiaal"" in TALTENIX)",
             .GroupName = "formulesoort"}
         ToolTip.SetTip(perPost, "De som van de hoeveelheden van de lijnen met dat artikelnummer (zonder titelhoeveelheid).")
-        ToolTip.SetTip(st.UseSelectionRadio, "Zoals de materiaallijst van de offerte: goedgekeurde posten zonder variant, en het materiaal in de middelen × de hoeveelheid van de post.")
-        st.ResultText = Kaart.CreateTextBlock("", "SectionTitle")
-        st.MessageText = Kaart.CreateTextBlock("", "Muted")
-        st.MessageText.TextWrapping = TextWrapping.Wrap
-        st.ErrorText = Kaart.CreateTextBlock("", "Muted")
-        st.ErrorText.TextWrapping = TextWrapping.Wrap
+        ToolTip.SetTip(venster.MateriaallijstRadio, "Zoals de materiaallijst van de offerte: goedgekeurde posten zonder variant, en het materiaal in de middelen × de hoeveelheid van de post.")
+        venster.ResultText = Kaart.CreateTextBlock("", "SectionTitle")
+        venster.MessageText = Kaart.CreateTextBlock("", "Muted")
+        venster.MessageText.TextWrapping = TextWrapping.Wrap
+        venster.ErrorText = Kaart.CreateTextBlock("", "Muted")
+        venster.ErrorText.TextWrapping = TextWrapping.Wrap
         ' No formula is selected and there is no result until the user calculates.
-        st.SelectedFormulaId = 0
-        st.Result = Nothing
-        st.Changed = New NoArgAction(AddressOf st.Recalculate)
+        venster.SelectedFormulaId = 0
+        venster.Result = Nothing
+        venster.Changed = New NoArgAction(AddressOf venster.Recalculate)
 
-        AddHandler st.FormulaList.SelectionChanged, AddressOf st.OnFormulaSelected
-        AddHandler st.FormulaBox.KeyDown, AddressOf st.OnKeyDown
-        AddHandler perPost.IsCheckedChanged, AddressOf st.OnRecalculateClick
+        AddHandler venster.FormulaList.SelectionChanged, AddressOf venster.OnFormulaSelected
+        AddHandler venster.FormulaBox.KeyDown, AddressOf venster.OnKeyDown
+        AddHandler perPost.IsCheckedChanged, AddressOf venster.OnRecalculateClick
 
         ' Bewaren en Verwijderen alleen met schrijfrecht (_mag).
-        st.ButtonPanel = New WrapPanel With {.ItemSpacing = 8, .LineSpacing = 6}
-        Dim knop As New TextTipToggleFunc(Of String, String, Boolean, Button)(AddressOf st.AddButton)
+        venster.ButtonPanel = New WrapPanel With {.ItemSpacing = 8, .LineSpacing = 6}
+        Dim knop As New TextTipToggleFunc(Of String, String, Boolean, Button)(AddressOf venster.AddButton)
         With knop.Invoke("Berekenen", "Het resultaat voor deze offerte (of Enter in het vak).", True)
-            AddHandler .Click, AddressOf st.OnRecalculateClick
+            AddHandler .Click, AddressOf venster.OnRecalculateClick
         End With
         With knop.Invoke("Nieuw", "Een nieuwe formule typen.", True)
-            AddHandler .Click, AddressOf st.OnClearClick
+            AddHandler .Click, AddressOf venster.OnClearClick
         End With
         Dim btnBewaar = knop.Invoke("Bewaren", "De formule bewaren in de lijst (voor alle offertes, ook in TALTENIX). Een gekozen formule wordt gewijzigd.", _mag)
-        AddHandler btnBewaar.Click, AddressOf st.OnSaveFormulaClicked
+        AddHandler btnBewaar.Click, AddressOf venster.OnSaveFormulaClicked
         With knop.Invoke("Verwijderen", "De gekozen formule uit de lijst halen (ook in TALTENIX).", _mag)
-            AddHandler .Click, AddressOf st.OnDeleteFormulaClicked
+            AddHandler .Click, AddressOf venster.OnDeleteFormulaClicked
         End With
 
-        st.ListHost = New StackPanel With {.Spacing = 8}
+        venster.ListHost = New StackPanel With {.Spacing = 8}
         Dim tip = Kaart.CreateTextBlock("Zet artikelnummers tussen vierkante haken; elk nummer wordt de hoeveelheid van dat artikel in deze offerte. Rekenen kan met + - * / ^ en haakjes. Het deel vóór het =-teken is de naam. De lijst geldt voor alle offertes, ook in TALTENIX.", "Muted")
         tip.TextWrapping = TextWrapping.Wrap
-        st.ListHost.Children.Add(tip)
-        st.ListHost.Children.Add(If(st.Formulas.Count = 0, CType(Kaart.CreateTextBlock("Nog geen formules bewaard.", "Muted"), Control), st.FormulaList))
-        st.ListHost.Children.Add(Kaart.CreateTextBlock("Formule", "FieldLabel"))
-        st.ListHost.Children.Add(st.FormulaBox)
-        st.ListHost.Children.Add(perPost)
-        st.ListHost.Children.Add(st.UseSelectionRadio)
-        st.ListHost.Children.Add(st.ButtonPanel)
-        st.ListHost.Children.Add(st.ResultText)
-        st.ListHost.Children.Add(st.MessageText)
-        st.ListHost.Children.Add(st.ErrorText)
-        If st.Formulas.Count = 0 Then AddHandler btnBewaar.Click, AddressOf st.OnListRestore
-        AddHandler st.FormulaBox.AttachedToVisualTree, AddressOf st.OnPanelAttached
+        venster.ListHost.Children.Add(tip)
+        venster.ListHost.Children.Add(If(venster.Formulas.Count = 0, CType(Kaart.CreateTextBlock("Nog geen formules bewaard.", "Muted"), Control), venster.FormulaList))
+        venster.ListHost.Children.Add(Kaart.CreateTextBlock("Formule", "FieldLabel"))
+        venster.ListHost.Children.Add(venster.FormulaBox)
+        venster.ListHost.Children.Add(perPost)
+        venster.ListHost.Children.Add(venster.MateriaallijstRadio)
+        venster.ListHost.Children.Add(venster.ButtonPanel)
+        venster.ListHost.Children.Add(venster.ResultText)
+        venster.ListHost.Children.Add(venster.MessageText)
+        venster.ListHost.Children.Add(venster.ErrorText)
+        If venster.Formulas.Count = 0 Then AddHandler btnBewaar.Click, AddressOf venster.OnListRestore
+        AddHandler venster.FormulaBox.AttachedToVisualTree, AddressOf venster.OnPanelAttached
 
         ' Bij een gekozen post kan het resultaat het aantal van die post worden.
         Dim antw As Integer
         Dim postOpPlaats = If(gekozen Is Nothing, "", VtF($"Als aantal van post {If(gekozen.Positie <> "", gekozen.Positie, gekozen.Lijn.Omschrijving)}"))
         If gekozen Is Nothing Then
-            antw = Await Dialoog.ToonAsync(Vanaf, "Formules", st.ListHost, 680, "Sluiten")
+            antw = Await Dialoog.ToonAsync(Vanaf, "Formules", venster.ListHost, 680, "Sluiten")
         Else
-            antw = Await Dialoog.ToonAsync(Vanaf, "Formules", st.ListHost, 680, "Sluiten", postOpPlaats)
+            antw = Await Dialoog.ToonAsync(Vanaf, "Formules", venster.ListHost, 680, "Sluiten", postOpPlaats)
         End If
         ' Answer 1 can only come from the "Als aantal" button, which exists only when a post was
         ' chosen.
         If antw = 1 AndAlso Not gekozen Is Nothing Then
             ' Recalculated here so the result matches the current text even if Berekenen was never
             ' pressed.
-            st.Changed.Invoke()   ' alsnog berekenen
-            If Not st.Result.HasValue Then
+            venster.Changed.Invoke()   ' alsnog berekenen
+            If Not venster.Result.HasValue Then
                 _melding.Text = "Geen resultaat om als aantal te zetten."
             Else
                 ' The row may have been removed while the dialog was open.
                 If _rijen.Contains(gekozen) Then
-                    gekozen.Lijn.Aantal = st.Result.Value
-                    Dim formuleTekst = If(st.FormulaBox.Text, "").Trim
+                    gekozen.Lijn.Aantal = venster.Result.Value
+                    Dim formuleTekst = If(venster.FormulaBox.Text, "").Trim
                     ' The formula text is appended in brackets on a new line, keeping any existing
                     ' remark.
                     gekozen.Lijn.Opmerking = If(gekozen.Lijn.Opmerking = "", "", gekozen.Lijn.Opmerking & vbCrLf) & "[" & formuleTekst & "]"
                     Reken(gekozen.Lijn)
                     NaActie()
-                    _melding.Text = VtF($"Aantal van post {gekozen.Positie} = {st.Result.Value:#,##0.####} (formule, ook in de opmerking). Ctrl+Z maakt het ongedaan. Niet bewaard.")
+                    _melding.Text = VtF($"Aantal van post {gekozen.Positie} = {venster.Result.Value:#,##0.####} (formule, ook in de opmerking). Ctrl+Z maakt het ongedaan. Niet bewaard.")
                 End If
             End If
         End If

@@ -51,26 +51,26 @@ Partial Public Class OfferteView
     End Class
 
     Friend NotInheritable Class LijnCompositionMatcher
-        Public Lijn3 As OfferteLijn
+        Public Lijn As OfferteLijn
 
         Public Sub New(other As LijnCompositionMatcher)
             If other IsNot Nothing Then
-                Lijn3 = other.Lijn3
+                Lijn = other.Lijn
             End If
         End Sub
 
         Friend Function MatchesComposition(m As ElementMiddel) As Boolean
-            ' Lijn3 must be set before this is called.
-            Return m.CompositionId = Lijn3.CompositionId
+            ' Lijn must be set before this is called.
+            Return m.CompositionId = Lijn.CompositionId
         End Function
     End Class
 
     Friend NotInheritable Class KoppelContext
-        Public Lijn4 As OfferteLijn
+        Public Lijn As OfferteLijn
 
         Friend Function MatchesComposition(m As ElementMiddel) As Boolean
-            ' Lijn4 must be set before this is called.
-            Return m.CompositionId = Lijn4.CompositionId
+            ' Lijn must be set before this is called.
+            Return m.CompositionId = Lijn.CompositionId
         End Function
     End Class
 
@@ -93,15 +93,15 @@ Partial Public Class OfferteView
     End Class
 
     Friend NotInheritable Class StandaardtekstLoader
-        Public IsFiltered As Boolean
-        Public SearchBox As TextBox
+        Public Eind As Boolean
+        Public TekstVak As TextBox
         Public Owner As OfferteView
 
         Friend Async Sub OnLoadStandaardtekstClicked(afzender As Object, e As RoutedEventArgs)
-            Dim tekst As String = Await Owner.StandaardtekstenAsync(IsFiltered, SearchBox.Text)
+            Dim tekst As String = Await Owner.StandaardtekstenAsync(Eind, TekstVak.Text)
             ' Nothing leaves the search box text unchanged.
             If tekst IsNot Nothing Then
-                SearchBox.Text = tekst
+                TekstVak.Text = tekst
             End If
         End Sub
     End Class
@@ -151,7 +151,7 @@ Partial Public Class OfferteView
         Public OmschrijvingBox As TextBox
         Public TekstBox As TextBox
         Public Standaardteksten As List(Of Standaardtekst)
-        Public IsFiltered As Boolean
+        Public Eind As Boolean
         Public DefaultTekst As String
         Public SavedCallback As Func(Of Integer, Task)
         Public StatusText As TextBlock
@@ -167,7 +167,7 @@ Partial Public Class OfferteView
                 OmschrijvingBox = other.OmschrijvingBox
                 TekstBox = other.TekstBox
                 Standaardteksten = other.Standaardteksten
-                IsFiltered = other.IsFiltered
+                Eind = other.Eind
                 DefaultTekst = other.DefaultTekst
                 SavedCallback = other.SavedCallback
                 StatusText = other.StatusText
@@ -202,7 +202,7 @@ Partial Public Class OfferteView
         End Sub
 
         Friend Async Function LoadStandaardtekstenAsync(id As Integer) As Task
-            Standaardteksten = Await Owner._diensten.Offertes.StandaardtekstenAsync(IsFiltered)
+            Standaardteksten = Await Owner._diensten.Offertes.StandaardtekstenAsync(Eind)
             StandaardtekstList.ItemsSource = Standaardteksten
             ' If no text has this id, nothing is selected.
             StandaardtekstList.SelectedItem = Standaardteksten.FirstOrDefault(Function(st) st.Id = id)
@@ -210,7 +210,7 @@ Partial Public Class OfferteView
 
         Friend Async Sub OnSaveClicked(s As Object, e As RoutedEventArgs)
             Try
-                Dim tekstId = Await Owner._diensten.Offertes.BewaarStandaardtekstAsync(IsFiltered, New Standaardtekst With
+                Dim tekstId = Await Owner._diensten.Offertes.BewaarStandaardtekstAsync(Eind, New Standaardtekst With
                     {.Id = If(SelectedStandaardtekst?.Id, 0), .Omschrijving = OmschrijvingBox.Text, .Tekst = TekstBox.Text})
 
                 Await SavedCallback(tekstId)

@@ -36,8 +36,8 @@ Partial Public Class OfferteView
         ' The question is only asked when some line or resource has an article (ArtType 1 to 5
         ' and ArtId above 0) and _magVerplaatsen is set; otherwise descriptions stay as they
         ' are.
-        Dim checkboxValue = metArtikelen AndAlso _magVerplaatsen
-        Dim vertalen = checkboxValue AndAlso
+        Dim kanVertalen = metArtikelen AndAlso _magVerplaatsen
+        Dim vertalen = kanVertalen AndAlso
             Await Dialoog.VraagAsync(Vanaf, "Omschrijvingen vertalen?",
                 VtF($"De offerte staat nu in het {naamTaal}. Ook de omschrijving van de posten en middelen met een artikel in het {naamTaal} zetten ") _
                   & Vt("(zoals Acties › Taal van de omschrijvingen)? Posten zonder artikel, titels en tekst blijven."),
@@ -67,10 +67,9 @@ Partial Public Class OfferteView
             ' de opslag de nieuwe middelen kent
             _middelen = _offerte.Middelen.ToLookup(Function(m) m.CompositionId)
         End If
-        Dim lr = nieuw.Lijn
         ' The fields are copied into the existing row rather than swapping the row, so the row
         ' keeps its place and identity in the grid.
-        Dim kopie As New LijnCopier With {.Lijn5 = orig, .Bron = lr}
+        Dim kopie As New LijnCopier With {.Lijn = orig, .Bron = nieuw.Lijn}
         r.ZetComponent(AddressOf kopie.CopyFrom)
         _melding.Text = Vt("Post aangepast") & If(orig.IsElement, Vt(" (middelen enkel in deze offerte)"), "") & Vt(". Niet bewaard.")
     End Function
@@ -113,23 +112,23 @@ Partial Public Class OfferteView
     ''' bevestiging gevraagd, want hun middelen verdwijnen bij het bewaren.
     ''' </summary>
     Private Async Function VerwijderAsync() As Task
-        Dim markeer = _grid.SelectedItems.OfType(Of OfferteRij)().ToList()
-        If markeer.Count = 0 Then Return
+        Dim gekozen = _grid.SelectedItems.OfType(Of OfferteRij)().ToList()
+        If gekozen.Count = 0 Then Return
         ' Confirmation is asked only when the selection contains an element; any answer but
         ' Remove keeps every row.
-        If markeer.Any(Function(x) x.Lijn.IsElement) AndAlso Await Dialoog.VraagAsync(Vanaf, "Element verwijderen",
+        If gekozen.Any(Function(x) x.Lijn.IsElement) AndAlso Await Dialoog.VraagAsync(Vanaf, "Element verwijderen",
             "Ook de middelen van de elementen verdwijnen bij het bewaren. Doorgaan?", {"Annuleren", "Verwijderen"}) <> 1 Then Return
         ' The lowest index is taken before removal to reselect afterwards. For example, with 6
         ' rows, removing indexes 4 and 5 leaves 4 rows and selects index 3.
-        Dim oude = markeer.Select(Function(x) _rijen.IndexOf(x)).Min()
+        Dim eersteIndex = gekozen.Select(Function(x) _rijen.IndexOf(x)).Min()
         ' The numbering is captured before removal so that NaWijziging can apply it
         ' afterwards.
-        Dim lijst = VolgtNummering()
-        For Each r As OfferteRij In markeer
+        Dim volgdeNummering = VolgtNummering()
+        For Each r As OfferteRij In gekozen
             _rijen.Remove(r)
         Next
-        NaWijziging(lijst)
-        If _rijen.Count > 0 Then _grid.SelectedIndex = Math.Min(oude, _rijen.Count - 1)
+        NaWijziging(volgdeNummering)
+        If _rijen.Count > 0 Then _grid.SelectedIndex = Math.Min(eersteIndex, _rijen.Count - 1)
     End Function
 
     ''' <summary>

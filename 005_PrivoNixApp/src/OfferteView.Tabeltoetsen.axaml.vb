@@ -124,7 +124,7 @@ Partial Public Class OfferteView
                             Return regel
                         End Function
         ' The row is captured so the choice goes to the line this panel was built for.
-        Dim keuze As New ArticleChoiceHandler With {.SearchBox = zoek, .Offer = r, .View = Me}
+        Dim keuze As New ArticleChoiceHandler With {.SearchBox = zoek, .Rij = r, .View = Me}
         AddHandler zoek.Gekozen, AddressOf keuze.HandleArticleChosen
         vak.Children.Add(zoek)
         Dim uitleg As TextBlock = Kaart.CreateTextBlock("Kostprijzen, factoren en (bij een element) de middelen komen uit het artikel; omschrijving, hoeveelheid, eenheid, positie en meettype blijven.", New String() {"Muted"})

@@ -22,7 +22,7 @@ Partial Public Class OfferteView
                 ' Only result 1 deletes. Any other dialog result leaves the text untouched.
                 Case 1
                     Try
-                        Await Me.Owner._diensten.Offertes.VerwijderStandaardtekstAsync(Me.IsFiltered, Me.SelectedStandaardtekst.Id)
+                        Await Me.Owner._diensten.Offertes.VerwijderStandaardtekstAsync(Me.Eind, Me.SelectedStandaardtekst.Id)
                         ' The list is reloaded only after the delete succeeds. A failing delete
                         ' skips the reload and shows the exception message instead.
                         Await Me.SavedCallback(0)
@@ -73,7 +73,7 @@ Partial Public Class OfferteView
             _choice.Naar = New VervangVoorstel With {.Type = h.Type, .Id = h.Id, .Code = h.Code,
                                                      .Omschrijving = h.Omschrijving, .Eenheid = h.Eenheid,
                                                      .Kostprijs = h.Kostprijs, .Score = 0}
-            _parent._refreshChoice(_choice)
+            _parent._toonNaar(_choice)
             ' Ticked only after the new target is set and the row refreshed, so picking an
             ' alternative also marks the item for replacement.
             _choice.Vink.IsChecked = True
@@ -83,44 +83,44 @@ Partial Public Class OfferteView
     Partial Friend NotInheritable Class OfferteHandlers
         Public _searchInput As TextBox
         Public _summaryText As TextBlock
-        Public FirstCheckBox As CheckBox
-        Public SecondCheckBox As CheckBox
-        Public ThirdCheckBox As CheckBox
-        Public FourthCheckBox As CheckBox
+        Public _vinkArtikelnummer As CheckBox
+        Public _vinkOmschrijving As CheckBox
+        Public _vinkLeverancier As CheckBox
+        Public _vinkGroep As CheckBox
         Public _offerLines As List(Of OfferteLijn)
         Public _articleInfoByCode As Dictionary(Of String, ArtikelInfo)
-        Public _secondInput As TextBox
-        Public _actionButton As Button
+        Public _vervangtekst As TextBox
+        Public _zoekKnop As Button
         Public _detailPanel As StackPanel
         Public _conversion As Omzetting
-        Public _statusTextBox As TextBox
-        Public _callback As ResultFunc(Of Task)
+        Public _omzettingNaam As TextBox
+        Public _zoekActie As ResultFunc(Of Task)
         Public _conversionCombo As ComboBox
         Public _conversions As List(Of Omzetting)
         Public _owner As OfferteView
-        Public _refreshChoice As KeyAction(Of VervangKeuze)
-        Public _extraControl As List(Of VervangKeuze)
-        Public _extraValue As KeyMapper(Of VervangKeuze, Control)
+        Public _toonNaar As KeyAction(Of VervangKeuze)
+        Public _zoekKeuzes As List(Of VervangKeuze)
+        Public _bouwRij As KeyMapper(Of VervangKeuze, Control)
 
         Public Sub New(other As OfferteHandlers)
             If other IsNot Nothing Then
-                _refreshChoice = other._refreshChoice
+                _toonNaar = other._toonNaar
                 _searchInput = other._searchInput
                 _summaryText = other._summaryText
-                FirstCheckBox = other.FirstCheckBox
-                SecondCheckBox = other.SecondCheckBox
-                ThirdCheckBox = other.ThirdCheckBox
-                FourthCheckBox = other.FourthCheckBox
+                _vinkArtikelnummer = other._vinkArtikelnummer
+                _vinkOmschrijving = other._vinkOmschrijving
+                _vinkLeverancier = other._vinkLeverancier
+                _vinkGroep = other._vinkGroep
                 _offerLines = other._offerLines
                 _articleInfoByCode = other._articleInfoByCode
-                _secondInput = other._secondInput
-                _actionButton = other._actionButton
-                _extraControl = other._extraControl
+                _vervangtekst = other._vervangtekst
+                _zoekKnop = other._zoekKnop
+                _zoekKeuzes = other._zoekKeuzes
                 _detailPanel = other._detailPanel
                 _conversion = other._conversion
-                _extraValue = other._extraValue
-                _statusTextBox = other._statusTextBox
-                _callback = other._callback
+                _bouwRij = other._bouwRij
+                _omzettingNaam = other._omzettingNaam
+                _zoekActie = other._zoekActie
                 _conversionCombo = other._conversionCombo
                 _conversions = other._conversions
             End If
@@ -187,7 +187,7 @@ Partial Public Class OfferteView
             keuze.Children.Add(pick._searchBox) : Grid.SetColumn(keuze, 3) : g.Children.Add(keuze)
 
             ' Called last, once k.Vink and k.Tekst exist.
-            Me._refreshChoice(k)
+            Me._toonNaar(k)
             Return g
         End Function
 

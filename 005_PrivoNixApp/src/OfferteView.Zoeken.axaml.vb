@@ -23,19 +23,19 @@ Partial Public Class OfferteView
                 Return
             End If
             Dim velden As VervangVelden = CType(0, VervangVelden)
-            If FirstCheckBox.IsChecked Then velden = velden Or VervangVelden.Post
-            If SecondCheckBox.IsChecked Then velden = velden Or VervangVelden.Middel
-            If ThirdCheckBox.IsChecked Then velden = velden Or VervangVelden.Categorie
-            If FourthCheckBox.IsChecked Then velden = velden Or VervangVelden.Leverancier
+            If _vinkArtikelnummer.IsChecked Then velden = velden Or VervangVelden.Post
+            If _vinkOmschrijving.IsChecked Then velden = velden Or VervangVelden.Middel
+            If _vinkLeverancier.IsChecked Then velden = velden Or VervangVelden.Categorie
+            If _vinkGroep.IsChecked Then velden = velden Or VervangVelden.Leverancier
             ' When no box is ticked, all four fields are searched rather than none.
             If velden = 0 Then velden = VervangVelden.Post Or VervangVelden.Middel Or VervangVelden.Categorie Or VervangVelden.Leverancier
             Dim artikelen = Offertevervangen.Zoek(_offerLines, _owner._offerte.Middelen, _articleInfoByCode, zoek, velden)
-            Dim wisselingen = Offertevervangen.Wissels(zoek, _secondInput.Text)
+            Dim wisselingen = Offertevervangen.Wissels(zoek, _vervangtekst.Text)
             Dim voorstellen = New Dictionary(Of String, VervangVoorstel)()
             Dim fout As String = Nothing
             ' The button stays disabled while the lookup is awaited, so a second search can't
             ' start. Finally re-enables it even when the lookup throws.
-            _actionButton.IsEnabled = False
+            _zoekKnop.IsEnabled = False
             Try
                 ' Only articles with Id > 0 are sent to the library. The lookup is skipped
                 ' entirely when there is nothing to swap, so voorstellen stays empty.
@@ -47,20 +47,20 @@ Partial Public Class OfferteView
                 fout = VertaalFuncties.Vt("Voorstellen zoeken lukte niet: ") & x.Message
                 _summaryText.Text = fout
             Finally
-                _actionButton.IsEnabled = True
+                _zoekKnop.IsEnabled = True
             End Try
-            _extraControl.Clear()
+            _zoekKeuzes.Clear()
             _detailPanel.Children.Clear()
-            Dim vangst As ItemCapture = Nothing
+            Dim vergelijker As ItemCapture = Nothing
             For Each v In artikelen
                 ' Each article gets a fresh capture, so the Matches delegate is bound to this
                 ' article and not the previous one.
-                vangst = New ItemCapture(vangst)
+                vergelijker = New ItemCapture(vergelijker)
                 Dim keuze As New VervangKeuze With {.Artikel = v}
-                vangst.Artikel2 = v
+                vergelijker.Artikel = v
                 ' A saved conversion rule takes priority over the library proposal, but only
                 ' when it names a target with NaarId > 0. Its proposal gets Score 0.
-                Dim vasteOmzetting = _conversion?.Paren.FirstOrDefault(New Func(Of OmzettingPaar, Boolean)(AddressOf vangst.Matches))
+                Dim vasteOmzetting = _conversion?.Paren.FirstOrDefault(New Func(Of OmzettingPaar, Boolean)(AddressOf vergelijker.Matches))
                 If vasteOmzetting IsNot Nothing AndAlso vasteOmzetting.NaarId > 0 Then
                     keuze.Naar = New VervangVoorstel With {.Type = vasteOmzetting.NaarType, .Id = vasteOmzetting.NaarId, .Code = vasteOmzetting.NaarCode, .Omschrijving = vasteOmzetting.NaarOmschrijving, .Score = 0}
                 Else
@@ -69,40 +69,40 @@ Partial Public Class OfferteView
                     ' one, Naar stays Nothing.
                     If voorstellen.TryGetValue(v.Sleutel, aanbod) Then keuze.Naar = aanbod
                 End If
-                _extraControl.Add(keuze)
-                _detailPanel.Children.Add(_extraValue.Invoke(keuze))
+                _zoekKeuzes.Add(keuze)
+                _detailPanel.Children.Add(_bouwRij.Invoke(keuze))
             Next
             If artikelen.Count = 0 Then
                 _summaryText.Text = VertaalFuncties.VtF($"Niets gevonden met ""{zoek}"" in de posten en de middelen.")
             Else
                 ' This counts both rule-based and library proposals.
-                Dim vasteVoorstellen = _extraControl.Where(Function(k) k.Naar IsNot Nothing).Count()
+                Dim vasteVoorstellen = _zoekKeuzes.Where(Function(k) k.Naar IsNot Nothing).Count()
                 _summaryText.Text = VertaalFuncties.VtF($"{artikelen.Count} artikel{VerkoopTaal.PluralSuffix(artikelen.Count, "s")} gevonden, {vasteVoorstellen} met een vervanger. Kijk elk paar na: vink uit wat niet moet, of zoek een ander artikel.")
                 If fout IsNot Nothing Then _summaryText.Text &= " " & fout
             End If
             ' An existing name, typed or loaded from a rule, is never overwritten.
-            If If(_statusTextBox.Text, "").Trim() = "" Then
+            If If(_omzettingNaam.Text, "").Trim() = "" Then
                 ' Nog geen naam bedacht: val terug op zoek en vervang.
-                If If(_secondInput.Text, "").Trim() <> "" Then _statusTextBox.Text = $"{zoek} → {_secondInput.Text.Trim()}"
+                If If(_vervangtekst.Text, "").Trim() <> "" Then _omzettingNaam.Text = $"{zoek} → {_vervangtekst.Text.Trim()}"
             End If
         End Function
 
         Friend Async Sub OnButtonClick(s As Object, e As RoutedEventArgs)
-            Await _callback.Invoke()
+            Await _zoekActie.Invoke()
         End Sub
 
-        Friend Async Sub OnReturnKeyDown(s As Object, e As KeyEventArgs)
+        Friend Async Sub OnZoektekstKeyDown(s As Object, e As KeyEventArgs)
             If e.Key = Key.Enter Then
                 ' Mark Enter as handled so it goes no further than this handler.
                 e.Handled = True
-                Await _callback.Invoke()
+                Await _zoekActie.Invoke()
             End If
         End Sub
 
-        Friend Async Sub OnTunnelKeyDown(s As Object, e As KeyEventArgs)
+        Friend Async Sub OnVervangtekstKeyDown(s As Object, e As KeyEventArgs)
             If e.Key = Key.Enter Then
                 e.Handled = True
-                Await _callback.Invoke()
+                Await _zoekActie.Invoke()
             End If
         End Sub
 
@@ -112,9 +112,9 @@ Partial Public Class OfferteView
             ' Set the rule before rerunning the search, so that run applies its pairs.
             _conversion = gekozen
             _searchInput.Text = gekozen.Zoek
-            _secondInput.Text = gekozen.Vervang
-            _statusTextBox.Text = gekozen.Naam
-            Await _callback.Invoke()
+            _vervangtekst.Text = gekozen.Vervang
+            _omzettingNaam.Text = gekozen.Naam
+            Await _zoekActie.Invoke()
         End Sub
 
         Friend Async Sub OnDeleteClick(s As Object, e As RoutedEventArgs)
@@ -152,7 +152,7 @@ Partial Public Class OfferteView
         ''' </summary>
         Public Sub New(vorige As ItemCapture)
             If vorige IsNot Nothing Then
-                Artikel2 = vorige.Artikel2
+                Artikel = vorige.Artikel
             End If
         End Sub
     End Class
