@@ -15,9 +15,9 @@ Partial Public Class OfferteView
     ' Vergrendelde posten worden overgeslagen.
 
     Private Async Function AfrondenAsync() As Task
-        Dim actie = ActiePosten()
+        Dim gekozen = ActiePosten()
         ' Only editable, unlocked rows are rounded; the others keep their price.
-        Dim mogelijk = actie.Item1.Where(
+        Dim mogelijk = gekozen.Item1.Where(
             Function(rij) rij.MagBewerken AndAlso Not rij.Lijn.Vergrendeld).ToList()
         ' With nothing to round, no dialog is shown.
         If mogelijk.Count = 0 Then
@@ -30,7 +30,7 @@ Partial Public Class OfferteView
         decimalen.Width = 120
         decimalen.HorizontalAlignment = HorizontalAlignment.Left
 
-        Dim geenPijl As New RadioButton With {
+        Dim gewoonAfronden As New RadioButton With {
             .Content = "Gewoon afronden", .IsChecked = True, .GroupName = "afronden"}
         Dim omhoog As New RadioButton With {
             .Content = "Omhoog", .GroupName = "afronden"}
@@ -39,12 +39,12 @@ Partial Public Class OfferteView
 
         Dim inhoud As New StackPanel With {.Spacing = 6}
         inhoud.Children.Add(Kaart.CreateTextBlock(
-            If(actie.Item2,
+            If(gekozen.Item2,
                VertaalFuncties.VtF($"Geldt voor alle {mogelijk.Count} posten (kies eerst lijnen om er minder te doen)."),
                VertaalFuncties.VtF($"Geldt voor de {mogelijk.Count} gekozen posten.")), "Muted"))
         inhoud.Children.Add(Kaart.CreateTextBlock("Decimalen", "FieldLabel"))
         inhoud.Children.Add(decimalen)
-        inhoud.Children.Add(geenPijl)
+        inhoud.Children.Add(gewoonAfronden)
         inhoud.Children.Add(omhoog)
         inhoud.Children.Add(omlaag)
         Dim toelichting = Kaart.CreateTextBlock(
@@ -60,7 +60,7 @@ Partial Public Class OfferteView
         ' Value is nullable; an emptied field falls back to 2 decimals.
         Dim dec = CInt(If(decimalen.Value, 2))
         ' 0 rounds normally, 1 rounds up, 2 rounds down.
-        Dim pijl = If(omhoog.IsChecked, 1, If(omlaag.IsChecked, 2, 0))
+        Dim wijze = If(omhoog.IsChecked, 1, If(omlaag.IsChecked, 2, 0))
         ' Summed over the same rows as after the loop, so the message compares like with like.
         Dim totaalVoor As Double = mogelijk.Sum(Function(rij) rij.Lijn.Totaal)
         Dim aantal = 0
@@ -70,7 +70,7 @@ Partial Public Class OfferteView
         Try
             For Each rij In mogelijk
                 Dim oud As Double = rij.Lijn.Eenheidsprijs
-                Dim nieuw As Double = Afronden(oud, dec, pijl)
+                Dim nieuw As Double = Afronden(oud, dec, wijze)
                 ' Prices already at the chosen precision are skipped, so aantal counts only lines
                 ' that really changed.
                 If Math.Abs(nieuw - oud) < 0.0000001 Then Continue For
@@ -98,10 +98,10 @@ Partial Public Class OfferteView
 
     Private Async Function NaarDocumentAsync(doel As OfferteNaarDocument.Doel) As Task
         If _gewijzigd Then
-            Dim gevolg = Await Dialoog.VraagAsync(Vanaf, "Eerst bewaren",
+            Dim keuze = Await Dialoog.VraagAsync(Vanaf, "Eerst bewaren",
                 "De offerte heeft niet bewaarde wijzigingen. Eerst bewaren en dan doorboeken?",
                 "Annuleren", "Bewaren en doorboeken")
-            If gevolg <> 1 Then Return
+            If keuze <> 1 Then Return
             Await BewaarAsync()
             ' If the save did not clear _gewijzigd, it did not succeed, so stop rather than book
             ' through from stale stored data.
@@ -130,10 +130,10 @@ Partial Public Class OfferteView
 
     Private Async Function NaarOnderhoudAsync() As Task
         If _gewijzigd Then
-            Dim gevolg = Await Dialoog.VraagAsync(Vanaf, "Eerst bewaren",
+            Dim keuze = Await Dialoog.VraagAsync(Vanaf, "Eerst bewaren",
                 "De offerte heeft niet bewaarde wijzigingen. Eerst bewaren?",
                 "Annuleren", "Bewaren en verder")
-            If gevolg <> 1 Then Return
+            If keuze <> 1 Then Return
             Await BewaarAsync()
             ' Same rule: a failed save stops here.
             If _gewijzigd Then Return
@@ -158,10 +158,10 @@ Partial Public Class OfferteView
 
     Private Async Function GeschiedenisAsync() As Task
         If _gewijzigd Then
-            Dim gevolg = Await Dialoog.VraagAsync(Vanaf, "Eerst bewaren",
+            Dim keuze = Await Dialoog.VraagAsync(Vanaf, "Eerst bewaren",
                 "De offerte heeft niet bewaarde wijzigingen. Eerst bewaren?",
                 "Annuleren", "Bewaren en verder")
-            If gevolg <> 1 Then Return
+            If keuze <> 1 Then Return
             Await BewaarAsync()
             ' Same rule: a failed save stops here.
             If _gewijzigd Then Return

@@ -12,17 +12,17 @@ Partial Public Class OfferteView
     Inherits UserControl
 
     Private Function ArtikelZoeker(lijnToevoegen As Boolean) As ZoekVak
-        Dim szk = New ZoekVak With {
+        Dim zoeker = New ZoekVak With {
                 .Watermark = "Artikel of element invoegen: zoek materiaal, arbeid, materieel, onderaanneming of een element…",
                 .Margin = New Thickness(0, 0, 0, 6),
                 .IsVisible = lijnToevoegen
             }
-        ToolTip.SetTip(szk, "Materiaal, arbeid, materieel, onderaanneming of een element; een element komt met zijn samenstelling. De post komt onder de gekozen lijn.")
-        szk.Snel = Async Function(t, annuleer)
+        ToolTip.SetTip(zoeker, "Materiaal, arbeid, materieel, onderaanneming of een element; een element komt met zijn samenstelling. De post komt onder de gekozen lijn.")
+        zoeker.Snel = Async Function(t, annuleer)
                        Return Await _diensten.Beheer.ElementKandidatenAsync(t, annuleer)
                    End Function
 
-        szk.Weergave = Function(x)
+        zoeker.Weergave = Function(x)
                            ' This cast requires Snel to return only ElementKandidaat items. Any
                            ' other type throws here.
                            Dim kand = CType(x, ElementKandidaat)
@@ -40,7 +40,7 @@ Partial Public Class OfferteView
                            rij.Children.Add(prijs)
                            Return rij
                        End Function
-        AddHandler szk.Gekozen, Async Sub(k)
+        AddHandler zoeker.Gekozen, Async Sub(k)
                                     Dim kand = CType(k, ElementKandidaat)
 
                                     ' While _schort is set, a choice inserts nothing, but the box
@@ -59,9 +59,9 @@ Partial Public Class OfferteView
                                     End If
                                     ' The query is cleared after every choice, so the next search
                                     ' starts empty.
-                                    szk.Tekst = ""
+                                    zoeker.Tekst = ""
                                 End Sub
-        Return szk
+        Return zoeker
     End Function
 
     ''' <summary>

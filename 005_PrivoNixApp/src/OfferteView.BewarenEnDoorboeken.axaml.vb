@@ -89,20 +89,20 @@ Partial Public Class OfferteView
             Me._grid.CommitEdit()
 
             ' The status list sits in the 'Tag' of the ComboBox.
-            Dim datfilter = CType(CType(Me._status, Control).Tag, List(Of (Integer, String)))
+            Dim statussen = CType(Me._status.Tag, List(Of (Integer, String)))
 
             ' Koppel de wijzigingen aan de offerte.
             Me._offerte.Omschrijving = If(Me._omschrijving.Text, "")
             Me._offerte.ReferentieKlant = If(Me._ref.Text, "")
             ' If nothing is selected, SelectedIndex is -1. The first status in the list is
             ' used then.
-            Dim statusNaar = datfilter(Math.Max(0, Me._status.SelectedIndex)).Item1
+            Dim statusNaar = statussen(Math.Max(0, Me._status.SelectedIndex)).Item1
             ' Statuscode naar naam.
             Dim toonStatus = Function(status As Integer)
                                  ' An unknown code gives the default tuple, so its name shows
                                  ' as empty in the memo.
-                                 Return datfilter.FirstOrDefault(
-                                     Function(stts) stts.Item1 = status).Item2
+                                 Return statussen.FirstOrDefault(
+                                     Function(s) s.Item1 = status).Item2
                              End Function
             ' Alleen bij een gewijzigde status, naar het memo.
             Me._offerte.StatusMemo = If(Me._statusNaarMemo AndAlso statusNaar <> Me._offerte.StatusCode,

@@ -29,9 +29,9 @@ Partial Public Class OfferteView
         Dim lijnen = gekozen.Select(Function(r) r.Lijn).ToList
         ' The default name comes from the first title line, or a line whose Titel is "S".
         ' Without one, the box starts empty.
-        Dim pak = lijnen.FirstOrDefault(Function(l) l.IsTitel OrElse l.Titel = "S")
+        Dim eersteTitel = lijnen.FirstOrDefault(Function(l) l.IsTitel OrElse l.Titel = "S")
 
-        Dim naamInvoer As New TextBox With {.Text = If(pak?.Omschrijving, ""), .Watermark = "Naam van de bloklijst", .MaxLength = 100}
+        Dim naamInvoer As New TextBox With {.Text = If(eersteTitel?.Omschrijving, ""), .Watermark = "Naam van de bloklijst", .MaxLength = 100}
         Dim inhoud As New StackPanel With {.Spacing = 8}
         inhoud.Children.Add(Kaart.CreateTextBlock(VtF($"{lijnen.Count} lijnen, waarvan {lijnen.Where(Function(l) l.IsPost).Count()} posten. Bewaard met omschrijving, aantal, prijzen en (bij elementen) de middelen."), "Muted"))
         inhoud.Children.Add(naamInvoer)

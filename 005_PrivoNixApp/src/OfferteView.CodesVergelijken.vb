@@ -26,9 +26,9 @@ Partial Public Class OfferteView
         ' If the option lists fail to load, only the default catalogue choice is offered and the
         ' search still runs.
         Try
-            Dim vergelijk = Await _diensten.Bedrijfsinstellingen.KeuzelijstenAsync()
-            Dim lijn As List(Of Optiekeuze) = Nothing
-            If vergelijk.TryGetValue("Catalogus", lijn) Then catalogi.AddRange(lijn)
+            Dim keuzelijsten = Await _diensten.Bedrijfsinstellingen.KeuzelijstenAsync()
+            Dim catalogusLijst As List(Of Optiekeuze) = Nothing
+            If keuzelijsten.TryGetValue("Catalogus", catalogusLijst) Then catalogi.AddRange(catalogusLijst)
         Catch
         End Try
         Dim catalogusKeuze As New ComboBox With {.ItemsSource = catalogi, .SelectedIndex = 0, .MinWidth = 360}
@@ -47,14 +47,14 @@ Partial Public Class OfferteView
         Dim catalogusId As Integer = If(TryCast(catalogusKeuze.SelectedItem, Optiekeuze)?.Waarde, 0)
         _melding.Text = "Artikelnummers zoeken…"
         Dim gevonden As New List(Of (OfferteRij, Integer, Integer))
-        Dim niet As New List(Of String)
+        Dim nietGevonden As New List(Of String)
         ' One failing lookup stops the whole search; no line has been changed yet.
         Try
             For Each rij As OfferteRij In ingevuld
                 Dim resultaat = Await _diensten.Offertes.ArtikelOpCodeAsync(rij.Lijn.Code.Trim(),
                     If(catalogusId <> 0, catalogusId, rij.Lijn.CatalogusId))
                 If resultaat.Item1 = 0 Then            ' type 0 = geen
-                    niet.Add(rij.Lijn.Code.Trim())
+                    nietGevonden.Add(rij.Lijn.Code.Trim())
                 Else
                     gevonden.Add((rij, resultaat.Item1, resultaat.Item2))
                 End If
@@ -68,15 +68,15 @@ Partial Public Class OfferteView
         Dim uitkomstKaart As New StackPanel With {.Spacing = 8}
         ' Lines already linked to the same article count as found but not as new, and they are
         ' still relinked on apply.
-        Dim nieuw = gevonden.Where(Function(t) t.Item1.Lijn.ArtType <> t.Item2 OrElse t.Item1.Lijn.ArtId <> t.Item3).Count
-        uitkomstKaart.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"{gevonden.Count} gevonden in de bibliotheek, waarvan {nieuw} nog niet (of aan een ander artikel) gekoppeld. {niet.Count} niet gevonden."), "FieldLabel"))
+        Dim aantalNieuw = gevonden.Where(Function(t) t.Item1.Lijn.ArtType <> t.Item2 OrElse t.Item1.Lijn.ArtId <> t.Item3).Count
+        uitkomstKaart.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"{gevonden.Count} gevonden in de bibliotheek, waarvan {aantalNieuw} nog niet (of aan een ander artikel) gekoppeld. {nietGevonden.Count} niet gevonden."), "FieldLabel"))
         Dim effectLabel = Kaart.CreateTextBlock(VertaalFuncties.Vt("Toepassen koppelt de gevonden posten aan hun artikel en haalt de prijzen op zoals deze offerte ze vraagt; de hoeveelheid blijft.") &
             If(OfferteOpties.Lees("CopyDescriptions"), VertaalFuncties.Vt(" Omschrijving en eenheid worden die van de bibliotheek (optie Omschrijvingen bib overnemen)."), VertaalFuncties.Vt(" Omschrijving en eenheid blijven.")), "Muted")
         effectLabel.TextWrapping = TextWrapping.Wrap
         uitkomstKaart.Children.Add(effectLabel)
-        If niet.Count > 0 Then
-            ' At most MaxStappen distinct codes are listed.
-            Dim nietLabel = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Niet gevonden: {String.Join(", ", niet.Distinct().Take(MaxStappen))}{If(niet.Count > MaxStappen, "…", "")}"), "Muted")
+        If nietGevonden.Count > 0 Then
+            ' At most 40 distinct codes are listed.
+            Dim nietLabel = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Niet gevonden: {String.Join(", ", nietGevonden.Distinct().Take(40))}{If(nietGevonden.Count > 40, "…", "")}"), "Muted")
             nietLabel.TextWrapping = TextWrapping.Wrap
             uitkomstKaart.Children.Add(nietLabel)
         End If
@@ -116,7 +116,7 @@ Partial Public Class OfferteView
     Private Async Function KoppelAanArtikelAsync(l As OfferteLijn, type As Integer, id As Integer, omschrijvingOvernemen As Boolean) As Task(Of NieuwePost)
         Dim nieuwePost = Await _diensten.Offertes.NieuwePostAsync(_id, type, id, _offerte.Taal)
         If nieuwePost Is Nothing Then Return Nothing
-        Dim l1 = nieuwePost.Lijn
+        Dim bron = nieuwePost.Lijn
         If type = 5 Then
             ' An element line that already has a composition keeps it; any other line linked to
             ' type 5 gets a new temporary composition id.
@@ -138,26 +138,26 @@ Partial Public Class OfferteView
         l.ArtType = type
         l.ArtId = id
         l.ArtikelGewijzigd = True
-        l.Code = l1.Code
-        l.GroepId = l1.GroepId
-        l.CatalogusId = l1.CatalogusId
-        l.LeverancierId = l1.LeverancierId
-        l.Leverancier = l1.Leverancier
-        l.Merk = l1.Merk
-        l.Referentie = l1.Referentie
-        l.Url = l1.Url
-        l.Projectfase = l1.Projectfase
-        If OfferteOpties.Lees("CopyPics") Then l.AfbeeldingId = l1.AfbeeldingId
+        l.Code = bron.Code
+        l.GroepId = bron.GroepId
+        l.CatalogusId = bron.CatalogusId
+        l.LeverancierId = bron.LeverancierId
+        l.Leverancier = bron.Leverancier
+        l.Merk = bron.Merk
+        l.Referentie = bron.Referentie
+        l.Url = bron.Url
+        l.Projectfase = bron.Projectfase
+        If OfferteOpties.Lees("CopyPics") Then l.AfbeeldingId = bron.AfbeeldingId
         If omschrijvingOvernemen Then
-            l.Omschrijving = l1.Omschrijving
+            l.Omschrijving = bron.Omschrijving
             ' Only with the option DescrMax255 set is the library description cut to 255
             ' characters.
             If OfferteOpties.Lees("DescrMax255") AndAlso l.Omschrijving.Length > 255 Then
                 l.Omschrijving = l.Omschrijving.Substring(0, 255)
             End If
-            l.Eenheid = l1.Eenheid
+            l.Eenheid = bron.Eenheid
         ElseIf l.Eenheid = "" Then
-            l.Eenheid = l1.Eenheid
+            l.Eenheid = bron.Eenheid
         End If
         Return nieuwePost
     End Function

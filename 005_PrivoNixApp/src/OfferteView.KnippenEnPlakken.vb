@@ -24,7 +24,7 @@ Partial Public Class OfferteView
         'Verwijder geknipte lijnen
         Dim volgtNummering = Me.VolgtNummering()
         ' The index is taken before removal because removing rows shifts every later index.
-        Dim posINdex = _rijen.IndexOf(knip(0))
+        Dim eersteIndex = _rijen.IndexOf(knip(0))
         For Each lijn In knip
             _rijen.Remove(lijn)
         Next
@@ -32,7 +32,7 @@ Partial Public Class OfferteView
 
         ' This selects the row just above the cut block, clamped to the list. Cutting from
         ' index 0 selects row 0.
-        If _rijen.Count > 0 Then _grid.SelectedIndex = Math.Max(0, Math.Min(posINdex - 1, _rijen.Count - 1))
+        If _rijen.Count > 0 Then _grid.SelectedIndex = Math.Max(0, Math.Min(eersteIndex - 1, _rijen.Count - 1))
         _melding.Text = VertaalFuncties.VtF($"{knip.Count} lijn{VerkoopTaal.PluralSuffix(knip.Count, "en")} geknipt. Plak ze met Ctrl+V (hier of in een andere offerte). Niet bewaard.")
     End Function
 
@@ -76,12 +76,12 @@ Partial Public Class OfferteView
         Dim volgtNummering = Me.VolgtNummering()
 
         ' Item1 holds the lines to insert and Item2 their middelen.
-        Dim bronRaw = Offerteberekening.KopieerLijnen(bron, bronMiddelen, _voorlopig)
+        Dim kopie = Offerteberekening.KopieerLijnen(bron, bronMiddelen, _voorlopig)
 
         'Kopieer middelen toevoegen bij invoegen in de offerte, deze worden over lijnen heen gedeeld.
-        Dim nieuwenNr = bronRaw.Item1
-        _offerte.Middelen.AddRange(bronRaw.Item2)
-        For Each lijn In nieuwenNr.Where(Function(l) l.IsElement)
+        Dim nieuweLijnen = kopie.Item1
+        _offerte.Middelen.AddRange(kopie.Item2)
+        For Each lijn In nieuweLijnen.Where(Function(l) l.IsElement)
             _offerte.GewijzigdeElementen.Add(lijn.CompositionId)
         Next
         ' A lookup is a snapshot, so it is rebuilt after every change to _offerte.Middelen.
@@ -90,25 +90,25 @@ Partial Public Class OfferteView
 
         Dim prijsVerouderd = 0
         ' Prices are refreshed before Reken, so the totals use the current costs.
-        If actualiseren Then prijsVerouderd = Await ActualiseerAsync(nieuwenNr)
+        If actualiseren Then prijsVerouderd = Await ActualiseerAsync(nieuweLijnen)
 
-        For Each lijn In nieuwenNr
+        For Each lijn In nieuweLijnen
             Reken(lijn)
         Next
 
         'Voeg op de plaats van de geselecteerde rij in, dit voorkomt verwarring
-        Dim geselectieNR = (From r In _grid.SelectedItems.OfType(Of OfferteRij)() Select _rijen.IndexOf(r)).Where(Function(nr) nr >= 0).ToList()
+        Dim gekozenIndexen = (From r In _grid.SelectedItems.OfType(Of OfferteRij)() Select _rijen.IndexOf(r)).Where(Function(nr) nr >= 0).ToList()
         ' With no selection the lines are appended. Otherwise they go after the highest
         ' selected index: rows 3 and 7 selected gives position 8.
-        Dim insertPosNr = If(geselectieNR.Count = 0, _rijen.Count, geselectieNR.Max() + 1)
+        Dim invoegPositie = If(gekozenIndexen.Count = 0, _rijen.Count, gekozenIndexen.Max() + 1)
 
         'Voeg toe en selecteer de plaats
         Dim nieuweRijen As New List(Of OfferteRij)
-        For volgNr = 0 To nieuwenNr.Count - 1
-            Dim rij = New OfferteRij(nieuwenNr(volgNr)) With {.MagBewerken = True}
+        For volgNr = 0 To nieuweLijnen.Count - 1
+            Dim rij = New OfferteRij(nieuweLijnen(volgNr)) With {.MagBewerken = True}
             AddHandler rij.Gewijzigd, AddressOf RijGewijzigd
             ' Adding volgNr keeps the source order within the inserted block.
-            _rijen.Insert(insertPosNr + volgNr, rij)
+            _rijen.Insert(invoegPositie + volgNr, rij)
             nieuweRijen.Add(rij)
         Next
         ' Numbering is updated once after all inserts, using the state captured before them.
@@ -120,7 +120,7 @@ Partial Public Class OfferteView
         _grid.ScrollIntoView(nieuweRijen.Last, Nothing)
 
         If prijsVerouderd > 0 Then _melding.Text = VertaalFuncties.VtF($"{prijsVerouderd} post{VerkoopTaal.PluralSuffix(prijsVerouderd, "en")} kon{VerkoopTaal.PluralSuffix(prijsVerouderd, "den")} niet geactualiseerd worden (artikel niet meer gevonden): oude prijs behouden.")
-        Return nieuwenNr.Count
+        Return nieuweLijnen.Count
     End Function
 
 #End Region
@@ -133,8 +133,7 @@ Partial Public Class OfferteView
         Dim verouderd = 0
         ' Only posts with ArtType 1 to 5 and a positive ArtId are looked up. Other lines are
         ' neither refreshed nor counted.
-        For Each post In lijnen.Where(Function(x) x.IsPost AndAlso x.ArtType >= 1 AndAlso x.ArtType <= 5 AndAlso x.ArtId > 0)
-            Dim lijn = post
+        For Each lijn In lijnen.Where(Function(x) x.IsPost AndAlso x.ArtType >= 1 AndAlso x.ArtType <= 5 AndAlso x.ArtId > 0)
             Dim nieuwePost = Await _diensten.Offertes.NieuwePostAsync(_id, lijn.ArtType, lijn.ArtId, _offerte.Taal)
             If nieuwePost Is Nothing Then
                 verouderd += 1

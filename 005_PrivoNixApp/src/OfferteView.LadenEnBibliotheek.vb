@@ -37,7 +37,7 @@ Partial Public Class OfferteView
         End If
 
         '...waarna we de selektie gebruiken als ankerpunt om de invoer op te voeren.
-        Dim mijnEersteRijIsDoel = doelRij IsNot Nothing AndAlso Not onder AndAlso _rijen.IndexOf(doelRij) = 0
+        Dim bovenaanInvoegen = doelRij IsNot Nothing AndAlso Not onder AndAlso _rijen.IndexOf(doelRij) = 0
         Dim ankerRij As OfferteRij = Nothing
         For Each k In lijst
             Await VoegUitBibliotheekToeAsync(k.Item1, k.Item2)
@@ -47,18 +47,18 @@ Partial Public Class OfferteView
 
         '... waarna deze items, indien ze boven de eerste rij horen, handmatig
         '   "omhoog geschoven" moeten worden...
-        If mijnEersteRijIsDoel AndAlso ankerRij IsNot Nothing Then
+        If bovenaanInvoegen AndAlso ankerRij IsNot Nothing Then
 
             ' The added rows are taken as one contiguous block, starting at the first added row
             ' and running lijst.Count rows.
             Dim items = _rijen.Skip(_rijen.IndexOf(ankerRij)).Take(lijst.Count).ToList()
-            Dim nummer = VolgtNummering()
+            Dim volgdeNummering = VolgtNummering()
 
             ' Remove all of them first, then insert at 0..n-1 so they keep their original order.
             For Each r As OfferteRij In items : _rijen.Remove(r) : Next
             For n = 0 To items.Count - 1 : _rijen.Insert(n, items(n)) : Next
 
-            NaWijziging(nummer)
+            NaWijziging(volgdeNummering)
             _grid.SelectedItem = items.Last
         End If
 

@@ -13,19 +13,19 @@ Partial Public Class OfferteView
     Private Function Middelen(l As OfferteLijn) As Control
         Dim paneel As New StackPanel With {.Spacing = 4}
         paneel.Children.Add(Kaart.CreateTextBlock("Middelen", "FieldLabel"))
-        Dim tse = _middelen(l.CompositionId).ToList
-        If tse.Count = 0 Then
+        Dim elementMiddelen = _middelen(l.CompositionId).ToList
+        If elementMiddelen.Count = 0 Then
             paneel.Children.Add(Kaart.CreateTextBlock("Geen middelen bewaard bij dit element.", "Muted"))
             Return paneel
         End If
-        Const inspr As Double = 14
+        Const inspringing As Double = 14
         ' Level-2 resources are grouped by ParentSeqNr. One whose ParentSeqNr matches no level-1
         ' SeqNr is never shown.
-        Dim perEV = tse.Where(Function(m) m.Niveau = 2).ToLookup(Function(m) m.ParentSeqNr)
-        For Each m In tse.Where(Function(x) x.Niveau = 1).OrderBy(Function(x) x.SeqNr)
+        Dim perOuder = elementMiddelen.Where(Function(m) m.Niveau = 2).ToLookup(Function(m) m.ParentSeqNr)
+        For Each m In elementMiddelen.Where(Function(x) x.Niveau = 1).OrderBy(Function(x) x.SeqNr)
             paneel.Children.Add(Middelregel(m, 0, GeenKost))
-            For Each ev In perEV(m.SeqNr).OrderBy(Function(x) x.SeqNr)
-                paneel.Children.Add(Middelregel(ev, inspr, GeenKost))
+            For Each kind In perOuder(m.SeqNr).OrderBy(Function(x) x.SeqNr)
+                paneel.Children.Add(Middelregel(kind, inspringing, GeenKost))
             Next
         Next
         Return paneel
@@ -89,13 +89,13 @@ Partial Public Class OfferteView
         ' The new line goes after the lowest selected row in the grid, not after the one clicked
         ' last. With rows 2 and 5 selected it goes in at 6. With nothing selected it goes at the
         ' end.
-        Dim at = If(gekozen.Count = 0, _rijen.Count, gekozen.Max + 1)
+        Dim positie = If(gekozen.Count = 0, _rijen.Count, gekozen.Max + 1)
         ' This is read before the list changes, so NaWijziging gets the state from before the
         ' insert.
         Dim volgdeNummering = VolgtNummering()
-        _rijen.Insert(at, rij)
+        _rijen.Insert(positie, rij)
         NaWijziging(volgdeNummering)
-        _grid.SelectedIndex = at
+        _grid.SelectedIndex = positie
         _grid.ScrollIntoView(rij, Nothing)
     End Sub
 
@@ -198,11 +198,11 @@ Partial Public Class OfferteView
         Dim voegEr = Function(naam As String, tip As String, sneltoets As KeyGesture, aan As Boolean, uit As Func(Of Task)) bouwer.CreateMenuItem(naam, tip, sneltoets, aan, uit)
         m.Items.Add(New Separator)
         voegEr("Hoeveelheid doorvoeren", TipDoorvoeren, New KeyGesture(Key.Q, KeyModifiers.Control), _magVerplaatsen, AddressOf HoeveelheidDoorvoerenAsync)
-        Dim nieuweEinde = voegEr("Pagina-einde na deze lijn", TipPaginaEinde, Nothing, _magVerplaatsen, AddressOf PaginaEindeWisselenAsync)
+        Dim paginaEindeItem = voegEr("Pagina-einde na deze lijn", TipPaginaEinde, Nothing, _magVerplaatsen, AddressOf PaginaEindeWisselenAsync)
         voegEr("Samenvoegen als middelen van één post…", TipSamenvoegen, Nothing, _magVerplaatsen AndAlso _magWeg, AddressOf SamenvoegenAlsMiddelenAsync)
         ' The check state is worked out each time the menu opens. It shows as checked only when
         ' exactly one row is selected and that row has a page break.
-        AddHandler m.Opening, Sub(s, e) nieuweEinde.IsChecked = GekozenRijen().Count = 1 AndAlso GekozenRijen()(0).Lijn.PaginaEinde
+        AddHandler m.Opening, Sub(s, e) paginaEindeItem.IsChecked = GekozenRijen().Count = 1 AndAlso GekozenRijen()(0).Lijn.PaginaEinde
     End Sub
 
     Private Function GekozenRijen() As List(Of OfferteRij)
@@ -269,19 +269,19 @@ Partial Public Class OfferteView
         End If
         ' The result holds only the lines whose quantity actually changed. An empty result means
         ' every post below already has this quantity.
-        Dim hoe = Offerteacties.HoeveelheidDoorvoeren(_rijen.Select(Function(x) x.Lijn).ToList, _rijen.IndexOf(r))
+        Dim bijgewerkt = Offerteacties.HoeveelheidDoorvoeren(_rijen.Select(Function(x) x.Lijn).ToList, _rijen.IndexOf(r))
         ' The value is formatted from the source line, which keeps its own quantity.
         Dim waarde = r.Lijn.Aantal.ToString("#,##0.###")
-        If hoe.Count = 0 Then
+        If bijgewerkt.Count = 0 Then
             _melding.Text = VtF($"De posten eronder (tot de volgende titel) hebben al hoeveelheid {waarde}.")
             Return Task.CompletedTask
         End If
         ' Each changed post is recalculated before the screen is refreshed.
-        For Each x In hoe
+        For Each x In bijgewerkt
             Reken(x)
         Next
         NaActie()
-        _melding.Text = VtF($"Hoeveelheid {waarde} doorgevoerd naar {hoe.Count} post{VerkoopTaal.PluralSuffix(hoe.Count, "en")} (tot de volgende titel). Ctrl+Z maakt het ongedaan. Niet bewaard.")
+        _melding.Text = VtF($"Hoeveelheid {waarde} doorgevoerd naar {bijgewerkt.Count} post{VerkoopTaal.PluralSuffix(bijgewerkt.Count, "en")} (tot de volgende titel). Ctrl+Z maakt het ongedaan. Niet bewaard.")
         Return Task.CompletedTask
     End Function
 

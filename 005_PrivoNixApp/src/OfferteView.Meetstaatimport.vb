@@ -66,9 +66,9 @@ Partial Public Class OfferteView
         Dim samenvatting = Kaart.CreateTextBlock("", "Muted")
         Dim kolommenPaneel As New WrapPanel() With {.Orientation = Orientation.Horizontal}
         Dim status = Kaart.CreateTextBlock("", "Muted")
-        Dim ongewijzigdCb As New CheckBox() With {.Content = "Posities uit de meetstaat behouden (niet hernummeren)", .IsChecked = True}
-        ToolTip.SetTip(ongewijzigdCb, "Bij een aanbesteding moet de nummering van de meetstaat blijven. Uit: hernummeren zoals TALTENIX (1 · 1.1 · 1.1.1).")
-        Dim artikelCb As New CheckBox() With {.Content = "Artikelnummers koppelen aan de artikels (met hun prijzen)", .IsChecked = True,
+        Dim behoudVink As New CheckBox() With {.Content = "Posities uit de meetstaat behouden (niet hernummeren)", .IsChecked = True}
+        ToolTip.SetTip(behoudVink, "Bij een aanbesteding moet de nummering van de meetstaat blijven. Uit: hernummeren zoals TALTENIX (1 · 1.1 · 1.1.1).")
+        Dim koppelVink As New CheckBox() With {.Content = "Artikelnummers koppelen aan de artikels (met hun prijzen)", .IsChecked = True,
             .IsVisible = False}
         ' The grid is editable only so the kind picker in the first column works; every text
         ' column is read-only.
@@ -99,14 +99,14 @@ Partial Public Class OfferteView
         Dim det As MeetstaatbestandData = Nothing
         Dim toewijzing As MeetstaatToewijzing = Nothing
         Dim voorbeeldrijen As New List(Of ImportRij)()
-        Dim soortKiezers As New List(Of ComboBox)()
+        Dim kolomKiezers As New List(Of ComboBox)()
 
         ' 4. Voorbeeld, kolomkeuzes en werkbladkeuze, telkens opnieuw op te bouwen.
         Dim vernieuwVoorbeeld = Sub()
                                     ' Position i in this array belongs to det.Velden(i), because
                                     ' the pickers are built in that order. A picker with no
                                     ' selection becomes the enum's zero value.
-                                    Dim kolommen = soortKiezers.Select(Function(k) CType(k.SelectedItem, MeetstaatVeld)).ToArray()
+                                    Dim kolommen = kolomKiezers.Select(Function(k) CType(k.SelectedItem, MeetstaatVeld)).ToArray()
                                     status.Text = MeetstaatToewijzing.Schaaf(det, kolommen)
                                     toewijzing = MeetstaatToewijzing.Sluit(det, kolommen)
                                     ' The list is replaced on every change. The import loop reads
@@ -119,7 +119,7 @@ Partial Public Class OfferteView
                                    kolommenPaneel.Children.Clear()
                                    ' Both lists are cleared together so their count and order
                                    ' match the current sheet's fields.
-                                   soortKiezers.Clear()
+                                   kolomKiezers.Clear()
                                    ' With no fields there are no pickers, and the preview is built
                                    ' from an empty column array.
                                    If det.Velden.Count = 0 Then
@@ -134,7 +134,7 @@ Partial Public Class OfferteView
                                        ' does not refresh the preview once per column.
                                        Dim kolomKeuze As New ComboBox() With {.ItemsSource = [Enum].GetValues(Of MeetstaatVeld)(), .SelectedItem = geraden(i), .MinWidth = 225}
                                        AddHandler kolomKeuze.SelectionChanged, Sub(s, e) vernieuwVoorbeeld()
-                                       soortKiezers.Add(kolomKeuze)
+                                       kolomKiezers.Add(kolomKeuze)
                                        Dim kolom As New StackPanel() With {.Spacing = 2, .Margin = New Thickness(0, 0, 12, 6)}
                                        kolom.Children.Add(Kaart.CreateTextBlock($"Kolom {MeetstaatToewijzing.ExcelNaam(v.Kolom)}: {v.Naam}", "Muted"))
                                        kolom.Children.Add(kolomKeuze)
@@ -174,8 +174,8 @@ Partial Public Class OfferteView
             .HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled})
         detail.Children.Add(voorbeeldGrid)
         detail.Children.Add(status)
-        detail.Children.Add(ongewijzigdCb)
-        detail.Children.Add(artikelCb)
+        detail.Children.Add(behoudVink)
+        detail.Children.Add(koppelVink)
         Dim uitleg = Kaart.CreateTextBlock("Komt onder de gekozen lijn. Onderbouw daarna elke post met een artikel of element: kies de post en zoek rechts bij ""Onderbouwen"". Tekst, hoeveelheid en positie blijven.",
             "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
@@ -205,9 +205,9 @@ Partial Public Class OfferteView
             Next
 
             ' 6. De posten naar nieuwe lijnen (zonder Id).
-            Dim volgens = (ongewijzigdCb.IsVisible AndAlso ongewijzigdCb.IsChecked.GetValueOrDefault())
+            Dim positiesBehouden = (behoudVink.IsVisible AndAlso behoudVink.IsChecked.GetValueOrDefault())
             ' Article linking happens only when the box is both visible and checked.
-            Dim samenVoegen = (artikelCb.IsVisible AndAlso artikelCb.IsChecked.GetValueOrDefault())
+            Dim koppelen = (koppelVink.IsVisible AndAlso koppelVink.IsChecked.GetValueOrDefault())
             Dim teBewaren As New List(Of OfferteLijn)
             Dim nietGevonden = 0
             For Each rij In voorbeeldrijen
@@ -216,7 +216,7 @@ Partial Public Class OfferteView
                 Dim lijn As New OfferteLijn() With {.SeqNr = -1, .Titel = regel.Soort, .Goedgekeurd = True}
 
                 ' When positions are not kept, the line gets an empty position.
-                lijn.Positie = If(volgens, regel.Positie, "")
+                lijn.Positie = If(positiesBehouden, regel.Positie, "")
                 lijn.Omschrijving = regel.Omschrijving
                 ' Units are cut to 20 characters, so a 24-character unit keeps only its first 20.
                 lijn.Eenheid = If(regel.Eenheid.Length > 20, regel.Eenheid.Substring(0, 20), regel.Eenheid)
@@ -229,7 +229,7 @@ Partial Public Class OfferteView
                     lijn.ExtraKost = regel.Eenheidsprijs
                     If Not regel.Artikelnummer = "" Then
                         lijn.Code = regel.Artikelnummer
-                        If samenVoegen Then
+                        If koppelen Then
                             ' There is one lookup per post with an article number, and repeated
                             ' numbers are looked up again.
                             Dim kandidaten = Await _diensten.Beheer.ElementKandidatenAsync(regel.Artikelnummer, System.Threading.CancellationToken.None)
@@ -252,11 +252,11 @@ Partial Public Class OfferteView
             Next
 
             ' This only turns renumbering off; it is not turned back on here.
-            If volgens Then
+            If positiesBehouden Then
                 _hernummeren = False
             End If
 
-            Dim aantal = Await VoegLijnenInAsync(teBewaren, New List(Of ElementMiddel), samenVoegen)
+            Dim aantal = Await VoegLijnenInAsync(teBewaren, New List(Of ElementMiddel), koppelen)
             ' The post count comes from the preview rows of kind "P", not from the number returned
             ' by the insert.
             _melding.Text =

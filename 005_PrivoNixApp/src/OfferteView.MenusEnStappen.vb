@@ -68,8 +68,8 @@ Partial Public Class OfferteView
         ' moment.
         Dim plak = New MenuItem With {.Header = "Bloklijst invoegen…", .IsEnabled = _magToevoegen}
         AddHandler plak.Click, Async Sub(s, e) Await BloklijstInvoegenAsync()
-        Dim hernm = New MenuItem With {.Header = "Hernummeren (1 · 1.1 · 1.1.1)", .IsEnabled = _magToevoegen}
-        AddHandler hernm.Click, Sub(s, e)
+        Dim hernummerItem = New MenuItem With {.Header = "Hernummeren (1 · 1.1 · 1.1.1)", .IsEnabled = _magToevoegen}
+        AddHandler hernummerItem.Click, Sub(s, e)
                                     ' Renumbering also sets the view to keep following the
                                     ' numbering from then on.
                                     _hernummeren = True
@@ -80,7 +80,7 @@ Partial Public Class OfferteView
         menu.Items.Add(bewaar)
         menu.Items.Add(plak)
         menu.Items.Add(New Separator)
-        menu.Items.Add(hernm)
+        menu.Items.Add(hernummerItem)
         Return menu
     End Function
 
@@ -128,10 +128,10 @@ Partial Public Class OfferteView
     ''' een koptitel (T of S) ook alle rijen daaronder tot aan een gelijke of hogere titel.</summary>
     Private Function GekozenBlok() As List(Of OfferteRij)
         ' Het gemarkeerde in rijnummers (de globale volgorde in _rijen)
-        Dim kop = _grid.SelectedItems.OfType(Of OfferteRij)().
+        Dim indexen = _grid.SelectedItems.OfType(Of OfferteRij)().
                         Select(Function(r) _rijen.IndexOf(r)).Where(Function(i) i >= 0).ToHashSet
         ' Van elke titel ook alles eronder tot aan een gelijke of hogere titel
-        For Each i In kop.ToList()
+        For Each i In indexen.ToList()
             Dim k = _rijen(i).Lijn.Titel
             If k = "T" OrElse k = "S" Then
                 For j = i + 1 To _rijen.Count - 1
@@ -140,12 +140,12 @@ Partial Public Class OfferteView
                     ' For example, with rows 0 T, 1, 2 S, 3, 4 T: selecting 0 gives 0–3, and
                     ' selecting 2 gives 2–3. The HashSet drops rows that are picked twice.
                     If n = "T" OrElse (k = "S" AndAlso n = "S") Then Exit For
-                    kop.Add(j)
+                    indexen.Add(j)
                 Next
             End If
         Next
         ' De rijen in de volgorde van de lijst
-        Return kop.OrderBy(Function(i) i).Select(Function(i) _rijen(i)).ToList
+        Return indexen.OrderBy(Function(i) i).Select(Function(i) _rijen(i)).ToList
     End Function
 
     ''' <summary>Geeft van de opgegeven lijnen de gekoppelde middelen.</summary>
@@ -186,13 +186,13 @@ Partial Public Class OfferteView
         ' This must come after _tekstKnop is assigned, because ToonTekstKnop exits while the
         ' button is Nothing.
         ToonTekstKnop()
-        Dim btnCal As New Button With {.Content = "Calculatie…"}
-        btnCal.Classes.Add("Secondary")
-        ToolTip.SetTip(btnCal, "Standaard voor nieuwe posten en de calculatie toepassen op de posten (tabblad Calculatie in TALTENIX).")
-        AddHandler btnCal.Click, Async Sub(s, e) Await CalculatieAsync(bewerk)
+        Dim calculatieKnop As New Button With {.Content = "Calculatie…"}
+        calculatieKnop.Classes.Add("Secondary")
+        ToolTip.SetTip(calculatieKnop, "Standaard voor nieuwe posten en de calculatie toepassen op de posten (tabblad Calculatie in TALTENIX).")
+        AddHandler calculatieKnop.Click, Async Sub(s, e) Await CalculatieAsync(bewerk)
         p.Children.Add(_tekstKnop)
         ' The calculation button is only shown to users who may see costs.
-        If Not GeenKost Then p.Children.Add(btnCal)
+        If Not GeenKost Then p.Children.Add(calculatieKnop)
         Return p
     End Function
 

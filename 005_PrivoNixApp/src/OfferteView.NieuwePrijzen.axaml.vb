@@ -18,9 +18,9 @@ Partial Public Class OfferteView
     ''' worden bijgewerkt. Laat zien wat verandert (eenheidsprijs: oud → nieuw) en past het pas
     ''' toe na bevestiging; met een sneltoets is het terug te draaien.</summary>
     Private Async Function NieuwePrijzenAsync() As Task
-        Dim actief = ActiePosten()
-        Dim posten = actief.Item1
-        Dim geenLijnGekozen = actief.Item2
+        Dim gekozen = ActiePosten()
+        Dim posten = gekozen.Item1
+        Dim geenLijnGekozen = gekozen.Item2
         If posten.Count = 0 Then
             _melding.Text = "Er zijn geen posten."
             Return

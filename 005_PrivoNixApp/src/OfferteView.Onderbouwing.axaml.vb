@@ -45,11 +45,11 @@ Partial Public Class OfferteView
 
     Private Async Function LaadBedrijfsoptiesAsync() As Task
         Try
-            Dim ip = Await _diensten.Bedrijfsinstellingen.LeesAsync()
+            Dim instellingen = Await _diensten.Bedrijfsinstellingen.LeesAsync()
             Dim t As String = Nothing
             ' Only the exact value "1" turns memo logging on; a missing key or any other value
             ' leaves it off.
-            _statusNaarMemo = ip.TryGetValue("Bedrijf:fl_estimate_statetomemo", t) AndAlso t = "1"
+            _statusNaarMemo = instellingen.TryGetValue("Bedrijf:fl_estimate_statetomemo", t) AndAlso t = "1"
         Catch
             ' Any failure reading the company settings falls back to not writing status
             ' changes to the memo.

@@ -82,7 +82,7 @@ Partial Public Class OfferteView
             ' The clone takes all changes so the original line stays intact for the comparison at
             ' the end.
             Dim nieuw As OfferteLijn = Kloon(lijn)
-            Dim nieuweElement As List(Of ElementMiddel) = Nothing
+            Dim nieuweMiddelen As List(Of ElementMiddel) = Nothing
 
             ' Extra cost is cleared only when at least one of the four cost components is nonzero.
             ' A line whose costs are all zero keeps its extra cost.
@@ -92,11 +92,11 @@ Partial Public Class OfferteView
             End If
 
             ' Categorie waaronder de lijn aangevinkt moet zijn: een element valt onder 5.
-            Dim lookupCat As Integer = If(lijn.ArtType = 5 OrElse lijn.IsElement, 5, lijn.ArtType)
+            Dim categorie As Integer = If(lijn.ArtType = 5 OrElse lijn.IsElement, 5, lijn.ArtType)
 
             ' The check uses category 5 for elements, but the branch below follows ArtType. Lines
             ' with ArtType outside 1..5 or no ArtId never fetch a post.
-            If lijn.ArtType >= 1 AndAlso lijn.ArtType <= 5 AndAlso lijn.ArtId > 0 AndAlso aan.Contains(lookupCat) Then
+            If lijn.ArtType >= 1 AndAlso lijn.ArtType <= 5 AndAlso lijn.ArtId > 0 AndAlso aan.Contains(categorie) Then
                 Dim post As NieuwePost = Await haalPost(lijn.ArtType, lijn.ArtId)
                 ' A missing post skips the whole line, so no proposal is made even if the extra
                 ' cost was reset above. The line is reported by its code, or by its position when
@@ -119,8 +119,8 @@ Partial Public Class OfferteView
                             nieuw.Norm = bron.Norm : nieuw.Uurkost = bron.Uurkost
                         ElseIf aan.Contains(2) AndAlso lijn.ArbeidId <> 0 Then
                             ' Uurkost enkel mee indien Arbeid ook aangevinkt is.
-                            Dim al As OfferteLijn = Await haalArbeid(lijn.ArbeidId)
-                            If al IsNot Nothing Then nieuw.Uurkost = al.Uurkost
+                            Dim arbeid As OfferteLijn = Await haalArbeid(lijn.ArbeidId)
+                            If arbeid IsNot Nothing Then nieuw.Uurkost = arbeid.Uurkost
                         End If
                     Case 2 ' Arbeid: uurkost (+ norm indien aangevinkt).
                         nieuw.Uurkost = bron.Uurkost
@@ -140,8 +140,8 @@ Partial Public Class OfferteView
                         nieuw.FactorOnderaanneming = bron.FactorOnderaanneming
                         If lijn.IsElement Then
                             ' Een element krijgt kopieën van de middelen van de post, als nieuwe middelen.
-                            nieuweElement = post.Middelen.Select(Function(m) m.Kopie()).ToList()
-                            For Each m As ElementMiddel In nieuweElement
+                            nieuweMiddelen = post.Middelen.Select(Function(m) m.Kopie()).ToList()
+                            For Each m As ElementMiddel In nieuweMiddelen
                                 m.CompositionId = lijn.CompositionId : m.IsNieuw = True
                             Next
                         Else
@@ -151,13 +151,13 @@ Partial Public Class OfferteView
                 End Select
             ElseIf lijn.ArtType = 0 AndAlso lijn.ArbeidId <> 0 AndAlso aan.Contains(2) Then
                 ' Lijn zonder artikeltype: enkel de uurkost uit de gekoppelde arbeid.
-                Dim al As OfferteLijn = Await haalArbeid(lijn.ArbeidId)
-                If al IsNot Nothing Then nieuw.Uurkost = al.Uurkost
+                Dim arbeid As OfferteLijn = Await haalArbeid(lijn.ArbeidId)
+                If arbeid IsNot Nothing Then nieuw.Uurkost = arbeid.Uurkost
             End If
 
             ' Berekening + eventueel element-rekenfunctie.
-            If nieuweElement IsNot Nothing Then
-                Offerteberekening.HerrekenElement(nieuw, nieuweElement)
+            If nieuweMiddelen IsNot Nothing Then
+                Offerteberekening.HerrekenElement(nieuw, nieuweMiddelen)
             ElseIf Not nieuw.IsElement Then
                 Offerteberekening.BerekenPost(nieuw)
             Else
@@ -167,8 +167,8 @@ Partial Public Class OfferteView
             End If
 
             ' Enkel echte wijzigingen registreren.
-            If Math.Abs(nieuw.Eenheidsprijs - lijn.Eenheidsprijs) > 0.00005 OrElse Math.Abs(nieuw.Norm - lijn.Norm) > 0.000001 OrElse nieuweElement IsNot Nothing Then
-                voorstellen.Add((rij, nieuw, nieuweElement))
+            If Math.Abs(nieuw.Eenheidsprijs - lijn.Eenheidsprijs) > 0.00005 OrElse Math.Abs(nieuw.Norm - lijn.Norm) > 0.000001 OrElse nieuweMiddelen IsNot Nothing Then
+                voorstellen.Add((rij, nieuw, nieuweMiddelen))
             End If
         Next
 

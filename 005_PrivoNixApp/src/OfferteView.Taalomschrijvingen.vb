@@ -101,11 +101,11 @@ Partial Public Class OfferteView
         If t.IsFaulted Then Avalonia.Threading.Dispatcher.UIThread.Post(Sub() _melding.Text = t.Exception.GetBaseException().Message)
     End Sub
 
-    Private Sub VoegBlokknoppenToe(werk As Panel, magToevoegen As Boolean, magWeg As Boolean)
+    Private Sub VoegBlokknoppenToe(paneel As Panel, magToevoegen As Boolean, magWeg As Boolean)
         _magToevoegen = magToevoegen
         _magWeg = magWeg
         Dim blokkenKnop =
-            Function(tekst As String, uitleg As String, magHet As Boolean, aktie As Func(Of Task)) As Button
+            Function(tekst As String, uitleg As String, magHet As Boolean, actie As Func(Of Task)) As Button
                 Dim knop As New Button With {.Content = tekst}
                 ToolTip.SetTip(knop, uitleg)
                 AddHandler knop.Click, Sub()
@@ -116,12 +116,12 @@ Partial Public Class OfferteView
                                                ' Failures inside the running task go to VangFout.
                                                ' Exceptions thrown before the task exists are
                                                ' caught below.
-                                               Call aktie().ContinueWith(AddressOf VangFout)
+                                               Call actie().ContinueWith(AddressOf VangFout)
                                            Catch ex As Exception
                                                _melding.Text = ex.Message
                                            End Try
                                        End Sub
-                werk.Children.Add(knop)
+                paneel.Children.Add(knop)
                 Return knop
             End Function
         blokkenKnop("Knippen", "De gekozen lijnen knippen (Ctrl+X). Een titel neemt alles eronder mee.", magWeg, AddressOf KnipAsync)
@@ -132,7 +132,7 @@ Partial Public Class OfferteView
         bloklijstKnop.Classes.Add("Secondary")
         ToolTip.SetTip(bloklijstKnop, "Lijnen bewaren als bloklijst, of een bloklijst invoegen.")
         bloklijstKnop.Flyout = BlokMenu()
-        werk.Children.Add(bloklijstKnop)
+        paneel.Children.Add(bloklijstKnop)
         ' Een meetstaat (bv. van een aanbesteding) in Excel of CSV inlezen, met herkenning
         ' van de kolommen; daarna de namen van de meettypes opnieuw ophalen.
         blokkenKnop("Meetstaat importeren…", "Een meetstaat uit Excel of CSV (bv. van een aanbesteding), met herkenning van de kolommen. Komt onder de gekozen lijn.", magToevoegen,

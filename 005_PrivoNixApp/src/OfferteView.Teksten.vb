@@ -37,9 +37,9 @@ Partial Public Class OfferteView
 			If (Await Dialoog.VraagAsync(Me.Vanaf, "Doorboeking verwijderen?",
 					VertaalFuncties.VtF($"{aantal} van de gekozen lijnen {If(aantal = 1, VertaalFuncties.Vt("is", "ww"), VertaalFuncties.Vt("zijn", "ww"))} al doorgeboekt. De doorboeking verwijderen, zodat je ze opnieuw kan doorboeken? Het document waar ze naartoe gingen, verandert niet."),
 					{"Annuleren", "Verwijderen"})) <> 1 Then Return
-			Dim wis = Await _diensten.Offertes.DoorboekingVrijgevenAsync(_id, volgnummers)
-			' Reports wis, the number actually released, which can differ from aantal.
-			_melding.Text = VertaalFuncties.VtF($"Doorboeking verwijderd bij {wis} {If(wis = 1, VertaalFuncties.Vt("lijn", "aantal"), VertaalFuncties.Vt("lijnen", "aantal"))}.")
+			Dim vrijgegeven = Await _diensten.Offertes.DoorboekingVrijgevenAsync(_id, volgnummers)
+			' Reports vrijgegeven, the number actually released, which can differ from aantal.
+			_melding.Text = VertaalFuncties.VtF($"Doorboeking verwijderd bij {vrijgegeven} {If(vrijgegeven = 1, VertaalFuncties.Vt("lijn", "aantal"), VertaalFuncties.Vt("lijnen", "aantal"))}.")
 		Catch ex As Exception
 			_melding.Text = VertaalFuncties.Vt("Doorboeking verwijderen lukte niet: ") & ex.Message
 		End Try
@@ -80,7 +80,7 @@ Partial Public Class OfferteView
 		Dim offerte = _offerte
 		Dim begintekst = TekstVak(offerte.BeginTekst, bewerk)
 		Dim eindtekst = TekstVak(offerte.EindTekst, bewerk)
-		Dim wordBegin2 As New TextBox With {
+		Dim wordBegin As New TextBox With {
 			.Text = offerte.WordBegin,
 			.MaxLength = 100,
 			.IsReadOnly = Not bewerk,
@@ -99,7 +99,7 @@ Partial Public Class OfferteView
 		deel.Children.Add(TekstBlok("Begintekst", begintekst, False, bewerk))
 		deel.Children.Add(TekstBlok("Eindtekst", eindtekst, True, bewerk))
 		deel.Children.Add(Kaart.CreateTextBlock("Word-documenten (optioneel)", {"FieldLabel"}))
-		deel.Children.Add(WordRij("Begin", wordBegin2, bewerk))
+		deel.Children.Add(WordRij("Begin", wordBegin, bewerk))
 		deel.Children.Add(WordRij("Einde", wordEind, bewerk))
 		Dim knoppen = If(bewerk, {"Annuleren", "Overnemen"}, {"Sluiten"})
 		Dim uitkomst = Await Dialoog.ToonAsync(Me.Vanaf, "Begin- en eindtekst",
@@ -111,13 +111,13 @@ Partial Public Class OfferteView
 		' with no real change leaves the quote unmarked.
 		If gesloten OrElse Not bewerk OrElse
 		   ((If(begintekst.Text, "") = offerte.BeginTekst) AndAlso (If(eindtekst.Text, "") = offerte.EindTekst) AndAlso
-			(If(wordBegin2.Text, "").Trim = offerte.WordBegin) AndAlso (If(wordEind.Text, "").Trim = offerte.WordEind)) Then
+			(If(wordBegin.Text, "").Trim = offerte.WordBegin) AndAlso (If(wordEind.Text, "").Trim = offerte.WordEind)) Then
 			Return
 		End If
 		' Texts are stored with Nothing turned into "", and paths are trimmed.
 		offerte.BeginTekst = If(begintekst.Text, "")
 		offerte.EindTekst = If(eindtekst.Text, "")
-		offerte.WordBegin = If(wordBegin2.Text, "").Trim
+		offerte.WordBegin = If(wordBegin.Text, "").Trim
 		offerte.WordEind = If(wordEind.Text, "").Trim
 		' This only marks the quote as changed; saving happens elsewhere.
 		_gewijzigd = True
@@ -136,7 +136,7 @@ Partial Public Class OfferteView
 			Return Nothing
 		End Try
 		Dim kies As New ListBox With {.ItemsSource = lijst, .Height = 300, .Width = 220}
-		Dim invul As New TextBox With {.MaxLength = 20, .Watermark = "korte omschrijving"}
+		Dim omschrijvingVak As New TextBox With {.MaxLength = 20, .Watermark = "korte omschrijving"}
 		Dim inhoud As New TextBox With {.AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap, .Height = 260, .VerticalContentAlignment = VerticalAlignment.Top}
 		Dim melding = Kaart.CreateTextBlock("", {"Muted"})
 		' Stays Nothing for a new text and is passed as is to StandaardtekstBewarenAsync.
@@ -146,34 +146,34 @@ Partial Public Class OfferteView
 											  ' In a single-line If both statements depend on
 											  ' Then, so clearing the selection leaves the fields
 											  ' as they are.
-											  If gekozen IsNot Nothing Then invul.Text = gekozen.Omschrijving : inhoud.Text = gekozen.Tekst
+											  If gekozen IsNot Nothing Then omschrijvingVak.Text = gekozen.Omschrijving : inhoud.Text = gekozen.Tekst
 										  End Sub
 		' Reloads the list and reselects by id. That reselection fires SelectionChanged, which
 		' refills the fields from the stored item. Id 0 selects nothing unless a text has Id 0.
-		Dim bouwopnieuw = Async Function(id As Integer)
+		Dim herlaad = Async Function(id As Integer)
 							  lijst = Await _diensten.Offertes.StandaardtekstenAsync(eind)
 							  kies.ItemsSource = lijst
 							  kies.SelectedItem = lijst.FirstOrDefault(Function(x) x.Id = id)
 						  End Function
 
 		Dim nieuw As New Button With {.Content = "Nieuw"}
-		Dim nieuwmet As New Button With {.Content = "Nieuw met de huidige tekst"}
+		Dim nieuwMetTekst As New Button With {.Content = "Nieuw met de huidige tekst"}
 		Dim bewaar As New Button With {.Content = "Bewaren"}
 		Dim verwijder As New Button With {.Content = "Verwijderen"}
-		For Each knop In {nieuw, nieuwmet, bewaar, verwijder} : knop.Classes.Add("Secondary") : Next
+		For Each knop In {nieuw, nieuwMetTekst, bewaar, verwijder} : knop.Classes.Add("Secondary") : Next
 		AddHandler nieuw.Click, Sub()
 									gekozen = Nothing : kies.SelectedItem = Nothing
-									invul.Text = "" : inhoud.Text = ""
-									invul.Focus()
+									omschrijvingVak.Text = "" : inhoud.Text = ""
+									omschrijvingVak.Focus()
 								End Sub
-		AddHandler nieuwmet.Click, Sub()
+		AddHandler nieuwMetTekst.Click, Sub()
 									   gekozen = Nothing : kies.SelectedItem = Nothing
 									   ' Starts a new text from the quote's current text (huidig).
-									   invul.Text = "" : inhoud.Text = huidig
-									   invul.Focus()
+									   omschrijvingVak.Text = "" : inhoud.Text = huidig
+									   omschrijvingVak.Focus()
 								   End Sub
 		AddHandler bewaar.Click, Async Sub()
-									 Dim naam = If(invul.Text, "").Trim()
+									 Dim naam = If(omschrijvingVak.Text, "").Trim()
 									 ' An empty description is rejected before the service is
 									 ' called.
 									 If naam.Length = 0 Then
@@ -181,7 +181,7 @@ Partial Public Class OfferteView
 									 End If
 									 Try
 										 Dim nieuweId = Await _diensten.Offertes.BewaarStandaardtekstAsync(eind, New Standaardtekst With {.Id = If(gekozen?.Id, 0), .Omschrijving = naam, .Tekst = If(inhoud.Text, "")})
-										 Await bouwopnieuw(nieuweId)
+										 Await herlaad(nieuweId)
 										 melding.Text = VertaalFuncties.Vt("Standaardtekst bewaard.")
 									 Catch ex As Exception
 										 melding.Text = VertaalFuncties.Vt("Bewaren lukte niet: ") & ex.Message
@@ -196,8 +196,8 @@ Partial Public Class OfferteView
 											{"Annuleren", "Verwijderen"})).Equals(1) Then Return
 										Try
 											Await _diensten.Offertes.VerwijderStandaardtekstAsync(eind, gekozen.Id)
-											gekozen = Nothing : invul.Text = "" : inhoud.Text = ""
-											Await bouwopnieuw(0)
+											gekozen = Nothing : omschrijvingVak.Text = "" : inhoud.Text = ""
+											Await herlaad(0)
 											melding.Text = VertaalFuncties.Vt("Standaardtekst verwijderd.")
 										Catch ex As Exception
 											melding.Text = VertaalFuncties.Vt("Verwijderen lukte niet: ") & ex.Message
@@ -205,10 +205,10 @@ Partial Public Class OfferteView
 									End Sub
 
 		Dim rechts As New StackPanel With {.Spacing = 6}
-		rechts.Children.Add(invul)
+		rechts.Children.Add(omschrijvingVak)
 		rechts.Children.Add(inhoud)
 		Dim knoppenrij As New WrapPanel With {.ItemSpacing = 6, .LineSpacing = 6}
-		For Each knop In {nieuw, nieuwmet, bewaar, verwijder}
+		For Each knop In {nieuw, nieuwMetTekst, bewaar, verwijder}
 			knoppenrij.Children.Add(knop)
 		Next
 		rechts.Children.Add(knoppenrij)
