@@ -28,7 +28,7 @@ ORDER BY s.[date], s.contract_id", New With {.totEnMet = totEnMet.Date}, Nothing
         If String.IsNullOrWhiteSpace(c.Omschrijving) Then Throw New InvalidOperationException("Geef het middel een omschrijving.")
 
         Using cn = Await _db.OpenAsync()
-            Using tn = cn.BeginTransaction()
+            Using tx = cn.BeginTransaction()
                 Dim p As New DynamicParameters
                 p.AddDynamicParams(New With {
                     .contractId = contractId,
@@ -48,7 +48,7 @@ ORDER BY s.[date], s.contract_id", New With {.totEnMet = totEnMet.Date}, Nothing
                     .Wie = Wie, .Nu = Date.Now})
                 If c.Nieuw Then
                     ' Volgnr vaststellen: groter dan de momenteel grootste
-                    Dim v = Await cn.QuerySingleAsync(Of (Double, Double))("SELECT ISNULL(MAX(seqnr), 0), ISNULL(MAX(ordernr), 0) FROM TALTENIX.maintenance_content WITH (UPDLOCK, HOLDLOCK) WHERE contract_id = @contractId", New With {.contractId = contractId}, tn)
+                    Dim v = Await cn.QuerySingleAsync(Of (Double, Double))("SELECT ISNULL(MAX(seqnr), 0), ISNULL(MAX(ordernr), 0) FROM TALTENIX.maintenance_content WITH (UPDLOCK, HOLDLOCK) WHERE contract_id = @contractId", New With {.contractId = contractId}, tx)
                     c.Volgnr = v.Item1 + 1
                     c.Volgorde = v.Item2 + 1
                     p.Add("Volgnr", c.Volgnr)
@@ -60,7 +60,7 @@ INSERT INTO TALTENIX.maintenance_content (contract_id, element_id, call_id_eleme
     user_crea, ts_crea, user_modif, ts_modif)
 VALUES (@contractId, @ElementId, @ElementCode, @ElementOmschrijving, @ChildId, @Type, @Code, @Omschrijving, @Volgnr, @Volgorde,
     @Aantal, @Kostprijs, @Verkoopprijs, @BtwCode, @BtwType, @Aankoop, @Nazicht, @Vervangen, @Frequentie, @Buffer, @Garantie,
-    @Serienummer, @Erkenning, @Opmerking, @Werkbon, @Wisselstuk, 0, 0, 0, 0, 0, 0, @Wie, @Nu, @Wie, @Nu)", p, tn)
+    @Serienummer, @Erkenning, @Opmerking, @Werkbon, @Wisselstuk, 0, 0, 0, 0, 0, 0, @Wie, @Nu, @Wie, @Nu)", p, tx)
                 Else
                     p.Add("Volgnr", c.Volgnr)
                     p.Add("OudElement", c.OudElementId)
@@ -74,11 +74,11 @@ UPDATE TALTENIX.maintenance_content SET element_id = @ElementId, call_id_element
     vat_code = @BtwCode, vat_type = @BtwType, date_purchase = @Aankoop, date_check = @Nazicht, replace_date = @Vervangen, replace_frequency = @Frequentie,
     replace_buffer = @Buffer, guarantee = @Garantie, serial_number = @Serienummer, identification = @Erkenning, remark = @Opmerking,
     workdoc = @Werkbon, fl_component = @Wisselstuk, user_modif = @Wie, ts_modif = @Nu
-WHERE contract_id = @contractId AND seqnr = @Volgnr AND element_id = @OudElement AND child_id = @OudChild AND type = @OudType", p, tn)
+WHERE contract_id = @contractId AND seqnr = @Volgnr AND element_id = @OudElement AND child_id = @OudChild AND type = @OudType", p, tx)
                     ' Throwing here skips Commit, so the transaction is not committed.
                     If result <> 1 Then Throw New InvalidOperationException("Deze component bestaat niet meer (gewijzigd in TALTENIX?). Open het contract opnieuw.")
                 End If
-                tn.Commit()
+                tx.Commit()
 
                 ' The old keys move to the new values only after a successful commit. A failed
                 ' save keeps the keys that still match the stored row, and later saves or deletes

@@ -18,7 +18,7 @@ Namespace Onderhoud
                 Using tx = conn.BeginTransaction()
 
                     ' Get element data.
-                    Dim eData = Await conn.QuerySingleOrDefaultAsync(Of (String, String))(
+                    Dim element = Await conn.QuerySingleOrDefaultAsync(Of (String, String))(
                             "SELECT LTRIM(RTRIM(ISNULL(call_id, N''))), ISNULL(descr_l1, N'') " &
                             "FROM TALTENIX.element WHERE id = @elementId",
                             New With {.elementId = elementId}, tx
@@ -27,7 +27,7 @@ Namespace Onderhoud
                     ' A missing element yields the default tuple with Nothing strings, while a
                     ' found row always has non-null strings because of ISNULL, so Nothing here
                     ' means the id does not exist.
-                    If eData.Item1 Is Nothing Then
+                    If element.Item1 Is Nothing Then
                         Throw New InvalidOperationException("Dat element bestaat niet.")
                     End If
 
@@ -52,11 +52,11 @@ WHERE et.element_id = @elementId AND et.type IN (1, 3)",
                         New With {.elementId = elementId}, tx
                     )
 
-                    Dim temp = data.ToList()
+                    Dim onderdelen = data.ToList()
 
                     ' Nothing has been written yet, so leaving without Commit lets the transaction
                     ' roll back with no effect.
-                    If temp.Count = 0 Then Return 0
+                    If onderdelen.Count = 0 Then Return 0
 
                     ' UPDLOCK with HOLDLOCK keeps this contract's range locked until commit, so a
                     ' concurrent add cannot read the same maxima and reuse numbers. An empty
@@ -70,7 +70,7 @@ WHERE et.element_id = @elementId AND et.type IN (1, 3)",
                     ' and three items give 5, 6 and 7.
                     Dim seq As Double = nums.Item1, ordernr As Double = nums.Item2
 
-                    For Each item In temp
+                    For Each item In onderdelen
                         seq += 1
                         ordernr += 1
 
@@ -86,8 +86,8 @@ VALUES (@contractId, @elementId, @ECode, @EOmschrijving, @Id, @Type, @Code, @Oms
                             New With {
                                 .contractId = contractId,
                                 .elementId = elementId,
-                                .ECode = Left(eData.Item1, 50),
-                                .EOmschrijving = Left(eData.Item2, 255),
+                                .ECode = Left(element.Item1, 50),
+                                .EOmschrijving = Left(element.Item2, 255),
                                 .Id = item.Item2,
                                 .Type = item.Item1,
                                 .Code = Left(item.Item4, 50),
@@ -112,7 +112,7 @@ VALUES (@contractId, @elementId, @ECode, @EOmschrijving, @Id, @Type, @Code, @Oms
                     ' contract unchanged when the transaction is disposed.
                     tx.Commit()
 
-                    Return temp.Count
+                    Return onderdelen.Count
 
                 End Using
 

@@ -19,7 +19,7 @@ Partial Public Class SqlOnderhoud
                 ' UPDLOCK holds the schedule row until the transaction ends, so two runs for the
                 ' same date wait on each other and the second one sees fl_transfered set. If no
                 ' row exists, this yields (0, False).
-                Dim p = (Await conn.QuerySingleOrDefaultAsync(Of (Double, Boolean))(
+                Dim gepland = (Await conn.QuerySingleOrDefaultAsync(Of (Double, Boolean))(
                     "SELECT ISNULL(total_price_vat_excl, 0), CAST(ISNULL(fl_transfered, 0) AS bit) FROM TALTENIX.maintenance_invoices WITH (UPDLOCK)
                          WHERE contract_id = @contract AND [date] = @datum",
                         New With {.contract = contract, .datum = datum}, trans))
@@ -30,7 +30,7 @@ Partial Public Class SqlOnderhoud
                     "SELECT COUNT(*) FROM TALTENIX.maintenance_invoices WHERE contract_id = @contract AND [date] = @datum",
                     New With {.contract = contract, .datum = datum}, trans)
                 If n = 0 Then Return ("", 0, "deze geplande factuur bestaat niet (meer)")
-                If p.Item2 Then Return ("", 0, "al gefactureerd")
+                If gepland.Item2 Then Return ("", 0, "al gefactureerd")
 
                 Dim r = Await conn.QuerySingleOrDefaultAsync(Of KopRij)(KopSelect, New With {.id = contract}, trans)
                 If r Is Nothing Then Return ("", 0, "het contract bestaat niet")
@@ -43,17 +43,17 @@ Partial Public Class SqlOnderhoud
                 If r.rel_id = 0 Then Return ("", 0, "het contract heeft geen klant")
 
                 ' QuerySingle expects the system table to return a row.
-                Dim s = Await conn.QuerySingleAsync(Of (Boolean, Boolean, Date?))(
+                Dim systeem = Await conn.QuerySingleAsync(Of (Boolean, Boolean, Date?))(
                     "SELECT TOP (1) CAST(ISNULL(fl_invoice_customerrefrequired, 0) AS bit), CAST(ISNULL(fl_invoice_roundTo2Decimals, 0) AS bit), dt_invoice_roundTo2Decimals FROM TALTENIX.[system]",
                     Nothing, trans)
-                Dim verplichtKlantNr = s.Item1
+                Dim verplichtKlantNr = systeem.Item1
 
-                Dim q = Await conn.QuerySingleOrDefaultAsync(Of (String, Integer, Boolean, String, String))(
+                Dim relatie = Await conn.QuerySingleOrDefaultAsync(Of (String, Integer, Boolean, String, String))(
                     "SELECT ISNULL(ref, N''), ISNULL(payment_term, 0), CAST(ISNULL(fl_ref_is_ponr, 0) AS bit), ISNULL(fax, N''), ISNULL(title, N'') FROM TALTENIX.relation WHERE id = @rel_id",
                     New With {.rel_id = r.rel_id}, trans)
                 ' If the relation row is missing, the reference is Nothing and is treated as blank
                 ' here.
-                If verplichtKlantNr AndAlso String.IsNullOrWhiteSpace(q.Item1) Then
+                If verplichtKlantNr AndAlso String.IsNullOrWhiteSpace(relatie.Item1) Then
                     Return ("", 0, "de klant heeft geen klantnummer (verplicht op een factuur)")
                 End If
 
@@ -64,7 +64,7 @@ Partial Public Class SqlOnderhoud
                 ' dictionary is passed.
                 Dim sWaarden = If(r.fl_index, Await SWaardenAsync(conn, trans), New Dictionary(Of Date, Double))
 
-                Dim berekening = Bedrag(p.Item1, r.fl_index, EchteDatum(r.date), datum, index, sWaarden)
+                Dim berekening = Bedrag(gepland.Item1, r.fl_index, EchteDatum(r.date), datum, index, sWaarden)
                 ' A null amount means indexation failed, and Item2 carries the reason.
                 If Not berekening.Item1.HasValue Then Return ("", 0, "indexeren kan niet: " & berekening.Item2)
                 ' Math.Round rounds to even by default, so 0.125 becomes 0.12. This rounded amount
@@ -89,10 +89,10 @@ Partial Public Class SqlOnderhoud
 
                 ' The term text is only looked up for a positive payment term; otherwise NULL is
                 ' stored.
-                Dim termijnTekst = If(q.Item2 <= 0, Nothing,
+                Dim termijnTekst = If(relatie.Item2 <= 0, Nothing,
                     Await conn.ExecuteScalarAsync(Of String)(
                         $"SELECT LTRIM(RTRIM(descr_l1)) FROM {_db.Sys}code WHERE code = 23 AND value = @t",
-                        New With {.t = q.Item2}, trans))
+                        New With {.t = relatie.Item2}, trans))
 
                 Dim relCont = Await conn.QuerySingleOrDefaultAsync(Of (String, String))("
 SELECT TOP (1) ISNULL(c.name, N''), COALESCE(NULLIF(c.email, N''), r.email, N'')
@@ -119,12 +119,12 @@ VALUES (@nummer, @soort, @bedrijf, 1, 1, 0, 1, @taal, @rel_id, @rel_ref, @naam, 
     LEFT(@contactNaam, 35), LEFT(@contactEmail, 200), @termijnTekst, NULLIF(@prj_id, N''), LEFT(@projectNaam, 100), NULLIF(@adres, 0), @seq, NULLIF(@dossier, N''),
     @vandaag, @verval, 1, 0, LEFT(@ref, 255), LEFT(@resource, 25), @ogm, GETDATE(), @wie, GETDATE(), @wie)",
                 New With {.nummer = nummer, .soort = soort, .bedrijf = bedrijf, .taal = r.rel_language,
-                          .rel_id = r.rel_id, .rel_ref = q.Item1, .naam = r.rel_name, .straat = r.rel_street,
-                          .zip = r.rel_zipcode, .gemeente = r.rel_city, .land = If(r.rel_country = 0, 1, r.rel_country), .tel = r.rel_tel, .fax = q.Item4, .titel = q.Item5,
-                          .vat = r.vat, .vat_type = r.vat_type, .vat_code = r.vat_code, .PoNr = q.Item3, .contactNaam = contactNaam, .contactEmail = contactEmail,
+                          .rel_id = r.rel_id, .rel_ref = relatie.Item1, .naam = r.rel_name, .straat = r.rel_street,
+                          .zip = r.rel_zipcode, .gemeente = r.rel_city, .land = If(r.rel_country = 0, 1, r.rel_country), .tel = r.rel_tel, .fax = relatie.Item4, .titel = relatie.Item5,
+                          .vat = r.vat, .vat_type = r.vat_type, .vat_code = r.vat_code, .PoNr = relatie.Item3, .contactNaam = contactNaam, .contactEmail = contactEmail,
                           .termijnTekst = termijnTekst, .prj_id = r.prj_id, .projectNaam = If(project, ""), .adres = adres,
                           .seq = r.prj_address_seq_nr, .dossier = r.dossier_id, .vandaag = vandaag,
-                          .verval = If(q.Item2 > 0, PrivoNix.Documenten.FactuurRegels.Vervaldag(vandaag, q.Item2), vandaag.AddDays(30)),
+                          .verval = If(relatie.Item2 > 0, PrivoNix.Documenten.FactuurRegels.Vervaldag(vandaag, relatie.Item2), vandaag.AddDays(30)),
                           .ref = Woord(r.rel_language, "Onderhoudscontract", "Contrat d'entretien", "Maintenance contract", "Wartungsvertrag") & " " & r.id,
                           .resource = If(GebruikerNaam <> "", GebruikerNaam, _db.Gebruiker), .ogm = PrivoNix.Documenten.FactuurRegels.Ogm(bedrijf, nummer, vandaag), .wie = Wie},
                 trans)
@@ -169,8 +169,8 @@ VALUES (@nummer, @soort, 1, 0, 0, N'', LEFT(@omschrijving, 255), 1, @unit, @bedr
 
                 ' Totals use the rounding setting only when it is on and either no start date is
                 ' set or today is on or after that date.
-                Dim totaalvorig As Boolean = s.Item2 AndAlso (Not s.Item3.HasValue OrElse vandaag >= s.Item3.Value.Date)
-                Dim totalen = Await Documenten.SqlFacturen.TotalenAsync(conn, trans, nummer, soort, totaalvorig)
+                Dim afronden As Boolean = systeem.Item2 AndAlso (Not systeem.Item3.HasValue OrElse vandaag >= systeem.Item3.Value.Date)
+                Dim totalen = Await Documenten.SqlFacturen.TotalenAsync(conn, trans, nummer, soort, afronden)
                 Await conn.ExecuteAsync("UPDATE TALTENIX.invoice SET total_price_vat_excl = @Excl, total_price = @Incl WHERE id = @nummer AND type = @soort",
                     New With {.Excl = totalen.Item1, .Incl = totalen.Item2, .nummer = nummer, .soort = soort}, trans)
 

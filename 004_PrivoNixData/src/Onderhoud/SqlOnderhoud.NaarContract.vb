@@ -14,12 +14,12 @@ Namespace Onderhoud
       ' Hoofdgegevens van de orderbevestiging
       Using db = Await _db.OpenAsync()
         Const basisSql = "SELECT ISNULL(relation_id, 0), ISNULL(name, N''), LTRIM(RTRIM(ISNULL(project_id, N''))), COALESCE(NULLIF(ref_cust, N''), NULLIF(project_name, N''), N'') FROM TALTENIX.order_customer WHERE id = @orderId"
-        Dim oderder = Await db.QueryFirstOrDefaultAsync(Of (klantId As Integer, klant As String, projectId As String, omschrijving As String))(basisSql, New With {orderId})
+        Dim orderKop = Await db.QueryFirstOrDefaultAsync(Of (klantId As Integer, klant As String, projectId As String, omschrijving As String))(basisSql, New With {orderId})
         ' No row gives the default tuple with klant Nothing. A real row always gives at least an
         ' empty string.
-        If oderder.klant Is Nothing Then Return New NaarContractBron With {.Fout = "De orderbevestiging bestaat niet meer."}
-        Dim contractbron As New NaarContractBron With {.Soort = "order", .BronId = orderId, .RelatieId = oderder.klantId, .Klant = oderder.klant, .ProjectId = oderder.projectId, .Omschrijving = oderder.omschrijving}
-        If oderder.klantId = 0 Then
+        If orderKop.klant Is Nothing Then Return New NaarContractBron With {.Fout = "De orderbevestiging bestaat niet meer."}
+        Dim contractbron As New NaarContractBron With {.Soort = "order", .BronId = orderId, .RelatieId = orderKop.klantId, .Klant = orderKop.klant, .ProjectId = orderKop.projectId, .Omschrijving = orderKop.omschrijving}
+        If orderKop.klantId = 0 Then
           contractbron.Fout = "De orderbevestiging heeft geen klant."
           Return contractbron
         End If

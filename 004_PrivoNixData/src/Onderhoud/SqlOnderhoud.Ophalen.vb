@@ -13,67 +13,67 @@ Partial Public Class SqlOnderhoud
 
     Public Async Function HaalAsync(id As String) As Task(Of Onderhoudscontract) Implements IOnderhoud.HaalAsync
         Using db = Await _db.OpenAsync
-            Dim tabel = Await db.QuerySingleOrDefaultAsync(Of KopRij)(KopSelect, New With {.id = id})
+            Dim kop = Await db.QuerySingleOrDefaultAsync(Of KopRij)(KopSelect, New With {.id = id})
             ' An unknown id returns Nothing before any of the detail queries run.
-            If tabel Is Nothing Then Return Nothing
+            If kop Is Nothing Then Return Nothing
             Dim record As New Onderhoudscontract With {
-                .Id = tabel.id,
-                .IdCloud = tabel.id_cloud,
-                .Type = tabel.contract_type
+                .Id = kop.id,
+                .IdCloud = kop.id_cloud,
+                .Type = kop.contract_type
                 }
             ' Soort only keeps 1 to 4; any other stored value, such as 0 or 7, becomes 4.
-            record.Soort = If(tabel.contract_kind >= 1 AndAlso tabel.contract_kind <= 4, tabel.contract_kind, 4)
-            record.Status = tabel.status
-            record.ProjectId = tabel.prj_id
-            record.DossierId = tabel.dossier_id
-            record.RelatieId = tabel.rel_id
-            record.Klantnummer = tabel.rel_ref
-            record.Naam = tabel.rel_name
-            record.Straat = tabel.rel_street
-            record.Postcode = tabel.rel_zipcode
-            record.Gemeente = tabel.rel_city
-            record.Land = tabel.rel_country
-            record.Telefoon = tabel.rel_tel
-            record.Taal = tabel.rel_language
-            record.Btw = tabel.vat
-            record.BtwCode = tabel.vat_code
-            record.BtwType = tabel.vat_type
-            record.LeveringsadresVolgnr = tabel.prj_address_seq_nr
-            record.ContactNaam = tabel.contact_name
-            record.ContactEmail = tabel.contact_email
-            record.ContactGsm = tabel.contact_mobile
+            record.Soort = If(kop.contract_kind >= 1 AndAlso kop.contract_kind <= 4, kop.contract_kind, 4)
+            record.Status = kop.status
+            record.ProjectId = kop.prj_id
+            record.DossierId = kop.dossier_id
+            record.RelatieId = kop.rel_id
+            record.Klantnummer = kop.rel_ref
+            record.Naam = kop.rel_name
+            record.Straat = kop.rel_street
+            record.Postcode = kop.rel_zipcode
+            record.Gemeente = kop.rel_city
+            record.Land = kop.rel_country
+            record.Telefoon = kop.rel_tel
+            record.Taal = kop.rel_language
+            record.Btw = kop.vat
+            record.BtwCode = kop.vat_code
+            record.BtwType = kop.vat_type
+            record.LeveringsadresVolgnr = kop.prj_address_seq_nr
+            record.ContactNaam = kop.contact_name
+            record.ContactEmail = kop.contact_email
+            record.ContactGsm = kop.contact_mobile
             ' When EchteDatum gives Nothing, the date falls back to today. Opgezegd below has no
             ' fallback and can stay Nothing.
-            record.Datum = If(EchteDatum(tabel.date), Today)
-            record.StartUitvoering = If(EchteDatum(tabel.date_start), Today)
-            record.Duurtijd = tabel.duration
-            record.BeurtenPerJaar = tabel.times_a_year
-            record.Route = tabel.route
-            record.Afstand = tabel.distance
-            record.StartFacturatie = If(EchteDatum(tabel.date_invoice), Today)
-            record.FacturenPerJaar = tabel.invoices
-            record.Bedrag = tabel.invoice_amount
-            record.FactuurOmschrijving = tabel.invoice_descr
-            record.Eenheid = tabel.unit
-            record.Rekening = tabel.account
-            record.MetContractnummer = tabel.fl_contractid
-            record.MetDatum = tabel.fl_contractdate
-            record.MetPeriode = tabel.fl_period
-            record.Indexeren = tabel.fl_index
-            record.Actief = tabel.fl_active
-            record.Geblokkeerd = tabel.fl_blocked
-            record.Statistiek = tabel.fl_statistic
-            record.Opgezegd = EchteDatum(tabel.date_canceled)
-            record.RedenOpzegging = tabel.cancel_reason
-            record.Medewerker1 = tabel.resource_1
-            record.Medewerker2 = tabel.resource_2
-            record.AangemaaktDoor = tabel.user_crea
-            record.GewijzigdOp = tabel.ts_modif
+            record.Datum = If(EchteDatum(kop.date), Today)
+            record.StartUitvoering = If(EchteDatum(kop.date_start), Today)
+            record.Duurtijd = kop.duration
+            record.BeurtenPerJaar = kop.times_a_year
+            record.Route = kop.route
+            record.Afstand = kop.distance
+            record.StartFacturatie = If(EchteDatum(kop.date_invoice), Today)
+            record.FacturenPerJaar = kop.invoices
+            record.Bedrag = kop.invoice_amount
+            record.FactuurOmschrijving = kop.invoice_descr
+            record.Eenheid = kop.unit
+            record.Rekening = kop.account
+            record.MetContractnummer = kop.fl_contractid
+            record.MetDatum = kop.fl_contractdate
+            record.MetPeriode = kop.fl_period
+            record.Indexeren = kop.fl_index
+            record.Actief = kop.fl_active
+            record.Geblokkeerd = kop.fl_blocked
+            record.Statistiek = kop.fl_statistic
+            record.Opgezegd = EchteDatum(kop.date_canceled)
+            record.RedenOpzegging = kop.cancel_reason
+            record.Medewerker1 = kop.resource_1
+            record.Medewerker2 = kop.resource_2
+            record.AangemaaktDoor = kop.user_crea
+            record.GewijzigdOp = kop.ts_modif
             ' A text id of 0 or less means the contract has no text, so no read is made and the
             ' field is an empty string.
-            record.Installatie = If(tabel.memo > 0, Await Teksten.LeesAsync(db, tabel.memo), "")
-            record.Omschrijving = If(tabel.workdescr > 0, Await Teksten.LeesAsync(db, tabel.workdescr), "")
-            record.Projectadres = If(tabel.prj_address > 0, Await Teksten.LeesAsync(db, tabel.prj_address), "")
+            record.Installatie = If(kop.memo > 0, Await Teksten.LeesAsync(db, kop.memo), "")
+            record.Omschrijving = If(kop.workdescr > 0, Await Teksten.LeesAsync(db, kop.workdescr), "")
+            record.Projectadres = If(kop.prj_address > 0, Await Teksten.LeesAsync(db, kop.prj_address), "")
             ' A missing amount reads as 0 and a missing transfer flag reads as not invoiced.
             record.Facturen = (Await db.QueryAsync(Of OnderhoudFactuur)("
 SELECT contract_id AS ContractId, [date] AS Datum, ISNULL(total_price_vat_excl, 0) AS Bedrag, CAST(ISNULL(fl_transfered, 0) AS bit) AS Gefactureerd,
