@@ -29,11 +29,11 @@ Namespace Relaties
             Using antwoord = Await VraagAsync(HttpMethod.Get, "crm/v3/pipelines/deals")
                 For Each pipeline In antwoord.RootElement.GetProperty("results").EnumerateArray()
 
-                    Dim fase As String = pipeline.GetProperty("label").GetString()
+                    Dim pijplijnNaam As String = pipeline.GetProperty("label").GetString()
 
                     For Each deelfase In pipeline.GetProperty("stages").EnumerateArray()
 
-                        Dim gewonnen As Boolean = False
+                        Dim gesloten As Boolean = False
 
                         Dim kans As Double? = Nothing
 
@@ -44,7 +44,7 @@ Namespace Relaties
                             If metadata.TryGetProperty("isClosed", waarde) Then
                                 ' The comparison is on text, so both a JSON true and the string
                                 ' "true" count. A missing isClosed stays False.
-                                gewonnen = waarde.ToString().Equals("true", StringComparison.OrdinalIgnoreCase)
+                                gesloten = waarde.ToString().Equals("true", StringComparison.OrdinalIgnoreCase)
                             End If
 
                             Dim k As Double
@@ -59,8 +59,8 @@ Namespace Relaties
 
                         ' Keys are stage ids. A stage id that appears twice overwrites the earlier
                         ' entry. The first tuple field is the pipeline label.
-                        fasen(deelfase.GetProperty("id").GetString()) = (fase, deelfase.GetProperty("label").GetString(), gewonnen,
-                                                                         gewonnen AndAlso kans.GetValueOrDefault() >= 0.999, kans)
+                        fasen(deelfase.GetProperty("id").GetString()) = (pijplijnNaam, deelfase.GetProperty("label").GetString(), gesloten,
+                                                                         gesloten AndAlso kans.GetValueOrDefault() >= 0.999, kans)
                     Next
                 Next
             End Using

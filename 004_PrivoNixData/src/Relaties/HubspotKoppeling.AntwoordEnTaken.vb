@@ -69,8 +69,8 @@ Namespace Relaties
                 ' geen bedrijfs-id dan ook geen HubSpot-kaart.
                 If bedrijf.bedrijfId = "" Then Return Nothing
                 Dim taken As New HubspotTaken
-                Dim methode = Await PortalAsync()
-                If methode <> "" Then taken.BedrijfUrl = $"https://app.hubspot.com/contacts/{methode}/record/0-2/{bedrijf.bedrijfId}" ' 0-2 = objecttype van bedrijven
+                Dim portaal = Await PortalAsync()
+                If portaal <> "" Then taken.BedrijfUrl = $"https://app.hubspot.com/contacts/{portaal}/record/0-2/{bedrijf.bedrijfId}" ' 0-2 = objecttype van bedrijven
 
                 Dim taakIds As New List(Of String)
                 Dim na As String = Nothing
@@ -91,7 +91,7 @@ Namespace Relaties
                 ' portal is known.
                 If taakIds.Count = 0 Then Return taken
 
-                Dim proprietaris = Await EigenaarsAsync()
+                Dim eigenaars = Await EigenaarsAsync()
 
                 ' Distinct stops an id from being read twice. At most 2000 ids means at most 20
                 ' batch requests.
@@ -105,7 +105,7 @@ Namespace Relaties
                             ' Completed tasks are skipped whatever their case; every other status
                             ' is kept.
                             If Prop(p, "hs_task_status").Equals("COMPLETED", StringComparison.OrdinalIgnoreCase) Then Continue For
-                            Dim eid = Prop(p, "hubspot_owner_id")
+                            Dim eigenaarId = Prop(p, "hubspot_owner_id")
                             Dim naam As String = Nothing
                             taken.Taken.Add(New HubspotTaak With {
                                 .Id = r.GetProperty("id").GetString(),
@@ -113,7 +113,7 @@ Namespace Relaties
                                 .Soort = Taaksoort(Prop(p, "hs_task_type")),
                                 .Vervaldag = Datum(Prop(p, "hs_timestamp")),
                                 .Prioriteit = Prioriteit(Prop(p, "hs_task_priority")),
-                                .Eigenaar = If(eid = "", "", If(proprietaris.TryGetValue(eid, naam), naam, $"eigenaar {eid}")),
+                                .Eigenaar = If(eigenaarId = "", "", If(eigenaars.TryGetValue(eigenaarId, naam), naam, $"eigenaar {eigenaarId}")),
                                 .Inhoud = Kort(Regex.Replace(WebUtilityDecode(Prop(p, "hs_task_body")), "<[^>]+>", " ").Trim(), 300)})
                         Next
                     End Using

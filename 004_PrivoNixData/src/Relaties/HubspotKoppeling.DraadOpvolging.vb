@@ -70,9 +70,9 @@ Namespace Relaties
             d.DraadId = laatste.Id
             ' Picks the newest candidate by message time, not by its order in the pages.
             If uitgaande.Count > 0 Then
-                Dim l = uitgaande.OrderByDescending(Function(x) x.Tijd).First
-                d.KanaalId = l.Kanaal
-                d.KanaalAccountId = l.Rekening    ' afzender = kanaalrekening = e-mail
+                Dim nieuwste = uitgaande.OrderByDescending(Function(x) x.Tijd).First
+                d.KanaalId = nieuwste.Kanaal
+                d.KanaalAccountId = nieuwste.Rekening    ' afzender = kanaalrekening = e-mail
             Else
                 ' Geen uitgaand antwoord (proefdata / alleen inkomende draad):
                 ' val terug op de meest recente draad.
@@ -114,11 +114,11 @@ Namespace Relaties
                     Dim props As JsonElement = antw.RootElement.GetProperty("properties")
                     Dim ownerId = Prop(props, "hubspot_owner_id")
                     If ownerId <> "" Then
-                        Dim eig = Await Me.EigenaarsAsync()
+                        Dim eigenaars = Await Me.EigenaarsAsync()
                         Dim naam As String = Nothing
                         ' An owner ID missing from the owner list is still shown, as "eigenaar"
                         ' plus the ID.
-                        r.Eigenaar = If(eig.TryGetValue(ownerId, naam), naam,
+                        r.Eigenaar = If(eigenaars.TryGetValue(ownerId, naam), naam,
                                         $"eigenaar {ownerId}")
                     End If
                     r.VolgendeActie = Datum(Prop(props, "notes_next_activity_date"))

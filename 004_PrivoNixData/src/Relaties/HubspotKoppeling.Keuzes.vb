@@ -15,20 +15,20 @@ Partial Public Class HubspotKoppeling
     ' Once set, the map is never fetched again, so it lives as long as this instance; a failed
     ' read is not kept, so the next call tries again.
     If _eigenaars IsNot Nothing Then Return _eigenaars
-    Dim m As New Dictionary(Of String, String)()
+    Dim namen As New Dictionary(Of String, String)()
     Try
       ' Archived owners are read too, so older records still resolve to a name; an id listed in
       ' both keeps the archived entry.
-      For Each arch In {"false", "true"}
+      For Each gearchiveerd In {"false", "true"}
         Dim after As String = Nothing
         Do
-          Using doc = Await VraagAsync(HttpMethod.Get, $"crm/v3/owners?limit=500&archived={arch}" & If(after Is Nothing, "", "&after=" & after), Nothing)
+          Using doc = Await VraagAsync(HttpMethod.Get, $"crm/v3/owners?limit=500&archived={gearchiveerd}" & If(after Is Nothing, "", "&after=" & after), Nothing)
             For Each o In doc.RootElement.GetProperty("results").EnumerateArray()
               ' Empty name parts are skipped; with no first or last name, the email is used.
               Dim naam = String.Join(" ", {Prop(o,"firstName"), Prop(o,"lastName")}.Where(Function(x) x <> "")) : If naam = "" Then naam = Prop(o,"email")
-              m(o.GetProperty("id").ToString()) = naam
+              namen(o.GetProperty("id").ToString()) = naam
               ' Only active owners are offered as ticket owners.
-              If arch = "false" Then
+              If gearchiveerd = "false" Then
                 Dim uid As JsonElement
                 _eigenaarsVol.Add((o.GetProperty("id").ToString(), naam, If(o.TryGetProperty("userId", uid) AndAlso uid.ValueKind = JsonValueKind.Number, uid.ToString(), ""), Prop(o,"email")))
               End If
@@ -40,9 +40,9 @@ Partial Public Class HubspotKoppeling
       Next
     Catch
       _eigenaarsVol.Clear()
-      Return m
+      Return namen
     End Try
-    _eigenaars = m : Return m
+    _eigenaars = namen : Return namen
   End Function
 
   ' ---- Publieke functies ----------------------------------------------------
@@ -66,17 +66,17 @@ Partial Public Class HubspotKoppeling
     ' Both must run first, because the two fields are read below.
     Await FasenAsync()        ' vult _pijplijnen
     Await EigenaarsAsync()    ' vult _eigenaarsVol
-    Dim pijpl As New List(Of (id As String, label As String, fases As List(Of (id As String, label As String))))
+    Dim pijplijnen As New List(Of (id As String, label As String, fases As List(Of (id As String, label As String))))
     Using doc = Await VraagAsync(HttpMethod.Get, "crm/v3/pipelines/tickets", Nothing)
-      For Each p In doc.RootElement.GetProperty("results").EnumerateArray()
-        Dim id = p.GetProperty("id").GetString()                                           ' TryGetValue levert Nothing bij een afwezige id.
+      For Each pijplijn In doc.RootElement.GetProperty("results").EnumerateArray()
+        Dim id = pijplijn.GetProperty("id").GetString()                                           ' TryGetValue levert Nothing bij een afwezige id.
         Dim lijst As List(Of (fase As String, label As String)) = Nothing
-        pijpl.Add((id, p.GetProperty("label").GetString(), If(_pijplijnen.TryGetValue(id, lijst), lijst, New List(Of (String, String))())))
+        pijplijnen.Add((id, pijplijn.GetProperty("label").GetString(), If(_pijplijnen.TryGetValue(id, lijst), lijst, New List(Of (String, String))())))
       Next
     End Using
     ' Sorted by name for the dialog.
-    Dim ow = _eigenaarsVol.OrderBy(Function(e) e.Item2).ToList()
-    Return (pijpl, ow)
+    Dim eigenaars = _eigenaarsVol.OrderBy(Function(e) e.Item2).ToList()
+    Return (pijplijnen, eigenaars)
   End Function
 
   Public Async Function BedrijfAsync(relatieId As Integer, btw As String) As Task(Of String) Implements PrivoNix.Relaties.IHubspot.BedrijfAsync

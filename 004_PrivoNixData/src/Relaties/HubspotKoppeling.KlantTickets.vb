@@ -39,13 +39,13 @@ Partial Public Class HubspotKoppeling
             ' Pages of up to 500 associations are followed until no next page is given. Paging
             ' also stops once 2000 IDs are collected, so a larger page can overshoot that count.
             Do
-                Using vast = Await VraagAsync(HttpMethod.Get,
+                Using antwoord = Await VraagAsync(HttpMethod.Get,
                                               $"crm/v4/objects/companies/{klant.Item1}/associations/tickets?limit=500" &
                                               If(vervolg Is Nothing, "", "&after=" & vervolg), Nothing)
-                    For Each rij In vast.RootElement.GetProperty("results").EnumerateArray()
+                    For Each rij In antwoord.RootElement.GetProperty("results").EnumerateArray()
                         ticketIds.Add(rij.GetProperty("toObjectId").ToString())
                     Next
-                    vervolg = Nogmeer(vast.RootElement)
+                    vervolg = Nogmeer(antwoord.RootElement)
                 End Using
             Loop While vervolg IsNot Nothing AndAlso ticketIds.Count < 2000
 
@@ -72,11 +72,11 @@ Partial Public Class HubspotKoppeling
             uitkomst.Tickets = uitkomst.Tickets.OrderBy(Function(t) t.IsGesloten).
                 ThenByDescending(Function(t) If(t.Gewijzigd, t.Aangemaakt)).ToList()
 
-        Catch FOUT As HubspotFout
-            uitkomst.Melding = FOUT.Message
-        Catch FOUT As HttpRequestException
-            uitkomst.Melding = "HubSpot is niet bereikbaar: " & FOUT.Message
-        Catch FOUT As TaskCanceledException
+        Catch ex As HubspotFout
+            uitkomst.Melding = ex.Message
+        Catch ex As HttpRequestException
+            uitkomst.Melding = "HubSpot is niet bereikbaar: " & ex.Message
+        Catch ex As TaskCanceledException
             uitkomst.Melding = "HubSpot antwoordt niet (time-out)."
         End Try
 

@@ -18,8 +18,8 @@ Partial Public Class HubspotKoppeling
             Dim fasen = Await DealFasenAsync()
             Dim eigenaars = Await EigenaarsAsync()
             Dim portaal = Await PortalAsync()
-            Dim gewonnen = fasen.Where(Function(f) Not f.Value.Gesloten).Select(Function(f) f.Key).ToArray()
-            Dim verloren = fasen.Where(Function(f) f.Value.Gesloten).Select(Function(f) f.Key).ToArray()
+            Dim openFasen = fasen.Where(Function(f) Not f.Value.Gesloten).Select(Function(f) f.Key).ToArray()
+            Dim geslotenFasen = fasen.Where(Function(f) f.Value.Gesloten).Select(Function(f) f.Key).ToArray()
 
             ' Gesloten: alleen deals van dit kalenderjaar. De jaargrens gaat mee
             ' in het zoekverzoek (gesloten op of na 1 januari).
@@ -28,21 +28,21 @@ Partial Public Class HubspotKoppeling
             ' HubSpot's closedate filter.
             Dim vanJaarMs = startVanJaar.ToUnixTimeMilliseconds().ToString(CultureInfo.InvariantCulture)
 
-            Dim degruppen As (klent As String(), Vanaf As String)() = {
-                (gewonnen, ""),
-                (verloren, vanJaarMs)
+            Dim groepen As (Fasen As String(), Vanaf As String)() = {
+                (openFasen, ""),
+                (geslotenFasen, vanJaarMs)
             }
 
             Dim afgekapt = False
-            For Each groep In degruppen
-                If groep.klent.Length = 0 Then Continue For
+            For Each groep In groepen
+                If groep.Fasen.Length = 0 Then Continue For
 
                 ' Per filtergroep gaan hooguit 100 fasen mee.
                 Dim gezien = 0
                 Dim na As String = Nothing  ' HubSpot bladert met een cursor (after)
                 Do
                     Dim lichaam = JsonSerializer.Serialize(New With {
-                            .filterGroups = groep.klent.Chunk(100) _
+                            .filterGroups = groep.Fasen.Chunk(100) _
                                 .Select(Function(s)
                                             Dim filters As New List(Of Object) From {
                                                 New With {.propertyName = "dealstage", .[operator] = "IN", .values = s}
@@ -62,8 +62,8 @@ Partial Public Class HubspotKoppeling
                         })
 
                     Using antwoord = Await VraagAsync(HttpMethod.Post, "crm/v3/objects/deals/search", lichaam)
-                        For Each ding In antwoord.RootElement.GetProperty("results").EnumerateArray()
-                            uitvoer.Deals.Add(DealUit(ding, fasen, eigenaars, portaal))
+                        For Each rij In antwoord.RootElement.GetProperty("results").EnumerateArray()
+                            uitvoer.Deals.Add(DealUit(rij, fasen, eigenaars, portaal))
                             gezien += 1
                         Next
                         na = Nogmeer(antwoord.RootElement)

@@ -25,11 +25,11 @@ Namespace Relaties
                 ' Eerst de (gecachte) fase→pijplijn-maps en de eigenaren-map,
                 ' zodat elke ticket in pijplijn en fase van leesbare namen wordt
                 ' voorzien en aan zijn eigenaar kan worden toegeschreven.
-                Dim _fases = Await FasenAsync()
-                Dim _eigenaars = Await EigenaarsAsync()
-                Dim _portaal = Await PortalAsync()
+                Dim fasen = Await FasenAsync()
+                Dim eigenaars = Await EigenaarsAsync()
+                Dim portaal = Await PortalAsync()
 
-                Dim openFasen = _fases.Where(Function(f) Not f.Value.Gesloten).Select(Function(f) f.Key).ToArray()
+                Dim openFasen = fasen.Where(Function(f) Not f.Value.Gesloten).Select(Function(f) f.Key).ToArray()
                 ' With no open stages there is nothing to search for, so the result is an empty
                 ' list with no message.
                 If openFasen.Length = 0 Then
@@ -53,7 +53,7 @@ Namespace Relaties
                     Using antwoord = Await VraagAsync(HttpMethod.Post, "crm/v3/objects/tickets/search", lichaam)
                         Dim resultaten = antwoord.RootElement.GetProperty("results")
                         For Each t In resultaten.EnumerateArray()
-                            Dim ticket = TicketUit(t, _fases, _eigenaars, _portaal)
+                            Dim ticket = TicketUit(t, fasen, eigenaars, portaal)
                             resultaat.Tickets.Add(ticket)
                         Next
                         vervolg = Nogmeer(antwoord.RootElement)

@@ -40,8 +40,8 @@ Partial Public Class HubspotKoppeling
         Dim response As New List(Of Text.Json.JsonElement)
         ' Each request reads at most 100 ids, so 250 ids take three calls of 100, 100 and 50. An
         ' empty list sends nothing and returns an empty list.
-        For Each isds In ids.Chunk(100)
-            Dim obj = New With {.properties = eigenschappen, .inputs = isds.Select(Function(i) New With {.id = i}).ToArray}
+        For Each reeks In ids.Chunk(100)
+            Dim obj = New With {.properties = eigenschappen, .inputs = reeks.Select(Function(i) New With {.id = i}).ToArray}
             Using doc = Await VraagAsync(HttpMethod.Post, $"crm/v3/objects/{soort}/batch/read", Text.Json.JsonSerializer.Serialize(obj))
                 For Each r In doc.RootElement.GetProperty("results").EnumerateArray
                     ' Clone is required because the document is disposed at End Using, and an

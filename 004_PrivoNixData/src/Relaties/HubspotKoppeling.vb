@@ -59,7 +59,7 @@ Namespace Relaties
         ''' <summary>Het Hubspot-bedrijf van een klant, eenmalig opgezocht per relatie en btw-nummer.</summary>
         Private Function KlantBedrijfAsync(relatieId As Integer, btw As String) As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))
             Dim staat As New CustomerLookupState()
-            staat.Koppeling2 = Me
+            staat.Ouder = Me
             staat.LookupId = relatieId
             staat.SearchName = Regex.Replace(If(btw, "").Trim().ToUpperInvariant(), "[\s\.\-/]", "")
             staat.CacheKey = staat.LookupId.ToString(Globalization.CultureInfo.InvariantCulture) & "|" & staat.SearchName
@@ -73,15 +73,15 @@ Namespace Relaties
             Public LookupId As Integer
             Public SearchName As String
             Public CacheKey As String
-            Public Koppeling2 As HubspotKoppeling
+            Public Ouder As HubspotKoppeling
 
             Public Function LookupCustomerCompany(sleutel As String) As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))
-                Return Koppeling2.ZoekKlantBedrijfAsync(LookupId, SearchName)
+                Return Ouder.ZoekKlantBedrijfAsync(LookupId, SearchName)
             End Function
 
             ''' <summary>Een mislukte opzoeking gaat uit de cache, zodat de volgende vraag opnieuw zoekt.</summary>
             Public Function EvictFailedLookup(t As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))) As Task(Of (BedrijfId As String, BedrijfLink As String, Bron As String, BtwNummerNietGevonden As Boolean))
-                If t.IsFaulted OrElse t.IsCanceled Then Koppeling2._bedrijfVanKlant.TryRemove(CacheKey, Nothing)
+                If t.IsFaulted OrElse t.IsCanceled Then Ouder._bedrijfVanKlant.TryRemove(CacheKey, Nothing)
                 Return t
             End Function
         End Class
@@ -89,9 +89,9 @@ Namespace Relaties
         ''' <summary>De taken van een relatie, een minuut gecachet.</summary>
         Public Function TakenAsync(relatieId As Integer, btw As String) As Task(Of HubspotTaken) Implements IHubspot.TakenAsync
             Dim sleutel = relatieId.ToString(Globalization.CultureInfo.InvariantCulture) & "|" & btw
-            Dim i As (Op As Date, Taak As Task(Of HubspotTaken)) = Nothing
-            If _taken.TryGetValue(sleutel, i) AndAlso (DateTime.Now - i.Op).TotalSeconds < 60 AndAlso
-               Not i.Taak.IsFaulted Then Return i.Taak
+            Dim gecacht As (Op As Date, Taak As Task(Of HubspotTaken)) = Nothing
+            If _taken.TryGetValue(sleutel, gecacht) AndAlso (DateTime.Now - gecacht.Op).TotalSeconds < 60 AndAlso
+               Not gecacht.Taak.IsFaulted Then Return gecacht.Taak
             Dim taak = LeesTakenAsync(relatieId, btw)
             _taken(sleutel) = (DateTime.Now, taak)
             Return taak
@@ -115,18 +115,18 @@ Namespace Relaties
             Dim stap = Prop(p, "dealstage")
             Dim fase = ("", stap, False, False, CType(Nothing, Double?))
             If Not fasen.TryGetValue(stap, fase) Then fase = ("", stap, False, False, Nothing)
-            Dim deel = fase.Item5
-            Dim kanse = Function(s As String) As Double?
+            Dim faseKans = fase.Item5
+            Dim alsGetal = Function(s As String) As Double?
                             Dim v As Double
                             If Not Double.TryParse(s, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, v) Then Return Nothing
                             Return v
                         End Function
-            Dim kans = kanse(Prop(p, "hs_deal_stage_probability"))
-            If kans Is Nothing Then kans = deel
-            Dim dl As New HubspotDeal With {
+            Dim kans = alsGetal(Prop(p, "hs_deal_stage_probability"))
+            If kans Is Nothing Then kans = faseKans
+            Dim deal As New HubspotDeal With {
                 .Id = d.GetProperty("id").GetString(),
                 .Naam = Prop(p, "dealname"),
-                .Bedrag = kanse(Prop(p, "amount")),
+                .Bedrag = alsGetal(Prop(p, "amount")),
                 .Munt = Prop(p, "deal_currency_code"),
                 .Fase = fase.Item2, .FaseId = stap, .Pipeline = fase.Item1,
                 .IsGesloten = fase.Item3, .IsGewonnen = fase.Item4,
@@ -139,17 +139,17 @@ Namespace Relaties
                 .Omschrijving = Kort(Prop(p, "description"), 500),
                 .RedenVerloren = Kort(Prop(p, "closed_lost_reason"), 200),
                 .EigenaarId = Prop(p, "hubspot_owner_id")}
-            Dim ei As String = Nothing
-            If dl.EigenaarId <> "" Then dl.Eigenaar = If(eigenaars.TryGetValue(dl.EigenaarId, ei), ei, $"eigenaar {dl.EigenaarId}")
-            If portal <> "" Then dl.Url = $"https://app.hubspot.com/contacts/{portal}/record/0-3/{dl.Id}"
-            Return dl
+            Dim eigenaar As String = Nothing
+            If deal.EigenaarId <> "" Then deal.Eigenaar = If(eigenaars.TryGetValue(deal.EigenaarId, eigenaar), eigenaar, $"eigenaar {deal.EigenaarId}")
+            If portal <> "" Then deal.Url = $"https://app.hubspot.com/contacts/{portal}/record/0-3/{deal.Id}"
+            Return deal
         End Function
 
         Private Shared Function TicketUit(t As JsonElement, fasen As Dictionary(Of String, (Pijplijn As String, Fase As String, Gesloten As Boolean)), eigenaars As Dictionary(Of String, String), portal As String) As HubspotTicket
             Dim p = t.GetProperty("properties")
             Dim fase = ("", Prop(p, "hs_pipeline_stage"), False)
             If Not fasen.TryGetValue(Prop(p, "hs_pipeline_stage"), fase) Then fase = ("", Prop(p, "hs_pipeline_stage"), False)
-            Dim _t As New HubspotTicket With {
+            Dim ticket As New HubspotTicket With {
                 .Id = t.GetProperty("id").GetString(),
                 .Onderwerp = Prop(p, "subject"),
                 .Inhoud = Kort(Prop(p, "content"), 500),
@@ -159,18 +159,18 @@ Namespace Relaties
                 .Gewijzigd = Datum(Prop(p, "hs_lastmodifieddate")),
                 .PipelineId = Prop(p, "hs_pipeline"), .FaseId = Prop(p, "hs_pipeline_stage"),
                 .EigenaarId = Prop(p, "hubspot_owner_id")}
-            Dim ei As String = Nothing
-            If _t.EigenaarId <> "" Then _t.Eigenaar = If(eigenaars.TryGetValue(_t.EigenaarId, ei), ei, $"eigenaar {_t.EigenaarId}")
-            If portal <> "" Then _t.Url = $"https://app.hubspot.com/contacts/{portal}/record/0-5/{_t.Id}"
-            Return _t
+            Dim eigenaar As String = Nothing
+            If ticket.EigenaarId <> "" Then ticket.Eigenaar = If(eigenaars.TryGetValue(ticket.EigenaarId, eigenaar), eigenaar, $"eigenaar {ticket.EigenaarId}")
+            If portal <> "" Then ticket.Url = $"https://app.hubspot.com/contacts/{portal}/record/0-5/{ticket.Id}"
+            Return ticket
         End Function
 
         ''' <summary>De cursor voor de volgende pagina van een Hubspot-antwoord, of Nothing bij
         ''' de laatste.</summary>
         Private Shared Function Nogmeer(root As JsonElement) As String
-            Dim bron, straks, wis As JsonElement
-            If root.TryGetProperty("paging", bron) AndAlso bron.TryGetProperty("next", straks) AndAlso
-               straks.TryGetProperty("after", wis) Then Return wis.ToString()
+            Dim paging, volgende, cursor As JsonElement
+            If root.TryGetProperty("paging", paging) AndAlso paging.TryGetProperty("next", volgende) AndAlso
+               volgende.TryGetProperty("after", cursor) Then Return cursor.ToString()
             Return Nothing
         End Function
 
@@ -246,9 +246,9 @@ Namespace Relaties
         ''' <summary>De open deals, 30 seconden gecachet; <see cref="LeesOpenDealsAsync"/> haalt
         ''' ze op.</summary>
         Public Function OpenDealsAsync() As Task(Of HubspotDeals) Implements IHubspot.OpenDealsAsync
-            Dim i = _openDeals
-            If i.Deals IsNot Nothing AndAlso (DateTime.Now - i.Op).TotalSeconds < 30 AndAlso
-               Not i.Deals.IsFaulted AndAlso (Not i.Deals.IsCompleted OrElse i.Deals.Result.Melding = "") Then Return i.Deals
+            Dim gecacht = _openDeals
+            If gecacht.Deals IsNot Nothing AndAlso (DateTime.Now - gecacht.Op).TotalSeconds < 30 AndAlso
+               Not gecacht.Deals.IsFaulted AndAlso (Not gecacht.Deals.IsCompleted OrElse gecacht.Deals.Result.Melding = "") Then Return gecacht.Deals
             Dim taak = LeesOpenDealsAsync()
             _openDeals = (DateTime.Now, taak)
             Return taak
@@ -261,7 +261,7 @@ Namespace Relaties
                 Case "MESSAGE", "COMMENT"
                 Case Else : Return Nothing
             End Select
-            Dim _msg As New HubspotBericht With {
+            Dim bericht As New HubspotBericht With {
                 .ExternId = Prop(m, "id"),
                 .Tijd = If(Datum(Prop(m, "createdAt")), Date.MinValue),
                 .Onderwerp = Prop(m, "subject"),
@@ -269,29 +269,29 @@ Namespace Relaties
                             If(Prop(m, "direction") = "INCOMING", "Inkomend", "Uitgaand"))}
             Dim tekst = Prop(m, "text")
             If tekst = "" Then tekst = MailTekst.UitHtml(Prop(m, "richText"))
-            _msg.Tekst = MailTekst.ZonderCitaat(tekst)
-            If _msg.Tekst <> MailTekst.Opgekuist(tekst) Then _msg.Volledig = MailTekst.Opgekuist(tekst)
-            Dim lee As JsonElement
-            If m.TryGetProperty("senders", lee) Then
-                For Each e In lee.EnumerateArray()
-                    _msg.Van = Adres(e) : Exit For
+            bericht.Tekst = MailTekst.ZonderCitaat(tekst)
+            If bericht.Tekst <> MailTekst.Opgekuist(tekst) Then bericht.Volledig = MailTekst.Opgekuist(tekst)
+            Dim lijst As JsonElement
+            If m.TryGetProperty("senders", lijst) Then
+                For Each e In lijst.EnumerateArray()
+                    bericht.Van = Adres(e) : Exit For
                 Next
             End If
-            If m.TryGetProperty("recipients", lee) Then
-                For Each e In lee.EnumerateArray()
+            If m.TryGetProperty("recipients", lijst) Then
+                For Each e In lijst.EnumerateArray()
                     Dim a = Adres(e)
                     If a.Email = "" Then Continue For
                     If Prop(e, "recipientField") = "CC" Then
-                        _msg.Cc.Add(a)
+                        bericht.Cc.Add(a)
                     ElseIf Prop(e, "recipientField") <> "BCC" Then
-                        _msg.Aan.Add(a)
+                        bericht.Aan.Add(a)
                     End If
                 Next
             End If
-            If m.TryGetProperty("attachments", lee) AndAlso lee.ValueKind = JsonValueKind.Array Then
-                _msg.Bijlagen = lee.GetArrayLength()
+            If m.TryGetProperty("attachments", lijst) AndAlso lijst.ValueKind = JsonValueKind.Array Then
+                bericht.Bijlagen = lijst.GetArrayLength()
             End If
-            Return _msg
+            Return bericht
         End Function
 
         Private Shared Function Adres(e As JsonElement) As HubspotAdres
