@@ -52,7 +52,7 @@ Namespace Dashboards
                                 If Tijdnamen.Contains(kolom.Kolom) Then
                                     def.Veld(kolom.Kolom, Leesbaar(kolom.Kolom), expressie, "getal", "", "")
                                 Else
-                                    Dim formaat As String = RadFormaat(kolom.Kolom)
+                                    Dim formaat As String = RaadFormaat(kolom.Kolom)
                                     ' Percentages get only an average, because summing them is
                                     ' meaningless.
                                     If formaat <> "procent" Then

@@ -75,18 +75,18 @@ Namespace Dashboards
 
             ' The order by bord_id, volgorde, id means each board's tiles come out in volgorde
             ' order after the per-board filter below.
-            Dim btsDto = Await conn.QueryAsync(Of TegelDto)(New CommandDefinition(
+            Dim tegelDtos = Await conn.QueryAsync(Of TegelDto)(New CommandDefinition(
                 "SELECT id AS Id, bord_id AS BordId, breedte AS Breedte, hoogte AS Hoogte, instelling AS Instelling" &
                 " FROM TALTENIX.erp_dash_tegel WHERE bord_id IN @ids ORDER BY bord_id, volgorde, id",
                 New With {.ids = borden.Select(Function(b) b.Id).Distinct().ToList},
                  tx, Nothing, Nothing, CommandFlags.Buffered, annuleer))
-            Dim bts = btsDto.ToList
+            Dim tegels = tegelDtos.ToList
 
             For Each bord In borden
                 Dim bordId = bord.Id
                 ' Width is clamped to 1..4 and height to 1..3. For example, a stored width of 0
                 ' becomes 1 and a height of 7 becomes 3.
-                bord.Tegels = bts.Where(Function(t) t.BordId = bordId).Select(Function(t) New DashboardTegel With {
+                bord.Tegels = tegels.Where(Function(t) t.BordId = bordId).Select(Function(t) New DashboardTegel With {
                         .Id = t.Id, .Breedte = Math.Max(1, Math.Min(4, t.Breedte)),
                         .Hoogte = Math.Max(1, Math.Min(3, t.Hoogte)), .Instelling = UitJson(t.Instelling)}).ToList
             Next
@@ -115,10 +115,9 @@ WHERE v.gebruiker_id = @g AND b.eigenaar_id <> @g AND (b.gedeeld = 1 OR b.standa
 ORDER BY Volgorde, Id",
                     New With {.g = gebruikerId},
                     Nothing, Nothing, Nothing, CommandFlags.Buffered, annuleer))
-                Dim ltDtos = dtos.ToList
+                Dim bordDtos = dtos.ToList
 
-                Dim borden = Await MetTegelsAsync(conn, ltDtos, Nothing, annuleer)
-                Return borden
+                Return Await MetTegelsAsync(conn, bordDtos, Nothing, annuleer)
             End Using
         End Function
         Private Class BiKolom

@@ -59,21 +59,20 @@ Namespace Dashboards
          If _eigen Is Nothing Then Return defs
          Dim tabellen As List(Of EigenTabel) = Await _eigen.TabellenAsync(False, annuleer)
          If tabellen.Count = 0 Then Return defs
-         Dim lagen As HashSet(Of String)
+         Dim views As HashSet(Of String)
          Using db = Await _db.OpenAsync(annuleer)
             ' [_] matches a literal underscore; a bare _ in LIKE matches any single character.
-            lagen = New HashSet(Of String)(Await db.QueryAsync(Of String)(
+            views = New HashSet(Of String)(Await db.QueryAsync(Of String)(
                New CommandDefinition(
                "SELECT name FROM sys.views " &
                "WHERE schema_id = SCHEMA_ID(N'TALTENIX') AND name LIKE N'erp[_]eigen[_]v[_]%'",
                cancellationToken:=annuleer)), StringComparer.OrdinalIgnoreCase)
          End Using
-         For Each tabel As EigenTabel In tabellen
-            Dim eigen As EigenTabel = tabel
+         For Each eigen As EigenTabel In tabellen
             ' The key is put directly into the source name and column names, so a table is skipped
             ' unless its key is valid and its view exists.
             If Not EigenRegels.IsGeldigeSleutel(eigen.Sleutel) OrElse
-               Not lagen.Contains("erp_eigen_v_" & eigen.Sleutel) Then Continue For
+               Not views.Contains("erp_eigen_v_" & eigen.Sleutel) Then Continue For
             Dim def As New DatasetDef With {.Bron = $"TALTENIX.[erp_eigen_v_{eigen.Sleutel}]"}
             def.Info = New DashboardDataset With {
                .Sleutel = "eigen:" & eigen.Sleutel,

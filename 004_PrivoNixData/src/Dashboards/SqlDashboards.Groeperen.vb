@@ -16,34 +16,34 @@ Partial Public Class SqlDashboards
         If p.Def.IsGeheugen Then
             Return Await GroeperenGeheugenAsync(p, g1, g2, bereik)
         Else
-            Dim bd = p.Def
+            Dim def = p.Def
             Dim params As New DynamicParameters()
             Dim tijd = Tijdgroep.IsTijd(g1)
             Dim voorwaarde = Waar(p, params, bereik, tijd)
-            Dim t1 = If(g1 = "", "", If(tijd, TijdSql(g1, bd.Velden(p.DatumVeld)),
-                                         TekstSql(bd, g1)))
-            Dim t2 = If(g2 = "", "", TekstSql(bd, g2))
-            Dim m1 = bd.Maten(p.Maat1.Sleutel)
+            Dim t1 = If(g1 = "", "", If(tijd, TijdSql(g1, def.Velden(p.DatumVeld)),
+                                         TekstSql(def, g1)))
+            Dim t2 = If(g2 = "", "", TekstSql(def, g2))
+            Dim m1 = def.Maten(p.Maat1.Sleutel)
             ' The NULL literal keeps an M2 column in every query, so each row maps the same way
             ' whether or not a second measure is chosen.
-            Dim m2 = If(p.Maat2 Is Nothing, "NULL", bd.Maten(p.Maat2.Sleutel))
+            Dim m2 = If(p.Maat2 Is Nothing, "NULL", def.Maten(p.Maat2.Sleutel))
             Dim sql As String
             If g1 = "" Then
                 ' geen groepering: één "groep" met de filtertotalen
                 sql = $"SELECT N'' AS G1, N'' AS G2, CAST({m1} AS float) AS M1, CAST({m2} AS float) AS M2 " &
-                      $"FROM {bd.Bron} AS f WHERE {voorwaarde}"
+                      $"FROM {def.Bron} AS f WHERE {voorwaarde}"
             Else
                 ' When there is no second grouping, G2 becomes the constant N'' and is left out of
                 ' the GROUP BY, so each G1 value yields exactly one row.
                 sql =
                     $"SELECT {t1} AS G1, {(If(g2 = "", "N''", t2))} AS G2, CAST({m1} AS float) AS M1, CAST({m2} AS float) AS M2" & vbLf &
-                    $"FROM {bd.Bron} AS f WHERE {voorwaarde}" & vbLf &
+                    $"FROM {def.Bron} AS f WHERE {voorwaarde}" & vbLf &
                     $"GROUP BY {t1}{(If(g2 = "", "", ", " & t2))}"
             End If
 
-            Using con = Await OpenVoorAsync(bd)
+            Using con = Await OpenVoorAsync(def)
                 Dim alle = Await con.QueryAsync(Of Groepsrij)(
-                    New CommandDefinition(sql, params, commandTimeout:=bd.Timeout))
+                    New CommandDefinition(sql, params, commandTimeout:=def.Timeout))
                 Return alle.ToList()
             End Using
         End If
@@ -64,7 +64,7 @@ Partial Public Class SqlDashboards
         Dim m2 = If(p.Maat2 Is Nothing, Nothing, p.Def.GeheugenMaten(p.Maat2.Sleutel))
         ' The key of a row, as the SQL path gives it: "" without grouping, the yyyy-MM-dd start of
         ' the time block of the date field, or the field's text.
-        Dim GruepSleutel = Function(r As Dictionary(Of String, Object), g As String) As String
+        Dim groepSleutel = Function(r As Dictionary(Of String, Object), g As String) As String
                                If g = "" Then Return ""
                                If Tijdgroep.IsTijd(g) Then
                                    Dim d = DatumVan(r, p.DatumVeld)
@@ -74,7 +74,7 @@ Partial Public Class SqlDashboards
                                Return If(r.TryGetValue(g, v), Tekst(v), "")
                            End Function
         Return gefilterd _
-            .GroupBy(Function(r) (G1:=GruepSleutel(r, g1), G2:=GruepSleutel(r, g2))) _
+            .GroupBy(Function(r) (G1:=groepSleutel(r, g1), G2:=groepSleutel(r, g2))) _
             .Select(Function(gr) New Groepsrij() With {
                 .G1 = gr.Key.G1,
                 .G2 = gr.Key.G2,
@@ -105,19 +105,19 @@ Partial Public Class SqlDashboards
         ' Missing rights give an empty list, not an error.
         If Not DashboardRechten.MagInzicht(dataset, context.IsBeheerder) Then Return New List(Of String)
 
-        Dim bd = Await DefAsync(dataset, annuleer)
+        Dim def = Await DefAsync(dataset, annuleer)
         ' A null field name is treated as "", so an unknown dataset or field gives an empty list
         ' rather than an exception.
-        If bd Is Nothing OrElse Not bd.Velden.ContainsKey(If(veld, "")) Then Return New List(Of String)
+        If def Is Nothing OrElse Not def.Velden.ContainsKey(If(veld, "")) Then Return New List(Of String)
 
         ' 200 meest voorkomende waarden, zonder periode-beperking.
         Dim inst As New TegelInstelling() With {.Dataset = dataset, .Periode = "altijd"}
         ' The own-records restriction applies only when the dataset supports it and the context
         ' requests it.
-        Dim p As New Plan() With {.Def = bd, .Inst = inst, .Ctx = context, .Mijn = bd.Info.MijnMogelijk AndAlso context.ForceerMijn}
+        Dim p As New Plan() With {.Def = def, .Inst = inst, .Ctx = context, .Mijn = def.Info.MijnMogelijk AndAlso context.ForceerMijn}
 
-        If bd.IsGeheugen Then
-            Dim rijen = Geheugenrijen(p, Await bd.Rijen(annuleer), (Nothing, Nothing), False)
+        If def.IsGeheugen Then
+            Dim rijen = Geheugenrijen(p, Await def.Rijen(annuleer), (Nothing, Nothing), False)
             ' Values are counted case-insensitively; each group keeps the spelling that appeared
             ' first. The ranking is stable, so at the 200 cutoff, ties keep the order in which
             ' they were first seen.
@@ -133,12 +133,12 @@ Partial Public Class SqlDashboards
 
         Dim params As New DynamicParameters()
         Dim voorwaarde = Waar(p, params, (Nothing, Nothing), False)
-        Dim t1 = TekstSql(bd, veld)
-        Dim sql = $"SELECT TOP (200) {t1} AS W FROM {bd.Bron} AS f WHERE {voorwaarde} GROUP BY {t1} ORDER BY COUNT(*) DESC"
+        Dim t1 = TekstSql(def, veld)
+        Dim sql = $"SELECT TOP (200) {t1} AS W FROM {def.Bron} AS f WHERE {voorwaarde} GROUP BY {t1} ORDER BY COUNT(*) DESC"
 
-        Using con = Await OpenVoorAsync(bd)
+        Using con = Await OpenVoorAsync(def)
             Dim values = Await con.QueryAsync(Of String)(
-                New CommandDefinition(sql, params, commandTimeout:=bd.Timeout, cancellationToken:=annuleer))
+                New CommandDefinition(sql, params, commandTimeout:=def.Timeout, cancellationToken:=annuleer))
             ' The database returns the top 200 by frequency; they are re-sorted alphabetically
             ' here. Whether case variants merge depends on the column collation, not on this
             ' comparer.

@@ -17,11 +17,11 @@ Namespace Dashboards
             r.IsTijd = Tijdgroep.IsTijd(groep)
 
             Dim info = p.Def.Info
-            Dim ti = p.Inst
+            Dim inst = p.Inst
             ' A Top of zero or less means 10, and the result is clamped to 1..50 buckets.
-            Dim maxN = Math.Max(1, Math.Min(50, If(ti.Top <= 0, 10, ti.Top)))
+            Dim maxN = Math.Max(1, Math.Min(50, If(inst.Top <= 0, 10, inst.Top)))
             Dim sleutels As New List(Of String)
-            Dim bijBereik As New HashSet(Of String)
+            Dim overige As New HashSet(Of String)
             Dim tonen As List(Of (Sleutel As String, Waarde As Double))
 
             If p.Maat1.Optelbaar Then
@@ -66,14 +66,14 @@ Namespace Dashboards
                 If tonen.Count > vakAantal Then
                     r.Afgekapt = True
                     For Each t In tonen.Skip(vakAantal)
-                        bijBereik.Add(t.Sleutel)
+                        overige.Add(t.Sleutel)
                     Next
                     If metRest Then
                         r.OverigeIndex = sleutels.Count
                         ' The rest bucket has no key of its own; it is exposed as "" in Sleutels.
                         sleutels.Add(Nothing)
-                        r.Labels.Add(VtF($"Overige ({bijBereik.Count})"))
-                        r.Voluit.Add(VtF($"Overige: {bijBereik.Count} andere"))
+                        r.Labels.Add(VtF($"Overige ({overige.Count})"))
+                        r.Voluit.Add(VtF($"Overige: {overige.Count} andere"))
                     End If
                 End If
             End If
@@ -103,10 +103,10 @@ Namespace Dashboards
                 ' At most 6 series: with more than 6 columns, the 5 largest plus an "Overige"
                 ' series.
                 Dim eerste = (From t In kolom Take If(kolom.Count > 6, 5, 6) Select t.Item1).ToList
-                Dim alle = kolom.Count > eerste.Count
+                Dim meerKolommen = kolom.Count > eerste.Count
                 For Each s In eerste
                     Dim n(sleutels.Count - 1) As Double
-                    For Each rij In rijen.Where(Function(rijt) rijt.G2 = s)
+                    For Each rij In rijen.Where(Function(x) x.G2 = s)
                         Dim i = idx.Invoke(rij.G1)
                         If i < 0 Then Continue For
                         n(i) += rij.M1.GetValueOrDefault
@@ -115,9 +115,9 @@ Namespace Dashboards
                 Next
                 ' The remaining columns are only merged when the measure is summable; otherwise
                 ' they are left out.
-                If alle AndAlso p.Maat1.Optelbaar Then
+                If meerKolommen AndAlso p.Maat1.Optelbaar Then
                     Dim n(sleutels.Count - 1) As Double
-                    For Each rij In rijen.Where(Function(rijt) Not eerste.Contains(rijt.G2))
+                    For Each rij In rijen.Where(Function(x) Not eerste.Contains(x.G2))
                         Dim i = idx.Invoke(rij.G1)
                         If i < 0 Then Continue For
                         n(i) += rij.M1.GetValueOrDefault
@@ -129,16 +129,16 @@ Namespace Dashboards
         End Sub
 
         Private Shared Function TekstSql(def As DatasetDef, veld As String) As String
-            Dim vb = def.Velden(veld)
+            Dim kolom = def.Velden(veld)
             Select Case def.Info.Veld(veld)?.Soort
                 Case "datum"
                     ' Style 23 gives yyyy-mm-dd, the same text Tekst produces in memory, so filter
                     ' values match in both paths.
-                    Return $"ISNULL(CONVERT(nvarchar(10), CAST({vb} AS date), 23), N'')"
+                    Return $"ISNULL(CONVERT(nvarchar(10), CAST({kolom} AS date), 23), N'')"
                 Case "getal"
-                    Return $"ISNULL(CONVERT(nvarchar(60), {vb}), N'')"
+                    Return $"ISNULL(CONVERT(nvarchar(60), {kolom}), N'')"
                 Case Else
-                    Return $"ISNULL(LTRIM(RTRIM(CONVERT(nvarchar(400), {vb}))), N'')"
+                    Return $"ISNULL(LTRIM(RTRIM(CONVERT(nvarchar(400), {kolom}))), N'')"
             End Select
         End Function
 
@@ -169,16 +169,16 @@ Namespace Dashboards
             Dim d = p.Def
 
             If Not p.DatumVeld = "" Then
-                Dim vb = d.Velden(p.DatumVeld)
+                Dim kolom = d.Velden(p.DatumVeld)
                 If bereik.Item1.HasValue Then
-                    w.Add($"{vb} >= @van") : prm.Add("van", bereik.Item1.Value.Date)
+                    w.Add($"{kolom} >= @van") : prm.Add("van", bereik.Item1.Value.Date)
                 End If
                 If bereik.Item2.HasValue Then
                     ' The exclusive next-day bound includes rows with a time of day on the end
                     ' date.
-                    w.Add($"{vb} < @totNa") : prm.Add("totNa", bereik.Item2.Value.Date.AddDays(1))
+                    w.Add($"{kolom} < @totNa") : prm.Add("totNa", bereik.Item2.Value.Date.AddDays(1))
                 End If
-                If datumNietLeeg Then w.Add($"{vb} IS NOT NULL")
+                If datumNietLeeg Then w.Add($"{kolom} IS NOT NULL")
             End If
 
             Dim i = 0
@@ -249,12 +249,12 @@ Namespace Dashboards
                 Dim veld = f.Veld
                 Dim waarden = New HashSet(Of String)(f.Waarden.Select(
                     Function(s) (If(s, "")).Trim), StringComparer.OrdinalIgnoreCase)
-                Dim nop = f.Niet
+                Dim niet = f.Niet
                 kandidaten = kandidaten.Where(
                     Function(r)
-                        Dim tx As Object = Nothing
+                        Dim waarde As Object = Nothing
                         ' A row missing the field is dropped for both IN and NOT IN.
-                        Return r.TryGetValue(veld, tx) AndAlso waarden.Contains(Tekst(tx)) <> nop
+                        Return r.TryGetValue(veld, waarde) AndAlso waarden.Contains(Tekst(waarde)) <> niet
                     End Function)
             Next
 
@@ -263,9 +263,9 @@ Namespace Dashboards
                 Dim naam = p.Ctx.GebruikerNaam
                 kandidaten = kandidaten.Where(
                     Function(r)
-                        Dim tx As Object = Nothing
-                        Return r.TryGetValue(mijnKol, tx) AndAlso
-                            String.Equals(Tekst(tx), naam, StringComparison.CurrentCultureIgnoreCase)
+                        Dim waarde As Object = Nothing
+                        Return r.TryGetValue(mijnKol, waarde) AndAlso
+                            String.Equals(Tekst(waarde), naam, StringComparison.CurrentCultureIgnoreCase)
                     End Function)
             End If
             Return kandidaten.ToList

@@ -35,7 +35,7 @@ Namespace Dashboards
       If planUit.Item1 Is Nothing Then Return New TegelResultaat() With {.Melding = planUit.Item2}
       Dim pl As Plan = planUit.Item1
 
-      Dim metData = def.Info
+      Dim info = def.Info
 
       ' Periode
       Dim periode As (Van As Date?, Tot As Date?) = If(pl.DatumVeld <> "", Periodes.Bereik(inst.Periode, inst.Van, inst.Tot, ctx.Vandaag),
@@ -67,7 +67,7 @@ Namespace Dashboards
 
         ' Voer het verloop uit
         If pl.DatumVeld <> "" AndAlso periode.Item1.HasValue AndAlso
-        periode.Item2.HasValue AndAlso Not metData.Zwaar Then
+        periode.Item2.HasValue AndAlso Not info.Zwaar Then
           Dim groepTijd As String
           ' The span picks the bucket size. For example, 31 days gives days, 90 gives weeks, 365
           ' gives months and 1200 gives years.
@@ -93,12 +93,12 @@ Namespace Dashboards
         Return res
       End If
       ' Altijd een groepering nodig
-      Dim groep = If(String.IsNullOrEmpty(inst.Groep), metData.StandaardGroep, inst.Groep)
+      Dim groep = If(String.IsNullOrEmpty(inst.Groep), info.StandaardGroep, inst.Groep)
       ' A time grouping is dropped if there is no date field or it is not a known time grouping.
       If Tijdgroep.IsTijd(groep) AndAlso (pl.DatumVeld = "" OrElse Not Tijdgroep.Alle.Any(Function(v) groep = v.Item1)) Then groep = ""
-      If Not Tijdgroep.IsTijd(groep) AndAlso metData.Veld(groep) Is Nothing Then
+      If Not Tijdgroep.IsTijd(groep) AndAlso info.Veld(groep) Is Nothing Then
         ' Fall back to the first non-date field, then to months if there is a date field.
-        groep = metData.Velden.FirstOrDefault(Function(v) v.Soort <> "datum")?.Sleutel
+        groep = info.Velden.FirstOrDefault(Function(v) v.Soort <> "datum")?.Sleutel
         If groep Is Nothing Then groep = If(pl.DatumVeld <> "", "tijd:maand", "")
       End If
       If groep = "" Then Return New TegelResultaat() With {.Melding = "Kies waarop je groepeert."}
@@ -106,11 +106,11 @@ Namespace Dashboards
       ' Maak eventuele tweede groepering
       Dim reeks As String
       ' A series is ignored for ring, balk and tabel, and when it matches the grouping.
-      If String.IsNullOrEmpty(inst.Reeks) OrElse metData.Veld(inst.Reeks) Is Nothing OrElse
+      If String.IsNullOrEmpty(inst.Reeks) OrElse info.Veld(inst.Reeks) Is Nothing OrElse
       inst.Reeks = groep OrElse inst.Vorm = "ring" OrElse inst.Vorm = "balk" OrElse inst.Vorm = "tabel" Then
         reeks = ""
       Else
-        reeks = metData.Veld(inst.Reeks).Sleutel
+        reeks = info.Veld(inst.Reeks).Sleutel
       End If
 
       ' A series and a second measure are never shown together.
@@ -126,14 +126,14 @@ Namespace Dashboards
       If def.Database = "" Then
         Return Await _db.OpenAsync()
       End If
-      Dim d As SqlConnection = BiVerbinding(def.Database)
+      Dim conn As SqlConnection = BiVerbinding(def.Database)
       Try
-        Await d.OpenAsync()
+        Await conn.OpenAsync()
       Catch
-        d.Dispose()
+        conn.Dispose()
         Throw
       End Try
-      Return d
+      Return conn
     End Function
 
   End Class

@@ -159,7 +159,7 @@ CREATE TABLE TALTENIX.erp_dash_volg (
             Return sb.ToString().Replace("_", " ").Replace(" pct", " %").Replace("Pct", "%") & achter
         End Function
 
-        Private Shared Function RadFormaat(kolom As String) As String
+        Private Shared Function RaadFormaat(kolom As String) As String
             Dim k$ = kolom.ToLowerInvariant()
             If k.Contains("pct") OrElse k.Contains("percentage") OrElse k = "kans" OrElse k.EndsWith("rate") Then
                 Return "procent"
