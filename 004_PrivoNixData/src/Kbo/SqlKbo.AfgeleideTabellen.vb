@@ -10,18 +10,18 @@ Partial Public Class SqlKbo
 #Region "Afwerken van de database"
 
     ''' <summary>Afgeleide tabellen opbouwen en de nieuwe tabellen ("_n") in de plaats van de vorige stand zetten.</summary>
-    Private Shared Async Function AfwerkenInternAsync(k As SqlConnection, bestand As String, meld As Action(Of String)) As Task
+    Private Shared Async Function AfwerkenInternAsync(conn As SqlConnection, bestand As String, meld As Action(Of String)) As Task
         ' Drop leftover "_n" derived tables first, because SELECT INTO fails when its target table
         ' already exists.
         For Each v In Afgeleid
-            Await k.ExecuteAsync($"IF OBJECT_ID(N'dbo.{v}_n') IS NOT NULL DROP TABLE dbo.{v}_n;")
+            Await conn.ExecuteAsync($"IF OBJECT_ID(N'dbo.{v}_n') IS NOT NULL DROP TABLE dbo.{v}_n;")
         Next
 
         meld.Invoke("Activiteiten per onderneming samenzetten…")
         ' Activity ids of 2000000000 and up are establishments, mapped to their company; lower ids
         ' are companies. Grouping merges duplicates, and MAX makes hoofd true if any source row is
         ' MAIN.
-        Await k.ExecuteAsync("
+        Await conn.ExecuteAsync("
 SELECT x.onderneming, x.versie, x.nace, CAST(MAX(x.h) AS bit) AS hoofd
 INTO dbo.kbo_ond_act_n
 FROM (
@@ -43,7 +43,7 @@ CREATE INDEX ix_ond ON dbo.kbo_ond_act_n (onderneming) INCLUDE (versie, nace, ho
         ' The address is taken as a whole row, from the company or else its earliest
         ' establishment, so fields never mix. This reads kbo_ond_act_n, so it must run after that
         ' table is built.
-        Await k.ExecuteAsync("
+        Await conn.ExecuteAsync("
 SELECT o.id, o.soort, o.rechtsvorm, o.startdatum,
        LEFT(COALESCE(n.naam, nv.naam, N''), 400) AS naam,
        CASE WHEN ad.entiteit IS NOT NULL THEN ad.postcode ELSE av.postcode END AS postcode,
@@ -74,10 +74,10 @@ CREATE INDEX ix_start ON dbo.kbo_prospect_n (startdatum) INCLUDE (soort);", comm
 
         meld.Invoke("Aantallen per activiteit vooraf berekenen…")
         ' The "_n" suffix points the counts at the new tables.
-        Await k.ExecuteAsync(String.Format(TellingSql, "_n"), commandTimeout:=0)
+        Await conn.ExecuteAsync(String.Format(TellingSql, "_n"), commandTimeout:=0)
 
         ' Local time in the invariant sortable pattern "yyyy-MM-ddTHH:mm:ss".
-        Await k.ExecuteAsync(
+        Await conn.ExecuteAsync(
             "INSERT INTO dbo.kbo_meta_n (variabele, waarde) VALUES (N'GeladenOp', @nu), (N'Bestand', @bestand);",
             New With {.nu = Date.Now.ToString("s", CultureInfo.InvariantCulture), .bestand = bestand}
         )
@@ -86,13 +86,13 @@ CREATE INDEX ix_start ON dbo.kbo_prospect_n (startdatum) INCLUDE (soort);", comm
 
         ' The drops and renames share one transaction, so a failure rolls back the whole swap
         ' instead of leaving old and new tables mixed.
-        Using Transaction = k.BeginTransaction()
+        Using tx = conn.BeginTransaction()
             For Each tabel In Tabellen.Select(Function(x) x.Naam).Concat(Afgeleid)
                 ' Every listed table must have an "_n" copy by now, because sp_rename raises an
                 ' error when its source table is missing.
-                Await k.ExecuteAsync($"IF OBJECT_ID(N'dbo.{tabel}') IS NOT NULL DROP TABLE dbo.{tabel}; EXEC sp_rename N'dbo.{tabel}_n', N'{tabel}';", transaction:=Transaction)
+                Await conn.ExecuteAsync($"IF OBJECT_ID(N'dbo.{tabel}') IS NOT NULL DROP TABLE dbo.{tabel}; EXEC sp_rename N'dbo.{tabel}_n', N'{tabel}';", transaction:=tx)
             Next
-            Transaction.Commit()
+            tx.Commit()
         End Using
     End Function
 
@@ -100,9 +100,9 @@ CREATE INDEX ix_start ON dbo.kbo_prospect_n (startdatum) INCLUDE (soort);", comm
 
 #Region "Vaste tabellen"
 
-    Private Shared Async Function MaakVasteTabellenAsync(k As SqlConnection) As Task
+    Private Shared Async Function MaakVasteTabellenAsync(conn As SqlConnection) As Task
         ' Created only when absent and kept out of the swap, so saved selections survive reloads.
-        Await k.ExecuteAsync("
+        Await conn.ExecuteAsync("
 IF OBJECT_ID(N'dbo.kbo_keuze') IS NULL
     CREATE TABLE dbo.kbo_keuze (bedrijf nvarchar(128) NOT NULL, gebruiker nvarchar(50) NOT NULL, naam nvarchar(100) NOT NULL,
                                 codes nvarchar(max) NOT NULL, gewijzigd datetime NOT NULL,
@@ -115,7 +115,7 @@ IF OBJECT_ID(N'dbo.kbo_keuze') IS NULL
             "GRANT INSERT, UPDATE, DELETE ON dbo.kbo_keuze TO public;"
         }
             Try
-                Await k.ExecuteAsync(s)
+                Await conn.ExecuteAsync(s)
             Catch ex As SqlException
             End Try
         Next s

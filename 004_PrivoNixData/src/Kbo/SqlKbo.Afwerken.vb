@@ -19,7 +19,7 @@ Namespace Kbo
       Dim databank = Await DatabaseNaamAsync()
       If databank = "" OrElse Not GeldigeNaam(databank) Then Throw New InvalidOperationException("Vul eerst de naam van de KBO-database in en bewaar.")
 
-      Dim zet As Action(Of String) = Sub(t) voortgang?.Report(t)
+      Dim meld As Action(Of String) = Sub(t) voortgang?.Report(t)
       Dim tijd = Stopwatch.StartNew()
 
       Using verbinding = Me.Verbinding(databank)
@@ -36,14 +36,14 @@ Namespace Kbo
         For Each t In Tabellen.Where(Function(x) x.Indexen <> "")
           ' {0} in the index text becomes the table name with "_n"; splitting on semicolons drops
           ' them, so each statement gets one back when run.
-          For Each sqlkolom In String.Format(t.Indexen, t.Naam & "_n").Split(";"c).Select(Function(x) x.Trim()).Where(Function(x) x <> "")
-            Dim naam = Regex.Match(sqlkolom, "INDEX\s+(\w+)\s+ON", RegexOptions.IgnoreCase).Groups(1).Value
+          For Each indexSql In String.Format(t.Indexen, t.Naam & "_n").Split(";"c).Select(Function(x) x.Trim()).Where(Function(x) x <> "")
+            Dim naam = Regex.Match(indexSql, "INDEX\s+(\w+)\s+ON", RegexOptions.IgnoreCase).Groups(1).Value
             ' Indexes that already exist are skipped, so a repeated finish does not fail on them.
             If Await Dapper.SqlMapper.ExecuteScalarAsync(Of Integer)(verbinding, "SELECT COUNT(*) FROM sys.indexes WHERE object_id = OBJECT_ID(@t) AND name = @i",
                                                              New With {.t = "dbo." & t.Naam & "_n", .i = naam}) = 0 Then
-              zet($"{t.Naam}: index maken…")
+              meld($"{t.Naam}: index maken…")
               ' A timeout of 0 means no limit, since index builds on large tables can run long.
-              Await Dapper.SqlMapper.ExecuteAsync(verbinding, sqlkolom & ";", commandTimeout:=0)
+              Await Dapper.SqlMapper.ExecuteAsync(verbinding, indexSql & ";", commandTimeout:=0)
             End If
           Next
         Next
@@ -51,12 +51,12 @@ Namespace Kbo
         ' Een lading die halverwege brak is niet meer geladen: haar status
         ' dus weghalen.
         Await Dapper.SqlMapper.ExecuteAsync(verbinding, "DELETE FROM dbo.kbo_meta_n WHERE variabele IN (N'GeladenOp', N'Bestand');")
-        Await AfwerkenInternAsync(verbinding, "(afgewerkt na onderbreking)", zet)
+        Await AfwerkenInternAsync(verbinding, "(afgewerkt na onderbreking)", meld)
       End Using
 
       Dim stand = Await StandAsync()
       ' 90 seconds shows as "1.5 minuten".
-      zet($"Klaar in {tijd.Elapsed.TotalMinutes:0.0} minuten: {stand.Ondernemingen:N0} ondernemingen, {stand.Activiteiten:N0} activiteiten.")
+      meld($"Klaar in {tijd.Elapsed.TotalMinutes:0.0} minuten: {stand.Ondernemingen:N0} ondernemingen, {stand.Activiteiten:N0} activiteiten.")
       Return stand
     End Function
 

@@ -26,15 +26,15 @@ Namespace Kbo
         ''' De namen van alle opgeslagen keuzes in de database.
         ''' </summary>
         Public Async Function KeuzenamenAsync() As Task(Of List(Of String)) Implements IKbo.KeuzenamenAsync
-            Dim d = Await Me.DatabaseNaamAsync
-            If d = "" Then Return New List(Of String)
+            Dim naam = Await Me.DatabaseNaamAsync
+            If naam = "" Then Return New List(Of String)
 
-            Using c = Await _db.OpenAsync
-                If Not Await Me.KeuzeTabelAsync(c, d) Then Return New List(Of String)
+            Using conn = Await _db.OpenAsync
+                If Not Await Me.KeuzeTabelAsync(conn, naam) Then Return New List(Of String)
 
                 ' Rows with an empty name are left out; results are limited to this company and
                 ' user.
-                Return (Await c.QueryAsync(Of String)($"SELECT naam FROM {DatabasePrefix(d)}kbo_keuze WHERE bedrijf = @b AND gebruiker = @g AND naam <> N'' ORDER BY naam", New With {.b = Me.Bedrijf, .g = Me.Wie})).ToList
+                Return (Await conn.QueryAsync(Of String)($"SELECT naam FROM {DatabasePrefix(naam)}kbo_keuze WHERE bedrijf = @b AND gebruiker = @g AND naam <> N'' ORDER BY naam", New With {.b = Me.Bedrijf, .g = Me.Wie})).ToList
             End Using
         End Function
 
@@ -42,14 +42,14 @@ Namespace Kbo
         ''' Wis de keuze met opgegeven naam.
         ''' </summary>
         Public Async Function WisKeuzeAsync(ByVal keuze As String) As Task Implements IKbo.WisKeuzeAsync
-            Dim d = Await Me.DatabaseNaamAsync
-            If d = "" OrElse String.IsNullOrEmpty(keuze) Then Return
+            Dim naam = Await Me.DatabaseNaamAsync
+            If naam = "" OrElse String.IsNullOrEmpty(keuze) Then Return
 
-            Using c = Await _db.OpenAsync
-                If Not Await Me.KeuzeTabelAsync(c, d) Then Return
+            Using conn = Await _db.OpenAsync
+                If Not Await Me.KeuzeTabelAsync(conn, naam) Then Return
 
                 ' Only the current user's selection in this company is removed.
-                Await c.ExecuteAsync($"DELETE FROM {DatabasePrefix(d)}kbo_keuze WHERE bedrijf = @b AND gebruiker = @g AND naam = @n", New With {.b = Me.Bedrijf, .g = Me.Wie, .n = keuze})
+                Await conn.ExecuteAsync($"DELETE FROM {DatabasePrefix(naam)}kbo_keuze WHERE bedrijf = @b AND gebruiker = @g AND naam = @n", New With {.b = Me.Bedrijf, .g = Me.Wie, .n = keuze})
             End Using
         End Function
 

@@ -83,13 +83,13 @@ WHERE a.versie = @versie AND (@hoofd = 0 OR a.hoofd = 1) AND ({String.Join(" OR 
           qSelectie = "SELECT ep.onderneming AS id INTO #ids FROM TALTENIX.erp_prospect AS ep;"
         End If
 
-        Dim vw = Voorwaarden(f, params, opvolg = "opgevolgd" OrElse opvolg = "mijn" OrElse opvolg = "vandaag")
+        Dim waar = Voorwaarden(f, params, opvolg = "opgevolgd" OrElse opvolg = "mijn" OrElse opvolg = "vandaag")
         Select Case opvolg
-          Case "opgevolgd" : vw &= " AND ep.onderneming IS NOT NULL"
-          Case "mijn" : vw &= " AND ep.wie = @ik"
-          Case "vandaag" : vw &= " AND ep.opvolgen_op <= CAST(GETDATE() AS date) AND (ep.wie = @ik OR ISNULL(ep.wie, N'') = N'') AND ep.status NOT IN (N'Klant geworden', N'Geen interesse')"
+          Case "opgevolgd" : waar &= " AND ep.onderneming IS NOT NULL"
+          Case "mijn" : waar &= " AND ep.wie = @ik"
+          Case "vandaag" : waar &= " AND ep.opvolgen_op <= CAST(GETDATE() AS date) AND (ep.wie = @ik OR ISNULL(ep.wie, N'') = N'') AND ep.status NOT IN (N'Klant geworden', N'Geen interesse')"
           Case "nooit" : If bestaat Then
-              vw &= " AND NOT EXISTS (SELECT 1 FROM TALTENIX.erp_prospect_contact AS c WHERE c.onderneming = p.id)"
+              waar &= " AND NOT EXISTS (SELECT 1 FROM TALTENIX.erp_prospect_contact AS c WHERE c.onderneming = p.id)"
             End If
         End Select
 
@@ -108,10 +108,10 @@ OUTER APPLY (SELECT TOP (1) c.datum, c.uitkomst, c.notitie FROM TALTENIX.erp_pro
         "CASE WHEN OpvolgenOp IS NULL THEN 1 ELSE 0 END, OpvolgenOp, Naam",
         "Startdatum DESC, Naam")
 
-        Dim q As String =
+        Dim sql As String =
 $"{RelatiesSql}{qSelectie}
 
-SELECT COUNT(*) FROM #ids AS i INNER JOIN {DatabasePrefix(dbNaam)}kbo_prospect AS p ON p.id = i.id {joins} WHERE {vw};
+SELECT COUNT(*) FROM #ids AS i INNER JOIN {DatabasePrefix(dbNaam)}kbo_prospect AS p ON p.id = i.id {joins} WHERE {waar};
 
 SELECT TOP (@max) p.id AS Id, p.naam AS Naam, p.soort AS Soort, ISNULL(rv.omschrijving, p.rechtsvorm) AS Rechtsvorm, p.startdatum AS Startdatum,
        {straatExpr} AS Straat, p.huisnr AS Huisnr, p.bus AS Bus, p.postcode AS Postcode, {plaatsExpr} AS Gemeente,
@@ -122,7 +122,7 @@ FROM #ids AS i
 INNER JOIN {DatabasePrefix(dbNaam)}kbo_prospect AS p ON p.id = i.id {joins}
 OUTER APPLY (SELECT TOP (1) c.omschrijving FROM {DatabasePrefix(dbNaam)}kbo_code AS c WHERE c.categorie = 'JuridicalForm' AND c.code = p.rechtsvorm AND c.taal = @taal) AS rv
 OUTER APPLY (SELECT TOP (1) x.id, x.naam, x.klant, x.lev FROM #rel AS x WHERE x.nr = p.id ORDER BY x.klant DESC, x.lev DESC, x.id) AS rl
-WHERE {vw}
+WHERE {waar}
 ORDER BY {If(opvolg = "vandaag" OrElse opvolg = "mijn", "CASE WHEN ep.opvolgen_op IS NULL THEN 1 ELSE 0 END, ep.opvolgen_op, p.naam", "p.startdatum DESC, p.naam")};
 
 SELECT * FROM #res ORDER BY {orderby};
@@ -131,18 +131,18 @@ SELECT a.onderneming, a.nace, a.hoofd
 FROM #res AS r INNER JOIN {DatabasePrefix(dbNaam)}kbo_ond_act AS a ON a.onderneming = r.Id AND a.versie = @versie
 ORDER BY a.onderneming, a.hoofd DESC, a.nace;"
 
-        Using reader = Await db.QueryMultipleAsync(q, params, , 300)
+        Using reader = Await db.QueryMultipleAsync(sql, params, , 300)
 
-          ' Result sets are read in the order the SELECTs appear in q: the count, the #res rows,
+          ' Result sets are read in the order the SELECTs appear in sql: the count, the #res rows,
           ' then the activities. The SELECT INTO #res returns no set, so adding or moving a SELECT
           ' shifts these reads.
           ret.Totaal = Await reader.ReadSingleAsync(Of Integer)()
           Dim rijen = (Await reader.ReadAsync(Of ProspectRow)).ToList
-          Dim code = (Await reader.ReadAsync(Of (Long, String, Boolean))).ToLookup(Function(x) x.Item1)
+          Dim activiteiten = (Await reader.ReadAsync(Of (Long, String, Boolean))).ToLookup(Function(x) x.Item1)
 
           For Each r In rijen
             ' Companies without activities get an empty group, so the count is 0.
-            Dim act = code(r.Id).ToList
+            Dim act = activiteiten(r.Id).ToList
             ' NULL counts as false, and any nonzero value counts as set.
             Dim klant = r.Klant.GetValueOrDefault <> 0
             Dim lev = r.Lev.GetValueOrDefault <> 0

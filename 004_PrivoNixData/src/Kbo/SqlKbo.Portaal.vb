@@ -54,16 +54,16 @@ Partial Public Class SqlKbo
     ''' Zie <see cref="IKbo.BestandenOpPortaalAsync()"/>
     ''' </summary>
     Public Async Function BestandenOpPortaalAsync() As Task(Of List(Of KboBestand)) Implements IKbo.BestandenOpPortaalAsync
-        Dim e = Await (Await PortaalAsync(CancellationToken.None)).BestandenAsync(CancellationToken.None)
+        Dim pagina = Await (Await PortaalAsync(CancellationToken.None)).BestandenAsync(CancellationToken.None)
         ' Op de pagina staat niets; onmogelijk om een lijst met zips te verkrijgen
-        If e.Item1.Count = 0 Then
+        If pagina.Item1.Count = 0 Then
             ' The session is dropped so the next call signs in anew instead of reusing a session
             ' that finds no zips.
             _portaal?.Dispose()
             _portaal = Nothing
-            Throw New InvalidOperationException($"Op de pagina met bestanden van de KBO-portal ({e.Item2}) staan geen zips. Links op de pagina: {String.Join(" ", e.Item3)}")
+            Throw New InvalidOperationException($"Op de pagina met bestanden van de KBO-portal ({pagina.Item2}) staan geen zips. Links op de pagina: {String.Join(" ", pagina.Item3)}")
         End If
-        Return e.Item1.OrderBy(Function(b) b.Extract).ThenBy(Function(b) b.Naam).ToList
+        Return pagina.Item1.OrderBy(Function(b) b.Extract).ThenBy(Function(b) b.Naam).ToList
     End Function
 
     ''' <summary>
@@ -87,14 +87,14 @@ Partial Public Class SqlKbo
             ' TOP (1) with this ORDER BY prefers the row linked to the relation itself; a match on
             ' the enterprise number is the fallback. An empty normalised VAT number is passed as
             ' 0, which turns the number match off.
-            Dim z = Await db.QueryFirstOrDefaultAsync(Of (ondernemingsNummer As Long, naam As String, status As String, wie As String, opvolgenOp As Date?))(
+            Dim prospect = Await db.QueryFirstOrDefaultAsync(Of (ondernemingsNummer As Long, naam As String, status As String, wie As String, opvolgenOp As Date?))(
                 "
 SELECT TOP (1) onderneming, naam, status, ISNULL(wie, N''), opvolgen_op FROM TALTENIX.erp_prospect
 WHERE relatie_id = @rel OR (@nr <> 0 AND onderneming = @nr) ORDER BY CASE WHEN relatie_id = @rel THEN 0 ELSE 1 END", New With {.rel = relatieId, .nr = If(nr = "", 0L, CLng(nr))})
 
             ' With no row, the default tuple has number 0, so 0 means "not found".
-            If z.ondernemingsNummer = 0 Then Return Nothing
-            Return New KboOnderneming With {.Id = z.ondernemingsNummer, .Naam = If(z.naam, ""), .Status = If(z.status, ""), .Wie = If(z.wie, ""), .OpvolgenOp = z.opvolgenOp, .RelatieId = relatieId}
+            If prospect.ondernemingsNummer = 0 Then Return Nothing
+            Return New KboOnderneming With {.Id = prospect.ondernemingsNummer, .Naam = If(prospect.naam, ""), .Status = If(prospect.status, ""), .Wie = If(prospect.wie, ""), .OpvolgenOp = prospect.opvolgenOp, .RelatieId = relatieId}
         End Using
 
     End Function

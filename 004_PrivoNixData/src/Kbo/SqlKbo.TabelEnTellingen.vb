@@ -13,7 +13,7 @@ Partial Public Class SqlKbo
     Implements IKbo
 
     ' Bulk-inlaad één tabel: DDL → BulkCopy → index.
-    Private Shared Async Function LaadTabelAsync(k As SqlConnection,
+    Private Shared Async Function LaadTabelAsync(conn As SqlConnection,
                                                  entry As ZipArchiveEntry,
                                                  t As Tabel,
                                                  meld As Action(Of String),
@@ -21,7 +21,7 @@ Partial Public Class SqlKbo
         ' Data goes into a new "<name>_n" table. CREATE TABLE fails if that table already exists.
         Dim doel = $"{t.Naam}_n"
 
-        Await k.ExecuteAsync(
+        Await conn.ExecuteAsync(
             $"CREATE TABLE dbo.{doel} ({String.Join(", ", t.Kolommen.Select(Function(c) $"{c.Naam} {c.SqlType} NULL"))}){If(t.Compressie, " WITH (DATA_COMPRESSION = PAGE)", "")};")
 
         Dim buffer = New DataTable()
@@ -31,7 +31,7 @@ Partial Public Class SqlKbo
         Dim rijen As Long = 0
         Const flush As Integer = 100000
 
-        Using bcp As New SqlBulkCopy(k, SqlBulkCopyOptions.TableLock, Nothing)
+        Using bcp As New SqlBulkCopy(conn, SqlBulkCopyOptions.TableLock, Nothing)
             bcp.DestinationTableName = $"dbo.{doel}"
             bcp.BulkCopyTimeout = 0
             ' Timeout 0 removes the time limit. BatchSize 0 makes each WriteToServerAsync call a
@@ -82,7 +82,7 @@ Partial Public Class SqlKbo
 
         If t.Indexen <> "" Then
             ' Indexen is a format string whose {0} receives the "_n" table name.
-            Await k.ExecuteAsync(String.Format(t.Indexen, doel), commandTimeout:=0)
+            Await conn.ExecuteAsync(String.Format(t.Indexen, doel), commandTimeout:=0)
         End If
     End Function
 
@@ -91,17 +91,17 @@ Partial Public Class SqlKbo
 
         If db = "" Then Return New List(Of KboNace)
 
-        Using k = Await _db.OpenAsync()
+        Using conn = Await _db.OpenAsync()
             ' Only 1 selects French; any other value selects Dutch.
-            Dim t = If(taal = 1, "FR", "NL")
+            Dim taalCode = If(taal = 1, "FR", "NL")
 
-            Dim naces = Await k.QueryAsync(Of KboNace)(
+            Dim naces = Await conn.QueryAsync(Of KboNace)(
                 $"
 SELECT c.code AS Code, ISNULL(c.omschrijving, N'') AS Omschrijving
 FROM {DatabasePrefix(db)}kbo_code AS c
 WHERE c.categorie = @cat AND c.taal = @t AND LEN(c.code) BETWEEN 2 AND 7
 ORDER BY c.code",
-                New With {.cat = $"Nace{versie.ToString(CultureInfo.InvariantCulture)}", .t = t})
+                New With {.cat = $"Nace{versie.ToString(CultureInfo.InvariantCulture)}", .t = taalCode})
 
             Return naces.ToList()
         End Using
@@ -117,10 +117,10 @@ ORDER BY c.code",
             p.Add("versie", CShort(f.Versie))
             p.Add("hoofd", If(f.EnkelHoofd, 1, 0))
 
-            Dim vs = Voorwaarden(f, p, False)
+            Dim waar = Voorwaarden(f, p, False)
             ' The precomputed table only has columns for version, main activity and legal persons,
             ' so any other filter forces a live count.
-            Dim metVoortgang = f.Van Is Nothing AndAlso f.Tot Is Nothing AndAlso
+            Dim uitTelling = f.Van Is Nothing AndAlso f.Tot Is Nothing AndAlso
                                String.IsNullOrWhiteSpace(f.Regio) AndAlso
                                String.IsNullOrWhiteSpace(f.Provincie) AndAlso
                                String.IsNullOrWhiteSpace(f.Zoek) AndAlso
@@ -128,18 +128,18 @@ ORDER BY c.code",
 
             p.Add("rp", If(f.EnkelRechtspersonen, 1, 0))
 
-            Using k = Await _db.OpenAsync()
+            Using conn = Await _db.OpenAsync()
                 Dim sql As String
 
                 ' If kbo_telling is missing, the live count below runs instead.
-                If metVoortgang AndAlso (Await k.ExecuteScalarAsync(Of Integer)($"SELECT CASE WHEN OBJECT_ID(N'{DatabasePrefix(db)}kbo_telling') IS NULL THEN 0 ELSE 1 END")) = 1 Then
+                If uitTelling AndAlso (Await conn.ExecuteScalarAsync(Of Integer)($"SELECT CASE WHEN OBJECT_ID(N'{DatabasePrefix(db)}kbo_telling') IS NULL THEN 0 ELSE 1 END")) = 1 Then
                     sql = $"SELECT code, n FROM {DatabasePrefix(db)}kbo_telling WHERE versie = @versie AND hoofd = @hoofd AND rp = @rp;"
                 Else
                     ' Each activity yields prefixes of 2 to 5 characters, e.g. "62010" gives "62",
                     ' "620", "6201" and "62010". DISTINCT counts a company once per prefix, even
                     ' when it has several matching activities.
                     sql = If(f.EnkelNieuw, RelatiesSql, "") & $"
-SELECT p.id INTO #p FROM {DatabasePrefix(db)}kbo_prospect AS p WHERE {vs};
+SELECT p.id INTO #p FROM {DatabasePrefix(db)}kbo_prospect AS p WHERE {waar};
 SELECT x.code, COUNT(*) AS n
 FROM (SELECT DISTINCT a.onderneming, c.code
       FROM #p AS p
@@ -148,7 +148,7 @@ FROM (SELECT DISTINCT a.onderneming, c.code
 GROUP BY x.code;"
                 End If
 
-                For Each rij In Await k.QueryAsync(Of (String, Integer))(sql, p, commandTimeout:=300)
+                For Each rij In Await conn.QueryAsync(Of (String, Integer))(sql, p, commandTimeout:=300)
                     ' A NULL nace gives a NULL code, which is skipped.
                     If rij.Item1 IsNot Nothing Then
                         counts(rij.Item1) = rij.Item2

@@ -31,7 +31,7 @@ Namespace Kbo
             End If
 
             ' When voortgang is Nothing, reporting does nothing.
-            Dim meldVortschritt As Action(Of String) = Sub(tekst) voortgang?.Report(tekst)
+            Dim meldVoortgang As Action(Of String) = Sub(tekst) voortgang?.Report(tekst)
             Dim tijd = Stopwatch.StartNew()
 
             Using archief = ZipFile.OpenRead(zipPad)
@@ -55,7 +55,7 @@ Namespace Kbo
                 End If
 
                 ' 1. Database zelf bestaat nog niet: aanmaken via de master.
-                meldVortschritt($"Database {naam} klaarzetten…")
+                meldVoortgang($"Database {naam} klaarzetten…")
                 ' This goes through master because the target database may not exist yet.
                 Using master = Verbinding("master")
                     Await master.OpenAsync(annuleer)
@@ -68,7 +68,7 @@ Namespace Kbo
                         ' reported and loading continues.
                         Await master.ExecuteAsync($"IF (SELECT recovery_model FROM sys.databases WHERE name = N'{naam}') <> 3 ALTER DATABASE [{naam}] SET RECOVERY SIMPLE;")
                     Catch ex As SqlException
-                        meldVortschritt("(herstelmodel niet aangepast: " & ex.Message & ")")
+                        meldVoortgang("(herstelmodel niet aangepast: " & ex.Message & ")")
                     End Try
                 End Using
 
@@ -95,18 +95,18 @@ Namespace Kbo
                         ' Entries are matched by file name only, ignoring folders. The check above
                         ' guarantees a match.
                         Dim bestand = archief.Entries.First(Function(z) z.Name.Equals(tabel.Bestand, StringComparison.OrdinalIgnoreCase))
-                        Await LaadTabelAsync(db, bestand, tabel, meldVortschritt, annuleer)
+                        Await LaadTabelAsync(db, bestand, tabel, meldVoortgang, annuleer)
                     Next
 
                     ' 5. Afwerken.
-                    Await AfwerkenInternAsync(db, Path.GetFileName(zipPad), meldVortschritt)
+                    Await AfwerkenInternAsync(db, Path.GetFileName(zipPad), meldVoortgang)
                 End Using
             End Using
 
             ' Totals are read after both connections are closed, so they reflect the finished
             ' import.
             Dim stand = Await StandAsync()
-            meldVortschritt($"Klaar in {tijd.Elapsed.TotalMinutes:0.0} minuten: {stand.Ondernemingen:N0} ondernemingen, {stand.Activiteiten:N0} activiteiten.")
+            meldVoortgang($"Klaar in {tijd.Elapsed.TotalMinutes:0.0} minuten: {stand.Ondernemingen:N0} ondernemingen, {stand.Activiteiten:N0} activiteiten.")
             Return stand
         End Function
 

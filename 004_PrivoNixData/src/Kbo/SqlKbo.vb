@@ -89,10 +89,10 @@ Namespace Kbo
         End Function
 
         Private Shared Function OnderbrokenSql(prefix As String) As String
-            Dim eisT = String.Join(" AND ", Tabellen.Select(Function(t) "COL_LENGTH(N'" & prefix & t.Naam & "_n', N'" & t.Kolommen(0).Naam & "') IS NOT NULL"))
+            Dim alleBestaan = String.Join(" AND ", Tabellen.Select(Function(t) "COL_LENGTH(N'" & prefix & t.Naam & "_n', N'" & t.Kolommen(0).Naam & "') IS NOT NULL"))
             ' Returns 1 only when every _n table was made and both _n tables below contain at least
             ' one row; otherwise it returns 0.
-            Return $"IF {eisT}
+            Return $"IF {alleBestaan}
     SELECT CASE WHEN EXISTS (SELECT 1 FROM {prefix}kbo_onderneming_n) AND EXISTS (SELECT 1 FROM {prefix}kbo_activiteit_n) THEN 1 ELSE 0 END
 ELSE
     SELECT 0"
@@ -106,12 +106,12 @@ ELSE
             If f.Van.HasValue AndAlso Not zonderPeriode Then clauses.Add("p.startdatum >= @van") : p.Add("van", f.Van.Value.Date)
             If f.Tot.HasValue AndAlso Not zonderPeriode Then clauses.Add("p.startdatum <= @tot") : p.Add("tot", f.Tot.Value.Date)
             If f.EnkelRechtspersonen Then clauses.Add("p.soort = 2")
-            Dim rs = If(f.Regio, "").Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
-            If rs.Length > 0 Then
+            Dim regios = If(f.Regio, "").Split({","c, ";"c}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)
+            If regios.Length > 0 Then
                 Dim delen As New List(Of String)
                 ' At most 50 entries are used, as r0 to r49; any further entries are ignored.
-                For i = 0 To Math.Min(rs.Length, 50) - 1
-                    Dim r = rs(i)
+                For i = 0 To Math.Min(regios.Length, 50) - 1
+                    Dim r = regios(i)
                     ' An all-digit entry is a postcode prefix, so "90" matches "9000". Any other
                     ' entry matches part of either municipality name.
                     If r.All(AddressOf Char.IsDigit) Then
