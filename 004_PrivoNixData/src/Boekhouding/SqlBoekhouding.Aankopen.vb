@@ -27,10 +27,10 @@ Partial Public Class SqlBoekhouding
 
         Dim facturen = lijst.Where(Function(a) a.Factuurnummer <> "").Select(Function(a) a.Factuurnummer).Distinct.ToList
         Const grootte As Integer = 1000 ' Om sql server en dapper limiet van 2100 parameters te respecteren
-        Dim hulp As New List(Of (slug As String, ctid As Integer, jourcol As String, btw As String))
+        Dim eigenAankopen As New List(Of (factuur As String, leverancierId As Integer, journaal As String, btw As String))
         For Each blok In facturen.Chunk(grootte)
-          hulp.AddRange(
-          Await con.QueryAsync(Of (slug As String, ctid As Integer, jourcol As String, btw As String))(
+          eigenAankopen.AddRange(
+          Await con.QueryAsync(Of (factuur As String, leverancierId As Integer, journaal As String, btw As String))(
           "SELECT LTRIM(RTRIM(invoice_id)), ISNULL(supplier_id, 0), ISNULL(acc_journal, N''), ISNULL(supplier_vat, N'') " &
           "FROM TALTENIX.purchase " &
           "WHERE LTRIM(RTRIM(invoice_id)) IN @blok",
@@ -38,19 +38,19 @@ Partial Public Class SqlBoekhouding
         Next
 
         ' Kan in TALTENIX voorkomen dat er zonder leverancier gefactureerd is
-        For Each pkg In lijst
-          Dim ctid As Integer
+        For Each pakketAankoop In lijst
+          Dim leverancierId As Integer
           ' A supplier id that is already set is never overwritten.
-          If pkg.LeverancierId = 0 AndAlso leveranciers.TryGetValue(Cijfers(pkg.LeverancierBtw), ctid) Then
-            pkg.LeverancierId = ctid
+          If pakketAankoop.LeverancierId = 0 AndAlso leveranciers.TryGetValue(Cijfers(pakketAankoop.LeverancierBtw), leverancierId) Then
+            pakketAankoop.LeverancierId = leverancierId
           End If
 
-          Dim eigen = hulp.FirstOrDefault(Function(h) h.slug = pkg.Factuurnummer)
-          ' A value tuple comes back when nothing matches, so a Nothing slug means the invoice is
+          Dim eigen = eigenAankopen.FirstOrDefault(Function(h) h.factuur = pakketAankoop.Factuurnummer)
+          ' A value tuple comes back when nothing matches, so a Nothing factuur means the invoice is
           ' not in TALTENIX. An empty journal becomes "?" so the purchase still counts as already
           ' recorded and is skipped.
-          If eigen.slug IsNot Nothing AndAlso pkg.Journaal = "" Then
-            pkg.Journaal = If(eigen.jourcol = "", "?", eigen.jourcol)
+          If eigen.factuur IsNot Nothing AndAlso pakketAankoop.Journaal = "" Then
+            pakketAankoop.Journaal = If(eigen.journaal = "", "?", eigen.journaal)
           End If
         Next
       End Using

@@ -22,15 +22,15 @@ Partial Public Class SqlBoekhouding
 
         Using verbinding = Await _db.OpenAsync
             ' get all Invoice IDs
-            Dim invIDs = openPost.Select(Function(p) p.Factuurnummer.Trim).Where(Function(x) x <> "").Distinct.ToList
+            Dim factuurIds = openPost.Select(Function(p) p.Factuurnummer.Trim).Where(Function(x) x <> "").Distinct.ToList
 
-            Dim paymentsPerID As List(Of (String, Integer, Boolean)) = New List(Of (String, Integer, Boolean))
+            Dim betalingen As List(Of (String, Integer, Boolean)) = New List(Of (String, Integer, Boolean))
             Dim batchSize = 1000 ' Sensible limit
             ' Dapper expands @blok into one parameter per id, so chunks of 1000 stay under SQL
             ' Server's 2100-parameter limit per command. A NULL fl_paid counts as unpaid.
-            For Each batch In invIDs.Chunk(batchSize)
+            For Each batch In factuurIds.Chunk(batchSize)
                 ' Retrieve invoice type and payment status for 1 chunk
-                paymentsPerID.AddRange(Await verbinding.QueryAsync(Of (String, Integer, Boolean))(
+                betalingen.AddRange(Await verbinding.QueryAsync(Of (String, Integer, Boolean))(
                                 "SELECT id, ISNULL(type, 1), CAST(ISNULL(fl_paid, 0) AS bit) FROM TALTENIX.invoice " &
                                 "WHERE id IN @blok",
                                 New With {.blok = batch}))
@@ -40,7 +40,7 @@ Partial Public Class SqlBoekhouding
             For Each post In openPost
 
                 ' Find the payment records for this invoice
-                Dim paymentRecord = paymentsPerID.FirstOrDefault(Function(p) p.Item1 = post.Factuurnummer.Trim())
+                Dim paymentRecord = betalingen.FirstOrDefault(Function(p) p.Item1 = post.Factuurnummer.Trim())
 
                 ' Update properties
                 post.GevondenInTaltenix = (paymentRecord.Item1 IsNot Nothing)

@@ -56,8 +56,8 @@ Partial Public Class SqlBoekhouding
 #End Region
 
     Public Async Function AankopenAsync(bedrijf As Integer, vanaf As Date, Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of PakketAankoop)) Implements IBoekhouding.AankopenAsync
-        Dim st = Await StekkerAsync(bedrijf)
-        Dim regels = Await st.Item1.AankopenAsync(vanaf, annuleer)
+        Dim stekker = Await StekkerAsync(bedrijf)
+        Dim regels = Await stekker.Item1.AankopenAsync(vanaf, annuleer)
         ' Fills in the business-side details on the same list before it is returned.
         Await VulTaltenixKantAsync(regels)
         Return regels

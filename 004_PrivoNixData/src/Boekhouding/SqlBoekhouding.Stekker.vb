@@ -55,10 +55,10 @@ ELSE
             Dim ctx As New StekkerContext With {.Db = _db, .Koppeling = deKoppeling, .Geheimen = geheimen, .Http = Http,
                                                 .FactuurPdfAsync = If(FactuurPdfAsync, Function(i, s) Task.FromResult(Of Byte())(Nothing)),
                                                 .Log = Sub(regel) LogTextAsync(deKoppeling, regel),
-                                                .BewaarGeheimAsync = Async Function(delta, waarde)
+                                                .BewaarGeheimAsync = Async Function(naam, waarde)
                                                                          ' Saves the whole link again, including pakket,
                                                                          ' proef and the values, plus this one secret.
-                                                                         Await BewaarKoppelingAsync(deKoppeling, New Dictionary(Of String, String) From {{delta, waarde}})
+                                                                         Await BewaarKoppelingAsync(deKoppeling, New Dictionary(Of String, String) From {{naam, waarde}})
                                                                      End Function}
             Return (MaakStekker(ctx), deKoppeling)
         End Using

@@ -20,21 +20,21 @@ Partial Public Class SqlBoekhouding
 
     Public Async Function VergelijkVerkoopAsync(bedrijf As Integer, van As Date, tot As Date, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of VergelijkRij)) Implements IBoekhouding.VergelijkVerkoopAsync
         Dim boekhouding = Await StekkerAsync(bedrijf)
-        Dim cubic_kort = boekhouding.Item2
+        Dim koppeling = boekhouding.Item2
 
-        Dim cubic As IPakketStekker = boekhouding.Item1
+        Dim stekker As IPakketStekker = boekhouding.Item1
 
         ' Both sources are read 31 days past each end, while Vergelijk still gets the exact van
         ' and tot; a one-day period reads 63 days.
-        Dim periode_van = van.Date.AddDays(-31)
-        Dim periode_tot = tot.Date.AddDays(31)
+        Dim periodeVan = van.Date.AddDays(-31)
+        Dim periodeTot = tot.Date.AddDays(31)
 
-        Dim verkoop_cubic = Await cubic.VerkoopInPakketAsync(periode_van, periode_tot, annuleer)
-        Dim verkoop_erp = Await VerkoopAsync(bedrijf, periode_van, periode_tot, True, annuleer)
+        Dim verkoopPakket = Await stekker.VerkoopInPakketAsync(periodeVan, periodeTot, annuleer)
+        Dim verkoopErp = Await VerkoopAsync(bedrijf, periodeVan, periodeTot, True, annuleer)
 
-        Dim vergelijk = VerkoopVergelijken.Vergelijk(verkoop_erp, verkoop_cubic, van, tot, cubic.Beschrijving.Naam)
+        Dim vergelijk = VerkoopVergelijken.Vergelijk(verkoopErp, verkoopPakket, van, tot, stekker.Beschrijving.Naam)
 
-        Await LogAsync(cubic_kort, "Vergelijken", $"{van:yyyy-MM-dd} - {tot:yyyy-MM-dd}",
+        Await LogAsync(koppeling, "Vergelijken", $"{van:yyyy-MM-dd} - {tot:yyyy-MM-dd}",
                               New BoekhoudResultaat With {.Ok = True, .Melding = VerkoopVergelijken.Samenvatting(vergelijk)})
 
         Return vergelijk

@@ -18,7 +18,7 @@ Namespace Boekhouding
                 ' still compiles and the Laatste* fields come back empty. The key must match the
                 ' "Soort:Sleutel" key written in DoorboekenAsync, with a NULL type counted as 1.
                 ' The highest log id wins.
-                Dim meldTabel = If(Await LogBestaatAsync(db), "
+                Dim laatsteLog = If(Await LogBestaatAsync(db), "
 OUTER APPLY (SELECT TOP (1) l.status, l.melding, l.tijd FROM TALTENIX.erp_boekhouding_log AS l
              WHERE l.soort = N'Verkoop' AND l.sleutel = CONCAT(ISNULL(i.type, 1), N':', i.id) AND l.bedrijf = @bedrijf ORDER BY l.id DESC) AS lg",
                     "OUTER APPLY (SELECT CAST(NULL AS nvarchar(10)) AS status, CAST(NULL AS nvarchar(2000)) AS melding, CAST(NULL AS datetime) AS tijd) AS lg")
@@ -38,7 +38,7 @@ SELECT i.id AS Id, ISNULL(i.type, 1) AS Soort, CAST(i.[date] AS date) AS Datum,
        ISNULL(lg.status, N'') AS LaatsteStatus, ISNULL(lg.melding, N'') AS LaatsteMelding, lg.tijd AS LaatsteTijd
 FROM TALTENIX.invoice AS i
 LEFT JOIN TALTENIX.relation AS r ON r.id = i.relation_id
-{meldTabel}
+{laatsteLog}
 WHERE ISNULL(i.fl_active, 0) <> 0 AND ISNULL(i.type, 1) IN (1, 2)
   AND i.[date] >= @van AND i.[date] < DATEADD(day, 1, @tot)
   AND (ISNULL(i.invoice_company, 0) = @bedrijf OR (ISNULL(i.invoice_company, 0) = 0 AND @standaard = 1))

@@ -133,18 +133,18 @@ IF NOT EXISTS (SELECT 1 FROM sys.indexes WHERE name = N'IX_erp_boekhouding_log_s
     End Function
 
     Private Shared Async Function LeesKoppelingenAsync(conn As SqlConnection) As Task(Of List(Of PrivoNix.Boekhouding.BoekhoudKoppeling))
-        Dim firmen = (Await conn.QueryAsync(Of (id As Integer, naam As String)) _
+        Dim bedrijven = (Await conn.QueryAsync(Of (id As Integer, naam As String)) _
                 ("SELECT id, LTRIM(RTRIM(ISNULL(name, N''))) FROM TALTENIX.invoice_companies ORDER BY id")).ToList()
         ' With no companies, company 1 still gets a link, shown as "Bedrijf 1".
-        If firmen.Count = 0 Then firmen.Add((1, ""))
+        If bedrijven.Count = 0 Then bedrijven.Add((1, ""))
         ' One query fetches the settings for all companies, and the loop below splits them by
         ' prefix.
         Dim settings = (Await conn.QueryAsync(Of (sleutel As String, waarde As String)) _
                 ("SELECT setting_key, ISNULL(setting_value, N'') FROM TALTENIX.settings WHERE setting_key LIKE @s",
                  New With {.s = Voorvoegsel & "%"})).ToList()
         Dim resultaat As New List(Of PrivoNix.Boekhouding.BoekhoudKoppeling)
-        For Each f In firmen
-            Dim k As New PrivoNix.Boekhouding.BoekhoudKoppeling With {
+        For Each f In bedrijven
+            Dim koppeling As New PrivoNix.Boekhouding.BoekhoudKoppeling With {
                 .Bedrijf = f.id,
                 .BedrijfNaam = If(f.naam = "", $"Bedrijf {f.id}", f.naam)}
             ' The trailing backslash keeps company 1 from matching the keys of company 10.
@@ -156,20 +156,20 @@ IF NOT EXISTS (SELECT 1 FROM sys.indexes WHERE name = N'IX_erp_boekhouding_log_s
                     ' A non-numeric value or a number outside Boekhoudpakket leaves Pakket
                     ' unchanged.
                     If Integer.TryParse(rij.waarde, nr) AndAlso [Enum].IsDefined(GetType(PrivoNix.Boekhouding.Boekhoudpakket), nr) Then _
-                        k.Pakket = CType(nr, PrivoNix.Boekhouding.Boekhoudpakket)
+                        koppeling.Pakket = CType(nr, PrivoNix.Boekhouding.Boekhoudpakket)
                 ElseIf onderdeel.Equals("proef", StringComparison.OrdinalIgnoreCase) Then
                     ' Anything except "0", including an empty value, turns test mode on.
-                    k.Proef = rij.waarde <> "0"
+                    koppeling.Proef = rij.waarde <> "0"
                 ElseIf onderdeel.StartsWith("geheim.", StringComparison.OrdinalIgnoreCase) Then
                     ' Only the name of a filled-in secret is kept, never its value. For example,
                     ' "geheim.token" is recorded as "token".
-                    If rij.waarde <> "" Then k.GeheimIngevuld.Add(onderdeel.Substring(7))
+                    If rij.waarde <> "" Then koppeling.GeheimIngevuld.Add(onderdeel.Substring(7))
                 Else
                     ' Any other key is stored under the remainder after the prefix, such as "url".
-                    k.Waarden(onderdeel) = rij.waarde
+                    koppeling.Waarden(onderdeel) = rij.waarde
                 End If
             Next
-            resultaat.Add(k)
+            resultaat.Add(koppeling)
         Next
         Return resultaat
     End Function
