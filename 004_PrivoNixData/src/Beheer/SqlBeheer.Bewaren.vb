@@ -73,16 +73,16 @@ Namespace Beheer
 
             ' haal informatie op over de vorm van de tabel waarin de gegevens moeten worden opgeslagen
             Dim schema = Await SchemaAsync(definitie.Tabel)
-            Dim fiche0 = Opgekuist(definitie, schema, fiche)
+            Dim schoneFiche = Opgekuist(definitie, schema, fiche)
 
             ' Controleer invullen
 
-            Dim btwCode = If(soort = BeheerSoort.Diensttype, fiche0.Geheel("type_id"), 0)
+            Dim groepType = If(soort = BeheerSoort.Diensttype, schoneFiche.Geheel("type_id"), 0)
 
             ' Validation runs on the cleaned record. A non-empty message stops the save before any
             ' database write.
-            Dim r = Await ControleerAsync(definitie, fiche0, btwCode)
-            If r <> "" Then Return New BewaarResultaat With {.Id = fiche0.Id, .Fout = r}
+            Dim melding = Await ControleerAsync(definitie, schoneFiche, groepType)
+            If melding <> "" Then Return New BewaarResultaat With {.Id = schoneFiche.Id, .Fout = melding}
 
             ' kostprijzen zijn verborgen voor gebruikers die er niet toe gemachtigd zijn
             Dim verbergKostprijzen = _db.KostprijzenVerborgen
@@ -100,12 +100,12 @@ Namespace Beheer
             velden.RemoveAll(Function(k) k.Equals("type_id", StringComparison.OrdinalIgnoreCase))
 
             ' Bij elementen die in de elementenboom voorkomen worden de kostprijzen niet overschreven
-            If soort = BeheerSoort.Element AndAlso fiche0.Id <> 0 Then
+            If soort = BeheerSoort.Element AndAlso schoneFiche.Id <> 0 Then
                 Using db = Await _db.OpenAsync()
-                    Dim hernummerd = Await db.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.element_tree WHERE element_id = @Id", New With {.id = fiche0.Id})
+                    Dim inBoom = Await db.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.element_tree WHERE element_id = @Id", New With {.id = schoneFiche.Id})
                     ' If the element appears even once in the element tree, every costprice*
                     ' column is excluded from the write.
-                    If hernummerd > 0 Then velden.RemoveAll(Function(k) k.StartsWith("costprice", StringComparison.OrdinalIgnoreCase))
+                    If inBoom > 0 Then velden.RemoveAll(Function(k) k.StartsWith("costprice", StringComparison.OrdinalIgnoreCase))
                 End Using
             End If
 
@@ -113,9 +113,9 @@ Namespace Beheer
             If soort = BeheerSoort.PeriodiekeBoeking Then velden.Remove("date")
 
             ' Id 0 marks a new record and leads to an insert. Any other Id leads to an update.
-            Return If(fiche0.Id = 0,
-                Await VoegToeAsync(definitie, schema, fiche0, velden, btwCode),
-                Await WijzigAsync(definitie, schema, fiche0, velden))
+            Return If(schoneFiche.Id = 0,
+                Await VoegToeAsync(definitie, schema, schoneFiche, velden, groepType),
+                Await WijzigAsync(definitie, schema, schoneFiche, velden))
         End Function
 
 

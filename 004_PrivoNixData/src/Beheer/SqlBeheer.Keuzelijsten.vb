@@ -39,28 +39,28 @@ SELECT ISNULL(NULLIF(vat_code, 0), 1) FROM {sys}[system];"
 
 		Using conn As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync
 
-			Using multi As SqlMapper.GridReader = Await conn.QueryMultipleAsync(sql)
-				Dim lst As New BeheerKeuzelijsten
+			Using lezer As SqlMapper.GridReader = Await conn.QueryMultipleAsync(sql)
+				Dim keuzelijsten As New BeheerKeuzelijsten
 
 				' Order of these names must match the order of the SELECT statements above; each
 				' read consumes the next result set, so adding or moving a query means editing
 				' this list too.
 				For Each naam As String In {"btw", "eenheid", "rek_verkoop", "rek_aankoop", "fase", "arttype", "leverancier", "arbeid", "fabrikant", "werknemer", "catalogus"}
-					lst.Lijsten(naam) = (Await multi.ReadAsync(Of Keuze)).ToList
+					keuzelijsten.Lijsten(naam) = (Await lezer.ReadAsync(Of Keuze)).ToList
 				Next
 
 				' Last result set: a missing or zero system VAT code yields 1; if the system table
 				' has no row, this reads 0.
-				lst.StandaardBtw = Await multi.ReadFirstOrDefaultAsync(Of Int32)
+				keuzelijsten.StandaardBtw = Await lezer.ReadFirstOrDefaultAsync(Of Int32)
 
 				' Geef alle Artikelen een type naam.
-				For Each kg As Keuze In lst.Van("arttype")
+				For Each soort As Keuze In keuzelijsten.Van("arttype")
 					' The database description is discarded; article type text always comes from
 					' the type number.
-					kg.Tekst = BeheerDefinities.TypeNaam(kg.Waarde)
+					soort.Tekst = BeheerDefinities.TypeNaam(soort.Waarde)
 				Next
 
-				Return lst
+				Return keuzelijsten
 			End Using
 		End Using
 

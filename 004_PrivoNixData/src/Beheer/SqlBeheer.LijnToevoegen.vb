@@ -24,18 +24,18 @@ Namespace Beheer
         Return New List(Of ElementKandidaat)
       End If
 
-      Dim vraag As DynamicParameters = New DynamicParameters()
-      vraag.Add("begin", Patroon(term) & "%")
+      Dim parameters As DynamicParameters = New DynamicParameters()
+      parameters.Add("begin", Patroon(term) & "%")
       Dim woorden = term.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Take(5).ToList()
       For i = 0 To woorden.Count - 1
-        vraag.Add("w" & i, "%" & Patroon(woorden(i)) & "%")
+        parameters.Add("w" & i, "%" & Patroon(woorden(i)) & "%")
       Next
       ' Every word must appear in the description. The term is trimmed and non-empty here, so
       ' there is at least one word and this condition is never empty.
       Dim whereMetTermen = String.Join(" AND ", woorden.Select(Function(w, i) $"x.descr_l1 LIKE @w{i}"))
 
       Dim selecties As New List(Of String)
-      For Each e As (type As Integer, afkorting As String, kost As String, call_id2 As Boolean) In {
+      For Each soort As (type As Integer, tabel As String, kost As String, call_id2 As Boolean) In {
           (1, "TALTENIX.material", "ISNULL(x.costprice, 0)", True),
           (2, "TALTENIX.labor", "ISNULL(x.labor_c_price, 0) * ISNULL(x.norm, 0)", False),
           (3, "TALTENIX.equipment", "ISNULL(x.costprice, 0)", True),
@@ -44,15 +44,15 @@ Namespace Beheer
           }
         ' Labour has no cost price; its cost is rate times norm, e.g. 40 × 0.5 = 20. Unit is
         ' converted to nvarchar so every UNION member has the same column types.
-        Dim sel = $"{e.type} AS Type, x.id AS Id, ISNULL(x.call_id, N'') AS Code, ISNULL(x.descr_l1, N'') AS Omschrijving, ISNULL(CONVERT(nvarchar(10), x.unit), N'') AS Eenheid, {e.kost} AS Kostprijs"
+        Dim kolommen = $"{soort.type} AS Type, x.id AS Id, ISNULL(x.call_id, N'') AS Code, ISNULL(x.descr_l1, N'') AS Omschrijving, ISNULL(CONVERT(nvarchar(10), x.unit), N'') AS Eenheid, {soort.kost} AS Kostprijs"
         ' The TOP (8) query sits in a derived table so it can keep its own ORDER BY inside the
         ' UNION ALL.
-        selecties.Add($"SELECT * FROM (SELECT TOP (8) {sel} FROM {e.afkorting} AS x WHERE x.call_id LIKE @begin ORDER BY x.call_id) AS a{e.type}")
-        If e.call_id2 Then
-          selecties.Add($"SELECT * FROM (SELECT TOP (8) {sel} FROM {e.afkorting} AS x WHERE x.call_id2 LIKE @begin ORDER BY x.call_id) AS b{e.type}")
+        selecties.Add($"SELECT * FROM (SELECT TOP (8) {kolommen} FROM {soort.tabel} AS x WHERE x.call_id LIKE @begin ORDER BY x.call_id) AS a{soort.type}")
+        If soort.call_id2 Then
+          selecties.Add($"SELECT * FROM (SELECT TOP (8) {kolommen} FROM {soort.tabel} AS x WHERE x.call_id2 LIKE @begin ORDER BY x.call_id) AS b{soort.type}")
         End If
         ' This query has no ORDER BY, so which 8 matches are returned is not fixed.
-        selecties.Add($"SELECT * FROM (SELECT TOP (8) {sel} FROM {e.afkorting} AS x WHERE {whereMetTermen}) AS c{e.type}")
+        selecties.Add($"SELECT * FROM (SELECT TOP (8) {kolommen} FROM {soort.tabel} AS x WHERE {whereMetTermen}) AS c{soort.type}")
       Next
 
       ' One subquery per code, code2 and word search per kind gives 13 subqueries and at most 104
@@ -60,7 +60,7 @@ Namespace Beheer
       Dim sql As String = "SELECT DISTINCT * FROM (" & String.Join(" UNION ALL ", selecties) & ") AS k ORDER BY Type, Code"
 
       Using con = Await _db.OpenAsync(annuleer)
-        Dim elementen = Await con.QueryAsync(Of ElementKandidaat)(New CommandDefinition(sql, vraag, commandTimeout:=60, cancellationToken:=annuleer))
+        Dim elementen = Await con.QueryAsync(Of ElementKandidaat)(New CommandDefinition(sql, parameters, commandTimeout:=60, cancellationToken:=annuleer))
         Dim resultaat = elementen.ToList()
         For Each r In resultaat
           r.TypeNaam = BeheerDefinities.TypeNaam(r.Type)

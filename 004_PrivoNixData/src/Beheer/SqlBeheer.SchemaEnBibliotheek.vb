@@ -30,17 +30,17 @@ Partial Public Class SqlBeheer
 	Friend Shared Async Function SchemaLezenAsync(db As TaltenixDatabase, tabel As String) As Task(Of Dictionary(Of String, (String, Integer)))
 		Dim info As Dictionary(Of String, (String, Integer))
 
-		Using verb = Await db.OpenAsync
+		Using conn = Await db.OpenAsync
 
 			' Lengte is in characters: nvarchar/nchar store two bytes per character, so max_length
 			' 100 gives 50; -1 means max, and other types get 0. Computed and timestamp columns
 			' are left out.
-			Dim s = "
+			Dim sql = "
 SELECT c.name AS Kolom, ty.name AS Type,
        CASE WHEN c.max_length = -1 THEN -1 WHEN ty.name IN (N'nvarchar', N'nchar') THEN c.max_length / 2 WHEN ty.name IN (N'varchar', N'char') THEN c.max_length ELSE 0 END AS Lengte
 FROM sys.columns AS c INNER JOIN sys.types AS ty ON ty.user_type_id = c.user_type_id
 WHERE c.object_id = OBJECT_ID(@tabel) AND c.is_computed = 0 AND ty.name <> N'timestamp'"
-			Dim lijnen = Await verb.QueryAsync(Of (String, String, Integer))(s, New With {tabel})
+			Dim lijnen = Await conn.QueryAsync(Of (String, String, Integer))(sql, New With {tabel})
 
 			info = lijnen.ToDictionary(Function(r) r.Item1, Function(r) (r.Item2, r.Item3), StringComparer.OrdinalIgnoreCase)
 
@@ -68,14 +68,14 @@ WHERE c.object_id = OBJECT_ID(@tabel) AND c.is_computed = 0 AND ty.name <> N'tim
 			Return New Dictionary(Of Integer, String)
 		End If
 
-		Using verb = Await _db.OpenAsync
+		Using conn = Await _db.OpenAsync
 
 			' Code "A1" with description "Walls" gives "A1  Walls"; the final Trim removes the
 			' spaces when the description is empty.
-			Dim s = "SELECT id, LTRIM(RTRIM(ISNULL(call_id, N''))) + N'  ' + ISNULL(descr_l1, N'') " &
+			Dim sql = "SELECT id, LTRIM(RTRIM(ISNULL(call_id, N''))) + N'  ' + ISNULL(descr_l1, N'') " &
 							"FROM TALTENIX.[group] " &
 							"WHERE id IN @lijst"
-			Dim lijnen = Await verb.QueryAsync(Of (Integer, String))(s, New With {.lijst = lijst})
+			Dim lijnen = Await conn.QueryAsync(Of (Integer, String))(sql, New With {.lijst = lijst})
 
 			' Ids not found are absent from the result.
 			Return lijnen.GroupBy(Function(r) r.Item1).ToDictionary(Function(g) g.Key, Function(g) g.First.Item2.Trim)
@@ -91,9 +91,9 @@ WHERE c.object_id = OBJECT_ID(@tabel) AND c.is_computed = 0 AND ty.name <> N'tim
 	Public Async Function BibliotheekAsync(type As Integer, groepId As Integer, tekst As String, maximum As Integer,
 			Optional annuleer As CancellationToken = Nothing) As Task(Of List(Of ElementKandidaat)) Implements IBeheer.BibliotheekAsync
 
-		' Labour price is rate times norm, e.g. 40 × 0.5 = 20. Mogelijk marks tables that also
+		' Labour price is rate times norm, e.g. 40 × 0.5 = 20. MetCallId2 marks tables that also
 		' search call_id2.
-		Dim tabelInfo As (Tabel As String, Prijs As String, Mogelijk As Boolean) =
+		Dim tabelInfo As (Tabel As String, Prijs As String, MetCallId2 As Boolean) =
 					If(type = BeheerSoort.Arbeid, ("TALTENIX.labor", "ISNULL(x.labor_c_price, 0) * ISNULL(x.norm, 0)", False),
 					If(type = BeheerSoort.Materieel, ("TALTENIX.equipment", "ISNULL(x.costprice, 0)", True),
 					If(type = BeheerSoort.Onderaanneming, ("TALTENIX.subcontract", "ISNULL(x.costprice, 0)", False),
@@ -104,11 +104,11 @@ WHERE c.object_id = OBJECT_ID(@tabel) AND c.is_computed = 0 AND ty.name <> N'tim
 
 		Dim zoekterm = If(tekst, "").Trim
 		' A maximum below 1 becomes 1.
-		Dim tel As New DynamicParameters(New With {.max = Math.Max(1, maximum), .groepId = groepId, .begin = Patroon(zoekterm) & "%"})
+		Dim parameters As New DynamicParameters(New With {.max = Math.Max(1, maximum), .groepId = groepId, .begin = Patroon(zoekterm) & "%"})
 
-		Dim w As New List(Of String)
+		Dim voorwaarden As New List(Of String)
 
-		If groepId <> 0 Then w.Add("x.group_id = @groepId")
+		If groepId <> 0 Then voorwaarden.Add("x.group_id = @groepId")
 		If zoekterm <> "" Then
 
 			' Only the first five words are used, and all must occur in the description, in any
@@ -116,23 +116,23 @@ WHERE c.object_id = OBJECT_ID(@tabel) AND c.is_computed = 0 AND ty.name <> N'tim
 			Dim woorden = zoekterm.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Take(5).ToList
 
 			For i = 0 To woorden.Count - 1
-				tel.Add("w" & i, "%" & Patroon(woorden(i)) & "%")
+				parameters.Add("w" & i, "%" & Patroon(woorden(i)) & "%")
 			Next
 
-			Dim tekstW = String.Join(" AND ", woorden.Select(Function(woord, i) $"x.descr_l1 LIKE @w{i}"))
+			Dim woordenSql = String.Join(" AND ", woorden.Select(Function(woord, i) $"x.descr_l1 LIKE @w{i}"))
 
-			w.Add($"(x.call_id LIKE @begin{If(tabelInfo.Mogelijk, " OR x.call_id2 LIKE @begin", "")} OR ({tekstW}))")
+			voorwaarden.Add($"(x.call_id LIKE @begin{If(tabelInfo.MetCallId2, " OR x.call_id2 LIKE @begin", "")} OR ({woordenSql}))")
 		End If
 
-		Dim t = $"SELECT TOP (@max) {type} AS Type, x.id AS Id, LTRIM(RTRIM(ISNULL(x.call_id, N''))) AS Code, ISNULL(x.descr_l1, N'') AS Omschrijving,
+		Dim sql = $"SELECT TOP (@max) {type} AS Type, x.id AS Id, LTRIM(RTRIM(ISNULL(x.call_id, N''))) AS Code, ISNULL(x.descr_l1, N'') AS Omschrijving,
        ISNULL(CONVERT(nvarchar(10), x.unit), N'') AS Eenheid, {tabelInfo.Prijs} AS Kostprijs
-FROM {tabelInfo.Tabel} AS x{If(w.Count > 0, " WHERE " & String.Join(" AND ", w), "")}
+FROM {tabelInfo.Tabel} AS x{If(voorwaarden.Count > 0, " WHERE " & String.Join(" AND ", voorwaarden), "")}
 ORDER BY x.call_id"
 
-		Dim verb = Await _db.OpenAsync(annuleer)
-		Using verb
+		Dim conn = Await _db.OpenAsync(annuleer)
+		Using conn
 
-			Dim lijst = (Await verb.QueryAsync(Of ElementKandidaat)(New CommandDefinition(t, tel,
+			Dim lijst = (Await conn.QueryAsync(Of ElementKandidaat)(New CommandDefinition(sql, parameters,
 					commandTimeout:=60, flags:=CommandFlags.Buffered, cancellationToken:=annuleer))).ToList
 
 			For Each el In lijst

@@ -44,7 +44,7 @@ Namespace Beheer
                 If uitzondering IsNot Nothing Then
                     ' Excluding the record's own id lets an existing record keep its unchanged
                     ' code.
-                    Dim q = $"SELECT TOP (1) id FROM {d.Tabel} WHERE call_id = @code AND id <> @Id{uitzondering}"
+                    Dim sql = $"SELECT TOP (1) id FROM {d.Tabel} WHERE call_id = @code AND id <> @Id{uitzondering}"
 
                     ' One parameter object serves every scope, and the chosen condition decides
                     ' which values it uses.
@@ -54,10 +54,10 @@ Namespace Beheer
                             .groep = f.Geheel("group_id"),
                             .cat = f.Geheel("catalog_id")
                         }
-                    Dim bestaat = Await conn.QueryFirstOrDefaultAsync(Of Integer?)(q, p)
+                    Dim bestaat = Await conn.QueryFirstOrDefaultAsync(Of Integer?)(sql, p)
                     If bestaat.HasValue Then
 
-                        Dim onder =
+                        Dim binnen =
                                 If(uitzondering = "",
                                     "",
                                     If(d.Soort = BeheerSoort.arbeidscatalogus,
@@ -66,7 +66,7 @@ Namespace Beheer
                                     )
                                 )
                         Return VtF(
-                            $"De code {f.Tekst("call_id")} bestaat al{onder}.")
+                            $"De code {f.Tekst("call_id")} bestaat al{binnen}.")
 
                     End If
                 End If
@@ -78,10 +78,10 @@ Namespace Beheer
 
                     ' Only checked when a new group of this type is created, not when an existing
                     ' one is edited.
-                    Dim p = Await conn.ExecuteScalarAsync(Of Integer)(
+                    Dim aantal = Await conn.ExecuteScalarAsync(Of Integer)(
                         "SELECT COUNT(*) FROM TALTENIX.[group] WHERE type_id = 2")
 
-                    If p > 0 Then
+                    If aantal > 0 Then
                         Return "Er kan maar één arbeidsgroep bestaan, en die is er al."
                     End If
 
@@ -99,7 +99,7 @@ Namespace Beheer
 #Region "Schrijven"
 
         Private Async Function WijzigAsync(d As BeheerDefinitie,
-                                              schema As Dictionary(Of String, (kolom As String, lengte As Integer)),
+                                              schema As Dictionary(Of String, (Type As String, Lengte As Integer)),
                                               f As BeheerFiche,
                                               schrijf As List(Of String)) _
                                           As Task(Of BewaarResultaat)
@@ -108,17 +108,17 @@ Namespace Beheer
 
             ' Datavelden 
             '------------
-            Dim s As New List(Of String)
+            Dim sets As New List(Of String)
             For i = 0 To schrijf.Count - 1
                 ' Parameters are named by position, so column i is paired with @p{i}. For columns
                 ' call_id and descr_l1 this gives [call_id] = @p0, [descr_l1] = @p1.
-                s.Add($"[{schrijf(i)}] = @p{i}")
-                Param(p, "p" & CStr(i), NaarDb(f.Waarden.GetValueOrDefault(schrijf(i)), schema(schrijf(i)).kolom))
+                sets.Add($"[{schrijf(i)}] = @p{i}")
+                Param(p, "p" & CStr(i), NaarDb(f.Waarden.GetValueOrDefault(schrijf(i)), schema(schrijf(i)).Type))
             Next
 
             ' This can add more assignments and parameters before the fixed audit columns are
             ' appended.
-            AanvullingBijWijzigen(d, f, s, p)
+            AanvullingBijWijzigen(d, f, sets, p)
 
             ' Id en gebruiker 
             '----------------
@@ -131,21 +131,21 @@ Namespace Beheer
             ' The row is only updated if ts_modif still equals the value read when the record was
             ' opened. The explicit IS NULL branch is needed because NULL = NULL is not true in
             ' SQL, so a record never modified before could otherwise never be saved.
-            Dim sql = $"UPDATE {d.Tabel} SET {String.Join(", ", s)}, ts_modif = GETDATE(), user_modif = @gebruiker
+            Dim sql = $"UPDATE {d.Tabel} SET {String.Join(", ", sets)}, ts_modif = GETDATE(), user_modif = @gebruiker
 WHERE id = @Id AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS NULL))"
 
             Using conn = Await _db.OpenAsync()
 
-                Dim g = Await conn.ExecuteAsync(sql, p)
+                Dim aantal = Await conn.ExecuteAsync(sql, p)
                 ' Exactly one affected row means the save went through. Zero rows means the record
                 ' was either changed by someone else or deleted.
-                If g = 1 Then
+                If aantal = 1 Then
                     Return New BewaarResultaat With {.Id = f.Id}
                 End If
 
                 ' Optimistic locking info
-                Dim q = $"SELECT ISNULL(user_modif, N''), ts_modif FROM {d.Tabel} WHERE id = @Id"
-                Dim gegevens = Await conn.QueryFirstOrDefaultAsync(Of (gebruiker As String, gewijzigdOp As Date?))(q, New With {.id = f.Id})
+                Dim controleSql = $"SELECT ISNULL(user_modif, N''), ts_modif FROM {d.Tabel} WHERE id = @Id"
+                Dim gegevens = Await conn.QueryFirstOrDefaultAsync(Of (gebruiker As String, gewijzigdOp As Date?))(controleSql, New With {.id = f.Id})
                 ' A missing row yields a default tuple with no user and no date. ISNULL turns an
                 ' existing row's empty user into N'', so a Nothing user can only mean the row is
                 ' gone.
@@ -165,7 +165,7 @@ WHERE id = @Id AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS NULL)
         End Function
 
         Private Async Function VoegToeAsync(d As BeheerDefinitie,
-                                                   schema As Dictionary(Of String, (kolom As String, lengte As Integer)),
+                                                   schema As Dictionary(Of String, (Type As String, Lengte As Integer)),
                                                    f As BeheerFiche,
                                                    schrijf As List(Of String),
                                                    groepType As Integer) _
@@ -181,15 +181,15 @@ WHERE id = @Id AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS NULL)
             ' Lege waarden voor velden uit schema
             For Each waarde In schema
                 If uitzonderingen.Contains(waarde.Key, StringComparer.OrdinalIgnoreCase) Then Continue For
-                Dim witem = LegeWaarde(waarde.Value.kolom)
+                Dim leeg = LegeWaarde(waarde.Value.Type)
                 ' Columns whose empty value is DBNull are left out of the insert.
-                If witem IsNot DBNull.Value Then waarden(waarde.Key) = witem
+                If leeg IsNot DBNull.Value Then waarden(waarde.Key) = leeg
             Next
 
             ' Velden uit beheerfiche
             For Each kolom In schrijf
                 ' This runs after the defaults, so form values replace them.
-                waarden(kolom) = NaarDb(f.Waarden.GetValueOrDefault(kolom), schema(kolom).kolom)
+                waarden(kolom) = NaarDb(f.Waarden.GetValueOrDefault(kolom), schema(kolom).Type)
             Next
 
             ' Instelling achtergrond velden
@@ -232,10 +232,10 @@ VALUES (@id, {String.Join(", ", velden.Select(Function(k, i) "@p" & CStr(i)))}, 
             ' The insert runs on the connection and transaction the helper passes in, using the id
             ' it chose.
             Dim nieuwId = Await Nummering.VoegToeMetMaxPlusEenAsync(_db, d.Tabel, "id", 1,
-                Async Function(_conn, _tx, id)
+                Async Function(conn, tx, id)
 
                     p.Add("id", id)
-                    Await _conn.ExecuteAsync(sql, p, _tx)
+                    Await conn.ExecuteAsync(sql, p, tx)
 
                 End Function)
 

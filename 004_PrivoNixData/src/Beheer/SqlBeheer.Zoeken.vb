@@ -18,12 +18,12 @@ Partial Public Class SqlBeheer : Implements IBeheer
 
                 ' QuerySingleAsync throws when the id matches no row. ISNULL makes missing cost
                 ' fields read as 0.
-                Dim v = Await db.QuerySingleAsync(Of (Material As Double, Labor As Double, Equipment As Double, Subcontract As Double, Norm As Double))("SELECT ISNULL(costprice_material, 0), ISNULL(costprice_labor, 0), ISNULL(costprice_equipment, 0), ISNULL(costprice_subcontract, 0), ISNULL(norm, 0) FROM TALTENIX.element WHERE id = @id", New With {.id = elementId}, transactie)
+                Dim voor = Await db.QuerySingleAsync(Of (Material As Double, Labor As Double, Equipment As Double, Subcontract As Double, Norm As Double))("SELECT ISNULL(costprice_material, 0), ISNULL(costprice_labor, 0), ISNULL(costprice_equipment, 0), ISNULL(costprice_subcontract, 0), ISNULL(norm, 0) FROM TALTENIX.element WHERE id = @id", New With {.id = elementId}, transactie)
                 ' The transaction must be passed on, because SqlClient rejects commands on this
                 ' connection that lack the pending transaction.
                 Await HerberekenAsync(db, transactie, elementId)
 
-                Dim n = Await db.QuerySingleAsync(Of (Material As Double, Labor As Double, Equipment As Double, Subcontract As Double, Norm As Double))("SELECT ISNULL(costprice_material, 0), ISNULL(costprice_labor, 0), ISNULL(costprice_equipment, 0), ISNULL(costprice_subcontract, 0), ISNULL(norm, 0) FROM TALTENIX.element WHERE id = @id", New With {.id = elementId}, transactie)
+                Dim na = Await db.QuerySingleAsync(Of (Material As Double, Labor As Double, Equipment As Double, Subcontract As Double, Norm As Double))("SELECT ISNULL(costprice_material, 0), ISNULL(costprice_labor, 0), ISNULL(costprice_equipment, 0), ISNULL(costprice_subcontract, 0), ISNULL(norm, 0) FROM TALTENIX.element WHERE id = @id", New With {.id = elementId}, transactie)
 
                 ' The rollback undoes whatever HerberekenAsync wrote, so nothing is saved. The
                 ' second read must run inside the same transaction to see those uncommitted
@@ -31,7 +31,7 @@ Partial Public Class SqlBeheer : Implements IBeheer
                 transactie.Rollback()
 
                 ' Both arrays use the same order: material, labor, equipment, subcontract, norm.
-                Return (New Double() {v.Material, v.Labor, v.Equipment, v.Subcontract, v.Norm}, New Double() {n.Material, n.Labor, n.Equipment, n.Subcontract, n.Norm})
+                Return (New Double() {voor.Material, voor.Labor, voor.Equipment, voor.Subcontract, voor.Norm}, New Double() {na.Material, na.Labor, na.Equipment, na.Subcontract, na.Norm})
 
             End Using
         End Using
@@ -40,15 +40,15 @@ Partial Public Class SqlBeheer : Implements IBeheer
 
     Public Async Function SearchAsync(soort As BeheerSoort, filter As BeheerFilter, Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of List(Of BeheerRij)) Implements IBeheer.ZoekAsync
 
-        Dim tabel = BeheerDefinities.Van(soort)
+        Dim definitie = BeheerDefinities.Van(soort)
 
         'Haal het schema van de tabel op
-        Dim schema = Await SchemaAsync(tabel.Tabel)
+        Dim schema = Await SchemaAsync(definitie.Tabel)
 
         Dim tekst = If(filter.Tekst, "").Trim
 
         'Voer geen query uit op grote tabel zonder tekstfilter, groep of catalogus
-        If tabel.GroteTabel AndAlso
+        If definitie.GroteTabel AndAlso
            tekst = "" AndAlso
            filter.GroepId = 0 AndAlso filter.CatalogusId = 0 Then
             Return New List(Of BeheerRij)
@@ -76,12 +76,12 @@ Partial Public Class SqlBeheer : Implements IBeheer
 
         Else
 
-            If tabel.MetCatalogus AndAlso filter.CatalogusId <> 0 Then
+            If definitie.MetCatalogus AndAlso filter.CatalogusId <> 0 Then
                 where.Add("t.catalog_id = @cat")
                 param.Add("cat", filter.CatalogusId)
             End If
 
-            If tabel.MetGroep AndAlso filter.GroepId <> 0 Then
+            If definitie.MetGroep AndAlso filter.GroepId <> 0 Then
                 where.Add("t.group_id = @groep")
                 param.Add("groep", filter.GroepId)
             End If
@@ -97,16 +97,16 @@ Partial Public Class SqlBeheer : Implements IBeheer
             Dim extra = String.Concat(where.Select(Function(x) " AND " & x))
 
             'Elk woord moet in de omschrijving voorkomen
-            Dim vw = tekst.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Take(5).ToList
-            Dim words As New List(Of String)
+            Dim woorden = tekst.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Take(5).ToList
+            Dim woordVoorwaarden As New List(Of String)
 
-            For i = 0 To vw.Count - 1
-                param.Add("w" & i, "%" & Patroon(vw(i)) & "%")
-                words.Add($"t.descr_l1 LIKE @w{i}")
+            For i = 0 To woorden.Count - 1
+                param.Add("w" & i, "%" & Patroon(woorden(i)) & "%")
+                woordVoorwaarden.Add($"t.descr_l1 LIKE @w{i}")
             Next
 
             'Zoek op code en referentie met het beginpatroon, of op de omschrijving
-            Dim selecties = {"t.call_id LIKE @begin"}.Concat({"call_id2", "ref"}.Where(Function(kolom) schema.ContainsKey(kolom)).Select(Function(kolom) $"t.{kolom} LIKE @begin")).Concat({String.Join(" AND ", words)}).Select(Function(x) $"SELECT t.id FROM {tabel.Tabel} AS t WHERE {x}{extra}")
+            Dim selecties = {"t.call_id LIKE @begin"}.Concat({"call_id2", "ref"}.Where(Function(kolom) schema.ContainsKey(kolom)).Select(Function(kolom) $"t.{kolom} LIKE @begin")).Concat({String.Join(" AND ", woordVoorwaarden)}).Select(Function(x) $"SELECT t.id FROM {definitie.Tabel} AS t WHERE {x}{extra}")
 
             where.Clear()
             where.Add("t.id IN (" & String.Join(" UNION ", selecties) & ")")
@@ -115,12 +115,12 @@ Partial Public Class SqlBeheer : Implements IBeheer
 
 
         'Extra kolommen van de lijst
-        Dim kolommen = tabel.Kolommen.Select(AddressOf ColumnSql).ToList
+        Dim kolommen = definitie.Kolommen.Select(AddressOf ColumnSql).ToList
 
         ' Sorting by id after call_id keeps the TOP cut stable when codes are equal.
         Dim sql = "SELECT TOP (@max) t.id, ISNULL(t.call_id, N'') AS code, ISNULL(t.descr_l1, N'') AS omschrijving" &
                   String.Concat(kolommen.Select(Function(x) ", " & x)) &
-                  $" FROM {tabel.Tabel} AS t" &
+                  $" FROM {definitie.Tabel} AS t" &
                   If(where.Count = 0, "", " WHERE " & String.Join(" AND ", where)) &
                   " ORDER BY t.call_id, t.id"
 
@@ -130,15 +130,15 @@ Partial Public Class SqlBeheer : Implements IBeheer
 
             For Each v In Await db.QueryAsync(New CommandDefinition(sql, param, commandTimeout:=60, cancellationToken:=annuleer))
 
-                Dim d = DirectCast(v, IDictionary(Of String, Object))
+                Dim waarden = DirectCast(v, IDictionary(Of String, Object))
 
-                Dim rij As New BeheerRij With {.Id = Convert.ToInt32(d("id")), .Code = CStr(d("code")).Trim, .Omschrijving = CStr(d("omschrijving")).Trim}
+                Dim rij As New BeheerRij With {.Id = Convert.ToInt32(waarden("id")), .Code = CStr(waarden("code")).Trim, .Omschrijving = CStr(waarden("omschrijving")).Trim}
 
-                For i As Integer = 0 To tabel.Kolommen.Count - 1
+                For i As Integer = 0 To definitie.Kolommen.Count - 1
 
                     ' Each extra column must be aliased x0, x1 and so on, in the order of
-                    ' tabel.Kolommen.
-                    Dim waarde = Toon(d("x" & i), tabel.Kolommen(i).Bedrag)
+                    ' definitie.Kolommen.
+                    Dim waarde = Toon(waarden("x" & i), definitie.Kolommen(i).Bedrag)
 
                     ' Only the first three extra columns are kept. Any others are read but
                     ' dropped.

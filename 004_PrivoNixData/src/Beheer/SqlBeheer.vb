@@ -110,10 +110,10 @@ Namespace Beheer
 		End Sub
 
 		Private Shared Sub VulTalenAan(sets As List(Of String), p As DynamicParameters, omschrijving As String)
-			For Each vrij In {"descr_l2", "descr_l3", "descr_l4"}
+			For Each kolom In {"descr_l2", "descr_l3", "descr_l4"}
 				' Only empty or NULL translations take the new descr_l1. Existing translations are
 				' kept.
-				sets.Add($"[{vrij}] = CASE WHEN ISNULL([{vrij}], N'') = N'' THEN @omschr ELSE [{vrij}] END")
+				sets.Add($"[{kolom}] = CASE WHEN ISNULL([{kolom}], N'') = N'' THEN @omschr ELSE [{kolom}] END")
 			Next
 			p.Add("omschr", omschrijving)
 		End Sub
