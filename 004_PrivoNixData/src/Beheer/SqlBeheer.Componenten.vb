@@ -57,7 +57,7 @@ WHERE element_id = @elementId AND child_id = @Id AND type = @Type",
     ''' <param name="f">De opslagfactoren van de lijn.</param>
     Private Shared Async Function ZetOpslagAsync(conn As SqlConnection, tx As SqlTransaction, elementId As Integer, type As Integer, id As Integer, f As Double()) As Task
         ' Type 5 lines get no factors written; their existing factor columns stay unchanged.
-        If type <> 5 Then
+        If type <> Element Then
             ' f needs at least 12 values: material, labour, equipment, subcontract, three of each
             ' in that order. A shorter array throws before the query runs, and the whole
             ' transaction rolls back.

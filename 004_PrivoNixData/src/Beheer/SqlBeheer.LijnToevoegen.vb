@@ -83,14 +83,14 @@ Namespace Beheer
     Public Async Function LijnToevoegenAsync(elementId As Integer, type As Integer, id As Integer, aantal As Double) As Task(Of BewaarResultaat) Implements IBeheer.LijnToevoegenAsync
       ' Kinds 1 to 5 are the same kinds the candidate search returns.
       If type < 1 OrElse type > 5 Then Return SqlBeheer.Fout(elementId, "Onbekende soort.")
-      If type = 5 AndAlso id = elementId Then Return SqlBeheer.Fout(elementId, "Een element kan niet in zichzelf.")
+      If type = Element AndAlso id = elementId Then Return SqlBeheer.Fout(elementId, "Een element kan niet in zichzelf.")
 
       Using con = Await _db.OpenAsync(CancellationToken.None)
         Dim parameters = New With {.elementId = elementId, .type = type, .id = id}
         ' Type and id together form the key, so the same id under another kind is not a duplicate.
         If Await con.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.element_tree WHERE element_id = @elementId AND child_id = @id AND type = @type", parameters) > 0 Then Return SqlBeheer.Fout(elementId, "Dat staat al in de samenstelling; pas daar het aantal aan.")
 
-        If type = 5 Then
+        If type = Element Then
           ' The element being added must not contain elements itself.
           If Await con.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.element_tree WHERE element_id = @id AND type = 5", parameters) > 0 Then Return SqlBeheer.Fout(elementId, "Dat element bevat zelf elementen. TALTENIX laat maar één niveau toe: enkel elementen met materiaal, arbeid, materieel of onderaanneming.")
 
