@@ -67,13 +67,13 @@ ELSE
                 trans = db.BeginTransaction
                 Try
                     ' klantgegevens inline; het tijdelijke klant_bis-scratchpad is niet meer nodig.
-                    Dim k = Await db.QuerySingleOrDefaultAsync(Of KlantVoorProject)("
+                    Dim klant = Await db.QuerySingleOrDefaultAsync(Of KlantVoorProject)("
 SELECT ISNULL(name, N'') AS Naam, ISNULL(tel1, N'') AS Tel, ISNULL(fax, N'') AS Fax, ISNULL(email, N'') AS Email,
        ISNULL(vat_type, 0) AS BtwType, ISNULL(vat_code, 0) AS BtwCode, ISNULL(currency, 0) AS Munt
 FROM TALTENIX.relation WHERE id = @KlantId", New With {.klantId = p.KlantId}, transaction:=trans)
                     ' Returning here disposes the transaction without commit; nothing has been
                     ' written yet.
-                    If k Is Nothing OrElse k.Naam.Trim = "" Then Return ("", "De klant bestaat niet (meer) of heeft geen naam.")
+                    If klant Is Nothing OrElse klant.Naam.Trim = "" Then Return ("", "De klant bestaat niet (meer) of heeft geen naam.")
                     ' UPDLOCK with HOLDLOCK keeps the range locked until commit, so a concurrent
                     ' NieuwAsync waits here instead of reading the same highest number.
                     Dim vorige = Await db.ExecuteScalarAsync(Of String)("SELECT MAX(id) FROM TALTENIX.project WITH (UPDLOCK, HOLDLOCK)", transaction:=trans)
@@ -91,7 +91,7 @@ FROM TALTENIX.relation WHERE id = @KlantId", New With {.klantId = p.KlantId}, tr
                     Dim adresTextId = If(If(p.Werfadres, "").Trim = "", 0,
                                          Await Teksten.BewaarAsync(db, trans, 0, p.Werfadres.Trim, door))
                     ' Without a budget, the values of a new ProjectBudget are stored.
-                    Dim breakevensCijfers = If(p.Budget, New ProjectBudget)
+                    Dim budget = If(p.Budget, New ProjectBudget)
                     Await db.ExecuteAsync("
 INSERT INTO TALTENIX.project (id, [date], descr, name, relation_id, tel, fax, email, project_address, ref, ref_cust, project_manager, currency,
     vat_type, vat_code, fl_active, fl_statistics, state,
@@ -104,11 +104,11 @@ VALUES (@id, CAST(GETDATE() AS date), @descr, @naam, @KlantId, @Tel, @Fax, @Emai
 -- FProject bij het bewaren van een nieuw project: de standaardwaarden voor de opvolging.
 INSERT INTO TALTENIX.followup_cost_standardvalues (project_id) VALUES (@id);",
                         New With {
-                            .id = nr, .descr = Left(p.Omschrijving.Trim, 100), .naam = Left(k.Naam, 100), p.KlantId, .Tel = Left(k.Tel, 20),
-                            .Fax = Left(k.Fax, 20), .Email = Left(k.Email, 40), .werf = adresTextId, .onze = Left(If(p.OnzeReferentie, "").Trim, 30),
-                            .klantRef = Left(If(p.ReferentieKlant, "").Trim, 30), .leider = p.ProjectleiderId, k.Munt,
-                            k.BtwType, k.BtwCode,
-                            .Materiaal = breakevensCijfers.Materiaal, .Materieel = breakevensCijfers.Materieel, .Onderaanneming = breakevensCijfers.Onderaanneming, .Diversen = breakevensCijfers.Diversen, .Overschrijding = breakevensCijfers.Overschrijding, .OpBestelbonnen = breakevensCijfers.OpBestelbonnen,
+                            .id = nr, .descr = Left(p.Omschrijving.Trim, 100), .naam = Left(klant.Naam, 100), p.KlantId, .Tel = Left(klant.Tel, 20),
+                            .Fax = Left(klant.Fax, 20), .Email = Left(klant.Email, 40), .werf = adresTextId, .onze = Left(If(p.OnzeReferentie, "").Trim, 30),
+                            .klantRef = Left(If(p.ReferentieKlant, "").Trim, 30), .leider = p.ProjectleiderId, klant.Munt,
+                            klant.BtwType, klant.BtwCode,
+                            .Materiaal = budget.Materiaal, .Materieel = budget.Materieel, .Onderaanneming = budget.Onderaanneming, .Diversen = budget.Diversen, .Overschrijding = budget.Overschrijding, .OpBestelbonnen = budget.OpBestelbonnen,
                             door
                         }, transaction:=trans)
                     ' The project row and its followup_cost_standardvalues row are committed

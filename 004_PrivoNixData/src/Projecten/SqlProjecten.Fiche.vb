@@ -83,7 +83,7 @@ WHERE p.id = @id",
           ' The four SELECTs come back as four result sets that must be read in the same order.
           ' Labour cost is reported as type 2 and its transport as type 9. Dates on or before
           ' 1900-01-01 are left out of the monthly totals.
-          Using perType = Await db.QueryMultipleAsync(
+          Using lezer = Await db.QueryMultipleAsync(
           $"
 SELECT ISNULL(art_type, 0) AS Soort, ISNULL(source, 0) AS Bron, SUM(ISNULL(total_costprice, 0)) AS Kost
 FROM TALTENIX.followup_cost WHERE project_id = @id GROUP BY ISNULL(art_type, 0), ISNULL(source, 0)
@@ -121,7 +121,7 @@ WHERE l.project_id = @id
 GROUP BY COALESCE(e.name, NULLIF(l.name, N''), N'(onbekend)') ORDER BY SUM(ISNULL(l.hours, 0)) DESC;",
           New With {Key .id = id})
 
-            Dim rijen = Await perType.ReadAsync(Of (soort As Integer, bron As Integer, kost As Double))(True)
+            Dim rijen = Await lezer.ReadAsync(Of (soort As Integer, bron As Integer, kost As Double))(True)
 
             For Each rij In rijen
 
@@ -142,18 +142,18 @@ GROUP BY COALESCE(e.name, NULLIF(l.name, N''), N'(onbekend)') ORDER BY SUM(ISNUL
             With p
 
               ' Sales amounts are counted only for lines marked for invoicing.
-              Dim stukken = Await perType.ReadAsync(Of (validatie As Integer, kost As Double, verkoop As Double))(True)
+              Dim perSoortWerk = Await lezer.ReadAsync(Of (validatie As Integer, kost As Double, verkoop As Double))(True)
 
-              .PerValidatie = (From v In stukken
+              .PerValidatie = (From v In perSoortWerk
                                Select (Naam(Validaties, v.validatie), v.kost, v.verkoop)).ToList
 
-              Dim maanden = Await perType.ReadAsync(Of ProjectMaand)(True)
+              Dim maanden = Await lezer.ReadAsync(Of ProjectMaand)(True)
 
               .Maanden = maanden.ToList
 
               ' The name comes from the employee, then from the line's own name, then falls back
               ' to "(onbekend)". Rows are sorted by hours, highest first.
-              Dim medewerkers = Await perType.ReadAsync(Of (Naam As String, Uren As Double, Kost As Double))(True)
+              Dim medewerkers = Await lezer.ReadAsync(Of (Naam As String, Uren As Double, Kost As Double))(True)
 
               .Medewerkers = (
                   From x In medewerkers

@@ -62,13 +62,13 @@ FROM TALTENIX.project AS p LEFT JOIN TALTENIX.followup_cost_standardvalues AS s 
         Using cn = Await _db.OpenAsync()
             ' Every early Return below disposes the transaction without Commit, so nothing is
             ' booked.
-            Using trn = cn.BeginTransaction()
+            Using tx = cn.BeginTransaction()
 
                 ' kop
                 Dim kop = Await cn.QueryFirstOrDefaultAsync(Of (Aanwezig As Integer, Vergrendeld As Boolean, BtwTarief As Integer, BtwType As Integer, RelatieId As Integer, RelatieNaam As String))(
                     "
 SELECT 1, CAST(ISNULL(p.fl_locked, 0) AS bit), ISNULL(p.vat_code, 0), ISNULL(p.vat_type, 0), ISNULL(p.relation_id, 0), ISNULL(r.name, N'')
-FROM TALTENIX.project AS p LEFT JOIN TALTENIX.relation AS r ON r.id = p.relation_id WHERE p.id = @id", New With {.id = id}, trn)
+FROM TALTENIX.project AS p LEFT JOIN TALTENIX.relation AS r ON r.id = p.relation_id WHERE p.id = @id", New With {.id = id}, tx)
 
                 ' Kop is a value tuple, so a missing project yields the default tuple. The SELECT
                 ' 1 column then reads 0.
@@ -76,9 +76,9 @@ FROM TALTENIX.project AS p LEFT JOIN TALTENIX.relation AS r ON r.id = p.relation
                 If kop.Vergrendeld Then Return $"Project {id} is vergrendeld: er kan niets meer op geboekt worden."
 
                 ' de lijnen
-                For Each l In teBoeken
+                For Each lijn In teBoeken
                     ' The number is drawn on the same connection and transaction as the inserts.
-                    Dim kostId = Await Nummering.VolgendeTellerAsync(cn, trn, "followup_cost", _db.Gebruiker)
+                    Dim kostId = Await Nummering.VolgendeTellerAsync(cn, tx, "followup_cost", _db.Gebruiker)
                     ' The one-row FROM makes the insert happen even when no material matches.
                     ' Material values are only joined for ArtType 1 with a non-zero ArtId. A
                     ' non-empty code or unit on the line wins over the material's. Totals are
@@ -97,15 +97,15 @@ SELECT @kostId, @id, @artId, @artType, LEFT(COALESCE(NULLIF(@code, N''), m.call_
     GETDATE(), @wie, GETDATE(), @wie
 FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @artId AND @artId <> 0 AND @artType = 1",
                         New _
-                        With {.kostId = kostId, .id = id, .artId = l.ArtId, .artType = l.ArtType, .code = If(l.Code, ""), .omschrijving = l.Omschrijving.Trim(), .aantal = l.Aantal,
-                              .kost = l.Kostprijs, .verkoop = l.Verkoopprijs, .eenheid = If(l.Eenheid, ""), .btw = kop.BtwTarief, .btwType = kop.BtwType, .datum = l.Datum.Date,
-                              .bon = If(l.Bonnummer, ""), .doorrekenen = If(l.Doorrekenen, 1, 0), .bron = 1, .relatie = kop.RelatieId, .naam = kop.RelatieNaam,
-                              .validatie = l.Validatie, .wie = _db.Gebruiker}, trn)
+                        With {.kostId = kostId, .id = id, .artId = lijn.ArtId, .artType = lijn.ArtType, .code = If(lijn.Code, ""), .omschrijving = lijn.Omschrijving.Trim(), .aantal = lijn.Aantal,
+                              .kost = lijn.Kostprijs, .verkoop = lijn.Verkoopprijs, .eenheid = If(lijn.Eenheid, ""), .btw = kop.BtwTarief, .btwType = kop.BtwType, .datum = lijn.Datum.Date,
+                              .bon = If(lijn.Bonnummer, ""), .doorrekenen = If(lijn.Doorrekenen, 1, 0), .bron = 1, .relatie = kop.RelatieId, .naam = kop.RelatieNaam,
+                              .validatie = lijn.Validatie, .wie = _db.Gebruiker}, tx)
                 Next
 
                 ' Commit runs only after every line has been inserted. An exception midway leaves
                 ' none of them booked.
-                trn.Commit()
+                tx.Commit()
                 Return ""
             End Using
         End Using

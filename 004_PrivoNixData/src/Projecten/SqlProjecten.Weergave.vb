@@ -8,11 +8,11 @@ Namespace Projecten
 Partial Public Class SqlProjecten : Implements IProjecten, IWeergavebron
 
     Public Async Function KostVerwijderenAsync(id As String, kostId As Integer) As Task(Of String) Implements IProjecten.KostVerwijderenAsync
-        Using bd As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync()
+        Using conn As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync()
 
             ' Only removes a hand-entered line (source 1, NULL counts as 0) of this project that
             ' has no transfer invoice and is not booked to stock; any other line matches no row.
-            Dim rijen = Await bd.ExecuteAsync("
+            Dim rijen = Await conn.ExecuteAsync("
 DELETE FROM TALTENIX.followup_cost
 WHERE id = @kostId AND project_id = @id AND ISNULL(source, 0) = @bron AND ISNULL(transfer_invoice_id, N'') = N'' AND ISNULL(stock_booked, 0) = 0",
   New With {.kostId = kostId, .id = id, .bron = 1})
@@ -50,11 +50,11 @@ WHERE id = @kostId AND project_id = @id AND ISNULL(source, 0) = @bron AND ISNULL
     End Function
 
     Public Async Function WeergaveAsync(kolommen As IList(Of String), vanaf As Date?, maximum As Integer, Optional annuleer As CancellationToken = Nothing) As Task(Of WeergaveData) Implements IWeergavebron.WeergaveAsync
-        Using bd As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync(annuleer)
+        Using conn As Microsoft.Data.SqlClient.SqlConnection = Await _db.OpenAsync(annuleer)
             ' Projects without a date fall back to their creation time; newest come first, with
             ' p.id breaking ties.
             Return Await SqlWeergave.LaadAsync(
-                bd,
+                conn,
                 WeergaveCatalogus(),
                 kolommen,
                 "p.id",

@@ -99,7 +99,7 @@ ORDER BY CASE WHEN p.id LIKE @begin THEN 0 ELSE 1 END, CAST(ISNULL(p.fl_active, 
             Using db = Await _db.OpenAsync(Threading.CancellationToken.None)
                 ' A line counts as manual only when source is 1, there is no transfer invoice and
                 ' no stock is booked. Lines are sorted newest first, with id breaking ties.
-                Dim rijen = (Await db.QueryAsync(Of KostRij)("
+                Return (Await db.QueryAsync(Of KostRij)("
 SELECT id AS Id, CAST(CASE WHEN ISNULL(source, 0) = 1 AND ISNULL(transfer_invoice_id, N'') = N'' AND ISNULL(stock_booked, 0) = 0 THEN 1 ELSE 0 END AS bit) AS Handmatig,
        CAST([date] AS date) AS Datum, ISNULL(art_type, 0) AS Soort, ISNULL(source, 0) AS Bron, ISNULL(document_id, N'') AS Document,
        ISNULL(descr, N'') AS Omschrijving, ISNULL(quantity, 0) AS Aantal, ISNULL(unit, N'') AS Eenheid,
@@ -110,7 +110,6 @@ FROM TALTENIX.followup_cost WHERE project_id = @id ORDER BY [date] DESC, id DESC
                         .Id = r.Id, .Handmatig = r.Handmatig, .Datum = r.Datum, .Soort = Projectanalyse.KostsoortNaam(r.Soort), .Bron = Naam(Bronnen, r.Bron),
                         .Document = r.Document, .Omschrijving = r.Omschrijving, .Aantal = r.Aantal, .Eenheid = r.Eenheid, .Kost = r.Kost, .Verkoop = r.Verkoop,
                         .Doorrekenen = r.Doorrekenen, .Validatie = Naam(Validaties, r.Validatie)}).ToList()
-                Return rijen
             End Using
         End Function
 

@@ -226,10 +226,10 @@ ORDER BY x.ProjectId, x.KostsoortId;"
     Private Async Function LeesAsync(conn As SqlConnection, id As String, annuleer As CancellationToken) As Task(Of List(Of ProjectKort))
 
         '   Lees projecten en hun kostsoortcijfers
-        Dim cmdnvs = Analyse(id IsNot Nothing)
+        Dim sql = Analyse(id IsNot Nothing)
         ' id Nothing selects the all-projects query. A missing own company is sent as an empty
         ' string rather than Nothing. The timeout is 180 seconds.
-        Dim definitie As New CommandDefinition(cmdnvs, New With {.id = id, .eigenBedrijf = If(Me.Instellingen.EigenBedrijf, "")},
+        Dim definitie As New CommandDefinition(sql, New With {.id = id, .eigenBedrijf = If(Me.Instellingen.EigenBedrijf, "")},
                 commandTimeout:=180, flags:=CommandFlags.Buffered, cancellationToken:=annuleer)
         ' The grid reader is disposed at End Using, so both result sets must be read inside this
         ' block.
@@ -237,14 +237,14 @@ ORDER BY x.ProjectId, x.KostsoortId;"
             ' Result sets are read in the order the batch returns them: projects first, then their
             ' figures.
             Dim lijst As List(Of ProjectKort) = (Await resultatenGroep.ReadAsync(Of ProjectKort)).ToList
-            Dim l1 As List(Of Kostsoortcijfers) = (Await resultatenGroep.ReadAsync(Of Kostsoortcijfers)).ToList
+            Dim cijfers As List(Of Kostsoortcijfers) = (Await resultatenGroep.ReadAsync(Of Kostsoortcijfers)).ToList
             ' Project ids are matched ignoring case.
-            Dim l2 As ILookup(Of String, Kostsoortcijfers) = l1.ToLookup(Function(s) s.ProjectId, StringComparer.OrdinalIgnoreCase)
+            Dim perProject As ILookup(Of String, Kostsoortcijfers) = cijfers.ToLookup(Function(s) s.ProjectId, StringComparer.OrdinalIgnoreCase)
 
             For Each p In lijst
                 ' A project with no figures gets an empty list, never Nothing, because a lookup
                 ' returns an empty sequence for a missing key.
-                p.Kostsoorten = l2(p.Id).OrderBy(Function(s) s.KostsoortId).ToList
+                p.Kostsoorten = perProject(p.Id).OrderBy(Function(s) s.KostsoortId).ToList
                 For Each k In p.Kostsoorten
                     k.Kostsoort = Projectanalyse.KostsoortNaam(k.KostsoortId)
                 Next k
