@@ -99,7 +99,7 @@ FROM (SELECT 1 AS x) AS een LEFT JOIN TALTENIX.material AS m ON m.id = @artId AN
                         New _
                         With {.kostId = kostId, .id = id, .artId = lijn.ArtId, .artType = lijn.ArtType, .code = If(lijn.Code, ""), .omschrijving = lijn.Omschrijving.Trim(), .aantal = lijn.Aantal,
                               .kost = lijn.Kostprijs, .verkoop = lijn.Verkoopprijs, .eenheid = If(lijn.Eenheid, ""), .btw = kop.BtwTarief, .btwType = kop.BtwType, .datum = lijn.Datum.Date,
-                              .bon = If(lijn.Bonnummer, ""), .doorrekenen = If(lijn.Doorrekenen, 1, 0), .bron = 1, .relatie = kop.RelatieId, .naam = kop.RelatieNaam,
+                              .bon = If(lijn.Bonnummer, ""), .doorrekenen = If(lijn.Doorrekenen, 1, 0), .bron = Global.PrivoNix.Voorraad.VoorraadBron.Handmatig, .relatie = kop.RelatieId, .naam = kop.RelatieNaam,
                               .validatie = lijn.Validatie, .wie = _db.Gebruiker}, tx)
                 Next
 

@@ -15,7 +15,7 @@ Partial Public Class SqlProjecten : Implements IProjecten, IWeergavebron
             Dim rijen = Await conn.ExecuteAsync("
 DELETE FROM TALTENIX.followup_cost
 WHERE id = @kostId AND project_id = @id AND ISNULL(source, 0) = @bron AND ISNULL(transfer_invoice_id, N'') = N'' AND ISNULL(stock_booked, 0) = 0",
-  New With {.kostId = kostId, .id = id, .bron = 1})
+  New With {.kostId = kostId, .id = id, .bron = Global.PrivoNix.Voorraad.VoorraadBron.Handmatig})
 
             ' An empty string means success; zero rows returns the message instead.
             If rijen = 1 Then
