@@ -112,9 +112,9 @@ Namespace Relaties
 
         Private Shared Function DealUit(d As JsonElement, fasen As Dictionary(Of String, (Pijplijn As String, Naam As String, Gesloten As Boolean, Gewonnen As Boolean, Kans As Double?)), eigenaars As Dictionary(Of String, String), portal As String) As HubspotDeal
             Dim p = d.GetProperty("properties")
-            Dim stap = Prop(p, "dealstage")
-            Dim fase = ("", stap, False, False, CType(Nothing, Double?))
-            If Not fasen.TryGetValue(stap, fase) Then fase = ("", stap, False, False, Nothing)
+            Dim faseId = Prop(p, "dealstage")
+            Dim fase = ("", faseId, False, False, CType(Nothing, Double?))
+            If Not fasen.TryGetValue(faseId, fase) Then fase = ("", faseId, False, False, Nothing)
             Dim faseKans = fase.Item5
             Dim alsGetal = Function(s As String) As Double?
                             Dim v As Double
@@ -128,7 +128,7 @@ Namespace Relaties
                 .Naam = Prop(p, "dealname"),
                 .Bedrag = alsGetal(Prop(p, "amount")),
                 .Munt = Prop(p, "deal_currency_code"),
-                .Fase = fase.Item2, .FaseId = stap, .Pipeline = fase.Item1,
+                .Fase = fase.Item2, .FaseId = faseId, .Pipeline = fase.Item1,
                 .IsGesloten = fase.Item3, .IsGewonnen = fase.Item4,
                 .Kans = If(kans Is Nothing, CType(Nothing, Double?), Math.Round(kans.Value * 100)),
                 .Sluitdatum = Datum(Prop(p, "closedate")),
