@@ -122,7 +122,7 @@ Namespace Beheer
 
             ' Id en gebruiker 
             '----------------
-            p.Add("Id", CInt(f.Id))
+            p.Add("Id", f.Id)
             p.Add("gebruiker", _db.Gebruiker)
 
             ' Vorige wijzigingsdatum

@@ -99,7 +99,7 @@ Namespace Beheer
 							 "  THEN CAST(GETDATE() AS date) ELSE [date] END")
 					' A null @pk means the fiche has no costprice, so a cost change is not
 					' checked.
-					p.Add("pk", If(f.Waarden.ContainsKey("costprice"), CDbl(f.Getal("costprice")), CType(Nothing, Double?)), DbType.Double)
+					p.Add("pk", If(f.Waarden.ContainsKey("costprice"), f.Getal("costprice"), CType(Nothing, Double?)), DbType.Double)
 					p.Add("pn", f.Getal("norm"))
 					p.Add("pv1", f.Getal("sales_price_1"))
 					p.Add("pv2", f.Getal("sales_price_2"))

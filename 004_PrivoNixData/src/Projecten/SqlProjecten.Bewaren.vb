@@ -56,7 +56,7 @@ ELSE
     Public Async Function NieuwAsync(p As NieuwProject) As Task(Of (String, String)) Implements IProjecten.NieuwAsync
         ' KlantId 0 means no customer was chosen.
         If p.KlantId = 0 Then Return ("", "Kies de klant.")
-        If CStr(If(p.Omschrijving, "")).Trim = "" Then Return ("", "Geef het project een naam (omschrijving).")
+        If If(p.Omschrijving, "").Trim = "" Then Return ("", "Geef het project een naam (omschrijving).")
         Dim budgetFoutTekst = BudgetFout(p.Budget)
         If budgetFoutTekst <> "" Then Return ("", budgetFoutTekst)
         ' Each attempt opens its own connection and transaction. A key conflict on attempts one to
