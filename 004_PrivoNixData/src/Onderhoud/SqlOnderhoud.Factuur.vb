@@ -94,15 +94,15 @@ Partial Public Class SqlOnderhoud
                         $"SELECT LTRIM(RTRIM(descr_l1)) FROM {_db.Sys}code WHERE code = 23 AND value = @t",
                         New With {.t = relatie.Item2}, trans))
 
-                Dim relCont = Await conn.QuerySingleOrDefaultAsync(Of (String, String))("
+                Dim relatieContact = Await conn.QuerySingleOrDefaultAsync(Of (String, String))("
 SELECT TOP (1) ISNULL(c.name, N''), COALESCE(NULLIF(c.email, N''), r.email, N'')
 FROM TALTENIX.contact_link AS l JOIN TALTENIX.relation_contact AS c ON c.relation_id = l.relation_id AND c.seq_nr = l.seq_nr
 JOIN TALTENIX.relation AS r ON r.id = l.relation_id WHERE l.relation_id = @rel_id AND l.document_id = 1",
                     New With {.rel_id = r.rel_id}, trans)
                 ' The contract's own contact wins. Otherwise the relation contact linked to
                 ' document 1 is used, and for the e-mail the relation's own address after that.
-                Dim contactNaam = If(r.contact_name = "", If(relCont.Item1, ""), r.contact_name)
-                Dim contactEmail = If(r.contact_email = "", If(relCont.Item2, ""), r.contact_email)
+                Dim contactNaam = If(r.contact_name = "", If(relatieContact.Item1, ""), r.contact_name)
+                Dim contactEmail = If(r.contact_email = "", If(relatieContact.Item2, ""), r.contact_email)
 
                 Dim adres = If(r.prj_address <= 0, 0, Await Teksten.BewaarAsync(conn, trans, 0, Await Teksten.LeesAsync(conn, trans, r.prj_address), Wie))
                 Dim project = If(r.prj_id = "", "",
@@ -140,8 +140,8 @@ VALUES (@nummer, @soort, @bedrijf, 1, 1, 0, 1, @taal, @rel_id, @rel_ref, @naam, 
                 Dim omschrijvingen As New List(Of String) From {r.invoice_descr}
                 If r.fl_contractid Then omschrijvingen.Add(Woord(r.rel_language, "Onderhoudscontract", "Contrat d'entretien", "Maintenance contract", "Wartungsvertrag") & " " & r.id)
                 If r.fl_contractdate Then
-                    Dim datum1 = EchteDatum(r.date)
-                    If datum1.HasValue Then
+                    Dim contractDatum = EchteDatum(r.date)
+                    If contractDatum.HasValue Then
                         omschrijvingen.Add(Woord(r.rel_language, "Documentdatum", "Date du document", "Document date", "Belegdatum") & " " & r.date.Value.ToString("dd/MM/yyyy"))
                     End If
                 End If

@@ -44,24 +44,24 @@ Partial Public Class SqlOnderhoud : Implements IWeergavebron, IOnderhoud
     Public Async Function KalenderAanvullenAsync(ByVal id As String, ByVal facturen As Boolean) As Task(Of (Geplaatst As Integer, Fout As String)) Implements IOnderhoud.KalenderAanvullenAsync
         Using conn = Await _db.OpenAsync()
             Using tx = conn.BeginTransaction()
-                Dim h = Await conn.QuerySingleOrDefaultAsync(Of KopRij)(KopSelect, New With {.id = id}, tx)
-                If h Is Nothing Then Return (0, "Het contract bestaat niet.")
-                If Not h.fl_active Then Return (0, "Het contract is passief.")
-                If h.fl_blocked Then Return (0, "Het contract is geblokkeerd.")
+                Dim kop = Await conn.QuerySingleOrDefaultAsync(Of KopRij)(KopSelect, New With {.id = id}, tx)
+                If kop Is Nothing Then Return (0, "Het contract bestaat niet.")
+                If Not kop.fl_active Then Return (0, "Het contract is passief.")
+                If kop.fl_blocked Then Return (0, "Het contract is geblokkeerd.")
                 ' A cancel date alone does not stop the schedule; it also needs a cancel reason.
-                If EchteDatum(h.date_canceled).HasValue AndAlso (h.cancel_reason <> "" OrElse Not h.fl_active) Then Return (0, "Het contract is opgezegd.")
-                Dim perjaar = If(facturen, h.invoices, h.times_a_year)
+                If EchteDatum(kop.date_canceled).HasValue AndAlso (kop.cancel_reason <> "" OrElse Not kop.fl_active) Then Return (0, "Het contract is opgezegd.")
+                Dim perjaar = If(facturen, kop.invoices, kop.times_a_year)
                 If perjaar <= 0 Then Return (0, If(facturen, "Vul eerst het aantal facturen per jaar in.", "Vul eerst het aantal beurten per jaar in."))
-                If h.duration <= 0 Then Return (0, "Vul eerst de duurtijd (jaren) in.")
+                If kop.duration <= 0 Then Return (0, "Vul eerst de duurtijd (jaren) in.")
                 ' The time part is dropped so that comparisons with stored dates and the end of
                 ' the term work per day.
-                Dim basis = If(EchteDatum(If(facturen, h.date_invoice, h.date_start)), Date.Today).Date
+                Dim basis = If(EchteDatum(If(facturen, kop.date_invoice, kop.date_start)), Date.Today).Date
                 Dim tabel = If(facturen, "maintenance_invoices", "maintenance_services")
                 ' MAX gives NULL when the contract has no entries yet; the schedule then starts at
                 ' the base date itself.
                 Dim laatste = Await conn.ExecuteScalarAsync(Of Date?)(
                     $"SELECT MAX([date]) FROM TALTENIX.{tabel} WHERE contract_id = @id", New With {.id = id}, tx)
-                Dim eind = basis.AddYears(h.duration)
+                Dim eind = basis.AddYears(kop.duration)
                 Dim k = 0, n = 0, vorigeDatum = basis
                 If laatste.HasValue Then
                     ' Step past the last existing date so new entries continue after it; n stops
@@ -79,7 +79,7 @@ Partial Public Class SqlOnderhoud : Implements IWeergavebron, IOnderhoud
 IF NOT EXISTS (SELECT 1 FROM TALTENIX.maintenance_invoices WHERE contract_id = @id AND [date] = @d)
 INSERT INTO TALTENIX.maintenance_invoices (contract_id, [date], total_price_vat_excl, fl_transfered, ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@id, @d, @bedrag, 0, GETDATE(), @wie, GETDATE(), @wie)",
-                            New With {.id = id, .d = vorigeDatum, .bedrag = Math.Round(h.invoice_amount, 2), .wie = Wie}, tx)
+                            New With {.id = id, .d = vorigeDatum, .bedrag = Math.Round(kop.invoice_amount, 2), .wie = Wie}, tx)
                     Else
                         Await conn.ExecuteAsync("
 IF NOT EXISTS (SELECT 1 FROM TALTENIX.maintenance_services WHERE contract_id = @id AND [date] = @d)
