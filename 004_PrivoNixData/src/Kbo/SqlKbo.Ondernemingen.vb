@@ -67,7 +67,7 @@ Namespace Kbo
 
         ' Build query's
 
-        Dim qSelectie As String
+        Dim selectieSql As String
         If codes.Count > 0 Then
           Dim nace = New List(Of String)
           For i = 0 To codes.Count - 1
@@ -77,10 +77,10 @@ Namespace Kbo
             params.Add($"c{i}", New DbString With {
           .Value = codes(i) & "%", .IsAnsi = True, .Length = 8})
           Next
-          qSelectie = $"SELECT DISTINCT a.onderneming AS id INTO #ids FROM {DatabasePrefix(dbNaam)}kbo_ond_act AS a
+          selectieSql = $"SELECT DISTINCT a.onderneming AS id INTO #ids FROM {DatabasePrefix(dbNaam)}kbo_ond_act AS a
 WHERE a.versie = @versie AND (@hoofd = 0 OR a.hoofd = 1) AND ({String.Join(" OR ", nace)});"
         Else
-          qSelectie = "SELECT ep.onderneming AS id INTO #ids FROM TALTENIX.erp_prospect AS ep;"
+          selectieSql = "SELECT ep.onderneming AS id INTO #ids FROM TALTENIX.erp_prospect AS ep;"
         End If
 
         Dim waar = Voorwaarden(f, params, opvolg = "opgevolgd" OrElse opvolg = "mijn" OrElse opvolg = "vandaag")
@@ -109,7 +109,7 @@ OUTER APPLY (SELECT TOP (1) c.datum, c.uitkomst, c.notitie FROM TALTENIX.erp_pro
         "Startdatum DESC, Naam")
 
         Dim sql As String =
-$"{RelatiesSql}{qSelectie}
+$"{RelatiesSql}{selectieSql}
 
 SELECT COUNT(*) FROM #ids AS i INNER JOIN {DatabasePrefix(dbNaam)}kbo_prospect AS p ON p.id = i.id {joins} WHERE {waar};
 
