@@ -28,10 +28,10 @@ ORDER BY CASE WHEN name = N'TaltenixBI_' + @b THEN 0 WHEN name LIKE N'%BI%' THEN
                 If isBiDatabase = 0 Then Continue For
 
                 Try
-                    Using conn2 = BiVerbinding(naam)
-                        Await conn2.OpenAsync()
+                    Using biConn = BiVerbinding(naam)
+                        Await biConn.OpenAsync()
 
-                        Dim info = Await conn2.QueryFirstOrDefaultAsync(Of BiDatabase)("SELECT TOP (1) CAST(TaltenixDatabase AS nvarchar(128)) AS TaltenixDatabase, CAST(Versie AS nvarchar(50)) AS Versie, CAST(Gedeployed AS datetime) AS Gedeployed FROM bi.Info")
+                        Dim info = Await biConn.QueryFirstOrDefaultAsync(Of BiDatabase)("SELECT TOP (1) CAST(TaltenixDatabase AS nvarchar(128)) AS TaltenixDatabase, CAST(Versie AS nvarchar(50)) AS Versie, CAST(Gedeployed AS datetime) AS Gedeployed FROM bi.Info")
 
                         ' An empty bi.Info gives Nothing, and the database is left out.
                         If info IsNot Nothing Then
