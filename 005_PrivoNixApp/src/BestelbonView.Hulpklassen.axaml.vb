@@ -81,8 +81,8 @@ Partial Public Class BestelbonView
     End Class
 
     Friend Class ReceiptButtons
-        Public ReceiveButton As Button
-        Public ReceiveAllButton As Button
+        Public ToProjectButton As Button
+        Public ToStockButton As Button
         Public ReceiveHandler As TargetFunc(Of OntvangstNaar, Task)
         Public Owner As BestelbonView
 
@@ -96,46 +96,46 @@ Partial Public Class BestelbonView
             End If
 
             ' Lines with zero or negative NuAantal are left out of the receipt.
-            Dim Lines = Owner._rijen.Where(Function(r) r.NuAantal > 0).ToList()
-            If Lines.Count = 0 Then
+            Dim lijnen = Owner._rijen.Where(Function(r) r.NuAantal > 0).ToList()
+            If lijnen.Count = 0 Then
                 Owner._melding.Text = "Vul bij 'Nu binnen' in wat er binnenkwam."
                 Exit Function
             End If
 
-            Dim ReceivedTo As String = If(naar = OntvangstNaar.Project, VertaalFuncties.Vt("het project"),
+            Dim naarTekst As String = If(naar = OntvangstNaar.Project, VertaalFuncties.Vt("het project"),
                                      VertaalFuncties.Vt("de voorraad"))
-            Dim str As String = VertaalFuncties.VtF($"{Lines.Count} lijnen ontvangen naar {ReceivedTo}")
+            Dim vraag As String = VertaalFuncties.VtF($"{lijnen.Count} lijnen ontvangen naar {naarTekst}")
             ' The total is NuAantal × Aankoopprijs summed, e.g. 3 × 12.50 gives 37.50; it is left
             ' out when GeenPrijzen is set.
-            Dim prijs As String = If(Not Owner.GeenPrijzen, VertaalFuncties.VtF($", samen {Fmt.Euro(Lines.Sum(Function(r) r.NuAantal * r.Lijn.Aankoopprijs))}."), ".")
+            Dim prijs As String = If(Not Owner.GeenPrijzen, VertaalFuncties.VtF($", samen {Fmt.Euro(lijnen.Sum(Function(r) r.NuAantal * r.Lijn.Aankoopprijs))}."), ".")
             ' A line is short only when NuAantal falls more than 0.000001 below the open quantity;
             ' e.g. Besteld 10, Geleverd 4, NuAantal 5 gives 5 < 6, so the backorder note is added.
-            Dim resterend = If(Lines.Any(Function(r) r.NuAantal < r.Lijn.Besteld - r.Lijn.Geleverd - 0.000001),
+            Dim resterend = If(lijnen.Any(Function(r) r.NuAantal < r.Lijn.Besteld - r.Lijn.Geleverd - 0.000001),
                         VertaalFuncties.Vt(" Wat er minder binnenkwam, wordt backorder."), "")
             ' Any answer other than 1 ends here without receiving anything.
-            If Await Dialoog.VraagAsync(Owner, "Ontvangen", str & prijs & resterend,
+            If Await Dialoog.VraagAsync(Owner, "Ontvangen", vraag & prijs & resterend,
                                         "Annuleren", "Ontvangen") <> 1 Then Exit Function
             ' Both receive buttons stay disabled while the call runs, blocking a second receipt;
             ' Finally re-enables them even when the call throws.
-            ReceiveButton.IsEnabled = False
-            ReceiveAllButton.IsEnabled = False
+            ToProjectButton.IsEnabled = False
+            ToStockButton.IsEnabled = False
 
             Try
-                Dim ReceiveResult = Await Owner._diensten.Bestelbonnen.OntvangAsync(
-                    Owner._nummer, Lines.Select(Function(x) New Ontvangst() With {.SeqNr = x.Lijn.SeqNr,
+                Dim resultaat = Await Owner._diensten.Bestelbonnen.OntvangAsync(
+                    Owner._nummer, lijnen.Select(Function(x) New Ontvangst() With {.SeqNr = x.Lijn.SeqNr,
                                                                                     .Aantal = x.NuAantal}), naar)
 
                 ' A non-empty Item2 is the failure text; the view is then not reloaded and Item1
                 ' is not shown.
-                If ReceiveResult.Item2 <> "" Then
-                    Owner._melding.Text = VertaalFuncties.Vt("Niet ontvangen: ") & VertaalFuncties.Vt(ReceiveResult.Item2) & "."
+                If resultaat.Item2 <> "" Then
+                    Owner._melding.Text = VertaalFuncties.Vt("Niet ontvangen: ") & VertaalFuncties.Vt(resultaat.Item2) & "."
                 Else
                     Await Owner.LaadAsync()
-                    Owner._melding.Text = VertaalFuncties.VtF($"{ReceiveResult.Item1} lijnen ontvangen naar {ReceivedTo}.")
+                    Owner._melding.Text = VertaalFuncties.VtF($"{resultaat.Item1} lijnen ontvangen naar {naarTekst}.")
                 End If
             Finally
-                ReceiveButton.IsEnabled = True
-                ReceiveAllButton.IsEnabled = True
+                ToProjectButton.IsEnabled = True
+                ToStockButton.IsEnabled = True
             End Try
         End Function
 
@@ -158,30 +158,30 @@ Partial Public Class BestelbonView
     End Class
 
     Friend Class ProjectChangeFilter
-        Public ProjectId2 As String
+        Public ProjectId As String
         Public Filter As Func(Of BestelRij, Boolean)
 
         ''' <summary>
-        ''' Copies only ProjectId2; Filter is not carried over.
+        ''' Copies only ProjectId; Filter is not carried over.
         ''' </summary>
         Public Sub New(other As ProjectChangeFilter)
             If other IsNot Nothing Then
-                Me.ProjectId2 = other.ProjectId2
+                Me.ProjectId = other.ProjectId
             End If
         End Sub
 
         Friend Function MatchesProject(x As BestelRij) As Boolean
             ' Only editable rows match; unlike MatchesId, this uses the = operator rather than a
             ' case-insensitive comparison.
-            Return x.KanWijzigen AndAlso x.Lijn.ProjectId = Me.ProjectId2
+            Return x.KanWijzigen AndAlso x.Lijn.ProjectId = Me.ProjectId
         End Function
     End Class
 
     Friend Class ProjectLookup
-        Public ProjectId3 As String
+        Public ProjectId As String
 
         Friend Function MatchesId(p As BestelProject) As Boolean
-            Return String.Equals(p.Id, Me.ProjectId3, StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(p.Id, Me.ProjectId, StringComparison.OrdinalIgnoreCase)
         End Function
     End Class
 
@@ -192,12 +192,12 @@ Partial Public Class BestelbonView
         Public Owner As BestelbonView
 
         Friend Sub RefreshOptions(s As Object, e As RoutedEventArgs)
-            Dim k = Owner.Afdrukopties()
-            PricesHiddenBox.IsChecked = k.PrijzenVerbergen
+            Dim opties = Owner.Afdrukopties()
+            PricesHiddenBox.IsChecked = opties.PrijzenVerbergen
             ' Locked when the user's rights hide prices, so prices cannot be shown again from
             ' here.
             PricesHiddenBox.IsEnabled = Not Owner._rechten.PrijzenVerborgen
-            SupplierCodeBox.IsChecked = k.CodeLeverancier
+            SupplierCodeBox.IsChecked = opties.CodeLeverancier
             StatusText.Text = If(Owner._rechten.PrijzenVerborgen,
                           "Jij ziet geen aankoopprijzen op documenten (gebruiker in TALTENIX): de prijzen blijven altijd verborgen.",
                           "Deze keuzes gelden voor jou op deze pc, ook in TALTENIX.")

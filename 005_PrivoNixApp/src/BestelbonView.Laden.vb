@@ -23,10 +23,10 @@ Partial Public Class BestelbonView
             If _statussen Is Nothing Then _statussen = Await _diensten.Bestelbonnen.StatussenAsync()
             If _rechten Is Nothing Then _rechten = Await _diensten.Bestelbonnen.RechtenAsync()
 
-            Dim bd As Bestelbon
+            Dim bon As Bestelbon
             If _nummer <> "" Then
-                bd = Await _diensten.Bestelbonnen.HaalAsync(_nummer)
-                If bd Is Nothing Then
+                bon = Await _diensten.Bestelbonnen.HaalAsync(_nummer)
+                If bon Is Nothing Then
                     Content = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Bestelbon {_nummer} bestaat niet (meer)."), "Muted")
                     Exit Function
                 End If
@@ -36,20 +36,20 @@ Partial Public Class BestelbonView
                 Exit Function
 
             Else
-                bd = Await _diensten.Bestelbonnen.NieuwAsync(_leverancierId)
-                If bd Is Nothing Then
+                bon = Await _diensten.Bestelbonnen.NieuwAsync(_leverancierId)
+                If bon Is Nothing Then
                     Content = Kaart.CreateTextBlock("Deze leverancier bestaat niet (meer).", "Muted")
                     Exit Function
                 End If
 
                 If _startProject <> "" Then
-                    bd.ProjectId = _startProject
+                    bon.ProjectId = _startProject
                     ' Takes the exact Id match from up to 5 search hits; if none matches, the
                     ' project description stays blank.
-                    bd.Project = If((Await _diensten.Bestelbonnen.ZoekProjectenAsync(_startProject, 5, Nothing)).FirstOrDefault(Function(x) x.Id = _startProject)?.Omschrijving, "")
+                    bon.Project = If((Await _diensten.Bestelbonnen.ZoekProjectenAsync(_startProject, 5, Nothing)).FirstOrDefault(Function(x) x.Id = _startProject)?.Omschrijving, "")
                     Dim adres = Await _diensten.Bestelbonnen.LeveradresAsync(_startProject)
                     ' An empty address leaves the order's default delivery address in place.
-                    If adres <> "" Then bd.Leveradres = adres
+                    If adres <> "" Then bon.Leveradres = adres
                 End If
             End If
 
@@ -59,17 +59,17 @@ Partial Public Class BestelbonView
             ' The order link and latest confirmation are optional; if loading them fails, the
             ' order still opens without them.
             Try
-                If bd.LeverancierId <> 0 Then
-                    _koppeling = Await _diensten.Orderkoppeling.KoppelingAsync(bd.LeverancierId)
+                If bon.LeverancierId <> 0 Then
+                    _koppeling = Await _diensten.Orderkoppeling.KoppelingAsync(bon.LeverancierId)
                 End If
                 ' A new order has no number yet, so it has no confirmation history.
-                If bd.Nummer <> "" Then
-                    _laatsteBevestiging = (Await _diensten.Orderkoppeling.HistoriekAsync(bd.Nummer, 1)).FirstOrDefault
+                If bon.Nummer <> "" Then
+                    _laatsteBevestiging = (Await _diensten.Orderkoppeling.HistoriekAsync(bon.Nummer, 1)).FirstOrDefault
                 End If
             Catch
             End Try
 
-            Bouw(bd)
+            Bouw(bon)
 
         Catch ex As Exception
             Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Laden mislukt: ") & ex.Message, "Muted")
@@ -92,8 +92,8 @@ Partial Public Class BestelbonView
             Return r = 1
         End If
 
-        Dim a = Await Dialoog.VraagAsync(Me, "Wijzigingen bewaren?", "Deze bestelbon heeft wijzigingen die nog niet bewaard zijn.", {"Annuleren", "Niet bewaren", "Bewaren"})
-        Select Case a
+        Dim keuze = Await Dialoog.VraagAsync(Me, "Wijzigingen bewaren?", "Deze bestelbon heeft wijzigingen die nog niet bewaard zijn.", {"Annuleren", "Niet bewaren", "Bewaren"})
+        Select Case keuze
             ' Cancel (0) or any lower result keeps the user on the screen.
             Case <= 0
                 Return False

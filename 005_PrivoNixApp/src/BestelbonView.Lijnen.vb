@@ -25,14 +25,14 @@ Partial Public Class BestelbonView
         Private Function Acties(b As Bestelbon) As Control
             ' Lines still open to receive. The 0.000001 margin ignores rounding residue, so
             ' Besteld 5 against Geleverd 4.9999999 counts as fully received.
-            Dim lijnen = b.Lijnen _
+            Dim openLijnen = b.Lijnen _
                 .Where(Function(l) l.Besteld - l.Geleverd > 0.000001).ToList()
             Dim rij As New StackPanel With {
                 .Orientation = Orientation.Horizontal, .Spacing = 8, .Margin = New Thickness(0, 8, 0, 0)}
             'Een bewaarde bestelbon met open lijnen kan binnenkomen: zoals
             'in TALTENIX 'doorboeken naar project' / 'doorboeken naar voorraad'.
             'Wat niet ontvangen wordt, blijft open als backorder.
-            If _mag AndAlso b.Nummer <> "" AndAlso lijnen.Count > 0 Then
+            If _mag AndAlso b.Nummer <> "" AndAlso openLijnen.Count > 0 Then
                 Dim naarProject = New Button With {.Content = "Ontvangen naar project"}
                 naarProject.Classes.Add("Primary")
                 ToolTip.SetTip(naarProject, "Zoals 'doorboeken naar project' in TALTENIX: de ontvangen hoeveelheid wordt projectkost (nacalculatie, bron bestelbon). Wat je niet ontvangt, wordt backorder.")
@@ -46,7 +46,7 @@ Partial Public Class BestelbonView
                                   naarProject.IsEnabled = False
                                   naarVoorraad.IsEnabled = False
                                   Try
-                                      Await (New ReceiptButtons With {.ReceiveButton = naarProject, .ReceiveAllButton = naarVoorraad, .Owner = Me}).ReceiveAsync(naar)
+                                      Await (New ReceiptButtons With {.ToProjectButton = naarProject, .ToStockButton = naarVoorraad, .Owner = Me}).ReceiveAsync(naar)
                                   Finally
                                       naarProject.IsEnabled = True
                                       naarVoorraad.IsEnabled = True

@@ -53,7 +53,7 @@ Partial Public Class BestelbonView
     End Function
 
     ''' <summary>Opent de bestelhistoriek van het artikel op de gekozen lijn (zonder gekozen lijn: alle bestellijnen).</summary>
-    Private Function GoBackAsync() As Task
+    Private Function BestelhistoriekAsync() As Task
         Dim rij = TryCast(_lijnen?.SelectedItem, BestelRij)
         _diensten.GaMetTerug(Function() New BestelhistoriekView(_diensten, If(rij?.Lijn.Code, "")), Me)
         Return Task.CompletedTask

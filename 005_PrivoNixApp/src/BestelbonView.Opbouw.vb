@@ -33,19 +33,19 @@ Partial Public Class BestelbonView
         If Not nieuw Then
             ' Lines with a quantity still to receive. The tolerance absorbs floating-point
             ' remainders: ordered 5 and delivered 4.9999995 counts as fully delivered.
-            Dim ontvangen = b.Lijnen.Where(Function(l) l.Besteld - l.Geleverd > 0.000001).ToList()
+            Dim openstaand = b.Lijnen.Where(Function(l) l.Besteld - l.Geleverd > 0.000001).ToList()
             Dim naam As String
             ' No lines gives no badge. Nothing outstanding gives "Geleverd". Past the delivery
             ' date with something outstanding gives late. Otherwise the order is open or partly
             ' delivered.
             If b.Lijnen.Count = 0 Then
                 naam = ""
-            ElseIf ontvangen.Count = 0 Then
+            ElseIf openstaand.Count = 0 Then
                 naam = "Geleverd"
             ElseIf b.Leverdatum Is Nothing OrElse b.Leverdatum.Value >= Date.Today Then
                 ' Every line still outstanding means nothing has arrived yet, so the order is
                 ' "Open" rather than partly delivered.
-                naam = If(ontvangen.Count >= b.Lijnen.Count, "Open", "Deels geleverd")
+                naam = If(openstaand.Count >= b.Lijnen.Count, "Open", "Deels geleverd")
             Else
                 naam = "Te laat, nog niet geleverd"
             End If
@@ -80,9 +80,9 @@ Partial Public Class BestelbonView
             ' even if the field changes later.
             Dim hist = _laatsteBevestiging
             Dim rij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-            Dim naam = Kaart.Badge(If(hist.Antwoord = Aankoop.Bevestigingsantwoord.Ja, "Bevestigd", hist.AntwoordTekst))
-            naam.VerticalAlignment = VerticalAlignment.Center
-            rij.Children.Add(naam)
+            Dim badge = Kaart.Badge(If(hist.Antwoord = Aankoop.Bevestigingsantwoord.Ja, "Bevestigd", hist.AntwoordTekst))
+            badge.VerticalAlignment = VerticalAlignment.Center
+            rij.Children.Add(badge)
             Dim tekst = Kaart.CreateTextBlock(If(hist.Leverdatum Is Nothing,
                                    VtF($"Orderbevestiging van {hist.Ontvangen:dd/MM/yyyy}: {hist.Samenvatting}"),
                                    VtF($"Orderbevestiging van {hist.Ontvangen:dd/MM/yyyy}, levering {hist.Leverdatum.Value:dd/MM/yyyy}: {hist.Samenvatting}")), {"Muted"})
@@ -150,7 +150,7 @@ Partial Public Class BestelbonView
             New Documentactie With {
                 .Tekst = "Bestelhistoriek van het gekozen artikel…",
                 .Uitleg = "Alle eerdere bestellingen van het artikel op de gekozen lijn, bij alle leveranciers (zonder gekozen lijn: alle bestellijnen).",
-                .Actie = AddressOf GoBackAsync
+                .Actie = AddressOf BestelhistoriekAsync
             }
         )
         ' The margin view shows cost prices, so it is left out when those are hidden.
@@ -228,9 +228,9 @@ Partial Public Class BestelbonView
         inhoud.Children.Add(midden)
         Grid.SetRow(_lijnen, 1)
         inhoud.Children.Add(_lijnen)
-        Dim tacties = Acties(b)
-        Grid.SetRow(tacties, 2)
-        inhoud.Children.Add(tacties)
+        Dim actiebalk = Acties(b)
+        Grid.SetRow(actiebalk, 2)
+        inhoud.Children.Add(actiebalk)
         Content = inhoud
         ' Called only once _som exists and is placed in the layout.
         ToonSom()

@@ -35,19 +35,19 @@ Partial Public Class BestelbonView
     ' every path, including the early returns.
     knop.IsEnabled = False
     Try
-      Dim klant = Await _diensten.Leveringsbonnen.NieuwAsync(voorstel.KlantId)
-      If klant Is Nothing Then
+      Dim leveringsbon = Await _diensten.Leveringsbonnen.NieuwAsync(voorstel.KlantId)
+      If leveringsbon Is Nothing Then
         _melding.Text = "De klant bestaat niet meer."
         Return
       End If
-      If voorstel.ReferentieKlant <> "" Then klant.ReferentieKlant = voorstel.ReferentieKlant
-      klant.Lijnen.Add(New DocumentLijn With {.Omschrijving = $"{voorstel.Referentie} : {_nummer}"})
+      If voorstel.ReferentieKlant <> "" Then leveringsbon.ReferentieKlant = voorstel.ReferentieKlant
+      leveringsbon.Lijnen.Add(New DocumentLijn With {.Omschrijving = $"{voorstel.Referentie} : {_nummer}"})
       For Each l As BestelbonKlantLijn In voorstel.Lijnen
-        klant.Lijnen.Add(New DocumentLijn With {.ArtikelId = l.ArtId, .ArtikelType = l.ArtType, .Artikelcode = l.Code,
+        leveringsbon.Lijnen.Add(New DocumentLijn With {.ArtikelId = l.ArtId, .ArtikelType = l.ArtType, .Artikelcode = l.Code,
                                                 .Omschrijving = l.Omschrijving, .Aantal = l.Aantal, .Eenheid = l.Eenheid,
                                                 .Eenheidsprijs = l.Verkoopprijs, .Kostprijs = l.Kostprijs, .BtwCode = l.BtwCode})
       Next
-      Dim resultaat = Await _diensten.Leveringsbonnen.BewaarAsync(klant)
+      Dim resultaat = Await _diensten.Leveringsbonnen.BewaarAsync(leveringsbon)
       If resultaat.Fout <> "" Then
         _melding.Text = Vt("Geen leveringsbon gemaakt: ") & Vt(resultaat.Fout)
         Return
