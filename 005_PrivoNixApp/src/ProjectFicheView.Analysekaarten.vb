@@ -26,7 +26,7 @@ Partial Public Class ProjectFicheView
         Dim verschilKleur As ValueReader(Of Double, String) =
             Function(v) If(v < -0.5, "#C53030", "#4E7A0F")
         Dim kolommen As New List(Of (Titel As String, Waarde As Func(Of Kostsoortcijfers, Double),
-                                     Totaal As Double, Vet As Boolean, Akkoord As ValueReader(Of Double, String)))
+                                     Totaal As Double, Vet As Boolean, Kleur As ValueReader(Of Double, String)))
         kolommen.Add(("Budget", Function(k) k.Budget, zichtbaar.Sum(Function(k) k.Budget), False, Nothing))
         kolommen.Add(("Geboekt", Function(k) k.Werkelijk, zichtbaar.Sum(Function(k) k.Werkelijk), False, Nothing))
         ' Ordered and to-make columns appear only when some row has a non-zero amount, so the
@@ -77,7 +77,7 @@ Partial Public Class ProjectFicheView
             For c = 0 To kolommen.Count - 1
                 Dim waarde = kolommen(c).Waarde(k)
                 tabel.Children.Add(Cel(Fmt.Euro(waarde), c + 1, rij, True, kolommen(c).Vet,
-                                       If(kolommen(c).Akkoord Is Nothing, "#1F2933", kolommen(c).Akkoord(waarde))))
+                                       If(kolommen(c).Kleur Is Nothing, "#1F2933", kolommen(c).Kleur(waarde))))
             Next
             rij += 1
         Next
@@ -93,7 +93,7 @@ Partial Public Class ProjectFicheView
         tabel.Children.Add(Cel("Totaal", 0, rij, False, True, "#1F2933"))
         For c = 0 To kolommen.Count - 1
             tabel.Children.Add(Cel(Fmt.Euro(kolommen(c).Totaal), c + 1, rij, True, True,
-                                   If(kolommen(c).Akkoord Is Nothing, "#1F2933", kolommen(c).Akkoord(kolommen(c).Totaal))))
+                                   If(kolommen(c).Kleur Is Nothing, "#1F2933", kolommen(c).Kleur(kolommen(c).Totaal))))
         Next
 
         If Not p.Actief Then

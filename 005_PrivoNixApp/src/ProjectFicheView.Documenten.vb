@@ -65,14 +65,14 @@ Partial Public Class ProjectFicheView
         _diensten = diensten
         _id = id
 
-        Dim tn = diensten.NeemTerug()
-        _metTerug = tn IsNot Nothing
+        Dim terugNaar = diensten.NeemTerug()
+        _metTerug = terugNaar IsNot Nothing
         ' When NeemTerug supplies a screen, going back to it always wins and the callback is never
         ' called. Otherwise the callback gets _gewijzigd, so the caller learns
         ' whether anything changed.
         _terug = Sub()
                      If _metTerug Then
-                         diensten.Ga(tn)
+                         diensten.Ga(terugNaar)
                      Else
                          terug?.Invoke(_gewijzigd)
                      End If
@@ -107,16 +107,16 @@ Partial Public Class ProjectFicheView
         ' panel is added.
         If _diensten.Mag(38, Aanmelding.Toegang.Lezen) Then
 
-            Dim b As New Button With {.Content = "Budget instellen…", .HorizontalAlignment = HorizontalAlignment.Left}
-            b.Classes.Add("Ghost")
-            ToolTip.SetTip(b, "Het budget van het project zelf (materiaal, materieel, onderaanneming, diversen), zoals Project › Budget in TALTENIX.")
-            AddHandler b.Click, Async Sub(s, e)
+            Dim knop As New Button With {.Content = "Budget instellen…", .HorizontalAlignment = HorizontalAlignment.Left}
+            knop.Classes.Add("Ghost")
+            ToolTip.SetTip(knop, "Het budget van het project zelf (materiaal, materieel, onderaanneming, diversen), zoals Project › Budget in TALTENIX.")
+            AddHandler knop.Click, Async Sub(s, e)
                                     Await BudgetAsync()
                                 End Sub
 
             Dim paneel As New StackPanel With {.Spacing = 6}
             paneel.Children.Add(inhoud)
-            paneel.Children.Add(b)
+            paneel.Children.Add(knop)
             Return paneel
         Else
             Return inhoud

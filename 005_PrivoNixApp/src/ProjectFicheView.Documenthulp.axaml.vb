@@ -35,7 +35,7 @@ Partial Public Class ProjectFicheView
         ''' <summary>
         ''' Same as CreateInvoiceView except for FactuurSoort.Voorschot.
         ''' </summary>
-        Friend Function CreateAlternateInvoiceView() As Control
+        Friend Function CreateAdvanceInvoiceView() As Control
             Return VerkoopdocumentView.Factuur(Owner._diensten, Document.Nummer, FactuurSoort.Voorschot)
         End Function
 
@@ -103,11 +103,11 @@ Partial Public Class ProjectFicheView
 
     Friend NotInheritable Class DocumentOpenHandler
         Public Document As ProjectDocument
-        Public Filter As CockpitContext
+        Public Context As CockpitContext
 
         ''' <summary>
-        ''' Only Document is copied; Filter must be assigned before Open is called, since Open
-        ''' reaches the view through Filter.Fiche.
+        ''' Only Document is copied; Context must be assigned before Open is called, since Open
+        ''' reaches the view through Context.Fiche.
         ''' </summary>
         Public Sub New(other As DocumentOpenHandler)
             If other IsNot Nothing Then
@@ -116,7 +116,7 @@ Partial Public Class ProjectFicheView
         End Sub
 
         Friend Sub Open()
-            Filter.Fiche.OpenDocument(Document)
+            Context.Fiche.OpenDocument(Document)
         End Sub
     End Class
 

@@ -16,16 +16,16 @@ Partial Public Class ProjectFicheView
         Dim maanden As New List(Of String)()
         Dim kostReeks As New List(Of Double)()
         Dim gefReeks As New List(Of Double)()
-        Dim kt = 0.0 : Dim gt = 0.0
+        Dim kostTotaal = 0.0 : Dim gefTotaal = 0.0
         Dim maand = vanaf
         While maand <= tot
             Dim r = _fiche.Maanden.FirstOrDefault(Function(x) x.Maand = maand)
             ' A month without a row adds 0. For example, Jan cost 100, no Feb row and Mar cost 50
             ' give the cumulative series 100, 100, 150.
-            kt += If(r?.Kost, 0.0) : gt += If(r?.Gefactureerd, 0.0)
+            kostTotaal += If(r?.Kost, 0.0) : gefTotaal += If(r?.Gefactureerd, 0.0)
             maanden.Add(Fmt.MaandKort(maand))
-            kostReeks.Add(kt)
-            gefReeks.Add(gt)
+            kostReeks.Add(kostTotaal)
+            gefReeks.Add(gefTotaal)
             maand = maand.AddMonths(1)
         End While
         Dim lijnen As New List(Of (String, String, Double))()

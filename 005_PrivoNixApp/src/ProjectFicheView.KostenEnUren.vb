@@ -41,13 +41,13 @@ Partial Public Class ProjectFicheView
     Private Async Function VulKostenAsync(bericht As String) As Task
         Dim kosten As List(Of ProjectKostLijn) = Await _diensten.Projecten.KostenAsync(_id)
 
-        Dim CostGrid As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True,
+        Dim raster As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True,
                                            .CanUserSortColumns = True, .SelectionMode = DataGridSelectionMode.Single}
-        Dim StatusText As TextBlock = Kaart.CreateTextBlock(bericht, "Muted")
+        Dim melding As TextBlock = Kaart.CreateTextBlock(bericht, "Muted")
         Dim ingevenKnop As New Button With {.Content = "+  Kosten ingeven…", .IsVisible = MagIngeven}
         ingevenKnop.Classes.Add("Primary")
         ToolTip.SetTip(ingevenKnop, "Verkorte ingave: kosten die niet via een bestelbon, aankoopfactuur, werkbon of de voorraad komen (materiaal, materieel, onderaanneming, diversen).")
-        Dim kostenTab As New CostsTab With {.StatusText = StatusText, .CostGrid = CostGrid, .View = Me}
+        Dim kostenTab As New CostsTab With {.StatusText = melding, .CostGrid = raster, .View = Me}
         AddHandler ingevenKnop.Click, AddressOf kostenTab.OnShowCostsClicked
 
         ' This button uses the same MagIngeven right as the entry button, so both appear or hide
@@ -57,29 +57,29 @@ Partial Public Class ProjectFicheView
         ToolTip.SetTip(verwijderKnop, "Enkel een kostlijn die met de hand ingegeven werd en nog niet gefactureerd is.")
         AddHandler verwijderKnop.Click, AddressOf kostenTab.OnRemoveCostClicked
 
-        CostGrid.Columns.Add(Kolom.Tekst("Datum", "Datum", 100R, , "{0:dd/MM/yyyy}"))
-        CostGrid.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Soort", "Soort", 115R)))
-        CostGrid.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Bron", "Bron", 115R)))
-        CostGrid.Columns.Add(Kolom.Tekst("Document", "Document", 110R))
-        CostGrid.Columns.Add(Kolom.Lang("Omschrijving", "Omschrijving", 220R, , 3R))
-        CostGrid.Columns.Add(Kolom.Rechts("Aantal", "Aantal", "{0:#,##0.##}", 80R))
-        CostGrid.Columns.Add(Kolom.Tekst("Eenh.", "Eenheid", 60R))
+        raster.Columns.Add(Kolom.Tekst("Datum", "Datum", 100R, , "{0:dd/MM/yyyy}"))
+        raster.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Soort", "Soort", 115R)))
+        raster.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Bron", "Bron", 115R)))
+        raster.Columns.Add(Kolom.Tekst("Document", "Document", 110R))
+        raster.Columns.Add(Kolom.Lang("Omschrijving", "Omschrijving", 220R, , 3R))
+        raster.Columns.Add(Kolom.Rechts("Aantal", "Aantal", "{0:#,##0.##}", 80R))
+        raster.Columns.Add(Kolom.Tekst("Eenh.", "Eenheid", 60R))
         ' Three-part format: positive amounts, negatives with a minus sign, and exact zero shown
         ' as "€ 0".
-        CostGrid.Columns.Add(Kolom.Rechts("Kost", "Kost", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 110R))
-        CostGrid.Columns.Add(Kolom.Rechts("Verkoop", "Verkoop", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 110R))
-        CostGrid.Columns.Add(Kolom.Tekst("Doorrekenen", "Doorrekenen", 95R))
-        CostGrid.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Validatie", "Validatie", 115R)))
+        raster.Columns.Add(Kolom.Rechts("Kost", "Kost", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 110R))
+        raster.Columns.Add(Kolom.Rechts("Verkoop", "Verkoop", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 110R))
+        raster.Columns.Add(Kolom.Tekst("Doorrekenen", "Doorrekenen", 95R))
+        raster.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Validatie", "Validatie", 115R)))
 
         ' Only lines marked Doorrekenen count towards the charge-on total, while cost sums every
         ' line. For example, costs of 10 and 20, with only the second charged on at a sale price
         ' of 30, give cost 30 and charge-on 30.
         Dim zoeklijst As Control = ProjectFicheView.Zoeklijst(Of ProjectKostLijn)(kosten, Function(r) $"{r.Soort} {r.Bron} {r.Document} {r.Omschrijving} {r.Validatie}",
                                                                  Function(l) VtF($"{l.Count} kostlijnen · kost {Fmt.Euro(l.Sum(Function(r) r.Kost))} · door te rekenen {Fmt.Euro(l.Where(Function(r) r.Doorrekenen).Sum(Function(r) r.Verkoop))}"),
-                                                                 CostGrid)
+                                                                 raster)
 
         Dim zij As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
-        zij.Children.Add(Balk(StatusText, ingevenKnop, verwijderKnop))
+        zij.Children.Add(Balk(melding, ingevenKnop, verwijderKnop))
         ' The bar sits in the Auto row, and the list takes the remaining height.
         Grid.SetRow(zoeklijst, 1)
         zij.Children.Add(zoeklijst)
@@ -116,8 +116,8 @@ Partial Public Class ProjectFicheView
         grid.Columns.Add(Kolom.Rechts("Uren", "Uren", "{0:#,##0.00}", 70R))
         ' The flag is read once, so the hidden cost column and the summary built from the same
         ' flag stay consistent.
-        Dim HideCosts As Boolean = GeenPersoneelskost
-        If Not HideCosts Then _
+        Dim kostVerborgen As Boolean = GeenPersoneelskost
+        If Not kostVerborgen Then _
             grid.Columns.Add(Kolom.Rechts("Kost", "Kost", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 105R))
         grid.Columns.Add(Kolom.Rechts("Verkoop", "Verkoop", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 105R))
         grid.Columns.Add(Kolom.Tekst("Doorrekenen", "Doorrekenen", 95R))
@@ -125,7 +125,7 @@ Partial Public Class ProjectFicheView
         grid.Columns.Add(ProjectTaal.KolomInTaal(Kolom.Tekst("Validatie", "Validatie", 110R)))
         grid.Columns.Add(Kolom.Lang("Opmerking", "Opmerking", 150R, , 2R))
 
-        Dim samenvatter As New HoursSummarizer With {.HideCosts = HideCosts}
+        Dim samenvatter As New HoursSummarizer With {.HideCosts = kostVerborgen}
         Dim zoeklijst As Control = ProjectFicheView.Zoeklijst(Of ProjectUurLijn)(uren, AddressOf JoinUurLijnFields,
                                                                 AddressOf samenvatter.Summarize,
                                                                 grid)

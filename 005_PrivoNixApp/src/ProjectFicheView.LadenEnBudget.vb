@@ -56,9 +56,9 @@ Partial Public Class ProjectFicheView
     Private Async Sub VulResultaat(plek As ContentControl)
         Try
             ' TALTENIX's eigen resultaat (Inlichtingen, spProjectTotals), ter vergelijking.
-            Dim resultaattoets = If(_resultaat Is Nothing, Nothing, Await _resultaat)
-            If resultaattoets IsNot Nothing AndAlso resultaattoets.Count > 0 Then
-                _fiche.Resultaat = resultaattoets
+            Dim resultaat = If(_resultaat Is Nothing, Nothing, Await _resultaat)
+            If resultaat IsNot Nothing AndAlso resultaat.Count > 0 Then
+                _fiche.Resultaat = resultaat
                 plek.Content = Projectoverzicht.Kaartje("TALTENIX's resultaat (ter vergelijking)",
                                                           "Zoals TALTENIX het toont (Inlichtingen, spProjectTotals): offerte en bijkomend tegenover de geboekte kost. Zonder besteld of nog te maken, dus niet de verwachte eindmarge.",
                                                           Resultaattabel())
@@ -105,15 +105,15 @@ Lus:
             GoTo Lus
         End If
 
-        Dim uit = Await _diensten.Projecten.BewaarBudgetAsync(_id, nieuw)
-        Select Case uit
+        Dim fout = Await _diensten.Projecten.BewaarBudgetAsync(_id, nieuw)
+        Select Case fout
             Case ""
                 _gewijzigd = True
                 _fiche = Await _diensten.Projecten.HaalAsync(_id)
                 Bouw()
                 _melding.Text = VertaalFuncties.VtF($"Budget bewaard om {Date.Now:HH:mm}. De analyse is herrekend.")
             Case Else
-                melding.Text = VertaalFuncties.Vt(uit)
+                melding.Text = VertaalFuncties.Vt(fout)
                 GoTo Lus
         End Select
     End Function
@@ -149,8 +149,8 @@ Lus:
                 wijziging.Afstand = afstand
             End If
 
-            Dim uit = Await _diensten.Projecten.BewaarAsync(wijziging)
-            If uit = "" Then
+            Dim fout = Await _diensten.Projecten.BewaarAsync(wijziging)
+            If fout = "" Then
                 _gewijzigd = True
                 ' Het resultaat wordt op de server berekend: opnieuw ophalen.
                 _resultaat = _diensten.Projecten.TaltenixResultaatAsync(_id)
@@ -159,7 +159,7 @@ Lus:
                 Bouw()
                 _melding.Text = VertaalFuncties.VtF($"Bewaard om {Date.Now:HH:mm}. De analyse is herrekend.")
             Else
-                _melding.Text = VertaalFuncties.Vt("Niet bewaard: ") & VertaalFuncties.Vt(uit)
+                _melding.Text = VertaalFuncties.Vt("Niet bewaard: ") & VertaalFuncties.Vt(fout)
             End If
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Niet bewaard: ") & ex.Message

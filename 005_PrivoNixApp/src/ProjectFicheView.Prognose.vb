@@ -26,8 +26,8 @@ Partial Public Class ProjectFicheView
         Dim heeftBewerken = _diensten.Mag(38, Toegang.ALLES)
         Dim werk As New StackPanel() With {.Spacing = 8}
         ' Lijsten met de (0 = geen) die leeg mag blijven
-        Dim Opties = New List(Of (Waarde As Integer, Naam As String)) From {(0, "(geen)")}
-        Opties.AddRange(_keuzes.Statussen)
+        Dim statussen = New List(Of (Waarde As Integer, Naam As String)) From {(0, "(geen)")}
+        statussen.AddRange(_keuzes.Statussen)
 
         ' "(geen)" comes first so that list index 0 always stands for value 0.
         Dim Mensen = New List(Of (Waarde As Integer, Naam As String)) From {(0, "(geen)")}
@@ -35,8 +35,8 @@ Partial Public Class ProjectFicheView
 
         ' Status, projectleider en werfleider staan onder de prognosevelden;
         ' de werfleider staat naast de projectleider
-        _status = New ComboBox() With {.ItemsSource = Opties.Select(Function(x) x.Naam).ToList, .HorizontalAlignment = HorizontalAlignment.Stretch,
-                    .SelectedIndex = Math.Max(0, Opties.FindIndex(Function(x) x.Waarde = p.StatusCode))}
+        _status = New ComboBox() With {.ItemsSource = statussen.Select(Function(x) x.Naam).ToList, .HorizontalAlignment = HorizontalAlignment.Stretch,
+                    .SelectedIndex = Math.Max(0, statussen.FindIndex(Function(x) x.Waarde = p.StatusCode))}
         ' FindIndex gives -1 for an id that is not in the list. Math.Max turns that into index
         ' 0, "(geen)", and the same holds for the status and site leader boxes.
         _leider = New ComboBox() With {.ItemsSource = Mensen.Select(Function(x) x.Naam).ToList, .HorizontalAlignment = HorizontalAlignment.Stretch,
@@ -52,17 +52,17 @@ Partial Public Class ProjectFicheView
         _werking = New NumericUpDown() With {.Minimum = 0, .Maximum = 10000, .Increment = 1, .FormatString = "0.00", .HorizontalAlignment = HorizontalAlignment.Stretch, .Value = p.BedrijfskostPerUur}
 
         ' Resterende uren leeg (0) = begroot min gepresteerd
-        Dim Prognose As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,12,*,12,*"), .RowDefinitions = New RowDefinitions("Auto,Auto,Auto,Auto")}
+        Dim raster As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,12,*,12,*"), .RowDefinitions = New RowDefinitions("Auto,Auto,Auto,Auto")}
         ' Fields sit in grid columns 0, 2 and 4; columns 1 and 3 are the 12-pixel gaps.
-        Dim indeling As New DetailsLayout With {.Project = p, .DetailGrid = Prognose, .IsEditable = True}
-        Dim Vak = New Action(Of String, String, Control, Integer, Integer)(AddressOf indeling.AddField)
-        Vak("% af (projectleider)", "Hoe ver staat het werk? Stuurt de voortgang voor de facturatie en de waarschuwing 'Uren lopen voor'.", _pct, 0, 0)
-        Vak("Resterende uren", "Hoeveel uren nog nodig zijn. Leeg (0) = begroot min gepresteerd.", _uren, 2, 0)
-        Vak("Bedrijfskost per uur", "Werkingskost per uur; telt mee in TALTENIX's eigen prognose.", _werking, 4, 0)
-        Vak("Status", "Status van het project (TALTENIX codes).", _status, 0, 2)
-        Vak("Projectleider", "", _leider, 2, 2)
-        Vak("Werfleider", "", _werfleider, 4, 2)
-        werk.Children.Add(Prognose)
+        Dim indeling As New DetailsLayout With {.Project = p, .DetailGrid = raster, .IsEditable = True}
+        Dim veld = New Action(Of String, String, Control, Integer, Integer)(AddressOf indeling.AddField)
+        veld("% af (projectleider)", "Hoe ver staat het werk? Stuurt de voortgang voor de facturatie en de waarschuwing 'Uren lopen voor'.", _pct, 0, 0)
+        veld("Resterende uren", "Hoeveel uren nog nodig zijn. Leeg (0) = begroot min gepresteerd.", _uren, 2, 0)
+        veld("Bedrijfskost per uur", "Werkingskost per uur; telt mee in TALTENIX's eigen prognose.", _werking, 4, 0)
+        veld("Status", "Status van het project (TALTENIX codes).", _status, 0, 2)
+        veld("Projectleider", "", _leider, 2, 2)
+        veld("Werfleider", "", _werfleider, 4, 2)
+        werk.Children.Add(raster)
 
         ' Werf: het adres uit Werfadres; de afstand in km, enkele rit
         Dim werf As Routeadres = Werfadres()

@@ -160,12 +160,12 @@ Partial Public Class ProjectFicheView
         acties.Children.Add(klant)
 
         'De eerste rij: terug, info en acties; daaronder de tabbladen.
-        Dim rol = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"), .Margin = New Thickness(0, 0, 0, 10)}
-        rol.Children.Add(terug)
+        Dim bovenrij = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"), .Margin = New Thickness(0, 0, 0, 10)}
+        bovenrij.Children.Add(terug)
         Grid.SetColumn(kopInfo, 1)
-        rol.Children.Add(kopInfo)
+        bovenrij.Children.Add(kopInfo)
         Grid.SetColumn(acties, 2)
-        rol.Children.Add(acties)
+        bovenrij.Children.Add(acties)
 
         Dim tabs = New TabControl With {.Padding = New Thickness(0, 10, 0, 0)}
         tabs.Items.Add(New TabItem With {.Header = "Analyse", .FontSize = 14,
@@ -203,7 +203,7 @@ Partial Public Class ProjectFicheView
             Program.OpenTab - 1, 0)
 
         Dim inhoud = New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
-        inhoud.Children.Add(rol)
+        inhoud.Children.Add(bovenrij)
         Grid.SetRow(tabs, 1)
         inhoud.Children.Add(tabs)
         Content = inhoud
@@ -220,15 +220,15 @@ Partial Public Class ProjectFicheView
     ''' <summary>Eén tabblad: de laadfunctie haalt de inhoud op, pas wanneer de tab gekozen
     ''' wordt.</summary>
     Private Function LuiTab(titel As String, laad As Func(Of Task(Of Control))) As TabItem
-        Dim ph = New ContentControl With {.Content = Kaart.CreateTextBlock("Laden…", "Muted")}
-        Dim tab = New TabItem With {.Header = titel, .FontSize = 14, .Content = ph}
+        Dim houder = New ContentControl With {.Content = Kaart.CreateTextBlock("Laden…", "Muted")}
+        Dim tab = New TabItem With {.Header = titel, .FontSize = 14, .Content = houder}
         ' Captured per tab, so each tab loads once on its first selection. It stays True after a
         ' failure, so a failed load is not retried by reselecting the tab.
         Dim geladen = False
         AddHandler tab.PropertyChanged, Sub(s, a)
                                             If a.Property Is TabItem.IsSelectedProperty AndAlso DirectCast(s, TabItem).IsSelected AndAlso Not geladen Then
                                                 geladen = True
-                                                ph.Content = Nothing
+                                                houder.Content = Nothing
                                                 ' The content is set from inside Klaarkomen.Opgebeld
                                                 ' rather than directly in the continuation.
                                                 laad().ContinueWith(Sub(t)
@@ -236,7 +236,7 @@ Partial Public Class ProjectFicheView
                                                                                                 ' The If operator evaluates only the chosen branch,
                                                                                                 ' so t.Result is not read for a faulted task. The
                                                                                                 ' CType gives both branches the type Control.
-                                                                                                ph.Content = If(t.IsFaulted, CType(Kaart.CreateTextBlock(t.Exception.GetBaseException().Message, "Muted"), Control), t.Result)
+                                                                                                houder.Content = If(t.IsFaulted, CType(Kaart.CreateTextBlock(t.Exception.GetBaseException().Message, "Muted"), Control), t.Result)
                                                                                             End Sub)
                                                                     End Sub)
                                             End If
@@ -250,7 +250,7 @@ Partial Public Class ProjectFicheView
         Dim st = New StackPanel()
 
         'De voortgang in een oogopslag: wat is geboekt en gefactureerd tegenover wat is verkocht
-        Dim kost = _diensten.Projecten.Instellingen
+        Dim instellingen = _diensten.Projecten.Instellingen
         ' An empty holder is added first and VulCockpit fills it afterwards, so the cockpit keeps
         ' its place at the top of the stack.
         Dim cockpit = New ContentControl()
@@ -293,9 +293,9 @@ Partial Public Class ProjectFicheView
         Dim marge = k.MargePct
         kpis.Children.Add(Kaart.KpiCard(
             "Verwachte marge", Fmt.Euro(k.VerwachteMarge),
-            If(marge IsNot Nothing, VtF($"{Fmt.Pct(marge, 1)} (doel {kost.MargeDoel:0} %)"), "geen omzet"),
+            If(marge IsNot Nothing, VtF($"{Fmt.Pct(marge, 1)} (doel {instellingen.MargeDoel:0} %)"), "geen omzet"),
             "Verwachte omzet min verwachte eindkost.", If(k.VerwachteMarge < 0, "#C53030", "#5F6773"),
-            If(k.VerwachteMarge < 0, "#D64545", If(marge.GetValueOrDefault() < kost.MargeDoel, "#E3A21A", "#81C019"))))
+            If(k.VerwachteMarge < 0, "#D64545", If(marge.GetValueOrDefault() < instellingen.MargeDoel, "#E3A21A", "#81C019"))))
         kpis.Children.Add(Kaart.KpiCard(
             "Nog te factureren", Fmt.Euro(k.NogTeFactureren),
             VtF($"gefactureerd {Fmt.Euro(k.Gefactureerd)} · onderhanden {Fmt.EuroKort(k.OnderhandenWerk)}"),
@@ -312,9 +312,9 @@ Partial Public Class ProjectFicheView
 
         ' Same pattern: the holder fixes the position below the cards before VulResultaat fills
         ' it.
-        Dim keuze = New ContentControl
-        st.Children.Add(keuze)
-        VulResultaat(keuze)
+        Dim resultaatVak = New ContentControl
+        st.Children.Add(resultaatVak)
+        VulResultaat(resultaatVak)
         Return st
     End Function
 
