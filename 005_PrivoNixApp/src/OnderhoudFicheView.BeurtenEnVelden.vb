@@ -13,17 +13,17 @@ Partial Public Class OnderhoudFicheView
 
     Private Function BeurtenPaneel() As Control
         ' Sorted by planned date, so the first open beurt found below is the earliest one.
-        Dim bs = _contract.Beurten.OrderBy(Function(b) b.Datum).ToList()
-        Dim g = New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .MaxHeight = 360, .ItemsSource = bs, .SelectionMode = DataGridSelectionMode.Single}
+        Dim beurtenLijst = _contract.Beurten.OrderBy(Function(b) b.Datum).ToList()
+        Dim g = New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .MaxHeight = 360, .ItemsSource = beurtenLijst, .SelectionMode = DataGridSelectionMode.Single}
         g.Columns.Add(Kolom.Tekst("Gepland", "Datum", 120, 0, "{0:dd/MM/yyyy}"))
         g.Columns.Add(Kolom.Tekst("Werkbon", "Werkbon", 130, 0, Nothing))
         g.Columns.Add(Kolom.Badge(Of OnderhoudBeurt)("Toestand", Function(b) b.Toestand, 120))
         ' Scroll de lijst bij het openen naar de eerstvolgende open beurt, zodat je niet eerst zo ver moet scrollen.
-        Dim eerstOpen = bs.FindIndex(Function(r) r.Werkbon = "")
+        Dim eerstOpen = beurtenLijst.FindIndex(Function(r) r.Werkbon = "")
         ' Posted at Background priority so it runs after the dispatcher's pending work, such
         ' as laying out the new grid. The index points into bs, the date-sorted list that is
         ' also the grid's ItemsSource.
-        Dim beurten As New BeurtGridHelper With {.Grid = g, .SelectedIndex = eerstOpen, .Beurten = bs, .Owner = Me}
+        Dim beurten As New BeurtGridHelper With {.Grid = g, .SelectedIndex = eerstOpen, .Beurten = beurtenLijst, .Owner = Me}
         If eerstOpen >= 0 Then Dispatcher.UIThread.Post(AddressOf beurten.SelectAndScroll, DispatcherPriority.Background)
         Dim gaNaarWerkbon = New ResultFunc(Of Task)(AddressOf beurten.CreateWerkbonAsync)
         ' Dubbelklik op een rij opent de bijbehorende werkbon; alleen voor een beurt zonder werkbon bestaat nog niets:
@@ -34,11 +34,11 @@ Partial Public Class OnderhoudFicheView
                                        If TypeOf g.SelectedItem IsNot OnderhoudBeurt Then Exit Sub
                                        Await gaNaarWerkbon.Invoke()
                                    End Sub
-        Dim kal = DirectCast(KalenderBalk(False), WrapPanel)
-        Dim verdelen = New Button With {.Content = "Werkbon maken", .Margin = New Thickness(0, 0, 8, 0)}
-        verdelen.Classes.Add("Primary")
-        ToolTip.SetTip(verdelen, "Een werkbon voor de gekozen beurt: klant, installatieadres en uit te voeren werk van het contract, met de componenten die mee moeten.")
-        AddHandler verdelen.Click, Async Sub(s, e)
+        Dim balk = DirectCast(KalenderBalk(False), WrapPanel)
+        Dim werkbonMaken = New Button With {.Content = "Werkbon maken", .Margin = New Thickness(0, 0, 8, 0)}
+        werkbonMaken.Classes.Add("Primary")
+        ToolTip.SetTip(werkbonMaken, "Een werkbon voor de gekozen beurt: klant, installatieadres en uit te voeren werk van het contract, met de componenten die mee moeten.")
+        AddHandler werkbonMaken.Click, Async Sub(s, e)
                                        ' The button follows the same rule as a double-click:
                                        ' it works only with a selected beurt.
                                        If TypeOf g.SelectedItem IsNot OnderhoudBeurt Then Exit Sub
@@ -46,7 +46,7 @@ Partial Public Class OnderhoudFicheView
                                    End Sub
         ' Inserted at positions 0 and 1, so both buttons come before the calendar bar's own
         ' controls.
-        kal.Children.Insert(0, verdelen)
+        balk.Children.Insert(0, werkbonMaken)
         Dim loskoppelen = New Button With {.Content = "Werkbon loskoppelen", .Margin = New Thickness(0, 0, 8, 0)}
         loskoppelen.Classes.Add("Secondary")
         ToolTip.SetTip(loskoppelen, "De gekozen beurt weer zonder werkbon (de werkbon zelf blijft bestaan), zoals 'Doorboeking verwijderen' in TALTENIX.")
@@ -60,14 +60,14 @@ Partial Public Class OnderhoudFicheView
                                           b.Werkbon = ""
                                           Gewijzigd()
                                       End Sub
-        kal.Children.Insert(1, loskoppelen)
+        balk.Children.Insert(1, loskoppelen)
         ' The counts are taken once, when the panel is built. "Vervallen" must match the
         ' Toestand text exactly.
-        Dim uitleg = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{bs.Count} beurten · {bs.Where(Function(r) r.Werkbon <> "").Count()} met werkbon · {bs.Where(Function(r) r.Toestand = "Vervallen").Count()} vervallen. Dubbelklik opent de werkbon, of maakt er een voor een open beurt."), "Muted")
+        Dim uitleg = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{beurtenLijst.Count} beurten · {beurtenLijst.Where(Function(r) r.Werkbon <> "").Count()} met werkbon · {beurtenLijst.Where(Function(r) r.Toestand = "Vervallen").Count()} vervallen. Dubbelklik opent de werkbon, of maakt er een voor een open beurt."), "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         uitleg.Margin = New Thickness(0, 6, 0, 0)
         Dim paneel = New StackPanel()
-        paneel.Children.Add(kal)
+        paneel.Children.Add(balk)
         paneel.Children.Add(g)
         paneel.Children.Add(uitleg)
         Return paneel
@@ -112,8 +112,8 @@ Partial Public Class OnderhoudFicheView
         ' Description and installation text are stored as typed, without trimming.
         c.Omschrijving = If(_omschrijving.Text, "")
         c.Installatie = If(_installatie.Text, "")
-        c.Medewerker1 = If(_mw1.Text, "").Trim()
-        c.Medewerker2 = If(_mw2.Text, "").Trim()
+        c.Medewerker1 = If(_medewerker1.Text, "").Trim()
+        c.Medewerker2 = If(_medewerker2.Text, "").Trim()
         ' This falls back to c.Datum, so c.Datum must be assigned earlier in this method.
         c.StartFacturatie = If(_startFacturatie.SelectedDate, c.Datum)
         c.FacturenPerJaar = perJaar

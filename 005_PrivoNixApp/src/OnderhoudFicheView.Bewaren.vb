@@ -77,8 +77,8 @@ Partial Public Class OnderhoudFicheView
             Dim nieuw = _contract.Nieuw
             _id = Await _diensten.Onderhoud.BewaarAsync(_contract)
             _gewijzigd = False
-            Dim s = If(nieuw, VtF($"Contract {_id} aangemaakt. Vul nu de kalenders aan (Geplande facturen en Onderhoudsbeurten onderaan)."), Vt("Bewaard."))
-            Await HerlaadAsync(s)
+            Dim tekst = If(nieuw, VtF($"Contract {_id} aangemaakt. Vul nu de kalenders aan (Geplande facturen en Onderhoudsbeurten onderaan)."), Vt("Bewaard."))
+            Await HerlaadAsync(tekst)
             Return True
         Catch ex As Exception
             Melding(Vt("Bewaren lukte niet: ") & Vt(ex.Message))
@@ -96,12 +96,12 @@ Partial Public Class OnderhoudFicheView
         Melding(tekst)
     End Function
 
-    Private Async Sub voegToe(sender As Object, e As RoutedEventArgs)
+    Private Async Sub VoegMiddelToe(sender As Object, e As RoutedEventArgs)
         Await ComponentBewerkenAsync(New OnderhoudComponent With {
             .BtwCode = _contract.BtwCode, .BtwType = _contract.BtwType, .Aankoopdatum = Date.Today, .Nazicht = Date.Today})
     End Sub
 
-    Private Async Function elementenZoekerAsync(t As String, annuleer As Threading.CancellationToken) As Task(Of IList)
+    Private Async Function ZoekElementenAsync(t As String, annuleer As Threading.CancellationToken) As Task(Of IList)
         Return (Await _diensten.Beheer.ElementKandidatenAsync(t, annuleer)).Where(Function(k) k.Type = 5).ToList()
     End Function
 

@@ -15,8 +15,8 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
         Dim elementId = m.ChildId
         Dim elementType = m.Type
         Dim form As New ComponentFormData With {.Culture = Globalization.CultureInfo.GetCultureInfo("nl-BE"), .ElementId = elementId, .ElementType = elementType}
-        Dim bewerkCode As TextBox = DelegateCache.Instance.CreateTextBox(m.Code)
-        Dim bewerkOmschrijving As TextBox = DelegateCache.Instance.CreateTextBox(m.Omschrijving)
+        Dim bewerkCode As TextBox = FieldFactory.Instance.CreateTextBox(m.Code)
+        Dim bewerkOmschrijving As TextBox = FieldFactory.Instance.CreateTextBox(m.Omschrijving)
         Dim bewerkAantal As TextBox = form.CreateAmountBox(m.Aantal, "0.###")
         Dim bewerkKostprijs As TextBox = form.CreateAmountBox(m.Kostprijs, "0.00")
         Dim bewerkVerkoopprijs As TextBox = form.CreateAmountBox(m.Verkoopprijs, "0.00")
@@ -28,13 +28,13 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
         AddHandler bewerkCode.TextChanged, AddressOf form.OnCodeChanged
 
         ' Keuzevelden.
-        Dim bewerkBtwCode As ComboBox = DelegateCache.Instance.CreateChoiceComboBox(_keuzes.BtwCodes, m.BtwCode)
-        Dim bewerkBtwType As ComboBox = DelegateCache.Instance.CreateChoiceComboBox(_keuzes.BtwTypes, m.BtwType)
+        Dim bewerkBtwCode As ComboBox = FieldFactory.Instance.CreateChoiceComboBox(_keuzes.BtwCodes, m.BtwCode)
+        Dim bewerkBtwType As ComboBox = FieldFactory.Instance.CreateChoiceComboBox(_keuzes.BtwTypes, m.BtwType)
 
         ' Datumvelden.
-        Dim bewerkAankoop As CalendarDatePicker = DelegateCache.Instance.CreateDatePicker(m.Aankoopdatum)
-        Dim bewerkNazicht As CalendarDatePicker = DelegateCache.Instance.CreateDatePicker(m.Nazicht)
-        Dim bewerkVervangenOp As CalendarDatePicker = DelegateCache.Instance.CreateDatePicker(m.VervangenOp)
+        Dim bewerkAankoop As CalendarDatePicker = FieldFactory.Instance.CreateDatePicker(m.Aankoopdatum)
+        Dim bewerkNazicht As CalendarDatePicker = FieldFactory.Instance.CreateDatePicker(m.Nazicht)
+        Dim bewerkVervangenOp As CalendarDatePicker = FieldFactory.Instance.CreateDatePicker(m.VervangenOp)
 
         ' Planningsvelden.
         Dim bewerkFrequentie As TextBox = form.CreateAmountBox(m.Frequentie, "0.##")
@@ -42,9 +42,9 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
         Dim bewerkGarantie As TextBox = form.CreateAmountBox(m.Garantie, "0.##")
 
         ' Identificerende en tekstvelden.
-        Dim bewerkSerienummer As TextBox = DelegateCache.Instance.CreateTextBox(m.Serienummer)
-        Dim bewerkErkenning As TextBox = DelegateCache.Instance.CreateTextBox(m.Erkenningsnummer)
-        Dim bewerkOpmerking As TextBox = DelegateCache.Instance.CreateTextBox(m.Opmerking)
+        Dim bewerkSerienummer As TextBox = FieldFactory.Instance.CreateTextBox(m.Serienummer)
+        Dim bewerkErkenning As TextBox = FieldFactory.Instance.CreateTextBox(m.Erkenningsnummer)
+        Dim bewerkOpmerking As TextBox = FieldFactory.Instance.CreateTextBox(m.Opmerking)
 
         ' Aanduidingen.
         Dim bewerkWerkbon As New CheckBox() With {.Content = "Opnemen in werkbon", .IsChecked = m.Werkbon}
@@ -56,40 +56,40 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
         ' Starts at -1 so the first column-0 row becomes row 0, the only row without the 18 top
         ' margin.
         Dim rij As Integer = -1
-        Dim AddFormRow = Sub(tekst As String, invoer As Control, kolom As Integer, chrome As Boolean)
+        Dim voegVeldToe = Sub(tekst As String, invoer As Control, kolom As Integer, breed As Boolean)
                              ' Only column 0 opens a new row. Columns 1 and 2 join the current
                              ' row, so call order decides the layout.
                              If kolom = 0 Then rij += 1
-                             VeldWijzer(vorm, tekst, If(rij = 0, 0, 18), rij, kolom, invoer, chrome)
+                             ZetVeld(vorm, tekst, If(rij = 0, 0, 18), rij, kolom, invoer, breed)
                          End Sub
 
-        Dim elt As String = If(m.ElementId = 0 AndAlso m.ElementCode = "", "geen (los middel)", m.Element)
-        AddFormRow("Element", Kaart.CreateTextBlock(elt, New String() {""}), 0, True)
-        AddFormRow("Middel", zoekVak, 0, True)
-        AddFormRow("Code", bewerkCode, 0, False)
-        AddFormRow("Omschrijving", bewerkOmschrijving, 1, False) : Grid.SetColumnSpan(bewerkOmschrijving, 3)
-        AddFormRow("Aantal", bewerkAantal, 0, False)
+        Dim element As String = If(m.ElementId = 0 AndAlso m.ElementCode = "", "geen (los middel)", m.Element)
+        voegVeldToe("Element", Kaart.CreateTextBlock(element, New String() {""}), 0, True)
+        voegVeldToe("Middel", zoekVak, 0, True)
+        voegVeldToe("Code", bewerkCode, 0, False)
+        voegVeldToe("Omschrijving", bewerkOmschrijving, 1, False) : Grid.SetColumnSpan(bewerkOmschrijving, 3)
+        voegVeldToe("Aantal", bewerkAantal, 0, False)
         ' When cost prices are hidden, the box is still parsed and written back, so its prefilled
         ' value must stay a valid number.
-        If Not _diensten.KostprijzenVerborgen Then AddFormRow("Kostprijs", bewerkKostprijs, 1, False)
-        AddFormRow("Verkoopprijs", bewerkVerkoopprijs, 2, False)
-        AddFormRow("Btw-tarief", bewerkBtwCode, 0, False)
-        AddFormRow("Btw-type", bewerkBtwType, 1, False)
-        AddFormRow("Garantie (maanden)", bewerkGarantie, 2, False)
-        AddFormRow("Aankoopdatum", bewerkAankoop, 0, False)
-        AddFormRow("Nazicht op", bewerkNazicht, 1, False)
-        AddFormRow("Te vervangen op", bewerkVervangenOp, 2, False)
-        AddFormRow("Vervangen om de (maanden)", bewerkFrequentie, 0, False)
-        AddFormRow("Buffer (maanden)", bewerkBuffer, 1, False)
-        AddFormRow("Serienummer", bewerkSerienummer, 2, False)
-        AddFormRow("Erkenningsnummer", bewerkErkenning, 0, False)
-        AddFormRow("Opmerking", bewerkOpmerking, 1, False) : Grid.SetColumnSpan(bewerkOpmerking, 3)
+        If Not _diensten.KostprijzenVerborgen Then voegVeldToe("Kostprijs", bewerkKostprijs, 1, False)
+        voegVeldToe("Verkoopprijs", bewerkVerkoopprijs, 2, False)
+        voegVeldToe("Btw-tarief", bewerkBtwCode, 0, False)
+        voegVeldToe("Btw-type", bewerkBtwType, 1, False)
+        voegVeldToe("Garantie (maanden)", bewerkGarantie, 2, False)
+        voegVeldToe("Aankoopdatum", bewerkAankoop, 0, False)
+        voegVeldToe("Nazicht op", bewerkNazicht, 1, False)
+        voegVeldToe("Te vervangen op", bewerkVervangenOp, 2, False)
+        voegVeldToe("Vervangen om de (maanden)", bewerkFrequentie, 0, False)
+        voegVeldToe("Buffer (maanden)", bewerkBuffer, 1, False)
+        voegVeldToe("Serienummer", bewerkSerienummer, 2, False)
+        voegVeldToe("Erkenningsnummer", bewerkErkenning, 0, False)
+        voegVeldToe("Opmerking", bewerkOpmerking, 1, False) : Grid.SetColumnSpan(bewerkOpmerking, 3)
         Dim aanduidingen As New StackPanel With {
             .Orientation = Orientation.Horizontal, .Spacing = 16.0
         }
         aanduidingen.Children.Add(bewerkWerkbon)
         aanduidingen.Children.Add(bewerkWisselstuk)
-        AddFormRow("", aanduidingen, 0, True)
+        voegVeldToe("", aanduidingen, 0, True)
 
         ' Index 1 is Bewaren. Any other result, including closing the dialog, leaves m unchanged.
         If Await Dialoog.ToonAsync(Me, If(nieuw, "Nieuw middel", VtF($"Component {m.Middel}")), vorm, 760,
@@ -138,10 +138,10 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
     ''' <summary>
     ''' Zet een veld in het raster van het bewerkvenster: het label met <paramref name="marge"/>
     ''' erboven en het invoerveld eronder, in kolom kolom*2 van formulierrij <paramref name="rij"/>
-    ''' (twee rasterrijen per formulierrij). Een veld met chrome loopt over alle kolommen.
+    ''' (twee rasterrijen per formulierrij). Een breed veld loopt over alle kolommen.
     ''' </summary>
-    Private Shared Sub VeldWijzer(vorm As Grid, tekst As String, marge As Double, rij As Integer, kolom As Integer,
-                                  invoer As Control, chrome As Boolean)
+    Private Shared Sub ZetVeld(vorm As Grid, tekst As String, marge As Double, rij As Integer, kolom As Integer,
+                                  invoer As Control, breed As Boolean)
         While vorm.RowDefinitions.Count < rij * 2 + 2
             vorm.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
         End While
@@ -150,7 +150,7 @@ Partial Public Class OnderhoudFicheView : Inherits UserControl : Implements IHer
         Grid.SetRow(label, rij * 2) : Grid.SetColumn(label, kolom * 2)
         vorm.Children.Add(label)
         Grid.SetRow(invoer, rij * 2 + 1) : Grid.SetColumn(invoer, kolom * 2)
-        If chrome Then Grid.SetColumnSpan(invoer, 5)
+        If breed Then Grid.SetColumnSpan(invoer, 5)
         vorm.Children.Add(invoer)
     End Sub
 

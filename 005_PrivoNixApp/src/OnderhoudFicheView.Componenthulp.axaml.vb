@@ -12,8 +12,8 @@ Partial Public Class OnderhoudFicheView
     Inherits UserControl
     Implements IHerkenbaar, ILaadbaar
 
-    Partial Friend NotInheritable Class DelegateCache
-        Public Shared ReadOnly Instance As OnderhoudFicheView.DelegateCache = New OnderhoudFicheView.DelegateCache()
+    Partial Friend NotInheritable Class FieldFactory
+        Public Shared ReadOnly Instance As OnderhoudFicheView.FieldFactory = New OnderhoudFicheView.FieldFactory()
         Friend Function CreateTextBox(ByVal w As String) As TextBox
             Return New TextBox With {
                 .Text = w
@@ -30,20 +30,20 @@ Partial Public Class OnderhoudFicheView
         Friend Function CreateChoiceComboBox(ByVal lijst As List(Of Keuze), ByVal w As Integer) As ComboBox
             Dim filter As OnderhoudFicheView.ChoiceFilter = New OnderhoudFicheView.ChoiceFilter()
             filter.ExpectedValue = w
-            Dim jl As List(Of Keuze) = lijst.ToList()
+            Dim keuzes As List(Of Keuze) = lijst.ToList()
             ' A stored value missing from the list gets a placeholder item, so the First call
             ' below always finds a match and the current value stays selected rather than being
             ' lost. For example, value 7 with no matching choice shows as "(7)". The list is
             ' copied first, so the caller's list is never extended.
-            If (Not jl.Any(AddressOf filter.IsMatch)) Then
-                jl.Add(New Keuze With {
+            If (Not keuzes.Any(AddressOf filter.IsMatch)) Then
+                keuzes.Add(New Keuze With {
                     .Waarde = filter.ExpectedValue,
                     .Tekst = $"({filter.ExpectedValue})"
                 })
             End If
             Dim r As ComboBox = New ComboBox()
-            r.ItemsSource = jl
-            r.SelectedItem = jl.First(AddressOf filter.IsSelectedMatch)
+            r.ItemsSource = keuzes
+            r.SelectedItem = keuzes.First(AddressOf filter.IsSelectedMatch)
             r.HorizontalAlignment = HorizontalAlignment.Stretch
             Return r
         End Function
@@ -88,12 +88,12 @@ Partial Public Class OnderhoudFicheView
         End Sub
         Friend Async Sub OnComponentTapped(ByVal s As Object, ByVal e As TappedEventArgs)
             ' A tap can land where no row is selected, so an empty selection is ignored.
-            Dim oc As OnderhoudComponent = TryCast(ComponentGrid.SelectedItem, OnderhoudComponent)
-            If (oc Is Nothing) Then
+            Dim component As OnderhoudComponent = TryCast(ComponentGrid.SelectedItem, OnderhoudComponent)
+            If (component Is Nothing) Then
                 Return
             End If
 
-            Await View.ComponentBewerkenAsync(oc)
+            Await View.ComponentBewerkenAsync(component)
         End Sub
         Friend Async Sub AddSelectedElementAsync(ByVal o As Object)
             Dim k As ElementKandidaat = DirectCast(o, ElementKandidaat)
@@ -104,31 +104,31 @@ Partial Public Class OnderhoudFicheView
                 Return
             End If
             Try
-                Dim n As Integer = Await View._diensten.Onderhoud.ElementToevoegenAsync(View._contract.Id, k.Id)
+                Dim aantal As Integer = Await View._diensten.Onderhoud.ElementToevoegenAsync(View._contract.Id, k.Id)
                 ' A count of 0 means the element had nothing to copy, which is reported instead of
                 ' treated as an error.
-                Await View.HerlaadAsync(If(n = 0, VtF($"Element {k.Code} heeft geen materiaal of materieel: niets toegevoegd."), VtF($"{n} componenten van element {k.Code} toegevoegd.")))
+                Await View.HerlaadAsync(If(aantal = 0, VtF($"Element {k.Code} heeft geen materiaal of materieel: niets toegevoegd."), VtF($"{aantal} componenten van element {k.Code} toegevoegd.")))
             Catch ex As Exception
                 View.Melding(Vt("Element toevoegen lukte niet: ") + Vt(ex.Message))
             End Try
         End Sub
         Friend Async Sub OnEditComponentClicked(ByVal s As Object, ByVal e As RoutedEventArgs)
-            Dim oc As OnderhoudComponent = TryCast(ComponentGrid.SelectedItem, OnderhoudComponent)
-            If (oc Is Nothing) Then
+            Dim component As OnderhoudComponent = TryCast(ComponentGrid.SelectedItem, OnderhoudComponent)
+            If (component Is Nothing) Then
                 Return
             End If
 
-            Await View.ComponentBewerkenAsync(oc)
+            Await View.ComponentBewerkenAsync(component)
         End Sub
         Friend Async Sub OnDeleteComponentClicked(ByVal s As Object, ByVal e As RoutedEventArgs)
-            Dim oc As OnderhoudComponent = TryCast(ComponentGrid.SelectedItem, OnderhoudComponent)
-            If (oc Is Nothing) Then
+            Dim component As OnderhoudComponent = TryCast(ComponentGrid.SelectedItem, OnderhoudComponent)
+            If (component Is Nothing) Then
                 Return
             End If
 
-            Dim k As Integer = Await Dialoog.VraagAsync(View, "Component verwijderen?", VtF($"{oc.Middel} wordt van dit contract verwijderd."), {"Annuleren", "Verwijderen"})
+            Dim keuze As Integer = Await Dialoog.VraagAsync(View, "Component verwijderen?", VtF($"{component.Middel} wordt van dit contract verwijderd."), {"Annuleren", "Verwijderen"})
             ' Index 1 is "Verwijderen". Any other result cancels the delete.
-            If (k <> 1) Then
+            If (keuze <> 1) Then
                 Return
             End If
 
@@ -136,8 +136,8 @@ Partial Public Class OnderhoudFicheView
                 Return
             End If
             Try
-                Await View._diensten.Onderhoud.ComponentVerwijderAsync(View._contract.Id, oc)
-                Await View.HerlaadAsync(VtF($"{oc.Middel} verwijderd."))
+                Await View._diensten.Onderhoud.ComponentVerwijderAsync(View._contract.Id, component)
+                Await View.HerlaadAsync(VtF($"{component.Middel} verwijderd."))
             Catch ex As Exception
                 View.Melding(Vt("Verwijderen lukte niet: ") + Vt(ex.Message))
             End Try
@@ -223,10 +223,10 @@ Partial Public Class OnderhoudFicheView
     End Class
 
     Friend NotInheritable Class LoadContractHelper
-        Public ContractId As Integer
+        Public RelatieId As Integer
         Public View As OnderhoudFicheView
         Friend Async Sub RunLoadAsync()
-            Await View.LaadAsync(ContractId)
+            Await View.LaadAsync(RelatieId)
         End Sub
     End Class
 

@@ -189,13 +189,13 @@ Partial Public Class OnderhoudFicheView
     'De geplande facturen van het contract in een raster.
     Private Function FacturenPaneel() As Control
         Dim tabel As DataGrid
-        Dim verwerken =
+        Dim rijen =
             _contract.Facturen.OrderBy(Function(f) f.Datum).Select(
             Function(f) New With {f.Datum, f.Bedrag, f.Factuur,
                          .Toestand = If(f.Gefactureerd, "Gefactureerd", If(f.Datum <= Date.Today, "Te factureren", "Gepland")),
                          .ToestandTekst = Vt(If(f.Gefactureerd, "Gefactureerd", If(f.Datum <= Date.Today, "Te factureren", "Gepland")))}).ToList()
         tabel = New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True,
-                                  .MaxHeight = 360, .ItemsSource = verwerken}
+                                  .MaxHeight = 360, .ItemsSource = rijen}
         tabel.Columns.Add(Kolom.Tekst("Gepland", "Datum", 120, 0, "{0:dd/MM/yyyy}"))
         ' The format has three parts, one each for positive, negative and zero amounts. Negatives
         ' get a minus sign in front of the euro sign, and zero shows as "€ 0" without decimals.
@@ -204,15 +204,15 @@ Partial Public Class OnderhoudFicheView
         tabel.Columns.Add(Kolom.Tekst("Toestand", "ToestandTekst", 0, 120, Nothing))
 
         'Naar de eerste open (geplande) rij scrollen
-        Dim boven = verwerken.FindIndex(Function(r) r.Toestand <> "Gefactureerd")
+        Dim eersteOpen = rijen.FindIndex(Function(r) r.Toestand <> "Gefactureerd")
         ' A value of 0 means the first open row is already at the top, and -1 means there is no
         ' open row, so neither scrolls. The scroll is posted at Background priority so it runs
         ' after the grid has taken its rows.
-        If boven > 0 Then Dispatcher.UIThread.Post(
-                                  Sub() tabel.ScrollIntoView(verwerken(boven), Nothing),
+        If eersteOpen > 0 Then Dispatcher.UIThread.Post(
+                                  Sub() tabel.ScrollIntoView(rijen(eersteOpen), Nothing),
                                   Avalonia.Threading.DispatcherPriority.Background)
         Dim samenvatting = Kaart.CreateTextBlock(
-            VtF($"{verwerken.Count} rijen · {verwerken.Where(Function(r) r.Toestand = "Gefactureerd").Count()} gefactureerd · laatste geplande {If(verwerken.Count = 0, "—", verwerken.Last.Datum.ToString("dd/MM/yyyy"))}. Factureren gebeurt in de lijst, tabblad Te factureren."), "Muted")
+            VtF($"{rijen.Count} rijen · {rijen.Where(Function(r) r.Toestand = "Gefactureerd").Count()} gefactureerd · laatste geplande {If(rijen.Count = 0, "—", rijen.Last.Datum.ToString("dd/MM/yyyy"))}. Factureren gebeurt in de lijst, tabblad Te factureren."), "Muted")
         samenvatting.TextWrapping = Media.TextWrapping.Wrap
         Dim paneel As New StackPanel()
         paneel.Children.Add(KalenderBalk(True))

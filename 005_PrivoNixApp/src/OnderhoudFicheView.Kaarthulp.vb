@@ -51,14 +51,14 @@ Partial Public Class OnderhoudFicheView
     End Class
 
     Friend NotInheritable Class KeuzeFilterState
-        Public Waarde3 As Integer
+        Public GezochteWaarde As Integer
 
         Friend Function MatchesWaarde(k As Keuze) As Boolean
-            Return k.Waarde = Waarde3
+            Return k.Waarde = GezochteWaarde
         End Function
 
         Friend Function MatchesWaardeFallback(k As Keuze) As Boolean
-            Return k.Waarde = Waarde3
+            Return k.Waarde = GezochteWaarde
         End Function
     End Class
 

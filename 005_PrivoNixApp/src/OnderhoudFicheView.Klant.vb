@@ -13,40 +13,40 @@ Partial Public Class OnderhoudFicheView
 
     Private _type As ComboBox, _soort As ComboBox, _status As ComboBox,
             _project As ZoekVak, _datum As CalendarDatePicker,
-            _omschrijving As TextBox, _installatie As TextBox, _mw1 As TextBox, _mw2 As TextBox
+            _omschrijving As TextBox, _installatie As TextBox, _medewerker1 As TextBox, _medewerker2 As TextBox
 
     Private Function TerugKnop() As Button
-        Dim b As New Button() With {.Content = If(_terugNaar IsNot Nothing, "← Terug", "← Lijst"),
+        Dim knop As New Button() With {.Content = If(_terugNaar IsNot Nothing, "← Terug", "← Lijst"),
                                      .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(0, 0, 12, 0)}
-        b.Classes.Add("Terug")
-        AddHandler b.Click, Async Sub(s, e)
+        knop.Classes.Add("Terug")
+        AddHandler knop.Click, Async Sub(s, e)
                                 ' The dialog only appears when the card has changes at the
                                 ' moment of the click. An unchanged card leaves straight away.
-                                Dim Gewijzigd3 As Boolean = _gewijzigd
+                                Dim metWijzigingen As Boolean = _gewijzigd
                                 ' Only an answer of 1 leaves the card. Any other answer keeps
                                 ' the card open with its unsaved edits.
-                                If Gewijzigd3 AndAlso Await Dialoog.VraagAsync(Me, "Niet bewaard", "Je wijzigingen aan dit contract zijn nog niet bewaard.", "Blijven", "Niet bewaren") <> 1 Then Return
+                                If metWijzigingen AndAlso Await Dialoog.VraagAsync(Me, "Niet bewaard", "Je wijzigingen aan dit contract zijn nog niet bewaard.", "Blijven", "Niet bewaren") <> 1 Then Return
                                 ' Without a return target, a fresh contract list is opened
                                 ' instead.
                                 _diensten.Ga(If(_terugNaar, New OnderhoudView(_diensten)))
                             End Sub
-        Return b
+        Return knop
     End Function
 
     Private Function KlantZoeker(watermark As String) As ZoekVak
         ' The search offers only customers and returns at most 30 matches per query.
         Dim vak As New ZoekVak() With {.Watermark = watermark, .Snel = Async Function(t, annuleer) CType(Await _diensten.Relaties.ZoekAsync(t, RelatieFilter.Klanten, False, 30, annuleer), IList)}
         vak.Weergave = Function(o)
-                           Dim rk = CType(o, RelatieKort)
-                           Dim sp As New StackPanel() With {.Margin = New Thickness(4, 2)}
-                           sp.Children.Add(New TextBlock() With {.Text = rk.Naam, .FontWeight = FontWeight.SemiBold})
+                           Dim relatie = CType(o, RelatieKort)
+                           Dim regel As New StackPanel() With {.Margin = New Thickness(4, 2)}
+                           regel.Children.Add(New TextBlock() With {.Text = relatie.Naam, .FontWeight = FontWeight.SemiBold})
                            ' Empty parts are dropped so no separator dangles. In VB, Nothing
                            ' equals "", so missing values are dropped too. With only a
                            ' klantnummer and a gemeente filled in, the line reads "klantnummer
                            ' ·  gemeente".
-                           sp.Children.Add(New TextBlock() With {.Text = String.Join("  ·  ", {rk.Klantnummer, rk.Gemeente, rk.Btw}.Where(Function(x) x <> "")),
+                           regel.Children.Add(New TextBlock() With {.Text = String.Join("  ·  ", {relatie.Klantnummer, relatie.Gemeente, relatie.Btw}.Where(Function(x) x <> "")),
                                                                  .FontSize = 11, .Foreground = Thema.Borstel("#5F6773")})
-                           Return sp
+                           Return regel
                        End Function
         Return vak
     End Function
@@ -100,11 +100,11 @@ Partial Public Class OnderhoudFicheView
         _project = New ZoekVak() With {.Watermark = "Geen project", .Tekst = c.ProjectId, .IsEnabled = _mag}
         _project.Snel = Async Function(t, annuleer) CType(Await _diensten.Bestelbonnen.ZoekProjectenAsync(t, 30, annuleer), IList)
         _project.Weergave = Function(o)
-                                Dim px = CType(o, BestelProject)
-                                Dim gk As New StackPanel() With {.Margin = New Thickness(4, 2)}
-                                gk.Children.Add(New TextBlock() With {.Text = px.Id & "  " & px.Omschrijving, .FontWeight = FontWeight.SemiBold})
-                                gk.Children.Add(New TextBlock() With {.Text = px.Klant, .FontSize = 11, .Foreground = Thema.Borstel("#5F6773")})
-                                Return gk
+                                Dim project = CType(o, BestelProject)
+                                Dim regel As New StackPanel() With {.Margin = New Thickness(4, 2)}
+                                regel.Children.Add(New TextBlock() With {.Text = project.Id & "  " & project.Omschrijving, .FontWeight = FontWeight.SemiBold})
+                                regel.Children.Add(New TextBlock() With {.Text = project.Klant, .FontSize = 11, .Foreground = Thema.Borstel("#5F6773")})
+                                Return regel
                             End Function
         ' Only choosing a project from the list writes its id and marks the contract as
         ' changed.
@@ -113,11 +113,11 @@ Partial Public Class OnderhoudFicheView
                                          Gewijzigd()
                                      End Sub
         _omschrijving = Tekstvak(c.Omschrijving, True) : _installatie = Tekstvak(c.Installatie, True)
-        _mw1 = Tekstvak(c.Medewerker1, False) : _mw2 = Tekstvak(c.Medewerker2, False)
+        _medewerker1 = Tekstvak(c.Medewerker1, False) : _medewerker2 = Tekstvak(c.Medewerker2, False)
         Return Kaartje("Contract", 3, ("Type", _type, False), (Vt("Soort", "onderhoudssoort"), _soort, False), ("Status", _status, False), ("Contractdatum", _datum, False), ("Project", _project, False),
                                   ("", New Border(), False),
                                   ("Uit te voeren werk", _omschrijving, True), ("Installatie (memo)", _installatie, True),
-                                  ("Medewerker 1", _mw1, False), ("Medewerker 2", _mw2, False))
+                                  ("Medewerker 1", _medewerker1, False), ("Medewerker 2", _medewerker2, False))
     End Function
 
 End Class

@@ -26,21 +26,21 @@ Partial Public Class OnderhoudFicheView
         ' While _vullen is set, building the controls must not count as an edit. _gewijzigd starts
         ' at False after every rebuild, including after a customer switch.
         _vullen = True : _stappen.Uit() : _gewijzigd = False
-        Dim co = _contract
+        Dim contract = _contract
         Dim kop As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 10}
-        kop.Children.Add(Kaart.CreateTextBlock(If(co.Nieuw, "Nieuw onderhoudscontract", VtF($"Onderhoudscontract {co.Id}")), "PageTitle"))
-        If Not co.Nieuw Then kop.Children.Add(Midden(Kaart.Badge(Toestand())))
+        kop.Children.Add(Kaart.CreateTextBlock(If(contract.Nieuw, "Nieuw onderhoudscontract", VtF($"Onderhoudscontract {contract.Id}")), "PageTitle"))
+        If Not contract.Nieuw Then kop.Children.Add(Midden(Kaart.Badge(Toestand())))
         ' A new contract has never been saved, so the marker starts visible.
-        _nietBewaard = Kaart.CreateTextBlock("Niet bewaard", "Muted") : _nietBewaard.Foreground = Thema.Borstel("#C05621") : _nietBewaard.VerticalAlignment = VerticalAlignment.Center : _nietBewaard.IsVisible = co.Nieuw
+        _nietBewaard = Kaart.CreateTextBlock("Niet bewaard", "Muted") : _nietBewaard.Foreground = Thema.Borstel("#C05621") : _nietBewaard.VerticalAlignment = VerticalAlignment.Center : _nietBewaard.IsVisible = contract.Nieuw
         kop.Children.Add(_nietBewaard)
-        Dim dd As String() = {co.Naam & If(co.Klantnummer <> "", $" ({co.Klantnummer})", ""), co.Gemeente, If(co.Nieuw, Vt("het nummer volgt bij het eerste bewaren"), If(co.AangemaaktDoor <> "", Vt("door ") & co.AangemaaktDoor, "")), If(co.IdCloud <> "", $"TALTENIX Cloud {co.IdCloud}", ""), If(Not _mag, Vt("enkel lezen (rechten in TALTENIX)"), "")}
+        Dim delen As String() = {contract.Naam & If(contract.Klantnummer <> "", $" ({contract.Klantnummer})", ""), contract.Gemeente, If(contract.Nieuw, Vt("het nummer volgt bij het eerste bewaren"), If(contract.AangemaaktDoor <> "", Vt("door ") & contract.AangemaaktDoor, "")), If(contract.IdCloud <> "", $"TALTENIX Cloud {contract.IdCloud}", ""), If(Not _mag, Vt("enkel lezen (rechten in TALTENIX)"), "")}
         ' Empty parts are dropped so no doubled " · " separators appear.
-        Dim [sub] = Kaart.CreateTextBlock(String.Join(" · ", dd.Where(Function(x) x <> "")), "PageSubtitle") : [sub].TextWrapping = TextWrapping.Wrap
+        Dim ondertitel = Kaart.CreateTextBlock(String.Join(" · ", delen.Where(Function(x) x <> "")), "PageSubtitle") : ondertitel.TextWrapping = TextWrapping.Wrap
         Dim koppen As New StackPanel With {.Spacing = 3}
-        koppen.Children.Add(kop) : koppen.Children.Add([sub])
+        koppen.Children.Add(kop) : koppen.Children.Add(ondertitel)
         Dim actieLinks As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8, .VerticalAlignment = VerticalAlignment.Top}
         Dim fiche = New Button With {.Content = "Klantfiche"} : fiche.Classes.Add("Secondary") : AddHandler fiche.Click, AddressOf OpenRelatie : actieLinks.Children.Add(fiche)
-        If co.ProjectId <> "" Then
+        If contract.ProjectId <> "" Then
             Dim proj = New Button With {.Content = "Project"} : proj.Classes.Add("Secondary") : AddHandler proj.Click, AddressOf OpenProject : actieLinks.Children.Add(proj)
         End If
         ' The button is always created so _bewaar is set on every build. It is only hidden without
@@ -55,29 +55,29 @@ Partial Public Class OnderhoudFicheView
         ' The same message frame is reused on every rebuild. It must leave its previous parent
         ' first, because an Avalonia control can have only one parent.
         _meldingKader.Margin = New Thickness(0) : inhoud.Children.Add(Kaart.Detach(_meldingKader))
-        Dim kol = inhoud.Children
-        kol.Add(Naast(Await KlantKaartAsync(), ContractKaart()))
-        kol.Add(Naast(FacturatieKaart(), BeurtenKaart()))
-        kol.Add(ToestandKaart())
-        If Not co.Nieuw Then kol.Add(Kalenders())
+        Dim kaarten = inhoud.Children
+        kaarten.Add(Naast(Await KlantKaartAsync(), ContractKaart()))
+        kaarten.Add(Naast(FacturatieKaart(), BeurtenKaart()))
+        kaarten.Add(ToestandKaart())
+        If Not contract.Nieuw Then kaarten.Add(Kalenders())
 
-        Dim rijActie As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
-        rijActie.Children.Add(kopGrid)
-        Dim scroll As New ScrollViewer With {.Content = inhoud, .Padding = New Thickness(0, 0, 14, 0)} : Grid.SetRow(scroll, 1) : rijActie.Children.Add(scroll)
-        Content = rijActie
+        Dim scherm As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
+        scherm.Children.Add(kopGrid)
+        Dim scroll As New ScrollViewer With {.Content = inhoud, .Padding = New Thickness(0, 0, 14, 0)} : Grid.SetRow(scroll, 1) : scherm.Children.Add(scroll)
+        Content = scherm
 
         ' This must run after all cards are built, because the cards assign these fields.
-        _stappen.Velden(_adres, _contactNaam, _contactEmail, _contactGsm, _btwCode, _btwType, _type, _soort, _status, _datum, _omschrijving, _installatie, _mw1, _mw2, _startFacturatie, _facturenPerJaar, _bedrag, _factuurOmschrijving, _eenheid, _rekening, _metNummer, _metDatum, _metPeriode, _indexeren, _startUitvoering, _beurtenPerJaar, _duurtijd, _route, _afstand, _actief, _geblokkeerd, _statistiek, _opgezegd, _reden)
+        _stappen.Velden(_adres, _contactNaam, _contactEmail, _contactGsm, _btwCode, _btwType, _type, _soort, _status, _datum, _omschrijving, _installatie, _medewerker1, _medewerker2, _startFacturatie, _facturenPerJaar, _bedrag, _factuurOmschrijving, _eenheid, _rekening, _metNummer, _metDatum, _metPeriode, _indexeren, _startUitvoering, _beurtenPerJaar, _duurtijd, _route, _afstand, _actief, _geblokkeerd, _statistiek, _opgezegd, _reden)
 
         ' Background priority defers this until higher-priority dispatcher work queued by the new
         ' controls has run.
-        Dim geladen As New BouwContext With {.Contract = co, .Owner = Me}
+        Dim geladen As New BouwContext With {.Contract = contract, .Owner = Me}
         Dispatcher.UIThread.Post(AddressOf geladen.ApplyLoadedContract, DispatcherPriority.Background)
     End Function
 
     Private Async Function KlantKaartAsync() As Task(Of Control)
-        Dim co = _contract
-        Dim delen As String() = {co.Naam, co.Straat, (co.Postcode & " " & co.Gemeente).Trim(), co.Btw}
+        Dim contract = _contract
+        Dim delen As String() = {contract.Naam, contract.Straat, (contract.Postcode & " " & contract.Gemeente).Trim(), contract.Btw}
         _klantNaam = Kaart.CreateTextBlock(String.Join(" · ", delen.Where(Function(x) x <> "")), "")
         _klantNaam.TextWrapping = TextWrapping.Wrap
         _klantNaam.FontWeight = FontWeight.SemiBold
@@ -91,21 +91,21 @@ Partial Public Class OnderhoudFicheView
         Dim keuzes As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = Vt("Adres van de klant")}}
         ' If loading the delivery addresses fails, only the customer address (0) is offered.
         Try
-            _afleveradressen = Await _diensten.Leveringsbonnen.AfleveradressenAsync(co.RelatieId)
-            keuzes.AddRange(_afleveradressen.Select(AddressOf DelegateCache.Instance.ToChoice))
+            _afleveradressen = Await _diensten.Leveringsbonnen.AfleveradressenAsync(contract.RelatieId)
+            keuzes.AddRange(_afleveradressen.Select(AddressOf FieldFactory.Instance.ToChoice))
         Catch ex As Exception
         End Try
-        _adres = Keuzevak(keuzes, co.LeveringsadresVolgnr, Nothing)
+        _adres = Keuzevak(keuzes, contract.LeveringsadresVolgnr, Nothing)
         ToolTip.SetTip(_adres, "Het installatieadres (projectadres op het contract en de werkbonnen). Wordt bij het bewaren opnieuw samengesteld.")
         ' This puts the multi-line address on one line. For example, "Kerkstraat 1\r\n2000
         ' Antwerpen" becomes "Kerkstraat 1, 2000 Antwerpen".
-        _projectadres = Kaart.CreateTextBlock(String.Join(", ", co.Projectadres.Split({vbCr, vbLf, ","}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)), "Muted")
+        _projectadres = Kaart.CreateTextBlock(String.Join(", ", contract.Projectadres.Split({vbCr, vbLf, ","}, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)), "Muted")
         _projectadres.TextWrapping = TextWrapping.Wrap
-        _contactNaam = Tekstvak(co.ContactNaam, False)
-        _contactEmail = Tekstvak(co.ContactEmail, False)
-        _contactGsm = Tekstvak(co.ContactGsm, False)
-        _btwCode = Keuzevak(_keuzes.BtwCodes, co.BtwCode, Nothing)
-        _btwType = Keuzevak(_keuzes.BtwTypes, co.BtwType, Nothing)
+        _contactNaam = Tekstvak(contract.ContactNaam, False)
+        _contactEmail = Tekstvak(contract.ContactEmail, False)
+        _contactGsm = Tekstvak(contract.ContactGsm, False)
+        _btwCode = Keuzevak(_keuzes.BtwCodes, contract.BtwCode, Nothing)
+        _btwType = Keuzevak(_keuzes.BtwTypes, contract.BtwType, Nothing)
         Dim installatieAdres As New StackPanel With {.Spacing = 4}
         installatieAdres.Children.Add(_adres) : installatieAdres.Children.Add(_projectadres)
         Return Kaartje("Klant en installatie", 3, New (String, Control, Boolean)() {

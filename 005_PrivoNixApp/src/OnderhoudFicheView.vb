@@ -98,20 +98,20 @@ Partial Public Class OnderhoudFicheView
 
         Dim acties As New WrapPanel With {.Margin = New Thickness(0, 8, 0, 8), .IsVisible = _mag}
         Dim actieknop = Function(tekst As String, uitleg As String) As Button
-                            Dim k As Button = Toolbar.Knop(tekst, Nothing, Nothing, uitleg)
-                            acties.Children.Add(k)
-                            Return k
+                            Dim knop As Button = Toolbar.Knop(tekst, Nothing, Nothing, uitleg)
+                            acties.Children.Add(knop)
+                            Return knop
                         End Function
         Dim toevoegen = actieknop("+ Middel", "Een middel zonder element: een artikel (materiaal of materieel) of vrije tekst.")
         AddHandler toevoegen.Click, Async Sub(s, e)
-                                        voegToe(s, e)
+                                        VoegMiddelToe(s, e)
                                     End Sub
         ' Een element uit de bibliotheek kiezen: zijn materiaal en materieel komen er als
         ' componenten bij, met hun prijzen.
         Dim elementKeuze As New ZoekVak With {.Watermark = "+ Element uit de bibliotheek (code of omschrijving)…",
             .Width = 340, .Margin = New Thickness(0, 0, 8, 6)}
         ' The search receives the typed text and the cancellation token of the search box.
-        elementKeuze.Snel = Async Function(t, annuleer) Await elementenZoekerAsync(t, annuleer)
+        elementKeuze.Snel = Async Function(t, annuleer) Await ZoekElementenAsync(t, annuleer)
         ' The cost price is left out of each candidate line when cost prices are hidden for
         ' this user.
         elementKeuze.Weergave = Function(o) Kandidaat(DirectCast(o, ElementKandidaat), _diensten.KostprijzenVerborgen)
@@ -242,7 +242,7 @@ Partial Public Class OnderhoudFicheView
     ''' nieuwe rij.
     ''' </summary>
     Private Function Kaartje(titel As String, kolommen As Integer,
-                             ParamArray velden As (Tekst As String, Ding As Control, Hele As Boolean)()) As Control
+                             ParamArray velden As (Tekst As String, Vak As Control, Hele As Boolean)()) As Control
         Dim g As New Grid
         ' Each field column is a star column, with 12-pixel gutters between them. Field k sits
         ' in grid column k*2; e.g. three columns give five grid columns, with fields at 0, 2
@@ -251,7 +251,7 @@ Partial Public Class OnderhoudFicheView
             If k > 0 Then g.ColumnDefinitions.Add(New ColumnDefinition(12, GridUnitType.Pixel))
             g.ColumnDefinitions.Add(New ColumnDefinition(1, GridUnitType.Star))
         Next
-        Dim paar = 0, r = 0
+        Dim veldNr = 0, r = 0
         g.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
         Dim kop As TextBlock = Kaart.CreateTextBlock(titel, "SectionTitle")
         kop.Margin = New Thickness(0, 0, 0, 6)
@@ -260,7 +260,7 @@ Partial Public Class OnderhoudFicheView
         g.Children.Add(kop)
         ' Each row of fields uses two grid rows: the labels at r and the controls at r+1.
         Dim nieuweRij = Sub()
-                            paar = 0
+                            veldNr = 0
                             r += 2
                             g.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
                             g.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
@@ -272,27 +272,27 @@ Partial Public Class OnderhoudFicheView
         For Each v In velden
             ' A full-width field never shares a row: it starts a new one if the current row
             ' already holds fields.
-            If v.Hele AndAlso paar > 0 Then nieuweRij()
-            If paar >= kolommen Then nieuweRij()
+            If v.Hele AndAlso veldNr > 0 Then nieuweRij()
+            If veldNr >= kolommen Then nieuweRij()
             ' An empty label adds no text block; the control still goes in the row below, so
             ' the label row stays empty.
             If v.Tekst <> "" Then
                 Dim label As TextBlock = Kaart.CreateTextBlock(v.Tekst, "FieldLabel")
-                Grid.SetColumn(label, paar * 2)
+                Grid.SetColumn(label, veldNr * 2)
                 Grid.SetRow(label, r)
                 g.Children.Add(label)
             End If
-            v.Ding.Margin = New Thickness(0, 2, 0, 8)
-            Grid.SetColumn(v.Ding, paar * 2)
-            Grid.SetRow(v.Ding, r + 1)
+            v.Vak.Margin = New Thickness(0, 2, 0, 8)
+            Grid.SetColumn(v.Vak, veldNr * 2)
+            Grid.SetRow(v.Vak, r + 1)
             If v.Hele Then
-                Grid.SetColumnSpan(v.Ding, kolommen * 2 - 1)
+                Grid.SetColumnSpan(v.Vak, kolommen * 2 - 1)
                 ' Marking the row as full forces the next field onto a new row.
-                paar = kolommen
+                veldNr = kolommen
             Else
-                paar += 1
+                veldNr += 1
             End If
-            g.Children.Add(v.Ding)
+            g.Children.Add(v.Vak)
         Next
         Dim rand As New Border With {.Child = g}
         rand.Classes.Add("Card")
@@ -328,14 +328,14 @@ Partial Public Class OnderhoudFicheView
     End Function
 
     Private Function Keuzevak(lijst As IEnumerable(Of Keuze), waarde As Integer, Optional leeg As String = Nothing) As ComboBox
-        Dim m As List(Of Keuze) = lijst.ToList()
+        Dim keuzes As List(Of Keuze) = lijst.ToList()
         ' The empty choice carries value 0, which is also what Waarde returns when nothing is
         ' selected.
-        If leeg IsNot Nothing Then m.Insert(0, New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt(leeg)})
+        If leeg IsNot Nothing Then keuzes.Insert(0, New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt(leeg)})
         ' A stored value missing from the list is added as "(n)", so it stays selected and is
         ' not lost on save. This also guarantees that First below finds a match.
-        If Not m.Any(Function(k) k.Waarde = waarde) Then m.Add(New Keuze With {.Waarde = waarde, .Tekst = $"({waarde})"})
-        Dim vak As New ComboBox With {.ItemsSource = m, .SelectedItem = m.First(Function(k) k.Waarde = waarde),
+        If Not keuzes.Any(Function(k) k.Waarde = waarde) Then keuzes.Add(New Keuze With {.Waarde = waarde, .Tekst = $"({waarde})"})
+        Dim vak As New ComboBox With {.ItemsSource = keuzes, .SelectedItem = keuzes.First(Function(k) k.Waarde = waarde),
             .HorizontalAlignment = HorizontalAlignment.Stretch, .IsEnabled = _mag}
         AddHandler vak.SelectionChanged, Sub(s, e) Gewijzigd()
         Return vak
