@@ -77,21 +77,21 @@ Partial Public Class VerkoopdocumentView
 
     ''' <summary>Zet <i>tekst</i> als melding (leeg = geen).</summary>
     Private Sub Melding(tekst As String)
-        CType(Me.FindControl(Of TextBlock)("TxtMelding"), TextBlock).Text = tekst
+        Me.FindControl(Of TextBlock)("TxtMelding").Text = tekst
         ' An empty text also hides the message card.
-        CType(Me.FindControl(Of Border)("KaartMelding"), Border).IsVisible = tekst <> ""
+        Me.FindControl(Of Border)("KaartMelding").IsVisible = tekst <> ""
     End Sub
 
     ''' <summary>Toont de btw-balk met het aantal lijnen waarvan het btw-type of -tarief afwijkt van dat van de klant.</summary>
     Private Sub ToonBtwBalk(c As BtwControle)
-        Dim kaart = CType(Me.FindControl(Of Border)("KaartBtw"), Border)
+        Dim kaart = Me.FindControl(Of Border)("KaartBtw")
         ' No check result counts as zero deviations, so the bar is hidden before the empty result
         ' is read.
         Dim aantal = If(c Is Nothing, 0, c.Afwijkingen.Count)
         kaart.IsVisible = aantal > 0
         If aantal = 0 Then Return
         Dim nazicht = c.Afwijkingen.Where(Function(a) a.Aanbevolen).Count()
-        CType(Me.FindControl(Of TextBlock)("TxtBtwNazicht"), TextBlock).Text =
+        Me.FindControl(Of TextBlock)("TxtBtwNazicht").Text =
             VertaalFuncties.VtF(
             $"{aantal} {VertaalFuncties.Vt(If(aantal = 1, "lijn heeft", "lijnen hebben"))} een ander btw-type of -tarief dan de klant (‘{VertaalFuncties.Vt(c.Kop)}’)") &
             If(nazicht > 0, VertaalFuncties.VtF($", waarvan {nazicht} zeker fout."), VertaalFuncties.Vt(", misschien bewust."))
@@ -197,7 +197,7 @@ Partial Public Class VerkoopdocumentView
     End Function
 
     Private Sub ToonNummerknop()
-        Dim knop = CType(Me.FindControl(Of Button)("BtnNummer"), Button)
+        Dim knop = Me.FindControl(Of Button)("BtnNummer")
         If knop Is Nothing Then Exit Sub
         ' The button is shown only for an unsaved document (empty number) that may be edited by
         ' someone who may choose numbers.
@@ -211,7 +211,7 @@ Partial Public Class VerkoopdocumentView
             ' The note below the document is set only when a number has been chosen; it is not
             ' cleared otherwise.
             If _bon.GekozenNummer <> "" _
-                Then CType(Me.FindControl(Of TextBlock)("TxtOnder"), TextBlock).Text = VertaalFuncties.VtF($"Krijgt nummer {_bon.GekozenNummer} bij het eerste bewaren.")
+                Then Me.FindControl(Of TextBlock)("TxtOnder").Text = VertaalFuncties.VtF($"Krijgt nummer {_bon.GekozenNummer} bij het eerste bewaren.")
         End If
     End Sub
 
@@ -305,7 +305,7 @@ Partial Public Class VerkoopdocumentView
             ' handlers.
             If MagLijn(Toegang.Bewerken) Then e.Handled = True : TekstlijnToevoegen()
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.U, KeyModifiers.Control) Then
-            Dim z = TryCast(Me.FindControl(Of Button)("BtnLijnExtra"), Button)
+            Dim z = Me.FindControl(Of Button)("BtnLijnExtra")
             ' Ctrl+U and Ctrl+E press their buttons only while they are visible and enabled, so
             ' each shortcut follows its button's state.
             If z IsNot Nothing AndAlso z.IsVisible AndAlso z.IsEffectivelyEnabled AndAlso MagLijn(Toegang.Bewerken) _
@@ -313,14 +313,14 @@ Partial Public Class VerkoopdocumentView
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.B, KeyModifiers.Control) Then
             If MagLijn(Toegang.Bewerken) Then e.Handled = True : BibliotheekAsync()
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.L, KeyModifiers.Control) Then
-            If MagLijn(Toegang.Bewerken) Then e.Handled = True : CType(Me.FindControl(Of ZoekVak)("ArtikelZoeker"), ZoekVak).Focus2()
+            If MagLijn(Toegang.Bewerken) Then e.Handled = True : Me.FindControl(Of ZoekVak)("ArtikelZoeker").Focus2()
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.E, KeyModifiers.Control) Then
-            Dim b = TryCast(Me.FindControl(Of Button)("BtnVersturen"), Button)
+            Dim b = Me.FindControl(Of Button)("BtnVersturen")
             If b IsNot Nothing AndAlso b.IsVisible AndAlso b.IsEffectivelyEnabled _
                 Then e.Handled = True : b.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.Enter, KeyModifiers.Control) AndAlso InDeLijnen(e) Then
             ' A selected item that is not a LijnRij is passed on as Nothing.
-            e.Handled = True : OpenLijnAsync(TryCast(CType(Me.FindControl(Of DataGrid)("GridLijnen"), DataGrid)?.SelectedItem, LijnRij))
+            e.Handled = True : OpenLijnAsync(TryCast(Me.FindControl(Of DataGrid)("GridLijnen")?.SelectedItem, LijnRij))
         ElseIf Not VensterToetsen.InTekstvak(e) Then
             ' Enkele toetsen enkel buiten een tekstvak.
             If VensterToetsen.IsKeyWithModifiers(e, Key.D, KeyModifiers.Control) Then

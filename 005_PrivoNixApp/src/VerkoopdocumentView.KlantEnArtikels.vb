@@ -97,7 +97,7 @@ Partial Public Class VerkoopdocumentView
     End Function
 
     Private Sub ToonPrijsbepaling()
-        Dim knop = DirectCast(Me.FindControl(Of Button)("BtnPrijzen"), Button)
+        Dim knop = Me.FindControl(Of Button)("BtnPrijzen")
         If _bon Is Nothing Then knop.IsVisible = False : Return
         Dim pb = _bon.Prijsbepaling
         knop.IsVisible = True

@@ -14,7 +14,7 @@ Partial Public Class VerkoopdocumentView
             Await _bron.LaadLijstenAsync()
             _lijstenGeladen = True
             ' Status 0 is the "(geen)" entry, placed before the loaded statuses.
-            CType(Me.FindControl(Of ComboBox)("CmbStatus"), ComboBox).ItemsSource = (New List(Of Relaties.Keuze) From {New Relaties.Keuze With {.Waarde = 0, .Tekst = "(geen)"}}).Concat(_bron.Statussen).ToList
+            Me.FindControl(Of ComboBox)("CmbStatus").ItemsSource = (New List(Of Relaties.Keuze) From {New Relaties.Keuze With {.Waarde = 0, .Tekst = "(geen)"}}).Concat(_bron.Statussen).ToList
 
             If _nummer = "" Then
                 _magBewaren = _diensten.Mag(_bron.MenuId, Toegang.Toevoegen)

@@ -19,7 +19,7 @@ Partial Public Class VerkoopdocumentView
   Private Async Function OpenLijnAsync(r As LijnRij) As Task
 
     If r Is Nothing OrElse _bon Is Nothing OrElse _bron Is Nothing Then Return
-    Dim grid = DirectCast(FindControl(Of DataGrid)("GridLijnen"), DataGrid)
+    Dim grid = FindControl(Of DataGrid)("GridLijnen")
     ' Commit a pending cell edit first, so the line is opened with the values just typed in the
     ' grid.
     grid.CommitEdit()
@@ -86,7 +86,7 @@ Partial Public Class VerkoopdocumentView
   ''' project of "+ Project koppelen…", met uitleg wanneer het document vergrendeld is.
   ''' </summary>
   Private Async Function ToonProjectknopAsync() As Task
-    Dim btn = DirectCast(FindControl(Of Button)("BtnProject"), Button)
+    Dim btn = FindControl(Of Button)("BtnProject")
     If ZonderKlant() Then
       btn.Content = "+ Project kiezen…"
       ToolTip.SetTip(btn, "Begin vanuit een project: de klant wordt de klant van het project, en het " &
