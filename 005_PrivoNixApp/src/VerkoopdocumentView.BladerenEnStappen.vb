@@ -237,16 +237,16 @@ Partial Public Class VerkoopdocumentView
     Private Sub PasKopieToe()
         ' The copy is cleared before the checks, so it is applied at most once; without a document
         ' it is lost.
-        Dim k = VoorKopie : VoorKopie = Nothing
-        If k Is Nothing OrElse _bon Is Nothing Then Exit Sub
-        If k.Referentie <> "" Then Velden.Zet(Me, "TxtReferentie", k.Referentie)
-        If k.Opmerking1 <> "" Then Velden.Zet(Me, "TxtOpmerking1", k.Opmerking1)
-        If k.Opmerking2 <> "" Then Velden.Zet(Me, "TxtOpmerking2", k.Opmerking2)
-        If k.Lijnen.Count > 0 AndAlso MagLijn(Toegang.Bewerken) Then _
-            ZetNieuweLijnen(k.Lijnen.Select(Function(l) (l, "")).ToList(), _lijnen.Count)
+        Dim kopie = VoorKopie : VoorKopie = Nothing
+        If kopie Is Nothing OrElse _bon Is Nothing Then Exit Sub
+        If kopie.Referentie <> "" Then Velden.Zet(Me, "TxtReferentie", kopie.Referentie)
+        If kopie.Opmerking1 <> "" Then Velden.Zet(Me, "TxtOpmerking1", kopie.Opmerking1)
+        If kopie.Opmerking2 <> "" Then Velden.Zet(Me, "TxtOpmerking2", kopie.Opmerking2)
+        If kopie.Lijnen.Count > 0 AndAlso MagLijn(Toegang.Bewerken) Then _
+            ZetNieuweLijnen(kopie.Lijnen.Select(Function(l) (l, "")).ToList(), _lijnen.Count)
         ' Gewijzigd also runs when only the fields came from the copy.
         Gewijzigd()
-        Melding(VertaalFuncties.VtF($"Kopie van {k.Van}, nog niet bewaard. Kijk de prijzen en de datum na en bewaar (Ctrl+S)."))
+        Melding(VertaalFuncties.VtF($"Kopie van {kopie.Van}, nog niet bewaard. Kijk de prijzen en de datum na en bewaar (Ctrl+S)."))
     End Sub
 
     ''' <summary>De rijen voor de margecontrole: de lijnen met een aantal, met de klantkorting verrekend.</summary>
@@ -305,19 +305,19 @@ Partial Public Class VerkoopdocumentView
             ' handlers.
             If MagLijn(Toegang.Bewerken) Then e.Handled = True : TekstlijnToevoegen()
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.U, KeyModifiers.Control) Then
-            Dim z = Me.FindControl(Of Button)("BtnLijnExtra")
+            Dim extraKnop = Me.FindControl(Of Button)("BtnLijnExtra")
             ' Ctrl+U and Ctrl+E press their buttons only while they are visible and enabled, so
             ' each shortcut follows its button's state.
-            If z IsNot Nothing AndAlso z.IsVisible AndAlso z.IsEffectivelyEnabled AndAlso MagLijn(Toegang.Bewerken) _
-                Then e.Handled = True : z.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+            If extraKnop IsNot Nothing AndAlso extraKnop.IsVisible AndAlso extraKnop.IsEffectivelyEnabled AndAlso MagLijn(Toegang.Bewerken) _
+                Then e.Handled = True : extraKnop.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.B, KeyModifiers.Control) Then
             If MagLijn(Toegang.Bewerken) Then e.Handled = True : BibliotheekAsync()
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.L, KeyModifiers.Control) Then
             If MagLijn(Toegang.Bewerken) Then e.Handled = True : Me.FindControl(Of ZoekVak)("ArtikelZoeker").Focus2()
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.E, KeyModifiers.Control) Then
-            Dim b = Me.FindControl(Of Button)("BtnVersturen")
-            If b IsNot Nothing AndAlso b.IsVisible AndAlso b.IsEffectivelyEnabled _
-                Then e.Handled = True : b.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+            Dim versturenKnop = Me.FindControl(Of Button)("BtnVersturen")
+            If versturenKnop IsNot Nothing AndAlso versturenKnop.IsVisible AndAlso versturenKnop.IsEffectivelyEnabled _
+                Then e.Handled = True : versturenKnop.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
         ElseIf VensterToetsen.IsKeyWithModifiers(e, Key.Enter, KeyModifiers.Control) AndAlso InDeLijnen(e) Then
             ' A selected item that is not a LijnRij is passed on as Nothing.
             e.Handled = True : OpenLijnAsync(TryCast(Me.FindControl(Of DataGrid)("GridLijnen")?.SelectedItem, LijnRij))

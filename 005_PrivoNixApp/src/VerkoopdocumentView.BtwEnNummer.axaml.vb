@@ -21,11 +21,11 @@ Partial Public Class VerkoopdocumentView
     ''' <summary>Controleert de btw van de documentlijnen en toont de btw-balk of het btw-nazicht.
     ''' bijOpenen: enkel de balk tonen, tenzij de controle net gemaakt is. altijd: het nazicht altijd tonen.</summary>
     Private Async Function BtwNakijkenAsync(bijOpenen As Boolean, Optional altijd As Boolean = False) As Task
-        Dim lus As Border = Me.FindControl(Of Border)("KaartBtw")
+        Dim kaart As Border = Me.FindControl(Of Border)("KaartBtw")
         Dim factuurBron = TryCast(_bron, FactuurBron)
         ' The card is hidden first, so every early exit below leaves it hidden. Only ToonBtwBalk
         ' shows it again.
-        lus.IsVisible = False
+        kaart.IsVisible = False
         If factuurBron Is Nothing OrElse _bon Is Nothing OrElse _bon.Nummer = "" Then Exit Function
         If Not _magBewaren Then Exit Function 'geen (vernieuwde) controle als je niets mag wijzigen
         Dim controle As BtwControle
@@ -76,7 +76,7 @@ Partial Public Class VerkoopdocumentView
         ' A number can only be chosen for a document that has none yet and may be saved.
         If _bon Is Nothing OrElse _bon.Nummer <> "" OrElse Not _magBewaren OrElse Not MagNummerKiezen() Then Exit Function
         Dim reeks = MijnReeks()
-        Dim laatMogen = reeks = Nummerreeks.Factuur OrElse reeks = Nummerreeks.CreditNota
+        Dim doorlopend = reeks = Nummerreeks.Factuur OrElse reeks = Nummerreeks.CreditNota
         'Een factuur moet op het (facturatie)bedrijf staan dat haar uitgereikt heeft
         Dim bedrijf = If(TypeOf _bon Is Documenten.Factuur, DirectCast(Ingevuld(), Documenten.Factuur).Facturatiebedrijf, 0)
         Dim huidige As NummerControle
@@ -93,7 +93,7 @@ Partial Public Class VerkoopdocumentView
                                   Vt(" Typ het nummer dat dit document moet krijgen: letters, cijfers, - en _. Het mag nog niet bestaan."))
         info.TextWrapping = TextWrapping.Wrap
         vast.Children.Add(info)
-        If laatMogen Then
+        If doorlopend Then
             Dim uitleg = Kaart.CreateTextBlock("Facturen en creditnota's moeten doorlopend genummerd zijn, zonder gaten. " &
                                  "Kies hier enkel een ander nummer om een nieuwe reeks te beginnen (bv. een nieuw jaar). " &
                                  "Het nummer moet hoger zijn dan het laatste; daarna gaat de nummering vanaf dat nummer verder.")

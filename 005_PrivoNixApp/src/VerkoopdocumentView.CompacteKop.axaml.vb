@@ -50,10 +50,10 @@ Partial Public Class VerkoopdocumentView
         Plaats(kop, Losmaken(CType(Me.FindControl(Of Control)("DatDatum").Parent, Control)), 0, 2, 1)
         Plaats(kop, Losmaken(CType(Me.FindControl(Of Control)("CmbStatus").Parent, Control)), 0, 4, 1)
 
-        Dim dd As New StackPanel With {.Spacing = 6}
-        dd.Children.Add(Losmaken(Me.FindControl(Of Control)("LblReferentie")))
-        dd.Children.Add(Losmaken(Me.FindControl(Of Control)("TxtReferentie")))
-        Plaats(kop, dd, 0, 6, 1)
+        Dim referentie As New StackPanel With {.Spacing = 6}
+        referentie.Children.Add(Losmaken(Me.FindControl(Of Control)("LblReferentie")))
+        referentie.Children.Add(Losmaken(Me.FindControl(Of Control)("TxtReferentie")))
+        Plaats(kop, referentie, 0, 6, 1)
 
         For Each veld In _bron.KopVelden()
             kop.ColumnDefinitions.Add(New ColumnDefinition(12, GridUnitType.Pixel))
@@ -64,14 +64,14 @@ Partial Public Class VerkoopdocumentView
         Next
 
         ' --- Tweede rij: vinkjes en actieknoppen ---
-        Dim rij2 = New DockPanel With {.Margin = New Thickness(0, 8, 0, 0)}
+        Dim tweedeRij = New DockPanel With {.Margin = New Thickness(0, 8, 0, 0)}
         Dim vinkjes = _bron.KopVinkjes()
         If vinkjes IsNot Nothing Then
             Losmaken(vinkjes)
             vinkjes.VerticalAlignment = VerticalAlignment.Center
             vinkjes.Margin = New Thickness(12, 0, 0, 0)
             DockPanel.SetDock(vinkjes, Dock.Right)
-            rij2.Children.Add(vinkjes)
+            tweedeRij.Children.Add(vinkjes)
         End If
 
         Dim actiebalk = New WrapPanel With {.VerticalAlignment = VerticalAlignment.Center}
@@ -84,11 +84,11 @@ Partial Public Class VerkoopdocumentView
         Next
         actiebalk.Children.Add(MaakTaalknop())
 
-        rij2.Children.Add(actiebalk)
+        tweedeRij.Children.Add(actiebalk)
 
         ' The second row spans every column, including those added for the extra header fields, so
         ' it must be placed after that loop.
-        Plaats(kop, rij2, 1, 0, kop.ColumnDefinitions.Count)
+        Plaats(kop, tweedeRij, 1, 0, kop.ColumnDefinitions.Count)
 
         _minimumHoogte = 560
 
@@ -134,18 +134,18 @@ Partial Public Class VerkoopdocumentView
         End If
 
         ' Extra tekstvelden, naast elkaar
-        Dim mogelijk = _bron.ExtraTekstvelden()
-        kopScope.NamedTextBoxes = mogelijk
-        For Each t As (String, TextBox) In mogelijk
+        Dim extraVelden = _bron.ExtraTekstvelden()
+        kopScope.NamedTextBoxes = extraVelden
+        For Each t As (String, TextBox) In extraVelden
             teksten.ColumnDefinitions.Add(New ColumnDefinition(16, GridUnitType.Pixel))
             teksten.ColumnDefinitions.Add(New ColumnDefinition(1, GridUnitType.Star))
-            Dim z As New StackPanel With {.Spacing = 6}
-            z.Children.Add(Kaart.CreateTextBlock(t.Item1, New String() {"FieldLabel"}))
-            z.Children.Add(Losmaken(t.Item2))
+            Dim tekstveld As New StackPanel With {.Spacing = 6}
+            tekstveld.Children.Add(Kaart.CreateTextBlock(t.Item1, New String() {"FieldLabel"}))
+            tekstveld.Children.Add(Losmaken(t.Item2))
             ' Each extra text field follows a 16-pixel gap in its own star column. The base grid
             ' has 3 columns, so the first extra field goes in column 4 and the next in column 6.
-            Grid.SetColumn(z, teksten.ColumnDefinitions.Count - 1)
-            teksten.Children.Add(z)
+            Grid.SetColumn(tekstveld, teksten.ColumnDefinitions.Count - 1)
+            teksten.Children.Add(tekstveld)
         Next
 
         _tabs.Voeg("teksten", teksten, Function() kopScope.BuildTekstenHeader(), Nothing)
@@ -168,15 +168,15 @@ Partial Public Class VerkoopdocumentView
         Dim kinderen = adresPaneel.Children.ToList()
         adresPaneel.Children.Clear()
 
-        Dim ok As New Grid With {.ColumnDefinitions = New ColumnDefinitions("5*,16,6*")}
+        Dim werfEnContact As New Grid With {.ColumnDefinitions = New ColumnDefinitions("5*,16,6*")}
         Dim namen As New StackPanel With {.Spacing = 6}
         namen.Children.Add(kinderen(0))
         namen.Children.Add(kinderen(1))
-        ok.Children.Add(namen)
+        werfEnContact.Children.Add(namen)
         Grid.SetColumn(kinderen(2), 2)
-        ok.Children.Add(kinderen(2))
+        werfEnContact.Children.Add(kinderen(2))
 
-        adresPaneel.Children.Add(ok)
+        adresPaneel.Children.Add(werfEnContact)
         _tabs.Voeg("werf", Losmaken(adresPaneel), Function()
                                                       Dim a = TryCast(Me.FindControl(Of ComboBox)("CmbAdres").SelectedItem, Afleveradres)
                                                       ' An unset address (sequence number 0) or blank text
@@ -198,15 +198,15 @@ Partial Public Class VerkoopdocumentView
             .Orientation = Orientation.Horizontal
             .Spacing = 28
         End With
-        Dim setStandaard = CType(totalen.Parent, StackPanel)
-        With setStandaard
+        Dim totalenOuder = CType(totalen.Parent, StackPanel)
+        With totalenOuder
             .Orientation = Orientation.Horizontal
             .Spacing = 28
             .Children(1).IsVisible = False
         End With
         Me.FindControl(Of TextBlock)("TxtIncl").Margin = New Thickness(10, 0, 0, 0)
 
-        Dim totalenRij = CType(setStandaard.Parent, Grid)
+        Dim totalenRij = CType(totalenOuder.Parent, Grid)
         totalenRij.ColumnDefinitions(1).Width = GridLength.Auto
         totalenRij.Margin = New Thickness(0, 8, 0, 0)
 
@@ -245,33 +245,33 @@ Partial Public Class VerkoopdocumentView
 
     Private Function Ingevuld() As Verkoopdocument
 
-        Dim d As Verkoopdocument = _bon
+        Dim bon As Verkoopdocument = _bon
 
         ' With no date picked, the document gets today's date.
-        d.Datum =
+        bon.Datum =
             If(Me.FindControl(Of CalendarDatePicker)("DatDatum").SelectedDate, DateTime.Today)
 
         Dim adres = TryCast(Me.FindControl(Of ComboBox)("CmbAdres").SelectedItem, Afleveradres)
         ' No delivery address selected is stored as sequence number 0.
-        d.LeveringsadresVolgnr = If(adres Is Nothing, 0, adres.Volgnr)
+        bon.LeveringsadresVolgnr = If(adres Is Nothing, 0, adres.Volgnr)
 
         ' Appending "" turns a missing contact selection into an empty string rather than Nothing.
-        d.Contactpersoon = TryCast(Me.FindControl(Of ComboBox)("CmbContact").SelectedItem, String) & ""
-        d.Email = Velden.Lees(Me, "TxtEmail")
-        d.ReferentieKlant = Velden.Lees(Me, "TxtReferentie")
-        d.Opmerking1 = Velden.Lees(Me, "TxtOpmerking1")
-        d.Opmerking2 = Velden.Lees(Me, "TxtOpmerking2")
+        bon.Contactpersoon = TryCast(Me.FindControl(Of ComboBox)("CmbContact").SelectedItem, String) & ""
+        bon.Email = Velden.Lees(Me, "TxtEmail")
+        bon.ReferentieKlant = Velden.Lees(Me, "TxtReferentie")
+        bon.Opmerking1 = Velden.Lees(Me, "TxtOpmerking1")
+        bon.Opmerking2 = Velden.Lees(Me, "TxtOpmerking2")
 
         Dim status = TryCast(Me.FindControl(Of ComboBox)("CmbStatus").SelectedItem, Keuze)
         ' No status selected is stored as 0.
-        d.Status = If(status Is Nothing, 0, status.Waarde)
+        bon.Status = If(status Is Nothing, 0, status.Waarde)
 
-        _bron.LeesExtra(d)
+        _bron.LeesExtra(bon)
 
         ' Lines are written in the order the collection holds them.
-        d.Lijnen = _lijnen.Select(Function(r) r.Lijn).ToList()
+        bon.Lijnen = _lijnen.Select(Function(r) r.Lijn).ToList()
 
-        Return d
+        Return bon
 
     End Function
 
@@ -311,24 +311,24 @@ Partial Public Class VerkoopdocumentView
         ' The partial action needs at least two open lines but not all of them. With 5 open lines
         ' and 3 chosen it shows; with all 5 chosen it hides, as the full action already covers
         ' every line.
-        Dim kleinerDan = KeuzeMogelijk() AndAlso gekozen.Count >= 2 AndAlso gekozen.Count < open
+        Dim deelkeuze = KeuzeMogelijk() AndAlso gekozen.Count >= 2 AndAlso gekozen.Count < open
         ' Resetting the selection counts every ticked row, including new and posted lines, so its
         ' count can differ from the partial count.
-        Dim teZetten = _bon IsNot Nothing AndAlso MagLijn(Toegang.Schrijven) AndAlso aangevinkt >= 2
+        Dim aanpasbaar = _bon IsNot Nothing AndAlso MagLijn(Toegang.Schrijven) AndAlso aangevinkt >= 2
 
-        balk.IsVisible = kleinerDan OrElse teZetten
+        balk.IsVisible = deelkeuze OrElse aanpasbaar
 
         If Not balk.IsVisible Then Return
 
-        Me.FindControl(Of Button)("BtnSelectieAanpassen").IsVisible = teZetten
+        Me.FindControl(Of Button)("BtnSelectieAanpassen").IsVisible = aanpasbaar
         Me.FindControl(Of TextBlock)("TxtKeuze").Text =
-            If(kleinerDan, VtF($"{gekozen.Count} van de {open} open lijnen gekozen"),
+            If(deelkeuze, VtF($"{gekozen.Count} van de {open} open lijnen gekozen"),
                            VtF($"{aangevinkt} lijnen gekozen"))
 
         Dim knop = Me.FindControl(Of Button)("BtnKeuzeActie")
-        knop.IsVisible = kleinerDan
+        knop.IsVisible = deelkeuze
         ' Only a partial selection gets the action button, labelled with its line count.
-        If Not kleinerDan Then Return
+        If Not deelkeuze Then Return
 
         knop.Content = $"{Vt(_bron.SelectieTekst)} ({gekozen.Count})"
         ToolTip.SetTip(knop, VtF($"Enkel deze lijnen; de rest blijft staan en kan later. {VertaalFuncties.Vt(_bron.ActieTekst)} (bovenaan) neemt alles in één keer."))

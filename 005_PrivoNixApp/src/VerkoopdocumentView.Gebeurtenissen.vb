@@ -38,8 +38,8 @@ Partial Public Class VerkoopdocumentView
         ' Without a work order or its number there is no folder to show, so the click does
         ' nothing.
         If _bon Is Nothing OrElse _bon.Nummer = "" Then Return
-        Dim w As New BestandenPaneel(_diensten, Documenten.Mapsoort.Werkbon, _bon.Nummer, Nothing) With {.Height = 480, .Width = 900}
-        Await Dialoog.ToonAsync(Me, VtF($"Bestanden van werkbon {_bon.Nummer}"), w, 960, New String() {"Sluiten"}) : Return
+        Dim paneel As New BestandenPaneel(_diensten, Documenten.Mapsoort.Werkbon, _bon.Nummer, Nothing) With {.Height = 480, .Width = 900}
+        Await Dialoog.ToonAsync(Me, VtF($"Bestanden van werkbon {_bon.Nummer}"), paneel, 960, New String() {"Sluiten"}) : Return
 
     End Sub
 

@@ -36,9 +36,9 @@ Partial Public Class VerkoopdocumentView
    Private Async Function ToonHerkomstAsync(nummer As String) As Task
       ' The panel is cleared and hidden first, so every early exit below leaves nothing from the
       ' previous document visible.
-      Dim wp = FindControl(Of WrapPanel)("Herkomst")
-      wp.Children.Clear()
-      wp.IsVisible = False
+      Dim paneel = FindControl(Of WrapPanel)("Herkomst")
+      paneel.Children.Clear()
+      paneel.IsVisible = False
       ' Without a source or a document the trace kind is 0, and the panel stays hidden.
       Dim spoor As Integer = If(_bron Is Nothing OrElse _bon Is Nothing, 0, _bron.Spoorsoort(_bon))
       If spoor = 0 OrElse nummer = "" Then Exit Function
@@ -57,7 +57,7 @@ Partial Public Class VerkoopdocumentView
       Dim titel = Kaart.CreateTextBlock("Komt van", "Muted")
       titel.VerticalAlignment = VerticalAlignment.Center
       titel.Margin = New Thickness(0, 0, 8, 4)
-      wp.Children.Add(titel)
+      paneel.Children.Add(titel)
       For Each stk In herkomst
          Dim open = OpenVoorHerkomst(stk)
          Dim label = VertaalFuncties.Vt(Erp.Documenten.Doorboekspoor.Naam(stk.Soort), "soort") & " " & stk.Nummer
@@ -75,9 +75,9 @@ Partial Public Class VerkoopdocumentView
                                       If maker Is Nothing Then Exit Sub
                                       _diensten.GaMetTerug(maker, Me)
                                    End Sub
-         wp.Children.Add(kaartje)
+         paneel.Children.Add(kaartje)
       Next
-      wp.IsVisible = True
+      paneel.IsVisible = True
    End Function
 
 #End Region

@@ -21,12 +21,12 @@ Partial Public Class VerkoopdocumentView
         ' yet, wait for the attach event. The handler removes itself, so focus is set only on the
         ' first attach.
         If zoeker.GetVisualRoot() Is Nothing Then
-            Dim raak As EventHandler(Of Avalonia.VisualTreeAttachmentEventArgs) = Nothing
-            raak = Sub(s, e)
-                       RemoveHandler zoeker.AttachedToVisualTree, raak
+            Dim bijAanhechten As EventHandler(Of Avalonia.VisualTreeAttachmentEventArgs) = Nothing
+            bijAanhechten = Sub(s, e)
+                       RemoveHandler zoeker.AttachedToVisualTree, bijAanhechten
                        zoeker.Focus2()
                    End Sub
-            AddHandler zoeker.AttachedToVisualTree, raak
+            AddHandler zoeker.AttachedToVisualTree, bijAanhechten
         Else
             ' The box is already attached. Posting at Background priority sets focus after the
             ' visibility changes above have been processed.
@@ -36,19 +36,19 @@ Partial Public Class VerkoopdocumentView
     End Sub
 
     Private Function ToestandMetVinkjes(ByVal b As Verkoopdocument) As Control
-        Dim bd = Kaart.Badge(_bron.Toestand(b))
-        Dim kS As New WrapPanel() With {.Orientation = Orientation.Horizontal, .ItemSpacing = 6, .LineSpacing = 4, .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center}
-        kS.Children.Add(bd)
+        Dim badge = Kaart.Badge(_bron.Toestand(b))
+        Dim vinkjes As New WrapPanel() With {.Orientation = Orientation.Horizontal, .ItemSpacing = 6, .LineSpacing = 4, .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center}
+        vinkjes.Children.Add(badge)
         ' The save permission is read once, when the checkboxes are built. Changing _magBewaren
         ' later leaves these checkboxes as they are until the panel is rebuilt.
         Dim magBewaren = _magBewaren
-        Dim had =
-            Sub(sleutel As String, zetten As Func(Of Boolean), zetter As Action(Of Boolean), cap As String, tip As String,
-                alleen As Boolean, teBetalen As Func(Of Boolean, Task(Of Boolean)))
-                Dim vink As New CheckBox() With {.Content = cap, .Tag = sleutel, .IsChecked = zetten(),
-                    .IsEnabled = magBewaren AndAlso Not alleen AndAlso zetter IsNot Nothing,
+        Dim voegVinkjeToe =
+            Sub(sleutel As String, lees As Func(Of Boolean), zet As Action(Of Boolean), tekst As String, tip As String,
+                alleenLezen As Boolean, vraag As Func(Of Boolean, Task(Of Boolean)))
+                Dim vink As New CheckBox() With {.Content = tekst, .Tag = sleutel, .IsChecked = lees(),
+                    .IsEnabled = magBewaren AndAlso Not alleenLezen AndAlso zet IsNot Nothing,
                     .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center}
-                If alleen Then vink.Classes.Add("AlleenLezen")
+                If alleenLezen Then vink.Classes.Add("AlleenLezen")
                 ToolTip.SetTip(vink, tip)
                 AddHandler vink.IsCheckedChanged,
                     Async Sub(s, ev)
@@ -56,53 +56,53 @@ Partial Public Class VerkoopdocumentView
                         ' Read-only entries have no setter. Equal values are also skipped, which
                         ' matters for the revert below: setting IsChecked back raises this handler
                         ' again, and it then returns here without calling the setter.
-                        If zetter Is Nothing OrElse waarde = zetten() Then Return
-                        If teBetalen IsNot Nothing Then
+                        If zet Is Nothing OrElse waarde = lees() Then Return
+                        If vraag IsNot Nothing Then
                             ' If the async check refuses the change, the checkbox is set back to
                             ' the model's value and the model stays untouched.
-                            If Not Await teBetalen(waarde) Then vink.IsChecked = zetten() : Return
+                            If Not Await vraag(waarde) Then vink.IsChecked = lees() : Return
                         End If
-                        zetter(waarde)
+                        zet(waarde)
                         If Not b.GewijzigdeVinkjes.Contains(sleutel) Then b.GewijzigdeVinkjes.Add(sleutel)
                         Gewijzigd()
                     End Sub
-                kS.Children.Add(vink)
+                vinkjes.Children.Add(vink)
             End Sub
-        had("actief", Function() b.IsActief, Sub(v) b.IsActief = v, "Actief",
+        voegVinkjeToe("actief", Function() b.IsActief, Sub(v) b.IsActief = v, "Actief",
             "Actief (vinkje in TALTENIX). Passieve documenten staan niet meer in de lijsten (tenzij je ‘Ook passieve’ aanvinkt).", False, Nothing)
         Dim fac = TryCast(b, Factuur)
-        If fac Is Nothing Then Return kS
+        If fac Is Nothing Then Return vinkjes
         ' A paid invoice drops the status badge; the Betaald checkbox shows that state instead.
-        If fac.IsBetaald Then kS.Children.Remove(bd)
-        had("betaald", Function() fac.IsBetaald, Sub(v) fac.IsBetaald = v, "Betaald",
+        If fac.IsBetaald Then vinkjes.Children.Remove(badge)
+        voegVinkjeToe("betaald", Function() fac.IsBetaald, Sub(v) fac.IsBetaald = v, "Betaald",
             "Betaald (vinkje in TALTENIX). Wordt ook gezet als de betalingen het totaal dekken.", False,
             AddressOf DoeBetaald)
-        had("afgedrukt", Function() fac.IsAfgedrukt, Sub(v) fac.IsAfgedrukt = v, "Afgedrukt",
+        voegVinkjeToe("afgedrukt", Function() fac.IsAfgedrukt, Sub(v) fac.IsAfgedrukt = v, "Afgedrukt",
             "Afgedrukt (vinkje in TALTENIX). Wijzigen mag nog.", False, Nothing)
-        had("verstuurd", Function() fac.IsVerstuurd, Sub(v) fac.IsVerstuurd = v, "Verstuurd",
+        voegVinkjeToe("verstuurd", Function() fac.IsVerstuurd, Sub(v) fac.IsVerstuurd = v, "Verstuurd",
             "Verstuurd per mail (vinkje in TALTENIX). Wijzigen mag nog.", False, Nothing)
-        had("afgewerkt", Function() fac.IsAfgewerkt, Sub(v) fac.IsAfgewerkt = v, "Afgewerkt",
+        voegVinkjeToe("afgewerkt", Function() fac.IsAfgewerkt, Sub(v) fac.IsAfgewerkt = v, "Afgewerkt",
             "Afgewerkt (vinkje in TALTENIX).", False, Nothing)
         If fac.Soort = FactuurSoort.Verkoop Then
-            had("aanmanen", Function() Not fac.Aanmanen, Sub(v) fac.Aanmanen = Not v, "Niet aanmanen",
+            voegVinkjeToe("aanmanen", Function() Not fac.Aanmanen, Sub(v) fac.Aanmanen = Not v, "Niet aanmanen",
                 "Aan: deze factuur komt nooit in de aanmaningen (in TALTENIX: ‘Aanmaning afdrukken’ uit).", False, Nothing)
         End If
         ' Peppol and bookkeeping have no setter and are marked read-only, so they are always
         ' disabled and only show the state.
-        had("peppol", Function() fac.IsNaarPeppol, Nothing, "Peppol",
+        voegVinkjeToe("peppol", Function() fac.IsNaarPeppol, Nothing, "Peppol",
             "Via Peppol verstuurd: niet meer te wijzigen; zo blijft ze ook te raadplegen en af te drukken.", True, Nothing)
-        had("boekhouding", Function() fac.IsGeboekt, Nothing, "Boekhouding",
+        voegVinkjeToe("boekhouding", Function() fac.IsGeboekt, Nothing, "Boekhouding",
             "Doorgeboekt naar het boekhoudpakket (fl_booked_in_cubic): niet meer te wijzigen.", True, Nothing)
-        Return kS
+        Return vinkjes
     End Function
 
     Private Sub ToonPrijsbepaling()
         Dim knop = Me.FindControl(Of Button)("BtnPrijzen")
         If _bon Is Nothing Then knop.IsVisible = False : Return
-        Dim pb = _bon.Prijsbepaling
+        Dim bepaling = _bon.Prijsbepaling
         knop.IsVisible = True
-        knop.Content = VtF($"Prijzen: {VerkoopTaal.PrijsbepalingTekst(pb)}") &
-            If(pb.Bron <> "", $"  ({Vt(pb.Bron)})", "") &
+        knop.Content = VtF($"Prijzen: {VerkoopTaal.PrijsbepalingTekst(bepaling)}") &
+            If(bepaling.Bron <> "", $"  ({Vt(bepaling.Bron)})", "") &
             If(_magBewaren, "  ▾", "")
         ToolTip.SetTip(knop, Vt("Hoe de verkoopprijzen van artikels berekend worden, zoals de prijsbepaling in TALTENIX. ") &
             Vt("Standaard die van het project, anders die van de klant.") &
@@ -120,21 +120,21 @@ Partial Public Class VerkoopdocumentView
         ' flyout.
         Dim groep = "prijswijze-" & Guid.NewGuid().ToString("N")
         Dim radios = wijzen.Select(Function(w) New RadioButton() With {
-            .Content = w.Label, .GroupName = groep, .Tag = w.Wijze, .IsChecked = (w.Wijze = pb.Wijze)}).ToList()
+            .Content = w.Label, .GroupName = groep, .Tag = w.Wijze, .IsChecked = (w.Wijze = bepaling.Wijze)}).ToList()
         ' If no radio is checked, this yields the default PrijsWijze value.
         Dim gekozenWijze = Function() radios.Where(Function(r) r.IsChecked.GetValueOrDefault()).Select(Function(r) CType(r.Tag, PrijsWijze)).FirstOrDefault()
-        Dim [type] = New ComboBox() With {.ItemsSource = New String() {
+        Dim prijstype = New ComboBox() With {.ItemsSource = New String() {
             "Adviesprijs (bruto)", "Verkoopprijs 1", "Verkoopprijs 2", "Verkoopprijs 3"},
-            .MinWidth = 200, .SelectedIndex = Math.Max(0, Math.Min(3, pb.Prijstype - 1))}
+            .MinWidth = 200, .SelectedIndex = Math.Max(0, Math.Min(3, bepaling.Prijstype - 1))}
         Dim groepje = New ComboBox() With {.ItemsSource = New String() {
             "geen korting", "kortingsgroep 1", "kortingsgroep 2", "kortingsgroep 3", "kortingsgroep 4", "kortingsgroep 5"},
-            .MinWidth = 200, .SelectedIndex = Math.Max(0, Math.Min(5, pb.Kortingsgroep))}
-        Dim factor = New TextBox() With {.Text = pb.FactorMateriaal.ToString("0.##", Globalization.CultureInfo.CurrentCulture),
+            .MinWidth = 200, .SelectedIndex = Math.Max(0, Math.Min(5, bepaling.Kortingsgroep))}
+        Dim factor = New TextBox() With {.Text = bepaling.FactorMateriaal.ToString("0.##", Globalization.CultureInfo.CurrentCulture),
             .Width = 80, .HorizontalContentAlignment = Avalonia.Layout.HorizontalAlignment.Right}
         ' The indexes follow the order of wijzen: 1 is Verkoopprijs and enables type and discount
         ' group, 2 is KostprijsMarge and enables the factor. Reordering the array breaks this.
         Dim toonKeuze = Sub()
-                            [type].IsEnabled = radios(1).IsChecked.GetValueOrDefault()
+                            prijstype.IsEnabled = radios(1).IsChecked.GetValueOrDefault()
                             groepje.IsEnabled = radios(1).IsChecked.GetValueOrDefault()
                             factor.IsEnabled = radios(2).IsChecked.GetValueOrDefault()
                         End Sub
@@ -147,7 +147,7 @@ Partial Public Class VerkoopdocumentView
         inhoud.Children.Add(radios(0))
         inhoud.Children.Add(radios(1))
         Dim rij1 = New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8, .Margin = New Avalonia.Thickness(26, 0, 0, 0)}
-        rij1.Children.Add([type]) : rij1.Children.Add(groepje)
+        rij1.Children.Add(prijstype) : rij1.Children.Add(groepje)
         inhoud.Children.Add(rij1)
         inhoud.Children.Add(radios(2))
         Dim rij2 = New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 6, .Margin = New Avalonia.Thickness(26, 0, 0, 0)}
@@ -159,10 +159,10 @@ Partial Public Class VerkoopdocumentView
             "Bestaande lijnen pas als je herrekent; gefactureerde lijnen blijven zoals ze zijn.", New String() {"Muted"})
         toelichting.TextWrapping = Avalonia.Media.TextWrapping.Wrap
         inhoud.Children.Add(toelichting)
-        If Not String.IsNullOrWhiteSpace(pb.Afspraak) Then
-            Dim afspr = Kaart.CreateTextBlock(VtF($"Deze klant heeft prijsafspraak {pb.Afspraak}: artikels die erin staan, krijgen de afgesproken prijs, enkel bij Verkoopprijs (zoals in TALTENIX)."), New String() {"Muted"})
-            afspr.TextWrapping = Avalonia.Media.TextWrapping.Wrap
-            inhoud.Children.Add(afspr)
+        If Not String.IsNullOrWhiteSpace(bepaling.Afspraak) Then
+            Dim afspraak = Kaart.CreateTextBlock(VtF($"Deze klant heeft prijsafspraak {bepaling.Afspraak}: artikels die erin staan, krijgen de afgesproken prijs, enkel bij Verkoopprijs (zoals in TALTENIX)."), New String() {"Muted"})
+            afspraak.TextWrapping = Avalonia.Media.TextWrapping.Wrap
+            inhoud.Children.Add(afspraak)
         End If
         Dim toepassen = New Button() With {.Content = "Toepassen en lijnen herrekenen"}
         toepassen.Classes.Add("Primary")
@@ -171,24 +171,24 @@ Partial Public Class VerkoopdocumentView
         Dim knoppen = New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8}
         knoppen.Children.Add(toepassen) : knoppen.Children.Add(alleenNieuwe)
         inhoud.Children.Add(knoppen)
-        Dim hamburger As New Flyout With {.Content = inhoud, .Placement = PlacementMode.BottomEdgeAlignedLeft}
-        knop.Flyout = hamburger
+        Dim vouwer As New Flyout With {.Content = inhoud, .Placement = PlacementMode.BottomEdgeAlignedLeft}
+        knop.Flyout = vouwer
         ' Only method, price type, discount group and factor come from the flyout. Every other
         ' member of the new Prijsbepaling is left as its initializer sets it.
-        Dim nemen = Function() As Prijsbepaling
+        Dim leesKeuze = Function() As Prijsbepaling
                         Return New Prijsbepaling() With {.Wijze = gekozenWijze(),
-                            .Prijstype = [type].SelectedIndex + 1, .Kortingsgroep = groepje.SelectedIndex, .FactorMateriaal = ZetGetal(factor.Text, 100)}
+                            .Prijstype = prijstype.SelectedIndex + 1, .Kortingsgroep = groepje.SelectedIndex, .FactorMateriaal = ZetGetal(factor.Text, 100)}
                     End Function
         AddHandler toepassen.Click, Sub(s, e)
-                                        Dim nieuw = nemen()
+                                        Dim nieuw = leesKeuze()
                                         NaPrijsverandering(nieuw)
-                                        hamburger.Hide()
+                                        vouwer.Hide()
                                     End Sub
         AddHandler alleenNieuwe.Click, Sub(s, e)
-                                           Dim nieuw = nemen()
+                                           Dim nieuw = leesKeuze()
                                            ' Enkel voor nieuwe lijnen: de bon krijgt de keuze, enkel nieuwe lijnen de prijs.
                                            _bon.Prijsbepaling = nieuw : ToonPrijsbepaling()
-                                           hamburger.Hide()
+                                           vouwer.Hide()
                                        End Sub
     End Sub
 
@@ -225,12 +225,12 @@ Partial Public Class VerkoopdocumentView
         AddHandler artikelZoeker.Gekozen, Sub(o) VoegArtikelToe(CType(o, Artikel))
         AddHandler artikelZoeker.EnterZonderKeuze, Sub(t) VoegTekstToe(t)
         ' De bibliotheek met catalogi: de lijnen kiezen per leverancier én groep.
-        Dim blader = New Button() With {.Content = Iconen.Maak("boek", 16, ""), .Padding = New Avalonia.Thickness(8, 2),
+        Dim bibliotheek = New Button() With {.Content = Iconen.Maak("boek", 16, ""), .Padding = New Avalonia.Thickness(8, 2),
             .Margin = New Avalonia.Thickness(0, 0, 2, 0), .Background = Avalonia.Media.Brushes.Transparent,
             .BorderThickness = New Avalonia.Thickness(0), .VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center}
-        ToolTip.SetTip(blader, "Bibliotheek: kies uit de catalogi (per leverancier) en hun groepen (Ctrl+B)")
-        AddHandler blader.Click, Async Sub(s, e) Await BibliotheekAsync()
-        artikelZoeker.RechtsInVak = blader
+        ToolTip.SetTip(bibliotheek, "Bibliotheek: kies uit de catalogi (per leverancier) en hun groepen (Ctrl+B)")
+        AddHandler bibliotheek.Click, Async Sub(s, e) Await BibliotheekAsync()
+        artikelZoeker.RechtsInVak = bibliotheek
     End Sub
 
     Private Shared Function Regel(ByVal titel As String, ByVal onder As String, ByVal rechts As String, _

@@ -23,8 +23,8 @@ Partial Public Class VerkoopdocumentView
     ''' widths 0 and 120, that gives "1|A,P:120". Keys without a code are dropped.
     ''' </summary>
     Private Shared Function Schrijf(w As Lijnweergave) As String
-        Dim alt As String = If(w.AltijdMijn, "1", "0")
-        Return alt & "|" & String.Join(",",
+        Dim altijd As String = If(w.AltijdMijn, "1", "0")
+        Return altijd & "|" & String.Join(",",
             w.Kolommen.Where(Function(k) Codes.ContainsKey(k.Item1)).
             Select(Function(k) Codes(k.Item1) & If(k.Item2 > 0, ":" & k.Item2.ToString(Globalization.CultureInfo.InvariantCulture), "")))
     End Function

@@ -28,13 +28,13 @@ Partial Public Class VerkoopdocumentView
         If soorten.Count = 0 Then Melding("Je mag in TALTENIX geen nieuwe documenten maken.") : Return
         ' The type of the current document is preselected; an unknown source gives an empty
         ' name that matches nothing.
-        Dim nogIn As String = If(TypeOf _bron Is FactuurBron, "Factuur",
+        Dim huidigeSoort As String = If(TypeOf _bron Is FactuurBron, "Factuur",
                    If(TypeOf _bron Is LeveringsbonBron, "Leveringsbon",
                    If(TypeOf _bron Is OfferteBron, "Verkoopofferte",
                    If(TypeOf _bron Is OrderbevestigingBron, "Orderbevestiging",
                    If(TypeOf _bron Is WerkbonBron, "Werkbon", "")))))
-        Dim keuzeVoorraad As New ComboBox With {.ItemsSource = soorten.Select(Function(s) s.Naam).ToList, .MinWidth = 260,
-            .SelectedIndex = Math.Max(0, soorten.FindIndex(Function(s) s.Naam = nogIn))}
+        Dim soortKeuze As New ComboBox With {.ItemsSource = soorten.Select(Function(s) s.Naam).ToList, .MinWidth = 260,
+            .SelectedIndex = Math.Max(0, soorten.FindIndex(Function(s) s.Naam = huidigeSoort))}
         Dim aantalLijnen = _lijnen.Count
         Dim tekst As New TextBlock With {
              .Text = VtF($"Een nieuw document voor {_bon.Naam}, met {aantalLijnen} lijn{VerkoopTaal.PluralSuffix(aantalLijnen, "en")}, de referentie en de opmerkingen. ") &
@@ -44,16 +44,16 @@ Partial Public Class VerkoopdocumentView
         Dim keuze As New StackPanel With {.Spacing = 10}
         keuze.Children.Add(tekst)
         keuze.Children.Add(New TextBlock With {.Text = "Wat wordt het?", .FontWeight = Avalonia.Media.FontWeight.SemiBold})
-        keuze.Children.Add(keuzeVoorraad)
+        keuze.Children.Add(soortKeuze)
         ' With a given type no dialog is shown; a type the user may not create falls back to
         ' the first allowed one.
         If soort IsNot Nothing Then
-            keuzeVoorraad.SelectedIndex = Math.Max(0, soorten.FindIndex(Function(s) s.Naam = soort))
+            soortKeuze.SelectedIndex = Math.Max(0, soorten.FindIndex(Function(s) s.Naam = soort))
         ElseIf Await Dialoog.ToonAsync(Me, "Kopiëren naar een nieuw document", keuze, 480, "Annuleren", "Kopiëren") <> 1 Then
             Return
         End If
         ' Math.Max guards against a cleared selection, which reports -1.
-        Dim nieuw = soorten(Math.Max(0, keuzeVoorraad.SelectedIndex)).Bouw()
+        Dim nieuw = soorten(Math.Max(0, soortKeuze.SelectedIndex)).Bouw()
         nieuw.VoorKlant = _bon.RelatieId
         nieuw.VoorKopie = New VerkoopdocumentView.Kopie With {
             .Van = If(_bon.Nummer = "", Vt("een nieuwe " & _bron.Naam), $"{_bron.NaamTaal} {_bon.Nummer}"),

@@ -86,7 +86,7 @@ Partial Public Class VerkoopdocumentView
         End If
 
         'De prijsbepaling van de klant. Een andere dan nu nog in de bon?
-        Dim recalculeren As Boolean =
+        Dim herrekenen As Boolean =
                 _bon IsNot Nothing AndAlso (
                     _bon.Prijsbepaling.Omschrijving <> nieuwBon.Prijsbepaling.Omschrijving OrElse
                     (_bon.Prijsbepaling.AfspraakGeldt AndAlso _bon.Prijsbepaling.Afspraak <> nieuwBon.Prijsbepaling.Afspraak)) AndAlso
@@ -106,7 +106,7 @@ Partial Public Class VerkoopdocumentView
         Await NaKlantTaalAsync(oudeTaal, taal)
 
         ' Answer index 1 is "Herrekenen". Any other answer keeps the current prices.
-        If recalculeren AndAlso Await Dialoog.VraagAsync(Me, "Prijsbepaling",
+        If herrekenen AndAlso Await Dialoog.VraagAsync(Me, "Prijsbepaling",
                 VtF($"Deze klant krijgt {VerkoopTaal.PrijsbepalingTekst(nieuwBon.Prijsbepaling).ToLowerInvariant}. De prijzen van alle lijnen daarmee herrekenen?"),
                 {"Nee", "Herrekenen"}) = 1 Then Await HerrekenLijnenAsync()
         Me.FindControl(Of ZoekVak)("ArtikelZoeker").Focus2()
@@ -125,30 +125,30 @@ Partial Public Class VerkoopdocumentView
         End If
         Try
             Dim bepaling As Prijsbepaling = _bon.Prijsbepaling
-            Dim prall As Dictionary(Of Integer, ArtikelPrijzen) = Await _diensten.Artikelen.PrijzenAsync(
+            Dim prijzen As Dictionary(Of Integer, ArtikelPrijzen) = Await _diensten.Artikelen.PrijzenAsync(
                 regels.Select(Function(r) r.Lijn.ArtikelId), If(bepaling.AfspraakGeldt, bepaling.Afspraak, ""))
-            Dim ander As Integer = 0
+            Dim aantalAnders As Integer = 0
             For Each r As LijnRij In regels
                 Dim p As ArtikelPrijzen = Nothing
                 ' An article missing from the price lookup keeps its price, but it still counts in
                 ' the total reported below.
-                If Not prall.TryGetValue(r.Lijn.ArtikelId, p) Then Continue For
-                Dim u As Prijsregels.Uitkomst = Prijsregels.Bereken(bepaling, p)
+                If Not prijzen.TryGetValue(r.Lijn.ArtikelId, p) Then Continue For
+                Dim uitkomst As Prijsregels.Uitkomst = Prijsregels.Bereken(bepaling, p)
                 ' The tolerance keeps rounding noise from counting as a changed price.
-                If Math.Abs(u.Prijs - r.Lijn.Eenheidsprijs) > 0.00005 Then ander += 1
-                r.Lijn.Eenheidsprijs = u.Prijs
-                r.Lijn.Standaardprijs = u.Standaardprijs
-                r.Lijn.Korting = u.Korting
+                If Math.Abs(uitkomst.Prijs - r.Lijn.Eenheidsprijs) > 0.00005 Then aantalAnders += 1
+                r.Lijn.Eenheidsprijs = uitkomst.Prijs
+                r.Lijn.Standaardprijs = uitkomst.Standaardprijs
+                r.Lijn.Korting = uitkomst.Korting
                 ' Price type and discount group are only kept under annual discount. Every other
                 ' pricing method sets both to 0.
                 r.Lijn.Prijstype = If(bepaling.Wijze = PrijsWijze.Jaarkorting, bepaling.Prijstype, 0)
                 r.Lijn.Kortingsgroep = If(bepaling.Wijze = PrijsWijze.Jaarkorting, bepaling.Kortingsgroep, 0)
                 r.Lijn.Catalogusprijs = p.Catalogusprijs
                 r.Lijn.Kostprijs = p.Kostprijs
-                r.Prijsbron = u.Uitleg
+                r.Prijsbron = uitkomst.Uitleg
                 r.Ververs()
             Next
-            Melding(VtF($"{regels.Count} lijnen herrekend volgens {VerkoopTaal.PrijsbepalingTekst(bepaling).ToLowerInvariant}: {ander} kregen een andere prijs. Nog niet bewaard."))
+            Melding(VtF($"{regels.Count} lijnen herrekend volgens {VerkoopTaal.PrijsbepalingTekst(bepaling).ToLowerInvariant}: {aantalAnders} kregen een andere prijs. Nog niet bewaard."))
         Catch ex As Exception
             Melding(Vt("Herrekenen lukte niet: ") & ex.Message)
         End Try

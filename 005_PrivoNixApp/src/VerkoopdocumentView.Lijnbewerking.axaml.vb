@@ -53,19 +53,19 @@ Partial Public Class VerkoopdocumentView
             grid.SelectedIndex = Math.Max(0, Math.Min(plaats, Me._lijnen.Count - 1))
             grid.ScrollIntoView(grid.SelectedItem, Nothing)
         End If
-        Dim bewaren = Me.FindControl(Of TextBlock)("TxtNietBewaard")
-        If bewaren IsNot Nothing Then
+        Dim nietBewaard = Me.FindControl(Of TextBlock)("TxtNietBewaard")
+        If nietBewaard IsNot Nothing Then
             ' The arrow is chosen by whether the label starts with "Ongedaan", so the undo
             ' handler's label must keep that prefix.
-            bewaren.Text = VertaalFuncties.VtF($"niet bewaard · {If(wat.StartsWith("Ongedaan"), "↶", "↷")} {Me._ongedaan.Count} terug, {Me._opnieuw.Count} vooruit")
-            bewaren.IsVisible = True
+            nietBewaard.Text = VertaalFuncties.VtF($"niet bewaard · {If(wat.StartsWith("Ongedaan"), "↶", "↷")} {Me._ongedaan.Count} terug, {Me._opnieuw.Count} vooruit")
+            nietBewaard.IsVisible = True
         End If
         Me.WerkStapknoppenBij()
     End Sub
 
     Private Sub ZetNietBewaardTekst()
-        Dim bewaren = Me.FindControl(Of TextBlock)("TxtNietBewaard")
-        If bewaren IsNot Nothing Then bewaren.Text = "niet bewaard"
+        Dim nietBewaard = Me.FindControl(Of TextBlock)("TxtNietBewaard")
+        If nietBewaard IsNot Nothing Then nietBewaard.Text = "niet bewaard"
     End Sub
 
     Private Sub WerkStapknoppenBij()
@@ -127,13 +127,13 @@ Partial Public Class VerkoopdocumentView
     Private Sub ZetNieuweLijnen(lijnen As List(Of (Lijn As Documenten.DocumentLijn, Prijsbron As String)), plaats As Integer)
         If lijnen.Count = 0 Then Return
         Dim rooster = Me.FindControl(Of DataGrid)("GridLijnen")
-        Dim verkoop = TypeOf Me._bron Is WerkbonBron
+        Dim naarWerkbon = TypeOf Me._bron Is WerkbonBron
         ' The position is clamped to 0..Count. For example, -1 from IndexOf on an insertion
         ' point that is no longer in the table inserts at the top.
         plaats = Math.Max(0, Math.Min(plaats, Me._lijnen.Count))
         Dim nieuwe As New List(Of LijnRij)
         For Each item As (Lijn As Documenten.DocumentLijn, Prijsbron As String) In lijnen
-            Dim lijn = Lijnklembord.NieuweLijn(item.Lijn, verkoop)
+            Dim lijn = Lijnklembord.NieuweLijn(item.Lijn, naarWerkbon)
             Dim rij = New LijnRij(lijn) With {
                 .Prijsbron = If(lijn.IsTekstlijn, "tekstlijn", item.Prijsbron)
             }
@@ -208,14 +208,14 @@ Partial Public Class VerkoopdocumentView
     Private Function BeschikbareSleutels() As List(Of String)
         ' Without services, cost prices count as hidden, so cost price and margin are left
         ' out.
-        Dim kostprijzen = If(Me._diensten?.KostprijzenVerborgen, True)
+        Dim kostVerborgen = If(Me._diensten?.KostprijzenVerborgen, True)
         ' Lot and serial number columns are only offered for invoices, credit notes and
         ' delivery notes.
-        Dim leveringen = ((Me._bron.Naam = "factuur") OrElse (Me._bron.Naam = "creditnota") OrElse (Me._bron.Naam = "leveringsbon"))
+        Dim metLotEnSerie = ((Me._bron.Naam = "factuur") OrElse (Me._bron.Naam = "creditnota") OrElse (Me._bron.Naam = "leveringsbon"))
         ' Standard keys come first, in their own order, followed by the visible extra keys.
         Return StandaardSleutels.Where(Function(s) s <> "aanvulling" OrElse Me._bron.AanvullingKolom <> "").Concat(
-            ExtraSleutels.Where(Function(s) Not (kostprijzen AndAlso (s = "kostprijs" OrElse s = "marge")) AndAlso
-                                    (leveringen OrElse (s <> "lot" AndAlso s <> "serie")))).ToList
+            ExtraSleutels.Where(Function(s) Not (kostVerborgen AndAlso (s = "kostprijs" OrElse s = "marge")) AndAlso
+                                    (metLotEnSerie OrElse (s <> "lot" AndAlso s <> "serie")))).ToList
     End Function
 
     ''' <summary>De kolomtitel voor een sleutel; voor <c>aanvulling</c> geeft de bron de titel, een onbekende sleutel blijft

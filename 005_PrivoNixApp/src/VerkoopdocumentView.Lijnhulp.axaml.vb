@@ -150,10 +150,10 @@ Partial Public Class VerkoopdocumentView
             ' enkel sleepen wanneer de rij voldoende verplaatst wordt, 
             ' dit om justeren aantal uren met sleep-en-neerzet van een datum naar aantal
             ' in te schakelen
-            Dim loc = e.GetPosition(Owner)
+            Dim positie = e.GetPosition(Owner)
             ' Measured as horizontal plus vertical distance: 3 right and 2 down is 5 and starts
             ' the drag, anything smaller keeps it a plain press.
-            If Math.Abs(loc.Y - Owner._sleepStart.Value.Y) + Math.Abs(loc.X - Owner._sleepStart.Value.X) < 5 Then Return
+            If Math.Abs(positie.Y - Owner._sleepStart.Value.Y) + Math.Abs(positie.X - Owner._sleepStart.Value.X) < 5 Then Return
             ' Cleared before the drag starts so later move events fail the guard above and never
             ' start a second drag.
             Owner._sleepStart = Nothing
@@ -173,43 +173,43 @@ Partial Public Class VerkoopdocumentView
 
         Friend Sub OnDragOverLijn(s As Object, e As DragEventArgs)
             ' enkel naar eigen documenten slepen
-            Dim doneRij = If(e.Data.Contains(SleepFormaat), Owner._sleepRij, Nothing)
+            Dim gesleepteRij = If(e.Data.Contains(SleepFormaat), Owner._sleepRij, Nothing)
 
-            e.DragEffects = If(doneRij Is Nothing, DragDropEffects.None, DragDropEffects.Move)
+            e.DragEffects = If(gesleepteRij Is Nothing, DragDropEffects.None, DragDropEffects.Move)
 
-            Dim target = LijnResolver.Invoke(e)
-            If doneRij IsNot Nothing AndAlso target.Item1 IsNot Nothing Then
+            Dim doel = LijnResolver.Invoke(e)
+            If gesleepteRij IsNot Nothing AndAlso doel.Item1 IsNot Nothing Then
                 ' Selecting the row under the pointer shows where the drop will land.
-                DataGrid.SelectedItem = target.Item1
+                DataGrid.SelectedItem = doel.Item1
             End If
         End Sub
 
         Friend Sub OnDropLijn(s As Object, e As DragEventArgs)
             ' enkel naar eigen documenten slepen
-            Dim doneRij = If(e.Data.Contains(SleepFormaat), Owner._sleepRij, Nothing)
+            Dim gesleepteRij = If(e.Data.Contains(SleepFormaat), Owner._sleepRij, Nothing)
 
-            If doneRij Is Nothing Then
+            If gesleepteRij Is Nothing Then
                 Return
             End If
 
-            Dim target = LijnResolver.Invoke(e)
-            Dim insertIndex As Integer
-            If target.Item1 Is Nothing Then
+            Dim doel = LijnResolver.Invoke(e)
+            Dim plaats As Integer
+            If doel.Item1 Is Nothing Then
                 ' No row under the pointer moves the dragged row to the last position.
-                insertIndex = Owner._lijnen.Count - 1
+                plaats = Owner._lijnen.Count - 1
             Else
                 ' When Item2 is true the row goes after the target, otherwise it takes the
                 ' target's place.
-                insertIndex = Owner._lijnen.IndexOf(target.Item1) + If(target.Item2, 1, 0)
+                plaats = Owner._lijnen.IndexOf(doel.Item1) + If(doel.Item2, 1, 0)
                 ' Removing the dragged row first shifts every later index down by one, so a row
                 ' dragged from above the target needs one less. Example: rows 0 to 4, row 1
                 ' dropped after row 3 gives 3 + 1 = 4, corrected to 3.
-                If Owner._lijnen.IndexOf(doneRij) < insertIndex Then
-                    insertIndex -= 1
+                If Owner._lijnen.IndexOf(gesleepteRij) < plaats Then
+                    plaats -= 1
                 End If
             End If
 
-            Owner.Verschuif(doneRij, insertIndex)
+            Owner.Verschuif(gesleepteRij, plaats)
         End Sub
 
         Friend Sub OnKeyDownMoveLijn(s As Object, e As KeyEventArgs)
@@ -236,10 +236,10 @@ Partial Public Class VerkoopdocumentView
         End Function
 
         Friend Sub OnBtwSelectionChanged(s As Object, e As SelectionChangedEventArgs)
-            Dim cbitem = TryCast(BtwComboBox.SelectedItem, BtwCode)
-            If cbitem IsNot Nothing Then
-                If cbitem.Code <> Lijn.BtwCode Then
-                    Lijn.BtwCode = cbitem.Code
+            Dim gekozen = TryCast(BtwComboBox.SelectedItem, BtwCode)
+            If gekozen IsNot Nothing Then
+                If gekozen.Code <> Lijn.BtwCode Then
+                    Lijn.BtwCode = gekozen.Code
                 End If
             End If
         End Sub
@@ -317,23 +317,23 @@ Partial Public Class VerkoopdocumentView
             Grid.SetRow(lbl, Row)
             Grid.Children.Add(lbl)
 
-            Dim pnl = New StackPanel() With {
+            Dim paneel = New StackPanel() With {
                 .Orientation = Orientation.Horizontal,
                 .Spacing = 8,
                 .Margin = New Thickness(0, 4)
             }
-            pnl.Children.Add(c)
+            paneel.Children.Add(c)
             ' VB treats Nothing as "", so a missing hint adds no text either.
             If uitleg <> "" Then
-                pnl.Children.Add(New TextBlock() With {
+                paneel.Children.Add(New TextBlock() With {
                     .Text = uitleg,
                     .VerticalAlignment = VerticalAlignment.Center,
                     .Foreground = Thema.Borstel("#6B7280")
                 })
             End If
-            Grid.SetRow(pnl, Row)
-            Grid.SetColumn(pnl, 1)
-            Grid.Children.Add(pnl)
+            Grid.SetRow(paneel, Row)
+            Grid.SetColumn(paneel, 1)
+            Grid.Children.Add(paneel)
             ' Moves to the next grid row so each call fills its own row: label in column 0,
             ' control and hint in column 1.
             Row += 1

@@ -29,9 +29,9 @@ Partial Public Class VerkoopdocumentView
         ' Btw-types: alleen de positieve waarden bieden zinvolle keuzes bij
         ' de lijnen.
         Try
-            Dim k As RelatieKeuzelijsten = Await _diensten.Relaties.KeuzelijstenAsync
+            Dim keuzelijsten As RelatieKeuzelijsten = Await _diensten.Relaties.KeuzelijstenAsync
             _btwTypen = New List(Of Keuze)
-            _btwTypen.AddRange(k.BtwTypes.Where(Function(z) z.Waarde > 0))
+            _btwTypen.AddRange(keuzelijsten.BtwTypes.Where(Function(z) z.Waarde > 0))
         Catch
         End Try
         ' De fasenamen van de lijnen, in de taal van de gebruiker.
@@ -56,7 +56,7 @@ Partial Public Class VerkoopdocumentView
     End Function
 
     Private Async Function KolommenKiezenAsync() As Task
-        Dim m As List(Of String) = MijnSleutels()
+        Dim huidige As List(Of String) = MijnSleutels()
         Dim vakjes As New List(Of (sleutel As String, cb As CheckBox))
         Dim panel As New StackPanel With {.Spacing = 4}
         Dim hulp As TextBlock = Kaart.CreateTextBlock(Vt("Vink aan wat je wil zien. Verplaatsen en breder maken doe je daarna in de tabel zelf: sleep de kolomkop, of trek aan de rand."), {"Muted"})
@@ -65,7 +65,7 @@ Partial Public Class VerkoopdocumentView
         panel.Children.Add(hulp)
         For Each sleutel As String In BeschikbareSleutels()
             Dim verplicht As Boolean = VerplichteSleutels.Contains(sleutel)
-            Dim cb As New CheckBox With {.Content = Vt(KolomTitel(sleutel)) & If(verplicht, Vt(" (altijd)"), ""), .IsChecked = m.Contains(sleutel), .IsEnabled = Not verplicht}
+            Dim cb As New CheckBox With {.Content = Vt(KolomTitel(sleutel)) & If(verplicht, Vt(" (altijd)"), ""), .IsChecked = huidige.Contains(sleutel), .IsEnabled = Not verplicht}
             vakjes.Add((sleutel, cb)) : panel.Children.Add(cb)
         Next
         ' Anything but the second button, Apply, leaves the view untouched.
@@ -75,7 +75,7 @@ Partial Public Class VerkoopdocumentView
         Dim breedtes As Dictionary(Of String, Integer) = _weergave.Kolommen.ToDictionary(Function(k) k.Item1, Function(k) k.Item2)
         _weergave.Kolommen.Clear()
         ' Bestaande kolommen houden hun plaats; nieuw aangevinkte komen achteraan.
-        For Each sleutel As String In m.Where(Function(s) gekozen.Contains(s)).Concat(gekozen.Where(Function(s) Not m.Contains(s)))
+        For Each sleutel As String In huidige.Where(Function(s) gekozen.Contains(s)).Concat(gekozen.Where(Function(s) Not huidige.Contains(s)))
             _weergave.Kolommen.Add((sleutel, breedtes.GetValueOrDefault(sleutel)))
         Next
         _mijnWeergave = True
@@ -96,12 +96,12 @@ Partial Public Class VerkoopdocumentView
         ' _infoBezig stops a second call from fetching the same rows while one is running.
         If _diensten Is Nothing OrElse _infoBezig OrElse Not _mijnWeergave Then Return
         If Not _kolomSleutel.Values.Any(Function(s) s = "leverancier" OrElse s = "groep") Then Return
-        Dim te As List(Of LijnRij) = _lijnen.Where(Function(r) Not r.InfoOpgehaald AndAlso r.Lijn.ArtikelId > 0 AndAlso r.Lijn.ArtikelType = 1).ToList
-        If te.Count = 0 Then Return
+        Dim teHalen As List(Of LijnRij) = _lijnen.Where(Function(r) Not r.InfoOpgehaald AndAlso r.Lijn.ArtikelId > 0 AndAlso r.Lijn.ArtikelType = 1).ToList
+        If teHalen.Count = 0 Then Return
         _infoBezig = True
         Try
-            Dim info As Dictionary(Of Integer, (leverancier As String, groep As String)) = Await _diensten.Artikelen.LijnInfoAsync(te.Select(Function(r) r.Lijn.ArtikelId))
-            For Each r In te
+            Dim info As Dictionary(Of Integer, (leverancier As String, groep As String)) = Await _diensten.Artikelen.LijnInfoAsync(teHalen.Select(Function(r) r.Lijn.ArtikelId))
+            For Each r In teHalen
                 ' Rows are marked even when the article has no info, so they are not asked for
                 ' again. If the call fails, nothing is marked and the next call retries.
                 r.InfoOpgehaald = True

@@ -38,11 +38,11 @@ Partial Public Class VerkoopdocumentView
                                 End Sub
         ' Boven de lijn waar het invoegpunt staat (onderaan als 't geen lijn
         ' meer is of als er geen invoegpunt is).
-        Dim pos = If(_invoegVoor Is Nothing, -1, _lijnen.IndexOf(_invoegVoor))
+        Dim plaats = If(_invoegVoor Is Nothing, -1, _lijnen.IndexOf(_invoegVoor))
         ' IndexOf gives -1 when the insert-point row is no longer in the list, so the new row goes
         ' to the end.
-        If pos >= 0 Then
-            _lijnen.Insert(pos, r)
+        If plaats >= 0 Then
+            _lijnen.Insert(plaats, r)
         Else
             _lijnen.Add(r)
         End If
@@ -189,10 +189,10 @@ Partial Public Class VerkoopdocumentView
         ' Houd het invoegpunt op dezelfde lijn staan.
         If _invoegVoor IsNot Nothing Then ZetInvoegpunt(_invoegVoor)
         Velden.Zet(Me, "TxtAantal", "1")
-        Dim zk = Me.FindControl(Of ZoekVak)("ArtikelZoeker")
-        zk.Leeg()
+        Dim zoeker = Me.FindControl(Of ZoekVak)("ArtikelZoeker")
+        zoeker.Leeg()
         ' Focus goes back to the article search so the next line can be typed at once.
-        zk.Focus2()
+        zoeker.Focus2()
         Herbereken()
         Gewijzigd()
     End Sub
@@ -224,7 +224,7 @@ Partial Public Class VerkoopdocumentView
         ' Before the lists are loaded, every call does nothing.
         If Not _lijstenGeladen Then Exit Sub
         ' Without a document, the customer discount counts as 0.
-        Dim t = Rekenen.Totalen(_lijnen.Select(Function(r) r.Lijn), _bron.BtwCodes, If(_bon?.KlantkortingPct, 0))
+        Dim totalen = Rekenen.Totalen(_lijnen.Select(Function(r) r.Lijn), _bron.BtwCodes, If(_bon?.KlantkortingPct, 0))
         Dim panelTotalen = Me.FindControl(Of StackPanel)("PanelTotalen")
         ' The panel is rebuilt on every call, so a warning disappears as soon as its cause is
         ' gone.
@@ -272,13 +272,13 @@ Partial Public Class VerkoopdocumentView
             ToolTip.SetTip(btwLintje, Vt("Lijnen met een ander btw-type dan de klant. Zie de kolom Btw-type (☰ › Kolommen kiezen): wat anders is, staat in het oranje."))
             panelTotalen.Children.Add(btwLintje)
         End If
-        panelTotalen.Children.Add(kaartRegel("Totaal excl. btw", Fmt.Prijs(t.Excl)))
-        For Each p In t.PerTarief
+        panelTotalen.Children.Add(kaartRegel("Totaal excl. btw", Fmt.Prijs(totalen.Excl)))
+        For Each p In totalen.PerTarief
             ' The 0.## format drops trailing zeros, so 21 shows as 21 and 5.5 keeps its one
             ' decimal.
             panelTotalen.Children.Add(kaartRegel(VtF($"Btw {p.Percentage:0.##} % op {Fmt.Prijs(p.Basis)}"), Fmt.Prijs(p.Btw)))
         Next
-        Me.FindControl(Of TextBlock)("TxtIncl").Text = Fmt.Prijs(t.Incl)
+        Me.FindControl(Of TextBlock)("TxtIncl").Text = Fmt.Prijs(totalen.Incl)
         LegStapVast()
     End Sub
 

@@ -152,11 +152,11 @@ Partial Public Class VerkoopdocumentView
     ''' </summary>
     Private Async Function TerugAsync() As Task
         If _gewijzigd AndAlso _magBewaren Then
-            Dim wat = Await Dialoog.VraagAsync(Me, "Wijzigingen bewaren?", VtF($"Deze {_bron.NaamTaal} heeft wijzigingen die nog niet bewaard zijn."),
+            Dim keuze = Await Dialoog.VraagAsync(Me, "Wijzigingen bewaren?", VtF($"Deze {_bron.NaamTaal} heeft wijzigingen die nog niet bewaard zijn."),
                                                {"Annuleren", "Niet bewaren", "Bewaren"})
             ' 0 is "Annuleren", and anything below 0 also cancels. 1 leaves without saving.
-            If wat <= 0 Then Return
-            Dim bewaren = wat = 2
+            If keuze <= 0 Then Return
+            Dim bewaren = keuze = 2
             If bewaren AndAlso Not Await BewaarAsync() Then Return
         End If
         ' Goes to the remembered screen if there is one, otherwise to the list screen of this

@@ -15,7 +15,7 @@ Partial Public Class VerkoopdocumentView
     ''' </summary>
     Private Async Function LijnenVertalenAsync(vanTaal As Integer, taal As Integer,
             aanleiding As String) As Task
-        Dim vt = VertaalFuncties.Vt(Documenten.Documenttaal.Naam(taal), "taal")
+        Dim taalnaam = VertaalFuncties.Vt(Documenten.Documenttaal.Naam(taal), "taal")
         ' Alleen artikellijnen die geen uren zijn en niet doorgeboekt.
         Dim artikellijnen = _lijnen.
             Where(Function(x)
@@ -28,19 +28,19 @@ Partial Public Class VerkoopdocumentView
         ' With no eligible lines or no edit right, no question is asked and only the notice is
         ' shown.
         If artikellijnen.Count = 0 OrElse Not MagLijn(Aanmelding.Toegang.Bewerken) Then
-            Melding(VertaalFuncties.VtF($"{aanleiding} Nieuwe artikels krijgen hun omschrijving en eenheid in het {vt}."))
+            Melding(VertaalFuncties.VtF($"{aanleiding} Nieuwe artikels krijgen hun omschrijving en eenheid in het {taalnaam}."))
             Return
         End If
         ' Vraag of ook de omschrijving en eenheid van de artikels in de nieuwe
         ' documenttaal moeten. Nee: de lijnen blijven zoals ze zijn.
         Dim vertalen = Await Dialoog.VraagAsync(Me, "Omschrijvingen vertalen?",
-            VertaalFuncties.VtF($"{aanleiding} Ook de omschrijving en de eenheid van de {artikellijnen.Count} artikellijn{VerkoopTaal.PluralSuffix(artikellijnen.Count, "en")} in het {vt} zetten, uit het artikel? ") &
+            VertaalFuncties.VtF($"{aanleiding} Ook de omschrijving en de eenheid van de {artikellijnen.Count} artikellijn{VerkoopTaal.PluralSuffix(artikellijnen.Count, "en")} in het {taalnaam} zetten, uit het artikel? ") &
             VertaalFuncties.Vt("Een artikel zonder omschrijving in die taal, " &
                     "tekstlijnen, uren en gefactureerde lijnen blijven zoals ze zijn."),
             "Laten staan", "Vertalen")
         ' Any answer other than 1, including closing the dialog, leaves the lines untouched.
         If vertalen <> 1 Then
-            Melding(VertaalFuncties.VtF($"{aanleiding} De lijnen bleven zoals ze waren; nieuwe artikels krijgen hun omschrijving en eenheid in het {vt}."))
+            Melding(VertaalFuncties.VtF($"{aanleiding} De lijnen bleven zoals ze waren; nieuwe artikels krijgen hun omschrijving en eenheid in het {taalnaam}."))
             Return
         End If
         Dim eenheden As List(Of Documenten.Eenheidvertaling)
@@ -85,9 +85,9 @@ Partial Public Class VerkoopdocumentView
         ' The document is only marked as changed when at least one line changed. The message is
         ' shown even when the count is zero.
         If aantal > 0 Then Gewijzigd()
-        Melding(VertaalFuncties.VtF($"{aanleiding} {aantal} lijn{VerkoopTaal.PluralSuffix(aantal, "en")} in het {vt} gezet") &
+        Melding(VertaalFuncties.VtF($"{aanleiding} {aantal} lijn{VerkoopTaal.PluralSuffix(aantal, "en")} in het {taalnaam} gezet") &
                 If(nietGevonden > 0,
-                   VertaalFuncties.VtF($"; {nietGevonden} zonder omschrijving in het {vt} hielden hun omschrijving"), "") &
+                   VertaalFuncties.VtF($"; {nietGevonden} zonder omschrijving in het {taalnaam} hielden hun omschrijving"), "") &
                 VertaalFuncties.Vt(". Ctrl+Z maakt het ongedaan. Nog niet bewaard."))
     End Function
 
@@ -111,8 +111,8 @@ Partial Public Class VerkoopdocumentView
         ' Lijnklembord.Zet has already run, so a missing or failing system clipboard does not undo
         ' it, and the message still follows.
         Try
-            Dim tp As TopLevel = TopLevel.GetTopLevel(Me)
-            Dim klembord As IClipboard = tp?.Clipboard
+            Dim venster As TopLevel = TopLevel.GetTopLevel(Me)
+            Dim klembord As IClipboard = venster?.Clipboard
             If klembord IsNot Nothing Then
                 Await klembord.SetTextAsync(Lijnklembord.AlsTekst(lijnen))
             End If
@@ -132,20 +132,20 @@ Partial Public Class VerkoopdocumentView
             Return
         End If
         ' Alleen lijnen die verwijderd mogen worden; doorgeboekte lijnen blijven staan.
-        Dim mogen = rijen.Where(Function(r) r.KanVerwijderen).ToList
+        Dim verwijderbaar = rijen.Where(Function(r) r.KanVerwijderen).ToList
         ' If none of the chosen lines may be deleted, this returns without asking or showing a
         ' message.
-        If mogen.Count = 0 Then Return
-        Dim vraag = VertaalFuncties.VtF($"{mogen.Count} lijnen verwijderen?")
-        If mogen.Count < rijen.Count Then
-            vraag &= VertaalFuncties.VtF($" ({rijen.Count - mogen.Count} gekozen lijn{VerkoopTaal.PluralSuffix(rijen.Count - mogen.Count, "en")} kan niet: doorgeboekt.)")
+        If verwijderbaar.Count = 0 Then Return
+        Dim vraag = VertaalFuncties.VtF($"{verwijderbaar.Count} lijnen verwijderen?")
+        If verwijderbaar.Count < rijen.Count Then
+            vraag &= VertaalFuncties.VtF($" ({rijen.Count - verwijderbaar.Count} gekozen lijn{VerkoopTaal.PluralSuffix(rijen.Count - verwijderbaar.Count, "en")} kan niet: doorgeboekt.)")
         End If
-        If mogen.Any(Function(r) r.Lijn.IsAfgeboekt) Then
+        If verwijderbaar.Any(Function(r) r.Lijn.IsAfgeboekt) Then
             vraag &= vbCrLf & vbCrLf &
                 VertaalFuncties.Vt("Lijnen van de voorraad: bij bewaren gaat het " &
                                    "aantal terug naar de voorraad.")
         End If
-        If mogen.Any(Function(r) r.Lijn.IsGereserveerd) Then
+        If verwijderbaar.Any(Function(r) r.Lijn.IsGereserveerd) Then
             vraag &= vbCrLf & vbCrLf &
                 VertaalFuncties.Vt("Gereserveerde lijnen: bij bewaren vervalt de " &
                                    "reservatie (en wat al gepickt was, gaat terug " &
@@ -157,21 +157,21 @@ Partial Public Class VerkoopdocumentView
         ' Na het verwijderen komt de selectie op de plaats van de eerste verwijderde lijn.
         Dim grid = Me.FindControl(Of DataGrid)("GridLijnen")
         ' Read the index before removing anything, because it is where the selection lands
-        ' afterwards. With 5 lines and mogen(0) at index 3, removing indexes 3 and 4 leaves 3
+        ' afterwards. With 5 lines and verwijderbaar(0) at index 3, removing indexes 3 and 4 leaves 3
         ' lines, so index 2 is selected.
-        Dim t0 = _lijnen.IndexOf(mogen(0))
+        Dim eerstePlaats = _lijnen.IndexOf(verwijderbaar(0))
         ' Clear the insertion point before removing, so it never refers to a line that is no
         ' longer in the list.
-        If mogen.Contains(_invoegVoor) Then
+        If verwijderbaar.Contains(_invoegVoor) Then
             ZetInvoegpunt(Nothing)
         End If
-        For Each rij In mogen
+        For Each rij In verwijderbaar
             _lijnen.Remove(rij)
         Next
         Herbereken()
         Gewijzigd()
         If _lijnen.Count > 0 Then
-            grid.SelectedIndex = Math.Max(0, Math.Min(t0, _lijnen.Count - 1))
+            grid.SelectedIndex = Math.Max(0, Math.Min(eerstePlaats, _lijnen.Count - 1))
         End If
     End Function
 
