@@ -66,7 +66,7 @@ Partial Public Class VerkoopdocumentView
     Private Function EffectiefBtwType(ByVal r As LijnRij) As Integer
         ' A type of 0 means the line has no type of its own. Without a loaded document, type 1
         ' is used.
-        If r.BtwType = 0 Then
+        If r.BtwType = BtwType.Nvt Then
             Return If(_bon?.BtwType, 1)
         End If
         Return r.BtwType

@@ -98,7 +98,7 @@ Partial Public Class VerkoopdocumentView
         End If
         If Documenttaal.IsGeldig(taalVoor) AndAlso taalVoor <> taal Then
             Await LijnenVertalenAsync(taalVoor, taal, VtF($"Deze klant staat op {Vt(Documenttaal.Naam(taal), "taal")}: het document nu ook."))
-        ElseIf Not Documenttaal.IsGeldig(taalVoor) AndAlso taal <> 1 Then
+        ElseIf Not Documenttaal.IsGeldig(taalVoor) AndAlso taal <> Documenttaal.Nederlands Then
             Melding(VtF($"Deze klant staat op {Vt(Documenttaal.Naam(taal), "taal")}: nieuwe artikels krijgen hun omschrijving in het {Vt(Documenttaal.Naam(taal), "taal")}, en de afdruk is in het {Vt(Documenttaal.Naam(taal), "taal")}."))
         End If
     End Function

@@ -78,13 +78,11 @@ Partial Public Class VerkoopdocumentView
 
             _contacten = (Await _diensten.RelatieDetails.ContactpersonenAsync(bon.RelatieId))
 
-            Dim c = _contacten
-
             ' The leading empty entry allows choosing no contact. The document's own contact is
             ' appended when it is missing from the relation's list, so SelectedItem can still
             ' match it.
             Dim contacten = New List(Of String) From {""}
-            contacten.AddRange(c.Select(Function(p) p.Naam))
+            contacten.AddRange(_contacten.Select(Function(p) p.Naam))
             If bon.Contactpersoon <> "" AndAlso Not contacten.Contains(bon.Contactpersoon) Then
                 contacten.Add(bon.Contactpersoon)
             End If
