@@ -98,7 +98,7 @@ Partial Public Class ProjectFicheView
 
         Dim kop = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 10}
         kop.Children.Add(Kaart.CreateTextBlock(VtF($"Project {k.Id}"), "PageTitle"))
-        ' The health badge and its reason line (sub2 below) are only shown to users who may see
+        ' The health badge and its reason line (reden below) are only shown to users who may see
         ' cost prices.
         If Not GeenKost Then kop.Children.Add(Midden(Kaart.Badge(k.Gezondheid)))
         ' "In orde" and an empty value get no badge; only a deviating invoicing state is shown.
@@ -114,16 +114,16 @@ Partial Public Class ProjectFicheView
                                                  k.Status,
                                                  If(k.Projectleider <> "", Vt("projectleider ") & k.Projectleider, ""),
                                                  If(k.Werfleider <> "", Vt("werfleider ") & k.Werfleider, "")}.Where(Function(x) x <> ""))
-        Dim sub1 = Kaart.CreateTextBlock(ondertitel, "PageSubtitle")
-        sub1.TextWrapping = TextWrapping.Wrap
+        Dim ondertitelBlok = Kaart.CreateTextBlock(ondertitel, "PageSubtitle")
+        ondertitelBlok.TextWrapping = TextWrapping.Wrap
         'Waarom het project groen, geel of rood is.
-        Dim sub2 = Kaart.CreateTextBlock(ProjectTaal.RedenTekst(k.Reden), "Muted")
-        sub2.Foreground = Thema.Borstel(Gezondheid.StijlVan(k.Gezondheid).Sterk)
-        sub2.TextWrapping = TextWrapping.Wrap
+        Dim reden = Kaart.CreateTextBlock(ProjectTaal.RedenTekst(k.Reden), "Muted")
+        reden.Foreground = Thema.Borstel(Gezondheid.StijlVan(k.Gezondheid).Sterk)
+        reden.TextWrapping = TextWrapping.Wrap
         Dim kopInfo = New StackPanel With {.Spacing = 3}
         kopInfo.Children.Add(kop)
-        kopInfo.Children.Add(sub1)
-        If Not GeenKost Then kopInfo.Children.Add(sub2)
+        kopInfo.Children.Add(ondertitelBlok)
+        If Not GeenKost Then kopInfo.Children.Add(reden)
 
         ' Hidden when the project has no customer id above 0, since the customer link would have
         ' no target.
