@@ -69,11 +69,11 @@ Partial Public Class VerkoopdocumentView
         Dim raster As New Grid With {
             .ColumnDefinitions = New ColumnDefinitions("170,*"),
             .RowDefinitions = New RowDefinitions("Auto,Auto,Auto,Auto,Auto")}
-        ' Every voegRijToe call uses the next row, so the call order sets the row order.
+        ' Every voegVeldToe call uses the next row, so the call order sets the row order.
         Dim rij = 0
 
         ' Een rij met omschrijving, invoervak en uitleg.
-        Dim voegRijToe =
+        Dim voegVeldToe =
             Sub(label As String, invoer As Control, uitleg As String)
                 Dim labelTekst As New TextBlock With {.Text = label, .VerticalAlignment = VerticalAlignment.Center}
                 Grid.SetRow(labelTekst, rij)
@@ -92,10 +92,10 @@ Partial Public Class VerkoopdocumentView
                 rij += 1
             End Sub
 
-        voegRijToe("Prijs aanpassen", prijsBox, "% (bv. 5 of -3), op de prijs vóór korting")
-        voegRijToe("Korting", kortingBox, "% (0 = geen korting)")
-        voegRijToe("Btw", btwBox, "")
-        voegRijToe("Aantal", aantalBox, "")
+        voegVeldToe("Prijs aanpassen", prijsBox, "% (bv. 5 of -3), op de prijs vóór korting")
+        voegVeldToe("Korting", kortingBox, "% (0 = geen korting)")
+        voegVeldToe("Btw", btwBox, "")
+        voegVeldToe("Aantal", aantalBox, "")
 
         Dim inhoud As New StackPanel With {.Spacing = 10}
         Dim uitlegTekst = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{lijnen.Count} lijn(en). Laat een vak leeg om het niet te wijzigen."), {"Muted"})

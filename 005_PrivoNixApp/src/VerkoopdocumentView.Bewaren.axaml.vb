@@ -49,16 +49,16 @@ Partial Public Class VerkoopdocumentView
             ' and the save.
             Me.FindControl(Of DataGrid)("GridLijnen").CommitEdit()
             'Controleer of alle gevulde lijnen een btw-tarief hebben
-            Dim zònderBtwLijnen = _lijnen.Where(Function(p) p.BtwCode = 0).
+            Dim zonderBtwLijnen = _lijnen.Where(Function(p) p.BtwCode = 0).
                     Select(Function(p) (lijn:=p, Bedrag:=p.Lijn.Aantal)).
                     Where(Function(z) z.Bedrag <> 0).
                     Select(Function(z) (z.lijn, Omschrijving:=If(z.lijn.Omschrijving, ""))).
                     Where(Function(z) z.Omschrijving <> "" AndAlso z.Omschrijving <> ",").ToList()
-            If zònderBtwLijnen.Count > 0 Then
+            If zonderBtwLijnen.Count > 0 Then
                 ' At most six descriptions are listed; with 9 lines the list shows 6 and ends with
                 ' "… en nog 3".
-                Dim lijst = String.Join(vbLf, zònderBtwLijnen.Take(6).Select(Function(z) z.Omschrijving)) &
-                    If(zònderBtwLijnen.Count > 6, vbLf & VtF($"… en nog {zònderBtwLijnen.Count - 6}"), "")
+                Dim lijst = String.Join(vbLf, zonderBtwLijnen.Take(6).Select(Function(z) z.Omschrijving)) &
+                    If(zonderBtwLijnen.Count > 6, vbLf & VtF($"… en nog {zonderBtwLijnen.Count - 6}"), "")
                 ' Only answer 1 lets the save go on; every other answer, including closing the
                 ' dialog, cancels it and returns False.
                 Select Case Await Dialoog.VraagAsync(Me, Vt("Btw nakijken"), lijst, {Vt("Terug"), Vt("Toch bewaren")})

@@ -201,13 +201,13 @@ Partial Public Class VerkoopdocumentView
         If knop Is Nothing Then Exit Sub
         ' The button is shown only for an unsaved document (empty number) that may be edited by
         ' someone who may choose numbers.
-        Dim vast = _bon IsNot Nothing AndAlso _bon.Nummer = "" AndAlso _magBewaren AndAlso MagNummerKiezen()
-        knop.IsVisible = vast
-        If vast Then
-            Dim geleverd = MijnReeks() = Nummerreeks.Facturen OrElse MijnReeks() = Nummerreeks.Creditfacturen
+        Dim kiesbaar = _bon IsNot Nothing AndAlso _bon.Nummer = "" AndAlso _magBewaren AndAlso MagNummerKiezen()
+        knop.IsVisible = kiesbaar
+        If kiesbaar Then
+            Dim doorlopend = MijnReeks() = Nummerreeks.Facturen OrElse MijnReeks() = Nummerreeks.Creditfacturen
             knop.Content = If(_bon.GekozenNummer <> "", VertaalFuncties.VtF($"Nummer {_bon.GekozenNummer} ✎"), "Ander nummer kiezen…")
             ToolTip.SetTip(knop, VertaalFuncties.Vt("Dit document een ander nummer geven dan het volgende (zoals Acties › Nummering in TALTENIX).") &
-                If(geleverd, VertaalFuncties.Vt(" Bij facturen en creditnota's enkel hoger dan het laatste nummer, bv. om een nieuwe reeks te beginnen."), ""))
+                If(doorlopend, VertaalFuncties.Vt(" Bij facturen en creditnota's enkel hoger dan het laatste nummer, bv. om een nieuwe reeks te beginnen."), ""))
             ' The note below the document is set only when a number has been chosen; it is not
             ' cleared otherwise.
             If _bon.GekozenNummer <> "" _

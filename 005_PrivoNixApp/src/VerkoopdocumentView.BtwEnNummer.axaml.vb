@@ -88,11 +88,11 @@ Partial Public Class VerkoopdocumentView
             Melding(Vt("De nummering lezen lukte niet: ") & ex.Message)
             Exit Function
         End Try
-        Dim vast As New StackPanel With {.Spacing = 8}
+        Dim inhoud As New StackPanel With {.Spacing = 8}
         Dim info = Kaart.CreateTextBlock(VtF($"Het volgende nummer is {huidige.Volgende}") & If(huidige.Hoogste <> "", VtF($" (het hoogste nu: {huidige.Hoogste})."), ".") &
                                   Vt(" Typ het nummer dat dit document moet krijgen: letters, cijfers, - en _. Het mag nog niet bestaan."))
         info.TextWrapping = TextWrapping.Wrap
-        vast.Children.Add(info)
+        inhoud.Children.Add(info)
         If doorlopend Then
             Dim uitleg = Kaart.CreateTextBlock("Facturen en creditnota's moeten doorlopend genummerd zijn, zonder gaten. " &
                                  "Kies hier enkel een ander nummer om een nieuwe reeks te beginnen (bv. een nieuw jaar). " &
@@ -102,21 +102,21 @@ Partial Public Class VerkoopdocumentView
             Dim kader As New Border With {.Child = uitleg, .Padding = New Thickness(10, 8), .CornerRadius = New CornerRadius(6)}
             kader.Classes.Add("Uitleg")
             kader.Classes.Add("Fout")
-            vast.Children.Add(kader)
+            inhoud.Children.Add(kader)
         End If
         Dim eigenVeld As TextBox
         ' A number chosen earlier is offered again, otherwise the next one.
         eigenVeld = New TextBox With {.Text = If(_bon.GekozenNummer <> "", _bon.GekozenNummer, huidige.Volgende),
                                       .MaxLength = 30, .Width = 240, .HorizontalAlignment = HorizontalAlignment.Left}
-        vast.Children.Add(eigenVeld)
+        inhoud.Children.Add(eigenVeld)
         Dim fout As New TextBlock With {.TextWrapping = TextWrapping.Wrap, .Foreground = Thema.Borstel("#C53030"), .IsVisible = False}
-        vast.Children.Add(fout)
+        inhoud.Children.Add(fout)
         ' The select is posted, so it runs once the dialog has been shown.
         Dispatcher.UIThread.Post(Sub() eigenVeld.SelectAll(), DispatcherPriority.Background)
         ' The same panel is shown again after a wrong number, so the typed text and the error stay
         ' visible.
         Do
-            Dim keuze = Await Dialoog.ToonAsync(Me, VtF($"Nummer van deze {_bron.NaamTaal}"), vast, 560, "Annuleren",
+            Dim keuze = Await Dialoog.ToonAsync(Me, VtF($"Nummer van deze {_bron.NaamTaal}"), inhoud, 560, "Annuleren",
                                                 "Het volgende nummer", "Dit nummer")
             If keuze = 1 Then 'het volgende nummer, later wordt het bij het bewaren echt gereserveerd
                 _bon.GekozenNummer = ""

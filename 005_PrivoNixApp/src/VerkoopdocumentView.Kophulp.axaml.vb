@@ -24,10 +24,10 @@ Partial Public Class VerkoopdocumentView
         Friend Async Sub OnRowTapped(s As Object, e As TappedEventArgs)
             ' The chain runs from the tapped element up to the root. A tap outside any DataGridRow
             ' is ignored.
-            Dim match = TryCast(e.Source, Visual)?.GetSelfAndVisualAncestors().ToList()
-            If match Is Nothing OrElse Not match.OfType(Of DataGridRow)().Any() Then Return
+            Dim keten = TryCast(e.Source, Visual)?.GetSelfAndVisualAncestors().ToList()
+            If keten Is Nothing OrElse Not keten.OfType(Of DataGridRow)().Any() Then Return
             ' A ComboBox or Button anywhere in the chain keeps its own tap behaviour.
-            If match.Any(Function(x) TypeOf x Is ComboBox OrElse TypeOf x Is Button) Then Return
+            If keten.Any(Function(x) TypeOf x Is ComboBox OrElse TypeOf x Is Button) Then Return
             Dim rij = TryCast(MainGrid.SelectedItem, LijnRij)
             If rij Is Nothing Then Return
             ' Handled must be set before the first Await, because the async Sub returns to the
@@ -101,20 +101,20 @@ Partial Public Class VerkoopdocumentView
 
     Friend NotInheritable Class AttachedFocusClosure
         Public AttachedHandler As EventHandler(Of VisualTreeAttachmentEventArgs)
-        Public Focus3 As CustomerPickerState
+        Public Picker As CustomerPickerState
 
         ' Eenmalig: zodra het zoekvak in beeld komt, krijgt het de focus.
         Friend Sub OnAttachedToVisualTree(s As Object, e As VisualTreeAttachmentEventArgs)
             ' Removing the stored delegate makes the handler run once. AttachedHandler must be the
             ' same delegate instance that was added.
-            RemoveHandler Focus3.SearchBox.AttachedToVisualTree, AttachedHandler
+            RemoveHandler Picker.SearchBox.AttachedToVisualTree, AttachedHandler
             ' The focus delegate is created once and reused.
-            If Focus3.FocusAction Is Nothing Then
-                Focus3.FocusAction = AddressOf Focus3.FocusSearchBox
+            If Picker.FocusAction Is Nothing Then
+                Picker.FocusAction = AddressOf Picker.FocusSearchBox
             End If
             ' Posting at Background priority defers the focus until the attach event has finished,
             ' instead of focusing during it.
-            Dispatcher.UIThread.Post(Focus3.FocusAction, DispatcherPriority.Background)
+            Dispatcher.UIThread.Post(Picker.FocusAction, DispatcherPriority.Background)
         End Sub
     End Class
 

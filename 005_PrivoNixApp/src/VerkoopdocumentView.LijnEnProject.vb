@@ -112,11 +112,11 @@ Partial Public Class VerkoopdocumentView
     ' Project koppelen…".
     If _bon.Nummer <> "" Then
       Try
-        Dim v = Await _diensten.Projectkoppeling.VoorbeeldAsync(soort, _bon.Nummer, "")
-        If v.HuidigProject <> "" Then
-          Dim naam = If(v.HuidigProjectNaam <> "", $" · {v.HuidigProjectNaam}", "")
+        Dim voorbeeld = Await _diensten.Projectkoppeling.VoorbeeldAsync(soort, _bon.Nummer, "")
+        If voorbeeld.HuidigProject <> "" Then
+          Dim naam = If(voorbeeld.HuidigProjectNaam <> "", $" · {voorbeeld.HuidigProjectNaam}", "")
           Dim pijl = If(_magBewaren, "  ✎", "")
-          tekst = VtF($"Project {v.HuidigProject}") & naam & pijl
+          tekst = VtF($"Project {voorbeeld.HuidigProject}") & naam & pijl
           gekoppeld = True
         End If
       Catch ex As Exception

@@ -172,8 +172,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       .Header = "Lijn openen… (dubbelklik, Ctrl+Enter)"}
     AddHandler mnuLijnOpenen.Click,
       Sub(sender As System.Object, e As RoutedEventArgs)
-        Dim lijn = (TryCast(CType(mnuLijnOpenen, Control
-                             ).DataContext, LijnRij))
+        Dim lijn = TryCast(mnuLijnOpenen.DataContext, LijnRij)
         ' Nothing to open when the menu item's DataContext is not a line.
         If lijn Is Nothing Then Exit Sub
         OpenLijnAsync(lijn)
@@ -352,7 +351,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       ' project en doorboekingen verwijderen
       Dim opties = _bron.Opties
       Dim acties = _bron.ExtraActies
-      Dim veldVoorGeschiedenis =
+      Dim versieSoort =
         Versiegeschiedenis.VersieSoort(_bron.ProjectSoort(Nothing))
       ' The order of adding is the order in the gear menu: margin, copy, history, bron actions,
       ' project, remove posting.
@@ -379,7 +378,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
                                "acties).",
                      .Actie = AddressOf KopieerNaarNieuwAsync})
       ' History is offered only when the bron's project kind maps to a version kind.
-      If veldVoorGeschiedenis <> "" Then
+      If versieSoort <> "" Then
         alleActies.Add(New Documentactie With {
                        .Tekst = "Geschiedenis (wie wijzigde wat)…",
                        .Uitleg = "Alle versies van dit document, ook " &
