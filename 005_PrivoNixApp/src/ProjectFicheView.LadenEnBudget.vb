@@ -18,10 +18,10 @@ Partial Public Class ProjectFicheView
 
     ''' <summary>Selecteert het gevraagde tabblad.</summary>
     Private Sub ToonTab(titel As String)
-        Dim bak = TryCast(Me.GetVisualDescendants().OfType(Of TabControl)().FirstOrDefault(), TabControl)
+        Dim tabs = Me.GetVisualDescendants().OfType(Of TabControl)().FirstOrDefault()
         ' Only string headers are compared; an unknown title changes nothing.
-        Dim tab = bak?.Items.OfType(Of TabItem)().FirstOrDefault(Function(t) TypeOf t.Header Is String AndAlso DirectCast(t.Header, String) = titel)
-        If tab IsNot Nothing Then bak.SelectedItem = tab
+        Dim tab = tabs?.Items.OfType(Of TabItem)().FirstOrDefault(Function(t) TypeOf t.Header Is String AndAlso DirectCast(t.Header, String) = titel)
+        If tab IsNot Nothing Then tabs.SelectedItem = tab
     End Sub
 
     Private Function AsControl() As Control
