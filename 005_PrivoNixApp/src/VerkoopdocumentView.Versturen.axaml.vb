@@ -42,9 +42,9 @@ Partial Public Class VerkoopdocumentView
         Public AltijdMijn As Boolean
         ''' <summary>
         ''' De kolommen van de lijnen, in volgorde, elk met een
-        ''' hoofding en breedte.
+        ''' sleutel en breedte.
         ''' </summary>
-        Public ReadOnly Kolommen As New List(Of (Hoofding As String, Breedte As Integer))
+        Public ReadOnly Kolommen As New List(Of (Sleutel As String, Breedte As Integer))
     End Class
 
     Private Async Function LatenTekenenAsync() As Task
@@ -61,8 +61,8 @@ Partial Public Class VerkoopdocumentView
                 Dim foutmelding = Await Ondertekenen.LatenTekenenAsync(Me, _diensten, soort, nummer,
                     _bon.Naam, _bon.ReferentieKlant,
                     Async Function()
-                        Dim af = Await _diensten.Afdrukken.PdfAsync(soort, nummer, Documentopties.Afdrukopties(soort))
-                        Return (af.PdfPad, af.Fout)
+                        Dim afdruk = Await _diensten.Afdrukken.PdfAsync(soort, nummer, Documentopties.Afdrukopties(soort))
+                        Return (afdruk.PdfPad, afdruk.Fout)
                     End Function)
                 If foutmelding <> "" Then
                     FindControl(Of TextBlock)("TxtMelding").Text = foutmelding
@@ -92,14 +92,14 @@ Partial Public Class VerkoopdocumentView
                 Dim fout = ""
                 Try
                     Dim soort = _bron.PdfSoort.Value,
-                        mb = Await _diensten.Versturen.VoorstelAsync(soort, _bon.Nummer)
-                    If mb IsNot Nothing Then
-                        Dim nakijk = Await MailDialoog.NakijkenAsync(Me, mb)
-                        If nakijk <> MailDialoog.MailKeuze.Annuleren Then
+                        bericht = Await _diensten.Versturen.VoorstelAsync(soort, _bon.Nummer)
+                    If bericht IsNot Nothing Then
+                        Dim keuze = Await MailDialoog.NakijkenAsync(Me, bericht)
+                        If keuze <> MailDialoog.MailKeuze.Annuleren Then
                             Melding("PDF maken…")
-                            Dim af = Await _diensten.Afdrukken.PdfAsync(soort, _bon.Nummer, Documentopties.Afdrukopties(soort))
-                            If af.Fout <> "" Then
-                                Melding(Vt("PDF maken lukte niet: ") & af.Fout)
+                            Dim afdruk = Await _diensten.Afdrukken.PdfAsync(soort, _bon.Nummer, Documentopties.Afdrukopties(soort))
+                            If afdruk.Fout <> "" Then
+                                Melding(Vt("PDF maken lukte niet: ") & afdruk.Fout)
                                 Return
                             End If
                             ' De bijlage krijgt de bestandsnaam van
@@ -107,25 +107,25 @@ Partial Public Class VerkoopdocumentView
                             ' zonder botsing te kunnen kiezen.
                             Dim werkmap = Path.Combine(Path.GetTempPath(), "PrivoNix", "bijlage-" & Guid.NewGuid().ToString("N"))
                             Directory.CreateDirectory(werkmap)
-                            Dim bijlage = Path.Combine(werkmap, mb.Bestandsnaam & ".pdf")
+                            Dim bijlage = Path.Combine(werkmap, bericht.Bestandsnaam & ".pdf")
                             ' Overwrite only touches this send's own folder.
-                            File.Copy(af.PdfPad, bijlage, True)
-                            Await Mailprogramma.KlaarVoorAsync(nakijk = MailDialoog.MailKeuze.Versturen)
-                            If nakijk = MailDialoog.MailKeuze.Versturen Then
+                            File.Copy(afdruk.PdfPad, bijlage, True)
+                            Await Mailprogramma.KlaarVoorAsync(keuze = MailDialoog.MailKeuze.Versturen)
+                            If keuze = MailDialoog.MailKeuze.Versturen Then
                                 Melding("Versturen…")
-                                Mailprogramma.Verstuur(mb, {bijlage}.Concat(mb.ExtraBijlagen))
+                                Mailprogramma.Verstuur(bericht, {bijlage}.Concat(bericht.ExtraBijlagen))
                                 ' The document is marked as sent only after Verstuur returned
                                 ' without an exception. An exception skips the marking and ends up
                                 ' in the catch.
                                 Await _diensten.Versturen.AlsVerstuurdAsync(soort, _bon.Nummer)
-                                Melding(VtF($"Verstuurd naar {mb.Aan}, met de PDF als bijlage. Het document is als verstuurd gemarkeerd.") & Await AutomatischBewaren.NaVersturenAsync(_diensten, soort, _bon.Nummer, bijlage))
+                                Melding(VtF($"Verstuurd naar {bericht.Aan}, met de PDF als bijlage. Het document is als verstuurd gemarkeerd.") & Await AutomatischBewaren.NaVersturenAsync(_diensten, soort, _bon.Nummer, bijlage))
                                 ' Only invoices and credit notes are announced to the team.
                                 If soort = DocumentSoort.Factuur OrElse soort = DocumentSoort.Creditnota Then
                                     SlackMeldingen.Meld(_diensten, "FactuurVerstuurd",
                                         $"{If(soort = DocumentSoort.Creditnota, "Creditnota", "Factuur")} {_bon.Nummer} voor {_bon.Naam} ({Fmt.Prijs(_bon.TotaalIncl)} incl. btw) per e-mail verstuurd.")
                                 End If
                             Else
-                                Dim pad = Mailprogramma.Open(mb, {bijlage}.Concat(mb.ExtraBijlagen))
+                                Dim pad = Mailprogramma.Open(bericht, {bijlage}.Concat(bericht.ExtraBijlagen))
                                 ' Here "sent" means the mail was opened in the mail program, not
                                 ' that it was delivered.
                                 Await _diensten.Versturen.AlsVerstuurdAsync(soort, _bon.Nummer)
