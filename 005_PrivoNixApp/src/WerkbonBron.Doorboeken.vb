@@ -58,14 +58,14 @@ Partial Public Class WerkbonBron
             If Not Diensten.Mag(34, Aanmelding.Toegang.Bijwerken) Then
                 Return ("Je hebt in TALTENIX geen recht om leveringsbonnen te maken.", Nothing)
             End If
-            Dim ldres = Await Diensten.Facturen.WerkbonNaarLeveringsbonAsync(bon.Nummer, keuzegeg,
+            Dim leveringsbon = Await Diensten.Facturen.WerkbonNaarLeveringsbonAsync(bon.Nummer, keuzegeg,
                             WerkbonFacturatie.BestaandeBon)
-            If ldres.Fout <> "" Then
-                Return (VtF($"Niet doorgeboekt: {ldres.Fout}."), Nothing)
+            If leveringsbon.Fout <> "" Then
+                Return (VtF($"Niet doorgeboekt: {leveringsbon.Fout}."), Nothing)
             End If
-            Return (If(WerkbonFacturatie.BestaandeBon <> "", VtF($"Bijgeboekt op leveringsbon {ldres.Nummer}."),
-                           VtF($"Doorgeboekt naar leveringsbon {ldres.Nummer}.")),
-                    VerkoopdocumentView.Leveringsbon(Diensten, ldres.Nummer))
+            Return (If(WerkbonFacturatie.BestaandeBon <> "", VtF($"Bijgeboekt op leveringsbon {leveringsbon.Nummer}."),
+                           VtF($"Doorgeboekt naar leveringsbon {leveringsbon.Nummer}.")),
+                    VerkoopdocumentView.Leveringsbon(Diensten, leveringsbon.Nummer))
         Else
             If Not Diensten.Mag(14, Aanmelding.Toegang.Bijwerken) Then
                 Return ("Je hebt in TALTENIX geen recht om facturen te maken.", Nothing)

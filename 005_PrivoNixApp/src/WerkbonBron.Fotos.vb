@@ -122,14 +122,14 @@ Partial Public Class WerkbonBron
         Try
             Dim data = Await Diensten.Werkbonnen.FotoAsync(nummer, f.Volgnr)
             If data Is Nothing Then Return
-            Dim tol = IO.Path.Combine(IO.Path.GetTempPath(), "PrivoNix", "Werkbonfotos")
-            IO.Directory.CreateDirectory(tol)
+            Dim map = IO.Path.Combine(IO.Path.GetTempPath(), "PrivoNix", "Werkbonfotos")
+            IO.Directory.CreateDirectory(map)
             ' Characters not allowed in a file name become underscores, so "a:b.jpg" is saved as
             ' "a_b.jpg".
             Dim veiligeNaam As String = New String(f.Bestandsnaam.Select(Function(c) If(IO.Path.GetInvalidFileNameChars().Contains(c), "_"c, c)).ToArray)
             ' The number and Volgnr prefix keeps two photos with the same file name from
             ' overwriting each other in the temp folder.
-            Dim pad = IO.Path.Combine(tol, $"{nummer}-{f.Volgnr}-{veiligeNaam}")
+            Dim pad = IO.Path.Combine(map, $"{nummer}-{f.Volgnr}-{veiligeNaam}")
             Await IO.File.WriteAllBytesAsync(pad, data)
             ' UseShellExecute hands the file to the default viewer; without it the path would be
             ' started as a program.

@@ -188,18 +188,18 @@ Partial Public Class WerkbonBron
                 fout.Text = "Geef het aantal uren (bv. 1,5)."
             Else
                 Dim arb As Arbeid = TryCast(arbeidKeuze.SelectedItem, Arbeid)
-                Dim srt As Uursoort = TryCast(soortKeuze.SelectedItem, Uursoort)
+                Dim gekozenSoort As Uursoort = TryCast(soortKeuze.SelectedItem, Uursoort)
                 Dim soortVervoer As Integer = vervoerOf.Invoke()
                 Dim afstand As Double = If(soortVervoer = 4, 0, LeesGetal(kmVak.Text))
                 ' de laatst gekozen techniekers bovenaan houden
                 VoegTechniekerToe(wie.Id)
                 _laatsteContract = If(contractOf.Invoke()?.Id, 0)
-                Dim prijs As Double = WerkbonRegels.Uurprijs(wie, arb, srt, contractOf.Invoke())
+                Dim prijs As Double = WerkbonRegels.Uurprijs(wie, arb, gekozenSoort, contractOf.Invoke())
                 Dim lijn As DocumentLijn = If(bestaand, New DocumentLijn())
                 Dim prijsOngewijzigd As Boolean = bestaand IsNot Nothing AndAlso Math.Abs(prijs - startprijs) < 0.00001
-                Dim zelfdeArtikel As Boolean = bestaand IsNot Nothing AndAlso bestaand.ArtikelId = If(arb?.Id, 0) AndAlso bestaand.Uursoort = If(srt?.Id, 0)
+                Dim zelfdeArtikel As Boolean = bestaand IsNot Nothing AndAlso bestaand.ArtikelId = If(arb?.Id, 0) AndAlso bestaand.Uursoort = If(gekozenSoort?.Id, 0)
                 Dim omschrijving As String = If(zelfdeArtikel, bestaand.Omschrijving,
-                    If(arb?.OmschrijvingIn(doc.Taal), "Uren") & If(srt IsNot Nothing AndAlso srt.Id <> 1, String.Format(" ({0})", srt.Naam.ToLowerInvariant()), ""))
+                    If(arb?.OmschrijvingIn(doc.Taal), "Uren") & If(gekozenSoort IsNot Nothing AndAlso gekozenSoort.Id <> 1, String.Format(" ({0})", gekozenSoort.Naam.ToLowerInvariant()), ""))
                 With lijn
                     .IsUren = True
                     .WerknemerId = wie.Id
@@ -207,7 +207,7 @@ Partial Public Class WerkbonBron
                     .Artikelcode = String.Format("{0:dd/MM} · {1}", If(dag.SelectedDate, doc.Datum), wie.Naam) & If(afstand <> 0, String.Format(" · {0:0.#} km", afstand), "")
                     .ArtikelId = If(arb?.Id, 0)
                     .ArtikelType = 2
-                    .Uursoort = If(srt?.Id, 0)
+                    .Uursoort = If(gekozenSoort?.Id, 0)
                     .Datum = If(dag.SelectedDate, doc.Datum).Date
                     .Aantal = aantal
                     .Eenheid = If(arb IsNot Nothing AndAlso arb.Eenheid <> "", arb.Eenheid, "u")

@@ -312,10 +312,10 @@ Partial Public Class WerkbonBron
 		' When the panel is expanded, the label says "Minder" and the checked boxes are not
 		' listed.
 		If _meerVinkjes.IsVisible Then _meerKnop.Content = "Minder ▴" : Return
-		Dim ges = _meerVinkjes.Children.OfType(Of CheckBox) _
+		Dim aangevinkt = _meerVinkjes.Children.OfType(Of CheckBox) _
 			.Where(Function(c) c.IsChecked.GetValueOrDefault()).Select(Function(c) CStr(c.Content)).ToList()
 		' With Betaald and Gepland checked, the collapsed label reads "Meer: Betaald, Gepland ▾".
-		_meerKnop.Content = If(ges.Count = 0, "Meer ▾", VertaalFuncties.Vt("Meer: ") & String.Join(", ", ges) & " ▾")
+		_meerKnop.Content = If(aangevinkt.Count = 0, "Meer ▾", VertaalFuncties.Vt("Meer: ") & String.Join(", ", aangevinkt) & " ▾")
 	End Sub
 
 	Public Overrides Function KopVelden() As IList(Of Control)
