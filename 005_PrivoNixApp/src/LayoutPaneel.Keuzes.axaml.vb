@@ -144,10 +144,10 @@ Partial Public Class LayoutPaneel
         If _bedrijven.Count > 1 AndAlso _bedrijfId = 0 Then
             If _stijl.PerBedrijf Is Nothing Then _stijl.PerBedrijf = New List(Of LayoutBedrijf)()
             For Each b In _bedrijven
-                Dim bid = b.Id
+                Dim bedrijfId = b.Id
                 ' A company with its own layout only gets an info line. It gets no engine or logo
                 ' choice here, and no PerBedrijf entry is created for it.
-                If _eigenBedrijven.Contains(bid) Then
+                If _eigenBedrijven.Contains(bedrijfId) Then
                     Dim uitleg As New WrapPanel()
                     Dim naam = Kaart.CreateTextBlock(b.Naam, {"FieldLabel"})
                     naam.Width = 150
@@ -161,30 +161,30 @@ Partial Public Class LayoutPaneel
                 End If
                 ' A missing per-company entry is created and added to _stijl as soon as the row is
                 ' drawn, so every listed company gets an entry even when nothing is changed.
-                Dim cfg = _stijl.PerBedrijf.FirstOrDefault(Function(x) x.BedrijfId = bid)
-                If cfg Is Nothing Then
-                    cfg = New LayoutBedrijf() With {.BedrijfId = bid}
-                    _stijl.PerBedrijf.Add(cfg)
+                Dim bedrijfStijl = _stijl.PerBedrijf.FirstOrDefault(Function(x) x.BedrijfId = bedrijfId)
+                If bedrijfStijl Is Nothing Then
+                    bedrijfStijl = New LayoutBedrijf() With {.BedrijfId = bedrijfId}
+                    _stijl.PerBedrijf.Add(bedrijfStijl)
                 End If
                 ' Welke motor voor dit bedrijf bij het gewone (niet-eigen) afdrukken.
                 Dim motorKeuze As New ComboBox() With {
                     .ItemsSource = {"Zoals hierboven", "Altijd de eigen lay-out", "Altijd Crystal (TALTENIX)"},
                     .MinWidth = 200, .IsEnabled = _mag,
-                    .SelectedIndex = If(cfg.Motor = "eigen", 1, If(cfg.Motor = "crystal", 2, 0))
+                    .SelectedIndex = If(bedrijfStijl.Motor = "eigen", 1, If(bedrijfStijl.Motor = "crystal", 2, 0))
                 }
                 AddHandler motorKeuze.SelectionChanged, Sub()
                                                             ' This mapping must stay in step with the
                                                             ' ItemsSource order and with the SelectedIndex
                                                             ' mapping above. An empty string means the company
                                                             ' follows the main choice.
-                                                            cfg.Motor = If(motorKeuze.SelectedIndex = 1, "eigen", If(motorKeuze.SelectedIndex = 2, "crystal", ""))
+                                                            bedrijfStijl.Motor = If(motorKeuze.SelectedIndex = 1, "eigen", If(motorKeuze.SelectedIndex = 2, "crystal", ""))
                                                             Gewijzigd()
                                                         End Sub
                 ' Eigen logo van dit bedrijf; leeg = dat van de lay-out.
                 Dim logoVoorbeeld As New Image() With {.Height = 28, .MaxWidth = 120, .Stretch = Stretch.Uniform}
-                ' The preview reads cfg.Logo on each call, so it is rerun after every change.
+                ' The preview reads bedrijfStijl.Logo on each call, so it is rerun after every change.
                 Dim toonLogo As Action = Sub()
-                                             logoVoorbeeld.Source = Foto.Beeld(cfg.Logo)
+                                             logoVoorbeeld.Source = Foto.Beeld(bedrijfStijl.Logo)
                                          End Sub
                 toonLogo()
                 Dim logoKies As New Button() With {.Content = "Eigen logo…", .IsEnabled = _mag}
@@ -193,7 +193,7 @@ Partial Public Class LayoutPaneel
                                                Dim gevonden = Await KiesAfbeeldingAsync("Eigen logo van " & b.Naam, 2097152)
                                                ' A cancelled pick keeps the current logo.
                                                If gevonden Is Nothing Then Return
-                                               cfg.Logo = gevonden
+                                               bedrijfStijl.Logo = gevonden
                                                toonLogo()
                                                Gewijzigd()
                                            End Sub
@@ -202,7 +202,7 @@ Partial Public Class LayoutPaneel
                 ToolTip.SetTip(logoWis, "Geen eigen logo (dat van de lay-out)")
                 AddHandler logoWis.Click, Sub()
                                               ' No logo means the layout's own logo is used.
-                                              cfg.Logo = Nothing
+                                              bedrijfStijl.Logo = Nothing
                                               toonLogo()
                                               Gewijzigd()
                                           End Sub
@@ -302,10 +302,10 @@ Partial Public Class LayoutPaneel
                 VtF($"Vink uit en bewaar om {naam} weer de hoofdlay-out te laten volgen.")
         Else
             ' Een bedrijf dat (nog) de hoofdlay-out volgt: met welke motor het afdrukt.
-            Dim cfg = If(_hoofd.PerBedrijf, New List(Of LayoutBedrijf)()).FirstOrDefault(Function(x) x.BedrijfId = _bedrijfId)
+            Dim bedrijfStijl = If(_hoofd.PerBedrijf, New List(Of LayoutBedrijf)()).FirstOrDefault(Function(x) x.BedrijfId = _bedrijfId)
             ' The engine for a following company is read from the main layout (_hoofd). A missing
             ' entry gives an empty name and no suffix.
-            Dim motorNaam As String = If(cfg?.Motor, "")
+            Dim motorNaam As String = If(bedrijfStijl?.Motor, "")
             Dim motorTekst As String = If(
                 motorNaam = "crystal", Vt(" (altijd Crystal)"),
                 If(motorNaam = "eigen", Vt(" (altijd de eigen lay-out)"), ""))
