@@ -86,10 +86,10 @@ Partial Public Class BoekhoudingView
                     End If
                 Next
                 _aVerder.IsVisible = resultaten.Any(Function(x) Not x.Ok)
-                Dim in1 As Integer = resultaten.Where(Function(x) x.Ok).Count()
+                Dim gelukt As Integer = resultaten.Where(Function(x) x.Ok).Count()
                 ' Example: 5 results with 3 ok gives "3 … gezet; … 2 niet: …". At most five
                 ' failure messages are listed.
-                _aMelding.Text = If(in1 = 1, VertaalFuncties.Vt("1 aankoopfactuur in TALTENIX gezet; ze staan nu in Aankoopfacturen voor de goedkeuring."), VertaalFuncties.VtF($"{in1} aankoopfacturen in TALTENIX gezet; ze staan nu in Aankoopfacturen voor de goedkeuring.")) & If(resultaten.Count <= in1, "", VertaalFuncties.VtF($" {resultaten.Count - in1} niet: {String.Join(" · ", resultaten.Where(Function(x) Not x.Ok).Take(5).Select(Function(x) x.Melding))}"))
+                _aMelding.Text = If(gelukt = 1, VertaalFuncties.Vt("1 aankoopfactuur in TALTENIX gezet; ze staan nu in Aankoopfacturen voor de goedkeuring."), VertaalFuncties.VtF($"{gelukt} aankoopfacturen in TALTENIX gezet; ze staan nu in Aankoopfacturen voor de goedkeuring.")) & If(resultaten.Count <= gelukt, "", VertaalFuncties.VtF($" {resultaten.Count - gelukt} niet: {String.Join(" · ", resultaten.Where(Function(x) Not x.Ok).Take(5).Select(Function(x) x.Melding))}"))
             Catch ex As Exception
                 _aMelding.Text = VertaalFuncties.Vt("Binnenhalen lukte niet: ") & ex.Message
             Finally

@@ -25,9 +25,9 @@ Partial Public Class BoekhoudingView
     End Sub
 
     Private Async Sub LogboekSelectieWijzig(sender As Object, e As SelectionChangedEventArgs)
-        Dim pag = TryCast(_tabs.SelectedItem, TabItem)
+        Dim tabblad = TryCast(_tabs.SelectedItem, TabItem)
         ' matches on header text, so renaming the tab stops the log from loading.
-        If pag?.Header?.ToString() <> "Logboek" Then Return
+        If tabblad?.Header?.ToString() <> "Logboek" Then Return
         Await LaadLogboekAsync()
     End Sub
 

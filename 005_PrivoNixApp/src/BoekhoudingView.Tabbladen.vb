@@ -201,17 +201,17 @@ Partial Public Class BoekhoudingView
     Private Function VergelijkTab() As Control
         ' Without a package, a generic name is used in the labels, the tooltips and the column
         ' header.
-        Dim pak As String = If(Me.Pakket?.Naam, "het pakket")
-        Dim vergelijken = Knop($"Vergelijken met {pak}", True)
+        Dim pakketNaam As String = If(Me.Pakket?.Naam, "het pakket")
+        Dim vergelijken = Knop($"Vergelijken met {pakketNaam}", True)
         AddHandler vergelijken.Click,
             Async Sub(s, e)
                 ' An empty date picker falls back to the current calendar year, from 1 January to
                 ' 31 December, so a comparison always has a closed period.
-                Await Vergelijk(If(_compareFrom.SelectedDate, New Date(Date.Today.Year, 1, 1)), If(_compareTo.SelectedDate, New Date(Date.Today.Year, 12, 31)), pak)
+                Await Vergelijk(If(_compareFrom.SelectedDate, New Date(Date.Today.Year, 1, 1)), If(_compareTo.SelectedDate, New Date(Date.Today.Year, 12, 31)), pakketNaam)
             End Sub
         AddHandler _cEnkel.IsCheckedChanged, Sub(s, e) ToonVergelijking()
-        Dim uitleg = Kaart.CreateTextBlock(VtF($"Zet de facturen en creditnota's van de periode in TALTENIX naast die in {pak}: staat elke factuur erin, met hetzelfde bedrag, ") &
-                    VtF($"dezelfde btw en klant, en klopt het vinkje 'doorgeboekt'? Er wordt enkel gelezen, in TALTENIX en in {pak}."), "Muted")
+        Dim uitleg = Kaart.CreateTextBlock(VtF($"Zet de facturen en creditnota's van de periode in TALTENIX naast die in {pakketNaam}: staat elke factuur erin, met hetzelfde bedrag, ") &
+                    VtF($"dezelfde btw en klant, en klopt het vinkje 'doorgeboekt'? Er wordt enkel gelezen, in TALTENIX en in {pakketNaam}."), "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         uitleg.Margin = New Thickness(0, 0, 0, 8)
         Dim werkbalk As New StackPanel()
@@ -225,14 +225,14 @@ Partial Public Class BoekhoudingView
         _cGrid.Columns.Add(Kolom.Tekst("Datum", "Datum", 100, , "{0:dd/MM/yyyy}"))
         _cGrid.Columns.Add(Kolom.Lang("Klant", "Klant", 140))
         _cGrid.Columns.Add(Kolom.Rechts("TALTENIX", "TaltenixIncl", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 120))
-        _cGrid.Columns.Add(Kolom.Rechts(pak, "PakketIncl", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 120))
+        _cGrid.Columns.Add(Kolom.Rechts(pakketNaam, "PakketIncl", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 120))
         _cGrid.Columns.Add(Kolom.Rechts("Verschil", "Verschil", "{0:€ #,##0.00;−€ #,##0.00;€ 0}", 100))
         _cGrid.Columns.Add(Kolom.Lang("Uitleg", "Uitleg", 220, Nothing, 3, True))
         _cGrid.ItemsSource = _cRijen
 
         ' Dan pas de knoppen.
         Dim doorgeboekt = Knop("Vinkje doorgeboekt zetten")
-        ToolTip.SetTip(doorgeboekt, $"Voor de gekozen rijen die al in {pak} staan maar in TALTENIX niet aangevinkt zijn: aanvinken, zodat ze niet nog eens vertrekken.")
+        ToolTip.SetTip(doorgeboekt, $"Voor de gekozen rijen die al in {pakketNaam} staan maar in TALTENIX niet aangevinkt zijn: aanvinken, zodat ze niet nog eens vertrekken.")
         ' Both buttons that write posted marks depend only on _magDoen. No separate permission is
         ' checked here.
         doorgeboekt.IsVisible = _magDoen
@@ -241,14 +241,14 @@ Partial Public Class BoekhoudingView
                 Await VinkjeZettenAsync()
             End Sub
         Dim terugdraaien = Knop("Vinkje doorgeboekt weg")
-        ToolTip.SetTip(terugdraaien, $"Voor de gekozen rijen die in TALTENIX aangevinkt zijn maar niet in {pak} staan: weer op 'nog niet doorgeboekt', zodat je ze opnieuw kan doorboeken.")
+        ToolTip.SetTip(terugdraaien, $"Voor de gekozen rijen die in TALTENIX aangevinkt zijn maar niet in {pakketNaam} staan: weer op 'nog niet doorgeboekt', zodat je ze opnieuw kan doorboeken.")
         terugdraaien.IsVisible = _magDoen
         AddHandler terugdraaien.Click,
             Async Sub(s, e)
                 Await VinkjeWegAsync()
             End Sub
         Dim excel = Knop("Excel")
-        AddHandler excel.Click, Async Sub(s, e) Await VergelijkingNaarExcel(pak)
+        AddHandler excel.Click, Async Sub(s, e) Await VergelijkingNaarExcel(pakketNaam)
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         onderPaneel.Children.Add(Rij(doorgeboekt, terugdraaien, excel))
@@ -258,14 +258,14 @@ Partial Public Class BoekhoudingView
     End Function
 
     ''' <summary>Zet de gegeven periode in de datumvakken en vergelijkt; zonder datums geldt de periode die er al staat.</summary>
-    Private Async Function Vergelijk(Optional van As Date? = Nothing, Optional tot As Date? = Nothing, Optional pak As String = Nothing) As Task
+    Private Async Function Vergelijk(Optional van As Date? = Nothing, Optional tot As Date? = Nothing, Optional pakketNaam As String = Nothing) As Task
         If van.HasValue Then _compareFrom.SelectedDate = van
         If tot.HasValue Then _compareTo.SelectedDate = tot
         Await VergelijkAsync()
     End Function
 
-    Private Function VergelijkingNaarExcel(pak As String) As Task
-        Return TabelExport.ExporteerAsync(_cGrid, Nothing, "Vergelijking met " & pak)
+    Private Function VergelijkingNaarExcel(pakketNaam As String) As Task
+        Return TabelExport.ExporteerAsync(_cGrid, Nothing, "Vergelijking met " & pakketNaam)
     End Function
 
     ''' <summary>De gekozen rijen van het overzicht die van soort <typeparamref name="T"/> zijn.</summary>

@@ -69,7 +69,7 @@ Partial Public Class BoekhoudingView
             Dim voortgang As New Progress(Of String)(AddressOf SetSalesMessage)
             Try
                 Dim resultaat = Await _diensten.Boekhouding.DoorboekenAsync(koppeling.Bedrijf, keuzes.Select(Function(i) New Documentsleutel(i.Item.Id, i.Item.Soort)).ToList(), voortgang, Nothing)
-                Dim oks = resultaat.Where(Function(i) i.Ok).Count
+                Dim gelukt = resultaat.Where(Function(i) i.Ok).Count
                 Dim nietOks = resultaat.Where(Function(i) i.Ok = False).ToList
                 For Each r In resultaat
                     ' A row is found by Id and Soort together. A result with no matching
@@ -91,8 +91,8 @@ Partial Public Class BoekhoudingView
                 ' At most the first five failure messages are shown, to keep the status line
                 ' short.
                 _vMelding.Text = If(koppeling.Proef,
-                                   VtF($"Proef: {oks} klaargemaakt (er is niets verstuurd). Bekijk met 'Wat werd er gestuurd?' wat er zou vertrekken."),
-                                   VtF($"{oks} doorgeboekt.")) &
+                                   VtF($"Proef: {gelukt} klaargemaakt (er is niets verstuurd). Bekijk met 'Wat werd er gestuurd?' wat er zou vertrekken."),
+                                   VtF($"{gelukt} doorgeboekt.")) &
                                  If(nietOks.Count > 0, VtF($" {nietOks.Count} niet: {String.Join(" · ", nietOks.Take(5).Select(Function(i) i.Melding))}"), "")
             Catch ex As Exception
                 _vMelding.Text = Vt("Doorboeken lukte niet: ") & ex.Message

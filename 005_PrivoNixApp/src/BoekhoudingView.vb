@@ -53,10 +53,10 @@ Partial Public Class BoekhoudingView
 
     Private ReadOnly Property Pakket As PakketBeschrijving
         Get
-            Dim Koppeling3 As BoekhoudKoppeling = Koppeling
-            If Koppeling3 IsNot Nothing Then
+            Dim k As BoekhoudKoppeling = Koppeling
+            If k IsNot Nothing Then
                 ' Nothing when no description has the same Pakket as the chosen link.
-                Return _pakketten.FirstOrDefault(Function(p) p.Soort = Koppeling3.Pakket)
+                Return _pakketten.FirstOrDefault(Function(p) p.Soort = k.Pakket)
             End If
             Return Nothing
         End Get
