@@ -37,8 +37,8 @@ Partial Public Class PlanbordView
         Dim kiesDag As New CalendarDatePicker With {.SelectedDate = a.Van.Date, .SelectedDateFormat = CalendarDatePickerFormat.Short, .HorizontalAlignment = HorizontalAlignment.Left}
         Dim kiesTot As New CalendarDatePicker With {.SelectedDate = If(a.HeleDag, a.Tot, a.Van).Date, .SelectedDateFormat = CalendarDatePickerFormat.Short, .HorizontalAlignment = HorizontalAlignment.Left}
         Dim heleDag As New CheckBox With {.Content = "Hele dag", .IsChecked = a.HeleDag}
-        Dim van1 As New TextBox With {.Text = a.Van.ToString("HH:mm"), .Width = 80}
-        Dim tot1 As New TextBox With {.Text = If(a.HeleDag, "", a.Tot.ToString("HH:mm")), .Width = 80}
+        Dim vanTijd As New TextBox With {.Text = a.Van.ToString("HH:mm"), .Width = 80}
+        Dim totTijd As New TextBox With {.Text = If(a.HeleDag, "", a.Tot.ToString("HH:mm")), .Width = 80}
         Dim onderwerp As New TextBox With {.Text = a.Onderwerp, .MaxLength = 256, .Watermark = "bv. Plaatsbezoek, opleiding, keuring bestelwagen"}
         Dim locatie As New TextBox With {.Text = a.Locatie, .MaxLength = 256}
         Dim omschrijving As New TextBox With {.Text = a.Omschrijving, .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap, .MinHeight = 70, .MaxLength = 4000}
@@ -49,7 +49,7 @@ Partial Public Class PlanbordView
         labelKeuze.SelectedIndex = Math.Max(0, _cmKeuzes.Labels.FindIndex(Function(l) l.Item1 = a.LabelId) + 1)
 
         Dim uurVak As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        uurVak.Children.Add(van1) : uurVak.Children.Add(New TextBlock With {.Text = "tot", .VerticalAlignment = VerticalAlignment.Center}) : uurVak.Children.Add(tot1)
+        uurVak.Children.Add(vanTijd) : uurVak.Children.Add(New TextBlock With {.Text = "tot", .VerticalAlignment = VerticalAlignment.Center}) : uurVak.Children.Add(totTijd)
         Dim totVak = AfspraakVeld("Tot en met", kiesTot)
         Dim uurVeld = AfspraakVeld("Uur", uurVak)
         Dim bijwerkenJuisteVelden = Sub()
@@ -97,12 +97,12 @@ Partial Public Class PlanbordView
                 If a.HeleDag Then
                     a.Van = dag : a.Tot = If(kiesTot.SelectedDate, dag).Date
                 Else
-                    Dim van2 = UrenWeekView.LeesTijd(van1.Text), tot2 = UrenWeekView.LeesTijd(tot1.Text)
+                    Dim beginUur = UrenWeekView.LeesTijd(vanTijd.Text), eindUur = UrenWeekView.LeesTijd(totTijd.Text)
                     ' Both times must parse, otherwise nothing is saved and the board is not
                     ' reloaded.
-                    If Not van2.HasValue OrElse Not tot2.HasValue Then Melding("Geef het uur als 08:00 tot 10:30.", True) : Return
-                    If tot2.Value < van2.Value Then Melding("Het einduur ligt voor het beginuur.", True) : Return
-                    a.Van = dag + van2.Value : a.Tot = dag + tot2.Value
+                    If Not beginUur.HasValue OrElse Not eindUur.HasValue Then Melding("Geef het uur als 08:00 tot 10:30.", True) : Return
+                    If eindUur.Value < beginUur.Value Then Melding("Het einduur ligt voor het beginuur.", True) : Return
+                    a.Van = dag + beginUur.Value : a.Tot = dag + eindUur.Value
                 End If
                 Dim id = Await _diensten.TaltenixMobilePlanning.BewaarAfspraakAsync(v, a) : Melding(VtF($"Afspraak '{a.Onderwerp}' bewaard in TaltenixMobile (nr. {id})."), False)
             End If

@@ -29,7 +29,7 @@ Partial Public Class PlanbordView
                                   If(Not werkbon, "#81C019",
                                      If(i.Toestand = "Afgewerkt", "#2F855A",
                                         If(i.Toestand = "Gefactureerd", "#9AA3AE", "#0A72C2")))))
-        Dim fond As String = If(cm, "#F3EFFC",
+        Dim achtergrond As String = If(cm, "#F3EFFC",
                                 If(beurt, "#FDF0E6",
                                 If(Not werkbon, "#F0F8E4",
                                    If(i.Toestand = "Gefactureerd", "#F3F4F6",
@@ -48,7 +48,7 @@ Partial Public Class PlanbordView
         ' off the timeline.
         Dim onderRij = String.Join(" · ", {If(opTijdlijn, "", tijdvak)}.Concat(If(werkbon, {i.Klant, i.Gemeente}, If(cm, {i.Klant, i.Status}, {i.Omschrijving}))).Where(Function(x) x <> ""))
         inhoud.Children.Add(New TextBlock With {.Text = onderRij, .FontSize = 11, .TextTrimming = TextTrimming.CharacterEllipsis, .Foreground = Thema.Borstel("#5B6570")})
-        Dim kader As New Border With {.Child = inhoud, .Background = Thema.Borstel(fond), .CornerRadius = New CornerRadius(6), .BorderBrush = Thema.Borstel(accent), .BorderThickness = New Thickness(3, 0, 0, 0), .Padding = New Thickness(7, 4, 6, 4)}
+        Dim kader As New Border With {.Child = inhoud, .Background = Thema.Borstel(achtergrond), .CornerRadius = New CornerRadius(6), .BorderBrush = Thema.Borstel(accent), .BorderThickness = New Thickness(3, 0, 0, 0), .Padding = New Thickness(7, 4, 6, 4)}
         kader.Cursor = New Cursor(If(MagSlepen(i), StandardCursorType.SizeAll, StandardCursorType.Hand))
         ' This clips the grips, whose negative margins reach into the padding and border, to the
         ' card's rounded shape.
@@ -77,9 +77,9 @@ Partial Public Class PlanbordView
             ' Same condition as the "klik om te wijzigen" tooltip text, so the tooltip and the
             ' menu agree.
             If i.Afspraak IsNot Nothing AndAlso i.Afspraak.Bewerkbaar AndAlso MagAfspraak(Toegang.Zien) Then
-                Dim wijz As New MenuItem With {.Header = "Afspraak wijzigen…"}
-                AddHandler wijz.Click, AddressOf kaartContext.OnEditAppointmentAsync
-                menu.Items.Add(wijz)
+                Dim wijzigen As New MenuItem With {.Header = "Afspraak wijzigen…"}
+                AddHandler wijzigen.Click, AddressOf kaartContext.OnEditAppointmentAsync
+                menu.Items.Add(wijzigen)
             End If
             If i.ProjectId <> "" Then
                 Dim proj As New MenuItem With {.Header = VtF($"Project {i.ProjectId} openen")}

@@ -122,7 +122,7 @@ Partial Public Class PlanbordView
             schuifbaar.IsBlocked = Function(x As Date) weekend(x) AndAlso Not schuifbaar.HasSameProject(x)
             Dim met = Function(van As Date, tot As Date) schuifbaar.GetDays(van, tot)
 
-            Dim toe As List(Of Date) = Nothing, age As List(Of Date) = Nothing
+            Dim toe As List(Of Date) = Nothing, af As List(Of Date) = Nothing
             ' For the right edge, a later target adds begin+1..doel and an earlier one removes
             ' doel+1..begin. The left edge mirrors this. For example, with begin Monday, dragging
             ' the right edge to Wednesday adds Tuesday and Wednesday.
@@ -130,10 +130,10 @@ Partial Public Class PlanbordView
                 If doel > begin Then
                     toe = met(begin.AddDays(1), doel)
                 Else
-                    age = met(doel.AddDays(1), begin)
+                    af = met(doel.AddDays(1), begin)
                 End If
             Else
-                If doel < begin Then toe = met(doel, begin.AddDays(-1)) Else age = met(begin, doel.AddDays(-1))
+                If doel < begin Then toe = met(doel, begin.AddDays(-1)) Else af = met(begin, doel.AddDays(-1))
             End If
 
             Dim fout = ""
@@ -142,9 +142,9 @@ Partial Public Class PlanbordView
                 If fout = "" Then Melding(If(toe.Count = 1, VtF($"Project {.ProjectId}: {toe.Count} dag erbij ({toe.First:dd/MM} – {toe.Last:dd/MM})"),
                                                             VtF($"Project {.ProjectId}: {toe.Count} dagen erbij ({toe.First:dd/MM} – {toe.Last:dd/MM})")), False)
 
-            ElseIf age?.Count > 0 Then
+            ElseIf af?.Count > 0 Then
                 ' The start day is never wiped, so at least the dragged day stays planned.
-                Dim legeDagen = age.Where(Function(a) a <> begin).ToList
+                Dim legeDagen = af.Where(Function(a) a <> begin).ToList
                 For Each dag In legeDagen
                     fout = Await _diensten.Planbord.WisProjectdagAsync(.ProjectId, .MedewerkerId, dag)
                     ' This stops at the first failure. Days already wiped stay wiped, and the

@@ -146,9 +146,9 @@ Partial Public Class PlanbordView
         wisseling.Children.Add(_knopZijProject)
         wisseling.Children.Add(_knopZijOnderhoud)
 
-        For Each as_ In {_knopZijWerkbon, _knopZijProject, _knopZijOnderhoud}
-            as_.Padding = New Thickness(7, 6)
-            as_.FontSize = 13
+        For Each zijKnop In {_knopZijWerkbon, _knopZijProject, _knopZijOnderhoud}
+            zijKnop.Padding = New Thickness(7, 6)
+            zijKnop.FontSize = 13
         Next
         Dim zijstapel As New StackPanel With {.Spacing = 8}
         zijstapel.Children.Add(Kaart.CreateTextBlock("In te plannen", "SectionTitle"))
