@@ -130,21 +130,21 @@ Partial Public Class ImportsView
         keuze.Children.Add(_bestandInfo)
         plaatsLijst(keuze, 0, 1, 5)
 
-        Dim vKol As New StackPanel With {.Spacing = 8}
-        vKol.Children.Add(Kaart.CreateTextBlock("Velden", "SectionTitle"))
+        Dim veldenKolom As New StackPanel With {.Spacing = 8}
+        veldenKolom.Children.Add(Kaart.CreateTextBlock("Velden", "SectionTitle"))
         Dim vUitleg As TextBlock = Kaart.CreateTextBlock("Per veld: waar de waarde in het bestand staat (het pad, bv. adres.postcode, of de kolom). Met + zet je er meer samen (voornaam + achternaam). Een vaste waarde geldt als het bestand niets heeft. Lege waarden laten een bestaand veld zoals het was.", "Muted")
         vUitleg.TextWrapping = TextWrapping.Wrap
-        vKol.Children.Add(vUitleg)
-        vKol.Children.Add(Ouder.Los(_veldenPaneel))
+        veldenKolom.Children.Add(vUitleg)
+        veldenKolom.Children.Add(Ouder.Los(_veldenPaneel))
 
         ' De map met een kiezer erachter.
-        Dim kies2 As New Button With {.Content = "Kiezen…"}
-        kies2.Classes.Add("Secondary")
-        AddHandler kies2.Click, Async Sub(s, e) Await KiesMapAsync()
+        Dim kiesMap As New Button With {.Content = "Kiezen…"}
+        kiesMap.Classes.Add("Secondary")
+        AddHandler kiesMap.Click, Async Sub(s, e) Await KiesMapAsync()
         Dim map As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,8,Auto")}
         map.Children.Add(_map)
-        Grid.SetColumn(kies2, 2)
-        map.Children.Add(kies2)
+        Grid.SetColumn(kiesMap, 2)
+        map.Children.Add(kiesMap)
 
         ' Het inlezen vanzelf, met bij een fout een taak voor iemand.
         Dim vanzelf As New Grid With {.ColumnDefinitions = New ColumnDefinitions("2*,16,*,16,*"), .RowDefinitions = New RowDefinitions("Auto,Auto,Auto,Auto")}
@@ -161,9 +161,9 @@ Partial Public Class ImportsView
         plaatsVanzelf(Vak("Bij een fout een taak voor", _meldenAan, "Een TALTENIX-gebruiker; hij vindt de taak bij Taken."), 0, 2, 1)
         plaatsVanzelf(_actief, 2, 2, 3)
         ' Waar de bestanden na het inlezen heen gaan.
-        Dim vUitleg2 As TextBlock = Kaart.CreateTextBlock("Gelukt: het bestand gaat naar de submap 'verwerkt', anders naar 'fout', telkens met een resultaatbestand ernaast. Dat gebeurt in de ronde van de automatisaties: zet op één pc 'Automatisaties uitvoeren' aan, of de geplande taak (Beheer › Automatisaties). De map moet vanaf die pc bereikbaar zijn.", "Muted")
-        vUitleg2.TextWrapping = TextWrapping.Wrap
-        plaatsVanzelf(vUitleg2, 0, 3, 5)
+        Dim vanzelfUitleg As TextBlock = Kaart.CreateTextBlock("Gelukt: het bestand gaat naar de submap 'verwerkt', anders naar 'fout', telkens met een resultaatbestand ernaast. Dat gebeurt in de ronde van de automatisaties: zet op één pc 'Automatisaties uitvoeren' aan, of de geplande taak (Beheer › Automatisaties). De map moet vanaf die pc bereikbaar zijn.", "Muted")
+        vanzelfUitleg.TextWrapping = TextWrapping.Wrap
+        plaatsVanzelf(vanzelfUitleg, 0, 3, 5)
 
         ' Voorbeeld toont alleen wat er zou gebeuren.
         Dim be As New Button With {.Content = "Bewaren"}
@@ -206,7 +206,7 @@ Partial Public Class ImportsView
         stapel.Children.Add(Kaart.CreateTextBlock(If(p.Id = 0, If(p.Naam = "", VertaalFuncties.Vt("Nieuw profiel"), VertaalFuncties.Vt("Nieuw profiel: ") & p.Naam), p.Naam), "SectionTitle"))
         stapel.Children.Add(KaartVan(kolommen))
         stapel.Children.Add(KaartVan(lijst))
-        stapel.Children.Add(KaartVan(vKol))
+        stapel.Children.Add(KaartVan(veldenKolom))
         stapel.Children.Add(KaartVan(vanzelf))
         stapel.Children.Add(knoppenRij)
         stapel.Children.Add(Ouder.Los(_melding))

@@ -57,9 +57,9 @@ Partial Public Class ImportsView
         For Each groep In velden.Select(Function(v) v.Groep).Distinct().ToList()
             Dim gNaam = groep
             If gNaam <> "" Then
-                Dim kop2 = Kaart.CreateTextBlock(ImportGroep.Label(gNaam), "SectionTitle")
-                kop2.Margin = New Thickness(0, 10, 0, 0)
-                _veldenPaneel.Children.Add(kop2)
+                Dim groepKop = Kaart.CreateTextBlock(ImportGroep.Label(gNaam), "SectionTitle")
+                groepKop.Margin = New Thickness(0, 10, 0, 0)
+                _veldenPaneel.Children.Add(groepKop)
                 ' Per los-veld-groep bepaal je hier éénmalig de sublijst; de bron-dropdown
                 ' gebruikt die lijst om de velden van een eerste rij in die positie te tonen.
                 Dim sublijstVak = New TextBox With {
@@ -194,12 +194,12 @@ Partial Public Class ImportsView
             If k Is Nothing Then kv.Value.Text = "" : Continue For ' geen koppeling: geen voorbeeld
             ' The part before the first dot is taken as the group. For example, "contact.naam"
             ' gives "contact". A key without a dot reads from the row itself.
-            Dim sub_ = If(kv.Key.Contains("."c), kv.Key.Substring(0, kv.Key.IndexOf("."c)), "")
+            Dim sleutelGroep = If(kv.Key.Contains("."c), kv.Key.Substring(0, kv.Key.IndexOf("."c)), "")
             Dim rij As ImportRecord = r
-            If sub_ <> "" AndAlso p.Sublijst(sub_) <> "" Then
+            If sleutelGroep <> "" AndAlso p.Sublijst(sleutelGroep) <> "" Then
                 ' The first element of that sublist in the first record is used. If there is
                 ' none, the preview stays empty.
-                rij = r.Lijst(p.Sublijst(sub_)).FirstOrDefault()
+                rij = r.Lijst(p.Sublijst(sleutelGroep)).FirstOrDefault()
             End If
             Dim waarde = If(rij Is Nothing, "", ImportRegels.Waarde(rij, k))
             kv.Value.Text = Kort(waarde, 60)
