@@ -40,14 +40,14 @@ Partial Public Class EigenWeergave
             keuze.ItemsSource = (New String() {"+ Nieuwe export van deze weergave"}).
                 Concat(bestaand.Select(Function(b) $"{b.Naam} ({b.Wanneer})" & If(b.Actief, "", VertaalFuncties.Vt(" – uit")))).ToList()
             keuze.SelectedIndex = 0
-            Dim inh As New StackPanel() With {.Spacing = 8}
+            Dim inhoud As New StackPanel() With {.Spacing = 8}
             Dim nota As TextBlock = Kaart.CreateTextBlock("Alle exports samen staan in Beheer › Datapush.", "Muted")
             nota.TextWrapping = Media.TextWrapping.Wrap
-            inh.Children.Add(keuze)
-            inh.Children.Add(nota)
-            Dim keus = Await Dialoog.ToonAsync(Me, "Automatisch exporteren", inh, 560, "Annuleren", "Verder")
+            inhoud.Children.Add(keuze)
+            inhoud.Children.Add(nota)
+            Dim antwoord = Await Dialoog.ToonAsync(Me, "Automatisch exporteren", inhoud, 560, "Annuleren", "Verder")
             ' Any result other than 1 leaves without editing.
-            If keus <> 1 Then Return
+            If antwoord <> 1 Then Return
             ' Entry 0 is the new-export option, so list items shift by one: index 2 selects
             ' bestaand(1).
             If keuze.SelectedIndex >= 1 Then gekozen = bestaand(keuze.SelectedIndex - 1)

@@ -24,8 +24,8 @@ Partial Public Class EigenWeergave
         Public View As EigenWeergave
 
         Friend Function ExportToExcel() As String
-            Dim tmp As New ExcelBestand
-            Dim b = tmp.NieuwBlad(View._instelling.Naam)
+            Dim bestand As New ExcelBestand
+            Dim b = bestand.NieuwBlad(View._instelling.Naam)
             b.Rijen.Add(Kolommen.Select(Function(k) CObj(Vt(k.Item1.Titel))).ToArray)
             For Each rij In Tabel
                 Dim context As New RowContext(Nothing) With {.Row = rij}
@@ -41,7 +41,7 @@ Partial Public Class EigenWeergave
             ' seconds in the timestamp keep repeated exports from sharing a name.
             Dim uitvoerNaam As String = New String(ExportName.Where(Function(c As Char) Not IO.Path.GetInvalidFileNameChars.Contains(c)).ToArray).Trim
             Dim p = IO.Path.Combine(uitvoerMap, $"{uitvoerNaam} {Now:yyyy-MM-dd HHmmss}.xlsx")
-            tmp.Bewaar(p)
+            bestand.Bewaar(p)
             Return p
         End Function
     End Class

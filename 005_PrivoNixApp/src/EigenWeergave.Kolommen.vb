@@ -125,11 +125,11 @@ Partial Public Class EigenWeergave
     Private Sub Toon()
         Dim lijst = Gefilterd().ToList
         ' If the sort key no longer has an index, the list keeps its filtered order.
-        Dim sor As Integer = If(String.IsNullOrEmpty(_instelling.Sorteer), -1, Index(_instelling.Sorteer))
-        If sor >= 0 Then
+        Dim sorteerIndex As Integer = If(String.IsNullOrEmpty(_instelling.Sorteer), -1, Index(_instelling.Sorteer))
+        If sorteerIndex >= 0 Then
             ' This sorts on the typed compare values, not on the display texts, so numbers and
             ' dates sort by value.
-            Dim oplopend As Comparison(Of WeergaveTabelRij) = Function(a, b) Vergelijk(a.Waarden(sor), b.Waarden(sor))
+            Dim oplopend As Comparison(Of WeergaveTabelRij) = Function(a, b) Vergelijk(a.Waarden(sorteerIndex), b.Waarden(sorteerIndex))
             If _instelling.Aflopend Then
                 ' Descending swaps the arguments, so rows without a value move from first to
                 ' last.
@@ -206,29 +206,29 @@ Partial Public Class EigenWeergave
         ' Without an existing filter, every value starts checked.
         Dim gekozen As New HashSet(Of String)(If(heeftFilter, bestaand, keuzes.Select(Function(x) x.w)), StringComparer.OrdinalIgnoreCase)
         Dim fly As New Flyout With {.Placement = PlacementMode.BottomEdgeAlignedLeft}
-        Dim stak = New StackPanel With {.Spacing = 6, .Width = 300}
-        Dim opOpl = New Button With {.Content = If(def.Soort = Lijsten.WeergaveSoort.Tekst, "Sorteren A → Z", "Sorteren van klein naar groot"), .HorizontalAlignment = HorizontalAlignment.Stretch}
-        Dim opAf = New Button With {.Content = If(def.Soort = Lijsten.WeergaveSoort.Tekst, "Sorteren Z → A", "Sorteren van groot naar klein"), .HorizontalAlignment = HorizontalAlignment.Stretch}
-        AddHandler opOpl.Click, Sub()
+        Dim paneel = New StackPanel With {.Spacing = 6, .Width = 300}
+        Dim knopOplopend = New Button With {.Content = If(def.Soort = Lijsten.WeergaveSoort.Tekst, "Sorteren A → Z", "Sorteren van klein naar groot"), .HorizontalAlignment = HorizontalAlignment.Stretch}
+        Dim knopAflopend = New Button With {.Content = If(def.Soort = Lijsten.WeergaveSoort.Tekst, "Sorteren Z → A", "Sorteren van groot naar klein"), .HorizontalAlignment = HorizontalAlignment.Stretch}
+        AddHandler knopOplopend.Click, Sub()
                                     SorteerOp(sleutel, False)
                                     fly.Hide()
                                 End Sub
-        AddHandler opAf.Click, Sub()
+        AddHandler knopAflopend.Click, Sub()
                                    SorteerOp(sleutel, True)
                                    fly.Hide()
                                End Sub
-        For Each knopje In {opOpl, opAf}
+        For Each knopje In {knopOplopend, knopAflopend}
             knopje.Classes.Add("Secondary")
             knopje.HorizontalContentAlignment = HorizontalAlignment.Left
         Next
-        GroepKeuzes(stak, sleutel, fly)
-        stak.Children.Add(opOpl)
-        stak.Children.Add(opAf)
-        stak.Children.Add(New Separator)
+        GroepKeuzes(paneel, sleutel, fly)
+        paneel.Children.Add(knopOplopend)
+        paneel.Children.Add(knopAflopend)
+        paneel.Children.Add(New Separator)
         Dim zoek = New TextBox With {.Watermark = "Zoeken"}
-        stak.Children.Add(zoek)
+        paneel.Children.Add(zoek)
         Dim allesBox = New CheckBox With {.Content = "(Alles selecteren)", .FontWeight = FontWeight.SemiBold}
-        stak.Children.Add(allesBox)
+        paneel.Children.Add(allesBox)
         Dim lijst = New StackPanel With {.Spacing = 0}
         Dim teller = Kaart.CreateTextBlock("", "Muted")
         Dim blokken = New List(Of (t As String, b As CheckBox))
@@ -278,8 +278,8 @@ Partial Public Class EigenWeergave
                                               End Sub
         AddHandler zoek.TextChanged, Sub() bouwLijst()
         bouwLijst()
-        stak.Children.Add(New Border With {.BorderThickness = New Thickness(1), .BorderBrush = Thema.Borstel("#D0D5DD"), .CornerRadius = New CornerRadius(4), .Padding = New Thickness(6, 2), .Child = New ScrollViewer With {.Content = lijst, .MaxHeight = 300}})
-        stak.Children.Add(teller)
+        paneel.Children.Add(New Border With {.BorderThickness = New Thickness(1), .BorderBrush = Thema.Borstel("#D0D5DD"), .CornerRadius = New CornerRadius(4), .Padding = New Thickness(6, 2), .Child = New ScrollViewer With {.Content = lijst, .MaxHeight = 300}})
+        paneel.Children.Add(teller)
         Dim onderaan = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8, .HorizontalAlignment = HorizontalAlignment.Right}
         Dim wisknop = New Button With {.Content = "Filter wissen", .IsEnabled = heeftFilter}
         wisknop.Classes.Add("Secondary")
@@ -310,10 +310,10 @@ Partial Public Class EigenWeergave
                                  End Sub
         onderaan.Children.Add(wisknop)
         onderaan.Children.Add(ok)
-        stak.Children.Add(onderaan)
-        fly.Content = stak
+        paneel.Children.Add(onderaan)
+        fly.Content = paneel
         fly.ShowAt(knop)
-        OpenFlyout = stak
+        OpenFlyout = paneel
         zoek.Focus()
     End Sub
 
