@@ -112,8 +112,8 @@ Partial Public Class KboView
             ' RelatieId is set before NoteerContactAsync, so the contact is saved with the new
             ' relation.
             If vinkRelatie.IsChecked AndAlso o.RelatieId = 0 Then
-                Dim rid As Integer = Await MaakRelatieAsync(o, False, ProspectGroep)
-                If rid > 0 Then o.RelatieId = rid
+                Dim relatieId As Integer = Await MaakRelatieAsync(o, False, ProspectGroep)
+                If relatieId > 0 Then o.RelatieId = relatieId
             End If
             Await _services.Kbo.NoteerContactAsync(o, contact, s, terugbellen)
             Await LijstAsync()

@@ -32,9 +32,9 @@ Partial Public Class KboView
         If groepNaam <> "" Then
             Dim bestaande = (Await _services.RelatieGroepen.GroepenAsync()).FirstOrDefault(Function(g) g.Naam = groepNaam)
             ' No matching group gives 0, which triggers creating the group.
-            Dim gId = If(bestaande?.Id, 0)
-            If gId = 0 Then gId = Await _services.RelatieGroepen.BewaarGroepAsync(New RelatieGroep() With {.Naam = groepNaam})
-            Await _services.RelatieGroepen.ToevoegenAsync(gId, {resultaat.Id})
+            Dim groepId = If(bestaande?.Id, 0)
+            If groepId = 0 Then groepId = Await _services.RelatieGroepen.BewaarGroepAsync(New RelatieGroep() With {.Naam = groepNaam})
+            Await _services.RelatieGroepen.ToevoegenAsync(groepId, {resultaat.Id})
         End If
 
         Return resultaat.Id
@@ -66,12 +66,12 @@ Partial Public Class KboView
 
         If namen.Count > 0 Then menu.Items.Add(New Separator())
 
-        Dim bew As New MenuItem()
-        bew.Header = "Huidige keuze bewaren als…"
+        Dim bewaarAls As New MenuItem()
+        bewaarAls.Header = "Huidige keuze bewaren als…"
         ' Saving is offered only while at least one code is selected.
-        bew.IsEnabled = GekozenCodes().Count > 0
-        AddHandler bew.Click, AddressOf BewaarAlsClick
-        menu.Items.Add(bew)
+        bewaarAls.IsEnabled = GekozenCodes().Count > 0
+        AddHandler bewaarAls.Click, AddressOf BewaarAlsClick
+        menu.Items.Add(bewaarAls)
 
         If namen.Count > 0 Then
             Dim wis As New MenuItem()

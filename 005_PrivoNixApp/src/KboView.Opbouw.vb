@@ -213,9 +213,9 @@ Partial Public Class KboView
                                              ' spaces, then its description. An empty
                                              ' Activiteiten leaves only the name and the heading
                                              ' lines.
-                                             Dim acts = btw.Activiteiten.Split(", ", StringSplitOptions.RemoveEmptyEntries).Select(Function(c) c & "  " & Omschrijving(c))
+                                             Dim regels = btw.Activiteiten.Split(", ", StringSplitOptions.RemoveEmptyEntries).Select(Function(c) c & "  " & Omschrijving(c))
                                              ToolTip.SetTip(e.Row, String.Join(vbLf, {btw.Naam & " (" & btw.Nummer & ")",
-                                                                                      VertaalFuncties.Vt("Activiteiten:")}.Concat(acts)))
+                                                                                      VertaalFuncties.Vt("Activiteiten:")}.Concat(regels)))
                                          End If
                                      End Sub
         EnterOpent.Aan(_grid)
@@ -386,7 +386,7 @@ Partial Public Class KboView
     End Sub
 
     Private Sub BijOpenen(sender As Object, e As CancelEventArgs)
-        ' Every item acts on the chosen company, so without one the menu stays closed.
+        ' Every item regels on the chosen company, so without one the menu stays closed.
         e.Cancel = _grid.SelectedItem Is Nothing
     End Sub
 End Class

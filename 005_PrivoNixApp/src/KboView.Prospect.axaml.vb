@@ -13,11 +13,11 @@ Partial Public Class KboView
 
     Private Async Function ProspectToevoegenAsync() As Task
         If Not _magRelaties Then Exit Function
-        Dim kozen = _grid.SelectedItems.OfType(Of KboOnderneming)().ToList()
-        Dim nieuw = kozen.Where(Function(o) o.RelatieId = 0).ToList()
+        Dim gekozenBedrijven = _grid.SelectedItems.OfType(Of KboOnderneming)().ToList()
+        Dim nieuw = gekozenBedrijven.Where(Function(o) o.RelatieId = 0).ToList()
         If nieuw.Count = 0 Then
             ' Niets te doen: niets gekozen, of alleen bedrijven die al in TALTENIX staan.
-            _aantal.Text = If(kozen.Count = 0, Vt("Kies eerst een of meer bedrijven in de lijst (Ctrl+klik, Shift+klik)."), Vt("De gekozen bedrijven staan al in TALTENIX."))
+            _aantal.Text = If(gekozenBedrijven.Count = 0, Vt("Kies eerst een of meer bedrijven in de lijst (Ctrl+klik, Shift+klik)."), Vt("De gekozen bedrijven staan al in TALTENIX."))
             Exit Function
         End If
 
@@ -27,7 +27,7 @@ Partial Public Class KboView
         Dim groepTekst As New TextBox With {.Text = ProspectGroep, .Width = 280, .HorizontalAlignment = HorizontalAlignment.Left}
         AddHandler groepCheck.IsCheckedChanged, Sub() groepTekst.IsEnabled = groepCheck.IsChecked
         Dim uitleg = CreateTextBlock(VtF($"{nieuw.Count} bedrijven worden een relatie in TALTENIX, met naam, adres, btw-nummer, taal (volgens de postcode) en wat de KBO aan contact kent.") &
-                                     If(kozen.Count > nieuw.Count, VtF($" {kozen.Count - nieuw.Count} staan al in TALTENIX en worden overgeslagen."), ""), "Muted")
+                                     If(gekozenBedrijven.Count > nieuw.Count, VtF($" {gekozenBedrijven.Count - nieuw.Count} staan al in TALTENIX en worden overgeslagen."), ""), "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         Dim keuze As New StackPanel With {.Spacing = 8}
         keuze.Children.Add(uitleg)
