@@ -88,8 +88,8 @@ Partial Public Class BeheerPaneel
         For Each sectie In _definitie.Secties
             Dim velden = (From v In _definitie.Velden Where v.Sectie = sectie).ToList()
             If velden.Count = 0 Then Continue For
-            Dim ins As New StackPanel With {.Spacing = 10}
-            ins.Children.Add(Kaart.CreateTextBlock(sectie, "SectionTitle"))
+            Dim sectiePaneel As New StackPanel With {.Spacing = 10}
+            sectiePaneel.Children.Add(Kaart.CreateTextBlock(sectie, "SectionTitle"))
             Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,16,*")}
             Dim r = 0, k = 0
             For Each v In velden
@@ -109,8 +109,8 @@ Partial Public Class BeheerPaneel
                 ' spanning all three columns, then row 2 column 0.
                 If v.Breed OrElse k = 1 Then r += 1 : k = 0 Else k = 1
             Next
-            ins.Children.Add(rij)
-            Dim sectieKaart As New Border With {.Child = ins}
+            sectiePaneel.Children.Add(rij)
+            Dim sectieKaart As New Border With {.Child = sectiePaneel}
             sectieKaart.Classes.Add("Card") : _kaart.Children.Add(sectieKaart)
         Next
         If _definitie.Soort = BeheerSoort.Elementen Then

@@ -210,10 +210,10 @@ Partial Public Class BeheerPaneel
     Private Shared Function MetAlle(tekst As String,
                                     lijst As IEnumerable(Of Keuze)) As List(Of Keuze)
 
-        Dim lijst2 As New List(Of Keuze)({New Keuze With {.Waarde = 0,
+        Dim keuzes As New List(Of Keuze)({New Keuze With {.Waarde = 0,
                                                          .Tekst = tekst}})
-        lijst2.AddRange(lijst)
-        Return lijst2
+        keuzes.AddRange(lijst)
+        Return keuzes
 
     End Function
 
