@@ -137,13 +137,13 @@ Partial Public Class RelatieFicheView
 
                     ' ── Gevraagde starttab activeren ──
                     If Not String.IsNullOrWhiteSpace(_startTab) Then
-                        Dim tc2 = Me.FindControl(Of TabControl)("Tabs")
-                        If tc2 IsNot Nothing Then
-                            For Each item As Object In tc2.Items
+                        Dim tabs = Me.FindControl(Of TabControl)("Tabs")
+                        If tabs IsNot Nothing Then
+                            For Each item As Object In tabs.Items
                                 ' Tabs without a Tag are skipped, and the Tag must equal the
                                 ' requested name exactly.
                                 If TypeOf item Is TabItem AndAlso CType(item, TabItem).Tag?.Equals(_startTab) Then
-                                    tc2.SelectedItem = item
+                                    tabs.SelectedItem = item
                                     Exit For
                                 End If
                             Next
@@ -282,31 +282,31 @@ Partial Public Class RelatieFicheView
         ' De BTW-code-combinatie
         Dim codeKeuze = TryCast(FindControl(Of ComboBox)("CmbBtwCode").SelectedItem, BtwCodeKeuze)
         Dim BtwTypeText = If(TryCast(FindControl(Of ComboBox)("CmbBtwType").SelectedItem, Keuze)?.Tekst, "")
-        Dim bcf = RelatieRegels.BtwCombinatieFout(Gekozen("CmbBtwType", _fiche.BtwType), BtwTypeText, codeKeuze?.Percentage)
+        Dim combinatieFout = RelatieRegels.BtwCombinatieFout(Gekozen("CmbBtwType", _fiche.BtwType), BtwTypeText, codeKeuze?.Percentage)
         With FindControl(Of TextBlock)("TxtBtwCodeFout")
-            .Text = bcf
-            .IsVisible = bcf <> ""
+            .Text = combinatieFout
+            .IsVisible = combinatieFout <> ""
         End With
         ' Both errors are shown, but an error in the BTW number itself is returned before a
         ' type/code mismatch.
-        Return If(btwFout <> "", btwFout, bcf) ' De eerste fout die gevonden is
+        Return If(btwFout <> "", btwFout, combinatieFout) ' De eerste fout die gevonden is
     End Function
 
     ''' <summary>Vult de keuzelijst van de BTW-codes: de codes van het land van de relatie (of alle codes als het land er geen heeft), met de bewaarde code er altijd bij.</summary>
     Private Sub VulBtwCodes(land As Integer, waarde As Integer)
         If _lijsten Is Nothing Then Return
         ' If the country has no codes at all, every code is offered rather than an empty list.
-        Dim kand = _lijsten.BtwCodes.Where(Function(x) x.Land = land).ToList
-        If kand.Count = 0 Then kand = _lijsten.BtwCodes.ToList
+        Dim kandidaten = _lijsten.BtwCodes.Where(Function(x) x.Land = land).ToList
+        If kandidaten.Count = 0 Then kandidaten = _lijsten.BtwCodes.ToList
         Dim bewaarde = _lijsten.BtwCodes.FirstOrDefault(Function(x) x.Waarde = waarde)
         ' The stored code is put first even when it belongs to another country, so an existing
         ' selection never disappears from the list.
-        If bewaarde IsNot Nothing AndAlso Not kand.Contains(bewaarde) Then kand.Insert(0, bewaarde)
+        If bewaarde IsNot Nothing AndAlso Not kandidaten.Contains(bewaarde) Then kandidaten.Insert(0, bewaarde)
         With FindControl(Of ComboBox)("CmbBtwCode")
-            .ItemsSource = kand
+            .ItemsSource = kandidaten
             ' When no code has this value, for example 0, the combo box ends up with no
             ' selection.
-            .SelectedItem = kand.FirstOrDefault(Function(x) x.Waarde = waarde)
+            .SelectedItem = kandidaten.FirstOrDefault(Function(x) x.Waarde = waarde)
         End With
     End Sub
 
@@ -333,13 +333,13 @@ Partial Public Class RelatieFicheView
             End If
         ElseIf huidig Is Nothing OrElse huidig.Percentage = 0 Then
             ' Zonder vast percentage: de standaard BTW-code, of een code van het land met hetzelfde percentage.
-            Dim ivc = _lijsten.BtwCodes.FirstOrDefault(Function(b) b.Waarde = _lijsten.StandaardBtwCode)
+            Dim standaardCode = _lijsten.BtwCodes.FirstOrDefault(Function(b) b.Waarde = _lijsten.StandaardBtwCode)
             ' The default code is used only if it belongs to the chosen country. Otherwise the
             ' country's code with the default's percentage is looked up, or 21 when no default
             ' code exists. For example, a 6% default from another country leads to this
             ' country's 6% code.
-            nieuweCode = If(ivc IsNot Nothing AndAlso ivc.Land = land, ivc.Waarde,
-                         CodeMetPercentage(land, If(ivc?.Percentage, 21)))
+            nieuweCode = If(standaardCode IsNot Nothing AndAlso standaardCode.Land = land, standaardCode.Waarde,
+                         CodeMetPercentage(land, If(standaardCode?.Percentage, 21)))
         End If
         ' A result of 0 means no matching code was found, and the list and selection are left
         ' as they are.
