@@ -8,9 +8,9 @@ Partial Public Class InstellingenView
 #Region "Databank"
     Private Async Sub OnTestCloudClick(s As Object, e As RoutedEventArgs)
         Dim txtState = Me.FindControl(Of TextBlock)("TxtCloudStaat")
-        Dim cnstr = Ingevuld().CloudConnectionString()
+        Dim verbindingstekst = Ingevuld().CloudConnectionString()
         ' An empty string means server or database is missing; no connection is attempted then.
-        If cnstr = "" Then
+        If verbindingstekst = "" Then
             txtState.Text = "Vul server en database in."
             Return
         End If
@@ -18,7 +18,7 @@ Partial Public Class InstellingenView
         ' Async Sub handlers cannot be awaited by their caller, so any failure while opening or
         ' querying is caught here and shown in the status text instead of escaping.
         Try
-            Using connectie As New SqlConnection(cnstr)
+            Using connectie As New SqlConnection(verbindingstekst)
                 Await connectie.OpenAsync()
                 Using commando = New SqlCommand("SELECT COUNT(*) FROM Companys", connectie)
                     Dim resultaat = Await commando.ExecuteScalarAsync()
