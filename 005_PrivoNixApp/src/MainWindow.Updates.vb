@@ -51,13 +51,13 @@ Partial Public Class MainWindow
             For Each v In vensters.Where(Function(w) w IsNot Me AndAlso
                                                      w.IsVisible)
                 teller += 1
-                Using b2 As New RenderTargetBitmap(
+                Using beeld As New RenderTargetBitmap(
                         New PixelSize(CInt(v.Bounds.Width), CInt(v.Bounds.Height)),
                         New Vector(96, 96))
-                    b2.Render(v)
+                    beeld.Render(v)
                     ' ChangeExtension with Nothing drops the extension: "shot.png" gives
                     ' "shot-venster1.png", numbered from 1 over the captured windows only.
-                    b2.Save(IO.Path.ChangeExtension(Program.Schermafdruk, Nothing) &
+                    beeld.Save(IO.Path.ChangeExtension(Program.Schermafdruk, Nothing) &
                             $"-venster{teller}.png")
                 End Using
             Next

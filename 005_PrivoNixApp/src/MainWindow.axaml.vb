@@ -49,11 +49,11 @@ Partial Public Class MainWindow
             Dim alleModules = ZichtbareModules.ToList
             ' Only module favourites that are visible in the menu count here. If the module is
             ' missing from this list, appIndex is -1 and both move items are disabled.
-            Dim vFavs As List(Of String) = (From x In Favorietenlijst.Favorieten(_diensten)
+            Dim moduleFavorieten As List(Of String) = (From x In Favorietenlijst.Favorieten(_diensten)
                                             Where x.Aard = "module"
                                             Where alleModules.Any(Function(am) "module:" & am.Sleutel = x.Sleutel)
                                             Select x.Sleutel).ToList
-            Dim appIndex = vFavs.IndexOf(f.Sleutel)
+            Dim appIndex = moduleFavorieten.IndexOf(f.Sleutel)
             Dim mnuOmhoog As New MenuItem() With {
                 .Header = Vt("Omhoog"),
                 .IsEnabled = appIndex > 0
@@ -65,7 +65,7 @@ Partial Public Class MainWindow
 
             Dim mnuOmlaag As New MenuItem() With {
                 .Header = Vt("Omlaag"),
-                .IsEnabled = appIndex >= 0 AndAlso appIndex < vFavs.Count - 1
+                .IsEnabled = appIndex >= 0 AndAlso appIndex < moduleFavorieten.Count - 1
             }
             AddHandler mnuOmlaag.Click, Sub()
                                             VerplaatsFavoriet(f, False)
