@@ -164,8 +164,8 @@ Partial Module WeergaveExport
         ' Deleted placeholders do not count as records.
         uit.Records = rijen.Where(Function(r) r.Wijziging <> "verwijderd").Count()
 
-        Dim nu2 = DateTime.Now
-        Dim pad = IO.Path.Combine(map, Bestandsnaam(e, nu2)),
+        Dim tijdstip = DateTime.Now
+        Dim pad = IO.Path.Combine(map, Bestandsnaam(e, tijdstip)),
             metSleutel As Boolean = e.Incrementeel
         Await Task.Run(Sub()
                            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(pad))
@@ -176,7 +176,7 @@ Partial Module WeergaveExport
                                Case "csv" : SchrijfCsv(tijdelijk, kolommen, rijen, metSleutel)
                                Case "json" : SchrijfJson(tijdelijk, kolommen, rijen, metSleutel, regels:=False)
                                Case "ndjson" : SchrijfJson(tijdelijk, kolommen, rijen, metSleutel, regels:=True)
-                               Case "md" : SchrijfMarkdown(tijdelijk, e, kolommen, rijen, metSleutel, nu2)
+                               Case "md" : SchrijfMarkdown(tijdelijk, e, kolommen, rijen, metSleutel, tijdstip)
                                ' Any other format, an empty one included, is written as Excel.
                                Case Else : SchrijfExcel(tijdelijk, e, kolommen, rijen, metSleutel)
                            End Select
@@ -187,7 +187,7 @@ Partial Module WeergaveExport
                                ' describe the final file. It follows the same write-then-move
                                ' pattern.
                                uit.ManifestPad = pad & ".manifest.json"
-                               SchrijfManifest(uit.ManifestPad & ".bezig", d, e, kolommen, pad, uit, nu2, instelling)
+                               SchrijfManifest(uit.ManifestPad & ".bezig", d, e, kolommen, pad, uit, tijdstip, instelling)
                                IO.File.Move(uit.ManifestPad & ".bezig", uit.ManifestPad, True)
                            End If
                        End Sub)
