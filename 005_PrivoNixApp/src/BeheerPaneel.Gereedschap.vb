@@ -252,8 +252,7 @@ Partial Public Class BeheerPaneel
     ''' </summary>
     Private Function Momentopname() As String
         If _fiche Is Nothing Then Return ""
-        Dim inhoud = String.Join("|", _fiche.Waarden.OrderBy(Function(kv) kv.Key).Select(Function(kv) kv.Key & "=" & Vergelijkbaar(kv.Value)))
-        Return inhoud
+        Return String.Join("|", _fiche.Waarden.OrderBy(Function(kv) kv.Key).Select(Function(kv) kv.Key & "=" & Vergelijkbaar(kv.Value)))
     End Function
 
     ''' <summary>

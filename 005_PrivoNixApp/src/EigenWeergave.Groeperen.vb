@@ -14,13 +14,11 @@ Partial Public Class EigenWeergave
         "Klik: deze groep dicht- of openklappen · Ctrl+klik: alle groepen · Rechtsklik: meer"
 
     Private Function Standaard(naam As String) As WeergaveInstelling
-        Dim w As New WeergaveInstelling With {
+        Return New WeergaveInstelling With {
             .Naam = naam,
             .Periode = _standaardPeriode,
             .Kolommen = _alle.Where(Function(k) k.Standaard).Select(Function(k) New WeergaveKolomKeuze With {
                 .Sleutel = k.Sleutel}).ToList()}
-
-        Return w
     End Function
 
     Private Sub Opschonen(w As WeergaveInstelling)
