@@ -33,7 +33,7 @@ Partial Public Class EigenWeergave
                     .CanUserSort = True,
                     .CanUserResize = True,
                     .CanUserReorder = True,
-                    .Width = New DataGridLength(If(kol.Breedte > 20, CDbl(kol.Breedte), Passend(def, i))),
+                    .Width = New DataGridLength(If(kol.Breedte > 20, kol.Breedte, Passend(def, i))),
                     .MinWidth = 50
                     }
             ' The header is built once per rebuild, so its sort arrow and filter mark only

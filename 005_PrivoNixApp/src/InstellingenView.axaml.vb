@@ -140,7 +140,7 @@ Partial Public Class InstellingenView
         ' SelectedIndex = 1, so the item order must stay the same.
         Me.FindControl(Of ComboBox)("CmbCloudRoute").SelectedIndex =
             If(i.CloudViaEindpunt, 1, 0)
-        Dim chkCloudWindows = CType(Me.FindControl(Of CheckBox)("ChkCloudWindows"), CheckBox)
+        Dim chkCloudWindows = Me.FindControl(Of CheckBox)("ChkCloudWindows")
         chkCloudWindows.IsChecked = i.CloudWindowsAanmelding
         Me.FindControl(Of Grid)("GridCloudSql").IsVisible = Not i.CloudWindowsAanmelding
         AddHandler chkCloudWindows.IsCheckedChanged,
@@ -197,7 +197,7 @@ Partial Public Class InstellingenView
             End Sub
 
         ' Windows-aanmelding vs SQL-aanmelding
-        Dim chkWindows = CType(Me.FindControl(Of CheckBox)("ChkWindows"), CheckBox)
+        Dim chkWindows = Me.FindControl(Of CheckBox)("ChkWindows")
         chkWindows.IsChecked = i.WindowsAanmelding
         Me.FindControl(Of StackPanel)("PanelSql").IsVisible = Not i.WindowsAanmelding
         AddHandler chkWindows.IsCheckedChanged,
@@ -246,7 +246,7 @@ Partial Public Class InstellingenView
         nieuw.Server = Me.FindControl(Of TextBox)("TxtServer").Text?.Trim()
         nieuw.Database = Me.FindControl(Of TextBox)("TxtDatabase").Text?.Trim()
         ' An unset checkbox counts as off.
-        nieuw.WindowsAanmelding = CType(Me.FindControl(Of CheckBox)("ChkWindows"), CheckBox).IsChecked.GetValueOrDefault()
+        nieuw.WindowsAanmelding = Me.FindControl(Of CheckBox)("ChkWindows").IsChecked.GetValueOrDefault()
         nieuw.SqlGebruiker = Me.FindControl(Of TextBox)("TxtGebruiker").Text?.Trim()
         nieuw.LayoutMap = If(Me.FindControl(Of TextBox)("TxtLayoutMap").Text, "").Trim()
         nieuw.TaltenixMobileBedrijf = If(Me.FindControl(Of TextBox)("TxtCmBedrijf").Text, "").Trim()
@@ -267,7 +267,7 @@ Partial Public Class InstellingenView
                                              Instellingen.Versleutel(cmWachtwoord))
         nieuw.CloudServer = If(Me.FindControl(Of TextBox)("TxtCloudServer").Text, "").Trim()
         nieuw.CloudDatabase = If(Me.FindControl(Of TextBox)("TxtCloudDatabase").Text, "").Trim()
-        nieuw.CloudWindowsAanmelding = CType(Me.FindControl(Of CheckBox)("ChkCloudWindows"), CheckBox).IsChecked.GetValueOrDefault()
+        nieuw.CloudWindowsAanmelding = Me.FindControl(Of CheckBox)("ChkCloudWindows").IsChecked.GetValueOrDefault()
         nieuw.CloudViaEindpunt = Me.FindControl(Of ComboBox)("CmbCloudRoute").SelectedIndex = 1
         nieuw.CloudGebruiker = If(Me.FindControl(Of TextBox)("TxtCloudGebruiker").Text, "").Trim()
 
@@ -286,7 +286,7 @@ Partial Public Class InstellingenView
         Else
             nieuw.ZetPeppolAanmelding(peppolAanmelding)
         End If
-        nieuw.PlanbordTaltenixMobile = CType(Me.FindControl(Of CheckBox)("ChkPlanbordTaltenixMobile"), CheckBox).IsChecked.GetValueOrDefault()
+        nieuw.PlanbordTaltenixMobile = Me.FindControl(Of CheckBox)("ChkPlanbordTaltenixMobile").IsChecked.GetValueOrDefault()
         nieuw.SlackAan = Me.FindControl(Of CheckBox)("ChkSlack").IsChecked.GetValueOrDefault()
         Dim slackToken = Me.FindControl(Of TextBox)("TxtSlackToken").Text
         ' Unlike the mobile fields, whitespace-only counts as empty here, and a new token is

@@ -219,7 +219,7 @@ Partial Public Class KboView
                                          End If
                                      End Sub
         EnterOpent.Aan(_grid)
-        AddHandler CType(_grid, InputElement).DoubleTapped, Sub(s, e) Open()
+        AddHandler _grid.DoubleTapped, Sub(s, e) Open()
         Dim snelmenu = New ContextMenu()
         Dim OpenItem = New MenuItem With {.Header = "Relatie openen"}
         Dim DetailItem = New MenuItem With {.Header = "Openen in de KBO ↗"}
