@@ -90,9 +90,9 @@ Module Program
 
             ' This is set before any job or window starts, so threads that don't set their own
             ' culture format as nl-BE.
-            Dim invariant As CultureInfo = CultureInfo.GetCultureInfo("nl-BE")
-            CultureInfo.DefaultThreadCurrentCulture = invariant
-            CultureInfo.DefaultThreadCurrentUICulture = invariant
+            Dim cultuur As CultureInfo = CultureInfo.GetCultureInfo("nl-BE")
+            CultureInfo.DefaultThreadCurrentCulture = cultuur
+            CultureInfo.DefaultThreadCurrentUICulture = cultuur
 
             'De parameters naar de verbinding en de layouts.
             ServerVoorSessie = Arg(args, "--server")
