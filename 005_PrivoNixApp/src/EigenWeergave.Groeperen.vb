@@ -163,7 +163,7 @@ Partial Public Class EigenWeergave
         AddHandler _grid.Tapped, AddressOf OnGroupRowTapped
         AddHandler _grid.KeyDown, Sub(s, e)
                                       Dim r = TryCast(_grid.SelectedItem, WeergaveTabelRij)
-                                      If r Is Nothing OrElse r.Soort <> 1 Then Return
+                                      If r Is Nothing OrElse r.Soort <> GroepsKopRij Then Return
                                       Select Case e.Key
                                           Case Key.Space
                                               WisselGroep(r.Groep)
@@ -184,10 +184,10 @@ Partial Public Class EigenWeergave
 
     Private Shared Sub OpmaakRij(rij As DataGridRow)
         Dim r = TryCast(rij.DataContext, WeergaveTabelRij)
-        If r IsNot Nothing AndAlso r.Soort <> 0 Then
+        If r IsNot Nothing AndAlso r.Soort <> GewoneRij Then
             rij.FontWeight = FontWeight.SemiBold
             rij.Bind(BackgroundProperty, rij.GetResourceObservable("Hover"))
-            If r.Soort = 1 Then
+            If r.Soort = GroepsKopRij Then
                 ToolTip.SetTip(rij, KopUitleg)
                 rij.Cursor = New Cursor(StandardCursorType.Hand)
             Else
@@ -246,7 +246,7 @@ Partial Public Class EigenWeergave
         Toon()
 
         Dim kop = TryCast(_grid.ItemsSource, IList(Of WeergaveTabelRij))?.
-            FirstOrDefault(Function(r) r.Soort = 1 AndAlso r.Groep = groep)
+            FirstOrDefault(Function(r) r.Soort = GroepsKopRij AndAlso r.Groep = groep)
         If kop Is Nothing Then Return
         _grid.SelectedItem = kop
         _grid.ScrollIntoView(kop, Nothing)
@@ -321,7 +321,7 @@ Partial Public Class EigenWeergave
             For Each groepering In groepen
                 Dim dicht = _dicht.Contains(groepering.Key)
                 Dim naam = If(groepering.Key = Leeg, Vt(Leeg), groepering.Key)
-                resultaat.Add(totaal.Invoke(1, groepering.Key,
+                resultaat.Add(totaal.Invoke(GroepsKopRij, groepering.Key,
                                 String.Format("{0}  {1}  ({2:#,##0})",
                                               If(dicht, "▸", "▾"), naam, groepering.Count()),
                                 groepering))
@@ -336,7 +336,7 @@ Partial Public Class EigenWeergave
         End If
 
         If totalenIdx.Count > 0 _
-            Then resultaat.Add(totaal.Invoke(2, "", VtF($"Totaal ({lijst.Count:#,##0})"), lijst))
+            Then resultaat.Add(totaal.Invoke(TotaalRij, "", VtF($"Totaal ({lijst.Count:#,##0})"), lijst))
         Return resultaat
     End Function
 

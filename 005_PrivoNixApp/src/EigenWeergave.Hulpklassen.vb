@@ -120,9 +120,9 @@ Partial Public Class EigenWeergave
             If View.GroepKolomIndex() >= 0 Then
                 Dim a As New List(Of Control)
                 Dim b = TryCast(View._grid.SelectedItem, WeergaveTabelRij)
-                ' Only a selected row with Soort 1 gets the single-group item. Its handler keeps
+                ' Only a selected row with Soort GroepsKopRij gets the single-group item. Its handler keeps
                 ' the group name as it was when the menu opened.
-                If b IsNot Nothing AndAlso b.Soort = 1 Then
+                If b IsNot Nothing AndAlso b.Soort = GroepsKopRij Then
                     Dim toggle As New GroupToggleHandler(Nothing) With {.Builder = Me, .GroupName = b.Groep}
                     Dim k = If(toggle.GroupName = Leeg, Vt(Leeg), toggle.GroupName)
                     Dim l As New MenuItem With {
@@ -196,7 +196,7 @@ Partial Public Class EigenWeergave
         End Sub
 
         Friend Function IsGroupRow(r As WeergaveTabelRij) As Boolean
-            Return r.Soort = 1 AndAlso r.Groep = GroupName
+            Return r.Soort = GroepsKopRij AndAlso r.Groep = GroupName
         End Function
     End Class
 

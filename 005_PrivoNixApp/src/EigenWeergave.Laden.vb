@@ -165,7 +165,7 @@ Partial Public Class EigenWeergave : Inherits UserControl
         ' The tap may land on an element inside a cell, so the search walks up to the row, the
         ' element itself included.
         Dim rij = TryCast(bron?.FindAncestorOfType(Of DataGridRow)(True)?.DataContext, WeergaveTabelRij)
-        If rij IsNot Nothing AndAlso rij.Soort = 1 Then
+        If rij IsNot Nothing AndAlso rij.Soort = GroepsKopRij Then
             ' Ctrl+click applies AllesKlappen to all groups instead of switching this one.
             If e.KeyModifiers.HasFlag(KeyModifiers.Control) Then
                 AllesKlappen(IetsOpen())
