@@ -37,14 +37,14 @@ Partial Public Class PlanbordView
         ' The two 170-wide fixed columns and a 20 margin are subtracted. Example: a 1200-wide grid
         ' over 07–19 gives 840 / 12 = 70 per hour. Hours never get narrower than 56, and 84 is
         ' used while the grid has no width yet.
-        Dim mogelijkeBreedte = rasterBreedte - 170 - 170 - 20
+        Dim mogelijkeBreedte = rasterBreedte - NaamBreedte - HeleDagBreedte - 20
         UurBreedte = If(mogelijkeBreedte > 0, Math.Max(56, mogelijkeBreedte / (aantalUren)), 84)
 
         Dim breedte = aantalUren * UurBreedte
         Dim planbord As New StackPanel()
 
         ' kop met uuronderverdeling
-        Dim kop As New Grid() With {.ColumnDefinitions = New ColumnDefinitions(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", 170.0, 170.0, breedte))}
+        Dim kop As New Grid() With {.ColumnDefinitions = New ColumnDefinitions(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", NaamBreedte, HeleDagBreedte, breedte))}
         kop.Children.Add(KopCel("", 0))
         kop.Children.Add(KopCel("Hele dag", 1))
         Dim graduatie As New Canvas() With {.Width = breedte, .Height = 34.0, .Background = Thema.Borstel("#F7F8FA")}
@@ -95,7 +95,7 @@ Partial Public Class PlanbordView
             ' for the top and bottom margin.
             Dim rijHoogte = Math.Max(1, eindBijKolom.Count) * BaanHoogte + 12
 
-            Dim doelRij As New Grid() With {.ColumnDefinitions = New ColumnDefinitions(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", 170.0, 170.0, breedte))}
+            Dim doelRij As New Grid() With {.ColumnDefinitions = New ColumnDefinitions(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", NaamBreedte, HeleDagBreedte, breedte))}
             Dim naamKop As Control = NaamCel(bedrijf)
             doelRij.Children.Add(naamKop)
             Dim poolInfo As New StackPanel() With {.Spacing = 4}
