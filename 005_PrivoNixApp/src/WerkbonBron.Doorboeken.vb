@@ -22,19 +22,19 @@ Partial Public Class WerkbonBron
             Await Diensten.Facturen.OpenDoelenVoorAsync(2, 9, bon.Nummer), Nothing)
         ' The project preview is offered only when the whole work order is booked, never for a
         ' selection of lines.
-        Dim bestaandelees = If(keuze Is Nothing AndAlso Diensten.Mag(38, Aanmelding.Toegang.Schrijven),
+        Dim projectVoorbeeld = If(keuze Is Nothing AndAlso Diensten.Mag(38, Aanmelding.Toegang.Schrijven),
             Await Diensten.Werkbonnen.NaarProjectVoorbeeldAsync(bon.Nummer), Nothing)
         Dim bestaandeFactuur = If(Diensten.Mag(14, Aanmelding.Toegang.Schrijven),
             Await Facturatie.OpenFacturenAsync(Diensten, 9, bon.Nummer), Nothing)
-        Dim keuzegeg = Await WerkbonFacturatie.VraagAsync(vanaf, titel, vooraf, True, bestaande, bestaandelees, bestaandeFactuur)
+        Dim keuzes = Await WerkbonFacturatie.VraagAsync(vanaf, titel, vooraf, True, bestaande, projectVoorbeeld, bestaandeFactuur)
         ' Nothing means the user cancelled the dialog; the empty message and no view tell the
         ' caller there is nothing to report.
-        If keuzegeg Is Nothing Then Return ("", Nothing)
+        If keuzes Is Nothing Then Return ("", Nothing)
         ' Without a selection, the dialog's own line choice stands; with one, it is replaced
         ' by the chosen line numbers, split into hour lines and material lines.
         If keuze IsNot Nothing Then
-            keuzegeg.Materiaallijnen = keuze.Where(Function(l) Not l.IsUren).Select(Function(l) l.Volgnr).ToHashSet
-            keuzegeg.Urenlijnen = keuze.Where(Function(l) l.IsUren).Select(Function(l) l.Volgnr).ToHashSet
+            keuzes.Materiaallijnen = keuze.Where(Function(l) Not l.IsUren).Select(Function(l) l.Volgnr).ToHashSet
+            keuzes.Urenlijnen = keuze.Where(Function(l) l.IsUren).Select(Function(l) l.Volgnr).ToHashSet
         End If
 
         If WerkbonFacturatie.NaarProject Then
@@ -58,7 +58,7 @@ Partial Public Class WerkbonBron
             If Not Diensten.Mag(34, Aanmelding.Toegang.Bijwerken) Then
                 Return ("Je hebt in TALTENIX geen recht om leveringsbonnen te maken.", Nothing)
             End If
-            Dim leveringsbon = Await Diensten.Facturen.WerkbonNaarLeveringsbonAsync(bon.Nummer, keuzegeg,
+            Dim leveringsbon = Await Diensten.Facturen.WerkbonNaarLeveringsbonAsync(bon.Nummer, keuzes,
                             WerkbonFacturatie.BestaandeBon)
             If leveringsbon.Fout <> "" Then
                 Return (VtF($"Niet doorgeboekt: {leveringsbon.Fout}."), Nothing)
@@ -80,7 +80,7 @@ Partial Public Class WerkbonBron
                 ' cancelled dialog.
                 If bedrijf < 0 Then Return ("", Nothing)
             End If
-            Dim resultaat = Await Diensten.Facturen.WerkbonnenDoorboekenAsync({bon.Nummer}, bedrijf, keuzegeg, doeldoc)
+            Dim resultaat = Await Diensten.Facturen.WerkbonnenDoorboekenAsync({bon.Nummer}, bedrijf, keuzes, doeldoc)
             ' With no invoice made, the reason comes from the first skipped entry.
             If resultaat.Facturen.Count = 0 Then
                 Return (VtF($"Niet gefactureerd: {resultaat.Overgeslagen.FirstOrDefault.Item2}."), Nothing)

@@ -34,11 +34,10 @@ Partial Public Class WerkbonBron : Inherits DocumentBron
     ''' </summary>
     Public Overrides Async Function HaalAsync(nummer As String) As Task(Of Verkoopdocument)
         Dim doc = Await Diensten.Werkbonnen.HaalAsync(nummer)
-        Dim wb = doc
 
         ' Onthoud de volgnummers van de lijnen die geen uren zijn
-        _lijnenBij = If(wb IsNot Nothing,
-            wb.Lijnen.Where(Function(l) Not l.IsUren AndAlso l.Volgnr <> 0).Select(Function(l) l.Volgnr).ToList(),
+        _lijnenBij = If(doc IsNot Nothing,
+            doc.Lijnen.Where(Function(l) Not l.IsUren AndAlso l.Volgnr <> 0).Select(Function(l) l.Volgnr).ToList(),
             New List(Of Integer)())
 
         Return doc

@@ -297,10 +297,10 @@ Partial Public Class WerkbonBron
 		End If
 
 		' de tijd (van…tot…)
-		Dim vn = If(_van?.Text, "").Trim() : Dim tt = If(_tot?.Text, "").Trim()
+		Dim vanTekst = If(_van?.Text, "").Trim() : Dim totTekst = If(_tot?.Text, "").Trim()
 		' The end time is shown only together with a start time, for example "08:00–12:00". An end
 		' time alone is left out.
-		If vn <> "" Then teTonen.Add(vn & If(tt <> "", "–" & tt, ""))
+		If vanTekst <> "" Then teTonen.Add(vanTekst & If(totTekst <> "", "–" & totTekst, ""))
 
 		' The result is an empty string when no named workers and no start time are set.
 		Return String.Join(" · ", teTonen)
@@ -319,12 +319,12 @@ Partial Public Class WerkbonBron
 	End Sub
 
 	Public Overrides Function KopVelden() As IList(Of Control)
-		Dim zs As New StackPanel With {.Spacing = 6}
-		Dim lb = Kaart.CreateTextBlock("Onze referentie", {"FieldLabel"})
-		ToolTip.SetTip(lb, "Onze eigen referentie; wordt vaak ingevuld bij het doorboeken " &
+		Dim vak As New StackPanel With {.Spacing = 6}
+		Dim titel = Kaart.CreateTextBlock("Onze referentie", {"FieldLabel"})
+		ToolTip.SetTip(titel, "Onze eigen referentie; wordt vaak ingevuld bij het doorboeken " &
 			"(bv. het dossier).")
-		zs.Children.Add(lb) : zs.Children.Add(_onzeRef)
-		Return New List(Of Control) From {zs}
+		vak.Children.Add(titel) : vak.Children.Add(_onzeRef)
+		Return New List(Of Control) From {vak}
 	End Function
 
 	Public Overrides Function ExtraTekstvelden() As IList(Of (String, TextBox))
