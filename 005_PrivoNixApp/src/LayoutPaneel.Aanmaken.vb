@@ -133,7 +133,7 @@ Partial Public Class LayoutPaneel
         _gegevensBedrijf = b
         ' The previous _laden is restored rather than cleared, so a call during the initial
         ' load does not end it early; Finally also covers the early Return.
-        Dim c As Boolean = _laden
+        Dim wasLaden As Boolean = _laden
         _laden = True
         Try
             If b Is Nothing Then
@@ -162,7 +162,7 @@ Partial Public Class LayoutPaneel
             ' IBAN.
             _bic.IsEnabled = _mag AndAlso b.Iban <> ""
         Finally
-            _laden = c
+            _laden = wasLaden
         End Try
     End Function
 

@@ -19,10 +19,10 @@ Partial Public Class LayoutPaneel
     ''' </summary>
     Private Async Function KiesAfbeeldingAsync(titel As String, maximum As Integer) As Task(Of Byte())
         ' Without a TopLevel, when the control is not attached, no picker can open.
-        Dim kruimel = TopLevel.GetTopLevel(Me)
-        If kruimel Is Nothing Then Return Nothing
+        Dim venster = TopLevel.GetTopLevel(Me)
+        If venster Is Nothing Then Return Nothing
 
-        Dim inhoud As IReadOnlyList(Of IStorageFile) = Await kruimel.StorageProvider.OpenFilePickerAsync(
+        Dim inhoud As IReadOnlyList(Of IStorageFile) = Await venster.StorageProvider.OpenFilePickerAsync(
             New FilePickerOpenOptions With {
                 .Title = titel, .AllowMultiple = False,
                 .FileTypeFilter = {New FilePickerFileType("Afbeelding") With {
@@ -171,16 +171,16 @@ Partial Public Class LayoutPaneel
         ' during a dialog then cannot redirect this save.
         Dim bedrijfId = _bedrijfId
         Dim bedrijf = Bedrijfsnaam(bedrijfId)
-        Dim bicIs As (Boolean, Boolean)
+        Dim bicUitkomst As (Boolean, Boolean)
         Try
-            bicIs = Await BewaarBicAsync()
+            bicUitkomst = Await BewaarBicAsync()
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("De BIC is niet bewaard: ") & ex.Message
             Return
         End Try
         ' Item1 false stops the save. Item2 true means the BIC was stored, which triggers
         ' Vernieuw(0) below.
-        If Not bicIs.Item1 Then Return
+        If Not bicUitkomst.Item1 Then Return
         If bedrijfId > 0 AndAlso Not _eigenVoorBedrijf.IsChecked.GetValueOrDefault() Then
             ' Dit bedrijf volgt de hoofdlay-out: een eigen lay-out wordt weggedaan.
             If _eigenBedrijven.Contains(bedrijfId) Then
@@ -203,14 +203,14 @@ Partial Public Class LayoutPaneel
                 _melding.Text = VertaalFuncties.VtF($"Bewaard. {bedrijf} volgt weer de hoofdlay-out.")
                 RaiseEvent Bewaard(Me, EventArgs.Empty)
             Else
-                _melding.Text = If(bicIs.Item2,
+                _melding.Text = If(bicUitkomst.Item2,
                                    "De BIC is bewaard.",
                                    VertaalFuncties.VtF($"{bedrijf} volgt de hoofdlay-out: er is niets te bewaren. Vink Eigen lay-out voor dit bedrijf aan om het een eigen lay-out te geven."))
             End If
             ' This is reset even when nothing was stored, because there is nothing left to
             ' save for this company.
             _gewijzigd = False
-            If bicIs.Item2 Then Vernieuw(0)
+            If bicUitkomst.Item2 Then Vernieuw(0)
             Return
         End If
         ' Een lay-out die gebruikt wordt, wordt eerst nagekeken op een paar recente documenten.
@@ -271,7 +271,7 @@ Partial Public Class LayoutPaneel
                                VertaalFuncties.VtF($"Bewaard. {SoortNaamT()}: vanaf nu met deze lay-out (op elke pc)."),
                                VertaalFuncties.Vt("Bewaard. Het afdrukken blijft met de Crystal-lay-out van TALTENIX tot je het vinkje bovenaan aanzet."))
         End If
-        If bicIs.Item2 Then Vernieuw(0)
+        If bicUitkomst.Item2 Then Vernieuw(0)
         RaiseEvent Bewaard(Me, EventArgs.Empty)
     End Function
 

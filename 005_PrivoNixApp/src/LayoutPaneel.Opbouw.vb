@@ -92,25 +92,25 @@ Partial Public Class LayoutPaneel
         kolomInhoud.Children.Add(TaalRij("Titels in", _taalKolommen))
         kolomInhoud.Children.Add(Ouder.Los(_kolRijen))
 
-        Dim OnderdeelInhoud As New StackPanel With {.Spacing = 6}
-        OnderdeelInhoud.Children.Add(Ouder.Los(_totalen))
+        Dim onderdeelInhoud As New StackPanel With {.Spacing = 6}
+        onderdeelInhoud.Children.Add(Ouder.Los(_totalen))
         ' The VAT table, payment code and hours switches appear only for document types that
         ' support them. Their change handlers and the read-only setting below still apply to them
         ' either way.
-        If _soort.Btw Then OnderdeelInhoud.Children.Add(Ouder.Los(_btwTabel))
-        If _soort.Betaalcode Then OnderdeelInhoud.Children.Add(Ouder.Los(_qr))
-        If _soort.Uren Then OnderdeelInhoud.Children.Add(Ouder.Los(_uren))
-        OnderdeelInhoud.Children.Add(Ouder.Los(_handtekening))
-        OnderdeelInhoud.Children.Add(Ouder.Los(_bedrijf))
+        If _soort.Btw Then onderdeelInhoud.Children.Add(Ouder.Los(_btwTabel))
+        If _soort.Betaalcode Then onderdeelInhoud.Children.Add(Ouder.Los(_qr))
+        If _soort.Uren Then onderdeelInhoud.Children.Add(Ouder.Los(_uren))
+        onderdeelInhoud.Children.Add(Ouder.Los(_handtekening))
+        onderdeelInhoud.Children.Add(Ouder.Los(_bedrijf))
         If Not _soort.Totalen Then
             Dim prijsTip = Kaart.CreateTextBlock("Ook als de totalen aan staan: kiest iemand bij het afdrukken 'prijzen verbergen', dan vallen de prijzen en totalen weg.", "Muted")
             prijsTip.TextWrapping = TextWrapping.Wrap
-            OnderdeelInhoud.Children.Add(prijsTip)
+            onderdeelInhoud.Children.Add(prijsTip)
         End If
 
         ' marges met instelwaarden, per ligging een eigen veld
         Dim margeRooster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,Auto,24,Auto,Auto"), .RowDefinitions = New RowDefinitions("Auto,6,Auto")}
-        Dim Plaats = Sub(label As String, veld As Control, rij As Integer, kolom As Integer)
+        Dim plaats = Sub(label As String, veld As Control, rij As Integer, kolom As Integer)
                          Dim l = Kaart.CreateTextBlock(label, "FieldLabel")
                          l.VerticalAlignment = VerticalAlignment.Center
                          Grid.SetColumn(l, kolom)
@@ -120,10 +120,10 @@ Partial Public Class LayoutPaneel
                          Grid.SetRow(veld, rij)
                          margeRooster.Children.Add(veld)
                      End Sub
-        Plaats("Boven", _margeBoven, 0, 0)
-        Plaats("Onder", _margeOnder, 0, 3)
-        Plaats("Links", _margeLinks, 2, 0)
-        Plaats("Rechts", _margeRechts, 2, 3)
+        plaats("Boven", _margeBoven, 0, 0)
+        plaats("Onder", _margeOnder, 0, 3)
+        plaats("Links", _margeLinks, 2, 0)
+        plaats("Rechts", _margeRechts, 2, 3)
         Dim bladTip = Kaart.CreateTextBlock("Marges in mm; 0 = die van het ontwerp. Onderaan blijft plaats nodig voor de voet met de bedrijfsgegevens.", "Muted")
         bladTip.TextWrapping = TextWrapping.Wrap
         Dim bladInhoud As New StackPanel With {.Spacing = 8}
@@ -166,15 +166,15 @@ Partial Public Class LayoutPaneel
         briefpapierTip.TextWrapping = TextWrapping.Wrap
 
         Dim randRij = Function(label As String, sl As Slider, tekst As TextBlock) As Control
-                          Dim dag As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-                          Dim dagLabel = Kaart.CreateTextBlock(label, "FieldLabel")
-                          dagLabel.Width = 150
-                          dagLabel.VerticalAlignment = VerticalAlignment.Center
+                          Dim rij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
+                          Dim rijLabel = Kaart.CreateTextBlock(label, "FieldLabel")
+                          rijLabel.Width = 150
+                          rijLabel.VerticalAlignment = VerticalAlignment.Center
                           tekst.VerticalAlignment = VerticalAlignment.Center
-                          dag.Children.Add(dagLabel)
-                          dag.Children.Add(sl)
-                          dag.Children.Add(tekst)
-                          Return dag
+                          rij.Children.Add(rijLabel)
+                          rij.Children.Add(sl)
+                          rij.Children.Add(tekst)
+                          Return rij
                       End Function
         ' _briefpapierVak was already placed under the letterhead radio button in the loop above.
         ' Filling it here works because it is the same panel instance.
@@ -222,22 +222,22 @@ Partial Public Class LayoutPaneel
 
         ' meer dan één bedrijf: welke lay-out bewerk je nu?
         If _bedrijven.Count > 1 Then
-            Dim taalKiesRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-            Dim taalKiesLabel = Kaart.CreateTextBlock("Lay-out voor", "FieldLabel")
-            taalKiesLabel.VerticalAlignment = VerticalAlignment.Center
-            taalKiesRij.Children.Add(taalKiesLabel)
-            taalKiesRij.Children.Add(Ouder.Los(_bedrijfKeuze))
+            Dim bedrijfKiesRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
+            Dim bedrijfKiesLabel = Kaart.CreateTextBlock("Lay-out voor", "FieldLabel")
+            bedrijfKiesLabel.VerticalAlignment = VerticalAlignment.Center
+            bedrijfKiesRij.Children.Add(bedrijfKiesLabel)
+            bedrijfKiesRij.Children.Add(Ouder.Los(_bedrijfKeuze))
             ' The company list is filled before its SelectionChanged handler is attached, so
             ' filling it does not start the switch. Keep this order.
             VulBedrijfKeuze()
             AddHandler _bedrijfKeuze.SelectionChanged, AddressOf BedrijfKeuze_SelectionChanged
             AddHandler _eigenVoorBedrijf.IsCheckedChanged, AddressOf EigenVoorBedrijf_Changed
             _bedrijfUitleg.TextWrapping = TextWrapping.Wrap
-            Dim taalInhoud As New StackPanel With {.Spacing = 8}
-            taalInhoud.Children.Add(taalKiesRij)
-            taalInhoud.Children.Add(Ouder.Los(_eigenVoorBedrijf))
-            taalInhoud.Children.Add(Ouder.Los(_bedrijfUitleg))
-            _bedrijfKeuzeKaart = Projectoverzicht.Kaartje("Facturatiebedrijf", "Elk bedrijf kan de hoofdlay-out volgen of een volledig eigen lay-out krijgen.", taalInhoud)
+            Dim bedrijfKeuzeInhoud As New StackPanel With {.Spacing = 8}
+            bedrijfKeuzeInhoud.Children.Add(bedrijfKiesRij)
+            bedrijfKeuzeInhoud.Children.Add(Ouder.Los(_eigenVoorBedrijf))
+            bedrijfKeuzeInhoud.Children.Add(Ouder.Los(_bedrijfUitleg))
+            _bedrijfKeuzeKaart = Projectoverzicht.Kaartje("Facturatiebedrijf", "Elk bedrijf kan de hoofdlay-out volgen of een volledig eigen lay-out krijgen.", bedrijfKeuzeInhoud)
         End If
 
         ' de BIC naast de IBAN: TALTENIX kent die velden niet
@@ -260,7 +260,7 @@ Partial Public Class LayoutPaneel
         gegevensInhoud.Children.Add(Ouder.Los(_gegevens))
         gegevensInhoud.Children.Add(bicRij)
         gegevensInhoud.Children.Add(gegevensTip)
-        Dim GegevensKaart = Projectoverzicht.Kaartje("Gegevens van het bedrijf", "Wat er als afzender, onderaan en bij de betaalcode komt.", gegevensInhoud)
+        Dim gegevensKaart = Projectoverzicht.Kaartje("Gegevens van het bedrijf", "Wat er als afzender, onderaan en bij de betaalcode komt.", gegevensInhoud)
 
         ' het sjabloon: eigen tekst bewerken en de terugweg naar het standaard
         Dim sjabloonBewerk As New Button With {.Content = "Sjabloon bewerken…", .IsEnabled = _mag}
@@ -311,9 +311,9 @@ Partial Public Class LayoutPaneel
         ' het instellingenblok
         Dim instellingen As New StackPanel With {.Spacing = 14}
         instellingen.Margin = New Thickness(0, 0, 14, 20)
-        Dim heerschKop = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Stel zelf de lay-out van {SoortNaamT().ToLowerInvariant()} in: rechts zie je meteen het resultaat met een echt document. Zolang het vinkje hieronder uit staat, verandert er niets aan het afdrukken."), "Muted")
-        heerschKop.TextWrapping = TextWrapping.Wrap
-        instellingen.Children.Add(heerschKop)
+        Dim paginaKop = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Stel zelf de lay-out van {SoortNaamT().ToLowerInvariant()} in: rechts zie je meteen het resultaat met een echt document. Zolang het vinkje hieronder uit staat, verandert er niets aan het afdrukken."), "Muted")
+        paginaKop.TextWrapping = TextWrapping.Wrap
+        instellingen.Children.Add(paginaKop)
         ' _bedrijfKeuzeKaart is only created when there is more than one company, so it is Nothing
         ' otherwise.
         If _bedrijfKeuzeKaart IsNot Nothing Then instellingen.Children.Add(_bedrijfKeuzeKaart)
@@ -333,7 +333,7 @@ Partial Public Class LayoutPaneel
         _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Kleur en letters", "De kleur komt in de titel, de kolomkoppen en het totaal.", looksInhoud))
         _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Velden bovenaan", "", kopInhoud))
         _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Kolommen van de lijnen", "", kolomInhoud))
-        _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Onderdelen", "Wat er verder op komt.", OnderdeelInhoud))
+        _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Onderdelen", "Wat er verder op komt.", onderdeelInhoud))
         _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Pagina", "", bladInhoud))
         _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Teksten", VertaalFuncties.VtF($"Vaste teksten op elke {WoordT()}."), tekstInhoud))
 
@@ -341,7 +341,7 @@ Partial Public Class LayoutPaneel
         _bewerkVak.Children.Add(_bedrijfKaart)
         _bewerkVak.Children.Add(Projectoverzicht.Kaartje("Eigen sjabloon (voor gevorderden)", "", sjabloonInhoud))
 
-        instellingen.Children.Add(GegevensKaart)
+        instellingen.Children.Add(gegevensKaart)
         instellingen.Children.Add(knopRij)
         instellingen.Children.Add(Ouder.Los(_melding))
         ' Without edit rights, the message area explains why the panel can only be viewed.
@@ -381,17 +381,17 @@ Partial Public Class LayoutPaneel
         bladVak.HorizontalAlignment = HorizontalAlignment.Center
         bladVak.VerticalAlignment = VerticalAlignment.Top
         bladVak.MinHeight = 300
-        Dim linkerKant As New DockPanel()
-        linkerKant.Margin = New Thickness(6, 0, 0, 0)
+        Dim rechterKant As New DockPanel()
+        rechterKant.Margin = New Thickness(6, 0, 0, 0)
         DockPanel.SetDock(voorbeeldKop, Dock.Top)
-        linkerKant.Children.Add(voorbeeldKop)
-        linkerKant.Children.Add(New ScrollViewer With {.Content = bladVak})
+        rechterKant.Children.Add(voorbeeldKop)
+        rechterKant.Children.Add(New ScrollViewer With {.Content = bladVak})
         ' The settings column is fixed at 540 px, and the preview in column 1 gets the rest of the
         ' width.
         Dim kolommen As New Grid With {.ColumnDefinitions = New ColumnDefinitions("540,*")}
         kolommen.Children.Add(New ScrollViewer With {.Content = instellingen})
-        Grid.SetColumn(linkerKant, 1)
-        kolommen.Children.Add(linkerKant)
+        Grid.SetColumn(rechterKant, 1)
+        kolommen.Children.Add(rechterKant)
         Content = kolommen
 
         ' elke aanpassing markeert het paneel als gewijzigd
@@ -431,8 +431,8 @@ Partial Public Class LayoutPaneel
             AddHandler veld.TextChanged, Sub(s, e) Gewijzigd()
         Next
         ' zonder recht om te wijzigen staat alles op alleen-lezen
-        For Each def In {CType(_gebruiken, Control), logoKies, logoWeg, _logoPositie, _logoHoogte, _kleur, _lettertype, _grootte, _qr, _bedrijf, _totalen, _btwTabel, _handtekening, _uren, _bpBoven, _bpOnder, _margeBoven, _margeRechts, _margeOnder, _margeLinks}
-            def.IsEnabled = _mag
+        For Each invoer In {CType(_gebruiken, Control), logoKies, logoWeg, _logoPositie, _logoHoogte, _kleur, _lettertype, _grootte, _qr, _bedrijf, _totalen, _btwTabel, _handtekening, _uren, _bpBoven, _bpOnder, _margeBoven, _margeRechts, _margeOnder, _margeLinks}
+            invoer.IsEnabled = _mag
         Next
         ' The colour swatches are Borders reacting to PointerPressed, not buttons. Disabling their
         ' parent row stops pointer input on all of them.

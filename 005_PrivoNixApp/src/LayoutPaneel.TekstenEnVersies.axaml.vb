@@ -23,12 +23,12 @@ Partial Public Class LayoutPaneel
         End Try
         ' Only these groups are offered, and fields whose example is "waar" or "niet waar" are
         ' left out.
-        Dim welkom = velden.Where(Function(v) {"Document", "Klant", "Leverancier", "Bedrijf", "Totalen"}.Contains(v.Groep) AndAlso
+        Dim aangeboden = velden.Where(Function(v) {"Document", "Klant", "Leverancier", "Bedrijf", "Totalen"}.Contains(v.Groep) AndAlso
                                                v.Voorbeeld <> "waar" AndAlso v.Voorbeeld <> "niet waar") _
             .Select(Function(v) (Naam:="{{ " & v.Code & " }}",
                                  Tekst:=If(v.Uitleg <> "", Vt(v.Uitleg), v.Code) & If(v.Voorbeeld <> "", VtF($" (hier: {v.Voorbeeld})"), ""))) _
             .ToList()
-        Dim editor As New HtmlEditor() With {.Html = SjabloonAfdrukken.AlsHtml(html), .Height = 280, .Velden = welkom}
+        Dim editor As New HtmlEditor() With {.Html = SjabloonAfdrukken.AlsHtml(html), .Height = 280, .Velden = aangeboden}
         Dim uitleg = Kaart.CreateTextBlock(VtF($"Opmaak met de knoppen bovenaan; een veld zoals {{{{ klant.naam }}}} voeg je in met 'Veld invoegen…' en wordt op elke {WoordT()} ingevuld."), "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         Dim paneel As New StackPanel() With {.Spacing = 8, .Width = 660}
