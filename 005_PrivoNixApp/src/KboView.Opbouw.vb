@@ -386,7 +386,7 @@ Partial Public Class KboView
     End Sub
 
     Private Sub BijOpenen(sender As Object, e As CancelEventArgs)
-        ' Every item regels on the chosen company, so without one the menu stays closed.
+        ' Every item acts on the chosen company, so without one the menu stays closed.
         e.Cancel = _grid.SelectedItem Is Nothing
     End Sub
 End Class
