@@ -8,21 +8,21 @@ Partial Public Class BoekhoudingView
 
     ''' <summary>Toont de inhoud van het laatste logboekbericht van de gekozen factuur.</summary>
     Private Async Function ToonLaatsteInhoudAsync() As Task
-        Dim k = TryCast(_vGrid.SelectedItem, KiesRij(Of VerkoopRij))
+        Dim gekozen = TryCast(_vGrid.SelectedItem, KiesRij(Of VerkoopRij))
         Dim bk = Me.Koppeling
-        If k Is Nothing OrElse bk Is Nothing Then
+        If gekozen Is Nothing OrElse bk Is Nothing Then
             _vMelding.Text = "Kies eerst een factuur in de lijst."
             Return
         End If
         ' Only the 2000 entries that LogboekAsync returns are searched, and the first match in
         ' that order is shown. An older message is not found, so the "nothing prepared" note
         ' appears.
-        Dim l = (Await _diensten.Boekhouding.LogboekAsync(bk.Bedrijf, 2000)).FirstOrDefault(Function(x) x.Soort = "Verkoop" AndAlso x.Sleutel = $"{k.Item.Soort}:{k.Item.Id}")
-        If l Is Nothing Then
+        Dim regel = (Await _diensten.Boekhouding.LogboekAsync(bk.Bedrijf, 2000)).FirstOrDefault(Function(x) x.Soort = "Verkoop" AndAlso x.Sleutel = $"{gekozen.Item.Soort}:{gekozen.Item.Id}")
+        If regel Is Nothing Then
             _vMelding.Text = "Voor deze factuur is er nog niets klaargemaakt of verstuurd."
             Return
         End If
-        Await ToonInhoudAsync(l)
+        Await ToonInhoudAsync(regel)
     End Function
 
     ''' <summary>Toont de inhoud van een logboekbericht in een leesvenster.</summary>
@@ -37,13 +37,13 @@ Partial Public Class BoekhoudingView
     Private Async Function LaadAankopenAsync() As Task
         Dim bk = Me.Koppeling
         If bk IsNot Nothing Then
-            Dim toegang = NieuweAnnulering()
+            Dim annulering = NieuweAnnulering()
             _aMelding.Text = VertaalFuncties.Vt("Aankopen ophalen bij ") & Pakket?.Naam & VertaalFuncties.Vt("…")
             Try
                 ' With no start date picked, the fetch goes back three months from today.
-                Dim lijst As List(Of PakketAankoop) = Await _diensten.Boekhouding.AankopenAsync(bk.Bedrijf, If(_purchaseFrom.SelectedDate, DateTime.Today.AddMonths(-3)), toegang)
+                Dim lijst As List(Of PakketAankoop) = Await _diensten.Boekhouding.AankopenAsync(bk.Bedrijf, If(_purchaseFrom.SelectedDate, DateTime.Today.AddMonths(-3)), annulering)
                 ' A cancelled fetch leaves the current list untouched rather than clearing it.
-                If toegang.IsCancellationRequested Then Exit Try
+                If annulering.IsCancellationRequested Then Exit Try
                 _aankopen.Clear()
                 ' False sorts before true, so rows without a journal come first, newest first
                 ' within each group.

@@ -7,18 +7,18 @@ Partial Public Class BoekhoudingView
     Inherits UserControl
 
     Private Async Sub ToonInhoud(sender As Object, e As TappedEventArgs)
-        Dim a = TryCast(_lGrid.SelectedItem, BoekhoudLogRegel)
+        Dim regel = TryCast(_lGrid.SelectedItem, BoekhoudLogRegel)
 
-        If a IsNot Nothing AndAlso a.HeeftInhoud Then
-            Await ToonInhoudAsync(a)
+        If regel IsNot Nothing AndAlso regel.HeeftInhoud Then
+            Await ToonInhoudAsync(regel)
         End If
     End Sub
 
     Private Async Sub HaalSync(sender As Object, e As RoutedEventArgs)
-        Dim a = TryCast(_lGrid.SelectedItem, BoekhoudLogRegel)
+        Dim regel = TryCast(_lGrid.SelectedItem, BoekhoudLogRegel)
 
-        If a IsNot Nothing AndAlso a.HeeftInhoud Then
-            Await ToonInhoudAsync(a)
+        If regel IsNot Nothing AndAlso regel.HeeftInhoud Then
+            Await ToonInhoudAsync(regel)
         Else
             _lMelding.Text = "Kies een regel met inhoud."
         End If
@@ -40,15 +40,14 @@ Partial Public Class BoekhoudingView
     ''' vervangt eventueel de weergave door een een werkbare link
     ''' </summary>
     Private Async Sub OnTestConnectionClick(sender As Object, e As RoutedEventArgs)
-        Dim b = Koppeling
-        If b Is Nothing Then Return
+        Dim k = Koppeling
+        If k Is Nothing Then Return
         _iMelding.Text = "Testen…"
-        Dim r = Await _diensten.Boekhouding.TestAsync(b.Bedrijf)
-        Dim mail = r
+        Dim melding = Await _diensten.Boekhouding.TestAsync(k.Bedrijf)
         ' in VB, Nothing = "" is True, so a Nothing result also counts as success.
-        _iMelding.Text = If(mail = "", "Verbinding gelukt.", mail)
+        _iMelding.Text = If(melding = "", "Verbinding gelukt.", melding)
         ' Regex.Match throws on Nothing, hence the empty-string fallback.
-        Dim m = Text.RegularExpressions.Regex.Match(If(mail, ""), "https?://\S+")
+        Dim m = Text.RegularExpressions.Regex.Match(If(melding, ""), "https?://\S+")
         ' hiding and clearing Tag when there is no URL keeps an earlier test's link from staying
         ' usable.
         _iLink.IsVisible = m.Success
@@ -58,13 +57,13 @@ Partial Public Class BoekhoudingView
 
     ''' <summary> opent de met Verbindingsstatus geplaatste link </summary>
     Private Async Sub OnCopyLinkClick(sender As Object, e As RoutedEventArgs)
-        Dim mail = TryCast(_iLink.Tag, String)
-        If String.IsNullOrEmpty(mail) Then Return
+        Dim link = TryCast(_iLink.Tag, String)
+        If String.IsNullOrEmpty(link) Then Return
         Try
             Dim klembord = TopLevel.GetTopLevel(Me)?.Clipboard
-            If klembord IsNot Nothing Then Await klembord.SetTextAsync(mail)
+            If klembord IsNot Nothing Then Await klembord.SetTextAsync(link)
             ' a URL only opens in the default browser with UseShellExecute = True on .NET.
-            Process.Start(New ProcessStartInfo(mail) With {.UseShellExecute = True})
+            Process.Start(New ProcessStartInfo(link) With {.UseShellExecute = True})
         Catch ex As Exception
             _iMelding.Text &= VertaalFuncties.Vt(" (De link openen lukte niet: ") & ex.Message & ")"
         End Try

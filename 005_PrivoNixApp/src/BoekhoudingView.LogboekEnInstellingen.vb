@@ -27,8 +27,8 @@ Partial Public Class BoekhoudingView
 
 
     Private Function LogboekTab() As Control
-        Dim Vernieuw As Button = Knop("Vernieuwen", False)
-        AddHandler Vernieuw.Click, Async Sub(s, e) Await LaadLogboekAsync()
+        Dim vernieuwen As Button = Knop("Vernieuwen", False)
+        AddHandler vernieuwen.Click, Async Sub(s, e) Await LaadLogboekAsync()
 
         _lGrid.Columns.Clear()
         ' Shown as day/month/year with a 24-hour clock.
@@ -41,54 +41,54 @@ Partial Public Class BoekhoudingView
         EnterOpent.Aan(_lGrid)
         RemoveHandler _lGrid.DoubleTapped, AddressOf ToonInhoud
         AddHandler _lGrid.DoubleTapped, AddressOf ToonInhoud
-        Dim Inhoud As Button = Knop("Inhoud bekijken", False)
-        AddHandler Inhoud.Click, AddressOf HaalSync
+        Dim inhoudKnop As Button = Knop("Inhoud bekijken", False)
+        AddHandler inhoudKnop.Click, AddressOf HaalSync
 
-        Dim Kop As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
-        Kop.Children.Add(Rij(Inhoud))
-        Kop.Children.Add(Ouder.Los(_lMelding))
+        Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
+        onderPaneel.Children.Add(Rij(inhoudKnop))
+        onderPaneel.Children.Add(Ouder.Los(_lMelding))
         RemoveHandler _tabs.SelectionChanged, AddressOf LogboekSelectieWijzig
         AddHandler _tabs.SelectionChanged, AddressOf LogboekSelectieWijzig
-        Return Paneel(Rij(Vernieuw), _lGrid, Kop)
+        Return Paneel(Rij(vernieuwen), _lGrid, onderPaneel)
     End Function
 
 #Region "Instellingen"
 
     Private Function InstellingenTab() As Control
-        Dim Kp As BoekhoudKoppeling = Koppeling
+        Dim gekozen As BoekhoudKoppeling = Koppeling
 
-        Dim Kolom As New StackPanel With {.Spacing = 10, .MaxWidth = 720, .HorizontalAlignment = HorizontalAlignment.Left}
-        Kolom.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.Vt("Boekhoudpakket van ") & Kp?.ToString(), "SectionTitle"))
+        Dim stapel As New StackPanel With {.Spacing = 10, .MaxWidth = 720, .HorizontalAlignment = HorizontalAlignment.Left}
+        stapel.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.Vt("Boekhoudpakket van ") & gekozen?.ToString(), "SectionTitle"))
 
         ' The placeholder is a plain string, so the TryCast in VulVelden yields Nothing for it and
         ' no fields are shown.
         _iPakket.ItemsSource = (New Object() {"(geen koppeling)"}).Concat(_pakketten.Cast(Of Object)()).ToList()
         ' Falls back to the placeholder when there is no company or no package name matches.
-        _iPakket.SelectedItem = If(CObj(_pakketten.FirstOrDefault(Function(k) k.Soort = Kp?.Pakket)), "(geen koppeling)")
+        _iPakket.SelectedItem = If(CObj(_pakketten.FirstOrDefault(Function(k) k.Soort = gekozen?.Pakket)), "(geen koppeling)")
         ' Removing before adding keeps exactly one subscription when this tab is built again. The
         ' first time, the selection set above happens before the handler exists, so VulVelden
         ' below fills the fields for it.
         RemoveHandler _iPakket.SelectionChanged, AddressOf PakketGewijzigd
         AddHandler _iPakket.SelectionChanged, AddressOf PakketGewijzigd
 
-        Kolom.Children.Add(Ouder.Los(_iPakket))
+        stapel.Children.Add(Ouder.Los(_iPakket))
 
         ' With no company loaded, test mode starts switched on.
-        _iProef.IsChecked = If(Kp?.Proef, True)
+        _iProef.IsChecked = If(gekozen?.Proef, True)
         _iProef.Margin = New Thickness(0, 4, 0, 0)
-        Kolom.Children.Add(Ouder.Los(_iProef))
-        Dim ProefUitleg = Kaart.CreateTextBlock("Laat de proef aan tot je met 'Wat werd er gestuurd?' gezien hebt dat alles klopt (vergelijk met wat de oude tool stuurt). Een pakket heeft geen testadministratie: elke echte boeking is echt.", "Muted")
-        ProefUitleg.TextWrapping = TextWrapping.Wrap
-        Kolom.Children.Add(ProefUitleg)
-        Kolom.Children.Add(Ouder.Los(_iVelden))
+        stapel.Children.Add(Ouder.Los(_iProef))
+        Dim proefUitleg = Kaart.CreateTextBlock("Laat de proef aan tot je met 'Wat werd er gestuurd?' gezien hebt dat alles klopt (vergelijk met wat de oude tool stuurt). Een pakket heeft geen testadministratie: elke echte boeking is echt.", "Muted")
+        proefUitleg.TextWrapping = TextWrapping.Wrap
+        stapel.Children.Add(proefUitleg)
+        stapel.Children.Add(Ouder.Los(_iVelden))
         VulVelden()
 
-        Dim Doet As Button = Knop("Bewaren", True)
-        Doet.IsVisible = _magDoen ' een kijker mag het scherm zien, maar niets veranderen
-        AddHandler Doet.Click, AddressOf OnSaveClick
+        Dim bewaren As Button = Knop("Bewaren", True)
+        bewaren.IsVisible = _magDoen ' een kijker mag het scherm zien, maar niets veranderen
+        AddHandler bewaren.Click, AddressOf OnSaveClick
         ' Unlike saving, the connection test is not hidden from users who may only view.
-        Dim Test As Button = Knop("Verbinding testen", False)
-        AddHandler Test.Click, AddressOf OnTestConnectionClick
+        Dim testen As Button = Knop("Verbinding testen", False)
+        AddHandler testen.Click, AddressOf OnTestConnectionClick
 
         _iLink.Classes.Add("Secondary")
         ToolTip.SetTip(_iLink, "Opent de link uit de melding in je browser (en zet ze op het klembord).")
@@ -96,12 +96,12 @@ Partial Public Class BoekhoudingView
         RemoveHandler _iLink.Click, AddressOf OnCopyLinkClick
         AddHandler _iLink.Click, AddressOf OnCopyLinkClick
 
-        Kolom.Children.Add(Rij(Doet, Test, Ouder.Los(_iLink)))
-        Kolom.Children.Add(Ouder.Los(_iMelding))
+        stapel.Children.Add(Rij(bewaren, testen, Ouder.Los(_iLink)))
+        stapel.Children.Add(Ouder.Los(_iMelding))
 
-        Dim Scroll As New ScrollViewer With {.Padding = New Thickness(0, 0, 14, 0)}
-        Scroll.Content = Kolom
-        Return Scroll
+        Dim schuifvak As New ScrollViewer With {.Padding = New Thickness(0, 0, 14, 0)}
+        schuifvak.Content = stapel
+        Return schuifvak
     End Function
 
     Private Sub PakketGewijzigd(sender As Object, e As SelectionChangedEventArgs)

@@ -16,8 +16,8 @@ Partial Public Class BoekhoudingView
     End Sub
 
     Private Function OpenstaandTab() As Control
-        Dim btLaad = Knop("Ophalen uit het pakket", False)
-        AddHandler btLaad.Click, Async Sub(s As Object, e As RoutedEventArgs)
+        Dim ophalen = Knop("Ophalen uit het pakket", False)
+        AddHandler ophalen.Click, Async Sub(s As Object, e As RoutedEventArgs)
                                      Await LaadOpenstaandAsync()
                                  End Sub
 
@@ -42,7 +42,7 @@ Partial Public Class BoekhoudingView
         Dim boven As New StackPanel() With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         boven.Children.Add(Ouder.Los(_oMelding))
 
-        Return Paneel(Rij(btLaad), _oGrid, boven)
+        Return Paneel(Rij(ophalen), _oGrid, boven)
     End Function
 
     Private Async Sub OnCompareClick(s As Object, e As RoutedEventArgs)

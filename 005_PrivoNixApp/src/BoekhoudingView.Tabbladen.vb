@@ -53,16 +53,16 @@ Partial Public Class BoekhoudingView
         Dim ontvink = Knop("Niets aanvinken", False)
         AddHandler ontvink.Click, Sub(s, e) VinkAankopen(Function(r) False)
 
-        Dim excel = Knop("PDF bekijken", False)
+        Dim pdf = Knop("PDF bekijken", False)
         ' The selected purchase's PDF from the package, as a double tap shows it.
-        AddHandler excel.Click, Async Sub(s, e) Await ToonAankoopPdfAsync()
+        AddHandler pdf.Click, Async Sub(s, e) Await ToonAankoopPdfAsync()
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         _aVerder.Classes.Add("Secondary")
         ToolTip.SetTip(_aVerder, "Naar de aankoopfacturen zonder goedkeurder: daar wijs je de goedkeurders toe (de projectleider wordt voorgesteld).")
         RemoveHandler _aVerder.Click, AddressOf OnVerderClick
         AddHandler _aVerder.Click, AddressOf OnVerderClick
-        onderPaneel.Children.Add(Rij(vink, ontvink, excel, _purchaseImportButton, _aVerder))
+        onderPaneel.Children.Add(Rij(vink, ontvink, pdf, _purchaseImportButton, _aVerder))
         onderPaneel.Children.Add(Ouder.Los(_aMelding))
         _aMelding.Text = "Klik op 'Ophalen uit het pakket'. Daarna staan ze in de aankoopfacturen, klaar voor de goedkeuring."
 
@@ -166,8 +166,8 @@ Partial Public Class BoekhoudingView
                 End If
 
                 Dim gedaan = 0
-                For Each kz In keuzes
-                    Dim r = CType(kz.Item, PakketRelatie)
+                For Each keuze In keuzes
+                    Dim r = keuze.Item
                     ' Each pair is handled on its own. A call that throws drops only that pair,
                     ' and the loop goes on with the next.
                     Try

@@ -56,11 +56,11 @@ Partial Public Class BoekhoudingView
             ' In trial mode nothing is sent, so a double booking cannot happen and there is no
             ' need to ask.
             If reedsDoorgeboekt > 0 AndAlso Not koppeling.Proef Then
-                Dim zekerweten = Await Dialoog.VraagAsync(Me, "Doorboeken",
+                Dim antwoord = Await Dialoog.VraagAsync(Me, "Doorboeken",
                     VtF($"{reedsDoorgeboekt} van de gekozen facturen staan al als doorgeboekt. Toch nog eens naar {Pakket?.Naam} sturen? Dat kan een dubbele boeking geven."), "Annuleren", "Toch sturen")
                 ' Only answer 1 ("Toch sturen") goes on. Any other answer stops before
                 ' anything is sent.
-                If zekerweten <> 1 Then Exit Function
+                If antwoord <> 1 Then Exit Function
             End If
 
             ' The button stays disabled while posting, so a second click cannot send the same
@@ -70,7 +70,7 @@ Partial Public Class BoekhoudingView
             Try
                 Dim resultaat = Await _diensten.Boekhouding.DoorboekenAsync(koppeling.Bedrijf, keuzes.Select(Function(i) New Documentsleutel(i.Item.Id, i.Item.Soort)).ToList(), voortgang, Nothing)
                 Dim gelukt = resultaat.Where(Function(i) i.Ok).Count
-                Dim nietOks = resultaat.Where(Function(i) i.Ok = False).ToList
+                Dim mislukt = resultaat.Where(Function(i) i.Ok = False).ToList
                 For Each r In resultaat
                     ' A row is found by Id and Soort together. A result with no matching
                     ' ticked row is skipped.
@@ -93,7 +93,7 @@ Partial Public Class BoekhoudingView
                 _vMelding.Text = If(koppeling.Proef,
                                    VtF($"Proef: {gelukt} klaargemaakt (er is niets verstuurd). Bekijk met 'Wat werd er gestuurd?' wat er zou vertrekken."),
                                    VtF($"{gelukt} doorgeboekt.")) &
-                                 If(nietOks.Count > 0, VtF($" {nietOks.Count} niet: {String.Join(" · ", nietOks.Take(5).Select(Function(i) i.Melding))}"), "")
+                                 If(mislukt.Count > 0, VtF($" {mislukt.Count} niet: {String.Join(" · ", mislukt.Take(5).Select(Function(i) i.Melding))}"), "")
             Catch ex As Exception
                 _vMelding.Text = Vt("Doorboeken lukte niet: ") & ex.Message
             Finally
@@ -110,11 +110,11 @@ Partial Public Class BoekhoudingView
             Exit Function
         End If
 
-        Dim zekerweten = Await Dialoog.VraagAsync(Me, "Opnieuw doorboeken",
+        Dim antwoord = Await Dialoog.VraagAsync(Me, "Opnieuw doorboeken",
             If(keuzes.Count = 1,
                Vt("1 factuur weer op 'nog niet doorgeboekt' zetten? Doe dat enkel als ze niet (meer) in het pakket staan."),
                VtF($"{keuzes.Count} facturen weer op 'nog niet doorgeboekt' zetten? Doe dat enkel als ze niet (meer) in het pakket staan.")), "Annuleren", "Vinkje weg")
-        If zekerweten <> 1 Then Exit Function
+        If antwoord <> 1 Then Exit Function
 
         Try
             Await _diensten.Boekhouding.NietDoorgeboektAsync(keuzes.Select(Function(i) New Documentsleutel(i.Item.Id, i.Item.Soort)).ToList())

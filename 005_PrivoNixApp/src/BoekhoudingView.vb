@@ -116,18 +116,18 @@ Partial Public Class BoekhoudingView
         Return knopje
     End Function
 
-    Private Shared Function Rij(ParamArray c As Control()) As StackPanel
+    Private Shared Function Rij(ParamArray onderdelen As Control()) As StackPanel
         Dim rijPaneel As New StackPanel With {
             .Orientation = Orientation.Horizontal,
             .Spacing = 8,
             .Margin = New Thickness(0, 0, 0, 10)
         }
-        For Each e As Control In c
+        For Each onderdeel As Control In onderdelen
             ' Centers mixed controls, such as labels, date pickers and buttons, on one line.
-            e.VerticalAlignment = VerticalAlignment.Center
+            onderdeel.VerticalAlignment = VerticalAlignment.Center
             ' The view's own fields come back on every rebuild (another company, Bewaren), so they
             ' leave their former row first.
-            rijPaneel.Children.Add(Ouder.Los(e))
+            rijPaneel.Children.Add(Ouder.Los(onderdeel))
         Next
         Return rijPaneel
     End Function
