@@ -14,18 +14,18 @@ Partial Public Class PlanbordView
     ''' <summary>Formulier voor een afspraak in de planning van TaltenixMobile; na het bewaren wordt de planning opnieuw geladen.</summary>
     ''' <param name="bestaand">Te bewerken afspraak, of Nothing voor een nieuwe afspraak op de lege cel.</param>
     Private Async Function AfspraakAsync(bestaand As TaltenixMobileAfspraak, mw As Integer, d As Date, van As TimeSpan?) As Task
-        Dim v = Await TaltenixMobileVerbindingAsync() : If Not v.IsVolledig Then Melding("Geen aanmelding voor TaltenixMobile (synctool of Instellingen): afspraken maken kan niet.", True) : Return
+        Dim verbinding = Await TaltenixMobileVerbindingAsync() : If Not verbinding.IsVolledig Then Melding("Geen aanmelding voor TaltenixMobile (synctool of Instellingen): afspraken maken kan niet.", True) : Return
         Try
-            If _cmKeuzes Is Nothing Then _cmKeuzes = Await _diensten.TaltenixMobilePlanning.KeuzesAsync(v)
-        Catch x As Exception
-            Melding(Vt("TaltenixMobile: ") & x.Message, True) : Return
+            If _cmKeuzes Is Nothing Then _cmKeuzes = Await _diensten.TaltenixMobilePlanning.KeuzesAsync(verbinding)
+        Catch ex As Exception
+            Melding(Vt("TaltenixMobile: ") & ex.Message, True) : Return
         End Try
 
-        Dim a = If(bestaand, New TaltenixMobileAfspraak With {.MedewerkerId = mw, .HeleDag = Not van.HasValue})
+        Dim afspraak = If(bestaand, New TaltenixMobileAfspraak With {.MedewerkerId = mw, .HeleDag = Not van.HasValue})
         ' A new appointment from an empty cell gets a two-hour slot from the clicked hour, e.g.
         ' 09:00 gives 09:00–11:00. Without an hour it becomes all-day, starting at 08:00 and
         ' ending on the same date.
-        If bestaand Is Nothing Then a.Van = d.Date + (If(van, TimeSpan.FromHours(8))) : a.Tot = If(van.HasValue, d.Date + van.Value + TimeSpan.FromHours(2), d.Date)
+        If bestaand Is Nothing Then afspraak.Van = d.Date + (If(van, TimeSpan.FromHours(8))) : afspraak.Tot = If(van.HasValue, d.Date + van.Value + TimeSpan.FromHours(2), d.Date)
 
         ' The combo box indices map straight onto this sorted list. Both must keep the same order,
         ' or the wrong employee is saved.
@@ -33,20 +33,20 @@ Partial Public Class PlanbordView
         Dim kiesMedewerker As New ComboBox With {.ItemsSource = medewerkers.Select(Function(m) m.Naam).ToList(), .HorizontalAlignment = HorizontalAlignment.Left}
         ' FindIndex gives -1 when the employee is not among the choices. Nothing is then selected,
         ' and saving asks for an employee.
-        kiesMedewerker.SelectedIndex = medewerkers.FindIndex(Function(m) m.MedewerkerId = a.MedewerkerId)
-        Dim kiesDag As New CalendarDatePicker With {.SelectedDate = a.Van.Date, .SelectedDateFormat = CalendarDatePickerFormat.Short, .HorizontalAlignment = HorizontalAlignment.Left}
-        Dim kiesTot As New CalendarDatePicker With {.SelectedDate = If(a.HeleDag, a.Tot, a.Van).Date, .SelectedDateFormat = CalendarDatePickerFormat.Short, .HorizontalAlignment = HorizontalAlignment.Left}
-        Dim heleDag As New CheckBox With {.Content = "Hele dag", .IsChecked = a.HeleDag}
-        Dim vanTijd As New TextBox With {.Text = a.Van.ToString("HH:mm"), .Width = 80}
-        Dim totTijd As New TextBox With {.Text = If(a.HeleDag, "", a.Tot.ToString("HH:mm")), .Width = 80}
-        Dim onderwerp As New TextBox With {.Text = a.Onderwerp, .MaxLength = 256, .Watermark = "bv. Plaatsbezoek, opleiding, keuring bestelwagen"}
-        Dim locatie As New TextBox With {.Text = a.Locatie, .MaxLength = 256}
-        Dim omschrijving As New TextBox With {.Text = a.Omschrijving, .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap, .MinHeight = 70, .MaxLength = 4000}
+        kiesMedewerker.SelectedIndex = medewerkers.FindIndex(Function(m) m.MedewerkerId = afspraak.MedewerkerId)
+        Dim kiesDag As New CalendarDatePicker With {.SelectedDate = afspraak.Van.Date, .SelectedDateFormat = CalendarDatePickerFormat.Short, .HorizontalAlignment = HorizontalAlignment.Left}
+        Dim kiesTot As New CalendarDatePicker With {.SelectedDate = If(afspraak.HeleDag, afspraak.Tot, afspraak.Van).Date, .SelectedDateFormat = CalendarDatePickerFormat.Short, .HorizontalAlignment = HorizontalAlignment.Left}
+        Dim heleDag As New CheckBox With {.Content = "Hele dag", .IsChecked = afspraak.HeleDag}
+        Dim vanTijd As New TextBox With {.Text = afspraak.Van.ToString("HH:mm"), .Width = 80}
+        Dim totTijd As New TextBox With {.Text = If(afspraak.HeleDag, "", afspraak.Tot.ToString("HH:mm")), .Width = 80}
+        Dim onderwerp As New TextBox With {.Text = afspraak.Onderwerp, .MaxLength = 256, .Watermark = "bv. Plaatsbezoek, opleiding, keuring bestelwagen"}
+        Dim locatie As New TextBox With {.Text = afspraak.Locatie, .MaxLength = 256}
+        Dim omschrijving As New TextBox With {.Text = afspraak.Omschrijving, .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap, .MinHeight = 70, .MaxLength = 4000}
         Dim labelKeuzes As New List(Of String) From {"(geen)"} : labelKeuzes.AddRange(_cmKeuzes.Labels.Select(Function(l) l.Item2))
         Dim labelKeuze As New ComboBox With {.ItemsSource = labelKeuzes, .HorizontalAlignment = HorizontalAlignment.Left}
         ' Index 0 is "(geen)", so label positions shift by one. An unknown or zero LabelId gives
         ' -1 + 1 = 0, which selects "(geen)".
-        labelKeuze.SelectedIndex = Math.Max(0, _cmKeuzes.Labels.FindIndex(Function(l) l.Item1 = a.LabelId) + 1)
+        labelKeuze.SelectedIndex = Math.Max(0, _cmKeuzes.Labels.FindIndex(Function(l) l.Item1 = afspraak.LabelId) + 1)
 
         Dim uurVak As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
         uurVak.Children.Add(vanTijd) : uurVak.Children.Add(New TextBlock With {.Text = "tot", .VerticalAlignment = VerticalAlignment.Center}) : uurVak.Children.Add(totTijd)
@@ -72,7 +72,7 @@ Partial Public Class PlanbordView
         Dim uitleg = Kaart.CreateTextBlock("De afspraak komt in de planning van TaltenixMobile, ook in de app van de medewerker.", "Muted") : uitleg.TextWrapping = TextWrapping.Wrap : form.Children.Add(uitleg)
         If medewerkers.Count = 0 Then form.Children.Add(Kaart.CreateTextBlock("Er is niemand gekoppeld tussen TaltenixMobile en TALTENIX (MAPPING).", "Muted"))
 
-        Dim nieuw = a.Id = 0
+        Dim nieuw = afspraak.Id = 0
         ' Deleting is offered only for an existing appointment and only with edit rights.
         Dim acties = If(nieuw, {"Annuleren", "Bewaren"}, If(MagAfspraak(PrivoNix.Aanmelding.Toegang.BewerkingUitvoeren), {"Annuleren", "Verwijderen", "Bewaren"}, {"Annuleren", "Bewaren"}))
         Dim keuze = Await Dialoog.ToonAsync(Me, If(nieuw, "Nieuwe afspraak in TaltenixMobile", "Afspraak in TaltenixMobile"), form, 480, acties)
@@ -82,33 +82,33 @@ Partial Public Class PlanbordView
             ' The text is compared instead of the index, because Bewaren is at index 1 or 2
             ' depending on the list.
             If acties(keuze) = "Verwijderen" Then
-                If Await Dialoog.VraagAsync(Me, "Afspraak verwijderen", VtF($"De afspraak '{a.Onderwerp}' verwijderen uit de planning van TaltenixMobile?"), {"Annuleren", "Verwijderen"}) <> 1 Then Return
-                Await _diensten.TaltenixMobilePlanning.VerwijderAfspraakAsync(v, a.Id) : Melding(VtF($"Afspraak '{a.Onderwerp}' verwijderd uit TaltenixMobile."), False)
+                If Await Dialoog.VraagAsync(Me, "Afspraak verwijderen", VtF($"De afspraak '{afspraak.Onderwerp}' verwijderen uit de planning van TaltenixMobile?"), {"Annuleren", "Verwijderen"}) <> 1 Then Return
+                Await _diensten.TaltenixMobilePlanning.VerwijderAfspraakAsync(verbinding, afspraak.Id) : Melding(VtF($"Afspraak '{afspraak.Onderwerp}' verwijderd uit TaltenixMobile."), False)
             Else
                 If kiesMedewerker.SelectedIndex < 0 Then Melding("Kies een medewerker.", True) : Return
                 ' A cleared day picker falls back to the day of the current start.
-                Dim m = medewerkers(kiesMedewerker.SelectedIndex), dag = If(kiesDag.SelectedDate, a.Van).Date
-                a.CloudMedewerker = m.CloudMedewerker : a.MedewerkerId = m.MedewerkerId : a.HeleDag = (heleDag.IsChecked = True)
-                a.Onderwerp = If(onderwerp.Text, "").Trim() : a.Locatie = If(locatie.Text, "").Trim() : a.Omschrijving = If(omschrijving.Text, "")
+                Dim m = medewerkers(kiesMedewerker.SelectedIndex), dag = If(kiesDag.SelectedDate, afspraak.Van).Date
+                afspraak.CloudMedewerker = m.CloudMedewerker : afspraak.MedewerkerId = m.MedewerkerId : afspraak.HeleDag = (heleDag.IsChecked = True)
+                afspraak.Onderwerp = If(onderwerp.Text, "").Trim() : afspraak.Locatie = If(locatie.Text, "").Trim() : afspraak.Omschrijving = If(omschrijving.Text, "")
                 ' This maps the selection back past "(geen)". A LabelId of 0 means no label.
-                a.LabelId = If(labelKeuze.SelectedIndex > 0, _cmKeuzes.Labels(labelKeuze.SelectedIndex - 1).Item1, 0)
+                afspraak.LabelId = If(labelKeuze.SelectedIndex > 0, _cmKeuzes.Labels(labelKeuze.SelectedIndex - 1).Item1, 0)
                 ' Only the fields that match the all-day choice are read. The hidden hour or
                 ' end-date fields are ignored.
-                If a.HeleDag Then
-                    a.Van = dag : a.Tot = If(kiesTot.SelectedDate, dag).Date
+                If afspraak.HeleDag Then
+                    afspraak.Van = dag : afspraak.Tot = If(kiesTot.SelectedDate, dag).Date
                 Else
                     Dim beginUur = UrenWeekView.LeesTijd(vanTijd.Text), eindUur = UrenWeekView.LeesTijd(totTijd.Text)
                     ' Both times must parse, otherwise nothing is saved and the board is not
                     ' reloaded.
                     If Not beginUur.HasValue OrElse Not eindUur.HasValue Then Melding("Geef het uur als 08:00 tot 10:30.", True) : Return
                     If eindUur.Value < beginUur.Value Then Melding("Het einduur ligt voor het beginuur.", True) : Return
-                    a.Van = dag + beginUur.Value : a.Tot = dag + eindUur.Value
+                    afspraak.Van = dag + beginUur.Value : afspraak.Tot = dag + eindUur.Value
                 End If
-                Dim id = Await _diensten.TaltenixMobilePlanning.BewaarAfspraakAsync(v, a) : Melding(VtF($"Afspraak '{a.Onderwerp}' bewaard in TaltenixMobile (nr. {id})."), False)
+                Dim id = Await _diensten.TaltenixMobilePlanning.BewaarAfspraakAsync(verbinding, afspraak) : Melding(VtF($"Afspraak '{afspraak.Onderwerp}' bewaard in TaltenixMobile (nr. {id})."), False)
             End If
             ' The board is reloaded after both a delete and a save.
             Await LaadAsync()
-        Catch x As Exception : Melding(x.Message, True) : End Try
+        Catch ex As Exception : Melding(ex.Message, True) : End Try
     End Function
 
     ''' <summary>Een veld van het afspraakformulier: het label boven het invulvak.</summary>

@@ -68,9 +68,9 @@ Partial Public Class PlanbordView
 
         ' één rij per doel
         Dim dagContext As New DayContext(Nothing) With {.Datum = dag, .View = Me}
-        For Each doel In Medewerkers()
-            Dim medewerker = doel.Item1
-            Dim bedrijf = doel.Item2
+        For Each mw In Medewerkers()
+            Dim medewerker = mw.Item1
+            Dim naam = mw.Item2
             Dim acties = _bord.Op(medewerker, dag)
             ' onderverdeel in meerdere horizontale lijntjes om overlap te voorkomen
             Dim zonderHeleDag = acties.Where(Function(i) Not i.HeleDag).ToList()
@@ -96,7 +96,7 @@ Partial Public Class PlanbordView
             Dim rijHoogte = Math.Max(1, eindBijKolom.Count) * BaanHoogte + 12
 
             Dim doelRij As New Grid() With {.ColumnDefinitions = New ColumnDefinitions(String.Format(CultureInfo.InvariantCulture, "{0},{1},{2}", NaamBreedte, HeleDagBreedte, breedte))}
-            Dim naamKop As Control = NaamCel(bedrijf)
+            Dim naamKop As Control = NaamCel(naam)
             doelRij.Children.Add(naamKop)
             Dim poolInfo As New StackPanel() With {.Spacing = 4}
             Dim afwezig As String = Nothing
@@ -131,9 +131,9 @@ Partial Public Class PlanbordView
                 ' The band starts at 08:00 and is the buffer plus half an hour wide, capped at the
                 ' grid end. Example: buffer 6 covers 08:00–14:30. Inserting it at index 0 keeps it
                 ' beneath the hour lines and cards.
-                Dim roze As New Rectangle() With {.Width = Math.Min(buffer + 0.5, eindUur - 8) * UurBreedte, .Height = rijHoogte, .Fill = Thema.Borstel("#F6FAFD")}
-                Canvas.SetLeft(roze, (8 - startUur) * UurBreedte)
-                baan.Children.Insert(0, roze)
+                Dim dagtaakBand As New Rectangle() With {.Width = Math.Min(buffer + 0.5, eindUur - 8) * UurBreedte, .Height = rijHoogte, .Fill = Thema.Borstel("#F6FAFD")}
+                Canvas.SetLeft(dagtaakBand, (8 - startUur) * UurBreedte)
+                baan.Children.Insert(0, dagtaakBand)
             End If
 
             ' nu-indicator enkel vandaag, in de rijen
@@ -166,15 +166,14 @@ Partial Public Class PlanbordView
             planbord.Children.Add(doelRij)
         Next
 
-        Dim lege As Control
+        Dim resultaat As Control
         ' Only the header row means no technicians were listed.
         If planbord.Children.Count = 1 Then
-            lege = Kaart.Leeg("Geen techniekers gevonden.", "werknemer")
+            resultaat = Kaart.Leeg("Geen techniekers gevonden.", "werknemer")
         Else
-            Dim schuif = New ScrollViewer With {.Content = planbord, .HorizontalScrollBarVisibility = ScrollBarVisibility.Auto}
-            lege = schuif
+            resultaat = New ScrollViewer With {.Content = planbord, .HorizontalScrollBarVisibility = ScrollBarVisibility.Auto}
         End If
-        Return lege
+        Return resultaat
     End Function
 
     Private Shared Function KopCel(tekst As String, kolom As Integer) As Control

@@ -68,7 +68,7 @@ Partial Public Class PlanbordView
         ' A string Tag lets CelOnder walk past the card to the cell underneath, because it only
         ' stops at a tuple Tag.
         kader.Tag = "kaart"
-        Dim kaartContext As New KaartContext With {.Item = i, .Kaart = kader, .PerTred = opTijdlijn, .View = Me}
+        Dim kaartContext As New KaartContext With {.Item = i, .Kaart = kader, .OpTijdlijn = opTijdlijn, .View = Me}
         Dim menu As New ContextMenu()
         Dim openen As New MenuItem With {.Header = "Openen"}
         AddHandler openen.Click, AddressOf kaartContext.OnOpenClick
@@ -123,33 +123,33 @@ Partial Public Class PlanbordView
     ''' <summary>
     ''' This builds a 9-pixel edge handle on the left or right edge that resizes the card.
     ''' </summary>
-    Private Function Greep(i As PlanbordItem, k As Border, links As Boolean, opTijdlijn As Boolean) As Control
+    Private Function Greep(i As PlanbordItem, kader As Border, links As Boolean, opTijdlijn As Boolean) As Control
         ' The Transparent background is needed for hit-testing. Without a background, the handle
         ' would not receive pointer events.
-        Dim PressBorder As New Border With {
+        Dim drukRand As New Border With {
             .Width = 9,
             .Background = Brushes.Transparent,
             .Cursor = New Cursor(StandardCursorType.SizeWestEast),
             .HorizontalAlignment = If(links, HorizontalAlignment.Left, HorizontalAlignment.Right),
             .Margin = If(links, New Thickness(-8, -4, 0, -4), New Thickness(0, -4, -7, -4))}
-        ToolTip.SetTip(PressBorder, If(opTijdlijn,
+        ToolTip.SetTip(drukRand, If(opTijdlijn,
                                        If(links, "Sleep om het beginuur te wijzigen", "Sleep om het einduur te wijzigen"),
                                        If(links, "Sleep naar links om dagen ervoor in te plannen (terug = schrappen)", "Sleep naar rechts om meer dagen in te plannen (terug = schrappen)")))
-        Dim StartTime = If(i.Van, TimeSpan.Zero)
-        Dim EndTime = If(i.Tot, TimeSpan.Zero)
-        Dim StartDate = i.Datum.GetValueOrDefault()
-        Dim SavedBrushes As New List(Of (Border, IBrush))
+        Dim beginTijd = If(i.Van, TimeSpan.Zero)
+        Dim eindTijd = If(i.Tot, TimeSpan.Zero)
+        Dim beginDatum = i.Datum.GetValueOrDefault()
+        Dim bewaardeBorstels As New List(Of (Border, IBrush))
         ' On the timeline a grip changes the hours; off it, it extends the project over days.
-        Dim sessie As New DragSession(Nothing) With {.SavedBrushes = SavedBrushes, .PressBorder = PressBorder, .Bar = k, .Item = i,
-            .StartTime = StartTime, .EndTime = EndTime, .ItemDate = StartDate, .TargetDate = StartDate,
+        Dim sessie As New DragSession(Nothing) With {.SavedBrushes = bewaardeBorstels, .PressBorder = drukRand, .Bar = kader, .Item = i,
+            .StartTime = beginTijd, .EndTime = eindTijd, .ItemDate = beginDatum, .TargetDate = beginDatum,
             .IsMoveAllowed = opTijdlijn, .IsStartEdge = links, .Owner = Me}
         Dim herstel As NoArgAction = AddressOf sessie.RestoreSavedBrushes
         sessie.ResetHighlights = herstel
-        AddHandler PressBorder.PointerPressed, AddressOf sessie.OnBorderPressed
-        AddHandler PressBorder.PointerMoved, AddressOf sessie.OnPointerMoved
-        AddHandler PressBorder.PointerReleased, AddressOf sessie.OnPointerReleased
-        AddHandler PressBorder.PointerCaptureLost, AddressOf sessie.OnPointerCaptureLost
-        Return PressBorder
+        AddHandler drukRand.PointerPressed, AddressOf sessie.OnBorderPressed
+        AddHandler drukRand.PointerMoved, AddressOf sessie.OnPointerMoved
+        AddHandler drukRand.PointerReleased, AddressOf sessie.OnPointerReleased
+        AddHandler drukRand.PointerCaptureLost, AddressOf sessie.OnPointerCaptureLost
+        Return drukRand
     End Function
 
     ''' <summary>
@@ -182,8 +182,8 @@ Partial Public Class PlanbordView
 
     Private Sub MaakDoel(vak As Border, waar As Func(Of DragEventArgs, (Integer, Date, TimeSpan?, Boolean)))
         DragDrop.SetAllowDrop(vak, True)
-        Dim OriginalBrush = vak.Background
-        Dim doel As New DoelContext With {.Cell = vak, .OriginalBrush = OriginalBrush, .ReadDrop = waar, .Owner = Me}
+        Dim oorspronkelijk = vak.Background
+        Dim doel As New DoelContext With {.Cell = vak, .OriginalBrush = oorspronkelijk, .ReadDrop = waar, .Owner = Me}
         ' Bubble routing lets drops that land on cards inside the cell still reach the cell.
         vak.AddHandler(DragDrop.DragOverEvent, New EventHandler(Of DragEventArgs)(AddressOf doel.OnDragOver), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
         vak.AddHandler(DragDrop.DragLeaveEvent, New EventHandler(Of DragEventArgs)(AddressOf doel.OnDragLeave), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)

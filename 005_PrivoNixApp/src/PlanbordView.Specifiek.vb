@@ -20,11 +20,11 @@ Partial Public Class PlanbordView
         Loop
         Dim naam = _bord.Medewerkers.FirstOrDefault(Function(m) m.Id = mw).Naam
         Dim plek = UrenTaal.DagTitel(datum.ToString("ddd d/MM", UrenTaal.Datumcultuur())) & If(uur.HasValue, $" {uur.Value:hh\:mm}", "")
-        Dim klik As New ClickContext With {.View = Me, .Id = mw, .Datum = datum, .Van = uur,
-            .EindTijd = If(uur.HasValue, uur.Value + TimeSpan.FromHours(2), New TimeSpan?), .Klant = naam, .ProjectCode = plek}
+        Dim klik As New ClickContext With {.View = Me, .MedewerkerId = mw, .Datum = datum, .Van = uur,
+            .EindTijd = If(uur.HasValue, uur.Value + TimeSpan.FromHours(2), New TimeSpan?), .MedewerkerNaam = naam, .Plek = plek}
         Dim menu As New ContextMenu
         If _magWerkbon Then
-            Dim werkbon As New ProjectMenuContext(Nothing) With {.Soort = $"{naam}, {plek}", .Click = klik}
+            Dim werkbon As New ProjectMenuContext(Nothing) With {.Omschrijving = $"{naam}, {plek}", .Click = klik}
             Dim item As New MenuItem With {.Header = "Nieuwe werkbon hier…"}
             AddHandler item.Click, AddressOf werkbon.OnCreateWorkOrder
             menu.Items.Add(item)
@@ -55,42 +55,42 @@ Partial Public Class PlanbordView
 
     Partial Friend NotInheritable Class ClickContext
         Public View As PlanbordView
-        Public Id As Integer
+        Public MedewerkerId As Integer
         Public Datum As Date
         Public Van As TimeSpan?
         Public EindTijd As TimeSpan?
         ''' <summary>De naam van de medewerker.</summary>
-        Public Klant As String
+        Public MedewerkerNaam As String
         ''' <summary>De dag (en het uur) in woorden.</summary>
-        Public ProjectCode As String
+        Public Plek As String
 
         Friend Async Sub OnWorkOrderClick(o As Object, x As RoutedEventArgs)
             ' The slot is stored before the side panel is awaited.
-            View._wachtPlek = (Id, Datum, Van)
+            View._wachtPlek = (MedewerkerId, Datum, Van)
             Await View.ZijOnderhoudAsync()
-            View.Melding(VertaalFuncties.VtF($"Klik rechts op de onderhoudsbeurt voor {Klant}, {ProjectCode} (of sleep ze naar het bord): de werkbon wordt gemaakt."), False)
+            View.Melding(VertaalFuncties.VtF($"Klik rechts op de onderhoudsbeurt voor {MedewerkerNaam}, {Plek} (of sleep ze naar het bord): de werkbon wordt gemaakt."), False)
         End Sub
 
         Friend Async Sub OnAppointmentClick(o As Object, x As RoutedEventArgs)
-            Await View.AfspraakAsync(Nothing, Id, Datum, Van)
+            Await View.AfspraakAsync(Nothing, MedewerkerId, Datum, Van)
         End Sub
     End Class
 
     Friend NotInheritable Class ProjectMenuContext
-        Public Soort As String
+        Public Omschrijving As String
         Public Click As ClickContext
 
         ''' <summary>
-        ''' Only Soort is copied, so Click must be set before OnCreateWorkOrder runs.
+        ''' Only Omschrijving is copied, so Click must be set before OnCreateWorkOrder runs.
         ''' </summary>
         Public Sub New(other As ProjectMenuContext)
             If other IsNot Nothing Then
-                Soort = other.Soort
+                Omschrijving = other.Omschrijving
             End If
         End Sub
 
         Friend Sub OnCreateWorkOrder(o As Object, x As RoutedEventArgs)
-            Click.View._diensten.GaMetTerug(Function() VerkoopdocumentView.NieuweWerkbon(Click.View._diensten, Click.Datum, Click.Van, Click.EindTijd, Click.Id, Soort), Click.View)
+            Click.View._diensten.GaMetTerug(Function() VerkoopdocumentView.NieuweWerkbon(Click.View._diensten, Click.Datum, Click.Van, Click.EindTijd, Click.MedewerkerId, Omschrijving), Click.View)
         End Sub
     End Class
 
@@ -208,7 +208,7 @@ Partial Public Class PlanbordView
     Friend NotInheritable Class KaartContext
         Public Item As PlanbordItem
         Public Kaart As Border
-        Public PerTred As Boolean
+        Public OpTijdlijn As Boolean
         Public View As PlanbordView
 
         Friend Sub OnOpenClick(o As Object, e As RoutedEventArgs)
@@ -223,9 +223,9 @@ Partial Public Class PlanbordView
             If e.GetCurrentPoint(Kaart).Properties.IsLeftButtonPressed Then
                 View._druk = e.GetPosition(View)
                 View._drukItem = Item
-                ' The grab offset is only kept for PerTred cards. Otherwise it is 0, so the drop
+                ' The grab offset is only kept for OpTijdlijn cards. Otherwise it is 0, so the drop
                 ' time follows the pointer itself.
-                View._grijpX = If(PerTred, e.GetPosition(Kaart).X, 0)
+                View._grijpX = If(OpTijdlijn, e.GetPosition(Kaart).X, 0)
 
                 e.Handled = True
             End If

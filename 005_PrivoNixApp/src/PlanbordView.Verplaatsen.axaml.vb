@@ -92,8 +92,8 @@ Partial Public Class PlanbordView
 
     ' Wijzig begin- en einduur van een item
     Private Async Function ZetUurAsync(i As PlanbordItem, van As TimeSpan, tot As TimeSpan) As Task
-        With i : Dim oldvan = .Van, oldtot = .Tot
-            If Not (Nullable.Equals(Of TimeSpan)(van, oldvan) AndAlso Nullable.Equals(Of TimeSpan)(tot, oldtot)) Then
+        With i : Dim oudVan = .Van, oudTot = .Tot
+            If Not (Nullable.Equals(Of TimeSpan)(van, oudVan) AndAlso Nullable.Equals(Of TimeSpan)(tot, oudTot)) Then
                 ' Nieuwe uren aan de server doorgeven
                 Dim fout = Await _diensten.Planbord.VerplaatsAsync(i, .MedewerkerId, .Datum.Value, van, tot)
                 Select Case fout

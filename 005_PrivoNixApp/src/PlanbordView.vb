@@ -70,16 +70,16 @@ Partial Public Class PlanbordView
             "technieker heeft.", "PageSubtitle")
         uitleg.TextWrapping = TextWrapping.Wrap
         kop.Children.Add(uitleg)
-        Dim knopIn As New Button With {.Content = "Projectplanning per week…",
+        Dim knopProjectplanning As New Button With {.Content = "Projectplanning per week…",
                                        .VerticalAlignment = VerticalAlignment.Top}
-        knopIn.Classes.Add("Secondary")
-        ToolTip.SetTip(knopIn, "Meerdere mensen tegelijk op een project zetten, met per project het urenbudget.")
-        AddHandler knopIn.Click, Sub() _diensten.GaMetTerug(
+        knopProjectplanning.Classes.Add("Secondary")
+        ToolTip.SetTip(knopProjectplanning, "Meerdere mensen tegelijk op een project zetten, met per project het urenbudget.")
+        AddHandler knopProjectplanning.Click, Sub() _diensten.GaMetTerug(
             Function() New PlanningView(_diensten, _dag), Me)
         Dim koprij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto"), .Margin = New Thickness(0, 0, 0, 12)}
         koprij.Children.Add(kop)
-        Grid.SetColumn(knopIn, 1)
-        koprij.Children.Add(knopIn)
+        Grid.SetColumn(knopProjectplanning, 1)
+        koprij.Children.Add(knopProjectplanning)
         For Each knop In {_knopWeek, _knopDag}
             knop.Classes.Add("Secondary")
         Next
@@ -100,9 +100,9 @@ Partial Public Class PlanbordView
         zoomWeek.Children.Add(_knopWeek)
         zoomWeek.Children.Add(_knopDag)
         werkbalk.Children.Add(zoomWeek)
-        Dim wk As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6, .Margin = New Thickness(0, 0, 16, 0)}
-        wk.Children.Add(knopVoor) : wk.Children.Add(knopNa) : wk.Children.Add(knopNu)
-        werkbalk.Children.Add(wk)
+        Dim navigatie As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6, .Margin = New Thickness(0, 0, 16, 0)}
+        navigatie.Children.Add(knopVoor) : navigatie.Children.Add(knopNa) : navigatie.Children.Add(knopNu)
+        werkbalk.Children.Add(navigatie)
         _titel.VerticalAlignment = VerticalAlignment.Center : _titel.Margin = New Thickness(0, 0, 16, 0)
         werkbalk.Children.Add(_titel)
         werkbalk.Children.Add(_zoek)
@@ -160,9 +160,9 @@ Partial Public Class PlanbordView
         Dim zijlijst As New Border With {.Child = zijstapel, .Width = 290, .Margin = New Thickness(14, 0, 0, 0)}
         zijlijst.Classes.Add("Card")
         Dim midden As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
-        Dim rasterbuis As New Border With {.Child = _raster, .Padding = New Thickness(0), .ClipToBounds = True}
-        rasterbuis.Classes.Add("Card")
-        midden.Children.Add(rasterbuis)
+        Dim rasterKaart As New Border With {.Child = _raster, .Padding = New Thickness(0), .ClipToBounds = True}
+        rasterKaart.Classes.Add("Card")
+        midden.Children.Add(rasterKaart)
         Grid.SetColumn(zijlijst, 1)
         midden.Children.Add(zijlijst)
         Dim raster As New Grid With {.RowDefinitions = New RowDefinitions("Auto,Auto,Auto,*")}
