@@ -132,9 +132,9 @@ Partial Public Class ImportsView
 
         Dim veldenKolom As New StackPanel With {.Spacing = 8}
         veldenKolom.Children.Add(Kaart.CreateTextBlock("Velden", "SectionTitle"))
-        Dim vUitleg As TextBlock = Kaart.CreateTextBlock("Per veld: waar de waarde in het bestand staat (het pad, bv. adres.postcode, of de kolom). Met + zet je er meer samen (voornaam + achternaam). Een vaste waarde geldt als het bestand niets heeft. Lege waarden laten een bestaand veld zoals het was.", "Muted")
-        vUitleg.TextWrapping = TextWrapping.Wrap
-        veldenKolom.Children.Add(vUitleg)
+        Dim veldenUitleg As TextBlock = Kaart.CreateTextBlock("Per veld: waar de waarde in het bestand staat (het pad, bv. adres.postcode, of de kolom). Met + zet je er meer samen (voornaam + achternaam). Een vaste waarde geldt als het bestand niets heeft. Lege waarden laten een bestaand veld zoals het was.", "Muted")
+        veldenUitleg.TextWrapping = TextWrapping.Wrap
+        veldenKolom.Children.Add(veldenUitleg)
         veldenKolom.Children.Add(Ouder.Los(_veldenPaneel))
 
         ' De map met een kiezer erachter.
@@ -166,9 +166,9 @@ Partial Public Class ImportsView
         plaatsVanzelf(vanzelfUitleg, 0, 3, 5)
 
         ' Voorbeeld toont alleen wat er zou gebeuren.
-        Dim be As New Button With {.Content = "Bewaren"}
-        be.Classes.Add("Primary")
-        AddHandler be.Click, Async Sub(s, e) Await BewaarAsync()
+        Dim bewaar As New Button With {.Content = "Bewaren"}
+        bewaar.Classes.Add("Primary")
+        AddHandler bewaar.Click, Async Sub(s, e) Await BewaarAsync()
         Dim voorbeeld As New Button With {.Content = "Voorbeeld"}
         voorbeeld.Classes.Add("Secondary")
         ToolTip.SetTip(voorbeeld, "Wat er met de rijen van het voorbeeldbestand zou gebeuren (nieuw, bijwerken, fout en waarom). Er wordt niets bewaard.")
@@ -177,10 +177,10 @@ Partial Public Class ImportsView
         inlezen.Classes.Add("Secondary")
         ToolTip.SetTip(inlezen, "Een bestand nu echt inlezen (het profiel wordt eerst bewaard). Het bestand blijft waar het staat.")
         AddHandler inlezen.Click, Async Sub(s, e) Await InlezenAsync()
-        Dim nu As New Button With {.Content = "Map nu verwerken"}
-        nu.Classes.Add("Secondary")
-        ToolTip.SetTip(nu, "De bestanden in de map nu inlezen, zonder op de ronde te wachten (ook als 'vanzelf' uit staat).")
-        AddHandler nu.Click, Async Sub(s, e) Await MapNuAsync()
+        Dim mapNu As New Button With {.Content = "Map nu verwerken"}
+        mapNu.Classes.Add("Secondary")
+        ToolTip.SetTip(mapNu, "De bestanden in de map nu inlezen, zonder op de ronde te wachten (ook als 'vanzelf' uit staat).")
+        AddHandler mapNu.Click, Async Sub(s, e) Await MapNuAsync()
 
         ' Het logboek van al eerder ingelezen bestanden; bij een nieuw profiel
         ' is er nog niets in te lezen.
@@ -194,7 +194,7 @@ Partial Public Class ImportsView
         AddHandler verwijder.Click, Async Sub(s, e) Await VerwijderAsync()
 
         Dim knoppenRij As New WrapPanel With {.Orientation = Orientation.Horizontal}
-        For Each b In {be, voorbeeld, inlezen, nu, logboek, verwijder}
+        For Each b In {bewaar, voorbeeld, inlezen, mapNu, logboek, verwijder}
             ' A right and bottom margin keeps the spacing when the WrapPanel moves buttons to a
             ' next row.
             b.Margin = New Thickness(0, 0, 8, 8)
@@ -230,14 +230,14 @@ Partial Public Class ImportsView
 
     Private Function BestandTekst() As String
         ' The number of paths found in the sample rows is shown as the number of fields.
-        Dim lijsten = ImportBestand.Paden(_records, 200).Count
+        Dim velden = ImportBestand.Paden(_records, 200).Count
 
         ' Heeft het bestand lijsten en komt de keuze op (bijna) niets uit, dan
         ' worden de lijsten getoond zodat er een gekozen kan worden.
-        Dim zelfDe = _jsonLijsten.Count > 0 AndAlso (_records.Count = 0 OrElse _records.Count = 1 AndAlso _records(0).Velden.Count < 4)
-        Dim tekst = VertaalFuncties.VtF($"{IO.Path.GetFileName(_voorbeeldPad)}: {_records.Count} rij(en), {lijsten} veld(en)")
+        Dim toonLijsten = _jsonLijsten.Count > 0 AndAlso (_records.Count = 0 OrElse _records.Count = 1 AndAlso _records(0).Velden.Count < 4)
+        Dim tekst = VertaalFuncties.VtF($"{IO.Path.GetFileName(_voorbeeldPad)}: {_records.Count} rij(en), {velden} veld(en)")
         Dim rest As String
-        If Not zelfDe Then
+        If Not toonLijsten Then
             rest = "."
         Else
             rest = VertaalFuncties.VtF($". Lijsten in het bestand: {String.Join(", ", _jsonLijsten.Select(Function(x) $"{x.Pad} ({x.Aantal})"))} — kies er een bij 'Lijst in het bestand'.")

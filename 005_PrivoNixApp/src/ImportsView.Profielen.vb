@@ -47,23 +47,23 @@ Partial Public Class ImportsView
                           VtF($"{voorstel.Count} veld(en) voorgesteld. Kijk ze na en vul aan."))
     End Sub
 
-    Private Sub ToonUitkomst(titel As String, u As ImportUitkomst, Optional wissen As Boolean = True)
+    Private Sub ToonUitkomst(titel As String, uitkomst As ImportUitkomst, Optional wissen As Boolean = True)
         ' With wissen False, this result is appended below earlier ones.
         If wissen Then _uitkomst.Children.Clear()
         _uitkomst.Children.Add(Kaart.CreateTextBlock(titel, "SectionTitle"))
-        Dim samen = Kaart.CreateTextBlock(u.Samenvatting, "Body")
+        Dim samen = Kaart.CreateTextBlock(uitkomst.Samenvatting, "Body")
         samen.TextWrapping = TextWrapping.Wrap
         _uitkomst.Children.Add(samen)
         ' Without rows only the title and summary are shown.
-        If u.Rijen.Count = 0 Then Return
-        Dim g As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .MaxHeight = 460, .MinHeight = 120}
-        g.Columns.Add(Kolom.Tekst("Rij", "Nummer", 60, 0, Nothing))
-        g.Columns.Add(Kolom.Tekst("Sleutel", "Sleutel", 140, 0, Nothing))
-        g.Columns.Add(Kolom.Badge(Of ImportRijUitkomst)("Uitkomst", Function(r) r.ActieTekst, 140))
-        g.Columns.Add(Kolom.Lang("Wat", "Wat", 220, Nothing, 1, True))
-        g.Columns.Add(Kolom.Lang("Opmerking", "Melding", 260, Nothing, 2, True))
-        g.ItemsSource = u.Rijen
-        _uitkomst.Children.Add(g)
+        If uitkomst.Rijen.Count = 0 Then Return
+        Dim tabel As New DataGrid With {.AutoGenerateColumns = False, .IsReadOnly = True, .MaxHeight = 460, .MinHeight = 120}
+        tabel.Columns.Add(Kolom.Tekst("Rij", "Nummer", 60, 0, Nothing))
+        tabel.Columns.Add(Kolom.Tekst("Sleutel", "Sleutel", 140, 0, Nothing))
+        tabel.Columns.Add(Kolom.Badge(Of ImportRijUitkomst)("Uitkomst", Function(r) r.ActieTekst, 140))
+        tabel.Columns.Add(Kolom.Lang("Wat", "Wat", 220, Nothing, 1, True))
+        tabel.Columns.Add(Kolom.Lang("Opmerking", "Melding", 260, Nothing, 2, True))
+        tabel.ItemsSource = uitkomst.Rijen
+        _uitkomst.Children.Add(tabel)
     End Sub
 
     Private Sub GoBack(s As Object, e As RoutedEventArgs)
@@ -77,10 +77,10 @@ Partial Public Class ImportsView
     Private Function BuildProfileItem(p As ImportProfiel, ns As INameScope) As Control
         ' A null item still needs a control, so an empty one is returned.
         If p Is Nothing Then Return New TextBlock
-        Dim t As New StackPanel With {.Spacing = 1}
-        t.Children.Add(Kaart.CreateTextBlock(p.Naam, "Body"))
-        t.Children.Add(Kaart.CreateTextBlock($"{DoelTekst(p)} · {If(p.Actief, VtF($"vanzelf, elke {p.ElkeMinuten} min."), Vt("met de hand"))}", "Muted"))
-        Return t
+        Dim regel As New StackPanel With {.Spacing = 1}
+        regel.Children.Add(Kaart.CreateTextBlock(p.Naam, "Body"))
+        regel.Children.Add(Kaart.CreateTextBlock($"{DoelTekst(p)} · {If(p.Actief, VtF($"vanzelf, elke {p.ElkeMinuten} min."), Vt("met de hand"))}", "Muted"))
+        Return regel
     End Function
 
     Private Sub OnProfileSelectionChanged(s As Object, e As SelectionChangedEventArgs)
@@ -94,8 +94,8 @@ Partial Public Class ImportsView
         _rechts.ScrollToEnd()
     End Sub
 
-    Private Sub SetListPath(v As String)
-        _lijstPad.Text = v
+    Private Sub SetListPath(pad As String)
+        _lijstPad.Text = pad
     End Sub
 
     Private Sub OnRefreshRequested(s As Object, e As RoutedEventArgs)
@@ -142,11 +142,11 @@ Partial Public Class ImportsView
             If kies = 0 AndAlso Integer.TryParse(Environment.GetEnvironmentVariable("TALTENIX_IMPORT_VOORBEELD"), nummer) _
                AndAlso nummer >= 1 AndAlso nummer <= ImportVoorbeelden.Alle().Count Then
                 ToonEditor(ImportVoorbeelden.Alle()(nummer - 1).Item3)
-                Dim strAfkomstig = Environment.GetEnvironmentVariable("TALTENIX_IMPORT_BESTAND")
+                Dim voorbeeldBestand = Environment.GetEnvironmentVariable("TALTENIX_IMPORT_BESTAND")
                 ' Without an existing sample file, only the editor is shown and no preview
                 ' runs.
-                If Not String.IsNullOrEmpty(strAfkomstig) AndAlso File.Exists(strAfkomstig) Then
-                    LeesVoorbeeld(strAfkomstig)
+                If Not String.IsNullOrEmpty(voorbeeldBestand) AndAlso File.Exists(voorbeeldBestand) Then
+                    LeesVoorbeeld(voorbeeldBestand)
                     Await VoorbeeldAsync()
                     If Environment.GetEnvironmentVariable("TALTENIX_IMPORT_ONDER") = "1" Then
                         ' Background priority runs the scroll after layout, so ScrollToEnd

@@ -71,8 +71,8 @@ Partial Public Class ImportsView
                 sublijstKnop.Classes.Add("Secondary")
                 ' Picking a sublist refreshes the previews at once. Typing in the box waits
                 ' for LostFocus.
-                Dim toonLijst As Action(Of String) = Sub(komtMee As String)
-                                                         sublijstVak.Text = komtMee
+                Dim toonLijst As Action(Of String) = Sub(lijstPad As String)
+                                                         sublijstVak.Text = lijstPad
                                                          VernieuwVoorbeelden()
                                                      End Sub
                 AddHandler sublijstKnop.Click, Sub(s, e) KeuzeMenu(sublijstKnop,
