@@ -25,49 +25,49 @@ Partial Public Class EigenWeergave
 
         ' The current columns come first, in their order, followed by unused columns. Entries
         ' without a column definition are left out here, so applying the dialog drops them.
-        Dim Columns = _instelling.Kolommen.Where(AddressOf HasColumnDefinition).Select(AddressOf GetColumnDefinition).
+        Dim kolommen = _instelling.Kolommen.Where(AddressOf HasColumnDefinition).Select(AddressOf GetColumnDefinition).
                     Concat(_alle.Where(AddressOf IsColumnUnused)).ToList()
 
-        Dim VisibleKeys As New HashSet(Of String)(_instelling.Kolommen.Select(Function(k) k.Sleutel), StringComparer.OrdinalIgnoreCase)
+        Dim zichtbareSleutels As New HashSet(Of String)(_instelling.Kolommen.Select(Function(k) k.Sleutel), StringComparer.OrdinalIgnoreCase)
 
         ' Zoekfilter: toont de gekozen kolommen en de kolommen die aan de zoektekst voldoen.
-        Dim ColumnsPanel As New StackPanel With {.Spacing = 2}
-        Dim FilterBox As New TextBox With {.Watermark = "Zoek een kolom"}
-        Dim OnChanged As Action = Nothing
-        OnChanged = Sub()
-                        ColumnsPanel.Children.Clear()
-                        Dim zoekText = If(FilterBox.Text, "").Trim()
-                        For Each k In Columns
+        Dim kolomPaneel As New StackPanel With {.Spacing = 2}
+        Dim zoekVak As New TextBox With {.Watermark = "Zoek een kolom"}
+        Dim vernieuw As Action = Nothing
+        vernieuw = Sub()
+                        kolomPaneel.Children.Clear()
+                        Dim zoekText = If(zoekVak.Text, "").Trim()
+                        For Each k In kolommen
                             ' A ticked column is always listed. An unticked one appears only
                             ' when the search text is non-empty and matches its name or title.
-                            Dim zichtbaar = VisibleKeys.Contains(k.Sleutel) OrElse
+                            Dim zichtbaar = zichtbareSleutels.Contains(k.Sleutel) OrElse
                                 (zoekText <> "" AndAlso (k.Sleutel.Contains(zoekText, StringComparison.OrdinalIgnoreCase) OrElse k.Titel.Contains(zoekText, StringComparison.OrdinalIgnoreCase)))
                             If zichtbaar Then
                                 Dim sleutel = k.Sleutel
-                                Dim vink As New CheckBox With {.Content = k.Titel, .IsChecked = VisibleKeys.Contains(sleutel)}
+                                Dim vink As New CheckBox With {.Content = k.Titel, .IsChecked = zichtbareSleutels.Contains(sleutel)}
                                 AddHandler vink.IsCheckedChanged, Sub()
                                                                       If vink.IsChecked = True Then
                                                                           ' Ticks live only in VisibleKeys, so rebuilding the
                                                                           ' panel on every search keystroke keeps them.
-                                                                          VisibleKeys.Add(sleutel)
+                                                                          zichtbareSleutels.Add(sleutel)
                                                                       Else
-                                                                          VisibleKeys.Remove(sleutel)
+                                                                          zichtbareSleutels.Remove(sleutel)
                                                                       End If
                                                                   End Sub
-                                ColumnsPanel.Children.Add(vink)
+                                kolomPaneel.Children.Add(vink)
                             End If
                         Next
                     End Sub
-        AddHandler FilterBox.TextChanged, Sub() OnChanged()
-        OnChanged()
+        AddHandler zoekVak.TextChanged, Sub() vernieuw()
+        vernieuw()
 
         Dim inhoud As New StackPanel With {.Spacing = 8}
         Dim uitleg As TextBlock = Kaart.CreateTextBlock("Vink aan wat je wil zien; ▲ ▼ bepalen de volgorde (van links naar rechts). " &
                                     "Breedte en volgorde kan je ook in de tabel zelf slepen.", New String() {"Muted"})
         uitleg.TextWrapping = TextWrapping.Wrap
         inhoud.Children.Add(uitleg)
-        inhoud.Children.Add(FilterBox)
-        inhoud.Children.Add(New ScrollViewer() With {.Content = ColumnsPanel, .MaxHeight = 440})
+        inhoud.Children.Add(zoekVak)
+        inhoud.Children.Add(New ScrollViewer() With {.Content = kolomPaneel, .MaxHeight = 440})
 
         Dim knop = Await Dialoog.ToonAsync(Me, VtF($"Kolommen van ‘{Vt(_instelling.Naam)}’"), inhoud, 520,
                                    New String() {"Annuleren", "Standaard", "Toepassen"})
@@ -80,14 +80,14 @@ Partial Public Class EigenWeergave
             _instelling.Kolommen = Standaard(_instelling.Naam).Kolommen
         Else
             ' An empty choice is refused before anything changes or is saved.
-            If VisibleKeys.Count = 0 Then Await Dialoog.VraagAsync(Me, "Kolommen", "Kies minstens één kolom.", New String() {"OK"}) : Exit Function
+            If zichtbareSleutels.Count = 0 Then Await Dialoog.VraagAsync(Me, "Kolommen", "Kies minstens één kolom.", New String() {"OK"}) : Exit Function
 
             ' De breedtes van de bestaande kolommen blijven behouden.
-            Dim Widths = _instelling.Kolommen.ToDictionary(Function(k) k.Sleutel, Function(k) k.Breedte, StringComparer.OrdinalIgnoreCase)
+            Dim breedtes = _instelling.Kolommen.ToDictionary(Function(k) k.Sleutel, Function(k) k.Breedte, StringComparer.OrdinalIgnoreCase)
             ' The saved order follows the Columns list, not the order of ticking. A newly
             ' shown column gets width 0.
-            _instelling.Kolommen = Columns.Where(Function(k) VisibleKeys.Contains(k.Sleutel)).Select(
-                          Function(k) New WeergaveKolomKeuze With {.Sleutel = k.Sleutel, .Breedte = If(Widths.ContainsKey(k.Sleutel), Widths(k.Sleutel), 0)}).ToList()
+            _instelling.Kolommen = kolommen.Where(Function(k) zichtbareSleutels.Contains(k.Sleutel)).Select(
+                          Function(k) New WeergaveKolomKeuze With {.Sleutel = k.Sleutel, .Breedte = If(breedtes.ContainsKey(k.Sleutel), breedtes(k.Sleutel), 0)}).ToList()
         End If
 
         ' Filters op kolommen die niet meer getoond worden, vallen weg; hetzelfde geldt voor de sorteerstand.
@@ -107,18 +107,18 @@ Partial Public Class EigenWeergave
     ' filters verwijzen.
     ' ---------------------------------------------------------------------------------------------------------------------------------
     Private Async Function VraagNaamAsync(titel As String, voorstel As String) As Task(Of String)
-        Dim Box As New TextBox With {.Text = voorstel}
-        Dim Panel As New StackPanel With {.Spacing = 6}
-        Panel.Children.Add(Kaart.CreateTextBlock("Naam", New String() {"FieldLabel"}))
-        Panel.Children.Add(Box)
+        Dim vak As New TextBox With {.Text = voorstel}
+        Dim paneel As New StackPanel With {.Spacing = 6}
+        paneel.Children.Add(Kaart.CreateTextBlock("Naam", New String() {"FieldLabel"}))
+        paneel.Children.Add(vak)
         ' The panel is shown again on each retry, so the box gets focus every time.
-        AddHandler Panel.AttachedToVisualTree, Sub() Box.Focus()
+        AddHandler paneel.AttachedToVisualTree, Sub() vak.Focus()
 
         ' The same panel is reused on each retry, so the typed text stays after a refusal.
         Do
             ' Only the second button (OK) continues. Any other result returns Nothing.
-            If Await Dialoog.ToonAsync(Me, titel, Panel, 420, New String() {"Annuleren", "OK"}) <> 1 Then Return Nothing
-            Dim naam = If(Box.Text, "").Trim()
+            If Await Dialoog.ToonAsync(Me, titel, paneel, 420, New String() {"Annuleren", "OK"}) <> 1 Then Return Nothing
+            Dim naam = If(vak.Text, "").Trim()
 
             ' An empty or blank name just reopens the dialog, without a message.
             If naam = "" Then Continue Do

@@ -72,8 +72,8 @@ Partial Public Class EigenWeergave
         Dim titel As String = String.Format("{0} - {1}", _sleutel, _instelling.Naam)
         Dim fout = ""
         Try
-            Dim weg As String = Await Task.Run(Function() (New ExcelExport With {.Kolommen = kolommen, .Tabel = rijen, .ExportName = titel, .View = Me}).ExportToExcel())
-            Process.Start(New ProcessStartInfo(weg) With {.UseShellExecute = True})
+            Dim pad As String = Await Task.Run(Function() (New ExcelExport With {.Kolommen = kolommen, .Tabel = rijen, .ExportName = titel, .View = Me}).ExportToExcel())
+            Process.Start(New ProcessStartInfo(pad) With {.UseShellExecute = True})
         Catch ex As Exception
             fout = ex.Message
         End Try

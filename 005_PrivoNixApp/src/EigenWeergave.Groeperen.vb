@@ -230,15 +230,15 @@ Partial Public Class EigenWeergave
     End Function
 
     Private Function HuidigeGroepen() As List(Of String)
-        Dim gi = GroepKolomIndex()
-        If gi < 0 Then Return New List(Of String)()
-        Return _getoond.Select(Function(r) GroepWaarde(r, gi)).
+        Dim groepKolom = GroepKolomIndex()
+        If groepKolom < 0 Then Return New List(Of String)()
+        Return _getoond.Select(Function(r) GroepWaarde(r, groepKolom)).
             Distinct(StringComparer.OrdinalIgnoreCase).
             ToList()
     End Function
 
-    Private Shared Function GroepWaarde(r As WeergaveTabelRij, gi As Integer) As String
-        Return If(r.Teksten(gi) <> "", r.Teksten(gi), Leeg)
+    Private Shared Function GroepWaarde(r As WeergaveTabelRij, groepKolom As Integer) As String
+        Return If(r.Teksten(groepKolom) <> "", r.Teksten(groepKolom), Leeg)
     End Function
 
     Private Sub WisselGroep(groep As String)
@@ -255,31 +255,31 @@ Partial Public Class EigenWeergave
     Private Function MetGroepen(lijst As List(Of WeergaveTabelRij)) As List(Of WeergaveTabelRij)
 
         _aantalGroepen = 0
-        Dim gi = GroepKolomIndex()
+        Dim groepKolom = GroepKolomIndex()
         Dim volgorde = _instelling.Kolommen.Select(Function(k) k.Sleutel).ToList()
         Dim totalenIdx As List(Of (Index As Integer, Soort As WeergaveSoort)) = _instelling.Totalen.
             Where(Function(k) volgorde.Contains(k)).
             Select(Function(k) (Index:=Index(k), Soort:=_perSleutel(k).Soort)).
             Where(Function(x) x.Index >= 0).
             ToList()
-        _allesKnop.IsVisible = gi >= 0
+        _allesKnop.IsVisible = groepKolom >= 0
 
-        If gi < 0 AndAlso totalenIdx.Count = 0 Then Return lijst
+        If groepKolom < 0 AndAlso totalenIdx.Count = 0 Then Return lijst
         Dim totalenSet = totalenIdx.Select(Function(x) x.Index).ToHashSet()
         Dim zichtbaar = volgorde.Select(Function(k) Index(k)).
             Where(Function(i) i >= 0 AndAlso Not totalenSet.Contains(i)).
             ToList()
-        Dim labelKolom = zichtbaar.FirstOrDefault(Function(i) i <> gi, If(zichtbaar.Count > 0, zichtbaar(0), -1))
+        Dim labelKolom = zichtbaar.FirstOrDefault(Function(i) i <> groepKolom, If(zichtbaar.Count > 0, zichtbaar(0), -1))
         If labelKolom < 0 Then
             labelKolom = volgorde.Select(Function(k) Index(k)).FirstOrDefault(Function(i) i >= 0, 0)
         End If
-        Dim totalenCols = _geladenKolommen.Count
+        Dim kolomAantal = _geladenKolommen.Count
         Dim totaal = Function(niveau As Integer, groep As String, tekst As String,
                               bronnen As IEnumerable(Of WeergaveTabelRij)) As WeergaveTabelRij
 
                          Dim t As Decimal? = Nothing
                          Dim teksten As New List(Of String)()
-                         For i = 0 To totalenCols - 1
+                         For i = 0 To kolomAantal - 1
                              If totalenSet.Contains(i) Then
                                  teksten.Add(Nothing)
                              Else
@@ -297,14 +297,14 @@ Partial Public Class EigenWeergave
                               .Groep = groep,
                               .Teksten = teksten.ToArray()
                           }
-                         rij.Waarden = Enumerable.Range(0, totalenCols).Select(Function(i) If(totalenSet.Contains(i), CObj(WeergaveTotaal.Som(bronnen.Select(Function(r) r.Waarden(i)))), Nothing)).ToArray()
+                         rij.Waarden = Enumerable.Range(0, kolomAantal).Select(Function(i) If(totalenSet.Contains(i), CObj(WeergaveTotaal.Som(bronnen.Select(Function(r) r.Waarden(i)))), Nothing)).ToArray()
                          Return rij
                      End Function
 
         Dim resultaat As New List(Of WeergaveTabelRij)()
 
-        If gi >= 0 Then
-            Dim groepen = lijst.GroupBy(Function(r) GroepWaarde(r, gi), StringComparer.OrdinalIgnoreCase).ToList()
+        If groepKolom >= 0 Then
+            Dim groepen = lijst.GroupBy(Function(r) GroepWaarde(r, groepKolom), StringComparer.OrdinalIgnoreCase).ToList()
             Dim aflopend = _instelling.Aflopend AndAlso String.Equals(_instelling.Sorteer, _instelling.Groeperen, StringComparison.OrdinalIgnoreCase)
             groepen.Sort(Function(a, b) If(aflopend,
                                           String.Compare(b.Key, a.Key, StringComparison.OrdinalIgnoreCase),

@@ -58,13 +58,13 @@ Partial Public Class EigenWeergave
     Private Function Passend(def As Lijsten.WeergaveKolom, i As Integer) As Double
         Dim vet = New Typeface(_grid.FontFamily, weight:=FontWeight.SemiBold)
         Dim normaal = New Typeface(_grid.FontFamily)
-        Dim test = Function(t As String, lettertype As Typeface, punten As Double) New FormattedText(t, CultureInfo.CurrentUICulture, FlowDirection.LeftToRight, lettertype, punten, Nothing).Width
-        Dim kop = test(def.Titel & " ▲", vet, 11) + 22 + 36 + 30
+        Dim tekstBreedte = Function(t As String, lettertype As Typeface, punten As Double) New FormattedText(t, CultureInfo.CurrentUICulture, FlowDirection.LeftToRight, lettertype, punten, Nothing).Width
+        Dim kop = tekstBreedte(def.Titel & " ▲", vet, 11) + 22 + 36 + 30
         Dim inhoud = 0.0
         ' Only the first 300 rows are measured, which keeps the cost bounded for long lists.
         For Each rij In _rijen.Take(300)
             Dim t = rij.Teksten(i)
-            If t.Length > 0 Then inhoud = Math.Max(inhoud, test(t, normaal, Math.Max(_grid.FontSize, 15)))
+            If t.Length > 0 Then inhoud = Math.Max(inhoud, tekstBreedte(t, normaal, Math.Max(_grid.FontSize, 15)))
         Next
         Return Math.Ceiling(Math.Min(420, Math.Max(Math.Max(kop, inhoud + 56), 70)))
     End Function

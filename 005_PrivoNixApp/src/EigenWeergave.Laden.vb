@@ -200,10 +200,10 @@ Partial Public Class EigenWeergave : Inherits UserControl
         Try
             Dim klok = Stopwatch.StartNew()
             ' The period's function runs on every load, so its bound is computed at load time.
-            Dim tot = Periodes(PeriodeIndex(_instelling.Periode)).Item3.Invoke()
+            Dim vanaf = Periodes(PeriodeIndex(_instelling.Periode)).Item3.Invoke()
             ' Results of a load that was cancelled while awaiting are dropped, so a slower older
             ' load cannot overwrite the rows of a newer one.
-            Dim data = Await _bron.WeergaveAsync(sleutels, tot, Maximum, annuleer.Token)
+            Dim data = Await _bron.WeergaveAsync(sleutels, vanaf, Maximum, annuleer.Token)
             If annuleer.IsCancellationRequested Then Return
             _geladenKolommen = data.Kolommen
             _geladenPeriode = _instelling.Periode

@@ -137,11 +137,11 @@ Partial Public Class EigenWeergave
         AddHandler hernoem.Click, AddressOf OnHernoemClick
         Dim kopie As New MenuItem With {.Header = "Kopie maken…"}
         AddHandler kopie.Click, AddressOf OnNieuweWeergaveCopyClick
-        Dim wis As New MenuItem With {.Header = "Verwijderen…"}
-        AddHandler wis.Click, AddressOf OnVerwijderClick
+        Dim verwijder As New MenuItem With {.Header = "Verwijderen…"}
+        AddHandler verwijder.Click, AddressOf OnVerwijderClick
         menu.Items.Add(hernoem)
         menu.Items.Add(kopie)
-        menu.Items.Add(wis)
+        menu.Items.Add(verwijder)
         menu.Items.Add(New Separator())
         Dim autoExport As New MenuItem With {.Header = "Automatisch exporteren…"}
         ToolTip.SetTip(autoExport,
