@@ -49,44 +49,44 @@ Partial Public Class KboView
 
         Dim veld =
             Function(label As String, c As Control) As Control
-                Dim kl = New Grid() With {.ColumnDefinitions = New ColumnDefinitions("130,*"), .Margin = New Thickness(0, 0, 0, 6)}
-                Dim tb = Kaart.CreateTextBlock(label, "FieldLabel")
-                tb.VerticalAlignment = VerticalAlignment.Center
-                kl.Children.Add(tb)
+                Dim veldRij = New Grid() With {.ColumnDefinitions = New ColumnDefinitions("130,*"), .Margin = New Thickness(0, 0, 0, 6)}
+                Dim labelTekst = Kaart.CreateTextBlock(label, "FieldLabel")
+                labelTekst.VerticalAlignment = VerticalAlignment.Center
+                veldRij.Children.Add(labelTekst)
                 Grid.SetColumn(c, 1)
-                kl.Children.Add(c)
-                Return kl
+                veldRij.Children.Add(c)
+                Return veldRij
             End Function
 
         ' Het formulier, daaronder de vorige contacten.
         Dim form = New StackPanel() With {.Orientation = Avalonia.Layout.Orientation.Horizontal, .Spacing = 8}
         form.Children.Add(cDatum)
         form.Children.Add(cTijd)
-        Dim content = New StackPanel() With {.Spacing = 2}
+        Dim inhoud = New StackPanel() With {.Spacing = 2}
         Dim kop = Kaart.CreateTextBlock(o.Naam & If(o.Gemeente <> "", " · " & o.Gemeente, "") & If(o.Telefoon <> "", " · " & o.Telefoon, ""), "Muted")
         kop.TextWrapping = Global.Avalonia.Media.TextWrapping.Wrap
         kop.Margin = New Thickness(0, 0, 0, 8)
-        content.Children.Add(kop)
-        content.Children.Add(veld(If(gebeld, Vt("Gebeld op"), Vt("Wanneer")), form))
-        content.Children.Add(veld(Vt("Hoe"), cKanaal))
-        content.Children.Add(veld(Vt("Uitkomst"), cUitkomst))
-        content.Children.Add(veld(Vt("Notitie"), notitie))
-        content.Children.Add(veld(Vt("Terugbellen op"), cVolgen))
-        content.Children.Add(veld(Vt("Status"), cStatus))
-        content.Children.Add(vinkRelatie)
+        inhoud.Children.Add(kop)
+        inhoud.Children.Add(veld(If(gebeld, Vt("Gebeld op"), Vt("Wanneer")), form))
+        inhoud.Children.Add(veld(Vt("Hoe"), cKanaal))
+        inhoud.Children.Add(veld(Vt("Uitkomst"), cUitkomst))
+        inhoud.Children.Add(veld(Vt("Notitie"), notitie))
+        inhoud.Children.Add(veld(Vt("Terugbellen op"), cVolgen))
+        inhoud.Children.Add(veld(Vt("Status"), cStatus))
+        inhoud.Children.Add(vinkRelatie)
         If vorige.Count > 0 Then
-            Dim hp = Kaart.CreateTextBlock("Vorige contacten", "FieldLabel")
-            hp.Margin = New Thickness(0, 10, 0, 2)
-            content.Children.Add(hp)
+            Dim vorigeKop = Kaart.CreateTextBlock("Vorige contacten", "FieldLabel")
+            vorigeKop.Margin = New Thickness(0, 10, 0, 2)
+            inhoud.Children.Add(vorigeKop)
             ' Only the first eight contacts, in the order returned, are shown.
             For Each c In vorige.Take(8)
-                Dim td = Kaart.CreateTextBlock(String.Format("{0:dd/MM/yyyy HH:mm}  {1}  {2} – {3}", c.Datum, c.Wie, Vt(c.Kanaal), Vt(c.Uitkomst)) & If(c.Notitie <> "", ": " & c.Notitie, ""), "Muted")
-                td.TextWrapping = Global.Avalonia.Media.TextWrapping.Wrap
-                content.Children.Add(td)
+                Dim regel = Kaart.CreateTextBlock(String.Format("{0:dd/MM/yyyy HH:mm}  {1}  {2} – {3}", c.Datum, c.Wie, Vt(c.Kanaal), Vt(c.Uitkomst)) & If(c.Notitie <> "", ": " & c.Notitie, ""), "Muted")
+                regel.TextWrapping = Global.Avalonia.Media.TextWrapping.Wrap
+                inhoud.Children.Add(regel)
             Next
         End If
         Dim titel = If(gebeld, Vt("Gesprek noteren"), Vt("Contact noteren"))
-        Dim ok = Await Dialoog.ToonAsync(Me, titel, content, 600, {Vt("Annuleren"), Vt("Bewaren")})
+        Dim ok = Await Dialoog.ToonAsync(Me, titel, inhoud, 600, {Vt("Annuleren"), Vt("Bewaren")})
         ' Only button index 1 ("Bewaren") saves. Cancelling or closing the dialog stores nothing.
         If ok <> 1 Then Return
         Dim uur As TimeSpan
@@ -103,10 +103,10 @@ Partial Public Class KboView
         }
         ' With no status chosen SelectedIndex is -1. Math.Max turns that into 0, so the first
         ' status is used and the index never goes out of range.
-        Dim s As String = KboOpvolging.Statussen(Math.Max(0, cStatus.SelectedIndex))
+        Dim gekozenStatus As String = KboOpvolging.Statussen(Math.Max(0, cStatus.SelectedIndex))
         ' A final status ('Klant geworden' or 'Geen interesse') drops the callback date, whatever
         ' the picker holds.
-        Dim terugbellen As DateTime? = If(s = "Klant geworden" OrElse s = "Geen interesse", Nothing, cVolgen.SelectedDate)
+        Dim terugbellen As DateTime? = If(gekozenStatus = "Klant geworden" OrElse gekozenStatus = "Geen interesse", Nothing, cVolgen.SelectedDate)
         Try
             ' A relation is only made when the box is ticked and the company has none yet.
             ' RelatieId is set before NoteerContactAsync, so the contact is saved with the new
@@ -115,7 +115,7 @@ Partial Public Class KboView
                 Dim relatieId As Integer = Await MaakRelatieAsync(o, False, ProspectGroep)
                 If relatieId > 0 Then o.RelatieId = relatieId
             End If
-            Await _services.Kbo.NoteerContactAsync(o, contact, s, terugbellen)
+            Await _services.Kbo.NoteerContactAsync(o, contact, gekozenStatus, terugbellen)
             Await LijstAsync()
             ' The message is put in front of whatever _aantal shows after the reload.
             _aantal.Text = VtF($"Contact met {o.Naam} bewaard.") & " " & _aantal.Text
@@ -128,12 +128,12 @@ Partial Public Class KboView
     Private Async Function ZetStatusAsync(status As String) As Task
         ' The selection is copied first, so the loop does not walk the live selection while
         ' awaiting each save.
-        Dim sel As List(Of KboOnderneming) = _grid.SelectedItems.OfType(Of KboOnderneming)().ToList()
-        If sel.Count = 0 Then Return
+        Dim gekozen As List(Of KboOnderneming) = _grid.SelectedItems.OfType(Of KboOnderneming)().ToList()
+        If gekozen.Count = 0 Then Return
         Try
             ' An error ends the loop. Companies handled before it stay saved, and the list is not
             ' reloaded.
-            For Each o In sel
+            For Each o In gekozen
                 ' Bij 'Klant geworden' of 'Geen interesse' vervalt het terugbellen.
                 Dim terugbellen As DateTime? = If(status = "Klant geworden" OrElse status = "Geen interesse", Nothing, o.OpvolgenOp)
                 Await _services.Kbo.ZetStatusAsync(o, status, terugbellen)

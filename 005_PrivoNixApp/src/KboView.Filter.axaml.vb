@@ -176,12 +176,12 @@ Partial Public Class KboView
         End Select
         ' The flag is restored to its previous value rather than False, so a caller that is
         ' already loading keeps change events suppressed.
-        Dim orig As Boolean = _bezigMetLaden
+        Dim wasBezig As Boolean = _bezigMetLaden
         _bezigMetLaden = True
         _van.SelectedDate = van
         ' An unknown period kind leaves both dates empty.
         _tot.SelectedDate = If(van.HasValue, vandaag, CType(Nothing, Date?))
-        _bezigMetLaden = orig
+        _bezigMetLaden = wasBezig
         If herlaad Then FilterGewijzigd()
     End Sub
 

@@ -21,9 +21,9 @@ Partial Public Class KboView
     ''' </summary>
     Private Async Function MaakRelatieAsync(o As KboOnderneming, alsKlant As Boolean, groepNaam As String) As Task(Of Integer)
 
-        Dim ke = Await _services.Relaties.KeuzelijstenAsync()
+        Dim keuzelijsten = Await _services.Relaties.KeuzelijstenAsync()
         Dim relatie = Await _services.Relaties.NieuwAsync()
-        o.VulRelatie(relatie, alsKlant, ke.BtwCodes)
+        o.VulRelatie(relatie, alsKlant, keuzelijsten.BtwCodes)
         Dim resultaat = Await _services.Relaties.BewaarAsync(relatie)
         ' A non-empty Fout stops here, so a failed save never reaches the group step. In VB, a
         ' Nothing Fout equals "" and counts as success.
@@ -108,11 +108,11 @@ Partial Public Class KboView
 
     Private Async Function BewaarAlsAsync() As Task
         Dim naamVak As New TextBox With {.Watermark = Vt("bv. Installateurs, Bouw West-Vlaanderen"), .Width = 360}
-        Dim antw = Await Dialoog.ToonAsync(Me, Vt("Keuze bewaren"), naamVak, 420, Vt("Annuleren"), Vt("Bewaren"))
+        Dim antwoord = Await Dialoog.ToonAsync(Me, Vt("Keuze bewaren"), naamVak, 420, Vt("Annuleren"), Vt("Bewaren"))
         Dim naam = If(naamVak.Text, "").Trim()
         ' Anything other than answer 1, or a blank or whitespace-only name, cancels without
         ' saving.
-        If antw <> 1 OrElse naam = "" Then Exit Function
+        If antwoord <> 1 OrElse naam = "" Then Exit Function
 
         Try
             Await _services.Kbo.BewaarKeuzeAsync(naam, GekozenCodes())

@@ -88,10 +88,10 @@ Partial Public Class KboView
             _inhoud.Content = If(resultaat.Ondernemingen.Count = 0,
                 Kaart.Leeg(VertaalFuncties.Vt("Geen bedrijven met deze activiteiten in deze periode en regio."), "gebouw"), CObj(_grid))
             ' This counts only the rows shown, not Totaal.
-            Dim in_taltenix = resultaat.Ondernemingen.Where(Function(o) o.RelatieId > 0).Count
+            Dim inTaltenix = resultaat.Ondernemingen.Where(Function(o) o.RelatieId > 0).Count
             _aantal.Text = VertaalFuncties.VtF($"{resultaat.Totaal:N0} bedrijven") &
                            If(resultaat.Totaal > resultaat.Ondernemingen.Count, VertaalFuncties.VtF($" (de {resultaat.Ondernemingen.Count:N0} nieuwste getoond)"), "") &
-                           If(in_taltenix > 0, VertaalFuncties.VtF($"; {in_taltenix:N0} daarvan staan al in TALTENIX."), ".")
+                           If(inTaltenix > 0, VertaalFuncties.VtF($"; {inTaltenix:N0} daarvan staan al in TALTENIX."), ".")
         Catch ex As Exception
             If versie = _versieLijst Then _aantal.Text = VertaalFuncties.Vt("Zoeken lukte niet: ") & ex.Message
         End Try

@@ -66,13 +66,13 @@ Partial Public Class KboView
         ' effect only when a new view is created.
         _magRelaties = diensten.Mag(TaltenixMenu.Relaties, Toegang.Bewerken)
         _taal = If(Vertaling.IsFrans, 1, 2)
-        Dim host = New StackPanel With {.Spacing = 4}
-        host.Children.Add(Kaart.CreateTextBlock("Prospectie (KBO)", "PageTitle"))
-        Dim [sub] = Kaart.CreateTextBlock("Vink links de activiteiten aan; rechts staan de bedrijven die er minstens één van hebben (hoofd- of nevenactiviteit), nieuwste eerst. Dubbelklik opent de relatie als ze al in TALTENIX staat, anders de onderneming in de KBO.", "PageSubtitle")
-        [sub].TextWrapping = TextWrapping.Wrap
-        host.Children.Add([sub])
+        Dim kop = New StackPanel With {.Spacing = 4}
+        kop.Children.Add(Kaart.CreateTextBlock("Prospectie (KBO)", "PageTitle"))
+        Dim ondertitel = Kaart.CreateTextBlock("Vink links de activiteiten aan; rechts staan de bedrijven die er minstens één van hebben (hoofd- of nevenactiviteit), nieuwste eerst. Dubbelklik opent de relatie als ze al in TALTENIX staat, anders de onderneming in de KBO.", "PageSubtitle")
+        ondertitel.TextWrapping = TextWrapping.Wrap
+        kop.Children.Add(ondertitel)
         _stand.TextWrapping = TextWrapping.Wrap
-        host.Children.Add(_stand)
+        kop.Children.Add(_stand)
 
         ' De lay-out: de boom links (de activiteiten te zoeken bovenaan), de lijst bedrijven
         ' die zo'n activiteiten hebben rechts.
@@ -168,8 +168,8 @@ Partial Public Class KboView
         Next
         ' Each pair is a button caption and the key ZetPeriode receives. "12m" is also the
         ' default set at the end of the constructor.
-        For Each sn In {("Deze week", "week"), ("Deze maand", "maand"), ("3 maanden", "3m"), ("Dit jaar", "jaar"), ("12 maanden", "12m"), ("Alles", "alles")}
-            Dim b = New Button With {.Content = sn.Item1, .Tag = sn.Item2, .Margin = New Thickness(0, 0, 6, 6), .Padding = New Thickness(10, 4)}
+        For Each periode In {("Deze week", "week"), ("Deze maand", "maand"), ("3 maanden", "3m"), ("Dit jaar", "jaar"), ("12 maanden", "12m"), ("Alles", "alles")}
+            Dim b = New Button With {.Content = periode.Item1, .Tag = periode.Item2, .Margin = New Thickness(0, 0, 6, 6), .Padding = New Thickness(10, 4)}
             b.Classes.Add("Ghost")
             ' The buttons pass True, while the initial call in the constructor passes False.
             AddHandler b.Click, Sub(s, e) ZetPeriode(CType(CType(s, Button).Tag, String), True)
@@ -205,67 +205,67 @@ Partial Public Class KboView
         ' The tooltip is rebuilt whenever a row container is loaded for an item, because the
         ' DataGrid reuses row containers while scrolling.
         AddHandler _grid.LoadingRow, Sub(o, e)
-                                         Dim btw = TryCast(e.Row.DataContext, KboOnderneming)
-                                         If btw IsNot Nothing Then
+                                         Dim onderneming = TryCast(e.Row.DataContext, KboOnderneming)
+                                         If onderneming IsNot Nothing Then
                                              ' The activity codes are split on ", " and each gets
                                              ' its description appended. For example, "43211,
                                              ' 43220" gives two tooltip lines, each a code, two
                                              ' spaces, then its description. An empty
                                              ' Activiteiten leaves only the name and the heading
                                              ' lines.
-                                             Dim regels = btw.Activiteiten.Split(", ", StringSplitOptions.RemoveEmptyEntries).Select(Function(c) c & "  " & Omschrijving(c))
-                                             ToolTip.SetTip(e.Row, String.Join(vbLf, {btw.Naam & " (" & btw.Nummer & ")",
+                                             Dim regels = onderneming.Activiteiten.Split(", ", StringSplitOptions.RemoveEmptyEntries).Select(Function(c) c & "  " & Omschrijving(c))
+                                             ToolTip.SetTip(e.Row, String.Join(vbLf, {onderneming.Naam & " (" & onderneming.Nummer & ")",
                                                                                       VertaalFuncties.Vt("Activiteiten:")}.Concat(regels)))
                                          End If
                                      End Sub
         EnterOpent.Aan(_grid)
         AddHandler _grid.DoubleTapped, Sub(s, e) Open()
         Dim snelmenu = New ContextMenu()
-        Dim OpenItem = New MenuItem With {.Header = "Relatie openen"}
-        Dim DetailItem = New MenuItem With {.Header = "Openen in de KBO ↗"}
-        Dim WebsiteItem = New MenuItem With {.Header = "Website openen ↗"}
-        AddHandler OpenItem.Click, AddressOf Open
-        AddHandler DetailItem.Click, Sub()
+        Dim openItem = New MenuItem With {.Header = "Relatie openen"}
+        Dim kboItem = New MenuItem With {.Header = "Openen in de KBO ↗"}
+        Dim websiteItem = New MenuItem With {.Header = "Website openen ↗"}
+        AddHandler openItem.Click, AddressOf Open
+        AddHandler kboItem.Click, Sub()
                                          ' With several rows selected, only SelectedItem is
                                          ' opened in the KBO.
                                          Dim o = TryCast(_grid.SelectedItem, KboOnderneming)
                                          If o IsNot Nothing Then ContactLinks.Open(KboAdres(o))
                                      End Sub
-        AddHandler WebsiteItem.Click, Sub()
+        AddHandler websiteItem.Click, Sub()
                                           Dim o = TryCast(_grid.SelectedItem, KboOnderneming)
                                           If o IsNot Nothing AndAlso o.Website <> "" Then ContactLinks.Open(If(o.Website.StartsWith("http", StringComparison.OrdinalIgnoreCase), o.Website, "https://" & o.Website))
                                       End Sub
-        Dim NewItem = New MenuItem With {.Header = "Als prospect toevoegen…"}
-        AddHandler NewItem.Click, AddressOf OnProspectToevoegenClick
-        Dim ZoekItem = New MenuItem With {.Header = "Zoek op internet ↗"}
-        Dim DeleteItem = New MenuItem With {.Header = "Openen in Companyweb ↗"}
-        Dim PhoneItem = New MenuItem With {.Header = "Bellen"}
-        AddHandler ZoekItem.Click, Sub() ZoekOpInternet()
-        AddHandler DeleteItem.Click, Sub() OpenCompanyweb()
-        AddHandler PhoneItem.Click, AddressOf OnBelClick
-        Dim NotitieItem = New MenuItem With {.Header = "Contact noteren…"}
-        AddHandler NotitieItem.Click, AddressOf OnContactClick
-        Dim StatusItem = New MenuItem With {.Header = "Status"}
+        Dim prospectItem = New MenuItem With {.Header = "Als prospect toevoegen…"}
+        AddHandler prospectItem.Click, AddressOf OnProspectToevoegenClick
+        Dim zoekItem = New MenuItem With {.Header = "Zoek op internet ↗"}
+        Dim companywebItem = New MenuItem With {.Header = "Openen in Companyweb ↗"}
+        Dim belItem = New MenuItem With {.Header = "Bellen"}
+        AddHandler zoekItem.Click, Sub() ZoekOpInternet()
+        AddHandler companywebItem.Click, Sub() OpenCompanyweb()
+        AddHandler belItem.Click, AddressOf OnBelClick
+        Dim notitieItem = New MenuItem With {.Header = "Contact noteren…"}
+        AddHandler notitieItem.Click, AddressOf OnContactClick
+        Dim statusItem = New MenuItem With {.Header = "Status"}
         For Each s In KboOpvolging.Statussen
             ' Each handler captures its own copy of the status, so every menu item sets its
             ' own value.
-            Dim NewStatus = s
+            Dim status = s
             Dim opt = New MenuItem With {.Header = s}
-            AddHandler opt.Click, Async Sub() Await ZetStatusAsync(NewStatus)
-            StatusItem.Items.Add(opt)
+            AddHandler opt.Click, Async Sub() Await ZetStatusAsync(status)
+            statusItem.Items.Add(opt)
         Next
-        snelmenu.Items.Add(NewItem)
+        snelmenu.Items.Add(prospectItem)
         snelmenu.Items.Add(New Separator())
-        snelmenu.Items.Add(PhoneItem)
-        snelmenu.Items.Add(NotitieItem)
-        snelmenu.Items.Add(StatusItem)
+        snelmenu.Items.Add(belItem)
+        snelmenu.Items.Add(notitieItem)
+        snelmenu.Items.Add(statusItem)
         snelmenu.Items.Add(New Separator())
-        snelmenu.Items.Add(ZoekItem)
-        snelmenu.Items.Add(DeleteItem)
+        snelmenu.Items.Add(zoekItem)
+        snelmenu.Items.Add(companywebItem)
         snelmenu.Items.Add(New Separator())
-        snelmenu.Items.Add(OpenItem)
-        snelmenu.Items.Add(DetailItem)
-        snelmenu.Items.Add(WebsiteItem)
+        snelmenu.Items.Add(openItem)
+        snelmenu.Items.Add(kboItem)
+        snelmenu.Items.Add(websiteItem)
         AddHandler snelmenu.Opening, AddressOf BijOpenen
         _grid.ContextMenu = snelmenu
         _prospect.Classes.Add("Primary")
@@ -321,8 +321,8 @@ Partial Public Class KboView
         Grid.SetColumn(_lijst, 2)
         hoofdRij.Children.Add(_lijst)
         Dim raam = New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
-        host.Margin = New Thickness(0, 0, 0, 12)
-        raam.Children.Add(host)
+        kop.Margin = New Thickness(0, 0, 0, 12)
+        raam.Children.Add(kop)
         Grid.SetRow(hoofdRij, 1)
         raam.Children.Add(hoofdRij)
         raam.Margin = New Thickness(24, 20, 24, 16)

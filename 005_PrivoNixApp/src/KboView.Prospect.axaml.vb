@@ -49,7 +49,7 @@ Partial Public Class KboView
         ' Unchecked or blank text gives "", which skips the group step below.
         Dim groepnaam = If(groepCheck.IsChecked, If(groepTekst.Text, "").Trim(), "")
         _prospect.IsEnabled = False
-        Dim opgemaakt As New List(Of Integer)
+        Dim gemaakt As New List(Of Integer)
         Dim fouten As New List(Of String)
         Try
             ' The choice lists are fetched once and shared by every company in the loop.
@@ -64,7 +64,7 @@ Partial Public Class KboView
                     Dim resultaat = Await _services.Relaties.BewaarAsync(rel)
                     ' A save error skips this company, so it is reported but never grouped.
                     If resultaat.Fout <> "" Then fouten.Add(b.Naam & ": " & resultaat.Fout) : Continue For
-                    opgemaakt.Add(resultaat.Id)
+                    gemaakt.Add(resultaat.Id)
                     Try
                         ' A failed link is reported: the relation is already saved and stays in the
                         ' count and the group.
@@ -78,16 +78,16 @@ Partial Public Class KboView
             Next
             Dim groepmelding = ""
             ' The group step runs only when at least one relation was made.
-            If opgemaakt.Count > 0 AndAlso groepnaam <> "" Then
+            If gemaakt.Count > 0 AndAlso groepnaam <> "" Then
                 Dim groepen = Await _services.RelatieGroepen.GroepenAsync()
                 ' The group name matches case-insensitively, so "prospects" finds "Prospects". No
                 ' match gives Id 0, and a new group is then created.
                 Dim doel = If(groepen.FirstOrDefault(Function(g) g.Naam.Equals(groepnaam, StringComparison.OrdinalIgnoreCase))?.Id, 0)
                 If doel = 0 Then doel = Await _services.RelatieGroepen.BewaarGroepAsync(New RelatieGroep With {.Naam = groepnaam})
-                Await _services.RelatieGroepen.ToevoegenAsync(doel, opgemaakt)
+                Await _services.RelatieGroepen.ToevoegenAsync(doel, gemaakt)
                 groepmelding = VtF($", in de groep {groepnaam}")
             End If
-            Dim samenvatting = VtF($"{opgemaakt.Count} relaties gemaakt") & groepmelding & "." &
+            Dim samenvatting = VtF($"{gemaakt.Count} relaties gemaakt") & groepmelding & "." &
                                If(fouten.Count > 0, VtF($" {fouten.Count} niet:") & vbLf & String.Join(vbLf, fouten.Take(10)), "")
             Await LijstAsync()
             ' The status line holds one line, so line breaks become spaces; the dialog keeps them.
