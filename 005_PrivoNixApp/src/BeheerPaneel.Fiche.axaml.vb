@@ -36,12 +36,12 @@ Partial Public Class BeheerPaneel
         ' is passed to ToonAsync.
         If kopie AndAlso _fiche IsNot Nothing Then
             f = New BeheerFiche
-            For Each bo In _fiche.Waarden
-                f.Waarden(bo.Key) = bo.Value
+            For Each kv In _fiche.Waarden
+                f.Waarden(kv.Key) = kv.Value
             Next
         Else
-            Dim fl = Filter()
-            f = Await _diensten.Beheer.NieuwAsync(_definitie.Soort, fl.GroepId, fl.CatalogusId, fl.GroepType)
+            Dim zoekFilter = Filter()
+            f = Await _diensten.Beheer.NieuwAsync(_definitie.Soort, zoekFilter.GroepId, zoekFilter.CatalogusId, zoekFilter.GroepType)
         End If
         ' Clearing the selection is wrapped in _terugzetten so anything checking that flag can
         ' tell this programmatic change from a user click.
@@ -60,18 +60,18 @@ Partial Public Class BeheerPaneel
         Melding("")
         Dim nieuw = f.Id = 0
         ' A new record needs the add right, and an existing one needs the change right.
-        Dim canEdit = Mag(If(nieuw, Toegang.Toevoegen, Toegang.Wijzigen))
+        Dim magBewerken = Mag(If(nieuw, Toegang.Toevoegen, Toegang.Wijzigen))
         _titel.Text = If(nieuw, VtF($"Nieuw: {Vt(_definitie.Enkelvoud, "enkelvoud")}"), $"{f.Tekst("call_id")}")
         _onder.Text = If(nieuw, Vt("Nog niet bewaard."), f.Tekst("descr_l1")) _
                       & If(nieuw OrElse f.GewijzigdOp Is Nothing, "", Environment.NewLine & VtF($"Laatst gewijzigd {f.GewijzigdOp:dd/MM/yyyy HH:mm} door {f.GewijzigdDoor}")) _
-                      & If(canEdit, "", Environment.NewLine & If(nieuw, Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te maken."), Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te wijzigen.")))
-        _btnBewaar.IsVisible = canEdit
+                      & If(magBewerken, "", Environment.NewLine & If(nieuw, Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te maken."), Vt("Enkel lezen: je hebt in TALTENIX geen recht om dit te wijzigen.")))
+        _btnBewaar.IsVisible = magBewerken
         _btnKopie.IsVisible = Not nieuw AndAlso Mag(Toegang.Toevoegen)
         _btnVerwijder.IsVisible = Not nieuw AndAlso Mag(Toegang.Verwijderen)
         Await BouwFicheAsync(f, samenstelling)
         ' Editability is set after the rebuild because BouwFicheAsync replaces every child of
         ' _kaart.
-        _kaart.IsEnabled = canEdit
+        _kaart.IsEnabled = magBewerken
         ' The baseline snapshot is taken only after the fields are rebuilt and filled, so it
         ' matches exactly what is on screen.
         _bewaard = Momentopname()
@@ -84,7 +84,7 @@ Partial Public Class BeheerPaneel
         _velden.Clear()
         _kaart.Children.Clear()
         Dim TypeId = If(_definitie.Soort = BeheerSoort.Typen, f.Geheel("type_id"), 0)
-        Dim ExcludeCost = _diensten.KostprijzenVerborgen
+        Dim kostprijsVerborgen = _diensten.KostprijzenVerborgen
         For Each sectie In _definitie.Secties
             Dim velden = (From v In _definitie.Velden Where v.Sectie = sectie).ToList()
             If velden.Count = 0 Then Continue For
@@ -121,19 +121,19 @@ Partial Public Class BeheerPaneel
         ' Files and suppliers are keyed on f.Id, so they appear only for records that are already
         ' saved.
         If _definitie.Soort = BeheerSoort.Leveringen AndAlso f.Id <> 0 Then
-            Dim bi As New StackPanel With {.Spacing = 10}
-            bi.Children.Add(Kaart.CreateTextBlock("Bestanden", "SectionTitle"))
-            bi.Children.Add(New BestandenPaneel(_diensten, Documenten.Mapsoort.Leveringen, f.Id.ToString(), Nothing) With {.Height = 320})
-            Dim bkaart As New Border With {.Child = bi}
-            bkaart.Classes.Add("Card") : _kaart.Children.Add(bkaart)
+            Dim bestanden As New StackPanel With {.Spacing = 10}
+            bestanden.Children.Add(Kaart.CreateTextBlock("Bestanden", "SectionTitle"))
+            bestanden.Children.Add(New BestandenPaneel(_diensten, Documenten.Mapsoort.Leveringen, f.Id.ToString(), Nothing) With {.Height = 320})
+            Dim bestandenKaart As New Border With {.Child = bestanden}
+            bestandenKaart.Classes.Add("Card") : _kaart.Children.Add(bestandenKaart)
         End If
         ' Suppliers stay hidden whenever cost prices are hidden.
-        If _definitie.Soort = BeheerSoort.Artikels AndAlso f.Id <> 0 AndAlso Not ExcludeCost Then
-            Dim lv As New StackPanel With {.Spacing = 10}
-            lv.Children.Add(Kaart.CreateTextBlock("Leveranciers", "SectionTitle"))
-            lv.Children.Add(New ArtikelLeveranciersPaneel(_diensten, f.Id, _lijsten.Van("leverancier").ToList(), Mag(Toegang.Wijzigen), AddressOf PrijzenVernieuwenAsync))
-            Dim lkaart As New Border With {.Child = lv}
-            lkaart.Classes.Add("Card") : _kaart.Children.Add(lkaart)
+        If _definitie.Soort = BeheerSoort.Artikels AndAlso f.Id <> 0 AndAlso Not kostprijsVerborgen Then
+            Dim leveranciers As New StackPanel With {.Spacing = 10}
+            leveranciers.Children.Add(Kaart.CreateTextBlock("Leveranciers", "SectionTitle"))
+            leveranciers.Children.Add(New ArtikelLeveranciersPaneel(_diensten, f.Id, _lijsten.Van("leverancier").ToList(), Mag(Toegang.Wijzigen), AddressOf PrijzenVernieuwenAsync))
+            Dim leveranciersKaart As New Border With {.Child = leveranciers}
+            leveranciersKaart.Classes.Add("Card") : _kaart.Children.Add(leveranciersKaart)
         End If
         If f.Id <> 0 Then
             If f.AangemaaktOp IsNot Nothing Then

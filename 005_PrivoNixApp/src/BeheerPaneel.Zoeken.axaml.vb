@@ -74,8 +74,8 @@ Partial Public Class BeheerPaneel
         ' Cancel the running search first, then store the new source so the next call can cancel
         ' this one.
         ZoekVak.StopVorige(Me._bezig)
-        Dim bron = New CancellationTokenSource()
-        Me._bezig = bron
+        Dim annulering = New CancellationTokenSource()
+        Me._bezig = annulering
         Dim zoekFilter = Me.Filter()
         ' On a large table an empty filter would fetch everything, so no query is sent until there
         ' is text, a group or a catalogue.
@@ -87,10 +87,10 @@ Partial Public Class BeheerPaneel
 
         Try
             Dim klok = Stopwatch.StartNew()
-            Dim rijen = Await Me._diensten.Beheer.ZoekAsync(Me._definitie.Soort, zoekFilter, bron.Token)
+            Dim rijen = Await Me._diensten.Beheer.ZoekAsync(Me._definitie.Soort, zoekFilter, annulering.Token)
             ' A newer search may have started during the await. Its results win, and these stale
             ' rows are dropped.
-            If bron.IsCancellationRequested Then Exit Function
+            If annulering.IsCancellationRequested Then Exit Function
 
             ' Replacing ItemsSource and SelectedItem fires selection changes. The flag keeps
             ' RijGekozenAsync from treating them as a user choice.
@@ -108,7 +108,7 @@ Partial Public Class BeheerPaneel
                 VertaalFuncties.VtF($"{rijen.Count} gevonden")) & $" · {klok.ElapsedMilliseconds} ms"
         Catch ex As OperationCanceledException
         Catch ex As Exception
-            If Not bron.IsCancellationRequested Then
+            If Not annulering.IsCancellationRequested Then
                 Me._aantal.Text = VertaalFuncties.Vt("Zoeken mislukt: ") & ex.Message
             End If
         End Try

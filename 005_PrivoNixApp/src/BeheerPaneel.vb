@@ -224,8 +224,8 @@ Partial Public Class BeheerPaneel
         context.Questions = ids.Select(Function(i) New EtiketVraag With {.ArtId = i, .Aantal = 1}).ToList()
         ' When the panel sits inside a BeheerView, that view is passed to GaMetTerug. Otherwise
         ' the panel itself is passed.
-        Dim afstand As Control = Avalonia.VisualTree.VisualExtensions.FindAncestorOfType(Of BeheerView)(Me, False)
-        _diensten.GaMetTerug(AddressOf context.CreateView, If(afstand, Me))
+        Dim ouderView As Control = Avalonia.VisualTree.VisualExtensions.FindAncestorOfType(Of BeheerView)(Me, False)
+        _diensten.GaMetTerug(AddressOf context.CreateView, If(ouderView, Me))
 
     End Sub
 
