@@ -60,33 +60,33 @@ Partial Public Class RelatieFicheView
     End Function
 
     Private Async Function MaakPanelenAsync() As Task
-        Dim TabContacten As TabItem = Me.FindControl(Of TabItem)("TabContacten")
-        Dim TabAdressen As TabItem = Me.FindControl(Of TabItem)("TabAdressen")
-        Dim tabsHuidigeBeeld As TabControl = Me.FindControl(Of TabControl)("Tabs")
-        Dim TabOverzicht As TabItem = Me.FindControl(Of TabItem)("TabOverzicht")
-        Dim TabAlgemeen As TabItem = Me.FindControl(Of TabItem)("TabAlgemeen")
+        Dim tabContacten As TabItem = Me.FindControl(Of TabItem)("TabContacten")
+        Dim tabAdressen As TabItem = Me.FindControl(Of TabItem)("TabAdressen")
+        Dim tabs As TabControl = Me.FindControl(Of TabControl)("Tabs")
+        Dim tabOverzicht As TabItem = Me.FindControl(Of TabItem)("TabOverzicht")
+        Dim tabAlgemeen As TabItem = Me.FindControl(Of TabItem)("TabAlgemeen")
 
         ' The flag keeps repeated calls from attaching a second SelectionChanged handler.
         If Not _tabsGekoppeld Then
             _tabsGekoppeld = True
-            AddHandler tabsHuidigeBeeld.SelectionChanged, Sub(sender As Object, e As SelectionChangedEventArgs)
-                                                              Me.FindControl(Of Button)("BtnBewaar").IsVisible = tabsHuidigeBeeld.SelectedItem Is TabAlgemeen
+            AddHandler tabs.SelectionChanged, Sub(sender As Object, e As SelectionChangedEventArgs)
+                                                              Me.FindControl(Of Button)("BtnBewaar").IsVisible = tabs.SelectedItem Is tabAlgemeen
                                                           End Sub
         End If
 
         ' A new record has Id 0, and the child panels are all keyed on that Id. Those tabs stay
         ' disabled until the record has been saved.
         If _fiche.Id = 0 Then
-            TabOverzicht.IsVisible = False
-            tabsHuidigeBeeld.SelectedItem = TabAlgemeen
+            tabOverzicht.IsVisible = False
+            tabs.SelectedItem = tabAlgemeen
 
-            TabContacten.IsEnabled = False
-            TabAdressen.IsEnabled = False
+            tabContacten.IsEnabled = False
+            tabAdressen.IsEnabled = False
             Me.FindControl(Of TabItem)("TabDocumenten").IsEnabled = False
             Me.FindControl(Of TabItem)("TabBestanden").IsEnabled = False
 
-            TabContacten.Header = "Contactpersonen (na bewaren)"
-            TabAdressen.Header = "Leveringsadressen (na bewaren)"
+            tabContacten.Header = "Contactpersonen (na bewaren)"
+            tabAdressen.Header = "Leveringsadressen (na bewaren)"
 
             Return
         End If
@@ -95,63 +95,63 @@ Partial Public Class RelatieFicheView
         Dim standaardBetalingstermijn As String = _lijsten.Betalingstermijnen.FirstOrDefault(Function(z) z.Waarde = _fiche.BetalingstermijnKlant)?.Tekst
 
         Dim overzichtPaneel As New RelatieOverzichtPaneel(_diensten, _fiche, standaardBetalingstermijn, Sub()
-                                                                                                            tabsHuidigeBeeld.SelectedItem = Me.FindControl(Of TabItem)("TabDocumenten")
+                                                                                                            tabs.SelectedItem = Me.FindControl(Of TabItem)("TabDocumenten")
                                                                                                         End Sub)
-        TabOverzicht.Content = overzichtPaneel
+        tabOverzicht.Content = overzichtPaneel
 
         ' A hidden overview means a brand-new record, so the tab is only shown and the current
         ' selection is kept.
-        If TabOverzicht.IsVisible Then
-            tabsHuidigeBeeld.SelectedItem = TabOverzicht
+        If tabOverzicht.IsVisible Then
+            tabs.SelectedItem = tabOverzicht
         Else
-            TabOverzicht.IsVisible = True
+            tabOverzicht.IsVisible = True
         End If
         ' This is set directly because SelectionChanged does not fire when the selection is
         ' unchanged.
-        Me.FindControl(Of Button)("BtnBewaar").IsVisible = tabsHuidigeBeeld.SelectedItem Is TabAlgemeen
+        Me.FindControl(Of Button)("BtnBewaar").IsVisible = tabs.SelectedItem Is tabAlgemeen
 
         ' The overview starts loading now and is awaited together with the other panels at the
         ' end.
         Dim laadOverzicht As Task = overzichtPaneel.LaadAsync(False)
 
-        TabContacten.IsEnabled = True
-        TabAdressen.IsEnabled = True
+        tabContacten.IsEnabled = True
+        tabAdressen.IsEnabled = True
 
         Dim contactenMagBewerken = _diensten.Mag(TaltenixMenu.Relaties, Toegang.Wijzigen)
         Dim overzichtContacten As New ContactpersonenPaneel(_diensten, _fiche.Id, _lijsten.Talen, contactenMagBewerken)
 
         AddHandler overzichtContacten.AantalGewijzigd, Sub(aantal As Integer)
-                                                           TabContacten.Header = If(aantal = 0, "Contactpersonen (geen)", $"Contactpersonen ({aantal})")
+                                                           tabContacten.Header = If(aantal = 0, "Contactpersonen (geen)", $"Contactpersonen ({aantal})")
                                                        End Sub
 
         Dim overzichtAdressen As New LeveringsadressenPaneel(_diensten, _fiche.Id, _lijsten, _fiche.Land, contactenMagBewerken)
         overzichtAdressen.RelatieNaam = _fiche.Naam
 
         AddHandler overzichtAdressen.AantalGewijzigd, Sub(aantal As Integer)
-                                                          TabAdressen.Header = If(aantal = 0, "Leveringsadressen (geen)", $"Leveringsadressen ({aantal})")
+                                                          tabAdressen.Header = If(aantal = 0, "Leveringsadressen (geen)", $"Leveringsadressen ({aantal})")
                                                       End Sub
 
-        TabContacten.Content = overzichtContacten
-        TabAdressen.Content = overzichtAdressen
+        tabContacten.Content = overzichtContacten
+        tabAdressen.Content = overzichtAdressen
         Me.FindControl(Of TabItem)("TabDocumenten").Content = New RelatieDocumentenPaneel(_diensten, _fiche.Id)
         Me.FindControl(Of TabItem)("TabDocumenten").IsEnabled = True
-        Dim TabBestanden As TabItem = Me.FindControl(Of TabItem)("TabBestanden")
-        TabBestanden.IsEnabled = True
-        TabBestanden.Content = New BestandenPaneel(_diensten, Mapsoort.Relatie, _fiche.Id.ToString(), Sub(aantal As Integer)
-                                                                                                          TabBestanden.Header = If(aantal = 0, "Bestanden (geen)", $"Bestanden ({aantal})")
+        Dim tabBestanden As TabItem = Me.FindControl(Of TabItem)("TabBestanden")
+        tabBestanden.IsEnabled = True
+        tabBestanden.Content = New BestandenPaneel(_diensten, Mapsoort.Relatie, _fiche.Id.ToString(), Sub(aantal As Integer)
+                                                                                                          tabBestanden.Header = If(aantal = 0, "Bestanden (geen)", $"Bestanden ({aantal})")
                                                                                                       End Sub)
 
         ' The flag makes sure custom tabs are added only once per view.
         If Not _eigenTabs Then
             _eigenTabs = True
-            Await EigenTabbladen.VoegToeAsync(_diensten, tabsHuidigeBeeld, "relatie", _fiche.Id, Nothing, Function() Me)
+            Await EigenTabbladen.VoegToeAsync(_diensten, tabs, "relatie", _fiche.Id, Nothing, Function() Me)
         End If
 
         If _fiche.IsKlant AndAlso _diensten.Mag(TaltenixMenu.Onderhoud, Toegang.Inzien) Then
-            Dim TabOnderhoud As TabItem = Me.FindControl(Of TabItem)("TabOnderhoud")
+            Dim tabOnderhoud As TabItem = Me.FindControl(Of TabItem)("TabOnderhoud")
 
-            TabOnderhoud.IsVisible = True
-            TabOnderhoud.Content = New KlantOnderhoudPaneel(_diensten, _fiche.Id, Me, Sub(aantal As Integer) TabOnderhoud.Header = If(aantal = 0, "Onderhoud (geen)", $"Onderhoud ({aantal})"))
+            tabOnderhoud.IsVisible = True
+            tabOnderhoud.Content = New KlantOnderhoudPaneel(_diensten, _fiche.Id, Me, Sub(aantal As Integer) tabOnderhoud.Header = If(aantal = 0, "Onderhoud (geen)", $"Onderhoud ({aantal})"))
         End If
 
         If _fiche.IsKlant AndAlso _diensten.Mag(TaltenixMenu.Verkoopoffertes, Toegang.Inzien) Then
@@ -162,15 +162,15 @@ Partial Public Class RelatieFicheView
         End If
 
         If _diensten.Hubspot IsNot Nothing Then
-            Dim TabTickets As TabItem = Me.FindControl(Of TabItem)("TabTickets")
+            Dim tabTickets As TabItem = Me.FindControl(Of TabItem)("TabTickets")
 
-            TabTickets.IsVisible = True
-            TabTickets.Content = New HubspotTicketsPaneel(_diensten, _fiche.Id, _fiche.Btw, Sub(aantal As Integer) TabTickets.Header = $"Tickets ({aantal})")
+            tabTickets.IsVisible = True
+            tabTickets.Content = New HubspotTicketsPaneel(_diensten, _fiche.Id, _fiche.Btw, Sub(aantal As Integer) tabTickets.Header = $"Tickets ({aantal})")
 
-            Dim TabDeals As TabItem = Me.FindControl(Of TabItem)("TabDeals")
+            Dim tabDeals As TabItem = Me.FindControl(Of TabItem)("TabDeals")
 
-            TabDeals.IsVisible = True
-            TabDeals.Content = New HubspotDealsPaneel(_diensten, _fiche.Id, _fiche.Btw, Sub(aantal As Integer) TabDeals.Header = $"Deals ({aantal})")
+            tabDeals.IsVisible = True
+            tabDeals.Content = New HubspotDealsPaneel(_diensten, _fiche.Id, _fiche.Btw, Sub(aantal As Integer) tabDeals.Header = $"Deals ({aantal})")
 
             ' Post delays RunOpvolging until the work already queued on the UI thread has run.
             Dispatcher.UIThread.Post(AddressOf RunOpvolging)
@@ -182,7 +182,7 @@ Partial Public Class RelatieFicheView
             Dim tab As TabItem = Me.FindControl(Of TabItem)(_startTab)
 
             If tab IsNot Nothing AndAlso tab.IsVisible Then
-                tabsHuidigeBeeld.SelectedItem = tab
+                tabs.SelectedItem = tab
             End If
         End If
 

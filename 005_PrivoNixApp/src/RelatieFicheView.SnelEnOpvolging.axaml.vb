@@ -31,13 +31,13 @@ Partial Public Class RelatieFicheView
             Dim bestaande = Await _diensten.Relaties.MetBtwAsync(btw)
             If bestaande.Count > 0 Then
                 ' Only the first match is named; the others are only counted in the text.
-                Dim e = bestaande(0)
-                uitleg.Text = VtF($"Dit btw-nummer staat al in TALTENIX bij {e.Naam}") _
-                    & If(e.Klantnummer <> "", VtF($" (klant {e.Klantnummer})"), "") _
-                    & If(e.Gearchiveerd, Vt(", gearchiveerd"), "") _
+                Dim gevonden = bestaande(0)
+                uitleg.Text = VtF($"Dit btw-nummer staat al in TALTENIX bij {gevonden.Naam}") _
+                    & If(gevonden.Klantnummer <> "", VtF($" (klant {gevonden.Klantnummer})"), "") _
+                    & If(gevonden.Gearchiveerd, Vt(", gearchiveerd"), "") _
                     & If(bestaande.Count > 1, VtF($" en nog {bestaande.Count - 1} andere"), "") & "."
-                knopOpen.Content = VtF($"{e.Naam} openen")
-                knopOpen.Tag = e.Id
+                knopOpen.Content = VtF($"{gevonden.Naam} openen")
+                knopOpen.Tag = gevonden.Id
                 knopOpen.IsVisible = True
                 Return
             End If
@@ -48,9 +48,9 @@ Partial Public Class RelatieFicheView
                 Return
             End If
             ' Land en btw-type komen uit het nummer
-            Dim l = _lijsten.Landen.FirstOrDefault(Function(k) k.Code.Trim() = gegevens.Landcode)
+            Dim land = _lijsten.Landen.FirstOrDefault(Function(k) k.Code.Trim() = gegevens.Landcode)
             ' A country code missing from the list leaves the country choice unchanged.
-            If l IsNot Nothing Then Kies("CmbLand", l.Waarde)
+            If land IsNot Nothing Then Kies("CmbLand", land.Waarde)
             Tekst("TxtBtw", gegevens.Btw)
             Kies("CmbBtwType", If(gegevens.Landcode = "BE", 2, 5))
             ' Naam en adres
@@ -97,27 +97,27 @@ Partial Public Class RelatieFicheView
         Dim plek = Me.FindControl(Of ContentControl)("PlekOpvolging")
         ' An unsaved relation (Id 0) has nothing to look up.
         If _fiche Is Nothing OrElse _fiche.Id = 0 OrElse plek Is Nothing Then Return
-        Dim op As HubspotOpvolging
+        Dim opvolging As HubspotOpvolging
         Try
-            op = Await _diensten.Hubspot.OpvolgingAsync(_fiche.Id, _fiche.Btw)
+            opvolging = Await _diensten.Hubspot.OpvolgingAsync(_fiche.Id, _fiche.Btw)
         Catch
             ' eerder een open spijker dan een gebroken fiche
             Return
         End Try
         ' A non-empty Melding skips the whole panel, as does a missing result.
-        If op Is Nothing OrElse op.Melding <> "" Then Return
-        Dim bron = Thema.Borstel("#5F6773")
+        If opvolging Is Nothing OrElse opvolging.Melding <> "" Then Return
+        Dim grijs = Thema.Borstel("#5F6773")
         Dim lijn As New WrapPanel()
         Dim deel = Sub(tekst As String, kleur As Avalonia.Media.IBrush, dik As Boolean)
                        lijn.Children.Add(New TextBlock With {.Text = tekst,
                            .Foreground = kleur, .FontSize = Thema.Lettergroottes.Klein, .FontWeight = If(dik, Avalonia.Media.FontWeight.SemiBold, Avalonia.Media.FontWeight.Normal)})
                    End Sub
-        deel("Opvolging (HubSpot): ", bron, False)
-        If op.Eigenaar <> "" Then deel(op.Eigenaar, Thema.Borstel("#1F2933"), True) Else deel("nog niemand", Thema.Borstel("#C05621"), True)
-        If op.VolgendeActie.HasValue Then
+        deel("Opvolging (HubSpot): ", grijs, False)
+        If opvolging.Eigenaar <> "" Then deel(opvolging.Eigenaar, Thema.Borstel("#1F2933"), True) Else deel("nog niemand", Thema.Borstel("#C05621"), True)
+        If opvolging.VolgendeActie.HasValue Then
             ' Both sides are dates without time, so the hour of the action does not shift the
             ' count of days.
-            Dim dagen = (op.VolgendeActie.Value.Date - Date.Today).Days
+            Dim dagen = (opvolging.VolgendeActie.Value.Date - Date.Today).Days
             Dim wanneer As String
             Select Case dagen
                 Case 1
@@ -131,23 +131,23 @@ Partial Public Class RelatieFicheView
                 Case Else
                     wanneer = VtF($"over {dagen} dagen")
             End Select
-            deel("  ·  volgende actie ", bron, False)
+            deel("  ·  volgende actie ", grijs, False)
             ' An overdue action is shown red and bold; other dates stay dark and normal.
-            deel($"{op.VolgendeActie.Value.ToString("ddd dd/MM/yyyy", UrenTaal.Datumcultuur)} ({wanneer})", Thema.Borstel(If(dagen < 0, "#C53030", "#1F2933")), dagen < 0)
+            deel($"{opvolging.VolgendeActie.Value.ToString("ddd dd/MM/yyyy", UrenTaal.Datumcultuur)} ({wanneer})", Thema.Borstel(If(dagen < 0, "#C53030", "#1F2933")), dagen < 0)
         Else
-            deel("  ·  geen volgende actie gepland", bron, False)
+            deel("  ·  geen volgende actie gepland", grijs, False)
         End If
         ' Singular for exactly one task, plural otherwise.
-        If op.OpenTaken > 0 Then deel(If(op.OpenTaken = 1, VtF($"  ·  {op.OpenTaken} open taak"), VtF($"  ·  {op.OpenTaken} open taken")), bron, False)
-        If op.LaatsteContact.HasValue Then deel(VtF($"  ·  laatste contact {op.LaatsteContact.Value:dd/MM/yyyy}"), bron, False)
-        If op.BedrijfUrl <> "" Then
+        If opvolging.OpenTaken > 0 Then deel(If(opvolging.OpenTaken = 1, VtF($"  ·  {opvolging.OpenTaken} open taak"), VtF($"  ·  {opvolging.OpenTaken} open taken")), grijs, False)
+        If opvolging.LaatsteContact.HasValue Then deel(VtF($"  ·  laatste contact {opvolging.LaatsteContact.Value:dd/MM/yyyy}"), grijs, False)
+        If opvolging.BedrijfUrl <> "" Then
             ' The button wraps the whole status line, so a click anywhere on it opens the
             ' company.
             Dim knop As New Button() With {.Content = lijn, .Padding = New Thickness(0, 1), .Background = Avalonia.Media.Brushes.Transparent, .BorderThickness = New Thickness(0)}
             ToolTip.SetTip(knop, "Het bedrijf openen in HubSpot (eigenaar, taken en activiteiten)")
             ' UseShellExecute must be True so the URL opens in the default browser; without it
             ' .NET tries to start the URL as a program.
-            AddHandler knop.Click, Sub(s, e) System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(op.BedrijfUrl) With {.UseShellExecute = True})
+            AddHandler knop.Click, Sub(s, e) System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(opvolging.BedrijfUrl) With {.UseShellExecute = True})
             plek.Content = knop
         Else
             plek.Content = lijn

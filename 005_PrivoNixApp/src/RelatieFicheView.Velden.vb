@@ -281,8 +281,8 @@ Partial Public Class RelatieFicheView
         End With
         ' De BTW-code-combinatie
         Dim codeKeuze = TryCast(FindControl(Of ComboBox)("CmbBtwCode").SelectedItem, BtwCodeKeuze)
-        Dim BtwTypeText = If(TryCast(FindControl(Of ComboBox)("CmbBtwType").SelectedItem, Keuze)?.Tekst, "")
-        Dim combinatieFout = RelatieRegels.BtwCombinatieFout(Gekozen("CmbBtwType", _fiche.BtwType), BtwTypeText, codeKeuze?.Percentage)
+        Dim btwTypeTekst = If(TryCast(FindControl(Of ComboBox)("CmbBtwType").SelectedItem, Keuze)?.Tekst, "")
+        Dim combinatieFout = RelatieRegels.BtwCombinatieFout(Gekozen("CmbBtwType", _fiche.BtwType), btwTypeTekst, codeKeuze?.Percentage)
         With FindControl(Of TextBlock)("TxtBtwCodeFout")
             .Text = combinatieFout
             .IsVisible = combinatieFout <> ""
