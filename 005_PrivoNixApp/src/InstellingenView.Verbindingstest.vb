@@ -7,14 +7,14 @@ Partial Public Class InstellingenView
 
 #Region "Databank"
     Private Async Sub OnTestCloudClick(s As Object, e As RoutedEventArgs)
-        Dim txtState = Me.FindControl(Of TextBlock)("TxtCloudStaat")
+        Dim staat = Me.FindControl(Of TextBlock)("TxtCloudStaat")
         Dim verbindingstekst = Ingevuld().CloudConnectionString()
         ' An empty string means server or database is missing; no connection is attempted then.
         If verbindingstekst = "" Then
-            txtState.Text = "Vul server en database in."
+            staat.Text = "Vul server en database in."
             Return
         End If
-        txtState.Text = "Verbinden…"
+        staat.Text = "Verbinden…"
         ' Async Sub handlers cannot be awaited by their caller, so any failure while opening or
         ' querying is caught here and shown in the status text instead of escaping.
         Try
@@ -22,11 +22,11 @@ Partial Public Class InstellingenView
                 Await connectie.OpenAsync()
                 Using commando = New SqlCommand("SELECT COUNT(*) FROM Companys", connectie)
                     Dim resultaat = Await commando.ExecuteScalarAsync()
-                    txtState.Text = $"Verbonden: {resultaat} bedrijven in Companys."
+                    staat.Text = $"Verbonden: {resultaat} bedrijven in Companys."
                 End Using
             End Using
         Catch ex As Exception
-            txtState.Text = "Verbinden lukte niet: " & ex.Message
+            staat.Text = "Verbinden lukte niet: " & ex.Message
         End Try
     End Sub
 #End Region

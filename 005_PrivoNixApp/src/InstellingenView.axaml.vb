@@ -28,7 +28,7 @@ Partial Public Class InstellingenView
     ''' <summary>
     ''' Runs the tests and the save of this screen and reports how they went.
     ''' </summary>
-    Private ReadOnly Donker As New Donker(Me)
+    Private ReadOnly _uitvoerder As New Donker(Me)
 
     Public Sub New()
         ' Parameterless constructor for the XAML loader. With no window, every action that
@@ -169,13 +169,13 @@ Partial Public Class InstellingenView
                 Dim geplaatst = Await SlackMeldingenAsync()
                 ' An empty string means nothing was placed, so no reminder is shown.
                 If geplaatst <> "" Then
-                    Await Donker.ZegIets(geplaatst & vbLf &
+                    Await _uitvoerder.ZegIets(geplaatst & vbLf &
                                          "Vergeet niet op de knop 'Bewaren' te drukken.")
                 End If
             End Sub
         AddHandler Me.FindControl(Of Button)("BtnSlackUitleg").Click,
             Async Sub()
-                Await Donker.ZegIets(SlackUitleg)
+                Await _uitvoerder.ZegIets(SlackUitleg)
             End Sub
 
         ' The status refers to the database loaded at open, since each company has its own
@@ -191,7 +191,7 @@ Partial Public Class InstellingenView
                 If gekozen IsNot Nothing Then
                     ' Niet meteen bewaren: dat gebeurt pas met 'Bewaren'.
                     _hubspotUitBingo = gekozen
-                    Await Donker.ZegIets("De Hubspot Bingo is opgezet." & vbLf &
+                    Await _uitvoerder.ZegIets("De Hubspot Bingo is opgezet." & vbLf &
                                          "Vergeet niet op de knop 'Bewaren' te drukken.")
                 End If
             End Sub
@@ -205,16 +205,16 @@ Partial Public Class InstellingenView
 
         AddHandler Me.FindControl(Of Button)("BtnTest").Click,
             Async Sub()
-                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtServer", "TxtDatabase"},
+                Await _uitvoerder.TestNaarState(New HashSet(Of String) From {"TxtServer", "TxtDatabase"},
                     Async Function(p)
-                        Dim s As New Instellingen() With {
+                        Dim testInstellingen As New Instellingen() With {
                             .Server = p("TxtServer"),
                             .Database = p("TxtDatabase"),
                             .SqlGebruiker = p("TxtGebruiker"),
                             .SqlWachtwoordVersleuteld = Instellingen.Versleutel(p("TxtWachtwoord")),
                             .WindowsAanmelding = p("ChkWindows") = "True"
                         }
-                        Using db As New PrivoNix.Data.TaltenixDbContext(s)
+                        Using db As New PrivoNix.Data.TaltenixDbContext(testInstellingen)
                             Await db.KanVerbindenAsync()
                         End Using
                     End Function)
