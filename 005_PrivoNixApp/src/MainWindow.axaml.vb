@@ -144,12 +144,12 @@ Partial Public Class MainWindow
                 If m IsNot Nothing AndAlso m.Groep <> "" Then favorietenMenus.Add(m)
             Next
         End If
-        Dim MaakBtn As New Func(Of IModule, Button)(Function(m)
-                                                        Dim pnl As New StackPanel With {.Orientation = Layout.Orientation.Horizontal, .Spacing = 12}
-                                                        pnl.Children.Add(Iconen.Maak(m.Icoon, 18, ""))
-                                                        pnl.Children.Add(New TextBlock With {.Text = m.Titel, .VerticalAlignment = VerticalAlignment.Center})
+        Dim maakKnop As New Func(Of IModule, Button)(Function(m)
+                                                        Dim knopInhoud As New StackPanel With {.Orientation = Layout.Orientation.Horizontal, .Spacing = 12}
+                                                        knopInhoud.Children.Add(Iconen.Maak(m.Icoon, 18, ""))
+                                                        knopInhoud.Children.Add(New TextBlock With {.Text = m.Titel, .VerticalAlignment = VerticalAlignment.Center})
 
-                                                        Dim knop As New Button With {.Tag = m.Sleutel, .Content = pnl}
+                                                        Dim knop As New Button With {.Tag = m.Sleutel, .Content = knopInhoud}
                                                         knop.Classes.Add("MenuButton")
                                                         AddHandler knop.Click, Sub(s, e) Toon(CStr(CType(s, Button).Tag))
                                                         AddHandler knop.PointerReleased, Sub(sender As Object, e As PointerReleasedEventArgs)
@@ -163,19 +163,19 @@ Partial Public Class MainWindow
 
                                                         Return knop
                                                     End Function)
-        Dim i = False
+        Dim alEenGroep = False
 
-        Dim voegToe As New Action(Sub()
+        Dim voegScheidingToe As New Action(Sub()
                                       ' Skips only the first call, so a black border goes before
                                       ' every named group except the first. The final call adds
                                       ' one after the last group. Groups "A" and "B" give: header
                                       ' A, buttons, border, header B, buttons, border.
-                                      If Not i Then i = True : Exit Sub
+                                      If Not alEenGroep Then alEenGroep = True : Exit Sub
                                       pnlMenu.Children.Add(New Border With {.Background = Brushes.Black})
                                   End Sub)
         ' Pinned modules come first, in the order of the favourites.
         For Each m In favorietenMenus
-            Dim btn = MaakBtn(m)
+            Dim btn = maakKnop(m)
             pnlMenu.Children.Add(btn)
             _knoppen.Add(btn)
         Next
@@ -184,19 +184,19 @@ Partial Public Class MainWindow
         Dim gegroepeerd = alleZichtbare.Where(Function(m) Not favorietenMenus.Contains(m)).GroupBy(Function(m) m.Groep)
         For Each g In gegroepeerd
             If g.Key <> "" Then
-                voegToe()
-                Dim tb As New TextBlock With {.Text = g.Key}
-                tb.Classes.Add("MenuGroep")
-                pnlMenu.Children.Add(tb)
+                voegScheidingToe()
+                Dim groepKop As New TextBlock With {.Text = g.Key}
+                groepKop.Classes.Add("MenuGroep")
+                pnlMenu.Children.Add(groepKop)
             End If
             For Each m In g
-                Dim btn = MaakBtn(m)
+                Dim btn = maakKnop(m)
                 pnlMenu.Children.Add(btn)
                 _knoppen.Add(btn)
             Next
         Next
 
-        voegToe()
+        voegScheidingToe()
     End Sub
 
     Public Sub Toon(sleutel As String)
@@ -214,10 +214,10 @@ Partial Public Class MainWindow
         If sleutel = "Instellingen" Then
             inhoud.Content = New InstellingenView(Me)
         Else
-            Dim module_ = ZichtbareModules().FirstOrDefault(Function(m) m.Sleutel = sleutel)
+            Dim gekozenModule = ZichtbareModules().FirstOrDefault(Function(m) m.Sleutel = sleutel)
             ' An unknown key leaves the content and the button highlighting unchanged.
-            If module_ Is Nothing Then Return Nothing
-            inhoud.Content = module_.MaakScherm(_diensten)
+            If gekozenModule Is Nothing Then Return Nothing
+            inhoud.Content = gekozenModule.MaakScherm(_diensten)
             ' Updated only for modules. After opening settings it still refers to the last module
             ' screen.
             _moduleScherm = inhoud.Content
