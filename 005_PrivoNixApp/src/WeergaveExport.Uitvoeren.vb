@@ -73,10 +73,10 @@ Partial Module WeergaveExport
         For Each onderwerp In onderwerpen
             ' The fresh copy from the list is preferred; the claimed object is the fallback when
             ' its Id is not found.
-            Dim u = Await VoerUitAsync(d, If(alle.FirstOrDefault(Function(x) x.Id = onderwerp.Id), onderwerp))
-            uitgevoerd.Add(If(u.storing = "",
-                $"export ‘{onderwerp.Naam}’ → {u.uitkomst.Pad} ({u.uitkomst.Samenvatting})",
-                $"export ‘{onderwerp.Naam}’ mislukt: {u.storing}"))
+            Dim resultaat = Await VoerUitAsync(d, If(alle.FirstOrDefault(Function(x) x.Id = onderwerp.Id), onderwerp))
+            uitgevoerd.Add(If(resultaat.storing = "",
+                $"export ‘{onderwerp.Naam}’ → {resultaat.uitkomst.Pad} ({resultaat.uitkomst.Samenvatting})",
+                $"export ‘{onderwerp.Naam}’ mislukt: {resultaat.storing}"))
         Next
         Return String.Join("; ", uitgevoerd)
     End Function
@@ -93,10 +93,10 @@ Partial Module WeergaveExport
 
         Dim instelling = JsonSerializer.Deserialize(Of WeergaveInstelling)(e.Weergave)
         ' ToDictionary throws if two source columns share a key, ignoring case.
-        Dim eisen = lijstbron.WeergaveKolommen().ToDictionary(Function(k) k.Sleutel, StringComparer.OrdinalIgnoreCase)
+        Dim definities = lijstbron.WeergaveKolommen().ToDictionary(Function(k) k.Sleutel, StringComparer.OrdinalIgnoreCase)
         ' Keys the source no longer knows are dropped silently; the export fails only when none
         ' remain.
-        Dim sleutels = instelling.Kolommen.Where(Function(k) eisen.ContainsKey(k.Sleutel)).
+        Dim sleutels = instelling.Kolommen.Where(Function(k) definities.ContainsKey(k.Sleutel)).
             Select(Function(k) k.Sleutel).ToList
         If sleutels.Count = 0 Then Throw New InvalidOperationException(VertaalFuncties.Vt("De weergave heeft geen kolommen."))
 
@@ -107,7 +107,7 @@ Partial Module WeergaveExport
         If data.Afgekapt Then Throw New InvalidOperationException(VertaalFuncties.Vt("Meer dan 500.000 rijen: maak de periode korter of filter meer."))
         ' Columns follow the order the source returns, not the view's order. Every returned key
         ' must be among the source's columns.
-        Dim kolommen = data.Kolommen.Select(Function(k) eisen(k)).ToList
+        Dim kolommen = data.Kolommen.Select(Function(k) definities(k)).ToList
         Dim soorten = kolommen.Select(Function(k) k.Soort).ToArray
         Dim rijen As List(Of Rij) = data.Rijen.Select(Function(r) New Rij With {.Sleutel = r.Sleutel, .Waarden = r.Waarden, .Teksten = r.Waarden.Select(Function(v, i) EigenWeergave.Opmaak(v, soorten(i))).ToArray}).ToList
 
