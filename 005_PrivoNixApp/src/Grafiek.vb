@@ -17,7 +17,7 @@ Public Module Ringgrafiek
         ' is drawn.
         Dim totaal = delen.Sum(Function(d) Math.Max(0, d.Waarde))
         Dim c = New Canvas() With {.Width = grootte, .Height = grootte}
-        Dim mx = grootte / 2, dikte = grootte * 0.18
+        Dim middelpunt = grootte / 2, dikte = grootte * 0.18
         If totaal <= 0 Then
             c.Children.Add(New Ellipse() With {.Width = grootte, .Height = grootte, .Stroke = Thema.Borstel("#E3E7EB"), .StrokeThickness = dikte})
         Else
@@ -35,7 +35,7 @@ Public Module Ringgrafiek
                 Dim zw = Math.Min(359.99, 360 * w / totaal)
                 ' The radius is pulled in by half the stroke thickness so the thick stroke stays
                 ' inside the canvas.
-                Dim b = Boog(mx, mx, mx - dikte / 2, start, zw)
+                Dim b = Boog(middelpunt, middelpunt, middelpunt - dikte / 2, start, zw)
                 b.Stroke = Thema.Borstel(delen(i).Kleur) : b.StrokeThickness = dikte
                 ToolTip.SetTip(b, VertaalFuncties.VtF($"{VertaalFuncties.Vt(delen(i).Label)}: {formaat(w)} ({(w / totaal):P0})"))
                 If gekozen IsNot Nothing Then
@@ -49,22 +49,22 @@ Public Module Ringgrafiek
             Next
         End If
         ' totaal in het midden van de grafiek
-        Dim midpan = New StackPanel() With {.Width = grootte, .VerticalAlignment = VerticalAlignment.Center}
-        midpan.Children.Add(New TextBlock() With {.Text = formaat(totaal), .FontSize = 16, .FontWeight = FontWeight.SemiBold, .HorizontalAlignment = HorizontalAlignment.Center})
-        If midden <> "" Then midpan.Children.Add(New TextBlock() With {.Text = midden, .FontSize = 11, .HorizontalAlignment = HorizontalAlignment.Center, .Foreground = Thema.Borstel("#5F6773")})
+        Dim middenPaneel = New StackPanel() With {.Width = grootte, .VerticalAlignment = VerticalAlignment.Center}
+        middenPaneel.Children.Add(New TextBlock() With {.Text = formaat(totaal), .FontSize = 16, .FontWeight = FontWeight.SemiBold, .HorizontalAlignment = HorizontalAlignment.Center})
+        If midden <> "" Then middenPaneel.Children.Add(New TextBlock() With {.Text = midden, .FontSize = 11, .HorizontalAlignment = HorizontalAlignment.Center, .Foreground = Thema.Borstel("#5F6773")})
         Dim grafiek = New Grid() With {.Width = grootte, .Height = grootte}
-        grafiek.Children.Add(c) : grafiek.Children.Add(midpan)
+        grafiek.Children.Add(c) : grafiek.Children.Add(middenPaneel)
         ' legenda (elke rij klikbaar als er een keuze-actie is)
-        Dim leg = New StackPanel() With {.Spacing = 6, .VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(18, 0, 0, 0)}
+        Dim legende = New StackPanel() With {.Spacing = 6, .VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(18, 0, 0, 0)}
         For i = 0 To delen.Count - 1
             Dim d = delen(i)
             Dim r = New Grid() With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"), .MinWidth = 220}
             r.Children.Add(New Border() With {.Width = 10, .Height = 10, .CornerRadius = New CornerRadius(2), .Margin = New Thickness(0, 0, 8, 0), .Background = Thema.Borstel(d.Kleur), .VerticalAlignment = VerticalAlignment.Center})
-            Dim tl = New TextBlock() With {.Text = d.Label, .FontSize = 12}
-            Grid.SetColumn(tl, 1) : r.Children.Add(tl)
-            Dim tw = New TextBlock() With {.Text = formaat(d.Waarde), .FontSize = 12, .FontWeight = FontWeight.SemiBold}
-            tw.Margin = New Thickness(12, 0, 0, 0)
-            Grid.SetColumn(tw, 2) : r.Children.Add(tw)
+            Dim labelTekst = New TextBlock() With {.Text = d.Label, .FontSize = 12}
+            Grid.SetColumn(labelTekst, 1) : r.Children.Add(labelTekst)
+            Dim waardeTekst = New TextBlock() With {.Text = formaat(d.Waarde), .FontSize = 12, .FontWeight = FontWeight.SemiBold}
+            waardeTekst.Margin = New Thickness(12, 0, 0, 0)
+            Grid.SetColumn(waardeTekst, 2) : r.Children.Add(waardeTekst)
             If gekozen IsNot Nothing Then
                 Dim i0 = i
                 ' A transparent background makes the whole row, gaps included, hit-testable for
@@ -73,10 +73,10 @@ Public Module Ringgrafiek
                 r.Cursor = New Cursor(StandardCursorType.Hand)
                 AddHandler r.PointerPressed, Sub(s, e) gekozen(i0)
             End If
-            leg.Children.Add(r)
+            legende.Children.Add(r)
         Next
         Dim uiteindelijk = New StackPanel() With {.Orientation = Orientation.Horizontal}
-        uiteindelijk.Children.Add(grafiek) : uiteindelijk.Children.Add(leg)
+        uiteindelijk.Children.Add(grafiek) : uiteindelijk.Children.Add(legende)
         Return uiteindelijk
     End Function
 
@@ -99,7 +99,7 @@ Public Module Balkenlijst
     Public Function Maak(regels As IList(Of (Label As String, Waarde As Double, Subtitel As String)),
                          kleur As String, formaat As Func(Of Double, String),
                          Optional gekozen As Action(Of Integer) = Nothing) As Control
-        Const Epshool As Double = 0.0001
+        Const KleinsteMaximum As Double = 0.0001
         Dim maximumwaarde As Double
         If regels.Count <> 0 Then
             maximumwaarde = regels.Max(Function(r) r.Waarde)
@@ -107,15 +107,15 @@ Public Module Balkenlijst
             maximumwaarde = 1
         End If
         ' Avoids division by zero when every value is 0 or negative. An empty list uses 1.
-        Dim maximum As Double = Math.Max(Epshool, maximumwaarde)
-        Dim t As New StackPanel() With {.Spacing = 8}
-        If regels.Count = 0 Then t.Children.Add(Kaart.Leeg("Niets om te tonen.", "zoeken"))
+        Dim maximum As Double = Math.Max(KleinsteMaximum, maximumwaarde)
+        Dim lijst As New StackPanel() With {.Spacing = 8}
+        If regels.Count = 0 Then lijst.Children.Add(Kaart.Leeg("Niets om te tonen.", "zoeken"))
         For i = 0 To regels.Count - 1
             Dim r = regels(i)
             Dim rij = New Grid() With {.RowDefinitions = New RowDefinitions("Auto,Auto"), .ColumnDefinitions = New ColumnDefinitions("*,Auto"), .Background = Brushes.Transparent}
             rij.Children.Add(New TextBlock() With {.Text = VertaalFuncties.Vt(r.Label) & If(r.Subtitel <> "", "  ·  " & VertaalFuncties.Vt(r.Subtitel), ""), .FontSize = 12, .TextTrimming = TextTrimming.CharacterEllipsis})
-            Dim w = New TextBlock() With {.Text = formaat(r.Waarde), .FontSize = 12, .FontWeight = FontWeight.SemiBold, .Margin = New Thickness(12, 0, 0, 0)}
-            Grid.SetColumn(w, 1) : rij.Children.Add(w)
+            Dim waardeTekst = New TextBlock() With {.Text = formaat(r.Waarde), .FontSize = 12, .FontWeight = FontWeight.SemiBold, .Margin = New Thickness(12, 0, 0, 0)}
+            Grid.SetColumn(waardeTekst, 1) : rij.Children.Add(waardeTekst)
             Dim spoor = New Grid() With {.Height = 8, .Margin = New Thickness(0, 4, 0, 0)}
             ' Star widths split the track proportionally. For example, a value of 30 with a
             ' maximum of 120 gives "0.25*,0.75*". Invariant culture keeps the decimal point a dot.
@@ -129,8 +129,8 @@ Public Module Balkenlijst
                 ToolTip.SetTip(rij, "Klik om te tonen")
                 AddHandler rij.PointerPressed, Sub(s, e) gekozen(i0)
             End If
-            t.Children.Add(rij)
+            lijst.Children.Add(rij)
         Next
-        Return t
+        Return lijst
     End Function
 End Module
