@@ -96,11 +96,11 @@ Partial Public Class WerkbonBron
                 If dieNummer <> _huidigNummer Then Return
                 Try
                     Dim data = Await Diensten.Werkbonnen.FotoAsync(dieNummer, tegelInfo.foto.Volgnr)
-                    Using str As New IO.MemoryStream(data)
+                    Using stroom As New IO.MemoryStream(data)
                         ' Avalonia schaalt mooier, en laadt snel genoeg,
                         ' met DecodeToWidth dan wanneer je de hele foto
                         ' decodeert en bij het tonen downscaled.
-                        tegelInfo.beeld.Source = Bitmap.DecodeToWidth(str, 300, BitmapInterpolationMode.HighQuality)
+                        tegelInfo.beeld.Source = Bitmap.DecodeToWidth(stroom, 300, BitmapInterpolationMode.HighQuality)
                     End Using
                 Catch ex As Exception
                     ' Geen voorbeeld; toon de extensie.
