@@ -161,16 +161,16 @@ Partial Public Class BeheerPaneel
             .IsReadOnly = True, .SortMemberPath = "Omschrijving", .Tag = "vast",
             .CellTemplate = New FuncDataTemplate(Of ElementLijnRij)(Function(rij, ns)
                                                                         ' Clicking the article name runs the row's command.
-                                                                        Dim t As Control = Nothing
-                                                                        t = Zoek.Artikel(rij.Omschrijving, Sub() BeheerView.Open(t, rij.Lijn))
-                                                                        Dim bloks As New StackPanel() With {.VerticalAlignment = VerticalAlignment.Center}
-                                                                        bloks.Children.Add(t)
+                                                                        Dim artikel As Control = Nothing
+                                                                        artikel = Zoek.Artikel(rij.Omschrijving, Sub() BeheerView.Open(artikel, rij.Lijn))
+                                                                        Dim stapel As New StackPanel() With {.VerticalAlignment = VerticalAlignment.Center}
+                                                                        stapel.Children.Add(artikel)
                                                                         ' The type label is shown only for lines that are
                                                                         ' not Onderdeel.
                                                                         If rij.Lijn.Type <> ElementtypeLijn.Onderdeel Then
-                                                                            bloks.Children.Add(New TextBlock With {.Text = Vt(rij.TypeNaam), .FontSize = 10, .Foreground = Thema.Borstel("#7A8494")})
+                                                                            stapel.Children.Add(New TextBlock With {.Text = Vt(rij.TypeNaam), .FontSize = 10, .Foreground = Thema.Borstel("#7A8494")})
                                                                         End If
-                                                                        Return bloks
+                                                                        Return stapel
                                                                     End Function, False)}
         Return kolom
     End Function
