@@ -8,11 +8,11 @@ Partial Public Class RelatieFicheView
     Inherits UserControl
     Implements IHerkenbaar
 
-    Private Async Sub OpAdresVraagNummer(sender As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+    Private Async Sub OpKlantnrVraagNummer(sender As Object, e As Avalonia.Interactivity.RoutedEventArgs)
         Await VolgendNummerAsync(False)
     End Sub
 
-    Private Async Sub OpBtwVraagNummer(sender As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+    Private Async Sub OpLevnrVraagNummer(sender As Object, e As Avalonia.Interactivity.RoutedEventArgs)
         Await VolgendNummerAsync(True)
     End Sub
 

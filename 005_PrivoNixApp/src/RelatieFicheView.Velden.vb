@@ -84,8 +84,8 @@ Partial Public Class RelatieFicheView
         AddHandler Me.FindControl(Of Button)("BtnTerug").Click, Sub() _diensten.Ga(New RelatiesView(_diensten))
         AddHandler Me.FindControl(Of Button)("BtnBewaar").Click, Async Sub(s, e) Await BewaarAsync()
         ' The handlers that also cover "no number in use yet".
-        AddHandler Me.FindControl(Of Button)("BtnKlantnr").Click, AddressOf OpAdresVraagNummer
-        AddHandler Me.FindControl(Of Button)("BtnLevnr").Click, AddressOf OpBtwVraagNummer
+        AddHandler Me.FindControl(Of Button)("BtnKlantnr").Click, AddressOf OpKlantnrVraagNummer
+        AddHandler Me.FindControl(Of Button)("BtnLevnr").Click, AddressOf OpLevnrVraagNummer
 
         AddHandler FindControl(Of CheckBox)("ChkKlant").IsCheckedChanged, Sub() ToonNummers()
         AddHandler FindControl(Of CheckBox)("ChkLeverancier").IsCheckedChanged, Sub() ToonNummers()
