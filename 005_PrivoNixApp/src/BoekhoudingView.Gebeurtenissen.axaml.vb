@@ -14,7 +14,7 @@ Partial Public Class BoekhoudingView
         End If
     End Sub
 
-    Private Async Sub HaalSync(sender As Object, e As RoutedEventArgs)
+    Private Async Sub OnInhoudBekijkenClick(sender As Object, e As RoutedEventArgs)
         Dim regel = TryCast(_lGrid.SelectedItem, BoekhoudLogRegel)
 
         If regel IsNot Nothing AndAlso regel.HeeftInhoud Then

@@ -42,7 +42,7 @@ Partial Public Class BoekhoudingView
         RemoveHandler _lGrid.DoubleTapped, AddressOf ToonInhoud
         AddHandler _lGrid.DoubleTapped, AddressOf ToonInhoud
         Dim inhoudKnop As Button = Knop("Inhoud bekijken", False)
-        AddHandler inhoudKnop.Click, AddressOf HaalSync
+        AddHandler inhoudKnop.Click, AddressOf OnInhoudBekijkenClick
 
         Dim onderPaneel As New StackPanel With {.Spacing = 6, .Margin = New Thickness(0, 10, 0, 0)}
         onderPaneel.Children.Add(Rij(inhoudKnop))
