@@ -23,11 +23,11 @@ Partial Public Class PlanbordView
         Dim eindUur As Integer
 
         Dim dag = _dag.Date
-        Dim heleDagsItems = _bord.Items.Where(Function(i) Not i.HeleDag).ToList()
+        Dim itemsMetUur = _bord.Items.Where(Function(i) Not i.HeleDag).ToList()
         ' Only timed items widen the range, and they need Van and Tot set. Without them the day is
         ' 07–19. An item from 06:30 to 20:15 stretches it to 06–21.
-        Dim minStart = If(heleDagsItems.Count <> 0, CInt(Math.Floor(heleDagsItems.Min(Function(i) i.Van.Value.TotalHours))), 7)
-        Dim maxEind = If(heleDagsItems.Count <> 0, CInt(Math.Ceiling(heleDagsItems.Max(Function(i) i.Tot.Value.TotalHours))), 19)
+        Dim minStart = If(itemsMetUur.Count <> 0, CInt(Math.Floor(itemsMetUur.Min(Function(i) i.Van.Value.TotalHours))), 7)
+        Dim maxEind = If(itemsMetUur.Count <> 0, CInt(Math.Ceiling(itemsMetUur.Max(Function(i) i.Tot.Value.TotalHours))), 19)
         startUur = Math.Min(7, minStart)
         eindUur = Math.Max(19, maxEind)
         Dim aantalUren = eindUur - startUur
