@@ -28,7 +28,7 @@ Partial Public Class InstellingenView
     ''' <summary>
     ''' Runs the tests and the save of this screen and reports how they went.
     ''' </summary>
-    Private ReadOnly Donker As New Donker(Me)
+    Private ReadOnly _uitvoerder As New Donker(Me)
 
     Public Sub New()
         ' Parameterless constructor for the XAML loader. With no window, every action that
@@ -140,7 +140,7 @@ Partial Public Class InstellingenView
         ' SelectedIndex = 1, so the item order must stay the same.
         Me.FindControl(Of ComboBox)("CmbCloudRoute").SelectedIndex =
             If(i.CloudViaEindpunt, 1, 0)
-        Dim chkCloudWindows = CType(Me.FindControl(Of CheckBox)("ChkCloudWindows"), CheckBox)
+        Dim chkCloudWindows = Me.FindControl(Of CheckBox)("ChkCloudWindows")
         chkCloudWindows.IsChecked = i.CloudWindowsAanmelding
         Me.FindControl(Of Grid)("GridCloudSql").IsVisible = Not i.CloudWindowsAanmelding
         AddHandler chkCloudWindows.IsCheckedChanged,
@@ -169,13 +169,13 @@ Partial Public Class InstellingenView
                 Dim geplaatst = Await SlackMeldingenAsync()
                 ' An empty string means nothing was placed, so no reminder is shown.
                 If geplaatst <> "" Then
-                    Await Donker.ZegIets(geplaatst & vbLf &
+                    Await _uitvoerder.ZegIets(geplaatst & vbLf &
                                          "Vergeet niet op de knop 'Bewaren' te drukken.")
                 End If
             End Sub
         AddHandler Me.FindControl(Of Button)("BtnSlackUitleg").Click,
             Async Sub()
-                Await Donker.ZegIets(SlackUitleg)
+                Await _uitvoerder.ZegIets(SlackUitleg)
             End Sub
 
         ' The status refers to the database loaded at open, since each company has its own
@@ -191,13 +191,13 @@ Partial Public Class InstellingenView
                 If gekozen IsNot Nothing Then
                     ' Niet meteen bewaren: dat gebeurt pas met 'Bewaren'.
                     _hubspotUitBingo = gekozen
-                    Await Donker.ZegIets("De Hubspot Bingo is opgezet." & vbLf &
+                    Await _uitvoerder.ZegIets("De Hubspot Bingo is opgezet." & vbLf &
                                          "Vergeet niet op de knop 'Bewaren' te drukken.")
                 End If
             End Sub
 
         ' Windows-aanmelding vs SQL-aanmelding
-        Dim chkWindows = CType(Me.FindControl(Of CheckBox)("ChkWindows"), CheckBox)
+        Dim chkWindows = Me.FindControl(Of CheckBox)("ChkWindows")
         chkWindows.IsChecked = i.WindowsAanmelding
         Me.FindControl(Of StackPanel)("PanelSql").IsVisible = Not i.WindowsAanmelding
         AddHandler chkWindows.IsCheckedChanged,
@@ -205,16 +205,16 @@ Partial Public Class InstellingenView
 
         AddHandler Me.FindControl(Of Button)("BtnTest").Click,
             Async Sub()
-                Await Donker.TestNaarState(New HashSet(Of String) From {"TxtServer", "TxtDatabase"},
+                Await _uitvoerder.TestNaarState(New HashSet(Of String) From {"TxtServer", "TxtDatabase"},
                     Async Function(p)
-                        Dim s As New Instellingen() With {
+                        Dim testInstellingen As New Instellingen() With {
                             .Server = p("TxtServer"),
                             .Database = p("TxtDatabase"),
                             .SqlGebruiker = p("TxtGebruiker"),
                             .SqlWachtwoordVersleuteld = Instellingen.Versleutel(p("TxtWachtwoord")),
                             .WindowsAanmelding = p("ChkWindows") = "True"
                         }
-                        Using db As New PrivoNix.Data.TaltenixDbContext(s)
+                        Using db As New PrivoNix.Data.TaltenixDbContext(testInstellingen)
                             Await db.KanVerbindenAsync()
                         End Using
                     End Function)
@@ -246,7 +246,7 @@ Partial Public Class InstellingenView
         nieuw.Server = Me.FindControl(Of TextBox)("TxtServer").Text?.Trim()
         nieuw.Database = Me.FindControl(Of TextBox)("TxtDatabase").Text?.Trim()
         ' An unset checkbox counts as off.
-        nieuw.WindowsAanmelding = CType(Me.FindControl(Of CheckBox)("ChkWindows"), CheckBox).IsChecked.GetValueOrDefault()
+        nieuw.WindowsAanmelding = Me.FindControl(Of CheckBox)("ChkWindows").IsChecked.GetValueOrDefault()
         nieuw.SqlGebruiker = Me.FindControl(Of TextBox)("TxtGebruiker").Text?.Trim()
         nieuw.LayoutMap = If(Me.FindControl(Of TextBox)("TxtLayoutMap").Text, "").Trim()
         nieuw.TaltenixMobileBedrijf = If(Me.FindControl(Of TextBox)("TxtCmBedrijf").Text, "").Trim()
@@ -267,7 +267,7 @@ Partial Public Class InstellingenView
                                              Instellingen.Versleutel(cmWachtwoord))
         nieuw.CloudServer = If(Me.FindControl(Of TextBox)("TxtCloudServer").Text, "").Trim()
         nieuw.CloudDatabase = If(Me.FindControl(Of TextBox)("TxtCloudDatabase").Text, "").Trim()
-        nieuw.CloudWindowsAanmelding = CType(Me.FindControl(Of CheckBox)("ChkCloudWindows"), CheckBox).IsChecked.GetValueOrDefault()
+        nieuw.CloudWindowsAanmelding = Me.FindControl(Of CheckBox)("ChkCloudWindows").IsChecked.GetValueOrDefault()
         nieuw.CloudViaEindpunt = Me.FindControl(Of ComboBox)("CmbCloudRoute").SelectedIndex = 1
         nieuw.CloudGebruiker = If(Me.FindControl(Of TextBox)("TxtCloudGebruiker").Text, "").Trim()
 
@@ -286,7 +286,7 @@ Partial Public Class InstellingenView
         Else
             nieuw.ZetPeppolAanmelding(peppolAanmelding)
         End If
-        nieuw.PlanbordTaltenixMobile = CType(Me.FindControl(Of CheckBox)("ChkPlanbordTaltenixMobile"), CheckBox).IsChecked.GetValueOrDefault()
+        nieuw.PlanbordTaltenixMobile = Me.FindControl(Of CheckBox)("ChkPlanbordTaltenixMobile").IsChecked.GetValueOrDefault()
         nieuw.SlackAan = Me.FindControl(Of CheckBox)("ChkSlack").IsChecked.GetValueOrDefault()
         Dim slackToken = Me.FindControl(Of TextBox)("TxtSlackToken").Text
         ' Unlike the mobile fields, whitespace-only counts as empty here, and a new token is

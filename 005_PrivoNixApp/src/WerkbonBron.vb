@@ -71,7 +71,7 @@ Partial Public Class WerkbonBron
 
 	Public Overrides ReadOnly Property Naam As String = "werkbon"
 	Public Overrides ReadOnly Property ExtraTitel As String = "Uitvoering"
-	Public Overrides ReadOnly Property MenuId As Integer = 71
+	Public Overrides ReadOnly Property MenuId As Integer = TaltenixMenu.Werkbonnen
 	Public Overrides ReadOnly Property PdfSoort As DocumentSoort? = DocumentSoort.Werkbon
 
 	Public Overrides ReadOnly Property Uitleg As String = "Voorraad: 'Voorraad afboeken bij bewaren' " &
@@ -192,7 +192,7 @@ Partial Public Class WerkbonBron
 		Get
 			' An empty text means the user lacks Wijzigen on both 14 and 34. SelectieTekst checks
 			' for that same empty string, so both texts appear or disappear together.
-			If Not Diensten.Mag(14, Toegang.Wijzigen) AndAlso Not Diensten.Mag(34, Toegang.Wijzigen) Then Return ""
+			If Not Diensten.Mag(TaltenixMenu.Facturen, Toegang.Wijzigen) AndAlso Not Diensten.Mag(TaltenixMenu.Leveringsbonnen, Toegang.Wijzigen) Then Return ""
 			Return "Doorboeken…"
 		End Get
 	End Property
@@ -297,10 +297,10 @@ Partial Public Class WerkbonBron
 		End If
 
 		' de tijd (van…tot…)
-		Dim vn = If(_van?.Text, "").Trim() : Dim tt = If(_tot?.Text, "").Trim()
+		Dim vanTekst = If(_van?.Text, "").Trim() : Dim totTekst = If(_tot?.Text, "").Trim()
 		' The end time is shown only together with a start time, for example "08:00–12:00". An end
 		' time alone is left out.
-		If vn <> "" Then teTonen.Add(vn & If(tt <> "", "–" & tt, ""))
+		If vanTekst <> "" Then teTonen.Add(vanTekst & If(totTekst <> "", "–" & totTekst, ""))
 
 		' The result is an empty string when no named workers and no start time are set.
 		Return String.Join(" · ", teTonen)
@@ -312,19 +312,19 @@ Partial Public Class WerkbonBron
 		' When the panel is expanded, the label says "Minder" and the checked boxes are not
 		' listed.
 		If _meerVinkjes.IsVisible Then _meerKnop.Content = "Minder ▴" : Return
-		Dim ges = _meerVinkjes.Children.OfType(Of CheckBox) _
+		Dim aangevinkt = _meerVinkjes.Children.OfType(Of CheckBox) _
 			.Where(Function(c) c.IsChecked.GetValueOrDefault()).Select(Function(c) CStr(c.Content)).ToList()
 		' With Betaald and Gepland checked, the collapsed label reads "Meer: Betaald, Gepland ▾".
-		_meerKnop.Content = If(ges.Count = 0, "Meer ▾", VertaalFuncties.Vt("Meer: ") & String.Join(", ", ges) & " ▾")
+		_meerKnop.Content = If(aangevinkt.Count = 0, "Meer ▾", VertaalFuncties.Vt("Meer: ") & String.Join(", ", aangevinkt) & " ▾")
 	End Sub
 
 	Public Overrides Function KopVelden() As IList(Of Control)
-		Dim zs As New StackPanel With {.Spacing = 6}
-		Dim lb = Kaart.CreateTextBlock("Onze referentie", {"FieldLabel"})
-		ToolTip.SetTip(lb, "Onze eigen referentie; wordt vaak ingevuld bij het doorboeken " &
+		Dim vak As New StackPanel With {.Spacing = 6}
+		Dim titel = Kaart.CreateTextBlock("Onze referentie", {"FieldLabel"})
+		ToolTip.SetTip(titel, "Onze eigen referentie; wordt vaak ingevuld bij het doorboeken " &
 			"(bv. het dossier).")
-		zs.Children.Add(lb) : zs.Children.Add(_onzeRef)
-		Return New List(Of Control) From {zs}
+		vak.Children.Add(titel) : vak.Children.Add(_onzeRef)
+		Return New List(Of Control) From {vak}
 	End Function
 
 	Public Overrides Function ExtraTekstvelden() As IList(Of (String, TextBox))
