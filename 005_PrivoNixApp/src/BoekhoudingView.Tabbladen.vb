@@ -42,7 +42,7 @@ Partial Public Class BoekhoudingView
         _purchaseImportButton.Classes.Add("Primary")
         ' All three conditions must hold: the view allows changes, the package offers the purchase
         ' import, and permission 79 with Toegang.Zetten is granted.
-        _purchaseImportButton.IsVisible = _magDoen AndAlso kan.HasFlag(Mogelijkheden.AankoopVaPakket) AndAlso _diensten.Mag(TaltenixMenu.Aankoopfacturen, Toegang.Zetten)
+        _purchaseImportButton.IsVisible = _magDoen AndAlso kan.HasFlag(Mogelijkheden.AankoopVaPakket) AndAlso _diensten.Mag(79, Toegang.Zetten)
         RemoveHandler _purchaseImportButton.Click, AddressOf OnBinnenhalenClick
         AddHandler _purchaseImportButton.Click, AddressOf OnBinnenhalenClick
 
@@ -147,7 +147,7 @@ Partial Public Class BoekhoudingView
         ToolTip.SetTip(vervlecht, "De code uit het pakket wordt het klantnummer van de TALTENIX-relatie (zoals de oude tool het deed). Zo vinden factuur en pakket elkaar.")
         ' The button is shown only when the view allows changes and permission 11 with
         ' Toegang.Veranderen is granted.
-        vervlecht.IsVisible = _magDoen AndAlso _diensten.Mag(TaltenixMenu.Relaties, Toegang.Veranderen)
+        vervlecht.IsVisible = _magDoen AndAlso _diensten.Mag(11, Toegang.Veranderen)
         AddHandler vervlecht.Click,
             Async Sub(s, e)
                 Dim keuzes = KeuzesUit(Of PakketRelatie)(_rGrid)

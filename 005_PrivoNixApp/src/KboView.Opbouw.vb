@@ -64,7 +64,7 @@ Partial Public Class KboView
         _services = diensten
         ' The right is read once into a ReadOnly field. A change to the user's rights takes
         ' effect only when a new view is created.
-        _magRelaties = diensten.Mag(TaltenixMenu.Relaties, Toegang.Bewerken)
+        _magRelaties = diensten.Mag(11, Toegang.Bewerken)
         _taal = If(Vertaling.IsFrans, 1, 2)
         Dim kop = New StackPanel With {.Spacing = 4}
         kop.Children.Add(Kaart.CreateTextBlock("Prospectie (KBO)", "PageTitle"))

@@ -105,7 +105,7 @@ Partial Public Class LayoutPaneel
         _docSoort = _soort.Documenten(0)
         ' AndAlso binds before OrElse, so the Nothing check only guards the administrator
         ' test.
-        _mag = diensten.Mag(TaltenixMenu.Documenten, Toegang.Wijzigen) OrElse diensten.Gebruiker IsNot Nothing AndAlso diensten.Gebruiker.IsAdministrator
+        _mag = diensten.Mag(21, Toegang.Wijzigen) OrElse diensten.Gebruiker IsNot Nothing AndAlso diensten.Gebruiker.IsAdministrator
         _gebruiken.Content = VertaalFuncties.VtF($"{SoortNaamT()}: afdrukken met deze lay-out (uit = de Crystal-lay-out van TALTENIX, zoals nu)")
         _handtekening.Content = VertaalFuncties.VtF($"Vak voor naam en handtekening van de {RelatieT()}")
         _nummer.Watermark = If(Vertaling.IsFrans, "n° " & WoordT(), _soort.Woord & "nr.")

@@ -193,7 +193,7 @@ Partial Public Class PlanbordView
         ElseIf i.Soort = "TaltenixMobile" Then
             toelaten = False ' enkel voor weergave
         ElseIf i.Soort = "Beurt" Then
-            toelaten = _diensten.Mag(TaltenixMenu.Werkbonnen, Toegang.WijzigenGegevens)
+            toelaten = _diensten.Mag(71, Toegang.WijzigenGegevens)
         Else
             ' Any other kind falls under the project permission.
             toelaten = _magProject

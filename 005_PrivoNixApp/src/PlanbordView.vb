@@ -60,8 +60,8 @@ Partial Public Class PlanbordView
     Public Sub New(diensten As Diensten)
         _diensten = diensten
         ' Rights are read once here. A change in permissions only takes effect in a new view.
-        _magWerkbon = diensten.Mag(TaltenixMenu.Werkbonnen, Toegang.Schrijf)
-        _magProject = diensten.Mag(TaltenixMenu.Prestaties, Toegang.Beheer)
+        _magWerkbon = diensten.Mag(71, Toegang.Schrijf)
+        _magProject = diensten.Mag(46, Toegang.Beheer)
         Dim kop As New StackPanel With {.Spacing = 4}
         kop.Children.Add(Kaart.CreateTextBlock("Planning", "PageTitle"))
         Dim uitleg = Kaart.CreateTextBlock("Wie doet wat en wanneer: werkbonnen en projectdagen " &
@@ -138,7 +138,7 @@ Partial Public Class PlanbordView
         _knopZijOnderhoud.Classes.Add("Secondary")
         ' Maintenance needs read access on 74 and manage access on 71. Missing either one hides
         ' the button.
-        _knopZijOnderhoud.IsVisible = _diensten.Mag(TaltenixMenu.Onderhoud, Toegang.Lezen) AndAlso _diensten.Mag(TaltenixMenu.Werkbonnen, Toegang.Beheer)
+        _knopZijOnderhoud.IsVisible = _diensten.Mag(74, Toegang.Lezen) AndAlso _diensten.Mag(71, Toegang.Beheer)
         AddHandler _knopZijOnderhoud.Click, Async Sub(s, e) Await ZijOnderhoudAsync()
 
         Dim wisseling As New StackPanel With {.Orientation = Orientation.Horizontal}

@@ -18,13 +18,13 @@ Partial Public Class WerkbonBron
                 VtF($"Werkbon {bon.Nummer}: {keuze.Count} gekozen lijn{PluralSuffix(keuze.Count, "en")} doorboeken"))
         ' An unfinished work order only gets a warning; booking is not blocked.
         Dim vooraf = If(bon.IsAfgewerkt, "", Vt("Let op: deze werkbon staat nog niet op afgewerkt."))
-        Dim bestaande = If(Diensten.Mag(Aanmelding.TaltenixMenu.Leveringsbonnen, Aanmelding.Toegang.Schrijven),
+        Dim bestaande = If(Diensten.Mag(34, Aanmelding.Toegang.Schrijven),
             Await Diensten.Facturen.OpenDoelenVoorAsync(2, 9, bon.Nummer), Nothing)
         ' The project preview is offered only when the whole work order is booked, never for a
         ' selection of lines.
-        Dim projectVoorbeeld = If(keuze Is Nothing AndAlso Diensten.Mag(Aanmelding.TaltenixMenu.Projecten, Aanmelding.Toegang.Schrijven),
+        Dim projectVoorbeeld = If(keuze Is Nothing AndAlso Diensten.Mag(38, Aanmelding.Toegang.Schrijven),
             Await Diensten.Werkbonnen.NaarProjectVoorbeeldAsync(bon.Nummer), Nothing)
-        Dim bestaandeFactuur = If(Diensten.Mag(Aanmelding.TaltenixMenu.Facturen, Aanmelding.Toegang.Schrijven),
+        Dim bestaandeFactuur = If(Diensten.Mag(14, Aanmelding.Toegang.Schrijven),
             Await Facturatie.OpenFacturenAsync(Diensten, 9, bon.Nummer), Nothing)
         Dim keuzes = Await WerkbonFacturatie.VraagAsync(vanaf, titel, vooraf, True, bestaande, projectVoorbeeld, bestaandeFactuur)
         ' Nothing means the user cancelled the dialog; the empty message and no view tell the
@@ -55,7 +55,7 @@ Partial Public Class WerkbonBron
             Return (VtF($"{tekst} doorgeboekt naar project {uit.ProjectId}."),
                     VerkoopdocumentView.Werkbon(Diensten, bon.Nummer))
         ElseIf WerkbonFacturatie.NaarLeveringsbon Then
-            If Not Diensten.Mag(Aanmelding.TaltenixMenu.Leveringsbonnen, Aanmelding.Toegang.Bijwerken) Then
+            If Not Diensten.Mag(34, Aanmelding.Toegang.Bijwerken) Then
                 Return ("Je hebt in TALTENIX geen recht om leveringsbonnen te maken.", Nothing)
             End If
             Dim leveringsbon = Await Diensten.Facturen.WerkbonNaarLeveringsbonAsync(bon.Nummer, keuzes,
@@ -67,7 +67,7 @@ Partial Public Class WerkbonBron
                            VtF($"Doorgeboekt naar leveringsbon {leveringsbon.Nummer}.")),
                     VerkoopdocumentView.Leveringsbon(Diensten, leveringsbon.Nummer))
         Else
-            If Not Diensten.Mag(Aanmelding.TaltenixMenu.Facturen, Aanmelding.Toegang.Bijwerken) Then
+            If Not Diensten.Mag(14, Aanmelding.Toegang.Bijwerken) Then
                 Return ("Je hebt in TALTENIX geen recht om facturen te maken.", Nothing)
             End If
             Dim doeldoc = WerkbonFacturatie.BestaandeFactuur

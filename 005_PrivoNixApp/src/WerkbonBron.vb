@@ -71,7 +71,7 @@ Partial Public Class WerkbonBron
 
 	Public Overrides ReadOnly Property Naam As String = "werkbon"
 	Public Overrides ReadOnly Property ExtraTitel As String = "Uitvoering"
-	Public Overrides ReadOnly Property MenuId As Integer = TaltenixMenu.Werkbonnen
+	Public Overrides ReadOnly Property MenuId As Integer = 71
 	Public Overrides ReadOnly Property PdfSoort As DocumentSoort? = DocumentSoort.Werkbon
 
 	Public Overrides ReadOnly Property Uitleg As String = "Voorraad: 'Voorraad afboeken bij bewaren' " &
@@ -192,7 +192,7 @@ Partial Public Class WerkbonBron
 		Get
 			' An empty text means the user lacks Wijzigen on both 14 and 34. SelectieTekst checks
 			' for that same empty string, so both texts appear or disappear together.
-			If Not Diensten.Mag(TaltenixMenu.Facturen, Toegang.Wijzigen) AndAlso Not Diensten.Mag(TaltenixMenu.Leveringsbonnen, Toegang.Wijzigen) Then Return ""
+			If Not Diensten.Mag(14, Toegang.Wijzigen) AndAlso Not Diensten.Mag(34, Toegang.Wijzigen) Then Return ""
 			Return "Doorboeken…"
 		End Get
 	End Property
