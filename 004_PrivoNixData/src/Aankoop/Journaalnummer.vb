@@ -24,59 +24,59 @@ Namespace Aankoop
             If IsNumeriek(Links(oud, 1)) Then
                 'Begint met getal, naast getal eventueel tekst
                 'bv. 1/0001/2003
-                Dim vg As Integer = 1
-                Do While IsNumeriek(MidS(oud, vg, 1))
-                    If vg >= lengte Then
+                Dim positie As Integer = 1
+                Do While IsNumeriek(MidS(oud, positie, 1))
+                    If positie >= lengte Then
                         Exit Do
                     Else
-                        vg = vg + 1
+                        positie = positie + 1
                     End If
                 Loop
-                vg = vg - 1
-                Return Formatteer(CLng(Getal(Links(oud, vg))) + 1, New String("0"c, Math.Max(vg, 0))) & oud.Substring(vg)
+                positie = positie - 1
+                Return Formatteer(CLng(Getal(Links(oud, positie))) + 1, New String("0"c, Math.Max(positie, 0))) & oud.Substring(positie)
             End If
             If oud.Trim() = "" Then
                 Return nu.ToString("yyyy", CultureInfo.InvariantCulture) & "000001"
             End If
             'Eerste getal opzoeken
-            Dim vgr2 As Integer = 1
-            Do Until IsNumeriek(MidS(oud, vgr2, 1))
-                If vgr2 >= lengte Then
+            Dim beginGetal As Integer = 1
+            Do Until IsNumeriek(MidS(oud, beginGetal, 1))
+                If beginGetal >= lengte Then
                     Exit Do
                 Else
-                    vgr2 = vgr2 + 1
+                    beginGetal = beginGetal + 1
                 End If
             Loop
-            vgr2 = vgr2 - 1
-            Dim fixed As String = Links(oud, vgr2)
+            beginGetal = beginGetal - 1
+            Dim fixed As String = Links(oud, beginGetal)
             If Not IsNumeriek(oud.Substring(lengte - 1)) Then
-                Dim ap As Integer = vgr2
+                Dim ap As Integer = beginGetal
                 Do While IsNumeriek(MidS(oud, ap + 1, 1))
                     ap = ap + 1
                 Loop
-                Dim cijfers As String = MidS(oud, vgr2 + 1, ap - vgr2)
+                Dim cijfers As String = MidS(oud, beginGetal + 1, ap - beginGetal)
                 If cijfers <> "" Then
                     Dim n As Long = CLng(Getal(cijfers)) + 1
                     Dim lengtegetal As Integer = n.ToString(CultureInfo.InvariantCulture).Length + 1
-                    If vgr2 > lengtegetal Then
+                    If beginGetal > lengtegetal Then
                         Return fixed & Formatteer(n, "0")
                     Else
-                        Return fixed & Formatteer(n, New String("0"c, Math.Max(lengtegetal - vgr2, 0)))
+                        Return fixed & Formatteer(n, New String("0"c, Math.Max(lengtegetal - beginGetal, 0)))
                     End If
                 Else
                     Return oud & nu.ToString("yyyy", CultureInfo.InvariantCulture) & "000001"
                 End If
             Else
-                Dim eindgetal As Integer = vgr2
+                Dim eindgetal As Integer = beginGetal
                 Do While IsNumeriek(MidS(oud, eindgetal + 1, 1))
                     eindgetal = eindgetal + 1
                 Loop
                 If eindgetal < lengte Then
-                    Dim s$ = MidS(oud, vgr2 + 1, eindgetal - vgr2)
+                    Dim s$ = MidS(oud, beginGetal + 1, eindgetal - beginGetal)
                     Dim n As Long = CLng(Getal(s)) + 1
                     Return fixed & Formatteer(n, New String("0"c, s.Length)) & oud.Substring(eindgetal)
                 Else
-                    Return fixed & Formatteer(Getal(oud.Substring(vgr2)) + 1, New String("0"c, lengte - vgr2))
+                    Return fixed & Formatteer(Getal(oud.Substring(beginGetal)) + 1, New String("0"c, lengte - beginGetal))
                 End If
             End If
         End Function
