@@ -25,19 +25,19 @@ Public Class Uitvoerder
     Private Const MaxPerUur = 3
 
 
-    Private ReadOnly _a As IAutomatisatie
+    Private ReadOnly _automatisatie As IAutomatisatie
     Private ReadOnly _mail As Func(Of Global.PrivoNix.Afdrukken.MailBericht, String)
     Private ReadOnly _naarHtml As Func(Of String, String)
-    Private ReadOnly _dd As AutoDiensten
+    Private ReadOnly _diensten As AutoDiensten
 
 
     Public Sub New(a As IAutomatisatie, mail As Func(Of Global.PrivoNix.Afdrukken.MailBericht, String), naarHtml As Func(Of String, String), Optional diensten As AutoDiensten = Nothing)
-        _a = a
+        _automatisatie = a
         _mail = mail
         _naarHtml = naarHtml
         ' Without services a default set is used. Its Slack may still be Nothing, which is checked
         ' per action.
-        _dd = If(diensten, New AutoDiensten())
+        _diensten = If(diensten, New AutoDiensten())
     End Sub
 
 
@@ -95,14 +95,14 @@ Public Class Uitvoerder
 
         Try
             ' Inactive rules take no part in the round at all.
-            Dim regels = (Await _a.RegelsAsync()).Where(Function(r) r.Actief).ToList()
+            Dim regels = (Await _automatisatie.RegelsAsync()).Where(Function(r) r.Actief).ToList()
             If regels.Count = 0 Then
                 resultaat.Melding = "Geen actieve regels."
                 Return resultaat
             End If
 
             ' De soorten, één keer aan het begin van de ronde: naam en status-namen bij het logboek.
-            Dim soorten = Await _a.SoortenAsync()
+            Dim soorten = Await _automatisatie.SoortenAsync()
             ' An unknown key shows as the key itself.
             Dim soortNaam As Func(Of String, String) = Function(s) If(soorten.FirstOrDefault(Function(x) x.Sleutel = s)?.Naam, s)
             Dim statusLabel As Func(Of String, Integer?, String) =
@@ -116,10 +116,10 @@ Public Class Uitvoerder
                 End Function
 
             ' Eerst de wijzigingen van de gewone regels, daarna de gebeurtenissen van elke tijd-regel.
-            Dim gebeurtenissen As List(Of AutoGebeurtenis) = Await _a.WijzigingenAsync(
+            Dim gebeurtenissen As List(Of AutoGebeurtenis) = Await _automatisatie.WijzigingenAsync(
                 regels.Where(Function(r) r.Trigger <> "tijd").Select(Function(r) r.Soort))
             For Each regel In regels.Where(Function(x) x.Trigger = "tijd")
-                gebeurtenissen.AddRange(Await _a.TijdAsync(regel))
+                gebeurtenissen.AddRange(Await _automatisatie.TijdAsync(regel))
             Next
             ' Counts every change and time event, including ones that match no rule.
             resultaat.Wijzigingen = gebeurtenissen.Count
@@ -134,34 +134,34 @@ Public Class Uitvoerder
 
             ' Per wijziging alle passende regels, per regel alle acties.
             For Each g In gebeurtenissen
-                For Each gg In regels.Where(Function(r) Past(r, g))
+                For Each regel In regels.Where(Function(r) Past(r, g))
                     ' Example: Dagen = -3 gives "3 dag(en) voor <date label> (dd/MM/yyyy)".
-                    Dim wijziging = If(g.IsTijd, $"{Math.Abs(gg.Dagen)} dag(en) {If(gg.Dagen < 0, "voor", "na")} {datumLabel(gg.Soort, gg.Datum)} ({g.Datum:dd/MM/yyyy})",
-                        If(gg.Veld = "toestand", $"toestand {If(g.IsNieuw, "(nieuw)", g.VanToestand)} → {g.NaarToestand}",
+                    Dim wijziging = If(g.IsTijd, $"{Math.Abs(regel.Dagen)} dag(en) {If(regel.Dagen < 0, "voor", "na")} {datumLabel(regel.Soort, regel.Datum)} ({g.Datum:dd/MM/yyyy})",
+                        If(regel.Veld = "toestand", $"toestand {If(g.IsNieuw, "(nieuw)", g.VanToestand)} → {g.NaarToestand}",
                            $"status {statusLabel(g.Soort, g.VanStatus)} → {statusLabel(g.Soort, g.NaarStatus)}"))
                     ' Taken once per event and rule, so every log line for this pair shares one
                     ' time.
                     Dim tijd = Date.Now
                     ' De logregel voor deze wijziging en deze regel:
-                    Dim vanglog As Func(Of String, String, String, AutoLogRegel) =
-                        Function(actie, uitkomst, melding) New AutoLogRegel With {.Tijd = tijd, .RegelId = gg.Id, .Regel = gg.Naam, .Soort = g.Soort,
+                    Dim logRegel As Func(Of String, String, String, AutoLogRegel) =
+                        Function(actie, uitkomst, melding) New AutoLogRegel With {.Tijd = tijd, .RegelId = regel.Id, .Regel = regel.Naam, .Soort = g.Soort,
                             .Id = g.Id, .Wijziging = wijziging, .Actie = actie, .Uitkomst = uitkomst, .Melding = melding, .Pc = Environment.MachineName}
 
                     ' Liep deze regel het laatste uur al te vaak op dit document, dan slaan we hem over.
-                    If Await _a.KerenAsync(gg.Id, g.Soort, g.Id) >= MaxPerUur Then
-                        log.Add(vanglog("", "overgeslagen", $"Deze regel liep het laatste uur al {MaxPerUur} keer op dit document: mogelijk een lus tussen regels."))
+                    If Await _automatisatie.KerenAsync(regel.Id, g.Soort, g.Id) >= MaxPerUur Then
+                        log.Add(logRegel("", "overgeslagen", $"Deze regel liep het laatste uur al {MaxPerUur} keer op dit document: mogelijk een lus tussen regels."))
                         Continue For
                     End If
 
                     ' Het document erbij voor de @-velden (van een weggelopen document: minimaal).
-                    Dim doc = Await _a.DocumentAsync(g.Soort, g.Id)
+                    Dim doc = Await _automatisatie.DocumentAsync(g.Soort, g.Id)
                     ' Only Soort and Id are set, so the other placeholders get whatever those
                     ' fields hold in a fresh AutoDocument.
                     If doc Is Nothing Then doc = New AutoDocument With {.Soort = g.Soort, .Id = g.Id}
                     ' Computed once per event and rule, and shared by all of its actions.
                     Dim vorige = statusLabel(g.Soort, g.VanStatus)
 
-                    For Each a In gg.Acties
+                    For Each a In regel.Acties
                         ' Start with the action kind, so the Catch below has a label to log even
                         ' if the failure comes before actie is built.
                         Dim actie = a.Soort
@@ -170,26 +170,26 @@ Public Class Uitvoerder
                                 Case "status"
                                     ' Het document waar 't heen moet; 'zelf' is het document van de wijziging.
                                     Dim doel = If(a.Doel = "zelf", g.Soort, a.Doel)
-                                    Dim id = If(a.Doel = "zelf", g.Id, Await _a.VerwantAsync(g.Soort, g.Id, a.Doel))
+                                    Dim id = If(a.Doel = "zelf", g.Id, Await _automatisatie.VerwantAsync(g.Soort, g.Id, a.Doel))
                                     actie = $"{soortNaam(doel)} {id} → status {statusLabel(doel, a.Status)}"
                                     ' VB compares Nothing equal to "", so both mean no related
                                     ' document. Continue For moves on to the next action, and the
                                     ' skip adds to no counter.
                                     If id = "" Then
-                                        log.Add(vanglog($"status {soortNaam(doel)} → {statusLabel(doel, a.Status)}", "overgeslagen", $"Geen {soortNaam(doel).ToLowerInvariant()} gekoppeld aan {g.Id}."))
+                                        log.Add(logRegel($"status {soortNaam(doel)} → {statusLabel(doel, a.Status)}", "overgeslagen", $"Geen {soortNaam(doel).ToLowerInvariant()} gekoppeld aan {g.Id}."))
                                         Continue For
                                     End If
 
                                     ' Test mode only logs what would happen and counts it under
                                     ' Proef.
-                                    If gg.Proef Then
-                                        log.Add(vanglog(actie, "proef", "Zou de status zetten."))
+                                    If regel.Proef Then
+                                        log.Add(logRegel(actie, "proef", "Zou de status zetten."))
                                         resultaat.Proef += 1
-                                    ElseIf Await _a.ZetStatusAsync(doel, id, a.Status, Door) Then
-                                        log.Add(vanglog(actie, "gedaan", ""))
+                                    ElseIf Await _automatisatie.ZetStatusAsync(doel, id, a.Status, Door) Then
+                                        log.Add(logRegel(actie, "gedaan", ""))
                                         resultaat.Gedaan += 1
                                     Else
-                                        log.Add(vanglog(actie, "fout", "Document niet gevonden."))
+                                        log.Add(logRegel(actie, "fout", "Document niet gevonden."))
                                         resultaat.Fouten += 1
                                     End If
 
@@ -197,18 +197,18 @@ Public Class Uitvoerder
                                     Dim onderwerp = Veld(a.Onderwerp, doc, soortNaam(g.Soort), vorige)
                                     Dim tekst = Veld(a.Tekst, doc, soortNaam(g.Soort), vorige)
                                     actie = $"mail aan {a.Aan}: {onderwerp}"
-                                    If gg.Proef Then
-                                        log.Add(vanglog(actie, "proef", tekst))
+                                    If regel.Proef Then
+                                        log.Add(logRegel(actie, "proef", tekst))
                                         resultaat.Proef += 1
                                     Else
                                         Dim fout = _mail(New Global.PrivoNix.Afdrukken.MailBericht With {
                                             .Aan = a.Aan, .Onderwerp = onderwerp, .Html = _naarHtml(tekst)})
                                         ' VB treats Nothing as "", so Nothing also counts as sent.
                                         If fout = "" Then
-                                            log.Add(vanglog(actie, "gedaan", ""))
+                                            log.Add(logRegel(actie, "gedaan", ""))
                                             resultaat.Gedaan += 1
                                         Else
-                                            log.Add(vanglog(actie, "fout", fout))
+                                            log.Add(logRegel(actie, "fout", fout))
                                             resultaat.Fouten += 1
                                         End If
                                     End If
@@ -219,15 +219,15 @@ Public Class Uitvoerder
                                     ' This check comes before test mode, so a rule with a Slack
                                     ' action counts as an error even in test mode when Slack is
                                     ' off.
-                                    If _dd.Slack Is Nothing Then
-                                        log.Add(vanglog(actie, "fout", "Slack staat niet aan (Instellingen › Extensies)."))
+                                    If _diensten.Slack Is Nothing Then
+                                        log.Add(logRegel(actie, "fout", "Slack staat niet aan (Instellingen › Extensies)."))
                                         resultaat.Fouten += 1
-                                    ElseIf gg.Proef Then
-                                        log.Add(vanglog(actie, "proef", "Zou het bericht posten."))
+                                    ElseIf regel.Proef Then
+                                        log.Add(logRegel(actie, "proef", "Zou het bericht posten."))
                                         resultaat.Proef += 1
                                     Else
-                                        Dim fout = Await _dd.Slack.Invoke(a.Aan.Trim(), tekst)
-                                        log.Add(vanglog(actie, If(fout = "", "gedaan", "fout"), fout))
+                                        Dim fout = Await _diensten.Slack.Invoke(a.Aan.Trim(), tekst)
+                                        log.Add(logRegel(actie, If(fout = "", "gedaan", "fout"), fout))
                                         If fout = "" Then resultaat.Gedaan += 1 Else resultaat.Fouten += 1
                                     End If
 
@@ -236,14 +236,14 @@ Public Class Uitvoerder
                                     ' Dagen = 14 on 1 March gives 15 March.
                                     Dim datum = Date.Today.AddDays(a.Dagen)
                                     actie = $"opvolgdatum {soortNaam(g.Soort).ToLowerInvariant()} {g.Id} → {datum:dd/MM/yyyy}"
-                                    If gg.Proef Then
-                                        log.Add(vanglog(actie, "proef", "Zou de opvolgdatum zetten."))
+                                    If regel.Proef Then
+                                        log.Add(logRegel(actie, "proef", "Zou de opvolgdatum zetten."))
                                         resultaat.Proef += 1
-                                    ElseIf Await _a.ZetOpvolgdatumAsync(g.Soort, g.Id, datum, Door) Then
-                                        log.Add(vanglog(actie, "gedaan", ""))
+                                    ElseIf Await _automatisatie.ZetOpvolgdatumAsync(g.Soort, g.Id, datum, Door) Then
+                                        log.Add(logRegel(actie, "gedaan", ""))
                                         resultaat.Gedaan += 1
                                     Else
-                                        log.Add(vanglog(actie, "fout", "Document niet gevonden of geen opvolgdatum."))
+                                        log.Add(logRegel(actie, "fout", "Document niet gevonden of geen opvolgdatum."))
                                         resultaat.Fouten += 1
                                     End If
 
@@ -252,8 +252,8 @@ Public Class Uitvoerder
                                     ' orderbevestiging: de werkvoorbereiding.
                                     Dim maak = If(g.Soort = "orderbevestiging", "werkvoorbereiding", "orderbevestiging")
                                     actie = $"{maak} maken uit {soortNaam(g.Soort).ToLowerInvariant()} {g.Id}"
-                                    If gg.Proef Then
-                                        log.Add(vanglog(actie, "proef", $"Zou een {maak} maken{If(a.Dagen = 1 AndAlso g.Soort = "offerte", " (met project)", "")}."))
+                                    If regel.Proef Then
+                                        log.Add(logRegel(actie, "proef", $"Zou een {maak} maken{If(a.Dagen = 1 AndAlso g.Soort = "offerte", " (met project)", "")}."))
                                         resultaat.Proef += 1
                                     Else
                                         ' Mét dossier en goedgekeurd; een project alleen als de actie het vraagt.
@@ -261,20 +261,20 @@ Public Class Uitvoerder
                                         Dim res As OrderResultaat
                                         Select Case g.Soort
                                             Case "offerte"
-                                                res = Await _dd.Orderbevestigingen.UitOfferteAsync(g.Id, opties)
+                                                res = Await _diensten.Orderbevestigingen.UitOfferteAsync(g.Id, opties)
                                             Case "verkoopofferte"
-                                                res = Await _dd.Orderbevestigingen.UitVerkoopofferteAsync(g.Id, opties)
+                                                res = Await _diensten.Orderbevestigingen.UitVerkoopofferteAsync(g.Id, opties)
                                             Case Else
-                                                res = Await _dd.Werkvoorbereidingen.UitOrderbevestigingAsync(g.Id)
+                                                res = Await _diensten.Werkvoorbereidingen.UitOrderbevestigingAsync(g.Id)
                                         End Select
 
                                         ' Success needs both an empty Fout and a number. An empty
                                         ' result without an error still counts as an error.
                                         If res.Fout = "" AndAlso res.Nummer <> "" Then
-                                            log.Add(vanglog($"{actie}: {res.Nummer}", "gedaan", String.Join(" ", res.Meldingen)))
+                                            log.Add(logRegel($"{actie}: {res.Nummer}", "gedaan", String.Join(" ", res.Meldingen)))
                                             resultaat.Gedaan += 1
                                         Else
-                                            log.Add(vanglog(actie, "fout", If(res.Fout <> "", res.Fout, "Er werd niets gemaakt.")))
+                                            log.Add(logRegel(actie, "fout", If(res.Fout <> "", res.Fout, "Er werd niets gemaakt.")))
                                             resultaat.Fouten += 1
                                         End If
                                     End If
@@ -283,18 +283,18 @@ Public Class Uitvoerder
                                     ' De beurt is de datum van de gebeurtenis, anders vandaag.
                                     Dim beurt = If(g.Datum, Date.Today)
                                     actie = $"werkbon voor contract {g.Id}, beurt {beurt:dd/MM/yyyy}"
-                                    If gg.Proef Then
-                                        log.Add(vanglog(actie, "proef", "Zou de werkbon maken."))
+                                    If regel.Proef Then
+                                        log.Add(logRegel(actie, "proef", "Zou de werkbon maken."))
                                         resultaat.Proef += 1
                                     Else
                                         ' g.Datum is passed as it is, which may be Nothing, next
                                         ' to the computed beurt.
-                                        Dim maak = Await _dd.Onderhoud.WerkbonMakenAsync(g.Id, g.Datum, beurt, Enumerable.Empty(Of Integer)(), Nothing, Nothing)
+                                        Dim maak = Await _diensten.Onderhoud.WerkbonMakenAsync(g.Id, g.Datum, beurt, Enumerable.Empty(Of Integer)(), Nothing, Nothing)
                                         If maak.Fout = "" Then
-                                            log.Add(vanglog($"{actie}: {maak.werkbonNummer}", "gedaan", $"{maak.Lijnen} lijn(en)"))
+                                            log.Add(logRegel($"{actie}: {maak.werkbonNummer}", "gedaan", $"{maak.Lijnen} lijn(en)"))
                                             resultaat.Gedaan += 1
                                         Else
-                                            log.Add(vanglog(actie, "fout", maak.Fout))
+                                            log.Add(logRegel(actie, "fout", maak.Fout))
                                             resultaat.Fouten += 1
                                         End If
                                     End If
@@ -309,20 +309,20 @@ Public Class Uitvoerder
                                     ' author also lands here. Skipped actions add to no counter in
                                     ' the result.
                                     If voor = "" OrElse voor = Door Then
-                                        log.Add(vanglog(actie, "overgeslagen", "Niemand om de taak aan te geven (het document werd laatst door een regel gewijzigd)."))
+                                        log.Add(logRegel(actie, "overgeslagen", "Niemand om de taak aan te geven (het document werd laatst door een regel gewijzigd)."))
                                         Continue For
-                                    ElseIf gg.Proef Then
-                                        log.Add(vanglog(actie, "proef", "Zou de taak maken."))
+                                    ElseIf regel.Proef Then
+                                        log.Add(logRegel(actie, "proef", "Zou de taak maken."))
                                         resultaat.Proef += 1
                                     Else
-                                        Await _a.TaakMakenAsync(New ErpTaak With {
-                                            .Voor = voor, .Tekst = tekst, .Soort = g.Soort, .DocumentId = g.Id, .Regel = gg.Naam})
-                                        log.Add(vanglog(actie, "gedaan", ""))
+                                        Await _automatisatie.TaakMakenAsync(New ErpTaak With {
+                                            .Voor = voor, .Tekst = tekst, .Soort = g.Soort, .DocumentId = g.Id, .Regel = regel.Naam})
+                                        log.Add(logRegel(actie, "gedaan", ""))
                                         resultaat.Gedaan += 1
                                     End If
                             End Select
                         Catch ex As Exception
-                            log.Add(vanglog(actie, "fout", ex.Message))
+                            log.Add(logRegel(actie, "fout", ex.Message))
                             resultaat.Fouten += 1
                         End Try
                     Next
@@ -338,7 +338,7 @@ Public Class Uitvoerder
         Try
             ' Runs outside the main Try so the lines are written in every case. If saving fails,
             ' the result is still returned with the reason added.
-            Await _a.LogAsync(log) ' ook een mislukte ronde tekent 't logboek
+            Await _automatisatie.LogAsync(log) ' ook een mislukte ronde tekent 't logboek
         Catch ex As Exception
             resultaat.Melding &= " Logboek bewaren lukte niet: " & ex.Message
         End Try
