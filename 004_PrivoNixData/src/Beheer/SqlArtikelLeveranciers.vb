@@ -134,9 +134,9 @@ WHERE {3} AND m.price_type = 2 AND a.gem IS NOT NULL",
                     params, tx, commandTimeout:=120)).ToList()
             ' De wijzigingen gezamenlijk hieronder uitvoeren:
             Dim wijzigingen As New List(Of Prijswijziging)
-            Dim volk As New DataTable()
+            Dim volgTabel As New DataTable()
             For Each kol As String In {"id", "bruto", "korting", "kost", "v1", "v2", "v3"}
-                volk.Columns.Add(kol, If(kol = "id", GetType(Integer), GetType(Double)))
+                volgTabel.Columns.Add(kol, If(kol = "id", GetType(Integer), GetType(Double)))
             Next
             ' This tolerance is the same 0.00005 the catalogue update in PrijzenBijwerkenAsync
             ' uses. Rows within it on gross, discount and cost are left alone and not reported.
@@ -149,20 +149,20 @@ WHERE {3} AND m.price_type = 2 AND a.gem IS NOT NULL",
                 Dim verschaal As Func(Of Double, Double) =
                     Function(v) If(verkoopMee AndAlso r.Kost <> 0 AndAlso v <> 0, Math.Round(r.NieuwKost * (v / r.Kost), 4), v)
                 Dim v1 = verschaal(r.V1), v2 = verschaal(r.V2), v3 = verschaal(r.V3)
-                volk.Rows.Add(r.Id, r.NieuwBruto, r.NieuwKorting, r.NieuwKost, v1, v2, v3)
+                volgTabel.Rows.Add(r.Id, r.NieuwBruto, r.NieuwKorting, r.NieuwKost, v1, v2, v3)
                 ' Only sales price 1 is reported, even though all three are written.
                 wijzigingen.Add(New Prijswijziging With {.ArtikelId = r.Id, .Code = r.Code, .Omschrijving = r.Omschrijving, .OudeKost = r.Kost, .NieuweKost = r.NieuwKost, .OudeVerkoop = r.V1, .NieuweVerkoop = v1})
             Next
             ' When nothing changed, no temp table is created and nothing is written.
-            If volk.Rows.Count = 0 Then Return wijzigingen
-            ' id is the primary key, so each article may appear only once in volk.
+            If volgTabel.Rows.Count = 0 Then Return wijzigingen
+            ' id is the primary key, so each article may appear only once in volgTabel.
             Await conn.ExecuteAsync("CREATE TABLE #volg (id int NOT NULL PRIMARY KEY, bruto float, korting float, kost float, v1 float, v2 float, v3 float)", transaction:=tx)
             ' The bulk copy must run on the same connection and transaction. The #table exists
             ' only there, and this transaction holds the locks.
             Using bulk As New SqlBulkCopy(conn, SqlBulkCopyOptions.Default, tx)
                 bulk.DestinationTableName = "#volg"
                 bulk.BulkCopyTimeout = 300
-                Await bulk.WriteToServerAsync(volk)
+                Await bulk.WriteToServerAsync(volgTabel)
             End Using
             ' The article's price date is set to today. #volg is dropped in the same batch so a
             ' later pass on this connection can create it again.
