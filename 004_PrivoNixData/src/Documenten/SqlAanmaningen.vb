@@ -219,14 +219,14 @@ LEFT JOIN TALTENIX.relation AS r ON r.id = f.relation_id
 WHERE f.date_expiration < CAST(GETDATE() AS date) AND ISNULL(f.fl_paid, 0) = 0 AND ISNULL(f.fl_printoverdue, 0) <> 0
   AND ABS(ISNULL(f.total_price, 0) - ISNULL(f.total_paid, 0)) >= 0.01
 ORDER BY Klant, f.date_expiration")
-                Dim gerold = rijen.ToList()
+                Dim facturen = rijen.ToList()
 
                 ' Klanten: groepeer op relatie, of bij niet-gekoppeld op naam (facturen zonder
                 ' relatie worden per factuurnaam als eigen klant behandeld).
                 Dim klanten As New List(Of AanmaningKlant)
                 ' The "r"/"n" prefix keeps relation 12 apart from an unlinked customer literally
                 ' named "12". Unlinked invoices with the same name are merged into one customer.
-                For Each g In gerold.GroupBy(Function(x) If(x.RelatieId <> 0, "r" & x.RelatieId, "n" & x.Klant))
+                For Each g In facturen.GroupBy(Function(x) If(x.RelatieId <> 0, "r" & x.RelatieId, "n" & x.Klant))
                     Dim eerste = g.First()
                     ' Contact fields come from the first row. Within a relation they come from the
                     ' same subqueries, so every row has the same values.
