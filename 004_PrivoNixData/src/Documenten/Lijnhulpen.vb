@@ -154,7 +154,7 @@ Namespace Documenten
             ' Dapper expands the list in `IN @lvOud` into one parameter per old number.
             lp.Add("lvOud", (From x In verplaatsingen Select x.Item1).ToList)
 
-            Dim terwijl = String.Join(" ", From x In verplaatsingen Select $"WHEN {(-x.Item1).ToString(cult)} THEN {x.Item2.ToString(cult)}")
+            Dim omzettingNegatief = String.Join(" ", From x In verplaatsingen Select $"WHEN {(-x.Item1).ToString(cult)} THEN {x.Item2.ToString(cult)}")
             ' The main table comes first, then each child table. All of them get the same mapping
             ' and the same key filter.
             For Each kind In (New String() {tabel}).Concat(If(kinderen, Enumerable.Empty(Of String)))
@@ -165,14 +165,14 @@ Namespace Documenten
                 Await Dapper.SqlMapper.ExecuteAsync(conn, $"UPDATE {kind} SET seq_nr = -seq_nr WHERE {sleutel} AND seq_nr IN @lvOud", lp, tx)
                 ' The WHEN keys are the negated old numbers, matching the rows flipped by the
                 ' statement above. Any other negative row is left unchanged by ELSE.
-                Await Dapper.SqlMapper.ExecuteAsync(conn, $"UPDATE {kind} SET seq_nr = CASE seq_nr {terwijl} ELSE seq_nr END WHERE {sleutel} AND seq_nr < 0", lp, tx)
+                Await Dapper.SqlMapper.ExecuteAsync(conn, $"UPDATE {kind} SET seq_nr = CASE seq_nr {omzettingNegatief} ELSE seq_nr END WHERE {sleutel} AND seq_nr < 0", lp, tx)
             Next
 
             ' Reference tables are not negated first. A single UPDATE with CASE reads every row's
             ' pre-update value, so old and new numbers cannot clash.
-            Dim terwijl2 = String.Join(" ", From x In verplaatsingen Select $"WHEN {x.Item1.ToString(cult)} THEN {x.Item2.ToString(cult)}")
+            Dim omzetting = String.Join(" ", From x In verplaatsingen Select $"WHEN {x.Item1.ToString(cult)} THEN {x.Item2.ToString(cult)}")
             For Each verwijzing In If(verwijzingen, Enumerable.Empty(Of LijnVerwijzing))
-                Await Dapper.SqlMapper.ExecuteAsync(conn, $"UPDATE {verwijzing.Tabel} SET {verwijzing.Kolom} = CASE {verwijzing.Kolom} {terwijl2} ELSE {verwijzing.Kolom} END WHERE ({verwijzing.Waar}) AND {verwijzing.Kolom} IN @lvOud", lp, tx)
+                Await Dapper.SqlMapper.ExecuteAsync(conn, $"UPDATE {verwijzing.Tabel} SET {verwijzing.Kolom} = CASE {verwijzing.Kolom} {omzetting} ELSE {verwijzing.Kolom} END WHERE ({verwijzing.Waar}) AND {verwijzing.Kolom} IN @lvOud", lp, tx)
             Next
 
             Return verplaatsingen.Count
