@@ -40,9 +40,9 @@ Public NotInheritable Class VerkoopVergelijken
         Dim inDatum = Function(d As Date?) d.HasValue AndAlso d.Value.Date >= van.Date AndAlso
                 d.Value.Date <= tot.Date
         ' Package rows without digits in their number are never matched and never listed as extra.
-        Dim somvakken = pakket.Where(Function(x) Cijfers(x.Nummer) <> "").ToList()
+        Dim metNummer = pakket.Where(Function(x) Cijfers(x.Nummer) <> "").ToList()
         Dim perNummer As Dictionary(Of String, List(Of PakketVerkoop)) =
-            somvakken _
+            metNummer _
             .GroupBy(Function(x) Cijfers(x.Nummer)) _
             .ToDictionary(Function(g) g.Key, Function(g) g.ToList())
         ' Each package row can match at most one invoice. A later invoice with the same digits
@@ -127,7 +127,7 @@ Public NotInheritable Class VerkoopVergelijken
         Next
         ' Pakket-facturen in de periode waar geen enkele TALTENIX-factuur op
         ' overeenkomt, per nummer en per soort.
-        For Each g In somvakken.Where(Function(x) Not verwerkt.Contains(x) AndAlso inDatum(x.Datum)) _
+        For Each g In metNummer.Where(Function(x) Not verwerkt.Contains(x) AndAlso inDatum(x.Datum)) _
                                .GroupBy(Function(x) (Cijfers(x.Nummer), x.Soort))
             Dim p = g.First(), n = g.Count()
             r.Add(New VergelijkRij() With {
