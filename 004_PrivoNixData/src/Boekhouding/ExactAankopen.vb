@@ -179,14 +179,14 @@ Public Class ExactAankopen
                 eh = excl / Aantal
             Else
                 ' terugval: Price/PriceAmount, gedeeld door BaseQuantity (standaard 1).
-                Dim aprijs = Dec(lijn.SelectSingleNode("cac:Price/cbc:PriceAmount", ns),
+                Dim prijs = Dec(lijn.SelectSingleNode("cac:Price/cbc:PriceAmount", ns),
                                  Dec(lijn.SelectSingleNode("inv:Price/cbc:PriceAmount", ns), 0))
-                Dim bGrond = Dec(lijn.SelectSingleNode("cac:Price/cbc:BaseQuantity", ns),
+                Dim basisAantal = Dec(lijn.SelectSingleNode("cac:Price/cbc:BaseQuantity", ns),
                                  Dec(lijn.SelectSingleNode("inv:Price/cbc:BaseQuantity", ns), 1))
-                If bGrond = 0 Then bGrond = 1
+                If basisAantal = 0 Then basisAantal = 1
                 ' For example, PriceAmount 12 and BaseQuantity 10 give 1.2 per unit. Quantity 5
                 ' then gives excl 6.
-                eh = aprijs / bGrond
+                eh = prijs / basisAantal
                 excl = eh * Aantal
             End If
 
@@ -279,14 +279,14 @@ Public Class ExactAankopen
         For Each r In kosten
             ' Amounts are made positive. Debit or credit is decided later from Soort.
             Dim bedrag = Math.Abs(r.Bedrag.GetValueOrDefault())
-            Dim btwB = Math.Abs(r.BtwBedrag.GetValueOrDefault())
+            Dim btwBedrag = Math.Abs(r.BtwBedrag.GetValueOrDefault())
             ' The rate is multiplied by 100, so 0.21 gives 21 and code 5.
             Dim pct As Integer = If(r.BtwPercentage.HasValue, CInt(r.BtwPercentage.Value * 100), 0)
             ' Aantal 1: het bedrag is een totaalprijs
             p.Lijnen.Add(New ExactAankoopLijn With {
                 .Omschrijving = If(String.IsNullOrWhiteSpace(r.Omschrijving), r.RekeningOmschrijving, r.Omschrijving),
                 .Aantal = 1D, .Eenheidsprijs = bedrag, .Kostprijs = bedrag, .Bestelprijs = bedrag,
-                .BtwBedrag = btwB, .BtwCode = BtwCode(pct)})
+                .BtwBedrag = btwBedrag, .BtwCode = BtwCode(pct)})
         Next
         p.Btw = btw.Sum(Function(r) Math.Abs(r.BtwBedrag.GetValueOrDefault()))
         ' For example, a 440000 line of -121 with VAT 21 gives Incl 121, so Excl is 100.
@@ -370,12 +370,12 @@ Public Class ExactAankopen
             ' uses up no number. The UPDLOCK/HOLDLOCK read holds its locks until commit, which
             ' serializes concurrent imports.
             bestandsnr = Await JournaalAsync(verbinding, tx, b.Regels(0), opties.Prefix)
-            Dim fnr = Await MaakAankoopAsync(verbinding, tx, p, leveranciersnummer, bestandsnr)
+            Dim aankoopId = Await MaakAankoopAsync(verbinding, tx, p, leveranciersnummer, bestandsnr)
 
             ' Met UBL één bestellijn per factuurlijn, anders één boekingslijn op rekening 600000.
             If metUbl Then
                 For Each l In p.Lijnen
-                    Await BestellijnAsync(verbinding, tx, fnr, l)
+                    Await BestellijnAsync(verbinding, tx, aankoopId, l)
                 Next
             Else
                 ' Without UBL only the total is booked: one line on 600000 for Excl, with VAT code
@@ -385,21 +385,21 @@ Public Class ExactAankopen
 INSERT INTO TALTENIX.purchase_account_line (account, art_type, credit, debet, descr, purchase_id, seq_nr, ts_crea, ts_modif, type, user_crea, user_modif, vat_amount, vat_code)
 VALUES (N'600000', 1, @credit, @debet, @descr, @id, 1, GETDATE(), GETDATE(), 1, @wie, @wie, @btw, @code)",
                     New With {.credit = If(p.Soort = 2, p.Excl, 0D), .debet = If(p.Soort = 1, p.Excl, 0D),
-                              .descr = If(Left(p.Omschrijving, 50), ""), .id = fnr, .wie = _wie, .btw = p.Btw, .code = 1}, tx)
+                              .descr = If(Left(p.Omschrijving, 50), ""), .id = aankoopId, .wie = _wie, .btw = p.Btw, .code = 1}, tx)
             End If
 
             ' Bestandslocaties op de aankoop
             Await verbinding.ExecuteAsync(
-                  "UPDATE TALTENIX.purchase SET ubl_loc = @ubl WHERE id = @id", New With {.ubl = Left(ubl, 255), .id = fnr}, tx)
+                  "UPDATE TALTENIX.purchase SET ubl_loc = @ubl WHERE id = @id", New With {.ubl = Left(ubl, 255), .id = aankoopId}, tx)
             If pdf <> "" Then Await verbinding.ExecuteAsync(
-                  "UPDATE TALTENIX.purchase SET scanned_invoice_loc = @pdf WHERE id = @id", New With {.pdf = Left(pdf, 255), .id = fnr}, tx)
+                  "UPDATE TALTENIX.purchase SET scanned_invoice_loc = @pdf WHERE id = @id", New With {.pdf = Left(pdf, 255), .id = aankoopId}, tx)
 
             ' Optionele post-checks (volgordelijk: Zalsara, bestelbon)
-            If opties.HoofdDivisie = "1131720" Then Await ZalsaraAsync(verbinding, tx, fnr, p.Ref, opties.Goedkeurder2)
+            If opties.HoofdDivisie = "1131720" Then Await ZalsaraAsync(verbinding, tx, aankoopId, p.Ref, opties.Goedkeurder2)
             If opties.BestelbonKoppelen OrElse opties.HoofdDivisie = "1010889" Then
                 ' Bestelbon zoeken
                 Dim bon = ExactAankopen.ZoekBestelbon(b)
-                If bon <> "" Then meldingen.Add(Await KoppelBestelbonAsync(verbinding, tx, fnr, bon))
+                If bon <> "" Then meldingen.Add(Await KoppelBestelbonAsync(verbinding, tx, aankoopId, bon))
             End If
             ' Commit comes before the file copies, so a failed copy never undoes the booking.
             tx.Commit()
