@@ -51,15 +51,15 @@ Namespace Documenten
 
             Dim map = Path.GetDirectoryName(pad)
             Dim naam = Path.GetFileNameWithoutExtension(pad)
-            Dim uitbr = Path.GetExtension(pad)
+            Dim extensie = Path.GetExtension(pad)
 
             For i = 2 To 999
-                Dim dp = Path.Combine(map, $"{naam} ({i}){uitbr}")
+                Dim kandidaat = Path.Combine(map, $"{naam} ({i}){extensie}")
 
-                If Not File.Exists(dp) Then Return dp
+                If Not File.Exists(kandidaat) Then Return kandidaat
             Next
 
-            Return Path.Combine(map, $"{naam} ({Guid.NewGuid():N}){uitbr}")
+            Return Path.Combine(map, $"{naam} ({Guid.NewGuid():N}){extensie}")
         End Function
 
         ''' <summary>Kolomnaam in tabel <c>system</c> (<c>archive_path</c>...) met de hoofdmap van een mapsoort.</summary>
@@ -337,13 +337,13 @@ WHEN NOT MATCHED THEN INSERT (setting_key, setting_value, ts_crea, user_crea, ts
             ' Dossier, project en relatie van het document
             Dim conn = Await _db.OpenAsync
 
-            Dim nrid, prid, relid As String
+            Dim dossierId, projectId, relatieId As String
 
             Using conn
                 ' The dossier comes from the document itself, or else from its project. The join
                 ' only applies when project_id is not empty. The relation id is returned as text,
                 ' with 0 for none.
-                Dim rij11 = Await conn.QueryFirstOrDefaultAsync(Of (String, String, String))(
+                Dim documentRij = Await conn.QueryFirstOrDefaultAsync(Of (String, String, String))(
                 $"
 SELECT TOP (1) LTRIM(RTRIM(COALESCE(NULLIF(LTRIM(RTRIM(ISNULL(d.dossier_id, N''))), N''), p.dossier, N''))), LTRIM(RTRIM(ISNULL(d.project_id, N''))), CAST(ISNULL(d.relation_id, 0) AS nvarchar(20))
 FROM TALTENIX.{bronTab} AS d LEFT JOIN TALTENIX.project AS p ON p.id = d.project_id AND ISNULL(d.project_id, N'') <> N''
@@ -353,11 +353,11 @@ WHERE d.id = @nummer", New With {.nummer = nummer})
                 ' Nothing when no document row matches. A found row always has text in Item3,
                 ' because of the ISNULL/CAST to "0", so Nothing here means "document not found"
                 ' and nothing is saved.
-                If rij11.Item3 Is Nothing Then Return ("", "")
+                If documentRij.Item3 Is Nothing Then Return ("", "")
 
-                nrid = rij11.Item1
-                prid = rij11.Item2
-                relid = rij11.Item3
+                dossierId = documentRij.Item1
+                projectId = documentRij.Item2
+                relatieId = documentRij.Item3
             End Using
 
             Dim soort As PrivoNix.Documenten.Mapsoort
@@ -366,22 +366,22 @@ WHERE d.id = @nummer", New With {.nummer = nummer})
             ' Eerste mogelijk pad
             Select Case rij.Plaats
                 Case PrivoNix.Documenten.Bewaarplaats.DossierVanDocument, PrivoNix.Documenten.Bewaarplaats.DossierVanProject
-                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Dossiers, nrid))
-                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, prid))
+                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Dossiers, dossierId))
+                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, projectId))
 
                 Case PrivoNix.Documenten.Bewaarplaats.VerzamelmapVanDocument, PrivoNix.Documenten.Bewaarplaats.VerzamelmapVanProject
-                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, prid))
-                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Dossiers, nrid))
+                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, projectId))
+                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Dossiers, dossierId))
 
                 Case PrivoNix.Documenten.Bewaarplaats.DocumentOfDossier
                     ' The work order's own folder is a candidate only for Werkbon sources, and its
                     ' id is the document number itself.
                     If bron = PrivoNix.Documenten.Bewaarbron.Werkbon Then mogelijk.Add((PrivoNix.Documenten.Mapsoort.Werkbonnen, nummer))
-                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, prid))
+                    mogelijk.Add((PrivoNix.Documenten.Mapsoort.Projecten, projectId))
             End Select
 
             ' Fall back
-            mogelijk.Add((PrivoNix.Documenten.Mapsoort.Relaties, If(relid = "0", "", relid)))
+            mogelijk.Add((PrivoNix.Documenten.Mapsoort.Relaties, If(relatieId = "0", "", relatieId)))
 
             ' mogelijk is never empty because the customer fallback is always added. Its first
             ' entry is the place "as configured", and the detail text at 359 measures later
@@ -410,7 +410,7 @@ WHERE d.id = @nummer", New With {.nummer = nummer})
                 End If
 
                 ' An empty Submap puts the file directly in the record folder.
-                Dim mapfull As String = If(rij.Submap <> "", Path.Combine(map.Pad, rij.Submap), map.Pad)
+                Dim doelMap As String = If(rij.Submap <> "", Path.Combine(map.Pad, rij.Submap), map.Pad)
 
                 ' Characters that are invalid in a file name become "_". Backslashes are replaced
                 ' too, so the name cannot add folders.
@@ -420,8 +420,8 @@ WHERE d.id = @nummer", New With {.nummer = nummer})
                 ' throws a TimeoutException to the caller. Exceptions from CreateDirectory or
                 ' WriteAllBytes also reach the caller and are not turned into a reason.
                 Dim pad = Await Task.Run(Function()
-                                             Directory.CreateDirectory(mapfull)
-                                             Dim pad2 = VrijeNaam(Path.Combine(mapfull, bestandsnaam2))
+                                             Directory.CreateDirectory(doelMap)
+                                             Dim pad2 = VrijeNaam(Path.Combine(doelMap, bestandsnaam2))
                                              File.WriteAllBytes(pad2, inhoud)
                                              Return pad2
                                          End Function).WaitAsync(TimeSpan.FromSeconds(15))
@@ -800,9 +800,9 @@ FROM TALTENIX.dossier WHERE id = @id", New With {.id = id})
                         Else
                             ' Without an employee format the name is "name-id", or just the id
                             ' when the name is empty or the employee is not found.
-                            Dim wn = Await conn.ExecuteScalarAsync(Of String)("SELECT ISNULL(name, N'') FROM TALTENIX.employee WHERE CAST(id AS nvarchar(20)) = @id", New With {.id = m.Id})
-                            If wn Is Nothing Then wn = ""
-                            a = If(wn <> "", wn & "-" & m.Id, m.Id)
+                            Dim werknemer = Await conn.ExecuteScalarAsync(Of String)("SELECT ISNULL(name, N'') FROM TALTENIX.employee WHERE CAST(id AS nvarchar(20)) = @id", New With {.id = m.Id})
+                            If werknemer Is Nothing Then werknemer = ""
+                            a = If(werknemer <> "", werknemer & "-" & m.Id, m.Id)
                         End If
 
                     Case PrivoNix.Documenten.Mapsoort.Onderhoud
@@ -846,8 +846,8 @@ FROM TALTENIX.dossier WHERE id = @id", New With {.id = id})
             Await Task.Run(Sub()
                                Directory.CreateDirectory(map.Pad)
 
-                               For Each dp In map.Standaardmappen
-                                   Directory.CreateDirectory(Path.Combine(map.Pad, dp))
+                               For Each standaardmap In map.Standaardmappen
+                                   Directory.CreateDirectory(Path.Combine(map.Pad, standaardmap))
                                Next
                            End Sub)
         End Function
