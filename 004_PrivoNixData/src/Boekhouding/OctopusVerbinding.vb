@@ -25,7 +25,7 @@ Namespace Boekhouding
         ''' <summary>De adressen in gebruik: de vaste, of met de instelling octopus.url in de plaats van https://service.inaras.be.</summary>
         Private ReadOnly _restUrl, _fileSyncUrl As String
         Private ReadOnly _gebruiker, _wachtwoord As String
-        Private ReadOnly _t As Tokens
+        Private ReadOnly _tokens As Tokens
         Private _boekjaren As List(Of OctopusBoekjaar)
         Private ReadOnly _btwCodes As New Dictionary(Of Integer, List(Of String))
         Private ReadOnly _rekeningen As New Dictionary(Of Integer, HashSet(Of Integer))
@@ -66,7 +66,7 @@ Namespace Boekhouding
             ' Tokens object and therefore one semaphore. The persisted tokens are read only when
             ' no instance has created the entry yet. In a race the factory may run more than once,
             ' but only one result is stored.
-            _t = Geheugen.GetOrAdd($"{_gebruiker}|{Dossier}", Function(k) LeesBewaard())
+            _tokens = Geheugen.GetOrAdd($"{_gebruiker}|{Dossier}", Function(k) LeesBewaard())
         End Sub
 
         ''' <summary>
@@ -193,12 +193,12 @@ Namespace Boekhouding
             End Try
             If String.IsNullOrWhiteSpace(token) Then Throw New OctopusFout("Octopus gaf bij het aanmelden geen token terug.", 0)
             ' Outer braces are stripped, so a value returned as "{abc}" is sent on as "abc".
-            _t.Token = token.Trim("{"c, "}"c)
-            _t.TokenTijd = Date.Now
+            _tokens.Token = token.Trim("{"c, "}"c)
+            _tokens.TokenTijd = Date.Now
             ' A new login invalidates the dossier token opened under the previous one. Clearing it
             ' makes DossierTokenAsync reopen the dossier, even if a failure follows this login.
-            _t.DossierToken = ""
-            _t.DossierTijd = Nothing
+            _tokens.DossierToken = ""
+            _tokens.DossierTijd = Nothing
         End Function
 
         ''' <summary>
@@ -209,13 +209,13 @@ Namespace Boekhouding
             ControleerInstellingen()
             ' The dossier can only be opened with a valid login token, so an expired one is
             ' renewed first.
-            If Verlopen(_t.Token, _t.TokenTijd) Then Await AanmeldenAsync(ct)
+            If Verlopen(_tokens.Token, _tokens.TokenTijd) Then Await AanmeldenAsync(ct)
             Dim antwoord As (Status As Integer, Body As String) = Nothing
             Dim poging = 1
             Do
                 Dim r As New HttpRequestMessage(HttpMethod.Post, $"{_restUrl}dossiers?dossierId={Uri.EscapeDataString(Dossier)}&localeId={LocaleId}")
                 r.Headers.Add("softwareHouseUuid", SoftwareHouseId)
-                r.Headers.Add("Token", _t.Token)
+                r.Headers.Add("Token", _tokens.Token)
                 r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
                 antwoord = Await StuurAsync(r, ct)
                 ' Only the first 401 leads to a new login. A 401 on the second attempt falls
@@ -253,8 +253,8 @@ Namespace Boekhouding
                 Throw New OctopusFout("Het antwoord van Octopus op het openen van het dossier is geen JSON.", 0)
             End Try
             If String.IsNullOrWhiteSpace(token) Then Throw New OctopusFout("Octopus gaf bij het openen van het dossier geen dossiertoken terug.", 0)
-            _t.DossierToken = token
-            _t.DossierTijd = Date.Now
+            _tokens.DossierToken = token
+            _tokens.DossierTijd = Date.Now
             ' Tokens are persisted only after the dossier is open, so a stored login token always
             ' comes with the dossier token opened under it.
             Await BewaarAsync()
@@ -267,12 +267,12 @@ Namespace Boekhouding
         Private Async Function DossierTokenAsync(vernieuw As Boolean, ct As Threading.CancellationToken) As Task(Of String)
             ' The semaphore is not reentrant. OpenDossierAsync and AanmeldenAsync run inside this
             ' lock and must never take Slot themselves, or the call would wait on itself forever.
-            Await _t.Slot.WaitAsync(ct)
+            Await _tokens.Slot.WaitAsync(ct)
             Try
-                If vernieuw OrElse Verlopen(_t.DossierToken, _t.DossierTijd) Then Await OpenDossierAsync(ct)
-                Return _t.DossierToken
+                If vernieuw OrElse Verlopen(_tokens.DossierToken, _tokens.DossierTijd) Then Await OpenDossierAsync(ct)
+                Return _tokens.DossierToken
             Finally
-                _t.Slot.Release()
+                _tokens.Slot.Release()
             End Try
         End Function
 
@@ -283,12 +283,12 @@ Namespace Boekhouding
         Friend Async Function TestAanmeldenAsync(ct As Threading.CancellationToken) As Task
             ' This holds the same lock as DossierTokenAsync, so a test login cannot interleave
             ' with a token refresh from a parallel REST call for the same user and dossier.
-            Await _t.Slot.WaitAsync(ct)
+            Await _tokens.Slot.WaitAsync(ct)
             Try
                 Await AanmeldenAsync(ct)
                 Await OpenDossierAsync(ct)
             Finally
-                _t.Slot.Release()
+                _tokens.Slot.Release()
             End Try
         End Function
 
@@ -298,7 +298,7 @@ Namespace Boekhouding
             If _ctx.BewaarGeheimAsync Is Nothing Then Return
             ' Only the REST login and dossier tokens are persisted, and the FileSync tokens live
             ' only in memory. Times are written in the round-trip "o" format that Tijd reads back.
-            Dim json = New OctopusJson().Begin().Name("gebruiker").Tekst(_gebruiker).Name("dossier").Tekst(Dossier).Name("token").Tekst(_t.Token).Name("tokenTijd").Tekst(If(_t.TokenTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Name("dossierToken").Tekst(_t.DossierToken).Name("dossierTokenTijd").Tekst(If(_t.DossierTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Einde().ToString()
+            Dim json = New OctopusJson().Begin().Name("gebruiker").Tekst(_gebruiker).Name("dossier").Tekst(Dossier).Name("token").Tekst(_tokens.Token).Name("tokenTijd").Tekst(If(_tokens.TokenTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Name("dossierToken").Tekst(_tokens.DossierToken).Name("dossierTokenTijd").Tekst(If(_tokens.DossierTijd?.ToString("o", Globalization.CultureInfo.InvariantCulture), "")).Einde().ToString()
             Try
                 Await _ctx.BewaarGeheimAsync(TokenGeheim, json)
             Catch ex As Exception
@@ -521,36 +521,36 @@ Namespace Boekhouding
         '''     token van Octopus REST, maar de inloggegevens en het dossier-ID zijn wel hetzelfde.
         ''' </summary>
         Private Async Function FileSyncTokenAsync(vernieuw As Boolean, ct As Threading.CancellationToken) As Task(Of String)
-            Await _t.Slot.WaitAsync(ct)
+            Await _tokens.Slot.WaitAsync(ct)
             Try
                 ' The cached FileSync dossier token is returned while it is still fresh. Passing
                 ' vernieuw skips this check and also redoes the login.
-                If Not vernieuw AndAlso Not Verlopen(_t.FsDossierToken, _t.FsDossierTijd) Then Return _t.FsDossierToken
+                If Not vernieuw AndAlso Not Verlopen(_tokens.FsDossierToken, _tokens.FsDossierTijd) Then Return _tokens.FsDossierToken
                 ControleerInstellingen()
                 ' The FileSync login token is separate from the REST one. It is reused for
                 ' reconnecting as long as it is within GeldigMinuten.
-                If vernieuw OrElse Verlopen(_t.FsToken, _t.FsTijd) Then
+                If vernieuw OrElse Verlopen(_tokens.FsToken, _tokens.FsTijd) Then
                     Dim r As New HttpRequestMessage(HttpMethod.Post, _fileSyncUrl & "authentication")
                     r.Headers.Add("softwareHouseUuid", SoftwareHouseId)
                     r.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
                     r.Content = New StringContent(New OctopusJson().Begin().Name("user").Tekst(_gebruiker).Name("password").Tekst(_wachtwoord).Einde.ToString(), Text.Encoding.UTF8, "application/json")
                     Dim antwoord = Await StuurAsync(r, ct)
                     If Not Gelukt(antwoord.Status) Then Throw New OctopusFout($"Aanmelden bij Octopus FileSync lukt niet ({antwoord.Status}).", antwoord.Status)
-                    _t.FsToken = LeesTekstEigenschap(antwoord.Body, "token")
-                    _t.FsTijd = Date.Now
+                    _tokens.FsToken = LeesTekstEigenschap(antwoord.Body, "token")
+                    _tokens.FsTijd = Date.Now
                 End If
                 ' The connect step always runs at this point, so every refresh yields a new
                 ' FileSync dossier token.
                 Dim r2 As New HttpRequestMessage(HttpMethod.Post, $"{_fileSyncUrl}authentication/connect?dossierId={Uri.EscapeDataString(Dossier)}")
-                r2.Headers.Add("Token", _t.FsToken)
+                r2.Headers.Add("Token", _tokens.FsToken)
                 r2.Headers.Accept.Add(New Headers.MediaTypeWithQualityHeaderValue("application/json"))
                 Dim antwoord2 = Await StuurAsync(r2, ct)
                 If Not Gelukt(antwoord2.Status) Then Throw New OctopusFout($"Het dossier openen in Octopus FileSync lukt niet ({antwoord2.Status}): {Kort(antwoord2.Body)}", antwoord2.Status)
-                _t.FsDossierToken = LeesTekstEigenschap(antwoord2.Body, "dossierToken")
-                _t.FsDossierTijd = Date.Now
-                Return _t.FsDossierToken
+                _tokens.FsDossierToken = LeesTekstEigenschap(antwoord2.Body, "dossierToken")
+                _tokens.FsDossierTijd = Date.Now
+                Return _tokens.FsDossierToken
             Finally
-                _t.Slot.Release()
+                _tokens.Slot.Release()
             End Try
         End Function
 
