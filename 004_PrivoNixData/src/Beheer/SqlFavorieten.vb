@@ -91,7 +91,7 @@ IF OBJECT_ID(N'TALTENIX.erp_recent', N'U') IS NULL
 INSERT INTO TALTENIX.erp_favoriet (gebruiker, sleutel, volgnr, titel, onder, icoon, soort, ts_crea)
 VALUES (@wie, @sleutel, @nr, @titel, @onder, @icoon, @soort, GETDATE())",
                             New With {.wie = Wie, .sleutel = Kort(f.Sleutel, 200), .nr = nr, .titel = Kort(f.Titel, 300),
-                            .onder = Kort(f.Onder, 300), .icoon = Kort(f.Icoon, MaxRecent), .soort = Kort(f.Soort, 100)}, tx)
+                            .onder = Kort(f.Onder, 300), .icoon = Kort(f.Icoon, 40), .soort = Kort(f.Soort, 100)}, tx)
                     Next f
                     tx.Commit()
                 End Using
@@ -119,7 +119,7 @@ WHEN NOT MATCHED THEN INSERT (gebruiker, sleutel, laatst, titel, onder, icoon, s
 DELETE FROM TALTENIX.erp_recent WHERE gebruiker = @wie AND sleutel NOT IN
     (SELECT TOP (@max) sleutel FROM TALTENIX.erp_recent WHERE gebruiker = @wie ORDER BY laatst DESC);",
                     New With {.wie = Wie, .sleutel = Kort(f.Sleutel, 200), .titel = Kort(f.Titel, 300), .onder = Kort(f.Onder, 300),
-                    .icoon = Kort(f.Icoon, MaxRecent), .soort = Kort(f.Soort, 100), .max = MaxRecent})
+                    .icoon = Kort(f.Icoon, 40), .soort = Kort(f.Soort, 100), .max = MaxRecent})
             End Using
         End Function
 
