@@ -584,8 +584,8 @@ ORDER BY seq_nr"
                     ' A batch smaller than 1000 is the last one. The value passed grows by 1000
                     ' per full batch: 0, 1000, 2000. After 500 batches the loop stops without
                     ' error.
-                    If batch.Count < 1000 Then Exit For
-                    pagina += 1000
+                    If batch.Count < YukiSoap.TransactiesPerKeer Then Exit For
+                    pagina += YukiSoap.TransactiesPerKeer
                 Next
             Catch ex As Exception When Not TypeOf ex Is OperationCanceledException OrElse Not annuleer.IsCancellationRequested
                 Throw New InvalidOperationException(Uitleg(ex, annuleer), ex)
