@@ -111,12 +111,12 @@ Namespace Aanmelding
                     Dim Modules = (Await GridReader.ReadAsync(Of (Id As Integer, Naam As String, Aanwezig As Boolean))(True)).ToList()
                     Dim menus = Await GridReader.ReadAsync(Of (MenuId As Integer, ModuleId As Integer))(True)
                     User.Licentie = MaakLicentie(SystemRow.Modules, SystemRow.Naam, Modules, menus.ToList())
-                    For Each recht In Await GridReader.ReadAsync(Of (MenuId As Integer, Hoofd As Integer, Detail As Integer))(True)
-                        User.Rechten(recht.MenuId) = CType(Math.Max(0, Math.Min(4, recht.Hoofd)), Toegang)
-                        If recht.Hoofd >= 5 Then
-                            User.EnkelEigen.Add(recht.MenuId)
+                    For Each ir In Await GridReader.ReadAsync(Of (MenuId As Integer, Hoofd As Integer, Detail As Integer))(True)
+                        User.Rechten(ir.MenuId) = CType(Math.Max(0, Math.Min(4, ir.Hoofd)), Toegang)
+                        If ir.Hoofd >= 5 Then
+                            User.EnkelEigen.Add(ir.MenuId)
                         End If
-                        User.DetailRechten(recht.MenuId) = CType(Math.Max(0, Math.Min(4, recht.Detail)), Toegang)
+                        User.DetailRechten(ir.MenuId) = CType(Math.Max(0, Math.Min(4, ir.Detail)), Toegang)
                     Next
                 End Using
 
