@@ -168,7 +168,7 @@ Friend NotInheritable Class Aankoopbetalingen
         ' created here is rolled back together with the insert.
         Await conn.ExecuteAsync(MaakTabel, transaction:=tx)
         ' SCOPE_IDENTITY returns the id of this insert only.
-        Dim id As Integer = Await conn.ExecuteScalarAsync(Of Integer)(
+        Return Await conn.ExecuteScalarAsync(Of Integer)(
             vbLf & "INSERT INTO TALTENIX.erp_aankoop_betaling (aankoop_id, datum, bedrag, opmerking, bron, gemaakt, door)" &
             vbLf & "VALUES (@aankoopId, @datum, @bedrag, @opmerking, @bron, GETDATE(), @login);" &
             vbLf & "SELECT CAST(SCOPE_IDENTITY() AS int);",
@@ -176,7 +176,6 @@ Friend NotInheritable Class Aankoopbetalingen
                       .bedrag = CDec(AankoopIngaveRegels.RondFormat(bedrag)),
                       .opmerking = Kort(opmerking, 100), .bron = Kort(bron, 50), .login = Kort(login, 15)},
             transaction:=tx)
-        Return id
     End Function
 
     ''' <summary>Markeert de aankoopfactuur als (volledig) betaald (fl_paid = 1).
