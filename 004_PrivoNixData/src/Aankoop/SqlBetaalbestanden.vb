@@ -206,9 +206,9 @@ FROM TALTENIX.erp_betaalbestand WHERE ingetrokken IS NULL ORDER BY id DESC")).To
 SELECT p.id FROM TALTENIX.purchase AS p WITH (UPDLOCK) INNER JOIN TALTENIX.erp_betaalbestand_lijn AS l ON l.aankoop_id = p.id
 WHERE l.bestand_id = @id AND ISNULL(p.fl_paid, 0) = 0 ORDER BY p.id",
                     New With {.id = id}, tx)).ToList
-                Dim open As DateTime = If(bestand.Datum = Nothing, Date.Today, bestand.Datum.Date)
+                Dim betaaldatum As DateTime = If(bestand.Datum = Nothing, Date.Today, bestand.Datum.Date)
                 For Each factuur In facturen
-                    Await Aankoopbetalingen.VolledigBetaaldAsync(conn, tx, factuur, open,
+                    Await Aankoopbetalingen.VolledigBetaaldAsync(conn, tx, factuur, betaaldatum,
                                                                  $"Betaalbestand nr. {id}",
                                                                  Wie, Wie)
                 Next
@@ -342,19 +342,19 @@ LEFT JOIN TALTENIX.relation AS r ON r.id = p.supplier_id
 WHERE ISNULL(p.fl_approve_payment, 0) <> 0 AND ISNULL(p.fl_paid, 0) = 0 AND ISNULL(p.status, 0) <> {StatusBetaald}
 ORDER BY CASE WHEN p.date_expiration > '19000101' THEN p.date_expiration ELSE p.invoice_date END, p.id")).ToList
 
-            For Each betwisting In enkelOpenstaand
+            For Each factuur In enkelOpenstaand
                 ' An invoice with status 3 but no open file line still counts as being in a file.
                 ' It drops out of the default list, and MaakAsync skips it.
-                If betwisting.InBestand = "" AndAlso betwisting.Status = StatusBijDeBank Then
-                    betwisting.InBestand = "(status in TALTENIX: doorgegeven aan de bank)"
+                If factuur.InBestand = "" AndAlso factuur.Status = StatusBijDeBank Then
+                    factuur.InBestand = "(status in TALTENIX: doorgegeven aan de bank)"
                 End If
                 ' Only the first problem found is kept. A missing or invalid IBAN wins over a
                 ' missing amount.
-                If betwisting.Probleem = "" AndAlso Not Betaalbestand.IbanGeldig(betwisting.Iban) Then
-                    betwisting.Probleem = If(betwisting.Iban.Trim() = "", "Geen IBAN", "IBAN ongeldig")
+                If factuur.Probleem = "" AndAlso Not Betaalbestand.IbanGeldig(factuur.Iban) Then
+                    factuur.Probleem = If(factuur.Iban.Trim() = "", "Geen IBAN", "IBAN ongeldig")
                 End If
-                If betwisting.Probleem = "" AndAlso betwisting.Bedrag <= 0 Then
-                    betwisting.Probleem = "Geen bedrag"
+                If factuur.Probleem = "" AndAlso factuur.Bedrag <= 0 Then
+                    factuur.Probleem = "Geen bedrag"
                 End If
             Next
 
