@@ -202,7 +202,7 @@ Namespace Aankoop
 
             Dim r = New Kop() With {.IsFactuur = IsFactuurRoot(doc.DocumentElement)}
 
-            Dim vandaagGevonden = False
+            Dim datumGevonden = False
             Dim landna As String = ""
 
             For Each kind In Kinderen(doc.DocumentElement)
@@ -211,7 +211,7 @@ Namespace Aankoop
 
                     Case "IssueDate"
                         r.Factuurdatum = Datum(kind.InnerText)
-                        vandaagGevonden = True
+                        datumGevonden = True
                     Case "DueDate" : r.Vervaldatum = Datum(kind.InnerText)
 
                     Case "DocumentCurrencyCode" : r.Munt = kind.InnerText
@@ -324,7 +324,7 @@ Namespace Aankoop
             Next
 
             ' IssueDate is required; DueDate is optional.
-            If Not vandaagGevonden Then
+            If Not datumGevonden Then
                 Throw New UblFout("Het UBL-bestand heeft geen factuurdatum (cbc:IssueDate).")
             End If
 
