@@ -37,7 +37,7 @@ Namespace Beheer
         Dim raw = rows.ToList()
         'De feitelijke servernaam; zonder resultaat de DataSource van de verbinding
         Dim dbServer = If(Await conn.ExecuteScalarAsync(Of String)("SELECT CAST(@@SERVERNAME AS nvarchar(256))"), csb.DataSource)
-        Dim c As New List(Of GevondenBedrijf)
+        Dim bedrijven As New List(Of GevondenBedrijf)
         For Each r In raw
           ' Server keeps the configured DataSource; ServerNaam holds the name the server reports
           ' for itself.
@@ -74,9 +74,9 @@ Namespace Beheer
             ' Any failure marks only this database as missing; the loop continues with the rest.
             bg.Bestaat = False
           End Try
-          c.Add(bg)
+          bedrijven.Add(bg)
         Next
-        Return c
+        Return bedrijven
       End Using
     End Function
 
