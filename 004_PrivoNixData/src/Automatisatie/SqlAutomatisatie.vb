@@ -252,14 +252,13 @@ CREATE TABLE TALTENIX.erp_taak (id int IDENTITY(1, 1) NOT NULL CONSTRAINT PK_erp
                     $"SELECT code, value, ISNULL(descr_l1, N'') FROM {_db.SchemaPrefix}code WHERE code IN @codes ORDER BY code, value",
                     New With {.codes = Defs.Select(Function(d) d.Code).Distinct().ToArray()})).ToList()
                 ' Status values with an empty name are left out of the editor list.
-                Dim lijst = Defs.Select(Function(d) New AutoSoort With {
+                Return Defs.Select(Function(d) New AutoSoort With {
                     .Sleutel = d.Sleutel, .Naam = d.Naam,
                     .Statussen = codes.Where(Function(c) c.Code = d.Code AndAlso c.Naam <> "").Select(Function(c) (c.Waarde, c.Naam)).ToList(),
                     .Toestanden = d.Toestanden.ToList(),
                     .Datums = d.Datums.Select(Function(x) (x.Sleutel, x.Naam)).ToList(),
                     .Verwant = d.Verwant.Keys.ToList(),
                     .Acties = d.Acties.ToList()}).ToList()
-                Return lijst
             End Using
         End Function
 
@@ -503,18 +502,18 @@ ORDER BY 3", New With {.dagen = r.Dagen, .ookVerleden = r.OokVerleden, .sinds = 
                 ' The key is cut to 80 characters, the column width.
                 For Each row In rijen
                     ' Wie de sleutel als eerste vastlegt, mag; een parallelle ronde laat het vallen.
-                    Dim actor As Integer
+                    Dim aantal As Integer
                     Try
-                        actor = Await db.ExecuteAsync("
+                        aantal = Await db.ExecuteAsync("
 INSERT INTO TALTENIX.erp_auto_tijd (regel_id, sleutel, ts) SELECT @regel, @sleutel, GETDATE()
 WHERE NOT EXISTS (SELECT 1 FROM TALTENIX.erp_auto_tijd WHERE regel_id = @regel AND sleutel = @sleutel)",
                             New With {.regel = r.Id, .sleutel = Kort(row.Regel, 80)})
                     Catch ex As SqlException When ex.Number = 2627 ' Nagenoeg gelijk gelopen.
                         ' 2627 is SQL Server's primary-key violation on (regel_id, sleutel); it
                         ' counts as not claimed.
-                        actor = 0
+                        aantal = 0
                     End Try
-                    If actor = 1 Then
+                    If aantal = 1 Then
                         lijst.Add(New AutoGebeurtenis With {
                             .IsTijd = True, .RegelId = r.Id, .Soort = def.Sleutel, .Id = row.Id, .Datum = row.Datum,
                             .NaarStatus = row.Status, .NaarToestand = row.Toestand})
