@@ -311,7 +311,7 @@ FROM TALTENIX.material AS m LEFT JOIN TALTENIX.catalog AS c ON c.id = m.catalog_
             Return Await InTransactieAsync(artikelId, verkoopMee,
                 Async Function(conn, tx)
                     ' Het (bestaande) artikel eventueel aanvullen vanuit de catalogus
-                    Dim vnr = Await conn.QuerySingleOrDefaultAsync(Of (Volgnr As Integer, Supp As Integer?))("SELECT TOP (1) ISNULL(seq_nr, 0), supp_mat_id FROM TALTENIX.mat_supplier WHERE mat_id = @artikelId AND supplier_id = @lev", New With {.artikelId = artikelId, .lev = l.LeverancierId}, tx)
+                    Dim bestaand = Await conn.QuerySingleOrDefaultAsync(Of (Volgnr As Integer, Supp As Integer?))("SELECT TOP (1) ISNULL(seq_nr, 0), supp_mat_id FROM TALTENIX.mat_supplier WHERE mat_id = @artikelId AND supplier_id = @lev", New With {.artikelId = artikelId, .lev = l.LeverancierId}, tx)
                     Dim bestaat As Boolean = (Await conn.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.mat_supplier WHERE mat_id = @artikelId AND supplier_id = @lev", New With {.artikelId = artikelId, .lev = l.LeverancierId}, tx)) > 0
                     Dim gekoppeld As CatalogusArtikel = Nothing
                     If l.GekoppeldId <> 0 Then
@@ -321,8 +321,8 @@ FROM TALTENIX.material AS m LEFT JOIN TALTENIX.catalog AS c ON c.id = m.catalog_
                     End If
                     ' Zonder gekoppeld artikel blijft alleen een koppeling naar dit artikel zelf
                     ' staan; een andere koppeling vervalt.
-                    Dim kop As Integer? = If(l.GekoppeldId <> 0, l.GekoppeldId, If(vnr.Supp.GetValueOrDefault() = artikelId, artikelId, CType(Nothing, Integer?)))
-                    Dim p = New With {.artikelId = artikelId, .lev = l.LeverancierId, .supp = kop,
+                    Dim koppeling As Integer? = If(l.GekoppeldId <> 0, l.GekoppeldId, If(bestaand.Supp.GetValueOrDefault() = artikelId, artikelId, CType(Nothing, Integer?)))
+                    Dim p = New With {.artikelId = artikelId, .lev = l.LeverancierId, .supp = koppeling,
                         .code = Kort(If(gekoppeld IsNot Nothing AndAlso l.Code.Trim() = "", gekoppeld.Code, l.Code.Trim()), 50),
                         .omschr = Kort(If(gekoppeld IsNot Nothing AndAlso l.Omschrijving.Trim() = "", gekoppeld.Omschrijving, l.Omschrijving.Trim()), 255),
                         .bruto = If(gekoppeld IsNot Nothing, gekoppeld.Brutoprijs, l.Brutoprijs),
