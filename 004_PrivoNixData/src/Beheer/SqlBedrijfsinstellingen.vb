@@ -296,12 +296,12 @@ Namespace Beheer
                     ' opties.
                     Dim cols As String = String.Join(", ", opties.Select(Function(o) $"[{o.Sleutel}]"))
                     Using lezer As System.Data.Common.DbDataReader = Await conn.ExecuteReaderAsync($"SELECT TOP (1) {cols} FROM {Tabel(op)}")
-                        Dim er As Boolean = lezer.Read()
+                        Dim heeftRij As Boolean = lezer.Read()
                         For i As Integer = 0 To opties.Count - 1
                             ' Values are read by ordinal, so column i is opties(i). When there is
                             ' no row at all, or the column is NULL, the option's Standaard is
                             ' used.
-                            waarden(opties(i).Id) = If(er AndAlso Not lezer.IsDBNull(i), Tekst(lezer.GetValue(i), opties(i).Soort), opties(i).Standaard)
+                            waarden(opties(i).Id) = If(heeftRij AndAlso Not lezer.IsDBNull(i), Tekst(lezer.GetValue(i), opties(i).Soort), opties(i).Standaard)
                         Next
                     End Using
                 Next
@@ -354,8 +354,8 @@ Namespace Beheer
                         If op = Optieopslag.Bedrijf Then
                             For Each tbl As String In {"invoice", "delivery"}
                                 Dim t As String = tbl
-                                Dim frk As Optie = deel.FirstOrDefault(Function(x) x.Sleutel = $"fl_{t}_roundTo2Decimals")
-                                If frk IsNot Nothing AndAlso CBool(Waarde(frk, waarden(frk.Id))) Then
+                                Dim afrondOptie As Optie = deel.FirstOrDefault(Function(x) x.Sleutel = $"fl_{t}_roundTo2Decimals")
+                                If afrondOptie IsNot Nothing AndAlso CBool(Waarde(afrondOptie, waarden(afrondOptie.Id))) Then
                                     ' The CASE reads the column as it was before this UPDATE,
                                     ' because SQL Server evaluates every SET expression against
                                     ' the old row. So the date is stamped only when the flag goes
