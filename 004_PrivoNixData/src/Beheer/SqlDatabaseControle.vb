@@ -219,9 +219,9 @@ FROM msdb.dbo.backupset WHERE database_name = @db", New With {.db = db})
                         Dim logback = d.Item2
                         ' Every model other than SIMPLE (FULL, BULK_LOGGED) keeps the log until a
                         ' log backup.
-                        Dim volgens = i.Herstel <> "SIMPLE"
+                        Dim logbackNodig = i.Herstel <> "SIMPLE"
                         Dim dagenLog = If(logback.HasValue, (Date.Now - logback.Value).TotalDays, 9999)
-                        If volgens Then
+                        If logbackNodig Then
                             ' Large means the log is bigger than the data and at least 1 GB. Data
                             ' 500 MB with log 1500 MB is large; data 4000 MB with log 3000 MB is
                             ' not.
@@ -249,18 +249,18 @@ FROM msdb.dbo.backupset WHERE database_name = @db", New With {.db = db})
                             ' resolve there. Only user tables with at least 5000 rows and more
                             ' than 20 % of rows modified count. NULLIF avoids division by zero,
                             ' and TOP (100) caps the count at 100.
-                            Dim van = Await cn2.QuerySingleAsync(Of (Integer, String))("
+                            Dim verouderd = Await cn2.QuerySingleAsync(Of (Integer, String))("
 SELECT COUNT(*), STRING_AGG(CAST(t AS nvarchar(max)), N', ') WITHIN GROUP (ORDER BY m DESC)
 FROM (SELECT TOP (100) OBJECT_NAME(s.object_id) AS t, MAX(CAST(sp.modification_counter AS float) / NULLIF(sp.rows, 0)) AS m
       FROM sys.stats AS s CROSS APPLY sys.dm_db_stats_properties(s.object_id, s.stats_id) AS sp
       WHERE OBJECTPROPERTY(s.object_id, 'IsUserTable') = 1 AND sp.rows >= 5000 AND sp.modification_counter > sp.rows * 0.2
       GROUP BY s.object_id ORDER BY m DESC) AS x")
                             r.Controles.Add(New DbControle With {.Code = "statistieken", .Titel = "Statistieken", .Database = db,
-                                .Waarde = If(van.Item1 = 0, "bijgewerkt", VtF($"{van.Item1} tabel(len) met verouderde statistieken") & If(van.Item2 <> "", ": " & Kort(van.Item2, 120), "")),
-                                .Ernst = If(van.Item1 = 0, ControleErnst.OK, If(van.Item1 > 10, ControleErnst.Kritisch, ControleErnst.Waarschuwing)),
+                                .Waarde = If(verouderd.Item1 = 0, "bijgewerkt", VtF($"{verouderd.Item1} tabel(len) met verouderde statistieken") & If(verouderd.Item2 <> "", ": " & Kort(verouderd.Item2, 120), "")),
+                                .Ernst = If(verouderd.Item1 = 0, ControleErnst.OK, If(verouderd.Item1 > 10, ControleErnst.Kritisch, ControleErnst.Waarschuwing)),
                                 .Uitleg = "SQL Server kiest hoe hij een vraag uitvoert op basis van statistieken over de gegevens. Is meer dan 20 % van een tabel gewijzigd sinds de laatste keer, " &
                                           "dan kiest hij soms een traag plan. Bijwerken is veilig en kan tijdens het werk.",
-                                .Oplossing = If(van.Item1 = 0, "", "Statistieken bijwerken")})
+                                .Oplossing = If(verouderd.Item1 = 0, "", "Statistieken bijwerken")})
 
                             ' LIMITED is the cheapest scan mode. index_id > 0 leaves out heaps,
                             ' and tables under 1000 pages are ignored. One entry per table shows
