@@ -44,19 +44,19 @@ Public Class ExactAanmelding
     ''' van code=, anders de tekst zelf, URL-gedecodeerd en zonder witruimte.
     ''' </summary>
     Public Shared Function CodeUit(tekst As String) As String
-        Dim u = If(tekst, "").Trim()
-        If u = "" Then Return ""
+        Dim code = If(tekst, "").Trim()
+        If code = "" Then Return ""
         ' Only the first "code=" is used, up to "&" or "#". "…?code=ab%21cd&state=x" gives
         ' "ab!cd". Text without "code=" is decoded as a whole.
-        Dim i = u.IndexOf("code=", StringComparison.OrdinalIgnoreCase)
+        Dim i = code.IndexOf("code=", StringComparison.OrdinalIgnoreCase)
         If i >= 0 Then
-            u = u.Substring(i + 5)
-            Dim j = u.IndexOfAny(New Char() {"&"c, "#"c})
+            code = code.Substring(i + 5)
+            Dim j = code.IndexOfAny(New Char() {"&"c, "#"c})
             If j >= 0 Then
-                u = u.Substring(0, j)
+                code = code.Substring(0, j)
             End If
         End If
-        Return Net.WebUtility.UrlDecode(u).Trim()
+        Return Net.WebUtility.UrlDecode(code).Trim()
     End Function
 
     Private Function IsVers(t As ExactTokens) As Boolean
