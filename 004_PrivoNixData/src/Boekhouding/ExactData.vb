@@ -105,9 +105,9 @@ Namespace Boekhouding
       Dim r As New List(Of ExactAdministratie)
       If String.IsNullOrWhiteSpace(ruw) Then Return r
       For Each regel In ruw.Split(";"c)
-        Dim z = regel.Trim()
-        If z = "" Then Continue For
-        Dim delen = z.Split(":"c)
+        Dim tekst = regel.Trim()
+        If tekst = "" Then Continue For
+        Dim delen = tekst.Split(":"c)
         Dim div = delen(0).Trim()
         If div = "" Then Continue For
         r.Add(New ExactAdministratie With {
