@@ -33,14 +33,14 @@ Namespace Boekhouding
             ' noon yesterday.
             Dim Standaard As Date = Date.Now.AddDays(-1)
             If [String].IsNullOrWhiteSpace(tekst) Then Return Standaard
-            Dim valid = tekst.Trim()
+            Dim getrimd = tekst.Trim()
             Dim resultaat As Date
-            If Date.TryParseExact(valid, SqlExactTokenOpslag.TijdFormaat, CultureInfo.InvariantCulture, DateTimeStyles.None, resultaat) Then Return Gezond(resultaat, Standaard)
+            If Date.TryParseExact(getrimd, SqlExactTokenOpslag.TijdFormaat, CultureInfo.InvariantCulture, DateTimeStyles.None, resultaat) Then Return Gezond(resultaat, Standaard)
             ' Time text in another format is tried in the current, Belgian Dutch, Belgian French
             ' and invariant cultures, in that order.
             For Each c In {CultureInfo.CurrentCulture, CultureInfo.GetCultureInfo("nl-BE"), CultureInfo.GetCultureInfo("fr-BE"), CultureInfo.InvariantCulture}
 
-                If Date.TryParse(valid, c, DateTimeStyles.AllowWhiteSpaces, resultaat) Then Return Gezond(resultaat, Standaard)
+                If Date.TryParse(getrimd, c, DateTimeStyles.AllowWhiteSpaces, resultaat) Then Return Gezond(resultaat, Standaard)
             Next
             Return Standaard
         End Function
