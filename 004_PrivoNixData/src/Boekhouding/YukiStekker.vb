@@ -1079,12 +1079,12 @@ ORDER BY seq_nr"
             Else
                 ' ToDictionary throws on a duplicate key. Zendingen guarantees each reference is
                 ' unique within a zending.
-                Dim overOns As Dictionary(Of String, Klaar) = zending.ToDictionary(Function(k) k.Referentie, StringComparer.OrdinalIgnoreCase)
+                Dim perReferentie As Dictionary(Of String, Klaar) = zending.ToDictionary(Function(k) k.Referentie, StringComparer.OrdinalIgnoreCase)
                 Dim teBehandelen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 For Each b In ontvangen
                     teBehandelen.Add(b.Item1)
                     Dim gevonden As Klaar = Nothing
-                    If Not overOns.TryGetValue(b.Item1, gevonden) Then
+                    If Not perReferentie.TryGetValue(b.Item1, gevonden) Then
                         ' An answer for a reference outside this zending is logged and ignored.
                         Ctx.Log.Invoke($"Yuki meldt een factuur die niet in deze zending zat ({If(b.Item2, "geslaagd", "mislukt")})")
                         Continue For
