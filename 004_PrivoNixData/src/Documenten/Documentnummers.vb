@@ -108,11 +108,11 @@ Namespace Documenten
                     bedrijf = Await BedrijfAsync(db, conn, Nothing, factuurbedrijf.GetValueOrDefault())
                 End If
                 ' Returns the nearest id within the series. When there is none, the result is "".
-                Dim en As String = If(vooruit,
+                Dim sql As String = If(vooruit,
                         $"SELECT TOP (1) id FROM {reeks.Tabel} WHERE {reeks.Filter} AND id > @nummer ORDER BY id",
                         $"SELECT TOP (1) id FROM {reeks.Tabel} WHERE {reeks.Filter} AND id < @nummer ORDER BY id DESC")
                 buur = Await conn.ExecuteScalarAsync(Of String)(
-                    en, New With {.nummer = nummer, .type = type, .bedrijf = bedrijf})
+                    sql, New With {.nummer = nummer, .type = type, .bedrijf = bedrijf})
             End Using
             Return (If(buur, "")).Trim
         End Function
@@ -122,15 +122,15 @@ Namespace Documenten
                 As Task(Of (bedrijf As Integer, journaal As String))
             ' The first element holds the purchase id.
             If id <= 0 Then Return (0, "")
-            Dim nu As String =
+            Dim sql As String =
                 If(vooruit, "SELECT TOP (1) id, ISNULL(acc_journal, N'') FROM TALTENIX.purchase WHERE id > @id ORDER BY id",
                             "SELECT TOP (1) id, ISNULL(acc_journal, N'') FROM TALTENIX.purchase WHERE id < @id ORDER BY id DESC")
-            Dim deze As (id As Integer, journal As String)
+            Dim buur As (id As Integer, journal As String)
             Using conn = Await db.OpenAsync(CancellationToken.None)
                 ' When no row is found, the default tuple gives (0, "").
-                deze = Await conn.QueryFirstOrDefaultAsync(Of (id As Integer, journal As String))(nu, New With {.id = id})
+                buur = Await conn.QueryFirstOrDefaultAsync(Of (id As Integer, journal As String))(sql, New With {.id = id})
             End Using
-            Return (deze.id, (If(deze.journal, "")).Trim)
+            Return (buur.id, (If(buur.journal, "")).Trim)
         End Function
 
         ''' <summary>
