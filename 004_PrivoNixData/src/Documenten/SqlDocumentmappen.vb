@@ -776,9 +776,9 @@ FROM TALTENIX.dossier WHERE id = @id", New With {.id = id})
                             Dim nrNaam = setts.ContainsKey("CreateDirForDossierNrName") AndAlso setts("CreateDirForDossierNrName") = "1"
 
                             If naamNr OrElse nrNaam Then
-                                Dim denaam = Await conn.ExecuteScalarAsync(Of String)("SELECT ISNULL(descr, N'') FROM TALTENIX.dossier WHERE id = @id", New With {.id = m.Id})
-                                If denaam Is Nothing Then denaam = ""
-                                a = If(naamNr, denaam & "-" & m.Id, m.Id & "-" & denaam)
+                                Dim dossierOmschrijving = Await conn.ExecuteScalarAsync(Of String)("SELECT ISNULL(descr, N'') FROM TALTENIX.dossier WHERE id = @id", New With {.id = m.Id})
+                                If dossierOmschrijving Is Nothing Then dossierOmschrijving = ""
+                                a = If(naamNr, dossierOmschrijving & "-" & m.Id, m.Id & "-" & dossierOmschrijving)
                             Else
                                 a = m.Id
                             End If
@@ -808,9 +808,9 @@ FROM TALTENIX.dossier WHERE id = @id", New With {.id = id})
                     Case PrivoNix.Documenten.Mapsoort.Onderhoud
                         ' Omgedraaide naamnummer
                         If Await conn.ExecuteScalarAsync(Of Boolean?)("SELECT TOP (1) CAST(ISNULL(fl_maintenance_createdirnamenr, 0) AS bit) FROM TALTENIX.[system]") Then
-                            Dim nm = Await conn.ExecuteScalarAsync(Of String)("SELECT ISNULL(rel_name, N'') FROM TALTENIX.maintenance WHERE id = @id", New With {.id = m.Id})
-                            If nm Is Nothing Then nm = ""
-                            a = nm & "-" & m.Id
+                            Dim klantnaam = Await conn.ExecuteScalarAsync(Of String)("SELECT ISNULL(rel_name, N'') FROM TALTENIX.maintenance WHERE id = @id", New With {.id = m.Id})
+                            If klantnaam Is Nothing Then klantnaam = ""
+                            a = klantnaam & "-" & m.Id
                         Else
                             a = m.Id
                         End If
