@@ -177,15 +177,15 @@ Namespace Boekhouding
             Try
                 Using doc = JsonDocument.Parse(antwoord.Body)
                     Dim wortel = doc.RootElement
-                    Dim wat = OctopusJs.Eig(wortel, "value")
+                    Dim waarde = OctopusJs.Eig(wortel, "value")
                     ' The token is looked up under "value", then "token", then "result.value". A
                     ' value that is not a string is kept as its raw JSON text.
-                    If wat.ValueKind = JsonValueKind.Undefined Then wat = OctopusJs.Eig(wortel, "token")
-                    If wat.ValueKind = JsonValueKind.Undefined Then wat = OctopusJs.Eig(OctopusJs.Eig(wortel, "result"), "value")
-                    If wat.ValueKind = JsonValueKind.String Then
-                        token = wat.GetString()
-                    ElseIf wat.ValueKind <> JsonValueKind.Undefined AndAlso wat.ValueKind <> JsonValueKind.Null Then
-                        token = wat.GetRawText()
+                    If waarde.ValueKind = JsonValueKind.Undefined Then waarde = OctopusJs.Eig(wortel, "token")
+                    If waarde.ValueKind = JsonValueKind.Undefined Then waarde = OctopusJs.Eig(OctopusJs.Eig(wortel, "result"), "value")
+                    If waarde.ValueKind = JsonValueKind.String Then
+                        token = waarde.GetString()
+                    ElseIf waarde.ValueKind <> JsonValueKind.Undefined AndAlso waarde.ValueKind <> JsonValueKind.Null Then
+                        token = waarde.GetRawText()
                     End If
                 End Using
             Catch ex As JsonException
