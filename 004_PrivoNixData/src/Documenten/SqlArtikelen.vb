@@ -256,16 +256,16 @@ SELECT TOP (@maximum) id, 0, MIN(v) FROM (
         If woorden.Count = 0 Then Return New List(Of Artikel)()
         Dim parameters As New DynamicParameters(New With {.maximum = maximum, .relatie = relatieId, .afspraak = AfspraakVan(prijsbepaling)})
 
-        Dim voegwoorden As New List(Of String)
+        Dim voorwaarden As New List(Of String)
         For i = 0 To woorden.Count - 1 Step 1
             ' Each word becomes its own parameter. Only the parameter name, such as @w0, is placed
             ' in the SQL text.
             parameters.Add($"w{i}", "%" & woorden(i) & "%")
-            voegwoorden.Add(WoordInOmschrijving($"@w{i}", taal))
+            voorwaarden.Add(WoordInOmschrijving($"@w{i}", taal))
         Next
         Dim kandidaten As String = $"
 INSERT INTO #kandidaat (id, Keer, Volgorde)
-SELECT TOP (@maximum) id, 0, 10 FROM TALTENIX.material WHERE {String.Join(" AND ", voegwoorden)};"
+SELECT TOP (@maximum) id, 0, 10 FROM TALTENIX.material WHERE {String.Join(" AND ", voorwaarden)};"
         Return Prijzen(Await VoerUitAsync(kandidaten, parameters, 90, annuleer, taal), prijsbepaling)
     End Function
 
@@ -298,17 +298,17 @@ SELECT TOP (@maximum) id, 0, 0 FROM TALTENIX.material WHERE 1 = 1{filters} ORDER
             ' Unlike ZoekInOmschrijvingAsync, this keeps words of any length, still at most 5. The
             ' description branch is added only with inOmschrijving.
             Dim woorden As List(Of String) = begin.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Take(5).ToList()
-            Dim voegwoorden As New List(Of String)
+            Dim voorwaarden As New List(Of String)
             For i = 0 To woorden.Count - 1 Step 1
                 parameters.Add($"w{i}", "%" & woorden(i) & "%")
-                voegwoorden.Add(WoordInOmschrijving($"@w{i}", taal))
+                voorwaarden.Add(WoordInOmschrijving($"@w{i}", taal))
             Next
             kandidaten = $"
 INSERT INTO #kandidaat (id, Keer, Volgorde)
 SELECT TOP (@maximum) id, 0, MIN(v) FROM (
     SELECT TOP (@maximum) id, 1 AS v FROM TALTENIX.material WHERE call_id LIKE @begin{filters}
     UNION ALL SELECT TOP (@maximum) id, 2 FROM TALTENIX.material WHERE call_id2 LIKE @begin{filters}
-    {If(inOmschrijving, $"UNION ALL SELECT TOP (@maximum) id, 3 FROM TALTENIX.material WHERE {String.Join(" AND ", voegwoorden)}{filters}", "")}
+    {If(inOmschrijving, $"UNION ALL SELECT TOP (@maximum) id, 3 FROM TALTENIX.material WHERE {String.Join(" AND ", voorwaarden)}{filters}", "")}
 ) AS x GROUP BY id ORDER BY MIN(v);"
         End If
         Return Prijzen(Await VoerUitAsync(kandidaten, parameters, 90, annuleer, taal), prijsbepaling)
