@@ -19,7 +19,7 @@ Partial Public Class SqlWerkbonnen
         Dim gebruiker$ = _db.Gebruiker
 
         ' Eerst de gegevens van de bestaande werkbon ophalen
-        Dim aantal = Await conn.QuerySingleOrDefaultAsync(Of (Integer, Integer, Integer, Integer, Integer, Boolean))(
+        Dim bestaande = Await conn.QuerySingleOrDefaultAsync(Of (Integer, Integer, Integer, Integer, Integer, Boolean))(
          "SELECT 1, ISNULL(project_address, 0), ISNULL(workdescr, 0), ISNULL(remark, 0), ISNULL(internal_remark, 0), CAST(ISNULL(fl_sent, 0) AS bit)
                  FROM TALTENIX.workdoc WITH (UPDLOCK) WHERE id = @werkbon",
          New With {Key .werkbon = werkbon}, tx)
@@ -27,7 +27,7 @@ Partial Public Class SqlWerkbonnen
         ' QuerySingleOrDefault returns an all-zero tuple when no row is found, so the constant 1
         ' in the SELECT is what tells a missing work order apart. UPDLOCK keeps the source row
         ' locked until the transaction ends.
-        If aantal.Item1 = 0 Then
+        If bestaande.Item1 = 0 Then
             Return New DocumentResultaat With {.Fout = $"Werkbon {werkbon} bestaat niet meer."}
         End If
 
@@ -78,14 +78,14 @@ Partial Public Class SqlWerkbonnen
                                                 .vandaag = Date.Today,
                                                 .resource = Afgekapt(GebruikerNaam, 25),
                                                 .vervolg = kopie.AlsVervolgbon,
-                                                .cloud = kopie.NaarCloudStandaard OrElse Not kopie.AlsVervolgbon AndAlso aantal.Item6
+                                                .cloud = kopie.NaarCloudStandaard OrElse Not kopie.AlsVervolgbon AndAlso bestaande.Item6
                                                 })
         ' Item2 to Item5 follow the column order of the SELECT above. Each text is duplicated, so
         ' editing the copy leaves the source texts alone.
-        p.Add("adres", Await kopieerTekst(aantal.Item2))
-        p.Add("werk", Await kopieerTekst(aantal.Item3))
-        p.Add("opmerking", Await kopieerTekst(aantal.Item4))
-        p.Add("intern", Await kopieerTekst(aantal.Item5))
+        p.Add("adres", Await kopieerTekst(bestaande.Item2))
+        p.Add("werk", Await kopieerTekst(bestaande.Item3))
+        p.Add("opmerking", Await kopieerTekst(bestaande.Item4))
+        p.Add("intern", Await kopieerTekst(bestaande.Item5))
 
         ' The dictionary values are SQL expressions, not data, which is why the constants are
         ' written as "0", "N''" or "NULL".
