@@ -337,7 +337,7 @@ Namespace Boekhouding
         ''' <param name="annuleer">Een CancellationToken die kan gebruikt worden om de WebRequest te stoppen indien time-out</param>
         ''' <returns>Alle contacten in het boekhoudsysteem.</returns>
         Public Async Function ContactenAsync(sessie As String, domein As String, annuleer As Threading.CancellationToken) As Task(Of List(Of YukiContact))
-            Dim paginas = New Dictionary(Of String, YukiContact)(StringComparer.Ordinal)
+            Dim perId = New Dictionary(Of String, YukiContact)(StringComparer.Ordinal)
             ' Paging stops on an empty page, on a page with only already-known IDs, or after 500
             ' pages. This guards against a service that keeps returning the last page instead of
             ' an empty one.
@@ -354,20 +354,20 @@ Namespace Boekhouding
 
                 Dim aantalEchtNieuw = 0
                 For Each contact In overzicht
-                    If Not paginas.ContainsKey(contact.Id) Then
+                    If Not perId.ContainsKey(contact.Id) Then
                         aantalEchtNieuw += 1
                     End If
                     ' A contact seen on several pages is kept once, and the later page overwrites
                     ' the earlier one. IDs are compared ordinally, so IDs that differ only in case
                     ' count as different contacts.
-                    paginas(contact.Id) = contact
+                    perId(contact.Id) = contact
                 Next
 
                 If aantalEchtNieuw = 0 Then
                     Exit For
                 End If
             Next
-            Return paginas.Values.ToList()
+            Return perId.Values.ToList()
         End Function
 
         ''' <summary>
