@@ -225,10 +225,10 @@ ORDER BY seq_nr"
         ''' </summary>
         Public Shared Function VolgendJournaal(ByVal hoogste As String) As String
             Dim tekst As String = If(hoogste, "")
-            Dim voor As String = New String(tekst.Where(Function(c) c >= "0"c AndAlso Not (c > "9"c)).ToArray())
-            Dim na As String = New String(tekst.Where(Function(c) Not (c >= "0"c AndAlso Not (c > "9"c))).ToArray())
-            Dim nummer As BigInteger = If(voor = "", BigInteger.Zero, BigInteger.Parse(voor, CultureInfo.InvariantCulture))
-            Return na & (nummer + BigInteger.One).ToString(CultureInfo.InvariantCulture)
+            Dim cijfers As String = New String(tekst.Where(Function(c) c >= "0"c AndAlso Not (c > "9"c)).ToArray())
+            Dim rest As String = New String(tekst.Where(Function(c) Not (c >= "0"c AndAlso Not (c > "9"c))).ToArray())
+            Dim nummer As BigInteger = If(cijfers = "", BigInteger.Zero, BigInteger.Parse(cijfers, CultureInfo.InvariantCulture))
+            Return rest & (nummer + BigInteger.One).ToString(CultureInfo.InvariantCulture)
         End Function
 
         ' Tekens die een bestandsnaam onbruikbaar maken.
