@@ -743,15 +743,15 @@ WHERE ISNULL(i.fl_active, 0) <> 0 AND ISNULL(i.type, 1) IN (1, 2) AND i.[date] >
     Public Overrides Async Function VerkoopInPakketAsync(van As Date, tot As Date, annuleer As Threading.CancellationToken) As Task(Of List(Of PakketVerkoop))
         Dim inst = Instellingen
         If inst.Divisie = "" Then Throw New ExactFout("Vul de divisie van Exact in.", 0)
-        Dim verkoop = Function(x As Date) x.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)
+        Dim datumTekst = Function(x As Date) x.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)
         ' These are the sales journals of soort 1 and 2. When neither is set, rows from every
         ' journal are kept.
         Dim ccDagboeken As New HashSet(Of String)({inst(1), inst(2)}.Where(Function(x) x <> ""), StringComparer.OrdinalIgnoreCase)
         Dim boeking = inst.Verkoopboeking
         ' de boekdatum bij de boeking, de factuurdatum bij de factuur
         Dim pad = If(boeking,
-            "salesentry/SalesEntries?$select=EntryID,EntryNumber,InvoiceNumber,Type,EntryDate,AmountDC,VATAmountDC,Customer,CustomerName,Journal,YourRef" & $"&$filter=EntryDate ge datetime'{verkoop(van.Date)}' and EntryDate lt datetime'{verkoop(tot.Date.AddDays(1))}'",
-            "salesinvoice/SalesInvoices?$select=InvoiceID,InvoiceNumber,Type,InvoiceDate,AmountDC,VATAmountDC,InvoiceTo,InvoiceToName,Status,Journal" & $"&$filter=InvoiceDate ge datetime'{verkoop(van.Date)}' and InvoiceDate lt datetime'{verkoop(tot.Date.AddDays(1))}'")
+            "salesentry/SalesEntries?$select=EntryID,EntryNumber,InvoiceNumber,Type,EntryDate,AmountDC,VATAmountDC,Customer,CustomerName,Journal,YourRef" & $"&$filter=EntryDate ge datetime'{datumTekst(van.Date)}' and EntryDate lt datetime'{datumTekst(tot.Date.AddDays(1))}'",
+            "salesinvoice/SalesInvoices?$select=InvoiceID,InvoiceNumber,Type,InvoiceDate,AmountDC,VATAmountDC,InvoiceTo,InvoiceToName,Status,Journal" & $"&$filter=InvoiceDate ge datetime'{datumTekst(van.Date)}' and InvoiceDate lt datetime'{datumTekst(tot.Date.AddDays(1))}'")
         Dim rijen = Await Api.LijstAsync(Api.Url(inst.Divisie, pad), annuleer)
 
         Dim lijst As New List(Of PakketVerkoop)
