@@ -146,25 +146,25 @@ Public Class ExactAankopen
         ' Each lookup below tries the cac prefix first and the Invoice-2 namespace second.
         ns.AddNamespace("inv", "urn:oasis:names:specification:ubl:schema:xsd:Invoice-2") ' Namespace vis-a-vis sommige UBL creators
 
-        Dim uit = doc.DocumentElement
+        Dim wortel = doc.DocumentElement
 
         ' Kopteksten (vermindering wordt afzonderlijk onder de factuurlijnen gelezen).
-        p.Factuurnummer = S(uit.SelectSingleNode("cbc:ID", ns))
-        p.Datum = Dat(uit.SelectSingleNode("cbc:IssueDate", ns))
-        p.Omschrijving = S(uit.SelectSingleNode("cbc:InvoiceTypeCode", ns))
+        p.Factuurnummer = S(wortel.SelectSingleNode("cbc:ID", ns))
+        p.Datum = Dat(wortel.SelectSingleNode("cbc:IssueDate", ns))
+        p.Omschrijving = S(wortel.SelectSingleNode("cbc:InvoiceTypeCode", ns))
         p.Lijnen = New List(Of ExactAankoopLijn)()
         p.Excl = 0 : p.Incl = 0 : p.Btw = 0
 
         ' Betalingsvoorwaarden
-        Dim voetnoot = If(uit.SelectSingleNode("cac:PaymentTerms", ns), uit.SelectSingleNode("inv:PaymentTerms", ns))
-        If voetnoot IsNot Nothing Then
+        Dim betalingsvoorwaarden = If(wortel.SelectSingleNode("cac:PaymentTerms", ns), wortel.SelectSingleNode("inv:PaymentTerms", ns))
+        If betalingsvoorwaarden IsNot Nothing Then
             ' Without PaymentTerms, Korting keeps the value it already had.
-            p.Korting = Dec(voetnoot.SelectSingleNode("cbc:Amount", ns), 0)
+            p.Korting = Dec(betalingsvoorwaarden.SelectSingleNode("cbc:Amount", ns), 0)
         End If
 
         ' Factuurlijnen
-        Dim factuurlijnen = uit.SelectNodes("cac:InvoiceLine", ns)
-        If factuurlijnen.Count = 0 Then factuurlijnen = uit.SelectNodes("inv:InvoiceLine", ns)
+        Dim factuurlijnen = wortel.SelectNodes("cac:InvoiceLine", ns)
+        If factuurlijnen.Count = 0 Then factuurlijnen = wortel.SelectNodes("inv:InvoiceLine", ns)
         For Each lijn As XmlNode In factuurlijnen
             ' Aantal
             Dim Aantal = Dec(lijn.SelectSingleNode("cbc:InvoicedQuantity", ns), 1)
@@ -211,7 +211,7 @@ Public Class ExactAankopen
 
         ' Totalen (ze gelden voor de eigenlijke factuur-lijnen).
 
-        Dim totalen = If(uit.SelectSingleNode("cac:LegalMonetaryTotal", ns), uit.SelectSingleNode("inv:LegalMonetaryTotal", ns))
+        Dim totalen = If(wortel.SelectSingleNode("cac:LegalMonetaryTotal", ns), wortel.SelectSingleNode("inv:LegalMonetaryTotal", ns))
         If totalen IsNot Nothing Then
             ' The fallback sums are taken before allowance and charge lines are added, so those
             ' lines are not part of them.
@@ -225,8 +225,8 @@ Public Class ExactAankopen
         End If
 
         ' Vermindering (percentage onbekend, enkel bedrag).
-        Dim verm = uit.SelectNodes("cac:AllowanceCharge", ns)
-        If verm.Count = 0 Then verm = uit.SelectNodes("inv:AllowanceCharge", ns)
+        Dim verm = wortel.SelectNodes("cac:AllowanceCharge", ns)
+        If verm.Count = 0 Then verm = wortel.SelectNodes("inv:AllowanceCharge", ns)
         For Each v As XmlNode In verm
             Dim bedrag As Decimal = Dec(v.SelectSingleNode("cbc:Amount", ns), 0)
             ' A missing or false ChargeIndicator means an allowance. An Amount of 10 then becomes
@@ -244,20 +244,20 @@ Public Class ExactAankopen
         p.Soort = 1 ' AAN
 
         ' Betaalgegevens
-        Dim rekening As XmlNode = If(uit.SelectSingleNode("cac:PaymentMeans/cac:PayeeFinancialAccount", ns),
-                                     uit.SelectSingleNode("inv:PaymentMeans/cac:PayeeFinancialAccount", ns))
-        If rekening Is Nothing Then rekening = uit.SelectSingleNode("cac:CreditorFinancialAccount", ns) ' alternatieve locatie
+        Dim rekening As XmlNode = If(wortel.SelectSingleNode("cac:PaymentMeans/cac:PayeeFinancialAccount", ns),
+                                     wortel.SelectSingleNode("inv:PaymentMeans/cac:PayeeFinancialAccount", ns))
+        If rekening Is Nothing Then rekening = wortel.SelectSingleNode("cac:CreditorFinancialAccount", ns) ' alternatieve locatie
         If rekening IsNot Nothing Then
             p.Betaalinfo += S(rekening.SelectSingleNode("cbc:ID", ns)) ' Rekening/betaalcode
             ' The BIC is appended after a space even when it is empty.
             p.Betaalinfo += " " & S(rekening.SelectSingleNode("cac:FinancialInstitutionBranch/cac:FinancialInstitution/cbc:ID", ns)) ' BIC
         End If
 
-        Dim mededeling As XmlNode = If(uit.SelectSingleNode("cac:PaymentMeans/cbc:InstructionNote", ns),
-                                       uit.SelectSingleNode("inv:PaymentMeans/cbc:InstructionNote", ns)) ' OGM komt terecht als mededeling van bevel
+        Dim mededeling As XmlNode = If(wortel.SelectSingleNode("cac:PaymentMeans/cbc:InstructionNote", ns),
+                                       wortel.SelectSingleNode("inv:PaymentMeans/cbc:InstructionNote", ns)) ' OGM komt terecht als mededeling van bevel
         ' The first note found wins: PaymentMeans first, then PaymentTerms/Note, then PaymentNote.
-        If mededeling Is Nothing Then mededeling = uit.SelectSingleNode("cac:PaymentTerms/cbc:Note", ns)
-        If mededeling Is Nothing Then mededeling = uit.SelectSingleNode("cbc:PaymentNote", ns)
+        If mededeling Is Nothing Then mededeling = wortel.SelectSingleNode("cac:PaymentTerms/cbc:Note", ns)
+        If mededeling Is Nothing Then mededeling = wortel.SelectSingleNode("cbc:PaymentNote", ns)
         If mededeling IsNot Nothing Then p.Ogm = mededeling.InnerText
     End Sub
 
