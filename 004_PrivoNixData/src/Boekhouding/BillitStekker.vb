@@ -491,14 +491,14 @@ Public Class BillitStekker : Inherits StekkerBasis
 		Next
 		' An empty country or a Belgium spelling counts as Belgian (country 1). Everything else
 		' gets country 2, vat_type 5 and ventcode 51 instead of 2 and 1.
-		Dim belgisch As Integer = 2
+		Dim land As Integer = 2
 		Dim landNaam As String = If(lev.Land, "").Trim().ToUpperInvariant()
 		If landNaam = "" OrElse landNaam = "BELGIUM" OrElse landNaam = "BELGIE" OrElse landNaam = "BELGIQUE" OrElse landNaam = "BE" Then
-			belgisch = 1
+			land = 1
 		End If
 		Dim postcode As String = lev.Postcode
 		' Belgian postcodes are stored with a "BE" prefix unless they already start with it.
-		If belgisch = 1 AndAlso Not String.IsNullOrEmpty(postcode) AndAlso Not postcode.StartsWith("BE", StringComparison.Ordinal) Then
+		If land = 1 AndAlso Not String.IsNullOrEmpty(postcode) AndAlso Not postcode.StartsWith("BE", StringComparison.Ordinal) Then
 			postcode = "BE" & postcode
 		End If
 		' The new supplier id is also max+1, so it can raise the key conflict that makes
@@ -535,7 +535,7 @@ Public Class BillitStekker : Inherits StekkerBasis
 			"    @wie, @btw, 1, 5, @btwType," & vbCrLf &
 			"    @ventcode, @postcode, N''" & vbCrLf &
 			")",
-			New With {.gemeente = Leeg(lev.Gemeente), .land = belgisch, .id = nieuwId, .naam = Leeg(lev.Naam), .straat = Leeg(lev.Straat), .wie = Wie, .btw = lev.Btw, .btwType = If(belgisch = 1, 2, 5), .ventcode = If(belgisch = 1, 1, 51), .postcode = Leeg(postcode)},
+			New With {.gemeente = Leeg(lev.Gemeente), .land = land, .id = nieuwId, .naam = Leeg(lev.Naam), .straat = Leeg(lev.Straat), .wie = Wie, .btw = lev.Btw, .btwType = If(land = 1, 2, 5), .ventcode = If(land = 1, 1, 51), .postcode = Leeg(postcode)},
 			tx)
 		Return (nieuwId, String.Format(", nieuwe leverancier {0}", nieuwId))
 	End Function
