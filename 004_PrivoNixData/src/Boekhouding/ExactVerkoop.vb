@@ -558,7 +558,7 @@ from TALTENIX.invoice_line where [type] = @soort and invoice_id = @id group by v
 
                 ' The table's existence is only checked when BtwMapping is on. Otherwise the flag
                 ' stays False and the mapping query never runs.
-                Dim effectetiketIsAanwezig = If(inst.BtwMapping, (Await conn.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.ExactVatMapping', N'U') IS NULL THEN 0 ELSE 1 END")) = 1, False)
+                Dim mappingTabelBestaat = If(inst.BtwMapping, (Await conn.ExecuteScalarAsync(Of Integer)("SELECT CASE WHEN OBJECT_ID(N'TALTENIX.ExactVatMapping', N'U') IS NULL THEN 0 ELSE 1 END")) = 1, False)
 
                 ' Exact codes bepalen
                 For Each g In data.Groepen
@@ -566,7 +566,7 @@ from TALTENIX.invoice_line where [type] = @soort and invoice_id = @id group by v
                         ' When the mapping table is absent, Nothing gives a default tuple whose
                         ' Item1 is Nothing, so the group falls back to code "5" and the Standaard
                         ' ledger.
-                        Dim m = If(effectetiketIsAanwezig, Await MappingAsync(conn, g.BtwCode, g.BtwType), Nothing)
+                        Dim m = If(mappingTabelBestaat, Await MappingAsync(conn, g.BtwCode, g.BtwType), Nothing)
                         If m.Item1 Is Nothing Then
                             g.ExactCode = "5"
                             g.ExactGl = inst.Rekening("Standaard")
