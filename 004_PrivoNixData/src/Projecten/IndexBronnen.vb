@@ -75,12 +75,12 @@ Namespace Projecten
             maandcentra = New List(Of (Kolom As Integer, X As Double, Bodem As Double))
 
             ' De maandkoppen ("Jan" … "Dec") op hun horizontale middelpunt vastleggen.
-            For koloom = 0 To 11
+            For kolom = 0 To 11
 
-              Dim kop2 = (From w In woorden Where w.Text = MaandKoppen(koloom) Order By w.BoundingBox.Bottom Descending).
+              Dim maandKop = (From w In woorden Where w.Text = MaandKoppen(kolom) Order By w.BoundingBox.Bottom Descending).
                FirstOrDefault()
-              If kop2 IsNot Nothing Then _
-                maandcentra.Add((koloom + 1, kop2.BoundingBox.Centroid.X, kop2.BoundingBox.Bottom))
+              If maandKop IsNot Nothing Then _
+                maandcentra.Add((kolom + 1, maandKop.BoundingBox.Centroid.X, maandKop.BoundingBox.Bottom))
             Next
 
             If maandcentra.Count >= 12 Then
@@ -107,17 +107,17 @@ Namespace Projecten
                 For maand = 1 To 12
 
                   ' De getallen in de kolom van deze maand.
-                  Dim tabelGetallen2 = tabelGetallen.Where(Function(w) kolomVan(w.BoundingBox.Centroid.X) = maand).ToList()
+                  Dim maandGetallen = tabelGetallen.Where(Function(w) kolomVan(w.BoundingBox.Centroid.X) = maand).ToList()
 
                   ' De lonen per categorie, van boven naar onder.
-                  Dim waarden = tabelGetallen2.
+                  Dim waarden = maandGetallen.
                               Where(Function(w) w.BoundingBox.Bottom < bVanaf AndAlso w.BoundingBox.Bottom > bTot).
                               OrderByDescending(Function(w) w.BoundingBox.Bottom).
                               Select(Function(w) Getal(w.Text)).
                               ToList()
 
                   ' De percentages onder de kop "B)", van boven naar onder.
-                  Dim indices2 = tabelGetallen2.
+                  Dim percentages = maandGetallen.
                               Where(Function(w) w.BoundingBox.Bottom < bTot).
                               OrderByDescending(Function(w) w.BoundingBox.Bottom).
                               Select(Function(w) Getal(w.Text)).
@@ -125,9 +125,9 @@ Namespace Projecten
 
                   Dim basisloon As Double
                   Dim index As Double
-                  If waarden.Count = Elektriciensreeks.Categorieen.Count AndAlso indices2.Count >= 2 Then
+                  If waarden.Count = Elektriciensreeks.Categorieen.Count AndAlso percentages.Count >= 2 Then
                     basisloon = waarden(elek.Categorie)
-                    index = If(elek.TienOfMeer, indices2(indices2.Count - 2), indices2(indices2.Count - 1))
+                    index = If(elek.TienOfMeer, percentages(percentages.Count - 2), percentages(percentages.Count - 1))
                     resultaat(New Date(jaar, maand, 1)) = Math.Round(basisloon * (1.0 + index / 100.0), 3, MidpointRounding.AwayFromZero)
                   End If
 
@@ -457,13 +457,13 @@ Namespace Projecten
                        Where x.Key >= vanaf
                        Order By x.Key)
 
-          Dim huidig3 As IndexMaand = Nothing
-          maandIndex.TryGetValue((m.Key.Year, m.Key.Month), huidig3)
+          Dim opgeslagen As IndexMaand = Nothing
+          maandIndex.TryGetValue((m.Key.Year, m.Key.Month), opgeslagen)
           resultaat.Gevonden.Add(New GevondenIndex With {.Jaar = m.Key.Year,
               .Maand = m.Key.Month,
               .Reeks = "I2021",
               .Waarde = m.Value,
-              .Huidig = huidig3?.I2021,
+              .Huidig = opgeslagen?.I2021,
               .Bron = "FOD Economie, index I-2021"})
         Next
 
@@ -484,13 +484,13 @@ Namespace Projecten
         Dim map As SortedDictionary(Of Date, Double) = SPerMaand(reeks2, vanaf, New Date(Date.Today.Year, Date.Today.Month, 1))
 
         For Each x In map
-          Dim huidig3 As IndexMaand = Nothing
-          maandIndex.TryGetValue((x.Key.Year, x.Key.Month), huidig3)
+          Dim opgeslagen As IndexMaand = Nothing
+          maandIndex.TryGetValue((x.Key.Year, x.Key.Month), opgeslagen)
           resultaat.Gevonden.Add(New GevondenIndex With {.Jaar = x.Key.Year,
               .Maand = x.Key.Month,
               .Reeks = "S_BOUW",
               .Waarde = x.Value,
-              .Huidig = huidig3?.S,
+              .Huidig = opgeslagen?.S,
               .Bron = $"FOD Economie, PC 124, {loon.Omschrijving}"})
         Next
 
@@ -586,10 +586,10 @@ Namespace Projecten
                                         Function(x) CStr(x.Attribute("Target")))
 
           ' Elk werkblad via zijn relatie opzoeken en de cellen inlezen.
-          For Each bladeren In stukje("xl/workbook.xml").Root.Element(Ns + "sheets").
+          For Each blad In stukje("xl/workbook.xml").Root.Element(Ns + "sheets").
                                Elements(Ns + "sheet")
 
-            Dim doel = bladKoppel(CStr(bladeren.Attribute(NsR + "id")))
+            Dim doel = bladKoppel(CStr(blad.Attribute(NsR + "id")))
             Dim pad = If(doel.StartsWith("/"), doel.TrimStart("/"c), "xl/" & doel)
             Dim data = stukje(pad)
 
@@ -627,7 +627,7 @@ Namespace Projecten
                                                Globalization.CultureInfo.InvariantCulture), kolom)) = w
                 End If
               Next
-              resultaat(CStr(bladeren.Attribute("name"))) = gevuldeCellen
+              resultaat(CStr(blad.Attribute("name"))) = gevuldeCellen
             End If
           Next
 
