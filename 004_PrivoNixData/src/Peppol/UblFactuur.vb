@@ -490,17 +490,17 @@ Namespace Peppol
 
             factuur = New Rij(pSystemRow)
 
-            Dim isTaltenixMultipleRekenheerFirma As Integer = 0
+            Dim factuurbedrijfId As Integer = 0
             If factuur.Bestaat AndAlso factuur.Getal("fl_multiple_invoices") <> 0.0 Then
-                isTaltenixMultipleRekenheerFirma = CInt(Getal(Await Connection.ExecuteScalarAsync("SELECT invoice_company FROM TALTENIX.invoice WHERE id = @id AND type = @type", invoice)))
+                factuurbedrijfId = CInt(Getal(Await Connection.ExecuteScalarAsync("SELECT invoice_company FROM TALTENIX.invoice WHERE id = @id AND type = @type", invoice)))
             End If
 
             Dim invoiceInvoiceCompanysRow As Rij
-            If isTaltenixMultipleRekenheerFirma = 0 Then
+            If factuurbedrijfId = 0 Then
                 invoiceInvoiceCompanysRow = factuur
             Else
                 invoiceInvoiceCompanysRow = New Rij(Await Connection.QueryFirstOrDefaultAsync("SELECT * FROM TALTENIX.invoice_companies WHERE id = @id",
-                                                     New With {.id = isTaltenixMultipleRekenheerFirma}))
+                                                     New With {.id = factuurbedrijfId}))
             End If
             If invoiceInvoiceCompanysRow.Bestaat Then
                 invoiceComponyNaam = invoiceInvoiceCompanysRow.Tekst("name")
@@ -975,7 +975,7 @@ Namespace Peppol
                 ReDim vatValueArray(vatTarievenCount)
                 ReDim vatTypeArray(vatTarievenCount)
                 Dim teller0 As Integer
-                Dim sceneObjectsCollectionSum As Decimal = 0
+                Dim somPerTarief As Decimal = 0
 
                 For teller0 = 1 To vatTarievenCount
                     Dim invoicesVatRow As Rij = invoiceVatRows(teller0 - 1)
@@ -990,17 +990,17 @@ Namespace Peppol
                     Else
                         actualVatArray(teller0) = Cur(invoicesVatRow.Getal("subtotal") + invoicesVatRow.Getal("tottaxes"))
                     End If
-                    sceneObjectsCollectionSum = sceneObjectsCollectionSum + Fmt(CDbl(actualVatArray(teller0)), 2)
+                    somPerTarief = somPerTarief + Fmt(CDbl(actualVatArray(teller0)), 2)
                 Next
 
-                Dim huidigGekopeldDiscount As Decimal
+                Dim totaalExcl As Decimal
 
                 If customerDiscount <> 0 Then
-                    huidigGekopeldDiscount = Cur(TotalExclVat)
+                    totaalExcl = Cur(TotalExclVat)
                 Else
-                    huidigGekopeldDiscount = Cur(TotalExclVat - totaalCustBtwpcVerlegd)
+                    totaalExcl = Cur(TotalExclVat - totaalCustBtwpcVerlegd)
                 End If
-                Dim rondeFout As Decimal = Math.Round(huidigGekopeldDiscount - sceneObjectsCollectionSum, 2, MidpointRounding.ToEven)
+                Dim rondeFout As Decimal = Math.Round(totaalExcl - somPerTarief, 2, MidpointRounding.ToEven)
 
                 If vatTarievenCount > 0 Then
                     RoundingVatPercent = vatValueArray(vatTarievenCount)
@@ -1012,16 +1012,16 @@ Namespace Peppol
 
                 L(sb, "<cac:TaxTotal>")
                 L(sb, "   <cbc:TaxAmount currencyID=""EUR"">" & CDblS(Afr2(geheelTotaalBtw), 2) & "</cbc:TaxAmount>")
-                Dim EUR_TaxAmount As Integer
-                Dim EUR_TaxTotal As Double
+                Dim tarief As Integer
+                Dim btwPercent As Double
 
-                For EUR_TaxAmount = 1 To vatTarievenCount
-                    EUR_TaxTotal = vatValueArray(EUR_TaxAmount)
+                For tarief = 1 To vatTarievenCount
+                    btwPercent = vatValueArray(tarief)
                     L(sb, "   <cac:TaxSubtotal>")
-                    L(sb, "      <cbc:TaxableAmount currencyID=""EUR"">" & CDblS(Afr2(CDbl(actualVatArray(EUR_TaxAmount))), 2) & "</cbc:TaxableAmount>")
-                    L(sb, "      <cbc:TaxAmount currencyID=""EUR"">" & CDblS(Afr2(Afr2(CDbl(actualVatArray(EUR_TaxAmount))) * EUR_TaxTotal / 100), 2) & "</cbc:TaxAmount>")
+                    L(sb, "      <cbc:TaxableAmount currencyID=""EUR"">" & CDblS(Afr2(CDbl(actualVatArray(tarief))), 2) & "</cbc:TaxableAmount>")
+                    L(sb, "      <cbc:TaxAmount currencyID=""EUR"">" & CDblS(Afr2(Afr2(CDbl(actualVatArray(tarief))) * btwPercent / 100), 2) & "</cbc:TaxAmount>")
                     L(sb, "      <cac:TaxCategory>")
-                    BtwCategorie(sb, vatTypeArray(EUR_TaxAmount), EUR_TaxTotal, True)
+                    BtwCategorie(sb, vatTypeArray(tarief), btwPercent, True)
                     L(sb, "         <cac:TaxScheme>")
                     L(sb, "            <cbc:ID schemeID=""UN/ECE 5153"">VAT</cbc:ID>")
                     L(sb, "         </cac:TaxScheme>")
@@ -1273,29 +1273,29 @@ Namespace Peppol
                 Await conn.ExecuteAsync("UPDATE TALTENIX.invoice SET ref_cust = @id WHERE id = @id AND type = @type", invoice)
             End If
 
-            Dim c1 As String = ""
+            Dim btwTypeNaam As String = ""
 
             Select Case CInt(hd.Getal("vat_type"))
                 Case C_VAT_EXTRAEC
                     If (Await BtwPercentAsync(conn, sys, CInt(hd.Getal("vat_code")), New Dictionary(Of Integer, Double))) <> 0 Then
                         Select Case Language
-                            Case 1 : c1 = "Extracommunautair"
-                            Case 2 : c1 = "Extracommunautaire"
-                            Case 3 : c1 = "Zusätzliche Gemeinschaft"
-                            Case 4 : c1 = "Extra community"
+                            Case 1 : btwTypeNaam = "Extracommunautair"
+                            Case 2 : btwTypeNaam = "Extracommunautaire"
+                            Case 3 : btwTypeNaam = "Zusätzliche Gemeinschaft"
+                            Case 4 : btwTypeNaam = "Extra community"
                         End Select
-                        fout = fout & vbCrLf & Res(4826, Language, c1, "0")
+                        fout = fout & vbCrLf & Res(4826, Language, btwTypeNaam, "0")
                     End If
 
                 Case C_VAT_INTRA_GOODS, C_VAT_ICL_GOODS
                     If (Await BtwPercentAsync(conn, sys, CInt(hd.Getal("vat_code")), New Dictionary(Of Integer, Double))) <> 0 Then
                         Select Case Language
-                            Case 1 : c1 = "Intracommunautair goederen"
-                            Case 2 : c1 = "Marchandises intracommunautaires"
-                            Case 3 : c1 = "Intra kommunitären Waren"
-                            Case 4 : c1 = "Intra communitary goods"
+                            Case 1 : btwTypeNaam = "Intracommunautair goederen"
+                            Case 2 : btwTypeNaam = "Marchandises intracommunautaires"
+                            Case 3 : btwTypeNaam = "Intra kommunitären Waren"
+                            Case 4 : btwTypeNaam = "Intra communitary goods"
                         End Select
-                        fout = fout & vbCrLf & Res(4826, Language, c1, "0")
+                        fout = fout & vbCrLf & Res(4826, Language, btwTypeNaam, "0")
                     End If
             End Select
 
