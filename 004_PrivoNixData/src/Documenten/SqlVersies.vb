@@ -545,25 +545,25 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
             ' exist, yields empty text and so allows the restore.
             Select Case soort
                 Case "factuur", "creditnota"
-                    Dim gg = Await Dapper.SqlMapper.QueryFirstOrDefaultAsync(Of (Boolean, Boolean, Integer))(conn, "SELECT CAST(ISNULL(fl_booked_in_cubic, 0) AS bit), CAST(ISNULL(fl_sent_to_peppol, 0) AS bit),
+                    Dim factuur = Await Dapper.SqlMapper.QueryFirstOrDefaultAsync(Of (Boolean, Boolean, Integer))(conn, "SELECT CAST(ISNULL(fl_booked_in_cubic, 0) AS bit), CAST(ISNULL(fl_sent_to_peppol, 0) AS bit),
                                 (SELECT COUNT(*) FROM TALTENIX.invoice_line AS l WHERE l.invoice_id = f.id AND l.type = f.type AND ISNULL(l.transfer_type, 0) <> 0)
                          FROM TALTENIX.invoice AS f WHERE f.id = @nummer AND f.type = @type", New With {.nummer = nummer, .type = If(soort = "creditnota", 2, 1)}, tx)
-                    If gg.Item1 Then Return "De factuur is doorgeboekt naar de boekhouding."
-                    If gg.Item2 Then Return "De factuur is via Peppol verstuurd."
-                    If gg.Item3 > 0 Then Return "Er zijn lijnen doorgeboekt; verwijder eerst die doorboeking."
+                    If factuur.Item1 Then Return "De factuur is doorgeboekt naar de boekhouding."
+                    If factuur.Item2 Then Return "De factuur is via Peppol verstuurd."
+                    If factuur.Item3 > 0 Then Return "Er zijn lijnen doorgeboekt; verwijder eerst die doorboeking."
 
                 Case "verkoopofferte"
                     Dim lijnen = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Integer)(conn, "SELECT COUNT(*) FROM TALTENIX.sales_estimate_line WHERE invoice_id = @nummer AND ISNULL(transfer_type, 0) <> 0", New With {.nummer = nummer}, tx)
                     If lijnen > 0 Then Return "Er zijn lijnen omgezet naar een ander document; verwijder eerst die doorboeking."
 
                 Case "offerte"
-                    Dim oo = Await Dapper.SqlMapper.QueryFirstOrDefaultAsync(Of (String, Integer))(conn, "SELECT ISNULL(user_open, N''), (SELECT COUNT(*) FROM TALTENIX.estimate_item AS i WHERE i.estimate_id = e.id AND ISNULL(i.transfer_type, 0) <> 0) FROM TALTENIX.estimate AS e WHERE e.id = @nummer", New With {.nummer = nummer}, tx)
-                    If oo.Item1 Is Nothing Then oo.Item1 = ""
-                    If oo.Item2 > 0 Then Return "Er zijn posten doorgeboekt; verwijder eerst die doorboeking."
+                    Dim offerte = Await Dapper.SqlMapper.QueryFirstOrDefaultAsync(Of (String, Integer))(conn, "SELECT ISNULL(user_open, N''), (SELECT COUNT(*) FROM TALTENIX.estimate_item AS i WHERE i.estimate_id = e.id AND ISNULL(i.transfer_type, 0) <> 0) FROM TALTENIX.estimate AS e WHERE e.id = @nummer", New With {.nummer = nummer}, tx)
+                    If offerte.Item1 Is Nothing Then offerte.Item1 = ""
+                    If offerte.Item2 > 0 Then Return "Er zijn posten doorgeboekt; verwijder eerst die doorboeking."
                     ' open op deze computer of bij de eigen gebruiker belet niet
-                    Dim eigen = oo.Item1.Trim().EndsWith("@" & Environment.MachineName, StringComparison.OrdinalIgnoreCase) OrElse
-                        String.Equals(oo.Item1.Trim(), If(_db.Gebruiker, "").Trim(), StringComparison.OrdinalIgnoreCase)
-                    If oo.Item1.Trim() <> "" AndAlso Not eigen Then Return $"De offerte staat open bij {oo.Item1.Trim()}."
+                    Dim eigen = offerte.Item1.Trim().EndsWith("@" & Environment.MachineName, StringComparison.OrdinalIgnoreCase) OrElse
+                        String.Equals(offerte.Item1.Trim(), If(_db.Gebruiker, "").Trim(), StringComparison.OrdinalIgnoreCase)
+                    If offerte.Item1.Trim() <> "" AndAlso Not eigen Then Return $"De offerte staat open bij {offerte.Item1.Trim()}."
             End Select
 
             Return ""
@@ -576,10 +576,10 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
             soort = soort.ToLowerInvariant
             Dim details = Info(soort)
             If details Is Nothing Then Return "Deze soort heeft geen versies."
-            Dim db = _db.Gebruiker
-            If db Is Nothing Then db = ""
+            Dim gebruiker = _db.Gebruiker
+            If gebruiker Is Nothing Then gebruiker = ""
             ' The user stored on the restored records is cut to 15 characters.
-            Dim wie = Left(db, 15)
+            Dim wie = Left(gebruiker, 15)
             Using conn = Await _db.OpenAsync()
                 Await KlaarAsync(conn)
                 Dim inhoud = Await Dapper.SqlMapper.ExecuteScalarAsync(Of Byte())(conn,
@@ -591,10 +591,10 @@ FROM {_db.SchemaPrefix}erp_versie WHERE db = @db AND soort = @soort AND nummer =
                     ' ---- De kop vergrendelen ----
                     Await Dapper.SqlMapper.ExecuteAsync(conn, $"SELECT id FROM TALTENIX.{details.Kop} WITH (UPDLOCK) WHERE {details.Waar}",
                         New With {.nummer = nummer, .type = details.Type}, tx)
-                    Dim mk = Await WaaromNietAsync(conn, tx, soort, nummer)
+                    Dim reden = Await WaaromNietAsync(conn, tx, soort, nummer)
                     ' Returning here leaves the Using without a commit, so disposing the
                     ' transaction rolls back the lock and anything done so far.
-                    If mk <> "" Then Return "Terugzetten kan niet: " & mk
+                    If reden <> "" Then Return "Terugzetten kan niet: " & reden
 
                     ' de huidige toestand eerst bewaren, zodat het terugzetten zelf terug te draaien is
                     Await VastleggenInAsync(conn, tx, soort, nummer, "Voor terugzetten")
