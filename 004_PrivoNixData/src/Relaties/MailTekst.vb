@@ -181,16 +181,16 @@ Public NotInheritable Class MailTekst
 
         Return "<div style=""font-family:Calibri,Arial,sans-serif;font-size:11pt"">" &
             String.Join("<br>", regels.Select(Function(r As String)
-                                                  Dim htmr As String
+                                                  Dim html As String
 
-                                                  htmr = WebUtility.HtmlEncode(r)
+                                                  html = WebUtility.HtmlEncode(r)
                                                   ' Lines starting with ">" are shown grey. Text is
                                                   ' encoded first, so markup in the message shows
                                                   ' literally.
                                                   If r.TrimStart().StartsWith(">") Then
-                                                      Return $"<span style=""color:#6b7280"">{htmr}</span>"
+                                                      Return $"<span style=""color:#6b7280"">{html}</span>"
                                                   Else
-                                                      Return htmr
+                                                      Return html
                                                   End If
                                               End Function)) & "</div>"
     End Function
