@@ -203,7 +203,7 @@ ORDER BY CASE WHEN x.Afgewerkt = 0 AND x.Einddatum IS NOT NULL THEN 0 ELSE 1 END
                             ' A task counts as finished by flag or by status 3. Status 0 becomes
                             ' 3, but any other status is kept, so status 2 with Afgewerkt stores
                             ' fl_finished 1 and status 2.
-                            Dim slagduration As Boolean = t.Afgewerkt OrElse t.Status = StatusAfgewerkt
+                            Dim afgewerkt As Boolean = t.Afgewerkt OrElse t.Status = StatusAfgewerkt
                             ' Without an end date, the start date is used as end date.
                             Dim param = New DynamicParameters(New With {.nummer = nummer, .datum = t.Datum.Date, .einde = If(t.Einddatum, t.Datum).Date,
                                         .werk = workdescr, .opm = remark, .relatie = t.RelatieId,
@@ -212,8 +212,8 @@ ORDER BY CASE WHEN x.Afgewerkt = 0 AND x.Einddatum IS NOT NULL THEN 0 ELSE 1 END
                                         .relref = If(relatie?.Ref, ""), .taal = If(relatie?.Taal, 1), .project = Kort(t.ProjectId, 30), .projectNaam = project, .dossier = Kort(t.DossierId, 50),
                                         .offerte = Kort(t.OfferteId, 100), .onderhoud = Kort(t.OnderhoudId, 100), .werkbon = Kort(t.Werkbon, 30),
                                         .r1 = Kort(t.Medewerker1, 25), .r2 = Kort(t.Medewerker2, 25), .internId = t.InternId, .internNaam = intern,
-                                        .status = If(slagduration AndAlso t.Status = 0, StatusAfgewerkt, t.Status), .prio = t.Prioriteit, .cat = t.Categorie,
-                                        .opvolgen = t.Opvolgen, .afgewerkt = slagduration, .actief = t.Actief,
+                                        .status = If(afgewerkt AndAlso t.Status = 0, StatusAfgewerkt, t.Status), .prio = t.Prioriteit, .cat = t.Categorie,
+                                        .opvolgen = t.Opvolgen, .afgewerkt = afgewerkt, .actief = t.Actief,
                                         .klant = (t.RelatieId <> 0 AndAlso Not t.Intern), .intern = (t.Intern OrElse t.RelatieId = 0),
                                         .wie = Wie})
                             If nieuw Then
