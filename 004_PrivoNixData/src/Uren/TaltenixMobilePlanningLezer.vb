@@ -110,11 +110,11 @@ Public Class TaltenixMobilePlanningLezer
             ' Distinct keeps each employee at their first position.
             Dim volgorde = groep.OrderBy(Function(b) b.Volgorde).Where(Function(b) b.Firma.GetValueOrDefault() = 0 AndAlso b.MedewerkerId.GetValueOrDefault() <> 0).Select(Function(b) b.MedewerkerId.Value).Distinct().ToList()
             ' AllesBehalve is kept only when no row of the board refers to a cloud employee.
-            Dim metCmObject As Boolean = groep.Any(Function(b) b.CloudMedewerker <> 0)
+            Dim metCloudMedewerker As Boolean = groep.Any(Function(b) b.CloudMedewerker <> 0)
             r.Borden.Add(New PlanbordBord With {
                 .Code = b0.Code.Trim(),
                 .Naam = b0.Naam.Trim(),
-                .AllesBehalve = b0.AllesBehalve AndAlso Not metCmObject,
+                .AllesBehalve = b0.AllesBehalve AndAlso Not metCloudMedewerker,
                 .Medewerkers = volgorde
             })
         Next
