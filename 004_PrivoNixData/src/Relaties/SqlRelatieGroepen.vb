@@ -132,7 +132,7 @@ FROM r JOIN TALTENIX.relation_contact AS c ON c.relation_id = r.id"
         ' Opt-out bij een contact? Dan dat adres ook niet via de relatie:
         Dim afgemeld = New HashSet(Of String)(groepen.Where(Function(x) x.OptOut).
             SelectMany(Function(x) Adressen(x.Email)), StringComparer.OrdinalIgnoreCase)
-        Dim teGeldigerWijzeAangemaakt = New HashSet(Of Integer)
+        Dim bereikt = New HashSet(Of Integer)
         ' Relaties en contacten:
         For Each r In groepen
             ' Relation rows count only with RelatieAdres; contact rows need Contacten and, with
@@ -161,15 +161,15 @@ FROM r JOIN TALTENIX.relation_contact AS c ON c.relation_id = r.id"
                         .Relatie = r.Relatie, .RelatieId = r.RelatieId, .Herkomst = r.Herkomst})
                     ' Marks the relation as reached, whether the address came from the relation
                     ' itself or from one of its contacts.
-                    teGeldigerWijzeAangemaakt.Add(r.RelatieId)
+                    bereikt.Add(r.RelatieId)
                 Else
                     ' The address is already mailed via another row, so this relation is reached too.
-                    teGeldigerWijzeAangemaakt.Add(r.RelatieId)
+                    bereikt.Add(r.RelatieId)
                 End If
             Next
         Next
         ' Relaties zonder bruikbaar adres die nog niet uitgesloten zijn: geen e-mailadres.
-        For Each w In groepen.Where(Function(x) x.Herkomst = "relatie" AndAlso Not teGeldigerWijzeAangemaakt.Contains(x.RelatieId)).
+        For Each w In groepen.Where(Function(x) x.Herkomst = "relatie" AndAlso Not bereikt.Contains(x.RelatieId)).
             GroupBy(Function(x) x.RelatieId).Select(Function(gr) gr.First())
             If Not uit.Uitgesloten.Any(Function(u) u.Item1 = w.Relatie OrElse u.Item1.EndsWith($"({w.Relatie})")) Then uit.Uitgesloten.Add((w.Relatie, "geen e-mailadres"))
         Next
