@@ -382,9 +382,9 @@ SELECT TOP (1) ISNULL(NULLIF(vat_code, 0), 1) FROM {_db.SchemaPrefix}[system];"
             ' with itself; a new relation has Id 0.
             For Each wiens In New (Veld As String, Nummer As String, Naam As String)() {("ref", f.Klantnummer, "klantnummer"), ("ref_supp", f.Leveranciersnummer, "leveranciersnummer")}
                 If wiens.Nummer = "" Then Continue For
-                Dim though As String = Await conn.QueryFirstOrDefaultAsync(Of String) _
+                Dim andereRelatie As String = Await conn.QueryFirstOrDefaultAsync(Of String) _
                     ($"SELECT TOP (1) name FROM TALTENIX.relation WHERE {wiens.Veld} = @nr AND id <> @id", New With {.nr = wiens.Nummer, .Id = f.Id})
-                If though IsNot Nothing Then Return $"Het {wiens.Naam} {wiens.Nummer} is al in gebruik bij {though}."
+                If andereRelatie IsNot Nothing Then Return $"Het {wiens.Naam} {wiens.Nummer} is al in gebruik bij {andereRelatie}."
             Next
         End Using
 
