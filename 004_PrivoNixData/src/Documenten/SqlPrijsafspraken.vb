@@ -92,8 +92,7 @@ ORDER BY COALESCE(hr.name, s.name), s.id"
 
             Using conn = Await _db.OpenAsync
                 ' Nothing becomes "" and the input is trimmed, so a blank search lists everything.
-                Dim lijst = (Await conn.QueryAsync(Of PrijsafspraakKort)(sql, New With {.tekst = (If(tekst, "")).Trim})).ToList
-                Return lijst
+                Return (Await conn.QueryAsync(Of PrijsafspraakKort)(sql, New With {.tekst = (If(tekst, "")).Trim})).ToList
             End Using
         End Function
 
@@ -335,13 +334,13 @@ DELETE FROM TALTENIX.sales_estimate_line WHERE invoice_id = @nummer AND seq_nr =
             ' A line with BtwCode 0 falls back to the header VAT code, while vat_type always comes
             ' from the header. QuerySingle needs the header row, which the caller has just written
             ' or updated.
-            Dim voorVat = Await conn.QuerySingleAsync(Of (vat As Integer, vttyp As Integer))(
+            Dim voorVat = Await conn.QuerySingleAsync(Of (vat As Integer, vatType As Integer))(
                 "SELECT ISNULL(vat_code, 0), ISNULL(vat_type, 0) FROM TALTENIX.sales_estimate WHERE id = @nummer", New With {.nummer = nummer}, tx)
             For Each lijn In a.Lijnen
                 ' Standaardprijs 0 falls back to Prijs, and the unit is cut to 10 characters.
                 Dim aid = lijn.ArtikelId, descr = If(lijn.Omschrijving, ""), unit = Kort(lijn.Eenheid, 10),
                     naPrijs = lijn.Prijs, st = If(lijn.Standaardprijs <> 0, lijn.Standaardprijs, lijn.Prijs), pt = lijn.Prijstype,
-                    rg = lijn.Kortingsgroep, red = lijn.Korting, vat = If(lijn.BtwCode <> 0, lijn.BtwCode, voorVat.vat), vt = voorVat.vttyp
+                    rg = lijn.Kortingsgroep, red = lijn.Korting, vat = If(lijn.BtwCode <> 0, lijn.BtwCode, voorVat.vat), vt = voorVat.vatType
                 Dim parameters As New DynamicParameters(New With {.nummer = nummer, .art_id = aid, .descr = descr, .unit = unit,
                                                          .prijs = naPrijs, .st = st, .pt = pt, .rg = rg, .red = red,
                                                          .vat_code = vat, .vat_type = vt, .gebruiker = gebruiker})
