@@ -140,8 +140,7 @@ ORDER BY k.id DESC"
             Using conn = Await _db.OpenAsync()
                 ' The newest row by id holds the current balance, not the newest by date. This is
                 ' read without locks. It gives 0 when the table is empty.
-                Dim n = Await conn.ExecuteScalarAsync(Of Double)("SELECT TOP (1) ISNULL(saldo, 0) FROM TALTENIX.cashbook ORDER BY id DESC")
-                Return n
+                Return Await conn.ExecuteScalarAsync(Of Double)("SELECT TOP (1) ISNULL(saldo, 0) FROM TALTENIX.cashbook ORDER BY id DESC")
             End Using
         End Function
 
