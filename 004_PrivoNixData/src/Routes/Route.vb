@@ -9,7 +9,7 @@ Public Class Route
         Get
             ' Whole kilometres, with midpoints rounded away from zero: 2500 m gives 3, where
             ' banker's rounding would give 2.
-            Return CDbl(Math.Round(Meters / 1000, MidpointRounding.AwayFromZero))
+            Return Math.Round(Meters / 1000, MidpointRounding.AwayFromZero)
         End Get
     End Property
 
