@@ -183,12 +183,12 @@ Namespace Projecten
       For Each tabel In tabellen
 
         Dim c = tabel.Value
-        Dim tekst2 As String = String.Join(" ", c.Values.OfType(Of String)()).ToUpperInvariant()
+        Dim alleTekst As String = String.Join(" ", c.Values.OfType(Of String)()).ToUpperInvariant()
 
         ' De indexcijfers: een kopregel met de maandnamen en links daarvan een kolom met de jaartallen.
-        If tekst2.Contains("AGORIA MANUFACTURING") OrElse tekst2.Contains("AGORIA DIGITAL") Then
+        If alleTekst.Contains("AGORIA MANUFACTURING") OrElse alleTekst.Contains("AGORIA DIGITAL") Then
 
-          Dim reeks = If(tekst2.Contains("AGORIA DIGITAL"), "AGORIA_DIGITAL", "AGORIA_MANUFACTURING")
+          Dim reeks = If(alleTekst.Contains("AGORIA DIGITAL"), "AGORIA_DIGITAL", "AGORIA_MANUFACTURING")
           Dim ankerWoord = c.FirstOrDefault(Function(x) TypeOf x.Value Is String AndAlso CStr(x.Value).Trim() = "January")
           If ankerWoord.Value IsNot Nothing Then
 
@@ -215,7 +215,7 @@ Namespace Projecten
 
           End If
 
-        ElseIf tekst2.Contains("LANDSGEMIDDELDE") AndAlso tabel.Key.Trim().StartsWith("+") Then
+        ElseIf alleTekst.Contains("LANDSGEMIDDELDE") AndAlso tabel.Key.Trim().StartsWith("+") Then
           Dim rijCel = c.Where(Function(x) TypeOf x.Value Is String AndAlso CStr(x.Value).Contains("10 WERKNEMERS"))
 
           Dim ankerRijen = rijCel.GroupBy(Function(x) CStr(x.Value).Trim().StartsWith("-")).
@@ -254,7 +254,7 @@ Namespace Projecten
             Next
           Next
 
-        ElseIf tekst2.Contains("MONTAGE") AndAlso tekst2.Contains("KRANEN") Then
+        ElseIf alleTekst.Contains("MONTAGE") AndAlso alleTekst.Contains("KRANEN") Then
 
           For Each i In c.Keys.Where(Function(k) k.Item2 = 1).Select(Function(k) k.Item1).Distinct()
             Dim datCel = getal(c, i, 1)
@@ -371,15 +371,15 @@ Namespace Projecten
     Public Shared Function LeesSUitTekst(tekst As String, loon As Loonreeks) _
       As List(Of (Maand As Date, Waarde As Double))
       Dim resultaat As New List(Of (Maand As Date, Waarde As Double))
-      Dim tekst2 = Regex.Replace(tekst, "\s+", " ")
+      Dim alleTekst = Regex.Replace(tekst, "\s+", " ")
 
-      If Not Regex.IsMatch(tekst2, "neergelegd vanaf 11/06/2007") Then
+      If Not Regex.IsMatch(alleTekst, "neergelegd vanaf 11/06/2007") Then
         ' Enkel de waarden neergelegd vanaf 11 juni 2007.
         Return resultaat
       End If
 
-      Dim losseLonen = Regex.Matches(tekst2, "(minder dan 10|10 tot 20|meer dan 20) werklieden")
-      Dim loonSchijven = Regex.Matches(tekst2, "s op ((?:\d{1,3},\d{3} ){4})(?:.*?)(\d{2}/\d{2}/\d{4})")
+      Dim losseLonen = Regex.Matches(alleTekst, "(minder dan 10|10 tot 20|meer dan 20) werklieden")
+      Dim loonSchijven = Regex.Matches(alleTekst, "s op ((?:\d{1,3},\d{3} ){4})(?:.*?)(\d{2}/\d{2}/\d{4})")
 
       For Each schijven As Match In loonSchijven
         Dim grootteMatch = losseLonen.Cast(Of Match).LastOrDefault(Function(x) x.Index < schijven.Index)
@@ -393,16 +393,16 @@ Namespace Projecten
           End If
 
           If grootte = loon.Grootte Then
-            Dim tekst3 = schijven.Groups(1).Value.Trim().Split(" "c)
+            Dim bedragen = schijven.Groups(1).Value.Trim().Split(" "c)
             Dim kolom As Integer = "ABCD".IndexOf(loon.Categorie)
             Dim datum As Date
-            If kolom >= 0 AndAlso tekst3.Length >= 4 AndAlso
+            If kolom >= 0 AndAlso bedragen.Length >= 4 AndAlso
                Date.TryParseExact(schijven.Groups(2).Value,
                                   "dd/MM/yyyy",
                                   Globalization.CultureInfo.InvariantCulture,
                                   Globalization.DateTimeStyles.None,
                                   datum) Then
-              resultaat.Add((datum, Double.Parse(tekst3(kolom).Replace(",", "."),
+              resultaat.Add((datum, Double.Parse(bedragen(kolom).Replace(",", "."),
                                                  Globalization.CultureInfo.InvariantCulture)))
             End If
           End If
@@ -618,12 +618,12 @@ Namespace Projecten
 
                 ' De celverwijzing ("B12") omzetten naar rij en kolom.
                 If w IsNot Nothing AndAlso r IsNot Nothing Then
-                  Dim ak = Regex.Match(r, "^([A-Z]+)(\d+)$")
+                  Dim celverwijzing = Regex.Match(r, "^([A-Z]+)(\d+)$")
                   Dim kolom As Integer = 0
-                  For Each letter As Char In ak.Groups(1).Value
+                  For Each letter As Char In celverwijzing.Groups(1).Value
                     kolom = kolom * 26 + (AscW(letter) - AscW("A"c) + 1)
                   Next
-                  gevuldeCellen((Integer.Parse(ak.Groups(2).Value,
+                  gevuldeCellen((Integer.Parse(celverwijzing.Groups(2).Value,
                                                Globalization.CultureInfo.InvariantCulture), kolom)) = w
                 End If
               Next
