@@ -468,7 +468,7 @@ Namespace Peppol
             Dim invoiceComponyNaam, invoiceCompanyStraat, invoiceCompanyPostnummer, CompanyCity,
                 invoiceCompanyLand, invoiceCompanyBTWNummer, invoiceCompanyIBAN As String
             Dim taal As Integer
-            Dim factuurDatum As Date
+            Dim afrondenVanaf As Date
 
             Dim VatPercentCache As New Dictionary(Of Integer, Double)
             Dim factuur As Rij
@@ -483,7 +483,7 @@ Namespace Peppol
             invoiceCompanyLand = ""
             invoiceCompanyBTWNummer = ""
             invoiceCompanyIBAN = ""
-            factuurDatum = NulDatum
+            afrondenVanaf = NulDatum
 
             ' Bedrijfsgegevens
             Dim pSystemRow = Await Connection.QueryFirstOrDefaultAsync("SELECT * FROM TALTENIX.[system]")
@@ -520,11 +520,11 @@ Namespace Peppol
                 If Betaalbestand.BicGeldig(bic) = False Then bic = ""
             End If
 
-            Dim rekenActiveren As Boolean
+            Dim afronden2Decimalen As Boolean
             If factuur.Bestaat Then
-                rekenActiveren = factuur.Getal("fl_invoice_roundTo2Decimals") <> 0.0
+                afronden2Decimalen = factuur.Getal("fl_invoice_roundTo2Decimals") <> 0.0
                 Dim roundTo2DecimalsDtRaw As Nullable(Of Date) = factuur.Datum("dt_invoice_roundTo2Decimals")
-                factuurDatum = If(roundTo2DecimalsDtRaw, NulDatum)
+                afrondenVanaf = If(roundTo2DecimalsDtRaw, NulDatum)
             End If
 
             Dim invoicesRow As Rij
@@ -931,7 +931,7 @@ Namespace Peppol
                 Dim printDatum As Date = If(datePrint, NulDatum).Date
 
                 Dim invoiceRowsVatTypeNoPayDirectSql As String
-                If rekenActiveren AndAlso printDatum >= factuurDatum Then
+                If afronden2Decimalen AndAlso printDatum >= afrondenVanaf Then
                     invoiceRowsVatTypeNoPayDirectSql = "SELECT a.vat_code, a.vat_type, ROUND((a.totexcl * (1 - a.payment_discount / 100)),2) as subtotal, a.totTaxes FROM (SELECT il.vat_code, MIN(il.vat_type) AS vat_type, SUM(ROUND(CAST(il.quantity AS decimal(18,4)) * CAST(il.unit_price AS DECIMAL(18,4)),2)) AS totExcl,              SUM(il.quantity * (ISNULL(il.auvibel, 0) + ISNULL(il.recupel_excl, 0) + ISNULL(il.bebat, 0) )) AS totTaxes,              (SELECT payment_discount FROM TALTENIX.invoice i WHERE id = @id AND type = @type) AS payment_discount       FROM TALTENIX.invoice_line il       WHERE il.invoice_id = @id AND il.type = @type      GROUP BY il.vat_code       ) AS a"
                 Else
                     invoiceRowsVatTypeNoPayDirectSql = "SELECT a.vat_code, a.vat_type, (a.totExcl * (1 - a.payment_discount / 100)) as subtotal, a.totTaxes FROM (SELECT il.vat_code, MIN(il.vat_type) AS vat_type, SUM(il.quantity * il.unit_price) as totExcl,              SUM(il.quantity * (ISNULL(il.auvibel, 0) + ISNULL(il.recupel_excl, 0) + ISNULL(il.bebat, 0))) as totTaxes,              (SELECT payment_discount FROM TALTENIX.invoice WHERE id = @id AND type = @type) AS payment_discount       FROM TALTENIX.invoice_line il       WHERE il.invoice_id = @id AND il.type = @type      GROUP BY il.vat_code       ) AS a"
