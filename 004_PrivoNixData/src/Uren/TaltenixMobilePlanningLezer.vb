@@ -46,11 +46,11 @@ Public Class TaltenixMobilePlanningLezer
             If rij.Herhaling Then herhalingen += 1
 
             ' Een einde om middernacht hoort nog bij de dag ervoor.
-            Dim tot2 As Date = If(rij.Tot.HasValue AndAlso rij.Tot.Value > rij.Van, rij.Tot.Value, rij.Van)
-            ' tot2 falls back to Van when Tot is missing or not after Van, so such a row stays on
+            Dim rijTot As Date = If(rij.Tot.HasValue AndAlso rij.Tot.Value > rij.Van, rij.Tot.Value, rij.Van)
+            ' rijTot falls back to Van when Tot is missing or not after Van, so such a row stays on
             ' its start day only. Example: day 1 09:00 to day 3 00:00 gives an end of day 2, so
             ' the row is placed on days 1 and 2.
-            Dim eind As Date = If(tot2 > rij.Van AndAlso tot2.TimeOfDay = TimeSpan.Zero, tot2.AddDays(-1).Date, tot2.Date)
+            Dim eind As Date = If(rijTot > rij.Van AndAlso rijTot.TimeOfDay = TimeSpan.Zero, rijTot.AddDays(-1).Date, rijTot.Date)
             If eind < rij.Van.Date Then eind = rij.Van.Date
             Dim meerdaags As Boolean = eind > rij.Van.Date
             ' Appointments that start before the window appear from its first day onward, and the
@@ -71,7 +71,7 @@ Public Class TaltenixMobilePlanningLezer
                         .MedewerkerId = mw,
                         .Datum = d,
                         .Van = If(helDag, New TimeSpan?(), rij.Van.TimeOfDay),
-                        .Tot = If(helDag, New TimeSpan?(), tot2.TimeOfDay),
+                        .Tot = If(helDag, New TimeSpan?(), rijTot.TimeOfDay),
                         .Klant = rij.Locatie.Trim(),
                         .ProjectId = (If(rij.ProjectId, "")).Trim(),
                         .Omschrijving = String.Join(" · ", {
@@ -88,7 +88,7 @@ Public Class TaltenixMobilePlanningLezer
                             .CloudMedewerker = rij.CloudMedewerker,
                             .HeleDag = helDag,
                             .Van = If(helDag, rij.Van.Date, rij.Van),
-                            .Tot = If(helDag, eind, tot2),
+                            .Tot = If(helDag, eind, rijTot),
                             .Onderwerp = rij.Onderwerp.Trim(),
                             .Omschrijving = rij.Omschrijving,
                             .Locatie = rij.Locatie.Trim(),
