@@ -85,12 +85,12 @@ Public NotInheritable Class MailTekst
                 Exit For
             End If
         Next
-        Dim tekst0 = String.Join(vbLf, regels.Take(einde)).Trim()
+        Dim ingekort = String.Join(vbLf, regels.Take(einde)).Trim()
 
         ' If the cut leaves nothing, as when the message starts with a quote, the whole cleaned
         ' text is returned instead.
-        If tekst0 <> "" Then
-            Return tekst0
+        If ingekort <> "" Then
+            Return ingekort
         End If
         Return String.Join(vbLf, regels).Trim
     End Function
@@ -122,14 +122,14 @@ Public NotInheritable Class MailTekst
                         lijst(j).Tekst.Split(vbLf.Single).ToList))
                 Next
                 If staart >= 3 Then
-                    Dim zonderHS As String
+                    Dim zonderHandtekening As String
 
-                    zonderHS = String.Join(vbLf, bl.Take(bl.Count - staart)).Trim()
+                    zonderHandtekening = String.Join(vbLf, bl.Take(bl.Count - staart)).Trim()
                     ' A tail covering the whole message is left in place. Volledig keeps the text
                     ' from before the first stripping only.
-                    If zonderHS <> "" Then
+                    If zonderHandtekening <> "" Then
                         If bericht.Volledig = "" Then bericht.Volledig = bericht.Tekst
-                        bericht.Tekst = zonderHS
+                        bericht.Tekst = zonderHandtekening
                     End If
                 End If
             Next
