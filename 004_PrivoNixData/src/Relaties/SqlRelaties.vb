@@ -258,12 +258,12 @@ WHERE r.id = @id"
 
     ' Binnen een transactie houden UPDLOCK en HOLDLOCK het hoogste nummer vast tot de commit
     Private Shared Async Function VolgendNummerAsync(conn As SqlConnection, tx As SqlTransaction, leverancier As Boolean) As Task(Of String)
-        Dim x = If(leverancier, "ref_supp", "ref")
+        Dim kolom = If(leverancier, "ref_supp", "ref")
         ' The longest number comes first and then the highest text, so "1000" sorts above "999".
         ' When no relation has a number yet, m is Nothing and an empty string goes to
         ' Klantnummer.Volgende.
         Dim m = Await conn.ExecuteScalarAsync(Of String)(
-            $"SELECT TOP (1) {x} FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL({x}, N'') <> N'' ORDER BY LEN({x}) DESC, {x} DESC", transaction:=tx)
+            $"SELECT TOP (1) {kolom} FROM TALTENIX.relation WITH (UPDLOCK, HOLDLOCK) WHERE ISNULL({kolom}, N'') <> N'' ORDER BY LEN({kolom}) DESC, {kolom} DESC", transaction:=tx)
         Return Klantnummer.Volgende(If(m, "").Trim)
     End Function
 
@@ -443,15 +443,15 @@ WHERE id = @Id
             ' Melding reports any customer or supplier numbers assigned during this save.
             If aantal = 1 Then Return New BewaarResultaat With {.Id = f.Id, .Melding = nummers}
 
-            Dim z = Await conn.QueryFirstOrDefaultAsync(Of (GewijzigdDoor As String, GewijzigdOp As Date?)) _
+            Dim wijziging = Await conn.QueryFirstOrDefaultAsync(Of (GewijzigdDoor As String, GewijzigdOp As Date?)) _
                 ("SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.relation WHERE id = @Id", New With {.id = f.Id})
             ' When the row is gone, QueryFirstOrDefault returns the default tuple with both fields
             ' Nothing. An existing row never gives Nothing for GewijzigdDoor, because user_modif
             ' is wrapped in ISNULL.
-            If Not z.GewijzigdOp.HasValue AndAlso z.GewijzigdDoor Is Nothing Then Return New BewaarResultaat With {.Id = f.Id, .Fout = "Deze relatie bestaat niet meer (verwijderd in TALTENIX?)."}
+            If Not wijziging.GewijzigdOp.HasValue AndAlso wijziging.GewijzigdDoor Is Nothing Then Return New BewaarResultaat With {.Id = f.Id, .Fout = "Deze relatie bestaat niet meer (verwijderd in TALTENIX?)."}
             Return New BewaarResultaat With {
                 .Id = f.Id,
-                .Fout = $"Deze relatie werd intussen gewijzigd door {z.GewijzigdDoor} om {z.GewijzigdOp:dd/MM/yyyy HH:mm}. Open ze opnieuw en breng je wijziging dan aan."
+                .Fout = $"Deze relatie werd intussen gewijzigd door {wijziging.GewijzigdDoor} om {wijziging.GewijzigdOp:dd/MM/yyyy HH:mm}. Open ze opnieuw en breng je wijziging dan aan."
             }
         End Using
     End Function
