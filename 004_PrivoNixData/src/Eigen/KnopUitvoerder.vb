@@ -56,24 +56,24 @@ Namespace Eigen
         ''' <summary>De geplande ronde: elke automatische knop die vandaag nog niet liep, doet zijn werk.</summary>
         Public Async Function RondeAsync(Optional nu As Date? = Nothing) As Task(Of KnopUitkomst)
             ' A caller can pin the moment through nu; without it the clock is used.
-            Dim frame = If(nu, Date.Now)
+            Dim moment = If(nu, Date.Now)
             Dim uit As New KnopUitkomst
             ' Example: with VanafUur 7, a knop that last ran yesterday is skipped at 06:59 and
             ' taken at 07:00.
-            Dim dagen = (Await _d.Knoppen.KnoppenAsync(0)) _
-                .Where(Function(k) k.Actief AndAlso k.Automatisch AndAlso frame.Hour >= k.VanafUur _
-                        AndAlso (Not k.LaatsteDag.HasValue OrElse k.LaatsteDag.Value < frame.Date)).ToList
-            If dagen.Count = 0 Then Return uit
+            Dim teDoen = (Await _d.Knoppen.KnoppenAsync(0)) _
+                .Where(Function(k) k.Actief AndAlso k.Automatisch AndAlso moment.Hour >= k.VanafUur _
+                        AndAlso (Not k.LaatsteDag.HasValue OrElse k.LaatsteDag.Value < moment.Date)).ToList
+            If teDoen.Count = 0 Then Return uit
             Dim tabellen = Await _d.Tabellen.TabellenAsync(False)
 
-            For Each k In dagen
+            For Each k In teDoen
                 Try
                     Dim t = tabellen.FirstOrDefault(Function(x) x.Id = k.TabelId)
                     ' Een tabel kan verdwijnen; dan slaat de ronde de knop over.
                     If t Is Nothing Then Continue For
                     ' A knop goes on only when its claim for this day succeeds; a refused claim
                     ' skips it silently, without counting an error.
-                    If Not Await _d.Knoppen.DagOpeisenAsync(k.Id, frame.Date) Then Continue For
+                    If Not Await _d.Knoppen.DagOpeisenAsync(k.Id, moment.Date) Then Continue For
 
                     ' At most 200000 rows are read; rows beyond that are not considered in this
                     ' round.
@@ -87,7 +87,7 @@ Namespace Eigen
                         ' aan de beurt kwamen. In proef wordt niets opgeëist.
                         Dim klaar As New List(Of EigenRij)
                         For Each r In rijen
-                            Dim wanneer = KnopRegels.DatumGaatAf(k, r, frame.Date)
+                            Dim wanneer = KnopRegels.DatumGaatAf(k, r, moment.Date)
                             If wanneer Is Nothing Then Continue For
                             ' Without a claim in proef, the row stays due and a later real round
                             ' still picks it up. The day claim above is taken in proef as well.
@@ -117,7 +117,7 @@ Namespace Eigen
             ' Op een klik gebeurt het altijd echt; elders geldt de proefstand van de knop.
             Dim proef = k.Proef AndAlso wanneer <> "klik"
             ' Een mail als concept tonen kan enkel als er iemand bij is: bij een klik of bij bewaren.
-            Dim particulier = wanneer = "klik" OrElse wanneer = "bewaren"
+            Dim tonen = wanneer = "klik" OrElse wanneer = "bewaren"
             ' One timestamp for every log line of this run.
             Dim tijd = Date.Now
 
@@ -177,7 +177,7 @@ Namespace Eigen
                             Continue For
                         End If
                         Try
-                            Dim resultaat = Await PerRijAsync(t, k, s, st, proef, particulier, wie, uit, wanneer)
+                            Dim resultaat = Await PerRijAsync(t, k, s, st, proef, tonen, wie, uit, wanneer)
                             regel(st.Rij.Id, stap & If(resultaat.Item1 = "", "", ": " & resultaat.Item1), If(proef, "proef", "gedaan"), resultaat.Item2)
                         Catch ex As Exception
                             ' Only a failure in a per-row step marks the row, and that makes the
@@ -336,8 +336,8 @@ Namespace Eigen
                     ' bij een automatische ronde op wie de knop staat.
                     Dim medewerker = If(s.Aan.Trim <> "", s.Aan.Trim, If(wie.Naam = Door, k.DoorNaam, wie.Naam))
                     Dim klant = Await KlantVanRijAsync(t, r)
-                    Dim mens = $"taak voor {If(medewerker = "", "(niemand)", medewerker)}: {Eerste(omschrijving)}"
-                    If proef Then Return (mens, "Zou de taak maken.")
+                    Dim stapTekst = $"taak voor {If(medewerker = "", "(niemand)", medewerker)}: {Eerste(omschrijving)}"
+                    If proef Then Return (stapTekst, "Zou de taak maken.")
                     If _d.Taken Is Nothing Then Throw New InvalidOperationException("Taken maken kan hier niet.")
                     Dim taak = New Taak With {.Omschrijving = omschrijving, .RelatieId = klant, .ProjectId = KnopRegels.ProjectId(t, r),
                                               .Medewerker1 = medewerker,
@@ -392,8 +392,8 @@ Namespace Eigen
                     If aan = "" Then aan = Await KlantEmailAsync(t, r)
                     Dim onderwerp = VulIn(s.Onderwerp, t, st).Trim
                     Dim tekst = VulIn(s.Tekst, t, st)
-                    Dim mens = $"mail aan {If(aan = "", "(geen adres)", aan)}: {onderwerp}"
-                    If proef Then Return (mens, If(tonen, "Zou de mail als concept openen.", "Zou de mail versturen."))
+                    Dim stapTekst = $"mail aan {If(aan = "", "(geen adres)", aan)}: {onderwerp}"
+                    If proef Then Return (stapTekst, If(tonen, "Zou de mail als concept openen.", "Zou de mail versturen."))
                     ' Versturen zonder geldig adres lukt niet; een concept openen mag wel.
                     If Not tonen AndAlso Not aan.Contains("@"c) Then Throw New InvalidOperationException("Geen e-mailadres (de klant heeft er geen).")
                     If _d.Mail Is Nothing Then Throw New InvalidOperationException("Mailen kan hier niet.")
@@ -401,17 +401,17 @@ Namespace Eigen
                     Dim fout = _d.Mail.Invoke(New MailBericht With {.Aan = aan, .Onderwerp = onderwerp, .Html = NaarHtml(tekst)},
                                               st.Pdfs.ToList, tonen)
                     If fout <> "" Then Throw New InvalidOperationException(fout)
-                    Return (mens, If(tonen, "Als concept geopend.", "Verstuurd.") & If(st.Pdfs.Count > 0, $" Met {st.Pdfs.Count} PDF als bijlage.", ""))
+                    Return (stapTekst, If(tonen, "Als concept geopend.", "Verstuurd.") & If(st.Pdfs.Count > 0, $" Met {st.Pdfs.Count} PDF als bijlage.", ""))
 
                 Case "chat"
                     ' Wie het bericht stuurt: wie de knop gebruikte, anders op wie de knop staat.
                     ' Waar het bericht heen gaat: naar alle gebruikers, een gebruiker, of in een groepsgesprek.
                     Dim tekst = VulIn(s.Tekst, t, st).Trim
-                    Dim mens = $"chat aan {s.Aan}: {Eerste(tekst)}"
-                    If proef Then Return (mens, "Zou het bericht versturen.")
+                    Dim stapTekst = $"chat aan {s.Aan}: {Eerste(tekst)}"
+                    If proef Then Return (stapTekst, "Zou het bericht versturen.")
                     ' In a round, wie.Id already equals k.DoorId; the fallback covers a user
                     ' without an id.
-                    Return (mens, Await ChatAsync(s.Aan, tekst, If(wie.Id <> 0, wie.Id, k.DoorId)))
+                    Return (stapTekst, Await ChatAsync(s.Aan, tekst, If(wie.Id <> 0, wie.Id, k.DoorId)))
 
                 Case "pdf"
                     Dim titel = VulIn(If(s.Tekst.Trim = "", "@enkelvoud @id", s.Tekst), t, st).Trim
@@ -428,11 +428,11 @@ Namespace Eigen
                     vraag.Project = KnopRegels.ProjectNaam(t, r)
                     vraag.Sjabloon = s.Sjabloon
                     For Each v In t.Velden
-                        Dim enigeNaam = EigenRegels.Toon(v, r)
+                        Dim getoond = EigenRegels.Toon(v, r)
                         ' Long text goes in as stored instead of in its display form.
-                        If v.Soort = "lang" Then enigeNaam = r.Waarde(v.Sleutel)
-                        vraag.Velden.Add(New KeyValuePair(Of String, String)(v.Label, enigeNaam))
-                        vraag.Waarden(v.Sleutel) = enigeNaam
+                        If v.Soort = "lang" Then getoond = r.Waarde(v.Sleutel)
+                        vraag.Velden.Add(New KeyValuePair(Of String, String)(v.Label, getoond))
+                        vraag.Waarden(v.Sleutel) = getoond
                     Next
                     Directory.CreateDirectory(mapnaam)
                     Dim fout = Await _d.Pdf.Invoke(vraag, bestand)
@@ -445,8 +445,8 @@ Namespace Eigen
 
                 Case "rij"
                     ' Een rij maken in de tabel die de stap aanwijst, gevuld met de waarden uit de stap.
-                    Dim doelTafels = Await _d.Tabellen.TabellenAsync(True)
-                    Dim doel = doelTafels.FirstOrDefault(Function(x) String.Equals(x.Sleutel, s.Tabel, StringComparison.OrdinalIgnoreCase))
+                    Dim alleTabellen = Await _d.Tabellen.TabellenAsync(True)
+                    Dim doel = alleTabellen.FirstOrDefault(Function(x) String.Equals(x.Sleutel, s.Tabel, StringComparison.OrdinalIgnoreCase))
                     If doel Is Nothing Then Throw New InvalidOperationException($"De tabel '{s.Tabel}' bestaat niet (meer).")
                     Dim nieuw = New EigenRij With {.TabelId = doel.Id}
                     Select Case doel.Koppeling
@@ -480,8 +480,8 @@ Namespace Eigen
                     ' fout for the row.
                     Dim host = New Uri(url).Host
                     If proef Then Return ($"webhook naar {host}", "Zou de rij versturen.")
-                    Dim mens = $"webhook naar {host}"
-                    Return (mens, Await WebhookAsync(url, t, k, r, wanneer))
+                    Dim stapTekst = $"webhook naar {host}"
+                    Return (stapTekst, Await WebhookAsync(url, t, k, r, wanneer))
 
                 Case Else
                     Throw New InvalidOperationException($"Onbekende stap '{s.Soort}'.")
