@@ -102,13 +102,13 @@ Namespace Wensen
       Dim v = Await VerbindingAsync()
       ' The cache key is the address plus the normalized key. Switching either one makes WieAsync
       ' fetch again, even without opnieuw.
-      Dim vorm = v.Url & "|" & WensStatussen.NormaleSleutel(v.Sleutel)
-      If Not opnieuw AndAlso _wie IsNot Nothing AndAlso _wieVoor = vorm Then Return _wie
+      Dim cacheSleutel = v.Url & "|" & WensStatussen.NormaleSleutel(v.Sleutel)
+      If Not opnieuw AndAlso _wie IsNot Nothing AndAlso _wieVoor = cacheSleutel Then Return _wie
       Dim rijen = (Await PostAsync(v, "wie", Nothing)).Rijen
       ' Rijen(0) exists here, because PostAsync throws on an empty 'wie' reply.
       Dim aanmelding = New WensenAanmelding With {.Bedrijf = Tekst(rijen(0), "bedrijf"), .Beheerder = Waar(rijen(0), "beheerder")}
       _wie = aanmelding
-      _wieVoor = vorm
+      _wieVoor = cacheSleutel
       Return aanmelding
     End Function
 
