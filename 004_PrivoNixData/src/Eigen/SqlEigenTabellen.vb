@@ -168,20 +168,20 @@ WHERE id = @Id",
                         ' The order always follows the position in the list: 10, 20, 30 and so on.
                         ' Any incoming Volgorde is overwritten.
                         v.Volgorde = (i + 1) * 10
-                        Dim velden = New With {.tabel = t.Id, v.Id, v.Sleutel, .Label = v.Label.Trim(), v.Soort,
+                        Dim veldParameters = New With {.tabel = t.Id, v.Id, v.Sleutel, .Label = v.Label.Trim(), v.Soort,
                             .Keuzes = String.Join(vbLf, v.KeuzeLijst), v.Verplicht, v.InLijst, v.Volgorde}
                         If v.Id = 0 Then
                             v.Id = Await conn.ExecuteScalarAsync(Of Integer)("
 INSERT INTO TALTENIX.erp_eigen_veld (tabel_id, sleutel, label, soort, keuzes, verplicht, in_lijst, volgorde)
 OUTPUT INSERTED.id VALUES (@tabel, @Sleutel, @Label, @Soort, @Keuzes, @Verplicht, @InLijst, @Volgorde)",
-                                velden, tx)
+                                veldParameters, tx)
                         Else
                             ' The tabel_id condition keeps an id from another table from being
                             ' changed. The key of an existing field is never updated.
                             Await conn.ExecuteAsync("
 UPDATE TALTENIX.erp_eigen_veld SET label = @Label, soort = @Soort, keuzes = @Keuzes, verplicht = @Verplicht, in_lijst = @InLijst, volgorde = @Volgorde
 WHERE id = @Id AND tabel_id = @tabel",
-                                velden, tx)
+                                veldParameters, tx)
                         End If
                     Next
                     tx.Commit()
@@ -575,11 +575,11 @@ IF NOT EXISTS (SELECT 1 FROM sys.indexes WHERE name = N'IX_erp_eigen_rij_tabel')
             ' the name is free. For example, a field "relatie" becomes [relatie_veld], and a
             ' second clash becomes [relatie_veld_veld].
             Dim kolom = Function(s As String)
-                            Dim tel = s
-                            Do While Not gebruikt.Add(tel)
-                                tel &= "_veld"
+                            Dim kandidaat = s
+                            Do While Not gebruikt.Add(kandidaat)
+                                kandidaat &= "_veld"
                             Loop
-                            Return "[" & tel & "]"
+                            Return "[" & kandidaat & "]"
                         End Function
             For Each v In t.Velden.Where(Function(x) EigenRegels.IsGeldigeSleutel(x.Sleutel))
                 ' The key is quoted in the JSON path, so keys are matched literally. Only keys
