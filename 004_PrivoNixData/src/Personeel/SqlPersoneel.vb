@@ -329,9 +329,9 @@ WHERE id = @id AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS NULL)
               ' This query runs after the rollback, outside the transaction. With no row, the
               ' tuple stays at its default and Item1 is Nothing. With a row, ISNULL makes Item1 at
               ' least an empty string, so Nothing reliably means the record is gone.
-              Dim n = Await cn.QueryFirstOrDefaultAsync(Of (String, Date?))("SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.employee WHERE id = @id", New With {.id = id})
-              Return New BewaarResultaat With {.Id = id, .Fout = If(n.Item1 Is Nothing, "Deze werknemer bestaat niet meer.",
-                $"Deze fiche werd intussen gewijzigd door {n.Item1.Trim()} om {n.Item2:dd/MM/yyyy HH:mm}. Open ze opnieuw.")}
+              Dim wijziging = Await cn.QueryFirstOrDefaultAsync(Of (String, Date?))("SELECT ISNULL(user_modif, N''), ts_modif FROM TALTENIX.employee WHERE id = @id", New With {.id = id})
+              Return New BewaarResultaat With {.Id = id, .Fout = If(wijziging.Item1 Is Nothing, "Deze werknemer bestaat niet meer.",
+                $"Deze fiche werd intussen gewijzigd door {wijziging.Item1.Trim()} om {wijziging.Item2:dd/MM/yyyy HH:mm}. Open ze opnieuw.")}
             End If
           End If
 
