@@ -243,7 +243,7 @@ WHERE id = @nummer AND type = @type", New With {.nummer = nummer, .type = type, 
 
     ''' <summary>De stand van alle verstuurde facturen die nog ter verwerking staan vernieuwen. Geeft (aantal, aantal met fout) terug.</summary>
     Public Async Function VernieuwAllesAsync(Optional annuleer As Threading.CancellationToken = Nothing) As Task(Of (Integer, Integer)) Implements IPeppol.VernieuwAllesAsync
-        Dim te As List(Of (String, Integer, String, Integer))
+        Dim teVernieuwen As List(Of (String, Integer, String, Integer))
         Using conn = Await _db.OpenAsync(annuleer)
             ' The rows are buffered into a list and the connection is closed before the
             ' per-invoice network calls.
@@ -253,11 +253,11 @@ SELECT id, type, ISNULL(peppol_invoice_id, N''), ISNULL(invoice_company, 0) FROM
 WHERE ISNULL(fl_sent_to_peppol, 0) <> 0 AND UPPER(ISNULL(peppol_status, N'')) <> N'SENT'
   AND ISNULL(fl_active, 0) <> 0 AND ISNULL(fl_paid, 0) = 0 AND ISNULL(peppol_invoice_id, N'') <> N''",
                     flags:=CommandFlags.Buffered, cancellationToken:=annuleer))
-            te = rijen.Select(Function(x) (x.Item1, x.Item2, x.Item3, x.Item4)).ToList()
+            teVernieuwen = rijen.Select(Function(x) (x.Item1, x.Item2, x.Item3, x.Item4)).ToList()
         End Using
 
         Dim fout As Integer = 0
-        For Each r In te
+        For Each r In teVernieuwen
             annuleer.ThrowIfCancellationRequested()
             Dim resultaat = Await OpvragenAsync(r.Item1, r.Item2, r.Item3, r.Item4)
             ' One unreachable call stops the whole run. Invoices handled before it keep their
@@ -268,7 +268,7 @@ WHERE ISNULL(fl_sent_to_peppol, 0) <> 0 AND UPPER(ISNULL(peppol_status, N'')) <>
         Next
 
         ' The first number counts every invoice checked, not only those whose status changed.
-        Return (te.Count, fout)
+        Return (teVernieuwen.Count, fout)
     End Function
 
     ''' <summary>Een verklaring vragen voor de reden waarom Peppol de factuur geweigerd heeft.</summary>
