@@ -68,12 +68,12 @@ Public Class OpenRouteService
                     If fout.ValueKind = Text.Json.JsonValueKind.String Then
                         melding = fout.GetString()
                     ElseIf fout.ValueKind = Text.Json.JsonValueKind.Object Then
-                        Dim iets As Text.Json.JsonElement
-                        If fout.TryGetProperty("code", iets) AndAlso iets.ValueKind = Text.Json.JsonValueKind.Number Then
-                            code = iets.GetInt32()
+                        Dim waarde As Text.Json.JsonElement
+                        If fout.TryGetProperty("code", waarde) AndAlso waarde.ValueKind = Text.Json.JsonValueKind.Number Then
+                            code = waarde.GetInt32()
                         End If
-                        If fout.TryGetProperty("message", iets) AndAlso iets.ValueKind = Text.Json.JsonValueKind.String Then
-                            melding = iets.GetString()
+                        If fout.TryGetProperty("message", waarde) AndAlso waarde.ValueKind = Text.Json.JsonValueKind.String Then
+                            melding = waarde.GetString()
                         End If
                     End If
                 End If
