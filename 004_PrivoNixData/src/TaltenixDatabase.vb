@@ -33,12 +33,12 @@ Public Class TaltenixDatabase
         Dim lijst As New List(Of Pool) From {New Pool(connectionString)}
         ' Extra pool-leden.
         Try
-            Dim time = New SqlConnectionStringBuilder(connectionString).ConnectTimeout
+            Dim wachttijd = New SqlConnectionStringBuilder(connectionString).ConnectTimeout
             For index = 1 To AantalPools - 1
                 ' Only ConnectTimeout differs, and SqlClient pools by connection string, so each
                 ' member gets its own pool. A timeout of 15 gives members with 15 to 30.
                 lijst.Add(New Pool(New SqlConnectionStringBuilder(connectionString) With {
-                                                     .ConnectTimeout = time + index
+                                                     .ConnectTimeout = wachttijd + index
                                                      }.ConnectionString))
             Next
         Catch
