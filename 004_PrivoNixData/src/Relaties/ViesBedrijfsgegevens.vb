@@ -64,10 +64,10 @@ Public Class ViesBedrijfsgegevens
                 Return r
             End Try
 
-            Dim opheffing = Veld(json, "userError")
+            Dim gebruikersfout = Veld(json, "userError")
             ' These errors mean busy or unavailable, so they are retried rather than reported.
-            If opheffing = "MS_MAX_CONCURRENT_REQ" OrElse opheffing = "GLOBAL_MAX_CONCURRENT_REQ" OrElse
-               opheffing = "MS_UNAVAILABLE" OrElse opheffing = "SERVICE_UNAVAILABLE" OrElse opheffing = "TIMEOUT" Then
+            If gebruikersfout = "MS_MAX_CONCURRENT_REQ" OrElse gebruikersfout = "GLOBAL_MAX_CONCURRENT_REQ" OrElse
+               gebruikersfout = "MS_UNAVAILABLE" OrElse gebruikersfout = "SERVICE_UNAVAILABLE" OrElse gebruikersfout = "TIMEOUT" Then
 
                 If poging >= 4 Then
                     r.Fout = "De btw-dienst van dit land is even overbelast of niet beschikbaar. Probeer binnen een minuut opnieuw."
@@ -78,7 +78,7 @@ Public Class ViesBedrijfsgegevens
                 Await Task.Delay(1500 * poging, annuleer)
                 Continue For
             End If
-            If opheffing = "INVALID_INPUT" Then
+            If gebruikersfout = "INVALID_INPUT" Then
                 r.Fout = "VIES aanvaardt dit nummer niet (ongeldig formaat)."
                 Return r
             End If
@@ -153,10 +153,10 @@ Public Class ViesBedrijfsgegevens
         ' with digits keep their case, so "STATIONSSTRAAT 12 BUS 3" becomes "Stationsstraat 12 BUS
         ' 3".
         If s = "" OrElse s <> s.ToUpperInvariant() Then Return s
-        Dim tekst = CultureInfo.GetCultureInfo("nl-BE").TextInfo
+        Dim tekstInfo = CultureInfo.GetCultureInfo("nl-BE").TextInfo
         Return String.Join(" ", s.Split(" "c).Select(Function(w) _
             If(w.Length <= 3 AndAlso Not Lidwoorden.Contains(w), w,
-            If(w.Any(AddressOf Char.IsDigit), w, tekst.ToTitleCase(w.ToLowerInvariant())))))
+            If(w.Any(AddressOf Char.IsDigit), w, tekstInfo.ToTitleCase(w.ToLowerInvariant())))))
     End Function
 
     Friend Shared Sub ZetAdres(r As Bedrijfsgegevens, adres As String)
