@@ -49,8 +49,8 @@ Namespace Importeren
             If treffers Is Nothing OrElse treffers.Count = 0 Then Return (0, "", $"Klant '{waarde.Trim}' niet gevonden.")
             Dim actief = treffers.Where(Function(t) Not t.Gearchiveerd).ToList()
             If actief.Count > 1 Then Return (0, "", $"Meer dan één klant met '{waarde.Trim}'.")
-            Dim t0 = If(actief.Count = 1, actief(0), treffers(0))
-            Return (t0.Id, t0.Naam, "")
+            Dim gekozen = If(actief.Count = 1, actief(0), treffers(0))
+            Return (gekozen.Id, gekozen.Naam, "")
         End Function
 
         ''' <summary>Hoogstens twee treffers (genoeg om dubbels te zien), de niet-gearchiveerde eerst; Nothing voor een onbekend veld.</summary>
