@@ -168,14 +168,14 @@ ORDER BY k.id DESC"
             ' Only cash (Specien) counts money in. Other payment methods only lower the balance.
             ' Example: last balance 100 with In 20 and Uit 5 gives 115 in cash but 95 by transfer.
             ' A given saldoVast replaces both.
-            Dim v = If(saldoVast, If(rij.Wijze = SqlKasboek.Specien, laatste.saldo + rij.In - rij.Uit, laatste.saldo - rij.Uit))
+            Dim nieuwSaldo = If(saldoVast, If(rij.Wijze = SqlKasboek.Specien, laatste.saldo + rij.In - rij.Uit, laatste.saldo - rij.Uit))
 
             Dim sql = "
 INSERT INTO TALTENIX.cashbook (id, [date], document, invoice_id, type, seq_nr, relation_id, name, paymenttype, amount_in, amount_out, saldo, remark, fl_archive,
     ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@id, @Datum, @Document, NULLIF(@Nummer, N''), @Soort, @Volgnr, NULLIF(@RelatieId, 0), LEFT(@Naam, 50), @Wijze, @In, @Uit, @saldo, LEFT(@Opmerking, 50), 0,
     GETDATE(), @gebruiker, GETDATE(), @gebruiker)"
-            Await conn.ExecuteAsync(sql, New With {.id = id, rij.Datum, rij.Document, rij.Nummer, rij.Soort, rij.Volgnr, rij.RelatieId, rij.Naam, rij.Wijze, rij.In, rij.Uit, .saldo = v, rij.Opmerking, gebruiker}, tx)
+            Await conn.ExecuteAsync(sql, New With {.id = id, rij.Datum, rij.Document, rij.Nummer, rij.Soort, rij.Volgnr, rij.RelatieId, rij.Naam, rij.Wijze, rij.In, rij.Uit, .saldo = nieuwSaldo, rij.Opmerking, gebruiker}, tx)
 
             Return id
         End Function
