@@ -212,10 +212,10 @@ ORDER BY CASE WHEN w.appointment_time IS NULL THEN 1 ELSE 0 END, w.appointment_t
                                   .project = item.ProjectId, van, tot, .begin = naarDatum.Add(If(van, TimeSpan.Zero)), .einde = Tijd(naarDatum, tot), .wie = Wie}
                 Select Case item.Soort
                     Case "Werkbon"
-                        Dim w = Await c.QueryFirstOrDefaultAsync(Of (Bestaat As Integer, Identiteit As Integer, Gefactureerd As Boolean))(
+                        Dim werkbon = Await c.QueryFirstOrDefaultAsync(Of (Bestaat As Integer, Identiteit As Integer, Gefactureerd As Boolean))(
                             "SELECT 1, ISNULL(id_identity, 0), CAST(CASE WHEN ISNULL(fl_invoice, 0) <> 0 OR ISNULL(fl_transfered, 0) <> 0 THEN 1 ELSE 0 END AS bit) FROM TALTENIX.workdoc WHERE id = @id", p, tx)
-                        If w.Bestaat = 0 Then Return $"Werkbon {item.Sleutel} bestaat niet meer."
-                        If w.Gefactureerd Then Return $"Werkbon {item.Sleutel} is al gefactureerd."
+                        If werkbon.Bestaat = 0 Then Return $"Werkbon {item.Sleutel} bestaat niet meer."
+                        If werkbon.Gefactureerd Then Return $"Werkbon {item.Sleutel} is al gefactureerd."
                         Await c.ExecuteAsync("UPDATE TALTENIX.workdoc SET appointment_time = @begin, appointment_time_to = @einde, fl_planned = 1, ts_modif = GETDATE(), user_modif = @wie WHERE id = @id", p, tx)
                         If naarMedewerker <> item.MedewerkerId Then
                             Dim al = Await c.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.workdoc_employee WHERE workdoc_id = @id AND employee_id = @mw", p, tx) > 0
@@ -228,7 +228,7 @@ ORDER BY CASE WHEN w.appointment_time IS NULL THEN 1 ELSE 0 END, w.appointment_t
                                 Await c.ExecuteAsync("
 INSERT INTO TALTENIX.workdoc_employee (employee_id, workdoc_id, id_identity, id_workdoc, seq_nr, ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@mw, @id, @identiteit, @werkbon, @seq, GETDATE(), @wie, GETDATE(), @wie)",
-                                    New With {.mw = naarMedewerker, .id = item.Sleutel, identiteit, .werkbon = w.Identiteit, seq, .wie = Wie}, tx)
+                                    New With {.mw = naarMedewerker, .id = item.Sleutel, identiteit, .werkbon = werkbon.Identiteit, seq, .wie = Wie}, tx)
                             End If
                         End If
                     Case "Project"
