@@ -159,11 +159,11 @@ Namespace Uren
                 Next
                 Dim projecten = blokken.Select(Function(b) b.ProjectId).Where(Function(p) p <> "").Distinct(StringComparer.OrdinalIgnoreCase).ToList()
                 If projecten.Count > 0 Then
-                    Dim pn = (Await c.QueryAsync(Of (Id As String, Naam As String))("SELECT id, ISNULL(descr, N'') FROM TALTENIX.project WHERE id IN @projecten", New With {projecten})).
+                    Dim projectNamen = (Await c.QueryAsync(Of (Id As String, Naam As String))("SELECT id, ISNULL(descr, N'') FROM TALTENIX.project WHERE id IN @projecten", New With {projecten})).
                         ToDictionary(Function(p) p.Id.Trim(), Function(p) p.Naam, StringComparer.OrdinalIgnoreCase)
                     For Each b In blokken.Where(Function(x) x.ProjectId <> "")
                         Dim naam As String = Nothing
-                        If pn.TryGetValue(b.ProjectId, naam) Then
+                        If projectNamen.TryGetValue(b.ProjectId, naam) Then
                             If b.ProjectNaam = "" Then b.ProjectNaam = naam
                         ElseIf Not b.Meldingen.Any(Function(m) m.Contains(b.ProjectId)) Then
                             b.Meldingen.Add($"project {b.ProjectId} bestaat niet")
