@@ -60,8 +60,8 @@ GROUP BY employee_id, ISNULL(labor_type, 0), CASE WHEN [date] > @vandaag THEN 1 
                     Next
                 Next
                 ' Which codes are an absence is the month overview's rule (MaandUren.SoortAfwezig).
-                Dim soort As New MaandUren With {.Regels = regels, .Looncodes = j.Looncodes, .VerlofCodes = j.Soorten.Select(Function(s) s.Looncode).ToHashSet()}
-                j.Afwezig = per.Where(Function(p) soort.SoortAfwezig(p.Lc) <> "").GroupBy(Function(p) (p.Mw, p.Lc)).
+                Dim maandOverzicht As New MaandUren With {.Regels = regels, .Looncodes = j.Looncodes, .VerlofCodes = j.Soorten.Select(Function(s) s.Looncode).ToHashSet()}
+                j.Afwezig = per.Where(Function(p) maandOverzicht.SoortAfwezig(p.Lc) <> "").GroupBy(Function(p) (p.Mw, p.Lc)).
                     Select(Function(g) (g.Key.Mw, g.Key.Lc, g.Sum(Function(p) p.Uren))).ToList()
                 Return j
             End Using
