@@ -78,7 +78,7 @@ Public NotInheritable Class Nummering
         ' gives 250 and stores 251. A missing key gives 100 and stores 101, so the next call
         ' gets 101. The change belongs to the caller's transaction, so a rollback takes the
         ' number back.
-        Dim nummer = Await conn.ExecuteScalarAsync(Of Integer)("
+        Return Await conn.ExecuteScalarAsync(Of Integer)("
 DECLARE @n int;
 UPDATE TALTENIX.parameter WITH (UPDLOCK, HOLDLOCK)
 SET @n = ISNULL(value_lng, 0), value_lng = ISNULL(value_lng, 0) + 1, ts_modif = GETDATE(), user_modif = @gebruiker
@@ -91,7 +91,6 @@ BEGIN
     VALUES (@sleutel, 101, N'', GETDATE(), @gebruiker);
 END
 SELECT @n;", New With {.sleutel = sleutel, .gebruiker = gebruiker}, tx)
-        Return nummer
     End Function
 
 
@@ -183,10 +182,8 @@ SELECT @n;", New With {.sleutel = sleutel, .gebruiker = gebruiker}, tx)
 
         ' There is no retry here. The lock and the insert belong to the caller's transaction,
         ' and so does handling a key conflict.
-        Dim result As Integer = Await conn.ExecuteScalarAsync(Of Integer)(
+        Return Await conn.ExecuteScalarAsync(Of Integer)(
             $"SELECT ISNULL(MAX({kolom}) + 1, @start) FROM {tabel} WITH (UPDLOCK, HOLDLOCK)" + If(String.IsNullOrEmpty(filter), "", " WHERE " & filter), parameters, tx)
-
-        Return result
     End Function
 
 
