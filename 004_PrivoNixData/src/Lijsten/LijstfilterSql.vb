@@ -57,10 +57,9 @@ Public Module LijstfilterSql
                         $" AND (ISNULL({actiefKolom}, 1) <> 0{If(nummerVoorwaarden = "", ")", $" OR ({zoekTerm} <> N'' AND ({nummerVoorwaarden})))")}"), "")
 
         ' Without a filter, only the active condition can apply.
-        Dim sqlFilters = If(extra Is Nothing,
+        Return If(extra Is Nothing,
                     sqlActief,
                     WaarFilters(extra, velden, datumKolom, p, voorvoegsel, zonderVeld, bedragKolom) & sqlActief)
-        Return sqlFilters
     End Function
 
     Private Function WaarFilters(extra As Lijstfilter,
