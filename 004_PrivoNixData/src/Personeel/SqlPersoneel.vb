@@ -386,10 +386,9 @@ WHERE id = @id AND (ts_modif = @vorige OR (ts_modif IS NULL AND @vorige IS NULL)
     Public Async Function RechtenAsync(gebruikerId As Integer) As Task(Of (Prijzen As Boolean, InArchief As Boolean)) Implements IPersoneel.RechtenAsync
       Using cn = Await _db.OpenAsync()
         ' An unknown user gets (False, False), so no prices and no archive.
-        Dim r = Await cn.QueryFirstOrDefaultAsync(Of (Prijzen As Boolean, InArchief As Boolean))(
+        Return Await cn.QueryFirstOrDefaultAsync(Of (Prijzen As Boolean, InArchief As Boolean))(
           $"SELECT CAST(ISNULL(show_employeeprice, 0) AS bit), CAST(ISNULL(allow_passive, 0) AS bit) FROM {_db.SchemaPrefix}[user] WHERE id = @gebruikerId",
           New With {.gebruikerId = gebruikerId})
-        Return r
       End Using
     End Function
 
