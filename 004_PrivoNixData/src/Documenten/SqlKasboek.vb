@@ -73,7 +73,7 @@ SELECT COUNT(*) FROM {_db.SchemaPrefix}[user] WHERE [login] = @g AND (ISNULL(adm
                     ' In and Uit stay 0. Only the fixed balance changes the cash book.
                     Dim rij As New Kasboekrij With {
                         .Datum = Date.Now,
-                        .Wijze = 1,
+                        .Wijze = Specien,
                         .Opmerking = If(String.IsNullOrWhiteSpace(opmerking), $"Kassaldo: {_db.Gebruiker}", opmerking)
                     }
                     Await SchrijfAsync(conn, tx, rij, _db.Gebruiker, nieuwSaldo)
