@@ -465,18 +465,18 @@ Namespace Peppol
         Public Async Function MaakAsync(Connection As SqlConnection, SystemPrefix As String, InvoiceId As String, InvoiceType As Integer, PdfPath As String, Optional zonderBijlagen As Boolean = False) As Task(Of String)
             Dim invoice = New With {.id = InvoiceId, .type = InvoiceType}
             Dim hdPdfAttachment As Boolean = Not String.IsNullOrEmpty(PdfPath)
-            Dim invoiceComponyNaam, invoiceCompanyStraat, invoiceCompanyPostnummer, CompanyCity,
+            Dim invoiceCompanyNaam, invoiceCompanyStraat, invoiceCompanyPostnummer, CompanyCity,
                 invoiceCompanyLand, invoiceCompanyBTWNummer, invoiceCompanyIBAN As String
             Dim taal As Integer
             Dim afrondenVanaf As Date
 
             Dim VatPercentCache As New Dictionary(Of Integer, Double)
-            Dim factuur As Rij
+            Dim systeem As Rij
             Dim sb As New StringBuilder
             '
             ' Haal gegevens op uit factuur in taltenix voor UBL
             '
-            invoiceComponyNaam = ""
+            invoiceCompanyNaam = ""
             invoiceCompanyStraat = ""
             invoiceCompanyPostnummer = ""
             CompanyCity = ""
@@ -488,22 +488,22 @@ Namespace Peppol
             ' Bedrijfsgegevens
             Dim pSystemRow = Await Connection.QueryFirstOrDefaultAsync("SELECT * FROM TALTENIX.[system]")
 
-            factuur = New Rij(pSystemRow)
+            systeem = New Rij(pSystemRow)
 
             Dim factuurbedrijfId As Integer = 0
-            If factuur.Bestaat AndAlso factuur.Getal("fl_multiple_invoices") <> 0.0 Then
+            If systeem.Bestaat AndAlso systeem.Getal("fl_multiple_invoices") <> 0.0 Then
                 factuurbedrijfId = CInt(Getal(Await Connection.ExecuteScalarAsync("SELECT invoice_company FROM TALTENIX.invoice WHERE id = @id AND type = @type", invoice)))
             End If
 
             Dim invoiceInvoiceCompanysRow As Rij
             If factuurbedrijfId = 0 Then
-                invoiceInvoiceCompanysRow = factuur
+                invoiceInvoiceCompanysRow = systeem
             Else
                 invoiceInvoiceCompanysRow = New Rij(Await Connection.QueryFirstOrDefaultAsync("SELECT * FROM TALTENIX.invoice_companies WHERE id = @id",
                                                      New With {.id = factuurbedrijfId}))
             End If
             If invoiceInvoiceCompanysRow.Bestaat Then
-                invoiceComponyNaam = invoiceInvoiceCompanysRow.Tekst("name")
+                invoiceCompanyNaam = invoiceInvoiceCompanysRow.Tekst("name")
                 invoiceCompanyStraat = invoiceInvoiceCompanysRow.Tekst("street")
                 invoiceCompanyPostnummer = Mid3(invoiceInvoiceCompanysRow.Tekst("zipcode"))
                 CompanyCity = invoiceInvoiceCompanysRow.GetTextOrZero("city")
@@ -521,9 +521,9 @@ Namespace Peppol
             End If
 
             Dim afronden2Decimalen As Boolean
-            If factuur.Bestaat Then
-                afronden2Decimalen = factuur.Getal("fl_invoice_roundTo2Decimals") <> 0.0
-                Dim roundTo2DecimalsDtRaw As Nullable(Of Date) = factuur.Datum("dt_invoice_roundTo2Decimals")
+            If systeem.Bestaat Then
+                afronden2Decimalen = systeem.Getal("fl_invoice_roundTo2Decimals") <> 0.0
+                Dim roundTo2DecimalsDtRaw As Nullable(Of Date) = systeem.Datum("dt_invoice_roundTo2Decimals")
                 afrondenVanaf = If(roundTo2DecimalsDtRaw, NulDatum)
             End If
 
@@ -663,7 +663,7 @@ Namespace Peppol
                 L(sb, "  <cac:Party>")
                 L(sb, "     <cbc:EndpointID schemeID=""9925"">" & EscapeXML(invoiceCompanyBTWNummer) & "</cbc:EndpointID>")
                 L(sb, "     <cac:PartyName>")
-                L(sb, "        <cbc:Name>" & EscapeXML(invoiceComponyNaam) & "</cbc:Name>")
+                L(sb, "        <cbc:Name>" & EscapeXML(invoiceCompanyNaam) & "</cbc:Name>")
                 L(sb, "     </cac:PartyName>")
                 L(sb, "     <cac:PostalAddress>")
                 L(sb, "        <cbc:StreetName>" & EscapeXML(invoiceCompanyStraat) & "</cbc:StreetName>")
@@ -680,7 +680,7 @@ Namespace Peppol
                 L(sb, "        </cac:TaxScheme>")
                 L(sb, "     </cac:PartyTaxScheme>")
                 L(sb, "     <cac:PartyLegalEntity>")
-                L(sb, "        <cbc:RegistrationName>" & EscapeXML(invoiceComponyNaam) & "</cbc:RegistrationName>")
+                L(sb, "        <cbc:RegistrationName>" & EscapeXML(invoiceCompanyNaam) & "</cbc:RegistrationName>")
                 L(sb, "        <cbc:CompanyID>" & EscapeXML(invoiceCompanyBTWNummer) & "</cbc:CompanyID>")
                 L(sb, "     </cac:PartyLegalEntity>")
 
@@ -1046,8 +1046,8 @@ Namespace Peppol
                 L(sb, "  <cbc:AllowanceTotalAmount currencyID=""EUR"">" & CDblS(totaalCustBtwpcVerlegd, 2) & "</cbc:AllowanceTotalAmount>")
                 L(sb, "  <cbc:ChargeTotalAmount currencyID=""EUR"">" & CDblS(0, 2) & "</cbc:ChargeTotalAmount>")
                 L(sb, "  <cbc:PrepaidAmount currencyID=""EUR"">" & CDblS(Afr2(invoicesRow.Getal("total_paid")), 2) & "</cbc:PrepaidAmount>")
-                Dim ukRoundingAmount As Double = TotalPerPercentage - geheelTotaalBtw
-                L(sb, "  <cbc:PayableRoundingAmount currencyID=""EUR"">" & CDblS(ukRoundingAmount, 2) & "</cbc:PayableRoundingAmount>")
+                Dim afrondingsbedrag As Double = TotalPerPercentage - geheelTotaalBtw
+                L(sb, "  <cbc:PayableRoundingAmount currencyID=""EUR"">" & CDblS(afrondingsbedrag, 2) & "</cbc:PayableRoundingAmount>")
                 If customerDiscount <> 0 Then
                     L(sb, "  <cbc:PayableAmount currencyID=""EUR"">" & CDblS(Afr2(TotalExclVat + TotalPerPercentage - RoundDouble(invoicesRow.Getal("total_paid"))), 2) & "</cbc:PayableAmount>")
                 Else
