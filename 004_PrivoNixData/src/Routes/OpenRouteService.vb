@@ -30,7 +30,7 @@ Public Class OpenRouteService
                           Dim rij = mat(0)
                           If rij.ValueKind <> Text.Json.JsonValueKind.Array OrElse j >= rij.GetArrayLength() OrElse
                              rij(j).ValueKind <> Text.Json.JsonValueKind.Number Then Return Nothing
-                          Return CType(rij(j).GetDouble(), Double?)
+                          Return rij(j).GetDouble()
                       End Function
             For j = 0 To aantal - 1
                 rijen.Add((pak("distances", j), pak("durations", j)))
