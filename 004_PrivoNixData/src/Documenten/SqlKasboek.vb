@@ -73,7 +73,7 @@ SELECT COUNT(*) FROM {_db.SchemaPrefix}[user] WHERE [login] = @g AND (ISNULL(adm
                     ' In and Uit stay 0. Only the fixed balance changes the cash book.
                     Dim rij As New Kasboekrij With {
                         .Datum = Date.Now,
-                        .Wijze = 1,
+                        .Wijze = Specien,
                         .Opmerking = If(String.IsNullOrWhiteSpace(opmerking), $"Kassaldo: {_db.Gebruiker}", opmerking)
                     }
                     Await SchrijfAsync(conn, tx, rij, _db.Gebruiker, nieuwSaldo)
@@ -140,8 +140,7 @@ ORDER BY k.id DESC"
             Using conn = Await _db.OpenAsync()
                 ' The newest row by id holds the current balance, not the newest by date. This is
                 ' read without locks. It gives 0 when the table is empty.
-                Dim n = Await conn.ExecuteScalarAsync(Of Double)("SELECT TOP (1) ISNULL(saldo, 0) FROM TALTENIX.cashbook ORDER BY id DESC")
-                Return n
+                Return Await conn.ExecuteScalarAsync(Of Double)("SELECT TOP (1) ISNULL(saldo, 0) FROM TALTENIX.cashbook ORDER BY id DESC")
             End Using
         End Function
 
@@ -169,14 +168,14 @@ ORDER BY k.id DESC"
             ' Only cash (Specien) counts money in. Other payment methods only lower the balance.
             ' Example: last balance 100 with In 20 and Uit 5 gives 115 in cash but 95 by transfer.
             ' A given saldoVast replaces both.
-            Dim v = If(saldoVast, If(rij.Wijze = SqlKasboek.Specien, laatste.saldo + rij.In - rij.Uit, laatste.saldo - rij.Uit))
+            Dim nieuwSaldo = If(saldoVast, If(rij.Wijze = SqlKasboek.Specien, laatste.saldo + rij.In - rij.Uit, laatste.saldo - rij.Uit))
 
             Dim sql = "
 INSERT INTO TALTENIX.cashbook (id, [date], document, invoice_id, type, seq_nr, relation_id, name, paymenttype, amount_in, amount_out, saldo, remark, fl_archive,
     ts_crea, user_crea, ts_modif, user_modif)
 VALUES (@id, @Datum, @Document, NULLIF(@Nummer, N''), @Soort, @Volgnr, NULLIF(@RelatieId, 0), LEFT(@Naam, 50), @Wijze, @In, @Uit, @saldo, LEFT(@Opmerking, 50), 0,
     GETDATE(), @gebruiker, GETDATE(), @gebruiker)"
-            Await conn.ExecuteAsync(sql, New With {.id = id, rij.Datum, rij.Document, rij.Nummer, rij.Soort, rij.Volgnr, rij.RelatieId, rij.Naam, rij.Wijze, rij.In, rij.Uit, .saldo = v, rij.Opmerking, gebruiker}, tx)
+            Await conn.ExecuteAsync(sql, New With {.id = id, rij.Datum, rij.Document, rij.Nummer, rij.Soort, rij.Volgnr, rij.RelatieId, rij.Naam, rij.Wijze, rij.In, rij.Uit, .saldo = nieuwSaldo, rij.Opmerking, gebruiker}, tx)
 
             Return id
         End Function

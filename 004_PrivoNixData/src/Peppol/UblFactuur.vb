@@ -465,45 +465,45 @@ Namespace Peppol
         Public Async Function MaakAsync(Connection As SqlConnection, SystemPrefix As String, InvoiceId As String, InvoiceType As Integer, PdfPath As String, Optional zonderBijlagen As Boolean = False) As Task(Of String)
             Dim invoice = New With {.id = InvoiceId, .type = InvoiceType}
             Dim hdPdfAttachment As Boolean = Not String.IsNullOrEmpty(PdfPath)
-            Dim invoiceComponyNaam, invoiceCompanyStraat, invoiceCompanyPostnummer, CompanyCity,
+            Dim invoiceCompanyNaam, invoiceCompanyStraat, invoiceCompanyPostnummer, CompanyCity,
                 invoiceCompanyLand, invoiceCompanyBTWNummer, invoiceCompanyIBAN As String
             Dim taal As Integer
-            Dim factuurDatum As Date
+            Dim afrondenVanaf As Date
 
             Dim VatPercentCache As New Dictionary(Of Integer, Double)
-            Dim factuur As Rij
+            Dim systeem As Rij
             Dim sb As New StringBuilder
             '
             ' Haal gegevens op uit factuur in taltenix voor UBL
             '
-            invoiceComponyNaam = ""
+            invoiceCompanyNaam = ""
             invoiceCompanyStraat = ""
             invoiceCompanyPostnummer = ""
             CompanyCity = ""
             invoiceCompanyLand = ""
             invoiceCompanyBTWNummer = ""
             invoiceCompanyIBAN = ""
-            factuurDatum = NulDatum
+            afrondenVanaf = NulDatum
 
             ' Bedrijfsgegevens
             Dim pSystemRow = Await Connection.QueryFirstOrDefaultAsync("SELECT * FROM TALTENIX.[system]")
 
-            factuur = New Rij(pSystemRow)
+            systeem = New Rij(pSystemRow)
 
-            Dim isTaltenixMultipleRekenheerFirma As Integer = 0
-            If factuur.Bestaat AndAlso factuur.Getal("fl_multiple_invoices") <> 0.0 Then
-                isTaltenixMultipleRekenheerFirma = CInt(Getal(Await Connection.ExecuteScalarAsync("SELECT invoice_company FROM TALTENIX.invoice WHERE id = @id AND type = @type", invoice)))
+            Dim factuurbedrijfId As Integer = 0
+            If systeem.Bestaat AndAlso systeem.Getal("fl_multiple_invoices") <> 0.0 Then
+                factuurbedrijfId = CInt(Getal(Await Connection.ExecuteScalarAsync("SELECT invoice_company FROM TALTENIX.invoice WHERE id = @id AND type = @type", invoice)))
             End If
 
             Dim invoiceInvoiceCompanysRow As Rij
-            If isTaltenixMultipleRekenheerFirma = 0 Then
-                invoiceInvoiceCompanysRow = factuur
+            If factuurbedrijfId = 0 Then
+                invoiceInvoiceCompanysRow = systeem
             Else
                 invoiceInvoiceCompanysRow = New Rij(Await Connection.QueryFirstOrDefaultAsync("SELECT * FROM TALTENIX.invoice_companies WHERE id = @id",
-                                                     New With {.id = isTaltenixMultipleRekenheerFirma}))
+                                                     New With {.id = factuurbedrijfId}))
             End If
             If invoiceInvoiceCompanysRow.Bestaat Then
-                invoiceComponyNaam = invoiceInvoiceCompanysRow.Tekst("name")
+                invoiceCompanyNaam = invoiceInvoiceCompanysRow.Tekst("name")
                 invoiceCompanyStraat = invoiceInvoiceCompanysRow.Tekst("street")
                 invoiceCompanyPostnummer = Mid3(invoiceInvoiceCompanysRow.Tekst("zipcode"))
                 CompanyCity = invoiceInvoiceCompanysRow.GetTextOrZero("city")
@@ -520,11 +520,11 @@ Namespace Peppol
                 If Betaalbestand.BicGeldig(bic) = False Then bic = ""
             End If
 
-            Dim rekenActiveren As Boolean
-            If factuur.Bestaat Then
-                rekenActiveren = factuur.Getal("fl_invoice_roundTo2Decimals") <> 0.0
-                Dim roundTo2DecimalsDtRaw As Nullable(Of Date) = factuur.Datum("dt_invoice_roundTo2Decimals")
-                factuurDatum = If(roundTo2DecimalsDtRaw, NulDatum)
+            Dim afronden2Decimalen As Boolean
+            If systeem.Bestaat Then
+                afronden2Decimalen = systeem.Getal("fl_invoice_roundTo2Decimals") <> 0.0
+                Dim roundTo2DecimalsDtRaw As Nullable(Of Date) = systeem.Datum("dt_invoice_roundTo2Decimals")
+                afrondenVanaf = If(roundTo2DecimalsDtRaw, NulDatum)
             End If
 
             Dim invoicesRow As Rij
@@ -663,7 +663,7 @@ Namespace Peppol
                 L(sb, "  <cac:Party>")
                 L(sb, "     <cbc:EndpointID schemeID=""9925"">" & EscapeXML(invoiceCompanyBTWNummer) & "</cbc:EndpointID>")
                 L(sb, "     <cac:PartyName>")
-                L(sb, "        <cbc:Name>" & EscapeXML(invoiceComponyNaam) & "</cbc:Name>")
+                L(sb, "        <cbc:Name>" & EscapeXML(invoiceCompanyNaam) & "</cbc:Name>")
                 L(sb, "     </cac:PartyName>")
                 L(sb, "     <cac:PostalAddress>")
                 L(sb, "        <cbc:StreetName>" & EscapeXML(invoiceCompanyStraat) & "</cbc:StreetName>")
@@ -680,7 +680,7 @@ Namespace Peppol
                 L(sb, "        </cac:TaxScheme>")
                 L(sb, "     </cac:PartyTaxScheme>")
                 L(sb, "     <cac:PartyLegalEntity>")
-                L(sb, "        <cbc:RegistrationName>" & EscapeXML(invoiceComponyNaam) & "</cbc:RegistrationName>")
+                L(sb, "        <cbc:RegistrationName>" & EscapeXML(invoiceCompanyNaam) & "</cbc:RegistrationName>")
                 L(sb, "        <cbc:CompanyID>" & EscapeXML(invoiceCompanyBTWNummer) & "</cbc:CompanyID>")
                 L(sb, "     </cac:PartyLegalEntity>")
 
@@ -931,7 +931,7 @@ Namespace Peppol
                 Dim printDatum As Date = If(datePrint, NulDatum).Date
 
                 Dim invoiceRowsVatTypeNoPayDirectSql As String
-                If rekenActiveren AndAlso printDatum >= factuurDatum Then
+                If afronden2Decimalen AndAlso printDatum >= afrondenVanaf Then
                     invoiceRowsVatTypeNoPayDirectSql = "SELECT a.vat_code, a.vat_type, ROUND((a.totexcl * (1 - a.payment_discount / 100)),2) as subtotal, a.totTaxes FROM (SELECT il.vat_code, MIN(il.vat_type) AS vat_type, SUM(ROUND(CAST(il.quantity AS decimal(18,4)) * CAST(il.unit_price AS DECIMAL(18,4)),2)) AS totExcl,              SUM(il.quantity * (ISNULL(il.auvibel, 0) + ISNULL(il.recupel_excl, 0) + ISNULL(il.bebat, 0) )) AS totTaxes,              (SELECT payment_discount FROM TALTENIX.invoice i WHERE id = @id AND type = @type) AS payment_discount       FROM TALTENIX.invoice_line il       WHERE il.invoice_id = @id AND il.type = @type      GROUP BY il.vat_code       ) AS a"
                 Else
                     invoiceRowsVatTypeNoPayDirectSql = "SELECT a.vat_code, a.vat_type, (a.totExcl * (1 - a.payment_discount / 100)) as subtotal, a.totTaxes FROM (SELECT il.vat_code, MIN(il.vat_type) AS vat_type, SUM(il.quantity * il.unit_price) as totExcl,              SUM(il.quantity * (ISNULL(il.auvibel, 0) + ISNULL(il.recupel_excl, 0) + ISNULL(il.bebat, 0))) as totTaxes,              (SELECT payment_discount FROM TALTENIX.invoice WHERE id = @id AND type = @type) AS payment_discount       FROM TALTENIX.invoice_line il       WHERE il.invoice_id = @id AND il.type = @type      GROUP BY il.vat_code       ) AS a"
@@ -975,7 +975,7 @@ Namespace Peppol
                 ReDim vatValueArray(vatTarievenCount)
                 ReDim vatTypeArray(vatTarievenCount)
                 Dim teller0 As Integer
-                Dim sceneObjectsCollectionSum As Decimal = 0
+                Dim somPerTarief As Decimal = 0
 
                 For teller0 = 1 To vatTarievenCount
                     Dim invoicesVatRow As Rij = invoiceVatRows(teller0 - 1)
@@ -990,17 +990,17 @@ Namespace Peppol
                     Else
                         actualVatArray(teller0) = Cur(invoicesVatRow.Getal("subtotal") + invoicesVatRow.Getal("tottaxes"))
                     End If
-                    sceneObjectsCollectionSum = sceneObjectsCollectionSum + Fmt(CDbl(actualVatArray(teller0)), 2)
+                    somPerTarief = somPerTarief + Fmt(CDbl(actualVatArray(teller0)), 2)
                 Next
 
-                Dim huidigGekopeldDiscount As Decimal
+                Dim totaalExcl As Decimal
 
                 If customerDiscount <> 0 Then
-                    huidigGekopeldDiscount = Cur(TotalExclVat)
+                    totaalExcl = Cur(TotalExclVat)
                 Else
-                    huidigGekopeldDiscount = Cur(TotalExclVat - totaalCustBtwpcVerlegd)
+                    totaalExcl = Cur(TotalExclVat - totaalCustBtwpcVerlegd)
                 End If
-                Dim rondeFout As Decimal = Math.Round(huidigGekopeldDiscount - sceneObjectsCollectionSum, 2, MidpointRounding.ToEven)
+                Dim rondeFout As Decimal = Math.Round(totaalExcl - somPerTarief, 2, MidpointRounding.ToEven)
 
                 If vatTarievenCount > 0 Then
                     RoundingVatPercent = vatValueArray(vatTarievenCount)
@@ -1012,16 +1012,16 @@ Namespace Peppol
 
                 L(sb, "<cac:TaxTotal>")
                 L(sb, "   <cbc:TaxAmount currencyID=""EUR"">" & CDblS(Afr2(geheelTotaalBtw), 2) & "</cbc:TaxAmount>")
-                Dim EUR_TaxAmount As Integer
-                Dim EUR_TaxTotal As Double
+                Dim tarief As Integer
+                Dim btwPercent As Double
 
-                For EUR_TaxAmount = 1 To vatTarievenCount
-                    EUR_TaxTotal = vatValueArray(EUR_TaxAmount)
+                For tarief = 1 To vatTarievenCount
+                    btwPercent = vatValueArray(tarief)
                     L(sb, "   <cac:TaxSubtotal>")
-                    L(sb, "      <cbc:TaxableAmount currencyID=""EUR"">" & CDblS(Afr2(CDbl(actualVatArray(EUR_TaxAmount))), 2) & "</cbc:TaxableAmount>")
-                    L(sb, "      <cbc:TaxAmount currencyID=""EUR"">" & CDblS(Afr2(Afr2(CDbl(actualVatArray(EUR_TaxAmount))) * EUR_TaxTotal / 100), 2) & "</cbc:TaxAmount>")
+                    L(sb, "      <cbc:TaxableAmount currencyID=""EUR"">" & CDblS(Afr2(CDbl(actualVatArray(tarief))), 2) & "</cbc:TaxableAmount>")
+                    L(sb, "      <cbc:TaxAmount currencyID=""EUR"">" & CDblS(Afr2(Afr2(CDbl(actualVatArray(tarief))) * btwPercent / 100), 2) & "</cbc:TaxAmount>")
                     L(sb, "      <cac:TaxCategory>")
-                    BtwCategorie(sb, vatTypeArray(EUR_TaxAmount), EUR_TaxTotal, True)
+                    BtwCategorie(sb, vatTypeArray(tarief), btwPercent, True)
                     L(sb, "         <cac:TaxScheme>")
                     L(sb, "            <cbc:ID schemeID=""UN/ECE 5153"">VAT</cbc:ID>")
                     L(sb, "         </cac:TaxScheme>")
@@ -1046,8 +1046,8 @@ Namespace Peppol
                 L(sb, "  <cbc:AllowanceTotalAmount currencyID=""EUR"">" & CDblS(totaalCustBtwpcVerlegd, 2) & "</cbc:AllowanceTotalAmount>")
                 L(sb, "  <cbc:ChargeTotalAmount currencyID=""EUR"">" & CDblS(0, 2) & "</cbc:ChargeTotalAmount>")
                 L(sb, "  <cbc:PrepaidAmount currencyID=""EUR"">" & CDblS(Afr2(invoicesRow.Getal("total_paid")), 2) & "</cbc:PrepaidAmount>")
-                Dim ukRoundingAmount As Double = TotalPerPercentage - geheelTotaalBtw
-                L(sb, "  <cbc:PayableRoundingAmount currencyID=""EUR"">" & CDblS(ukRoundingAmount, 2) & "</cbc:PayableRoundingAmount>")
+                Dim afrondingsbedrag As Double = TotalPerPercentage - geheelTotaalBtw
+                L(sb, "  <cbc:PayableRoundingAmount currencyID=""EUR"">" & CDblS(afrondingsbedrag, 2) & "</cbc:PayableRoundingAmount>")
                 If customerDiscount <> 0 Then
                     L(sb, "  <cbc:PayableAmount currencyID=""EUR"">" & CDblS(Afr2(TotalExclVat + TotalPerPercentage - RoundDouble(invoicesRow.Getal("total_paid"))), 2) & "</cbc:PayableAmount>")
                 Else
@@ -1273,29 +1273,29 @@ Namespace Peppol
                 Await conn.ExecuteAsync("UPDATE TALTENIX.invoice SET ref_cust = @id WHERE id = @id AND type = @type", invoice)
             End If
 
-            Dim c1 As String = ""
+            Dim btwTypeNaam As String = ""
 
             Select Case CInt(hd.Getal("vat_type"))
                 Case C_VAT_EXTRAEC
                     If (Await BtwPercentAsync(conn, sys, CInt(hd.Getal("vat_code")), New Dictionary(Of Integer, Double))) <> 0 Then
                         Select Case Language
-                            Case 1 : c1 = "Extracommunautair"
-                            Case 2 : c1 = "Extracommunautaire"
-                            Case 3 : c1 = "Zusätzliche Gemeinschaft"
-                            Case 4 : c1 = "Extra community"
+                            Case 1 : btwTypeNaam = "Extracommunautair"
+                            Case 2 : btwTypeNaam = "Extracommunautaire"
+                            Case 3 : btwTypeNaam = "Zusätzliche Gemeinschaft"
+                            Case 4 : btwTypeNaam = "Extra community"
                         End Select
-                        fout = fout & vbCrLf & Res(4826, Language, c1, "0")
+                        fout = fout & vbCrLf & Res(4826, Language, btwTypeNaam, "0")
                     End If
 
                 Case C_VAT_INTRA_GOODS, C_VAT_ICL_GOODS
                     If (Await BtwPercentAsync(conn, sys, CInt(hd.Getal("vat_code")), New Dictionary(Of Integer, Double))) <> 0 Then
                         Select Case Language
-                            Case 1 : c1 = "Intracommunautair goederen"
-                            Case 2 : c1 = "Marchandises intracommunautaires"
-                            Case 3 : c1 = "Intra kommunitären Waren"
-                            Case 4 : c1 = "Intra communitary goods"
+                            Case 1 : btwTypeNaam = "Intracommunautair goederen"
+                            Case 2 : btwTypeNaam = "Marchandises intracommunautaires"
+                            Case 3 : btwTypeNaam = "Intra kommunitären Waren"
+                            Case 4 : btwTypeNaam = "Intra communitary goods"
                         End Select
-                        fout = fout & vbCrLf & Res(4826, Language, c1, "0")
+                        fout = fout & vbCrLf & Res(4826, Language, btwTypeNaam, "0")
                     End If
             End Select
 

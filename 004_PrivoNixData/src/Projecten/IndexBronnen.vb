@@ -75,12 +75,12 @@ Namespace Projecten
             maandcentra = New List(Of (Kolom As Integer, X As Double, Bodem As Double))
 
             ' De maandkoppen ("Jan" … "Dec") op hun horizontale middelpunt vastleggen.
-            For koloom = 0 To 11
+            For kolom = 0 To 11
 
-              Dim kop2 = (From w In woorden Where w.Text = MaandKoppen(koloom) Order By w.BoundingBox.Bottom Descending).
+              Dim maandKop = (From w In woorden Where w.Text = MaandKoppen(kolom) Order By w.BoundingBox.Bottom Descending).
                FirstOrDefault()
-              If kop2 IsNot Nothing Then _
-                maandcentra.Add((koloom + 1, kop2.BoundingBox.Centroid.X, kop2.BoundingBox.Bottom))
+              If maandKop IsNot Nothing Then _
+                maandcentra.Add((kolom + 1, maandKop.BoundingBox.Centroid.X, maandKop.BoundingBox.Bottom))
             Next
 
             If maandcentra.Count >= 12 Then
@@ -107,17 +107,17 @@ Namespace Projecten
                 For maand = 1 To 12
 
                   ' De getallen in de kolom van deze maand.
-                  Dim tabelGetallen2 = tabelGetallen.Where(Function(w) kolomVan(w.BoundingBox.Centroid.X) = maand).ToList()
+                  Dim maandGetallen = tabelGetallen.Where(Function(w) kolomVan(w.BoundingBox.Centroid.X) = maand).ToList()
 
                   ' De lonen per categorie, van boven naar onder.
-                  Dim waarden = tabelGetallen2.
+                  Dim waarden = maandGetallen.
                               Where(Function(w) w.BoundingBox.Bottom < bVanaf AndAlso w.BoundingBox.Bottom > bTot).
                               OrderByDescending(Function(w) w.BoundingBox.Bottom).
                               Select(Function(w) Getal(w.Text)).
                               ToList()
 
                   ' De percentages onder de kop "B)", van boven naar onder.
-                  Dim indices2 = tabelGetallen2.
+                  Dim percentages = maandGetallen.
                               Where(Function(w) w.BoundingBox.Bottom < bTot).
                               OrderByDescending(Function(w) w.BoundingBox.Bottom).
                               Select(Function(w) Getal(w.Text)).
@@ -125,9 +125,9 @@ Namespace Projecten
 
                   Dim basisloon As Double
                   Dim index As Double
-                  If waarden.Count = Elektriciensreeks.Categorieen.Count AndAlso indices2.Count >= 2 Then
+                  If waarden.Count = Elektriciensreeks.Categorieen.Count AndAlso percentages.Count >= 2 Then
                     basisloon = waarden(elek.Categorie)
-                    index = If(elek.TienOfMeer, indices2(indices2.Count - 2), indices2(indices2.Count - 1))
+                    index = If(elek.TienOfMeer, percentages(percentages.Count - 2), percentages(percentages.Count - 1))
                     resultaat(New Date(jaar, maand, 1)) = Math.Round(basisloon * (1.0 + index / 100.0), 3, MidpointRounding.AwayFromZero)
                   End If
 
@@ -183,12 +183,12 @@ Namespace Projecten
       For Each tabel In tabellen
 
         Dim c = tabel.Value
-        Dim tekst2 As String = String.Join(" ", c.Values.OfType(Of String)()).ToUpperInvariant()
+        Dim alleTekst As String = String.Join(" ", c.Values.OfType(Of String)()).ToUpperInvariant()
 
         ' De indexcijfers: een kopregel met de maandnamen en links daarvan een kolom met de jaartallen.
-        If tekst2.Contains("AGORIA MANUFACTURING") OrElse tekst2.Contains("AGORIA DIGITAL") Then
+        If alleTekst.Contains("AGORIA MANUFACTURING") OrElse alleTekst.Contains("AGORIA DIGITAL") Then
 
-          Dim reeks = If(tekst2.Contains("AGORIA DIGITAL"), "AGORIA_DIGITAL", "AGORIA_MANUFACTURING")
+          Dim reeks = If(alleTekst.Contains("AGORIA DIGITAL"), "AGORIA_DIGITAL", "AGORIA_MANUFACTURING")
           Dim ankerWoord = c.FirstOrDefault(Function(x) TypeOf x.Value Is String AndAlso CStr(x.Value).Trim() = "January")
           If ankerWoord.Value IsNot Nothing Then
 
@@ -215,7 +215,7 @@ Namespace Projecten
 
           End If
 
-        ElseIf tekst2.Contains("LANDSGEMIDDELDE") AndAlso tabel.Key.Trim().StartsWith("+") Then
+        ElseIf alleTekst.Contains("LANDSGEMIDDELDE") AndAlso tabel.Key.Trim().StartsWith("+") Then
           Dim rijCel = c.Where(Function(x) TypeOf x.Value Is String AndAlso CStr(x.Value).Contains("10 WERKNEMERS"))
 
           Dim ankerRijen = rijCel.GroupBy(Function(x) CStr(x.Value).Trim().StartsWith("-")).
@@ -254,7 +254,7 @@ Namespace Projecten
             Next
           Next
 
-        ElseIf tekst2.Contains("MONTAGE") AndAlso tekst2.Contains("KRANEN") Then
+        ElseIf alleTekst.Contains("MONTAGE") AndAlso alleTekst.Contains("KRANEN") Then
 
           For Each i In c.Keys.Where(Function(k) k.Item2 = 1).Select(Function(k) k.Item1).Distinct()
             Dim datCel = getal(c, i, 1)
@@ -371,15 +371,15 @@ Namespace Projecten
     Public Shared Function LeesSUitTekst(tekst As String, loon As Loonreeks) _
       As List(Of (Maand As Date, Waarde As Double))
       Dim resultaat As New List(Of (Maand As Date, Waarde As Double))
-      Dim tekst2 = Regex.Replace(tekst, "\s+", " ")
+      Dim alleTekst = Regex.Replace(tekst, "\s+", " ")
 
-      If Not Regex.IsMatch(tekst2, "neergelegd vanaf 11/06/2007") Then
+      If Not Regex.IsMatch(alleTekst, "neergelegd vanaf 11/06/2007") Then
         ' Enkel de waarden neergelegd vanaf 11 juni 2007.
         Return resultaat
       End If
 
-      Dim losseLonen = Regex.Matches(tekst2, "(minder dan 10|10 tot 20|meer dan 20) werklieden")
-      Dim loonSchijven = Regex.Matches(tekst2, "s op ((?:\d{1,3},\d{3} ){4})(?:.*?)(\d{2}/\d{2}/\d{4})")
+      Dim losseLonen = Regex.Matches(alleTekst, "(minder dan 10|10 tot 20|meer dan 20) werklieden")
+      Dim loonSchijven = Regex.Matches(alleTekst, "s op ((?:\d{1,3},\d{3} ){4})(?:.*?)(\d{2}/\d{2}/\d{4})")
 
       For Each schijven As Match In loonSchijven
         Dim grootteMatch = losseLonen.Cast(Of Match).LastOrDefault(Function(x) x.Index < schijven.Index)
@@ -393,16 +393,16 @@ Namespace Projecten
           End If
 
           If grootte = loon.Grootte Then
-            Dim tekst3 = schijven.Groups(1).Value.Trim().Split(" "c)
+            Dim bedragen = schijven.Groups(1).Value.Trim().Split(" "c)
             Dim kolom As Integer = "ABCD".IndexOf(loon.Categorie)
             Dim datum As Date
-            If kolom >= 0 AndAlso tekst3.Length >= 4 AndAlso
+            If kolom >= 0 AndAlso bedragen.Length >= 4 AndAlso
                Date.TryParseExact(schijven.Groups(2).Value,
                                   "dd/MM/yyyy",
                                   Globalization.CultureInfo.InvariantCulture,
                                   Globalization.DateTimeStyles.None,
                                   datum) Then
-              resultaat.Add((datum, Double.Parse(tekst3(kolom).Replace(",", "."),
+              resultaat.Add((datum, Double.Parse(bedragen(kolom).Replace(",", "."),
                                                  Globalization.CultureInfo.InvariantCulture)))
             End If
           End If
@@ -457,13 +457,13 @@ Namespace Projecten
                        Where x.Key >= vanaf
                        Order By x.Key)
 
-          Dim huidig3 As IndexMaand = Nothing
-          maandIndex.TryGetValue((m.Key.Year, m.Key.Month), huidig3)
+          Dim opgeslagen As IndexMaand = Nothing
+          maandIndex.TryGetValue((m.Key.Year, m.Key.Month), opgeslagen)
           resultaat.Gevonden.Add(New GevondenIndex With {.Jaar = m.Key.Year,
               .Maand = m.Key.Month,
               .Reeks = "I2021",
               .Waarde = m.Value,
-              .Huidig = huidig3?.I2021,
+              .Huidig = opgeslagen?.I2021,
               .Bron = "FOD Economie, index I-2021"})
         Next
 
@@ -484,13 +484,13 @@ Namespace Projecten
         Dim map As SortedDictionary(Of Date, Double) = SPerMaand(reeks2, vanaf, New Date(Date.Today.Year, Date.Today.Month, 1))
 
         For Each x In map
-          Dim huidig3 As IndexMaand = Nothing
-          maandIndex.TryGetValue((x.Key.Year, x.Key.Month), huidig3)
+          Dim opgeslagen As IndexMaand = Nothing
+          maandIndex.TryGetValue((x.Key.Year, x.Key.Month), opgeslagen)
           resultaat.Gevonden.Add(New GevondenIndex With {.Jaar = x.Key.Year,
               .Maand = x.Key.Month,
               .Reeks = "S_BOUW",
               .Waarde = x.Value,
-              .Huidig = huidig3?.S,
+              .Huidig = opgeslagen?.S,
               .Bron = $"FOD Economie, PC 124, {loon.Omschrijving}"})
         Next
 
@@ -586,10 +586,10 @@ Namespace Projecten
                                         Function(x) CStr(x.Attribute("Target")))
 
           ' Elk werkblad via zijn relatie opzoeken en de cellen inlezen.
-          For Each bladeren In stukje("xl/workbook.xml").Root.Element(Ns + "sheets").
+          For Each blad In stukje("xl/workbook.xml").Root.Element(Ns + "sheets").
                                Elements(Ns + "sheet")
 
-            Dim doel = bladKoppel(CStr(bladeren.Attribute(NsR + "id")))
+            Dim doel = bladKoppel(CStr(blad.Attribute(NsR + "id")))
             Dim pad = If(doel.StartsWith("/"), doel.TrimStart("/"c), "xl/" & doel)
             Dim data = stukje(pad)
 
@@ -618,16 +618,16 @@ Namespace Projecten
 
                 ' De celverwijzing ("B12") omzetten naar rij en kolom.
                 If w IsNot Nothing AndAlso r IsNot Nothing Then
-                  Dim ak = Regex.Match(r, "^([A-Z]+)(\d+)$")
+                  Dim celverwijzing = Regex.Match(r, "^([A-Z]+)(\d+)$")
                   Dim kolom As Integer = 0
-                  For Each letter As Char In ak.Groups(1).Value
+                  For Each letter As Char In celverwijzing.Groups(1).Value
                     kolom = kolom * 26 + (AscW(letter) - AscW("A"c) + 1)
                   Next
-                  gevuldeCellen((Integer.Parse(ak.Groups(2).Value,
+                  gevuldeCellen((Integer.Parse(celverwijzing.Groups(2).Value,
                                                Globalization.CultureInfo.InvariantCulture), kolom)) = w
                 End If
               Next
-              resultaat(CStr(bladeren.Attribute("name"))) = gevuldeCellen
+              resultaat(CStr(blad.Attribute("name"))) = gevuldeCellen
             End If
           Next
 
