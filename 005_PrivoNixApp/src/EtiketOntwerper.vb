@@ -43,11 +43,11 @@ Public Class EtiketOntwerper
     Private ReadOnly _naam As New TextBox With {.MaxLength = 100}
     Private ReadOnly _formaat As New ComboBox With {.HorizontalAlignment = HorizontalAlignment.Stretch}
     Private ReadOnly _printer As New CheckBox With {.Content = "Etikettenprinter: één etiket per pagina"}
-    Private ReadOnly _eb As NumericUpDown = Maat(10, 300), _eh As NumericUpDown = Maat(8, 300)
+    Private ReadOnly _etiketBreedte As NumericUpDown = Maat(10, 300), _etiketHoogte As NumericUpDown = Maat(8, 300)
     Private ReadOnly _kolommen As NumericUpDown = Maat(1, 20, 1), _rijen As NumericUpDown = Maat(1, 40, 1)
-    Private ReadOnly _mb As NumericUpDown = Maat(0, 100), _ml As NumericUpDown = Maat(0, 100)
-    Private ReadOnly _tk As NumericUpDown = Maat(0, 50), _tr As NumericUpDown = Maat(0, 50)
-    Private ReadOnly _pb As NumericUpDown = Maat(50, 420), _ph As NumericUpDown = Maat(50, 600)
+    Private ReadOnly _margeBoven As NumericUpDown = Maat(0, 100), _margeLinks As NumericUpDown = Maat(0, 100)
+    Private ReadOnly _tussenKolommen As NumericUpDown = Maat(0, 50), _tussenRijen As NumericUpDown = Maat(0, 50)
+    Private ReadOnly _paginaBreedte As NumericUpDown = Maat(50, 420), _paginaHoogte As NumericUpDown = Maat(50, 600)
     Private ReadOnly _velVak As New StackPanel With {.Spacing = 6}
     Private ReadOnly _formaatFout As TextBlock = Kaart.CreateTextBlock("", "Muted")
     Private ReadOnly _lettertype As New ComboBox With {
@@ -67,7 +67,7 @@ Public Class EtiketOntwerper
     Private ReadOnly _tekst As New TextBox With {.AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap, .MinHeight = 50,
                                                  .Watermark = "Vaste tekst; {prijs_incl} of {code} wordt ingevuld"}
     Private ReadOnly _x As NumericUpDown = Maat(0, 300), _y As NumericUpDown = Maat(0, 300)
-    Private ReadOnly _b As NumericUpDown = Maat(1, 300), _h As NumericUpDown = Maat(1, 300)
+    Private ReadOnly _breedte As NumericUpDown = Maat(1, 300), _hoogte As NumericUpDown = Maat(1, 300)
     Private ReadOnly _grootte As NumericUpDown = Maat(4, 72)
     Private ReadOnly _vet As New CheckBox With {.Content = "Vet"}
     Private ReadOnly _uitlijning As New ComboBox With {
@@ -187,11 +187,11 @@ Public Class EtiketOntwerper
                                                   End If
                                               End Sub
         _velVak.Children.Add(Rij("Kolommen × rijen", _kolommen, Kaart.CreateTextBlock("×", "Muted"), _rijen))
-        _velVak.Children.Add(Rij("Marge boven", _mb, Kaart.CreateTextBlock("mm", "Muted")))
-        _velVak.Children.Add(Rij("Marge links", _ml, Kaart.CreateTextBlock("mm", "Muted")))
-        _velVak.Children.Add(Rij("Tussen kolommen", _tk, Kaart.CreateTextBlock("mm", "Muted")))
-        _velVak.Children.Add(Rij("Tussen rijen", _tr, Kaart.CreateTextBlock("mm", "Muted")))
-        _velVak.Children.Add(Rij("Vel", _pb, Kaart.CreateTextBlock("×", "Muted"), _ph, Kaart.CreateTextBlock("mm", "Muted")))
+        _velVak.Children.Add(Rij("Marge boven", _margeBoven, Kaart.CreateTextBlock("mm", "Muted")))
+        _velVak.Children.Add(Rij("Marge links", _margeLinks, Kaart.CreateTextBlock("mm", "Muted")))
+        _velVak.Children.Add(Rij("Tussen kolommen", _tussenKolommen, Kaart.CreateTextBlock("mm", "Muted")))
+        _velVak.Children.Add(Rij("Tussen rijen", _tussenRijen, Kaart.CreateTextBlock("mm", "Muted")))
+        _velVak.Children.Add(Rij("Vel", _paginaBreedte, Kaart.CreateTextBlock("×", "Muted"), _paginaHoogte, Kaart.CreateTextBlock("mm", "Muted")))
         _formaatFout.TextWrapping = TextWrapping.Wrap
         Dim papier As New StackPanel With {.Spacing = 8}
         papier.Children.Add(Kaart.CreateTextBlock("Naam", "FieldLabel"))
@@ -199,7 +199,7 @@ Public Class EtiketOntwerper
         papier.Children.Add(Kaart.CreateTextBlock("Papier", "FieldLabel"))
         papier.Children.Add(Ouder.Los(_formaat))
         papier.Children.Add(Ouder.Los(_printer))
-        papier.Children.Add(Rij("Etiket", _eb, Kaart.CreateTextBlock("×", "Muted"), _eh, Kaart.CreateTextBlock("mm", "Muted")))
+        papier.Children.Add(Rij("Etiket", _etiketBreedte, Kaart.CreateTextBlock("×", "Muted"), _etiketHoogte, Kaart.CreateTextBlock("mm", "Muted")))
         papier.Children.Add(Ouder.Los(_velVak))
         papier.Children.Add(Ouder.Los(_formaatFout))
         Dim algemeen As New StackPanel With {.Spacing = 8}
@@ -219,7 +219,7 @@ Public Class EtiketOntwerper
         linker.Children.Add(Projectoverzicht.Kaartje("Algemeen", "", algemeen))
 
         'Middelste kolom: de onderdelen van het ontwerp.
-        Dim mk As New WrapPanel
+        Dim knoppen As New WrapPanel
         Dim toevoeg = Function(tekst As String, soort As String) As Button
                           Dim k As New Button With {.Content = tekst, .IsEnabled = _mag}
                           k.Classes.Add("Secondary")
@@ -229,7 +229,7 @@ Public Class EtiketOntwerper
         For Each k As Control In {toevoeg("+ Veld", "veld"), toevoeg("+ Tekst", "tekst"),
                                    toevoeg("+ Streepjescode", "streepjescode"), toevoeg("+ QR-code", "qr")}
             k.Margin = New Thickness(0, 0, 8, 6)
-            mk.Children.Add(k)
+            knoppen.Children.Add(k)
         Next
         AddHandler _elementen.SelectionChanged, Sub()
                                                     If _vullen Then Return
@@ -239,28 +239,28 @@ Public Class EtiketOntwerper
                                                     ' out-of-range index selects nothing.
                                                     Kies(If(i >= 0 AndAlso _o IsNot Nothing AndAlso i < _o.Elementen.Count, _o.Elementen(i), Nothing))
                                                 End Sub
-        Dim krap As New Button With {.Content = "Artikel tonen"}
-        krap.Classes.Add("Secondary")
-        AddHandler krap.Click, Async Sub() Await ZoekVoorbeeldAsync()
+        Dim toonKnop As New Button With {.Content = "Artikel tonen"}
+        toonKnop.Classes.Add("Secondary")
+        AddHandler toonKnop.Click, Async Sub() Await ZoekVoorbeeldAsync()
         AddHandler _artikelZoek.KeyDown, Async Sub(s, e)
                                              If e.Key = Key.Enter Then Await ZoekVoorbeeldAsync()
                                          End Sub
         Dim zoek As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
         zoek.Children.Add(Ouder.Los(_artikelZoek))
-        zoek.Children.Add(krap)
+        zoek.Children.Add(toonKnop)
         Dim doekomlijsting As New Border With {.Child = _doek, .BoxShadow = BoxShadows.Parse("0 2 10 0 #33000000"),
                                                .HorizontalAlignment = HorizontalAlignment.Left, .Margin = New Thickness(0, 6, 0, 12)}
         Dim uitleg As TextBlock = Kaart.CreateTextBlock("Sleep een onderdeel om het te verplaatsen; het blauwe hoekje " _
                                           & "rechtsonder maakt het groter of kleiner (op 0,5 mm).", "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
-        Dim mt As New StackPanel With {.Spacing = 8, .Margin = New Thickness(0, 0, 14, 20)}
-        mt.Children.Add(Kaart.CreateTextBlock("Etiket", "SectionTitle"))
-        mt.Children.Add(uitleg)
-        mt.Children.Add(doekomlijsting)
-        mt.Children.Add(zoek)
-        mt.Children.Add(Kaart.CreateTextBlock("Onderdelen", "FieldLabel"))
-        mt.Children.Add(mk)
-        mt.Children.Add(Ouder.Los(_elementen))
+        Dim midden As New StackPanel With {.Spacing = 8, .Margin = New Thickness(0, 0, 14, 20)}
+        midden.Children.Add(Kaart.CreateTextBlock("Etiket", "SectionTitle"))
+        midden.Children.Add(uitleg)
+        midden.Children.Add(doekomlijsting)
+        midden.Children.Add(zoek)
+        midden.Children.Add(Kaart.CreateTextBlock("Onderdelen", "FieldLabel"))
+        midden.Children.Add(knoppen)
+        midden.Children.Add(Ouder.Los(_elementen))
 
         'Rechter kolom: de eigenschappen van het gekozen onderdeel.
         Dim velden As List(Of String) = Etiketvelden.Alle.Select(Function(v) v.Item2).ToList()
@@ -278,7 +278,7 @@ Public Class EtiketOntwerper
         _eigenschappen.Children.Add(Ouder.Los(_veldRij))
         _eigenschappen.Children.Add(Ouder.Los(_tekstRij))
         _eigenschappen.Children.Add(Rij("Links × boven", _x, Kaart.CreateTextBlock("×", "Muted"), _y))
-        _eigenschappen.Children.Add(Rij("Breedte × hoogte", _b, Kaart.CreateTextBlock("×", "Muted"), _h))
+        _eigenschappen.Children.Add(Rij("Breedte × hoogte", _breedte, Kaart.CreateTextBlock("×", "Muted"), _hoogte))
         _eigenschappen.Children.Add(Ouder.Los(_letterRij))
         _eigenschappen.Children.Add(Ouder.Los(_metTekst))
         _eigenschappen.Children.Add(verwijder)
@@ -295,14 +295,14 @@ Public Class EtiketOntwerper
         ' (label, add buttons, element list) move into the left cell of a grid whose 300 px right
         ' cell holds the properties. ToList is needed because the loop removes from the collection
         ' it walks.
-        For Each tail In mt.Children.Skip(4).ToList()
-            mt.Children.Remove(tail)
+        For Each tail In midden.Children.Skip(4).ToList()
+            midden.Children.Remove(tail)
             lager.Children.Add(tail)
         Next
         kolomR.Children.Add(lager)
         Grid.SetColumn(rechter, 2)
         kolomR.Children.Add(rechter)
-        mt.Children.Add(kolomR)
+        midden.Children.Add(kolomR)
 
         Dim pagina As New Grid With {.ColumnDefinitions = New ColumnDefinitions("330,*"),
                                      .RowDefinitions = New RowDefinitions("Auto,Auto,*")}
@@ -313,7 +313,7 @@ Public Class EtiketOntwerper
         pagina.Children.Add(Ouder.Los(_melding))
         _melding.Margin = New Thickness(0, 0, 0, 8)
         Dim linkerBalk As New ScrollViewer With {.Content = linker}
-        Dim rechterBalk As New ScrollViewer With {.Content = mt, .HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled}
+        Dim rechterBalk As New ScrollViewer With {.Content = midden, .HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled}
         Grid.SetRow(linkerBalk, 2)
         pagina.Children.Add(linkerBalk)
         Grid.SetRow(rechterBalk, 2)
@@ -322,7 +322,7 @@ Public Class EtiketOntwerper
         Content = pagina
 
         'De invoerbakken zijn het ontwerp; ze lezen elke wijziging direct weer in.
-        For Each num In {_eb, _eh, _kolommen, _rijen, _mb, _ml, _tk, _tr, _pb, _ph}
+        For Each num In {_etiketBreedte, _etiketHoogte, _kolommen, _rijen, _margeBoven, _margeLinks, _tussenKolommen, _tussenRijen, _paginaBreedte, _paginaHoogte}
             AddHandler num.ValueChanged, Sub() PapierGewijzigd()
         Next
         AddHandler _printer.IsCheckedChanged, Sub() PapierGewijzigd()
@@ -352,7 +352,7 @@ Public Class EtiketOntwerper
                                                _o.Rand = _rand.IsChecked.GetValueOrDefault()
                                                Gewijzigd(False)
                                            End Sub
-        For Each num In {_x, _y, _b, _h, _grootte}
+        For Each num In {_x, _y, _breedte, _hoogte, _grootte}
             AddHandler num.ValueChanged, Sub() ElementGewijzigd()
         Next
         AddHandler _veld.SelectionChanged, Sub() ElementGewijzigd()
@@ -363,9 +363,9 @@ Public Class EtiketOntwerper
 
         ' Without rights the editors are disabled. The test PDF and the article search stay
         ' usable.
-        For Each c As Control In {_naam, _formaat, _printer, _eb, _eh, _kolommen, _rijen, _mb, _ml, _tk,
-                                  _tr, _pb, _ph, _lettertype, _prijs, _rand, _veld, _tekst, _x, _y, _b,
-                                  _h, _grootte, _vet, _uitlijning, _metTekst}
+        For Each c As Control In {_naam, _formaat, _printer, _etiketBreedte, _etiketHoogte, _kolommen, _rijen, _margeBoven, _margeLinks, _tussenKolommen,
+                                  _tussenRijen, _paginaBreedte, _paginaHoogte, _lettertype, _prijs, _rand, _veld, _tekst, _x, _y, _breedte,
+                                  _hoogte, _grootte, _vet, _uitlijning, _metTekst}
             c.IsEnabled = _mag
         Next
         If Not _mag Then
@@ -420,16 +420,16 @@ Public Class EtiketOntwerper
             v.Breedte = f.Breedte AndAlso v.Hoogte = f.Hoogte AndAlso v.Printer = f.Printer)
         _formaat.SelectedIndex = If(i < 0, EtiketFormaat.Voorbeelden.Count, i)
         _printer.IsChecked = f.Printer
-        _eb.Value = New Decimal(f.Breedte)
-        _eh.Value = New Decimal(f.Hoogte)
+        _etiketBreedte.Value = New Decimal(f.Breedte)
+        _etiketHoogte.Value = New Decimal(f.Hoogte)
         _kolommen.Value = New Decimal(f.Kolommen)
         _rijen.Value = New Decimal(f.Rijen)
-        _mb.Value = New Decimal(f.MargeBoven)
-        _ml.Value = New Decimal(f.MargeLinks)
-        _tk.Value = New Decimal(f.TussenKolommen)
-        _tr.Value = New Decimal(f.TussenRijen)
-        _pb.Value = New Decimal(f.PaginaBreedte)
-        _ph.Value = New Decimal(f.PaginaHoogte)
+        _margeBoven.Value = New Decimal(f.MargeBoven)
+        _margeLinks.Value = New Decimal(f.MargeLinks)
+        _tussenKolommen.Value = New Decimal(f.TussenKolommen)
+        _tussenRijen.Value = New Decimal(f.TussenRijen)
+        _paginaBreedte.Value = New Decimal(f.PaginaBreedte)
+        _paginaHoogte.Value = New Decimal(f.PaginaHoogte)
         _velVak.IsVisible = Not f.Printer
         _vullen = False
         ' Controleer returns "" when the format is fine. BewaarAsync refuses to save on anything
@@ -443,16 +443,16 @@ Public Class EtiketOntwerper
         f.Printer = _printer.IsChecked.GetValueOrDefault()
         ' Empty boxes fall back to the smallest label, one column and one row, zero margins and an
         ' A4 page of 210 × 297 mm.
-        f.Breedte = CDbl(_eb.Value.GetValueOrDefault(10))
-        f.Hoogte = CDbl(_eh.Value.GetValueOrDefault(8))
+        f.Breedte = CDbl(_etiketBreedte.Value.GetValueOrDefault(10))
+        f.Hoogte = CDbl(_etiketHoogte.Value.GetValueOrDefault(8))
         f.Kolommen = CInt(_kolommen.Value.GetValueOrDefault(1))
         f.Rijen = CInt(_rijen.Value.GetValueOrDefault(1))
-        f.MargeBoven = CDbl(_mb.Value.GetValueOrDefault())
-        f.MargeLinks = CDbl(_ml.Value.GetValueOrDefault())
-        f.TussenKolommen = CDbl(_tk.Value.GetValueOrDefault())
-        f.TussenRijen = CDbl(_tr.Value.GetValueOrDefault())
-        f.PaginaBreedte = CDbl(_pb.Value.GetValueOrDefault(210))
-        f.PaginaHoogte = CDbl(_ph.Value.GetValueOrDefault(297))
+        f.MargeBoven = CDbl(_margeBoven.Value.GetValueOrDefault())
+        f.MargeLinks = CDbl(_margeLinks.Value.GetValueOrDefault())
+        f.TussenKolommen = CDbl(_tussenKolommen.Value.GetValueOrDefault())
+        f.TussenRijen = CDbl(_tussenRijen.Value.GetValueOrDefault())
+        f.PaginaBreedte = CDbl(_paginaBreedte.Value.GetValueOrDefault(210))
+        f.PaginaHoogte = CDbl(_paginaHoogte.Value.GetValueOrDefault(297))
         ' A label printer prints one label per page, so the page takes the label size and the grid
         ' becomes 1 × 1. Example: a 62 × 29 mm label gives a 62 × 29 mm page. The sheet boxes keep
         ' their values but are hidden.
@@ -572,8 +572,8 @@ Public Class EtiketOntwerper
         _tekst.Text = _gekozen.Tekst
         _x.Value = New Decimal(_gekozen.X)
         _y.Value = New Decimal(_gekozen.Y)
-        _b.Value = New Decimal(_gekozen.Breedte)
-        _h.Value = New Decimal(_gekozen.Hoogte)
+        _breedte.Value = New Decimal(_gekozen.Breedte)
+        _hoogte.Value = New Decimal(_gekozen.Hoogte)
         _grootte.Value = New Decimal(_gekozen.Grootte)
         _vet.IsChecked = _gekozen.Vet
         _uitlijning.SelectedIndex = If(_gekozen.Uitlijning = "midden", 1, If(_gekozen.Uitlijning = "rechts", 2, 0))
@@ -602,8 +602,8 @@ Public Class EtiketOntwerper
         el.Tekst = If(_tekst.Text, "")
         el.X = CDbl(_x.Value.GetValueOrDefault())
         el.Y = CDbl(_y.Value.GetValueOrDefault())
-        el.Breedte = CDbl(_b.Value.GetValueOrDefault(1))
-        el.Hoogte = CDbl(_h.Value.GetValueOrDefault(1))
+        el.Breedte = CDbl(_breedte.Value.GetValueOrDefault(1))
+        el.Hoogte = CDbl(_hoogte.Value.GetValueOrDefault(1))
         el.Grootte = CDbl(_grootte.Value.GetValueOrDefault(9))
         el.Vet = _vet.IsChecked.GetValueOrDefault()
         el.Uitlijning = If(_uitlijning.SelectedIndex = 1, "midden", If(_uitlijning.SelectedIndex = 2, "rechts", "links"))
@@ -830,24 +830,24 @@ Public Class EtiketOntwerper
     End Sub
 
     Private Function Strepen(code As String, el As EtiketElement) As Control
-        Dim bk = Streepjescode.Kies(code)
+        Dim streepjes = Streepjescode.Kies(code)
         ' An empty pattern shows a grey placeholder instead of bars.
-        If bk.Item3 = "" Then Return New TextBlock With {.Text = "(geen code)", .Foreground = Brushes.Gray, .FontSize = 10}
-        ' begin and staart are empty modules before and after the pattern, and functie is the
+        If streepjes.Item3 = "" Then Return New TextBlock With {.Text = "(geen code)", .Foreground = Brushes.Gray, .FontSize = 10}
+        ' begin and staart are empty modules before and after the pattern, and totaal is the
         ' total width in modules. Example: a 95-module pattern shown as EAN-13 gives 95 + 11 + 7 =
         ' 113.
-        Dim begin As Integer = If(bk.Item1 = "EAN-13", 11, 10), staart As Integer = If(bk.Item1 = "EAN-13", 7, 10),
-            functie As Integer = bk.Item3.Length + begin + staart
+        Dim begin As Integer = If(streepjes.Item1 = "EAN-13", 11, 10), staart As Integer = If(streepjes.Item1 = "EAN-13", 7, 10),
+            totaal As Integer = streepjes.Item3.Length + begin + staart
         ' With MetTekst, 22% of the height goes to the readable code under the bars.
         Dim voet As Double = If(el.MetTekst, 0.22, 0)
         Dim striemen As New System.Text.StringBuilder
         Dim k = 0
         ' Each run of consecutive "1" modules becomes one rectangle, run length wide and 1 unit
         ' high, so adjacent bars are drawn as one shape without seams.
-        While k < bk.Item3.Length
-            If bk.Item3(k) = "1"c Then
+        While k < streepjes.Item3.Length
+            If streepjes.Item3(k) = "1"c Then
                 Dim m = k
-                While m < bk.Item3.Length AndAlso bk.Item3(m) = "1"c
+                While m < streepjes.Item3.Length AndAlso streepjes.Item3(m) = "1"c
                     m += 1
                 End While
                 striemen.Append(String.Format(System.Globalization.CultureInfo.InvariantCulture,
@@ -857,11 +857,11 @@ Public Class EtiketOntwerper
                 k += 1
             End If
         End While
-        ' The leading "M0,0 M{functie},1" moves without drawing and fixes the geometry bounds at
-        ' 0..functie by 0..1. Stretch.Fill then scales the full module width, empty margin modules
+        ' The leading "M0,0 M{totaal},1" moves without drawing and fixes the geometry bounds at
+        ' 0..totaal by 0..1. Stretch.Fill then scales the full module width, empty margin modules
         ' included, to the box. Without it only the span of the outer bars would be stretched.
         Dim balken As New Avalonia.Controls.Shapes.Path With {
-            .Data = Geometry.Parse($"M0,0 M{functie},1 " & striemen.ToString()),
+            .Data = Geometry.Parse($"M0,0 M{totaal},1 " & striemen.ToString()),
             .Fill = Brushes.Black, .Stretch = Stretch.Fill}
         ' InvariantCulture keeps the decimal point in "0.78*,0.22*".
         Dim raaster As New Grid With {
@@ -871,7 +871,7 @@ Public Class EtiketOntwerper
         If el.MetTekst Then
             ' The text takes 80% of its row, at least 5 px. A 15 mm high code at zoom 8 gives 15 ×
             ' 0.22 × 8 × 0.8 = 21.1 px.
-            Dim tekst As New TextBlock With {.Text = bk.Item2, .Foreground = Brushes.Black,
+            Dim tekst As New TextBlock With {.Text = streepjes.Item2, .Foreground = Brushes.Black,
                 .HorizontalAlignment = HorizontalAlignment.Center,
                 .FontFamily = New FontFamily("Consolas, Courier New, monospace"),
                 .FontSize = Math.Max(5, el.Hoogte * voet * _zoom * 0.8)}
