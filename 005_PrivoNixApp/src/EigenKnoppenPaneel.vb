@@ -434,26 +434,26 @@ Public Class EigenKnoppenPaneel
         End If
         ' All edits go to a copy. Annuleren or a failed save leaves bron, and the card built
         ' from it, as it was. The list shows saved changes only after LaadAsync.
-        Dim k2 As Eigen.EigenKnop = Kopie(bron)
+        Dim bewerkt As Eigen.EigenKnop = Kopie(bron)
 
-        Dim naam As New TextBox With {.Text = k2.Naam, .Watermark = "Naam van de knop, bv. ""Herkeuring plannen"""}
-        Dim automatisch As New CheckBox With {.Content = "Om op te klikken: op de fiche, en in de lijst voor de gekozen rijen", .IsChecked = k2.Klik}
+        Dim naam As New TextBox With {.Text = bewerkt.Naam, .Watermark = "Naam van de knop, bv. ""Herkeuring plannen"""}
+        Dim automatisch As New CheckBox With {.Content = "Om op te klikken: op de fiche, en in de lijst voor de gekozen rijen", .IsChecked = bewerkt.Klik}
         Dim wanneer As New ComboBox With {.ItemsSource = Lijst("", "Niet vanzelf", "bewaren", "Bij het bewaren van een rij", "dagelijks", "Elke dag", "datum", "Als een datum binnen een aantal dagen valt"), .MinWidth = 300}
-        Kies(wanneer, k2.Wanneer)
+        Kies(wanneer, bewerkt.Wanneer)
         Dim datumVeld As New ComboBox With {.ItemsSource = VeldOpties("datum"), .MinWidth = 200}
-        Kies(datumVeld, k2.DatumVeld)
-        Dim dagen As New TextBox With {.Text = k2.Dagen.ToString(Globalization.CultureInfo.InvariantCulture), .Width = 70, .TextAlignment = TextAlignment.Right}
-        Dim vanaf As New TextBox With {.Text = k2.VanafUur.ToString(Globalization.CultureInfo.InvariantCulture), .Width = 50, .TextAlignment = TextAlignment.Right}
-        Dim verleden As New CheckBox With {.Content = "Ook als de datum al voorbij is (anders enkel wat nog komt)", .IsChecked = k2.OokVerleden}
+        Kies(datumVeld, bewerkt.DatumVeld)
+        Dim dagen As New TextBox With {.Text = bewerkt.Dagen.ToString(Globalization.CultureInfo.InvariantCulture), .Width = 70, .TextAlignment = TextAlignment.Right}
+        Dim vanaf As New TextBox With {.Text = bewerkt.VanafUur.ToString(Globalization.CultureInfo.InvariantCulture), .Width = 50, .TextAlignment = TextAlignment.Right}
+        Dim verleden As New CheckBox With {.Content = "Ook als de datum al voorbij is (anders enkel wat nog komt)", .IsChecked = bewerkt.OokVerleden}
 
         Dim voorwaardeVeld As New ComboBox With {.ItemsSource = VeldOpties(Nothing, "(alle rijen)"), .MinWidth = 200}
-        Kies(voorwaardeVeld, k2.VoorwaardeVeld)
+        Kies(voorwaardeVeld, bewerkt.VoorwaardeVeld)
         Dim voorwaardeSoort As New ComboBox With {.ItemsSource = Lijst("is", "is", "niet", "is niet"), .MinWidth = 90}
-        Kies(voorwaardeSoort, If(k2.VoorwaardeNiet, "niet", "is"))
-        Dim voorwaardeWaarde As New TextBox With {.Text = k2.VoorwaardeWaarde, .MinWidth = 200}
+        Kies(voorwaardeSoort, If(bewerkt.VoorwaardeNiet, "niet", "is"))
+        Dim voorwaardeWaarde As New TextBox With {.Text = bewerkt.VoorwaardeWaarde, .MinWidth = 200}
 
-        Dim proef As New CheckBox With {.Content = "Proefmodus: wat vanzelf loopt, komt enkel in het logboek (een klik doet het altijd echt)", .IsChecked = k2.Proef}
-        Dim actief As New CheckBox With {.Content = "Actief", .IsChecked = k2.Actief}
+        Dim proef As New CheckBox With {.Content = "Proefmodus: wat vanzelf loopt, komt enkel in het logboek (een klik doet het altijd echt)", .IsChecked = bewerkt.Proef}
+        Dim actief As New CheckBox With {.Content = "Actief", .IsChecked = bewerkt.Actief}
 
         Dim stappen As New StackPanel With {.Spacing = 8}
         Dim datumRij As New WrapPanel With {.Orientation = Orientation.Horizontal}
@@ -489,7 +489,7 @@ Public Class EigenKnoppenPaneel
         voorwaardeOk()
         AddHandler wanneer.SelectionChanged, Sub() datumLuiken()
         AddHandler voorwaardeVeld.SelectionChanged, Sub() voorwaardeOk()
-        VulStappen(stappen, k2)
+        VulStappen(stappen, bewerkt)
 
         Dim stapKnoppen As New WrapPanel With {.Orientation = Orientation.Horizontal}
         For Each soortKeuze In Eigen.StapSoort.Alle
@@ -497,8 +497,8 @@ Public Class EigenKnoppenPaneel
             Dim knop As New Button With {.Content = "+ " & soortKeuze.Item2, .Margin = New Thickness(0, 0, 6, 6)}
             knop.Classes.Add("Secondary")
             AddHandler knop.Click, Sub()
-                                       k2.Stappen.Add(NieuweStap(sleutel))
-                                       VulStappen(stappen, k2)
+                                       bewerkt.Stappen.Add(NieuweStap(sleutel))
+                                       VulStappen(stappen, bewerkt)
                                    End Sub
             stapKnoppen.Children.Add(knop)
         Next
@@ -535,8 +535,8 @@ BegintOvernieuw:
         ' is first taken out of the Panel the previous dialog left it in.
         TryCast(scroll.Parent, Panel)?.Children.Remove(scroll)
         ' Id 0 means the button is not yet stored, so a new button gets no Verwijderen.
-        Dim knoppen = If(k2.Id = 0, New String() {"Annuleren", "Bewaren"}, New String() {"Verwijderen", "Annuleren", "Bewaren"})
-        Dim gekozenKnop = Await Dialoog.ToonAsync(Me, If(k2.Id = 0, "Nieuwe knop", "Knop bewerken"), scroll, 940, knoppen)
+        Dim knoppen = If(bewerkt.Id = 0, New String() {"Annuleren", "Bewaren"}, New String() {"Verwijderen", "Annuleren", "Bewaren"})
+        Dim gekozenKnop = Await Dialoog.ToonAsync(Me, If(bewerkt.Id = 0, "Nieuwe knop", "Knop bewerken"), scroll, 940, knoppen)
         ' A negative result means the dialog closed without a button, which counts as
         ' Annuleren.
         Select Case If(gekozenKnop < 0, "Annuleren", knoppen(gekozenKnop))
@@ -544,9 +544,9 @@ BegintOvernieuw:
             Case "Verwijderen"
                 ' Only answer 1 (Verwijderen) deletes. Any other answer returns to the edit
                 ' dialog with the edits intact.
-                If Await Dialoog.VraagAsync(Me, "Knop verwijderen?", VertaalFuncties.VtF($"""{k2.Naam}"" verwijderen? Het logboek blijft."), "Annuleren", "Verwijderen") <> 1 Then GoTo BegintOvernieuw
+                If Await Dialoog.VraagAsync(Me, "Knop verwijderen?", VertaalFuncties.VtF($"""{bewerkt.Naam}"" verwijderen? Het logboek blijft."), "Annuleren", "Verwijderen") <> 1 Then GoTo BegintOvernieuw
                 Try
-                    Await _d.EigenKnoppen.VerwijderKnopAsync(k2.Id)
+                    Await _d.EigenKnoppen.VerwijderKnopAsync(bewerkt.Id)
                 Catch ex As Exception
                     _melding.Text = VertaalFuncties.Vt("Verwijderen lukte niet: ") & ex.Message
                 End Try
@@ -557,36 +557,36 @@ BegintOvernieuw:
 
         ' Bewaren.
         Dim getal As Integer
-        k2.Naam = If(naam.Text, "").Trim()
-        k2.Klik = automatisch.IsChecked.GetValueOrDefault()
-        k2.Wanneer = Gekozen(wanneer)
+        bewerkt.Naam = If(naam.Text, "").Trim()
+        bewerkt.Klik = automatisch.IsChecked.GetValueOrDefault()
+        bewerkt.Wanneer = Gekozen(wanneer)
         ' The date field is kept only for the "datum" trigger. Dagen, OokVerleden and VanafUur
         ' are stored whatever the trigger.
-        k2.DatumVeld = If(k2.Wanneer = "datum", Gekozen(datumVeld), "")
+        bewerkt.DatumVeld = If(bewerkt.Wanneer = "datum", Gekozen(datumVeld), "")
         ' Text that is not a whole number becomes -1 instead of 0, because 0 is itself a valid
         ' choice here (on the day itself).
-        k2.Dagen = If(Integer.TryParse(If(dagen.Text, "").Trim(), getal), getal, -1)
-        k2.OokVerleden = verleden.IsChecked.GetValueOrDefault()
+        bewerkt.Dagen = If(Integer.TryParse(If(dagen.Text, "").Trim(), getal), getal, -1)
+        bewerkt.OokVerleden = verleden.IsChecked.GetValueOrDefault()
         ' The same rule as Dagen applies: -1 marks input that is not a whole number.
-        k2.VanafUur = If(Integer.TryParse(If(vanaf.Text, "").Trim(), getal), getal, -1)
-        k2.VoorwaardeVeld = Gekozen(voorwaardeVeld)
+        bewerkt.VanafUur = If(Integer.TryParse(If(vanaf.Text, "").Trim(), getal), getal, -1)
+        bewerkt.VoorwaardeVeld = Gekozen(voorwaardeVeld)
         ' With "(alle rijen)" chosen the field is "", and the sign and value are cleared so no
         ' stale condition is stored.
-        k2.VoorwaardeNiet = k2.VoorwaardeVeld <> "" AndAlso Gekozen(voorwaardeSoort) = "niet"
-        k2.VoorwaardeWaarde = If(k2.VoorwaardeVeld = "", "", If(voorwaardeWaarde.Text, "").Trim())
-        k2.Proef = proef.IsChecked.GetValueOrDefault()
-        k2.Actief = actief.IsChecked.GetValueOrDefault()
+        bewerkt.VoorwaardeNiet = bewerkt.VoorwaardeVeld <> "" AndAlso Gekozen(voorwaardeSoort) = "niet"
+        bewerkt.VoorwaardeWaarde = If(bewerkt.VoorwaardeVeld = "", "", If(voorwaardeWaarde.Text, "").Trim())
+        bewerkt.Proef = proef.IsChecked.GetValueOrDefault()
+        bewerkt.Actief = actief.IsChecked.GetValueOrDefault()
         ' Each save makes the current user the owner of the button. Without a signed-in user
         ' this is 0 and "". The step help texts tie automatic runs to this person.
-        k2.DoorId = If(_d.Gebruiker?.Id, 0)
-        k2.DoorNaam = If(_d.Gebruiker?.Naam, "")
+        bewerkt.DoorId = If(_d.Gebruiker?.Id, 0)
+        bewerkt.DoorNaam = If(_d.Gebruiker?.Naam, "")
         Dim fout As String = ""
         Try
-            Await _d.EigenKnoppen.BewaarKnopAsync(k2)
+            Await _d.EigenKnoppen.BewaarKnopAsync(bewerkt)
         Catch ex As Exception
             fout = ex.Message
         End Try
-        ' On a failed save the error is shown and the dialog reopens with k2 as edited, so
+        ' On a failed save the error is shown and the dialog reopens with bewerkt as edited, so
         ' nothing typed is lost.
         If fout = "" Then
             Await LaadAsync()
