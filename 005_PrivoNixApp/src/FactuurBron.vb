@@ -179,19 +179,19 @@ Private Shared ReadOnly FactuurOpties As New List(Of Documentoptie) From {New Do
         ' The compact header puts terms, status and payments, and Peppol side by side in a 4:3:3
         ' grid. Otherwise they are stacked.
         If CompacteKop Then
-            Dim rechts As New StackPanel With {.Spacing = 8}
-            rechts.Children.Add(lijn)
-            rechts.Children.Add(_bedrijfBlok)
-            Dim blok2 As New StackPanel With {.Spacing = 8}
-            blok2.Children.Add(ogmBlok)
-            blok2.Children.Add(_staat)
-            blok2.Children.Add(paneel)
+            Dim termijnBlok As New StackPanel With {.Spacing = 8}
+            termijnBlok.Children.Add(lijn)
+            termijnBlok.Children.Add(_bedrijfBlok)
+            Dim betaalBlok As New StackPanel With {.Spacing = 8}
+            betaalBlok.Children.Add(ogmBlok)
+            betaalBlok.Children.Add(_staat)
+            betaalBlok.Children.Add(paneel)
             ' The top margin only separates Peppol in the stacked layout, so it is removed in its
             ' own column.
             peppolDeel.Margin = New Thickness(0)
             Dim rooster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("4*,24,3*,24,3*")}
-            rooster.Children.Add(rechts)
-            Grid.SetColumn(blok2, 2) : rooster.Children.Add(blok2)
+            rooster.Children.Add(termijnBlok)
+            Grid.SetColumn(betaalBlok, 2) : rooster.Children.Add(betaalBlok)
             Grid.SetColumn(peppolDeel, 4) : rooster.Children.Add(peppolDeel)
             Return rooster
         Else
