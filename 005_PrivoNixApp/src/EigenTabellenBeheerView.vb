@@ -243,14 +243,14 @@ Public Class EigenTabellenBeheerView : Inherits UserControl
         ' Kolomkoppen met dezelfde kolombreedten als de veldregels
         ' (Label, Soort, Keuzes, Verplicht, Lijst).
         Dim kolommen As New Grid With {.ColumnDefinitions = New ColumnDefinitions("220,8,170,8,*,8,90,8,80,8,120")}
-        Dim hk = Sub(tx As String, kol As Integer)
+        Dim kolomKop = Sub(tx As String, kol As Integer)
                      Dim hoofd = Kaart.CreateTextBlock(tx, "FieldLabel") : Grid.SetColumn(hoofd, kol) : kolommen.Children.Add(hoofd)
                  End Sub
-        hk("Veld", 0)
-        hk("Soort", 2)
-        hk("Keuzes (enkel bij een keuzelijst, gescheiden door ;)", 4)
-        hk("Verplicht", 6)
-        hk("In de lijst", 8)
+        kolomKop("Veld", 0)
+        kolomKop("Soort", 2)
+        kolomKop("Keuzes (enkel bij een keuzelijst, gescheiden door ;)", 4)
+        kolomKop("Verplicht", 6)
+        kolomKop("In de lijst", 8)
         Dim velden = New StackPanel With {.Spacing = 8}
         velden.Children.Add(Kaart.CreateTextBlock("Velden", "SectionTitle"))
         velden.Children.Add(kolommen)

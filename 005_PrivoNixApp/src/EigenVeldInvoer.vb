@@ -208,16 +208,16 @@ Public Class EigenVeldInvoer
     Public Shared Function MetWissen(vak As Control, wis As Action, zichtbaar As Boolean) As Control
         ' The button is hidden rather than left out, so read-only fields keep the same layout and
         ' width.
-        Dim wis2 As New Button With {.Content = "×", .Padding = New Avalonia.Thickness(10, 4), .Margin = New Avalonia.Thickness(4, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Stretch, .IsVisible = zichtbaar}
-        wis2.Classes.Add("Secondary")
-        ToolTip.SetTip(wis2, "Leegmaken")
+        Dim wisKnop As New Button With {.Content = "×", .Padding = New Avalonia.Thickness(10, 4), .Margin = New Avalonia.Thickness(4, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Stretch, .IsVisible = zichtbaar}
+        wisKnop.Classes.Add("Secondary")
+        ToolTip.SetTip(wisKnop, "Leegmaken")
         ' Only the caller's action decides what clearing resets. The button itself only invokes
         ' it.
-        AddHandler wis2.Click, Sub(s, e) wis.Invoke()
+        AddHandler wisKnop.Click, Sub(s, e) wis.Invoke()
         Dim raster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto"), .Width = 460, .HorizontalAlignment = HorizontalAlignment.Left}
         raster.Children.Add(vak)
-        Grid.SetColumn(wis2, 1)
-        raster.Children.Add(wis2)
+        Grid.SetColumn(wisKnop, 1)
+        raster.Children.Add(wisKnop)
         Return raster
     End Function
 
