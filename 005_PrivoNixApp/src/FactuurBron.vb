@@ -52,21 +52,21 @@ Private Shared ReadOnly FactuurOpties As New List(Of Documentoptie) From {New Do
             Return _soort
         End Get
     End Property
-    Public Sub New(diensten As Diensten, Optional soort As Documenten.FactuurSoort = 1)
+    Public Sub New(diensten As Diensten, Optional soort As Documenten.FactuurSoort = Documenten.FactuurSoort.Factuur)
         MyBase.New(diensten)
         _soort = soort
     End Sub
 
     Public Overrides ReadOnly Property Naam As String
         Get
-            Return If(_soort = 2, "creditnota", "factuur")
+            Return If(_soort = Documenten.FactuurSoort.Creditnota, "creditnota", "factuur")
         End Get
     End Property
     Public Overrides ReadOnly Property MenuId As Integer = 14
     Public Overrides ReadOnly Property ExtraTitel As String = "Betaling"
     Public Overrides ReadOnly Property PdfSoort As Afdrukken.DocumentSoort?
         Get
-            Return CType(If(_soort = Documenten.FactuurSoort.Krediet, 2, 1), Afdrukken.DocumentSoort)
+            Return If(_soort = Documenten.FactuurSoort.Krediet, Afdrukken.DocumentSoort.Creditnota, Afdrukken.DocumentSoort.Factuur)
         End Get
     End Property
     Public Overrides ReadOnly Property Uitleg As String = "Versturen via Peppol en de Peppol-status vind je onder Betaling. Aanmaningen staan in het tabblad Aanmaningen bij de facturen."
@@ -635,8 +635,7 @@ Private Shared ReadOnly FactuurOpties As New List(Of Documentoptie) From {New Do
     End Function
 
     Public Overrides Async Function HaalAsync(nummer As String) As Task(Of Verkoopdocument)
-        Dim doc = Await Diensten.Facturen.HaalAsync(nummer, _soort)
-        Return doc
+        Return Await Diensten.Facturen.HaalAsync(nummer, _soort)
     End Function
 
     Public Overrides Async Function NieuwAsync(relatieId As Integer) As Task(Of Verkoopdocument)
