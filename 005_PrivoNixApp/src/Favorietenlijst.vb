@@ -283,12 +283,12 @@ Public Module Favorietenlijst
             If Blad IsNot Nothing AndAlso
                (TabKop(Blad) = "Lijst" OrElse TabKop(Blad) = Vt("Lijst")) Then
                 Dim CollectieSchermLijst = TryCast(Blad.Content, Control)
-                Dim PresentZ As Func(Of ComboBox, Boolean) = Function(x) x.IsEffectivelyVisible _
+                Dim IsLijstkeuze As Func(Of ComboBox, Boolean) = Function(x) x.IsEffectivelyVisible _
                                                                          AndAlso x.ItemCount > 1 _
                                                                          AndAlso x.SelectedIndex >= 0
                 ' A combo box counts as the list choice only when it is visible, has more than one
                 ' item and has a selection. A single-option combo is skipped.
-                Dim Lijst = CollectieSchermLijst?.GetVisualDescendants.OfType(Of ComboBox).FirstOrDefault(PresentZ)
+                Dim Lijst = CollectieSchermLijst?.GetVisualDescendants.OfType(Of ComboBox).FirstOrDefault(IsLijstkeuze)
                 If Lijst IsNot Nothing Then
                     Dim GekozenLijst As String = If(TryCast(Lijst.SelectedItem, Relaties.Keuze)?.Tekst,
                                                     If(Lijst.SelectedItem?.ToString, ""))
@@ -370,11 +370,11 @@ Public Module Favorietenlijst
                 Dim Onderschrift = String.Join("  ·  ", {Vt(f.Soort), f.Onder}.Where(
                                                    Function(x) Not String.IsNullOrWhiteSpace(x)))
                 If Onderschrift <> "" Then
-                    Dim Sub_ = Kaart.CreateTextBlock(Onderschrift, "Muted")
-                    Sub_.FontSize = 11.5
-                    Sub_.TextTrimming = TextTrimming.CharacterEllipsis
-                    Sub_.MaxWidth = 300
-                    Teksten.Children.Add(Sub_)
+                    Dim OnderschriftBlok = Kaart.CreateTextBlock(Onderschrift, "Muted")
+                    OnderschriftBlok.FontSize = 11.5
+                    OnderschriftBlok.TextTrimming = TextTrimming.CharacterEllipsis
+                    OnderschriftBlok.MaxWidth = 300
+                    Teksten.Children.Add(OnderschriftBlok)
                 End If
                 Inhoud.Children.Add(Teksten)
                 Dim Open = New Button With {.Content = Inhoud,
@@ -399,13 +399,13 @@ Public Module Favorietenlijst
                 Return Raster
             End Function
         Dim Knopje = Function(tekst As String, tip As String, actie As Func(Of Task)) As Control
-                         Dim Fauxbouw = New Button() With {
+                         Dim Knop = New Button() With {
                              .Content = tekst, .Padding = New Thickness(7, 2), .MinWidth = 0, .FontSize = 13,
                              .VerticalAlignment = VerticalAlignment.Center}
-                         Fauxbouw.Classes.Add("Ghost")
-                         ToolTip.SetTip(Fauxbouw, Vt(tip))
-                         AddHandler Fauxbouw.Click, Async Sub(s, e) Await actie()
-                         Return Fauxbouw
+                         Knop.Classes.Add("Ghost")
+                         ToolTip.SetTip(Knop, Vt(tip))
+                         AddHandler Knop.Click, Async Sub(s, e) Await actie()
+                         Return Knop
                      End Function
         ' Declared first so the lambda can call itself. Every button rebuilds the whole panel
         ' after its change.
@@ -429,9 +429,9 @@ Public Module Favorietenlijst
                        Dim Favoriet = Item
                        ' The 1-based position among the visible favourites. Only positions 1 to 9
                        ' get a Ctrl label.
-                       Dim Raad = FavorietenMijn.IndexOf(Favoriet) + 1
+                       Dim Positie = FavorietenMijn.IndexOf(Favoriet) + 1
                        Dim Teller = New TextBlock With {
-                           .Text = If(Raad <= 9, "Ctrl+" & Raad, ""),
+                           .Text = If(Positie <= 9, "Ctrl+" & Positie, ""),
                            .FontSize = 11, .Foreground = Thema.Borstel("#8A939C"),
                            .VerticalAlignment = VerticalAlignment.Center,
                            .Margin = New Thickness(0, 0, 6, 0), .MinWidth = 40}
@@ -528,11 +528,11 @@ Public Module Favorietenlijst
     Public Async Function VerplaatsAsync(d As Diensten, sleutel As String, richting As Integer) As Task
         ' Example: [A, B, C], moving C with -1 gives index 2 to 1, so [A, C, B]. A missing key or
         ' a move past either end returns without saving.
-        Dim Rode = _favorieten.FindIndex(Function(x) x.Sleutel = sleutel)
-        Dim Doel = Rode + richting
-        If Rode < 0 OrElse Doel < 0 OrElse Doel >= _favorieten.Count Then Return
-        Dim Favoriet = _favorieten(Rode)
-        _favorieten.RemoveAt(Rode)
+        Dim Plaats = _favorieten.FindIndex(Function(x) x.Sleutel = sleutel)
+        Dim Doel = Plaats + richting
+        If Plaats < 0 OrElse Doel < 0 OrElse Doel >= _favorieten.Count Then Return
+        Dim Favoriet = _favorieten(Plaats)
+        _favorieten.RemoveAt(Plaats)
         _favorieten.Insert(Doel, Favoriet)
         Await BewaarAsync(d)
     End Function
@@ -588,13 +588,13 @@ Public Module Favorietenlijst
         ' Button index 1 is "Toevoegen". Cancel or closing the dialog returns without changes.
         If Await Dialoog.ToonAsync(waar, Vt("Actie als favoriet"), Inhoud, 520,
                                    {Vt("Annuleren"), Vt("Toevoegen")}) <> 1 Then Return
-        For Each NieuweFavoriet In Lijst.Selection.SelectedIndexes.ToList
-            Dim Kiesbaar = KiesBare(NieuweFavoriet)
-            Dim DieBuit As New Favoriet With {.Sleutel = "actie:" & Kiesbaar.Item1,
+        For Each Index In Lijst.Selection.SelectedIndexes.ToList
+            Dim Kiesbaar = KiesBare(Index)
+            Dim NieuweFavoriet As New Favoriet With {.Sleutel = "actie:" & Kiesbaar.Item1,
                                               .Titel = Vt(Kiesbaar.Item1), .Icoon = Kiesbaar.Item2,
                                               .Soort = "Actie", .Onder = Vt(Kiesbaar.Item3)}
             ' Each chosen action is added and saved on its own, one save per action.
-            Await VoegToeAsync(d, DieBuit)
+            Await VoegToeAsync(d, NieuweFavoriet)
         Next
     End Function
 
