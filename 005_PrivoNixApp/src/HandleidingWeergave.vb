@@ -240,7 +240,7 @@ Public Class HandleidingWeergave
             .FontSize = grootte,
             .LineHeight = grootte * 1.55,
             .Foreground = Thema.Borstel(If(kleur, Ink))}
-        Dim vlammen = New InlineCollection()
+        Dim stukken = New InlineCollection()
         ' The order of alternatives matters: bold is tried before italic. A lone "*" or "`" is
         ' matched as literal text, so no character is lost. Italic needs a non-space after the
         ' opening star, so in "a * b * c" both stars stay literal.
@@ -248,20 +248,20 @@ Public Class HandleidingWeergave
         For Each vlam As Match In onder
             Dim deel As String = vlam.Value
             If deel.StartsWith("**") AndAlso deel.EndsWith("**") AndAlso deel.Length > 4 Then
-                vlammen.Add(New Documents.Run(deel.Substring(2, deel.Length - 4)) With {.FontWeight = FontWeight.SemiBold})
+                stukken.Add(New Documents.Run(deel.Substring(2, deel.Length - 4)) With {.FontWeight = FontWeight.SemiBold})
             ElseIf deel.StartsWith("*") AndAlso deel.EndsWith("*") AndAlso deel.Length > 2 Then
-                vlammen.Add(New Documents.Run(deel.Substring(1, deel.Length - 2)) With {.FontStyle = FontStyle.Italic})
+                stukken.Add(New Documents.Run(deel.Substring(1, deel.Length - 2)) With {.FontStyle = FontStyle.Italic})
             ElseIf deel.StartsWith("`") AndAlso deel.EndsWith("`") AndAlso deel.Length > 2 Then
                 ' The spaces around the code text keep its background from touching the
                 ' neighbouring words.
-                vlammen.Add(New Documents.Run(" " & deel.Substring(1, deel.Length - 2) & " ") With {
+                stukken.Add(New Documents.Run(" " & deel.Substring(1, deel.Length - 2) & " ") With {
                     .FontFamily = New FontFamily("Cascadia Mono, Consolas, monospace"),
                     .FontSize = grootte - 1, .Background = Thema.Borstel("#EDF1F5")})
             Else
-                vlammen.Add(New Documents.Run(deel))
+                stukken.Add(New Documents.Run(deel))
             End If
         Next
-        blok.Inlines = vlammen
+        blok.Inlines = stukken
         Return blok
     End Function
 
@@ -345,11 +345,11 @@ Public Class HandleidingWeergave
         ' Matching is on the lowercased prefix, in Dutch or French. Anything else, or no bold lead
         ' at all, keeps the blue "i" style.
         Dim kopWoord = Regex.Match(inhoud, "^\*\*([^*:]+):?\*\*:?").Groups(1).Value.Trim().ToLowerInvariant()
-        Dim raam As String = "#9CC4E4", achtergrond As String = "#EEF6FC", tekstkleur As String = Blauw, icoontje As String = "i"
+        Dim randkleur As String = "#9CC4E4", achtergrond As String = "#EEF6FC", tekstkleur As String = Blauw, icoontje As String = "i"
         If kopWoord.StartsWith("let op") OrElse kopWoord.StartsWith("attention") Then
-            raam = "#E9C77D" : achtergrond = "#FDF6E7" : tekstkleur = "#B7740A" : icoontje = "!"
+            randkleur = "#E9C77D" : achtergrond = "#FDF6E7" : tekstkleur = "#B7740A" : icoontje = "!"
         ElseIf kopWoord.StartsWith("goed om te weten") OrElse kopWoord.StartsWith("klaar") OrElse kopWoord.StartsWith("bon à savoir") OrElse kopWoord.StartsWith("terminé") Then
-            raam = "#BFDDA0" : achtergrond = "#F2F9E8" : tekstkleur = "#4C8A12" : icoontje = "✓"
+            randkleur = "#BFDDA0" : achtergrond = "#F2F9E8" : tekstkleur = "#4C8A12" : icoontje = "✓"
         End If
         Dim icoon = New Border() With {
             .Width = 22, .Height = 22, .CornerRadius = New CornerRadius(11),
@@ -366,7 +366,7 @@ Public Class HandleidingWeergave
         Return New Border() With {
             .Child = rij, .Padding = New Thickness(14, 12), .CornerRadius = New CornerRadius(8),
             .Background = Thema.Borstel(achtergrond),
-            .BorderBrush = Thema.Borstel(raam), .BorderThickness = New Thickness(4, 1, 1, 1)}
+            .BorderBrush = Thema.Borstel(randkleur), .BorderThickness = New Thickness(4, 1, 1, 1)}
     End Function
 
     ' Markdown-tabel als raster; de scheidingsregel (|---|) wordt overgeslagen
@@ -422,9 +422,9 @@ Public Class HandleidingWeergave
         If bmp Is Nothing Then Return Nothing
         ' MaxWidth is the bitmap's own width, so the image shrinks in a narrow column but is never
         ' enlarged.
-        Dim tijdelijk = New Image() With {.Source = bmp, .Stretch = Stretch.Uniform, .MaxWidth = bmp.Size.Width, .HorizontalAlignment = HorizontalAlignment.Left}
+        Dim beeld = New Image() With {.Source = bmp, .Stretch = Stretch.Uniform, .MaxWidth = bmp.Size.Width, .HorizontalAlignment = HorizontalAlignment.Left}
         Dim kadertje As New Border() With {
-            .Child = tijdelijk, .CornerRadius = New CornerRadius(8), .ClipToBounds = True,
+            .Child = beeld, .CornerRadius = New CornerRadius(8), .ClipToBounds = True,
             .BorderBrush = Thema.Borstel("#D5DBE2"), .BorderThickness = New Thickness(1),
             .HorizontalAlignment = HorizontalAlignment.Left, .Cursor = New Cursor(StandardCursorType.Hand),
             .BoxShadow = BoxShadows.Parse("0 6 18 0 #1A1F2933")}
@@ -432,21 +432,21 @@ Public Class HandleidingWeergave
         ' Every press opens another window; the caption doubles as the window title.
         AddHandler kadertje.PointerPressed, Sub(s, e) ToonGroot(bmp, match.Groups(1).Value)
 
-        Dim optoontet As New StackPanel() With {.Spacing = 6, .Margin = New Thickness(0, 4, 0, 6)}
-        optoontet.Children.Add(kadertje)
-        If match.Groups(1).Value <> "" Then optoontet.Children.Add(New TextBlock() With {.Text = match.Groups(1).Value, .FontSize = 12.5, .FontStyle = FontStyle.Italic, .Foreground = Thema.Borstel(Grijs), .TextWrapping = TextWrapping.Wrap})
-        Return optoontet
+        Dim figuur As New StackPanel() With {.Spacing = 6, .Margin = New Thickness(0, 4, 0, 6)}
+        figuur.Children.Add(kadertje)
+        If match.Groups(1).Value <> "" Then figuur.Children.Add(New TextBlock() With {.Text = match.Groups(1).Value, .FontSize = 12.5, .FontStyle = FontStyle.Italic, .Foreground = Thema.Borstel(Grijs), .TextWrapping = TextWrapping.Wrap})
+        Return figuur
     End Function
 
     ' Toont de screenshot op ware grootte in een eigen venster.
     Private Shared Sub ToonGroot(bmp As Bitmap, bijschrift As String)
-        Dim schermlicht = New Window() With {
+        Dim venster = New Window() With {
             .Title = If(bijschrift = "", "Handleiding", bijschrift),
             .Width = Math.Min(bmp.Size.Width + 40, 1700), .Height = Math.Min(bmp.Size.Height + 60, 1000),
             .WindowStartupLocation = WindowStartupLocation.CenterScreen,
             .Content = New ScrollViewer() With {.Content = New Image() With {.Source = bmp, .Stretch = Stretch.None},
                 .HorizontalScrollBarVisibility = ScrollBarVisibility.Auto}}
-        schermlicht.Show()
+        venster.Show()
     End Sub
 
 End Class
