@@ -44,11 +44,11 @@ Public Module ExportDialoog
         Dim periode As New ComboBox() With
             {.ItemsSource = EigenWeergave.Periodes.Select(Function(pe) pe.Item2).ToList, .MinWidth = 200}
         ' With no selection (-1) the first source is used.
-        Dim tScherm = Function() WeergaveExport.Schermen(Math.Max(0, scherm.SelectedIndex)).Item1
+        Dim schermSleutel = Function() WeergaveExport.Schermen(Math.Max(0, scherm.SelectedIndex)).Item1
         ' This sets the standard columns of the source and an empty period. If the source is
         ' not found, the previous instelling is kept.
         Dim leegMaken = Sub()
-                            Dim bron = WeergaveExport.Bron(d, tScherm())
+                            Dim bron = WeergaveExport.Bron(d, schermSleutel())
                             If bron IsNot Nothing Then
                                 instelling = New WeergaveInstelling() With {.Naam = x.Naam, .Periode = "",
                                     .Kolommen = bron.WeergaveKolommen().Where(Function(k) k.Standaard).Select(
@@ -68,7 +68,7 @@ Public Module ExportDialoog
                                                 toonKolommen()
                                             End Sub
         AddHandler kolommen.Click, Async Sub(s, e)
-                                       Dim bron = WeergaveExport.Bron(d, tScherm())
+                                       Dim bron = WeergaveExport.Bron(d, schermSleutel())
                                        If bron Is Nothing Then Return
                                        Dim gekozen = If(instelling?.Kolommen.Select(Function(k) k.Sleutel),
                                                Array.Empty(Of String)()),
@@ -161,9 +161,9 @@ Public Module ExportDialoog
                                       opnieuw.Content = "De volgende keer: alles"
                                       opnieuw.IsEnabled = False
                                   End Sub
-        Dim ruij As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        ruij.Children.Add(incr)
-        ruij.Children.Add(opnieuw)
+        Dim incrementeelRij As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8}
+        incrementeelRij.Children.Add(incr)
+        incrementeelRij.Children.Add(opnieuw)
         Dim manifest As New CheckBox() With
             {.Content = "Manifest erbij (<bestand>.manifest.json: wanneer, hoeveel, kolommen en controlesom)",
             .IsChecked = x.Manifest}
@@ -202,7 +202,7 @@ Public Module ExportDialoog
         formatkeuze.SelectedIndex = Math.Max(0, Array.FindIndex(Exportformaten.Alle, Function(f) f.Item1 = x.Formaat))
         Dim actief As New CheckBox() With {.Content = "Actief", .IsChecked = x.Actief}
         ' De kolommen, filters en periode van de open weergave overnemen
-        Dim vlot As New CheckBox() With
+        Dim overnemen As New CheckBox() With
             {.Content = VtF($"De kolommen, filters en periode van weergave ‘{Vt(weergaveNaam)}’ gebruiken"),
              .IsChecked = nieuw, .IsVisible = Not eigen}
         Dim staat As String
@@ -215,8 +215,8 @@ Public Module ExportDialoog
         Else
             staat = ""
         End If
-        Dim vraagje As TextBlock = Kaart.CreateTextBlock(staat, "Muted")
-        vraagje.TextWrapping = Media.TextWrapping.Wrap
+        Dim staatTekst As TextBlock = Kaart.CreateTextBlock(staat, "Muted")
+        staatTekst.TextWrapping = Media.TextWrapping.Wrap
         Dim velden As New List(Of (String, Control)) From {("Naam", naam)}
         If eigen Then
             velden.Add(("Bron", scherm))
@@ -232,11 +232,11 @@ Public Module ExportDialoog
             veldkaart.Children.Add(Kaart.CreateTextBlock(v.Item1, "FieldLabel"))
             veldkaart.Children.Add(v.Item2)
         Next
-        veldkaart.Children.Add(ruij)
+        veldkaart.Children.Add(incrementeelRij)
         veldkaart.Children.Add(manifest)
-        veldkaart.Children.Add(vlot)
+        veldkaart.Children.Add(overnemen)
         veldkaart.Children.Add(actief)
-        veldkaart.Children.Add(vraagje)
+        veldkaart.Children.Add(staatTekst)
 
         ' The dialog is shown again after a validation message, a test or a cancelled delete.
         ' The controls keep what was typed. It only leaves on Sluiten, a delete or a save.
@@ -299,7 +299,7 @@ Public Module ExportDialoog
             item.Actief = actief.IsChecked.GetValueOrDefault()
             If eigen Then
                 ' Bron, kolommen en periode komen uit de dialoog
-                item.Scherm = tScherm()
+                item.Scherm = schermSleutel()
                 ' At this point instelling is never Nothing, because of the check above. Its
                 ' name follows the export name.
                 instelling.Naam = item.Naam
@@ -309,7 +309,7 @@ Public Module ExportDialoog
                 item.Scherm = x.Scherm
                 ' Without the tick the stored view stays. An export that has no stored view
                 ' takes the open one anyway.
-                item.Weergave = If(vlot.IsChecked.GetValueOrDefault() OrElse x.Weergave = "", weergaveNu, x.Weergave)
+                item.Weergave = If(overnemen.IsChecked.GetValueOrDefault() OrElse x.Weergave = "", weergaveNu, x.Weergave)
             End If
             If knop = "Proef" Then
                 ' Een proef maakt het bestand in een tijdelijke map; er wordt niets bewaard
@@ -333,7 +333,7 @@ Public Module ExportDialoog
                 End If
                 Continue Do
             End If
-            Dim wee = "", nu = "", bewaard = False
+            Dim fout = "", nu = "", bewaard = False
             Try
                 ' The export is saved before it is run, so the run always uses the stored
                 ' version.
@@ -341,20 +341,20 @@ Public Module ExportDialoog
                 bewaard = True
                 If knop = "Bewaren en nu uitvoeren" Then
                     Dim uitvoer = Await WeergaveExport.VoerUitAsync(d, item)
-                    wee = uitvoer.Item2
+                    fout = uitvoer.Item2
                     If uitvoer.Item1 IsNot Nothing Then
                         ' Waar het bestand staat, en hoe groot
                         nu = VtF($" Nu gemaakt: {uitvoer.Item1.Pad} ({uitvoer.Item1.Samenvatting}).")
                     End If
                 End If
             Catch ex As Exception
-                wee = ex.Message
+                fout = ex.Message
             End Try
             ' When the save fails the dialog reopens with the same values. After a failed run it
             ' closes with True.
-            If wee <> "" Then
+            If fout <> "" Then
                 Await Dialoog.VraagAsync(vanaf, "Datapush (automatisch exporteren)",
-                    Vt(If(Not bewaard, "Niet bewaard: ", "Bewaard, maar het uitvoeren lukte niet: ")) & wee, "OK")
+                    Vt(If(Not bewaard, "Niet bewaard: ", "Bewaard, maar het uitvoeren lukte niet: ")) & fout, "OK")
                 If Not bewaard Then Continue Do
                 Return True
             End If
