@@ -129,55 +129,55 @@ toegevoegd:     regels.Add(r)
             r.Vink = New CheckBox() With {.IsChecked = (r.Waarom = "" AndAlso
                           Not al), .IsEnabled = (r.Waarom = ""),
                                           .VerticalAlignment = VerticalAlignment.Top}
-            Dim vooL = Sub(c As Control, kol As Integer)
+            Dim plaats = Sub(c As Control, kol As Integer)
                            Grid.SetColumn(c, kol) : Grid.SetRow(c, rij)
                            rooster.Children.Add(c)
                        End Sub
-            vooL(r.Vink, 0)
-            vooL(New TextBlock() With {.Text = r.Nummer &
+            plaats(r.Vink, 0)
+            plaats(New TextBlock() With {.Text = r.Nummer &
                     If(r.Soort = FactuurSoort.Crediteren,
                     Vt(" (CN)"), ""),
                     .Margin = New Thickness(6, 4, 12, 4)}, 1)
-            vooL(New TextBlock() With {.Text = If(CType(f, Verkoopdocument)?.Naam, ""),
+            plaats(New TextBlock() With {.Text = If(CType(f, Verkoopdocument)?.Naam, ""),
                     .TextWrapping = TextWrapping.Wrap,
                     .Margin = New Thickness(6, 4, 12, 4)}, 2)
-            vooL(New TextBlock() With {.Text = If(f Is Nothing, "",
+            plaats(New TextBlock() With {.Text = If(f Is Nothing, "",
                     Fmt.Prijs(CType(f, Verkoopdocument).TotaalIncl)),
                     .HorizontalAlignment = HorizontalAlignment.Right,
                     .Margin = New Thickness(6, 4, 12, 4)}, 3)
-            Dim nMail As New TextBlock() With {.Text = ontvanger,
+            Dim ontvangerTekst As New TextBlock() With {.Text = ontvanger,
                     .TextWrapping = TextWrapping.Wrap,
                     .Margin = New Thickness(6, 4, 0, 4)}
             If r.Waarom <> "" OrElse al _
-            Then nMail.Bind(TextBlock.ForegroundProperty,
-                    nMail.GetResourceObservable("Muted"))
-            vooL(nMail, 4)
+            Then ontvangerTekst.Bind(TextBlock.ForegroundProperty,
+                    ontvangerTekst.GetResourceObservable("Muted"))
+            plaats(ontvangerTekst, 4)
         Next
         p.Children.Add(New ScrollViewer() With {.Content = rooster,
                                                 .MaxHeight = 380})
-        Dim rPep As New RadioButton() With {
+        Dim peppolKeuze As New RadioButton() With {
             .GroupName = "hoe", .IsChecked = (peppolFout = ""),
             .IsEnabled = (peppolFout = ""),
             .Content = "Via Peppol waar de klant bereikbaar is, " &
                   "anders per e-mail"}
-        Dim rEmail As New RadioButton() With {
+        Dim mailKeuze As New RadioButton() With {
             .GroupName = "hoe", .IsChecked = (peppolFout <> ""),
             .Content = "Alles per e-mail"}
-        p.Children.Add(rPep)
+        p.Children.Add(peppolKeuze)
         If peppolFout <> "" _
         Then p.Children.Add(New TextBlock() With {.Text = Vt("Peppol: ") &
                        peppolFout, .FontSize = 12,
                        .TextWrapping = TextWrapping.Wrap})
-        p.Children.Add(rEmail)
+        p.Children.Add(mailKeuze)
         Dim direct As Boolean = Mailprogramma.KanDirectVersturen()
-        Dim cMail As New CheckBox() With {.IsChecked = direct,
+        Dim meteenKeuze As New CheckBox() With {.IsChecked = direct,
                                           .IsEnabled = direct,
             .Content = If(direct,
                 "Mails meteen versturen (anders staat elke mail klaar " &
                 "in je mailprogramma)",
                 "Mails klaarzetten in je mailprogramma (meteen versturen " &
                 "kan enkel met de klassieke Outlook)")}
-        p.Children.Add(cMail)
+        p.Children.Add(meteenKeuze)
         If Await Dialoog.ToonAsync(vanaf, VtF($"{Lijstacties.Aantal("Facturen", regels.Count)} versturen"),
                p, 900, "Annuleren", "Versturen") <> 1 _
         Then Return ""
@@ -186,10 +186,10 @@ toegevoegd:     regels.Add(r)
         ' invoice.
         Dim gekozen = regels.Where(Function(x) x.Vink.IsChecked.GetValueOrDefault()).ToList()
         If gekozen.Count = 0 Then Return ""
-        Dim perPeppol As Boolean = rPep.IsChecked.GetValueOrDefault()
-        Dim direct_ As Boolean = cMail.IsChecked.GetValueOrDefault()
+        Dim perPeppol As Boolean = peppolKeuze.IsChecked.GetValueOrDefault()
+        Dim meteenVersturen As Boolean = meteenKeuze.IsChecked.GetValueOrDefault()
         Dim totPerPeppol As Integer = 0, totPerMail As Integer = 0, totKlaar As Integer = 0
-        Dim mis As New List(Of String)
+        Dim mislukt As New List(Of String)
         Dim mailVoorstelGeladen As Boolean = False
         For Each r In gekozen
             Dim f = r.Factuur
@@ -197,28 +197,28 @@ toegevoegd:     regels.Add(r)
                 Dim afdruk = Await d.Afdrukken.PdfAsync(r.PdfSoort, r.Nummer, Documentopties.Afdrukopties(r.PdfSoort))
                 ' A failed PDF skips the invoice completely. Neither Peppol nor e-mail is
                 ' attempted.
-                If afdruk.Fout <> "" Then mis.Add($"{r.Nummer} (PDF: {afdruk.Fout})") : Continue For
+                If afdruk.Fout <> "" Then mislukt.Add($"{r.Nummer} (PDF: {afdruk.Fout})") : Continue For
                 Dim perPeppolGelukt As Boolean = False, perPeppolFout As String = ""
                 If perPeppol AndAlso Not f.IsNaarPeppol Then
-                    Dim pRes = Await d.Peppol.VerstuurAsync(r.Nummer, r.Soort, afdruk.PdfPad)
+                    Dim peppolUitkomst = Await d.Peppol.VerstuurAsync(r.Nummer, r.Soort, afdruk.PdfPad)
                     ' When no recipient is found, the customer is looked up directly. The send
                     ' is retried once, and only if that lookup reports the customer as
                     ' reachable. Otherwise the invoice falls through to e-mail with "niet op
                     ' Peppol" as the reason.
-                    If pRes.GeenOntvanger Then
+                    If peppolUitkomst.GeenOntvanger Then
                         Dim ontv = Await d.Peppol.OntvangerAsync(CType(f, Verkoopdocument).RelatieId)
                         If ontv.Bereikbaar Then
-                            pRes = Await d.Peppol.VerstuurAsync(r.Nummer, r.Soort, afdruk.PdfPad)
+                            peppolUitkomst = Await d.Peppol.VerstuurAsync(r.Nummer, r.Soort, afdruk.PdfPad)
                         Else
                             perPeppolFout = Vt("niet op Peppol")
                         End If
                     End If
                     ' A retry that again finds no recipient counts as a failure. A reason set
-                    ' earlier is kept over pRes.Fout.
-                    If pRes.Fout = "" AndAlso Not pRes.GeenOntvanger Then
+                    ' earlier is kept over peppolUitkomst.Fout.
+                    If peppolUitkomst.Fout = "" AndAlso Not peppolUitkomst.GeenOntvanger Then
                         perPeppolGelukt = True
                     ElseIf perPeppolFout = "" Then
-                        perPeppolFout = pRes.Fout
+                        perPeppolFout = peppolUitkomst.Fout
                     End If
                 End If
                 If perPeppolGelukt Then
@@ -233,7 +233,7 @@ toegevoegd:     regels.Add(r)
                 If mail Is Nothing OrElse mail.Aan.Trim = "" Then
                     ' The Peppol reason, if any, is put before "no e-mail address", so both
                     ' failed routes are visible.
-                    mis.Add(VtF($"{r.Nummer} ({If(perPeppolFout <> "", perPeppolFout & Vt(" en "), "")}geen e-mailadres)"))
+                    mislukt.Add(VtF($"{r.Nummer} ({If(perPeppolFout <> "", perPeppolFout & Vt(" en "), "")}geen e-mailadres)"))
                     Continue For
                 End If
                 ' Each attachment gets its own folder, so the mail's file name can be used as
@@ -248,8 +248,8 @@ toegevoegd:     regels.Add(r)
                 ' The mail program is prepared once per batch, at the first mail. It is never
                 ' prepared if everything went via Peppol.
                 If Not mailVoorstelGeladen _
-                Then Await Mailprogramma.KlaarVoorAsync(direct_) : mailVoorstelGeladen = True
-                If direct_ Then
+                Then Await Mailprogramma.KlaarVoorAsync(meteenVersturen) : mailVoorstelGeladen = True
+                If meteenVersturen Then
                     Mailprogramma.Verstuur(mail,
                         New String() {pad}.Concat(mail.ExtraBijlagen))
                     totPerMail += 1
@@ -262,7 +262,7 @@ toegevoegd:     regels.Add(r)
                 Await d.Versturen.AlsVerstuurdAsync(r.PdfSoort, r.Nummer)
                 Await AutomatischBewaren.NaVersturenAsync(d, r.PdfSoort,
                         r.Nummer, pad)
-                If direct_ _
+                If meteenVersturen _
                 Then SlackMeldingen.Meld(d, "FactuurVerstuurd", $"{If(r.Soort = FactuurSoort.Crediteren, "Creditnota", "Factuur")} {r.Nummer} " &
                          $"voor {CType(f, Verkoopdocument).Naam} " &
                          $"({Fmt.Prijs(CType(f, Verkoopdocument).TotaalIncl)} " &
@@ -270,7 +270,7 @@ toegevoegd:     regels.Add(r)
             Catch ex As Exception
                 ' A failure here only affects this invoice; the loop continues. If it happens
                 ' after the mail went out, the invoice is both counted and listed as failed.
-                mis.Add($"{r.Nummer} ({ex.Message})")
+                mislukt.Add($"{r.Nummer} ({ex.Message})")
             End Try
         Next
 
@@ -286,7 +286,7 @@ toegevoegd:     regels.Add(r)
             Vt("Verstuurd: ") & String.Join(", ", onderdelen) & ".")
         ' At most 10 failures are named. For example, 13 failures give 10 entries followed by
         ' " en nog 3".
-        If mis.Count > 0 Then slotmelding &= Vt(" Niet gelukt: ") & String.Join("; ", mis.Take(10)) & If(mis.Count > 10, VtF($" en nog {mis.Count - 10}"), "") & "."
+        If mislukt.Count > 0 Then slotmelding &= Vt(" Niet gelukt: ") & String.Join("; ", mislukt.Take(10)) & If(mislukt.Count > 10, VtF($" en nog {mislukt.Count - 10}"), "") & "."
         Return slotmelding
     End Function
 
