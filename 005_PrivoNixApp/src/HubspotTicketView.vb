@@ -298,12 +298,12 @@ Public Class HubspotTicketView
                 _gewijzigd?.Invoke()
                 Await LaadAsync(VertaalFuncties.VtF($"Antwoord verstuurd naar {String.Join(", ", [to].Concat(cc))}."))
             End Sub
-        Dim elkeen = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6}
-        elkeen.Children.Add(allen)
-        elkeen.Children.Add(enkel)
+        Dim keuzeKnoppen = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6}
+        keuzeKnoppen.Children.Add(allen)
+        keuzeKnoppen.Children.Add(enkel)
         Dim ontvangersBox = New StackPanel With {.Spacing = 6}
         ontvangersBox.Children.Add(adressenRij)
-        ontvangersBox.Children.Add(elkeen)
+        ontvangersBox.Children.Add(keuzeKnoppen)
         ' Column 1 and the odd rows are fixed spacers. Content goes in column 2 on rows 0, 2, 4,
         ' 6, 8 and 10.
         Dim rijen = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,12,*"), .RowDefinitions = New RowDefinitions("Auto,8,Auto,8,Auto,8,Auto,8,Auto,8,Auto")}
@@ -387,9 +387,9 @@ Public Class HubspotTicketView
                 Try
                     ' Antwoorden op wat de klant net schreef: de laatste
                     ' inkomende mail, anders de laatste mail van het gesprek.
-                    Dim ingoing = OutlookMails.Gesprek(kop.EntryId)
+                    Dim gesprekMails = OutlookMails.Gesprek(kop.EntryId)
                     ' If the conversation is empty, Last throws, which lands in the Catch below.
-                    Dim laatste = If(ingoing.LastOrDefault(Function(m) Not m.IsUitgaand), ingoing.Last())
+                    Dim laatste = If(gesprekMails.LastOrDefault(Function(m) Not m.IsUitgaand), gesprekMails.Last())
                     ' The reply is sent from Outlook first and only then logged in the ticket.
                     ' Both steps report failure through the same Catch.
                     Dim uitkomst = OutlookMails.Antwoord(laatste.EntryId, [to], cc, tekst.Text.Trim())
@@ -468,7 +468,7 @@ Public Class HubspotTicketView
         Dim kant = If(b.IsIntern, "#E8C547",
                       If(b.Soort = "Uitgaand", "#0A72C2",
                          If(b.Soort = "Oproep", "#4E7A0F", "#9AA3AE")))
-        Dim soort = Select2(b.Soort)
+        Dim soort = SoortTekst(b.Soort)
         Dim stapel = New StackPanel With {.Spacing = 4}
         ' De kop: soort en afzender links, het tijdstip rechts.
         Dim kopRij = New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
@@ -506,12 +506,12 @@ Public Class HubspotTicketView
                 .BorderThickness = New Thickness(0)}
             ' The toggle state belongs to this one message and is reset when a reload rebuilds the
             ' list.
-            Dim tegengesteld = False
+            Dim toontVolledig = False
             AddHandler toonVol.Click,
                 Sub(o, e)
-                    tegengesteld = Not tegengesteld
-                    tekst.Text = If(tegengesteld, b.Volledig, If(b.Tekst <> "", b.Tekst, "(geen tekst)"))
-                    toonVol.Content = If(tegengesteld, "Toon enkel het nieuwe", "Toon de volledige mail (met citaten)")
+                    toontVolledig = Not toontVolledig
+                    tekst.Text = If(toontVolledig, b.Volledig, If(b.Tekst <> "", b.Tekst, "(geen tekst)"))
+                    toonVol.Content = If(toontVolledig, "Toon enkel het nieuwe", "Toon de volledige mail (met citaten)")
                 End Sub
             stapel.Children.Add(toonVol)
         End If
@@ -522,7 +522,7 @@ Public Class HubspotTicketView
         Return kader
     End Function
 
-    Private Shared Function Select2(ByVal soort As String) As String
+    Private Shared Function SoortTekst(ByVal soort As String) As String
         Select Case soort
             Case "Inkomend" : Return VertaalFuncties.Vt("📨 Van de klant")
             Case "Uitgaand" : Return VertaalFuncties.Vt("📤 Antwoord")
@@ -624,9 +624,9 @@ Public Class HubspotTicketView
             $"{_d.Berichten.Where(Function(b) Not b.IsIntern).Count()} mails",
             VertaalFuncties.VtF($"{_d.Berichten.Where(Function(b) b.IsIntern).Count()} notities")}
         Dim subtitel = Kaart.CreateTextBlock(String.Join(" · ", delen.Where(Function(x) x <> "")), "PageSubtitle")
-        Dim taalstuk = New StackPanel With {.Spacing = 3}
-        taalstuk.Children.Add(kop)
-        taalstuk.Children.Add(subtitel)
+        Dim titelBlok = New StackPanel With {.Spacing = 3}
+        titelBlok.Children.Add(kop)
+        titelBlok.Children.Add(subtitel)
         Dim opties = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8, .VerticalAlignment = VerticalAlignment.Top}
         Dim vernieuw As New Button With {.Content = "Vernieuwen"}
         vernieuw.Classes.Add("Secondary")
@@ -656,8 +656,8 @@ Public Class HubspotTicketView
         Dim hoofd = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto")}
         hoofd.Margin = New Thickness(0, 0, 0, 10)
         hoofd.Children.Add(terug)
-        Grid.SetColumn(taalstuk, 1)
-        hoofd.Children.Add(taalstuk)
+        Grid.SetColumn(titelBlok, 1)
+        hoofd.Children.Add(titelBlok)
         Grid.SetColumn(opties, 2)
         hoofd.Children.Add(opties)
         ' De kop blijft staan; daaronder scrollen de melding, het ticket, het
