@@ -699,7 +699,7 @@ Public Class EtiketOntwerper
         Dim slepen As Point, sx As Double = 0, sy As Double = 0, slepend As Boolean = False
         AddHandler vak.PointerPressed, Sub(s, e)
                                            ' Returns once the box has been wrapped with a handle
-                                           ' (see RemoveHandlerVerplaats). The handler stays
+                                           ' (see MarkeerGegroepeerd). The handler stays
                                            ' attached, so it has to stand down by itself.
                                            If TypeOf vak.Tag Is String AndAlso CStr(vak.Tag) = "groep" Then Return
                                            If Not e.GetCurrentPoint(vak).Properties.IsLeftButtonPressed Then Return
@@ -764,24 +764,24 @@ Public Class EtiketOntwerper
         ' Only sets Tag to "groep". The first PointerPressed handler on vak checks that tag and
         ' returns. So for the selected, editable element only the handlers below react to a press,
         ' and they move the whole doos with its handle.
-        RemoveHandlerVerplaats(vak)
-        Dim versnit As Point, versnitX As Double, versnitY As Double, verpompt As String = ""
+        MarkeerGegroepeerd(vak)
+        Dim startPunt As Point, startX As Double, startY As Double, modus As String = ""
         Dim beginBreedte As Double, beginHoogte As Double
         AddHandler vak.PointerPressed, Sub(s, e)
                                            If Not e.GetCurrentPoint(vak).Properties.IsLeftButtonPressed Then Return
-                                           versnit = e.GetPosition(_doek)
-                                           versnitX = el.X
-                                           versnitY = el.Y
-                                           verpompt = "verplaats"
+                                           startPunt = e.GetPosition(_doek)
+                                           startX = el.X
+                                           startY = el.Y
+                                           modus = "verplaats"
                                            e.Pointer.Capture(vak)
                                            e.Handled = True
                                        End Sub
         AddHandler handvat.PointerPressed, Sub(s, e)
                                                If Not e.GetCurrentPoint(handvat).Properties.IsLeftButtonPressed Then Return
-                                               versnit = e.GetPosition(_doek)
+                                               startPunt = e.GetPosition(_doek)
                                                beginBreedte = el.Breedte
                                                beginHoogte = el.Hoogte
-                                               verpompt = "grootte"
+                                               modus = "grootte"
                                                ' The pointer is captured on the handle, so the
                                                ' handle's own PointerMoved and PointerReleased
                                                ' drive the resize even when the pointer leaves it.
@@ -789,11 +789,11 @@ Public Class EtiketOntwerper
                                                e.Handled = True
                                            End Sub
         Dim verplaats = Sub(e As PointerEventArgs)
-                            If verpompt = "" Then Return
+                            If modus = "" Then Return
                             Dim p = e.GetPosition(_doek)
-                            If verpompt = "verplaats" Then
-                                el.X = Math.Max(0, Math.Min(_o.Formaat.Breedte - 1, Snap(versnitX + (p.X - versnit.X) / _zoom)))
-                                el.Y = Math.Max(0, Math.Min(_o.Formaat.Hoogte - 1, Snap(versnitY + (p.Y - versnit.Y) / _zoom)))
+                            If modus = "verplaats" Then
+                                el.X = Math.Max(0, Math.Min(_o.Formaat.Breedte - 1, Snap(startX + (p.X - startPunt.X) / _zoom)))
+                                el.Y = Math.Max(0, Math.Min(_o.Formaat.Hoogte - 1, Snap(startY + (p.Y - startPunt.Y) / _zoom)))
                                 Canvas.SetLeft(doos, el.X * _zoom)
                                 Canvas.SetTop(doos, el.Y * _zoom)
                                 Return
@@ -801,8 +801,8 @@ Public Class EtiketOntwerper
                             ' Sizes move in 0.5 mm steps, at least 2 mm, and never past the right
                             ' or bottom edge from the current position. On a 70 mm label an
                             ' element at X 48 can be at most 22 mm wide.
-                            el.Breedte = Math.Max(2, Math.Min(_o.Formaat.Breedte - el.X, Snap(beginBreedte + (p.X - versnit.X) / _zoom)))
-                            el.Hoogte = Math.Max(2, Math.Min(_o.Formaat.Hoogte - el.Y, Snap(beginHoogte + (p.Y - versnit.Y) / _zoom)))
+                            el.Breedte = Math.Max(2, Math.Min(_o.Formaat.Breedte - el.X, Snap(beginBreedte + (p.X - startPunt.X) / _zoom)))
+                            el.Hoogte = Math.Max(2, Math.Min(_o.Formaat.Hoogte - el.Y, Snap(beginHoogte + (p.Y - startPunt.Y) / _zoom)))
                             ' Only vak and the handle follow while resizing. doos keeps its old
                             ' size until the redraw on release.
                             vak.Width = el.Breedte * _zoom
@@ -811,8 +811,8 @@ Public Class EtiketOntwerper
                             Canvas.SetTop(handvat, vak.Height - 6)
                         End Sub
         Dim eindig = Sub(e As PointerReleasedEventArgs)
-                         If verpompt = "" Then Return
-                         verpompt = ""
+                         If modus = "" Then Return
+                         modus = ""
                          e.Pointer.Capture(Nothing)
                          ' Refreshes the number boxes with the new position or size, then redraws.
                          ToonEigenschappen()
@@ -825,7 +825,7 @@ Public Class EtiketOntwerper
         Return doos
     End Function
 
-    Private Shared Sub RemoveHandlerVerplaats(vak As Border)
+    Private Shared Sub MarkeerGegroepeerd(vak As Border)
         vak.Tag = "groep"
     End Sub
 
