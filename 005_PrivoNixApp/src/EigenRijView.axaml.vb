@@ -67,9 +67,9 @@ Public Class EigenRijView : Inherits UserControl
 
     Dim titelcel As New StackPanel With {.Spacing = 4}
     titelcel.Children.Add(Kaart.CreateTextBlock(If(_rij.Id = 0, Vt("Nieuwe ") & tabel.Enkelvoud.ToLower(Nl), tabel.Enkelvoud), "PageTitle"))
-    Dim ingeving = If(_rij.Id = 0, tabel.Naam,
+    Dim ondertitel = If(_rij.Id = 0, tabel.Naam,
       VtF($"{tabel.Naam} · aangemaakt {Datum(_rij.Aangemaakt)}{Door(_rij.AangemaaktDoor)} · gewijzigd {Datum(_rij.Gewijzigd)}{Door(_rij.GewijzigdDoor)}"))
-    titelcel.Children.Add(Kaart.CreateTextBlock(ingeving, "PageSubtitle"))
+    titelcel.Children.Add(Kaart.CreateTextBlock(ondertitel, "PageSubtitle"))
 
     Dim bewaarButton As New Button() With {.Content = "Bewaren (Ctrl+S)", .IsVisible = _magWijzigen,
                                            .VerticalAlignment = VerticalAlignment.Top}
@@ -109,17 +109,17 @@ Public Class EigenRijView : Inherits UserControl
     Grid.SetColumn(knoppen, 2) : kop.Children.Add(knoppen)
 
     ' Het formulier: labels links, vakken rechts.
-    Dim hoofddoek As New Grid With {.ColumnDefinitions = New ColumnDefinitions("200,*")}
+    Dim veldenRaster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("200,*")}
     Dim volgendeRij As Integer = 0
     Dim voegRijToe As Action(Of String, Control, Boolean) =
       Sub(label, vak, verplicht)
-        hoofddoek.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
+        veldenRaster.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
         Dim labelBlok = Kaart.CreateTextBlock(label & If(verplicht, " *", ""), "FieldLabel")
         labelBlok.VerticalAlignment = VerticalAlignment.Center
         labelBlok.Margin = New Thickness(0, 6, 12, 6)
-        Grid.SetRow(labelBlok, volgendeRij) : hoofddoek.Children.Add(labelBlok)
+        Grid.SetRow(labelBlok, volgendeRij) : veldenRaster.Children.Add(labelBlok)
         vak.Margin = New Thickness(0, 6, 0, 6)
-        Grid.SetRow(vak, volgendeRij) : Grid.SetColumn(vak, 1) : hoofddoek.Children.Add(vak)
+        Grid.SetRow(vak, volgendeRij) : Grid.SetColumn(vak, 1) : veldenRaster.Children.Add(vak)
         volgendeRij += 1
       End Sub
 
@@ -195,7 +195,7 @@ Public Class EigenRijView : Inherits UserControl
     Next
 
     Dim kaartRand As New Border With {.MaxWidth = 900, .HorizontalAlignment = HorizontalAlignment.Left,
-                                      .Child = hoofddoek}
+                                      .Child = veldenRaster}
     kaartRand.Classes.Add("Card")
     Dim inhoud As New StackPanel With {.Spacing = 10}
     inhoud.Children.Add(kaartRand)

@@ -34,13 +34,13 @@ Public Class GebruikersView
         ' changing and deleting each check their own right further on.
         _magBeheren = diensten.Mag(23, Aanmelding.Toegang.Lezen)
 
-        Dim kopij As New StackPanel With {.Spacing = 4}
-        kopij.Children.Add(Kaart.CreateTextBlock(If(_magBeheren, "Gebruikers en rechten", "Mijn instellingen"), "PageTitle"))
-        Dim ingress = Kaart.CreateTextBlock(If(_magBeheren,
+        Dim kopBlok As New StackPanel With {.Spacing = 4}
+        kopBlok.Children.Add(Kaart.CreateTextBlock(If(_magBeheren, "Gebruikers en rechten", "Mijn instellingen"), "PageTitle"))
+        Dim inleiding = Kaart.CreateTextBlock(If(_magBeheren,
             "De gebruikers en groepen van TALTENIX, wat ze mogen per scherm, en wat de ERP per gebruiker standaard invult. Wat je hier wijzigt, geldt ook in TALTENIX.",
             "Wat de ERP voor jou standaard invult."), "PageSubtitle")
-        ingress.TextWrapping = TextWrapping.Wrap
-        kopij.Children.Add(ingress)
+        inleiding.TextWrapping = TextWrapping.Wrap
+        kopBlok.Children.Add(inleiding)
         Dim lic = diensten.Gebruiker?.Licentie
         If _magBeheren AndAlso lic IsNot Nothing AndAlso
            (lic.Modules.Count > 0 OrElse lic.Ontbrekend.Count > 0) Then
@@ -52,7 +52,7 @@ Public Class GebruikersView
                 & VertaalFuncties.VtF($" · modules: {String.Join(", ", lic.Modules.OrderBy(Function(m) m.Key).Select(Function(m) beginhoofd(m.Value)))}") _
                 & If(lic.Ontbrekend.Count > 0, VertaalFuncties.VtF($" · niet in de licentie, dus ook niet in de ERP: {String.Join(", ", lic.Ontbrekend.OrderBy(Function(m) m.Key).Select(Function(m) beginhoofd(m.Value)))}"), ""), "Muted")
             bev.TextWrapping = TextWrapping.Wrap
-            kopij.Children.Add(bev)
+            kopBlok.Children.Add(bev)
         End If
 
         Dim werk As New DockPanel With {.Margin = New Thickness(0, 0, 0, 14)}
@@ -73,7 +73,7 @@ Public Class GebruikersView
             DockPanel.SetDock(knoppen, Dock.Right)
             werk.Children.Add(knoppen)
         End If
-        werk.Children.Add(kopij)
+        werk.Children.Add(kopBlok)
 
         Dim bodem As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
         bodem.Children.Add(werk)
