@@ -99,7 +99,7 @@ Public Module Documentopties
 
         ' Maakt de checkbox van een optie; een optie die niet in de ERP werkt,
         ' krijgt "≠ ERP" erbij en een tooltip die het verschil uitlegt.
-        Dim makCheckbox = Function(o As Documentoptie, aan As Boolean, mag As Boolean) As CheckBox
+        Dim maakCheckbox = Function(o As Documentoptie, aan As Boolean, mag As Boolean) As CheckBox
                               ' For personal options mag is always True. For company options it is
                               ' magBedrijf, so users without rights see the value but cannot
                               ' change it.
@@ -123,7 +123,7 @@ Public Module Documentopties
         For Each optie In opties.Where(Function(x) x.BedrijfId = "")
             ' Each click handler captures its own copy of the option.
             Dim Optie1 = optie
-            Dim cb = makCheckbox(Optie1, Optie1.Lees(), True)
+            Dim cb = maakCheckbox(Optie1, Optie1.Lees(), True)
             AddHandler cb.Click, Sub(s, e)
                                      Try
                                          Optie1.Zet(cb.IsChecked.GetValueOrDefault())
@@ -148,7 +148,7 @@ Public Module Documentopties
                 Dim waarde As String = Nothing
                 ' The box is checked only when the stored value is exactly "1". A missing key or
                 ' any other value shows as unchecked.
-                Dim cb = makCheckbox(Optie1, bedrijf.TryGetValue(Optie1.BedrijfId, waarde) AndAlso waarde = "1", magBedrijf)
+                Dim cb = maakCheckbox(Optie1, bedrijf.TryGetValue(Optie1.BedrijfId, waarde) AndAlso waarde = "1", magBedrijf)
                 AddHandler cb.Click, Async Sub(s, e)
                                          ' The new state is taken before the await, because the
                                          ' checkbox may change while the save runs.
@@ -172,16 +172,16 @@ Public Module Documentopties
             inhoud.Children.Add(New Border With {.Height = 1, .Background = Thema.Borstel("#E3E7EB"), .Margin = New Thickness(0, 4)})
             For Each actie As Documentactie In acties
                 Dim Actie1 = actie
-                Dim het = New Button With {.Content = Actie1.Tekst, .HorizontalAlignment = HorizontalAlignment.Left}
-                het.Classes.Add("Secondary")
-                ToolTip.SetTip(het, Actie1.Uitleg)
-                AddHandler het.Click, Async Sub(s, e)
+                Dim actieKnop = New Button With {.Content = Actie1.Tekst, .HorizontalAlignment = HorizontalAlignment.Left}
+                actieKnop.Classes.Add("Secondary")
+                ToolTip.SetTip(actieKnop, Actie1.Uitleg)
+                AddHandler actieKnop.Click, Async Sub(s, e)
                                           ' The pop-up is closed before the action is awaited, so
                                           ' it does not stay open while the action runs.
                                           knop.Flyout?.Hide()
                                           Await Actie1.Actie.Invoke()
                                       End Sub
-                inhoud.Children.Add(het)
+                inhoud.Children.Add(actieKnop)
             Next
         End If
         ' The error line is added last so it always sits at the bottom. It was removed by the

@@ -210,15 +210,15 @@ Public Module EigenKnopUitvoeren
                                           ' The menu is built fresh on each click, but from the
                                           ' list loaded when the bar was filled. Changed knoppen
                                           ' appear only after the bar is filled again.
-                                          Dim vlieg As New MenuFlyout
+                                          Dim menu As New MenuFlyout
                                           For Each k In knoppen
                                               Dim kn = k
                                               Dim i As New MenuItem With {.Header = kn.Naam}
                                               ToolTip.SetTip(i, PrivoNix.Eigen.KnopRegels.Zin(kn, t))
                                               AddHandler i.Click, Async Sub(__s, __e) Await klik(kn)
-                                              vlieg.Items.Add(i)
+                                              menu.Items.Add(i)
                                           Next
-                                          vlieg.ShowAt(menuBtn)
+                                          menu.ShowAt(menuBtn)
                                       End Sub
             vak.Children.Add(menuBtn)
         End If

@@ -25,14 +25,14 @@ Public Module Hoofdletters
             Dim veld = scherm.FindControl(Of TextBox)(naam)
             ' Names that match no TextBox are skipped silently.
             If veld Is Nothing Then Continue For
-            Dim waarbij As String = ""
-            AddHandler veld.GotFocus, Sub(s, evt) waarbij = If(veld.Text, "")
+            Dim vooraf As String = ""
+            AddHandler veld.GotFocus, Sub(s, evt) vooraf = If(veld.Text, "")
             AddHandler veld.LostFocus, Sub(s, evt)
                 ' The switch and read-only state are checked when leaving, not when linking.
                 If Not HoofdlettersAan OrElse veld.IsReadOnly Then Return
                 Dim nu = If(veld.Text, "")
                 ' Leaving a field without editing it never changes its text.
-                If nu = waarbij Then Return
+                If nu = vooraf Then Return
                 Dim mooi = MetEersteHoofdletter(nu)
                 If mooi <> nu Then veld.Text = mooi
             End Sub

@@ -117,21 +117,21 @@ Public Class HubspotTicketsPaneel
         grid.Columns.Add(Kolom.Tekst("Aangemaakt", "Aangemaakt", 110, 0, "{0:dd/MM/yyyy}"))
         grid.Columns.Add(Kolom.Tekst("Gewijzigd", "Gewijzigd", 110, 0, "{0:dd/MM/yyyy}"))
         AddHandler grid.LoadingRow, Sub(o, e)
-                                        Dim z As HubspotTicket = TryCast(e.Row.DataContext, HubspotTicket)
+                                        Dim ticket As HubspotTicket = TryCast(e.Row.DataContext, HubspotTicket)
                                         ' The tip is set on every load, including to Nothing, so a
                                         ' reused row does not keep another ticket's text.
-                                        ToolTip.SetTip(e.Row, If(z Is Nothing OrElse z.Inhoud = "", Nothing, z.Inhoud))
+                                        ToolTip.SetTip(e.Row, If(ticket Is Nothing OrElse ticket.Inhoud = "", Nothing, ticket.Inhoud))
                                     End Sub
         EnterOpent.Aan(grid)
         AddHandler grid.DoubleTapped, Sub()
-                                          Dim z As HubspotTicket = TryCast(grid.SelectedItem, HubspotTicket)
+                                          Dim ticket As HubspotTicket = TryCast(grid.SelectedItem, HubspotTicket)
                                           ' A double tap on the header or an empty area leaves
                                           ' nothing selected.
-                                          If z Is Nothing Then Return
+                                          If ticket Is Nothing Then Return
                                           Dim w = Avalonia.VisualTree.VisualExtensions.FindAncestorOfType(Of RelatieFicheView)(Me, False)
                                           ' Herlaad is passed along so this list reloads after the
                                           ' ticket view makes changes.
-                                          _diensten.Ga(New HubspotTicketView(_diensten, z.Id, w, AddressOf Herlaad))
+                                          _diensten.Ga(New HubspotTicketView(_diensten, ticket.Id, w, AddressOf Herlaad))
                                       End Sub
         vst.Children.Add(grid)
         vst.Children.Add(Kaart.CreateTextBlock("Dubbelklik opent het ticket: alle mails en notities, antwoorden, fase en eigenaar. Ga met de muis over een ticket voor de inhoud.", "Muted"))
