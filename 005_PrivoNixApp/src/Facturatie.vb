@@ -9,11 +9,11 @@ Public Module Facturatie
     ''' </summary>
     Public Async Function KiesBedrijfAsync(vanaf As Control,
             diensten As Diensten) As Task(Of Integer)
-        Dim gr = Await diensten.Facturen.KeuzelijstenAsync()
-        If gr.Facturatiebedrijven.Count = 0 Then Return 0
+        Dim lijsten = Await diensten.Facturen.KeuzelijstenAsync()
+        If lijsten.Facturatiebedrijven.Count = 0 Then Return 0
         ' Annuleren sits at index 0, so answer r maps to company r - 1. Keep it first.
         Dim keuzes As New List(Of String) From {"Annuleren"}
-        keuzes.AddRange(gr.Facturatiebedrijven.Select(Function(k) k.Tekst))
+        keuzes.AddRange(lijsten.Facturatiebedrijven.Select(Function(k) k.Tekst))
         Dim r = Await Dialoog.VraagAsync(vanaf, "Welk facturatiebedrijf?",
             "Het facturatiebedrijf bepaalt de nummering van de factuur.",
             keuzes.ToArray())
@@ -21,7 +21,7 @@ Public Module Facturatie
         ' companies).
         If r <= 0 Then Return -1
         ' Returns the company's code (Waarde), not its shown text.
-        Return gr.Facturatiebedrijven(r - 1).Waarde
+        Return lijsten.Facturatiebedrijven(r - 1).Waarde
     End Function
 
     ''' <summary>

@@ -59,13 +59,13 @@ Partial Public Class GifBeeld
 
             Dim info = New SKImageInfo(codec.Info.Width, codec.Info.Height,
                 SKColorType.Bgra8888, SKAlphaType.Premul)
-            Dim volgorde = codec.FrameInfo
+            Dim frameInfo = codec.FrameInfo
             Dim cache = New Generic.List(Of SKBitmap)()
             Try
                 For i = 0 To aantal - 1
                     Dim bmp = New SKBitmap(info)
                     ' Dispose-methode: herstel het vroegere frame, leeg anders.
-                    Dim basis = If(i < volgorde.Length, volgorde(i).RequiredFrame, -1)
+                    Dim basis = If(i < frameInfo.Length, frameInfo(i).RequiredFrame, -1)
                     If basis >= 0 AndAlso basis < cache.Count Then
                         cache(basis).CopyTo(bmp)
                     Else
@@ -78,7 +78,7 @@ Partial Public Class GifBeeld
                     cache.Add(bmp)
 
                     _beelden.Add(NaarAvalonia(bmp))
-                    Dim duur = If(i < volgorde.Length, volgorde(i).Duration, 100)
+                    Dim duur = If(i < frameInfo.Length, frameInfo(i).Duration, 100)
                     ' Durations of 10 ms or less become 100 ms: 0 gives 100, 40 stays 40.
                     _duur.Add(If(duur <= 10, 100, duur))
                 Next

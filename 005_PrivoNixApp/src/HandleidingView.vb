@@ -57,8 +57,8 @@ Public Class HandleidingView
 
         Dim onderdeel As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("280,*")}
         onderdeel.Children.Add(kolomLinks)
-        Dim rust As New Border() With {.Child = raster, .Padding = New Thickness(28, 0, 0, 0)}
-        Grid.SetColumn(rust, 1) : onderdeel.Children.Add(rust)
+        Dim artikelDeel As New Border() With {.Child = raster, .Padding = New Thickness(28, 0, 0, 0)}
+        Grid.SetColumn(artikelDeel, 1) : onderdeel.Children.Add(artikelDeel)
 
         Content = onderdeel
         Toon(start)

@@ -54,12 +54,12 @@ Public Module HtmlPdf
             Try
                 ' The handler is attached before navigating so the event cannot be missed.
                 ' TrySetResult keeps only the first result if the event fires again.
-                Dim binnenwaarts As New TaskCompletionSource(Of Boolean)()
+                Dim geladen As New TaskCompletionSource(Of Boolean)()
                 AddHandler controller.CoreWebView2.NavigationCompleted,
-                    Sub(sender, e) binnenwaarts.TrySetResult(e.IsSuccess)
+                    Sub(sender, e) geladen.TrySetResult(e.IsSuccess)
                 controller.CoreWebView2.NavigateToString(html)
 
-                If Not Await binnenwaarts.Task Then Throw New InvalidOperationException(Vt("De pagina voor de PDF kon niet geladen worden."))
+                If Not Await geladen.Task Then Throw New InvalidOperationException(Vt("De pagina voor de PDF kon niet geladen worden."))
 
                 Dim instellingen = omgeving.CreatePrintSettings()
                 instellingen.Orientation = If(liggend, CoreWebView2PrintOrientation.Landscape, CoreWebView2PrintOrientation.Portrait)

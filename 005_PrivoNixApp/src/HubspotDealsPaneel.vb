@@ -47,7 +47,7 @@ Public Class HubspotDealsPaneel
         ' Het aantal open deals alvast doorgeven (dat mag ook al wanneer er nog geen deals zijn).
         _aantalOpen?.Invoke(reactie.Open.Count)
 
-        Dim bus As New StackPanel With {.Spacing = 12, .Margin = New Thickness(0, 0, 14, 14)}
+        Dim stapel As New StackPanel With {.Spacing = 12, .Margin = New Thickness(0, 0, 14, 14)}
 
         ' Bedrijf: knop naar HubSpot bovenaan. De knop rechts in de kop zodat
         ' de tekst ernaast de rest van de beschikbare breedte krijgt — in een klein venster
@@ -69,16 +69,16 @@ Public Class HubspotDealsPaneel
         melding.TextWrapping = TextWrapping.Wrap
         melding.VerticalAlignment = VerticalAlignment.Center
         bedrijfKop.Children.Add(melding)
-        bus.Children.Add(bedrijfKop)
+        stapel.Children.Add(bedrijfKop)
 
         ' Geen deals (of geen bedrijf) — duidelijke uitleg.
         If reactie.BedrijfId = "" OrElse reactie.Deals.Count = 0 Then
             ' No company: the header alone explains why. A company without deals: an explicit
             ' empty state.
             If reactie.BedrijfId <> "" Then
-                bus.Children.Add(Kaart.Leeg("Geen deals voor deze klant in HubSpot.", "zoeken"))
+                stapel.Children.Add(Kaart.Leeg("Geen deals voor deze klant in HubSpot.", "zoeken"))
             End If
-            Content = New ScrollViewer With {.Content = bus}
+            Content = New ScrollViewer With {.Content = stapel}
             Exit Function
         End If
 
@@ -99,7 +99,7 @@ Public Class HubspotDealsPaneel
                                      "Deals gewonnen met een sluitdatum in dit jaar.", "#5F6773", "#81C019"))
         kpis.Children.Add(Kaart.KpiCard(VtF($"Verloren {jaar}"), Fmt.Euro(reactie.VerlorenIn(jaar)), $"{jaar - 1}: {Fmt.Euro(reactie.VerlorenIn(jaar - 1))}",
                                      "Deals verloren met een sluitdatum in dit jaar.", "#5F6773", "#D64545"))
-        bus.Children.Add(kpis)
+        stapel.Children.Add(kpis)
 
         ' De deals.
         Dim grid As New DataGrid With {
@@ -149,8 +149,8 @@ Public Class HubspotDealsPaneel
                                           If d IsNot Nothing AndAlso d.Url <> "" Then ContactLinks.Open(d.Url)
                                       End Sub
 
-        bus.Children.Add(grid)
-        bus.Children.Add(Kaart.CreateTextBlock("Dubbelklik opent de deal in HubSpot. Ga met de muis over een deal voor de omschrijving en (bij verloren) de reden.", "Muted"))
-        Content = New ScrollViewer With {.Content = bus}
+        stapel.Children.Add(grid)
+        stapel.Children.Add(Kaart.CreateTextBlock("Dubbelklik opent de deal in HubSpot. Ga met de muis over een deal voor de omschrijving en (bij verloren) de reden.", "Muted"))
+        Content = New ScrollViewer With {.Content = stapel}
     End Function
 End Class
