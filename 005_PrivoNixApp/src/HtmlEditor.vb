@@ -116,7 +116,7 @@ Public Class HtmlEditor
             ' Avalonia bounds are in device-independent units, but the controller expects physical
             ' pixels. For example, 400×300 at 1.5 scaling becomes 600×450. Without a TopLevel, the
             ' scale is 1.
-            Dim schaal = TopLevel.GetTopLevel(CType(Me, Visual))?.RenderScaling
+            Dim schaal = TopLevel.GetTopLevel(Me)?.RenderScaling
             _controller.Bounds = New Global.System.Drawing.Rectangle(0, 0, CInt(Bounds.Width * If(schaal, 1.0)), CInt(Bounds.Height * If(schaal, 1.0)))
         End If
     End Sub
