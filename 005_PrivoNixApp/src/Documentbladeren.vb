@@ -92,7 +92,7 @@ Public Class Documentbladeren
             volgende.IsEnabled = False
             Return
         End If
-        Dim pl As String = "", vl As String = "", pt As String = "", vtekst As String = ""
+        Dim vorigeSleutel As String = "", volgendeSleutel As String = "", vorigeTekst As String = "", volgendeTekst As String = ""
         Dim inLijst As Boolean = False
         ' Any lookup failure is swallowed. The empty keys then disable both buttons, and the
         ' tooltips read "Geen vorige/volgende".
@@ -101,13 +101,13 @@ Public Class Documentbladeren
             If l IsNot Nothing Then
                 inLijst = True
                 Dim p = Bladerlijsten.Buur(l, s, False), v = Bladerlijsten.Buur(l, s, True)
-                If p IsNot Nothing Then pl = p.Value.Item2 : pt = TekstVan(p.Value.Item1, p.Value.Item2)
-                If v IsNot Nothing Then vl = v.Value.Item2 : vtekst = TekstVan(v.Value.Item1, v.Value.Item2)
+                If p IsNot Nothing Then vorigeSleutel = p.Value.Item2 : vorigeTekst = TekstVan(p.Value.Item1, p.Value.Item2)
+                If v IsNot Nothing Then volgendeSleutel = v.Value.Item2 : volgendeTekst = TekstVan(v.Value.Item1, v.Value.Item2)
             ElseIf OpNummer IsNot Nothing Then
                 Dim pv As (String, String) = Await OpNummer.Invoke(False)
                 Dim vv As (String, String) = Await OpNummer.Invoke(True)
                 ' An empty key from OpNummer means there is no neighbour in that direction.
-                pl = pv.Item1 & "" : pt = pv.Item2 & "" : vl = vv.Item1 & "" : vtekst = vv.Item2 & ""
+                vorigeSleutel = pv.Item1 & "" : vorigeTekst = pv.Item2 & "" : volgendeSleutel = vv.Item1 & "" : volgendeTekst = vv.Item2 & ""
             End If
         Catch
         End Try
@@ -116,10 +116,10 @@ Public Class Documentbladeren
         ' since replaced.
         If versie = _versie AndAlso vorige Is _vorige Then
             Dim nr As String = Vt(If(inLijst, "in de lijst", "op nummer"))
-            vorige.IsEnabled = pl <> ""
-            volgende.IsEnabled = vl <> ""
-            ToolTip.SetTip(vorige, If(pl <> "", VtF($"Vorige {m} {nr}{If(pt <> "", ": " & pt, "")} (Ctrl+PageUp)"), VtF($"Geen vorige {m} {nr} (Ctrl+PageUp)")))
-            ToolTip.SetTip(volgende, If(vl <> "", VtF($"Volgende {m} {nr}{If(vtekst <> "", ": " & vtekst, "")} (Ctrl+PageDown)"), VtF($"Geen volgende {m} {nr} (Ctrl+PageDown)")))
+            vorige.IsEnabled = vorigeSleutel <> ""
+            volgende.IsEnabled = volgendeSleutel <> ""
+            ToolTip.SetTip(vorige, If(vorigeSleutel <> "", VtF($"Vorige {m} {nr}{If(vorigeTekst <> "", ": " & vorigeTekst, "")} (Ctrl+PageUp)"), VtF($"Geen vorige {m} {nr} (Ctrl+PageUp)")))
+            ToolTip.SetTip(volgende, If(volgendeSleutel <> "", VtF($"Volgende {m} {nr}{If(volgendeTekst <> "", ": " & volgendeTekst, "")} (Ctrl+PageDown)"), VtF($"Geen volgende {m} {nr} (Ctrl+PageDown)")))
         End If
     End Function
 
