@@ -194,9 +194,9 @@ Public Class EigenTabelView
 
             ' At most 5000 rows are fetched. An empty project id is passed as Nothing, meaning no
             ' project filter.
-            Dim rij = Await _diensten.EigenTabellen.RijenAsync(_tabel.Id, _relatieId, If(_projectId = "", Nothing, _projectId), 5000, Nothing)
+            Dim rijen = Await _diensten.EigenTabellen.RijenAsync(_tabel.Id, _relatieId, If(_projectId = "", Nothing, _projectId), 5000, Nothing)
             ' The count goes to the host before filtering, so it always reflects all loaded rows.
-            _rijen = rij : _geladen = True : _aantal?.Invoke(_rijen.Count) : Filter()
+            _rijen = rijen : _geladen = True : _aantal?.Invoke(_rijen.Count) : Filter()
 
             ' The bar is rebuilt on every load. LaadAsync is passed so an action can refresh the
             ' list.

@@ -453,10 +453,10 @@ Public Class EtikettenView
                 prijs)
             ' Duplicate ArtIds in the answer collapse to the first one. Lines whose article is
             ' missing from the answer keep their old prices.
-            Dim oud = vers.GroupBy(Function(a) a.ArtId).ToDictionary(Function(gr) gr.Key, Function(gr) gr.First)
+            Dim perArtikel = vers.GroupBy(Function(a) a.ArtId).ToDictionary(Function(gr) gr.Key, Function(gr) gr.First)
             For Each a In _artikels
                 Dim nieuw As EtiketArtikel = Nothing
-                If oud.TryGetValue(a.ArtId, nieuw) Then
+                If perArtikel.TryGetValue(a.ArtId, nieuw) Then
                     ' Only the three price values are replaced. The quantity and the other values
                     ' of a line stay as they are.
                     For Each sleutel As String In {"prijs_excl", "prijs_incl", "prijs_eenheid"}

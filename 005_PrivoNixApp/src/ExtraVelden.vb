@@ -34,7 +34,7 @@ Public Class ExtraVelden
     Public Sub New(ByVal gewijzigd As Action, ByVal soortMeervoud As String)
         ' Value columns are 0, 2 and 4 (Veld * 2), with 16-pixel spacers between them. The button
         ' sits in column 6.
-        Dim Waarden As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,16,*,16,*,16,Auto")}
+        Dim Raster As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,16,*,16,*,16,Auto")}
         Dim Veld As Integer
         For Veld = 0 To 2
             _labels(Veld) = Kaart.CreateTextBlock("", "FieldLabel")
@@ -56,7 +56,7 @@ Public Class ExtraVelden
             naamStapel.Children.Add(_naamVakken(Veld))
             naamStapel.Children.Add(_waarden(Veld))
             Grid.SetColumn(naamStapel, Veld * 2)
-            Waarden.Children.Add(naamStapel)
+            Raster.Children.Add(naamStapel)
         Next
         _namenWijzigen = New Button() With {.Content = "✎  Namen wijzigen", .VerticalAlignment = VerticalAlignment.Bottom}
         _namenWijzigen.Classes.Add("Ghost")
@@ -75,8 +75,8 @@ Public Class ExtraVelden
                                              ToonNamen()
                                          End Sub
         Grid.SetColumn(_namenWijzigen, 6)
-        Waarden.Children.Add(_namenWijzigen)
-        Paneel = Waarden
+        Raster.Children.Add(_namenWijzigen)
+        Paneel = Raster
     End Sub
 
     Public ReadOnly Property Paneel As Control
