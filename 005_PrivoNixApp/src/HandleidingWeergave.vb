@@ -244,9 +244,9 @@ Public Class HandleidingWeergave
         ' The order of alternatives matters: bold is tried before italic. A lone "*" or "`" is
         ' matched as literal text, so no character is lost. Italic needs a non-space after the
         ' opening star, so in "a * b * c" both stars stay literal.
-        Dim onder As MatchCollection = Regex.Matches(inhoud, "(\*\*[^*]+\*\*|`[^`]+`|\*[^*\s][^*]*\*|[^*`]+|\*|`)")
-        For Each vlam As Match In onder
-            Dim deel As String = vlam.Value
+        Dim treffers As MatchCollection = Regex.Matches(inhoud, "(\*\*[^*]+\*\*|`[^`]+`|\*[^*\s][^*]*\*|[^*`]+|\*|`)")
+        For Each treffer As Match In treffers
+            Dim deel As String = treffer.Value
             If deel.StartsWith("**") AndAlso deel.EndsWith("**") AndAlso deel.Length > 4 Then
                 stukken.Add(New Documents.Run(deel.Substring(2, deel.Length - 4)) With {.FontWeight = FontWeight.SemiBold})
             ElseIf deel.StartsWith("*") AndAlso deel.EndsWith("*") AndAlso deel.Length > 2 Then
