@@ -24,9 +24,9 @@ Public NotInheritable Class OnderhoudWerkbon
         Dim datum As New CalendarDatePicker With {.SelectedDate = If(beurt.HasValue AndAlso beurt.Value.Date >= Date.Today, beurt.Value.Date, Date.Today), .SelectedDateFormat = CalendarDatePickerFormat.Short, .Width = 150}
         ' The entry with Id 0 stands for no technician and is sent as an empty list when the
         ' order is made.
-        Dim technieker = New List(Of Werknemer) From {New Werknemer With {.Id = 0, .Naam = Vt("(nog niemand)")}}
-        technieker.AddRange(keuzelijsten.Werknemers.OrderBy(Function(w) w.Naam))
-        Dim cbTechnieker As New ComboBox With {.ItemsSource = technieker, .SelectedIndex = 0, .MinWidth = 220, .DisplayMemberBinding = New Avalonia.Data.Binding("Naam")}
+        Dim techniekers = New List(Of Werknemer) From {New Werknemer With {.Id = 0, .Naam = Vt("(nog niemand)")}}
+        techniekers.AddRange(keuzelijsten.Werknemers.OrderBy(Function(w) w.Naam))
+        Dim cbTechnieker As New ComboBox With {.ItemsSource = techniekers, .SelectedIndex = 0, .MinWidth = 220, .DisplayMemberBinding = New Avalonia.Data.Binding("Naam")}
         Dim uurVan As New TextBox With {.Text = "08:00", .Width = 70}
         Dim uurTot As New TextBox With {.Text = "09:00", .Width = 70}
         Dim voorbeschouwing = Kaart.CreateTextBlock("", "Muted")

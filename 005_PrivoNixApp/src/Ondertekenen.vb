@@ -99,16 +99,16 @@ Public Module Ondertekenen
                                                ' Disabled while the action runs so a second click
                                                ' cannot start it twice.
                                                b.IsEnabled = False
-                                               Dim lukte As String = ""
+                                               Dim fout As String = ""
                                                Try
                                                    Await actie()
                                                Catch ex As Exception
-                                                   lukte = ex.Message
+                                                   fout = ex.Message
                                                End Try
                                                b.IsEnabled = True
                                                ' An error dialog only appears when the caught
                                                ' exception had a non-empty message.
-                                               If lukte <> "" Then Await Dialoog.VraagAsync(vak, "Lukte niet", lukte, "Sluiten")
+                                               If fout <> "" Then Await Dialoog.VraagAsync(vak, "Lukte niet", fout, "Sluiten")
                                            End Sub
                        Return b
                    End Function

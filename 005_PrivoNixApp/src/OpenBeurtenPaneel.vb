@@ -162,10 +162,10 @@ Public Class OpenBeurtenPaneel
         Dim gekozen = _rijen.Where(Function(r) r.Gekozen).ToList()
         ' With nothing ticked the dialog is not shown at all.
         If gekozen.Count = 0 Then Return
-        Dim keuz = Await _diensten.Werkbonnen.KeuzelijstenAsync()
+        Dim keuzelijsten = Await _diensten.Werkbonnen.KeuzelijstenAsync()
         ' The placeholder goes first so the dialog starts with no technician chosen.
         Dim keuze As New List(Of Werknemer) From {New Werknemer With {.Id = 0, .Naam = VertaalFuncties.Vt("(nog niemand)")}}
-        keuze.AddRange(keuz.Werknemers.OrderBy(Function(w) w.Naam))
+        keuze.AddRange(keuzelijsten.Werknemers.OrderBy(Function(w) w.Naam))
         Dim technieker As New ComboBox With {.ItemsSource = keuze, .SelectedIndex = 0, .MinWidth = 220,
                                              .DisplayMemberBinding = New Avalonia.Data.Binding("Naam")}
         Dim van As New TextBox With {.Width = 70, .Text = "08:00"}
@@ -200,9 +200,9 @@ Public Class OpenBeurtenPaneel
            Not TimeSpan.TryParseExact((If(tot.Text, "")).Trim(), "hh\:mm", System.Globalization.CultureInfo.InvariantCulture, gebeurtTot) OrElse gebeurtTot <= gebeurtVan Then
             _som.Text = "Het uur moet als 08:00 tot 09:00 ingevuld worden. Er zijn geen werkbonnen gemaakt." : Return
         End If
-        Dim gekozenE = DirectCast(technieker.SelectedItem, Werknemer)
+        Dim gekozenWerknemer = DirectCast(technieker.SelectedItem, Werknemer)
         ' Id 0 is the "(nog niemand)" entry and becomes an empty technician list.
-        Dim technn = If(gekozenE Is Nothing OrElse gekozenE.Id = 0, New Integer() {}, New Integer() {gekozenE.Id})
+        Dim techniekers = If(gekozenWerknemer Is Nothing OrElse gekozenWerknemer.Id = 0, New Integer() {}, New Integer() {gekozenWerknemer.Id})
         ' Nothing means "on the planned date"; the date picker only counts when the "Allemaal
         ' op" option is ticked.
         Dim dag = If(opDatum.IsChecked, datum.SelectedDate, Nothing)
@@ -224,7 +224,7 @@ Public Class OpenBeurtenPaneel
                     ' The planned date is passed separately from the work order date. A
                     ' non-empty Item2 is an error text; otherwise Item1 is the new work order
                     ' number.
-                    Dim r = Await _diensten.Onderhoud.WerkbonMakenAsync(b.ContractId, b.Datum, datumDoc, technn, gebeurtVan, gebeurtTot)
+                    Dim r = Await _diensten.Onderhoud.WerkbonMakenAsync(b.ContractId, b.Datum, datumDoc, techniekers, gebeurtVan, gebeurtTot)
                     If r.Item2 <> "" Then fouten.Add($"{b.ContractId} ({b.Datum:dd/MM/yyyy}): {VertaalFuncties.Vt(r.Item2)}") Else gemaakt.Add(r.Item1)
                 Catch ex As Exception
                     fouten.Add($"{b.ContractId} ({b.Datum:dd/MM/yyyy}): {ex.Message}")
@@ -235,7 +235,7 @@ Public Class OpenBeurtenPaneel
             ' through Filter and Tel.
             _bezig = False
         End Try
-        If gemaakt.Count > 0 Then SlackMeldingen.Meld(_diensten, "WerkbonOnderhoud", $"{gemaakt.Count} werkbonnen gemaakt voor onderhoudsbeurten ({gemaakt.Min()} tot {gemaakt.Max()})" & If(gekozenE IsNot Nothing AndAlso gekozenE.Id <> 0, $" voor {gekozenE.Naam}", "") & ".")
+        If gemaakt.Count > 0 Then SlackMeldingen.Meld(_diensten, "WerkbonOnderhoud", $"{gemaakt.Count} werkbonnen gemaakt voor onderhoudsbeurten ({gemaakt.Min()} tot {gemaakt.Max()})" & If(gekozenWerknemer IsNot Nothing AndAlso gekozenWerknemer.Id <> 0, $" voor {gekozenWerknemer.Naam}", "") & ".")
         ' Reloading drops the visits that now have a work order. Its summary text is then
         ' replaced by the result below.
         Await LaadAsync()
