@@ -239,8 +239,8 @@ Public Class OpenDealsView
                                                              ' comes first. A missing date becomes MaxValue, so
                                                              ' it sorts last among open deals and first among
                                                              ' closed or forgotten ones.
-                                                             Dim mee As Long = If(d.IsGesloten OrElse d.IsVergeten, -1, 1)
-                                                             Return mee * If(d.Sluitdatum, Date.MaxValue).Ticks
+                                                             Dim richting As Long = If(d.IsGesloten OrElse d.IsVergeten, -1, 1)
+                                                             Return richting * If(d.Sluitdatum, Date.MaxValue).Ticks
                                                          End Function) _
                                                  .ToList
 
@@ -256,7 +256,7 @@ Public Class OpenDealsView
 
     ''' <summary>De bovenstreep met de tegels.</summary>
     Private Sub Tegels(ByVal basis As List(Of HubspotDeal), jaar As Integer)
-        Dim uitgebreid As New ValueProvider(Of List(Of HubspotDeal), String)(Function(l) Fmt.Euro(l.Sum(Function(d) d.Bedrag.GetValueOrDefault)))
+        Dim somTekst As New ValueProvider(Of List(Of HubspotDeal), String)(Function(l) Fmt.Euro(l.Sum(Function(d) d.Bedrag.GetValueOrDefault)))
         Dim openDeals = basis.Where(Function(d) Not d.IsGesloten).ToList
         Dim teVolgen = basis.Where(Function(d) d.IsOpTeVolgen).ToList
         Dim vergetenDeals = basis.Where(Function(d) d.IsVergeten).ToList
@@ -266,11 +266,11 @@ Public Class OpenDealsView
         _kpis.Children.Clear()
         ' Weighted sums amount times Kans as a percentage. For example, €10,000 at 40 counts
         ' as €4,000. A missing amount or chance counts as 0.
-        _kpis.Children.Add(Tegel(Open, Kaart.KpiCard(Open, uitgebreid(openDeals), VtF($"{openDeals.Count} deals · gewogen {Fmt.Euro(openDeals.Sum(Function(d) d.Bedrag.GetValueOrDefault * d.Kans.GetValueOrDefault / 100))}"), "Het bedrag van alle open deals; gewogen = elk bedrag maal de kans van zijn fase.", "#5F6773", "#0A72C2")))
-        _kpis.Children.Add(Tegel(OpTeVolgen, Kaart.KpiCard(OpTeVolgen, teVolgen.Count.ToString("N0"), uitgebreid(teVolgen), "Open deals met een sluitdatum binnen 14 dagen of hoogstens 30 dagen voorbij.", "#5F6773", "#E3A21A")))
-        _kpis.Children.Add(Tegel(Vergeten, Kaart.KpiCard("Vergeten?", vergetenDeals.Count.ToString("N0"), uitgebreid(vergetenDeals), "Open deals waarvan de sluitdatum al meer dan 30 dagen voorbij is: in HubSpot op gewonnen of verloren zetten, of de datum verzetten.", "#5F6773", "#B8C0CA")))
-        _kpis.Children.Add(Tegel(Gewonnen, Kaart.KpiCard(VtF($"Gewonnen {jaar}"), uitgebreid(gewonnenDeals), $"{gewonnenDeals.Count} deals", "Deals gewonnen met een sluitdatum in dit jaar.", "#5F6773", "#81C019")))
-        _kpis.Children.Add(Tegel(Verloren, Kaart.KpiCard(VtF($"Verloren {jaar}"), uitgebreid(verlorenDeals), $"{verlorenDeals.Count} deals", "Deals verloren met een sluitdatum in dit jaar.", "#5F6773", "#D64545")))
+        _kpis.Children.Add(Tegel(Open, Kaart.KpiCard(Open, somTekst(openDeals), VtF($"{openDeals.Count} deals · gewogen {Fmt.Euro(openDeals.Sum(Function(d) d.Bedrag.GetValueOrDefault * d.Kans.GetValueOrDefault / 100))}"), "Het bedrag van alle open deals; gewogen = elk bedrag maal de kans van zijn fase.", "#5F6773", "#0A72C2")))
+        _kpis.Children.Add(Tegel(OpTeVolgen, Kaart.KpiCard(OpTeVolgen, teVolgen.Count.ToString("N0"), somTekst(teVolgen), "Open deals met een sluitdatum binnen 14 dagen of hoogstens 30 dagen voorbij.", "#5F6773", "#E3A21A")))
+        _kpis.Children.Add(Tegel(Vergeten, Kaart.KpiCard("Vergeten?", vergetenDeals.Count.ToString("N0"), somTekst(vergetenDeals), "Open deals waarvan de sluitdatum al meer dan 30 dagen voorbij is: in HubSpot op gewonnen of verloren zetten, of de datum verzetten.", "#5F6773", "#B8C0CA")))
+        _kpis.Children.Add(Tegel(Gewonnen, Kaart.KpiCard(VtF($"Gewonnen {jaar}"), somTekst(gewonnenDeals), $"{gewonnenDeals.Count} deals", "Deals gewonnen met een sluitdatum in dit jaar.", "#5F6773", "#81C019")))
+        _kpis.Children.Add(Tegel(Verloren, Kaart.KpiCard(VtF($"Verloren {jaar}"), somTekst(verlorenDeals), $"{verlorenDeals.Count} deals", "Deals verloren met een sluitdatum in dit jaar.", "#5F6773", "#D64545")))
     End Sub
 
     Private Function Tegel(ByVal toestand As String, ByVal k As Border) As Control
@@ -323,14 +323,14 @@ Public Class OpenDealsView
 
             ' de pipelines, de grootste eerst; de keuze enkel tonen als er meer dan één is
             Dim vorigePipeline As String = TryCast(_pipeline.SelectedItem, String)
-            Dim pls As New List(Of String) From {AllePipelines}
-            pls.AddRange(_alle.Where(Function(d) d.Pipeline <> "").GroupBy(Function(d) d.Pipeline).OrderByDescending(Function(g) g.Count).Select(Function(g) g.Key))
-            _pipeline.ItemsSource = pls
-            _pipeline.SelectedItem = If(vorigePipeline IsNot Nothing AndAlso pls.Contains(vorigePipeline), vorigePipeline, AllePipelines)
+            Dim pipelines As New List(Of String) From {AllePipelines}
+            pipelines.AddRange(_alle.Where(Function(d) d.Pipeline <> "").GroupBy(Function(d) d.Pipeline).OrderByDescending(Function(g) g.Count).Select(Function(g) g.Key))
+            _pipeline.ItemsSource = pipelines
+            _pipeline.SelectedItem = If(vorigePipeline IsNot Nothing AndAlso pipelines.Contains(vorigePipeline), vorigePipeline, AllePipelines)
             ' More than two entries means "Alle pipelines" plus at least two real pipelines.
             ' With a single pipeline both the filter and the column are hidden.
-            _pipeline.IsVisible = pls.Count > 2
-            _pipelineKolom.IsVisible = pls.Count > 2
+            _pipeline.IsVisible = pipelines.Count > 2
+            _pipelineKolom.IsVisible = pipelines.Count > 2
 
             ' With no deals the grid is replaced by the notice or an empty state. Filter still
             ' runs in Finally.

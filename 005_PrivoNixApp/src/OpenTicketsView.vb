@@ -151,10 +151,10 @@ Public Class OpenTicketsView
         Dim vraag = If(_zoek.Text, "").Trim()
         Dim eigenaar = TryCast(_eigenaar.SelectedItem, String)
         If eigenaar Is Nothing Then eigenaar = Iedereen
-        Dim kies = TryCast(_pipeline.SelectedItem, String)
-        If kies Is Nothing Then kies = AllePipelines
+        Dim pipeline = TryCast(_pipeline.SelectedItem, String)
+        If pipeline Is Nothing Then pipeline = AllePipelines
         Dim gefilterd = _alle _
-            .Where(Function(t) kies = AllePipelines OrElse t.Pipeline = kies) _
+            .Where(Function(t) pipeline = AllePipelines OrElse t.Pipeline = pipeline) _
             .Where(Function(t) eigenaar = Iedereen OrElse
                                (eigenaar = MijnTickets AndAlso t.EigenaarId = _mijnId) OrElse
                                (eigenaar = NietToegewezen AndAlso t.Eigenaar = "") OrElse
