@@ -143,8 +143,8 @@ Partial Public Class OpzetView
         ' One line per server and system database, compared case-insensitively. The tooltip lists
         ' every file path that points to that pair, each path once.
         For Each groep In _locs.GroupBy(Function(l) (l.Server.ToUpperInvariant(), l.SysteemDatabase.ToUpperInvariant()))
-            Dim l0 = groep.First()
-            Dim t = Kaart.CreateTextBlock("✓ " & VtF($"TALTENIX gevonden: {l0.Server} · {l0.SysteemDatabase}") & If(l0.MetAanmelding, "  ·  " & Vt("aanmelding uit het bestand"), ""), "Body")
+            Dim eerste = groep.First()
+            Dim t = Kaart.CreateTextBlock("✓ " & VtF($"TALTENIX gevonden: {eerste.Server} · {eerste.SysteemDatabase}") & If(eerste.MetAanmelding, "  ·  " & Vt("aanmelding uit het bestand"), ""), "Body")
             t.TextWrapping = TextWrapping.Wrap
             ToolTip.SetTip(t, String.Join(Environment.NewLine, groep.Select(Function(x) x.Pad).Distinct(StringComparer.OrdinalIgnoreCase)))
             inhoud.Children.Add(t)
@@ -385,11 +385,11 @@ Partial Public Class OpzetView
         ' naming applies. It is saved without links.
         Dim testNaam = Testomgeving.TestNaam(b.Database)
         Dim profiel As String = "test-" & ProfielNaam(b.Database)
-        Dim i = inst.Kopie()
-        i.Database = testNaam
-        i.SysteemDatabase = ""
-        i.ZonderKoppelingen()
-        Instellingen.BewaarProfiel(profiel, i)
+        Dim testInst = inst.Kopie()
+        testInst.Database = testNaam
+        testInst.SysteemDatabase = ""
+        testInst.ZonderKoppelingen()
+        Instellingen.BewaarProfiel(profiel, testInst)
         If iconen Then
             Snelkoppeling.OpBureaublad($"PRIVONIX - {b.Naam} (TEST)", $"--profiel {profiel}",
                                        VtF($"PRIVONIX op de testomgeving {testNaam} (een kopie: niets echt versturen)"),
@@ -501,7 +501,7 @@ Partial Public Class OpzetView
         Dim hoofdInst As Instellingen = Nothing
         Dim iconen As Boolean = _iconen.IsChecked.GetValueOrDefault()
         Dim vooraf As New Dictionary(Of Rij, Instellingen)
-        Dim veldIndex As New Dictionary(Of Rij, Integer)
+        Dim regelIndex As New Dictionary(Of Rij, Integer)
         Try
             For Each r In gekozen
                 Dim b = r.Bedrijf
@@ -524,7 +524,7 @@ Partial Public Class OpzetView
                 vooraf(r) = inst
                 ' Remembers which line of klaar belongs to this row, so the test-copy results
                 ' below can be appended to that same line.
-                veldIndex(r) = klaar.Count
+                regelIndex(r) = klaar.Count
                 If iconen Then
                     ' An empty profile name means the default profile, so the shortcut gets no
                     ' argument.
@@ -545,7 +545,7 @@ Partial Public Class OpzetView
             For Each r In gekozen.Where(Function(x) x.Test.IsChecked.GetValueOrDefault())
                 Dim b = r.Bedrijf
                 Dim inst = vooraf(r)
-                Dim veld = veldIndex(r)
+                Dim regel = regelIndex(r)
                 ' Once one company lacks the SQL Server rights, the remaining test copies are
                 ' skipped without asking again.
                 If geenRechten Then
@@ -563,29 +563,29 @@ Partial Public Class OpzetView
                 If Not rechten.InOrde Then
                     geenRechten = True
                     ZetStatus(r, "✗ " & Vt("geen rechten op SQL Server"))
-                    klaar(veld) &= Vt(", geen testomgeving (rechten op SQL Server)")
+                    klaar(regel) &= Vt(", geen testomgeving (rechten op SQL Server)")
                     Continue For
                 End If
-                Dim voortgang = False
+                Dim afgelopen = False
                 Dim fout As String = Await Testomgeving.MaakAsync(inst.ConnectionString(), b.Database,
                     New Progress(Of String)(Sub(t)
-                                                If voortgang OrElse String.IsNullOrEmpty(t) Then Return
+                                                If afgelopen OrElse String.IsNullOrEmpty(t) Then Return
                                                 _melding.Text = b.Naam & ": " & t
                                                 ZetStatus(r, "⏳ " & t)
                                             End Sub), Global.System.Threading.CancellationToken.None, b.SysteemDatabase)
                 ' Progress(Of String) raises its reports through the captured synchronization
                 ' context, so they can arrive after MaakAsync has returned. This flag makes late
                 ' reports return early instead of overwriting the final status set below.
-                voortgang = True
+                afgelopen = True
                 ' An empty string from MaakAsync means the copy succeeded; anything else is the
                 ' message to show.
                 If fout <> "" Then
                     ZetStatus(r, "✗ " & fout)
-                    klaar(veld) &= ", " & Vt("testomgeving lukte niet: ") & fout
+                    klaar(regel) &= ", " & Vt("testomgeving lukte niet: ") & fout
                 Else
                     TestProfiel(b, inst, iconen)
                     ZetStatus(r, "✓ " & Vt("testomgeving klaar"))
-                    klaar(veld) &= VtF($", testomgeving {Testomgeving.TestNaam(b.Database)}")
+                    klaar(regel) &= VtF($", testomgeving {Testomgeving.TestNaam(b.Database)}")
                 End If
             Next
             ' Geen verbindingen uit het werk hierboven in de pool laten hangen.
