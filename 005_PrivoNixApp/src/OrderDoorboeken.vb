@@ -26,11 +26,11 @@ Public Module OrderDoorboeken
                        VertaalFuncties.VtF($"Deze offerte is al doorgeboekt naar orderbevestiging {v.AlNaar}."),
                        VertaalFuncties.Vt("Er zijn geen goedgekeurde posten om door te boeken.")), Nothing)
 
-        Dim euro As Globalization.CultureInfo = Globalization.CultureInfo.GetCultureInfo("nl-BE")
+        Dim nlBe As Globalization.CultureInfo = Globalization.CultureInfo.GetCultureInfo("nl-BE")
         Dim inhoud As New StackPanel With {.Spacing = 10}
         ' The title count is shown as at least 1, so a quote without titles still reads as one
         ' title. Amounts use nl-BE formatting, so 1234.5 shows as "1.234,50 €".
-        Dim tekst As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{v.Klant} · {v.Omschrijving}{Environment.NewLine}{v.Posten} posten in {Math.Max(1, v.Titels)} titel{VerkoopTaal.PluralSuffix(Math.Max(1, v.Titels), "s")}, {v.Totaal.ToString("N2", euro)} € excl. btw") &
+        Dim tekst As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{v.Klant} · {v.Omschrijving}{Environment.NewLine}{v.Posten} posten in {Math.Max(1, v.Titels)} titel{VerkoopTaal.PluralSuffix(Math.Max(1, v.Titels), "s")}, {v.Totaal.ToString("N2", nlBe)} € excl. btw") &
             If(v.NietMee > 0, VertaalFuncties.VtF($"{Environment.NewLine}{v.NietMee} posten gaan niet mee (niet goedgekeurd of variant)."), "") &
             If(v.AlDoorgeboekt > 0, VertaalFuncties.VtF($"{Environment.NewLine}{v.AlDoorgeboekt} posten zijn al doorgeboekt naar {v.AlNaar}: die gaan niet nog eens mee."), ""), "FieldLabel")
         tekst.TextWrapping = TextWrapping.Wrap
@@ -107,9 +107,9 @@ Public Module OrderDoorboeken
         If v.Werkvoorbereiding <> "" Then Return (VertaalFuncties.VtF($"Uit deze offerte is al werkvoorbereiding {v.Werkvoorbereiding} gemaakt."), Nothing)
         If v.Posten = 0 Then Return ("Er zijn geen goedgekeurde posten.", Nothing)
 
-        Dim euro As Globalization.CultureInfo = Globalization.CultureInfo.GetCultureInfo("nl-BE")
+        Dim nlBe As Globalization.CultureInfo = Globalization.CultureInfo.GetCultureInfo("nl-BE")
         Dim inhoud As New StackPanel With {.Spacing = 10}
-        Dim tekst As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{v.Klant} · {v.Omschrijving}{Environment.NewLine}{v.Posten} goedgekeurde posten → materiaallijst met {v.Materialen} artikels ({v.MateriaalTotaal.ToString("N2", euro)} € excl. btw)."),
+        Dim tekst As TextBlock = Kaart.CreateTextBlock(VertaalFuncties.VtF($"{v.Klant} · {v.Omschrijving}{Environment.NewLine}{v.Posten} goedgekeurde posten → materiaallijst met {v.Materialen} artikels ({v.MateriaalTotaal.ToString("N2", nlBe)} € excl. btw)."),
                                                        "FieldLabel")
         tekst.TextWrapping = TextWrapping.Wrap
         inhoud.Children.Add(tekst)
@@ -120,9 +120,9 @@ Public Module OrderDoorboeken
             .IsChecked = True, .GroupName = "wv"}
         ' Only the materiaallijst button is read, so choosing this one sends Materiaallijst as
         ' False.
-        Dim mee As New RadioButton With {.Content = "Alle posten zoals in de offerte (met titels)", .GroupName = "wv"}
+        Dim allePosten As New RadioButton With {.Content = "Alle posten zoals in de offerte (met titels)", .GroupName = "wv"}
         inhoud.Children.Add(materiaallijst)
-        inhoud.Children.Add(mee)
+        inhoud.Children.Add(allePosten)
 
         Dim dossier As New CheckBox With {.Content = If(v.DossierId <> "", VertaalFuncties.VtF($"Dossier {v.DossierId} (van de offerte)"),
                                                         VertaalFuncties.VtF($"Een dossier maken met {v.Klant} als aanvrager")),

@@ -19,8 +19,7 @@ Public Module OrderUitvoeren
         Return g
     End Function
     Private Function Rij(kolommen As String) As Grid
-        Dim r As New Grid With {.ColumnDefinitions = New ColumnDefinitions(kolommen), .Margin = New Thickness(0, 2, 0, 2)}
-        Return r
+        Return New Grid With {.ColumnDefinitions = New ColumnDefinitions(kolommen), .Margin = New Thickness(0, 2, 0, 2)}
     End Function
     Private Sub Zet(g As Grid, c As Control, kolom As Integer)
         c.VerticalAlignment = VerticalAlignment.Center
@@ -59,7 +58,7 @@ Public Module OrderUitvoeren
             ' proposed quantity stays the full line quantity.
             If l.AlBesteld > 0 Then rest &= VtF($" (al {l.AlBesteld.ToString("0.##", Be)} besteld)")
             If l.Gereserveerd > 0 Then rest &= VtF($" (gereserveerd {l.Gereserveerd.ToString("0.##", Be)})")
-            Dim om = T(rest, "Muted") : ToolTip.SetTip(om, l.Omschrijving) : Zet(r, om, 2) : Zet(r, aantal, 3) : Zet(r, lev, 4)
+            Dim omschrijving = T(rest, "Muted") : ToolTip.SetTip(omschrijving, l.Omschrijving) : Zet(r, omschrijving, 2) : Zet(r, aantal, 3) : Zet(r, lev, 4)
             inhoud.Children.Add(r)
             keuzes.Add((l, chk, aantal, lev))
         Next
@@ -209,9 +208,9 @@ Public Module OrderUitvoeren
             Dim chk As New CheckBox With {.IsChecked = True}
             Dim aantal As New TextBox With {.Text = l.Rest.ToString("0.###", Be), .HorizontalContentAlignment = HorizontalAlignment.Right, .Margin = New Thickness(4, 0, 0, 0), .IsReadOnly = Not deelleveringen}
             Zet(r, chk, 0) : Zet(r, T(l.Code, "Muted"), 1) : Zet(r, T(l.Omschrijving, "Muted"), 2)
-            Dim bst = T(l.Aantal.ToString("0.##", Be), "Muted") : bst.HorizontalAlignment = HorizontalAlignment.Right
-            Dim gel = T(l.Geleverd.ToString("0.##", Be), "Muted") : gel.HorizontalAlignment = HorizontalAlignment.Right
-            Zet(r, bst, 3) : Zet(r, gel, 4) : Zet(r, aantal, 5)
+            Dim besteld = T(l.Aantal.ToString("0.##", Be), "Muted") : besteld.HorizontalAlignment = HorizontalAlignment.Right
+            Dim geleverd = T(l.Geleverd.ToString("0.##", Be), "Muted") : geleverd.HorizontalAlignment = HorizontalAlignment.Right
+            Zet(r, besteld, 3) : Zet(r, geleverd, 4) : Zet(r, aantal, 5)
             inhoud.Children.Add(r) : keuzes.Add((l, chk, aantal))
         Next
         Dim uitleg As New StackPanel With {.Spacing = 8}
@@ -221,17 +220,17 @@ Public Module OrderUitvoeren
         ' With partial deliveries off, the box is read-only and the full Rest is always used. With
         ' them on, the entered amount is capped at Rest: Rest 5 with 8 entered delivers 5. A
         ' checked line with 0 or unreadable text is skipped either way.
-        Dim te = keuzes.Where(Function(x) x.Item2.IsChecked.GetValueOrDefault AndAlso Getal(x.Item3) > 0).Select(Function(x) (x.Item1, If(deelleveringen, Math.Min(Getal(x.Item3), x.Item1.Rest), x.Item1.Rest))).ToList()
-        If te.Count = 0 Then Return ("Niets gekozen om te leveren.", Nothing)
+        Dim teLeveren = keuzes.Where(Function(x) x.Item2.IsChecked.GetValueOrDefault AndAlso Getal(x.Item3) > 0).Select(Function(x) (x.Item1, If(deelleveringen, Math.Min(Getal(x.Item3), x.Item1.Rest), x.Item1.Rest))).ToList()
+        If teLeveren.Count = 0 Then Return ("Niets gekozen om te leveren.", Nothing)
         Dim lev = Await diensten.Leveringsbonnen.NieuwAsync(doc.RelatieId)
         If lev Is Nothing Then Return ("De klant bestaat niet meer.", Nothing)
         lev.LeveringsadresVolgnr = doc.LeveringsadresVolgnr : lev.Contactpersoon = doc.Contactpersoon
         If doc.Email <> "" Then lev.Email = doc.Email
         lev.ReferentieKlant = doc.ReferentieKlant
-        Dim graad = If(doc.IsWerkvoorbereiding, "Werkvoorbereiding", "Orderbevestiging")
+        Dim bronSoort = If(doc.IsWerkvoorbereiding, "Werkvoorbereiding", "Orderbevestiging")
         ' A line with text only, naming the source document, placed above the article lines.
-        lev.Lijnen.Add(New DocumentLijn With {.Omschrijving = $"{graad} : {doc.Nummer}"})
-        For Each x In te
+        lev.Lijnen.Add(New DocumentLijn With {.Omschrijving = $"{bronSoort} : {doc.Nummer}"})
+        For Each x In teLeveren
             lev.Lijnen.Add(New DocumentLijn With {.ArtikelId = x.Item1.ArtId, .ArtikelType = x.Item1.ArtType, .Artikelcode = x.Item1.Code, .Omschrijving = x.Item1.Omschrijving,
                 .Aantal = x.Item2, .Eenheid = x.Item1.Eenheid, .Eenheidsprijs = x.Item1.Eenheidsprijs, .Kostprijs = x.Item1.Kostprijs, .BtwCode = x.Item1.BtwCode})
         Next
@@ -240,8 +239,8 @@ Public Module OrderUitvoeren
         ' De geleverde hoeveelheden naar de bron terugschrijven, zodat "nog te leveren"
         ' stopt bij de volledige hoeveelheid. De voorraad wordt pas bij het verwerken
         ' van de leveringsbon afgeboekt.
-        Await dienst.MarkeerGeleverdAsync(doc.Nummer, bewaard.Nummer, te.Select(Function(x) (x.Item1.Volgnr, x.Item2)))
-        Return (VtF($"Leveringsbon {bewaard.Nummer} gemaakt ({te.Count} lijnen)."), VerkoopdocumentView.Leveringsbon(diensten, bewaard.Nummer))
+        Await dienst.MarkeerGeleverdAsync(doc.Nummer, bewaard.Nummer, teLeveren.Select(Function(x) (x.Item1.Volgnr, x.Item2)))
+        Return (VtF($"Leveringsbon {bewaard.Nummer} gemaakt ({teLeveren.Count} lijnen)."), VerkoopdocumentView.Leveringsbon(diensten, bewaard.Nummer))
     End Function
 
     ' ─── Iets uitvoeren met een verkoopbestelling ───────────────────────────
