@@ -264,14 +264,12 @@ Public Class OrderbevestigingBron
 
     Public Overrides Async Function HaalAsync(nummer As String) _
             As Task(Of Verkoopdocument)
-        Dim orderbevestiging = Await Dienst.HaalAsync(nummer)
-        Return orderbevestiging
+        Return Await Dienst.HaalAsync(nummer)
     End Function
 
     Public Overrides Async Function NieuwAsync(relatieId As Integer) _
             As Task(Of Verkoopdocument)
-        Dim orderbevestiging = Await Dienst.NieuwAsync(relatieId)
-        Return orderbevestiging
+        Return Await Dienst.NieuwAsync(relatieId)
     End Function
 
     Public Overrides Async Function SelectieAsync(vanaf As Control, doc As Verkoopdocument,
