@@ -99,11 +99,11 @@ Public NotInheritable Class OutlookMails
         Dim form = reply.GetInspector()
         Dim blok = $"<div style=""font-family:Calibri,Arial,sans-serif;font-size:11pt"">{Mailprogramma.NaarHtml(tekst)}</div><br>"
         Dim html = CStr(reply.HTMLBody)
-        Dim lichamen = html.IndexOf("<body", StringComparison.OrdinalIgnoreCase)
+        Dim lichaamBegin = html.IndexOf("<body", StringComparison.OrdinalIgnoreCase)
         ' The reply text goes right after the opening body tag, above the quoted original. Without
         ' a body tag it is put in front. For example, "<body lang=nl>Q" becomes "<body lang=nl>" &
         ' blok & "Q".
-        Dim sluit = If(lichamen < 0, -1, html.IndexOf(">"c, lichamen))
+        Dim sluit = If(lichaamBegin < 0, -1, html.IndexOf(">"c, lichaamBegin))
         reply.HTMLBody = If(sluit < 0, blok & html, html.Substring(0, sluit + 1) & blok & html.Substring(sluit + 1))
         Try : form.Activate() : Catch : End Try
         ' The subject is read before Send, so the sent item is not touched afterwards.
@@ -116,15 +116,15 @@ Public NotInheritable Class OutlookMails
             .EntryId = entryId, .GesprekId = CStr(item.ConversationID), .Onderwerp = onderwerp, .Tekst = tekst,
             .Tijd = Date.Now, .IsUitgaand = True}
         verstuurd.Van = New Relaties.HubspotAdres With {.Naam = ol.Session.CurrentUser.Name, .Email = eigen}
-        verstuurd.Aan = aan.Select(Function(a1) New Relaties.HubspotAdres With {.Naam = a1, .Email = a1}).ToList()
-        verstuurd.Cc = cc.Select(Function(a1) New Relaties.HubspotAdres With {.Naam = a1, .Email = a1}).ToList()
+        verstuurd.Aan = aan.Select(Function(adres) New Relaties.HubspotAdres With {.Naam = adres, .Email = adres}).ToList()
+        verstuurd.Cc = cc.Select(Function(adres) New Relaties.HubspotAdres With {.Naam = adres, .Email = adres}).ToList()
         Return verstuurd
     End Function
 
     ''' Nieuw bericht in reactie op item, met onderwerp, In-Reply-To/References en het geciteerde
     ''' origineel; voor als Reply op de mail faalt (E_ACCESSDENIED).
-    Private Shared Function ZelfAntwoord(o As Object, item As Object) As Object
-        Dim zelf = o.CreateItem(0)
+    Private Shared Function ZelfAntwoord(ol As Object, item As Object) As Object
+        Dim zelf = ol.CreateItem(0)
         Dim onderwerp = CStr(item.Subject)
         ' A subject that already starts with RE:, AW: or Antw:, in any case, is kept as it is.
         zelf.Subject = If(Text.RegularExpressions.Regex.IsMatch(onderwerp, "^\s*(re|aw|antw)\s*:", RegexOptions.IgnoreCase),
@@ -227,9 +227,9 @@ Public NotInheritable Class OutlookMails
     ''' An Exchange user gives the primary SMTP address, any other entry its Address. Any failure
     ''' gives "".
     ''' </summary>
-    Private Shared Function EigenAdres(o As Object) As String
+    Private Shared Function EigenAdres(ol As Object) As String
         Try
-            Dim eigen = o.Session.CurrentUser.AddressEntry
+            Dim eigen = ol.Session.CurrentUser.AddressEntry
             Dim gebruiker = eigen.GetExchangeUser()
             If gebruiker IsNot Nothing Then Return CStr(gebruiker.PrimarySmtpAddress)
             Return CStr(eigen.Address)
@@ -311,13 +311,13 @@ Public NotInheritable Class OutlookMails
         ' .msg names are matched in order against the selected mails. Names beyond the number of
         ' mails are skipped, and the returned list holds only the paths actually saved.
         Dim msgs = mails.Where(Function(x) CInt(x.Class) = 43).ToList()
-        Dim i1 = 0
+        Dim volgendeMsg = 0
         For Each naam In namen
             If naam.EndsWith(".msg", StringComparison.OrdinalIgnoreCase) Then
-                If i1 < msgs.Count Then
+                If volgendeMsg < msgs.Count Then
                     Dim locatie = vrijeNaam(IO.Path.Combine(map, Veilig(naam)))
-                    msgs(i1).SaveAs(locatie, 3)
-                    i1 += 1
+                    msgs(volgendeMsg).SaveAs(locatie, 3)
+                    volgendeMsg += 1
                     opgeslagen.Add(locatie)
                 End If
             Else
@@ -325,11 +325,11 @@ Public NotInheritable Class OutlookMails
                 ' An attachment name is matched case-insensitively, and only the first match over
                 ' all mails is saved. Names with no match are skipped.
                 For Each mail In mails
-                    Dim aa = Nothing
-                    Try : aa = mail.Attachments : Catch : End Try
-                    If aa Is Nothing Then Continue For
-                    For i2 = 1 To CInt(aa.Count)
-                        Dim a = aa.Item(i2)
+                    Dim bijlagen = Nothing
+                    Try : bijlagen = mail.Attachments : Catch : End Try
+                    If bijlagen Is Nothing Then Continue For
+                    For nr = 1 To CInt(bijlagen.Count)
+                        Dim a = bijlagen.Item(nr)
                         If String.Equals(CStr(a.FileName), naam, StringComparison.OrdinalIgnoreCase) Then
                             Dim locatie = vrijeNaam(IO.Path.Combine(map, Veilig(naam)))
                             a.SaveAsFile(locatie)
