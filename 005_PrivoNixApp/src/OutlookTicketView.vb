@@ -113,18 +113,18 @@ Public Class OutlookTicketView
     Private Sub Bouw(pijplijnen As List(Of (String, String, List(Of (String, String)))), eigenaars As List(Of (String, String, String, String)))
         Dim bericht = OutlookMails.AlsBericht(_mail)
 
-        Dim maakTitel = New StackPanel With {.Spacing = 4}
+        Dim titel = New StackPanel With {.Spacing = 4}
         If _mail.IsUitgaand Then
-            maakTitel.Children.Add(Kaart.CreateTextBlock("Ticket van verzonden mail", "PageTitle"))
-            maakTitel.Children.Add(Kaart.CreateTextBlock("Van een mail die je zelf verstuurde een ticket maken: het hangt aan de (eerste) ontvanger en de mail komt in het ticket. Je kan er eventueel meteen nog een mail achteraan sturen.", "PageSubtitle"))
+            titel.Children.Add(Kaart.CreateTextBlock("Ticket van verzonden mail", "PageTitle"))
+            titel.Children.Add(Kaart.CreateTextBlock("Van een mail die je zelf verstuurde een ticket maken: het hangt aan de (eerste) ontvanger en de mail komt in het ticket. Je kan er eventueel meteen nog een mail achteraan sturen.", "PageSubtitle"))
         Else
-            maakTitel.Children.Add(Kaart.CreateTextBlock("Ticket van Outlook-mail", "PageTitle"))
-            maakTitel.Children.Add(Kaart.CreateTextBlock("Antwoorden en er een ticket van maken, in één keer. De mail en je antwoord komen in het ticket; het antwoord vertrekt vanuit je eigen Outlook.", "PageSubtitle"))
+            titel.Children.Add(Kaart.CreateTextBlock("Ticket van Outlook-mail", "PageTitle"))
+            titel.Children.Add(Kaart.CreateTextBlock("Antwoorden en er een ticket van maken, in één keer. De mail en je antwoord komen in het ticket; het antwoord vertrekt vanuit je eigen Outlook.", "PageSubtitle"))
         End If
         Dim kop = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*"), .Margin = New Thickness(0, 0, 0, 10)}
         kop.Children.Add(TerugKnop())
-        Grid.SetColumn(maakTitel, 1)
-        kop.Children.Add(maakTitel)
+        Grid.SetColumn(titel, 1)
+        kop.Children.Add(titel)
 
         ' --- De mail zelf, als scharnier naar het antwoord of als voorbeeld ---
 
@@ -166,25 +166,25 @@ Public Class OutlookTicketView
             End Sub
         AddHandler pijplijnKeuze.SelectionChanged, Sub(s, e) vulFases.Invoke()
         ' The cast holds because ItemsSource was built with ToList of Keuze just above.
-        Dim pijplijnen_ = CType(pijplijnKeuze.ItemsSource, List(Of Keuze))
+        Dim pijplijnKeuzes = CType(pijplijnKeuze.ItemsSource, List(Of Keuze))
         ' Begin bij Ondersteuning: dat is verreweg de drukste route, en vlot
         ' ompunten blijft altijd mogelijk.
-        pijplijnKeuze.SelectedItem = If(pijplijnen_.FirstOrDefault(Function(k) k.Tekst.StartsWith("Ondersteuning", StringComparison.OrdinalIgnoreCase)), pijplijnen_.FirstOrDefault)
+        pijplijnKeuze.SelectedItem = If(pijplijnKeuzes.FirstOrDefault(Function(k) k.Tekst.StartsWith("Ondersteuning", StringComparison.OrdinalIgnoreCase)), pijplijnKeuzes.FirstOrDefault)
         ' Fills the stages explicitly, in case setting SelectedItem above raised no
         ' SelectionChanged, for example when the list is empty and it stays Nothing.
         vulFases.Invoke()
 
         ' --- Wie de eigenaar wordt: begint als 'van jou', met de volledige
         '     lijst er nog achter om dat anders te regelen. ---
-        Dim ikbenNaam = If(_diensten.Gebruiker?.Naam, "")
+        Dim mijnNaam = If(_diensten.Gebruiker?.Naam, "")
         ' "(niemand)" sits at index 0 with an empty Code. It is the fallback owner when the user's
         ' name is unknown or not among the owners.
-        Dim kiesEigenaar = New List(Of Keuze) From {
+        Dim eigenaarKeuzes = New List(Of Keuze) From {
             New Keuze With {.Code = "", .Tekst = "(niemand)"}}
-        kiesEigenaar.AddRange(eigenaars.Select(Function(e) New Keuze With {.Code = e.Item1, .Tekst = e.Item2}))
+        eigenaarKeuzes.AddRange(eigenaars.Select(Function(e) New Keuze With {.Code = e.Item1, .Tekst = e.Item2}))
         ' The owner is matched on display name, ignoring case. An empty user name never matches.
-        Dim eigenaarKeuze As New ComboBox With {.ItemsSource = kiesEigenaar, .MinWidth = 220,
-            .SelectedItem = If(kiesEigenaar.FirstOrDefault(Function(k) ikbenNaam <> "" AndAlso k.Tekst.Equals(ikbenNaam, StringComparison.OrdinalIgnoreCase)), kiesEigenaar(0))}
+        Dim eigenaarKeuze As New ComboBox With {.ItemsSource = eigenaarKeuzes, .MinWidth = 220,
+            .SelectedItem = If(eigenaarKeuzes.FirstOrDefault(Function(k) mijnNaam <> "" AndAlso k.Tekst.Equals(mijnNaam, StringComparison.OrdinalIgnoreCase)), eigenaarKeuzes(0))}
 
         Dim ticket = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,12,*"), .RowDefinitions = New RowDefinitions("Auto,8,Auto,8,Auto,8,Auto")}
         ' Labels go in column 0 and controls in column 2. Rows go in steps of 2 because the odd
@@ -211,7 +211,7 @@ Public Class OutlookTicketView
         '     wat behouden blijft ---
 
         Dim aanvinkjes As New List(Of (CheckBox, String, Boolean))      ' vinkdoosje, e-mail, cc?
-        Dim ontvangers_wp As New WrapPanel With {.Orientation = Orientation.Horizontal}
+        Dim ontvangers As New WrapPanel With {.Orientation = Orientation.Horizontal}
         ' Geen dubbele adressen.
         Dim uniek As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
@@ -221,11 +221,11 @@ Public Class OutlookTicketView
                             ' It also skips the address of the owner whose name matches the
                             ' current user, so you are never proposed as a recipient of your own
                             ' reply.
-                            If a.Email = "" OrElse Not uniek.Add(a.Email) OrElse eigenaars.Any(Function(e) e.Item4.Equals(a.Email, StringComparison.OrdinalIgnoreCase) AndAlso e.Item2.Equals(ikbenNaam, StringComparison.OrdinalIgnoreCase)) Then Exit Sub
+                            If a.Email = "" OrElse Not uniek.Add(a.Email) OrElse eigenaars.Any(Function(e) e.Item4.Equals(a.Email, StringComparison.OrdinalIgnoreCase) AndAlso e.Item2.Equals(mijnNaam, StringComparison.OrdinalIgnoreCase)) Then Exit Sub
 
                             Dim cb = New CheckBox With {.Content = VertaalFuncties.Vt(If(cc, "Cc: ", "Aan: ")) & a.ToString(), .IsChecked = True, .Margin = New Thickness(0, 0, 14, 0)}
                             aanvinkjes.Add((cb, a.Email, cc))
-                            ontvangers_wp.Children.Add(cb)
+                            ontvangers.Children.Add(cb)
                         End Sub
         If _mail.IsUitgaand Then
             ' Outgoing: every Aan becomes To. Incoming: the sender is To and the other Aan
@@ -239,9 +239,9 @@ Public Class OutlookTicketView
 
         ' Both buttons are hidden when there is at most one recipient, because then they would
         ' change nothing.
-        Dim maakEnkelDeEerste = New Button With {.Content = If(_mail.IsUitgaand, "Enkel de eerste ontvanger", "Enkel de afzender"), .IsVisible = aanvinkjes.Count > 1}
-        maakEnkelDeEerste.Classes.Add("Secondary")
-        AddHandler maakEnkelDeEerste.Click, Sub(s, e)
+        Dim eersteKnop = New Button With {.Content = If(_mail.IsUitgaand, "Enkel de eerste ontvanger", "Enkel de afzender"), .IsVisible = aanvinkjes.Count > 1}
+        eersteKnop.Classes.Add("Secondary")
+        AddHandler eersteKnop.Click, Sub(s, e)
                                                 For i As Integer = 0 To aanvinkjes.Count - 1
                                                     ' Index 0 is the first address that passed the
                                                     ' filter: the sender, or the first Aan on an
@@ -250,17 +250,17 @@ Public Class OutlookTicketView
                                                     aanvinkjes(i).Item1.IsChecked = (i = 0)
                                                 Next
                                             End Sub
-        Dim maakAlleEntries = New Button With {.Content = "Allen", .IsVisible = aanvinkjes.Count > 1}
-        maakAlleEntries.Classes.Add("Secondary")
-        AddHandler maakAlleEntries.Click, Sub(s, e)
-                                              For Each whtvr In aanvinkjes : whtvr.Item1.IsChecked = True : Next
+        Dim alleKnop = New Button With {.Content = "Allen", .IsVisible = aanvinkjes.Count > 1}
+        alleKnop.Classes.Add("Secondary")
+        AddHandler alleKnop.Click, Sub(s, e)
+                                              For Each vinkje In aanvinkjes : vinkje.Item1.IsChecked = True : Next
                                           End Sub
-        Dim ontvangers_toolbox = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6}
-        ontvangers_toolbox.Children.Add(maakAlleEntries)
-        ontvangers_toolbox.Children.Add(maakEnkelDeEerste)
-        Dim ontvangeersMetToolbox = New StackPanel With {.Spacing = 6}
-        ontvangeersMetToolbox.Children.Add(ontvangers_wp)
-        ontvangeersMetToolbox.Children.Add(ontvangers_toolbox)
+        Dim ontvangersKnoppen = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6}
+        ontvangersKnoppen.Children.Add(alleKnop)
+        ontvangersKnoppen.Children.Add(eersteKnop)
+        Dim ontvangersMetKnoppen = New StackPanel With {.Spacing = 6}
+        ontvangersMetKnoppen.Children.Add(ontvangers)
+        ontvangersMetKnoppen.Children.Add(ontvangersKnoppen)
 
         ' --- Het antwoord, of bij een verzonden mail een extra mail ---
 
@@ -269,7 +269,7 @@ Public Class OutlookTicketView
             .Watermark = If(_mail.IsUitgaand, "Optioneel: nog een mail achteraan sturen… (je handtekening uit Outlook komt er vanzelf onder)", "Je antwoord… (je handtekening uit Outlook komt er vanzelf onder)")}
 
         Dim mailOfAntwoord = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,12,*"), .RowDefinitions = New RowDefinitions("Auto,8,Auto")}
-        fieldRow(mailOfAntwoord, "Naar", ontvangeersMetToolbox, 0)
+        fieldRow(mailOfAntwoord, "Naar", ontvangersMetKnoppen, 0)
         fieldRow(mailOfAntwoord, If(_mail.IsUitgaand, "Nog een mail", "Antwoord"), mailTekst, 2)
 
         Dim verstuurKnop = New Button With {.Content = "Versturen + ticket maken"}
@@ -291,21 +291,21 @@ Public Class OutlookTicketView
 
                         ' An indeterminate check box counts as unticked. Item3 separates To
                         ' (False) from Cc (True).
-                        Dim vinkjes = aanvinkjes.Where(Function(v) v.Item1.IsChecked.GetValueOrDefault() AndAlso Not v.Item3).Select(Function(v) v.Item2).ToList()
-                        Dim toMail = aanvinkjes.Where(Function(v) v.Item1.IsChecked.GetValueOrDefault() AndAlso v.Item3).Select(Function(v) v.Item2).ToList()
+                        Dim aanAdressen = aanvinkjes.Where(Function(v) v.Item1.IsChecked.GetValueOrDefault() AndAlso Not v.Item3).Select(Function(v) v.Item2).ToList()
+                        Dim ccAdressen = aanvinkjes.Where(Function(v) v.Item1.IsChecked.GetValueOrDefault() AndAlso v.Item3).Select(Function(v) v.Item2).ToList()
                         ' When no To address is ticked but some Cc addresses are, the first Cc
                         ' moves up to To. For example, with the sender unticked and Aan a and b
                         ' ticked on an incoming mail, To becomes a and Cc becomes b.
-                        If vinkjes.Count = 0 AndAlso toMail.Count > 0 Then vinkjes.Add(toMail(0)) : toMail.RemoveAt(0)
+                        If aanAdressen.Count = 0 AndAlso ccAdressen.Count > 0 Then aanAdressen.Add(ccAdressen(0)) : ccAdressen.RemoveAt(0)
                         If metAntwoord Then
                             ' These checks apply only when sending. A ticket alone may be made
                             ' with no recipient and no text.
-                            If vinkjes.Count = 0 Then Melding("Kies minstens één ontvanger.") : Exit Function
+                            If aanAdressen.Count = 0 Then Melding("Kies minstens één ontvanger.") : Exit Function
                             If String.IsNullOrWhiteSpace(mailTekst.Text) Then Melding("Schrijf eerst je antwoord (of kies 'Enkel ticket maken').") : Exit Function
                             ' Only the send path asks for confirmation. "Ticket maken" goes
                             ' straight on.
                             If Not Await Dialoog.VraagAsync(Me, "Versturen en ticket maken?",
-                                                            VertaalFuncties.VtF($"Antwoord vanuit je Outlook aan {String.Join(", ", vinkjes)}") & If(toMail.Count > 0, $", cc {String.Join(", ", toMail)}", "") & "." & vbLf & VertaalFuncties.VtF($"Ticket '{onderwerpVeld.Text}' in {pijplijn.Tekst} ({fase.Tekst})."),
+                                                            VertaalFuncties.VtF($"Antwoord vanuit je Outlook aan {String.Join(", ", aanAdressen)}") & If(ccAdressen.Count > 0, $", cc {String.Join(", ", ccAdressen)}", "") & "." & vbLf & VertaalFuncties.VtF($"Ticket '{onderwerpVeld.Text}' in {pijplijn.Tekst} ({fase.Tekst})."),
                                                             "Annuleren", "Versturen + ticket maken") = 1 Then Exit Function
                         End If
 
@@ -320,8 +320,8 @@ Public Class OutlookTicketView
                               TryCast(eigenaarKeuze.SelectedItem, Keuze)?.Code,
                               bericht,
                               metAntwoord,
-                              vinkjes,
-                              toMail,
+                              aanAdressen,
+                              ccAdressen,
                               If(mailTekst.Text, "").Trim())
 
                         ' MaakAsync catches its own exceptions, so the buttons come back after a
