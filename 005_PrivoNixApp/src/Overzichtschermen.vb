@@ -327,7 +327,7 @@ Public Module Overzichtschermen
             stukken.Add((sl.Item1, kleuren(stukken.Count), CDbl(sl.Item2)))
         Next
         ' All statuses after the sixth are summed into one "Overige" slice.
-        If o.PerStatus.Count > 6 Then stukken.Add(("Overige", "#B8C0CA", CDbl(CType(o.PerStatus.Skip(6), IEnumerable(Of (String, Integer))).Sum(Function(s) s.Item2))))
+        If o.PerStatus.Count > 6 Then stukken.Add(("Overige", "#B8C0CA", CDbl(o.PerStatus.Skip(6).Sum(Function(s) s.Item2))))
         Dim statusGrafiek = Kaartje("Open werkbonnen per status", "De status uit TALTENIX. Klik op een status voor die werkbonnen.",
             Ringgrafiek.Maak(stukken, Function(v) v.ToString("N0"), "open",
                              Sub(i)
