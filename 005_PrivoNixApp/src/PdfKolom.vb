@@ -25,7 +25,7 @@ Public Module PdfKolom
       ByVal soort As Func(Of T, DocumentSoort),
       ByVal nummer As Func(Of T, String)
   ) As DataGridTemplateColumn
-    Dim kolom As New DataGridTemplateColumn With {
+    Return New DataGridTemplateColumn With {
       .Header = "",
       .Width = New DataGridLength(52),
       .IsReadOnly = True,
@@ -83,6 +83,5 @@ Public Module PdfKolom
                                                    Return knop
                                                  End Function, False)
     }
-    Return kolom
   End Function
 End Module
