@@ -29,9 +29,9 @@ Public Class PersoneelView
 
         Dim titel As New StackPanel With {.Spacing = 4}
         titel.Children.Add(Kaart.CreateTextBlock("Personeel", "PageTitle"))
-        Dim sub0 = Kaart.CreateTextBlock("De werknemers: contact, contract, prijzen per uur en km, opleiding en medische keuring. Wie met het programma werkt, beheer je bij Gebruikers. Dubbelklik of Enter opent de fiche.", "PageSubtitle")
-        sub0.TextWrapping = TextWrapping.Wrap
-        titel.Children.Add(sub0)
+        Dim ondertitel = Kaart.CreateTextBlock("De werknemers: contact, contract, prijzen per uur en km, opleiding en medische keuring. Wie met het programma werkt, beheer je bij Gebruikers. Dubbelklik of Enter opent de fiche.", "PageSubtitle")
+        ondertitel.TextWrapping = TextWrapping.Wrap
+        titel.Children.Add(ondertitel)
 
         Dim nieuw As New Button With {.Content = "+  Nieuwe werknemer", .VerticalAlignment = VerticalAlignment.Top, .IsVisible = _diensten.Mag(42, Toegang.Bewerken)}
         nieuw.Classes.AddRange({"Primary", "Nieuw"})

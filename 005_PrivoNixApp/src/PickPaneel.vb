@@ -71,7 +71,7 @@ Public Class PickPaneel
                            ' A double-tap inside a TextBox, such as the Pick cell being
                            ' edited, does not open the work order.
                            If TypeOf _grid.SelectedItem Is PickRij AndAlso
-                               Not (TypeOf CType(e, RoutedEventArgs).Source Is TextBox) Then
+                               Not (TypeOf e.Source Is TextBox) Then
                                _diensten.Ga(VerkoopdocumentView.Werkbon(_diensten, CType(_grid.SelectedItem, PickRij).Werkbon))
                            End If
                        End Sub
