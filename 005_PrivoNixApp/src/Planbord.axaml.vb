@@ -17,12 +17,12 @@ Partial Public Class PlanbordView
     Private Async Function TaltenixMobileVerbindingAsync() As Task(Of TaltenixMobileVerbinding)
         Dim mobiel = Await _diensten.TaltenixMobile.SyncAanmeldingAsync()
         If Not mobiel.IsVolledig Then
-            Dim i = Instellingen.Huidig
+            Dim inst = Instellingen.Huidig
             mobiel = New TaltenixMobileVerbinding With {
-                .Bedrijf = i.TaltenixMobileBedrijf,
-                .Gebruiker = i.TaltenixMobileGebruiker,
-                .Sleutel = Instellingen.Ontsleutel(i.TaltenixMobileSleutelVersleuteld),
-                .Wachtwoord = Instellingen.Ontsleutel(i.TaltenixMobileWachtwoordVersleuteld)
+                .Bedrijf = inst.TaltenixMobileBedrijf,
+                .Gebruiker = inst.TaltenixMobileGebruiker,
+                .Sleutel = Instellingen.Ontsleutel(inst.TaltenixMobileSleutelVersleuteld),
+                .Wachtwoord = Instellingen.Ontsleutel(inst.TaltenixMobileWachtwoordVersleuteld)
             }
         End If
         Return mobiel
@@ -45,40 +45,40 @@ Partial Public Class PlanbordView
 
             ' Voeg de TaltenixMobile-planning toe aan het bord.
             ' Selecteer de medewerkers van de planning die nog niet op dit bord staan.
-            Dim mobielFamilieLeden = bord.Medewerkers.Select(Function(m) m.Item1).ToHashSet
-            Dim mobielFamilie = planning.Items.Select(Function(x) x.MedewerkerId).
+            Dim opHetBord = bord.Medewerkers.Select(Function(m) m.Item1).ToHashSet
+            Dim nietOpHetBord = planning.Items.Select(Function(x) x.MedewerkerId).
                 Concat(planning.Borden.SelectMany(Function(b) b.Medewerkers)).
-                Where(Function(id) Not mobielFamilieLeden.Contains(id)).
+                Where(Function(id) Not opHetBord.Contains(id)).
                 Distinct.
                 ToList
-            If mobielFamilie.Any Then
+            If nietOpHetBord.Any Then
                 ' Zoek de namen van deze medewerkers erbij.
-                Dim mobielLeden = Await _diensten.Planbord.MedewerkersAsync(mobielFamilie)
+                Dim bijTeVoegen = Await _diensten.Planbord.MedewerkersAsync(nietOpHetBord)
                 ' A different board may have been loaded during this await too, so its result is
                 ' discarded.
                 If bord IsNot _bord Then
                     Exit Function
                 Else
-                    bord.Medewerkers = (bord.Medewerkers.Concat(mobielLeden).OrderBy(Function(m) m.Item2)).ToList
+                    bord.Medewerkers = (bord.Medewerkers.Concat(bijTeVoegen).OrderBy(Function(m) m.Item2)).ToList
                     ' The set is rebuilt because the employee list has changed.
-                    mobielFamilieLeden = bord.Medewerkers.Select(Function(m) m.Item1).ToHashSet
+                    opHetBord = bord.Medewerkers.Select(Function(m) m.Item1).ToHashSet
                 End If
             End If
             ' Items of employees not on the board are dropped.
-            bord.Items.AddRange(planning.Items.Where(Function(x) mobielFamilieLeden.Contains(x.MedewerkerId)))
+            bord.Items.AddRange(planning.Items.Where(Function(x) opHetBord.Contains(x.MedewerkerId)))
 
             ' Vul de keuzelijst met de borden van TaltenixMobile.
-            Dim integratie = TryCast(_bordKeuze.SelectedItem, PlanbordBord)
+            Dim gekozenBord = TryCast(_bordKeuze.SelectedItem, PlanbordBord)
             ' The board list is filled again below, so the selected board's code is kept to
             ' reselect it. Without a match, "Alle medewerkers" at index 0 is selected.
-            Dim afspraakCode = integratie?.Code
+            Dim bordCode = gekozenBord?.Code
             _cmBorden = planning.Borden
             ' With no boards, the list keeps its previous items and is only hidden.
             If _cmBorden.Any Then
                 Dim borden As New List(Of Object) From {"Alle medewerkers"}
                 borden.AddRange(_cmBorden)
                 _bordKeuze.ItemsSource = borden
-                _bordKeuze.SelectedItem = If(_cmBorden.FirstOrDefault(Function(a) a.Code = afspraakCode), borden(0))
+                _bordKeuze.SelectedItem = If(_cmBorden.FirstOrDefault(Function(a) a.Code = bordCode), borden(0))
             End If
             _bordKeuze.IsVisible = _cmBorden.Any
 
