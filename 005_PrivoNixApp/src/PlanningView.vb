@@ -216,14 +216,14 @@ Public Class PlanningView
     Private Shared Function ProjectKleur(id As String) As String
         Dim palet = {"#DCE9FB", "#DFF3E4", "#FDEBD3", "#EDE4FB", "#FBE0EA",
             "#D9F2F2", "#F3F0D2", "#E6E9EE"}
-        ' Polynomial string hash kept below 1000003, so slot * 31 + char always fits in a Long.
+        ' Polynomial string hash kept below 1000003, so hash * 31 + char always fits in a Long.
         ' The same id always gets the same colour in the grid and on the budget cards. For "A",
-        ' slot = 65 and 65 Mod 8 = 1 gives the second colour. Nothing or "" gives the first.
-        Dim slot As Long = 0
+        ' hash = 65 and 65 Mod 8 = 1 gives the second colour. Nothing or "" gives the first.
+        Dim hash As Long = 0
         For Each c In If(id, "")
-            slot = (slot * 31 + AscW(c)) Mod 1000003
+            hash = (hash * 31 + AscW(c)) Mod 1000003
         Next
-        Return palet(CInt(slot Mod palet.Length))
+        Return palet(CInt(hash Mod palet.Length))
     End Function
 
     Private Sub ToonRaster()
@@ -396,15 +396,15 @@ Public Class PlanningView
         ' Rows follow the current display order, so a range never takes in workers that are
         ' filtered out. If either worker is not shown, only the clicked cell is returned.
         Dim volgorde = Getoond().Select(Function(m) m.Mw).ToList()
-        Dim kolA = volgorde.IndexOf(a.Mw)
-        Dim kolB = volgorde.IndexOf(b.Mw)
-        If kolA < 0 OrElse kolB < 0 Then Return {b}
+        Dim rijA = volgorde.IndexOf(a.Mw)
+        Dim rijB = volgorde.IndexOf(b.Mw)
+        If rijA < 0 OrElse rijB < 0 Then Return {b}
         Dim vanaf As Date = If(a.Dat < b.Dat, a.Dat, b.Dat)
         Dim tot As Date = If(a.Dat < b.Dat, b.Dat, a.Dat)
         Dim cellen As New List(Of (Mw As Integer, Dat As Date))()
         ' This is a rectangle of rows by dates, both ends included. An anchor at row 2 on Tuesday
         ' and a click at row 0 on Thursday gives 3 rows × 3 days = 9 cells.
-        For rij = Math.Min(kolA, kolB) To Math.Max(kolA, kolB)
+        For rij = Math.Min(rijA, rijB) To Math.Max(rijA, rijB)
             Dim d = vanaf
             Do While d <= tot
                 cellen.Add((volgorde(rij), d))
@@ -464,8 +464,8 @@ Public Class PlanningView
 
     ''' <summary>Het aangeduide project: de keuze of het ingetikte nummer.</summary>
     Private Function GekozenProject() As String
-        Dim kozen = TryCast(_project.SelectedItem, ProjectKeuze)
-        If kozen IsNot Nothing Then Return kozen.Id
+        Dim gekozen = TryCast(_project.SelectedItem, ProjectKeuze)
+        If gekozen IsNot Nothing Then Return gekozen.Id
         ' Without a picked item, the text up to the first " · " is taken as the id, so "123 ·
         ' name" gives "123". Typed text is not checked against the project list.
         Return If(_project.Text, "").Split({" · "}, StringSplitOptions.None)(0).Trim()
