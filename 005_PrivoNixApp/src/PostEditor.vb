@@ -46,7 +46,7 @@ Public Module PostEditor
         ' list.
         Dim werkmiddelen = middelen.Select(Function(m) m.Kopie).ToList()
 
-        Dim tegoed = New ObservableCollection(Of MiddelRij)()
+        Dim rijen = New ObservableCollection(Of MiddelRij)()
         Dim PriceLabel = Kaart.CreateTextBlock("", "SectionTitle")
         Dim StatusLabel = Kaart.CreateTextBlock("", "Muted")
         StatusLabel.TextWrapping = TextWrapping.Wrap
@@ -72,7 +72,7 @@ Public Module PostEditor
                               Return blok
                           End Function
 
-        Dim scoreregel As New WrapPanel() With {.Orientation = Orientation.Horizontal}
+        Dim veldenRij As New WrapPanel() With {.Orientation = Orientation.Horizontal}
         Dim ApplyMargin = Function(c As Control) As Control
                               c.Margin = New Thickness(0, 0, 12, 6)
                               Return c
@@ -83,29 +83,29 @@ Public Module PostEditor
         hoeveelheidrij.Children.Add(QuantityBox)
         hoeveelheidrij.Children.Add(eenheid)
         hoeveelheid.Children.Add(hoeveelheidrij)
-        scoreregel.Children.Add(ApplyMargin(hoeveelheid))
+        veldenRij.Children.Add(ApplyMargin(hoeveelheid))
         ' A missing diensten counts as costs visible.
         Dim CostsHidden = diensten IsNot Nothing AndAlso diensten.KostprijzenVerborgen
         ' With costs hidden, an ordinary line shows only the norm. An element line shows no cost
         ' fields at all, because its cost comes from its components.
         If Not iselement AndAlso CostsHidden Then
-            scoreregel.Children.Add(ApplyMargin(CreateField("Norm (u)", lijn.Norm, Sub(x, d) x.Norm = d)))
+            veldenRij.Children.Add(ApplyMargin(CreateField("Norm (u)", lijn.Norm, Sub(x, d) x.Norm = d)))
         ElseIf Not iselement Then
-            scoreregel.Children.Add(ApplyMargin(CreateField("Materiaal", lijn.KostMateriaal, Sub(x, d) x.KostMateriaal = d)))
-            scoreregel.Children.Add(ApplyMargin(CreateField("Norm (u)", lijn.Norm, Sub(x, d) x.Norm = d)))
-            scoreregel.Children.Add(ApplyMargin(CreateField("Uurkost", lijn.Uurkost, Sub(x, d) x.Uurkost = d)))
-            scoreregel.Children.Add(ApplyMargin(CreateField("Materieel", lijn.KostMaterieel, Sub(x, d) x.KostMaterieel = d)))
-            scoreregel.Children.Add(ApplyMargin(CreateField("Onderaann.", lijn.KostOnderaanneming, Sub(x, d) x.KostOnderaanneming = d)))
-            scoreregel.Children.Add(ApplyMargin(CreateField("Extra kost", lijn.ExtraKost, Sub(x, d) x.ExtraKost = d)))
+            veldenRij.Children.Add(ApplyMargin(CreateField("Materiaal", lijn.KostMateriaal, Sub(x, d) x.KostMateriaal = d)))
+            veldenRij.Children.Add(ApplyMargin(CreateField("Norm (u)", lijn.Norm, Sub(x, d) x.Norm = d)))
+            veldenRij.Children.Add(ApplyMargin(CreateField("Uurkost", lijn.Uurkost, Sub(x, d) x.Uurkost = d)))
+            veldenRij.Children.Add(ApplyMargin(CreateField("Materieel", lijn.KostMaterieel, Sub(x, d) x.KostMaterieel = d)))
+            veldenRij.Children.Add(ApplyMargin(CreateField("Onderaann.", lijn.KostOnderaanneming, Sub(x, d) x.KostOnderaanneming = d)))
+            veldenRij.Children.Add(ApplyMargin(CreateField("Extra kost", lijn.ExtraKost, Sub(x, d) x.ExtraKost = d)))
         End If
         If Not CostsHidden Then
             ' Markup factors are shown for ordinary lines, and for elements only when their price
             ' type is Calc.
             If Not iselement OrElse lijn.Prijstype = PrijsTypes.Calc Then
-                scoreregel.Children.Add(ApplyMargin(CreateField("Factor mat. %", lijn.FactorMateriaal, Sub(x, d) x.FactorMateriaal = d)))
-                scoreregel.Children.Add(ApplyMargin(CreateField("Factor arb. %", lijn.FactorArbeid, Sub(x, d) x.FactorArbeid = d)))
-                scoreregel.Children.Add(ApplyMargin(CreateField("Factor mtl. %", lijn.FactorMaterieel, Sub(x, d) x.FactorMaterieel = d)))
-                scoreregel.Children.Add(ApplyMargin(CreateField("Factor oa. %", lijn.FactorOnderaanneming, Sub(x, d) x.FactorOnderaanneming = d)))
+                veldenRij.Children.Add(ApplyMargin(CreateField("Factor mat. %", lijn.FactorMateriaal, Sub(x, d) x.FactorMateriaal = d)))
+                veldenRij.Children.Add(ApplyMargin(CreateField("Factor arb. %", lijn.FactorArbeid, Sub(x, d) x.FactorArbeid = d)))
+                veldenRij.Children.Add(ApplyMargin(CreateField("Factor mtl. %", lijn.FactorMaterieel, Sub(x, d) x.FactorMaterieel = d)))
+                veldenRij.Children.Add(ApplyMargin(CreateField("Factor oa. %", lijn.FactorOnderaanneming, Sub(x, d) x.FactorOnderaanneming = d)))
             End If
         End If
 
@@ -143,18 +143,18 @@ Public Module PostEditor
         Next
         AddHandler QuantityBox.LostFocus, Sub(s, e) Refresh()
 
-        Dim ronde = New StackPanel() With {.Spacing = 10, .Width = 1240}
-        ronde.Children.Add(Kaart.CreateTextBlock(If(lijn.Positie <> "", lijn.Positie & "  ", "") & If(lijn.Code <> "", lijn.Code & " · ", "") &
+        Dim inhoud = New StackPanel() With {.Spacing = 10, .Width = 1240}
+        inhoud.Children.Add(Kaart.CreateTextBlock(If(lijn.Positie <> "", lijn.Positie & "  ", "") & If(lijn.Code <> "", lijn.Code & " · ", "") &
                                    If(iselement, VertaalFuncties.Vt("Element: de middelen hieronder gelden enkel in deze offerte."), VertaalFuncties.Vt("Post")), "Muted"))
-        ronde.Children.Add(omschrijving)
-        ronde.Children.Add(scoreregel)
+        inhoud.Children.Add(omschrijving)
+        inhoud.Children.Add(veldenRij)
         ' With a locked line, the unit price stays as it is even when the other values change.
-        If lijn.Vergrendeld Then ronde.Children.Add(Kaart.CreateTextBlock("De prijs van deze post is vergrendeld in TALTENIX: de eenheidsprijs blijft staan.", "Muted"))
+        If lijn.Vergrendeld Then inhoud.Children.Add(Kaart.CreateTextBlock("De prijs van deze post is vergrendeld in TALTENIX: de eenheidsprijs blijft staan.", "Muted"))
 
         Dim Grid As DataGrid = Nothing
         If iselement Then
             Dim RefreshRows = Sub()
-                                  tegoed.Clear()
+                                  rijen.Clear()
                                   ' The rows are rebuilt from werkmiddelen each time, each parent
                                   ' followed by its children in SeqNr order. A level-2 entry whose
                                   ' parent SeqNr matches no level-1 entry gets no row.
@@ -162,16 +162,16 @@ Public Module PostEditor
                                   For Each deel In werkmiddelen.Where(Function(x) x.Niveau = 1).OrderBy(Function(x) x.SeqNr)
                                       ' Each row calls Refresh, so edits in the grid recalculate
                                       ' the price right away.
-                                      tegoed.Add(New MiddelRij(deel, Sub() Refresh()))
+                                      rijen.Add(New MiddelRij(deel, Sub() Refresh()))
                                       For Each sub_ In per(deel.SeqNr).OrderBy(Function(x) x.SeqNr)
-                                          tegoed.Add(New MiddelRij(sub_, Sub() Refresh()))
+                                          rijen.Add(New MiddelRij(sub_, Sub() Refresh()))
                                       Next
                                   Next
                               End Sub
             RefreshRows()
 
             Grid = New DataGrid() With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Single,
-                                        .CanUserSortColumns = False, .IsReadOnly = Not bewerk, .ItemsSource = tegoed, .Height = 340}
+                                        .CanUserSortColumns = False, .IsReadOnly = Not bewerk, .ItemsSource = rijen, .Height = 340}
             Grid.Columns.Add(Kolom.Tekst("Soort", "Soort", 95, 0, Nothing))
             ' The code belongs to the chosen item and cannot be edited in the grid.
             Grid.Columns.Add(New DataGridTextColumn() With {.Header = "Code", .Binding = New Binding("Code"), .Width = New DataGridLength(110), .IsReadOnly = True})
@@ -250,15 +250,15 @@ Public Module PostEditor
                                                       StatusLabel.Text = "Een element met een eigen samenstelling kan niet als submiddel: TALTENIX gaat niet dieper dan twee niveaus."
                                                       Return
                                                   End If
-                                                  Dim midden = nieuw(0)
-                                                  midden.Niveau = 2
-                                                  midden.ParentSeqNr = Parent.SeqNr
-                                                  midden.CompositionId = lijn.CompositionId
+                                                  Dim middel = nieuw(0)
+                                                  middel.Niveau = 2
+                                                  middel.ParentSeqNr = Parent.SeqNr
+                                                  middel.CompositionId = lijn.CompositionId
                                                   ' A new sub-component gets the highest SeqNr among
                                                   ' its siblings plus one, or 0 if the element has
                                                   ' none yet. For example, siblings 0, 1 and 2 give 3.
-                                                  midden.SeqNr = (From x In werkmiddelen Where x.Niveau = 2 AndAlso x.ParentSeqNr = Parent.SeqNr Select x.SeqNr + 1).DefaultIfEmpty(0).Max()
-                                                  werkmiddelen.Add(midden)
+                                                  middel.SeqNr = (From x In werkmiddelen Where x.Niveau = 2 AndAlso x.ParentSeqNr = Parent.SeqNr Select x.SeqNr + 1).DefaultIfEmpty(0).Max()
+                                                  werkmiddelen.Add(middel)
                                               Else
                                                   ' A new level-1 entry gets the highest level-1 SeqNr
                                                   ' plus one. Its own sub-components are numbered from
@@ -300,17 +300,17 @@ Public Module PostEditor
             zoekrij.Children.Add(SearchBox)
             SubElementCheckBox.Margin = New Thickness(10, 0, 0, 0) : Avalonia.Controls.Grid.SetColumn(SubElementCheckBox, 1) : zoekrij.Children.Add(SubElementCheckBox)
             teVerwijderen.Margin = New Thickness(10, 0, 0, 0) : Avalonia.Controls.Grid.SetColumn(teVerwijderen, 2) : zoekrij.Children.Add(teVerwijderen)
-            ronde.Children.Add(zoekrij)
-            ronde.Children.Add(Grid)
-            ronde.Children.Add(Kaart.CreateTextBlock("Aantal per eenheid van de post; een submiddel per eenheid van zijn element. ""Vast"" = een vaste hoeveelheid voor de hele post (wordt verdeeld).", "Muted"))
+            inhoud.Children.Add(zoekrij)
+            inhoud.Children.Add(Grid)
+            inhoud.Children.Add(Kaart.CreateTextBlock("Aantal per eenheid van de post; een submiddel per eenheid van zijn element. ""Vast"" = een vaste hoeveelheid voor de hele post (wordt verdeeld).", "Muted"))
         End If
 
-        ronde.Children.Add(PriceLabel)
-        ronde.Children.Add(StatusLabel)
+        inhoud.Children.Add(PriceLabel)
+        inhoud.Children.Add(StatusLabel)
         Refresh()
 
         Dim uitkomst = Await Dialoog.ToonAsync(vanaf,
-            If(lijn.Omschrijving <> "", Eerste(lijn.Omschrijving), "Post"), ronde, 1300, If(bewerk, {"Annuleren", "Toepassen"}, {"Sluiten"}))
+            If(lijn.Omschrijving <> "", Eerste(lijn.Omschrijving), "Post"), inhoud, 1300, If(bewerk, {"Annuleren", "Toepassen"}, {"Sluiten"}))
 
         ' Index 1 is "Toepassen". In read-only mode the only button is "Sluiten", so the method
         ' returns Nothing there.
