@@ -105,9 +105,9 @@ Public Module PrijsaanvraagVenster
       snelLev.Snel = Async Function(t, annuleer) Await d.Relaties.ZoekAsync(t, RelatieFilter.Leveranciers,
                                                                             False, 30, annuleer)
       snelLev.Weergave = Function(o)
-                            Dim o1 = DirectCast(o, RelatieKort)
+                            Dim relatie = DirectCast(o, RelatieKort)
                             Return New Avalonia.Controls.TextBlock With {
-                               .Text = o1.Naam & If(o1.Gemeente <> "", "  ·  " & o1.Gemeente, "")}
+                               .Text = relatie.Naam & If(relatie.Gemeente <> "", "  ·  " & relatie.Gemeente, "")}
                          End Function
       AddHandler snelLev.Gekozen, Async Sub(o)
                                      Try
@@ -146,10 +146,10 @@ Public Module PrijsaanvraagVenster
                                              info.Text = Vt("Lukte niet: ") & ex.Message
                                           End Try
                                        End Sub
-      Dim bereidToevoegen As New StackPanel With {.Orientation = Orientation.Horizontal,
+      Dim toevoegRij As New StackPanel With {.Orientation = Orientation.Horizontal,
                                                   .Spacing = 8, .IsVisible = magWijzigen}
-      bereidToevoegen.Children.Add(snelLev) : bereidToevoegen.Children.Add(groepen)
-      bereidToevoegen.Children.Add(groepToevoegen)
+      toevoegRij.Children.Add(snelLev) : toevoegRij.Children.Add(groepen)
+      toevoegRij.Children.Add(groepToevoegen)
 
       ' knoppen onderaan: bij de geselecteerde leverancier(s). PDF werkt
       ' altijd; wijzigen, versturen, bestellen en verwijderen enkel als je
@@ -210,7 +210,7 @@ Public Module PrijsaanvraagVenster
             Next
             Await vernieuwen()
          End Function)
-      Dim verstuur = knop("PDF",
+      Dim toonPdf = knop("PDF",
          "De prijsaanvraag zoals de gekozen leverancier ze krijgt (lay-out van TALTENIX).",
          Async Function() As Task
             Dim p = gekozen().FirstOrDefault()
@@ -264,7 +264,7 @@ Public Module PrijsaanvraagVenster
       Await vernieuwen()
       Dim actiePanel As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
       If magWijzigen Then actiePanel.Children.Add(wijzig)
-      actiePanel.Children.Add(verstuur)
+      actiePanel.Children.Add(toonPdf)
       If magWijzigen Then
          actiePanel.Children.Add(mailVerstuur)
          actiePanel.Children.Add(bestellen)
@@ -282,7 +282,7 @@ Public Module PrijsaanvraagVenster
       uitleg.TextWrapping = TextWrapping.Wrap
       Dim inhoud As New StackPanel() With {.Spacing = 10}
       inhoud.Children.Add(uitleg)
-      inhoud.Children.Add(bereidToevoegen)
+      inhoud.Children.Add(toevoegRij)
       inhoud.Children.Add(lijst)
       inhoud.Children.Add(actiePanel)
       inhoud.Children.Add(info)
@@ -311,10 +311,10 @@ Public Module PrijsaanvraagVenster
                                        .SelectedItem = If(statusKeuzes.FirstOrDefault(Function(s) s.Waarde = p.Status), statusKeuzes(0))}
       Dim verstuurd As New CalendarDatePicker With {.SelectedDate = p.Verstuurd}
       Dim ontvangen As New CalendarDatePicker With {.SelectedDate = p.Ontvangen}
-      Dim nuzo As New Button With {.Content = "vandaag"} : nuzo.Classes.Add("Ghost")
-      AddHandler nuzo.Click, Sub(s, e) ontvangen.SelectedDate = Date.Today
+      Dim vandaag As New Button With {.Content = "vandaag"} : vandaag.Classes.Add("Ghost")
+      AddHandler vandaag.Click, Sub(s, e) ontvangen.SelectedDate = Date.Today
       Dim ontvangenRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 6}
-      ontvangenRij.Children.Add(ontvangen) : ontvangenRij.Children.Add(nuzo)
+      ontvangenRij.Children.Add(ontvangen) : ontvangenRij.Children.Add(vandaag)
       Dim opmerking As New TextBox With {.Text = p.Opmerking,
                                          .Watermark = "bv. € 1.240 excl., levering in 3 dagen",
                                          .MaxLength = 255}
@@ -352,13 +352,13 @@ Public Module PrijsaanvraagVenster
       ' review dialog instead, and the choice made there decides between sending and opening. With
       ' more suppliers, one confirmation sets the mode for all of them.
       Dim vierOgen = lijst.Count = 1
-      Dim direct2 As Boolean
+      Dim directGekozen As Boolean
       If Not vierOgen Then
          ' This list only warns the user. In the loop, a supplier is skipped based on the address
          ' of the mail proposal (b.Aan), not on p.Email.
          Dim zonderAdres = lijst.Where(Function(p) p.Email = "").Select(Function(p) p.Leverancier).ToList()
          Dim direct = Mailprogramma.KanDirectVersturen()
-         ' When direct sending isn't available, the box is unchecked and disabled, so direct2
+         ' When direct sending isn't available, the box is unchecked and disabled, so directGekozen
          ' stays False and every mail is opened instead.
          Dim kiesDirect As New CheckBox With {.IsChecked = direct,
                                               .IsEnabled = direct,
@@ -374,7 +374,7 @@ Public Module PrijsaanvraagVenster
          If Await Dialoog.ToonAsync(vanaf, "Prijsaanvraag versturen", inhoud, 560,
                                     "Annuleren", "Versturen") <> 1 Then Return ""
          ' An indeterminate checkbox counts as False.
-         direct2 = kiesDirect.IsChecked.GetValueOrDefault()
+         directGekozen = kiesDirect.IsChecked.GetValueOrDefault()
       End If
 
       Dim verstuurd = 0
@@ -389,13 +389,13 @@ Public Module PrijsaanvraagVenster
             If b Is Nothing OrElse b.Aan.Trim() = "" Then
                mislukt.Add(VtF($"{p.Leverancier} (geen e-mailadres)")) : Continue For
             End If
-            Dim direct3 = direct2
+            Dim meteen = directGekozen
             If vierOgen Then
                Dim keuze = Await MailDialoog.NakijkenAsync(vanaf, b)
                ' Cancelling here returns without sending. This only happens in the single-supplier
                ' case, so no other supplier has been handled yet.
                If keuze = MailDialoog.MailKeuze.Annuleren Then Return ""
-               direct3 = keuze = MailDialoog.MailKeuze.Versturen
+               meteen = keuze = MailDialoog.MailKeuze.Versturen
             End If
             Dim pdf = Await d.Afdrukken.PdfAsync(DocumentSoort.Prijsaanvraag, sleutel, Nothing)
             If pdf.Fout <> "" Then
@@ -409,10 +409,10 @@ Public Module PrijsaanvraagVenster
             Dim bijlage = IO.Path.Combine(bijlagenMap, b.Bestandsnaam & ".pdf")
             IO.File.Copy(pdf.PdfPad, bijlage, True)
             If Not mailKlaar Then
-               Await Mailprogramma.KlaarVoorAsync(direct3)
+               Await Mailprogramma.KlaarVoorAsync(meteen)
                mailKlaar = True
             End If
-            If direct3 Then
+            If meteen Then
                Mailprogramma.Verstuur(b, {bijlage}.Concat(b.ExtraBijlagen))
             Else
                Mailprogramma.Open(b, {bijlage}.Concat(b.ExtraBijlagen))
