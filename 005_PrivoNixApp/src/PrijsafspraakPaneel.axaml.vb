@@ -32,8 +32,8 @@ Public Class PrijsafspraakPaneel
 	''' <summary>
 	''' The loaded agreement. Nothing when none is open. Nummer is "" until the first save.
 	''' </summary>
-	Private _a As Prijsafspraak
-	Private _aan As Boolean 'staat de optie 'Verkoopprijzen aan de hand van de prijszetting' aan?
+	Private _afspraak As Prijsafspraak
+	Private _optieAan As Boolean 'staat de optie 'Verkoopprijzen aan de hand van de prijszetting' aan?
 	Private _gewijzigd As Boolean
 	Private _grid As DataGrid
 	Private _referentie As TextBox
@@ -107,7 +107,7 @@ Public Class PrijsafspraakPaneel
 		Get
 			' An agreement that is not saved yet (Nummer "") needs the add right. A saved one
 			' needs the change right. With no agreement loaded, the change right is checked.
-			Return _diensten.Mag(51, If(_a IsNot Nothing AndAlso _a.Nummer = "", Aanmelding.Toegang.Voegtoe, Aanmelding.Toegang.Wijzigen))
+			Return _diensten.Mag(51, If(_afspraak IsNot Nothing AndAlso _afspraak.Nummer = "", Aanmelding.Toegang.Voegtoe, Aanmelding.Toegang.Wijzigen))
 		End Get
 	End Property
 
@@ -125,7 +125,7 @@ Public Class PrijsafspraakPaneel
 			Dim tekst As TextBlock = Kaart.CreateTextBlock("Met een prijsafspraak krijgt de klant voor de artikels die erin staan altijd de afgesproken prijs of korting, op elke offerte, orderbevestiging, werkbon, leveringsbon en factuur. TALTENIX noemt dit een prijszetting.", "Muted")
 			tekst.TextWrapping = TextWrapping.Wrap
 			.Add(tekst)
-			If Not _aan Then
+			If Not _optieAan Then
 				' Reloads with an empty number. With a customer, this looks up that customer's
 				' agreement again.
 				.Add(OptieUitleg(_diensten, Async Sub()
@@ -214,10 +214,10 @@ Public Class PrijsafspraakPaneel
 
 
 	''' <summary>
-	''' Bouwt het paneel voor de geladen afspraak <see cref="_a" />
+	''' Bouwt het paneel voor de geladen afspraak <see cref="_afspraak" />
 	''' </summary>
 	Private Sub Bouw()
-		Dim a As Prijsafspraak = _a
+		Dim a As Prijsafspraak = _afspraak
 		Dim mag As Boolean = MagWijzigen
 		Dim inhoud As New StackPanel With {.Spacing = 12}
 
@@ -229,12 +229,12 @@ Public Class PrijsafspraakPaneel
 						VtF($"{a.Klant}{If(a.Klantnummer <> "", "  ·  " & a.Klantnummer, "")}  ·  aangemaakt door {a.AangemaaktDoor}") &
 						If(a.GewijzigdOp.HasValue, VtF($"  ·  laatst gewijzigd {a.GewijzigdOp:dd/MM/yyyy HH:mm} door {a.GewijzigdDoor}"), "")) &
 					 If(mag, "", Vt("  ·  enkel lezen (rechten in TALTENIX)"))
-		Dim sub_ = Kaart.CreateTextBlock(subkop, If(_ingebed, "Muted", "PageSubtitle"))
-		sub_.TextWrapping = TextWrapping.Wrap
-		header.Children.Add(sub_)
+		Dim ondertitel = Kaart.CreateTextBlock(subkop, If(_ingebed, "Muted", "PageSubtitle"))
+		ondertitel.TextWrapping = TextWrapping.Wrap
+		header.Children.Add(ondertitel)
 		inhoud.Children.Add(header)
 
-		If Not _aan Then
+		If Not _optieAan Then
 			inhoud.Children.Add(OptieUitleg(_diensten, Async Sub()
 														   ' The message is set after the reload, because Bouw
 														   ' only rebuilds Content and _melding is kept.
@@ -259,7 +259,7 @@ Public Class PrijsafspraakPaneel
 												' Only text that differs from the loaded reference
 												' marks a change. Typing the original back does not
 												' clear the flag.
-												If _a IsNot Nothing AndAlso If(_referentie.Text, "") <> _a.Referentie Then Call Gewijzigd()
+												If _afspraak IsNot Nothing AndAlso If(_referentie.Text, "") <> _afspraak.Referentie Then Call Gewijzigd()
 											End Sub
 		algemeen.Children.Add(_referentie)
 		algemeen.Children.Add(Kaart.CreateTextBlock("Geldt voor", "FieldLabel"))
@@ -351,19 +351,19 @@ Public Class PrijsafspraakPaneel
 			panel.Children.Add(pilKader)
 		Next
 		If a.Nummer <> "" AndAlso mag Then
-			Dim ook As New ZoekVak With {.Watermark = "+ Nog een klant met deze afspraak (bv. een ander gebouw van dezelfde syndicus)…",
+			Dim nogEenKlant As New ZoekVak With {.Watermark = "+ Nog een klant met deze afspraak (bv. een ander gebouw van dezelfde syndicus)…",
 										 .NietsGevonden = "Niets gevonden.",
 										 .MinWidth = 420}
-			ook.Snel = Async Function(t, annuleer) Await _diensten.Relaties.ZoekAsync(t, RelatieFilter.Klanten, False, 30, annuleer)
-			ook.Weergave = Function(o)
+			nogEenKlant.Snel = Async Function(t, annuleer) Await _diensten.Relaties.ZoekAsync(t, RelatieFilter.Klanten, False, 30, annuleer)
+			nogEenKlant.Weergave = Function(o)
 							   Dim k As RelatieKort = o
 							   Return Kaart.CreateTextBlock(k.Naam & If(k.Nummer <> "", "  ·  " & k.Nummer, "") & If(k.Gemeente <> "", "  ·  " & k.Gemeente, ""), "Body")
 						   End Function
-			AddHandler ook.Gekozen, Async Sub(o)
+			AddHandler nogEenKlant.Gekozen, Async Sub(o)
 										Dim k As RelatieKort = o
 										Await KoppelenAsync(k)
 									End Sub
-			panel.Children.Add(ook)
+			panel.Children.Add(nogEenKlant)
 		ElseIf a.Nummer = "" Then
 			panel.Children.Add(Kaart.CreateTextBlock("Andere klanten koppel je na het eerste bewaren.", "Muted"))
 		End If
@@ -377,8 +377,8 @@ Public Class PrijsafspraakPaneel
 		Dim zoekArt As New ZoekVak With {
 				.Watermark = "Artikel toevoegen: code of omschrijving (leeg = wat deze klant vaak krijgt)",
 				.NietsGevonden = "Niets gevonden.",
-				.Snel = Async Function(t, annuleer) Await _diensten.Artikelen.ZoekSnelAsync(t, _a.RelatieId, 30, annuleer, _a.Prijsbepaling, 0),
-				.Traag = Async Function(t, annuleer) Await _diensten.Artikelen.ZoekInOmschrijvingAsync(t, _a.RelatieId, 30, annuleer, _a.Prijsbepaling, 0)}
+				.Snel = Async Function(t, annuleer) Await _diensten.Artikelen.ZoekSnelAsync(t, _afspraak.RelatieId, 30, annuleer, _afspraak.Prijsbepaling, 0),
+				.Traag = Async Function(t, annuleer) Await _diensten.Artikelen.ZoekInOmschrijvingAsync(t, _afspraak.RelatieId, 30, annuleer, _afspraak.Prijsbepaling, 0)}
 		zoekArt.Weergave = Function(o)
 							   Dim art As Artikel = o
 							   Dim lijn As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto"), .Margin = New Thickness(4, 2), .MinWidth = 520}
@@ -407,26 +407,26 @@ Public Class PrijsafspraakPaneel
 		Dim tabel As New DataGrid With {.AutoGenerateColumns = False, .SelectionMode = DataGridSelectionMode.Extended, .IsReadOnly = Not MagLijn(Aanmelding.Toegang.Wijzigen)}
 		tabel.MaxHeight = If(_ingebed, 460, 620)
 		tabel.CanUserSortColumns = True
-		Dim t = Function(c As DataGridTextColumn) As DataGridTextColumn
+		Dim alleenLezen = Function(c As DataGridTextColumn) As DataGridTextColumn
 					c.IsReadOnly = True
 					Return c
 				End Function
 		' Formatted like an editable price column but always read-only. The binding is replaced
 		' with a plain path binding.
-		Dim g = Function(header As String, pad As String, breedte As Double) As DataGridTextColumn
+		Dim getalKolom = Function(header As String, pad As String, breedte As Double) As DataGridTextColumn
 					Dim c As DataGridTextColumn = Kolom.Bewerkbaar(header, pad, breedte, True, 0)
 					c.Binding = New Avalonia.Data.Binding(pad, Avalonia.Data.BindingMode.Default)
 					c.IsReadOnly = True
 					Return c
 				End Function
-		tabel.Columns.Add(t(Kolom.Tekst("Code", "Artikelcode", 150, 0, Nothing)))
+		tabel.Columns.Add(alleenLezen(Kolom.Tekst("Code", "Artikelcode", 150, 0, Nothing)))
 		tabel.Columns.Add(Kolom.Lang("Omschrijving", "Omschrijving", 200, Nothing, 3, False))
-		tabel.Columns.Add(t(Kolom.Tekst("Eenh.", "Eenheid", 75, 0, Nothing)))
-		tabel.Columns.Add(t(Kolom.Tekst("Basis", "Basis", 160, 0, Nothing)))
-		tabel.Columns.Add(g("Brutoprijs", "Brutoprijs", 110))
+		tabel.Columns.Add(alleenLezen(Kolom.Tekst("Eenh.", "Eenheid", 75, 0, Nothing)))
+		tabel.Columns.Add(alleenLezen(Kolom.Tekst("Basis", "Basis", 160, 0, Nothing)))
+		tabel.Columns.Add(getalKolom("Brutoprijs", "Brutoprijs", 110))
 		tabel.Columns.Add(Kolom.Bewerkbaar("Korting %", "Korting", 100, True, 0))
 		tabel.Columns.Add(Kolom.Bewerkbaar("Afgesproken prijs", "Prijs", 150, True, 0))
-		tabel.Columns.Add(g("Gewone prijs", "ZonderAfspraak", 175))
+		tabel.Columns.Add(getalKolom("Gewone prijs", "ZonderAfspraak", 175))
 		If MagLijn(Aanmelding.Toegang.Verwijderen) Then
 			tabel.Columns.Add(New DataGridTemplateColumn With {
 				.Header = "", .Width = New DataGridLength(44), .IsReadOnly = True,
@@ -490,7 +490,7 @@ Public Class PrijsafspraakPaneel
 	''' <param name="art">Het artikel</param>
 	''' <param name="focus">Zet de focus op de afgesproken prijs van de nieuwe lijn</param>
 	Private Sub VoegArtikelToe(art As Artikel, Optional focus As Boolean = True)
-		If _a Is Nothing OrElse art Is Nothing Then Exit Sub
+		If _afspraak Is Nothing OrElse art Is Nothing Then Exit Sub
 		' staat het al op de afspraak?
 		Dim bestaand = _rijen.FirstOrDefault(Function(x) x.Lijn.ArtikelId = art.Id)
 		If bestaand IsNot Nothing Then
@@ -499,7 +499,7 @@ Public Class PrijsafspraakPaneel
 			Melding(VtF($"{art.Artikelcode} staat al in de afspraak."))
 			Exit Sub
 		End If
-		Dim prijsbepaling = _a.Prijsbepaling
+		Dim prijsbepaling = _afspraak.Prijsbepaling
 		Dim kortingsopmaak = prijsbepaling.Wijze = PrijsWijze.Verkoopprijs
 		Dim lijn As New PrijsafspraakLijn With {
 			.ArtikelId = art.Id,
@@ -560,17 +560,17 @@ Public Class PrijsafspraakPaneel
 	''' </summary>
 	Private Sub ToonSom()
 		If _som Is Nothing Then Exit Sub
-		Dim mee = _rijen.Where(Function(r) r.Lijn.ZonderAfspraak.HasValue AndAlso r.Lijn.ZonderAfspraak.Value <> 0).ToList()
+		Dim metGewonePrijs = _rijen.Where(Function(r) r.Lijn.ZonderAfspraak.HasValue AndAlso r.Lijn.ZonderAfspraak.Value <> 0).ToList()
 		' Unweighted average of per-line percentages. Example: agreed 90, normal 100 gives -10,
 		' shown as "10 % onder". Lines with no or zero normal price are left out to avoid dividing
 		' by zero.
-		Dim gemiddeldVerschil As Double = If(mee.Count <> 0, mee.Average(Function(r) (r.Lijn.Prijs - r.Lijn.ZonderAfspraak.Value) / r.Lijn.ZonderAfspraak.Value * 100), 0)
+		Dim gemiddeldVerschil As Double = If(metGewonePrijs.Count <> 0, metGewonePrijs.Average(Function(r) (r.Lijn.Prijs - r.Lijn.ZonderAfspraak.Value) / r.Lijn.ZonderAfspraak.Value * 100), 0)
 		Dim tekst As String
 		If Not _rijen.Any Then
 			tekst = Vt("Nog geen artikels. Zoek hierboven een artikel om toe te voegen.")
 		Else
 			tekst = VtF($"{_rijen.Count} artikel(s)") &
-				If(mee.Count > 0, VtF($" · gemiddeld {Math.Abs(gemiddeldVerschil):0.#} % {Vt(If(gemiddeldVerschil <= 0, "onder", "boven"), "prijs")} de gewone prijs van de klant"), "") &
+				If(metGewonePrijs.Count > 0, VtF($" · gemiddeld {Math.Abs(gemiddeldVerschil):0.#} % {Vt(If(gemiddeldVerschil <= 0, "onder", "boven"), "prijs")} de gewone prijs van de klant"), "") &
 				If(_rijen.Any(Function(r) r.Lijn.IsOmgezet), VtF($" · {_rijen.Where(Function(r) r.Lijn.IsOmgezet).Count()} lijn(en) werden in TALTENIX al omgezet naar een document; hun prijs kan je nog aanpassen"), "")
 		End If
 		_som.Text = tekst
@@ -600,13 +600,13 @@ Public Class PrijsafspraakPaneel
 	''' </summary>
 	Private Async Function LaadAsync(nummer As String) As Task
 		Try
-			_aan = Await _diensten.Prijsafspraken.AanAsync() ' staat de optie aan
+			_optieAan = Await _diensten.Prijsafspraken.AanAsync() ' staat de optie aan
 			nummer = If(nummer, "")
 			' With a customer given and no number, the customer's existing agreement is looked up.
 			' An empty result means none.
 			If nummer = "" AndAlso _relatieId <> 0 Then nummer = Await _diensten.Prijsafspraken.NummerVoorKlantAsync(_relatieId)
-			_a = If(nummer = "", Nothing, Await _diensten.Prijsafspraken.HaalAsync(nummer))
-			If _a Is Nothing Then
+			_afspraak = If(nummer = "", Nothing, Await _diensten.Prijsafspraken.HaalAsync(nummer))
+			If _afspraak Is Nothing Then
 				' Opened by number but not found. With a customer: offer to create one. With
 				' neither: pick a customer first.
 				If nummer <> "" AndAlso _relatieId = 0 Then
@@ -620,7 +620,7 @@ Public Class PrijsafspraakPaneel
 			Else
 				' Kept so a later reload, for example after turning on the option, opens this same
 				' agreement.
-				_nummer = _a.Nummer
+				_nummer = _afspraak.Nummer
 				Bouw()
 			End If
 		Catch ex As Exception
@@ -641,9 +641,9 @@ Public Class PrijsafspraakPaneel
 				Await LaadAsync(bestaat)
 				Call Melding(VtF($"Deze klant heeft al prijsafspraak {bestaat}: die staat hier open."))
 			Else
-				_a = Await _diensten.Prijsafspraken.NieuwAsync(relatieId)
+				_afspraak = Await _diensten.Prijsafspraken.NieuwAsync(relatieId)
 				' Nothing from NieuwAsync is handled as a customer that no longer exists.
-				If _a Is Nothing Then
+				If _afspraak Is Nothing Then
 					Content = Kaart.CreateTextBlock("Deze klant bestaat niet meer.", "Muted")
 					Exit Function
 				End If
@@ -691,15 +691,15 @@ Public Class PrijsafspraakPaneel
 	''' Bewaren
 	''' </summary>
 	Private Async Function BewaarAsync() As Task
-		If _a Is Nothing OrElse Not MagWijzigen Then Exit Function
+		If _afspraak Is Nothing OrElse Not MagWijzigen Then Exit Function
 		' Pushes a value still in a cell editor into its line before the lines are collected.
 		_grid?.CommitEdit()
-		_a.Referentie = If(_referentie?.Text, "").Trim()
+		_afspraak.Referentie = If(_referentie?.Text, "").Trim()
 		' The line list is rebuilt from the grid rows, so removed rows are dropped and added rows
 		' included.
-		_a.Lijnen = _rijen.Select(Function(r) r.Lijn).ToList()
+		_afspraak.Lijnen = _rijen.Select(Function(r) r.Lijn).ToList()
 		' A new agreement needs at least one line. A saved one may be saved empty.
-		If _a.Nummer = "" AndAlso _a.Lijnen.Count = 0 Then
+		If _afspraak.Nummer = "" AndAlso _afspraak.Lijnen.Count = 0 Then
 			Call Melding("Voeg eerst minstens één artikel toe.")
 			Exit Function
 		End If
@@ -707,12 +707,12 @@ Public Class PrijsafspraakPaneel
 		' start while one is running.
 		_bewaar.IsEnabled = False
 		Try
-			Dim resultaat As DocumentResultaat = Await _diensten.Prijsafspraken.BewaarAsync(_a)
+			Dim resultaat As DocumentResultaat = Await _diensten.Prijsafspraken.BewaarAsync(_afspraak)
 			If resultaat.Fout <> "" Then
 				Call Melding(resultaat.Fout)
 			Else
 				Await LaadAsync(resultaat.Nummer)
-				Melding(VtF($"Bewaard ({DateTime.Now:HH:mm}). Nieuwe lijnen op documenten van {String.Join(", ", _a.Klanten.Select(Function(k) k.Naam))} krijgen deze prijzen") & If(_aan, ".", Vt(" zodra de optie aan staat.")))
+				Melding(VtF($"Bewaard ({DateTime.Now:HH:mm}). Nieuwe lijnen op documenten van {String.Join(", ", _afspraak.Klanten.Select(Function(k) k.Naam))} krijgen deze prijzen") & If(_optieAan, ".", Vt(" zodra de optie aan staat.")))
 				NaWijziging?.Invoke()
 			End If
 		Catch ex As Exception
@@ -746,8 +746,8 @@ Public Class PrijsafspraakPaneel
 	Private Async Function KoppelenAsync(r As RelatieKort) As Task
 		' Linking needs a saved agreement number. Before the first save this only happens if
 		' called directly.
-		If _a Is Nothing OrElse _a.Nummer = "" Then Exit Function
-		If _a.Klanten.Any(Function(k) k.RelatieId = r.Id) Then
+		If _afspraak Is Nothing OrElse _afspraak.Nummer = "" Then Exit Function
+		If _afspraak.Klanten.Any(Function(k) k.RelatieId = r.Id) Then
 			Melding(VtF($"{r.Naam} heeft deze afspraak al.")) : Exit Function
 		End If
 		' Linking reloads the agreement afterwards, which would discard unsaved edits. So they are
@@ -757,10 +757,10 @@ Public Class PrijsafspraakPaneel
 			Dim andere As String = Await _diensten.Prijsafspraken.NummerVoorKlantAsync(r.Id)
 			' The question is only asked when the customer already has a different agreement.
 			' Declining stops without changes.
-			If andere <> "" AndAlso andere <> _a.Nummer AndAlso Await Dialoog.VraagAsync(Me, "Andere prijsafspraak", VtF($"{r.Naam} heeft nu prijsafspraak {andere}. Een klant heeft maar één afspraak (zoals in TALTENIX): krijgt {r.Naam} voortaan deze ({_a.Nummer})?"), "Annuleren", "Deze afspraak geven") <> 1 Then Exit Function
-			Dim fout As String = Await _diensten.Prijsafspraken.KlantKoppelenAsync(_a.Nummer, r.Id)
+			If andere <> "" AndAlso andere <> _afspraak.Nummer AndAlso Await Dialoog.VraagAsync(Me, "Andere prijsafspraak", VtF($"{r.Naam} heeft nu prijsafspraak {andere}. Een klant heeft maar één afspraak (zoals in TALTENIX): krijgt {r.Naam} voortaan deze ({_afspraak.Nummer})?"), "Annuleren", "Deze afspraak geven") <> 1 Then Exit Function
+			Dim fout As String = Await _diensten.Prijsafspraken.KlantKoppelenAsync(_afspraak.Nummer, r.Id)
 			If fout <> "" Then Melding(fout) : Exit Function
-			Await LaadAsync(_a.Nummer)
+			Await LaadAsync(_afspraak.Nummer)
 			Melding(VtF($"{r.Naam} krijgt nu ook deze afspraak."))
 			NaWijziging?.Invoke()
 		Catch ex As Exception
@@ -774,14 +774,14 @@ Public Class PrijsafspraakPaneel
 	Private Async Function LosmakenAsync(k As PrijsafspraakKlant) As Task
 		' Same rule as linking: unsaved edits are saved or the action stops, because of the reload
 		' that follows.
-		If _a Is Nothing OrElse Not Await NietBewaardAsync() Then Exit Function
+		If _afspraak Is Nothing OrElse Not Await NietBewaardAsync() Then Exit Function
 		If Await Dialoog.VraagAsync(Me, "Klant losmaken?",
 									VtF($"{k.Naam} krijgt deze afspraak niet meer: nieuwe lijnen krijgen weer de gewone prijzen. Documenten die al gemaakt zijn, blijven zoals ze zijn."),
 									"Annuleren", "Losmaken") <> 1 Then Exit Function
 		Try
-			Dim fout As String = Await _diensten.Prijsafspraken.KlantLosmakenAsync(_a.Nummer, k.RelatieId)
+			Dim fout As String = Await _diensten.Prijsafspraken.KlantLosmakenAsync(_afspraak.Nummer, k.RelatieId)
 			If fout <> "" Then Melding(fout) : Exit Function
-			Await LaadAsync(_a.Nummer)
+			Await LaadAsync(_afspraak.Nummer)
 			Melding(VtF($"{k.Naam} is losgemaakt."))
 			NaWijziging?.Invoke()
 		Catch ex As Exception
@@ -795,9 +795,9 @@ Public Class PrijsafspraakPaneel
 	Private Async Function BijwerkenAsync() As Task
 		' The refresh dialog works on the saved agreement by number, so edits must be saved first.
 		' A new agreement cannot be refreshed.
-		If _a Is Nothing OrElse _a.Nummer = "" OrElse Not Await NietBewaardAsync() Then Exit Function
-		If Not Await PrijsafspraakBijwerken.ToonAsync(Me, _diensten, _a.Nummer) Then Exit Function
-		Await LaadAsync(_a.Nummer)
+		If _afspraak Is Nothing OrElse _afspraak.Nummer = "" OrElse Not Await NietBewaardAsync() Then Exit Function
+		If Not Await PrijsafspraakBijwerken.ToonAsync(Me, _diensten, _afspraak.Nummer) Then Exit Function
+		Await LaadAsync(_afspraak.Nummer)
 		Melding("Prijzen bijgewerkt.")
 		NaWijziging?.Invoke()
 	End Function
@@ -807,18 +807,18 @@ Public Class PrijsafspraakPaneel
 	''' </summary>
 	Private Async Function VerwijderAsync() As Task
 		' A new, unsaved agreement has nothing on the server to delete.
-		If _a Is Nothing OrElse _a.Nummer = "" Then Exit Function
-		' Taken before deleting, because _a is cleared afterwards.
-		Dim klantNamen As String = String.Join(", ", _a.Klanten.Select(Function(k) k.Naam))
-		If Await Dialoog.VraagAsync(Me, VtF($"Prijsafspraak {_a.Nummer} verwijderen?"),
-									VtF($"De afspraak met {_rijen.Count} artikel(s) verdwijnt; {If(klantNamen = "", Vt("de klant krijgt"), klantNamen & " " & Vt(If(_a.Klanten.Count = 1, "krijgt", "krijgen")))} weer de gewone prijzen. Documenten die al gemaakt zijn, houden hun prijzen. Dit kan niet ongedaan gemaakt worden."),
+		If _afspraak Is Nothing OrElse _afspraak.Nummer = "" Then Exit Function
+		' Taken before deleting, because _afspraak is cleared afterwards.
+		Dim klantNamen As String = String.Join(", ", _afspraak.Klanten.Select(Function(k) k.Naam))
+		If Await Dialoog.VraagAsync(Me, VtF($"Prijsafspraak {_afspraak.Nummer} verwijderen?"),
+									VtF($"De afspraak met {_rijen.Count} artikel(s) verdwijnt; {If(klantNamen = "", Vt("de klant krijgt"), klantNamen & " " & Vt(If(_afspraak.Klanten.Count = 1, "krijgt", "krijgen")))} weer de gewone prijzen. Documenten die al gemaakt zijn, houden hun prijzen. Dit kan niet ongedaan gemaakt worden."),
 									"Annuleren", "Verwijderen") <> 1 Then Exit Function
 		Try
-			Dim fout As String = Await _diensten.Prijsafspraken.VerwijderAsync(_a.Nummer)
+			Dim fout As String = Await _diensten.Prijsafspraken.VerwijderAsync(_afspraak.Nummer)
 			If fout <> "" Then Melding(fout) : Exit Function
-			' Kept for the final message, because _a is set to Nothing below.
-			Dim oudNummer As String = _a.Nummer
-			_a = Nothing
+			' Kept for the final message, because _afspraak is set to Nothing below.
+			Dim oudNummer As String = _afspraak.Nummer
+			_afspraak = Nothing
 			_nummer = ""
 			' Reset so no later "save first?" question refers to a deleted agreement.
 			_gewijzigd = False
