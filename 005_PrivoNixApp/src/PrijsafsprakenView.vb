@@ -61,14 +61,14 @@ Public Class PrijsafsprakenView
             "klantfiche, tabblad Prijsafspraak.", "PageSubtitle")
         subtitel.TextWrapping = TextWrapping.Wrap
         uitleg.Children.Add(subtitel)
-        Dim vaste As New StackPanel() With {.Orientation = Orientation.Horizontal, .VerticalAlignment = VerticalAlignment.Top}
-        vaste.Children.Add(bijwerken)
-        vaste.Children.Add(nieuw)
+        Dim knoppen As New StackPanel() With {.Orientation = Orientation.Horizontal, .VerticalAlignment = VerticalAlignment.Top}
+        knoppen.Children.Add(bijwerken)
+        knoppen.Children.Add(nieuw)
         Dim bovenbalk As New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
         bovenbalk.Margin = New Thickness(0, 0, 0, 14)
         bovenbalk.Children.Add(uitleg)
-        Grid.SetColumn(vaste, 1)
-        bovenbalk.Children.Add(vaste)
+        Grid.SetColumn(knoppen, 1)
+        bovenbalk.Children.Add(knoppen)
 
         ' ---- De lijst ---------------------------------------------------------
         _grid.Columns.Add(Kolom.Tekst("Nummer", NameOf(PrijsafspraakKort.Nummer), 110, 0, Nothing))
@@ -86,19 +86,19 @@ Public Class PrijsafsprakenView
         ' ---- De zoekbalk boven de lijst ----
         _optie.Margin = New Thickness(0, 0, 0, 10)
         _aantal.Margin = New Thickness(0, 8, 0, 6)
-        Dim rechts As New Grid()
-        rechts.RowDefinitions = New RowDefinitions("Auto,Auto,Auto,Auto,*")
-        rechts.Children.Add(bovenbalk)
+        Dim pagina As New Grid()
+        pagina.RowDefinitions = New RowDefinitions("Auto,Auto,Auto,Auto,*")
+        pagina.Children.Add(bovenbalk)
         Grid.SetRow(_optie, 1)
-        rechts.Children.Add(_optie)
+        pagina.Children.Add(_optie)
         Grid.SetRow(_zoek, 2)
-        rechts.Children.Add(_zoek)
+        pagina.Children.Add(_zoek)
         Grid.SetRow(_aantal, 3)
-        rechts.Children.Add(_aantal)
+        pagina.Children.Add(_aantal)
         Grid.SetRow(_grid, 4)
-        rechts.Children.Add(_grid)
+        pagina.Children.Add(_grid)
 
-        Content = rechts
+        Content = pagina
 
         AddHandler _pauze.Tick, Async Sub(s, e)
             ' The timer is stopped first so each pause triggers exactly one search.
