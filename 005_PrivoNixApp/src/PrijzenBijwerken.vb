@@ -31,15 +31,15 @@ Public Module PrijzenBijwerken
 
         ' Welke leverancier?
         Dim catalogi As List(Of CatalogusKeuze) = Nothing
-        Dim laden As String = ""
+        Dim laadFout As String = ""
         Try
             catalogi = Await diensten.ArtikelLeveranciers.CatalogiAsync()
         Catch ex As Exception
-            laden = ex.Message
+            laadFout = ex.Message
         End Try
         ' Catalogi being Nothing means loading failed, and laden holds the exception message.
         If catalogi Is Nothing Then
-            Await Dialoog.VraagAsync(vanaf, "Prijzen bijwerken", Vt("Catalogi laden lukte niet: ") & laden, {"OK"})
+            Await Dialoog.VraagAsync(vanaf, "Prijzen bijwerken", Vt("Catalogi laden lukte niet: ") & laadFout, {"OK"})
             Return
         End If
 
@@ -114,15 +114,15 @@ Public Module PrijzenBijwerken
         ' The last argument False only computes what would change. The same call with True
         ' applies it.
         Dim uitkomst As Prijsupdate = Nothing
-        Dim fout2 = ""
+        Dim nakijkFout = ""
         Try
             uitkomst = Await diensten.ArtikelLeveranciers.PrijzenBijwerkenAsync(keuzeLever.Waarde, keuzeCat.Id, metVerkoop, False)
         Catch ex As Exception
-            fout2 = ex.Message
+            nakijkFout = ex.Message
         End Try
         SluitBezig(vanaf)
         If uitkomst Is Nothing Then
-            Await Dialoog.VraagAsync(vanaf, "Prijzen bijwerken", Vt("Nakijken lukte niet: ") & fout2, {"OK"})
+            Await Dialoog.VraagAsync(vanaf, "Prijzen bijwerken", Vt("Nakijken lukte niet: ") & nakijkFout, {"OK"})
             Return
         End If
         ' Nothing to update: no supplier prices and no affected articles. The user is told and
@@ -181,15 +181,15 @@ Public Module PrijzenBijwerken
         ' afterwards, whether the update succeeded or failed.
         Dialoog.ToonAsync(vanaf, "Prijzen bijwerken", Kaart.Laden("Bijwerken…"), 520)
         Dim resultaat As Prijsupdate = Nothing
-        Dim foutN = ""
+        Dim bijwerkFout = ""
         Try
             resultaat = Await diensten.ArtikelLeveranciers.PrijzenBijwerkenAsync(keuzeLever.Waarde, keuzeCat.Id, metVerkoop, True)
         Catch ex As Exception
-            foutN = ex.Message
+            bijwerkFout = ex.Message
         End Try
         SluitBezig(vanaf)
         If resultaat Is Nothing Then
-            Await Dialoog.VraagAsync(vanaf, "Prijzen bijwerken", Vt("Bijwerken lukte niet (er is niets veranderd): ") & foutN, {"OK"})
+            Await Dialoog.VraagAsync(vanaf, "Prijzen bijwerken", Vt("Bijwerken lukte niet (er is niets veranderd): ") & bijwerkFout, {"OK"})
             Return
         End If
         Await Dialoog.VraagAsync(vanaf, "Prijzen bijgewerkt",
