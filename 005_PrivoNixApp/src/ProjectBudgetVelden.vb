@@ -87,9 +87,7 @@ Public Module ProjectBudgetVelden
 
                                              End Function
 
-        Dim Oplossing = New Velden With {.Paneel = Paneel, .Lees = Lees}
-
-        Return Oplossing
+        Return New Velden With {.Paneel = Paneel, .Lees = Lees}
 
     End Function
 
