@@ -337,7 +337,7 @@ Public Class ProjectFacturatiePaneel
     End Sub
 
     Private Sub OpenFactuur(nummer As String)
-        _diensten.GaMetTerug(Function() CType(VerkoopdocumentView.Factuur(_diensten, nummer, FactuurSoort.Factuur), Control), Me)
+        _diensten.GaMetTerug(Function() VerkoopdocumentView.Factuur(_diensten, nummer, FactuurSoort.Factuur), Me)
     End Sub
 
     Private Sub Melding(t As String)
@@ -499,11 +499,11 @@ Public Class ProjectFacturatiePaneel
             Set(w As String)
                 If Lijn.Gefactureerd Then Return
                 Lijn.Percentage = ProjectFacturatiePaneel.LeesBedrag(w)
-                Dim wr = _bestelling()
+                Dim bedragBestelling = _bestelling()
                 ' Percentage to amount uses the current order text and rounds half away from zero
                 ' to cents. For example, 30 % of 12.345,67 is 3703.701, which gives 3703.70. With
                 ' an order of 0 the amount stays as it was.
-                If wr <> 0 Then Lijn.Bedrag = Math.Round(wr * Lijn.Percentage / 100, 2, MidpointRounding.AwayFromZero)
+                If bedragBestelling <> 0 Then Lijn.Bedrag = Math.Round(bedragBestelling * Lijn.Percentage / 100, 2, MidpointRounding.AwayFromZero)
                 ' Both columns are reported because each setter changes both values.
                 Meld(NameOf(PctTekst), NameOf(BedragTekst))
             End Set
@@ -516,11 +516,11 @@ Public Class ProjectFacturatiePaneel
             Set(w As String)
                 If Lijn.Gefactureerd Then Return
                 Lijn.Bedrag = Math.Round(ProjectFacturatiePaneel.LeesBedrag(w), 2, MidpointRounding.AwayFromZero)
-                Dim wr = _bestelling()
+                Dim bedragBestelling = _bestelling()
                 ' Amount to percentage uses Math.Round's default banker's rounding to two
                 ' decimals. For example, 3333.33 of 10000 gives 33.3333, which gives 33.33. With
                 ' an order of 0 the percentage stays as it was.
-                If wr <> 0 Then Lijn.Percentage = Math.Round(Lijn.Bedrag / wr * 100, 2)
+                If bedragBestelling <> 0 Then Lijn.Percentage = Math.Round(Lijn.Bedrag / bedragBestelling * 100, 2)
                 Meld(NameOf(PctTekst), NameOf(BedragTekst))
             End Set
         End Property
