@@ -30,10 +30,10 @@ Public Module ProjectKoppelen
         ' An empty button text means the dialog was cancelled.
         If project.Item1 = "" Then Return "" ' geannuleerd
         If project.Item1 = "Project loskoppelen" Then
-            Dim lk = Await Dialoog.VraagAsync(vanaf, "Project loskoppelen?",
+            Dim antwoord = Await Dialoog.VraagAsync(vanaf, "Project loskoppelen?",
                                               VtF($"Het document hangt daarna niet meer aan project {projectKoppeling.HuidigProject}. De andere gegevens (klant, adres, prijzen) blijven zoals ze zijn."),
                                               {"Annuleren", "Loskoppelen"})
-            If lk <> 1 Then Return ""
+            If antwoord <> 1 Then Return ""
 
             ' An empty project Id with no overname keys removes the link.
             Dim fout = Await diensten.Projectkoppeling.KoppelAsync(soort, nummer, "", Nothing)
@@ -47,8 +47,7 @@ Public Module ProjectKoppelen
         Dim nieuweKoppeling = Await diensten.Projectkoppeling.VoorbeeldAsync(soort, nummer, projectId)
         If nieuweKoppeling.Fout <> "" Then Return nieuweKoppeling.Fout
 
-        Dim fout2 = Await OvernemenAsync(vanaf, diensten, soort, nummer, nieuweKoppeling)
-        Return fout2
+        Return Await OvernemenAsync(vanaf, diensten, soort, nummer, nieuweKoppeling)
     End Function
 
 
@@ -96,25 +95,25 @@ Public Module ProjectKoppelen
                                       klant As String, relatieId As Integer, knoppen As String()) As Task(Of (String, ProjectKort))
         Dim zoeken As TextBox = Nothing
         Dim timer As DispatcherTimer = Nothing
-        Dim zv As CancellationTokenSource = Nothing
+        Dim zoekBron As CancellationTokenSource = Nothing
         Dim lijst As ListBox = Nothing
         Dim defaultKnop As String = Nothing, gekozen As String = Nothing
         Dim lastGeladenProjecten As List(Of ProjectKort) = Nothing
 
         zoeken = New TextBox With {.Watermark = "Zoek op projectnummer, omschrijving, klant of dossier"}
         lijst = New ListBox With {.Height = 320}
-        zv = Nothing
+        zoekBron = Nothing
         lastGeladenProjecten = New List(Of ProjectKort)
         timer = New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(250)}
 
         AddHandler timer.Tick, Async Sub(s, e)
                                    timer.Stop()
-                                   ZoekVak.StopVorige(zv)
+                                   ZoekVak.StopVorige(zoekBron)
                                    Dim bron = New CancellationTokenSource
-                                   zv = bron
+                                   zoekBron = bron
                                    Try
                                        ' Each tick replaces the previous search: the old token is
-                                       ' cancelled and a new source is kept in zv, so only the
+                                       ' cancelled and a new source is kept in zoekBron, so only the
                                        ' newest query may fill the list.
                                        Dim tekst = If(zoeken.Text, "").Trim
                                        Dim projecten = Await diensten.Projecten.ZoekAsync(tekst, 60, bron.Token)
@@ -176,16 +175,16 @@ Public Module ProjectKoppelen
         ' Posted rather than called directly, so focus is set once the dialog has put the box on
         ' screen.
         Dispatcher.UIThread.Post(Sub() zoeken.Focus(), DispatcherPriority.Background)
-        Dim goed = Await Dialoog.ToonAsync(vanaf, titel, inhoud, 720, knoppen)
+        Dim keuze = Await Dialoog.ToonAsync(vanaf, titel, inhoud, 720, knoppen)
         ' Stops further searches once the dialog is closed.
         timer.Stop()
 
         ' Index 0 is "Annuleren"; any result that is not positive counts as cancelled.
-        If goed <= 0 Then Return ("", Nothing)
+        If keuze <= 0 Then Return ("", Nothing)
 
         ' Nothing when no row is selected, or when the Id is not in the last loaded results.
         gekozen = TryCast(TryCast(lijst.SelectedItem, ListBoxItem)?.Tag, String)
-        Return (knoppen(goed), lastGeladenProjecten.FirstOrDefault(Function(x) x.Id = gekozen))
+        Return (knoppen(keuze), lastGeladenProjecten.FirstOrDefault(Function(x) x.Id = gekozen))
     End Function
 
     ''' <summary>
@@ -206,26 +205,26 @@ Public Module ProjectKoppelen
         If v.Wijzigingen.Count = 0 Then
             inhoud.Children.Add(Kaart.CreateTextBlock("Het project heeft niets anders dan dit document: enkel het project wordt gekoppeld.", "Muted"))
         Else
-            Dim i = Kaart.CreateTextBlock("Het project heeft andere gegevens. Vink aan wat je op dit document wil overnemen:", "Muted")
-            i.TextWrapping = TextWrapping.Wrap
-            inhoud.Children.Add(i)
+            Dim intro = Kaart.CreateTextBlock("Het project heeft andere gegevens. Vink aan wat je op dit document wil overnemen:", "Muted")
+            intro.TextWrapping = TextWrapping.Wrap
+            inhoud.Children.Add(intro)
 
             For Each p In v.Wijzigingen
-                Dim x = New StackPanel With {.Spacing = 2}
+                Dim blok = New StackPanel With {.Spacing = 2}
                 Dim wijzigBox = New CheckBox With {.IsChecked = p.Aan, .Content = New TextBlock With {.Text = Vt(p.Titel), .FontWeight = FontWeight.SemiBold}}
-                x.Children.Add(wijzigBox)
+                blok.Children.Add(wijzigBox)
                 Dim vanTot = Kaart.CreateTextBlock($"{p.Nu}  →  {p.Wordt}", "Muted")
                 vanTot.TextWrapping = TextWrapping.Wrap
                 vanTot.Margin = New Thickness(28, 0, 0, 0)
-                x.Children.Add(vanTot)
+                blok.Children.Add(vanTot)
                 If p.Uitleg <> "" Then
                     Dim u = Kaart.CreateTextBlock(p.Uitleg, "Muted")
                     u.TextWrapping = TextWrapping.Wrap
                     u.FontSize = 12
                     u.Margin = New Thickness(28, 0, 0, 0)
-                    x.Children.Add(u)
+                    blok.Children.Add(u)
                 End If
-                inhoud.Children.Add(x)
+                inhoud.Children.Add(blok)
                 rijen.Add((p, wijzigBox))
             Next
         End If
@@ -237,17 +236,17 @@ Public Module ProjectKoppelen
         ' The address may only be taken over together with the client: unchecking the client
         ' disables and clears the address, checking it checks the address as well.
         If klantCheck IsNot Nothing AndAlso adresCheck IsNot Nothing Then
-            Dim hou = New NoArgAction(Sub()
+            Dim volgAdres = New NoArgAction(Sub()
                                           adresCheck.IsEnabled = klantCheck.IsChecked.GetValueOrDefault
                                           If Not adresCheck.IsEnabled Then adresCheck.IsChecked = False
                                       End Sub)
             AddHandler klantCheck.IsCheckedChanged, Sub(s, e)
-                                                        hou()
+                                                        volgAdres()
                                                         If klantCheck.IsChecked.GetValueOrDefault Then adresCheck.IsChecked = True
                                                     End Sub
             ' Applies the rule once at the start, since the boxes begin in the state given by
             ' p.Aan.
-            hou()
+            volgAdres()
         End If
 
         ' Index 1 is "Koppelen"; anything else returns without linking.
