@@ -68,16 +68,16 @@ Public Class ProjectMateriaalView
         _lijnen.Columns.Add(aantal)
         _lijnen.Columns.Add(New DataGridTemplateColumn With {.Header = "", .Width = New DataGridLength(46), .IsReadOnly = True,
             .CellTemplate = New FuncDataTemplate(Of Lijn)(Function(l, ns)
-                                                              Dim x As New Button With {.Content = Iconen.Maak("verwijder", 14, ""), .Padding = New Thickness(6, 4)}
-                                                              x.Classes.Add("Secondary")
-                                                              ToolTip.SetTip(x, "Lijn weghalen")
-                                                              AddHandler x.Click, Sub()
+                                                              Dim knop As New Button With {.Content = Iconen.Maak("verwijder", 14, ""), .Padding = New Thickness(6, 4)}
+                                                              knop.Classes.Add("Secondary")
+                                                              ToolTip.SetTip(knop, "Lijn weghalen")
+                                                              AddHandler knop.Click, Sub()
                                                                                       ' Removes this exact Lijn by reference; another line
                                                                                       ' for the same article is kept.
                                                                                       _items.Remove(l)
                                                                                       ToonLijnen()
                                                                                   End Sub
-                                                              Return x
+                                                              Return knop
                                                           End Function, False)})
         ' Only the quantity column can be edited; the remove button works in read-only cells.
         For Each c In _lijnen.Columns
@@ -95,10 +95,10 @@ Public Class ProjectMateriaalView
         AddHandler _boek.Click, Async Sub(s, e) Await BoekAsync()
         Dim knoppen As New StackPanel With {.Orientation = Orientation.Horizontal, .HorizontalAlignment = HorizontalAlignment.Right, .Margin = New Thickness(0, 8, 0, 0)}
         knoppen.Children.Add(_boek)
-        Dim titelTe = Kaart.CreateTextBlock("Te boeken", "SectionTitle") : titelTe.Margin = New Thickness(0, 12, 0, 6)
+        Dim teBoekenTitel = Kaart.CreateTextBlock("Te boeken", "SectionTitle") : teBoekenTitel.Margin = New Thickness(0, 12, 0, 6)
         _opProjectTitel.Margin = New Thickness(0, 16, 0, 6)
         Dim inhoud As New StackPanel
-        For Each c In New Control() {kop, regel, _zoek, _gevonden, titelTe, _lijnen, knoppen, _voortgang, _melding, _opProjectTitel, _opProject}
+        For Each c In New Control() {kop, regel, _zoek, _gevonden, teBoekenTitel, _lijnen, knoppen, _voortgang, _melding, _opProjectTitel, _opProject}
             inhoud.Children.Add(c)
         Next
         _gevonden.Margin = New Thickness(0, 6, 0, 0) : _gevonden.IsVisible = False
@@ -234,13 +234,13 @@ Public Class ProjectMateriaalView
 
     Private Async Function LaadAsync() As Task
         Try
-            Dim echt = Await _diensten.Personeel.ZoekAsync("", WerknemerFilter.Actief)
+            Dim werknemers = Await _diensten.Personeel.ZoekAsync("", WerknemerFilter.Actief)
             ' The "(geen)" placeholder sits at index 0, so the default selection means no
             ' technician.
-            Dim m As New List(Of WerknemerKort) From {New WerknemerKort With {.Naam = "(geen)"}}
-            m.AddRange(echt)
-            _medewerker.ItemsSource = m.Select(Function(x) x.Naam).ToList()
-            _medewerker.Tag = m
+            Dim keuzes As New List(Of WerknemerKort) From {New WerknemerKort With {.Naam = "(geen)"}}
+            keuzes.AddRange(werknemers)
+            _medewerker.ItemsSource = keuzes.Select(Function(x) x.Naam).ToList()
+            _medewerker.Tag = keuzes
             _medewerker.SelectedIndex = 0
             _locaties = Await _diensten.Voorraadbeheer.LocatiesAsync()
             _projecten = Await _diensten.VoorraadProject.ProjectenAsync("")
@@ -318,25 +318,25 @@ Public Class ProjectMateriaalView
         _lijnen.CommitEdit()
         Dim retour = _retour.IsChecked.GetValueOrDefault()
         If _projectId = "" Then _melding.Text = "Kies eerst het project." : Exit Function
-        Dim mee = _items.Where(Function(l) l.Aantal > 0).ToList()
-        If mee.Count = 0 Then _melding.Text = "Voeg eerst artikels toe met een aantal." : Exit Function
+        Dim teBoeken = _items.Where(Function(l) l.Aantal > 0).ToList()
+        If teBoeken.Count = 0 Then _melding.Text = "Voeg eerst artikels toe met een aantal." : Exit Function
         ' The 0.0001 margin absorbs rounding: 3 booked against 2.99999 available is not flagged.
         ' Returns are never checked. A shortage only adds a warning and does not block the
         ' booking.
-        Dim tekort = mee.Where(Function(l) Not retour AndAlso l.Aantal > l.Beschikbaar + 0.0001).ToList()
-        Dim uitleg = String.Concat(If(retour, VtF($"{mee.Count} artikel(s) van project {_projectId} terug naar de voorraad."), VtF($"{mee.Count} artikel(s) van de voorraad naar project {_projectId}.")),
+        Dim tekort = teBoeken.Where(Function(l) Not retour AndAlso l.Aantal > l.Beschikbaar + 0.0001).ToList()
+        Dim uitleg = String.Concat(If(retour, VtF($"{teBoeken.Count} artikel(s) van project {_projectId} terug naar de voorraad."), VtF($"{teBoeken.Count} artikel(s) van de voorraad naar project {_projectId}.")),
                              If(tekort.Count > 0, VtF($" Let op: bij {tekort.Count} artikel(s) ligt er minder dan je boekt (de voorraad wordt negatief, zoals TALTENIX toelaat)."), ""))
         Dim keuze = Await Dialoog.VraagAsync(Me, If(retour, "Retour boeken?", "Naar het project boeken?"), uitleg, {"Annuleren", If(retour, "Retour boeken", "Boeken")})
         ' Only the second button (index 1) books. Cancel or any other result stops here.
         If keuze <> 1 Then Exit Function
-        Dim meewerker = TryCast(_medewerker.Tag, List(Of WerknemerKort))
+        Dim medewerkers = TryCast(_medewerker.Tag, List(Of WerknemerKort))
         ' The Tag list and the shown names are in the same order, so SelectedIndex picks the
         ' matching employee. Index 0 is the "(geen)" entry. When there is no list or no selection,
         ' 0 is sent.
-        Dim werknemerId As Integer = If(meewerker Is Nothing OrElse _medewerker.SelectedIndex < 0, 0, meewerker(_medewerker.SelectedIndex).Id)
+        Dim werknemerId As Integer = If(medewerkers Is Nothing OrElse _medewerker.SelectedIndex < 0, 0, medewerkers(_medewerker.SelectedIndex).Id)
         ' The quantity is copied onto the item only now, and only for lines with a positive
         ' amount, so zero or negative lines are never sent.
-        For Each l In mee
+        For Each l In teBoeken
             l.Item.Aantal = l.Aantal
         Next
         ' Blocks a second click while booking runs. Finally re-enables the button, also after an
@@ -345,14 +345,14 @@ Public Class ProjectMateriaalView
         Try
             Dim fout As String
             If retour Then
-                fout = Await _diensten.VoorraadProject.RetourAsync(_projectId, werknemerId, mee.Select(Function(l) l.Item))
+                fout = Await _diensten.VoorraadProject.RetourAsync(_projectId, werknemerId, teBoeken.Select(Function(l) l.Item))
             Else
-                fout = Await _diensten.VoorraadProject.NaarProjectAsync(_projectId, werknemerId, mee.Select(Function(l) l.Item))
+                fout = Await _diensten.VoorraadProject.NaarProjectAsync(_projectId, werknemerId, teBoeken.Select(Function(l) l.Item))
             End If
             ' A non-empty string from the service means nothing was booked. The lines stay so they
             ' can be corrected.
             If fout <> "" Then _voortgang.Fout("Niet geboekt.", fout) : Exit Function
-            _voortgang.Klaar(If(retour, VtF($"{mee.Count} artikel(s) terug in de voorraad geboekt."), VtF($"{mee.Count} artikel(s) op project {_projectId} geboekt.")), If(retour, "De kost op het project is met dezelfde prijs verminderd.", "De kost staat op het project (projectanalyse, Kosten)."))
+            _voortgang.Klaar(If(retour, VtF($"{teBoeken.Count} artikel(s) terug in de voorraad geboekt."), VtF($"{teBoeken.Count} artikel(s) op project {_projectId} geboekt.")), If(retour, "De kost op het project is met dezelfde prijs verminderd.", "De kost staat op het project (projectanalyse, Kosten)."))
             ' Lines are cleared only after a successful booking. The project list is then reloaded
             ' to show the new totals.
             _items.Clear() : ToonLijnen()
