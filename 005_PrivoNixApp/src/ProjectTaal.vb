@@ -44,7 +44,7 @@ Friend Module ProjectTaal
     Friend Function KolomInTaal(kolom As Avalonia.Controls.DataGridTextColumn, Optional context As String = Nothing) As Avalonia.Controls.DataGridTextColumn
         ' Only an Avalonia.Data.Binding gets the converter, replacing any set before; other
         ' bindings stay as they are.
-        Dim b = TryCast(CType(kolom, Avalonia.Controls.DataGridBoundColumn).Binding, Avalonia.Data.Binding)
+        Dim b = TryCast(kolom.Binding, Avalonia.Data.Binding)
         If b IsNot Nothing Then b.Converter = New Avalonia.Data.Converters.FuncValueConverter(Of String, String)(Function(s) Vt(s, context))
         Return kolom
     End Function

@@ -19,8 +19,8 @@ Public Class Projectbalk
     End Sub
 
     Public Overrides Sub Render(ctx As DrawingContext)
-        Dim b = Bounds.Width
-        If b <= 0 Then Exit Sub
+        Dim breedte = Bounds.Width
+        If breedte <= 0 Then Exit Sub
         ' The minimum of 1 avoids dividing by zero when every value is zero. A positive Schaal
         ' replaces this maximum.
         Dim max = Math.Max(1, {Omzet, Kost, Eindkost, Gefactureerd}.Max())
@@ -28,7 +28,7 @@ Public Class Projectbalk
         Dim pix = Function(v As Double) As Double
                       ' Values above the scale stop at the full width. For example, width 200 and
                       ' maximum 1000 turn 250 into 50 pixels.
-                      Return Math.Max(0, Math.Min(b, b * v / max))
+                      Return Math.Max(0, Math.Min(breedte, breedte * v / max))
                   End Function
         ctx.DrawRectangle(Thema.Borstel("#EEF0F3"), Nothing, New Rect(0, 3, pix(Omzet), 8), 4, 4)
         ' Red when either the current cost or the forecast exceeds the revenue.
