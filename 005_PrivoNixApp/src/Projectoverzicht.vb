@@ -108,15 +108,15 @@ Public Module Projectoverzicht
         Dim gezondRing As Control = Ringgrafiek.Maak(gezondData, Function(v) v.ToString("0"),
                   "projecten", Sub(i) toonFilter.Invoke(ProjectenView.FilterActief,
                      "Gezondheid", gezondheid(i).Item1, Nothing), 150)
-        Dim facturat = {("In orde", "#81C019"), ("Geen recente factuur", "#E3A21A"),
+        Dim facturatie = {("In orde", "#81C019"), ("Geen recente factuur", "#E3A21A"),
                      ("Facturatie loopt achter", "#C05621"),
                      ("Eindfactuur ontbreekt", "#9B2C2C"), ("Staat niet gefactureerd", "#D64545")}
-        Dim facData = facturat _
+        Dim facData = facturatie _
             .Select(Function(g) (g.Item1, g.Item2, CDbl(recent.Where(
                         Function(p) p.Facturatie = g.Item1).Count))).ToList()
         Dim facRing As Control = Ringgrafiek.Maak(facData, Function(v) v.ToString("0"),
                   "projecten", Sub(i) toonFilter.Invoke(If(i = 0, ProjectenView.FilterActief, ProjectenView.FilterFacturatie),
-                     "Facturatie", facturat(i).Item1, Nothing), 150)
+                     "Facturatie", facturatie(i).Item1, Nothing), 150)
         pagina.Children.Add(Naast(
                         Kaartje("Gezondheid",
                                 VtF($"Verlieslatend: eindkost boven de omzet. Onder doel: marge onder {inst.MargeDoel:0} %. Uren lopen voor: meer uren op dan het werk af is. Klik voor de projecten."),
@@ -247,17 +247,17 @@ Public Module Projectoverzicht
 
         ' De facturatie: volgt de facturatie het werk? De meest achterlopende
         ' projecten, zonder marge en zonder kost.
-        Dim facturat = {("In orde", "#81C019"), ("Geen recente factuur", "#E3A21A"),
+        Dim facturatie = {("In orde", "#81C019"), ("Geen recente factuur", "#E3A21A"),
                         ("Facturatie loopt achter", "#C05621"),
                         ("Eindfactuur ontbreekt", "#9B2C2C"), ("Staat niet gefactureerd", "#D64545")}
-        Dim facData = facturat _
+        Dim facData = facturatie _
             .Select(Function(g) (g.Item1, g.Item2, CDbl(recent.Where(
                         Function(p) p.Facturatie = g.Item1).Count))).ToList()
         ' This keeps the same order rule as the full page: index 0, "In orde", opens the active
         ' list, and the other segments open the billing list.
         Dim ringen As Control = Ringgrafiek.Maak(facData, Function(v) v.ToString("0"),
                   "projecten", Sub(i) toonFilter.Invoke(If(i = 0, ProjectenView.FilterActief, ProjectenView.FilterFacturatie),
-                     "Facturatie", facturat(i).Item1, Nothing), 150)
+                     "Facturatie", facturatie(i).Item1, Nothing), 150)
         Dim achterstand As List(Of ProjectKort) = recent _
             .Where(Function(x) x.Achterstand > 0 AndAlso x.Facturatie <> "In orde") _
             .OrderByDescending(Function(x) x.Achterstand).Take(8).ToList()
