@@ -86,9 +86,9 @@ Public Class RechtenPaneel
 
         Dim wortel As New StackPanel With {.Spacing = 10}
         If _isAdmin Then
-            Dim g = Kaart.CreateTextBlock("Deze gebruiker is administrator: hij mag alles, wat hieronder ook staat. De rechten gelden pas als je het vinkje Administrator uitzet.", "Muted")
-            g.TextWrapping = TextWrapping.Wrap
-            Dim kader As New Border With {.Child = g}
+            Dim adminUitleg = Kaart.CreateTextBlock("Deze gebruiker is administrator: hij mag alles, wat hieronder ook staat. De rechten gelden pas als je het vinkje Administrator uitzet.", "Muted")
+            adminUitleg.TextWrapping = TextWrapping.Wrap
+            Dim kader As New Border With {.Child = adminUitleg}
             kader.Classes.Add("Uitleg")
             wortel.Children.Add(kader)
         End If
@@ -101,7 +101,7 @@ Public Class RechtenPaneel
         Dim zoek As New TextBox With {.Watermark = "Zoek een scherm…", .Width = 220}
         Dim vertrekken As New Button With {.Content = "Vertrekken van rol ▾", .IsEnabled = _magWijzigen}
         vertrekken.Classes.Add("Secondary")
-        Dim vlucht As New MenuFlyout()
+        Dim rollen As New MenuFlyout()
         For Each r In Rol.Alle
             Dim gekozen = r
             Dim item As New MenuItem With {.Header = $"{VertaalFuncties.Vt(gekozen.Naam)} — {VertaalFuncties.Vt(gekozen.Uitleg)}"}
@@ -109,12 +109,12 @@ Public Class RechtenPaneel
             ' access on both the screen and the lines.
             AddHandler item.Click, Sub(o, e) ZetRechten(Function(id) If(gekozen.Rechten.ContainsKey(id), gekozen.Rechten(id), (0, 0)),
                                                         VertaalFuncties.VtF($"De rechten van de rol {gekozen.Naam} staan klaar. Pas aan wat nodig is en klik op Bewaren."))
-            vlucht.Items.Add(item)
+            rollen.Items.Add(item)
         Next
-        vertrekken.Flyout = vlucht
+        vertrekken.Flyout = rollen
         Dim vanaf As New Button With {.Content = "Kopiëren van ▾", .IsEnabled = _magWijzigen}
         vanaf.Classes.Add("Secondary")
-        Dim uit As New MenuFlyout()
+        Dim anderen As New MenuFlyout()
         ' Lists everyone except the one being edited, with groups first and then everything by
         ' name.
         For Each a In _alle.Where(Function(x) x.Id <> _id).OrderBy(Function(x) If(x.IsGroep, 0, 1)).ThenBy(Function(x) x.Naam)
@@ -127,16 +127,16 @@ Public Class RechtenPaneel
                                        Dim bron = Await _diensten.Gebruikers.RechtenAsync(ander.Id)
                                        ' This expects one right per screen: ToDictionary throws if
                                        ' a MenuId occurs twice.
-                                       Dim m = bron.ToDictionary(Function(x) x.MenuId)
-                                       ZetRechten(Function(id) If(m.ContainsKey(id), (m(id).Scherm, m(id).Detail), (0, 0)),
+                                       Dim perMenu = bron.ToDictionary(Function(x) x.MenuId)
+                                       ZetRechten(Function(id) If(perMenu.ContainsKey(id), (perMenu(id).Scherm, perMenu(id).Detail), (0, 0)),
                                                   VertaalFuncties.VtF($"De rechten van {ander.Naam} staan klaar. Klik op Bewaren om ze over te nemen."))
                                        Catch ex As Exception
                                            _melding.Text = VertaalFuncties.Vt("Rechten lezen lukte niet: ") & ex.Message
                                        End Try
                                    End Sub
-            uit.Items.Add(item)
+            anderen.Items.Add(item)
         Next
-        vanaf.Flyout = uit
+        vanaf.Flyout = anderen
         Dim leegmaken As New Button With {.Content = "Alles uit", .IsEnabled = _magWijzigen}
         leegmaken.Classes.Add("Secondary")
         AddHandler leegmaken.Click, Sub(o, e) ZetRechten(Function(id) (0, 0), "Alle rechten staan op geen toegang. Klik op Bewaren om dat te bewaren.")
@@ -149,23 +149,23 @@ Public Class RechtenPaneel
 
         ' This expects one right per screen: a duplicate MenuId makes ToDictionary throw.
         Dim vorige = rechten.ToDictionary(Function(x) x.MenuId)
-        Dim raal As New StackPanel With {.Spacing = 0}
+        Dim lijst As New StackPanel With {.Spacing = 0}
         ' The fourth column, "via group", exists only for a user. The header loop below stops at
         ' index 2 or 3 to match.
-        Dim spoor = "*,170,170" & If(_isGroep, "", ",150")
-        Dim kop As New Grid With {.ColumnDefinitions = New ColumnDefinitions(spoor), .Margin = New Thickness(0, 4, 0, 4)}
+        Dim kolommen = "*,170,170" & If(_isGroep, "", ",150")
+        Dim kop As New Grid With {.ColumnDefinitions = New ColumnDefinitions(kolommen), .Margin = New Thickness(0, 4, 0, 4)}
         Dim titels = {"Scherm", "Scherm zelf", "Lijnen / details", "Via groep"}
         For i = 0 To If(_isGroep, 2, 3)
-            Dim t1 = Kaart.CreateTextBlock(titels(i), "FieldLabel")
-            t1.Margin = New Thickness(If(i = 0, 4, 6), 0, 0, 0)
-            Grid.SetColumn(t1, i)
-            kop.Children.Add(t1)
+            Dim titel = Kaart.CreateTextBlock(titels(i), "FieldLabel")
+            titel.Margin = New Thickness(If(i = 0, 4, 6), 0, 0, 0)
+            Grid.SetColumn(titel, i)
+            kop.Children.Add(titel)
         Next
-        raal.Children.Add(kop)
+        lijst.Children.Add(kop)
         For Each groep In schermen.GroupBy(Function(s) s.Hoofd)
             Dim groepKop = Kaart.CreateTextBlock(groep.Key.ToUpperInvariant(), "Muted")
             groepKop.FontSize = 11 : groepKop.FontWeight = FontWeight.SemiBold : groepKop.Margin = New Thickness(4, 12, 0, 4)
-            raal.Children.Add(groepKop)
+            lijst.Children.Add(groepKop)
             For Each m In groep
                 Dim oud As Recht = Nothing
                 vorige.TryGetValue(m.Id, oud)
@@ -174,17 +174,17 @@ Public Class RechtenPaneel
                 Dim niveaus = Toegangsniveau.Namen.Take(m.MaxNiveau + 1).ToList()
                 ' A stored level above the screen's maximum is shown as that maximum, and a screen
                 ' without a stored right starts at 0.
-                Dim schermB As New ComboBox With {.ItemsSource = niveaus, .SelectedIndex = Math.Min(If(oud?.Scherm, 0), m.MaxNiveau),
+                Dim schermKeuze As New ComboBox With {.ItemsSource = niveaus, .SelectedIndex = Math.Min(If(oud?.Scherm, 0), m.MaxNiveau),
                                                   .HorizontalAlignment = HorizontalAlignment.Left, .IsEnabled = _magWijzigen,
                                                   .Margin = New Thickness(6, 2, 0, 2)}
-                Dim lijnB As New ComboBox With {.ItemsSource = niveaus, .SelectedIndex = Math.Min(If(oud?.Detail, 0), m.MaxNiveau),
+                Dim lijnKeuze As New ComboBox With {.ItemsSource = niveaus, .SelectedIndex = Math.Min(If(oud?.Detail, 0), m.MaxNiveau),
                                                 .HorizontalAlignment = HorizontalAlignment.Left, .IsEnabled = _magWijzigen,
                                                 .Margin = New Thickness(6, 2, 0, 2)}
                 ' Staan de lijnen gelijk met het scherm, dan volgen ze het scherm mee.
-                Dim valor = schermB.SelectedIndex
-                AddHandler schermB.SelectionChanged, Sub(bb, ae)
-                                                         If lijnB.SelectedIndex = valor Then lijnB.SelectedIndex = schermB.SelectedIndex
-                                                         valor = schermB.SelectedIndex
+                Dim vorigScherm = schermKeuze.SelectedIndex
+                AddHandler schermKeuze.SelectionChanged, Sub(s, e)
+                                                         If lijnKeuze.SelectedIndex = vorigScherm Then lijnKeuze.SelectedIndex = schermKeuze.SelectedIndex
+                                                         vorigScherm = schermKeuze.SelectedIndex
                                                      End Sub
 
                 Dim naam As New StackPanel With {.Spacing = 0, .VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(4, 0, 0, 0)}
@@ -196,26 +196,26 @@ Public Class RechtenPaneel
                     naam.Children.Add(licentie)
                 End If
 
-                Dim rijRaster As New Grid With {.ColumnDefinitions = New ColumnDefinitions(spoor), .MinHeight = 34}
+                Dim rijRaster As New Grid With {.ColumnDefinitions = New ColumnDefinitions(kolommen), .MinHeight = 34}
                 rijRaster.Children.Add(naam)
-                Grid.SetColumn(schermB, 1) : rijRaster.Children.Add(schermB)
-                Grid.SetColumn(lijnB, 2) : rijRaster.Children.Add(lijnB)
+                Grid.SetColumn(schermKeuze, 1) : rijRaster.Children.Add(schermKeuze)
+                Grid.SetColumn(lijnKeuze, 2) : rijRaster.Children.Add(lijnKeuze)
                 If Not _isGroep Then
                     Dim viaGroep As (Niveau As Integer, Groep As String) = Nothing
                     ' This stays empty when no group gives the screen any access above level 0.
-                    Dim via1 = Kaart.CreateTextBlock(If(via.TryGetValue(m.Id, viaGroep) AndAlso viaGroep.Niveau > 0, $"{VertaalFuncties.Vt(Toegangsniveau.Naam(viaGroep.Niveau))} ({viaGroep.Groep})", ""), "Muted")
-                    via1.VerticalAlignment = VerticalAlignment.Center : via1.Margin = New Thickness(8, 0, 0, 0) : via1.TextWrapping = TextWrapping.Wrap : via1.FontSize = 12
-                    Grid.SetColumn(via1, 3) : rijRaster.Children.Add(via1)
+                    Dim viaTekst = Kaart.CreateTextBlock(If(via.TryGetValue(m.Id, viaGroep) AndAlso viaGroep.Niveau > 0, $"{VertaalFuncties.Vt(Toegangsniveau.Naam(viaGroep.Niveau))} ({viaGroep.Groep})", ""), "Muted")
+                    viaTekst.VerticalAlignment = VerticalAlignment.Center : viaTekst.Margin = New Thickness(8, 0, 0, 0) : viaTekst.TextWrapping = TextWrapping.Wrap : viaTekst.FontSize = 12
+                    Grid.SetColumn(viaTekst, 3) : rijRaster.Children.Add(viaTekst)
                 End If
 
                 Dim lijn As New Border With {.Child = rijRaster, .BorderBrush = Thema.Borstel("#EDF0F3"), .BorderThickness = New Thickness(0, 0, 0, 1)}
-                raal.Children.Add(lijn)
+                lijst.Children.Add(lijn)
                 ' The heading is kept with each row so that search can hide a heading once all its
                 ' rows are hidden.
-                _rijen.Add(New Rij() With {.Menu = m, .Scherm = schermB, .Detail = lijnB, .Lijn = lijn, .Kop = groepKop})
+                _rijen.Add(New Rij() With {.Menu = m, .Scherm = schermKeuze, .Detail = lijnKeuze, .Lijn = lijn, .Kop = groepKop})
             Next
         Next
-        wortel.Children.Add(raal)
+        wortel.Children.Add(lijst)
 
         AddHandler zoek.TextChanged, Sub(o, e)
                                          Dim v = If(zoek.Text, "").Trim()
