@@ -153,10 +153,10 @@ Public Class RelatieDocumentenPaneel
                 ' A month only matches when Item1 is exactly the first day of that month at
                 ' midnight. Any other date counts as missing, and FirstOrDefault then returns the
                 ' default tuple, so that month is drawn as 0 for both series.
-                Dim mt = o.Maanden.FirstOrDefault(Function(x) x.Item1 = maand)
+                Dim perMaand = o.Maanden.FirstOrDefault(Function(x) x.Item1 = maand)
                 labels.Add(Fmt.MaandKort(maand))
-                verkoop.Add(mt.Item2)
-                aankoop.Add(mt.Item3)
+                verkoop.Add(perMaand.Item2)
+                aankoop.Add(perMaand.Item3)
             Next
             Dim reeksen As New List(Of (String, String, IList(Of Double)))
             ' A series made only of zeros is dropped. If both are dropped, no chart is shown, even
@@ -328,18 +328,18 @@ Public Class RelatieDocumentenPaneel
                        End If
                    End Sub
         ' Verkoopdocumenten krijgen deze relatie alvast als klant.
-        Dim oud = Function(v As VerkoopdocumentView) As Control
+        Dim alsVoorKlant = Function(v As VerkoopdocumentView) As Control
                       v.VoorKlant = _relatieId
                       Return v
                   End Function
         ' Sales items also appear when the relation has neither role yet, so a relation without
         ' documents still gets a menu. Only a pure supplier gets no sales items.
         If klant OrElse Not leverancier Then
-            item("Werkbon", 71, Function() oud(VerkoopdocumentView.Werkbon(_diensten, "")))
-            item("Leveringsbon", 34, Function() oud(VerkoopdocumentView.Leveringsbon(_diensten, "")))
-            item("Verkoopofferte", 51, Function() oud(VerkoopdocumentView.Offerte(_diensten, "")))
-            item("Orderbevestiging", 36, Function() oud(VerkoopdocumentView.Orderbevestiging(_diensten, "")))
-            item("Factuur", 14, Function() oud(VerkoopdocumentView.Factuur(_diensten, "", FactuurSoort.Verkoop)))
+            item("Werkbon", 71, Function() alsVoorKlant(VerkoopdocumentView.Werkbon(_diensten, "")))
+            item("Leveringsbon", 34, Function() alsVoorKlant(VerkoopdocumentView.Leveringsbon(_diensten, "")))
+            item("Verkoopofferte", 51, Function() alsVoorKlant(VerkoopdocumentView.Offerte(_diensten, "")))
+            item("Orderbevestiging", 36, Function() alsVoorKlant(VerkoopdocumentView.Orderbevestiging(_diensten, "")))
+            item("Factuur", 14, Function() alsVoorKlant(VerkoopdocumentView.Factuur(_diensten, "", FactuurSoort.Verkoop)))
         End If
         If leverancier Then
             item("Bestelbon", 35, Function() New BestelbonView(_diensten, "", _relatieId, ""))

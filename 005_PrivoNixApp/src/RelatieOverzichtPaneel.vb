@@ -172,14 +172,14 @@ Public Class RelatieOverzichtPaneel
 
         ' Open quotes between 30 days and 6 months old. Older ones are no longer counted as
         ' waiting, and undated ones are left out.
-        Dim blijvend = docs.Where(Function(d)
+        Dim wachtend = docs.Where(Function(d)
                                       If d.Soort <> "Offerte" AndAlso d.Soort <> "Verkoopofferte" Then Return False
                                       If d.Toestand <> "Lopend" Then Return False
                                       If d.Datum Is Nothing Then Return False
                                       Return d.Datum.Value < Date.Today.AddDays(-30) AndAlso d.Datum.Value >= Date.Today.AddMonths(-6)
                                   End Function).ToList()
-        If blijvend.Count > 0 Then
-            punten.Add((If(blijvend.Count = 1, VertaalFuncties.VtF($"{blijvend.Count} offerte wacht al meer dan 30 dagen op antwoord"), VertaalFuncties.VtF($"{blijvend.Count} offertes wachten al meer dan 30 dagen op antwoord")), "oranje", naarDocumenten))
+        If wachtend.Count > 0 Then
+            punten.Add((If(wachtend.Count = 1, VertaalFuncties.VtF($"{wachtend.Count} offerte wacht al meer dan 30 dagen op antwoord"), VertaalFuncties.VtF($"{wachtend.Count} offertes wachten al meer dan 30 dagen op antwoord")), "oranje", naarDocumenten))
         End If
 
         Dim dagen = TermijnDagen()
@@ -274,7 +274,7 @@ Public Class RelatieOverzichtPaneel
     End Function
 
     Private Function Lopend(docs As List(Of Relatiedocument)) As Control
-        Dim tal = docs.Where(Function(d)
+        Dim teTonen = docs.Where(Function(d)
                                  If d.Soort = "Project" OrElse Rang(d) >= 9 Then Return False
                                  ' Undated quotes stay in the list. Dated ones older than 6
                                  ' months drop out, matching the window used for the running
@@ -283,15 +283,15 @@ Public Class RelatieOverzichtPaneel
                                  Return True
                              End Function).OrderBy(AddressOf Rang).ThenByDescending(Function(d) d.Datum).ToList()
         Dim stapel = New StackPanel With {.Spacing = 0}
-        If tal.Count = 0 Then
+        If teTonen.Count = 0 Then
             stapel.Children.Add(Kaart.Leeg("Niets open: geen lopende offertes, orders, werkbonnen of openstaande facturen.", "dossier"))
             Return stapel
         End If
         ' At most 10 lines. The rest is reached through the button below.
-        For Each d In tal.Take(10)
+        For Each d In teTonen.Take(10)
             stapel.Children.Add(Regel(d))
         Next
-        If tal.Count > 10 Then stapel.Children.Add(MeerKnop(VertaalFuncties.VtF($"Nog {tal.Count - 10} — alles onder Documenten")))
+        If teTonen.Count > 10 Then stapel.Children.Add(MeerKnop(VertaalFuncties.VtF($"Nog {teTonen.Count - 10} — alles onder Documenten")))
         Return stapel
     End Function
 
@@ -299,11 +299,11 @@ Public Class RelatieOverzichtPaneel
         Dim stapel = New StackPanel With {.Spacing = 0}
         ' Takes the first 8 in the order received, without sorting. These are only the most
         ' recent if the documents arrive newest first.
-        Dim tal = docs.Where(Function(d) d.Soort <> "Project").Take(8).ToList()
-        If tal.Count = 0 Then
+        Dim teTonen = docs.Where(Function(d) d.Soort <> "Project").Take(8).ToList()
+        If teTonen.Count = 0 Then
             stapel.Children.Add(Kaart.Leeg("Nog geen documenten.", "dossier"))
         Else
-            For Each d In tal
+            For Each d In teTonen
                 stapel.Children.Add(Regel(d))
             Next
             stapel.Children.Add(MeerKnop("Alle documenten"))
