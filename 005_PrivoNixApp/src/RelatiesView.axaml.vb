@@ -195,7 +195,7 @@ Public Class RelatiesView : Inherits UserControl
 
         Try
             Dim lijst As List(Of RelatieKort)
-            Dim weg = Stopwatch.StartNew()
+            Dim klok = Stopwatch.StartNew()
             lijst = Await _diensten.Relaties.ZoekAsync(zoekterm, filter, archief, Maximum, bron.Token)
             ' A superseded search exits here, leaving the grid and count as the newer search sets
             ' them.
@@ -230,7 +230,7 @@ Public Class RelatiesView : Inherits UserControl
             ' Reaching Maximum means the result was probably cut off.
             aantal.Text = If(lijst.Count >= Maximum,
                 VtF($"De eerste {Maximum} — verfijn de zoekopdracht"),
-                VtF($"{lijst.Count} relaties")) & $" · {weg.ElapsedMilliseconds} ms"
+                VtF($"{lijst.Count} relaties")) & $" · {klok.ElapsedMilliseconds} ms"
         Catch ex As OperationCanceledException
         Catch ex As Exception
             ' An error from a search that was already replaced must not overwrite the newer
