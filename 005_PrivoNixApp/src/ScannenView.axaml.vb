@@ -78,10 +78,10 @@ Public Class ScannenView
         terug.Classes.Add("Terug")
         ' The return target is taken once, when the screen is built. Without one, Back opens the
         ' Voorraad module.
-        Dim ga As Control = diensten.NeemTerug()
+        Dim vorige As Control = diensten.NeemTerug()
         AddHandler terug.Click, Sub(sender, e)
-                                    If ga IsNot Nothing Then
-                                        diensten.Ga(ga)
+                                    If vorige IsNot Nothing Then
+                                        diensten.Ga(vorige)
                                     Else
                                         diensten.ToonModule?.Invoke("Voorraad")
                                     End If
@@ -157,11 +157,11 @@ Public Class ScannenView
         stuurbalk.Children.Add(aantalVeld)
 
         ' de scaninvoer krijgt rechts de knop voor een bestand van de scanner
-        Dim scanrandje As New Grid With {
+        Dim scanrij As New Grid With {
             .ColumnDefinitions = New ColumnDefinitions("*,Auto"),
             .Margin = New Thickness(0, 4, 0, 0)
         }
-        scanrandje.Children.Add(_scan)
+        scanrij.Children.Add(_scan)
         ' de knop leest een bestand van de scanner in, zodat je niets moet typen
         Dim bestand As New Button With {
             .Content = "Bestand van de scanner…",
@@ -172,7 +172,7 @@ Public Class ScannenView
         ToolTip.SetTip(bestand, "Een bestand van een scanner inlezen: P360 (project%EAN%aantal), MT2070, CS3000, de algemene TXT (PROJ./ART./AANT.) of één code per regel.")
         AddHandler bestand.Click, Async Sub(s, e) Await BestandAsync()
         Grid.SetColumn(bestand, 1)
-        scanrandje.Children.Add(bestand)
+        scanrij.Children.Add(bestand)
 
         ' de lijst met gescande lijnen
         _lijnen.Columns.Add(Kolom.Tekst("Artikel", "Code", 140, 0, Nothing))
@@ -214,40 +214,40 @@ Public Class ScannenView
         _verwerk.IsEnabled = diensten.Mag(55, Toegang.Schrijven) OrElse
                              diensten.Mag(54, Toegang.Schrijven)
         AddHandler _verwerk.Click, Async Sub(s, e) Await VerwerkAsync()
-        Dim lediging As New Button With {.Content = "Lijst leegmaken"}
-        lediging.Margin = New Thickness(0, 0, 8, 0)
-        lediging.Classes.Add("Secondary")
-        AddHandler lediging.Click, Sub(s, e)
+        Dim leegmaken As New Button With {.Content = "Lijst leegmaken"}
+        leegmaken.Margin = New Thickness(0, 0, 8, 0)
+        leegmaken.Classes.Add("Secondary")
+        AddHandler leegmaken.Click, Sub(s, e)
                                        _items.Clear()
                                        ToonLijnen()
                                        _scan.Focus()
                                    End Sub
-        Dim triviumrand As New Grid With {
+        Dim onderbalk As New Grid With {
         .ColumnDefinitions = New ColumnDefinitions("*,Auto,Auto")
     }
-        triviumrand.Margin = New Thickness(0, 8, 0, 0)
+        onderbalk.Margin = New Thickness(0, 8, 0, 0)
         _totaal.VerticalAlignment = VerticalAlignment.Center
-        triviumrand.Children.Add(_totaal)
-        Grid.SetColumn(lediging, 1)
-        triviumrand.Children.Add(lediging)
+        onderbalk.Children.Add(_totaal)
+        Grid.SetColumn(leegmaken, 1)
+        onderbalk.Children.Add(leegmaken)
         Grid.SetColumn(_verwerk, 2)
-        triviumrand.Children.Add(_verwerk)
+        onderbalk.Children.Add(_verwerk)
 
         ' de kaart, met de lijst eronder
         Dim lijsttitel = Kaart.CreateTextBlock("Gescand", "SectionTitle")
         lijsttitel.Margin = New Thickness(0, 14, 0, 6)
         _melding.TextWrapping = TextWrapping.Wrap
         _melding.Margin = New Thickness(0, 6, 0, 0)
-        Dim selbel As New StackPanel()
-        For Each stuk As Control In New Control() {bovenrand, stuurbalk, scanrandje, _melding,
-                                     lijsttitel, _lijnen, triviumrand, _voortgang}
-            selbel.Children.Add(stuk)
+        Dim inhoud As New StackPanel()
+        For Each stuk As Control In New Control() {bovenrand, stuurbalk, scanrij, _melding,
+                                     lijsttitel, _lijnen, onderbalk, _voortgang}
+            inhoud.Children.Add(stuk)
         Next
         ' wordt het geheel langer dan het scherm, dan scroll je; rechts wat
         ' ruimte voor de scrollbalk
-        Dim rollbalk As New ScrollViewer With {.Content = selbel,
+        Dim scroller As New ScrollViewer With {.Content = inhoud,
                                                .Padding = New Thickness(0, 0, 14, 0)}
-        Content = rollbalk
+        Content = scroller
 
         ' wisselingen
         AddHandler _doel.SelectionChanged, Sub(s, e) ToonVelden()
@@ -484,30 +484,30 @@ Public Class ScannenView
             Optional doelSoort As String = "", Optional doelNummer As String = "") As Task(Of Boolean)
         ' A False result means nothing was added. BestandAsync counts it as a skipped code.
         If code = "" OrElse _bezig Then Return False
-        Dim z = ScanBestand.Context(code)
+        Dim context = ScanBestand.Context(code)
         ' PR@ and WB@ barcodes only change the goal and add no line. They still return True, so a
         ' file import counts them as read.
-        If z IsNot Nothing Then
+        If context IsNot Nothing Then
             Try
-            Select Case z.Value.Item1
+            Select Case context.Value.Item1
                 Case "project"
-                    If Await KiesProjectAsync(z.Value.Item2) Then
+                    If Await KiesProjectAsync(context.Value.Item2) Then
                         ' 2 and 0 are DoelRetour and DoelProject. A project barcode keeps Retour
                         ' and otherwise switches to Project.
                         If _doel.SelectedIndex <> 2 Then _doel.SelectedIndex = 0
-                        _melding.Text = VertaalFuncties.VtF($"Doel: project {z.Value.Item2}.")
+                        _melding.Text = VertaalFuncties.VtF($"Doel: project {context.Value.Item2}.")
                     Else
-                        _melding.Text = VertaalFuncties.VtF($"Project {z.Value.Item2} bestaat niet of is niet actief.")
+                        _melding.Text = VertaalFuncties.VtF($"Project {context.Value.Item2} bestaat niet of is niet actief.")
                     End If
                 Case "werkbon"
                     ' 1 is DoelWerkbon. The number is filled in even when the check below reports
                     ' an error.
                     _doel.SelectedIndex = 1
-                    _werkbon.Text = z.Value.Item2
-                    Dim fout = Await _diensten.Scannen.WerkbonOkAsync(z.Value.Item2)
-                    _melding.Text = If(fout = "", VertaalFuncties.VtF($"Doel: werkbon {z.Value.Item2}."), VertaalFuncties.Vt(fout))
+                    _werkbon.Text = context.Value.Item2
+                    Dim fout = Await _diensten.Scannen.WerkbonOkAsync(context.Value.Item2)
+                    _melding.Text = If(fout = "", VertaalFuncties.VtF($"Doel: werkbon {context.Value.Item2}."), VertaalFuncties.Vt(fout))
                 Case Else
-                    _melding.Text = VertaalFuncties.VtF($"Een barcode van een {VertaalFuncties.Vt(z.Value.Item1)} wordt in dit scherm niet verwerkt; open de {VertaalFuncties.Vt(z.Value.Item1)} zelf.")
+                    _melding.Text = VertaalFuncties.VtF($"Een barcode van een {VertaalFuncties.Vt(context.Value.Item1)} wordt in dit scherm niet verwerkt; open de {VertaalFuncties.Vt(context.Value.Item1)} zelf.")
             End Select
             Catch ex As Exception
                 _melding.Text = VertaalFuncties.Vt("Opzoeken lukte niet: ") & ex.Message
@@ -605,10 +605,10 @@ Public Class ScannenView
         ' is replaced only after confirmation; cancelling skips the code without a message.
         Dim art = Await _diensten.Scannen.ZoekCodeAsync(gekozen.Artikelcode, locatie)
         If art IsNot Nothing AndAlso art.ArtId = gekozen.Id AndAlso art.Ean <> "" AndAlso Not String.Equals(art.Ean, code, StringComparison.OrdinalIgnoreCase) Then
-            Dim slaNa = Await Dialoog.VraagAsync(Me, "EAN vervangen?",
+            Dim antwoord = Await Dialoog.VraagAsync(Me, "EAN vervangen?",
                                         VertaalFuncties.VtF($"{art.Code} heeft al EAN {art.Ean}. Vervangen door {code}?"),
                                         "Annuleren", "Vervangen")
-            If slaNa <> 1 Then Return Nothing
+            If antwoord <> 1 Then Return Nothing
         End If
         Dim fout = Await _diensten.Scannen.KoppelEanAsync(gekozen.Id, code)
         If fout <> "" Then
@@ -624,13 +624,13 @@ Public Class ScannenView
     Private Async Function BestandAsync() As Task
         Dim venster = TopLevel.GetTopLevel(Me)
         If venster Is Nothing Then Return
-        Dim kozen = Await venster.StorageProvider.OpenFilePickerAsync(New FilePickerOpenOptions With {
+        Dim gekozen = Await venster.StorageProvider.OpenFilePickerAsync(New FilePickerOpenOptions With {
             .Title = VertaalFuncties.Vt("Bestand van de scanner"), .AllowMultiple = False,
             .FileTypeFilter = {New FilePickerFileType(VertaalFuncties.Vt("Scannerbestand")) With {
                 .Patterns = {"*.txt", "*.csv", "*.dat", "*.*"}}}})
-        If kozen Is Nothing OrElse kozen.Count = 0 Then Return
+        If gekozen Is Nothing OrElse gekozen.Count = 0 Then Return
         ' Only files with a local path can be read. Anything else ends without a message.
-        Dim pad = kozen(0).TryGetLocalPath()
+        Dim pad = gekozen(0).TryGetLocalPath()
         If String.IsNullOrEmpty(pad) Then Return
         Dim regels As List(Of ScanRegel)
         Try
@@ -744,10 +744,10 @@ Public Class ScannenView
                        If(tekorten > 0, VertaalFuncties.VtF($" Let op: bij {tekorten} lijn(en) ligt er minder dan je boekt (de voorraad wordt negatief, zoals TALTENIX toelaat)."), "")
         If Await Dialoog.VraagAsync(Me, "Verwerken?", bevestig,
                                     "Annuleren", CStr(_verwerk.Content)) <> 1 Then Return
-        Dim tech As List(Of WerknemerKort) = TryCast(_medewerker.Tag, List(Of WerknemerKort))
+        Dim technici As List(Of WerknemerKort) = TryCast(_medewerker.Tag, List(Of WerknemerKort))
         ' The Tag list starts with "(geen)", so the index maps straight onto it.
-        Dim idMedewerker As Integer = If(tech Is Nothing OrElse _medewerker.SelectedIndex < 0, 0,
-                                         tech(_medewerker.SelectedIndex).Id)
+        Dim idMedewerker As Integer = If(technici Is Nothing OrElse _medewerker.SelectedIndex < 0, 0,
+                                         technici(_medewerker.SelectedIndex).Id)
         ' de plaats op de locatie waarnaar verplaatst wordt (vrij te typen)
         Dim vrijeLocatie As String = If(_naarPlaats.Text, "").Trim()
         ' While booking, ScanAsync returns at once. A scan entered now is dropped, and its text
