@@ -36,9 +36,9 @@ Public Class SjabloonEditor : Inherits Window
         _nummer = nummer
         _soort = soort
         ' If the document type has no layout, the first known layout is used.
-        Dim lay = If(Layoutsoorten.Van(soort), Layoutsoorten.Alle(0))
-        Title = Vt("Eigen sjabloon ") & Vt(lay.Naam).ToLowerInvariant : Width = 1500 : Height = 900 : WindowStartupLocation = WindowStartupLocation.CenterOwner
-        Dim standaard = diensten.Huisstijlen.StandaardSjabloon(lay.Sleutel)
+        Dim layoutsoort = If(Layoutsoorten.Van(soort), Layoutsoorten.Alle(0))
+        Title = Vt("Eigen sjabloon ") & Vt(layoutsoort.Naam).ToLowerInvariant : Width = 1500 : Height = 900 : WindowStartupLocation = WindowStartupLocation.CenterOwner
+        Dim standaard = diensten.Huisstijlen.StandaardSjabloon(layoutsoort.Sleutel)
         ' An empty or whitespace-only own template opens the default instead.
         _editor.Text = If(String.IsNullOrWhiteSpace(stijl.Sjabloon), standaard, stijl.Sjabloon)
         _editor.SyntaxHighlighting = HighlightingManager.Instance.GetDefinition("HTML")
@@ -47,7 +47,7 @@ Public Class SjabloonEditor : Inherits Window
 
         ' Links: de te gebruiken velden, gegroepeerd (invoegen op klik, zoeken)
         Dim titel = Kaart.CreateTextBlock("Velden", "FieldLabel")
-        Dim uitleg = Kaart.CreateTextBlock(VtF($"Klik om in te voegen. Rechts de waarde in {Vt(lay.Woord, "woord")} {nummer}."), "Muted")
+        Dim uitleg = Kaart.CreateTextBlock(VtF($"Klik om in te voegen. Rechts de waarde in {Vt(layoutsoort.Woord, "woord")} {nummer}."), "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
         AddHandler _zoek.TextChanged, Sub() ToonVelden()
         Dim velden = New DockPanel With {.Margin = New Thickness(0, 0, 10, 0)}
@@ -73,10 +73,10 @@ Public Class SjabloonEditor : Inherits Window
         Dim balk = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8, .Margin = New Thickness(0, 0, 0, 6)}
         balk.Children.Add(Kaart.CreateTextBlock("Voorbeeld", "FieldLabel"))
         balk.Children.Add(_toestand)
-        Dim voor = New DockPanel With {.Margin = New Thickness(10, 0, 0, 0)}
+        Dim voorbeeldKolom = New DockPanel With {.Margin = New Thickness(10, 0, 0, 0)}
         DockPanel.SetDock(balk, Dock.Top)
-        voor.Children.Add(balk)
-        voor.Children.Add(New ScrollViewer With {.Content = New Border With {.Background = Brushes.White, .Child = _voorbeeld, .BoxShadow = BoxShadows.Parse("0 2 8 0 #33000000")}})
+        voorbeeldKolom.Children.Add(balk)
+        voorbeeldKolom.Children.Add(New ScrollViewer With {.Content = New Border With {.Background = Brushes.White, .Child = _voorbeeld, .BoxShadow = BoxShadows.Parse("0 2 8 0 #33000000")}})
 
         ' Knoppen: overnemen (en sluiten), terug naar het standaard, annuleren
         Dim opslaan = New Button With {.Content = "Overnemen"}
@@ -111,8 +111,8 @@ Public Class SjabloonEditor : Inherits Window
         rooster.Children.Add(velden)
         Grid.SetColumn(midden, 1)
         rooster.Children.Add(midden)
-        Grid.SetColumn(voor, 2)
-        rooster.Children.Add(voor)
+        Grid.SetColumn(voorbeeldKolom, 2)
+        rooster.Children.Add(voorbeeldKolom)
         Grid.SetRow(voet, 1)
         Grid.SetColumnSpan(voet, 3)
         rooster.Children.Add(voet)
@@ -210,9 +210,9 @@ Public Class SjabloonEditor : Inherits Window
             If regel.Success Then
                 Dim nummer = Integer.Parse(regel.Groups(1).Value)
                 If nummer >= 1 AndAlso nummer <= _editor.Document.LineCount Then
-                    Dim reg = _editor.Document.GetLineByNumber(nummer)
+                    Dim lijn = _editor.Document.GetLineByNumber(nummer)
                     _editor.ScrollToLine(nummer)
-                    _editor.TextArea.Selection = AvaloniaEdit.Editing.Selection.Create(_editor.TextArea, reg.Offset, reg.EndOffset)
+                    _editor.TextArea.Selection = AvaloniaEdit.Editing.Selection.Create(_editor.TextArea, lijn.Offset, lijn.EndOffset)
                 End If
             End If
             ' On an error the old preview image stays visible, next to the message.

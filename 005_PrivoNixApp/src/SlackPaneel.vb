@@ -46,10 +46,10 @@ Public Class SlackPaneel
         schrijf.Children.Add(_nieuw)
         _posten.VerticalAlignment = VerticalAlignment.Bottom : Grid.SetColumn(_posten, 2) : schrijf.Children.Add(_posten)
 
-        Dim zuil = New StackPanel With {.Spacing = 6}
-        zuil.Children.Add(_kanaalTekst) : zuil.Children.Add(koppelRij) : zuil.Children.Add(_melding)
-        zuil.Children.Add(schrijf) : zuil.Children.Add(_berichten)
-        Content = New ScrollViewer With {.Content = zuil, .Padding = New Thickness(0, 0, 14, 0)}
+        Dim inhoud = New StackPanel With {.Spacing = 6}
+        inhoud.Children.Add(_kanaalTekst) : inhoud.Children.Add(koppelRij) : inhoud.Children.Add(_melding)
+        inhoud.Children.Add(schrijf) : inhoud.Children.Add(_berichten)
+        Content = New ScrollViewer With {.Content = inhoud, .Padding = New Thickness(0, 0, 14, 0)}
 
         AddHandler AttachedToVisualTree, AddressOf Bij
     End Sub
@@ -64,7 +64,7 @@ Public Class SlackPaneel
     End Function
 
     Private Shared Function Bericht(b As SlackBericht) As Control
-        Dim z = New StackPanel With {.Spacing = 2}
+        Dim blok = New StackPanel With {.Spacing = 2}
         Dim kop = New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
         kop.Children.Add(New TextBlock With {.Text = b.Wie, .FontWeight = FontWeight.SemiBold})
         ' Messages from today show only the time; older ones also show the date.
@@ -74,9 +74,9 @@ Public Class SlackPaneel
         If b.Antwoorden > 0 Then _
             kop.Children.Add(New TextBlock With {.Text = VtF($"{b.Antwoorden} antwoorden"), .FontSize = 11.5,
                                                  .Foreground = Thema.Borstel("#0A72C2"), .VerticalAlignment = VerticalAlignment.Bottom})
-        z.Children.Add(kop)
-        z.Children.Add(New SelectableTextBlock With {.Text = b.Tekst, .TextWrapping = TextWrapping.Wrap})
-        Return New Border With {.Child = z, .Padding = New Thickness(12, 8), .CornerRadius = New CornerRadius(8),
+        blok.Children.Add(kop)
+        blok.Children.Add(New SelectableTextBlock With {.Text = b.Tekst, .TextWrapping = TextWrapping.Wrap})
+        Return New Border With {.Child = blok, .Padding = New Thickness(12, 8), .CornerRadius = New CornerRadius(8),
                                 .Background = Thema.Borstel("#F7F8FA"), .BorderBrush = Thema.Borstel("#E3E7EC"),
                                 .BorderThickness = New Thickness(1)}
     End Function
@@ -154,12 +154,12 @@ Public Class SlackPaneel
         ' A placeholder is shown during the fetch and cleared once the result arrives.
         _berichten.Children.Add(Kaart.CreateTextBlock("Berichten laden…", "Muted"))
         ' Fetches at most the 50 latest messages.
-        Dim L = Await _diensten.Slack.BerichtenAsync(_kanaal.Id, 50)
+        Dim resultaat = Await _diensten.Slack.BerichtenAsync(_kanaal.Id, 50)
         _berichten.Children.Clear()
         ' A non-empty Melding from the service is shown instead of any messages.
-        If L.Melding <> "" Then : _berichten.Children.Add(Kaart.CreateTextBlock(L.Melding, "Muted")) : Return : End If
-        If L.Berichten.Count = 0 Then _berichten.Children.Add(Kaart.CreateTextBlock("Nog geen berichten in dit kanaal.", "Muted"))
-        For Each b In L.Berichten : _berichten.Children.Add(Bericht(b)) : Next
+        If resultaat.Melding <> "" Then : _berichten.Children.Add(Kaart.CreateTextBlock(resultaat.Melding, "Muted")) : Return : End If
+        If resultaat.Berichten.Count = 0 Then _berichten.Children.Add(Kaart.CreateTextBlock("Nog geen berichten in dit kanaal.", "Muted"))
+        For Each b In resultaat.Berichten : _berichten.Children.Add(Bericht(b)) : Next
     End Function
 
     Private Async Function PostAsync() As Task
