@@ -31,7 +31,7 @@ Public Module Staafgrafiek
         Dim g = New Grid With {.Height = hoogte}
         Dim etiketten = New Grid()
         For i = 0 To n - 1
-            Dim ii = i
+            Dim kolomIndex = i
             g.ColumnDefinitions.Add(New ColumnDefinition(1, GridUnitType.Star))
             etiketten.ColumnDefinitions.Add(New ColumnDefinition(1, GridUnitType.Star))
             Dim kolomPaneel = New StackPanel With {.VerticalAlignment = VerticalAlignment.Bottom, .Margin = New Thickness(2, 0)}
@@ -39,9 +39,9 @@ Public Module Staafgrafiek
                 ' Open staven naast elkaar: elke reeks in eigen kolom, groeiend vanaf de basis.
                 Dim staven = New Grid With {.VerticalAlignment = VerticalAlignment.Bottom}
                 For ri = 0 To reeksen.Count - 1
-                    Dim ri2 = ri
+                    Dim reeksIndex = ri
                     staven.ColumnDefinitions.Add(New ColumnDefinition(1, GridUnitType.Star))
-                    Dim v = Math.Max(0, reeksen(ri).Waarden(ii))
+                    Dim v = Math.Max(0, reeksen(ri).Waarden(kolomIndex))
                     ' The 22 pixels left over are room for the value text. A positive value gets
                     ' at least 2 pixels: with hoogte 170, v 50 and maxVal 200 the bar is 148 *
                     ' 0.25 = 37.
@@ -50,7 +50,7 @@ Public Module Staafgrafiek
                         .Background = Thema.Borstel(reeksen(ri).Kleur),
                         .CornerRadius = New CornerRadius(3, 3, 0, 0),
                         .VerticalAlignment = VerticalAlignment.Bottom, .Margin = New Thickness(1, 0)}
-                    Grid.SetColumn(vorm, ri2)
+                    Grid.SetColumn(vorm, reeksIndex)
                     staven.Children.Add(vorm)
                 Next
                 kolomPaneel.Children.Add(staven)
@@ -58,13 +58,13 @@ Public Module Staafgrafiek
                 ' A bottom-aligned StackPanel stacks top-down, so the last series is added first
                 ' and the first series ends up at the bottom.
                 For ri = reeksen.Count - 1 To 0 Step -1   ' eerste reeks onderaan
-                    Dim ri2 = ri
-                    Dim v = Math.Max(0, reeksen(ri2).Waarden(ii))
+                    Dim reeksIndex = ri
+                    Dim v = Math.Max(0, reeksen(reeksIndex).Waarden(kolomIndex))
                     If v <= 0 Then Continue For
                     ' Count is zero only for the first visible segment, which is the top one. Only
                     ' that segment gets rounded corners; series at zero are skipped before this
                     ' point.
-                    kolomPaneel.Children.Add(New Border With {.Height = Math.Max(2, (hoogte - 22) * v / maxVal), .Background = Thema.Borstel(reeksen(ri2).Kleur),
+                    kolomPaneel.Children.Add(New Border With {.Height = Math.Max(2, (hoogte - 22) * v / maxVal), .Background = Thema.Borstel(reeksen(reeksIndex).Kleur),
                                                         .CornerRadius = If(kolomPaneel.Children.Count = 0, New CornerRadius(4, 4, 0, 0), New CornerRadius(0))})
                 Next
             End If
@@ -79,13 +79,13 @@ Public Module Staafgrafiek
                 ' Without a background, the empty area above the bars would not receive clicks.
                 kolomPaneel.Background = Brushes.Transparent   ' hele kolom klikbaar
                 kolomPaneel.Cursor = New Cursor(StandardCursorType.Hand)
-                ' ii is a per-iteration copy, so each handler gets its own column index.
-                AddHandler kolomPaneel.PointerPressed, Sub(s, e) gekozen(ii)
+                ' kolomIndex is a per-iteration copy, so each handler gets its own column index.
+                AddHandler kolomPaneel.PointerPressed, Sub(s, e) gekozen(kolomIndex)
             End If
             ' A tips entry is used only when the list reaches this index; otherwise the label is
             ' used. The tooltip shows the raw values, including negative ones.
             Dim groepTip = VertaalFuncties.Vt(If(tips IsNot Nothing AndAlso i < tips.Count, tips(i), labels(i))) & System.Environment.NewLine &
-                String.Join(System.Environment.NewLine, reeksen.Select(Function(r) VertaalFuncties.VtF($"{VertaalFuncties.Vt(r.Naam)}: {formaat(r.Waarden(ii))}")))
+                String.Join(System.Environment.NewLine, reeksen.Select(Function(r) VertaalFuncties.VtF($"{VertaalFuncties.Vt(r.Naam)}: {formaat(r.Waarden(kolomIndex))}")))
             ToolTip.SetTip(kolomPaneel, groepTip)
             Grid.SetColumn(kolomPaneel, i)
             g.Children.Add(kolomPaneel)
