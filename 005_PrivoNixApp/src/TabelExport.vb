@@ -61,7 +61,7 @@ Public Module TabelExport
         }
 
         ' Bewaren en openen.
-        Dim varia = ""
+        Dim fout = ""
         Try
             ' Columns are read from the grid before Task.Run, because only the file writing
             ' runs in the background.
@@ -71,12 +71,12 @@ Public Module TabelExport
             ' instead of trying to run it as a program.
             Process.Start(New ProcessStartInfo(bestand) With {.UseShellExecute = True})
         Catch ex As Exception
-            varia = ex.Message
+            fout = ex.Message
         End Try
 
         ' Melding aan gebruiker
-        If varia <> "" Then
-            Await Dialoog.VraagAsync(g, "Naar Excel lukte niet", varia, {"Sluiten"})
+        If fout <> "" Then
+            Await Dialoog.VraagAsync(g, "Naar Excel lukte niet", fout, {"Sluiten"})
         End If
 
     End Function
@@ -117,8 +117,8 @@ Public Module TabelExport
     Private Function Getoond(g As DataGrid) As List(Of Object)
         ' The collection view carries the grid's current sorting and filtering. The raw
         ' ItemsSource is used only when there is no view.
-        Dim courant = g.CollectionView
-        If courant IsNot Nothing Then Return courant.Cast(Of Object).ToList
+        Dim weergave = g.CollectionView
+        If weergave IsNot Nothing Then Return weergave.Cast(Of Object).ToList
         Dim e = g.ItemsSource
         Return If(e?.Cast(Of Object).ToList, New List(Of Object))
     End Function
@@ -178,24 +178,24 @@ Public Module TabelExport
     ''' <summary>Waarde voor stringpad <paramref name="pad"/> in rij <paramref name="rij"/>.</summary>
     Private Function Lees(rij As Object, pad As String) As Object
 
-        Dim blaad = rij
+        Dim huidig = rij
         ' Each dotted segment is looked up on the runtime type. A null step or a missing
         ' property gives an empty value instead of an error.
         For Each descriptor In pad.Split("."c)
-            If blaad Is Nothing Then Return Nothing
+            If huidig Is Nothing Then Return Nothing
             ' A segment such as Teksten[2] reads that element of the list.
             Dim deel = descriptor.TrimEnd("]"c).Split("["c)
-            Dim info = blaad.GetType.GetProperty(deel(0))
+            Dim info = huidig.GetType.GetProperty(deel(0))
             If info Is Nothing Then Return Nothing
-            blaad = info.GetValue(blaad)
-            If deel.Length > 1 Then blaad = TryCast(blaad, IList)?(CInt(deel(1)))
+            huidig = info.GetValue(huidig)
+            If deel.Length > 1 Then huidig = TryCast(huidig, IList)?(CInt(deel(1)))
         Next
 
         ' True becomes "ja" and false becomes an empty cell.
-        If TypeOf blaad Is Boolean Then Return If(CBool(blaad), "ja", "")
+        If TypeOf huidig Is Boolean Then Return If(CBool(huidig), "ja", "")
         ' Offsets are written as the user's local clock time.
-        If TypeOf blaad Is DateTimeOffset Then Return CType(blaad, DateTimeOffset).LocalDateTime
-        Return blaad
+        If TypeOf huidig Is DateTimeOffset Then Return CType(huidig, DateTimeOffset).LocalDateTime
+        Return huidig
 
     End Function
 
