@@ -499,15 +499,15 @@ Public Class TakenlijstView
 
                         ' Eén bericht aan wie de taak kreeg.
                         Dim bewaard As Taak = Await _d.Taken.HaalAsync(resultaat.Nummer)
-                        Dim geheugensteuntjes As HashSet(Of Integer) = TaakMelding.Ontvangers(bewerkt, _keuzes.Gebruikers)
+                        Dim teVerwittigen As HashSet(Of Integer) = TaakMelding.Ontvangers(bewerkt, _keuzes.Gebruikers)
                         ' A new task subtracts an empty set, so everyone it is assigned to is
                         ' told, including the creator if Nieuw made them medewerker 1.
-                        geheugensteuntjes.ExceptWith(If(t.Id = "", New HashSet(Of Integer)(), ontvangers)) ' Bij een bestaande taak krijgen enkel de nieuwe ontvangers een bericht.
+                        teVerwittigen.ExceptWith(If(t.Id = "", New HashSet(Of Integer)(), ontvangers)) ' Bij een bestaande taak krijgen enkel de nieuwe ontvangers een bericht.
                         Dim aantalWaarschuwd As Integer = 0
                         Try
                             ' If the reload after saving returns Nothing, the message is built
                             ' from the form's copy instead.
-                            aantalWaarschuwd = Await TaakMelding.VerwittigAsync(_d, If(bewaard, bewerkt), geheugensteuntjes, "Nieuwe taak voor jou")
+                            aantalWaarschuwd = Await TaakMelding.VerwittigAsync(_d, If(bewaard, bewerkt), teVerwittigen, "Nieuwe taak voor jou")
                         Catch ex As Exception
                             ' Het bewaren mag niet mislukken omdat het chatbericht het deed.
                             Melding(VertaalFuncties.VtF($"Ticket {resultaat.Nummer} bewaard, maar het chatbericht lukte niet: {ex.Message}"), False)
@@ -700,10 +700,10 @@ Public Class TakenlijstView
         midden.Bind(Border.BorderBrushProperty, midden.GetResourceObservable("Line"))
         Dim hoofd As New StackPanel
         Dim koppenrij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto"), .Margin = New Thickness(18, 16, 14, 10)}
-        Dim koppenozet As New StackPanel
-        koppenozet.Children.Add(Kaart.CreateTextBlock("Taken", "PageTitle"))
-        koppenozet.Children.Add(Ouder.Los(_teller))
-        koppenrij.Children.Add(koppenozet)
+        Dim titelBlok As New StackPanel
+        titelBlok.Children.Add(Kaart.CreateTextBlock("Taken", "PageTitle"))
+        titelBlok.Children.Add(Ouder.Los(_teller))
+        koppenrij.Children.Add(titelBlok)
         If MagNieuw Then
             Dim nieuwKnop As New Button With {.Content = "+ Nieuwe taak", .VerticalAlignment = VerticalAlignment.Center}
             nieuwKnop.Classes.Add("Primary")
