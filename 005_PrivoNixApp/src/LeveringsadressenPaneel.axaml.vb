@@ -41,7 +41,7 @@ Public Class LeveringsadressenPaneel
     If _diensten IsNot Nothing Then
       _afstand = New AfstandVeld(_diensten, Function() Routes.Routeadres.Van(Velden.Lees(Me, "TxtStraat"), Velden.Lees(Me, "TxtPostcode"), Velden.Lees(Me, "TxtGemeente"),
           If(TryCast(FindControl(Of ComboBox)(Me, "CmbLand").SelectedItem, Keuze)?.Code, "")))
-      CType(FindControl(Of StackPanel)(Me, "KaartKnoppen"), Panel).Children.Add(_afstand)
+      FindControl(Of StackPanel)(Me, "KaartKnoppen").Children.Add(_afstand)
     End If
 
     Dim lijstGrid = FindControl(Of DataGrid)(Me, "Grid")
@@ -52,7 +52,7 @@ Public Class LeveringsadressenPaneel
                                              Toon(TryCast(lijstGrid.SelectedItem, Leveringsadres))
                                            End Sub
 
-    AddHandler DirectCast(FindControl(Of CheckBox)(Me, "ChkAlle"), ToggleButton).IsCheckedChanged,
+    AddHandler FindControl(Of CheckBox)(Me, "ChkAlle").IsCheckedChanged,
       Async Sub() Await LaadAsync()
 
     Dim nieuwBtn = FindControl(Of Button)(Me, "BtnNieuw")

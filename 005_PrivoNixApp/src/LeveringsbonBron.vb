@@ -372,7 +372,7 @@ Public Class LeveringsbonBron
                                                     ' The fee follows both the enabled and the checked
                                                     ' state of _terugname. A read-only bon therefore
                                                     ' never unlocks the fee by toggling.
-                                                    _terugnameKosten.IsEnabled = CType(_terugname.IsEnabled, Boolean) AndAlso _terugname.IsChecked.GetValueOrDefault
+                                                    _terugnameKosten.IsEnabled = _terugname.IsEnabled AndAlso _terugname.IsChecked.GetValueOrDefault
                                                     gewijzigd()
                                                     ' The panel title mentions "terugname", so it must
                                                     ' be rebuilt when this changes.

@@ -18,16 +18,16 @@ Public Class LeveringsbonnenView
     ''' In the markup, index 1 is the "Alle bonnen" tab.
     ''' </summary>
     Private Sub ToonLijstTab() Implements ILijstScherm.ToonLijstTab
-        CType(FindControl(Of TabControl)("Tabs"), SelectingItemsControl).SelectedIndex = 1
+        FindControl(Of TabControl)("Tabs").SelectedIndex = 1
     End Sub
 
     ''' <summary>
     ''' The filter index is read back through Filterkeuze, so it must be a valid BonFilter position.
     ''' </summary>
     Private Sub ToonLijst(filter As Integer, zoek As String) Implements ILijstScherm.ToonLijst
-        CType(FindControl(Of ComboBox)("CmbFilter"), SelectingItemsControl).SelectedIndex = filter
+        FindControl(Of ComboBox)("CmbFilter").SelectedIndex = filter
         FindControl(Of TextBox)("TxtZoek").Text = zoek
-        CType(FindControl(Of TabControl)("Tabs"), SelectingItemsControl).SelectedIndex = 1
+        FindControl(Of TabControl)("Tabs").SelectedIndex = 1
         ' Setting a value equal to the current one raises no change event, so the search is
         ' restarted explicitly to always refresh.
         Herstart()
@@ -104,7 +104,7 @@ Public Class LeveringsbonnenView
                                     Await ZoekAsync()
                                 End Sub
         AddHandler FindControl(Of TextBox)("TxtZoek").TextChanged, Sub() Herstart()
-        AddHandler CType(FindControl(Of ComboBox)("CmbFilter"), SelectingItemsControl).SelectionChanged, Sub() Herstart()
+        AddHandler FindControl(Of ComboBox)("CmbFilter").SelectionChanged, Sub() Herstart()
 
         EnterOpent.Aan(bonnenGrid)
         AddHandler bonnenGrid.DoubleTapped, Sub() Open()
@@ -162,9 +162,9 @@ Public Class LeveringsbonnenView
         _balk.ToonEnkel("Klant", klant, Nothing)
         ' Index 1 is "Nog niet gefactureerd". This change, the cleared text and the filter bar can
         ' each call Herstart, and the debounce merges them into a single search.
-        CType(FindControl(Of ComboBox)("CmbFilter"), SelectingItemsControl).SelectedIndex = 1
+        FindControl(Of ComboBox)("CmbFilter").SelectedIndex = 1
         FindControl(Of TextBox)("TxtZoek").Text = ""
-        CType(FindControl(Of TabControl)("Tabs"), SelectingItemsControl).SelectedIndex = 1
+        FindControl(Of TabControl)("Tabs").SelectedIndex = 1
     End Sub
 
     Private Shared Function Kop(titel As String, uitleg As String) As Control
@@ -240,11 +240,11 @@ Public Class LeveringsbonnenView
             Dim gefactureerd As New List(Of Double)
             Dim nogTeFactureren As New List(Of Double)
             For i = 0 To 11
-                Dim maand = start.AddDays(7 * i)
+                Dim maandag = start.AddDays(7 * i)
                 ' Weeks are matched on exact date. A week missing from z.Weken shows as 0 in both
                 ' series.
-                Dim w = z.Weken.FirstOrDefault(Function(x) x.Maandag = maand)
-                labels.Add(maand.ToString("dd/MM"))
+                Dim w = z.Weken.FirstOrDefault(Function(x) x.Maandag = maandag)
+                labels.Add(maandag.ToString("dd/MM"))
                 gefactureerd.Add(If(w?.Gefactureerd, 0))
                 nogTeFactureren.Add(If(w?.Open, 0))
             Next
@@ -324,18 +324,18 @@ Public Class LeveringsbonnenView
         End If
         ' Bonnen that are already invoiced or cancelled are never sent. The confirmation reports
         ' how many were skipped.
-        Dim te = gekozen.Where(Function(b) Not b.IsDoorgeboekt AndAlso Not b.IsGeannuleerd).ToList()
-        If te.Count = 0 Then
+        Dim teFactureren = gekozen.Where(Function(b) Not b.IsDoorgeboekt AndAlso Not b.IsGeannuleerd).ToList()
+        If teFactureren.Count = 0 Then
             Await Dialoog.VraagAsync(Me, "Niets te factureren", If(gekozen.Count = 0, "Kies eerst een of meer bonnen in de lijst (Ctrl+klik of Shift+klik voor meerdere).", "De gekozen bonnen zijn al gefactureerd of geannuleerd."), "Sluiten")
             Exit Function
         End If
         ' One invoice per distinct Klant value, which is the count shown in the confirmation.
-        Dim aantalKlanten = te.Select(Function(b) b.Klant).Distinct().Count()
+        Dim aantalKlanten = teFactureren.Select(Function(b) b.Klant).Distinct().Count()
         Dim keus = Await Dialoog.VraagAsync(Me,
-                                            VtF($"{te.Count} bon(nen) factureren?"),
+                                            VtF($"{teFactureren.Count} bon(nen) factureren?"),
                                             If(alleOpen, "Je koos geen bonnen: dit zijn alle afgewerkte bonnen die nog niet gefactureerd zijn. Wil je er maar enkele, kies ze dan eerst in de lijst. ", "") &
                                             VtF($"Per klant komt er één factuur: {aantalKlanten} factu(u)r(en). De bonnen worden als gefactureerd gemarkeerd, ook in TALTENIX.") &
-                                            If(te.Count < gekozen.Count, VtF($" {gekozen.Count - te.Count} gekozen bon(nen) zijn al gefactureerd of geannuleerd en worden overgeslagen."), ""),
+                                            If(teFactureren.Count < gekozen.Count, VtF($" {gekozen.Count - teFactureren.Count} gekozen bon(nen) zijn al gefactureerd of geannuleerd en worden overgeslagen."), ""),
                                             "Annuleren", "Factureren")
         ' 1 is the second button, "Factureren". Cancelling or closing the dialog stops here.
         If keus <> 1 Then Exit Function
@@ -344,7 +344,7 @@ Public Class LeveringsbonnenView
         If bedrijf < 0 Then Exit Function
         Dim melding As String = ""
         Try
-            Dim resultaat = Await _diensten.Facturen.DoorboekenAsync(te.Select(Function(b) b.Nummer), bedrijf, "")
+            Dim resultaat = Await _diensten.Facturen.DoorboekenAsync(teFactureren.Select(Function(b) b.Nummer), bedrijf, "")
             ' The list is refreshed before the follow-up dialogs, so it already shows the new
             ' state while they are open.
             Await ZoekAsync()
@@ -372,17 +372,17 @@ Public Class LeveringsbonnenView
 
     Private Shared Function Filtervelden() As List(Of FilterVeld)
         ' A row of another type yields Nothing for every filter value.
-        Dim b0 As Func(Of Object, LeveringsbonKort) = Function(r) TryCast(r, LeveringsbonKort)
+        Dim alsBon As Func(Of Object, LeveringsbonKort) = Function(r) TryCast(r, LeveringsbonKort)
         Return New List(Of FilterVeld) From {
-            New FilterVeld With {.Naam = "Toestand", .Titel = Vt("Toestand", "naast status"), .Kolom = Vt("Toestand", "naast status"), .InPaneel = True, .Waarden = Function(r) {b0(r)?.Toestand}},
-            New FilterVeld With {.Naam = "Status", .Titel = "Status", .Kolom = "Status", .InPaneel = True, .Waarden = Function(r) {b0(r)?.Status}},
-            New FilterVeld With {.Naam = "Klant", .Titel = "Klant", .Kolom = "Klant", .Waarden = Function(r) {b0(r)?.Klant}}}
+            New FilterVeld With {.Naam = "Toestand", .Titel = Vt("Toestand", "naast status"), .Kolom = Vt("Toestand", "naast status"), .InPaneel = True, .Waarden = Function(r) {alsBon(r)?.Toestand}},
+            New FilterVeld With {.Naam = "Status", .Titel = "Status", .Kolom = "Status", .InPaneel = True, .Waarden = Function(r) {alsBon(r)?.Status}},
+            New FilterVeld With {.Naam = "Klant", .Titel = "Klant", .Kolom = "Klant", .Waarden = Function(r) {alsBon(r)?.Klant}}}
     End Function
 
     Private Function Filterkeuze() As BonFilter
         ' SelectedIndex is -1 when nothing is selected, which falls back to the first choice. The
         ' combo box items must stay in BonFilter order.
-        Return CType(Math.Max(0, CType(FindControl(Of ComboBox)("CmbFilter"), SelectingItemsControl).SelectedIndex), BonFilter)
+        Return CType(Math.Max(0, FindControl(Of ComboBox)("CmbFilter").SelectedIndex), BonFilter)
     End Function
 
     Private Sub Herstart()
