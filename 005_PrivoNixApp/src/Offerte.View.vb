@@ -29,9 +29,7 @@ Partial Public Class OfferteView
             Return
         End Try
 
-        Dim marge As CostResolver(Of Double, Double, Double) = Verkoopmarge
-
-        Dim verkoopprijsFactor As New PriceTypeClosure With {.PriceType = nr, .SalesPrices = vp, .FactorCalculator = marge}
+        Dim verkoopprijsFactor As New PriceTypeClosure With {.PriceType = nr, .SalesPrices = vp, .FactorCalculator = Verkoopmarge}
 
         Await ToepassenMetVoorbeeldAsync(
             If(nr = 0, "Kostprijs", VtF($"Verkoopprijs {nr}")),

@@ -157,8 +157,7 @@ Public Class OfferteBron : Inherits DocumentBron
         BtwCodes = keuzes.BtwCodes
     End Function
     Public Overrides Async Function HaalAsync(nummer As String) As Task(Of Verkoopdocument)
-        Dim offerte = Await Diensten.Verkoopoffertes.HaalAsync(nummer)
-        Return offerte
+        Return Await Diensten.Verkoopoffertes.HaalAsync(nummer)
     End Function
     Public Overrides Async Function NieuwAsync(relatieId As Integer) As Task(Of Verkoopdocument)
         Dim offerte = Await Diensten.Verkoopoffertes.NieuwAsync(relatieId)
@@ -196,13 +195,13 @@ Public Class OfferteBron : Inherits DocumentBron
             Case OfferteDoel.Orderbevestiging
                 Return Await OrderDoorboeken.UitVerkoopofferteAsync(vanaf, Diensten, offerte)
             Case OfferteDoel.Factuur
-                Dim levId = Await Facturatie.KiesBedrijfAsync(vanaf, Diensten)  ' financieel eigenaar
+                Dim bedrijfId = Await Facturatie.KiesBedrijfAsync(vanaf, Diensten)  ' financieel eigenaar
                 ' A negative id means no company was chosen. The conversion stops with an empty
                 ' message, as with cancel.
-                If levId < 0 Then Return ("", Nothing)
-                Dim kb = Await Diensten.Verkoopoffertes.OmzettenAsync(offerte.Nummer, OfferteDoel.Factuur, levId)
-                If kb.Fout <> "" Then Return (VertaalFuncties.VtF($"Niet omgezet: {kb.Fout}."), Nothing)
-                Return (VertaalFuncties.VtF($"Omgezet naar factuur {kb.Nummer}."), VerkoopdocumentView.Factuur(Diensten, kb.Nummer, FactuurSoort.Factuur))
+                If bedrijfId < 0 Then Return ("", Nothing)
+                Dim nieuweFactuur = Await Diensten.Verkoopoffertes.OmzettenAsync(offerte.Nummer, OfferteDoel.Factuur, bedrijfId)
+                If nieuweFactuur.Fout <> "" Then Return (VertaalFuncties.VtF($"Niet omgezet: {nieuweFactuur.Fout}."), Nothing)
+                Return (VertaalFuncties.VtF($"Omgezet naar factuur {nieuweFactuur.Nummer}."), VerkoopdocumentView.Factuur(Diensten, nieuweFactuur.Nummer, FactuurSoort.Factuur))
             Case OfferteDoel.Leveringsbon
                 ' Een leveringsbon vraagt geen bedrijf: de offerte zet zonder keuze meteen om.
                 Dim lev = Await Diensten.Verkoopoffertes.OmzettenAsync(offerte.Nummer, OfferteDoel.Leveringsbon, 0)
@@ -222,15 +221,15 @@ Public Class OfferteBron : Inherits DocumentBron
                 werkbon.Opmerking1 = $"Offerte {offerte.Nummer}" & If(offerte.Opmerking1 <> "", vbCrLf & offerte.Opmerking1, "")
                 ' Lines already converted are skipped, so converting again never copies them a
                 ' second time.
-                For Each tussen In offerte.Lijnen.Where(Function(x) Not x.IsDoorgeboekt)
-                    werkbon.Lijnen.Add(New DocumentLijn() With {.ArtikelId = tussen.ArtikelId, .ArtikelType = tussen.ArtikelType, .Artikelcode = tussen.Artikelcode, .Omschrijving = tussen.Omschrijving, .Aantal = tussen.Aantal, .Eenheid = tussen.Eenheid, .Eenheidsprijs = tussen.Eenheidsprijs, .Catalogusprijs = tussen.Catalogusprijs, .Kostprijs = tussen.Kostprijs, .Bijdragen = tussen.Bijdragen, .BtwCode = tussen.BtwCode})
+                For Each lijn In offerte.Lijnen.Where(Function(x) Not x.IsDoorgeboekt)
+                    werkbon.Lijnen.Add(New DocumentLijn() With {.ArtikelId = lijn.ArtikelId, .ArtikelType = lijn.ArtikelType, .Artikelcode = lijn.Artikelcode, .Omschrijving = lijn.Omschrijving, .Aantal = lijn.Aantal, .Eenheid = lijn.Eenheid, .Eenheidsprijs = lijn.Eenheidsprijs, .Catalogusprijs = lijn.Catalogusprijs, .Kostprijs = lijn.Kostprijs, .Bijdragen = lijn.Bijdragen, .BtwCode = lijn.BtwCode})
                 Next
                 ' The quote is marked only after the work order is saved. If saving fails, the
                 ' quote is left unchanged.
-                Dim res4 = Await Diensten.Werkbonnen.BewaarAsync(werkbon)
-                If res4.Fout <> "" Then Return (VertaalFuncties.VtF($"Niet omgezet: {res4.Fout}."), Nothing)
-                Await Diensten.Verkoopoffertes.MarkeerOmgezetAsync(offerte.Nummer, OfferteDoel.Werkbon, res4.Nummer)
-                Return (VertaalFuncties.VtF($"Omgezet naar werkbon {res4.Nummer}."), VerkoopdocumentView.Werkbon(Diensten, res4.Nummer))
+                Dim bewaard = Await Diensten.Werkbonnen.BewaarAsync(werkbon)
+                If bewaard.Fout <> "" Then Return (VertaalFuncties.VtF($"Niet omgezet: {bewaard.Fout}."), Nothing)
+                Await Diensten.Verkoopoffertes.MarkeerOmgezetAsync(offerte.Nummer, OfferteDoel.Werkbon, bewaard.Nummer)
+                Return (VertaalFuncties.VtF($"Omgezet naar werkbon {bewaard.Nummer}."), VerkoopdocumentView.Werkbon(Diensten, bewaard.Nummer))
         End Select
     End Function
 End Class
