@@ -21,21 +21,21 @@ Public Module Kaartlinks
         ' A cached empty string is returned as is. A cached Nothing fails this test, so the
         ' lookup runs again.
         If _bedrijf IsNot Nothing AndAlso _bedrijfDb = db Then Return _bedrijf
-        Dim strikt = ""
+        Dim adres = ""
         Try
-            strikt = (Await d.Bedrijfsinstellingen.ErpWaardeAsync("Extensies\Route\Vertrek"))?.Trim
+            adres = (Await d.Bedrijfsinstellingen.ErpWaardeAsync("Extensies\Route\Vertrek"))?.Trim
             ' VB string equality treats Nothing as "", so a missing setting also falls back to
             ' the company address.
-            If strikt = "" Then
-                Dim id = Await d.Huisstijlen.BedrijfAsync(0)
-                strikt = id?.Adres
+            If adres = "" Then
+                Dim bedrijf = Await d.Huisstijlen.BedrijfAsync(0)
+                adres = bedrijf?.Adres
             End If
         Catch
-            Return strikt
+            Return adres
         End Try
-        _bedrijf = strikt
+        _bedrijf = adres
         _bedrijfDb = db
-        Return strikt
+        Return adres
     End Function
 
     Private _bedrijf As String
