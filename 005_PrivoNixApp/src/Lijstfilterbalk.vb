@@ -341,13 +341,13 @@ Public Class Lijstfilterbalk
                            End Sub
 
     ' knop toevoegen om de lijst naar Excel te exporteren (gefilterd)
-    Dim xkn = New Button With {
+    Dim excelKnop = New Button With {
       .Content = "Excel",
       .VerticalAlignment = VerticalAlignment.Stretch,
       .Margin = New Thickness(8, 0, 0, 0)}
-    xkn.Classes.Add("Secondary")
-    ToolTip.SetTip(xkn, "Deze lijst in Excel openen (met je filters). Ook: rechtsklik op eender welke tabel › Naar Excel.")
-    AddHandler xkn.Click, Async Sub(s, e)
+    excelKnop.Classes.Add("Secondary")
+    ToolTip.SetTip(excelKnop, "Deze lijst in Excel openen (met je filters). Ook: rechtsklik op eender welke tabel › Naar Excel.")
+    AddHandler excelKnop.Click, Async Sub(s, e)
                             Dim iets = grid.ItemsSource
                             Dim aantal = If(iets Is Nothing, 0, iets.Cast(Of Object).Count)
                             ' meer rijen aanwezig dan in de lijst getoond: eerst vragen of alles of enkel de getoonde
@@ -358,17 +358,17 @@ Public Class Lijstfilterbalk
                                        New String() {"Annuleren", VtF($"Enkel deze {Maximum}"), "Alle rijen"})
                               If k <= 0 Then Exit Sub
                               If k = 2 Then
-                                xkn.IsEnabled = False
+                                excelKnop.IsEnabled = False
                                 Try
                                   alles = Await AllesOphalen.Invoke()
                                 Finally
-                                  xkn.IsEnabled = True
+                                  excelKnop.IsEnabled = True
                                 End Try
                               End If
                             End If
                             Await TabelExport.ExporteerAsync(grid, If(alles, grid.ItemsSource?.Cast(Of Object).ToList), Nothing)
                           End Sub
-    Knoppen.Children.Add(xkn)
+    Knoppen.Children.Add(excelKnop)
   End Sub
 
   Private Function FilterItems(grid As DataGrid, bron As Avalonia.Visual) As List(Of Control)

@@ -85,9 +85,9 @@ Public Module MailDialoog
         ' Cc goes in column 0 and Bcc in column 2, with a fixed 12-pixel gap between them.
         Dim rij2 As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,12,*")}
         rij2.Children.Add(Rij("Cc", invCc))
-        Dim rij2b = Rij("Bcc", invBcc)
-        Grid.SetColumn(rij2b, 2)
-        rij2.Children.Add(rij2b)
+        Dim bccRij = Rij("Bcc", invBcc)
+        Grid.SetColumn(bccRij, 2)
+        rij2.Children.Add(bccRij)
         sp.Children.Add(rij2)
         sp.Children.Add(Rij("Onderwerp", invOnderwerp))
         sp.Children.Add(Rij("Tekst", editor))

@@ -622,7 +622,7 @@ Public Class MailingView
         If Not aan.Contains("@"c) Then _melding.Text = "Vul bij Aan je eigen e-mailadres in." : Exit Function
         If onderwerp = "" Then _melding.Text = "Vul een onderwerp in." : Exit Function
         ' A field in either the subject or the body is enough for personal mails.
-        Dim mVelden As Boolean = MetVelden(onderwerp) OrElse MetVelden(html)
+        Dim heeftVelden As Boolean = MetVelden(onderwerp) OrElse MetVelden(html)
         If test Then
             Try
                 ' The test mail fills the fields as for the first recipient. Without a counted
@@ -631,7 +631,7 @@ Public Class MailingView
                 Dim eerste As MailingAdres = If(_ontvangers?.Adressen.FirstOrDefault(), New MailingAdres() With {.Email = aan, .Naam = "Voorbeeld", .Relatie = "Voorbeeld"})
                 Mailprogramma.Verstuur(New MailBericht() With {.Aan = aan, .Onderwerp = "[test] " & Invullen(onderwerp, eerste, False), .Html = Invullen(html, eerste, True)}, _bijlagenLijst)
                 _melding.Text = VertaalFuncties.VtF($"Testmail verstuurd naar {aan}.") &
-                                If(mVelden, VertaalFuncties.VtF($" Velden ingevuld zoals voor {If(eerste.Naam <> "", eerste.Naam, eerste.Email)}."), "")
+                                If(heeftVelden, VertaalFuncties.VtF($" Velden ingevuld zoals voor {If(eerste.Naam <> "", eerste.Naam, eerste.Email)}."), "")
             Catch ex As Exception
                 _melding.Text = VertaalFuncties.Vt("Versturen lukte niet: ") & ex.Message
             End Try
@@ -640,7 +640,7 @@ Public Class MailingView
         ' The test mail above works without recipients; a real mailing does not.
         If _ontvangers Is Nothing OrElse _ontvangers.Adressen.Count = 0 Then _melding.Text = "Er zijn geen ontvangers." : Exit Function
         ' met velden wordt elk adres een eigen mail, aan die ene ontvanger, want anders laten de velden zich niet invullen
-        If mVelden Then
+        If heeftVelden Then
             Await PersoonlijkAsync(aan, onderwerp, html, tonen)
             Exit Function
         End If
