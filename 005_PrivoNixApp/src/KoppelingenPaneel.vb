@@ -95,34 +95,34 @@ Public Class KoppelingenPaneel
             _melding.Text = Vt("Laden lukte niet: ") & ex.Message
             Return
         End Try
-        Dim code As Leverancierskoppeling = If(k, New Leverancierskoppeling)
+        Dim koppeling As Leverancierskoppeling = If(k, New Leverancierskoppeling)
 
         Dim leverancier As New ZoekVak With {.Watermark = "Zoek de leverancier…",
             .IsVisible = nieuw,
             .Snel = Async Function(t, annuleer) Await _diensten.Relaties.ZoekAsync(t,
                 RelatieFilter.Leveranciers, False, 30, annuleer),
             .Weergave = Function(o) New TextBlock With {.Text = CType(o, RelatieKort).Naam}}
-        Dim tekstOpgeslagen = Kaart.CreateTextBlock(If(nieuw, "", code.Leverancier), "SectionTitle")
+        Dim tekstOpgeslagen = Kaart.CreateTextBlock(If(nieuw, "", koppeling.Leverancier), "SectionTitle")
         AddHandler leverancier.Gekozen, Sub(o)
             Dim r = CType(o, RelatieKort)
-            code.LeverancierId = r.Id
-            code.Leverancier = r.Naam
+            koppeling.LeverancierId = r.Id
+            koppeling.Leverancier = r.Naam
             tekstOpgeslagen.Text = r.Naam
         End Sub
 
         Dim hoe As New ComboBox With {.ItemsSource = {Koppelkanaal.BestandPeppolSoort,
             Koppelkanaal.BestandCsv, Koppelkanaal.Geen}.
-            Select(Function(k2) Leverancierskoppeling.KanaalOmschrijving(k2)).ToList(),
+            Select(Function(kanaal) Leverancierskoppeling.KanaalOmschrijving(kanaal)).ToList(),
             .HorizontalAlignment = HorizontalAlignment.Stretch,
-            .SelectedIndex = If(code.Kanaal = Koppelkanaal.BestandCsv, 1,
-            If(code.Kanaal = Koppelkanaal.Geen AndAlso Not nieuw, 2, 0))}
-        Dim mailadres As New TextBox With {.Text = code.Email,
+            .SelectedIndex = If(koppeling.Kanaal = Koppelkanaal.BestandCsv, 1,
+            If(koppeling.Kanaal = Koppelkanaal.Geen AndAlso Not nieuw, 2, 0))}
+        Dim mailadres As New TextBox With {.Text = koppeling.Email,
             .Watermark = "bv. orders@groothandel.be (leeg = het adres van de bestelbon)"}
-        Dim klantnr As New TextBox With {.Text = code.Klantnummer,
+        Dim klantnr As New TextBox With {.Text = koppeling.Klantnummer,
             .Watermark = "ons klantnummer bij deze leverancier"}
-        Dim peppol As New TextBox With {.Text = code.PeppolId,
+        Dim peppol As New TextBox With {.Text = koppeling.PeppolId,
             .Watermark = "leeg = uit het btw-nummer (0208:KBO-nummer)"}
-        Dim bevestiger As New TextBox With {.Text = code.Bevestigingsadres,
+        Dim bevestiger As New TextBox With {.Text = koppeling.Bevestigingsadres,
             .Watermark = "bv. @groothandel.be"}
         ' Waarde 0 stands for "leave the status unchanged" and is also what is stored when nothing
         ' is selected.
@@ -132,11 +132,11 @@ Public Class KoppelingenPaneel
         Dim statusVak As New ComboBox With {.ItemsSource = statusKeuzes,
             .HorizontalAlignment = HorizontalAlignment.Stretch,
             .SelectedItem = statusKeuzes.FirstOrDefault(
-                Function(x) x.Waarde = code.StatusNaBevestiging)}
+                Function(x) x.Waarde = koppeling.StatusNaBevestiging)}
         ' If the stored status is no longer among the statuses, the box falls back to "(status
         ' niet wijzigen)".
         If statusVak.SelectedItem Is Nothing Then statusVak.SelectedIndex = 0
-        Dim opm As New TextBox With {.Text = code.Opmerking, .AcceptsReturn = True,
+        Dim opm As New TextBox With {.Text = koppeling.Opmerking, .AcceptsReturn = True,
             .Height = 60, .TextWrapping = TextWrapping.Wrap}
 
         Dim inhoud As New StackPanel With {.Spacing = 6}
@@ -170,24 +170,24 @@ Public Class KoppelingenPaneel
             ' Index 1 means "Ontkoppelen" only for an existing link; for a new one, index 1 is
             ' "Bewaren" and goes to the Else branch.
             If Not nieuw AndAlso keuze = 1 Then
-                Await _diensten.Orderkoppeling.VerwijderKoppelingAsync(code.LeverancierId)
-                _melding.Text = VtF($"{code.Leverancier} is ontkoppeld: bestellingen gaan weer als gewone mail met de PDF.")
+                Await _diensten.Orderkoppeling.VerwijderKoppelingAsync(koppeling.LeverancierId)
+                _melding.Text = VtF($"{koppeling.Leverancier} is ontkoppeld: bestellingen gaan weer als gewone mail met de PDF.")
             Else
                 ' The order of this array must match the items of the "hoe" box: index 0 is
                 ' Peppol, 1 is CSV, 2 is no file. With nothing selected, SelectedIndex is -1;
                 ' Math.Max turns that into 0, so Peppol is stored.
-                code.Kanaal = {Koppelkanaal.BestandPeppolSoort,
+                koppeling.Kanaal = {Koppelkanaal.BestandPeppolSoort,
                     Koppelkanaal.BestandCsv, Koppelkanaal.Geen}(
                     Math.Max(0, hoe.SelectedIndex))
-                code.Email = If(mailadres.Text, "")
-                code.Klantnummer = If(klantnr.Text, "")
-                code.PeppolId = If(peppol.Text, "")
-                code.Bevestigingsadres = If(bevestiger.Text, "")
-                code.StatusNaBevestiging = If(TryCast(statusVak.SelectedItem,
+                koppeling.Email = If(mailadres.Text, "")
+                koppeling.Klantnummer = If(klantnr.Text, "")
+                koppeling.PeppolId = If(peppol.Text, "")
+                koppeling.Bevestigingsadres = If(bevestiger.Text, "")
+                koppeling.StatusNaBevestiging = If(TryCast(statusVak.SelectedItem,
                     Relaties.Keuze)?.Waarde, 0)
-                code.Opmerking = If(opm.Text, "")
-                Await _diensten.Orderkoppeling.BewaarKoppelingAsync(code)
-                _melding.Text = VtF($"{code.Leverancier}: {Vt(code.KanaalTekst)}.")
+                koppeling.Opmerking = If(opm.Text, "")
+                Await _diensten.Orderkoppeling.BewaarKoppelingAsync(koppeling)
+                _melding.Text = VtF($"{koppeling.Leverancier}: {Vt(koppeling.KanaalTekst)}.")
             End If
         Catch ex As Exception
             ' The error is kept and shown after the Try, because VB does not allow Await inside a
