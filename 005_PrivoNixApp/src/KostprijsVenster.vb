@@ -28,7 +28,7 @@ Public Module KostprijsVenster
         ' The default period runs from 1 January of the current year up to today.
         Dim FromDatePicker As New CalendarDatePicker() With {.SelectedDate = New DateTime(Date.Today.Year, 1, 1),
                                                      .Width = 140}
-        Dim tot_ As New CalendarDatePicker() With {.SelectedDate = Date.Today, .Width = 140}
+        Dim totDatum As New CalendarDatePicker() With {.SelectedDate = Date.Today, .Width = 140}
         Dim OverwriteBlockedCheckBox As New CheckBox() With {.Content = "Ook geblokkeerde kostprijzen overschrijven",
                                                  .IsChecked = False}
 
@@ -37,7 +37,7 @@ Public Module KostprijsVenster
         lblTot.VerticalAlignment = VerticalAlignment.Center
         rij.Children.Add(FromDatePicker)
         rij.Children.Add(lblTot)
-        rij.Children.Add(tot_)
+        rij.Children.Add(totDatum)
 
         ' Resultaat-blok onderaan: waarschuwing + voorbeeld-preview + lijst
         Dim waarschuwingHoofd As New TextBlock() With {.TextWrapping = TextWrapping.Wrap,
@@ -56,7 +56,7 @@ Public Module KostprijsVenster
         Dim CalculateButton As New Button() With {.Content = "Berekenen"}
         CalculateButton.Classes.Add("Secondary")
 
-        Dim _refresher =
+        Dim vergeetBerekening =
             Sub()
                 lastBerekening = Nothing
                 berekeningVersie += 1
@@ -65,10 +65,10 @@ Public Module KostprijsVenster
         ' Changing any input discards the previous result, so Apply never uses a preview computed
         ' for other settings. The "all items" radio needs no handler: it shares a group with this
         ' one, so switching it also toggles this button.
-        AddHandler bereikGekozen.IsCheckedChanged, Sub(s, e) _refresher()
-        AddHandler OverwriteBlockedCheckBox.IsCheckedChanged, Sub(s, e) _refresher()
-        AddHandler FromDatePicker.SelectedDateChanged, Sub(s, e) _refresher()
-        AddHandler tot_.SelectedDateChanged, Sub(s, e) _refresher()
+        AddHandler bereikGekozen.IsCheckedChanged, Sub(s, e) vergeetBerekening()
+        AddHandler OverwriteBlockedCheckBox.IsCheckedChanged, Sub(s, e) vergeetBerekening()
+        AddHandler FromDatePicker.SelectedDateChanged, Sub(s, e) vergeetBerekening()
+        AddHandler totDatum.SelectedDateChanged, Sub(s, e) vergeetBerekening()
 
         Dim vernieuwen =
             Async Function()
@@ -82,7 +82,7 @@ Public Module KostprijsVenster
                     ' today.
                     Dim berekening = Await d.Voorraadbeheer.GewogenKostprijzenAsync(
                             If(bereikGekozen.IsChecked, gekozen, Nothing),
-                            If(FromDatePicker.SelectedDate, Date.Today), If(tot_.SelectedDate, Date.Today),
+                            If(FromDatePicker.SelectedDate, Date.Today), If(totDatum.SelectedDate, Date.Today),
                             OverwriteBlockedCheckBox.IsChecked.GetValueOrDefault())
                     If versie = berekeningVersie Then lastBerekening = berekening
                     ' The grid shows at most 500 rows. The count and value total below always use
