@@ -67,7 +67,7 @@ Public Module OfferteNaarDocument
         Dim geselecteerd = Await diensten.Orderbevestigingen.OfferteLijnenAsync(offerteId, EenLijnKeuze.IsChecked.GetValueOrDefault(), OfferteOpties.Lees("TransferCallId"))
         If geselecteerd.Fout <> "" Then Return (geselecteerd.Fout, Nothing)
 
-        Dim bron As Verkoopdocument
+        Dim doc As Verkoopdocument
         Select Case d
             Case Doel.Factuur
                 Dim Bedrijf = Await Facturatie.KiesBedrijfAsync(vanaf, diensten)
@@ -76,9 +76,9 @@ Public Module OfferteNaarDocument
                 If Bedrijf < 0 Then Return ("", Nothing)
                 Dim factuur = Await diensten.Facturen.NieuwAsync(geselecteerd.RelatieId, FactuurSoort.Factuur)
                 If Not factuur Is Nothing AndAlso Bedrijf > 0 Then factuur.Facturatiebedrijf = Bedrijf
-                bron = factuur
-            Case Doel.Leveringsbon : bron = Await diensten.Leveringsbonnen.NieuwAsync(geselecteerd.RelatieId)
-            Case Doel.Verkoopofferte : bron = Await diensten.Verkoopoffertes.NieuwAsync(geselecteerd.RelatieId)
+                doc = factuur
+            Case Doel.Leveringsbon : doc = Await diensten.Leveringsbonnen.NieuwAsync(geselecteerd.RelatieId)
+            Case Doel.Verkoopofferte : doc = Await diensten.Verkoopoffertes.NieuwAsync(geselecteerd.RelatieId)
             Case Else
                 Dim werkbon = Await diensten.Werkbonnen.NieuwAsync(geselecteerd.RelatieId)
                 If Not werkbon Is Nothing Then
@@ -88,27 +88,27 @@ Public Module OfferteNaarDocument
                     werkbon.NaarCloud = Documentopties.Lees(WerkbonBron.WerkbonOpties, "StandardFlSent")
                     werkbon.Opmerking1 = $"Offerte {offerteId} - {geselecteerd.Omschrijving}"
                 End If
-                bron = werkbon
+                doc = werkbon
         End Select
         ' Every NieuwAsync returning Nothing is reported as a missing customer.
-        If bron Is Nothing Then Return ("De klant van de offerte bestaat niet meer.", Nothing)
+        If doc Is Nothing Then Return ("De klant van de offerte bestaat niet meer.", Nothing)
 
         ' The delivery address is always taken from the quotation. The other fields are copied
         ' only when not empty, so otherwise the new document keeps its own defaults.
-        bron.LeveringsadresVolgnr = geselecteerd.WerfadresVolgnr
-        If geselecteerd.Contact <> "" Then bron.Contactpersoon = geselecteerd.Contact
-        If geselecteerd.ContactEmail <> "" Then bron.Email = geselecteerd.ContactEmail
-        If geselecteerd.ReferentieKlant <> "" Then bron.ReferentieKlant = geselecteerd.ReferentieKlant
-        bron.Lijnen = geselecteerd.Lijnen
+        doc.LeveringsadresVolgnr = geselecteerd.WerfadresVolgnr
+        If geselecteerd.Contact <> "" Then doc.Contactpersoon = geselecteerd.Contact
+        If geselecteerd.ContactEmail <> "" Then doc.Email = geselecteerd.ContactEmail
+        If geselecteerd.ReferentieKlant <> "" Then doc.ReferentieKlant = geselecteerd.ReferentieKlant
+        doc.Lijnen = geselecteerd.Lijnen
 
         Dim Resultaat As DocumentResultaat
         Select Case d
             ' Each cast matches the type created for the same case above, so both Selects must
             ' list the same cases.
-            Case Doel.Factuur : Resultaat = Await diensten.Facturen.BewaarAsync(DirectCast(bron, Factuur))
-            Case Doel.Leveringsbon : Resultaat = Await diensten.Leveringsbonnen.BewaarAsync(DirectCast(bron, Leveringsbon))
-            Case Doel.Verkoopofferte : Resultaat = Await diensten.Verkoopoffertes.BewaarAsync(DirectCast(bron, Verkoopofferte))
-            Case Else : Resultaat = Await diensten.Werkbonnen.BewaarAsync(DirectCast(bron, Werkbon))
+            Case Doel.Factuur : Resultaat = Await diensten.Facturen.BewaarAsync(DirectCast(doc, Factuur))
+            Case Doel.Leveringsbon : Resultaat = Await diensten.Leveringsbonnen.BewaarAsync(DirectCast(doc, Leveringsbon))
+            Case Doel.Verkoopofferte : Resultaat = Await diensten.Verkoopoffertes.BewaarAsync(DirectCast(doc, Verkoopofferte))
+            Case Else : Resultaat = Await diensten.Werkbonnen.BewaarAsync(DirectCast(doc, Werkbon))
         End Select
         If Resultaat.Fout <> "" Then Return (VtF($"Geen {DoelTekst} gemaakt: {Resultaat.Fout}"), Nothing)
 
