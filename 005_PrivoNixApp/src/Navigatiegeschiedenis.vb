@@ -91,9 +91,9 @@ Public Class Navigatiegeschiedenis
         If oud Is Nothing OrElse ReferenceEquals(oud, nieuw) Then Return
         ' A content change counts as a back step only within 15 s of a back-button click.
         ' Resetting to MinValue means one click marks at most one change.
-        Dim tePlakken = (Date.Now - _terugknopOp).TotalSeconds < 15
+        Dim doorTerugknop = (Date.Now - _terugknopOp).TotalSeconds < 15
         _terugknopOp = Date.MinValue
-        If tePlakken Then
+        If doorTerugknop Then
             ' Via een terugknop: de terugstapel wordt tot het nieuwe scherm ingekort.
             _vooruit.Push(oud)
             Dim t = _terug.LastIndexOf(nieuw)
