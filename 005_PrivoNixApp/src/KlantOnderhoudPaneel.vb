@@ -47,8 +47,8 @@ Public Class KlantOnderhoudPaneel
         _grid.Columns.Add(Kolom.Badge(Of OnderhoudKort)("Toestand", Function(k) k.Toestand, 130))
         EnterOpent.Aan(_grid)
         AddHandler _grid.DoubleTapped, Sub(s, e)
-                                           Dim kontrct = TryCast(_grid.SelectedItem, OnderhoudKort)
-                                           If kontrct IsNot Nothing Then Open(kontrct.Id)
+                                           Dim contract = TryCast(_grid.SelectedItem, OnderhoudKort)
+                                           If contract IsNot Nothing Then Open(contract.Id)
                                        End Sub
 
         ' Hidden unless the user has Toegang.Wijzigen on 74.
