@@ -14,7 +14,7 @@ Partial Public Class OfferteView
             Dim CurrentOfferte = _offerte
             ' This box starts checked only when more than one row is selected. A single
             ' selection leaves it off.
-            Dim FifthCheckBox As New CheckBox With {.Content = "Enkel op de gekozen posten (anders alle posten)", .IsChecked = _grid.SelectedItems.Count > 1}
+            Dim SelectedPostsOnlyCheck As New CheckBox With {.Content = "Enkel op de gekozen posten (anders alle posten)", .IsChecked = _grid.SelectedItems.Count > 1}
 
             Dim bepaling As New StackPanel With {.Spacing = 12}
             bepaling.Children.Add(Kaart.CreateTextBlock("Zoals het tabblad Calculatie van een offerte in TALTENIX.", "Muted"))
@@ -39,7 +39,7 @@ Partial Public Class OfferteView
             Dim PriceLevelSelector As New ComboBox With {.ItemsSource = {"Verkoopprijs 1", "Verkoopprijs 2", "Verkoopprijs 3"}, .SelectedIndex = Math.Max(0, Math.Min(2, CurrentOfferte.StandaardVerkoopprijs - 1)), .IsEnabled = CurrentOfferte.VerkoopprijsToepassen}
             Dim CustomerPriceTypeCheck As New CheckBox With {.Content = "Prijsbepaling van de klant", .IsChecked = CurrentOfferte.PrijstypeKlant}
             Dim PriceBlockCheck As New CheckBox With {.Content = "Prijs blokkeren (nieuwe elementen)", .IsChecked = CurrentOfferte.PrijsBlokkeren}
-            Dim FourthCheckBox As New CheckBox With {.Content = "Afbeeldingen afdrukken", .IsChecked = CurrentOfferte.FotosAfdrukken}
+            Dim PrintPicturesCheck As New CheckBox With {.Content = "Afbeeldingen afdrukken", .IsChecked = CurrentOfferte.FotosAfdrukken}
             AddHandler ApplySalesPriceCheck.IsCheckedChanged, Sub() PriceLevelSelector.IsEnabled = ApplySalesPriceCheck.IsChecked
             AddHandler CustomerPriceTypeCheck.IsCheckedChanged, Sub() CustomerPriceTypeCheck.FontWeight = If(CustomerPriceTypeCheck.IsChecked, FontWeight.SemiBold, FontWeight.Regular)
 
@@ -49,42 +49,42 @@ Partial Public Class OfferteView
             delen.Children.Add(CalcRij("Verkoopprijs", ApplySalesPriceCheck, PriceLevelSelector))
             delen.Children.Add(CalcRij("", CustomerPriceTypeCheck))
             delen.Children.Add(CalcRij("", PriceBlockCheck))
-            delen.Children.Add(CalcRij("", FourthCheckBox))
+            delen.Children.Add(CalcRij("", PrintPicturesCheck))
             bepaling.Children.Add(Projectoverzicht.Kaartje("Als standaard voor nieuwe posten", "Bewaard met de offerte; geldt meteen voor de posten die je daarna toevoegt.", delen))
 
-            Dim FirstRadioButton As New RadioButton With {.Content = "Factoren per soort", .GroupName = "methode", .IsChecked = True}
-            Dim FirstPriceBox = GetalVak(CalcGetal("factor_material"), 80)
+            Dim FactorsPerTypeRadio As New RadioButton With {.Content = "Factoren per soort", .GroupName = "methode", .IsChecked = True}
+            Dim MaterialFactorBox = GetalVak(CalcGetal("factor_material"), 80)
             Dim LaborFactorBox = GetalVak(CalcGetal("factor_labor"), 80)
             Dim EquipmentFactorBox = GetalVak(CalcGetal("factor_equipment"), 80)
-            Dim FourthPriceBox = GetalVak(CalcGetal("factor_subcontract"), 80)
-            Dim FifthPriceBox = GetalVak(CalcGetal("factor_unitprice"), 80)
-            Dim SecondRadioButton As New RadioButton With {.Content = "Verkoopprijzen uit de bibliotheek", .GroupName = "methode"}
+            Dim SubcontractFactorBox = GetalVak(CalcGetal("factor_subcontract"), 80)
+            Dim UnitPriceFactorBox = GetalVak(CalcGetal("factor_unitprice"), 80)
+            Dim LibraryPricesRadio As New RadioButton With {.Content = "Verkoopprijzen uit de bibliotheek", .GroupName = "methode"}
             ' Index 0 is cost price without factors. The stored value is clamped to 0..3, so
             ' an out-of-range value still selects an entry.
-            Dim SecondComboBox As New ComboBox With {.ItemsSource = {"Kostprijs (geen factoren)", "Verkoopprijs 1", "Verkoopprijs 2", "Verkoopprijs 3"}, .SelectedIndex = Math.Max(0, Math.Min(3, CInt(CalcGetal("sales_price"))))}
-            Dim ThirdRadioButton As New RadioButton With {.Content = "Hoeveelheid uren", .GroupName = "methode"}
+            Dim LibraryPriceSelector As New ComboBox With {.ItemsSource = {"Kostprijs (geen factoren)", "Verkoopprijs 1", "Verkoopprijs 2", "Verkoopprijs 3"}, .SelectedIndex = Math.Max(0, Math.Min(3, CInt(CalcGetal("sales_price"))))}
+            Dim LaborQtyRadio As New RadioButton With {.Content = "Hoeveelheid uren", .GroupName = "methode"}
             Dim LaborQtyFactorBox = GetalVak(CalcGetal("factor_qty_labor"), 80)
             Dim AdditionalHoursBox = GetalVak(CalcGetal("additional_hours"), 80)
             Dim open As New RadioButton With {.Content = "Open begroting (factoren op het totaal)", .GroupName = "methode"}
             ' This builds three rows, read from keys factor_total_1 to factor_total_3 and their
             ' descriptions, the names "Methode toepassen" writes.
-            Dim ValueRows = Enumerable.Range(1, 3).Select(Function(i) (Factor:=GetalVak(CalcGetal($"factor_total_{i}"), 80), Omschrijving:=New TextBox With {.Text = CalcTekst($"factor_total_{i}_descr")})).ToList()
+            Dim TotalFactorRows = Enumerable.Range(1, 3).Select(Function(i) (Factor:=GetalVak(CalcGetal($"factor_total_{i}"), 80), Omschrijving:=New TextBox With {.Text = CalcTekst($"factor_total_{i}_descr")})).ToList()
             Dim toepassen As New Button With {.Content = "Methode toepassen…"}
             toepassen.Classes.Add("Primary")
             Dim delenFactor As New StackPanel With {.Spacing = 6}
-            delenFactor.Children.Add(FirstRadioButton)
-            delenFactor.Children.Add(CalcRij("   materiaal / arbeid (%)", FirstPriceBox, LaborFactorBox))
-            delenFactor.Children.Add(CalcRij("   materieel / onderaanneming (%)", EquipmentFactorBox, FourthPriceBox))
-            delenFactor.Children.Add(CalcRij("   factor op de eenheidsprijs (%)", FifthPriceBox))
-            delenFactor.Children.Add(SecondRadioButton)
-            delenFactor.Children.Add(CalcRij("   prijs", SecondComboBox))
-            delenFactor.Children.Add(ThirdRadioButton)
+            delenFactor.Children.Add(FactorsPerTypeRadio)
+            delenFactor.Children.Add(CalcRij("   materiaal / arbeid (%)", MaterialFactorBox, LaborFactorBox))
+            delenFactor.Children.Add(CalcRij("   materieel / onderaanneming (%)", EquipmentFactorBox, SubcontractFactorBox))
+            delenFactor.Children.Add(CalcRij("   factor op de eenheidsprijs (%)", UnitPriceFactorBox))
+            delenFactor.Children.Add(LibraryPricesRadio)
+            delenFactor.Children.Add(CalcRij("   prijs", LibraryPriceSelector))
+            delenFactor.Children.Add(LaborQtyRadio)
             delenFactor.Children.Add(CalcRij("   uren + % of extra uren", LaborQtyFactorBox, AdditionalHoursBox))
             delenFactor.Children.Add(open)
-            For Each v In ValueRows
+            For Each v In TotalFactorRows
                 delenFactor.Children.Add(CalcRij("   factor (%) en omschrijving", v.Factor, v.Omschrijving))
             Next
-            delenFactor.Children.Add(FifthCheckBox)
+            delenFactor.Children.Add(SelectedPostsOnlyCheck)
             delenFactor.Children.Add(toepassen)
             bepaling.Children.Add(Projectoverzicht.Kaartje("Calculatiemethoden", "Op alle posten of op de gekozen posten, zoals in TALTENIX.", delenFactor))
 
@@ -133,7 +133,7 @@ Partial Public Class OfferteView
             ToolTip.SetTip(diverseKosten, "De extra kost van alle posten met een kostprijs op 0 zetten (posten zonder kostprijs houden hun prijs).")
             bepaling.Children.Add(diverseKosten)
 
-            For Each bedieningselement As Control In New Control() {ArbeidComboBox, ArbeidTextBox, nuToepassen, ApplySalesPriceCheck, PriceLevelSelector, CustomerPriceTypeCheck, PriceBlockCheck, FourthCheckBox, toepassen, verdelen, diverseKosten, transport}
+            For Each bedieningselement As Control In New Control() {ArbeidComboBox, ArbeidTextBox, nuToepassen, ApplySalesPriceCheck, PriceLevelSelector, CustomerPriceTypeCheck, PriceBlockCheck, PrintPicturesCheck, toepassen, verdelen, diverseKosten, transport}
                 ' The AndAlso keeps controls that were already disabled, such as
                 ' PriceLevelSelector when no sales price applies. Read-only mode then disables
                 ' the whole list. The radio buttons and factor boxes are not in this list and
@@ -141,14 +141,14 @@ Partial Public Class OfferteView
                 bedieningselement.IsEnabled = bedieningselement.IsEnabled AndAlso bewerk
             Next
 
-            Dim EnabledFlag As ResultFunc(Of Boolean) = Function() FirstRadioButton.IsChecked.GetValueOrDefault()
+            Dim EnabledFlag As ResultFunc(Of Boolean) = Function() FactorsPerTypeRadio.IsChecked.GetValueOrDefault()
             Dim calc As New CalculatieControls With {.Owner = Me, .CurrentOfferte = CurrentOfferte, .ArbeidComboBox = ArbeidComboBox, .ArbeidTextBox = ArbeidTextBox,
                 .PriceLevelSelector = PriceLevelSelector, .ApplySalesPriceCheck = ApplySalesPriceCheck, .CustomerPriceTypeCheck = CustomerPriceTypeCheck,
-                .PriceBlockCheck = PriceBlockCheck, .FourthCheckBox = FourthCheckBox, .EmployeeCountBox = EmployeeCountBox, .ExtraCostRows = ExtraCostRows,
-                .FirstPriceBox = FirstPriceBox, .LaborFactorBox = LaborFactorBox, .EquipmentFactorBox = EquipmentFactorBox, .FourthPriceBox = FourthPriceBox,
-                .FifthPriceBox = FifthPriceBox, .LaborQtyFactorBox = LaborQtyFactorBox, .AdditionalHoursBox = AdditionalHoursBox, .FifthCheckBox = FifthCheckBox,
-                .FirstRadioButton = FirstRadioButton, .SecondRadioButton = SecondRadioButton, .SecondComboBox = SecondComboBox, .ThirdRadioButton = ThirdRadioButton,
-                .ValueRows = ValueRows, .EnabledFlag = EnabledFlag}
+                .PriceBlockCheck = PriceBlockCheck, .FourthCheckBox = PrintPicturesCheck, .EmployeeCountBox = EmployeeCountBox, .ExtraCostRows = ExtraCostRows,
+                .FirstPriceBox = MaterialFactorBox, .LaborFactorBox = LaborFactorBox, .EquipmentFactorBox = EquipmentFactorBox, .FourthPriceBox = SubcontractFactorBox,
+                .FifthPriceBox = UnitPriceFactorBox, .LaborQtyFactorBox = LaborQtyFactorBox, .AdditionalHoursBox = AdditionalHoursBox, .FifthCheckBox = SelectedPostsOnlyCheck,
+                .FirstRadioButton = FactorsPerTypeRadio, .SecondRadioButton = LibraryPricesRadio, .SecondComboBox = LibraryPriceSelector, .ThirdRadioButton = LaborQtyRadio,
+                .ValueRows = TotalFactorRows, .EnabledFlag = EnabledFlag}
             AddHandler nuToepassen.Click, AddressOf calc.ApplyLaborCost
             AddHandler toepassen.Click, AddressOf calc.ApplyFactors
             AddHandler verdelen.Click, AddressOf calc.ApplyMiscCosts
@@ -171,7 +171,7 @@ Partial Public Class OfferteView
                                                         CurrentOfferte.StandaardVerkoopprijs = PriceLevelSelector.SelectedIndex + 1
                                                         CurrentOfferte.PrijstypeKlant = CustomerPriceTypeCheck.IsChecked.GetValueOrDefault()
                                                         CurrentOfferte.PrijsBlokkeren = PriceBlockCheck.IsChecked.GetValueOrDefault()
-                                                        CurrentOfferte.FotosAfdrukken = FourthCheckBox.IsChecked.GetValueOrDefault()
+                                                        CurrentOfferte.FotosAfdrukken = PrintPicturesCheck.IsChecked.GetValueOrDefault()
                                                     End Sub
             calc.SaveChanges()
             calc.SaveFactors()
