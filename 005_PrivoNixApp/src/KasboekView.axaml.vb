@@ -47,8 +47,8 @@ Public Class KasboekView : Inherits UserControl
                 AddHandler Knop.Click, Async Sub(s2, e2)
                                            Try
                                                Await actie()
-                                           Catch El As Exception
-                                               Melding(El.Message)
+                                           Catch ex As Exception
+                                               Melding(ex.Message)
                                            End Try
                                        End Sub
                 Knoppen.Children.Add(Knop)
@@ -129,14 +129,14 @@ Public Class KasboekView : Inherits UserControl
                 ' correction; any other row without a document is a free entry.
                 If Not R.Document.HasValue Then Return VertaalFuncties.Vt(If(R.In = 0 AndAlso R.Uit = 0, "kassaldo", "vrij"))
                 ' Trim removes the trailing space when the number is empty.
-                Return $"{Select2(R.Document.Value)} {R.Nummer}".Trim()
+                Return $"{DocumentNaam(R.Document.Value)} {R.Nummer}".Trim()
             End Get
         End Property
 
         ''' <summary>
         ''' Document codes not listed here fall back to the generic "Document" label.
         ''' </summary>
-        Private Shared Function Select2(ByVal d As Integer) As String
+        Private Shared Function DocumentNaam(ByVal d As Integer) As String
             Select Case d
                 Case 0
                     Return VertaalFuncties.Vt("Factuur", "kas")
@@ -233,9 +233,9 @@ Public Class KasboekView : Inherits UserControl
                                    If(gr.Sum(Function(x) x.Uit) = 0, "", VertaalFuncties.VtF($", uit {Fmt.Prijs(gr.Sum(Function(x) x.Uit))}"))).ToList()
             _som.Text = If(_rijen.Count = 0, "Geen bewegingen in deze periode.",
                         VertaalFuncties.VtF($"{_rijen.Count} rijen · ") & String.Join(" · ", Stukken))
-        Catch El As Exception
+        Catch ex As Exception
             ' On failure the grid and totals keep what the previous load put there.
-            Melding(VertaalFuncties.Vt("Laden lukte niet: ") & El.Message)
+            Melding(VertaalFuncties.Vt("Laden lukte niet: ") & ex.Message)
         End Try
     End Function
 
@@ -252,13 +252,13 @@ Public Class KasboekView : Inherits UserControl
         Next
         If Await Dialoog.ToonAsync(
                 Me, If(ontvangst, "Ontvangst in de kas", "Uitgave uit de kas"), Inhoud, 420, "Annuleren", "Bewaren") <> 1 Then Return
-        Dim Het As Double = LeesBedrag(Bedrag.Text)
+        Dim Geldbedrag As Double = LeesBedrag(Bedrag.Text)
         ' With no selection, value 1 is stored as the method.
         Dim Rij As New Kasboekrij With {.Datum = Date.Now, .Wijze = If(Wijze.SelectedIndex >= 0, _wijzen(Wijze.SelectedIndex).Waarde, 1),
-                                        .Naam = If(Naam.Text, ""), .Opmerking = If(Opmerking.Text, ""), .In = If(ontvangst, Het, 0), .Uit = If(ontvangst, 0, Het)}
+                                        .Naam = If(Naam.Text, ""), .Opmerking = If(Opmerking.Text, ""), .In = If(ontvangst, Geldbedrag, 0), .Uit = If(ontvangst, 0, Geldbedrag)}
         Dim Fout As String = Await _diensten.Kasboek.VrijeIngaveAsync(Rij)
         ' An empty error string means the service accepted the row.
-        Me.Melding(If(Fout = "", VertaalFuncties.VtF($"{VertaalFuncties.Vt(If(ontvangst, "Ontvangst", "Uitgave"), "kas")} van {Fmt.Prijs(Het)} bewaard."), Fout))
+        Me.Melding(If(Fout = "", VertaalFuncties.VtF($"{VertaalFuncties.Vt(If(ontvangst, "Ontvangst", "Uitgave"), "kas")} van {Fmt.Prijs(Geldbedrag)} bewaard."), Fout))
         Await LaadAsync()
     End Function
 
@@ -266,29 +266,29 @@ Public Class KasboekView : Inherits UserControl
     Private Async Function KassaldoAsync() As Task
         ' The button only needs the create right, so the right to change the cash balance is
         ' checked here separately.
-        Dim Magit As Boolean = Await _diensten.Kasboek.MagKassaldoAsync()
-        If Not Magit Then
+        Dim MagWijzigen As Boolean = Await _diensten.Kasboek.MagKassaldoAsync()
+        If Not MagWijzigen Then
             Melding("Het kassaldo wijzigen mag enkel een administrator of wie in TALTENIX ""Kassaldo wijzigen"" mag.")
             Return
         End If
         Dim Nu As Double = Await _diensten.Kasboek.SaldoAsync()
         ' The prefill uses the same nl-BE culture that LeesBedrag tries first, so 1250.5 shows as
         ' "1250,50" and reads back unchanged.
-        Dim Eigen As New TextBox With {.Width = 160, .Text = Nu.ToString("0.00", Be), .HorizontalContentAlignment = HorizontalAlignment.Right}
-        Dim Vandaar As New TextBox With {.Width = 320, .Watermark = "Opmerking (bv. geteld door …)", .MaxLength = 50}
+        Dim Geteld As New TextBox With {.Width = 160, .Text = Nu.ToString("0.00", Be), .HorizontalContentAlignment = HorizontalAlignment.Right}
+        Dim Opmerking As New TextBox With {.Width = 320, .Watermark = "Opmerking (bv. geteld door …)", .MaxLength = 50}
         Dim Inhoud As New StackPanel With {.Spacing = 8}
         Inhoud.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Nu in het kasboek: {Fmt.Prijs(Nu)}. Vul in wat er echt in de kas zit."), "Muted"))
-        Inhoud.Children.Add(Eigen)
-        Inhoud.Children.Add(Vandaar)
+        Inhoud.Children.Add(Geteld)
+        Inhoud.Children.Add(Opmerking)
         If Await Dialoog.ToonAsync(Me, "Kassaldo rechtzetten", Inhoud, 440, "Annuleren", "Bewaren") <> 1 Then Return
-        Dim Tekst As String = (If(Eigen.Text, "")).Replace("€", "").Replace(" ", "").Trim()
+        Dim Tekst As String = (If(Geteld.Text, "")).Replace("€", "").Replace(" ", "").Trim()
         Dim Gelezen As Double
         If Not Double.TryParse(Tekst, System.Globalization.NumberStyles.Number, Be, Gelezen) AndAlso
                 Not Double.TryParse(Tekst, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, Gelezen) Then
             Melding("Vul een geldig bedrag in.")
             Return
         End If
-        Dim Fout As String = Await _diensten.Kasboek.KassaldoAsync(LeesBedrag(Eigen.Text), If(Vandaar.Text, ""))
+        Dim Fout As String = Await _diensten.Kasboek.KassaldoAsync(LeesBedrag(Geteld.Text), If(Opmerking.Text, ""))
         Me.Melding(If(Fout = "", "Kassaldo rechtgezet.", Fout))
         Await LaadAsync()
     End Function
