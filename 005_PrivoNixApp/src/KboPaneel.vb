@@ -141,13 +141,13 @@ Public Class KboPaneel
     ''' <summary>Laadt eerst de instellingen, dan de stand van het laden.</summary>
     Private Async Function LeesAsync() As Task
         Try
-            Dim i = Await _d.Kbo.InstellingenAsync()
-            _login.Text = i.Login
+            Dim kboInstellingen = Await _d.Kbo.InstellingenAsync()
+            _login.Text = kboInstellingen.Login
             _adres.Text = Await _d.Bedrijfsinstellingen.ErpWaardeAsync(Data.Kbo.SqlKbo.UrlSleutel)
             ' A stored empty name is shown as the default, so saving without editing stores
             ' TaltenixKbo.
-            _database.Text = If(i.Database = "", "TaltenixKbo", i.Database)
-            _wachtwoord.Watermark = If(i.HeeftWachtwoord, VertaalFuncties.Vt("(ingevuld; leeg = ongewijzigd)"),
+            _database.Text = If(kboInstellingen.Database = "", "TaltenixKbo", kboInstellingen.Database)
+            _wachtwoord.Watermark = If(kboInstellingen.HeeftWachtwoord, VertaalFuncties.Vt("(ingevuld; leeg = ongewijzigd)"),
                 VertaalFuncties.Vt("(nog niet ingevuld)"))
             Await ToonStandAsync()
         Catch ex As Exception
@@ -227,11 +227,11 @@ Public Class KboPaneel
     End Function
 
     Private Async Function LaadAsync() As Task
-        Dim dialoog As TopLevel = TopLevel.GetTopLevel(Me)
+        Dim venster As TopLevel = TopLevel.GetTopLevel(Me)
         ' Without a top level (panel not attached) there is no file picker, so nothing
         ' happens.
-        If dialoog Is Nothing Then Return
-        Dim bestanden = Await dialoog.StorageProvider.OpenFilePickerAsync(New FilePickerOpenOptions With {
+        If venster Is Nothing Then Return
+        Dim bestanden = Await venster.StorageProvider.OpenFilePickerAsync(New FilePickerOpenOptions With {
             .Title = VertaalFuncties.Vt("Volledig bestand van KBO Open Data kiezen"),
             .AllowMultiple = False,
             .FileTypeFilter = New FilePickerFileType() {
