@@ -131,8 +131,8 @@ Public Module Kolom
                 ' changes. Only Double values count, so Decimal or Integer amounts are never red.
                 ' For example, 0.4 keeps the default colour and 0.6 turns red.
                 If rood AndAlso w IsNot Nothing Then
-                    Dim drag = w.GetType().GetProperty(pad)?.GetValue(w)
-                    If TypeOf drag Is Double AndAlso CDbl(drag) > 0.5 Then
+                    Dim waarde = w.GetType().GetProperty(pad)?.GetValue(w)
+                    If TypeOf waarde Is Double AndAlso CDbl(waarde) > 0.5 Then
                         tb.Foreground = Thema.Borstel("#C53030")
                     End If
                 End If
@@ -146,7 +146,7 @@ Public Module Kolom
     ''' als badge; een lege tekst geeft een lege cel.
     Public Function Badge(Of T As Class)(header As String, label As Func(Of T, String),
                                         breedte As Double) As DataGridTemplateColumn
-        Dim voorwaarde As New Meting With {
+        Dim badgeMeting As New Meting With {
             .IsBadge = True,
             .Tekst = Function(w)
                          ' Rows that are not a T yield Nothing, which a cell would show as empty.
@@ -157,7 +157,7 @@ Public Module Kolom
         Dim kolom As New DataGridTemplateColumn With {
             .Header = header,
             .Width = New DataGridLength(breedte),
-            .Tag = voorwaarde
+            .Tag = badgeMeting
         }
         kolom.CellTemplate = New FuncDataTemplate(Of T)(
             Function(r As T, ns As INameScope) As Control
@@ -165,9 +165,9 @@ Public Module Kolom
                 ' A null row or an empty label gives a plain empty TextBlock instead of an empty
                 ' badge.
                 If String.IsNullOrEmpty(labeltext) Then Return New TextBlock()
-                Dim _grondstelling = Kaart.Badge(labeltext)
-                _grondstelling.Margin = New Thickness(8, 0, 0, 0)
-                Return _grondstelling
+                Dim kaartBadge = Kaart.Badge(labeltext)
+                kaartBadge.Margin = New Thickness(8, 0, 0, 0)
+                Return kaartBadge
             End Function, supportsRecycling:=False)
         Return kolom
     End Function
