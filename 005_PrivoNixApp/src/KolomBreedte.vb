@@ -77,7 +77,7 @@ Public Module KolomBreedte
             Dim lettertype As FontFamily = grid.FontFamily
             Dim vet As New Typeface(lettertype, FontStyle.Normal, FontWeight.SemiBold, FontStretch.Normal)
             Dim laatste As DataGridColumn = grid.Columns.LastOrDefault()
-            Dim waterpas As New Dictionary(Of DataGridColumn, Double)()
+            Dim kopMinimum As New Dictionary(Of DataGridColumn, Double)()
             Dim ontwerpBreedte As New Dictionary(Of DataGridColumn, Double)()
             For Each rasterKolom In grid.Columns
                 Dim koptekst As String = TryCast(rasterKolom.Header, String)
@@ -95,7 +95,7 @@ Public Module KolomBreedte
                     ontwerpBreedte(rasterKolom) = rasterKolom.Width.Value
                     ' Lowest width Passen may shrink to: the header width, or 75% of the
                     ' design if that is wider. A design of 200 with a header of 120 gives 150.
-                    waterpas(rasterKolom) = Math.Max(kopBreedte, Math.Floor(rasterKolom.Width.Value * 0.75))
+                    kopMinimum(rasterKolom) = Math.Max(kopBreedte, Math.Floor(rasterKolom.Width.Value * 0.75))
 
                     If rasterKolom.Width.Value < kopBreedte Then
                         rasterKolom.Width = New DataGridLength(kopBreedte)
@@ -107,7 +107,7 @@ Public Module KolomBreedte
                     ontwerpBreedte(rasterKolom) = rasterKolom.MinWidth
                     ' "vast" columns keep their full MinWidth as floor, others may shrink to
                     ' 60%. A MinWidth of 100 gives 60.
-                    waterpas(rasterKolom) =
+                    kopMinimum(rasterKolom) =
                         Math.Max(kopBreedte, Math.Floor(rasterKolom.MinWidth * If(TypeOf rasterKolom.Tag Is String AndAlso CStr(rasterKolom.Tag) = "vast", 1, 0.6)))
 
                     If rasterKolom.MinWidth < kopBreedte Then
@@ -118,7 +118,7 @@ Public Module KolomBreedte
 
             ' Both tables are replaced as a whole and keyed by column instance, so columns
             ' rebuilt before Opnieuw get fresh entries and old ones are not kept.
-            Kop.AddOrUpdate(grid, waterpas)
+            Kop.AddOrUpdate(grid, kopMinimum)
             Ontwerp.AddOrUpdate(grid, ontwerpBreedte)
             Herbereken(grid)
             ' Removing first keeps a single SizeChanged handler when BijLaden runs again for
@@ -137,16 +137,16 @@ Public Module KolomBreedte
         ' A grid may get the EigenBreedte class after loading, so it is checked on every
         ' recalculation.
         If Not grid.Classes.Contains("EigenBreedte") Then
-            Dim waterpas As Dictionary(Of DataGridColumn, Double) = Nothing
+            Dim kopMinimum As Dictionary(Of DataGridColumn, Double) = Nothing
             Dim ontwerpBreedte As Dictionary(Of DataGridColumn, Double) = Nothing
-            If Kop.TryGetValue(grid, waterpas) AndAlso Ontwerp.TryGetValue(grid, ontwerpBreedte) Then
-                Dim vast = MeetInhoud(grid)
+            If Kop.TryGetValue(grid, kopMinimum) AndAlso Ontwerp.TryGetValue(grid, ontwerpBreedte) Then
+                Dim gemetenBreedtes = MeetInhoud(grid)
                 ' Starts as a copy of the header floors, so a required width is never below
                 ' its floor.
-                Dim benodigd As New Dictionary(Of DataGridColumn, Double)(waterpas)
+                Dim benodigd As New Dictionary(Of DataGridColumn, Double)(kopMinimum)
                 Dim aangepast As Boolean = False
 
-                For Each gemeten In vast
+                For Each gemeten In gemetenBreedtes
                     Dim rasterKolom As DataGridColumn = gemeten.Key
 
                     If benodigd.ContainsKey(rasterKolom) Then
@@ -203,20 +203,19 @@ Public Module KolomBreedte
     ''' De gemeten breedte per kolom, of leeg zonder rijen.
     ''' </returns>
     Private Function MeetInhoud(ByVal grid As DataGrid) As Dictionary(Of DataGridColumn, Double)
-        Dim pagina As DataGrid = grid
         Dim breedte As New Dictionary(Of DataGridColumn, Double)()
-        Dim inhoud As IEnumerable = pagina.ItemsSource
+        Dim inhoud As IEnumerable = grid.ItemsSource
         If inhoud Is Nothing Then Return breedte
         ' Null rows are dropped before Take, so the sample is the first 200 non-null rows.
         ' With no rows at all the result is empty and only the header floors apply.
         Dim rijen As List(Of Object) = inhoud.Cast(Of Object).Where(Function(ByVal r As Object) r IsNot Nothing).
             Take(Steekproef).ToList()
         If rijen.Count = 0 Then Return breedte
-        Dim koptekst As New Typeface(pagina.FontFamily, FontStyle.Normal, FontWeight.Normal, FontStretch.Normal)
-        Dim waterpas As New Func(Of String, Double)(Function(ByVal s As String) If(String.IsNullOrEmpty(s), 0,
+        Dim lettertype As New Typeface(grid.FontFamily, FontStyle.Normal, FontWeight.Normal, FontStretch.Normal)
+        Dim tekstBreedte As New Func(Of String, Double)(Function(ByVal s As String) If(String.IsNullOrEmpty(s), 0,
                                                     New FormattedText(s,
-                                                           CultureInfo.CurrentCulture, FlowDirection.LeftToRight, koptekst,
-                                                         pagina.FontSize, Brushes.Black).Width))
+                                                           CultureInfo.CurrentCulture, FlowDirection.LeftToRight, lettertype,
+                                                         grid.FontSize, Brushes.Black).Width))
         Dim eigenschappen As Dictionary(Of ValueTuple(Of Type, String), Reflection.PropertyInfo) = New Dictionary(Of ValueTuple(Of Type, String), Reflection.PropertyInfo)()
         Dim waardeOphalen As New Func(Of Object, String, String, String)(Function(ByVal r As Object, ByVal pad As String, ByVal formaat As String) As String
                                                                              ' Properties are looked up once per row type and
@@ -224,38 +223,38 @@ Public Module KolomBreedte
                                                                              ' missing property is cached as Nothing and measures
                                                                              ' as an empty string.
                                                                              Dim sleutel As ValueTuple(Of Type, String) = (r.GetType(), pad)
-                                                                             Dim somEigenschap As Reflection.PropertyInfo = Nothing
-                                                                             If Not eigenschappen.TryGetValue(sleutel, somEigenschap) Then
-                                                                                 somEigenschap = r.GetType().GetProperty(pad)
-                                                                                 eigenschappen(sleutel) = somEigenschap
+                                                                             Dim eigenschap As Reflection.PropertyInfo = Nothing
+                                                                             If Not eigenschappen.TryGetValue(sleutel, eigenschap) Then
+                                                                                 eigenschap = r.GetType().GetProperty(pad)
+                                                                                 eigenschappen(sleutel) = eigenschap
                                                                              End If
-                                                                             Dim waarde As Object = somEigenschap?.GetValue(r)
+                                                                             Dim waarde As Object = eigenschap?.GetValue(r)
                                                                              If waarde Is Nothing Then Return ""
                                                                              Return If(String.IsNullOrEmpty(formaat), Convert.ToString(waarde, CultureInfo.CurrentCulture),
                                                                                  String.Format(CultureInfo.CurrentCulture, formaat, waarde))
                                                                          End Function)
 
-        For Each rasterKolom In pagina.Columns
-            Dim projectie As Binding = TryCast(CType(TryCast(rasterKolom, DataGridTextColumn), DataGridBoundColumn)?.
+        For Each rasterKolom In grid.Columns
+            Dim kolomBinding As Binding = TryCast(TryCast(rasterKolom, DataGridTextColumn)?.
                                                Binding, Binding)
             ' Only simple paths are measured, as GetProperty takes a single property name;
             ' dotted paths get no content width.
-            If projectie IsNot Nothing AndAlso
-                Not String.IsNullOrEmpty(projectie.Path) AndAlso Not projectie.Path.Contains("."c) Then
-                breedte(rasterKolom) = Math.Ceiling(rijen.Max(Function(ByVal r As Object) waterpas(waardeOphalen(r, projectie.Path, projectie.StringFormat))) + CelExtra)
+            If kolomBinding IsNot Nothing AndAlso
+                Not String.IsNullOrEmpty(kolomBinding.Path) AndAlso Not kolomBinding.Path.Contains("."c) Then
+                breedte(rasterKolom) = Math.Ceiling(rijen.Max(Function(ByVal r As Object) tekstBreedte(waardeOphalen(r, kolomBinding.Path, kolomBinding.StringFormat))) + CelExtra)
             ElseIf TypeOf rasterKolom.Tag Is Kolom.Meting Then
                 Dim kolomMeting As Kolom.Meting = CType(rasterKolom.Tag, Kolom.Meting)
-                Dim kopAttributen As New Typeface(pagina.FontFamily, FontStyle.Normal, FontWeight.SemiBold,
+                Dim kopAttributen As New Typeface(grid.FontFamily, FontStyle.Normal, FontWeight.SemiBold,
                                                   FontStretch.Normal)
                 ' Badges are measured at 11pt SemiBold with 50 padding, other measured texts
                 ' at the grid's font size with 30.
-                Dim koplettertype As Double = If(kolomMeting.IsBadge, 11, pagina.FontSize)
+                Dim lettergrootte As Double = If(kolomMeting.IsBadge, 11, grid.FontSize)
                 Dim kopmeetwaarde As Double = rijen.Max(Function(ByVal r As Object) As Double
                                                             Dim tekst As String = kolomMeting.Tekst.Invoke(r)
 
                                                             If Not String.IsNullOrEmpty(tekst) Then
                                                                 Return New FormattedText(tekst, CultureInfo.CurrentCulture,
-                                                                    FlowDirection.LeftToRight, kopAttributen, koplettertype, Brushes.Black).Width
+                                                                    FlowDirection.LeftToRight, kopAttributen, lettergrootte, Brushes.Black).Width
                                                             Else
                                                                 Return 0
                                                             End If
@@ -265,7 +264,7 @@ Public Module KolomBreedte
                 Dim sorteerPad As String = rasterKolom.SortMemberPath
 
                 If CStr(rasterKolom.Tag) = "vast" Then
-                    breedte(rasterKolom) = Math.Ceiling(rijen.Max(Function(ByVal r As Object) waterpas(
+                    breedte(rasterKolom) = Math.Ceiling(rijen.Max(Function(ByVal r As Object) tekstBreedte(
                                                             waardeOphalen(r, sorteerPad, Nothing))) + LangExtra)
                 ElseIf CStr(rasterKolom.Tag) = "rek" Then
                     ' For "rek" only the widest single word counts, so such a column can be
@@ -273,7 +272,7 @@ Public Module KolomBreedte
                     breedte(rasterKolom) = Math.Ceiling(rijen.Max(Function(ByVal r As Object) waardeOphalen(r, sorteerPad, Nothing).
                                                             Split(" "c, StringSplitOptions.None).
                                                             Select(Function(ByVal w As String)
-                                                                       Return waterpas(w)
+                                                                       Return tekstBreedte(w)
                                                                    End Function).
                                                             DefaultIfEmpty(0).Max()) + LangExtra)
                 End If
