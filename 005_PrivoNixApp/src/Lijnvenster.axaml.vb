@@ -324,10 +324,10 @@ Public Class Lijnvenster
                 DirectCast(paneel.Parent, ScrollViewer).SetValue(ContentControl.ContentProperty, Nothing)
             Dim kader = New ScrollViewer With {.Content = paneel, .Width = 680, .HorizontalScrollBarVisibility = ScrollBarVisibility.Disabled,
                                                .MaxHeight = Math.Max(320, If(hoogte, 900) - 190), .Padding = New Thickness(0, 0, 14, 0)}
-            Dim nieuw = Await Dialoog.ToonAsync(vanaf, VertaalFuncties.Vt("Lijn"), kader, 740, namen.ToArray())
+            Dim knop = Await Dialoog.ToonAsync(vanaf, VertaalFuncties.Vt("Lijn"), kader, 740, namen.ToArray())
             ' A negative result means the dialog closed without a button and counts as cancel.
             ' Direction 0 ends the loop in ToonAsync.
-            Dim actie = If(nieuw < 0, "", namen(nieuw))
+            Dim actie = If(knop < 0, "", namen(knop))
             ' Buttons are recognised by their label. These literals must match the ones added to
             ' namen.
             Dim pijltje = If(actie = "◀ Vorige", -1, If(actie = "Volgende ▶", 1, 0))
@@ -403,17 +403,17 @@ Public Class Lijnvenster
                     refTaksen = True
                 End If
             End If
-            Dim rekChoix = TryCast(cbRekening.SelectedItem, String),
-                rek2 = If(rekChoix Is Nothing OrElse rekChoix = rekeningen(0), "", rekChoix),
+            Dim rekKeuze = TryCast(cbRekening.SelectedItem, String),
+                nieuweRek = If(rekKeuze Is Nothing OrElse rekKeuze = rekeningen(0), "", rekKeuze),
                 faseCode = If(TryCast(cbFase.SelectedItem, FaseKeuze)?.Code, 0)
-            If rek2 <> rek OrElse faseCode <> fase Then refTaksen = True
+            If nieuweRek <> rek OrElse faseCode <> fase Then refTaksen = True
             ' Levies, account and phase are always written together, and MetDetail is set. From
             ' then on, reopening shows the line's own values instead of the article's. A lot or
             ' serial change also triggers this, which stores the levies as shown, including values
             ' taken from the article.
             If refTaksen Then
                 l.Recupel = recupel : l.Auvibel = auvibel : l.Bebat = bebat : l.Bijdragen = recupel + auvibel + bebat
-                l.Rekening = rek2 : l.Fase = faseCode : l.MetDetail = True
+                l.Rekening = nieuweRek : l.Fase = faseCode : l.MetDetail = True
             End If
             Dim gewijzigdGeheel = Momentopname(l) <> voor
             If gewijzigdGeheel Then r.Ververs()
