@@ -106,11 +106,11 @@ Public Class Lijstfilterbalk
     Knoppen.Children.Add(WisKnop)
     Knoppen.Children.Add(Knop)
 
-    Dim velderenLijst = String.Join(", ",
+    Dim veldenLijst = String.Join(", ",
       _velden.Where(Function(v) v.InPaneel).
               Select(Function(v) Vt(v.Titel).ToLowerInvariant))
     Dim periodeHint = If(metPeriode, Vt(" of een periode"), "")
-    ToolTip.SetTip(Knop, VtF($"Filteren op {velderenLijst}{periodeHint}. Of rechtsklik op een cel in de lijst."))
+    ToolTip.SetTip(Knop, VtF($"Filteren op {veldenLijst}{periodeHint}. Of rechtsklik op een cel in de lijst."))
 
     ' de filter als een flyout aan de Filter-knop
     Dim scroll = New ScrollViewer() With {
@@ -184,13 +184,13 @@ Public Class Lijstfilterbalk
       Next
     Next
     ' periode
-    Dim dn = Filter.Datums(Date.Today)
-    If dn.Item1 IsNot Nothing OrElse dn.Item2 IsNot Nothing Then
+    Dim datums = Filter.Datums(Date.Today)
+    If datums.Item1 IsNot Nothing OrElse datums.Item2 IsNot Nothing Then
       Dim eigen = Filter.Periode = "eigen"
-      Dim tt = If(eigen,
-        VtF($"Datum: {If(dn.Item1 IsNot Nothing, dn.Item1.Value.ToString("dd/MM/yyyy"), "…")} – {If(dn.Item2 IsNot Nothing, dn.Item2.Value.ToString("dd/MM/yyyy"), "…")}"),
+      Dim datumTekst = If(eigen,
+        VtF($"Datum: {If(datums.Item1 IsNot Nothing, datums.Item1.Value.ToString("dd/MM/yyyy"), "…")} – {If(datums.Item2 IsNot Nothing, datums.Item2.Value.ToString("dd/MM/yyyy"), "…")}"),
         VtF($"Datum: {Vt(Periodes.First(Function(p) p.Waarde = Filter.Periode).Naam).ToLowerInvariant}"))
-      Labels.Children.Add(Label(tt, Sub()
+      Labels.Children.Add(Label(datumTekst, Sub()
                                       Filter.Periode = ""
                                       Filter.Van = Nothing
                                       Filter.Tot = Nothing
@@ -289,13 +289,13 @@ Public Class Lijstfilterbalk
                                      .SelectedIndex = Math.Max(0, Array.FindIndex(Periodes, Function(p) p.Waarde = Filter.Periode))}
     Dim van = New CalendarDatePicker() With {.SelectedDate = Filter.Van, .Watermark = "van", .HorizontalAlignment = HorizontalAlignment.Stretch}
     Dim tot = New CalendarDatePicker() With {.SelectedDate = Filter.Tot, .Watermark = "tot en met", .HorizontalAlignment = HorizontalAlignment.Stretch}
-    Dim twee = New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,8,*"), .IsVisible = (Filter.Periode = "eigen")}
-    twee.Children.Add(van)
+    Dim vanTot = New Grid() With {.ColumnDefinitions = New ColumnDefinitions("*,8,*"), .IsVisible = (Filter.Periode = "eigen")}
+    vanTot.Children.Add(van)
     Grid.SetColumn(tot, 2)
-    twee.Children.Add(tot)
+    vanTot.Children.Add(tot)
     AddHandler keuze.SelectionChanged, Sub()
                                          Filter.Periode = Periodes(Math.Max(0, keuze.SelectedIndex)).Waarde
-                                         twee.IsVisible = (Filter.Periode = "eigen")
+                                         vanTot.IsVisible = (Filter.Periode = "eigen")
                                          Toegepast()
                                        End Sub
     AddHandler van.SelectedDateChanged, Sub()
@@ -307,7 +307,7 @@ Public Class Lijstfilterbalk
                                           Toegepast()
                                         End Sub
     paneel.Children.Add(keuze)
-    paneel.Children.Add(twee)
+    paneel.Children.Add(vanTot)
     Return paneel
   End Function
 
@@ -348,8 +348,8 @@ Public Class Lijstfilterbalk
     excelKnop.Classes.Add("Secondary")
     ToolTip.SetTip(excelKnop, "Deze lijst in Excel openen (met je filters). Ook: rechtsklik op eender welke tabel › Naar Excel.")
     AddHandler excelKnop.Click, Async Sub(s, e)
-                            Dim iets = grid.ItemsSource
-                            Dim aantal = If(iets Is Nothing, 0, iets.Cast(Of Object).Count)
+                            Dim rijen = grid.ItemsSource
+                            Dim aantal = If(rijen Is Nothing, 0, rijen.Cast(Of Object).Count)
                             ' meer rijen aanwezig dan in de lijst getoond: eerst vragen of alles of enkel de getoonde
                             Dim alles As IEnumerable = Nothing
                             If AllesOphalen IsNot Nothing AndAlso aantal >= Maximum Then
@@ -372,20 +372,20 @@ Public Class Lijstfilterbalk
   End Sub
 
   Private Function FilterItems(grid As DataGrid, bron As Avalonia.Visual) As List(Of Control)
-    Dim ander As New List(Of Control)  ' de filtermogelijkheden van deze cel: enkel tonen / verbergen
-    If bron Is Nothing Then Return ander
+    Dim items As New List(Of Control)  ' de filtermogelijkheden van deze cel: enkel tonen / verbergen
+    If bron Is Nothing Then Return items
     Dim rij = bron.GetSelfAndVisualAncestors.OfType(Of DataGridRow).FirstOrDefault
-    If rij?.DataContext Is Nothing Then Return ander
+    If rij?.DataContext Is Nothing Then Return items
     ' de kolom waarin geklikt werd: de celinhoud die de aangeklikte visual bevat
     Dim kolom = grid.Columns.FirstOrDefault(Function(c)
                                               Dim inhoud = c.GetCellContent(rij)
                                               Return inhoud IsNot Nothing AndAlso bron.GetSelfAndVisualAncestors.Contains(inhoud)
                                             End Function)
-    If kolom Is Nothing Then Return ander
+    If kolom Is Nothing Then Return items
     Dim kop = TryCast(kolom.Header, String)
     ' het filterveld dat bij die kolom hoort
     Dim veld = _velden.FirstOrDefault(Function(v) v.Kolom <> "" AndAlso String.Equals(v.Kolom, kop, StringComparison.OrdinalIgnoreCase))
-    If veld Is Nothing OrElse veld.Waarden Is Nothing Then Return ander
+    If veld Is Nothing OrElse veld.Waarden Is Nothing Then Return items
     ' de waarden: getrimd en zonder dubbels; (leeg) kan ook
     Dim waarden = veld.Waarden.Invoke(rij.DataContext).
       Select(Function(w) (If(w, "")).Trim).
@@ -405,11 +405,11 @@ Public Class Lijstfilterbalk
                                   Toegepast()
                                 End Sub
       ' tussen de waarden een scheidingslijn
-      If ander.Count > 0 Then ander.Add(New Separator() With {.Tag = FilterMerk})
-      ander.Add(enkel)
-      ander.Add(verberg)
+      If items.Count > 0 Then items.Add(New Separator() With {.Tag = FilterMerk})
+      items.Add(enkel)
+      items.Add(verberg)
     Next
-    Return ander
+    Return items
   End Function
 
   Private Shared Function Alle() As Dictionary(Of String, Lijstfilter)
@@ -448,12 +448,12 @@ Public Class Lijstfilterbalk
 
   Private Shared Sub Bewaar(sleutel As String, f As Lijstfilter)
     Try
-      Dim x = Alle()
-      If x Is Nothing Then Exit Sub
-      x(sleutel) = f
+      Dim filters = Alle()
+      If filters Is Nothing Then Exit Sub
+      filters(sleutel) = f
       Dim pad = Instellingen.ProfielBestand("lijstfilters")
       IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(pad))
-      IO.File.WriteAllText(pad, JsonSerializer.Serialize(x, New JsonSerializerOptions With {.WriteIndented = True}))
+      IO.File.WriteAllText(pad, JsonSerializer.Serialize(filters, New JsonSerializerOptions With {.WriteIndented = True}))
     Catch
     End Try
   End Sub
@@ -463,15 +463,15 @@ Public Class Lijstfilterbalk
   Public Shared Async Function VraagToepassenAsync(scherm As Control, sleutel As String, waarden As IDictionary(Of String, String),
     periode As String, van As Date?, tot As Date?,
     Optional bedragVan As Double? = Nothing, Optional bedragTot As Double? = Nothing) As Task(Of String)
-    Dim f = Actieve.Select(Function(w)
+    Dim balken = Actieve.Select(Function(w)
                              Dim b As Lijstfilterbalk = Nothing
                              w.TryGetTarget(b)
                              Return b
                            End Function).
             Where(Function(b) b IsNot Nothing AndAlso String.Equals(b._sleutel, sleutel, StringComparison.OrdinalIgnoreCase)).
             ToList
-    Dim balk = f.LastOrDefault(Function(b) scherm IsNot Nothing AndAlso scherm.IsVisualAncestorOf(b.Knop))
-    If balk Is Nothing Then balk = f.LastOrDefault
+    Dim balk = balken.LastOrDefault(Function(b) scherm IsNot Nothing AndAlso scherm.IsVisualAncestorOf(b.Knop))
+    If balk Is Nothing Then balk = balken.LastOrDefault
     If balk Is Nothing Then Return String.Join(", ", waarden.Values)
     Dim nieuw = New Lijstfilter With {
       .Periode = If(periode, ""), .Van = van, .Tot = tot,
