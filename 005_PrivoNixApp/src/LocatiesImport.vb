@@ -115,36 +115,36 @@ Public Module LocatiesImport
                 ' Dubbel markeren + per regel noteren wat er met de rij gebeurt.
                 Dim nieuweLocaties As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 Dim gezien As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-                For Each i In resultaat.Item1
+                For Each locatieRij In resultaat.Item1
                     ' Existing names are trimmed and compared case-insensitively, so "magazijn "
                     ' matches "MAGAZIJN".
-                    Dim lok = locaties.FirstOrDefault(Function(l) String.Equals(l.Naam.Trim(), i.Locatie, StringComparison.OrdinalIgnoreCase))
-                    Dim sleutel = i.Locatie & "|" & i.Plaats
+                    Dim lok = locaties.FirstOrDefault(Function(l) String.Equals(l.Naam.Trim(), locatieRij.Locatie, StringComparison.OrdinalIgnoreCase))
+                    Dim sleutel = locatieRij.Locatie & "|" & locatieRij.Plaats
                     ' The key is location|place, case-insensitive. The first occurrence wins and
                     ' later copies are never imported.
                     If Not gezien.Add(sleutel) Then
-                        i.Wat = Vt("dubbel in het bestand")
-                        i.Nieuw = False
+                        locatieRij.Wat = Vt("dubbel in het bestand")
+                        locatieRij.Nieuw = False
                     ElseIf lok Is Nothing Then
                         ' Add returns True only for the first row of a new location. That row
                         ' reads "new location and place", and later rows read "new place".
-                        Dim toegevoegdLocatie = nieuweLocaties.Add(i.Locatie)
+                        Dim toegevoegdLocatie = nieuweLocaties.Add(locatieRij.Locatie)
                         ' A new location with an empty place is still Nieuw, so the location gets
                         ' created even without places.
-                        i.Nieuw = True
-                        i.Wat = If(i.Plaats = "", Vt("nieuwe locatie"), If(toegevoegdLocatie, Vt("nieuwe locatie en plaats"), Vt("nieuwe plaats")))
-                    ElseIf i.Plaats = "" Then
-                        i.Wat = Vt("locatie bestaat al")
-                        i.Nieuw = False
+                        locatieRij.Nieuw = True
+                        locatieRij.Wat = If(locatieRij.Plaats = "", Vt("nieuwe locatie"), If(toegevoegdLocatie, Vt("nieuwe locatie en plaats"), Vt("nieuwe plaats")))
+                    ElseIf locatieRij.Plaats = "" Then
+                        locatieRij.Wat = Vt("locatie bestaat al")
+                        locatieRij.Nieuw = False
                     Else
                         ' Places are fetched once per existing location and cached. They are
                         ' compared trimmed and case-insensitively.
-                        If (Await plaatsenVan(lok.Id)).Contains(i.Plaats) Then
-                            i.Wat = Vt("bestaat al")
-                            i.Nieuw = False
+                        If (Await plaatsenVan(lok.Id)).Contains(locatieRij.Plaats) Then
+                            locatieRij.Wat = Vt("bestaat al")
+                            locatieRij.Nieuw = False
                         Else
-                            i.Wat = Vt("nieuwe plaats")
-                            i.Nieuw = True
+                            locatieRij.Wat = Vt("nieuwe plaats")
+                            locatieRij.Nieuw = True
                         End If
                     End If
                 Next

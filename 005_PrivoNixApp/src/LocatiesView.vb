@@ -159,11 +159,11 @@ Public Class LocatiesView
     ''' empty.
     ''' </summary>
     Private Shared Function Kenmerk(l As Locatie) As String
-        Dim d As New List(Of String)
-        If l.IsStandaard Then d.Add("standaard")
-        If l.IsVoertuig Then d.Add("voertuig")
-        If l.ZonderMinimum Then d.Add("geen min.")
-        Return String.Join(", ", d)
+        Dim kenmerken As New List(Of String)
+        If l.IsStandaard Then kenmerken.Add("standaard")
+        If l.IsVoertuig Then kenmerken.Add("voertuig")
+        If l.ZonderMinimum Then kenmerken.Add("geen min.")
+        Return String.Join(", ", kenmerken)
     End Function
 
     ''' <summary>
@@ -237,13 +237,13 @@ Public Class LocatiesView
         _fiche.Children.Add(Kaart.CreateTextBlock("Plaatsen", "SectionTitle"))
         _fiche.Children.Add(Ouder.Los(_plGrid))
         If _magWijzigen Then
-            Dim rijp As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,8,Auto")}
-            rijp.Children.Add(Veld("Plaats", _plNaam))
+            Dim plaatsRij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,8,Auto")}
+            plaatsRij.Children.Add(Veld("Plaats", _plNaam))
             Los(_plZonderMin)
             _plZonderMin.VerticalAlignment = VerticalAlignment.Bottom
             Grid.SetColumn(_plZonderMin, 2)
-            rijp.Children.Add(Ouder.Los(_plZonderMin))
-            _fiche.Children.Add(rijp)
+            plaatsRij.Children.Add(Ouder.Los(_plZonderMin))
+            _fiche.Children.Add(plaatsRij)
 
             Dim knoppen As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
             Dim toev As New Button With {.Content = "Toevoegen"}
@@ -337,10 +337,10 @@ Public Class LocatiesView
         If Await Dialoog.VraagAsync(Me, "Locatie verwijderen",
             VtF($"Locatie '{_huidig.Naam}' en haar plaatsen verwijderen?"),
             "Annuleren", "Verwijderen") <> 1 Then Return
-        Dim f As String = Await _diensten.Voorraadbeheer.LocatieVerwijderAsync(_huidig.Id)
+        Dim fout As String = Await _diensten.Voorraadbeheer.LocatieVerwijderAsync(_huidig.Id)
         ' A non-empty text is a refusal, such as a location that still holds stock, and the fiche
         ' stays as it is.
-        If f <> "" Then _melding.Text = f : Return
+        If fout <> "" Then _melding.Text = fout : Return
         ' Cleared so the plaats actions find no location, and the reload with 0 selects nothing.
         _huidig = Nothing
         _fiche.Children.Clear()
@@ -371,8 +371,8 @@ Public Class LocatiesView
         If _plHuidig Is Nothing Then
             _plMelding.Text = "Kies eerst een plaats in de lijst." : Return
         End If
-        Dim f As String = Await _diensten.Voorraadbeheer.PlaatsVerwijderAsync(_plHuidig.Id)
-        If f <> "" Then _plMelding.Text = f : Return
+        Dim fout As String = Await _diensten.Voorraadbeheer.PlaatsVerwijderAsync(_plHuidig.Id)
+        If fout <> "" Then _plMelding.Text = fout : Return
         _plNaam.Text = ""
         Await LaadPlaatsenAsync(0)
         _plMelding.Text = "Plaats verwijderd."
