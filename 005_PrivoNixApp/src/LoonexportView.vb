@@ -25,17 +25,17 @@ Public Class LoonexportView
     Public Sub New(diensten As Diensten)
         _diensten = diensten
         _terugNaar = diensten.NeemTerug()
-        Dim v = Date.Today.AddMonths(-1)
-        _jaar = v.Year
-        _maand = v.Month
+        Dim vorigeMaand = Date.Today.AddMonths(-1)
+        _jaar = vorigeMaand.Year
+        _maand = vorigeMaand.Month
 
         _maandTekst = Kaart.CreateTextBlock("", "SectionTitle")
         _inhoud = New ContentControl()
         Me._melding = Kaart.CreateTextBlock("", "Muted")
-        Dim b As New Button With {.Content = If(_terugNaar IsNot Nothing, "← Terug", "← Uren"),
+        Dim terug As New Button With {.Content = If(_terugNaar IsNot Nothing, "← Terug", "← Uren"),
             .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(0, 0, 12, 0)}
-        b.Classes.Add("Terug")
-        AddHandler b.Click, Sub(s, e) _diensten.Ga(If(_terugNaar, New UrenView(_diensten, Nothing)))
+        terug.Classes.Add("Terug")
+        AddHandler terug.Click, Sub(s, e) _diensten.Ga(If(_terugNaar, New UrenView(_diensten, Nothing)))
         Dim kop As New StackPanel With {.Spacing = 4}
         kop.Children.Add(Kaart.CreateTextBlock("Loonexport", "PageTitle"))
         Dim onderschrift = Kaart.CreateTextBlock("De uren van een maand naar het sociaal secretariaat: eerst nakijken, dan exporteren. " &
@@ -46,14 +46,14 @@ Public Class LoonexportView
         format.Classes.Add("Secondary")
         ToolTip.SetTip(format, "Kolommen, scheidingsteken, datum en de prestatiecodes van jullie sociaal secretariaat.")
         AddHandler format.Click, Async Sub(s, e) Await ProfielAsync()
-        Dim knoppen As New Button With {.Content = "Exporteren…"}
-        knoppen.Classes.Add("Primary")
-        AddHandler knoppen.Click, Async Sub(s, e) Await ExporterenAsync()
+        Dim exporteren As New Button With {.Content = "Exporteren…"}
+        exporteren.Classes.Add("Primary")
+        AddHandler exporteren.Click, Async Sub(s, e) Await ExporterenAsync()
         Dim rechts As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8, .VerticalAlignment = VerticalAlignment.Top}
         rechts.Children.Add(format)
-        rechts.Children.Add(knoppen)
+        rechts.Children.Add(exporteren)
         Dim koprij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"), .Margin = New Thickness(0, 0, 0, 10)}
-        koprij.Children.Add(b)
+        koprij.Children.Add(terug)
         Grid.SetColumn(kop, 1) : koprij.Children.Add(kop)
         Grid.SetColumn(rechts, 2) : koprij.Children.Add(rechts)
 
@@ -138,8 +138,8 @@ Public Class LoonexportView
                                          "Annuleren", "Opnieuw exporteren") <> 1 Then Return
         Dim problemen = gegevens.Controles.Where(Function(c) Not c.Waarschuwing).ToList()
         If problemen.Count > 0 Then
-            Dim tussen = If(problemen.Count = 1, VertaalFuncties.Vt("Er is 1 fout:"), VertaalFuncties.VtF($"Er zijn {problemen.Count} fouten:"))
-            If Await Dialoog.VraagAsync(Me, "Loonexport", tussen & $"{System.Environment.NewLine}" & String.Join(System.Environment.NewLine, problemen.Take(6).Select(Function(x) "• " & x.Tekst)) & $"{System.Environment.NewLine}{System.Environment.NewLine}" & VertaalFuncties.Vt("Toch exporteren?"),
+            Dim hoofding = If(problemen.Count = 1, VertaalFuncties.Vt("Er is 1 fout:"), VertaalFuncties.VtF($"Er zijn {problemen.Count} fouten:"))
+            If Await Dialoog.VraagAsync(Me, "Loonexport", hoofding & $"{System.Environment.NewLine}" & String.Join(System.Environment.NewLine, problemen.Take(6).Select(Function(x) "• " & x.Tekst)) & $"{System.Environment.NewLine}{System.Environment.NewLine}" & VertaalFuncties.Vt("Toch exporteren?"),
                                         "Annuleren", "Toch exporteren") <> 1 Then Return
         End If
         Dim venster = TopLevel.GetTopLevel(Me)
@@ -313,10 +313,10 @@ Public Class LoonexportView
         Dim kpis As New UniformGrid With {.Columns = 4, .Margin = New Thickness(0, 0, -12, 0)}
         kpis.Children.Add(Kaart.KpiCard("Uren", _data.Regels.Sum(Function(r) r.Uren).ToString("#,##0.##", Be), VertaalFuncties.VtF($"{_data.Regels.Select(Function(r) r.MedewerkerId).Distinct().Count()} medewerkers"), "Alle uren van de maand in TALTENIX.", "#5F6773", "#0A72C2"))
         kpis.Children.Add(Kaart.KpiCard("In het bestand", regels.Sum(Function(r) r.Item1.Uren).ToString("#,##0.##", Be), VertaalFuncties.VtF($"{regels.Count} regels"), "Uren die met een prestatiecode meegaan.", "#5F6773", "#81C019"))
-        Dim fout = _data.Controles.Where(Function(c) Not c.Waarschuwing).Count()
-        Dim waarsch = _data.Controles.Where(Function(c) c.Waarschuwing).Count()
-        kpis.Children.Add(Kaart.KpiCard("Fouten", fout.ToString(), "eerst oplossen", "Dingen die de loonverwerking fout maken (geen werknemernummer, uren die niet meegaan).", If(fout > 0, "#C53030", "#5F6773"), "#D64545"))
-        kpis.Children.Add(Kaart.KpiCard("Na te kijken", waarsch.ToString(), "lege dagen, open weken…", "Waarschuwingen: kijk ze na, ze houden de export niet tegen.", If(waarsch > 0, "#B7791F", "#5F6773"), "#E3A21A"))
+        Dim aantalFouten = _data.Controles.Where(Function(c) Not c.Waarschuwing).Count()
+        Dim aantalWaarschuwingen = _data.Controles.Where(Function(c) c.Waarschuwing).Count()
+        kpis.Children.Add(Kaart.KpiCard("Fouten", aantalFouten.ToString(), "eerst oplossen", "Dingen die de loonverwerking fout maken (geen werknemernummer, uren die niet meegaan).", If(aantalFouten > 0, "#C53030", "#5F6773"), "#D64545"))
+        kpis.Children.Add(Kaart.KpiCard("Na te kijken", aantalWaarschuwingen.ToString(), "lege dagen, open weken…", "Waarschuwingen: kijk ze na, ze houden de export niet tegen.", If(aantalWaarschuwingen > 0, "#B7791F", "#5F6773"), "#E3A21A"))
         stapel.Children.Add(kpis)
 
         If _data.Controles.Count > 0 Then
