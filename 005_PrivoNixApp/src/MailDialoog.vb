@@ -57,9 +57,9 @@ Public Module MailDialoog
         ElseIf m.Taal > 1 Then
             ' Anders nog een zacht bericht dat het document zelf in een
             ' andere taal is.
-            Dim tn = VertaalFuncties.Vt(Documenten.Documenttaal.Naam(m.Taal), "taal")
+            Dim taalNaam = VertaalFuncties.Vt(Documenten.Documenttaal.Naam(m.Taal), "taal")
             sp.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF(
-                $"Deze mail is in het {tn}, de taal van het document."),
+                $"Deze mail is in het {taalNaam}, de taal van het document."),
                                     "Muted"))
         End If
 
@@ -83,12 +83,12 @@ Public Module MailDialoog
         End If
         sp.Children.Add(Rij("Aan", invAan))
         ' Cc goes in column 0 and Bcc in column 2, with a fixed 12-pixel gap between them.
-        Dim rij2 As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,12,*")}
-        rij2.Children.Add(Rij("Cc", invCc))
+        Dim ccBccRij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,12,*")}
+        ccBccRij.Children.Add(Rij("Cc", invCc))
         Dim bccRij = Rij("Bcc", invBcc)
         Grid.SetColumn(bccRij, 2)
-        rij2.Children.Add(bccRij)
-        sp.Children.Add(rij2)
+        ccBccRij.Children.Add(bccRij)
+        sp.Children.Add(ccBccRij)
         sp.Children.Add(Rij("Onderwerp", invOnderwerp))
         sp.Children.Add(Rij("Tekst", editor))
         sp.Children.Add(Rij("Naam van de PDF (zonder .pdf)", invBestand))

@@ -177,8 +177,8 @@ Public Class MailTekstenPaneel
         ' the first entry in each list, which the constructor selects.
         Dim soort = CType(If(TryCast(_soort.SelectedItem, Keuze)?.Waarde, 1), DocumentSoort)
         ' Een afspraak en een aanmaning hebben geen bedrijf.
-        Dim d = If(Not MetBedrijf(soort), 0, If(TryCast(_bedrijf.SelectedItem, MailBedrijf)?.Id, 0))
-        Return (soort, If(TryCast(_taal.SelectedItem, Keuze)?.Waarde, 1), d)
+        Dim bedrijfId = If(Not MetBedrijf(soort), 0, If(TryCast(_bedrijf.SelectedItem, MailBedrijf)?.Id, 0))
+        Return (soort, If(TryCast(_taal.SelectedItem, Keuze)?.Waarde, 1), bedrijfId)
     End Function
 
     Private Shared Function MetBedrijf(s As DocumentSoort) As Boolean
