@@ -189,11 +189,11 @@ Public Class MailingView
         Dim verstuur As New Button() With {.Content = "Versturen"}
         verstuur.Classes.Add("Primary")
         AddHandler verstuur.Click, Async Sub(s, e) Await VerstuurAsync(False, False)
-        Dim aktes As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        aktes.Children.Add(naarMij)
-        aktes.Children.Add(open)
-        aktes.Children.Add(verstuur)
-        mailen.Children.Add(aktes)
+        Dim acties As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 8}
+        acties.Children.Add(naarMij)
+        acties.Children.Add(open)
+        acties.Children.Add(verstuur)
+        mailen.Children.Add(acties)
         _melding.TextWrapping = TextWrapping.Wrap
         mailen.Children.Add(Ouder.Los(_melding))
 
@@ -365,14 +365,14 @@ Public Class MailingView
         uitVerwijderen.Classes.Add("Secondary")
         AddHandler uitVerwijderen.Click, Async Sub(s, e)
                                              Dim g As RelatieGroep = TryCast(_groepLijst.SelectedItem, RelatieGroep)
-                                             Dim lid As List(Of RelatieLid) = _leden.SelectedItems.OfType(Of RelatieLid)().ToList()
-                                             If g Is Nothing OrElse lid.Count = 0 Then Exit Sub
+                                             Dim gekozenLeden As List(Of RelatieLid) = _leden.SelectedItems.OfType(Of RelatieLid)().ToList()
+                                             If g Is Nothing OrElse gekozenLeden.Count = 0 Then Exit Sub
                                              ' Only 1, the second button "Uit de groep", goes on
                                              ' to remove the members.
                                              If Await Dialoog.VraagAsync(Me, "Uit de groep halen?",
-                                                    VertaalFuncties.VtF($"{lid.Count} relatie(s) uit ""{g.Naam}"" halen? De relaties zelf blijven."),
+                                                    VertaalFuncties.VtF($"{gekozenLeden.Count} relatie(s) uit ""{g.Naam}"" halen? De relaties zelf blijven."),
                                                     {"Annuleren", "Uit de groep"}) <> 1 Then Exit Sub
-                                             Await _diensten.RelatieGroepen.VerwijderenAsync(g.Id, lid.Select(Function(l) l.RelatieId))
+                                             Await _diensten.RelatieGroepen.VerwijderenAsync(g.Id, gekozenLeden.Select(Function(l) l.RelatieId))
                                              Await LaadGroepenAsync(g.Id)
                                          End Sub
         Dim groepMailen As New Button() With {.Content = "Mailen naar deze groep"}
@@ -543,11 +543,11 @@ Public Class MailingView
             ' Uitgesloten holds (name, reason) pairs. Reasons starting with "ongeldig" or
             ' "afgemeld" are counted together whatever follows; any other reason is grouped by its
             ' exact text. For example, "3 ongeldig, 2 afgemeld".
-            Dim tussen As IEnumerable(Of String) = _ontvangers.Uitgesloten.
+            Dim uitgeslotenPerReden As IEnumerable(Of String) = _ontvangers.Uitgesloten.
                 GroupBy(Function(u) If(u.Item2.StartsWith("ongeldig"), "ongeldig", If(u.Item2.StartsWith("afgemeld"), "afgemeld", u.Item2))).
                 Select(Function(x) String.Format("{0:#,##0} {1}", x.Count(), VertaalFuncties.Vt(x.Key)))
             _uitleg.Text = If(_ontvangers.Uitgesloten.Count = 0, VertaalFuncties.Vt("Iedereen heeft een geldig adres."),
-                              VertaalFuncties.Vt("Niet erbij: ") & String.Join(", ", tussen) & ".") &
+                              VertaalFuncties.Vt("Niet erbij: ") & String.Join(", ", uitgeslotenPerReden) & ".") &
                            If(aantal > PerMail, VertaalFuncties.VtF($" Dat worden {Math.Ceiling(aantal / PerMail)} mails van maximaal {PerMail} adressen."), "")
         Catch ex As Exception
             If nr <> _telNr Then Exit Function
