@@ -81,7 +81,7 @@ Public Module Mailprogramma
 
         ' With a 2-second pause between attempts, this allows roughly 60 attempts within 120
         ' seconds.
-        Dim wachten = DateTime.Now.AddSeconds(MaxWachten)
+        Dim uiterlijk = DateTime.Now.AddSeconds(MaxWachten)
 
         Do
             Try
@@ -93,7 +93,7 @@ Public Module Mailprogramma
                 ' Any failure counts as "not ready yet"; only the deadline ends the loop.
                 Threading.Thread.Sleep(2000)
             End Try
-        Loop While DateTime.Now < wachten
+        Loop While DateTime.Now < uiterlijk
 
         Return False
     End Function
@@ -306,8 +306,8 @@ Public Module Mailprogramma
             If inline.Count > 0 Then
                 ' Ingesloten afbeeldingen blijven inline in een alternatieve weergave.
                 Dim beeld = AlternateView.CreateAlternateViewFromString(html, Text.Encoding.UTF8, "text/html")
-                For Each imagine In inline
-                    beeld.LinkedResources.Add(imagine)
+                For Each logo In inline
+                    beeld.LinkedResources.Add(logo)
                 Next
                 mail.AlternateViews.Add(beeld)
             Else
