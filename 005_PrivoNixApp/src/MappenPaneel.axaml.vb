@@ -255,18 +255,18 @@ Public Class MappenPaneel
             Exit Function
         End If
         toestand.Text = "nakijken…"
-        Dim was As Boolean
+        Dim bereikbaar As Boolean
         Try
             ' Directory.Exists on an unreachable network share can hang for a long time, so
             ' the wait stops after 6 seconds. A timeout or any other exception counts as not
             ' reachable. The background check keeps running, but its result is no longer used.
-            was = Await Task.Run(Function() System.IO.Directory.Exists(pad)).WaitAsync(TimeSpan.FromSeconds(6))
+            bereikbaar = Await Task.Run(Function() System.IO.Directory.Exists(pad)).WaitAsync(TimeSpan.FromSeconds(6))
         Catch
-            was = False
+            bereikbaar = False
         End Try
         If toestand.Tag IsNot beurt Then Exit Function
-        toestand.Text = If(was, "✓ bereikbaar", "niet bereikbaar op deze pc")
-        toestand.Foreground = Thema.Borstel(If(was, "#4E7A0F", "#C05621"))
+        toestand.Text = If(bereikbaar, "✓ bereikbaar", "niet bereikbaar op deze pc")
+        toestand.Foreground = Thema.Borstel(If(bereikbaar, "#4E7A0F", "#C05621"))
     End Function
 
     Private Async Function KiesAsync(vak As TextBox) As Task
