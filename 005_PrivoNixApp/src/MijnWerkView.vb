@@ -90,14 +90,14 @@ Public Class MijnWerkView
         Dim eerste = If(_diensten.Gebruiker?.Naam, "").Split(" "c).FirstOrDefault
         ' Hours 0–11 get the morning greeting, 12–17 the afternoon one, and 18–23 the evening
         ' one.
-        Dim wat = If(Date.Now.Hour < 12, Vt("Goeiemorgen"), If(Date.Now.Hour < 18, Vt("Goeiemiddag"), Vt("Goeienavond")))
+        Dim groet = If(Date.Now.Hour < 12, Vt("Goeiemorgen"), If(Date.Now.Hour < 18, Vt("Goeiemiddag"), Vt("Goeienavond")))
         Dim titel As New StackPanel With {.Spacing = 4}
-        titel.Children.Add(Kaart.CreateTextBlock($"{wat}{If(eerste <> "", $", {eerste}", "")}", "PageTitle"))
+        titel.Children.Add(Kaart.CreateTextBlock($"{groet}{If(eerste <> "", $", {eerste}", "")}", "PageTitle"))
         ' The date is formatted in fr-BE or nl-BE to match the interface language, whatever
         ' the system culture is.
-        Dim onderz = Kaart.CreateTextBlock(VtF($"Wat er vandaag op je wacht, {Date.Today.ToString("dddd d MMMM", New Globalization.CultureInfo(If(Vertaling.IsFrans, "fr-BE", "nl-BE")))}. Klik op een tegel om meteen naar de juiste lijst te gaan."), "PageSubtitle")
-        onderz.TextWrapping = TextWrapping.Wrap
-        titel.Children.Add(onderz)
+        Dim ondertitel = Kaart.CreateTextBlock(VtF($"Wat er vandaag op je wacht, {Date.Today.ToString("dddd d MMMM", New Globalization.CultureInfo(If(Vertaling.IsFrans, "fr-BE", "nl-BE")))}. Klik op een tegel om meteen naar de juiste lijst te gaan."), "PageSubtitle")
+        ondertitel.TextWrapping = TextWrapping.Wrap
+        titel.Children.Add(ondertitel)
 
         'opnieuw laden
         Dim vernieuw As New Button With {.Content = "Vernieuwen", .VerticalAlignment = VerticalAlignment.Center}
@@ -351,11 +351,11 @@ Public Class MijnWerkView
         ' The permission filter runs after the optional inserts, so those tiles are filtered
         ' too. Tiles added after this line skip it: automations and wishes have MenuId 0, and
         ' "Mijn taken" checks its own menu.
-        Dim m = l.Where(Function(x) _diensten.Mag(x.MenuId, x.Nodig)).ToList
+        Dim zichtbaar = l.Where(Function(x) _diensten.Mag(x.MenuId, x.Nodig)).ToList
         ' The login is read once here. A refresh builds the tiles anew and so picks up a
         ' change.
         Dim login As String = If(_diensten.Gebruiker?.Login, "")
-        m.Insert(0, New Taak With {.Titel = "Taken van automatisaties", .Kleur = "#0A72C2",
+        zichtbaar.Insert(0, New Taak With {.Titel = "Taken van automatisaties", .Kleur = "#0A72C2",
               .Uitleg = "Taken die een automatisatie voor jou maakte, bv. ""werkbon afgewerkt: factureren"". Vink ze af als ze gedaan zijn.",
               .InOrde = "",
               .Laad = Async Function()
@@ -368,7 +368,7 @@ Public Class MijnWerkView
         ' Inserted at 0 after the automations tile, so "Mijn taken" ends up first and
         ' automations second.
         If _diensten.Mag(93, Toegang.Lezen) Then
-            m.Insert(0, New Taak With {.Titel = "Mijn taken", .Kleur = "#D64545", .MenuId = 93,
+            zichtbaar.Insert(0, New Taak With {.Titel = "Mijn taken", .Kleur = "#D64545", .MenuId = 93,
                 .Uitleg = "Open taken (tickets) voor jou: jij bent de interne bestemmeling of medewerker 1/2. De te late tellen eerst.",
                 .InOrde = "Geen open taken voor jou",
                 .Laad = Async Function()
@@ -379,7 +379,7 @@ Public Class MijnWerkView
                         End Function,
                 .Open = Sub() _diensten.ToonModule?.Invoke("Taken")})
         End If
-        m.Add(New Taak With {.Titel = "Nieuwe wensen te beoordelen", .Kleur = "#0A72C2",
+        zichtbaar.Add(New Taak With {.Titel = "Nieuwe wensen te beoordelen", .Kleur = "#0A72C2",
                 .Uitleg = "Wensen die klanten indienden en die je nog niet beoordeelde: publiceren, plannen of met een reden niet aanvaarden.",
                 .InOrde = "",
                 .Laad = Async Function()
@@ -393,7 +393,7 @@ Public Class MijnWerkView
                             End Try
                         End Function,
                 .Open = Sub() TryCast(_diensten.ToonModule?.Invoke("Wensen"), WensenView)?.ToonTab("beoordelen")})
-        Return m
+        Return zichtbaar
     End Function
 
     Private Function ProspectenTaak() As Taak
@@ -471,8 +471,8 @@ Public Class MijnWerkView
                             Dim t As HubspotTickets = Await _diensten.Hubspot.OpenTicketsAsync
                             If t.Melding <> "" AndAlso t.Tickets.Count = 0 Then Throw New InvalidOperationException(t.Melding)
                             Dim mijn = (From x In t.Tickets Where x.EigenaarId = eigenaar).ToList
-                            Dim e As HubspotTicket = mijn.FirstOrDefault
-                            Return (mijn.Count, If(e Is Nothing, "", $"laatst: {e.Onderwerp}{If(e.Klant <> "", " (" & e.Klant & ")", "")}"))
+                            Dim eersteTicket As HubspotTicket = mijn.FirstOrDefault
+                            Return (mijn.Count, If(eersteTicket Is Nothing, "", $"laatst: {eersteTicket.Onderwerp}{If(eersteTicket.Klant <> "", " (" & eersteTicket.Klant & ")", "")}"))
                         End Function,
                 .Open = Sub()
                             _diensten.ToonModule?.Invoke("OpenTickets")
@@ -497,10 +497,10 @@ Public Class MijnWerkView
             ' loads run side by side and finish in any order.
             Dispatcher.UIThread.Post(
                 Async Sub()
-                    Dim zie = Global.System.Diagnostics.Stopwatch.StartNew
+                    Dim klok = Global.System.Diagnostics.Stopwatch.StartNew
                     Try
                         Dim x = Await t.Laad.Invoke()
-                        t.Duur = zie.ElapsedMilliseconds
+                        t.Duur = klok.ElapsedMilliseconds
                         t.Aantal = x.Aantal
                         t.Onder = x.Onder
                     Catch ex As Exception
