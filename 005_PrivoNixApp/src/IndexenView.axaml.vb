@@ -87,13 +87,13 @@ Public Class IndexenView
             .Content = "← Terug", .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(-10, 0, 8, 0)}
         terug.Classes.Add("Terug")
         AddHandler terug.Click, Async Sub(s, e) Await TerugAsync()
-        Dim koppel As New StackPanel With {.Spacing = 4}
-        koppel.Children.Add(Kaart.CreateTextBlock("Indexen voor prijsherziening", "PageTitle"))
-        koppel.Children.Add(Kaart.CreateTextBlock("Per maand: de loonindexen (bouw, elektriciens, Agoria) en de materiaalindex I-2021. Gebruikt door de vorderingen met herziening.", "PageSubtitle"))
+        Dim koptekst As New StackPanel With {.Spacing = 4}
+        koptekst.Children.Add(Kaart.CreateTextBlock("Indexen voor prijsherziening", "PageTitle"))
+        koptekst.Children.Add(Kaart.CreateTextBlock("Per maand: de loonindexen (bouw, elektriciens, Agoria) en de materiaalindex I-2021. Gebruikt door de vorderingen met herziening.", "PageSubtitle"))
         Dim kop As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"), .Margin = New Thickness(0, 0, 0, 14)}
         kop.Children.Add(terug)
-        Grid.SetColumn(koppel, 1)
-        kop.Children.Add(koppel)
+        Grid.SetColumn(koptekst, 1)
+        kop.Children.Add(koptekst)
         Dim knopRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8, .VerticalAlignment = VerticalAlignment.Top}
         knopRij.Children.Add(_bewaar)
         knopRij.Children.Add(_agoria)
@@ -121,12 +121,12 @@ Public Class IndexenView
         _elekKeuze.Children.Add(_elekCategorie)
         _elekKeuze.Children.Add(Kaart.Detach(Kaart.CreateTextBlock("lasten voor", "Muted")))
         _elekKeuze.Children.Add(_elekGrootte)
-        Dim keuzes2 As New WrapPanel With {.Orientation = Orientation.Horizontal, .Margin = New Thickness(0, 10, 0, 10)}
-        keuzes2.Children.Add(_bouwKeuze)
-        keuzes2.Children.Add(_elekKeuze)
+        Dim loonKeuzes As New WrapPanel With {.Orientation = Orientation.Horizontal, .Margin = New Thickness(0, 10, 0, 10)}
+        loonKeuzes.Children.Add(_bouwKeuze)
+        loonKeuzes.Children.Add(_elekKeuze)
         Dim inhoud As New StackPanel()
         inhoud.Children.Add(jaarRij)
-        inhoud.Children.Add(keuzes2)
+        inhoud.Children.Add(loonKeuzes)
         inhoud.Children.Add(_grid)
         inhoud.Children.Add(_reeksGrid)
         inhoud.Children.Add(_uitleg)
@@ -340,9 +340,9 @@ Public Class IndexenView
     End Function
     Private Async Function AgoriaAsync() As Task
         If Not Await BewaarAsync() Then Exit Function
-        Dim deskop = TopLevel.GetTopLevel(Me)
-        If deskop Is Nothing Then Exit Function
-        Dim gekozen = Await deskop.StorageProvider.OpenFilePickerAsync(New FilePickerOpenOptions With {
+        Dim venster = TopLevel.GetTopLevel(Me)
+        If venster Is Nothing Then Exit Function
+        Dim gekozen = Await venster.StorageProvider.OpenFilePickerAsync(New FilePickerOpenOptions With {
             .Title = Vt("Agoria-bestanden (referteloonkosten, .xlsx)"),
             .AllowMultiple = True,
             .FileTypeFilter = {New FilePickerFileType("Excel") With {.Patterns = {"*.xlsx"}}}})
