@@ -26,8 +26,7 @@ Friend NotInheritable Class LijstCelVertaling
         ' Throws if the column's binding is not a Binding; any earlier converter on it is
         ' replaced.
         Dim b = CType(kolom.Binding, Binding)
-        Dim l = If(context = "", Instantie, New LijstCelVertaling With {.Context = context})
-        b.Converter = l
+        b.Converter = If(context = "", Instantie, New LijstCelVertaling With {.Context = context})
     End Sub
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IValueConverter.Convert
