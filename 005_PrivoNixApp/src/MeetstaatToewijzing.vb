@@ -20,14 +20,14 @@ Partial Public Class OfferteView
             Return det.Herkenning.Kolommen.ToArray()
         End Function
 
-        Public Shared Function Sluit(det As MeetstaatbestandData, kolommen As IEnumerable(Of MeetstaatVeld)) As MeetstaatToewijzing
+        Public Shared Function Maak(det As MeetstaatbestandData, kolommen As IEnumerable(Of MeetstaatVeld)) As MeetstaatToewijzing
             Return New MeetstaatToewijzing(det, kolommen)
         End Function
 
         ''' <summary>Wat de toewijzing oplevert, als tekst voor onder het voorbeeld.</summary>
-        Public Shared Function Schaaf(det As MeetstaatbestandData, kolommen As IEnumerable(Of MeetstaatVeld)) As String
+        Public Shared Function Samenvatting(det As MeetstaatbestandData, kolommen As IEnumerable(Of MeetstaatVeld)) As String
             If Not kolommen.Contains(MeetstaatVeld.Omschrijving) Then Return Vt("Kies welke kolom de omschrijving is.")
-            Dim lijnen = Sluit(det, kolommen).Lijnen()
+            Dim lijnen = Maak(det, kolommen).Lijnen()
             Return VtF($"{lijnen.Where(Function(l) l.Soort = "P").Count()} posten, {lijnen.Where(Function(l) l.Soort <> "P").Count()} titels en teksten.")
         End Function
 

@@ -107,8 +107,8 @@ Partial Public Class OfferteView
                                     ' the pickers are built in that order. A picker with no
                                     ' selection becomes the enum's zero value.
                                     Dim kolommen = kolomKiezers.Select(Function(k) CType(k.SelectedItem, MeetstaatVeld)).ToArray()
-                                    status.Text = MeetstaatToewijzing.Schaaf(det, kolommen)
-                                    toewijzing = MeetstaatToewijzing.Sluit(det, kolommen)
+                                    status.Text = MeetstaatToewijzing.Samenvatting(det, kolommen)
+                                    toewijzing = MeetstaatToewijzing.Maak(det, kolommen)
                                     ' The list is replaced on every change. The import loop reads
                                     ' the latest one, so it imports exactly what the preview
                                     ' shows.
