@@ -79,16 +79,16 @@ Public Class MutatiesPaneel
             Async Sub(s, e)
                 If e.Key = Avalonia.Input.Key.Enter Then Await LaadAsync()
             End Sub
-        Dim bZoek As New Button With {.Content = "Zoeken"}
-        bZoek.Classes.Add("Secondary")
-        AddHandler bZoek.Click, Async Sub(s, e) Await LaadAsync()
+        Dim zoekKnop As New Button With {.Content = "Zoeken"}
+        zoekKnop.Classes.Add("Secondary")
+        AddHandler zoekKnop.Click, Async Sub(s, e) Await LaadAsync()
 
         ' Zeef-rijtje over alle breedte, de mutaties eronder; niets schuift uit zicht als het
         ' scherm smaller wordt.
         Dim filterrijtje As New WrapPanel With {.Orientation = Orientation.Horizontal}
         Dim streep = Kaart.CreateTextBlock("–", "Muted")
         streep.VerticalAlignment = VerticalAlignment.Center
-        For Each k In {CType(_van, Control), streep, _tot, _locatie, _soort, _zoek, bZoek}
+        For Each k In {CType(_van, Control), streep, _tot, _locatie, _soort, _zoek, zoekKnop}
             k.Margin = New Avalonia.Thickness(0, 0, 8, 8)
             filterrijtje.Children.Add(k)
         Next
@@ -137,14 +137,14 @@ Public Class MutatiesPaneel
             If token.IsCancellationRequested Then Return
             _grid.ItemsSource = rijen
             ' Rows with quantity zero count in neither total.
-            Dim wTotaal = rijen.Where(Function(r) r.Aantal > 0).Sum(Function(r) r.Waarde)
-            Dim wAf = rijen.Where(Function(r) r.Aantal < 0).Sum(Function(r) r.Waarde)
+            Dim waardeBij = rijen.Where(Function(r) r.Aantal > 0).Sum(Function(r) r.Waarde)
+            Dim waardeAf = rijen.Where(Function(r) r.Aantal < 0).Sum(Function(r) r.Waarde)
             ' A count reaching the maximum means the list was probably cut off at the newest rows.
             _melding.Text = If(rijen.Count = 0, Vt("Geen mutaties voor deze keuze."),
                 VtF($"{rijen.Count:#,##0} mutatie(s){If(rijen.Count >= filter.Maximum, VtF($" (de {filter.Maximum:#,##0} nieuwste; maak de keuze kleiner voor de rest)"), "")}: ") &
                 If(_diensten.KostprijzenVerborgen,
                     Vt("zie de lijst."),
-                    VtF($"bij {Fmt.Prijs(wTotaal)}, af {Fmt.Prijs(Math.Abs(wAf))}.")))
+                    VtF($"bij {Fmt.Prijs(waardeBij)}, af {Fmt.Prijs(Math.Abs(waardeAf))}.")))
         Catch ex As OperationCanceledException
         Catch ex As Exception
             ' A cancelled load shows no error.
