@@ -60,9 +60,9 @@ Public Class NieuweOfferteView
 
         Dim koptekst As New StackPanel With {.Spacing = 4}
         koptekst.Children.Add(Kaart.CreateTextBlock("Nieuwe offerte", "PageTitle"))
-        Dim wat As TextBlock = Kaart.CreateTextBlock(onder, "PageSubtitle")
-        wat.TextWrapping = Avalonia.Media.TextWrapping.Wrap
-        koptekst.Children.Add(wat)
+        Dim ondertitel As TextBlock = Kaart.CreateTextBlock(onder, "PageSubtitle")
+        ondertitel.TextWrapping = Avalonia.Media.TextWrapping.Wrap
+        koptekst.Children.Add(ondertitel)
         Dim kopRaster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*")}
         kopRaster.Margin = New Avalonia.Thickness(0, 0, 0, 14)
         kopRaster.Children.Add(terug)
@@ -99,7 +99,7 @@ Public Class NieuweOfferteView
         Dim fotosAfdrukken As New CheckBox With {.Content = "Foto's afdrukken",
             .IsChecked = TaltenixGebruikersinstellingen.Lees(Bestand, Scherm, "PrintPics", False, "UserSettings")}
 
-        Dim nood As TextBlock = Kaart.CreateTextBlock("", "Muted")
+        Dim melding As TextBlock = Kaart.CreateTextBlock("", "Muted")
         Dim knop As New Button With {.Content = "Offerte maken"}
         knop.Classes.Add("Primary")
         Dim andereKlant As New Button With {.Content = "Andere klant"}
@@ -131,7 +131,7 @@ Public Class NieuweOfferteView
                         Function() CType(New OfferteView(_diensten, nr, False), Control),
                         If(_terugNaar, New OffertesView(_diensten)))
                 Catch ex As Exception
-                    nood.Text = VertaalFuncties.Vt("Niet gemaakt: ") & ex.Message
+                    melding.Text = VertaalFuncties.Vt("Niet gemaakt: ") & ex.Message
                     ' The button is re-enabled only on failure. On success the screen is replaced,
                     ' so a second click cannot create a second quotation.
                     knop.IsEnabled = True
@@ -174,8 +174,8 @@ Public Class NieuweOfferteView
         ' De actierij: knop + melding.
         Dim actie As New StackPanel With {.Orientation = Avalonia.Layout.Orientation.Horizontal, .Spacing = 8}
         actie.Children.Add(knop)
-        actie.Children.Add(nood)
-        nood.VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center
+        actie.Children.Add(melding)
+        melding.VerticalAlignment = Avalonia.Layout.VerticalAlignment.Center
         kolom.Children.Add(actie)
 
         Dim blad As New Border With {.Child = kolom}
