@@ -43,13 +43,13 @@ Partial Public Class OfferteView
     ' Neemt een extra hoeveelheid uren over de geselecteerde posten.
     Private Async Function UrenAsync(posten As List(Of OfferteRij), procent As Double, extra As Double) As Task
         ' Enkel posten met een aantal, zonder varianten.
-        Dim taak As List(Of OfferteRij) =
+        Dim metAantal As List(Of OfferteRij) =
             posten.Where(Function(rw) Not rw.Lijn.IsVariant AndAlso rw.Lijn.Aantal <> 0).ToList()
         If procent = 0 AndAlso extra = 0 Then
             _melding.Text = "Vul een percentage of een aantal extra uren in."
             Return
         End If
-        Dim totUren As Double = taak.Sum(Function(rw) rw.Lijn.Aantal * rw.Lijn.Norm)
+        Dim totUren As Double = metAantal.Sum(Function(rw) rw.Lijn.Aantal * rw.Lijn.Norm)
         ' Guards the division by totUren in the extra-hours branch; a percentage needs no total.
         If procent = 0 AndAlso totUren = 0 Then
             _melding.Text = "De posten hebben geen uren om de extra uren over te verdelen."
@@ -57,7 +57,7 @@ Partial Public Class OfferteView
         End If
         Dim nieuweNorm As ValueProvider(Of OfferteLijn, Double) =
             Function(l) If(procent <> 0, l.Norm * (1 + procent / 100), l.Norm + extra * l.Norm / totUren)
-        Await ToepassenMetVoorbeeldAsync("Hoeveelheid uren", taak,
+        Await ToepassenMetVoorbeeldAsync("Hoeveelheid uren", metAantal,
                                          Sub(l) l.Norm = nieuweNorm(l),
                                          Sub(l, elementen) l.Norm = nieuweNorm(l),
                                          If(procent <> 0, VtF($"Uren per eenheid +{procent:0.##} %."),
@@ -70,10 +70,10 @@ Partial Public Class OfferteView
             _melding.Text = "Vul eerst de diverse kosten in."
             Return
         End If
-        Dim arti As List(Of OfferteRij) = posten.Where(Function(rw) rw.Lijn.Aantal > 0 AndAlso
+        Dim metTotaal As List(Of OfferteRij) = posten.Where(Function(rw) rw.Lijn.Aantal > 0 AndAlso
                                                                    Not rw.Lijn.IsVariant AndAlso
                                                                    rw.Lijn.Totaal > 0).ToList()
-        Dim totTotaal As Double = arti.Sum(Function(rw) rw.Lijn.Totaal * rw.Titelfactor)
+        Dim totTotaal As Double = metTotaal.Sum(Function(rw) rw.Lijn.Totaal * rw.Titelfactor)
         ' Guards the division by totTotaal below.
         If totTotaal = 0 Then
             _melding.Text = "Er zijn geen posten met een totaal om de kosten over te verdelen."
@@ -81,7 +81,7 @@ Partial Public Class OfferteView
         End If
         ' Adds to the existing ExtraKost (per unit) rather than replacing it, so applying twice stacks
         ' the costs. Example: kosten 100, totTotaal 1000, a post with Totaal 250 gets +25 over its quantity.
-        Await ToepassenMetVoorbeeldAsync("Diverse kosten verdelen", arti, Sub(l) l.ExtraKost = l.ExtraKost + kosten * l.Totaal / totTotaal / l.Aantal,
+        Await ToepassenMetVoorbeeldAsync("Diverse kosten verdelen", metTotaal, Sub(l) l.ExtraKost = l.ExtraKost + kosten * l.Totaal / totTotaal / l.Aantal,
                                          Nothing,
                                          VtF($"{Fmt.Euro(kosten)} diverse kosten, verdeeld volgens het totaal van elke post (als extra kost)."))
     End Function
