@@ -701,21 +701,21 @@ Public Class OfferteGoedgekeurdView
         ' Remembered before the task is saved, so the next screen defaults to this person even if
         ' saving fails.
         _laatsteLeider = gekozen.Id
-        Dim werknemer = ""
+        Dim projectleiderMelding = ""
         Try
             ' In het project zelf komt deze werknemer als projectleider;
             ' de taak krijgt hem als uitvoerder.
             If gekozen.WerknemerId <> 0 Then
                 Await _diensten.Projecten.ProjectleiderAsync(project, gekozen.WerknemerId)
-                werknemer = ", projectleider in het project"
+                projectleiderMelding = ", projectleider in het project"
             Else
-                werknemer = VtF($" (niet als projectleider in het project: koppel eerst een werknemer aan {gekozen.Naam} bij Beheer › Gebruikers)")
+                projectleiderMelding = VtF($" (niet als projectleider in het project: koppel eerst een werknemer aan {gekozen.Naam} bij Beheer › Gebruikers)")
             End If
         Catch ex As Exception
-            werknemer = Vt(" (projectleider in het project zetten lukte niet: ") & ex.Message & ")"
+            projectleiderMelding = Vt(" (projectleider in het project zetten lukte niet: ") & ex.Message & ")"
         End Try
         ' Looks up a choice by its text, ignoring case, and gives 0 when the text is not found.
-        Dim geef = Function(lijst As List(Of Keuze), tekst As String) _
+        Dim waardeVan = Function(lijst As List(Of Keuze), tekst As String) _
             If(lijst.FirstOrDefault(Function(k) String.Equals(k.Tekst, tekst, StringComparison.OrdinalIgnoreCase))?.Waarde, 0)
         Dim taak = New Taak() With
             {
@@ -725,7 +725,7 @@ Public Class OfferteGoedgekeurdView
                 .ProjectId = project, .OfferteId = _plan.OfferteId, .DossierId = dossier,
                 .RelatieId = _plan.RelatieId, .InternId = gekozen.Id, .Medewerker1 = TaakMelding.Kort(gekozen.Naam),
                 .Status = If(_taakKeuzes.Statussen.FirstOrDefault()?.Waarde, 0),
-                .Prioriteit = geef(_taakKeuzes.Prioriteiten, "Medium"), .Categorie = geef(_taakKeuzes.Categorieen, "Te doen")}
+                .Prioriteit = waardeVan(_taakKeuzes.Prioriteiten, "Medium"), .Categorie = waardeVan(_taakKeuzes.Categorieen, "Te doen")}
         ' An empty task text leaves the description starting with a line break, so a default first
         ' line is put in front.
         If taak.Omschrijving.StartsWith(vbCrLf) Then _
@@ -749,7 +749,7 @@ Public Class OfferteGoedgekeurdView
             gemeld = Vt(" Het chatbericht lukte niet: ") & ex.Message
         End Try
         Dim ticket = r.Nummer
-        Resultaat(True, VtF($"Taak (ticket {ticket}) voor {gekozen.Naam}{werknemer}.{gemeld}"),
+        Resultaat(True, VtF($"Taak (ticket {ticket}) voor {gekozen.Naam}{projectleiderMelding}.{gemeld}"),
                   "Taak", Function() New TakenlijstView(_diensten, ticket))
     End Function
 
@@ -780,9 +780,9 @@ Public Class OfferteGoedgekeurdView
         End If
         ' Each mail gets a fresh folder, so the attachment can carry the mail's own file name
         ' without clashing with earlier ones.
-        Dim bijlagen = IO.Path.Combine(IO.Path.GetTempPath(), "PrivoNix", "bijlage-" & Guid.NewGuid().ToString("N"))
-        IO.Directory.CreateDirectory(bijlagen)
-        Dim pdf = IO.Path.Combine(bijlagen, mail.Bestandsnaam & ".pdf")
+        Dim bijlageMap = IO.Path.Combine(IO.Path.GetTempPath(), "PrivoNix", "bijlage-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(bijlageMap)
+        Dim pdf = IO.Path.Combine(bijlageMap, mail.Bestandsnaam & ".pdf")
         IO.File.Copy(afdrukken.PdfPad, pdf, True)
         Await Mailprogramma.KlaarVoorAsync(keuze = MailDialoog.MailKeuze.Versturen)
         Dim opgeslagen = Await AutomatischBewaren.NaVersturenAsync(_diensten, soort, order, pdf)
@@ -790,8 +790,8 @@ Public Class OfferteGoedgekeurdView
             Mailprogramma.Verstuur(mail, {pdf}.Concat(mail.ExtraBijlagen))
             Resultaat(True, VtF($"Mail verstuurd naar {mail.Aan}, met orderbevestiging {order}.{opgeslagen}"))
         Else
-            Dim doos = Mailprogramma.Open(mail, {pdf}.Concat(mail.ExtraBijlagen))
-            Resultaat(True, VtF($"Mail staat klaar in {doos}, met orderbevestiging {order}.{opgeslagen}"))
+            Dim programma = Mailprogramma.Open(mail, {pdf}.Concat(mail.ExtraBijlagen))
+            Resultaat(True, VtF($"Mail staat klaar in {programma}, met orderbevestiging {order}.{opgeslagen}"))
         End If
         ' Also runs when the mail was only opened for review rather than sent.
         Await _diensten.Versturen.AlsVerstuurdAsync(soort, order)
