@@ -172,16 +172,16 @@ Public Class OffertesView
     Private Shared Function Filtervelden() As List(Of FilterVeld)
         ' Rows that are not OfferteKort give Nothing, so the ?. calls yield Nothing instead of
         ' failing.
-        Dim k As RowFunc(Of Object, OfferteKort) = Function(r) TryCast(r, OfferteKort)
+        Dim alsOfferte As RowFunc(Of Object, OfferteKort) = Function(r) TryCast(r, OfferteKort)
         Return New List(Of FilterVeld) From {
             New FilterVeld With {.Naam = "Uitkomst", .Titel = "Uitkomst", .Kolom = "Uitkomst", .InPaneel = True,
-                .Waarden = Function(r) {k(r)?.Uitkomst}},
+                .Waarden = Function(r) {alsOfferte(r)?.Uitkomst}},
             New FilterVeld With {.Naam = "Status", .Titel = "Status", .Kolom = "Status", .InPaneel = True,
-                .Waarden = Function(r) {k(r)?.Status}},
+                .Waarden = Function(r) {alsOfferte(r)?.Status}},
             New FilterVeld With {.Naam = "Klant", .Titel = "Klant", .Kolom = "Klant",
-                .Waarden = Function(r) {k(r)?.Klant}},
+                .Waarden = Function(r) {alsOfferte(r)?.Klant}},
             New FilterVeld With {.Naam = "Project", .Titel = "Project", .Kolom = "Project",
-                .Waarden = Function(r) {k(r)?.ProjectId}}
+                .Waarden = Function(r) {alsOfferte(r)?.ProjectId}}
         }
     End Function
 
@@ -283,24 +283,24 @@ Public Class OffertesView
         Dim start = New Date(Date.Today.Year, Date.Today.Month, 1).AddMonths(-11)
         ' Vaste 12 maanden; een maand zonder offertes telt als 0.
         Dim maanden As New List(Of String)
-        Dim gewonnen, verloren, andereS As New List(Of Double)
+        Dim gewonnen, verloren, zonderUitkomst As New List(Of Double)
         For x = 0 To 11
-            Dim vensterdag = start.AddMonths(x)
+            Dim maandStart = start.AddMonths(x)
             ' FirstOrDefault gives a tuple of zeroes when a month has no row. The month key must
             ' equal the first day of that month exactly, or the month shows as empty.
             Dim rij = o.Maanden.
-                       FirstOrDefault(Function(mnd) mnd.Item1 = vensterdag)
-            maanden.Add(Fmt.MaandKort(vensterdag))
+                       FirstOrDefault(Function(mnd) mnd.Item1 = maandStart)
+            maanden.Add(Fmt.MaandKort(maandStart))
             gewonnen.Add(rij.Item3)
             verloren.Add(rij.Item4)
             ' The remainder is clamped at zero, so won plus lost can never produce a negative bar.
             ' For example, a total of 10,000 with 6,000 won and 5,000 lost gives 0, not −1,000.
-            andereS.Add(Math.Max(0, rij.Item2 - rij.Item3 - rij.Item4))
+            zonderUitkomst.Add(Math.Max(0, rij.Item2 - rij.Item3 - rij.Item4))
         Next
         Dim uitkomstGrafiek = Staafgrafiek.Maak(maanden, {
                 ("Gewonnen", "#81C019", gewonnen),
                 ("Verloren of geannuleerd", "#D64545", verloren),
-                ("Nog geen uitkomst", "#0A72C2", andereS)}, Function(w) Fmt.EuroKort(w), 170, Nothing, False, Nothing)
+                ("Nog geen uitkomst", "#0A72C2", zonderUitkomst)}, Function(w) Fmt.EuroKort(w), 170, Nothing, False, Nothing)
 
         ' Uitkomst (12 maanden): het aantal offertes per uitkomst; een klik
         ' toont de lijst met het bijhorende filter.
@@ -330,7 +330,7 @@ Public Class OffertesView
             Projectoverzicht.Kaartje("Grootste lopende offertes", "Klik om de offerte te openen.",
                 Balkenlijst.Maak(grootste.Select(Function(x) (x.Id & " · " &
                     If(x.Omschrijving <> "", x.Omschrijving, x.Klant),
-                    CDbl(x.Totaal), x.Klant)).ToList(), "#0A72C2", Function(w) Fmt.EuroKort(w),
+                    x.Totaal, x.Klant)).ToList(), "#0A72C2", Function(w) Fmt.EuroKort(w),
                     Sub(i) OpenOfferte(grootste(i).Id))),
             Projectoverzicht.Kaartje("Per status (12 maanden)",
                 "Aantal offertes per TALTENIX-status. Klik voor de lijst.",
