@@ -77,11 +77,11 @@ Public Class OnderaannemingPaneel
             nieuw.IsEnabled = MagWijzigen
             AddHandler nieuw.Click, Async Sub(s, e) Await NieuwDossierAsync()
             acties.Children.Add(nieuw)
-            Dim uit = Kaart.CreateTextBlock("Zoals Vorderingen onderaanneming in TALTENIX: per onderaannemer zijn bestelbonnen als basis, meerwerk of extra, en per vordering wat uitgevoerd is. De kost zelf komt via de bestelbon of de aankoopfactuur in de nacalculatie.", "Muted")
-            uit.TextWrapping = TextWrapping.Wrap
-            uit.VerticalAlignment = VerticalAlignment.Center
-            uit.MaxWidth = 900
-            acties.Children.Add(uit)
+            Dim uitleg = Kaart.CreateTextBlock("Zoals Vorderingen onderaanneming in TALTENIX: per onderaannemer zijn bestelbonnen als basis, meerwerk of extra, en per vordering wat uitgevoerd is. De kost zelf komt via de bestelbon of de aankoopfactuur in de nacalculatie.", "Muted")
+            uitleg.TextWrapping = TextWrapping.Wrap
+            uitleg.VerticalAlignment = VerticalAlignment.Center
+            uitleg.MaxWidth = 900
+            acties.Children.Add(uitleg)
             rij.Children.Add(acties)
 
             If dossiers.Count = 0 Then rij.Children.Add(Kaart.CreateTextBlock("Nog geen onderaannemers op dit project.", "Muted"))
@@ -140,8 +140,8 @@ Public Class OnderaannemingPaneel
                                            d.AftrekBasis = Bedrag(aftrekBasis.Text)
                                            d.AftrekMeerwerk = Bedrag(aftrekMeerwerk.Text)
                                            d.AftrekExtra = Bedrag(aftrekExtra.Text)
-                                           Dim f = Await _diensten.Onderaanneming.BewaarDossierAsync(d)
-                                           Melding(If(f = "", VtF($"Aftrek van {d.Naam} bewaard."), Vt(f)))
+                                           Dim fout = Await _diensten.Onderaanneming.BewaarDossierAsync(d)
+                                           Melding(If(fout = "", VtF($"Aftrek van {d.Naam} bewaard."), Vt(fout)))
                                        End Sub
         aftrek.Children.Add(bewaarAftrek)
         geheel.Children.Add(aftrek)
@@ -161,10 +161,10 @@ Public Class OnderaannemingPaneel
             Dim nummer = b.Nummer, oud = b.Soort
             AddHandler soort.SelectionChanged, Async Sub(s2, e)
                                                    If soort.SelectedIndex = oud OrElse soort.SelectedIndex < 0 Then Return
-                                                   Dim f = If(soort.SelectedIndex = 0,
+                                                   Dim fout = If(soort.SelectedIndex = 0,
                                                        Await _diensten.Onderaanneming.OntkoppelBestelbonAsync(_projectId, d.RelatieId, nummer),
                                                        Await _diensten.Onderaanneming.KoppelBestelbonAsync(_projectId, d.RelatieId, nummer, soort.SelectedIndex))
-                                                   Melding(If(f = "", VtF($"Bestelbon {nummer}: {Vt(soortKeuzes(soort.SelectedIndex))}."), Vt(f)))
+                                                   Melding(If(fout = "", VtF($"Bestelbon {nummer}: {Vt(soortKeuzes(soort.SelectedIndex))}."), Vt(fout)))
                                                    Await LaadAsync()
                                                End Sub
             lijn.Children.Add(soort)
@@ -223,10 +223,10 @@ Public Class OnderaannemingPaneel
         geheel.Children.Add(actieRij)
 
         ' ---- wat al gevorderd is, naast de aankoopfacturen
-        Dim reedsGecrediteerd = d.Vorderingen.Sum(Function(v) v.Totaal)
+        Dim reedsGevorderd = d.Vorderingen.Sum(Function(v) v.Totaal)
         Dim reedsGoedgekeurd = d.Vorderingen.Where(Function(v) v.Goedgekeurd).Sum(Function(v) v.Totaal)
         Dim aankoopTotaal = d.Aankoopfacturen.Sum(Function(a) a.Excl)
-        Dim opm = Kaart.CreateTextBlock(VtF($"Gevorderd: {Fmt.Prijs(reedsGecrediteerd)} (goedgekeurd {Fmt.Prijs(reedsGoedgekeurd)}) · aankoopfacturen van {d.Naam} op dit project: {Fmt.Prijs(aankoopTotaal)}") &
+        Dim opm = Kaart.CreateTextBlock(VtF($"Gevorderd: {Fmt.Prijs(reedsGevorderd)} (goedgekeurd {Fmt.Prijs(reedsGoedgekeurd)}) · aankoopfacturen van {d.Naam} op dit project: {Fmt.Prijs(aankoopTotaal)}") &
                           If(d.Aankoopfacturen.Count > 0, $" ({String.Join(", ", d.Aankoopfacturen.Select(Function(a) $"{a.Nummer} {Fmt.Prijs(a.Excl)}"))})", "") &
                           If(Math.Abs(aankoopTotaal - reedsGoedgekeurd) > 0.01 AndAlso aankoopTotaal <> 0, VtF($" · verschil {Fmt.Prijs(aankoopTotaal - reedsGoedgekeurd)}"), ""),
                           "Muted")
@@ -252,12 +252,12 @@ Public Class OnderaannemingPaneel
         Dim werk As New StackPanel With {.Spacing = 10}
 
         Dim kop As New WrapPanel With {.ItemSpacing = 12, .LineSpacing = 8}
-        Dim veld = Function(label As String, d2 As Date?) As TextBox
+        Dim veld = Function(label As String, datum As Date?) As TextBox
                        Dim c = kop.Children
                        c.Add(New TextBlock With {.Text = label, .VerticalAlignment = VerticalAlignment.Center})
-                       Dim x As New TextBox With {.Text = If(d2.HasValue, d2.Value.ToString("dd/MM/yyyy", Be), ""), .Width = 110, .IsEnabled = magUitvoering}
-                       kop.Children.Add(x)
-                       Return x
+                       Dim vak As New TextBox With {.Text = If(datum.HasValue, datum.Value.ToString("dd/MM/yyyy", Be), ""), .Width = 110, .IsEnabled = magUitvoering}
+                       kop.Children.Add(vak)
+                       Return vak
                    End Function
         Dim vanVakje = veld("Van", v.Van)
         Dim totVakje = veld("tot", v.Tot)
