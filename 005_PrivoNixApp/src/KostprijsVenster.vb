@@ -92,12 +92,12 @@ Public Module KostprijsVenster
                     voorbeeld.IsVisible = berekening.Count > 0
                     ' The sign of the total chooses between the "omhoog" and "omlaag" wording, and
                     ' the amount is shown as an absolute value.
-                    Dim besteldWaarde = berekening.Sum(Function(p) p.WaardeVerschil)
+                    Dim waardeVerschil = berekening.Sum(Function(p) p.WaardeVerschil)
                     waarschuwingHoofd.Text = If(berekening.Count = 0,
                         Vt("Geen enkele kostprijs verandert (in deze periode werd niets van deze artikels besteld, of de prijs blijft gelijk)."),
-                        If(besteldWaarde >= 0,
-                            VtF($"{berekening.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omhoog met {Fmt.Prijs(Math.Abs(besteldWaarde))}."),
-                            VtF($"{berekening.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omlaag met {Fmt.Prijs(Math.Abs(besteldWaarde))}.")) &
+                        If(waardeVerschil >= 0,
+                            VtF($"{berekening.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omhoog met {Fmt.Prijs(Math.Abs(waardeVerschil))}."),
+                            VtF($"{berekening.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omlaag met {Fmt.Prijs(Math.Abs(waardeVerschil))}.")) &
                                 If(berekening.Count > 500, Vt(" De lijst toont de 500 grootste verschillen."), ""))
                 Catch ex As Exception
                     ' Clear the result so a failed recalculation cannot leave an older preview to
@@ -148,11 +148,11 @@ Public Module KostprijsVenster
 
         ' The sum is taken from the same list that will be applied, so the confirmation matches
         ' what gets written.
-        Dim besteldWaardeVerschil = lastBerekening.Sum(Function(p) p.WaardeVerschil)
+        Dim totaalVerschil = lastBerekening.Sum(Function(p) p.WaardeVerschil)
         Dim bevestiging = Await Dialoog.VraagAsync(vanaf, "Kostprijzen toepassen?",
-            If(besteldWaardeVerschil >= 0,
-               VtF($"{lastBerekening.Count:#,##0} kostprijzen aanpassen? De voorraadwaarde gaat omhoog met {Fmt.Prijs(Math.Abs(besteldWaardeVerschil))}. Dit kan niet ongedaan gemaakt worden."),
-               VtF($"{lastBerekening.Count:#,##0} kostprijzen aanpassen? De voorraadwaarde gaat omlaag met {Fmt.Prijs(Math.Abs(besteldWaardeVerschil))}. Dit kan niet ongedaan gemaakt worden.")),
+            If(totaalVerschil >= 0,
+               VtF($"{lastBerekening.Count:#,##0} kostprijzen aanpassen? De voorraadwaarde gaat omhoog met {Fmt.Prijs(Math.Abs(totaalVerschil))}. Dit kan niet ongedaan gemaakt worden."),
+               VtF($"{lastBerekening.Count:#,##0} kostprijzen aanpassen? De voorraadwaarde gaat omlaag met {Fmt.Prijs(Math.Abs(totaalVerschil))}. Dit kan niet ongedaan gemaakt worden.")),
             {"Annuleren", "Toepassen"})
         If bevestiging <> 1 Then Return False
 
