@@ -69,10 +69,10 @@ Public Class UrenOverzichtView
 
         Dim titel As New StackPanel With {.Spacing = 4}
         titel.Children.Add(Kaart.CreateTextBlock("Urenoverzicht", "PageTitle"))
-        Dim sub1 As TextBlock = Kaart.CreateTextBlock("Per maand alle medewerkers met hun uren per dag en de totalen per looncode. " &
+        Dim ondertitel As TextBlock = Kaart.CreateTextBlock("Per maand alle medewerkers met hun uren per dag en de totalen per looncode. " &
             "Klik op een naam voor de details, op een project voor wie er werkte.", "PageSubtitle")
-        sub1.TextWrapping = TextWrapping.Wrap
-        titel.Children.Add(sub1)
+        ondertitel.TextWrapping = TextWrapping.Wrap
+        titel.Children.Add(ondertitel)
 
         Dim excel As New Button With {.Content = "Excel…"}
         excel.Classes.Add("Secondary")
@@ -86,12 +86,12 @@ Public Class UrenOverzichtView
         knoppen.Children.Add(excel)
         knoppen.Children.Add(pdf)
 
-        Dim hoof As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"), .Margin = New Thickness(0, 0, 0, 10)}
-        hoof.Children.Add(terug)
+        Dim kopGrid As New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,*,Auto"), .Margin = New Thickness(0, 0, 0, 10)}
+        kopGrid.Children.Add(terug)
         Grid.SetColumn(titel, 1)
-        hoof.Children.Add(titel)
+        kopGrid.Children.Add(titel)
         Grid.SetColumn(knoppen, 2)
-        hoof.Children.Add(knoppen)
+        kopGrid.Children.Add(knoppen)
 
         Dim vorige As New Button With {.Content = "◀"}
         vorige.Classes.Add("Secondary")
@@ -111,7 +111,7 @@ Public Class UrenOverzichtView
         AddHandler _zoek.TextChanged, Sub() Toon()
 
         Dim raam As New Grid With {.RowDefinitions = New RowDefinitions("Auto,Auto,*")}
-        raam.Children.Add(hoof)
+        raam.Children.Add(kopGrid)
         Grid.SetRow(maandbalk, 1)
         raam.Children.Add(maandbalk)
         Grid.SetRow(_inhoud, 2)
@@ -169,7 +169,7 @@ Public Class UrenOverzichtView
     Private Sub ToonMaand()
         Dim m = _data
         Dim getoond = Me.Getoond()
-        Dim plist = m.GebruikteLooncodes()
+        Dim looncodes = m.GebruikteLooncodes()
 
         Dim inhoud As New StackPanel With {.Spacing = 10}
 
@@ -202,7 +202,7 @@ Public Class UrenOverzichtView
         ' this order.
         Dim kolommen As New List(Of String) From {"190"}
         For d = 1 To m.Dagen : kolommen.Add("34") : Next
-        For Each lc In plist : kolommen.Add("70") : Next
+        For Each lc In looncodes : kolommen.Add("70") : Next
         kolommen.Add("70") : kolommen.Add("50")
         g.ColumnDefinitions = New ColumnDefinitions(String.Join(",", kolommen))
         g.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
@@ -217,18 +217,18 @@ Public Class UrenOverzichtView
             Grid.SetColumn(kopCel, d + 1)
             g.Children.Add(kopCel)
         Next
-        For c = 0 To plist.Count - 1
-            Dim lcCel = Vak(Kort(LcNaam(plist(c))), "#F3F5F8", "#4B5563", True)
-            ToolTip.SetTip(lcCel, LcNaam(plist(c)))
+        For c = 0 To looncodes.Count - 1
+            Dim lcCel = Vak(Kort(LcNaam(looncodes(c))), "#F3F5F8", "#4B5563", True)
+            ToolTip.SetTip(lcCel, LcNaam(looncodes(c)))
             Grid.SetColumn(lcCel, m.Dagen + 1 + c)
             g.Children.Add(lcCel)
         Next
         Dim totaal = Vak("Totaal", "#F3F5F8", "#1F2937", True)
-        Grid.SetColumn(totaal, m.Dagen + 1 + plist.Count)
+        Grid.SetColumn(totaal, m.Dagen + 1 + looncodes.Count)
         g.Children.Add(totaal)
         Dim leeg = Vak("Leeg", "#F3F5F8", "#9B2C2C", True)
         ToolTip.SetTip(leeg, "Werkdagen tot vandaag zonder uren")
-        Grid.SetColumn(leeg, m.Dagen + 2 + plist.Count)
+        Grid.SetColumn(leeg, m.Dagen + 2 + looncodes.Count)
         g.Children.Add(leeg)
 
         ' Eén rij per medewerker; een klik opent de detailweergave.
@@ -277,10 +277,10 @@ Public Class UrenOverzichtView
             Next
 
             Dim regel = m.PerLooncode(mw.Id)
-            For c = 0 To plist.Count - 1
+            For c = 0 To looncodes.Count - 1
                 Dim waarde As Double
                 ' Missing and zero values are both left blank so the filled cells stand out.
-                Dim blok = Vak(If(regel.TryGetValue(plist(c), waarde) AndAlso waarde <> 0,
+                Dim blok = Vak(If(regel.TryGetValue(looncodes(c), waarde) AndAlso waarde <> 0,
                     waarde.ToString("0.##", Be), ""), "#FAFBFC", "#1F2937", False, True)
                 Grid.SetRow(blok, rij)
                 Grid.SetColumn(blok, m.Dagen + 1 + c)
@@ -290,13 +290,13 @@ Public Class UrenOverzichtView
             Dim uren = regel.Values.Sum()
             Dim totaalBlok = Vak(uren.ToString("0.##", Be), "#F3F5F8", "#1F2937", True, True)
             Grid.SetRow(totaalBlok, rij)
-            Grid.SetColumn(totaalBlok, m.Dagen + 1 + plist.Count)
+            Grid.SetColumn(totaalBlok, m.Dagen + 1 + looncodes.Count)
             g.Children.Add(totaalBlok)
             Dim tekort = m.Ontbrekend(mw.Id)
             ' Zero is shown blank on a neutral background; any shortage gets red.
             Dim lege = Vak(If(tekort = 0, "", tekort.ToString()), If(tekort = 0, "#FAFBFC", "#FCE3E3"), "#9B2C2C", True, True)
             Grid.SetRow(lege, rij)
-            Grid.SetColumn(lege, m.Dagen + 2 + plist.Count)
+            Grid.SetColumn(lege, m.Dagen + 2 + looncodes.Count)
             g.Children.Add(lege)
             rij += 1
         Next
@@ -316,9 +316,9 @@ Public Class UrenOverzichtView
             Grid.SetColumn(dagCel, d + 1)
             g.Children.Add(dagCel)
         Next
-        For c = 0 To plist.Count - 1
-            Dim mlc = plist(c)
-            Dim uren = lijnen.Where(Function(l) l.Looncode = mlc).Sum(Function(l) l.Uren)
+        For c = 0 To looncodes.Count - 1
+            Dim code = looncodes(c)
+            Dim uren = lijnen.Where(Function(l) l.Looncode = code).Sum(Function(l) l.Uren)
             Dim lcCel = Vak(uren.ToString("0.##", Be), "#F3F5F8", "#1F2937", True, True)
             Grid.SetRow(lcCel, rij)
             Grid.SetColumn(lcCel, m.Dagen + 1 + c)
@@ -326,13 +326,13 @@ Public Class UrenOverzichtView
         Next
         Dim totaalAlles = Vak(lijnen.Sum(Function(l) l.Uren).ToString("0.##", Be), "#E6E9EE", "#1F2937", True, True)
         Grid.SetRow(totaalAlles, rij)
-        Grid.SetColumn(totaalAlles, m.Dagen + 1 + plist.Count)
+        Grid.SetColumn(totaalAlles, m.Dagen + 1 + looncodes.Count)
         g.Children.Add(totaalAlles)
 
         Dim scrol As New ScrollViewer With {.Content = g, .HorizontalScrollBarVisibility = Primitives.ScrollBarVisibility.Auto}
-        Dim kaadje As New Border With {.Child = scrol, .Padding = New Thickness(8)}
-        kaadje.Classes.Add("Card")
-        inhoud.Children.Add(kaadje)
+        Dim kaartje As New Border With {.Child = scrol, .Padding = New Thickness(8)}
+        kaartje.Classes.Add("Card")
+        inhoud.Children.Add(kaartje)
         Dim legende As TextBlock = Kaart.CreateTextBlock("V verlof · Z ziek · F feestdag · A andere afwezigheid · " &
             "rood = werkdag zonder uren · klik op een dag om de week te openen", "Muted")
         inhoud.Children.Add(legende)
@@ -475,11 +475,11 @@ Public Class UrenOverzichtView
                 New (String, String, IList(Of Double))() {(VertaalFuncties.Vt("Uren"), "#0A72C2", perWeek.Select(Function(w) w.Item2).ToList())},
                 Function(u) u.ToString("0.#", Be), 170, Nothing, False, Nothing)))
 
-        Dim kaadje = Projectoverzicht.Kaartje("Urenlijnen", "Dubbelklik om de week te openen en aan te passen.", tabel)
+        Dim kaartje = Projectoverzicht.Kaartje("Urenlijnen", "Dubbelklik om de week te openen en aan te passen.", tabel)
         ' The lines table gets 5/7 of the free width and the side panel 2/7, with a fixed 16
         ' px gap between them.
         Dim split As New Grid With {.ColumnDefinitions = New ColumnDefinitions("5*,16,2*")}
-        split.Children.Add(kaadje)
+        split.Children.Add(kaartje)
         Grid.SetColumn(kant, 2)
         split.Children.Add(kant)
         stapel.Children.Add(split)
@@ -721,8 +721,8 @@ Public Class UrenOverzichtView
                     Dim uren As Double
                     rij.Add(If(regel.TryGetValue(lc, uren), CType(uren, Object), Nothing))
                 Next
-                rij.Add(CType(regel.Values.Sum(), Object))
-                rij.Add(CType(data.Ontbrekend(mw.Id), Object))
+                rij.Add(regel.Values.Sum())
+                rij.Add(data.Ontbrekend(mw.Id))
                 raster.Rijen.Add(rij.ToArray())
             Next
 
