@@ -192,7 +192,7 @@ Public Class TikkingImportView
         Me._laden = True
         Try
             Me._keuzes = Await Me._diensten.Uren.KeuzesAsync()
-            Dim o As OmzetOpties = Await CType(Me._diensten.Uren, ITikkingen).OmzetOptiesAsync
+            Dim o As OmzetOpties = Await Me._diensten.Uren.OmzetOptiesAsync
             ' ItemsSource is set before SelectedItem so the stored codes can be found in the
             ' list. An unknown code leaves the selection empty, and Opties then uses 7 or 1.
             _ritLooncode.ItemsSource = Me._keuzes.Looncodes
@@ -249,10 +249,10 @@ Public Class TikkingImportView
             ' An empty CloudRechtstreeks setting means the export is used.
             If c <> "" Then
                 ' Voorkeur: rechtstreeks de clouddatabase.
-                bron = Await CType(Me._diensten.Uren, ITikkingen).LeesCloudAsync(c, m.Bedrijf, vanDt, totDt, "MAPPING")
+                bron = Await Me._diensten.Uren.LeesCloudAsync(c, m.Bedrijf, vanDt, totDt, "MAPPING")
             Else
                 ' Fallback: de export ophalen.
-                bron = Await CType(Me._diensten.Uren, ITikkingen).LeesExportAsync(If(Instellingen.Huidig.TaltenixMobileExportUrl <> "", Instellingen.Huidig.TaltenixMobileExportUrl, "https://www.tikkingen.example/Util/ErpExport.ashx"), m, vanDt, totDt)
+                bron = Await Me._diensten.Uren.LeesExportAsync(If(Instellingen.Huidig.TaltenixMobileExportUrl <> "", Instellingen.Huidig.TaltenixMobileExportUrl, "https://www.tikkingen.example/Util/ErpExport.ashx"), m, vanDt, totDt)
             End If
             Dim bestand As TikkingImport = bron
             _bestand.Text = VertaalFuncties.VtF($"TaltenixMobile {m.Bedrijf}: {vanDt:dd/MM/yyyy} – {totDt:dd/MM/yyyy} ({If(c <> "", VertaalFuncties.Vt("clouddatabase"), "export")}, enkel gelezen)")
@@ -271,7 +271,7 @@ Public Class TikkingImportView
         Try
             ' The path stays shown even if reading fails.
             _bestand.Text = pad
-            Dim bestand As TikkingImport = Await CType(Me._diensten.Uren, ITikkingen).LeesAsync(pad)
+            Dim bestand As TikkingImport = Await Me._diensten.Uren.LeesAsync(pad)
             _tikkingen = bestand.Tikkingen
             Await OmzettenAsync()
             If bestand.Meldingen.Count > 0 Then _melding.Text &= " " & String.Join(" ", bestand.Meldingen.Take(3).Select(Function(x) VertaalFuncties.Vt(x)))
@@ -299,7 +299,7 @@ Public Class TikkingImportView
             Me._blokken = TikkingOmzetter.Zet(Me._tikkingen, Opties)
             ' This must run after Zet and before binding and Tel, because Tel counts
             ' MedewerkerId, AlGeboekt and IsKlaar on these same blocks.
-            Await CType(Me._diensten.Uren, ITikkingen).KoppelAsync(Me._blokken)   ' match aan de uren
+            Await Me._diensten.Uren.KoppelAsync(Me._blokken)   ' match aan de uren
             _grid.ItemsSource = Me._blokken
             Tel()
         Catch ex As Exception
@@ -320,7 +320,7 @@ Public Class TikkingImportView
         If m Is Nothing Then Return
         ' The link is remembered by the employee name in the export, so it applies to every
         ' line with that name.
-        Await CType(Me._diensten.Uren, ITikkingen).OnthoudKoppelingAsync(b.Werknemer, m.Id)
+        Await Me._diensten.Uren.OnthoudKoppelingAsync(b.Werknemer, m.Id)
         For Each x As Werkblok In Me._blokken.Where(Function(y) y.Werknemer = b.Werknemer)
             x.Kiezen = True
         Next
@@ -341,8 +341,8 @@ Public Class TikkingImportView
         If Await Dialoog.VraagAsync(Me, "Uren boeken", VertaalFuncties.VtF($"{te.Count} lijnen ({te.Sum(Function(b) b.Uren):0.##} u) boeken als uren (bron track & trace)?") & If(na > 0, VertaalFuncties.VtF($" Bij {na} ervan staat nog een melding."), ""), "Annuleren", "Boeken") <> 1 Then Return
         Try
             ' De gekozen opties bewaren voor een volgende keer.
-            Await CType(Me._diensten.Uren, ITikkingen).BewaarOmzetOptiesAsync(Opties)
-            Dim r = Await CType(Me._diensten.Uren, ITikkingen).BoekAsync(te)
+            Await Me._diensten.Uren.BewaarOmzetOptiesAsync(Opties)
+            Dim r = Await Me._diensten.Uren.BoekAsync(te)
             ' Het raster verversen zodat de toestand van de geboekte lijnen klopt.
             _grid.ItemsSource = Nothing
             _grid.ItemsSource = Me._blokken
