@@ -114,9 +114,9 @@ Public Class TeFacturerenPaneel
         ' Rows without an amount count as 0 in the total.
         _knop.Content = If(gekozen.Count <> 0, VtF($"{gekozen.Count} factureren ({Fmt.Prijs(gekozen.Sum(Function(r) r.Rij.TeFactureren.GetValueOrDefault()))})"), "Factureren")
         _knop.IsEnabled = gekozen.Count > 0
-        Dim per = _rijen.Where(Function(r) r.KanFactureren).ToList()
-        Dim stor = _rijen.Where(Function(r) Not r.KanFactureren).Count()
-        _som.Text = VtF($"{_rijen.Count} geplande facturen · {per.Count} te factureren voor {Fmt.Prijs(per.Sum(Function(r) r.Rij.TeFactureren.GetValueOrDefault()))} excl. btw") & If(stor > 0, VtF($" · {stor} met een opmerking"), "")
+        Dim teFactureren = _rijen.Where(Function(r) r.KanFactureren).ToList()
+        Dim metOpmerking = _rijen.Where(Function(r) Not r.KanFactureren).Count()
+        _som.Text = VtF($"{_rijen.Count} geplande facturen · {teFactureren.Count} te factureren voor {Fmt.Prijs(teFactureren.Sum(Function(r) r.Rij.TeFactureren.GetValueOrDefault()))} excl. btw") & If(metOpmerking > 0, VtF($" · {metOpmerking} met een opmerking"), "")
     End Sub
 
     Private Sub Melding(t As String)
