@@ -62,14 +62,14 @@ Public NotInheritable Class WensenDialogen
         ' With one keyword a single hit is enough; with two or more, two must match. For
         ' example, "werkbon tekenen tablet" gives three keywords, so an existing wish needs at
         ' least two of them in its title or description.
-        Dim doeltreffend As Integer = Math.Min(2, woorden.Count)
+        Dim nodigeTreffers As Integer = Math.Min(2, woorden.Count)
         ' Only published wishes that are not merged are candidates, plus the user's own wishes
         ' whatever their state. Ranking is by keyword hits, then by votes, and at most three
         ' are shown.
         Dim gelijkaardige = v.Alle.
             Where(Function(x) (x.Gepubliceerd AndAlso x.Status <> WensStatus.Samenvoegt) OrElse x.Eigen).
             Select(Function(x) (wens:=x, tp:=woorden.Where(Function(wd) (x.Titel & " " & x.Omschrijving).Contains(wd, StringComparison.CurrentCultureIgnoreCase)).Count)).
-            Where(Function(x) x.tp >= doeltreffend).
+            Where(Function(x) x.tp >= nodigeTreffers).
             OrderByDescending(Function(x) x.tp).ThenByDescending(Function(x) x.wens.Stemmen).
             Take(3).ToList
         If gelijkaardige.Count = 0 Then
@@ -267,12 +267,12 @@ Public NotInheritable Class WensenDialogen
         ' locks the checkbox, and Samenvoegt also locks it. Moving a still-unpublished wish to
         ' an active or done status ticks publication by default.
         Dim bijStatus As NoArgAction = Sub()
-                                           Dim ingv As WensStatus = statussen(Math.Max(0, status.SelectedIndex))
-                                           rijSamenvoegen.IsVisible = (ingv = WensStatus.Samenvoegt)
-                                           gepubliceerd.IsEnabled = (ingv <> WensStatus.Nieuw AndAlso ingv <> WensStatus.Samenvoegt)
-                                           If ingv = WensStatus.Nieuw Then gepubliceerd.IsChecked = False
+                                           Dim gekozenStatus As WensStatus = statussen(Math.Max(0, status.SelectedIndex))
+                                           rijSamenvoegen.IsVisible = (gekozenStatus = WensStatus.Samenvoegt)
+                                           gepubliceerd.IsEnabled = (gekozenStatus <> WensStatus.Nieuw AndAlso gekozenStatus <> WensStatus.Samenvoegt)
+                                           If gekozenStatus = WensStatus.Nieuw Then gepubliceerd.IsChecked = False
                                            If Not wens.Gepubliceerd AndAlso
-                                              (ingv = WensStatus.InBehandeling OrElse ingv = WensStatus.Aanvaard OrElse ingv = WensStatus.Ingepland OrElse ingv = WensStatus.Uitgevoerd) _
+                                              (gekozenStatus = WensStatus.InBehandeling OrElse gekozenStatus = WensStatus.Aanvaard OrElse gekozenStatus = WensStatus.Ingepland OrElse gekozenStatus = WensStatus.Uitgevoerd) _
                                               Then gepubliceerd.IsChecked = True
                                        End Sub
         AddHandler status.SelectionChanged, Sub(o, e) bijStatus()

@@ -95,10 +95,10 @@ Friend Class WensenKlantenPaneel
          Await LaadAsync()
          ' The reload replaced the rows, so the new company is found again by its id and selected.
          ' The cast relies on LaadAsync setting ItemsSource to a List(Of WensKlantRij).
-         Dim nieu = TryCast(_grid.ItemsSource, List(Of WensKlantRij))?.FirstOrDefault(Function(r) r.Klant.Id = sleutel.KlantId)
-         _grid.SelectedItem = nieu
+         Dim nieuweRij = TryCast(_grid.ItemsSource, List(Of WensKlantRij))?.FirstOrDefault(Function(r) r.Klant.Id = sleutel.KlantId)
+         _grid.SelectedItem = nieuweRij
          ' If the new row is not found, the key is still shown but with an empty company name.
-         Await WensenDialogen.ToonSleutelAsync(Me, If(nieu?.Bedrijf, ""), sleutel.Sleutel)
+         Await WensenDialogen.ToonSleutelAsync(Me, If(nieuweRij?.Bedrijf, ""), sleutel.Sleutel)
       End If
    End Function
 
