@@ -79,13 +79,13 @@ Public Class Vermelden
         Dim tekst As String = If(_vak.Text, "")
         Dim caret = Math.Min(_vak.CaretIndex, tekst.Length)
         Dim onderzoekStart As Integer = Math.Max(0, caret - 1)
-        Dim apen As Integer = tekst.LastIndexOf("@"c, onderzoekStart)
+        Dim apenstaartje As Integer = tekst.LastIndexOf("@"c, onderzoekStart)
 
         ' An @ more than 40 characters back closes the list, and so does an @ straight after a
         ' letter, as in an e-mail address. It only counts at the start, after whitespace or after
         ' "(".
-        If caret = 0 OrElse apen < 0 OrElse caret - apen > 40 _
-        OrElse (apen > 0 AndAlso Not Char.IsWhiteSpace(tekst(apen - 1)) AndAlso tekst(apen - 1) <> "("c) Then
+        If caret = 0 OrElse apenstaartje < 0 OrElse caret - apenstaartje > 40 _
+        OrElse (apenstaartje > 0 AndAlso Not Char.IsWhiteSpace(tekst(apenstaartje - 1)) AndAlso tekst(apenstaartje - 1) <> "("c) Then
             Sluit()
             Exit Sub
 
@@ -93,7 +93,7 @@ Public Class Vermelden
 
         ' The query is the text between @ and caret. For example, in "Hoi @Ja" with the caret at 7
         ' it is "Ja".
-        Dim vermelding = tekst.Substring(apen + 1, caret - apen - 1)
+        Dim vermelding = tekst.Substring(apenstaartje + 1, caret - apenstaartje - 1)
         If vermelding.Contains(vbLf) OrElse vermelding.Contains(vbCr) Then
             Sluit()
             Exit Sub
@@ -110,7 +110,7 @@ Public Class Vermelden
 
         End If
 
-        _start = apen
+        _start = apenstaartje
         _lijst.ItemsSource = treffers
         _lijst.SelectedIndex = 0
         _popup.IsOpen = True

@@ -136,10 +136,10 @@ Public Module Vertaalhaak
 
         ' The nodes are collected first because setting content below can change the logical tree
         ' during the walk.
-        Dim bomen = New List(Of AvaloniaObject) From {wortel}
-        bomen.AddRange(wortel.GetLogicalDescendants().OfType(Of AvaloniaObject)())
+        Dim knopen = New List(Of AvaloniaObject) From {wortel}
+        knopen.AddRange(wortel.GetLogicalDescendants().OfType(Of AvaloniaObject)())
 
-        For Each o In bomen
+        For Each o In knopen
             Dim m As Dictionary(Of AvaloniaProperty, String) = Nothing
             Origineel.TryGetValue(o, m)
 

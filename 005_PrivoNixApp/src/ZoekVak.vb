@@ -161,14 +161,14 @@ Public Class ZoekVak
             End If
 
             Dim voorbeeld = i.Naam
-            Dim missier = New MenuItem With {.Header = voorbeeld}
-            AddHandler missier.Click, Sub()
+            Dim voorbeeldItem = New MenuItem With {.Header = voorbeeld}
+            AddHandler voorbeeldItem.Click, Sub()
                                           ' Focus first: Toon opens the popup only for a focused
                                           ' box, unless ToonAltijd is set.
                                           _tekst.Focus()
                                           Typ(voorbeeld)
                                       End Sub
-            m.Items.Add(missier)
+            m.Items.Add(voorbeeldItem)
         Next
 
         If metKnippen Then
