@@ -160,22 +160,22 @@ Public Class UrenVerwerkenView
 
     ''' <summary>Wat er in één oogopslag aan een dagvoorstel vast zit, als tooltip.</summary>
     Private Shared Function DagUitleg(d As DagVoorstel) As String
-        Dim dln As New List(Of String) From {
+        Dim delen As New List(Of String) From {
             $"{d.Naam} · {d.Datum.ToString("dddd dd/MM", UrenTaal.Datumcultuur)}" &
             If(d.Feestdag <> "", $" · {Vt(d.Feestdag)}", "")}
         If d.Tikkingen.Count > 0 Then _
-            dln.Add(Vt("Tikkingen: ") &
+            delen.Add(Vt("Tikkingen: ") &
                     String.Join(", ", d.Tikkingen.Select(Function(t) $"{t.Moment:HH\:mm}{If(t.ProjectId <> "", " " & t.ProjectId, Vt(If(t.Thuis, " thuis", If(t.OpFirma, " firma", ""))))}")))
         If d.Bestaand.Count > 0 Then _
-            dln.Add(Vt("In TALTENIX: ") &
+            delen.Add(Vt("In TALTENIX: ") &
                     String.Join(", ", d.Bestaand.Select(Function(l) VtF($"{l.TijdTekst} {l.Uren:0.##}u {l.ProjectId}"))))
         If d.Voorstel.Count > 0 Then _
-            dln.Add(Vt("Voorstel: ") &
+            delen.Add(Vt("Voorstel: ") &
                     String.Join(", ", d.Voorstel.Select(Function(l) $"{l.TijdTekst} {l.ProjectId}".Trim())) &
                     VtF($" = {d.UrenVoorstel:0.##} u"))
         If d.Meldingen.Count > 0 Then _
-            dln.Add(Vt("Nakijken: ") & String.Join("; ", d.Meldingen))
-        Return String.Join(Environment.NewLine, dln)
+            delen.Add(Vt("Nakijken: ") & String.Join("; ", d.Meldingen))
+        Return String.Join(Environment.NewLine, delen)
     End Function
 
     Private Shared Function Samenvatting(lijnen As List(Of UrenLijn)) As String

@@ -146,17 +146,17 @@ Public Class UrenWeekView
         Dim rechts As Control = Formulier()
 
         ' Lijst links, formulier rechts.
-        Dim runderen As New Grid With {
+        Dim lijstEnFormulier As New Grid With {
             .ColumnDefinitions = New ColumnDefinitions("*,16,380")
         }
-        runderen.Children.Add(middenkant)
+        lijstEnFormulier.Children.Add(middenkant)
         Grid.SetColumn(rechts, 2)
-        runderen.Children.Add(rechts)
+        lijstEnFormulier.Children.Add(rechts)
 
         Dim geheel As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
         geheel.Children.Add(balk)
-        Grid.SetRow(runderen, 1)
-        geheel.Children.Add(runderen)
+        Grid.SetRow(lijstEnFormulier, 1)
+        geheel.Children.Add(lijstEnFormulier)
 
         Content = geheel
 
