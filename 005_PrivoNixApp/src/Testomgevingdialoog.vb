@@ -59,9 +59,9 @@ Public Module Testomgevingdialoog
         Dim fout = Kaart.CreateTextBlock("", "Muted")
         fout.TextWrapping = TextWrapping.Wrap : fout.IsVisible = False
 
-        Dim handeleen = New TextBox With {.Text = r.NodigeSql, .IsReadOnly = True,
+        Dim sqlVak = New TextBox With {.Text = r.NodigeSql, .IsReadOnly = True,
                                           .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap}
-        handeleen.FontFamily = New FontFamily("Consolas, Courier New, monospace") : handeleen.MinHeight = 70
+        sqlVak.FontFamily = New FontFamily("Consolas, Courier New, monospace") : sqlVak.MinHeight = 70
         Dim kop As New Button With {.Content = "Kopiëren", .HorizontalAlignment = Avalonia.Layout.HorizontalAlignment.Left}
         kop.Classes.Add("Secondary")
         AddHandler kop.Click, Async Sub(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
@@ -71,13 +71,13 @@ Public Module Testomgevingdialoog
                               End Sub
         Dim zelf As New StackPanel With {.Spacing = 8, .IsVisible = False}
         zelf.Children.Add(Kaart.CreateTextBlock(Vt("Voer dit uit als sa (of een andere beheerder) en probeer daarna opnieuw:"), "Muted"))
-        zelf.Children.Add(handeleen)
+        zelf.Children.Add(sqlVak)
         zelf.Children.Add(kop)
         Dim zelfKnop As New Button With {.Content = "Liever zelf in SQL Server Management Studio…"}
         zelfKnop.Classes.Add("Ghost") : AddHandler zelfKnop.Click, Sub() zelf.IsVisible = Not zelf.IsVisible
 
-        Dim bijn = Kaart.CreateTextBlock(Vt("Enkel op een server voor testen of bij de klant met zijn akkoord: met dbcreator mag deze gebruiker databases aanmaken en verwijderen. Het wachtwoord van de beheerder wordt niet bewaard."), "Muted")
-        bijn.TextWrapping = TextWrapping.Wrap
+        Dim voorbehoud = Kaart.CreateTextBlock(Vt("Enkel op een server voor testen of bij de klant met zijn akkoord: met dbcreator mag deze gebruiker databases aanmaken en verwijderen. Het wachtwoord van de beheerder wordt niet bewaard."), "Muted")
+        voorbehoud.TextWrapping = TextWrapping.Wrap
 
         Dim andereBeheerderLet As New Border With {.Child = New TextBlock With {.Text = VtF($"Let op: dit is een ander wachtwoord dan bij het verbinden. Daar was het dat van de SQL-gebruiker {r.Login}; hier is het dat van de beheerder van SQL Server (sa)."), .TextWrapping = TextWrapping.Wrap}}
         andereBeheerderLet.Classes.Add("Uitleg")
@@ -89,7 +89,7 @@ Public Module Testomgevingdialoog
         inhoud.Children.Add(fout)
         inhoud.Children.Add(zelfKnop)
         inhoud.Children.Add(zelf)
-        inhoud.Children.Add(bijn)
+        inhoud.Children.Add(voorbehoud)
         AddHandler beheerderWw.KeyDown, Sub(sender As Object, e As Avalonia.Input.KeyEventArgs)
                                             If e.Key <> Avalonia.Input.Key.Enter Then Return
                                             ' The caption must match the button text passed to
