@@ -8,9 +8,9 @@ Imports PrivoNix.Dashboards
 Friend Class TegelEditorPaneel
     Inherits Grid
 
-    Private ReadOnly _d As Diensten
+    Private ReadOnly _diensten As Diensten
     Private ReadOnly _datasets As List(Of DashboardDataset)
-    Private ReadOnly _t As DashboardTegel
+    Private ReadOnly _tegel As DashboardTegel
 
     ''' <summary>
     ''' Set while Vul writes the controls from the setting. Every handler returns early when it
@@ -56,11 +56,11 @@ Friend Class TegelEditorPaneel
 #End Region
 
     Public Sub New(d As Diensten, datasets As List(Of DashboardDataset), t As DashboardTegel)
-        _d = d
+        _diensten = d
         ' Groups ranked 0 come first. The two named groups are placed last, each ordered by
         ' group name and then by dataset name.
         _datasets = datasets.OrderBy(Function(x) Groepvolgorde(x.Groep)).ThenBy(Function(x) x.Groep).ThenBy(Function(x) x.Naam).ToList()
-        _t = t
+        _tegel = t
 
         ColumnDefinitions = New ColumnDefinitions("420,24,*")
         Height = 560
@@ -141,7 +141,7 @@ Friend Class TegelEditorPaneel
             AddHandler b.Click, Sub()
                                     ' The first swatch is the default colour and is stored as
                                     ' "". ToonKleuren maps "" back to it for the highlight.
-                                    _t.Instelling.Kleur = If(k = "#0A72C2", "", k)
+                                    _tegel.Instelling.Kleur = If(k = "#0A72C2", "", k)
                                     ToonKleuren()
                                     Gewijzigd()
                                 End Sub
@@ -180,7 +180,7 @@ Friend Class TegelEditorPaneel
                                                   If _bezig Then Return
                                                   Dim ds = Gekozen()
                                                   If ds Is Nothing Then Return
-                                                  With _t.Instelling
+                                                  With _tegel.Instelling
                                                       .Dataset = ds.Sleutel
                                                       .Maat = ds.StandaardMaat
                                                       .Maat2 = ""
@@ -271,7 +271,7 @@ Friend Class TegelEditorPaneel
     Private Sub Vul()
         _bezig = True
         Try
-            Dim t = _t.Instelling
+            Dim t = _tegel.Instelling
             Dim ds = _datasets.FirstOrDefault(Function(x) x.Sleutel = t.Dataset)
             ' If the stored key is unknown, the first dataset is used and saved back. The
             ' constructor must receive at least one dataset, because indexing an empty list
@@ -284,7 +284,7 @@ Friend Class TegelEditorPaneel
 
             _uitleg.Text = VertaalFuncties.Vt(ds.Uitleg)
 
-            Dim maten = ds.Maten.Where(Function(m) DashboardHulp.MagMaat(_d, m)) _
+            Dim maten = ds.Maten.Where(Function(m) DashboardHulp.MagMaat(_diensten, m)) _
                                 .Select(Function(m) New EditorKeuze With {.Sleutel = m.Sleutel, .Tekst = VertaalFuncties.Vt(m.Naam)}).ToList()
             Zet(_maat, maten, If(String.IsNullOrEmpty(t.Maat), ds.StandaardMaat, t.Maat))
             ' The "(geen)" entry has an empty key, so choosing it stores Maat2 as "".
@@ -328,7 +328,7 @@ Friend Class TegelEditorPaneel
                 VoegFilterToe(f)
             Next
             _mijn.Content = If(ds.MijnTekst <> "", ds.MijnTekst, "Enkel mijn …")
-            Dim verplicht = DashboardHulp.ForceerMijn(_d, ds)
+            Dim verplicht = DashboardHulp.ForceerMijn(_diensten, ds)
             _mijn.IsChecked = If(t.Mijn, True, verplicht)
             _mijn.IsEnabled = Not verplicht
             ToolTip.SetTip(_mijn, If(verplicht, "Je mag in TALTENIX enkel je eigen documenten zien.", Nothing))
@@ -338,8 +338,8 @@ Friend Class TegelEditorPaneel
             _notitie.Text = t.Notitie
             ' Clamps a stored size of 1..4 to index 0..3, and 1..3 to index 0..2 for the
             ' height.
-            _breedte.SelectedIndex = Math.Max(0, Math.Min(3, _t.Breedte - 1))
-            _hoogte.SelectedIndex = Math.Max(0, Math.Min(2, _t.Hoogte - 1))
+            _breedte.SelectedIndex = Math.Max(0, Math.Min(3, _tegel.Breedte - 1))
+            _hoogte.SelectedIndex = Math.Max(0, Math.Min(2, _tegel.Hoogte - 1))
 
             ToonKleuren()
             ToonZichtbaar()
@@ -349,7 +349,7 @@ Friend Class TegelEditorPaneel
     End Sub
 
     Private Sub ToonKleuren()
-        Dim geselecteerd = If(_t.Instelling.Kleur = "", "#0A72C2", _t.Instelling.Kleur)
+        Dim geselecteerd = If(_tegel.Instelling.Kleur = "", "#0A72C2", _tegel.Instelling.Kleur)
         For Each k As Button In _kleuren.Children.OfType(Of Button)()
             ' Compared case-insensitively, so a stored colour in lower case still highlights
             ' its swatch.
@@ -363,18 +363,18 @@ Friend Class TegelEditorPaneel
         ' The current control values are read first, because Vul below rebuilds every control
         ' from the setting and would otherwise lose unsaved edits.
         Lees()
-        With _t.Instelling
+        With _tegel.Instelling
             Dim vorige = .Vorm
             .Vorm = vorm
             ' Leaving kpi from a 1×1 tile grows it to 2×2, and choosing kpi shrinks it to 1×1.
             ' A tile that the user already resized is left alone when leaving kpi.
-            If vorige = "kpi" AndAlso vorm <> "kpi" AndAlso _t.Breedte = 1 AndAlso _t.Hoogte = 1 Then
-                _t.Breedte = 2
-                _t.Hoogte = 2
+            If vorige = "kpi" AndAlso vorm <> "kpi" AndAlso _tegel.Breedte = 1 AndAlso _tegel.Hoogte = 1 Then
+                _tegel.Breedte = 2
+                _tegel.Hoogte = 2
             End If
             If vorm = "kpi" AndAlso vorige <> "kpi" Then
-                _t.Breedte = 1
-                _t.Hoogte = 1
+                _tegel.Breedte = 1
+                _tegel.Hoogte = 1
             End If
             Dim ds = Gekozen()
             ' Bar and ring cannot group by time. They switch to the first non-date field, and
@@ -394,7 +394,7 @@ Friend Class TegelEditorPaneel
     End Sub
 
     Private Sub ToonZichtbaar()
-        Dim t = _t.Instelling
+        Dim t = _tegel.Instelling
         Dim ds = Gekozen()
         For Each b As Button In _vormen.Children.OfType(Of Button)()
             If CStr(b.Tag) = t.Vorm Then
@@ -429,7 +429,7 @@ Friend Class TegelEditorPaneel
     '------------------------------------------------------------------
 
     Public Sub Lees()
-        Dim t = _t.Instelling
+        Dim t = _tegel.Instelling
         Dim ds = Gekozen()
         If ds IsNot Nothing Then t.Dataset = ds.Sleutel
         t.Titel = If(_titel.Text, "").Trim()
@@ -467,8 +467,8 @@ Friend Class TegelEditorPaneel
                                             .Waarden = (If(f.Waarde.Text, "")).Split(";"c).Select(Function(w) w.Trim()).Where(Function(w) w <> "").Select(Function(w) If(w = "(leeg)", "", w)).Distinct().ToList()}).Where(Function(f) f.Veld <> "" AndAlso f.Waarden.Count > 0).ToList()
 
         ' A missing selection (index -1) still gives size 1.
-        _t.Breedte = Math.Max(1, _breedte.SelectedIndex + 1)
-        _t.Hoogte = Math.Max(1, _hoogte.SelectedIndex + 1)
+        _tegel.Breedte = Math.Max(1, _breedte.SelectedIndex + 1)
+        _tegel.Hoogte = Math.Max(1, _hoogte.SelectedIndex + 1)
     End Sub
 
     '------------------------------------------------------------------
@@ -486,14 +486,14 @@ Friend Class TegelEditorPaneel
                                                  .MinimumPrefixLength = 0, .Watermark = "waarde (meerdere met ;)"}
         regel.Waarde.Text = String.Join("; ", f.Waarden.Select(Function(w) If(w = "", "(leeg)", w)))
         regel.Niet = New CheckBox With {.Content = "niet", .IsChecked = f.Niet, .Margin = New Thickness(4, 0, 0, 0)}
-        Dim xTo As New Button With {.Content = "✕", .Padding = New Thickness(6, 2)}
-        xTo.Classes.Add("Ghost")
+        Dim verwijderKnop As New Button With {.Content = "✕", .Padding = New Thickness(6, 2)}
+        verwijderKnop.Classes.Add("Ghost")
 
         Dim rij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 4}
         rij.Children.Add(regel.Veld)
         rij.Children.Add(regel.Waarde)
         rij.Children.Add(regel.Niet)
-        rij.Children.Add(xTo)
+        rij.Children.Add(verwijderKnop)
         regel.Rij = rij
 
         Zet(regel.Veld, veldKeuzes, f.Veld)
@@ -504,7 +504,7 @@ Friend Class TegelEditorPaneel
                              Dim k = If(TryCast(regel.Veld.SelectedItem, EditorKeuze)?.Sleutel, "")
                              If k = "" Then Return
                              Try
-                                 Dim waarden = Await _d.Dashboards.WaardenAsync(ds.Sleutel, k, DashboardHulp.Context(_d, ds))
+                                 Dim waarden = Await _diensten.Dashboards.WaardenAsync(ds.Sleutel, k, DashboardHulp.Context(_diensten, ds))
                                  regel.Waarde.ItemsSource = waarden.Select(Function(w) If(w = "", "(leeg)", w)).ToList()
                              Catch ex As Exception
                                  regel.Waarde.ItemsSource = Nothing
@@ -526,7 +526,7 @@ Friend Class TegelEditorPaneel
                                                     If _bezig Then Return
                                                     Gewijzigd()
                                                 End Sub
-        AddHandler xTo.Click, Sub()
+        AddHandler verwijderKnop.Click, Sub()
                                   ' The row is removed from both the list Lees reads and the
                                   ' visible panel.
                                   _filterRegels.Remove(regel)
@@ -557,12 +557,12 @@ Friend Class TegelEditorPaneel
         Lees()
         Dim ds = Gekozen()
         _titel.Watermark = DashboardHulp.Titel(ds, New TegelInstelling With {
-                                                   .Dataset = _t.Instelling.Dataset, .Vorm = _t.Instelling.Vorm,
-                                                   .Maat = _t.Instelling.Maat, .Groep = _t.Instelling.Groep})
+                                                   .Dataset = _tegel.Instelling.Dataset, .Vorm = _tegel.Instelling.Vorm,
+                                                   .Maat = _tegel.Instelling.Maat, .Groep = _tegel.Instelling.Groep})
         ' The preview is built from Kopie() of the tile, after Lees has stored the latest
         ' input.
-        Dim proef = _t.Kopie()
-        Dim voorbeeld As New TegelView(_d, proef, Function() _datasets, True) With {
+        Dim proef = _tegel.Kopie()
+        Dim voorbeeld As New TegelView(_diensten, proef, Function() _datasets, True) With {
             .Width = Math.Min(590, proef.Breedte * 290 + (proef.Breedte - 1) * 12),
             .Height = proef.Hoogte * 150 + (proef.Hoogte - 1) * 12,
             .HorizontalAlignment = HorizontalAlignment.Left}
