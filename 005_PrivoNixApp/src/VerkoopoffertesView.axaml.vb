@@ -107,8 +107,7 @@ Public Class VerkoopoffertesView
                                  ' Fetch all uses a limit of 100000 instead of the screen's
                                  ' Maximum. No token is passed, so a new search does not
                                  ' cancel it.
-                                 Dim o = Await _diensten.Verkoopoffertes.ZoekAsync(If(_zoek.Text, ""), CType(Math.Max(0, _filter.SelectedIndex), OfferteFilter), 100000, CancellationToken.None, _balk.Filter)
-                                 Return o
+                                 Return Await _diensten.Verkoopoffertes.ZoekAsync(If(_zoek.Text, ""), CType(Math.Max(0, _filter.SelectedIndex), OfferteFilter), 100000, CancellationToken.None, _balk.Filter)
                              End Function
 
         ' De knoppenbalk met weergaven en het overzicht naast de lijst.
