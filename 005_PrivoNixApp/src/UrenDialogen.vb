@@ -21,17 +21,15 @@ Public Module UrenDialogen
         Dim cult = UrenTaal.Datumcultuur()
         ' Aangevinkte weekdagen (default ma–vr).
         Dim dagen = Enumerable.Range(0, 7).Select(Function(i)
-                                                       Dim d = New CheckBox With {
+                                                       Return New CheckBox With {
                                                            .Content = maandag.AddDays(i).ToString("ddd dd/MM", cult),
                                                            .IsChecked = (i < 5), .Tag = maandag.AddDays(i), .Margin = New Thickness(0, 0, 10, 0)}
-                                                       Return d
                                                    End Function).ToList
         Dim dagPanel As New WrapPanel
         For Each d In dagen : dagPanel.Children.Add(d) : Next
         Dim medewerkers = data.Medewerkers.Select(Function(m)
                                                       ' Tag holds the worker's Id, read back with CInt.
-                                                      Dim mw = New CheckBox With {.Content = m.Naam, .Tag = m.Id, .Margin = New Thickness(0, 0, 12, 0), .MinWidth = 210}
-                                                      Return mw
+                                                      Return New CheckBox With {.Content = m.Naam, .Tag = m.Id, .Margin = New Thickness(0, 0, 12, 0), .MinWidth = 210}
                                                   End Function).ToList
         Dim medePanel As New WrapPanel
         For Each d In medewerkers : medePanel.Children.Add(d) : Next
@@ -49,10 +47,10 @@ Public Module UrenDialogen
                                                         For Each d In medewerkers : d.IsChecked = ids.Contains(CInt(d.Tag)) : Next
                                                     End If
                                                 End Sub
-        Dim vanTb As New TextBox With {.Text = "07:00"}
-        Dim totEtb As New TextBox With {.Text = "12:00"}
-        Dim vanNTb As New TextBox With {.Text = "12:30"}
-        Dim totTb As New TextBox With {.Text = "15:30"}
+        Dim van1Tb As New TextBox With {.Text = "07:00"}
+        Dim tot1Tb As New TextBox With {.Text = "12:00"}
+        Dim van2Tb As New TextBox With {.Text = "12:30"}
+        Dim tot2Tb As New TextBox With {.Text = "15:30"}
         ' Preselect wage code Id 1 if present; with none selected, 0 is booked.
         Dim looncombo As New ComboBox With {
             .ItemsSource = data.Looncodes, .SelectedItem = data.Looncodes.FirstOrDefault(Function(x) x.Id = 1),
@@ -98,7 +96,7 @@ Public Module UrenDialogen
         ' Columns 1 and 5 are 8-pixel gaps inside each pair, and column 3 is a wider 16-pixel
         ' gap between the morning and afternoon pairs.
         Dim tijdGrid As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,8,*,16,*,8,*")}
-        For Each v In {(vanTb, 0), (totEtb, 2), (vanNTb, 4), (totTb, 6)}
+        For Each v In {(van1Tb, 0), (tot1Tb, 2), (van2Tb, 4), (tot2Tb, 6)}
             Grid.SetColumn(v.Item1, v.Item2) : tijdGrid.Children.Add(v.Item1)
         Next
         Dim regel As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,8,*,8,Auto")}
@@ -127,19 +125,19 @@ Public Module UrenDialogen
             If keuze <> 1 Then Return False
             Dim pid = If(TryCast(projectCombo.SelectedItem, ProjectKeuze)?.Id,
                 If(projectCombo.Text, "").Split({" · "}, StringSplitOptions.None)(0).Trim)
-            Dim data2 = (From d In dagen Where d.IsChecked Select CDate(d.Tag)).ToList
-            Dim medew = (From m In medewerkers Where m.IsChecked Select CInt(m.Tag)).ToList
+            Dim gekozenDagen = (From d In dagen Where d.IsChecked Select CDate(d.Tag)).ToList
+            Dim gekozenMedewerkers = (From m In medewerkers Where m.IsChecked Select CInt(m.Tag)).ToList
             ' If the defaults have not arrived yet, hour code and phase fall back to 0.
             Dim lijn As New UrenLijn With {.ProjectId = pid,
-                .Van1 = UrenWeekView.LeesTijd(vanTb.Text), .Tot1 = UrenWeekView.LeesTijd(totEtb.Text),
-                .Van2 = UrenWeekView.LeesTijd(vanNTb.Text), .Tot2 = UrenWeekView.LeesTijd(totTb.Text),
+                .Van1 = UrenWeekView.LeesTijd(van1Tb.Text), .Tot1 = UrenWeekView.LeesTijd(tot1Tb.Text),
+                .Van2 = UrenWeekView.LeesTijd(van2Tb.Text), .Tot2 = UrenWeekView.LeesTijd(tot2Tb.Text),
                 .Looncode = If(TryCast(looncombo.SelectedItem, Looncode)?.Id, 0), .Validatie = Math.Max(0, valCombo.SelectedIndex),
                 .Factureren = factCheck.IsChecked.GetValueOrDefault, .Omschrijving = If(omsTb.Text, ""),
                 .Uurcode = If(projectStandaard?.Uurcode, 0), .Fase = If(projectStandaard?.Fase, 0)}
             ' The check runs after the line is built; Continue Do reopens the dialog with its
             ' entries intact.
             If pid = "" Then resultaatBox.Text = "Kies een project." : Continue Do
-            Dim res = Await diensten.Uren.PloegAsync(lijn, medew, data2)
+            Dim res = Await diensten.Uren.PloegAsync(lijn, gekozenMedewerkers, gekozenDagen)
             ' An empty error text means the booking succeeded.
             If res.fout = "" Then
                 Await Dialoog.VraagAsync(vanaf, "Ploeg-ingave", VertaalFuncties.VtF($"{res.aangemaakt} lijnen geboekt op {pid}."), "OK")
