@@ -104,8 +104,8 @@ Public Module Testomgevingdialoog
         Do
             Dim gekozen = Await Dialoog.ToonAsync(vanaf, Vt("Rechten nodig op SQL Server"), inhoud, 640, "Annuleren", "Rechten geven")
             If gekozen <> 1 Then Return False
-            Dim fout2 = Await Testomgeving.GeefRechtenAsync(connectionString, beheerderGebruiker.Text, beheerderWw.Text, r.NodigeSql)
-            Select Case fout2
+            Dim rechtenFout = Await Testomgeving.GeefRechtenAsync(connectionString, beheerderGebruiker.Text, beheerderWw.Text, r.NodigeSql)
+            Select Case rechtenFout
                 Case ""
                     ' The name and password are remembered only after they worked, so later calls
                     ' within the session skip the dialog. If() turns a Nothing Text into an empty
@@ -114,7 +114,7 @@ Public Module Testomgevingdialoog
                     _beheerderWachtwoord = If(beheerderWw.Text, "")
                     Return True
                 Case Else
-                    fout.Text = "✗ " & fout2 : fout.IsVisible = True
+                    fout.Text = "✗ " & rechtenFout : fout.IsVisible = True
             End Select
         Loop
     End Function
