@@ -44,7 +44,7 @@ Public Module VoorraadDialogen
             .FilterMode = AutoCompleteFilterMode.ContainsOrdinal, .MinimumPrefixLength = 0}
         ' Exceptions are swallowed here because nothing awaits an Async Sub. A failed lookup only
         ' leaves the previous plaats suggestions in place.
-        Dim vulPl = New NoArgAction(Async Sub()
+        Dim vulPlaatsen = New NoArgAction(Async Sub()
                                         Try
                                             ' SelectedIndex is -1 when nothing is selected, and
                                             ' locaties(-1) would throw.
@@ -54,10 +54,10 @@ Public Module VoorraadDialogen
                                         Catch
                                         End Try
                                     End Sub)
-        AddHandler locaties_CB.SelectionChanged, Sub(s, e) vulPl.Invoke()
+        AddHandler locaties_CB.SelectionChanged, Sub(s, e) vulPlaatsen.Invoke()
         ' Fills the suggestions once for the preselected location, since setting SelectedIndex in
         ' the initializer happened before the handler was attached.
-        vulPl.Invoke()
+        vulPlaatsen.Invoke()
 
         ' The location column is twice as wide as the plaats column, with a 12-pixel gap between
         ' them.
