@@ -18,8 +18,8 @@ Public Class TaltenixMobileUrenView
 	Private ReadOnly _boek As New Button With {.Content = "Boeken"}
 	Private ReadOnly _ophalen As New Button With {.Content = "Ophalen uit TaltenixMobile"}
 	Private ReadOnly _test As New CheckBox With {.Content = "Testmodus: back-up in de cloud en na het ophalen alles terugzetten", .IsChecked = True}
-	Private ReadOnly _tc As New CheckBox With {.Content = "Tijdsregistraties", .IsChecked = True}
-	Private ReadOnly _jr As New CheckBox With {.Content = "Jobregistraties", .IsChecked = True}
+	Private ReadOnly _tijdsregistraties As New CheckBox With {.Content = "Tijdsregistraties", .IsChecked = True}
+	Private ReadOnly _jobregistraties As New CheckBox With {.Content = "Jobregistraties", .IsChecked = True}
 	Private ReadOnly _alles As New CheckBox With {.Content = "Ook geboekte en genegeerde tonen"}
 	Private _lijst As New List(Of CloudRegistratie)
 
@@ -46,7 +46,7 @@ Public Class TaltenixMobileUrenView
 		_ophalen.IsVisible = _diensten.Mag(46, Aanmelding.Toegang.Schrijf)
 		AddHandler _ophalen.Click, Async Sub(s, e) Await OphalenAsync()
 		Dim opties As New WrapPanel With {.Margin = New Thickness(0, 0, 0, 10)}
-		For Each wat In {CType(_ophalen, Control), CType(_tc, Control), CType(_jr, Control), CType(_test, Control), CType(_alles, Control)}
+		For Each wat In {CType(_ophalen, Control), CType(_tijdsregistraties, Control), CType(_jobregistraties, Control), CType(_test, Control), CType(_alles, Control)}
 			wat.Margin = New Thickness(0, 0, 16, 0)
 			wat.VerticalAlignment = VerticalAlignment.Center
 			opties.Children.Add(wat)
@@ -173,11 +173,11 @@ Public Class TaltenixMobileUrenView
 			Dim log = ""
 			Dim resultaat As OphaalResultaat
 			If testmodus Then
-				Dim testResultaat = Await _diensten.TaltenixMobile.OphalenTestAsync(aanmelding, clouddatabase, _tc.IsChecked.GetValueOrDefault(), _jr.IsChecked.GetValueOrDefault())
+				Dim testResultaat = Await _diensten.TaltenixMobile.OphalenTestAsync(aanmelding, clouddatabase, _tijdsregistraties.IsChecked.GetValueOrDefault(), _jobregistraties.IsChecked.GetValueOrDefault())
 				resultaat = testResultaat.Item1
 				log = testResultaat.Item2
 			Else
-				resultaat = Await _diensten.TaltenixMobile.OphalenAsync(aanmelding, _tc.IsChecked.GetValueOrDefault(), _jr.IsChecked.GetValueOrDefault())
+				resultaat = Await _diensten.TaltenixMobile.OphalenAsync(aanmelding, _tijdsregistraties.IsChecked.GetValueOrDefault(), _jobregistraties.IsChecked.GetValueOrDefault())
 			End If
 			' Reload before composing the message. LaadAsync leaves the queue summary (or its load
 			' error) in _melding, and the text built below appends that as its tail.
