@@ -614,7 +614,7 @@ Public Class UrenVerwerkenView
         If d.Bestaand.Count = 0 Then tikkingenPanel.Children.Add(Kaart.CreateTextBlock("niets", "Muted"))
         For Each b In d.Bestaand
             tikkingenPanel.Children.Add(Kaart.CreateTextBlock(
-                VtF($"{If(b.TijdTekst <> "", b.TijdTekst, "—")}  {b.Uren:0.##} u  {b.ProjectId}  {If(b.IsVanWerkbon, Vt("werkbon ") & b.Document, If(b.Bron = 9, "TaltenixTrack", ""))}")))
+                VtF($"{If(b.TijdTekst <> "", b.TijdTekst, "—")}  {b.Uren:0.##} u  {b.ProjectId}  {If(b.IsVanWerkbon, Vt("werkbon ") & b.Document, If(b.Bron = UrenBron.TaltenixTrack, "TaltenixTrack", ""))}")))
         Next
         If d.Meldingen.Count > 0 Then
             tikkingenPanel.Children.Add(New Border With {.Height = 8})

@@ -285,7 +285,7 @@ Public Class UrenWeekView
                 If Lijn.Afgesloten Then Return "Afgesloten"
                 If Lijn.Gefactureerd Then Return "Gefactureerd"
                 If Lijn.IsVanWerkbon Then Return "Werkbon"
-                If Lijn.Bron = 9 Then Return "TaltenixTrack"
+                If Lijn.Bron = UrenBron.TaltenixTrack Then Return "TaltenixTrack"
                 Return ""
             End Get
         End Property
@@ -429,7 +429,7 @@ Public Class UrenWeekView
                                VtF($"Komt van werkbon {l.Document}: pas de werkbon aan."),
                                If(l.Gefactureerd, "Al gefactureerd.",
                                   If(l.Afgesloten, "Week afgesloten.",
-                                     If(l.Bron = 9, "Geïmporteerd uit TaltenixTrack.", ""))))
+                                     If(l.Bron = UrenBron.TaltenixTrack, "Geïmporteerd uit TaltenixTrack.", ""))))
 
         ' Sets whether the hours field is editable according to the shown times.
         Bereken()
