@@ -99,18 +99,18 @@ Public Module TaltenixZoeker
         }
         For Each hive In hives
             Try
-                Using uitvoer = hive.Rk.OpenSubKey(hive.Pad)
-                    If uitvoer Is Nothing Then Continue For
-                    For Each sleutel As String In uitvoer.GetSubKeyNames()
-                        Using invoer = uitvoer.OpenSubKey(sleutel)
-                            Dim naam As String = TryCast(invoer?.GetValue("DisplayName"), String)
+                Using uninstallSleutel = hive.Rk.OpenSubKey(hive.Pad)
+                    If uninstallSleutel Is Nothing Then Continue For
+                    For Each sleutel As String In uninstallSleutel.GetSubKeyNames()
+                        Using programmaSleutel = uninstallSleutel.OpenSubKey(sleutel)
+                            Dim naam As String = TryCast(programmaSleutel?.GetValue("DisplayName"), String)
                             ' DisplayName must contain TALTENIX but not ERP.
                             If naam Is Nothing OrElse naam.IndexOf("TALTENIX", StringComparison.OrdinalIgnoreCase) < 0 OrElse
                                naam.IndexOf("ERP", StringComparison.OrdinalIgnoreCase) >= 0 Then Continue For
 
-                            Dim map As String = TryCast(invoer.GetValue("InstallLocation"), String)
+                            Dim map As String = TryCast(programmaSleutel.GetValue("InstallLocation"), String)
                             If String.IsNullOrWhiteSpace(map) Then
-                                Dim icoon As String = TryCast(invoer.GetValue("DisplayIcon"), String)
+                                Dim icoon As String = TryCast(programmaSleutel.GetValue("DisplayIcon"), String)
                                 If Not String.IsNullOrWhiteSpace(icoon) Then
                                     ' Drops an icon index and quotes, so "\"C:\Z\app.exe\",0"
                                     ' gives C:\Z.
