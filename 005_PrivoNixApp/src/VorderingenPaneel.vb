@@ -53,18 +53,18 @@ Public Class VorderingenPaneel
     ''' offertes links en de herziening rechts, en daaronder de vorderingen.</summary>
     Private Sub Bouw()
         TryCast(_melding.Parent, Panel)?.Children.Remove(_melding)
-        Dim links As New StackPanel With {.Spacing = 14, .Margin = New Thickness(0, 0, 14, 14)}
-        links.Children.Add(Stappen())
+        Dim pagina As New StackPanel With {.Spacing = 14, .Margin = New Thickness(0, 0, 14, 14)}
+        pagina.Children.Add(Stappen())
         Dim kast As New Grid With {.ColumnDefinitions = New ColumnDefinitions("3*,16,2*")}
         kast.Children.Add(OffertesKaart())
         Dim rechts = HerzieningKaart()
         Grid.SetColumn(rechts, 2)
         kast.Children.Add(rechts)
-        links.Children.Add(kast)
-        links.Children.Add(VorderingenKaart())
-        links.Children.Add(Ouder.Los(_melding))
+        pagina.Children.Add(kast)
+        pagina.Children.Add(VorderingenKaart())
+        pagina.Children.Add(Ouder.Los(_melding))
         Dim scroll As New ScrollViewer
-        scroll.Content = links
+        scroll.Content = pagina
         Content = scroll
     End Sub
 
@@ -505,10 +505,10 @@ Public Class VorderingenPaneel
     End Function
 
     Private Sub Open(nr As Integer)
-        Dim weg = Me.FindAncestorOfType(Of ProjectFicheView)()
+        Dim terugNaar = Me.FindAncestorOfType(Of ProjectFicheView)()
         _diensten.GaMetTerug(Function() As Control
                                  Return New VorderingView(_diensten, _projectId, nr)
-                             End Function, If(weg, CType(Me, Control)))
+                             End Function, If(terugNaar, CType(Me, Control)))
     End Sub
 
     ''' <summary>De offertes van het project per soort (basis, meerwerk, extra)
