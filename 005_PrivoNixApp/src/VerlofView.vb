@@ -149,7 +149,7 @@ Public Class VerlofView
         Dim zoekterm As String = If(_zoek.Text, "").Trim()
         Dim mensen = _data.Medewerkers.Where(Function(m) zoekterm = "" OrElse
                                                               m.Item2.IndexOf(zoekterm, StringComparison.OrdinalIgnoreCase) >= 0).ToList()
-        Dim punt As New StackPanel With {.Spacing = 10}
+        Dim pagina As New StackPanel With {.Spacing = 10}
         ' Saldi and sick hours are filtered to the people that match the search, so the KPI cards
         ' always follow the table.
         Dim mensenset = mensen.Select(Function(m) m.Item1).ToHashSet()
@@ -171,7 +171,7 @@ Public Class VerlofView
                      "Verlof na vandaag dat al ingevoerd is.", "#5F6773", "#B8C0CA"))
         kpis.Children.Add(Kaart.KpiCard("Ziek", ziek.ToString("#,##0.#", Be) & VertaalFuncties.Vt(" u"), Dagen(ziek),
                      "Uren met de looncode ziek in dit jaar.", "#5F6773", "#D64545"))
-        punt.Children.Add(kpis)
+        pagina.Children.Add(kpis)
         ' Rooster: per medewerker één rij, per verlofsoort vier vakken tegen elkaar (Recht (aanpasbaar) | Opgenomen | Gepland | Rest)
         Dim tabel As New Grid
         ' Column layout: one name column, four per soort, three for Andere. With 2 soorten that is
@@ -277,9 +277,9 @@ Public Class VerlofView
         Dim inhoud As New ScrollViewer With {.Content = tabel, .HorizontalScrollBarVisibility = Primitives.ScrollBarVisibility.Auto}
         Dim kaartRand As New Border With {.Child = inhoud, .Padding = New Thickness(8)}
         kaartRand.Classes.Add("Card")
-        punt.Children.Add(kaartRand)
-        punt.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Uren; een dag = {_data.Dagtaak.ToString("0.##", Be)} u (dagtaak van maandag in het standaardrooster). Gepland = verlof na vandaag dat al ingevoerd is. Klik op een naam om afwezigheid in te voeren, op een recht om het aan te passen."), "Muted"))
-        _inhoud.Content = New ScrollViewer With {.Content = punt}
+        pagina.Children.Add(kaartRand)
+        pagina.Children.Add(Kaart.CreateTextBlock(VertaalFuncties.VtF($"Uren; een dag = {_data.Dagtaak.ToString("0.##", Be)} u (dagtaak van maandag in het standaardrooster). Gepland = verlof na vandaag dat al ingevoerd is. Klik op een naam om afwezigheid in te voeren, op een recht om het aan te passen."), "Muted"))
+        _inhoud.Content = New ScrollViewer With {.Content = pagina}
     End Sub
 
     Private Shared Function Veld(label As String, c As Control) As Control
@@ -345,13 +345,13 @@ Public Class VerlofView
 
                                                    End Select
                                                End Sub
-        Dim snel2 As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
-        snel2.Children.Add(Kaart.CreateTextBlock("Medewerkers", "FieldLabel"))
-        snel2.Children.Add(snelkeuze)
-        Dim punt As New StackPanel With {.Spacing = 4}
-        punt.Children.Add(snel2)
-        punt.Children.Add(New ScrollViewer With {.Content = doorvink, .MaxHeight = 190})
-        Return punt
+        Dim snelRij As New StackPanel With {.Orientation = Orientation.Horizontal, .Spacing = 8}
+        snelRij.Children.Add(Kaart.CreateTextBlock("Medewerkers", "FieldLabel"))
+        snelRij.Children.Add(snelkeuze)
+        Dim blok As New StackPanel With {.Spacing = 4}
+        blok.Children.Add(snelRij)
+        blok.Children.Add(New ScrollViewer With {.Content = doorvink, .MaxHeight = 190})
+        Return blok
     End Function
 
     Private Shared Sub ToonResultaat(doel As StackPanel, r As AfwezigheidResultaat, proef As Boolean)
