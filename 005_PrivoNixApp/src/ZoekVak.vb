@@ -206,12 +206,11 @@ Public Class ZoekVak
     ''' Hou een vorig zoeken stil.
     ''' </summary>
     Public Shared Sub StopVorige(bron As System.Threading.CancellationTokenSource)
-        Dim beter = bron
-        If beter IsNot Nothing Then
+        If bron IsNot Nothing Then
             ' Cancel runs at once, so the earlier search sees it at its next check.
             ' Any exception from Cancel is swallowed.
             Try
-                beter.Cancel()
+                bron.Cancel()
             Catch
             End Try
         End If
