@@ -18,7 +18,7 @@ Public Class TegelView
 
     Public Const Rijhoogte As Double = 150
     Public Const Tussenruimte As Double = 12
-    Private ReadOnly _d As Diensten
+    Private ReadOnly _diensten As Diensten
     Private ReadOnly _Tegel As DashboardTegel
     Private ReadOnly _datasets As Func(Of List(Of DashboardDataset))
     Private ReadOnly _titel As TextBlock = Kaart.CreateTextBlock("", "SectionTitle")
@@ -53,7 +53,7 @@ Public Class TegelView
 
     Public Sub New(d As Diensten, tegel As DashboardTegel, datasets As Func(Of List(Of DashboardDataset)), Optional alleenLezen As Boolean = False)
         MyBase.New()
-        _d = d
+        _diensten = d
         _Tegel = tegel
         _datasets = datasets
         Me.AlleenLezen = alleenLezen
@@ -187,11 +187,11 @@ Public Class TegelView
         Dim ds = Dataset
 
         ' Eerst de rechten nakijken.
-        If Not DashboardRechten.MagInzicht(Tegel.Instelling.Dataset, DashboardHulp.IsBeheerder(_d)) Then
+        If Not DashboardRechten.MagInzicht(Tegel.Instelling.Dataset, DashboardHulp.IsBeheerder(_diensten)) Then
             ' Without rights, nothing is calculated, but the message still goes through Toon so
             ' the version check applies and Geladen completes.
             Toon(New TegelResultaat With {.Melding = "De cijfers van TALTENIX Inzicht zijn enkel voor beheerders."}, versie) : Return
-        ElseIf ds IsNot Nothing AndAlso Not DashboardHulp.MagDataset(_d, ds) Then
+        ElseIf ds IsNot Nothing AndAlso Not DashboardHulp.MagDataset(_diensten, ds) Then
             Toon(New TegelResultaat With {.Melding = "Je hebt geen rechten op deze gegevens."}, versie) : Return
         ElseIf _resultaat Is Nothing OrElse vernieuwen Then
             ' Without a refresh the previous figures stay visible while recalculating; only a
@@ -206,7 +206,7 @@ Public Class TegelView
                                          ' Any failure becomes a message result, so Toon is always
                                          ' reached and Geladen still completes. Nothing is thrown
                                          ' out of the Async Sub.
-                                         r = Await _d.Dashboards.BerekenAsync(Tegel.Instelling, DashboardHulp.Context(_d, ds), vernieuwen, ookZwaar, Nothing)
+                                         r = Await _diensten.Dashboards.BerekenAsync(Tegel.Instelling, DashboardHulp.Context(_diensten, ds), vernieuwen, ookZwaar, Nothing)
                                      Catch ex As Exception
                                          r = New TegelResultaat With {.Melding = Vt("Laden lukte niet: ") & ex.Message}
                                      End Try
@@ -247,7 +247,7 @@ Public Class TegelView
         Dim openen As Action(Of Integer) = Nothing
         ' openen stays Nothing in edit mode or when the dataset cannot open a list; the content is
         ' then drawn without click-through.
-        If ds?.Openen IsNot Nothing AndAlso Not Bewerken Then openen = Sub(n) DashboardHulp.OpenLijst(_d, ds, Tegel.Instelling, r, n)
+        If ds?.Openen IsNot Nothing AndAlso Not Bewerken Then openen = Sub(n) DashboardHulp.OpenLijst(_diensten, ds, Tegel.Instelling, r, n)
         Try
             _vak.Content = DashboardHulp.Inhoud(ds, Tegel.Instelling, r, Inhoudhoogte, openen)
         Catch ex As Exception
@@ -269,7 +269,7 @@ Public Class TegelView
         ' Een linkse klik op de inhoud van een kpi opent de lijst.
         If Not Bewerken AndAlso Tegel.Instelling.Vorm = "kpi" AndAlso _resultaat IsNot Nothing AndAlso _resultaat.Melding = "" AndAlso e.InitialPressMouseButton = MouseButton.Left AndAlso _vak.IsPointerOver Then
             Dim ds = Dataset
-            If ds?.Openen IsNot Nothing Then DashboardHulp.OpenLijst(_d, ds, Tegel.Instelling, _resultaat, -1)
+            If ds?.Openen IsNot Nothing Then DashboardHulp.OpenLijst(_diensten, ds, Tegel.Instelling, _resultaat, -1)
         End If
     End Sub
 
@@ -283,7 +283,7 @@ Public Class TegelView
                       End Sub
         Dim ds = Dataset
         voegToe.Invoke("Opnieuw berekenen", Sub() Laad(True, True), True)
-        voegToe.Invoke("De lijst openen", Sub() DashboardHulp.OpenLijst(_d, ds, Tegel.Instelling, _resultaat, -1), ds?.Openen IsNot Nothing AndAlso _resultaat IsNot Nothing AndAlso _resultaat.Melding = "")
+        voegToe.Invoke("De lijst openen", Sub() DashboardHulp.OpenLijst(_diensten, ds, Tegel.Instelling, _resultaat, -1), ds?.Openen IsNot Nothing AndAlso _resultaat IsNot Nothing AndAlso _resultaat.Melding = "")
         ' Only enabled for a result without a message, because Kopieer reads the result without
         ' checking it.
         voegToe.Invoke("Cijfers kopiëren", Sub() Kopieer(), _resultaat IsNot Nothing AndAlso _resultaat.Melding = "")

@@ -20,7 +20,7 @@ Imports PrivoNix.Wensen
 Public Class WensenSleutelPaneel
     Inherits UserControl
 
-    Private ReadOnly _d As Diensten
+    Private ReadOnly _diensten As Diensten
     Private ReadOnly _mag As Boolean
     Private ReadOnly _sleutel As TextBox
     Private ReadOnly _adres As TextBox
@@ -36,7 +36,7 @@ Public Class WensenSleutelPaneel
         _melding = Kaart.CreateTextBlock("", "Muted")
         _wis = New Button With {.Content = "Sleutel wissen", .IsVisible = False}
 
-        _d = diensten
+        _diensten = diensten
         _mag = diensten.Mag(19, Toegang.Volledig)
 
         ' Without full rights the inputs are disabled, but the test button stays enabled, so
@@ -82,7 +82,7 @@ Public Class WensenSleutelPaneel
 
     ''' <summary>De gevraagde verbinding: het ingevulde, anders wat bewaard is (niet naar de databank geschreven).</summary>
     Private Async Function VerbindingAsync() As Task(Of WensenVerbinding)
-        Dim v = Await WensenInstellingen.VerbindingAsync(_d.Bedrijfsinstellingen)
+        Dim v = Await WensenInstellingen.VerbindingAsync(_diensten.Bedrijfsinstellingen)
         ' A key typed in but not yet saved takes precedence over the stored one, so a new key
         ' can be tested before saving. Nothing here is written to the database.
         If (_sleutel.Text IsNot Nothing AndAlso _sleutel.Text.Trim() <> "") Then v.Sleutel = _sleutel.Text.Trim()
@@ -120,11 +120,11 @@ Public Class WensenSleutelPaneel
             ' A blank key box means "keep the stored key", so the key is written only when
             ' filled in. It is stored in normalised form and encrypted with the company's
             ' secret.
-            If sleutel <> "" Then Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Sleutel", Bedrijfsgeheim.Versleutel(WensStatussen.NormaleSleutel(sleutel)))
+            If sleutel <> "" Then Await _diensten.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Sleutel", Bedrijfsgeheim.Versleutel(WensStatussen.NormaleSleutel(sleutel)))
             ' The address is always written, even when the key box is blank; the default
             ' address is stored as empty, so an empty stored value keeps meaning the default
             ' server.
-            Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Url", If(adres = HttpWensen.StandaardUrl, "", adres))
+            Await _diensten.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Url", If(adres = HttpWensen.StandaardUrl, "", adres))
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Niet bewaard: ") & ex.Message
             Return
@@ -140,7 +140,7 @@ Public Class WensenSleutelPaneel
         ' Any answer other than 1 cancels the wipe.
         If Await Dialoog.VraagAsync(Me, "Sleutel wissen?", "Zonder sleutel kan niemand van dit bedrijf nog wensen indienen of bekijken. De sleutel zelf blijft geldig bij Taltenix.", "Annuleren", "Wissen") <> 1 Then Return
         Try
-            Await _d.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Sleutel", "")
+            Await _diensten.Bedrijfsinstellingen.BewaarErpWaardeAsync("Extensies\Wensen\Sleutel", "")
             _melding.Text = "De sleutel is gewist."
         Catch ex As Exception
             _melding.Text = VertaalFuncties.Vt("Niet gewist: ") & ex.Message
@@ -154,10 +154,10 @@ Public Class WensenSleutelPaneel
         Try
             ' The key counts as present only if the stored value decrypts to a non-empty
             ' string. This flag also decides whether the wipe button is shown.
-            _heeftSleutel = Bedrijfsgeheim.Ontsleutel(Await _d.Bedrijfsinstellingen.ErpWaardeAsync("Extensies\Wensen\Sleutel")) <> ""
+            _heeftSleutel = Bedrijfsgeheim.Ontsleutel(Await _diensten.Bedrijfsinstellingen.ErpWaardeAsync("Extensies\Wensen\Sleutel")) <> ""
             ' This replaces any unsaved address edit with the stored value, which is empty
             ' when the default server is used.
-            _adres.Text = Await _d.Bedrijfsinstellingen.ErpWaardeAsync("Extensies\Wensen\Url")
+            _adres.Text = Await _diensten.Bedrijfsinstellingen.ErpWaardeAsync("Extensies\Wensen\Url")
             _staat.Text = If(_heeftSleutel, "Er is een sleutel ingevuld voor dit bedrijf.", "Nog geen sleutel voor dit bedrijf.")
             _wis.IsVisible = _heeftSleutel
         Catch ex As Exception
