@@ -380,12 +380,12 @@ Public Class VoorraadView
     Private Sub Etiketten()
         ' With nothing selected, the whole shown list is used. A missing ItemsSource gives an
         ' empty list.
-        Dim koppen = _grid.SelectedItems.OfType(Of Voorraad.VoorraadRij)().ToList()
-        Dim alle = koppen.Count = 0
-        If alle Then koppen = If(TryCast(_grid.ItemsSource, IEnumerable(Of Voorraad.VoorraadRij))?.ToList(),
+        Dim rijen = _grid.SelectedItems.OfType(Of Voorraad.VoorraadRij)().ToList()
+        Dim alle = rijen.Count = 0
+        If alle Then rijen = If(TryCast(_grid.ItemsSource, IEnumerable(Of Voorraad.VoorraadRij))?.ToList(),
             New List(Of Voorraad.VoorraadRij)())
         ' Only rows with ArtType 1 get a label, each starting with a quantity of 1.
-        Dim gevonden = koppen.Where(Function(r) r.ArtType = 1).Select(Function(r) New EtiketVraag() With {
+        Dim gevonden = rijen.Where(Function(r) r.ArtType = 1).Select(Function(r) New EtiketVraag() With {
             .ArtId = r.ArtId, .LocatieId = r.LocatieId, .Plaats = r.Plaats, .Aantal = 1}).ToList()
         ' The location name is in the title only when one specific location is chosen.
         Dim naam = If(_locatie.SelectedIndex > 0 AndAlso _locatie.SelectedIndex <= _locaties.Count,
@@ -457,26 +457,26 @@ Public Class VoorraadView
         ' Het dashboard: de voorraadwaarde, wat onder het minimum, zonder beweging of boven het maximum zit,
         ' en de bewegingen van de laatste twaalf maanden.
         Dim verborgen = _diensten.KostprijzenVerborgen
-        Dim e = New UniformGrid() With {.Columns = 4, .Margin = New Thickness(0, 0, -12, 4)}
-        e.Children.Add(Kaart.KpiCard(If(verborgen, "Artikels", "Voorraadwaarde"), If(verborgen,
+        Dim kpis = New UniformGrid() With {.Columns = 4, .Margin = New Thickness(0, 0, -12, 4)}
+        kpis.Children.Add(Kaart.KpiCard(If(verborgen, "Artikels", "Voorraadwaarde"), If(verborgen,
                             o.Artikels.ToString("N0"), Fmt.Euro(o.Waarde)),
                             If(verborgen, "in voorraad", VertaalFuncties.VtF($"{o.Artikels:N0} artikels")),
               If(verborgen, VertaalFuncties.Vt("Het aantal artikels in voorraad, over alle locaties. ") &
                     VertaalFuncties.Vt("Kostprijzen en marges zijn voor jou verborgen (instelling van je gebruiker in TALTENIX)."),
                "Wat er ligt × de aankoopprijs van het artikel (stock.costprice), over alle locaties. Negatieve voorraad telt niet mee."), "#5F6773", "#0A72C2"))
-        e.Children.Add(Klik(Kaart.KpiCard("Onder minimum", o.OnderMinimum.ToString("N0"), "lijnen om bij te bestellen",
+        kpis.Children.Add(Klik(Kaart.KpiCard("Onder minimum", o.OnderMinimum.ToString("N0"), "lijnen om bij te bestellen",
             "Minder dan het minimum van de locatie (of van het artikel). Klik voor de lijst.",
             If(o.OnderMinimum > 0, "#C53030", "#5F6773"), "#E3A21A"),
             Sub() ToonLijst(Voorraad.VoorraadFilter.OnderMinimum), "Toon wat onder het minimum zit"))
-        e.Children.Add(Klik(Kaart.KpiCard("Geen beweging", If(verborgen, o.ZonderBeweging.ToString("N0"), Fmt.Euro(o.ZonderBewegingWaarde)),
+        kpis.Children.Add(Klik(Kaart.KpiCard("Geen beweging", If(verborgen, o.ZonderBeweging.ToString("N0"), Fmt.Euro(o.ZonderBewegingWaarde)),
                             If(verborgen, "lijnen, 12 maanden niets", VertaalFuncties.VtF($"{o.ZonderBeweging:N0} lijnen, 12 maanden niets")),
             "Er ligt nog iets, maar er was al 12 maanden geen enkele beweging op die locatie. Klik voor de lijst.",
             "#5F6773", "#B8C0CA"), Sub() ToonLijst(Voorraad.VoorraadFilter.ZonderBeweging), "Toon de voorraad die niet beweegt"))
-        e.Children.Add(Klik(Kaart.KpiCard("Boven maximum", o.BovenMaximum.ToString("N0"),
+        kpis.Children.Add(Klik(Kaart.KpiCard("Boven maximum", o.BovenMaximum.ToString("N0"),
             VertaalFuncties.VtF($"{o.GeenVoorraad:N0} lijnen zonder voorraad"),
             "Meer dan het maximum van de locatie (of van het artikel). Klik voor de lijst.",
             "#5F6773", "#E3A21A"), Sub() ToonLijst(Voorraad.VoorraadFilter.BovenMaximum), "Toon wat boven het maximum zit"))
-        paneel.Children.Add(e)
+        paneel.Children.Add(kpis)
         ' Twaalf maanden, het laatste het lopende; ontbrekende maanden tellen als nul.
         Dim nu = New Date(Date.Today.Year, Date.Today.Month, 1)
         Dim vanaf = nu.AddMonths(-11)
@@ -684,16 +684,16 @@ Public Class VoorraadView
     ''' De gekozen lijnen van hun locatie/plaats verwijderen, zoals in TALTENIX.
     ''' </summary>
     Private Async Function VerwijderVanLocatieAsync() As Task
-        Dim koppen = _grid.SelectedItems.OfType(Of Voorraad.VoorraadRij)().ToList()
-        If koppen.Count = 0 Then
+        Dim rijen = _grid.SelectedItems.OfType(Of Voorraad.VoorraadRij)().ToList()
+        If rijen.Count = 0 Then
             Await Dialoog.VraagAsync(Me, VertaalFuncties.Vt("Van locatie verwijderen"), VertaalFuncties.Vt("Kies eerst de lijnen in de lijst."), {"OK"})
             Return
         End If
         ' Wat meteen niet kan, wordt gezegd voor je toestemt.
-        Dim nietVrij = koppen.Where(Function(r) Math.Abs(r.Aantal) > 0.0000001 OrElse r.Gereserveerd > 0.0000001).ToList()
-        Dim vraag = If(koppen.Count = 1,
-            VertaalFuncties.VtF($"{koppen(0).Code} van {koppen(0).Locatie}{If(koppen(0).Plaats <> "", " / " & koppen(0).Plaats, "")} verwijderen?"),
-            VertaalFuncties.VtF($"{koppen.Count} lijnen van hun locatie/plaats verwijderen?")) &
+        Dim nietVrij = rijen.Where(Function(r) Math.Abs(r.Aantal) > 0.0000001 OrElse r.Gereserveerd > 0.0000001).ToList()
+        Dim vraag = If(rijen.Count = 1,
+            VertaalFuncties.VtF($"{rijen(0).Code} van {rijen(0).Locatie}{If(rijen(0).Plaats <> "", " / " & rijen(0).Plaats, "")} verwijderen?"),
+            VertaalFuncties.VtF($"{rijen.Count} lijnen van hun locatie/plaats verwijderen?")) &
             VertaalFuncties.Vt(" Ligt het artikel daarna nergens nog iets, dan gaat het uit voorraadbeheer, zoals in TALTENIX (de historiek blijft).") &
             If(nietVrij.Count > 0, VertaalFuncties.VtF($" {nietVrij.Count} lijn(en) waar nog iets ligt of gereserveerd is, worden overgeslagen."), "")
         If (Await Dialoog.VraagAsync(Me, VertaalFuncties.Vt("Van locatie verwijderen"), vraag, {VertaalFuncties.Vt("Annuleren", "van locatie verwijderen"), VertaalFuncties.Vt("Verwijderen")})) <> 1 Then Return
@@ -703,7 +703,7 @@ Public Class VoorraadView
         ' still counts as removed and is left out of the "Not" list. A failure before any success
         ' for that article is reported.
         Dim gezien = New HashSet(Of (Integer, Integer))()
-        For Each r In koppen
+        For Each r In rijen
             Dim ant = Await _diensten.Voorraadbeheer.VanLocatieVerwijderenAsync(r.ArtId, r.ArtType,
                 r.LocatieId, r.Plaats)
             If ant = "" OrElse gezien.Contains((r.ArtId, r.ArtType)) Then
