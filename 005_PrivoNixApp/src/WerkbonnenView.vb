@@ -243,21 +243,21 @@ Public Class WerkbonnenView
     Private Shared Function Filtervelden() As List(Of FilterVeld)
         ' Rows that are not WerkbonKort give Nothing, so their values are Nothing instead of an
         ' error.
-        Dim toestand = Function(r As Object) TryCast(r, WerkbonKort)
+        Dim alsWerkbon = Function(r As Object) TryCast(r, WerkbonKort)
         Return New List(Of FilterVeld) From {
             New FilterVeld With {.Naam = "Toestand", .Titel = VertaalFuncties.Vt("Toestand", "naast status"),
                 .Kolom = VertaalFuncties.Vt("Toestand", "naast status"), .InPaneel = True,
-                .Waarden = Function(r) {toestand(r)?.Toestand}},
+                .Waarden = Function(r) {alsWerkbon(r)?.Toestand}},
             New FilterVeld With {.Naam = "Status", .Titel = "Status", .Kolom = "Status", .InPaneel = True,
-                .Waarden = Function(r) {toestand(r)?.Status}},
+                .Waarden = Function(r) {alsWerkbon(r)?.Status}},
             New FilterVeld With {.Naam = "Technieker", .Titel = "Technieker",
                 .Kolom = "Techniekers", .InPaneel = True,
-                .Waarden = Function(r) If(toestand(r)?.Techniekers, "").
+                .Waarden = Function(r) If(alsWerkbon(r)?.Techniekers, "").
                     Split(","c, StringSplitOptions.RemoveEmptyEntries Or StringSplitOptions.TrimEntries)},
             New FilterVeld With {.Naam = "Klant", .Titel = "Klant", .Kolom = "Klant",
-                .Waarden = Function(r) {toestand(r)?.Klant}},
+                .Waarden = Function(r) {alsWerkbon(r)?.Klant}},
             New FilterVeld With {.Naam = "Gemeente", .Titel = "Gemeente", .Kolom = "Gemeente",
-                .Waarden = Function(r) {toestand(r)?.Gemeente}}}
+                .Waarden = Function(r) {alsWerkbon(r)?.Gemeente}}}
     End Function
 
     Private Sub ToonLijstTab() Implements ILijstScherm.ToonLijstTab
