@@ -176,16 +176,16 @@ Public Class TikkingImportView
     End Function
 
     Private Sub Tel()
-        Dim te As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
-        _boek.Content = If(te.Count <> 0, VertaalFuncties.VtF($"{te.Count} lijnen boeken ({te.Sum(Function(b) b.Uren):0.##} u)"), "Boeken")
+        Dim teBoeken As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
+        _boek.Content = If(teBoeken.Count <> 0, VertaalFuncties.VtF($"{teBoeken.Count} lijnen boeken ({teBoeken.Sum(Function(b) b.Uren):0.##} u)"), "Boeken")
         ' Even with lines chosen, the button stays disabled without this permission.
-        _boek.IsEnabled = te.Count > 0 AndAlso _diensten.Mag(46, Aanmelding.Toegang.Opt)
+        _boek.IsEnabled = teBoeken.Count > 0 AndAlso _diensten.Mag(46, Aanmelding.Toegang.Opt)
         ' Het aantal werknemers in de export dat niet met een TALTENIX-medewerker is gekoppeld.
-        Dim niet As Integer = Me._blokken.Where(Function(b) b.MedewerkerId = 0).Select(Function(b) b.Werknemer).Distinct.Count
+        Dim nietGekoppeld As Integer = Me._blokken.Where(Function(b) b.MedewerkerId = 0).Select(Function(b) b.Werknemer).Distinct.Count
         ' De lijnen waarop nog beslist moet worden (een melding) of waarvan uren al geboekt zijn.
-        Dim na As Integer = Me._blokken.Where(Function(b) b.Meldingen.Count > 0).Count
-        Dim boek As Integer = Me._blokken.Where(Function(b) b.AlGeboekt).Count
-        _melding.Text = VertaalFuncties.VtF($"{_tikkingen.Count} tikkingen → {_blokken.Count} lijnen") & If(niet > 0, VertaalFuncties.VtF($" · {niet} werknemer(s) niet gekoppeld"), "") & If(na > 0, VertaalFuncties.VtF($" · {na} na te kijken"), "") & If(boek > 0, VertaalFuncties.VtF($" · {boek} al geboekt"), "")
+        Dim naTeKijken As Integer = Me._blokken.Where(Function(b) b.Meldingen.Count > 0).Count
+        Dim geboekt As Integer = Me._blokken.Where(Function(b) b.AlGeboekt).Count
+        _melding.Text = VertaalFuncties.VtF($"{_tikkingen.Count} tikkingen → {_blokken.Count} lijnen") & If(nietGekoppeld > 0, VertaalFuncties.VtF($" · {nietGekoppeld} werknemer(s) niet gekoppeld"), "") & If(naTeKijken > 0, VertaalFuncties.VtF($" · {naTeKijken} na te kijken"), "") & If(geboekt > 0, VertaalFuncties.VtF($" · {geboekt} al geboekt"), "")
     End Sub
 
     Private Async Function StartAsync() As Task
@@ -333,16 +333,16 @@ Public Class TikkingImportView
         _grid.CommitEdit()
         ' This is the same filter as in Tel, so the booked lines match the count on the
         ' button.
-        Dim te As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
-        If te.Count = 0 Then Return
-        Dim na As Integer = te.Where(Function(b) b.Meldingen.Count > 0).Count
+        Dim teBoeken As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
+        If teBoeken.Count = 0 Then Return
+        Dim naTeKijken As Integer = teBoeken.Where(Function(b) b.Meldingen.Count > 0).Count
         ' Booking goes on only when the second button, "Boeken", is chosen. Lines with a
         ' message are mentioned here but still booked.
-        If Await Dialoog.VraagAsync(Me, "Uren boeken", VertaalFuncties.VtF($"{te.Count} lijnen ({te.Sum(Function(b) b.Uren):0.##} u) boeken als uren (bron track & trace)?") & If(na > 0, VertaalFuncties.VtF($" Bij {na} ervan staat nog een melding."), ""), "Annuleren", "Boeken") <> 1 Then Return
+        If Await Dialoog.VraagAsync(Me, "Uren boeken", VertaalFuncties.VtF($"{teBoeken.Count} lijnen ({teBoeken.Sum(Function(b) b.Uren):0.##} u) boeken als uren (bron track & trace)?") & If(naTeKijken > 0, VertaalFuncties.VtF($" Bij {naTeKijken} ervan staat nog een melding."), ""), "Annuleren", "Boeken") <> 1 Then Return
         Try
             ' De gekozen opties bewaren voor een volgende keer.
             Await Me._diensten.Uren.BewaarOmzetOptiesAsync(Opties)
-            Dim r = Await Me._diensten.Uren.BoekAsync(te)
+            Dim r = Await Me._diensten.Uren.BoekAsync(teBoeken)
             ' Het raster verversen zodat de toestand van de geboekte lijnen klopt.
             _grid.ItemsSource = Nothing
             _grid.ItemsSource = Me._blokken
