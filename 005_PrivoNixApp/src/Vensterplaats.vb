@@ -38,16 +38,16 @@ Public Module Vensterplaats
             ' A scaling of 0 or less is treated as 1, so the divisions below stay finite.
             Dim sch = If(sc.Scaling > 0, sc.Scaling, 1.0)
             ' Totale vensteromtrek (titelbalk + randen) t.o.v. de client.
-            Dim klant = w.ClientSize, ram = If(w.FrameSize, New Size(klant.Width + 16, klant.Height + 39))
-            Dim omtrekW = Math.Max(0, ram.Width - klant.Width), omtrekH = Math.Max(0, ram.Height - klant.Height)
+            Dim klant = w.ClientSize, raam = If(w.FrameSize, New Size(klant.Width + 16, klant.Height + 39))
+            Dim omtrekW = Math.Max(0, raam.Width - klant.Width), omtrekH = Math.Max(0, raam.Height - klant.Height)
 
             ' For example, a 1000x700 frame at scaling 1.25 needs 1250x875 device pixels.
-            Dim wPx = CInt(Math.Ceiling(ram.Width * sch)), hPx = CInt(Math.Ceiling(ram.Height * sch))
+            Dim wPx = CInt(Math.Ceiling(raam.Width * sch)), hPx = CInt(Math.Ceiling(raam.Height * sch))
             If wPx > wa.Width OrElse hPx > wa.Height Then
                 ' Verklein de clientruimte (inhoud schaalt) tot het venster op het scherm past.
-                Dim maxC = wa.Width / sch - omtrekW - 8   ' 4 px ruimte aan iedere zijde
+                Dim maxW = wa.Width / sch - omtrekW - 8   ' 4 px ruimte aan iedere zijde
                 Dim maxH = wa.Height / sch - omtrekH - 8
-                Dim bW = Math.Min(klant.Width, maxC), bH = Math.Min(klant.Height, maxH)
+                Dim bW = Math.Min(klant.Width, maxW), bH = Math.Min(klant.Height, maxH)
                 ' When shrinking would go below MinWidth or MinHeight, the window is maximized
                 ' instead.
                 If bW < w.MinWidth OrElse bH < w.MinHeight Then   ' hoogstens aan minimum.
