@@ -99,7 +99,7 @@ Module VerkoopTaal
     ''' <summary>Voorziet een tekstkolom van een omzetter die de spoortekst vertaalt;
     ''' zonder Binding gebeurt er niets.</summary>
     Friend Sub SpoorInTaal(kolom As DataGridTextColumn)
-        Dim bind = TryCast(DirectCast(kolom, DataGridBoundColumn).Binding, Binding)
+        Dim bind = TryCast(kolom.Binding, Binding)
         ' This replaces any converter already on the binding.
         If bind IsNot Nothing Then bind.Converter = New FuncValueConverter(Of String, String)(AddressOf SpoorTekst)
     End Sub
