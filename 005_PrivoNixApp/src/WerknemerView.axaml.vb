@@ -95,11 +95,11 @@ Public Class WerknemerView
 
     Private Function Foto() As Control
         _foto?.Dispose() : _foto = Nothing
-        Dim w = _fiche.Tekst("picture")
+        Dim pad = _fiche.Tekst("picture")
         Try
             ' A missing or unreadable photo gives a header without a photo.
-            If w = "" OrElse Not System.IO.File.Exists(w) Then Return Nothing
-            Dim b As New Avalonia.Media.Imaging.Bitmap(w)
+            If pad = "" OrElse Not System.IO.File.Exists(pad) Then Return Nothing
+            Dim b As New Avalonia.Media.Imaging.Bitmap(pad)
             _foto = b
             Dim kader As New Border With {.Width = 64, .Height = 64, .CornerRadius = New CornerRadius(32), .ClipToBounds = True}
             kader.Child = New Image With {.Source = b, .Stretch = Avalonia.Media.Stretch.UniformToFill}
