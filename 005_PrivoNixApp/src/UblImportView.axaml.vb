@@ -338,7 +338,7 @@ Public Class UblImportView
     ' boekhoudpakketten in de bestandsnaam zetten, uit het gekozen stuk van de naam halen. Geldt voor
     ' deze pc.
     Private Function Opties() As UblImportOpties
-        Dim b = Function(naam As String) As Integer
+        Dim leesGetal = Function(naam As String) As Integer
                     Dim w As Integer
                     ' TryParse leaves w at 0 when the setting is missing or not a number, so an
                     ' unset position reads as 0.
@@ -346,9 +346,9 @@ Public Class UblImportView
                     Return w
                 End Function
         Return New UblImportOpties With {.DagboekUitNaam = TaltenixGebruikersinstellingen.Lees(Bestand, Scherm, "AccLedger", False, "UserSettings"),
-                                         .DagboekVan = b("AccLedgerFrom"), .DagboekTot = b("AccLedgerTo"),
+                                         .DagboekVan = leesGetal("AccLedgerFrom"), .DagboekTot = leesGetal("AccLedgerTo"),
                                          .JournaalUitNaam = TaltenixGebruikersinstellingen.Lees(Bestand, Scherm, "AccJournal", False, "UserSettings"),
-                                         .JournaalVan = b("AccJournalFrom"), .JournaalTot = b("AccJournalTo")}
+                                         .JournaalVan = leesGetal("AccJournalFrom"), .JournaalTot = leesGetal("AccJournalTo")}
     End Function
 
     ' Maak de "Opties"-knop met zijn flyout. Openen leest de opties in, Bewaren schrijft ze terug.
