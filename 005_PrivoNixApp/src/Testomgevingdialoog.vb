@@ -62,17 +62,17 @@ Public Module Testomgevingdialoog
         Dim sqlVak = New TextBox With {.Text = r.NodigeSql, .IsReadOnly = True,
                                           .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap}
         sqlVak.FontFamily = New FontFamily("Consolas, Courier New, monospace") : sqlVak.MinHeight = 70
-        Dim kop As New Button With {.Content = "Kopiëren", .HorizontalAlignment = Avalonia.Layout.HorizontalAlignment.Left}
-        kop.Classes.Add("Secondary")
-        AddHandler kop.Click, Async Sub(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+        Dim kopieerKnop As New Button With {.Content = "Kopiëren", .HorizontalAlignment = Avalonia.Layout.HorizontalAlignment.Left}
+        kopieerKnop.Classes.Add("Secondary")
+        AddHandler kopieerKnop.Click, Async Sub(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
                                   Dim klipbord = TopLevel.GetTopLevel(vanaf)?.Clipboard
                                   If klipbord IsNot Nothing Then Await klipbord.SetTextAsync(r.NodigeSql)
-                                  kop.Content = Vt("✓ Gekopieerd")
+                                  kopieerKnop.Content = Vt("✓ Gekopieerd")
                               End Sub
         Dim zelf As New StackPanel With {.Spacing = 8, .IsVisible = False}
         zelf.Children.Add(Kaart.CreateTextBlock(Vt("Voer dit uit als sa (of een andere beheerder) en probeer daarna opnieuw:"), "Muted"))
         zelf.Children.Add(sqlVak)
-        zelf.Children.Add(kop)
+        zelf.Children.Add(kopieerKnop)
         Dim zelfKnop As New Button With {.Content = "Liever zelf in SQL Server Management Studio…"}
         zelfKnop.Classes.Add("Ghost") : AddHandler zelfKnop.Click, Sub() zelf.IsVisible = Not zelf.IsVisible
 
