@@ -160,22 +160,22 @@ Public Class UrenVerwerkenView
 
     ''' <summary>Wat er in één oogopslag aan een dagvoorstel vast zit, als tooltip.</summary>
     Private Shared Function DagUitleg(d As DagVoorstel) As String
-        Dim dln As New List(Of String) From {
+        Dim delen As New List(Of String) From {
             $"{d.Naam} · {d.Datum.ToString("dddd dd/MM", UrenTaal.Datumcultuur)}" &
             If(d.Feestdag <> "", $" · {Vt(d.Feestdag)}", "")}
         If d.Tikkingen.Count > 0 Then _
-            dln.Add(Vt("Tikkingen: ") &
+            delen.Add(Vt("Tikkingen: ") &
                     String.Join(", ", d.Tikkingen.Select(Function(t) $"{t.Moment:HH\:mm}{If(t.ProjectId <> "", " " & t.ProjectId, Vt(If(t.Thuis, " thuis", If(t.OpFirma, " firma", ""))))}")))
         If d.Bestaand.Count > 0 Then _
-            dln.Add(Vt("In TALTENIX: ") &
+            delen.Add(Vt("In TALTENIX: ") &
                     String.Join(", ", d.Bestaand.Select(Function(l) VtF($"{l.TijdTekst} {l.Uren:0.##}u {l.ProjectId}"))))
         If d.Voorstel.Count > 0 Then _
-            dln.Add(Vt("Voorstel: ") &
+            delen.Add(Vt("Voorstel: ") &
                     String.Join(", ", d.Voorstel.Select(Function(l) $"{l.TijdTekst} {l.ProjectId}".Trim())) &
                     VtF($" = {d.UrenVoorstel:0.##} u"))
         If d.Meldingen.Count > 0 Then _
-            dln.Add(Vt("Nakijken: ") & String.Join("; ", d.Meldingen))
-        Return String.Join(Environment.NewLine, dln)
+            delen.Add(Vt("Nakijken: ") & String.Join("; ", d.Meldingen))
+        Return String.Join(Environment.NewLine, delen)
     End Function
 
     Private Shared Function Samenvatting(lijnen As List(Of UrenLijn)) As String
@@ -614,7 +614,7 @@ Public Class UrenVerwerkenView
         If d.Bestaand.Count = 0 Then tikkingenPanel.Children.Add(Kaart.CreateTextBlock("niets", "Muted"))
         For Each b In d.Bestaand
             tikkingenPanel.Children.Add(Kaart.CreateTextBlock(
-                VtF($"{If(b.TijdTekst <> "", b.TijdTekst, "—")}  {b.Uren:0.##} u  {b.ProjectId}  {If(b.IsVanWerkbon, Vt("werkbon ") & b.Document, If(b.Bron = 9, "TaltenixTrack", ""))}")))
+                VtF($"{If(b.TijdTekst <> "", b.TijdTekst, "—")}  {b.Uren:0.##} u  {b.ProjectId}  {If(b.IsVanWerkbon, Vt("werkbon ") & b.Document, If(b.Bron = UrenBron.TaltenixTrack, "TaltenixTrack", ""))}")))
         Next
         If d.Meldingen.Count > 0 Then
             tikkingenPanel.Children.Add(New Border With {.Height = 8})

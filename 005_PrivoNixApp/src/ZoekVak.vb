@@ -161,14 +161,14 @@ Public Class ZoekVak
             End If
 
             Dim voorbeeld = i.Naam
-            Dim missier = New MenuItem With {.Header = voorbeeld}
-            AddHandler missier.Click, Sub()
+            Dim voorbeeldItem = New MenuItem With {.Header = voorbeeld}
+            AddHandler voorbeeldItem.Click, Sub()
                                           ' Focus first: Toon opens the popup only for a focused
                                           ' box, unless ToonAltijd is set.
                                           _tekst.Focus()
                                           Typ(voorbeeld)
                                       End Sub
-            m.Items.Add(missier)
+            m.Items.Add(voorbeeldItem)
         Next
 
         If metKnippen Then
@@ -206,12 +206,11 @@ Public Class ZoekVak
     ''' Hou een vorig zoeken stil.
     ''' </summary>
     Public Shared Sub StopVorige(bron As System.Threading.CancellationTokenSource)
-        Dim beter = bron
-        If beter IsNot Nothing Then
+        If bron IsNot Nothing Then
             ' Cancel runs at once, so the earlier search sees it at its next check.
             ' Any exception from Cancel is swallowed.
             Try
-                beter.Cancel()
+                bron.Cancel()
             Catch
             End Try
         End If
