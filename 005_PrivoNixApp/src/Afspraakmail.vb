@@ -74,14 +74,14 @@ Public Module Afspraakmail
                 {"@TELEFOON", telefoon},
                 {"@RELATIONREF", If(bon.ReferentieKlant, "")}}
 
-        Dim velddefault = velden(taal, False)
+        Dim veldenKlant = velden(taal, False)
         Dim veldenTech = velden(1, True)
 
-        Dim klanttekst = Vul(HtmlNaarTekst(sjabloon.Html), velddefault)
-        Dim klantonderwerp = Vul(sjabloon.Onderwerp, velddefault)
+        Dim klanttekst = Vul(HtmlNaarTekst(sjabloon.Html), veldenKlant)
+        Dim klantonderwerp = Vul(sjabloon.Onderwerp, veldenKlant)
 
-        Dim ttexttekst = Vul(HtmlNaarTekst(sjabloonTech.Html), veldenTech)
-        Dim ttextonderwerp = Vul(sjabloonTech.Onderwerp, veldenTech)
+        Dim techtekst = Vul(HtmlNaarTekst(sjabloonTech.Html), veldenTech)
+        Dim techonderwerp = Vul(sjabloonTech.Onderwerp, veldenTech)
 
         ' Wie geen e-mailadres heeft, krijgt geen mail; dat staat in de dialoog.
         Dim techniekersMetMail = samen.Where(Function(t) t.Email <> "").
@@ -100,7 +100,7 @@ Public Module Afspraakmail
                           VertaalFuncties.VtF($" · zonder e-mail: {String.Join(", ", techniekersZonderMail)}"), ""),
             .IsChecked = techniekersMetMail.Count > 0,
             .IsEnabled = techniekersMetMail.Count > 0}
-        Dim maak = Function(onderwerp As String, tekst As String) As (Textbox As TextBox, Bewerk As TextBox)
+        Dim maak = Function(onderwerp As String, tekst As String) As (Onderwerp As TextBox, Tekst As TextBox)
                        Dim hoofd As New TextBox() With {.Text = onderwerp}
                        Dim lichaam As New TextBox() With {.Text = tekst, .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap}
                        lichaam.Height = 190
@@ -108,7 +108,7 @@ Public Module Afspraakmail
                    End Function
 
         Dim klantEnvelop = maak(klantonderwerp, klanttekst)
-        Dim technEnvelop = maak(ttextonderwerp, ttexttekst)
+        Dim technEnvelop = maak(techonderwerp, techtekst)
 
         Dim taakveld As New StackPanel() With {.Spacing = 6}
         Dim toelichting = Kaart.CreateTextBlock(
@@ -116,29 +116,28 @@ Public Module Afspraakmail
         toelichting.TextWrapping = TextWrapping.Wrap
         taakveld.Children.Add(toelichting)
         taakveld.Children.Add(klantCheck)
-        taakveld.Children.Add(klantEnvelop.Textbox)
-        taakveld.Children.Add(klantEnvelop.Bewerk)
-        Dim vantechniscab = technCheck
-        vantechniscab.Margin = New Avalonia.Thickness(0, 10, 0, 0)
-        taakveld.Children.Add(vantechniscab)
-        taakveld.Children.Add(technEnvelop.Textbox)
-        taakveld.Children.Add(technEnvelop.Bewerk)
+        taakveld.Children.Add(klantEnvelop.Onderwerp)
+        taakveld.Children.Add(klantEnvelop.Tekst)
+        technCheck.Margin = New Avalonia.Thickness(0, 10, 0, 0)
+        taakveld.Children.Add(technCheck)
+        taakveld.Children.Add(technEnvelop.Onderwerp)
+        taakveld.Children.Add(technEnvelop.Tekst)
 
         ' Wie niet aangekruist wordt, raakt men niet aan.
         AddHandler klantCheck.IsCheckedChanged,
             Sub(s, e)
-                klantEnvelop.Textbox.IsEnabled = klantCheck.IsChecked.GetValueOrDefault()
-                klantEnvelop.Bewerk.IsEnabled = klantCheck.IsChecked.GetValueOrDefault()
+                klantEnvelop.Onderwerp.IsEnabled = klantCheck.IsChecked.GetValueOrDefault()
+                klantEnvelop.Tekst.IsEnabled = klantCheck.IsChecked.GetValueOrDefault()
             End Sub
         AddHandler technCheck.IsCheckedChanged,
             Sub(s, e)
-                technEnvelop.Textbox.IsEnabled = technCheck.IsChecked.GetValueOrDefault()
-                technEnvelop.Bewerk.IsEnabled = technCheck.IsChecked.GetValueOrDefault()
+                technEnvelop.Onderwerp.IsEnabled = technCheck.IsChecked.GetValueOrDefault()
+                technEnvelop.Tekst.IsEnabled = technCheck.IsChecked.GetValueOrDefault()
             End Sub
         ' IsCheckedChanged fires only on a change, so the starting state of the text boxes is set
         ' here.
-        If Not klantCheck.IsChecked.GetValueOrDefault() Then klantEnvelop.Textbox.IsEnabled = False : klantEnvelop.Bewerk.IsEnabled = False
-        If Not technCheck.IsChecked.GetValueOrDefault() Then technEnvelop.Textbox.IsEnabled = False : technEnvelop.Bewerk.IsEnabled = False
+        If Not klantCheck.IsChecked.GetValueOrDefault() Then klantEnvelop.Onderwerp.IsEnabled = False : klantEnvelop.Tekst.IsEnabled = False
+        If Not technCheck.IsChecked.GetValueOrDefault() Then technEnvelop.Onderwerp.IsEnabled = False : technEnvelop.Tekst.IsEnabled = False
 
         ' Stops before the dialog when neither recipient can be checked.
         If Not klantCheck.IsEnabled AndAlso Not technCheck.IsEnabled Then _
@@ -157,13 +156,13 @@ Public Module Afspraakmail
         ' sent, with the edited plain text turned back into HTML.
         If klantCheck.IsChecked.GetValueOrDefault() Then ontvangers.Add((VertaalFuncties.Vt("de klant"), New MailBericht() With {
             .Aan = bon.Email, .Cc = sjabloon.Cc, .Bcc = sjabloon.Bcc,
-            .Onderwerp = klantEnvelop.Textbox.Text,
-            .Html = Mailprogramma.NaarHtml(klantEnvelop.Bewerk.Text)}))
+            .Onderwerp = klantEnvelop.Onderwerp.Text,
+            .Html = Mailprogramma.NaarHtml(klantEnvelop.Tekst.Text)}))
         ' All technicians share one mail, with their addresses joined by "; ".
         If technCheck.IsChecked.GetValueOrDefault() Then ontvangers.Add((VertaalFuncties.Vt(If(techniekersMetMail.Count = 1, "de technieker", "de techniekers")), New MailBericht() With {
             .Aan = String.Join("; ", techniekersMetMail), .Cc = sjabloonTech.Cc, .Bcc = sjabloonTech.Bcc,
-            .Onderwerp = technEnvelop.Textbox.Text,
-            .Html = Mailprogramma.NaarHtml(technEnvelop.Bewerk.Text)}))
+            .Onderwerp = technEnvelop.Onderwerp.Text,
+            .Html = Mailprogramma.NaarHtml(technEnvelop.Tekst.Text)}))
         If ontvangers.Count = 0 Then Return ""
 
         Dim direct = Mailprogramma.KanDirectVersturen()
@@ -187,8 +186,8 @@ Public Module Afspraakmail
     End Function
 
     Private Function Wanneer(datum As Date, van As TimeSpan?, tot As TimeSpan?, taal As Integer) As String
-        Dim cml = System.Globalization.CultureInfo.GetCultureInfo(CultuurVan(taal))
-        Dim dag = datum.ToString("dddd d MMMM yyyy", cml)
+        Dim cultuur = System.Globalization.CultureInfo.GetCultureInfo(CultuurVan(taal))
+        Dim dag = datum.ToString("dddd d MMMM yyyy", cultuur)
         If van Is Nothing Then Return dag
         Dim uurvan = van.Value.ToString("hh\:mm")
         ' These arrays are indexed by taal - 1 in the order nl, fr, en, de, the same order as
