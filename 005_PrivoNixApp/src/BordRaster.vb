@@ -102,11 +102,11 @@ Public Class BordRaster
         ' For example, with width 1200 and 4 columns: (1200 - 3 * 12) / 4 = 291 per column.
         Dim kolomBreedte = (width - (_kolommen - 1) * gap) / _kolommen
         Dim rijen = 0
-        For Each nod In _plaats
+        For Each geplaatst In _plaats
             ' A tile spanning several slots also covers the gaps between them. Two columns give 2
             ' * 291 + 12 = 594.
-            nod.Key.Measure(New Size(nod.Value.breedte * kolomBreedte + (nod.Value.breedte - 1) * gap, nod.Value.hoogte * rij + (nod.Value.hoogte - 1) * gap))
-            rijen = Math.Max(rijen, nod.Value.rij + nod.Value.hoogte)
+            geplaatst.Key.Measure(New Size(geplaatst.Value.breedte * kolomBreedte + (geplaatst.Value.breedte - 1) * gap, geplaatst.Value.hoogte * rij + (geplaatst.Value.hoogte - 1) * gap))
+            rijen = Math.Max(rijen, geplaatst.Value.rij + geplaatst.Value.hoogte)
         Next
         ' Three rows give 3 * 162 - 12 = 474. With no tiles, Max keeps the height at 0 instead of
         ' -12.
@@ -118,9 +118,9 @@ Public Class BordRaster
         Dim rij As Double = 150.0
         ' The column count comes from the last measure pass, not from this width.
         Dim kolomBreedte = (eind.Width - (_kolommen - 1) * gap) / _kolommen
-        For Each nod In _plaats
-            With nod.Value
-                nod.Key.Arrange(New Rect(.kol * (kolomBreedte + gap), .rij * (rij + gap), .breedte * kolomBreedte + (.breedte - 1) * gap, .hoogte * rij + (.hoogte - 1) * gap))
+        For Each geplaatst In _plaats
+            With geplaatst.Value
+                geplaatst.Key.Arrange(New Rect(.kol * (kolomBreedte + gap), .rij * (rij + gap), .breedte * kolomBreedte + (.breedte - 1) * gap, .hoogte * rij + (.hoogte - 1) * gap))
             End With
         Next
         Return eind
@@ -146,16 +146,16 @@ Public Class BordRaster
     Protected Overrides Sub OnPointerMoved(e As PointerEventArgs)
         MyBase.OnPointerMoved(e)
         If _sleep Is Nothing Then Return
-        Dim ptt = e.GetPosition(Me)
+        Dim punt = e.GetPosition(Me)
         ' The distance is horizontal plus vertical movement. For example, 5 right and 3 down
         ' reaches 8 and starts the drag.
-        If (Math.Abs(ptt.X - _sleepStart.X) + Math.Abs(ptt.Y - _sleepStart.Y)) < 8 Then Return 'tegels verplaatst minstens 8 pixels: voorkomt accidentele sleepacties!
+        If (Math.Abs(punt.X - _sleepStart.X) + Math.Abs(punt.Y - _sleepStart.Y)) < 8 Then Return 'tegels verplaatst minstens 8 pixels: voorkomt accidentele sleepacties!
         _sleep.Opacity = 0.5 ' maak gesleepte tegel semi-transparant
-        Dim viz = Tegels.FirstOrDefault(Function(t) t IsNot _sleep AndAlso t.Bounds.Contains(ptt))
+        Dim eronder = Tegels.FirstOrDefault(Function(t) t IsNot _sleep AndAlso t.Bounds.Contains(punt))
         ' The target highlight changes only when the tile under the pointer changes.
-        If viz IsNot _doel Then
+        If eronder IsNot _doel Then
             Wis(_doel)
-            _doel = viz
+            _doel = eronder
             If _doel IsNot Nothing Then
                 _doel.BorderBrush = Thema.Borstel("#0A72C2")
                 _doel.BorderThickness = New Thickness(2)
@@ -167,14 +167,14 @@ Public Class BordRaster
         MyBase.OnPointerReleased(e)
         If _sleep Is Nothing Then Return
         ' The pair is kept aside so the drag state is reset before the callback runs.
-        Dim was = _sleep, samen = _doel
+        Dim gesleept = _sleep, doel = _doel
         _sleep.Opacity = 1.0
         Wis(_doel)
         _sleep = Nothing : _doel = Nothing
         e.Pointer.Capture(Nothing)
         ' The board does not reorder anything itself. A release on empty space, on the dragged
         ' tile itself, or before 8 pixels of movement reports nothing.
-        If samen IsNot Nothing Then Verplaatst?.Invoke(was, samen)
+        If doel IsNot Nothing Then Verplaatst?.Invoke(gesleept, doel)
     End Sub
 
     Private Shared Sub Wis(t As TegelView)
