@@ -68,8 +68,8 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         If Not _vullen Then _gewijzigd = True
     End Sub
 
-    Private _f As AankoopIngave
-    Private _k As IngaveKeuzes
+    Private _ingave As AankoopIngave
+    Private _keuzes As IngaveKeuzes
     Private _bewerk As Boolean
     Private _lijnToevoegen, _lijnWijzigen, _lijnWeg As Boolean
     Private _automatisch As IngaveLijn                    'De lijn met het nog te boeken restant
@@ -124,7 +124,7 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
                         Me.Content = Kaart.CreateTextBlock("Deze leverancier bestaat niet (meer).", "Muted")
                         Return
                     End If
-                    _k = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).IngaveKeuzesAsync(leverancier.LeverancierLand)
+                    _keuzes = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).IngaveKeuzesAsync(leverancier.LeverancierLand)
                     'De automatische lijn: het nog te boeken restant, met de standaardrekening, het tarief en de ventilatie van de leverancier.
                     _automatisch = New IngaveLijn With {.Rekening = leverancier.StandaardRekening,
                                                         .BtwCode = leverancier.BtwCode,
@@ -135,13 +135,13 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
                     Bouw(leverancier)
                 End If
             Else
-                Dim f0 = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).HaalIngaveAsync(_id)
-                If f0 Is Nothing Then
+                Dim bestaande = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).HaalIngaveAsync(_id)
+                If bestaande Is Nothing Then
                     Me.Content = Kaart.CreateTextBlock("Deze aankoopfactuur bestaat niet (meer).", "Muted")
                     Return
                 End If
-                _k = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).IngaveKeuzesAsync(f0.LeverancierLand)
-                _automatisch = Nothing : Bouw(f0)
+                _keuzes = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).IngaveKeuzesAsync(bestaande.LeverancierLand)
+                _automatisch = Nothing : Bouw(bestaande)
             End If
         Catch ex As Exception
             Me.Content = Kaart.CreateTextBlock(VertaalFuncties.Vt("Laden mislukt: ") & ex.Message, "Muted")
@@ -176,7 +176,7 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         ' are therefore still ignored, and the freshly built screen does not start out marked as
         ' changed.
         _vullen = True
-        _f = f : _gewijzigd = False
+        _ingave = f : _gewijzigd = False
         Dim nieuw = (f.Id = 0)
         ' Editing needs an unlocked invoice and the create or modify right for this screen; the
         ' line rights also require this.
@@ -268,7 +268,7 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         Avalonia.Threading.Dispatcher.UIThread.Post(Sub()
                                                         ' After a rebuild for another kind, the screen stays
                                                         ' marked as changed, because Lees copied the earlier
-                                                        ' input into _f. On a first build _herbouwd is
+                                                        ' input into _ingave. On a first build _herbouwd is
                                                         ' False, so the screen starts clean.
                                                         _vullen = False : _gewijzigd = _herbouwd : _herbouwd = False
                                                         If nieuw AndAlso _bewerk AndAlso _nummer.Text = "" Then _nummer.Focus()
@@ -282,15 +282,15 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         AddHandler _soortKeuze.SelectionChanged,
             Async Sub(s, e)
                 ' Ignored during fills and when the chosen kind is already the current one.
-                If _vullen OrElse _f Is Nothing Then Exit Sub
+                If _vullen OrElse _ingave Is Nothing Then Exit Sub
                 Dim soort = If(_soortKeuze.SelectedIndex = 1, 2, 1)
-                If soort = _f.Soort Then Exit Sub
-                ' Lees copies the current input into _f first, because Herbouw rebuilds every
-                ' control from _f. The new kind brings its own proposed journal and journal
+                If soort = _ingave.Soort Then Exit Sub
+                ' Lees copies the current input into _ingave first, because Herbouw rebuilds every
+                ' control from _ingave. The new kind brings its own proposed journal and journal
                 ' number.
                 Lees()
-                Dim nieuweIngave = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).NieuweIngaveAsync(_f.LeverancierId, soort)
-                If nieuweIngave IsNot Nothing Then _f.Soort = soort : _f.Dagboek = nieuweIngave.Dagboek : _f.Journaal = nieuweIngave.Journaal : Herbouw()
+                Dim nieuweIngave = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).NieuweIngaveAsync(_ingave.LeverancierId, soort)
+                If nieuweIngave IsNot Nothing Then _ingave.Soort = soort : _ingave.Dagboek = nieuweIngave.Dagboek : _ingave.Journaal = nieuweIngave.Journaal : Herbouw()
             End Sub
         _nummer = New TextBox With {.Text = f.Factuurnummer, .IsEnabled = _bewerk AndAlso nieuw, .MaxLength = 50,
                                     .Watermark = "nummer van de leverancier"}
@@ -306,15 +306,15 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
                 If Not _vullen AndAlso _datum.SelectedDate.HasValue Then
                     ' The due date is recomputed from the invoice date and the supplier's term on
                     ' every date change, overwriting a due date typed by hand.
-                    _verval.SelectedDate = AankoopIngaveRegels.Vervaldag(_datum.SelectedDate.Value, _f.Termijn)
+                    _verval.SelectedDate = AankoopIngaveRegels.Vervaldag(_datum.SelectedDate.Value, _ingave.Termijn)
                     ' With KorteIngave, the booking date follows the invoice date.
-                    If _k.KorteIngave Then _boekdatum.SelectedDate = _datum.SelectedDate
+                    If _keuzes.KorteIngave Then _boekdatum.SelectedDate = _datum.SelectedDate
                 End If
             End Sub
 
-        Dim dagboeken As List(Of String) = _k.Dagboeken.ToList()
+        Dim dagboeken As List(Of String) = _keuzes.Dagboeken.ToList()
         ' The invoice's own journal is kept in the list even when it is not among the current
-        ' choices. Otherwise the combo would show nothing, and Lees falls back to _f.Dagboek
+        ' choices. Otherwise the combo would show nothing, and Lees falls back to _ingave.Dagboek
         ' anyway. The comparison ignores case.
         If f.Dagboek <> "" AndAlso Not dagboeken.Contains(f.Dagboek, StringComparer.OrdinalIgnoreCase) Then
             dagboeken.Insert(0, f.Dagboek)
@@ -334,16 +334,16 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
 
         'Status: met een lege eerste keuze (de standaardwaarde)
         Dim stappen As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt("(geen)")}}
-        stappen.AddRange(_k.Statussen)
+        stappen.AddRange(_keuzes.Statussen)
         _status = New ComboBox With {.ItemsSource = stappen,
                                      .SelectedItem = If(stappen.FirstOrDefault(Function(k) k.Waarde = f.Status), stappen(0)),
                                      .IsEnabled = _bewerk, .HorizontalAlignment = HorizontalAlignment.Stretch}
-        _btwType = New ComboBox With {.ItemsSource = _k.BtwTypes,
-                                      .SelectedItem = _k.BtwTypes.FirstOrDefault(Function(k) k.Waarde = f.BtwType),
+        _btwType = New ComboBox With {.ItemsSource = _keuzes.BtwTypes,
+                                      .SelectedItem = _keuzes.BtwTypes.FirstOrDefault(Function(k) k.Waarde = f.BtwType),
                                       .IsEnabled = _bewerk, .HorizontalAlignment = HorizontalAlignment.Stretch}
         'Het btw-tarief van de leverancier: bepaalt het voorstel incl. btw en het tarief van een nieuwe lijn
-        _tarief = New ComboBox With {.ItemsSource = _k.BtwTarieven,
-                                     .SelectedItem = _k.BtwTarieven.FirstOrDefault(Function(t) t.Id = f.BtwCode),
+        _tarief = New ComboBox With {.ItemsSource = _keuzes.BtwTarieven,
+                                     .SelectedItem = _keuzes.BtwTarieven.FirstOrDefault(Function(t) t.Id = f.BtwCode),
                                      .IsEnabled = _bewerk, .HorizontalAlignment = HorizontalAlignment.Stretch}
         ToolTip.SetTip(_tarief, "Btw-tarief van de leverancier: voor het voorstel incl. btw en voor een nieuwe lijn.")
         AddHandler _tarief.SelectionChanged,
@@ -378,10 +378,10 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         Dim projectVeld As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
         projectVeld.Children.Add(_project) : Grid.SetColumn(projectGom, 1) : projectVeld.Children.Add(projectGom)
 
-        _med1 = New AutoCompleteBox With {.Text = f.Medewerker1, .ItemsSource = _k.Medewerkers,
+        _med1 = New AutoCompleteBox With {.Text = f.Medewerker1, .ItemsSource = _keuzes.Medewerkers,
                                           .FilterMode = AutoCompleteFilterMode.ContainsOrdinal, .MinimumPrefixLength = 0,
                                           .IsEnabled = _bewerk, .HorizontalAlignment = HorizontalAlignment.Stretch}
-        _med2 = New AutoCompleteBox With {.Text = f.Medewerker2, .ItemsSource = _k.Medewerkers,
+        _med2 = New AutoCompleteBox With {.Text = f.Medewerker2, .ItemsSource = _keuzes.Medewerkers,
                                           .FilterMode = AutoCompleteFilterMode.ContainsOrdinal, .MinimumPrefixLength = 0,
                                           .IsEnabled = _bewerk, .HorizontalAlignment = HorizontalAlignment.Stretch}
         _opm1 = New TextBox With {.Text = f.Opmerking1, .IsEnabled = _bewerk, .MaxLength = 100}
@@ -448,10 +448,10 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
                 Dim n As Double
                 If _vullen Then Exit Sub
                 Gewijzigd()
-                ' Unreadable text leaves _f.Excl and the proposals as they were until the text
+                ' Unreadable text leaves _ingave.Excl and the proposals as they were until the text
                 ' parses.
                 If Not OfferteRij.LeesGetal(_excl.Text, n) Then Exit Sub
-                _f.Excl = n
+                _ingave.Excl = n
                 StelInclVoor() : VolgAutomatisch() : ToonTotalen()
             End Sub
         ' Values follow every keystroke, but the grid rows are refreshed only when the field is
@@ -464,7 +464,7 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
                 Gewijzigd()
                 ' A typed total incl. VAT is kept only until excl, the header rate or the discount
                 ' changes; StelInclVoor then overwrites it.
-                If OfferteRij.LeesGetal(_incl.Text, r) Then _f.Incl = r
+                If OfferteRij.LeesGetal(_incl.Text, r) Then _ingave.Incl = r
                 ToonTotalen()
             End Sub
         AddHandler _korting.TextChanged,
@@ -474,7 +474,7 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
                 Gewijzigd()
                 ' "%" is stripped, so "2%" and "2" both read as 2.
                 If Not OfferteRij.LeesGetal(_korting.Text.Replace("%", ""), p) Then Exit Sub
-                _f.Betalingskorting = p
+                _ingave.Betalingskorting = p
                 StelInclVoor() : VolgAutomatisch() : ToonTotalen()
             End Sub
 
@@ -504,24 +504,24 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
     'Wat in het incl.-veld staat, is een voorstel (met het tarief van de kop): alles wijzigt mee, tot je het zelf
     '  overschrijft.
     Private Sub StelInclVoor()
-        If _f Is Nothing Then Exit Sub
+        If _ingave Is Nothing Then Exit Sub
         ' Without a selected header rate, the proposal is computed with 0.
         Dim tarief = (TryCast(_tarief?.SelectedItem, BtwTarief))?.Percentage
-        _f.Incl = AankoopIngaveRegels.VoorstelIncl(_f.Excl, If(tarief, 0), _f.Korting)
+        _ingave.Incl = AankoopIngaveRegels.VoorstelIncl(_ingave.Excl, If(tarief, 0), _ingave.Korting)
         ' Saves and restores _vullen instead of setting it False, because this can run inside an
         ' outer fill; clearing it would end that fill's suppression early. Writing _incl.Text
         ' would otherwise fire its TextChanged and count the proposal as a user edit.
-        Dim nogVullen = _vullen : _vullen = True : _incl.Text = Bedrag(_f.Incl) : _vullen = nogVullen
+        Dim nogVullen = _vullen : _vullen = True : _incl.Text = Bedrag(_ingave.Incl) : _vullen = nogVullen
     End Sub
 
     'Het automatische restant (wat nog te boeken is) volgt het verschil tussen de MvH en de andere lijnen; de
     '  lijnbtw wordt meegezet.
     Private Sub VolgAutomatisch()
-        If _automatisch Is Nothing OrElse _f Is Nothing Then Exit Sub
+        If _automatisch Is Nothing OrElse _ingave Is Nothing Then Exit Sub
         ' The remainder is worked out from the MvH minus every other line. It is recomputed on
         ' each change of excl, discount or any line, as long as _automatisch is set.
-        Dim anderen = _f.Lijnen.Where(Function(l) l IsNot _automatisch).ToList
-        _automatisch.Bedrag = AankoopIngaveRegels.TeBoeken(_f.Mvh, _f.NietOnderworpen, _f.NietRecup, anderen)
+        Dim anderen = _ingave.Lijnen.Where(Function(l) l IsNot _automatisch).ToList
+        _automatisch.Bedrag = AankoopIngaveRegels.TeBoeken(_ingave.Mvh, _ingave.NietOnderworpen, _ingave.NietRecup, anderen)
         _automatisch.Btw = AankoopIngaveRegels.LijnBtw(_automatisch.Bedrag, Percentage(_automatisch.BtwCode))
         ' Refreshes the editor if it shows the automatic line, so its amount field keeps up with
         ' the new remainder.
@@ -530,37 +530,37 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
 
     Private Function Percentage(btwCode As Integer) As Double
         ' An unknown VAT code counts as 0%.
-        Return If(_k.BtwTarieven.FirstOrDefault(Function(t) t.Id = btwCode)?.Percentage, 0)
+        Return If(_keuzes.BtwTarieven.FirstOrDefault(Function(t) t.Id = btwCode)?.Percentage, 0)
     End Function
 
     '- - - De boekhoudlijnen - - -
     Private Sub ToonTotalen()
-        If _f Is Nothing OrElse _btwTekst Is Nothing Then Exit Sub
-        _btwTekst.Text = Fmt.Prijs(_f.Btw)
+        If _ingave Is Nothing OrElse _btwTekst Is Nothing Then Exit Sub
+        _btwTekst.Text = Fmt.Prijs(_ingave.Btw)
         If _teBoeken Is Nothing Then Exit Sub
         ' With manual booking, the remainder is not checked or coloured.
-        If _f.ManueelBoeken Then
+        If _ingave.ManueelBoeken Then
             _teBoeken.Text = "Manueel boeken (TALTENIX): Te boeken telt niet." : _teBoeken.Foreground = Thema.Borstel("#5F6773") : Exit Sub
         End If
-        Dim teBoeken = _f.TeBoeken, lijnBtw = _f.Lijnen.Sum(Function(l) l.Btw)
+        Dim teBoeken = _ingave.TeBoeken, lijnBtw = _ingave.Lijnen.Sum(Function(l) l.Btw)
         Dim t As New List(Of String)
-        If _f.Lijnen.Count = 0 Then
+        If _ingave.Lijnen.Count = 0 Then
             t.Add(VertaalFuncties.VtF($"Nog geen lijnen: + Lijn verdeelt {Fmt.Prijs(teBoeken)} over rekeningen en projecten."))
         ElseIf Math.Abs(teBoeken) < 0.005 Then
             t.Add(VertaalFuncties.Vt("Te boeken: € 0,00 ✓"))
         Else
-            t.Add(VertaalFuncties.VtF($"Te boeken: {Fmt.Prijs(teBoeken)} — de lijnen moeten samen de MvH ({Fmt.Prijs(_f.Mvh)}) geven."))
+            t.Add(VertaalFuncties.VtF($"Te boeken: {Fmt.Prijs(teBoeken)} — de lijnen moeten samen de MvH ({Fmt.Prijs(_ingave.Mvh)}) geven."))
         End If
-        If _f.Lijnen.Count > 0 Then
+        If _ingave.Lijnen.Count > 0 Then
             ' The lines' VAT plus amounts are compared with the total incl. VAT. The warning
             ' mentions blocking only when ControleTotaal is set.
-            Dim verschil = AankoopIngaveRegels.VerschilMetIncl(_f.Lijnen, _f.Korting, _f.Incl)
-            t.Add(VertaalFuncties.VtF($"Btw van de lijnen: {Fmt.Prijs(lijnBtw)}") & If(Math.Abs(verschil) >= 0.005, VertaalFuncties.VtF($" ({Fmt.Prijs(verschil)} naast het totaal incl. btw{If(_k.ControleTotaal, VertaalFuncties.Vt(": zo kan je niet bewaren"), "")})"), ""))
+            Dim verschil = AankoopIngaveRegels.VerschilMetIncl(_ingave.Lijnen, _ingave.Korting, _ingave.Incl)
+            t.Add(VertaalFuncties.VtF($"Btw van de lijnen: {Fmt.Prijs(lijnBtw)}") & If(Math.Abs(verschil) >= 0.005, VertaalFuncties.VtF($" ({Fmt.Prijs(verschil)} naast het totaal incl. btw{If(_keuzes.ControleTotaal, VertaalFuncties.Vt(": zo kan je niet bewaren"), "")})"), ""))
         End If
         _teBoeken.Text = String.Join("   ·   ", t)
         ' Red only when lines exist and something is still to book; with no lines the hint stays
         ' green.
-        _teBoeken.Foreground = Thema.Borstel(If(_f.Lijnen.Count > 0 AndAlso Math.Abs(teBoeken) >= 0.005,
+        _teBoeken.Foreground = Thema.Borstel(If(_ingave.Lijnen.Count > 0 AndAlso Math.Abs(teBoeken) >= 0.005,
                     "#C53030", "#2F6B3A"))
     End Sub
 
@@ -629,12 +629,12 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
     End Function
 
     Private Function LijnEditor() As Border
-        _lRekening = New AutoCompleteBox With {.ItemsSource = _k.Rekeningen, .FilterMode = AutoCompleteFilterMode.ContainsOrdinal,
+        _lRekening = New AutoCompleteBox With {.ItemsSource = _keuzes.Rekeningen, .FilterMode = AutoCompleteFilterMode.ContainsOrdinal,
                                                .MinimumPrefixLength = 0, .HorizontalAlignment = HorizontalAlignment.Stretch,
                                                .Watermark = "rekening"}
         _lOmschrijving = New TextBox With {.MaxLength = 50}
         _lBedrag = New TextBox With {.HorizontalContentAlignment = HorizontalAlignment.Right}
-        _lTarief = New ComboBox With {.ItemsSource = _k.BtwTarieven, .HorizontalAlignment = HorizontalAlignment.Stretch}
+        _lTarief = New ComboBox With {.ItemsSource = _keuzes.BtwTarieven, .HorizontalAlignment = HorizontalAlignment.Stretch}
         _lBtw = New TextBox With {.HorizontalContentAlignment = HorizontalAlignment.Right}
         ToolTip.SetTip(_lBtw, "Round(bedrag × tarief, 2), zoals TALTENIX; pas aan als de factuur een ander btw-bedrag geeft.")
         _lProject = New ZoekVak With {.Watermark = "Geen"}
@@ -649,13 +649,13 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         AddHandler gom.Click, Async Sub(s, e) Await LijnProjectAsync("")
         Dim projectVeld As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
         projectVeld.Children.Add(_lProject) : Grid.SetColumn(gom, 1) : projectVeld.Children.Add(gom)
-        Dim fasen As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt("(geen)")}} : fasen.AddRange(_k.Fasen)
+        Dim fasen As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt("(geen)")}} : fasen.AddRange(_keuzes.Fasen)
         _lFase = New ComboBox With {.ItemsSource = fasen, .HorizontalAlignment = HorizontalAlignment.Stretch}
-        Dim kostsoorten As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt("(geen)")}} : kostsoorten.AddRange(_k.Kostsoorten)
+        Dim kostsoorten As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt("(geen)")}} : kostsoorten.AddRange(_keuzes.Kostsoorten)
         _lKostsoort = New ComboBox With {.ItemsSource = kostsoorten, .HorizontalAlignment = HorizontalAlignment.Stretch}
-        _lBtwvak = New AutoCompleteBox With {.ItemsSource = _k.Btwvakken, .HorizontalAlignment = HorizontalAlignment.Stretch,
+        _lBtwvak = New AutoCompleteBox With {.ItemsSource = _keuzes.Btwvakken, .HorizontalAlignment = HorizontalAlignment.Stretch,
                                              .FilterMode = AutoCompleteFilterMode.StartsWith, .MinimumPrefixLength = 0}
-        Dim ventilaties As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt("(geen)")}} : ventilaties.AddRange(_k.Ventilatiecodes)
+        Dim ventilaties As New List(Of Keuze) From {New Keuze With {.Waarde = 0, .Tekst = VertaalFuncties.Vt("(geen)")}} : ventilaties.AddRange(_keuzes.Ventilatiecodes)
         _lVent = New ComboBox With {.ItemsSource = ventilaties, .HorizontalAlignment = HorizontalAlignment.Stretch}
         _lOpm = New TextBox With {.MaxLength = 50}
 
@@ -774,7 +774,7 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         ' VernieuwLijnen, some of which already run with _vullen set.
         Dim nogVullen = _vullen : _vullen = True
         _lRekening.Text = l.Rekening : _lOmschrijving.Text = l.Omschrijving : _lBedrag.Text = Bedrag(l.Bedrag)
-        _lTarief.SelectedItem = _k.BtwTarieven.FirstOrDefault(Function(t) t.Id = l.BtwCode)
+        _lTarief.SelectedItem = _keuzes.BtwTarieven.FirstOrDefault(Function(t) t.Id = l.BtwCode)
         _lBtw.Text = Bedrag(l.Btw)
         _lProject.Tekst = l.ProjectId
         _lFase.SelectedItem = CType(_lFase.ItemsSource, List(Of Keuze)).FirstOrDefault(Function(k) k.Waarde = l.Fase)
@@ -798,18 +798,18 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
     End Sub
 
     Private Sub VernieuwLijnen()
-        If _grid Is Nothing OrElse _f Is Nothing Then Exit Sub
+        If _grid Is Nothing OrElse _ingave Is Nothing Then Exit Sub
         ' Same save-and-restore of _vullen. Setting the grid's ItemsSource or SelectedItem raises
         ' SelectionChanged, and that handler must not overwrite _gekozen.
         Dim nogVullen = _vullen : _vullen = True
         ' Rows are reused only when they wrap the same line objects in the same order and are
         ' already the grid's source. Then a Ververs is enough and selection and scroll are kept;
         ' any other case builds new rows.
-        If _rijen.Count = _f.Lijnen.Count AndAlso _rijen.Select(Function(r) r.Lijn).SequenceEqual(_f.Lijnen) AndAlso
+        If _rijen.Count = _ingave.Lijnen.Count AndAlso _rijen.Select(Function(r) r.Lijn).SequenceEqual(_ingave.Lijnen) AndAlso
                 _grid.ItemsSource Is _rijen Then
             For Each r In _rijen : r.Ververs() : Next
         Else
-            _rijen = _f.Lijnen.Select(Function(l) New IngaveLijnRij(l, _k)).ToList()
+            _rijen = _ingave.Lijnen.Select(Function(l) New IngaveLijnRij(l, _keuzes)).ToList()
             _grid.ItemsSource = _rijen
         End If
         Dim rij = _rijen.FirstOrDefault(Function(r) r.Lijn Is _gekozen)
@@ -819,15 +819,15 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
     End Sub
 
     Private Sub NieuweLijn()
-        If Not _lijnToevoegen OrElse _f Is Nothing Then Exit Sub
+        If Not _lijnToevoegen OrElse _ingave Is Nothing Then Exit Sub
         Dim tarief = TryCast(_tarief.SelectedItem, BtwTarief)
-        Dim l As New IngaveLijn With {.Rekening = _f.StandaardRekening, .BtwCode = If(tarief?.Id, 0),
-                                      .Ventilatiecode = _f.StandaardVentilatie, .ProjectId = If(_f.ProjectId, "")}
+        Dim l As New IngaveLijn With {.Rekening = _ingave.StandaardRekening, .BtwCode = If(tarief?.Id, 0),
+                                      .Ventilatiecode = _ingave.StandaardVentilatie, .ProjectId = If(_ingave.ProjectId, "")}
         ' A new line takes the whole amount still to book. After this, no line follows the
         ' remainder any more.
-        l.Bedrag = _f.TeBoeken
+        l.Bedrag = _ingave.TeBoeken
         l.Btw = AankoopIngaveRegels.LijnBtw(l.Bedrag, If(tarief?.Percentage, 0))
-        _f.Lijnen.Add(l)
+        _ingave.Lijnen.Add(l)
         _automatisch = Nothing : _gekozen = l : Gewijzigd() : VernieuwLijnen() : VulEditor()
         'Fase en kostsoort van de standaardlijn van het project: trage databank-oproep, dus het toevoegen zelf eerst
         If l.ProjectId <> "" Then
@@ -849,10 +849,10 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
     End Sub
 
     Private Sub VerwijderLijn()
-        If _gekozen Is Nothing OrElse _f Is Nothing Then Exit Sub
+        If _gekozen Is Nothing OrElse _ingave Is Nothing Then Exit Sub
         ' Locked lines are never removed here.
         If _gekozen.Vast Then _melding.Text = "Deze lijn is doorgeboekt of verdeeld over projecten: ze kan niet weg (in TALTENIX wel)." : Exit Sub
-        _f.Lijnen.Remove(_gekozen)
+        _ingave.Lijnen.Remove(_gekozen)
         ' Removing the automatic line ends remainder tracking.
         If _gekozen Is _automatisch Then _automatisch = Nothing
         _gekozen = Nothing : Gewijzigd() : VulEditor() : VernieuwLijnen()
@@ -878,37 +878,37 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
 
     Private Sub Lees()
         Dim getal As Double
-        If _f Is Nothing OrElse _nummer Is Nothing Then Exit Sub
-        _f.Factuurnummer = If(_nummer.Text, "").Trim()
+        If _ingave Is Nothing OrElse _nummer Is Nothing Then Exit Sub
+        _ingave.Factuurnummer = If(_nummer.Text, "").Trim()
         ' Without an invoice date, today is used; the booking and due dates fall back to the
         ' invoice date.
-        _f.Datum = If(_datum.SelectedDate, Date.Today).Date
-        _f.Boekdatum = If(_boekdatum.SelectedDate, _f.Datum).Date
-        _f.Vervaldatum = If(_verval.SelectedDate, _f.Datum).Date
-        ' With nothing selected, the journal, VAT type and rate keep their previous values in _f.
-        _f.Dagboek = If(TryCast(_dagboek.SelectedItem, String), _f.Dagboek)
-        _f.Ogm = If(_ogm.Text, "").Trim()
-        _f.Referentie = If(_ref.Text, "").Trim()
-        _f.Status = If(TryCast(_status.SelectedItem, Keuze)?.Waarde, 0)
-        _f.BtwType = If(TryCast(_btwType.SelectedItem, Keuze)?.Waarde, _f.BtwType)
-        _f.BtwCode = If(TryCast(_tarief.SelectedItem, BtwTarief)?.Id, _f.BtwCode)
-        _f.Medewerker1 = If(_med1.Text, "").Trim() : _f.Medewerker2 = If(_med2.Text, "").Trim()
-        _f.Opmerking1 = If(_opm1.Text, "").Trim() : _f.Opmerking2 = If(_opm2.Text, "").Trim()
-        _f.Memo = If(_memo.Text, "")
+        _ingave.Datum = If(_datum.SelectedDate, Date.Today).Date
+        _ingave.Boekdatum = If(_boekdatum.SelectedDate, _ingave.Datum).Date
+        _ingave.Vervaldatum = If(_verval.SelectedDate, _ingave.Datum).Date
+        ' With nothing selected, the journal, VAT type and rate keep their previous values in _ingave.
+        _ingave.Dagboek = If(TryCast(_dagboek.SelectedItem, String), _ingave.Dagboek)
+        _ingave.Ogm = If(_ogm.Text, "").Trim()
+        _ingave.Referentie = If(_ref.Text, "").Trim()
+        _ingave.Status = If(TryCast(_status.SelectedItem, Keuze)?.Waarde, 0)
+        _ingave.BtwType = If(TryCast(_btwType.SelectedItem, Keuze)?.Waarde, _ingave.BtwType)
+        _ingave.BtwCode = If(TryCast(_tarief.SelectedItem, BtwTarief)?.Id, _ingave.BtwCode)
+        _ingave.Medewerker1 = If(_med1.Text, "").Trim() : _ingave.Medewerker2 = If(_med2.Text, "").Trim()
+        _ingave.Opmerking1 = If(_opm1.Text, "").Trim() : _ingave.Opmerking2 = If(_opm2.Text, "").Trim()
+        _ingave.Memo = If(_memo.Text, "")
         Dim project = If(_project.Tekst, "").Trim()
         ' The project is overwritten only on a real change, so a difference only in case keeps the
         ' stored form.
-        If Not String.Equals(project, If(_f.ProjectId, ""), StringComparison.OrdinalIgnoreCase) Then
-            _f.ProjectId = project
+        If Not String.Equals(project, If(_ingave.ProjectId, ""), StringComparison.OrdinalIgnoreCase) Then
+            _ingave.ProjectId = project
         End If
         ' Excl and incl are taken over only when they parse.
-        If OfferteRij.LeesGetal(_excl.Text, getal) Then _f.Excl = getal
-        If OfferteRij.LeesGetal(_incl.Text, getal) Then _f.Incl = getal
+        If OfferteRij.LeesGetal(_excl.Text, getal) Then _ingave.Excl = getal
+        If OfferteRij.LeesGetal(_incl.Text, getal) Then _ingave.Incl = getal
     End Sub
 
     'Na een andere soort opnieuw opbouwen; wat al ingevuld was, blijft een wijziging
     Private Sub Herbouw()
-        _herbouwd = True : Bouw(_f)
+        _herbouwd = True : Bouw(_ingave)
     End Sub
 
     '- - - Het project van de kop en van een lijn - - -
@@ -918,9 +918,9 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         ' Other lines keep their own project; a notice appears if unlocked lines still carry the
         ' old one.
         Gewijzigd()
-        Dim vorige = If(_f.ProjectId, "")
-        _f.ProjectId = id
-        _f.ProjectNaam = naam
+        Dim vorige = If(_ingave.ProjectId, "")
+        _ingave.ProjectId = id
+        _ingave.ProjectNaam = naam
         _vullen = True : _project.Tekst = id : _vullen = False
         _projectNaam.Text = If(id <> "", naam, "")
         If _automatisch IsNot Nothing Then
@@ -931,7 +931,7 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
             auto.Fase = standaard.Item2
             auto.Kostsoort = standaard.Item3
             VernieuwLijnen()
-        ElseIf vorige <> id AndAlso _f.Lijnen.Any(Function(l) Not l.Vast AndAlso String.Equals(l.ProjectId, vorige, StringComparison.OrdinalIgnoreCase)) Then
+        ElseIf vorige <> id AndAlso _ingave.Lijnen.Any(Function(l) Not l.Vast AndAlso String.Equals(l.ProjectId, vorige, StringComparison.OrdinalIgnoreCase)) Then
             _melding.Text = "De lijnen houden hun eigen project, zoals in TALTENIX. Pas ze hieronder aan als dat nodig is."
         End If
     End Function
@@ -956,14 +956,14 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
     '- - - Bewaren - - -
 
     Private Async Function BewaarAsync(daarnaNieuwe As Boolean) As Task(Of Boolean)
-        ' Lees must come first, because the save sends _f.
-        If Not _bewerk OrElse _f Is Nothing Then Return False
+        ' Lees must come first, because the save sends _ingave.
+        If Not _bewerk OrElse _ingave Is Nothing Then Return False
         ' The button is disabled during the save, so clicks and Ctrl+S (which checks IsEnabled)
         ' cannot start a second save.
         Lees() : _bewaar.IsEnabled = False : _melding.Text = "Bewaren…"
         Dim resultaat As IngaveResultaat
         Try
-            resultaat = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).BewaarIngaveAsync(_f)
+            resultaat = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).BewaarIngaveAsync(_ingave)
         Catch ex As Exception
             ' A thrown exception is reported like a returned error; the screen stays open with the
             ' input kept.
@@ -977,12 +977,12 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
         _gewijzigd = False : _melding.Text = ""
         If resultaat.Meldingen.Count > 0 Then
             Await Dialoog.VraagAsync(Me, "Bewaard",
-                If(_f.IsCreditnota, VertaalFuncties.VtF($"Creditnota {resultaat.Journaal} is bewaard."), VertaalFuncties.VtF($"Aankoopfactuur {resultaat.Journaal} is bewaard.")) & vbCrLf & vbCrLf & String.Join(vbCrLf, resultaat.Meldingen.Select(Function(m) VertaalFuncties.Vt(m))), "OK")
+                If(_ingave.IsCreditnota, VertaalFuncties.VtF($"Creditnota {resultaat.Journaal} is bewaard."), VertaalFuncties.VtF($"Aankoopfactuur {resultaat.Journaal} is bewaard.")) & vbCrLf & vbCrLf & String.Join(vbCrLf, resultaat.Meldingen.Select(Function(m) VertaalFuncties.Vt(m))), "OK")
         End If
         If daarnaNieuwe Then
             ' The kind is copied into a local before the factory lambda. The new screen starts
             ' with supplier 0, so it opens the supplier picker with the same kind preselected.
-            Dim s = _f.Soort : _diensten.GaMetTerug(Function() CType(New AankoopfactuurIngaveView(_diensten, 0, 0, s), Control), _terugNaar)
+            Dim s = _ingave.Soort : _diensten.GaMetTerug(Function() CType(New AankoopfactuurIngaveView(_diensten, 0, 0, s), Control), _terugNaar)
         Else
             _diensten.GaMetTerug(Function() CType(New AankoopfactuurView(_diensten, resultaat.Id), Control), _terugNaar)
         End If
@@ -991,8 +991,8 @@ Public Class AankoopfactuurIngaveView : Inherits UserControl : Implements ILaadb
 
     Private Async Function VerwijderAsync() As Task
         If Await Dialoog.VraagAsync(Me, "Verwijderen",
-            If(_f.IsCreditnota, VertaalFuncties.VtF($"Creditnota {_f.Journaal} van {_f.Leverancier} (factuur {_f.Factuurnummer}) verwijderen? Dat kan niet ongedaan gemaakt worden."), VertaalFuncties.VtF($"Aankoopfactuur {_f.Journaal} van {_f.Leverancier} (factuur {_f.Factuurnummer}) verwijderen? Dat kan niet ongedaan gemaakt worden.")), "Annuleren", "Verwijderen") <> 1 Then Exit Function
-        Dim fout As String = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).VerwijderAankoopAsync(_f.Id)
+            If(_ingave.IsCreditnota, VertaalFuncties.VtF($"Creditnota {_ingave.Journaal} van {_ingave.Leverancier} (factuur {_ingave.Factuurnummer}) verwijderen? Dat kan niet ongedaan gemaakt worden."), VertaalFuncties.VtF($"Aankoopfactuur {_ingave.Journaal} van {_ingave.Leverancier} (factuur {_ingave.Factuurnummer}) verwijderen? Dat kan niet ongedaan gemaakt worden.")), "Annuleren", "Verwijderen") <> 1 Then Exit Function
+        Dim fout As String = Await DirectCast(_diensten.Aankoopfacturen, IAankoopIngave).VerwijderAankoopAsync(_ingave.Id)
         ' An empty error string means the delete succeeded.
         If fout <> "" Then _melding.Text = VertaalFuncties.Vt("Niet verwijderd: ") & VertaalFuncties.Vt(fout) Else _gewijzigd = False : _diensten.Ga(If(_terugNaar, Lijstschermen.OpLijst(New AankoopfacturenView(_diensten))))
     End Function
