@@ -262,13 +262,13 @@ Public Class BestelwagensPaneel
 
             Dim wagenLocaties = _lijst.Select(Function(w) w.LocatieId).ToHashSet
             ' Vans cannot be a source. The locations holding the most articles come first.
-            Dim vans As List(Of Locatie) = _locaties.Where(Function(l) Not wagenLocaties.Contains(l.Id)).OrderByDescending(Function(l) l.AantalArtikels).ToList
+            Dim bronnen As List(Of Locatie) = _locaties.Where(Function(l) Not wagenLocaties.Contains(l.Id)).OrderByDescending(Function(l) l.AantalArtikels).ToList
             Dim vorigeBron As Integer = If(TryCast(_van.SelectedItem, Locatie)?.Id, -1)
-            _van.ItemsSource = vans
+            _van.ItemsSource = bronnen
             _van.ItemTemplate = New FuncDataTemplate(Of Locatie)(Function(l, ns) New TextBlock With {.Text = If(l Is Nothing, "", l.Naam)})
             ' A default source is picked only when none is selected; the previous source is kept
             ' when it is still among the choices.
-            If _van.SelectedItem Is Nothing Then _van.SelectedItem = If(vans.FirstOrDefault(Function(l) l.Id = vorigeBron), If(vans.Count > 0, vans(0), Nothing))
+            If _van.SelectedItem Is Nothing Then _van.SelectedItem = If(bronnen.FirstOrDefault(Function(l) l.Id = vorigeBron), If(bronnen.Count > 0, bronnen(0), Nothing))
 
             If _lijst.Count = 0 Then
                 _titel.Text = "Nog geen bestelwagens"
