@@ -281,9 +281,9 @@ Public Module BeginvoorraadImport
         If keus <> 1 Then Return False
         ' This uses rijen as left by the last refresh, so it matches the sheet and checkbox
         ' shown when Boeken was pressed.
-        Dim tellend2 = rijen.Where(Function(r) r.Ok).ToList()
+        Dim teBoeken = rijen.Where(Function(r) r.Ok).ToList()
 
-        If tellend2.Count = 0 Then
+        If teBoeken.Count = 0 Then
             Await Dialoog.VraagAsync(vanaf, "Beginvoorraad", "Er is niets om te boeken.", "OK")
             Return False
         End If
@@ -293,7 +293,7 @@ Public Module BeginvoorraadImport
         ' Existing names are trimmed and case-insensitive. If two locations share a name, the
         ' first id wins.
         Dim locatieIds = locaties.GroupBy(Function(l) l.Naam.Trim(), StringComparer.OrdinalIgnoreCase).ToDictionary(Function(g) g.Key, Function(g) g.First().Id, StringComparer.OrdinalIgnoreCase)
-        For Each naam As String In tellend2.Where(Function(r) r.NieuweLocatie).Select(Function(r) r.Locatie).Distinct(StringComparer.OrdinalIgnoreCase)
+        For Each naam As String In teBoeken.Where(Function(r) r.NieuweLocatie).Select(Function(r) r.Locatie).Distinct(StringComparer.OrdinalIgnoreCase)
             ' A name can already be present here, so no second location is created for it.
             If locatieIds.ContainsKey(naam) Then Continue For
             Dim resultaat = Await d.Voorraadbeheer.LocatieBewaarAsync(New Locatie With {.Naam = naam}, False)
@@ -308,7 +308,7 @@ Public Module BeginvoorraadImport
         Next
 
         'de nieuwe plaatsen maken
-        For Each t As BeginvoorraadRij In tellend2.Where(Function(r) r.NieuwePlaats).GroupBy(Function(r) (r.Locatie & "|" & r.Plaats).ToLowerInvariant()).Select(Function(g) g.First())
+        For Each t As BeginvoorraadRij In teBoeken.Where(Function(r) r.NieuwePlaats).GroupBy(Function(r) (r.Locatie & "|" & r.Plaats).ToLowerInvariant()).Select(Function(g) g.First())
             Dim plaatsen As Integer
             If locatieIds.TryGetValue(t.Locatie, plaatsen) Then
                 Dim resultaat = Await d.Voorraadbeheer.PlaatsBewaarAsync(New Plaats With {.LocatieId = plaatsen, .Naam = t.Plaats})
@@ -322,7 +322,7 @@ Public Module BeginvoorraadImport
 
         'dan alle tellingen boeken, per 500
         Dim telStap = New List(Of VoorraadTelling)
-        For Each t As BeginvoorraadRij In tellend2
+        For Each t As BeginvoorraadRij In teBoeken
             Dim plaats As Integer
             If locatieIds.TryGetValue(t.Locatie, plaats) Then
                 telStap.Add(New VoorraadTelling With {.ArtId = t.ArtId, .ArtType = 1, .LocatieId = plaats, .Plaats = t.Plaats, .Geteld = t.Aantal.Value})
