@@ -285,9 +285,9 @@ Public Class Bibliotheek
                                                              ' DoDragDrop because the receiver reads it during
                                                              ' the drag.
                                                              Gesleept = gekozen.Select(Function(p) (New ElementKandidaat() With {.Type = soort, .TypeNaam = BeheerDefinities.TypeNaam(soort), .Id = p.Id, .Code = p.Artikelcode, .Omschrijving = p.Omschrijving, .Eenheid = p.Eenheid, .Kostprijs = p.Kostprijs}, aantal)).ToList()
-                                                             Dim svt = New DataObject()
-                                                             svt.Set(SleepFormaat, "artikels")
-                                                             Dim resultaat = Await DragDrop.DoDragDrop(e, svt, DragDropEffects.Copy)
+                                                             Dim sleepData = New DataObject()
+                                                             sleepData.Set(SleepFormaat, "artikels")
+                                                             Dim resultaat = Await DragDrop.DoDragDrop(e, sleepData, DragDropEffects.Copy)
                                                              ' Only a drop that was accepted counts toward the
                                                              ' total and resets the quantity.
                                                              If resultaat <> DragDropEffects.None Then

@@ -90,7 +90,7 @@ Public Module ChatUi
 
         ' The background is the user's color at 16% opacity, and the initials use it at full
         ' strength.
-        Dim kreis As New Border With {
+        Dim cirkel As New Border With {
             .Width = grootte, .Height = grootte,
             .CornerRadius = New CornerRadius(grootte / 2),
             .Background = New SolidColorBrush(Thema.Kleur(kleur), 0.16)}
@@ -99,9 +99,9 @@ Public Module ChatUi
             Dim ic As Control = Iconen.Maak(icoon, grootte * 0.48, kleur)
             ic.HorizontalAlignment = HorizontalAlignment.Center
             ic.VerticalAlignment = VerticalAlignment.Center
-            kreis.Child = ic
+            cirkel.Child = ic
         Else
-            kreis.Child = New TextBlock With {
+            cirkel.Child = New TextBlock With {
                 .Text = Initialen(naam),
                 .FontSize = grootte * 0.36, .FontWeight = FontWeight.SemiBold,
                 .Foreground = Thema.Borstel(kleur),
@@ -114,7 +114,7 @@ Public Module ChatUi
         Dim stapel As New Panel With {
             .Width = grootte, .Height = grootte,
             .VerticalAlignment = VerticalAlignment.Top}
-        stapel.Children.Add(kreis)
+        stapel.Children.Add(cirkel)
         If online Then
             Dim stip As New Border With {
                 .Width = grootte * 0.3, .Height = grootte * 0.3,
