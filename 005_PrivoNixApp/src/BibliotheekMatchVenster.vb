@@ -56,23 +56,23 @@ Public Module BibliotheekMatchVenster
                                                 .IsChecked = gekozen.Count > 0, .IsEnabled = gekozen.Count > 0}
         Dim rbAlle As New RadioButton() With {.GroupName = "bereik", .Content = VertaalFuncties.VtF($"Alle artikels in voorraad ({aantal:#,##0})"),
                                                 .IsChecked = gekozen.Count = 0}
-        Dim cbf = Function(t As String, aan As Boolean)
+        Dim vinkje = Function(t As String, aan As Boolean)
                       Return New CheckBox() With {.Content = t, .IsChecked = aan}
                   End Function
-        Dim cbPrijzen = cbf("Prijzen (catalogusprijs, kostprijs, korting)", True)
-        Dim cbOmschrijving = cbf("Omschrijving", True)
-        Dim cbEenheid = cbf("Eenheid", True)
-        Dim cbArtikelnummer = cbf("Artikelnummer", False)
-        Dim cbAlternatief = cbf("Alternatief artikelnummer", False)
-        Dim cbEan = cbf("EAN-code", False)
-        Dim cbCatalogus = cbf("Catalogus", False)
-        Dim cbGroep = cbf("Groep", False)
-        Dim cbFabrikant = cbf("Fabrikant", False)
-        Dim cbLeverancier = cbf("Leverancier", False)
-        Dim cbRefLeverancier = cbf("Ref. leverancier", False)
-        Dim cbBestel = cbf("Bestelhoeveelheid (verpakking)", False)
+        Dim cbPrijzen = vinkje("Prijzen (catalogusprijs, kostprijs, korting)", True)
+        Dim cbOmschrijving = vinkje("Omschrijving", True)
+        Dim cbEenheid = vinkje("Eenheid", True)
+        Dim cbArtikelnummer = vinkje("Artikelnummer", False)
+        Dim cbAlternatief = vinkje("Alternatief artikelnummer", False)
+        Dim cbEan = vinkje("EAN-code", False)
+        Dim cbCatalogus = vinkje("Catalogus", False)
+        Dim cbGroep = vinkje("Groep", False)
+        Dim cbFabrikant = vinkje("Fabrikant", False)
+        Dim cbLeverancier = vinkje("Leverancier", False)
+        Dim cbRefLeverancier = vinkje("Ref. leverancier", False)
+        Dim cbBestel = vinkje("Bestelhoeveelheid (verpakking)", False)
         ' This box is not in the field panel. It is added separately below the fields.
-        Dim cbAfVoorraad = cbf("Materialen in de bibliotheek aanvinken als ‘in voorraad’", True)
+        Dim cbAfVoorraad = vinkje("Materialen in de bibliotheek aanvinken als ‘in voorraad’", True)
         Dim velden As New WrapPanel() With {.Orientation = Orientation.Horizontal}
         For Each cb In {cbPrijzen, cbOmschrijving, cbEenheid, cbArtikelnummer, cbAlternatief, cbEan, cbCatalogus, cbGroep, cbFabrikant,
                         cbLeverancier, cbRefLeverancier, cbBestel}
@@ -81,7 +81,7 @@ Public Module BibliotheekMatchVenster
         Next
         ' Both the preview and the match call this, so they always cover the same range. Nothing
         ' is passed when "Alle artikels" is chosen.
-        Dim qb As Func(Of List(Of (Integer, Integer))) = Function() If(rbAlleen.IsChecked, gekozen, Nothing)
+        Dim selectie As Func(Of List(Of (Integer, Integer))) = Function() If(rbAlleen.IsChecked, gekozen, Nothing)
         Dim vorige As New TextBlock() With {.TextWrapping = Avalonia.Media.TextWrapping.Wrap, .FontWeight = Avalonia.Media.FontWeight.SemiBold}
         Dim lijst As New DataGrid() With {.AutoGenerateColumns = False, .IsReadOnly = True, .Height = 260, .IsVisible = False}
         lijst.Columns.Add(Kolom.Tekst("Artikel", "Code", 120, 0, Nothing))
@@ -97,18 +97,18 @@ Public Module BibliotheekMatchVenster
                 ' turns it back on, even after an error.
                 btnPrijzen.IsEnabled = False : vorige.Text = "Bezig…"
                 Try
-                    Dim lijstPrijsw = Await d.Voorraadbeheer.PrijswijzigingenAsync(qb())
+                    Dim prijswijzigingen = Await d.Voorraadbeheer.PrijswijzigingenAsync(selectie())
                     ' The grid is capped at 500 rows. The message below says so when the list is
                     ' longer.
-                    lijst.ItemsSource = lijstPrijsw.Take(500).Select(Function(p) New Rij() With {.Wijziging = p}).ToList()
-                    lijst.IsVisible = lijstPrijsw.Count > 0
+                    lijst.ItemsSource = prijswijzigingen.Take(500).Select(Function(p) New Rij() With {.Wijziging = p}).ToList()
+                    lijst.IsVisible = prijswijzigingen.Count > 0
                     ' The total and the count cover the whole list, not only the first 500 rows
                     ' shown in the grid.
-                    Dim totaal = lijstPrijsw.Sum(Function(p) p.WaardeVerschil)
-                    vorige.Text = If(lijstPrijsw.Count = 0, VertaalFuncties.Vt("Geen enkele kostprijs verandert."),
-                        If(totaal >= 0, VertaalFuncties.VtF($"{lijstPrijsw.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omhoog met {Fmt.Prijs(Math.Abs(totaal))}."),
-                           VertaalFuncties.VtF($"{lijstPrijsw.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omlaag met {Fmt.Prijs(Math.Abs(totaal))}.")) &
-                        If(lijstPrijsw.Count > 500, VertaalFuncties.Vt(" De lijst toont de 500 grootste verschillen."), ""))
+                    Dim totaal = prijswijzigingen.Sum(Function(p) p.WaardeVerschil)
+                    vorige.Text = If(prijswijzigingen.Count = 0, VertaalFuncties.Vt("Geen enkele kostprijs verandert."),
+                        If(totaal >= 0, VertaalFuncties.VtF($"{prijswijzigingen.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omhoog met {Fmt.Prijs(Math.Abs(totaal))}."),
+                           VertaalFuncties.VtF($"{prijswijzigingen.Count:#,##0} kostprijzen veranderen; de voorraadwaarde gaat omlaag met {Fmt.Prijs(Math.Abs(totaal))}.")) &
+                        If(prijswijzigingen.Count > 500, VertaalFuncties.Vt(" De lijst toont de 500 grootste verschillen."), ""))
                 Catch ex As Exception
                     vorige.Text = VertaalFuncties.Vt("Lukte niet: ") & ex.Message
                 Finally
@@ -151,7 +151,7 @@ Public Module BibliotheekMatchVenster
         ' An exception becomes a result with Fout set, so the user gets the same result dialog
         ' either way.
         Try
-            r = Await d.Voorraadbeheer.MatchenMetBibliotheekAsync(qb(), m)
+            r = Await d.Voorraadbeheer.MatchenMetBibliotheekAsync(selectie(), m)
         Catch ex As Exception
             r = New Voorraad.Matchresultaat() With {.Fout = ex.Message}
         End Try
