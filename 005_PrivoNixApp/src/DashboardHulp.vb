@@ -330,8 +330,8 @@ Public NotInheritable Class DashboardHulp
                         Return h
                     End Function
         rooster.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
-        Dim rooproep = If(String.IsNullOrEmpty(i.Groep), ds?.StandaardGroep, i.Groep)
-        hoofd(If(Tijdgroep.IsTijd(rooproep), "Periode", If(ds?.Veld(rooproep)?.Naam, "")), 0, False)
+        Dim groep = If(String.IsNullOrEmpty(i.Groep), ds?.StandaardGroep, i.Groep)
+        hoofd(If(Tijdgroep.IsTijd(groep), "Periode", If(ds?.Veld(groep)?.Naam, "")), 0, False)
         For k = 0 To r.Reeksen.Count - 1 : hoofd(r.Reeksen(k).Naam, k + 1, True) : Next
         If metAandeel Then hoofd("Aandeel", r.Reeksen.Count + 1, True)
 
