@@ -320,7 +320,7 @@ Public Class BtwTarievenPaneel
         ' Keep the record itself: a row click during the awaits replaces _huidig, but the
         ' check, dialog and delete must all use the same id.
         Dim nodig = _huidig
-        Dim hp = nodig.Percentage.ToString("0.####", Globalization.CultureInfo.CurrentCulture)
+        Dim percentage = nodig.Percentage.ToString("0.####", Globalization.CultureInfo.CurrentCulture)
         _verwijder.IsEnabled = False
         Try
             ' Gebruikt?
@@ -331,13 +331,13 @@ Public Class BtwTarievenPaneel
             ' points to setting a 'tot' date instead.
             If gebruik.Count > 0 Then
                 Dim lijst = String.Join(", ", gebruik.Select(Function(g) VertaalFuncties.Vt(g)))
-                Await Dialoog.VraagAsync(Me, "Kan niet verwijderd worden", VertaalFuncties.VtF($"Tarief nr {nodig.Id} ({hp} %) wordt nog gebruikt in {lijst}. ") & VertaalFuncties.Vt("Geldt het niet meer, zet dan de datum 'tot' op de laatste dag dat het gold."), New String() {"OK"})
+                Await Dialoog.VraagAsync(Me, "Kan niet verwijderd worden", VertaalFuncties.VtF($"Tarief nr {nodig.Id} ({percentage} %) wordt nog gebruikt in {lijst}. ") & VertaalFuncties.Vt("Geldt het niet meer, zet dan de datum 'tot' op de laatste dag dat het gold."), New String() {"OK"})
                 Exit Function
             End If
 
             ' The dialog tells the user that the usage check covered only this company, not
             ' the other companies.
-            Dim kb = Await Dialoog.VraagAsync(Me, "Btw-tarief verwijderen?", VertaalFuncties.VtF($"Tarief nr {nodig.Id} ({hp} %) verdwijnt, ook in TALTENIX en voor alle bedrijven. Dit bedrijf gebruikt het nergens; andere bedrijven van deze TALTENIX zijn niet nagekeken."), New String() {"Annuleren", "Verwijderen"})
+            Dim kb = Await Dialoog.VraagAsync(Me, "Btw-tarief verwijderen?", VertaalFuncties.VtF($"Tarief nr {nodig.Id} ({percentage} %) verdwijnt, ook in TALTENIX en voor alle bedrijven. Dit bedrijf gebruikt het nergens; andere bedrijven van deze TALTENIX zijn niet nagekeken."), New String() {"Annuleren", "Verwijderen"})
             If kb <> 1 Then Exit Function
 
             Await _diensten.Bedrijfsinstellingen.VerwijderBtwTariefAsync(nodig.Id)
