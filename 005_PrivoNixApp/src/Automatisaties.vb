@@ -53,7 +53,7 @@ Public Module Automatisaties
         Dim slackDienst As ISlack = d.Slack
         Dim aut As IAutomatisatie = d.Automatisatie
 
-        Dim opslaan As Func(Of Afdrukken.MailBericht, String) =
+        Dim mailen As Func(Of Afdrukken.MailBericht, String) =
             Function(m)
                 ' An empty string means the mail was sent; otherwise the text explains why it was
                 ' not.
@@ -63,10 +63,10 @@ Public Module Automatisaties
             End Function
         Dim vertaalHtml As Func(Of String, String) = AddressOf Mailprogramma.NaarHtml
 
-        Dim dt As New AutoDiensten With {.Orderbevestigingen = d.Orderbevestigingen, .Werkvoorbereidingen = d.Werkvoorbereidingen, .Onderhoud = d.Onderhoud,
+        Dim uitvoerDiensten As New AutoDiensten With {.Orderbevestigingen = d.Orderbevestigingen, .Werkvoorbereidingen = d.Werkvoorbereidingen, .Onderhoud = d.Onderhoud,
             .Slack = If(slackDienst Is Nothing, Nothing,
                         Function(kanaal As String, tekst As String) If(kanaal = "", slackDienst.WebhookAsync(tekst), slackDienst.PostAsync(kanaal, tekst)))}
-        Return New Uitvoerder(aut, opslaan, vertaalHtml, dt)
+        Return New Uitvoerder(aut, mailen, vertaalHtml, uitvoerDiensten)
     End Function
 
     Public ReadOnly Property Logbestand As String
