@@ -572,14 +572,14 @@ Public Class AankoopfacturenView
         inhoud.Children.Add(uitleg)
         inhoud.Children.Add(kiesVoorstel)
         inhoud.Children.Add(kiesEigen)
-        Dim ing As New StackPanel() With {.Spacing = 6, .Margin = New Thickness(28, 0, 0, 0)}
+        Dim naamVakken As New StackPanel() With {.Spacing = 6, .Margin = New Thickness(28, 0, 0, 0)}
         For Each vak In vakken
             ' Focusing any name box switches the choice to own names, so typed names are never
             ' ignored.
             AddHandler vak.GotFocus, Sub(s, e) kiesEigen.IsChecked = True
-            ing.Children.Add(vak)
+            naamVakken.Children.Add(vak)
         Next
-        inhoud.Children.Add(ing)
+        inhoud.Children.Add(naamVakken)
         If Await Dialoog.ToonAsync(Me, "Goedkeurders toewijzen", inhoud, 600, "Annuleren", "Toewijzen") <> 1 Then Return
         ' Nothing means the suggestion is used; otherwise the typed names are assigned.
         Dim gekozenNamen As IList(Of String) = Nothing

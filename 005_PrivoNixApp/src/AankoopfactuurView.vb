@@ -146,12 +146,12 @@ Public Class AankoopfactuurView
             _tabs.Voeg("artikels", ArtikelsPaneel(f, verschil), Function() VertaalFuncties.VtF($"Artikels ({f.Artikels.Count})") & If(verschil > 0.5, VertaalFuncties.VtF($"  ·  {Fmt.Euro(verschil)} duurder dan besteld"), ""), Nothing)
         End If
         If f.OpProjecten.Count > 0 Then
-            Dim pp As New StackPanel() With {.Spacing = 8}
-            pp.Children.Add(Kaart.CreateTextBlock("Wat deze factuur of zijn bestelbonnen al in de nacalculatie zette. Klik om het project te openen.", "Muted"))
+            Dim projectenPaneel As New StackPanel() With {.Spacing = 8}
+            projectenPaneel.Children.Add(Kaart.CreateTextBlock("Wat deze factuur of zijn bestelbonnen al in de nacalculatie zette. Klik om het project te openen.", "Muted"))
             ' Tuples are reordered for the bar list, but index i still points into f.OpProjecten.
             ' The click relies on the list keeping the same order.
-            pp.Children.Add(Balkenlijst.Maak(f.OpProjecten.Select(Function(x) (x.Item1, x.Item3, x.Item2)).ToList(), "#E3A21A", AddressOf Fmt.EuroKort, Sub(i) _diensten.Ga(New ProjectFicheView(_diensten, f.OpProjecten(i).Item1, Nothing))))
-            _tabs.Voeg("projecten", pp, Function() VertaalFuncties.VtF($"Op projecten ({f.OpProjecten.Count})"), Nothing)
+            projectenPaneel.Children.Add(Balkenlijst.Maak(f.OpProjecten.Select(Function(x) (x.Item1, x.Item3, x.Item2)).ToList(), "#E3A21A", AddressOf Fmt.EuroKort, Sub(i) _diensten.Ga(New ProjectFicheView(_diensten, f.OpProjecten(i).Item1, Nothing))))
+            _tabs.Voeg("projecten", projectenPaneel, Function() VertaalFuncties.VtF($"Op projecten ({f.OpProjecten.Count})"), Nothing)
         End If
         'Onthouden welke tab geopend was
         Dim bewaard = _tabs.Onthouden()
@@ -310,9 +310,9 @@ Public Class AankoopfactuurView
                                         If a IsNot Nothing AndAlso a.Bestelbon <> "" Then _diensten.Ga(New BestelbonView(_diensten, a.Bestelbon, 0, ""))
                                     End Sub
         Dim p As New StackPanel() With {.Spacing = 8}
-        Dim uleg = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Met de prijs van de bestelbon ernaast (factuurcontrole). Verschil: {Fmt.Euro(verschil)}{If(verschil > 0.5, VertaalFuncties.Vt(" duurder gefactureerd"), "")}. Dubbelklik opent de bestelbon."), "Muted")
-        uleg.TextWrapping = TextWrapping.Wrap
-        p.Children.Add(uleg)
+        Dim uitlegTekst = Kaart.CreateTextBlock(VertaalFuncties.VtF($"Met de prijs van de bestelbon ernaast (factuurcontrole). Verschil: {Fmt.Euro(verschil)}{If(verschil > 0.5, VertaalFuncties.Vt(" duurder gefactureerd"), "")}. Dubbelklik opent de bestelbon."), "Muted")
+        uitlegTekst.TextWrapping = TextWrapping.Wrap
+        p.Children.Add(uitlegTekst)
         p.Children.Add(dg)
         Return p
     End Function
@@ -398,20 +398,20 @@ Public Class AankoopfactuurView
             Dim mijnRij As Boolean = g.Naam <> "" AndAlso String.Equals(g.Naam, mijn, StringComparison.OrdinalIgnoreCase)
             ' Acting on someone else's row needs full rights. Your own row does not.
             If g.Naam <> "" AndAlso (mijnRij OrElse mag) Then
-                Dim pk As New WrapPanel() With {.ItemSpacing = 6, .LineSpacing = 6}
+                Dim keurKnoppen As New WrapPanel() With {.ItemSpacing = 6, .LineSpacing = 6}
                 If Not g.Goed Then
                     Dim ok As New Button() With {.Content = If(mijnRij, "Goedkeuren", "Goedkeuren namens…")}
                     ok.Classes.Add(If(mijnRij, "Primary", "Secondary"))
                     ' Each handler captures its own approver; VB creates a fresh For Each variable
                     ' per iteration.
                     AddHandler ok.Click, Async Sub(o1, e) Await KeurAsync(g, True, mijnRij)
-                    pk.Children.Add(ok)
+                    keurKnoppen.Children.Add(ok)
                 End If
                 If Not g.Afgekeurd Then
                     Dim nee As New Button() With {.Content = "Afkeuren…"}
                     nee.Classes.Add("Secondary")
                     AddHandler nee.Click, Async Sub(o1, e) Await KeurAsync(g, False, mijnRij)
-                    pk.Children.Add(nee)
+                    keurKnoppen.Children.Add(nee)
                 End If
                 If g.Goed OrElse g.Afgekeurd Then
                     Dim weg As New Button() With {.Content = "Terugzetten"}
@@ -429,9 +429,9 @@ Public Class AankoopfactuurView
                                               End If
                                               Await LaadAsync()
                                           End Sub
-                    pk.Children.Add(weg)
+                    keurKnoppen.Children.Add(weg)
                 End If
-                blok.Children.Add(pk)
+                blok.Children.Add(keurKnoppen)
             End If
         Next
         paneel.Children.Add(raster)
