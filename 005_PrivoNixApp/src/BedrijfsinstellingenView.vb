@@ -199,8 +199,7 @@ Public Class BedrijfsinstellingenView
     If Not scroll Then
       Return geheel
     End If
-    Dim deZoom = New ScrollViewer With {.Content = geheel}
-    Return deZoom
+    Return New ScrollViewer With {.Content = geheel}
   End Function
 
   Private Function Label(ByVal o As Optie, ByVal alleBedrijven As Boolean) As TextBlock
@@ -253,17 +252,17 @@ Public Class BedrijfsinstellingenView
     Dim waarde = If(_waarden(o.Id), "")
     Select Case o.Soort
       Case Optiesoort.Vinkje
-        Dim vk As New CheckBox With {.Content = If(o.InErp, "● ", "") & Vt(o.Titel) & If(alleBedrijven, Vt(" (alle bedrijven)"), ""), .IsChecked = (waarde = "1")}
-        AddHandler vk.IsCheckedChanged, Sub(s, e)
+        Dim vinkje As New CheckBox With {.Content = If(o.InErp, "● ", "") & Vt(o.Titel) & If(alleBedrijven, Vt(" (alle bedrijven)"), ""), .IsChecked = (waarde = "1")}
+        AddHandler vinkje.IsCheckedChanged, Sub(s, e)
                                           ' Toggling the checkbox also switches every registered
                                           ' dependent control, including those shown in search
                                           ' results.
-                                          Zet(o, If(vk.IsChecked.GetValueOrDefault(), "1", "0"))
+                                          Zet(o, If(vinkje.IsChecked.GetValueOrDefault(), "1", "0"))
                                           For Each x In _afhankelijk.Where(Function(p) p.OptieId = o.Id)
-                                            x.Control.IsEnabled = _wijzigOpties AndAlso vk.IsChecked.GetValueOrDefault()
+                                            x.Control.IsEnabled = _wijzigOpties AndAlso vinkje.IsChecked.GetValueOrDefault()
                                           Next
                                         End Sub
-        Return vk
+        Return vinkje
       Case Optiesoort.Keuzelijst
         Dim deLijst As List(Of Optiekeuze) = Nothing
         If Not _lijsten.TryGetValue(o.Lijst, deLijst) Then
@@ -271,16 +270,16 @@ Public Class BedrijfsinstellingenView
         End If
         ' List values are matched as invariant text. A Waarde of 21 selects only when the stored
         ' value is exactly "21".
-        Dim kz As New ComboBox With {.ItemsSource = deLijst, .MinWidth = 320, .HorizontalAlignment = HorizontalAlignment.Left, .SelectedItem = deLijst.FirstOrDefault(Function(k) k.Waarde.ToString(Globalization.CultureInfo.InvariantCulture) = waarde)}
-        AddHandler kz.SelectionChanged, Sub(s, e)
-                                          Dim k = TryCast(kz.SelectedItem, Optiekeuze)
+        Dim keuzelijst As New ComboBox With {.ItemsSource = deLijst, .MinWidth = 320, .HorizontalAlignment = HorizontalAlignment.Left, .SelectedItem = deLijst.FirstOrDefault(Function(k) k.Waarde.ToString(Globalization.CultureInfo.InvariantCulture) = waarde)}
+        AddHandler keuzelijst.SelectionChanged, Sub(s, e)
+                                          Dim k = TryCast(keuzelijst.SelectedItem, Optiekeuze)
                                           If k IsNot Nothing Then
                                             Zet(o, k.Waarde.ToString(Globalization.CultureInfo.InvariantCulture))
                                           End If
                                         End Sub
         ' Only the BtwCode list gets a button to manage its entries.
         If o.Lijst <> "BtwCode" Then
-          Return kz
+          Return keuzelijst
         End If
         Dim beheer As New Button With {.Content = "Beheren…", .Margin = New Thickness(8, 0, 0, 0), .VerticalAlignment = VerticalAlignment.Center}
         beheer.Classes.Add("Secondary")
@@ -304,21 +303,21 @@ Public Class BedrijfsinstellingenView
                                        ' selection.
                                        _lijsten("BtwCode") = nieuw("BtwCode")
                                        Dim huidig As String = If(_waarden(o.Id), "")
-                                       kz.ItemsSource = _lijsten("BtwCode")
-                                       kz.SelectedItem = _lijsten("BtwCode").FirstOrDefault(Function(k) k.Waarde.ToString(Globalization.CultureInfo.InvariantCulture) = huidig)
+                                       keuzelijst.ItemsSource = _lijsten("BtwCode")
+                                       keuzelijst.SelectedItem = _lijsten("BtwCode").FirstOrDefault(Function(k) k.Waarde.ToString(Globalization.CultureInfo.InvariantCulture) = huidig)
                                      Catch ex As Exception
                                        _melding.Text = Vt("Laden lukte niet: ") & ex.Message
                                      End Try
                                    End If
                                  End Sub
         Dim h As New StackPanel With {.Orientation = Orientation.Horizontal}
-        h.Children.Add(kz)
+        h.Children.Add(keuzelijst)
         h.Children.Add(beheer)
         Return h
       Case Optiesoort.MeerdereRegels
-        Dim bx As New TextBox With {.Text = waarde, .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap, .MinHeight = 64}
-        AddHandler bx.TextChanged, Sub(s, e) Zet(o, If(bx.Text, ""))
-        Return bx
+        Dim vak As New TextBox With {.Text = waarde, .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap, .MinHeight = 64}
+        AddHandler vak.TextChanged, Sub(s, e) Zet(o, If(vak.Text, ""))
+        Return vak
       Case Optiesoort.Getal, Optiesoort.Bedrag
         Dim lees = waarde
         Dim d As Double
@@ -328,9 +327,9 @@ Public Class BedrijfsinstellingenView
         If Double.TryParse(waarde, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, d) Then
           lees = d.ToString(If(o.Soort = Optiesoort.Getal, "0", "0.####"), Globalization.CultureInfo.CurrentCulture)
         End If
-        Dim bx As New TextBox With {.Text = lees, .Width = 140, .HorizontalAlignment = HorizontalAlignment.Left, .TextAlignment = TextAlignment.Right}
-        AddHandler bx.TextChanged, Sub(s, e)
-                                     Dim ingetypt = If(bx.Text, "").Trim()
+        Dim vak As New TextBox With {.Text = lees, .Width = 140, .HorizontalAlignment = HorizontalAlignment.Left, .TextAlignment = TextAlignment.Right}
+        AddHandler vak.TextChanged, Sub(s, e)
+                                     Dim ingetypt = If(vak.Text, "").Trim()
                                      If ingetypt = "" Then
                                        ' An emptied field is stored as "", not "0".
                                        Zet(o, "")
@@ -350,11 +349,11 @@ Public Class BedrijfsinstellingenView
                                        Zet(o, "?" & ingetypt)
                                      End If
                                    End Sub
-        Return bx
+        Return vak
       Case Optiesoort.Mapnaam
         ' A MaxLength of 0 means no limit.
-        Dim bx As New TextBox With {.Text = waarde, .MaxLength = If(o.MaxLengte > 0, o.MaxLengte, 0)}
-        AddHandler bx.TextChanged, Sub(s, e) Zet(o, If(bx.Text, "").Trim())
+        Dim vak As New TextBox With {.Text = waarde, .MaxLength = If(o.MaxLengte > 0, o.MaxLengte, 0)}
+        AddHandler vak.TextChanged, Sub(s, e) Zet(o, If(vak.Text, "").Trim())
         Dim blader As New Button With {.Content = "…", .Margin = New Thickness(6, 0, 0, 0)}
         blader.Classes.Add("Secondary")
         AddHandler blader.Click, Async Sub(s, e)
@@ -368,23 +367,23 @@ Public Class BedrijfsinstellingenView
                                    ' runs TextChanged, which records the value.
                                    Dim pad As String = gekozen?.FirstOrDefault()?.TryGetLocalPath()
                                    If Not String.IsNullOrEmpty(pad) Then
-                                     bx.Text = pad
+                                     vak.Text = pad
                                    End If
                                  End Sub
         Dim k As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
-        k.Children.Add(bx)
+        k.Children.Add(vak)
         Grid.SetColumn(blader, 1)
         k.Children.Add(blader)
         Return k
       Case Else
-        Dim bx As New TextBox With {.Text = waarde, .MaxLength = If(o.MaxLengte > 0, o.MaxLengte, 0)}
+        Dim vak As New TextBox With {.Text = waarde, .MaxLength = If(o.MaxLengte > 0, o.MaxLengte, 0)}
         If o.Soort = Optiesoort.Datum Then
-          bx.Width = 140
-          bx.HorizontalAlignment = HorizontalAlignment.Left
-          bx.Watermark = "dd/mm"
+          vak.Width = 140
+          vak.HorizontalAlignment = HorizontalAlignment.Left
+          vak.Watermark = "dd/mm"
         End If
-        AddHandler bx.TextChanged, Sub(s, e) Zet(o, If(bx.Text, ""))
-        Return bx
+        AddHandler vak.TextChanged, Sub(s, e) Zet(o, If(vak.Text, ""))
+        Return vak
     End Select
   End Function
 
@@ -565,8 +564,7 @@ Public Class BedrijfsinstellingenView
     Dim geheel = New StackPanel With {.Spacing = 0}
     geheel.Children.Add(New MappenPaneel(_diensten, True))
     geheel.Children.Add(New SubmappenPaneel(_diensten, schrijf))
-    Dim deZoom = New ScrollViewer With {.Content = geheel}
-    Return deZoom
+    Return New ScrollViewer With {.Content = geheel}
   End Function
 
   '* De kleine opzoektabel "welk woord staat op welk tabblad": voor wat niet op een
