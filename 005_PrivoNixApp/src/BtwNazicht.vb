@@ -64,12 +64,12 @@ Public Module BtwNazicht
         ' With altijd the dismissed list is ignored, but a new dismissal is still stored.
         If Not altijd AndAlso _gelaten.Contains(gelatenSleutel) Then Return False
 
-        Dim ndd = If(soort = FactuurSoort.Creditnota, "creditnota", "factuur")
+        Dim documentNaam = If(soort = FactuurSoort.Creditnota, "creditnota", "factuur")
 
         ' Duidelijke koptekst: aantal lijnen.
         Dim boven = New StackPanel With {.Spacing = 10}
         boven.Children.Add(New TextBlock With {.TextWrapping = TextWrapping.Wrap,
-                                               .Text = VertaalFuncties.VtF($"{Hoofd(Vt(ndd, "aantal"))} {nummer} voor {controle.Klant}: de klant{If(controle.MetFactuuradres, Vt(" (factuuradres)"), "")} is ‘{Vt(controle.Kop)}’. ") &
+                                               .Text = VertaalFuncties.VtF($"{Hoofd(Vt(documentNaam, "aantal"))} {nummer} voor {controle.Klant}: de klant{If(controle.MetFactuuradres, Vt(" (factuuradres)"), "")} is ‘{Vt(controle.Kop)}’. ") &
                                                        VertaalFuncties.VtF($"{controle.Afwijkingen.Count} {Vt(If(controle.Afwijkingen.Count = 1, "lijn heeft", "lijnen hebben"))} een ander btw-type of -tarief. ") &
                                                        Vt("Vink aan wat je wil overnemen; wat niet aangevinkt is, blijft zoals het is.")})
 
@@ -77,12 +77,12 @@ Public Module BtwNazicht
         ' aanvinkvakje helemaal vooraan.
         Dim tabel = New Grid With {.ColumnDefinitions = New ColumnDefinitions("Auto,Auto,2*,1.4*,1.4*,2*")}
         Dim rij = 0
-        Dim kk = Sub(tekst As String, kol As Integer)
+        Dim kopcel = Sub(tekst As String, kol As Integer)
                      Dim c = New TextBlock With {.Text = tekst, .FontWeight = FontWeight.SemiBold, .Margin = New Thickness(6, 0, 10, 6)}
                      Grid.SetColumn(c, kol) : Grid.SetRow(c, 0) : tabel.Children.Add(c)
                  End Sub
         tabel.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
-        kk.Invoke("", 0) : kk.Invoke("Lijn", 1) : kk.Invoke("Omschrijving", 2) : kk.Invoke("Nu", 3) : kk.Invoke("Wordt", 4) : kk.Invoke("Waarom", 5)
+        kopcel.Invoke("", 0) : kopcel.Invoke("Lijn", 1) : kopcel.Invoke("Omschrijving", 2) : kopcel.Invoke("Nu", 3) : kopcel.Invoke("Wordt", 4) : kopcel.Invoke("Waarom", 5)
 
         Dim vinkjes = New List(Of (vink As CheckBox, afw As BtwAfwijking))
         For Each a In controle.Afwijkingen
@@ -90,8 +90,8 @@ Public Module BtwNazicht
             tabel.RowDefinitions.Add(New RowDefinition(GridLength.Auto))
             Dim vink = New CheckBox With {.IsChecked = a.Aanbevolen, .VerticalAlignment = VerticalAlignment.Top, .Margin = New Thickness(0, 0, 4, 0)}
             vinkjes.Add((vink, a))
-            Dim kol = Sub(c As Control, kk2 As Integer)
-                          Grid.SetColumn(c, kk2) : Grid.SetRow(c, rij) : tabel.Children.Add(c)
+            Dim kol = Sub(c As Control, kolNr As Integer)
+                          Grid.SetColumn(c, kolNr) : Grid.SetRow(c, rij) : tabel.Children.Add(c)
                       End Sub
             kol.Invoke(vink, 0)
             kol.Invoke(New TextBlock With {.Text = a.Volgnr.ToString(), .Margin = New Thickness(6, 4, 10, 6)}, 1)
@@ -139,7 +139,7 @@ Public Module BtwNazicht
         End If
 
         Dim keuze = Await Dialoog.ToonAsync(vanaf,
-                       VertaalFuncties.VtF($"Btw van de lijnen nakijken ({Vt(ndd, "aantal")} {nummer})"),
+                       VertaalFuncties.VtF($"Btw van de lijnen nakijken ({Vt(documentNaam, "aantal")} {nummer})"),
                        boven, 1000,
                        {"Laten staan", "Aangevinkte overnemen"})
         ' Any result other than the second button, index 1, counts as leaving as is and is
@@ -163,10 +163,10 @@ Public Module BtwNazicht
         If fout <> "" Then Await Dialoog.VraagAsync(vanaf, "Niet overgenomen", fout, {"OK"}) : Return False
         ' Nieuwe stand meteen in de sleutel opnemen, zodat dit niet meer opduikt.
         Try
-            Dim c2 = Await CType(d.Facturen, IBtwNazicht).BtwControleAsync(nummer, soort)
+            Dim nieuweControle = Await CType(d.Facturen, IBtwNazicht).BtwControleAsync(nummer, soort)
             ' The unticked lines left over form a new key. Storing it keeps them from being
             ' asked again. If this re-check fails, they will be asked again.
-            If c2 IsNot Nothing AndAlso c2.Afwijkingen.Count > 0 Then _gelaten.Add(Sleutel(nummer, soort, c2))
+            If nieuweControle IsNot Nothing AndAlso nieuweControle.Afwijkingen.Count > 0 Then _gelaten.Add(Sleutel(nummer, soort, nieuweControle))
         Catch
         End Try
         Return True
