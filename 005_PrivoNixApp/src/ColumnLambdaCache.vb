@@ -13,7 +13,7 @@ Partial Public Class OfferteView
             ''' De rij onder de muis bij het slepen, en of het sleepblok eronder (onderste helft)
             ''' of erboven komt. Zonder rij: Nothing, het blok gaat dan achteraan.
             ''' </summary>
-            Friend Function ResolveDropTarget2(e As DragEventArgs) As (OfferteRij, Boolean)
+            Friend Function ResolveDropTarget(e As DragEventArgs) As (OfferteRij, Boolean)
                 Dim rij = TryCast(e.Source, Avalonia.Visual)?.FindAncestorOfType(Of DataGridRow)(True)
                 If rij Is Nothing Then Return (Nothing, True)
                 Return (TryCast(rij.DataContext, OfferteRij), e.GetPosition(rij).Y > rij.Bounds.Height / 2)

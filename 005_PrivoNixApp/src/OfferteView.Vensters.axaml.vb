@@ -194,7 +194,7 @@ Partial Public Class OfferteView
         DragDrop.SetAllowDrop(doel, True)
         ' DragOver runs the check for feedback; Drop checks again before inserting, under or above
         ' the row below the pointer.
-        Dim sleep As New DoelSleepState With {.Resolver = AddressOf Werkblad.ColumnLambdaCache.Instance.ResolveDropTarget2, .Datagrid = doel, .Owner = Me}
+        Dim sleep As New DoelSleepState With {.Resolver = AddressOf Werkblad.ColumnLambdaCache.Instance.ResolveDropTarget, .Datagrid = doel, .Owner = Me}
         doel.AddHandler(DragDrop.DragOverEvent, New EventHandler(Of DragEventArgs)(AddressOf sleep.HandleDragOver))
         doel.AddHandler(DragDrop.DropEvent, New EventHandler(Of DragEventArgs)(AddressOf sleep.HandleDropAsync))
     End Sub

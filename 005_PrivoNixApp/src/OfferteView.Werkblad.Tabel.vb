@@ -116,7 +116,7 @@ Partial Public Class OfferteView
             sleep.Sheet = Me
             DragDrop.SetAllowDrop(_tabel, True)
             _offerte.MaakBibliotheekDoel(_tabel)
-            sleep.RowSelector = AddressOf ColumnLambdaCache.Instance.ResolveDropTarget2
+            sleep.RowSelector = AddressOf ColumnLambdaCache.Instance.ResolveDropTarget
             _tabel.[AddHandler](DragDrop.DragOverEvent, New EventHandler(Of DragEventArgs)(AddressOf sleep.OnDragOver), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
             _tabel.[AddHandler](DragDrop.DropEvent, New EventHandler(Of DragEventArgs)(AddressOf sleep.OnDrop), RoutingStrategies.Direct Or RoutingStrategies.Bubble, False)
             _tabel.[AddHandler](InputElement.KeyDownEvent, New EventHandler(Of KeyEventArgs)(
