@@ -704,13 +704,13 @@ Public Class AanmaningenPaneel
                 Dim stap = Sub(t As String) _voortgang.Bezig(nr, rij.Klant.Klant, t)
                 stap("mail opmaken")
                 Try
-                    Dim van = Await Aanmanen.MaakMailAsync(_diensten, _instellingen, rij.Klant)
+                    Dim mail = Await Aanmanen.MaakMailAsync(_diensten, _instellingen, rij.Klant)
                     Dim bijlagen = If(_bijlagen.IsChecked.GetValueOrDefault(), Await Aanmanen.BijlagenAsync(_diensten, rij.Klant, stap), New List(Of String)())
                     stap(If(direct, "versturen via Outlook", "openen in je mailprogramma"))
                     If direct Then
-                        Mailprogramma.Verstuur(van, bijlagen)
+                        Mailprogramma.Verstuur(mail, bijlagen)
                     Else
-                        Mailprogramma.Open(van, bijlagen)
+                        Mailprogramma.Open(mail, bijlagen)
                     End If
                     ' Marking happens only after Verstuur or Open returned without an exception,
                     ' and also when the mail was only opened. The level stored is the customer's

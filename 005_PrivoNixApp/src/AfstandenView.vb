@@ -112,9 +112,9 @@ Public Class AfstandenView
     End Function
 
     Private Sub TelGekozen()
-        Dim g = _regels.Where(Function(r) r.Overnemen).Count
-        _bewaar.Content = If(g = 0, VertaalFuncties.Vt("Bewaren"), VertaalFuncties.VtF($"Bewaren ({g})"))
-        _bewaar.IsEnabled = g > 0 AndAlso Not _bezig
+        Dim aantal = _regels.Where(Function(r) r.Overnemen).Count
+        _bewaar.Content = If(aantal = 0, VertaalFuncties.Vt("Bewaren"), VertaalFuncties.VtF($"Bewaren ({aantal})"))
+        _bewaar.IsEnabled = aantal > 0 AndAlso Not _bezig
         ' _alles is usable only once some row has a new km and no run is busy.
         _vullen = True : _alles.IsEnabled = _regels.Any(Function(r) r.Nieuw.HasValue) AndAlso Not _bezig : _vullen = False
     End Sub
