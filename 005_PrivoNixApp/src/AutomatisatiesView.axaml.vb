@@ -268,8 +268,8 @@ Public Class AutomatisatiesView
         ' StatusMet("offerte", "gewonnen", "akkoord") gives the number of the first status whose
         ' name contains either word. With no match, the default tuple has an empty Item2 and "" is
         ' returned.
-        Dim het = Soort(soortSleutel).Statussen.FirstOrDefault(Function(x) woorden.Any(Function(w) x.Item2.Contains(w, StringComparison.OrdinalIgnoreCase)))
-        Return If(Not String.IsNullOrEmpty(het.Item2), CStr(het.Item1), "")
+        Dim status = Soort(soortSleutel).Statussen.FirstOrDefault(Function(x) woorden.Any(Function(w) x.Item2.Contains(w, StringComparison.OrdinalIgnoreCase)))
+        Return If(Not String.IsNullOrEmpty(status.Item2), CStr(status.Item1), "")
     End Function
 
     ''' <summary>
