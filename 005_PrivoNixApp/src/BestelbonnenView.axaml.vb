@@ -275,14 +275,14 @@ Public Class BestelbonnenView : Inherits UserControl : Implements ILijstScherm
         _bezig = bron
         Try
             Dim sw = Stopwatch.StartNew()
-            Dim g = Await _diensten.Bestelbonnen.ZoekAsync(If(_zoek.Text, ""), DirectCast(Math.Max(0, _filter.SelectedIndex), BestelbonFilter), Maximum, bron.Token, _balk.Filter)
+            Dim bonnen = Await _diensten.Bestelbonnen.ZoekAsync(If(_zoek.Text, ""), DirectCast(Math.Max(0, _filter.SelectedIndex), BestelbonFilter), Maximum, bron.Token, _balk.Filter)
             ' The check comes after the await because cancellation may arrive while the query is
             ' running, even if the query itself does not throw.
             If bron.IsCancellationRequested Then Exit Function
-            _grid.ItemsSource = g
+            _grid.ItemsSource = bonnen
             ' Reaching Maximum means the list may be cut off, so the user is asked to narrow the
             ' search instead of seeing a count. The open total only covers the rows shown.
-            _aantal.Text = If(g.Count >= Maximum, VtF($"De eerste {Maximum} — verfijn de zoekopdracht"), VtF($"{g.Count} bestelbonnen")) & If(_diensten.AankoopprijzenVerborgen, "", VtF($" · nog open {Fmt.Euro(g.Sum(Function(b) b.OpenWaarde))}")) & $" · {sw.ElapsedMilliseconds} ms"
+            _aantal.Text = If(bonnen.Count >= Maximum, VtF($"De eerste {Maximum} — verfijn de zoekopdracht"), VtF($"{bonnen.Count} bestelbonnen")) & If(_diensten.AankoopprijzenVerborgen, "", VtF($" · nog open {Fmt.Euro(bonnen.Sum(Function(b) b.OpenWaarde))}")) & $" · {sw.ElapsedMilliseconds} ms"
         Catch ex As OperationCanceledException
         Catch ex As Exception
             ' Errors from a search that was already replaced are ignored, so the count line keeps

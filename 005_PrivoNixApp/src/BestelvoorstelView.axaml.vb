@@ -114,16 +114,16 @@ Public Class BestelvoorstelView
         ' Commits a quantity still being typed, so it is included in the order.
         Me._grid.CommitEdit()
         ' Rows ticked by hand but without a supplier are skipped here.
-        Dim te = Me._rijen.Where(Function(r) r.Kiezen AndAlso r.LeverancierId <> 0).ToList()
-        If te.Count = 0 Then Exit Function
-        Dim leveranciers = te.Select(Function(r) r.LeverancierId).Distinct().Count()
+        Dim teBestellen = Me._rijen.Where(Function(r) r.Kiezen AndAlso r.LeverancierId <> 0).ToList()
+        If teBestellen.Count = 0 Then Exit Function
+        Dim leveranciers = teBestellen.Select(Function(r) r.LeverancierId).Distinct().Count()
         ' Only answer 1, the "Maken" button, goes ahead.
-        If Await Dialoog.VraagAsync(Me, "Bestelbonnen maken", VtF($"{leveranciers} bestelbon(nen) maken voor {te.Count} artikels, naar de voorraad? Je kan ze daarna nog nakijken bij de bestelbonnen."), "Annuleren", "Maken") <> 1 Then Exit Function
+        If Await Dialoog.VraagAsync(Me, "Bestelbonnen maken", VtF($"{leveranciers} bestelbon(nen) maken voor {teBestellen.Count} artikels, naar de voorraad? Je kan ze daarna nog nakijken bij de bestelbonnen."), "Annuleren", "Maken") <> 1 Then Exit Function
         ' Blocks a second click while creating; Tel in Finally enables it again from the current
         ' ticks.
         Me._maak.IsEnabled = False
         Try
-            Dim resultaat = Await Me._diensten.Voorraadbeheer.BestellenAsync(te, 0)
+            Dim resultaat = Await Me._diensten.Voorraadbeheer.BestellenAsync(teBestellen, 0)
             ' A non-empty Item2 is an error message; Exit Try still runs Finally.
             If resultaat.Item2 <> "" Then
                 Me._melding.Text = Vt("Niet (alles) gemaakt: ") & Vt(resultaat.Item2)

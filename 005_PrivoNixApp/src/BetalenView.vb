@@ -195,11 +195,11 @@ Public Class BetalenView
     Private Async Function LaadAsync() As Task
         Try
             Dim rekeningen = _diensten.Betaalbestanden.RekeningenAsync()
-            Dim te = _diensten.Betaalbestanden.TeBetalenAsync(True)
+            Dim teBetalen = _diensten.Betaalbestanden.TeBetalenAsync(True)
             Dim bestanden = _diensten.Betaalbestanden.BestandenAsync()
             ' The three requests run at the same time. If any one fails, the catch shows the error
             ' and the lists keep their old content.
-            Await Task.WhenAll(rekeningen, te, bestanden)
+            Await Task.WhenAll(rekeningen, teBetalen, bestanden)
             ' Remember the chosen IBAN before ItemsSource is replaced, because replacing it drops
             ' the selection. After a reload the same account stays selected if it still exists,
             ' otherwise the first one, or none when the list is empty.
@@ -211,7 +211,7 @@ Public Class BetalenView
             ' The collection is cleared and refilled, not replaced, because the grid is bound to
             ' this instance. All ticks are lost on every reload.
             _rijen.Clear()
-            For Each r In te.Result
+            For Each r In teBetalen.Result
                 _rijen.Add(New TeBetalenRij(r))
             Next
             _bestanden.ItemsSource = bestanden.Result
