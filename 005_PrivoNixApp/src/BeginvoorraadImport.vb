@@ -289,7 +289,7 @@ Public Module BeginvoorraadImport
         End If
 
         'de nieuwe locaties maken
-        Dim nieuw As New List(Of String)
+        Dim fouten As New List(Of String)
         ' Existing names are trimmed and case-insensitive. If two locations share a name, the
         ' first id wins.
         Dim locatieIds = locaties.GroupBy(Function(l) l.Naam.Trim(), StringComparer.OrdinalIgnoreCase).ToDictionary(Function(g) g.Key, Function(g) g.First().Id, StringComparer.OrdinalIgnoreCase)
@@ -298,48 +298,48 @@ Public Module BeginvoorraadImport
             If locatieIds.ContainsKey(naam) Then Continue For
             Dim resultaat = Await d.Voorraadbeheer.LocatieBewaarAsync(New Locatie With {.Naam = naam}, False)
             If resultaat.Item2 <> "" Then
-                nieuw.Add(VtF($"locatie {naam}: {Vt(resultaat.Item2)}"))
+                fouten.Add(VtF($"locatie {naam}: {Vt(resultaat.Item2)}"))
             Else
                 ' The new id is recorded so places and counts for this name find it below. If
                 ' creation failed, the name stays absent and its places and counts are
-                ' dropped; the error is already listed in nieuw.
+                ' dropped; the error is already listed in fouten.
                 locatieIds(naam) = resultaat.Item1
             End If
         Next
 
         'de nieuwe plaatsen maken
         For Each t As BeginvoorraadRij In teBoeken.Where(Function(r) r.NieuwePlaats).GroupBy(Function(r) (r.Locatie & "|" & r.Plaats).ToLowerInvariant()).Select(Function(g) g.First())
-            Dim plaatsen As Integer
-            If locatieIds.TryGetValue(t.Locatie, plaatsen) Then
-                Dim resultaat = Await d.Voorraadbeheer.PlaatsBewaarAsync(New Plaats With {.LocatieId = plaatsen, .Naam = t.Plaats})
+            Dim locatieId As Integer
+            If locatieIds.TryGetValue(t.Locatie, locatieId) Then
+                Dim resultaat = Await d.Voorraadbeheer.PlaatsBewaarAsync(New Plaats With {.LocatieId = locatieId, .Naam = t.Plaats})
                 ' A message containing "al een plaats" is not reported, so the count still
                 ' goes to that place.
                 If resultaat.Item2 <> "" AndAlso Not resultaat.Item2.Contains("al een plaats") Then
-                    nieuw.Add(VtF($"plaats {t.Locatie}/{t.Plaats}: {Vt(resultaat.Item2)}"))
+                    fouten.Add(VtF($"plaats {t.Locatie}/{t.Plaats}: {Vt(resultaat.Item2)}"))
                 End If
             End If
         Next
 
         'dan alle tellingen boeken, per 500
-        Dim telStap = New List(Of VoorraadTelling)
+        Dim tellingen = New List(Of VoorraadTelling)
         For Each t As BeginvoorraadRij In teBoeken
-            Dim plaats As Integer
-            If locatieIds.TryGetValue(t.Locatie, plaats) Then
-                telStap.Add(New VoorraadTelling With {.ArtId = t.ArtId, .ArtType = 1, .LocatieId = plaats, .Plaats = t.Plaats, .Geteld = t.Aantal.Value})
+            Dim locatieId As Integer
+            If locatieIds.TryGetValue(t.Locatie, locatieId) Then
+                tellingen.Add(New VoorraadTelling With {.ArtId = t.ArtId, .ArtType = 1, .LocatieId = locatieId, .Plaats = t.Plaats, .Geteld = t.Aantal.Value})
             End If
         Next
         Dim geboekte = 0
         ' Batches of 500. Example: 1200 lines give batches 1–500, 501–1000 and 1001–1200. A
         ' failed batch is reported by its line range and not retried; batches already booked
         ' stay booked.
-        For begin = 0 To telStap.Count - 1 Step 500
-            Dim lijn = telStap.Skip(begin).Take(500).ToList
-            Dim oud = Await d.Voorraadbeheer.TellingenAsync(lijn)
+        For begin = 0 To tellingen.Count - 1 Step 500
+            Dim reeks = tellingen.Skip(begin).Take(500).ToList
+            Dim melding = Await d.Voorraadbeheer.TellingenAsync(reeks)
             ' An empty result means the batch was booked.
-            If oud <> "" Then nieuw.Add(VtF($"lijnen {begin + 1}–{begin + lijn.Count}: {Vt(oud)}")) Else geboekte += lijn.Count
+            If melding <> "" Then fouten.Add(VtF($"lijnen {begin + 1}–{begin + reeks.Count}: {Vt(melding)}")) Else geboekte += reeks.Count
         Next
         ' At most the first 10 failures are shown.
-        Await Dialoog.VraagAsync(vanaf, "Beginvoorraad", VtF($"{geboekte} lijn(en) geboekt.") & If(nieuw.Count > 0, Vt(" Niet gelukt: ") & String.Join("; ", nieuw.Take(10)) & ".", ""), "OK")
+        Await Dialoog.VraagAsync(vanaf, "Beginvoorraad", VtF($"{geboekte} lijn(en) geboekt.") & If(fouten.Count > 0, Vt(" Niet gelukt: ") & String.Join("; ", fouten.Take(10)) & ".", ""), "OK")
         ' True as soon as one batch succeeded, even if other lines failed.
         Return geboekte > 0
     End Function
