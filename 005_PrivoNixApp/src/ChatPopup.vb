@@ -61,12 +61,12 @@ Public Class ChatPopup
 
         ' Messages to everyone get a fixed orange accent, a megaphone and a semibold subtitle.
         ' Other messages use the sender's colour.
-        Dim c = b.GesprekSoort = Gesprekssoort.BerichtAlleAlleen
-        Dim acc = If(c, "#DD6B20", ChatUi.KleurVan(b.VanId))
+        Dim aanIedereen = b.GesprekSoort = Gesprekssoort.BerichtAlleAlleen
+        Dim accent = If(aanIedereen, "#DD6B20", ChatUi.KleurVan(b.VanId))
 
         Dim paneel As New DockPanel()
 
-        Dim balk As New Border() With {.Width = 5, .CornerRadius = New CornerRadius(14, 0, 0, 14), .Background = Thema.Borstel(acc)}
+        Dim balk As New Border() With {.Width = 5, .CornerRadius = New CornerRadius(14, 0, 0, 14), .Background = Thema.Borstel(accent)}
         DockPanel.SetDock(balk, Dock.Left)
         paneel.Children.Add(balk)
 
@@ -82,8 +82,8 @@ Public Class ChatPopup
         Dim regel = Select_(b)
         If regel <> "" Then
             Dim regelRij As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 4}
-            If c Then regelRij.Children.Add(Iconen.Maak("megafoon", 12, acc))
-            regelRij.Children.Add(New TextBlock() With {.Text = regel, .FontSize = 11.5, .Foreground = Thema.Borstel(If(c, acc, "#5F6773")), .FontWeight = If(c, FontWeight.SemiBold, FontWeight.Normal)})
+            If aanIedereen Then regelRij.Children.Add(Iconen.Maak("megafoon", 12, accent))
+            regelRij.Children.Add(New TextBlock() With {.Text = regel, .FontSize = 11.5, .Foreground = Thema.Borstel(If(aanIedereen, accent, "#5F6773")), .FontWeight = If(aanIedereen, FontWeight.SemiBold, FontWeight.Normal)})
             tekstkolom.Children.Add(regelRij)
         End If
         Grid.SetColumn(tekstkolom, 1)
