@@ -245,7 +245,7 @@ Public Module Bevestigingen
 
         Dim meerZicht As New StackPanel With {.Spacing = 10}
 
-        Dim antwoord = Select_(b.Antwoord)
+        Dim antwoord = AntwoordTekst(b.Antwoord)
         Dim kop As New WrapPanel With {.Orientation = Orientation.Horizontal}
         Dim badge = Kaart.Badge(antwoord)
         badge.Margin = New Thickness(0, 0, 10, 0)
@@ -261,9 +261,9 @@ Public Module Bevestigingen
 
         ' This counts the rows found in the confirmation. rijen.Count also includes purchase
         ' order lines the confirmation does not mention.
-        Dim tekortRijen = rijen.Where(Function(r) r.Gevonden).Count
+        Dim aantalGevonden = rijen.Where(Function(r) r.Gevonden).Count
         Dim infoTekst As String = VtF(
-            $"{tekortRijen} van {rijen.Count} lijnen staan in de bevestiging. Vink aan wat je overneemt: de leverdatum, en waar de leverancier iets anders bevestigt het aantal of de prijs (enkel op lijnen waarvan nog niets ontvangen is).")
+            $"{aantalGevonden} van {rijen.Count} lijnen staan in de bevestiging. Vink aan wat je overneemt: de leverdatum, en waar de leverancier iets anders bevestigt het aantal of de prijs (enkel op lijnen waarvan nog niets ontvangen is).")
         ' The extra note is added only for PDF, matching the "Bron" column added at the end of
         ' the grid.
         If b.Soort = "PDF" Then infoTekst += Vt(" Uit een PDF neemt het ERP aantal en prijs nooit vanzelf over: kijk ze na in de kolom ""Gevonden in de PDF"".")
@@ -312,7 +312,7 @@ Public Module Bevestigingen
     ''' <summary>
     ''' Any answer value not listed, including new enum members, is shown as "Ontvangen".
     ''' </summary>
-    Private Function Select_(a As Bevestigingsantwoord) As String
+    Private Function AntwoordTekst(a As Bevestigingsantwoord) As String
         Select Case a
             Case Bevestigingsantwoord.Aanvaard : Return "Aanvaard"
             Case Bevestigingsantwoord.Wijziging : Return "Met wijzigingen"
