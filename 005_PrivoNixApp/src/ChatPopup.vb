@@ -19,7 +19,7 @@ Public Class ChatPopup
 
     Private ReadOnly _melder As ChatMelder
     Private ReadOnly _d As Diensten
-    Private ReadOnly _b As ChatBericht
+    Private ReadOnly _bericht As ChatBericht
     Private ReadOnly _klok As DispatcherTimer
     ''' <summary>
     ''' Holds the card open while replying; read by the timer tick.
@@ -35,7 +35,7 @@ Public Class ChatPopup
     Public Sub New(melder As ChatMelder, d As Diensten, b As ChatBericht, aantal As Integer)
         _melder = melder
         _d = d
-        _b = b
+        _bericht = b
         Me.Aantal = aantal
 
         TextElement.SetFontFamily(Me, ChatUi.Lettertype)
@@ -79,7 +79,7 @@ Public Class ChatPopup
 
         Dim tekstkolom As New StackPanel() With {.Margin = New Thickness(10, 0, 6, 0), .VerticalAlignment = VerticalAlignment.Center}
         tekstkolom.Children.Add(New TextBlock() With {.Text = b.VanNaam, .FontWeight = FontWeight.SemiBold, .FontSize = 14, .TextTrimming = TextTrimming.CharacterEllipsis})
-        Dim regel = Select_(b)
+        Dim regel = Ondertitel(b)
         If regel <> "" Then
             Dim regelRij As New StackPanel() With {.Orientation = Orientation.Horizontal, .Spacing = 4}
             If aanIedereen Then regelRij.Children.Add(Iconen.Maak("megafoon", 12, accent))
@@ -174,7 +174,7 @@ Public Class ChatPopup
         AddHandler dubbel.Click, Sub(s, e)
                                      e.Handled = True
                                      Sluit(False)
-                                     _melder.Open(_b.GesprekId)
+                                     _melder.Open(_bericht.GesprekId)
                                  End Sub
 
         ' — antwoord versturen —
@@ -188,12 +188,12 @@ Public Class ChatPopup
                              Try
                                  ' A reply reference to this message is passed only outside
                                  ' private conversations. Private conversations send Nothing.
-                                 Await _d.Chat.VerstuurAsync(_b.GesprekId, _d.Gebruiker.Id, t, Nothing,
-                                                             If(_b.GesprekSoort <> Gesprekssoort.Prive, CType(_b.Id, Integer?), Nothing))
+                                 Await _d.Chat.VerstuurAsync(_bericht.GesprekId, _d.Gebruiker.Id, t, Nothing,
+                                                             If(_bericht.GesprekSoort <> Gesprekssoort.Prive, CType(_bericht.Id, Integer?), Nothing))
                                  ' Sending counts as reading, so the conversation is marked
                                  ' read before the confirmation appears.
                                  Try
-                                     Await _d.Chat.GelezenAsync(_b.GesprekId, _d.Gebruiker.Id)
+                                     Await _d.Chat.GelezenAsync(_bericht.GesprekId, _d.Gebruiker.Id)
                                  Catch
                                  End Try
                                  antwoordrij.IsVisible = False
@@ -232,7 +232,7 @@ Public Class ChatPopup
         AddHandler PointerPressed, Sub(s, e)
                                        If Not antwoordrij.IsVisible Then
                                            Sluit(False)
-                                           _melder.Open(_b.GesprekId)
+                                           _melder.Open(_bericht.GesprekId)
                                        End If
                                    End Sub
 
@@ -265,7 +265,7 @@ Public Class ChatPopup
     ''' Subtitle per conversation type. Every type other than group and everyone, including
     ''' private, shows "Privébericht".
     ''' </summary>
-    Private Shared Function Select_(b As ChatBericht) As String
+    Private Shared Function Ondertitel(b As ChatBericht) As String
         Select Case b.GesprekSoort
             Case Gesprekssoort.Groep : Return Vt("in ") & b.GesprekNaam
             Case Gesprekssoort.BerichtAlleAlleen : Return "Aan iedereen"
@@ -302,7 +302,7 @@ Public Class ChatPopup
     ' Het gesprek als gelezen markeren; fouten worden genegeerd.
     Private Async Function MarkeerAsync() As Task
         Try
-            Await _d.Chat.GelezenAsync(_b.GesprekId, _d.Gebruiker.Id)
+            Await _d.Chat.GelezenAsync(_bericht.GesprekId, _d.Gebruiker.Id)
             _melder.Nu()
         Catch
         End Try
