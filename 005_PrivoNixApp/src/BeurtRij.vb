@@ -8,11 +8,11 @@ Imports PrivoNix.Onderhoud
 Public Class BeurtRij
     Implements INotifyPropertyChanged
 
-    Private ReadOnly _b As OnderhoudBeurt
+    Private ReadOnly _beurt As OnderhoudBeurt
     Private _gekozen As Boolean
 
     Public Sub New(b As OnderhoudBeurt)
-        _b = b
+        _beurt = b
     End Sub
 
     Public Property Gekozen As Boolean
@@ -30,43 +30,43 @@ Public Class BeurtRij
 
     Public ReadOnly Property Datum As Date
         Get
-            Return _b.Datum
+            Return _beurt.Datum
         End Get
     End Property
 
     Public ReadOnly Property ContractId As String
         Get
-            Return _b.ContractId
+            Return _beurt.ContractId
         End Get
     End Property
 
     Public ReadOnly Property Klant As String
         Get
-            Return _b.Klant
+            Return _beurt.Klant
         End Get
     End Property
 
     Public ReadOnly Property Gemeente As String
         Get
-            Return _b.Gemeente
+            Return _beurt.Gemeente
         End Get
     End Property
 
     Public ReadOnly Property Route As String
         Get
-            Return _b.Route
+            Return _beurt.Route
         End Get
     End Property
 
     Public ReadOnly Property Omschrijving As String
         Get
-            Return _b.Omschrijving
+            Return _beurt.Omschrijving
         End Get
     End Property
 
     Public ReadOnly Property Toestand As String
         Get
-            Return _b.Toestand
+            Return _beurt.Toestand
         End Get
     End Property
 
