@@ -80,12 +80,12 @@ Public Class AankoopfactuurView
         End If
         ' Empty parts are dropped, so a missing due date, OGM or project leaves no doubled
         ' separator.
-        Dim sub1 = Kaart.CreateTextBlock(String.Join(" · ", {k.Leverancier & If(f.LeverancierNummer <> "", $" ({f.LeverancierNummer})", ""), VertaalFuncties.VtF($"factuur {k.Factuurnummer}"), VertaalFuncties.VtF($"datum {Fmt.Datum(k.Datum)}"), If(k.Vervaldatum.HasValue, VertaalFuncties.VtF($"vervaldag {Fmt.Datum(k.Vervaldatum)}"), ""), k.Status, If(f.Ogm <> "", "OGM " & f.Ogm, ""), If(k.ProjectId <> "", VertaalFuncties.VtF($"project {k.ProjectId}"), "")}.Where(Function(x) x.Trim() <> "")), "PageSubtitle")
-        sub1.TextWrapping = TextWrapping.Wrap
+        Dim ondertitel = Kaart.CreateTextBlock(String.Join(" · ", {k.Leverancier & If(f.LeverancierNummer <> "", $" ({f.LeverancierNummer})", ""), VertaalFuncties.VtF($"factuur {k.Factuurnummer}"), VertaalFuncties.VtF($"datum {Fmt.Datum(k.Datum)}"), If(k.Vervaldatum.HasValue, VertaalFuncties.VtF($"vervaldag {Fmt.Datum(k.Vervaldatum)}"), ""), k.Status, If(f.Ogm <> "", "OGM " & f.Ogm, ""), If(k.ProjectId <> "", VertaalFuncties.VtF($"project {k.ProjectId}"), "")}.Where(Function(x) x.Trim() <> "")), "PageSubtitle")
+        ondertitel.TextWrapping = TextWrapping.Wrap
 
         Dim kop As New StackPanel() With {.Spacing = 3}
         kop.Children.Add(titelrij)
-        kop.Children.Add(sub1)
+        kop.Children.Add(ondertitel)
         If f.Opmerking <> "" Then
             Dim opm = Kaart.CreateTextBlock(f.Opmerking, "Muted")
             opm.TextWrapping = TextWrapping.Wrap
@@ -541,10 +541,10 @@ Public Class AankoopfactuurView
 
         Dim uitleg As String
         If gekoppeld.Count > 0 Then
-            Dim g0 = gekoppeld(0)
+            Dim eerste = gekoppeld(0)
             ' The invoice amount is taken from the first linked entry only, while the delivered
             ' amount is summed over all linked entries.
-            uitleg = VertaalFuncties.VtF($"Gekoppeld aan {String.Join(", ", gekoppeld.Select(Function(x) x.Bestelbon))}. ") & VertaalFuncties.VtF($"Geleverd en nog niet gefactureerd: {Fmt.Prijs(gekoppeld.Sum(Function(x) x.OpenGeleverd))}, deze factuur: {Fmt.Prijs(g0.FactuurExcl)} excl. btw. ") & If(gekoppeld.All(Function(x) x.Oordeel = "Past"), VertaalFuncties.Vt("Dat past."), If(gekoppeld.Any(Function(x) x.Oordeel = "Meer dan geleverd"), VertaalFuncties.Vt("Er wordt meer gefactureerd dan geleverd: nakijken voor je goedkeurt."), VertaalFuncties.Vt("Nog niet alles geleverd of gefactureerd.")))
+            uitleg = VertaalFuncties.VtF($"Gekoppeld aan {String.Join(", ", gekoppeld.Select(Function(x) x.Bestelbon))}. ") & VertaalFuncties.VtF($"Geleverd en nog niet gefactureerd: {Fmt.Prijs(gekoppeld.Sum(Function(x) x.OpenGeleverd))}, deze factuur: {Fmt.Prijs(eerste.FactuurExcl)} excl. btw. ") & If(gekoppeld.All(Function(x) x.Oordeel = "Past"), VertaalFuncties.Vt("Dat past."), If(gekoppeld.Any(Function(x) x.Oordeel = "Meer dan geleverd"), VertaalFuncties.Vt("Er wordt meer gefactureerd dan geleverd: nakijken voor je goedkeurt."), VertaalFuncties.Vt("Nog niet alles geleverd of gefactureerd.")))
         Else
             ' rest is non-empty here: gekoppeld is empty in this branch, and the case where both
             ' are empty has already returned.

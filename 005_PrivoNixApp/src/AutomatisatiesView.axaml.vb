@@ -48,9 +48,9 @@ Public Class AutomatisatiesView
 
         Dim kop As New StackPanel With {.Spacing = 4}
         kop.Children.Add(Kaart.CreateTextBlock("Automatisaties", "PageTitle"))
-        Dim sub1 = Kaart.CreateTextBlock("Wanneer de status van een document wijzigt (ook in TALTENIX), of een aantal dagen voor of na een datum, doet het ERP iets: een status zetten, mailen, een taak maken, een orderbevestiging of werkbon maken, … Een nieuwe regel staat in proefmodus.", "PageSubtitle")
-        sub1.TextWrapping = TextWrapping.Wrap
-        kop.Children.Add(sub1)
+        Dim ondertitel = Kaart.CreateTextBlock("Wanneer de status van een document wijzigt (ook in TALTENIX), of een aantal dagen voor of na een datum, doet het ERP iets: een status zetten, mailen, een taak maken, een orderbevestiging of werkbon maken, … Een nieuwe regel staat in proefmodus.", "PageSubtitle")
+        ondertitel.TextWrapping = TextWrapping.Wrap
+        kop.Children.Add(ondertitel)
 
         Dim proef As New CheckBox With {.Content = "Op deze pc uitvoeren (elke minuut)",
                                         .IsChecked = Instellingen.Huidig.AutomatisatiesUitvoeren}
@@ -310,9 +310,9 @@ Public Class AutomatisatiesView
 
     Private Sub ToonVoorbeelden()
         _voorbeelden.Children.Clear()
-        Dim sub1 = Kaart.CreateTextBlock("Een voorbeeld opent als nieuwe regel in proefmodus: pas aan wat nodig is (statussen, adressen, wie de taak krijgt) en bewaar.", "Muted")
-        sub1.TextWrapping = TextWrapping.Wrap
-        _voorbeelden.Children.Add(sub1)
+        Dim ondertitel = Kaart.CreateTextBlock("Een voorbeeld opent als nieuwe regel in proefmodus: pas aan wat nodig is (statussen, adressen, wie de taak krijgt) en bewaar.", "Muted")
+        ondertitel.TextWrapping = TextWrapping.Wrap
+        _voorbeelden.Children.Add(ondertitel)
         For Each voorbeeld In Voorbeelden()
             Dim v = voorbeeld
             Dim rij As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto")}
