@@ -123,9 +123,9 @@ Public Module BeginvoorraadImport
         Dim rijen As New List(Of BeginvoorraadRij)
         Dim vernieuw = Async Function()
                            'het gekozen werkblad herkennen
-                           Dim blad0 = TryCast(blad.SelectedItem, Tabelbestand.Werkblad)
-                           If blad0 Is Nothing Then Exit Function
-                           Dim herkend = PrivoNix.Voorraad.BeginvoorraadRegels.HerkenBeginvoorraad(blad0.Rijen)
+                           Dim gekozenBlad = TryCast(blad.SelectedItem, Tabelbestand.Werkblad)
+                           If gekozenBlad Is Nothing Then Exit Function
+                           Dim herkend = PrivoNix.Voorraad.BeginvoorraadRegels.HerkenBeginvoorraad(gekozenBlad.Rijen)
                            doelToon.Text = herkend.Item2 & If(standaardLocatie IsNot Nothing,
                                VtF($" Zonder locatie: {standaardLocatie.Naam} (de standaardlocatie)."), Vt(" Er is geen standaardlocatie: geef bij elke rij een locatie."))
                            rijen = herkend.Item1
