@@ -109,9 +109,9 @@ Public Class AankoopfacturenView
         ' The order of these items must match the values of AankoopfactuurFilter.
         ' SelectedIndex is cast to that enum when searching, and the start filter is cast back
         ' to an index in StartAsync. ToonVoor, ToonLijst and the overview cards also pick
-        ' entries by fixed index (0 to 4).
+        ' entries by these enum values.
         _filter.ItemsSource = {"Nog niet betaald", "Vervallen", "Nog naar een project", "Alle facturen", "Te goedkeuren", "Afgekeurd", "Zonder goedkeurder", "Goedgekeurd, nog niet voor betaling"}
-        _filter.SelectedIndex = 3
+        _filter.SelectedIndex = AankoopfactuurFilter.Alle
         ' This is a placeholder array until StartAsync sets a List(Of String). While it is
         ' still an array, ZetWie finds no list and falls back to index 0.
         _wie.ItemsSource = {"Alle goedkeurders"}
@@ -271,7 +271,7 @@ Public Class AankoopfacturenView
         ' The filter bar is cleared first so earlier field filters do not hide the invoices
         ' waiting on this approver.
         _balk.Wis()
-        _filter.SelectedIndex = 4 ' Te goedkeuren
+        _filter.SelectedIndex = AankoopfactuurFilter.TeGoedkeuren
         ZetWie(naam)
         _zoek.Text = ""
         ' Each setting above also triggers Herstart through its handler; the debounce turns
@@ -396,12 +396,12 @@ Public Class AankoopfacturenView
             vrijheid.Children.Add(Klik(Kaart.KpiCard("Te betalen", Fmt.Euro(o.TeBetalen),
                 VertaalFuncties.VtF($"{o.TeBetalenAantal} facturen (laatste 3 jaar), incl. btw"),
                 "Facturen die in TALTENIX nog niet als betaald staan, min open creditnota's. Klik voor de lijst.", "#5F6773", "#E3A21A"),
-                Sub() ToonLijst(0, ""), "Toon wat nog betaald moet worden")) ' Nog niet betaald
+                Sub() ToonLijst(AankoopfactuurFilter.TeBetalen, ""), "Toon wat nog betaald moet worden")) ' Nog niet betaald
             vrijheid.Children.Add(Klik(Kaart.KpiCard("Vervallen", Fmt.Euro(o.Vervallen),
                 VertaalFuncties.VtF($"{o.VervallenAantal} facturen voorbij de vervaldag"),
                 "Nog niet betaald en de vervaldag is voorbij. Klik voor de lijst, de oudste eerst.",
                 If(o.VervallenAantal > 0, "#C53030", "#5F6773"), "#D64545"),
-                Sub() ToonLijst(1, ""), "Toon de vervallen facturen")) ' Vervallen
+                Sub() ToonLijst(AankoopfactuurFilter.Vervallen, ""), "Toon de vervallen facturen")) ' Vervallen
         Else
             vrijheid.Children.Add(Kaart.KpiCard("Betalingen", "Elders", "opgevolgd in de boekhouding, niet in TALTENIX",
                 "Minder dan de helft van de facturen ouder dan 120 dagen staat in TALTENIX op betaald: de betalingen worden dus elders bijgehouden. Daarom tonen we geen 'te betalen' of 'vervallen' (zelfde regel als TALTENIX Inzicht).",
@@ -411,7 +411,7 @@ Public Class AankoopfacturenView
             VertaalFuncties.VtF($"{o.NogNaarProjectAantal} facturen met boekingslijnen op een project die nog niet doorgeboekt zijn"),
             "Boekingslijnen met een project die nog niet in de nacalculatie staan: zolang ze niet doorgeboekt zijn, ontbreekt die kost op het project. Klik voor de lijst.",
             If(o.NogNaarProjectAantal > 0, "#C9820A", "#5F6773"), "#0A72C2"),
-            Sub() ToonLijst(2, ""), "Toon wat nog naar een project moet")) ' Nog naar een project
+            Sub() ToonLijst(AankoopfactuurFilter.NogNaarProject, ""), "Toon wat nog naar een project moet")) ' Nog naar een project
         If o.BetalingBijgehouden Then
             ' This is the relative change against last month, with its absolute value as the
             ' divisor. For example, 1200 this month against 1000 gives ▲ 20 %, and 800 against
@@ -446,13 +446,13 @@ Public Class AankoopfacturenView
                     AddressOf Fmt.EuroKort, 170, Nothing, False, Nothing)),
             Projectoverzicht.Kaartje("Grootste leveranciers (12 maanden)", "Klik voor hun facturen.",
                 Balkenlijst.Maak(o.PerLeverancier.Select(Function(x) (x.Item1, x.Item3, VertaalFuncties.VtF($"{x.Item2} facturen"))).ToList(),
-                    "#0A72C2", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(3, "Leverancier", o.PerLeverancier(i).Item1, Date.Today.AddMonths(-12))))))
+                    "#0A72C2", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(AankoopfactuurFilter.Alle, "Leverancier", o.PerLeverancier(i).Item1, Date.Today.AddMonths(-12))))))
         ' Factuurcontrole: de prijs op de factuur tegenover de bestelbon, per leverancier.
         If o.Prijsverschillen.Count > 0 Then
             paneel.Children.Add(Projectoverzicht.Kaartje("Factuurcontrole: prijs op de factuur tegenover de bestelbon (12 maanden)",
                 "Per leverancier: hoeveel de gefactureerde prijzen afwijken van de bestelde prijzen (positief = duurder gefactureerd). Klik voor zijn facturen.",
                 Balkenlijst.Maak(o.Prijsverschillen.Select(Function(x) (x.Item1, x.Item3, VertaalFuncties.VtF($"{x.Item2} lijnen met een ander bedrag"))).ToList(),
-                    "#E3A21A", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(3, "Leverancier", o.Prijsverschillen(i).Item1, Date.Today.AddMonths(-12)))))
+                    "#E3A21A", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(AankoopfactuurFilter.Alle, "Leverancier", o.Prijsverschillen(i).Item1, Date.Today.AddMonths(-12)))))
         End If
         Return paneel
     End Function
