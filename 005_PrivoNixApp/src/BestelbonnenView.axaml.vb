@@ -55,9 +55,9 @@ Public Class BestelbonnenView : Inherits UserControl : Implements ILijstScherm
         kop.Children.Add(rechts)
 
         ' The order of these items must match the BestelbonFilter values, because SelectedIndex is
-        ' cast straight to that enum. ToonLijst(0) and ToonLijst(1) also depend on this order.
+        ' cast straight to that enum. The ToonLijst and ToonFilter calls also depend on this order.
         _filter.ItemsSource = New String() {"Nog te ontvangen", "Te laat (laatste 3 jaar)", "Alle bestelbonnen"}
-        _filter.SelectedIndex = 0
+        _filter.SelectedIndex = BestelbonFilter.Open
 
         Dim balk As New Grid With {.ColumnDefinitions = New ColumnDefinitions("*,Auto,Auto"), .Margin = New Thickness(0, 0, 0, 10)}
         balk.Children.Add(_zoek)
@@ -222,15 +222,15 @@ Public Class BestelbonnenView : Inherits UserControl : Implements ILijstScherm
         ' Aankoopprijzen verborgen: enkel aantallen, geen euro's.
         If _diensten.AankoopprijzenVerborgen Then
             Dim tellingen As New UniformGrid With {.Columns = 2, .Margin = New Thickness(0, 0, -12, 4)}
-            tellingen.Children.Add(Klik(Kaart.KpiCard("Nog te ontvangen", o.OpenAantal.ToString, "bestelbonnen (laatste 3 jaar)", "Bestelbonnen die nog niet (volledig) binnen zijn. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(0, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
-            tellingen.Children.Add(Klik(Kaart.KpiCard("Te laat", o.TeLaatAantal.ToString, "bestelbonnen voorbij de leverdatum", "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(1, ""), "Toon wat te laat is"))
+            tellingen.Children.Add(Klik(Kaart.KpiCard("Nog te ontvangen", o.OpenAantal.ToString, "bestelbonnen (laatste 3 jaar)", "Bestelbonnen die nog niet (volledig) binnen zijn. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(BestelbonFilter.Open, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
+            tellingen.Children.Add(Klik(Kaart.KpiCard("Te laat", o.TeLaatAantal.ToString, "bestelbonnen voorbij de leverdatum", "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(BestelbonFilter.TeLaat, ""), "Toon wat te laat is"))
             blok.Children.Add(tellingen)
             blok.Children.Add(Kaart.CreateTextBlock("Aankoopprijzen zijn voor jou verborgen (instelling van je gebruiker in TALTENIX).", "Muted"))
             Return blok
         End If
         Dim kpis As New UniformGrid With {.Columns = 3, .Margin = New Thickness(0, 0, -12, 4)}
-        kpis.Children.Add(Klik(Kaart.KpiCard("Nog te ontvangen", Fmt.Euro(o.OpenWaarde), VtF($"{o.OpenAantal} bestelbonnen (laatste 3 jaar)"), "Wat besteld is en nog niet (volledig) binnen, aan aankoopprijs. Zoals TALTENIX: niet doorgeboekt = de hele lijn, doorgeboekt = de backorder. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(0, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
-        kpis.Children.Add(Klik(Kaart.KpiCard("Te laat", Fmt.Euro(o.TeLaatWaarde), VtF($"{o.TeLaatAantal} bestelbonnen voorbij de leverdatum"), "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(1, ""), "Toon wat te laat is"))
+        kpis.Children.Add(Klik(Kaart.KpiCard("Nog te ontvangen", Fmt.Euro(o.OpenWaarde), VtF($"{o.OpenAantal} bestelbonnen (laatste 3 jaar)"), "Wat besteld is en nog niet (volledig) binnen, aan aankoopprijs. Zoals TALTENIX: niet doorgeboekt = de hele lijn, doorgeboekt = de backorder. Klik voor de lijst.", "#5F6773", "#0A72C2"), Sub() ToonLijst(BestelbonFilter.Open, ""), "Toon de bestelbonnen die nog binnen moeten komen"))
+        kpis.Children.Add(Klik(Kaart.KpiCard("Te laat", Fmt.Euro(o.TeLaatWaarde), VtF($"{o.TeLaatAantal} bestelbonnen voorbij de leverdatum"), "Nog niet (volledig) binnen terwijl de leverdatum voorbij is. Klik voor de lijst, de oudste eerst.", If(o.TeLaatAantal > 0, "#C53030", "#5F6773"), "#D64545"), Sub() ToonLijst(BestelbonFilter.TeLaat, ""), "Toon wat te laat is"))
         ' With no orders last month there is no percentage, which avoids a division by zero.
         ' Example: 12,000 this month against 10,000 gives "▲ 20%"; 8,000 against 10,000 gives "▼
         ' 20%".
@@ -258,9 +258,9 @@ Public Class BestelbonnenView : Inherits UserControl : Implements ILijstScherm
             Balkenlijst.Maak(o.OudsteTeLaat.Select(Function(x) ($"{x.Nummer} · {x.Leverancier}", x.OpenWaarde, VtF($"leverdatum {Fmt.Datum(x.Leverdatum)}"))).ToList, "#D64545", AddressOf Fmt.EuroKort, Sub(i) _diensten.GaMetTerug(Function() New BestelbonView(_diensten, o.OudsteTeLaat(i).Nummer, 0, ""), Me)))))
         blok.Children.Add(Projectoverzicht.Naast(
             Projectoverzicht.Kaartje("Nog te ontvangen per leverancier", "Klik voor zijn bestelbonnen.",
-            Balkenlijst.Maak(o.PerLeverancier.Select(Function(x) (x.Item1, x.Item3, VtF($"{x.Item2} bonnen"))).ToList, "#0A72C2", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(0, "Leverancier", o.PerLeverancier(i).Item1, Date.Today.AddYears(-3)))),
+            Balkenlijst.Maak(o.PerLeverancier.Select(Function(x) (x.Item1, x.Item3, VtF($"{x.Item2} bonnen"))).ToList, "#0A72C2", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(BestelbonFilter.Open, "Leverancier", o.PerLeverancier(i).Item1, Date.Today.AddYears(-3)))),
             Projectoverzicht.Kaartje("Nog te ontvangen per project", "Klik voor de bestelbonnen van dat project.",
-            Balkenlijst.Maak(o.PerProject.Select(Function(x) (x.Item1, x.Item3, VtF($"{x.Item2} bonnen"))).ToList, "#E3A21A", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(0, "Project", If(o.PerProject(i).Item1.StartsWith("("), "", o.PerProject(i).Item1), Date.Today.AddYears(-3))))))
+            Balkenlijst.Maak(o.PerProject.Select(Function(x) (x.Item1, x.Item3, VtF($"{x.Item2} bonnen"))).ToList, "#E3A21A", AddressOf Fmt.EuroKort, Sub(i) ToonFilter(BestelbonFilter.Open, "Project", If(o.PerProject(i).Item1.StartsWith("("), "", o.PerProject(i).Item1), Date.Today.AddYears(-3))))))
         Return blok
     End Function
 
