@@ -484,11 +484,11 @@ Public Class DashboardsView
                                      veld.Focus()
                                      veld.SelectAll()
                                  End Sub, DispatcherPriority.Background)
-        Dim j = Await Dialoog.ToonAsync(Me, titel, inhoud, 480, "Annuleren", "OK")
+        Dim keus = Await Dialoog.ToonAsync(Me, titel, inhoud, 480, "Annuleren", "OK")
         Dim tekst = If(veld.Text, "").Trim()
         ' Cancelling, or a name that is empty or only spaces, returns Nothing, and callers
         ' then do nothing.
-        Return If(j = 1 AndAlso tekst <> "", tekst, Nothing)
+        Return If(keus = 1 AndAlso tekst <> "", tekst, Nothing)
     End Function
 
     Private Async Function NieuwBordAsync(uitVoorbeeld As Boolean) As Task
@@ -684,8 +684,8 @@ Public Class DashboardsView
         End If
         inhoud.Children.Add(veld)
 
-        Dim j = Await Dialoog.ToonAsync(Me, "TALTENIX Inzicht voor de dashboards", inhoud, 680, "Annuleren", "Bewaren")
-        If j <> 1 Then Return
+        Dim keus = Await Dialoog.ToonAsync(Me, "TALTENIX Inzicht voor de dashboards", inhoud, 680, "Annuleren", "Bewaren")
+        If keus <> 1 Then Return
 
         ' An index of -1 (no selection) also means automatic.
         Await _d.Dashboards.BewaarBiAsync(keuzes(Math.Max(0, veld.SelectedIndex)).Boven)
