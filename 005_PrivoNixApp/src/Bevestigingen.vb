@@ -119,31 +119,31 @@ Public Module Bevestigingen
         End If
 
         ' Nothing and "" are treated the same from here on: no purchase order chosen yet.
-        Dim kozen As String = If(nummer, "")
+        Dim bestelbon As String = If(nummer, "")
 
         ' Een bevestiging voor een andere bestelbon dan verwacht: de gebruiker kiest welke geldt.
 
-        If kozen <> "" AndAlso bevestiging.Bestelbonnen.Count > 0 AndAlso
-           Not bevestiging.Bestelbonnen.Contains(kozen, StringComparer.OrdinalIgnoreCase) Then
+        If bestelbon <> "" AndAlso bevestiging.Bestelbonnen.Count > 0 AndAlso
+           Not bevestiging.Bestelbonnen.Contains(bestelbon, StringComparer.OrdinalIgnoreCase) Then
             ' Only the first number on the confirmation is offered, even when it lists
             ' several.
             Dim deKeuze = Await Dialoog.VraagAsync(vanaf, "Andere bestelbon?",
-                    VtF($"Deze bevestiging vermeldt bestelbon {bevestiging.Bestelbonnen(0)}, niet {kozen}."),
-                    {"Annuleren", VtF($"Toch bij {kozen}"), VtF($"Naar {bevestiging.Bestelbonnen(0)}")})
+                    VtF($"Deze bevestiging vermeldt bestelbon {bevestiging.Bestelbonnen(0)}, niet {bestelbon}."),
+                    {"Annuleren", VtF($"Toch bij {bestelbon}"), VtF($"Naar {bevestiging.Bestelbonnen(0)}")})
             ' Index 0 is "Annuleren". Any lower value is also treated as a cancel and nothing
             ' is written.
             If deKeuze <= 0 Then Return ""
             ' Choice 1 keeps the expected purchase order and choice 2 switches to the one on
             ' the confirmation.
-            If deKeuze = 2 Then kozen = bevestiging.Bestelbonnen(0)
+            If deKeuze = 2 Then bestelbon = bevestiging.Bestelbonnen(0)
         End If
 
         ' Geen bestelbon gekend en geen gevonden op de bevestiging: de gebruiker geeft het nummer op.
 
-        If kozen = "" Then kozen = bevestiging.Bestelbonnen.FirstOrDefault
+        If bestelbon = "" Then bestelbon = bevestiging.Bestelbonnen.FirstOrDefault
         ' FirstOrDefault gives Nothing when the confirmation lists no purchase order, so both
         ' Nothing and "" must be checked.
-        If kozen Is Nothing OrElse kozen = "" Then
+        If bestelbon Is Nothing OrElse bestelbon = "" Then
             Dim invoer As New TextBox With {.Watermark = "Nummer van de bestelbon"}
             Dim vraag As New StackPanel With {.Spacing = 8}
             vraag.Children.Add(New TextBlock With {.Text = String.Join(" ",
@@ -156,13 +156,13 @@ Public Module Bevestigingen
                     {"Annuleren", "Verder"}) <> 1 Then Return ""
             ' Text can be Nothing. Input that is blank after trimming cancels the whole
             ' intake.
-            kozen = If(invoer.Text, "").Trim
-            If kozen = "" Then Return ""
+            bestelbon = If(invoer.Text, "").Trim
+            If bestelbon = "" Then Return ""
         End If
 
         Dim rijen As List(Of BevestigingRij)
         Try
-            rijen = Await diensten.Orderkoppeling.VergelijkAsync(kozen, bevestiging)
+            rijen = Await diensten.Orderkoppeling.VergelijkAsync(bestelbon, bevestiging)
         Catch fout As Exception
             rijen = Nothing
             meldingVoor = fout.Message
@@ -174,7 +174,7 @@ Public Module Bevestigingen
 
         ' PDF confirmations get an extra 200-wide "Gevonden in de PDF" column, hence the wider
         ' dialog (1720 against 1480).
-        If Await Dialoog.ToonAsync(vanaf, VtF($"Orderbevestiging voor bestelbon {kozen}"),
+        If Await Dialoog.ToonAsync(vanaf, VtF($"Orderbevestiging voor bestelbon {bestelbon}"),
                 Overzicht(bevestiging, rijen), If(bevestiging.Soort = "PDF", 1720, 1480),
                 {"Annuleren", "Verwerken"}) <> 1 Then Return ""
 
@@ -182,14 +182,14 @@ Public Module Bevestigingen
         ' either step ends in the same "Verwerken lukte niet" dialog.
         Try
             Dim resultaat As String = Await diensten.Orderkoppeling.VerwerkAsync(
-                    kozen, bevestiging, rijen, inhoud)
+                    bestelbon, bevestiging, rijen, inhoud)
 
             ' Without a file name, one is built from the purchase order and the format, e.g.
-            ' kozen "B123" with UBL gives "Orderbevestiging B123.xml". Any other format gets
+            ' bestelbon "B123" with UBL gives "Orderbevestiging B123.xml". Any other format gets
             ' ".pdf".
             Dim bewaard = Await AutomatischBewaren.BewaarAsync(diensten, "Orderbevestigingen",
-                    Documenten.Bewaarbron.Inkooporder, kozen,
-                    If(naam <> "", naam, $"Orderbevestiging {kozen}{If(bevestiging.Soort = "UBL", ".xml", ".pdf")}"), Nothing, inhoud)
+                    Documenten.Bewaarbron.Inkooporder, bestelbon,
+                    If(naam <> "", naam, $"Orderbevestiging {bestelbon}{If(bevestiging.Soort = "UBL", ".xml", ".pdf")}"), Nothing, inhoud)
 
             ' The caller receives both messages joined without a separator.
             Return resultaat + bewaard
