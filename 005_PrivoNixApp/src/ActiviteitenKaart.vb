@@ -66,17 +66,17 @@ Public Class ActiviteitenKaart
         Dim bewaarNu = Async Function()
             ' A blank or whitespace-only name is never saved, and without rights nothing is saved.
             If Not _mag OrElse If(naam.Text, "").Trim = "" Then Exit Function
-            Dim kozen = TryCast(verantwoordelijke.SelectedItem, Beheer.Optiekeuze)
+            Dim gekozen = TryCast(verantwoordelijke.SelectedItem, Beheer.Optiekeuze)
             ' LostFocus fires even without an edit, so a stored row whose name and user are
             ' unchanged is not saved again. A new row (Id 0) is always saved once its name is
             ' filled in.
-            If activiteit.Id > 0 AndAlso naam.Text.Trim = activiteit.Activiteit AndAlso If(kozen?.Waarde, 0) = activiteit.GebruikerId Then Exit Function
+            If activiteit.Id > 0 AndAlso naam.Text.Trim = activiteit.Activiteit AndAlso If(gekozen?.Waarde, 0) = activiteit.GebruikerId Then Exit Function
             Dim oudeNaam = activiteit.Activiteit
             Dim oudeGebruiker = activiteit.GebruikerId
             Try
                 activiteit.Activiteit = naam.Text.Trim
                 ' No chosen user is stored as 0.
-                activiteit.GebruikerId = If(kozen?.Waarde, 0)
+                activiteit.GebruikerId = If(gekozen?.Waarde, 0)
                 ' The returned Id is kept, so later saves go to the same record and deleting it
                 ' asks for confirmation.
                 activiteit.Id = Await _diensten.Bedrijfsinstellingen.BewaarActiviteitAsync(activiteit)
