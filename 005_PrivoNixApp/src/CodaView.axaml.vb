@@ -283,9 +283,9 @@ Public Class CodaView : Inherits UserControl
     ''' <summary>Kiest de map en leest ze meteen in. Het inlezen legt het gekozen pad vast
     ''' als laatst gebruikt, zodat het scherm er de volgende keer mee start.</summary>
     Private Async Function KiesMapAsync() As Task
-        Dim v = TopLevel.GetTopLevel(Me)
-        If v Is Nothing Then Exit Function
-        Dim mappen = Await v.StorageProvider.OpenFolderPickerAsync(New FolderPickerOpenOptions With {.Title = "Map met CODA-bestanden", .AllowMultiple = False})
+        Dim venster = TopLevel.GetTopLevel(Me)
+        If venster Is Nothing Then Exit Function
+        Dim mappen = Await venster.StorageProvider.OpenFolderPickerAsync(New FolderPickerOpenOptions With {.Title = "Map met CODA-bestanden", .AllowMultiple = False})
         ' A cancelled picker returns no folders, and nothing changes.
         If mappen Is Nothing OrElse mappen.Count = 0 Then Exit Function
         Dim lokaal = mappen(0).TryGetLocalPath()
