@@ -210,10 +210,10 @@ Partial Public Class BeheerPaneel
     Private Shared Function MetAlle(tekst As String,
                                     lijst As IEnumerable(Of Keuze)) As List(Of Keuze)
 
-        Dim lijst2 As New List(Of Keuze)({New Keuze With {.Waarde = 0,
+        Dim keuzes As New List(Of Keuze)({New Keuze With {.Waarde = 0,
                                                          .Tekst = tekst}})
-        lijst2.AddRange(lijst)
-        Return lijst2
+        keuzes.AddRange(lijst)
+        Return keuzes
 
     End Function
 
@@ -224,8 +224,8 @@ Partial Public Class BeheerPaneel
         context.Questions = ids.Select(Function(i) New EtiketVraag With {.ArtId = i, .Aantal = 1}).ToList()
         ' When the panel sits inside a BeheerView, that view is passed to GaMetTerug. Otherwise
         ' the panel itself is passed.
-        Dim afstand As Control = Avalonia.VisualTree.VisualExtensions.FindAncestorOfType(Of BeheerView)(Me, False)
-        _diensten.GaMetTerug(AddressOf context.CreateView, If(afstand, Me))
+        Dim ouderView As Control = Avalonia.VisualTree.VisualExtensions.FindAncestorOfType(Of BeheerView)(Me, False)
+        _diensten.GaMetTerug(AddressOf context.CreateView, If(ouderView, Me))
 
     End Sub
 

@@ -52,21 +52,21 @@ Private Shared ReadOnly FactuurOpties As New List(Of Documentoptie) From {New Do
             Return _soort
         End Get
     End Property
-    Public Sub New(diensten As Diensten, Optional soort As Documenten.FactuurSoort = 1)
+    Public Sub New(diensten As Diensten, Optional soort As Documenten.FactuurSoort = Documenten.FactuurSoort.Factuur)
         MyBase.New(diensten)
         _soort = soort
     End Sub
 
     Public Overrides ReadOnly Property Naam As String
         Get
-            Return If(_soort = 2, "creditnota", "factuur")
+            Return If(_soort = Documenten.FactuurSoort.Creditnota, "creditnota", "factuur")
         End Get
     End Property
     Public Overrides ReadOnly Property MenuId As Integer = 14
     Public Overrides ReadOnly Property ExtraTitel As String = "Betaling"
     Public Overrides ReadOnly Property PdfSoort As Afdrukken.DocumentSoort?
         Get
-            Return CType(If(_soort = Documenten.FactuurSoort.Krediet, 2, 1), Afdrukken.DocumentSoort)
+            Return If(_soort = Documenten.FactuurSoort.Krediet, Afdrukken.DocumentSoort.Creditnota, Afdrukken.DocumentSoort.Factuur)
         End Get
     End Property
     Public Overrides ReadOnly Property Uitleg As String = "Versturen via Peppol en de Peppol-status vind je onder Betaling. Aanmaningen staan in het tabblad Aanmaningen bij de facturen."
@@ -179,19 +179,19 @@ Private Shared ReadOnly FactuurOpties As New List(Of Documentoptie) From {New Do
         ' The compact header puts terms, status and payments, and Peppol side by side in a 4:3:3
         ' grid. Otherwise they are stacked.
         If CompacteKop Then
-            Dim rechts As New StackPanel With {.Spacing = 8}
-            rechts.Children.Add(lijn)
-            rechts.Children.Add(_bedrijfBlok)
-            Dim blok2 As New StackPanel With {.Spacing = 8}
-            blok2.Children.Add(ogmBlok)
-            blok2.Children.Add(_staat)
-            blok2.Children.Add(paneel)
+            Dim termijnBlok As New StackPanel With {.Spacing = 8}
+            termijnBlok.Children.Add(lijn)
+            termijnBlok.Children.Add(_bedrijfBlok)
+            Dim betaalBlok As New StackPanel With {.Spacing = 8}
+            betaalBlok.Children.Add(ogmBlok)
+            betaalBlok.Children.Add(_staat)
+            betaalBlok.Children.Add(paneel)
             ' The top margin only separates Peppol in the stacked layout, so it is removed in its
             ' own column.
             peppolDeel.Margin = New Thickness(0)
             Dim rooster As New Grid With {.ColumnDefinitions = New ColumnDefinitions("4*,24,3*,24,3*")}
-            rooster.Children.Add(rechts)
-            Grid.SetColumn(blok2, 2) : rooster.Children.Add(blok2)
+            rooster.Children.Add(termijnBlok)
+            Grid.SetColumn(betaalBlok, 2) : rooster.Children.Add(betaalBlok)
             Grid.SetColumn(peppolDeel, 4) : rooster.Children.Add(peppolDeel)
             Return rooster
         Else
@@ -635,8 +635,7 @@ Private Shared ReadOnly FactuurOpties As New List(Of Documentoptie) From {New Do
     End Function
 
     Public Overrides Async Function HaalAsync(nummer As String) As Task(Of Verkoopdocument)
-        Dim doc = Await Diensten.Facturen.HaalAsync(nummer, _soort)
-        Return doc
+        Return Await Diensten.Facturen.HaalAsync(nummer, _soort)
     End Function
 
     Public Overrides Async Function NieuwAsync(relatieId As Integer) As Task(Of Verkoopdocument)

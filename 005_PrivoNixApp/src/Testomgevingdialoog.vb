@@ -59,25 +59,25 @@ Public Module Testomgevingdialoog
         Dim fout = Kaart.CreateTextBlock("", "Muted")
         fout.TextWrapping = TextWrapping.Wrap : fout.IsVisible = False
 
-        Dim handeleen = New TextBox With {.Text = r.NodigeSql, .IsReadOnly = True,
+        Dim sqlVak = New TextBox With {.Text = r.NodigeSql, .IsReadOnly = True,
                                           .AcceptsReturn = True, .TextWrapping = TextWrapping.Wrap}
-        handeleen.FontFamily = New FontFamily("Consolas, Courier New, monospace") : handeleen.MinHeight = 70
-        Dim kop As New Button With {.Content = "Kopiëren", .HorizontalAlignment = Avalonia.Layout.HorizontalAlignment.Left}
-        kop.Classes.Add("Secondary")
-        AddHandler kop.Click, Async Sub(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+        sqlVak.FontFamily = New FontFamily("Consolas, Courier New, monospace") : sqlVak.MinHeight = 70
+        Dim kopieerKnop As New Button With {.Content = "Kopiëren", .HorizontalAlignment = Avalonia.Layout.HorizontalAlignment.Left}
+        kopieerKnop.Classes.Add("Secondary")
+        AddHandler kopieerKnop.Click, Async Sub(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
                                   Dim klipbord = TopLevel.GetTopLevel(vanaf)?.Clipboard
                                   If klipbord IsNot Nothing Then Await klipbord.SetTextAsync(r.NodigeSql)
-                                  kop.Content = Vt("✓ Gekopieerd")
+                                  kopieerKnop.Content = Vt("✓ Gekopieerd")
                               End Sub
         Dim zelf As New StackPanel With {.Spacing = 8, .IsVisible = False}
         zelf.Children.Add(Kaart.CreateTextBlock(Vt("Voer dit uit als sa (of een andere beheerder) en probeer daarna opnieuw:"), "Muted"))
-        zelf.Children.Add(handeleen)
-        zelf.Children.Add(kop)
+        zelf.Children.Add(sqlVak)
+        zelf.Children.Add(kopieerKnop)
         Dim zelfKnop As New Button With {.Content = "Liever zelf in SQL Server Management Studio…"}
         zelfKnop.Classes.Add("Ghost") : AddHandler zelfKnop.Click, Sub() zelf.IsVisible = Not zelf.IsVisible
 
-        Dim bijn = Kaart.CreateTextBlock(Vt("Enkel op een server voor testen of bij de klant met zijn akkoord: met dbcreator mag deze gebruiker databases aanmaken en verwijderen. Het wachtwoord van de beheerder wordt niet bewaard."), "Muted")
-        bijn.TextWrapping = TextWrapping.Wrap
+        Dim voorbehoud = Kaart.CreateTextBlock(Vt("Enkel op een server voor testen of bij de klant met zijn akkoord: met dbcreator mag deze gebruiker databases aanmaken en verwijderen. Het wachtwoord van de beheerder wordt niet bewaard."), "Muted")
+        voorbehoud.TextWrapping = TextWrapping.Wrap
 
         Dim andereBeheerderLet As New Border With {.Child = New TextBlock With {.Text = VtF($"Let op: dit is een ander wachtwoord dan bij het verbinden. Daar was het dat van de SQL-gebruiker {r.Login}; hier is het dat van de beheerder van SQL Server (sa)."), .TextWrapping = TextWrapping.Wrap}}
         andereBeheerderLet.Classes.Add("Uitleg")
@@ -89,7 +89,7 @@ Public Module Testomgevingdialoog
         inhoud.Children.Add(fout)
         inhoud.Children.Add(zelfKnop)
         inhoud.Children.Add(zelf)
-        inhoud.Children.Add(bijn)
+        inhoud.Children.Add(voorbehoud)
         AddHandler beheerderWw.KeyDown, Sub(sender As Object, e As Avalonia.Input.KeyEventArgs)
                                             If e.Key <> Avalonia.Input.Key.Enter Then Return
                                             ' The caption must match the button text passed to
@@ -104,8 +104,8 @@ Public Module Testomgevingdialoog
         Do
             Dim gekozen = Await Dialoog.ToonAsync(vanaf, Vt("Rechten nodig op SQL Server"), inhoud, 640, "Annuleren", "Rechten geven")
             If gekozen <> 1 Then Return False
-            Dim fout2 = Await Testomgeving.GeefRechtenAsync(connectionString, beheerderGebruiker.Text, beheerderWw.Text, r.NodigeSql)
-            Select Case fout2
+            Dim rechtenFout = Await Testomgeving.GeefRechtenAsync(connectionString, beheerderGebruiker.Text, beheerderWw.Text, r.NodigeSql)
+            Select Case rechtenFout
                 Case ""
                     ' The name and password are remembered only after they worked, so later calls
                     ' within the session skip the dialog. If() turns a Nothing Text into an empty
@@ -114,7 +114,7 @@ Public Module Testomgevingdialoog
                     _beheerderWachtwoord = If(beheerderWw.Text, "")
                     Return True
                 Case Else
-                    fout.Text = "✗ " & fout2 : fout.IsVisible = True
+                    fout.Text = "✗ " & rechtenFout : fout.IsVisible = True
             End Select
         Loop
     End Function

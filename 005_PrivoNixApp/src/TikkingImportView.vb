@@ -176,23 +176,23 @@ Public Class TikkingImportView
     End Function
 
     Private Sub Tel()
-        Dim te As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
-        _boek.Content = If(te.Count <> 0, VertaalFuncties.VtF($"{te.Count} lijnen boeken ({te.Sum(Function(b) b.Uren):0.##} u)"), "Boeken")
+        Dim teBoeken As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
+        _boek.Content = If(teBoeken.Count <> 0, VertaalFuncties.VtF($"{teBoeken.Count} lijnen boeken ({teBoeken.Sum(Function(b) b.Uren):0.##} u)"), "Boeken")
         ' Even with lines chosen, the button stays disabled without this permission.
-        _boek.IsEnabled = te.Count > 0 AndAlso _diensten.Mag(46, Aanmelding.Toegang.Opt)
+        _boek.IsEnabled = teBoeken.Count > 0 AndAlso _diensten.Mag(46, Aanmelding.Toegang.Opt)
         ' Het aantal werknemers in de export dat niet met een TALTENIX-medewerker is gekoppeld.
-        Dim niet As Integer = Me._blokken.Where(Function(b) b.MedewerkerId = 0).Select(Function(b) b.Werknemer).Distinct.Count
+        Dim nietGekoppeld As Integer = Me._blokken.Where(Function(b) b.MedewerkerId = 0).Select(Function(b) b.Werknemer).Distinct.Count
         ' De lijnen waarop nog beslist moet worden (een melding) of waarvan uren al geboekt zijn.
-        Dim na As Integer = Me._blokken.Where(Function(b) b.Meldingen.Count > 0).Count
-        Dim boek As Integer = Me._blokken.Where(Function(b) b.AlGeboekt).Count
-        _melding.Text = VertaalFuncties.VtF($"{_tikkingen.Count} tikkingen → {_blokken.Count} lijnen") & If(niet > 0, VertaalFuncties.VtF($" · {niet} werknemer(s) niet gekoppeld"), "") & If(na > 0, VertaalFuncties.VtF($" · {na} na te kijken"), "") & If(boek > 0, VertaalFuncties.VtF($" · {boek} al geboekt"), "")
+        Dim naTeKijken As Integer = Me._blokken.Where(Function(b) b.Meldingen.Count > 0).Count
+        Dim geboekt As Integer = Me._blokken.Where(Function(b) b.AlGeboekt).Count
+        _melding.Text = VertaalFuncties.VtF($"{_tikkingen.Count} tikkingen → {_blokken.Count} lijnen") & If(nietGekoppeld > 0, VertaalFuncties.VtF($" · {nietGekoppeld} werknemer(s) niet gekoppeld"), "") & If(naTeKijken > 0, VertaalFuncties.VtF($" · {naTeKijken} na te kijken"), "") & If(geboekt > 0, VertaalFuncties.VtF($" · {geboekt} al geboekt"), "")
     End Sub
 
     Private Async Function StartAsync() As Task
         Me._laden = True
         Try
             Me._keuzes = Await Me._diensten.Uren.KeuzesAsync()
-            Dim o As OmzetOpties = Await CType(Me._diensten.Uren, ITikkingen).OmzetOptiesAsync
+            Dim o As OmzetOpties = Await Me._diensten.Uren.OmzetOptiesAsync
             ' ItemsSource is set before SelectedItem so the stored codes can be found in the
             ' list. An unknown code leaves the selection empty, and Opties then uses 7 or 1.
             _ritLooncode.ItemsSource = Me._keuzes.Looncodes
@@ -249,10 +249,10 @@ Public Class TikkingImportView
             ' An empty CloudRechtstreeks setting means the export is used.
             If c <> "" Then
                 ' Voorkeur: rechtstreeks de clouddatabase.
-                bron = Await CType(Me._diensten.Uren, ITikkingen).LeesCloudAsync(c, m.Bedrijf, vanDt, totDt, "MAPPING")
+                bron = Await Me._diensten.Uren.LeesCloudAsync(c, m.Bedrijf, vanDt, totDt, "MAPPING")
             Else
                 ' Fallback: de export ophalen.
-                bron = Await CType(Me._diensten.Uren, ITikkingen).LeesExportAsync(If(Instellingen.Huidig.TaltenixMobileExportUrl <> "", Instellingen.Huidig.TaltenixMobileExportUrl, "https://www.tikkingen.example/Util/ErpExport.ashx"), m, vanDt, totDt)
+                bron = Await Me._diensten.Uren.LeesExportAsync(If(Instellingen.Huidig.TaltenixMobileExportUrl <> "", Instellingen.Huidig.TaltenixMobileExportUrl, "https://www.tikkingen.example/Util/ErpExport.ashx"), m, vanDt, totDt)
             End If
             Dim bestand As TikkingImport = bron
             _bestand.Text = VertaalFuncties.VtF($"TaltenixMobile {m.Bedrijf}: {vanDt:dd/MM/yyyy} – {totDt:dd/MM/yyyy} ({If(c <> "", VertaalFuncties.Vt("clouddatabase"), "export")}, enkel gelezen)")
@@ -271,7 +271,7 @@ Public Class TikkingImportView
         Try
             ' The path stays shown even if reading fails.
             _bestand.Text = pad
-            Dim bestand As TikkingImport = Await CType(Me._diensten.Uren, ITikkingen).LeesAsync(pad)
+            Dim bestand As TikkingImport = Await Me._diensten.Uren.LeesAsync(pad)
             _tikkingen = bestand.Tikkingen
             Await OmzettenAsync()
             If bestand.Meldingen.Count > 0 Then _melding.Text &= " " & String.Join(" ", bestand.Meldingen.Take(3).Select(Function(x) VertaalFuncties.Vt(x)))
@@ -299,7 +299,7 @@ Public Class TikkingImportView
             Me._blokken = TikkingOmzetter.Zet(Me._tikkingen, Opties)
             ' This must run after Zet and before binding and Tel, because Tel counts
             ' MedewerkerId, AlGeboekt and IsKlaar on these same blocks.
-            Await CType(Me._diensten.Uren, ITikkingen).KoppelAsync(Me._blokken)   ' match aan de uren
+            Await Me._diensten.Uren.KoppelAsync(Me._blokken)   ' match aan de uren
             _grid.ItemsSource = Me._blokken
             Tel()
         Catch ex As Exception
@@ -320,7 +320,7 @@ Public Class TikkingImportView
         If m Is Nothing Then Return
         ' The link is remembered by the employee name in the export, so it applies to every
         ' line with that name.
-        Await CType(Me._diensten.Uren, ITikkingen).OnthoudKoppelingAsync(b.Werknemer, m.Id)
+        Await Me._diensten.Uren.OnthoudKoppelingAsync(b.Werknemer, m.Id)
         For Each x As Werkblok In Me._blokken.Where(Function(y) y.Werknemer = b.Werknemer)
             x.Kiezen = True
         Next
@@ -333,16 +333,16 @@ Public Class TikkingImportView
         _grid.CommitEdit()
         ' This is the same filter as in Tel, so the booked lines match the count on the
         ' button.
-        Dim te As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
-        If te.Count = 0 Then Return
-        Dim na As Integer = te.Where(Function(b) b.Meldingen.Count > 0).Count
+        Dim teBoeken As List(Of Werkblok) = Me._blokken.Where(Function(b) b.Kiezen AndAlso b.IsKlaar).ToList
+        If teBoeken.Count = 0 Then Return
+        Dim naTeKijken As Integer = teBoeken.Where(Function(b) b.Meldingen.Count > 0).Count
         ' Booking goes on only when the second button, "Boeken", is chosen. Lines with a
         ' message are mentioned here but still booked.
-        If Await Dialoog.VraagAsync(Me, "Uren boeken", VertaalFuncties.VtF($"{te.Count} lijnen ({te.Sum(Function(b) b.Uren):0.##} u) boeken als uren (bron track & trace)?") & If(na > 0, VertaalFuncties.VtF($" Bij {na} ervan staat nog een melding."), ""), "Annuleren", "Boeken") <> 1 Then Return
+        If Await Dialoog.VraagAsync(Me, "Uren boeken", VertaalFuncties.VtF($"{teBoeken.Count} lijnen ({teBoeken.Sum(Function(b) b.Uren):0.##} u) boeken als uren (bron track & trace)?") & If(naTeKijken > 0, VertaalFuncties.VtF($" Bij {naTeKijken} ervan staat nog een melding."), ""), "Annuleren", "Boeken") <> 1 Then Return
         Try
             ' De gekozen opties bewaren voor een volgende keer.
-            Await CType(Me._diensten.Uren, ITikkingen).BewaarOmzetOptiesAsync(Opties)
-            Dim r = Await CType(Me._diensten.Uren, ITikkingen).BoekAsync(te)
+            Await Me._diensten.Uren.BewaarOmzetOptiesAsync(Opties)
+            Dim r = Await Me._diensten.Uren.BoekAsync(teBoeken)
             ' Het raster verversen zodat de toestand van de geboekte lijnen klopt.
             _grid.ItemsSource = Nothing
             _grid.ItemsSource = Me._blokken

@@ -146,17 +146,17 @@ Public Class UrenWeekView
         Dim rechts As Control = Formulier()
 
         ' Lijst links, formulier rechts.
-        Dim runderen As New Grid With {
+        Dim lijstEnFormulier As New Grid With {
             .ColumnDefinitions = New ColumnDefinitions("*,16,380")
         }
-        runderen.Children.Add(middenkant)
+        lijstEnFormulier.Children.Add(middenkant)
         Grid.SetColumn(rechts, 2)
-        runderen.Children.Add(rechts)
+        lijstEnFormulier.Children.Add(rechts)
 
         Dim geheel As New Grid With {.RowDefinitions = New RowDefinitions("Auto,*")}
         geheel.Children.Add(balk)
-        Grid.SetRow(runderen, 1)
-        geheel.Children.Add(runderen)
+        Grid.SetRow(lijstEnFormulier, 1)
+        geheel.Children.Add(lijstEnFormulier)
 
         Content = geheel
 
@@ -285,7 +285,7 @@ Public Class UrenWeekView
                 If Lijn.Afgesloten Then Return "Afgesloten"
                 If Lijn.Gefactureerd Then Return "Gefactureerd"
                 If Lijn.IsVanWerkbon Then Return "Werkbon"
-                If Lijn.Bron = 9 Then Return "TaltenixTrack"
+                If Lijn.Bron = UrenBron.TaltenixTrack Then Return "TaltenixTrack"
                 Return ""
             End Get
         End Property
@@ -429,7 +429,7 @@ Public Class UrenWeekView
                                VtF($"Komt van werkbon {l.Document}: pas de werkbon aan."),
                                If(l.Gefactureerd, "Al gefactureerd.",
                                   If(l.Afgesloten, "Week afgesloten.",
-                                     If(l.Bron = 9, "Geïmporteerd uit TaltenixTrack.", ""))))
+                                     If(l.Bron = UrenBron.TaltenixTrack, "Geïmporteerd uit TaltenixTrack.", ""))))
 
         ' Sets whether the hours field is editable according to the shown times.
         Bereken()

@@ -314,7 +314,7 @@ CREATE OR REPLACE VIEW sys.databases AS
   FROM (SELECT * FROM (VALUES ('master', 1), ('tempdb', 2), ('model', 3), ('msdb', 4)) AS s (naam, id), (SELECT pg_postmaster_start_time()::timestamp AS create_date) AS t
         UNION ALL SELECT d.name, d.database_id, d.create_date FROM public.tsql_database AS d) AS v;
 
--- issue 20: files, back-ups and the dm_* views the maintenance screen reads, from PostgreSQL's own catalog and statistics
+-- Files, back-ups and the dm_* views the maintenance screen reads, from PostgreSQL's own catalog and statistics
 -- files: one data file (the database's tables with their indexes, in 8 KB pages) and one log file (the server's WAL)
 CREATE OR REPLACE VIEW sys.master_files AS
   SELECT d.database_id, f.file_id, f.type, (d.name || f.achter)::citext AS name, (current_setting('data_directory') || '/' || d.name || f.achter)::citext AS physical_name,
@@ -424,7 +424,7 @@ BEGIN
 END $$;
 
 -- The host database's stock procedures (ERP.*) that SqlVoorraadbeheer calls by name, on the tables the stock screens read;
--- each does what the program's own inline version does (SqlVoorraadbeheer.11-.14, SqlVoorraad.BoekAsync).
+-- each does what the program's own inline version does (SqlVoorraadbeheer.LocatieBewerkingen, .PlaatsBewerkingen, .Voorraadbewegingen, .TellingEnLeverancier, SqlVoorraad.BoekAsync).
 
 -- the current cost price of an article: its stock row, else the library (as SqlVoorraadbeheer.KostprijsAsync)
 CREATE OR REPLACE FUNCTION erp.voorraad_kostprijs(art integer, soort integer) RETURNS numeric LANGUAGE plpgsql STABLE AS $$

@@ -225,10 +225,10 @@ ORDER BY seq_nr"
         ''' </summary>
         Public Shared Function VolgendJournaal(ByVal hoogste As String) As String
             Dim tekst As String = If(hoogste, "")
-            Dim voor As String = New String(tekst.Where(Function(c) c >= "0"c AndAlso Not (c > "9"c)).ToArray())
-            Dim na As String = New String(tekst.Where(Function(c) Not (c >= "0"c AndAlso Not (c > "9"c))).ToArray())
-            Dim nummer As BigInteger = If(voor = "", BigInteger.Zero, BigInteger.Parse(voor, CultureInfo.InvariantCulture))
-            Return na & (nummer + BigInteger.One).ToString(CultureInfo.InvariantCulture)
+            Dim cijfers As String = New String(tekst.Where(Function(c) c >= "0"c AndAlso Not (c > "9"c)).ToArray())
+            Dim rest As String = New String(tekst.Where(Function(c) Not (c >= "0"c AndAlso Not (c > "9"c))).ToArray())
+            Dim nummer As BigInteger = If(cijfers = "", BigInteger.Zero, BigInteger.Parse(cijfers, CultureInfo.InvariantCulture))
+            Return rest & (nummer + BigInteger.One).ToString(CultureInfo.InvariantCulture)
         End Function
 
         ' Tekens die een bestandsnaam onbruikbaar maken.
@@ -584,8 +584,8 @@ ORDER BY seq_nr"
                     ' A batch smaller than 1000 is the last one. The value passed grows by 1000
                     ' per full batch: 0, 1000, 2000. After 500 batches the loop stops without
                     ' error.
-                    If batch.Count < 1000 Then Exit For
-                    pagina += 1000
+                    If batch.Count < YukiSoap.TransactiesPerKeer Then Exit For
+                    pagina += YukiSoap.TransactiesPerKeer
                 Next
             Catch ex As Exception When Not TypeOf ex Is OperationCanceledException OrElse Not annuleer.IsCancellationRequested
                 Throw New InvalidOperationException(Uitleg(ex, annuleer), ex)
@@ -1079,12 +1079,12 @@ ORDER BY seq_nr"
             Else
                 ' ToDictionary throws on a duplicate key. Zendingen guarantees each reference is
                 ' unique within a zending.
-                Dim overOns As Dictionary(Of String, Klaar) = zending.ToDictionary(Function(k) k.Referentie, StringComparer.OrdinalIgnoreCase)
+                Dim perReferentie As Dictionary(Of String, Klaar) = zending.ToDictionary(Function(k) k.Referentie, StringComparer.OrdinalIgnoreCase)
                 Dim teBehandelen As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 For Each b In ontvangen
                     teBehandelen.Add(b.Item1)
                     Dim gevonden As Klaar = Nothing
-                    If Not overOns.TryGetValue(b.Item1, gevonden) Then
+                    If Not perReferentie.TryGetValue(b.Item1, gevonden) Then
                         ' An answer for a reference outside this zending is logged and ignored.
                         Ctx.Log.Invoke($"Yuki meldt een factuur die niet in deze zending zat ({If(b.Item2, "geslaagd", "mislukt")})")
                         Continue For
