@@ -22,8 +22,6 @@ Namespace Lijsten
         DatumTijd = 5
         ' Andere namen voor dezelfde soort
         Text = Tekst
-        tx = Tekst
-        tp = Tekst
         Number = Getal
         Aantal = Getal
         Hoeveelheid = Getal
@@ -31,9 +29,7 @@ Namespace Lijsten
         Geldbedrag = Bedrag
         Valuta = Bedrag
         Currency = Bedrag
-        bd = Bedrag
         [Date] = Datum
-        dt = Datum
         [Boolean] = JaNee
         Bit = JaNee
         Ja = JaNee
@@ -43,10 +39,8 @@ Namespace Lijsten
         Aanvinken = JaNee
         Waarheid = JaNee
         Keuze = JaNee
-        bl = JaNee
         Tijdstip = DatumTijd
         Timestamp = DatumTijd
-        ts = DatumTijd
         Momentopname = DatumTijd
         Tijd = DatumTijd
     End Enum
