@@ -116,4 +116,10 @@ DELETE FROM TALTENIX.stock WHERE art_id = @art; DELETE FROM TALTENIX.material WH
         Assert.Equal("M42F", scherm.GetLogicalDescendants().OfType(Of TextBox)().First(Function(t) If(t.Watermark, "").StartsWith("Zoek op artikelnummer")).Text)
     End Function
 
+    <Fact>
+    Public Sub EenBladZonderTitelsLeestOokDeEersteRijAlsLocatie()
+        Dim r = LocatieImportRegels.HerkenLocaties(New List(Of String()) From {New String() {"Depot Noord", "Rek 1"}, New String() {"Depot Zuid", "Rek 2"}})
+        Assert.Equal({"Depot Noord|Rek 1", "Depot Zuid|Rek 2"}, r.rijen.Select(Function(x) x.Locatie & "|" & x.Plaats))
+    End Sub
+
 End Class

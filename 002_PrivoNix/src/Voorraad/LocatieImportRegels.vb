@@ -20,19 +20,20 @@ Namespace Voorraad
 
         ''' <summary>
         ''' A header cell matches a word below when it equals the word or starts with it followed by
-        ''' a space or "(". So "Locatie (naam)" matches, but "Locatienaam" does not.
+        ''' a space or "(". So "Locatie (naam)" matches, but "Locatienaam" does not. For the location
+        ''' and place titles the space form does not count, as "Depot A" or "Rek 1" is a plain value.
         ''' </summary>
         Private ReadOnly LocatieKoppen As String() = {"locatie", "locaties", "magazijn", "location", "warehouse", "depot", "stockage", "emplacement"}
         Private ReadOnly PlaatsKoppen As String() = {"plaats", "plaatsen", "positie", "posities", "rek", "vak", "rekvak", "position", "place", "bin", "shelf", "rayon"}
         Private ReadOnly VoertuigKoppen As String() = {"voertuig", "bestelwagen", "wagen", "camionette", "vehicle", "van"}
         Private ReadOnly MinimumKoppen As String() = {"geen minimum", "zonder minimum", "niet meetellen", "minimum", "min"}
 
-        Private Function Kop(cel As String, woorden As String()) As Boolean
+        Private Function Kop(cel As String, woorden As String(), Optional metSpatie As Boolean = True) As Boolean
             Dim w = If(cel, "").Trim().ToLowerInvariant()
             If w = "" Then Return False
             ' The match ignores case and surrounding spaces. An empty or missing cell never
             ' matches.
-            Return woorden.Any(Function(x) w = x OrElse w.StartsWith(x & " ") OrElse w.StartsWith(x & "("))
+            Return woorden.Any(Function(x) w = x OrElse (metSpatie AndAlso w.StartsWith(x & " ")) OrElse w.StartsWith(x & "("))
         End Function
 
         Private Function Ja(cel As String) As Boolean
@@ -60,8 +61,8 @@ Namespace Voorraad
             ' same row. With no rows the loop does not run.
             For i = 0 To Math.Min(9, rijen.Count - 1)
                 Dim r = rijen(i)
-                Dim l = Array.FindIndex(r, Function(c) Kop(c, LocatieKoppen))
-                Dim p = Array.FindIndex(r, Function(c) Kop(c, PlaatsKoppen))
+                Dim l = Array.FindIndex(r, Function(c) Kop(c, LocatieKoppen, False))
+                Dim p = Array.FindIndex(r, Function(c) Kop(c, PlaatsKoppen, False))
                 If l >= 0 OrElse p >= 0 Then
                     kopRij = i
                     locatieKolom = l
