@@ -106,4 +106,20 @@ Public Class Part004UblTests
         Assert.Equal($"Factuur F{b} van deze leverancier is al geïmporteerd (journaal {r.Journaal}).", nogEens.Fout)
     End Function
 
+    <Fact>
+    Public Async Function EenMedecontractantlijnKrijgtHaarBtwCategorieInDeUbl() As Task
+        Dim db = StandIn.Database(), nummer = "U" & Random.Shared.Next(10000000)
+        Using c = Await db.OpenAsync()
+            Await c.ExecuteAsync("
+INSERT INTO TALTENIX.invoice (id, type, [date], date_expiration, vat_type, vat_code, language) VALUES (@nummer, 1, GETDATE(), GETDATE(), 3, 1, 1);
+INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, unit_price, vat_code, vat_type) VALUES (@nummer, 1, 1, N'CEM25', 2, 50, 1, 3);", New With {nummer})
+            Try
+                Dim ubl = Await PrivoNix.Data.Peppol.UblFactuur.MaakAsync(c, db.SchemaPrefix, nummer, 1, "")
+                Assert.Matches("<cac:ClassifiedTaxCategory>\s*<cbc:ID>AE</cbc:ID>\s*<cbc:Percent>0.00</cbc:Percent>", ubl)
+            Finally
+                c.Execute("DELETE FROM TALTENIX.invoice_line WHERE invoice_id = @nummer; DELETE FROM TALTENIX.invoice WHERE id = @nummer", New With {nummer})
+            End Try
+        End Using
+    End Function
+
 End Class

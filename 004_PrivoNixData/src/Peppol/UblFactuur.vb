@@ -71,22 +71,22 @@ Namespace Peppol
                 Case C_VAT_CONTRACTOR, C_VAT_INTRAEC, C_VAT_INTRA_SERVICES, C_VAT_ICL_FABRICATION_SALARY,
                      C_VAT_ICL_MOUNTING, C_VAT_ICL_DISTANCE, C_VAT_ICL_SERVICES, C_VAT_ICL_TRIANGLE_ABC,
                      C_VAT_ICL_B2B_SERVICES
-                    L(sb, "")
+                    L(sb, "         <cbc:ID>AE</cbc:ID>")
 
                     L(sb, "         <cbc:Percent>" & CDblS(pct, 2) & "</cbc:Percent>")
                     If metReden Then L(sb, "         <cbc:TaxExemptionReason>" & Res(4232, ProgrammaTaal) & "</cbc:TaxExemptionReason>")
                 Case C_VAT_EXTRAEC
-                    L(sb, "")
+                    L(sb, "         <cbc:ID>G</cbc:ID>")
                     L(sb, "         <cbc:Percent>" & CDblS(pct, 2) & "</cbc:Percent>")
                     If metReden Then L(sb, "         <cbc:TaxExemptionReason>" & Res(4827, ProgrammaTaal) & "</cbc:TaxExemptionReason>")
 
                 Case C_VAT_INTRA_GOODS, C_VAT_ICL_GOODS
-                    L(sb, "")
+                    L(sb, "         <cbc:ID>K</cbc:ID>")
                     L(sb, "         <cbc:Percent>" & CDblS(pct, 2) & "</cbc:Percent>")
                     If metReden Then L(sb, "         <cbc:TaxExemptionReason>" & Res(4828, ProgrammaTaal) & "</cbc:TaxExemptionReason>")
 
                 Case C_VAT_NO_DUTY
-                    L(sb, "")
+                    L(sb, "         <cbc:ID>E</cbc:ID>")
                     L(sb, "         <cbc:Percent>" & CDblS(pct, 2) & "</cbc:Percent>")
             End Select
         End Sub
