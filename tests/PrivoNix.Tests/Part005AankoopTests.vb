@@ -196,4 +196,13 @@ Public Class Part005AankoopTests
         Assert.Equal("0042/2025", Journaalnummer.Volgende("0041/2025"))
     End Sub
 
+    <Fact>
+    Public Sub EenAantalMetEenPuntInDeBevestigingWordtHeelGelezen()
+        Dim bon As New Bestelbon
+        bon.Lijnen.Add(New BestelLijn With {.SeqNr = 1, .Code = "KAB25", .Besteld = 12.5})
+        Dim b As New Leveranciersbevestiging
+        SqlOrderkoppeling.ZoekLijnen(b, New List(Of String) From {"KAB25 kabel 12.5 m"}, bon)
+        Assert.Equal(12.5, b.Lijnen.Single().Aantal)
+    End Sub
+
 End Class

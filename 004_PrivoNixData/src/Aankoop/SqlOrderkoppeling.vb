@@ -263,11 +263,11 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
         Private Shared ReadOnly DatumPatroon As New Regex("(?<!\d)(\d{1,2})[./-](\d{1,2})[./-](\d{4}|\d{2})(?!\d)",
             RegexOptions.Compiled)
         ''' <summary>
-        ''' The first alternative reads Dutch notation such as "1.250,5". The second reads plain
-        ''' numbers with either separator, such as "12.5". Numbers glued to letters, slashes or
-        ''' dashes, such as "A12", are not matched.
+        ''' The first alternative reads Dutch notation such as "1.250,5"; it does not stop before a
+        ''' dot and a digit. The second reads plain numbers with either separator, such as "12.5".
+        ''' Numbers glued to letters, slashes or dashes, such as "A12", are not matched.
         ''' </summary>
-        Private Shared ReadOnly GetalPatroon As New Regex("(?<![\w.,/-])-?\d{1,3}(?:\.\d{3})*(?:,\d+)?(?![\w/-])" &
+        Private Shared ReadOnly GetalPatroon As New Regex("(?<![\w.,/-])-?\d{1,3}(?:\.\d{3})*(?:,\d+)?(?![\w/-]|\.\d)" &
             "|(?<![\w.,/-])-?\d+(?:[.,]\d+)?(?![\w/-])", RegexOptions.Compiled)
         ''' <summary>
         ''' Both accented and unaccented spellings are listed because the words are compared as
