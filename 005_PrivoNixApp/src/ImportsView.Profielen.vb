@@ -25,8 +25,9 @@ Partial Public Class ImportsView
         Dim lijsten As New Dictionary(Of String, IList(Of String))
         For Each g In veldenNu.Select(Function(v) v.Groep).Where(Function(x) x <> "").Distinct()
             Dim sublijst = p.Sublijst(g)
-            ' A group gets a candidate list only when its sublist setting is non-empty.
-            If sublijst <> "" Then lijsten(g) = ImportBestand.Paden(_records.SelectMany(Function(r) {r}), 200).Select(Function(x) x.Item1).ToList
+            ' A group gets a candidate list only when its sublist setting is non-empty: the paths
+            ' inside that sublist's elements across the sample records.
+            If sublijst <> "" Then lijsten(g) = ImportBestand.Paden(_records.SelectMany(Function(r) r.Lijst(sublijst)), 200).Select(Function(x) x.Item1).ToList
         Next
 
         ' Only fields whose source box is empty or null go to the suggester. Every field key

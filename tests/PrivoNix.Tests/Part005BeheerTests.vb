@@ -143,4 +143,27 @@ VALUES (@nummer, 1, @id, @naam, @datum, @vervaldag, @bedrag, 0, 0, 1, @niveau, @
         End Try
     End Function
 
+    ''' <summary>Imports: "Velden voorstellen" for a new profile on a sample file fills a group's fields from the paths
+    ''' inside its sublist (contact: contactpersonen), not from the record's own paths.</summary>
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function VeldenVoorstellenNeemtEenGroepUitZijnSublijst() As Task
+        Dim d = Await DienstenAsync()
+        Dim pad = IO.Path.Combine(IO.Path.GetTempPath(), $"privonix-import-{NieuwId()}.json")
+        IO.File.WriteAllText(pad, "[{""naam"": ""Bouw NV"", ""contactpersonen"": [{""naam"": ""Jan"", ""functie"": ""zaakvoerder""}]}]")
+        Try
+            Dim scherm As New ImportsView(d)
+            Call New Avalonia.Controls.Window With {.Content = scherm}.Show()
+            Dim nieuw = Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm).OfType(Of Avalonia.Controls.Button)().
+                First(Function(b) "+  Nieuw profiel".Equals(b.Content))
+            nieuw.RaiseEvent(New Avalonia.Interactivity.RoutedEventArgs(Avalonia.Controls.Button.ClickEvent))
+            Dim soort = GetType(ImportsView), bindend = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            ' What "Voorbeeldbestand kiezen…" does with the chosen file.
+            soort.GetMethod("LeesVoorbeeld", bindend).Invoke(scherm, {pad})
+            Dim bronnen = CType(soort.GetField("_bronnen", bindend).GetValue(scherm), Dictionary(Of String, Avalonia.Controls.TextBox))
+            Assert.Equal("functie", bronnen("contact.functie").Text)
+        Finally
+            IO.File.Delete(pad)
+        End Try
+    End Function
+
 End Class
