@@ -101,9 +101,9 @@ Partial Public Class KboView
             .Notitie = If(notitie.Text, "").Trim(),
             .TerugbellenOp = cVolgen.SelectedDate
         }
-        ' With no status chosen SelectedIndex is -1. Math.Max turns that into 0, so the first
-        ' status is used and the index never goes out of range.
-        Dim gekozenStatus As String = KboOpvolging.Statussen(Math.Max(0, cStatus.SelectedIndex))
+        ' With no status chosen the company keeps its status; only one without a status gets the
+        ' first (Math.Max turns SelectedIndex -1 into 0, so the index never goes out of range).
+        Dim gekozenStatus As String = If(statusGekozen OrElse o.Status = "", KboOpvolging.Statussen(Math.Max(0, cStatus.SelectedIndex)), o.Status)
         ' A final status ('Klant geworden' or 'Geen interesse') drops the callback date, whatever
         ' the picker holds.
         Dim terugbellen As DateTime? = If(gekozenStatus = "Klant geworden" OrElse gekozenStatus = "Geen interesse", Nothing, cVolgen.SelectedDate)

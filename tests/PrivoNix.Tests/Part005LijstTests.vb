@@ -270,4 +270,44 @@ Public Class Part005LijstTests
         End Try
     End Function
 
+    ''' <summary>Prospectie (KBO): a contact noted without choosing a status ("Contact noteren…", Bewaren) keeps the
+    ''' company's follow-up status.</summary>
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function EenContactZonderGekozenStatusHoudtDeStatus() As Task
+        Dim d = Await Part005BeheerTests.DienstenAsync()
+        Dim o As New PrivoNix.Kbo.KboOnderneming With {.Id = 990000000000L + Random.Shared.Next(1000000), .Naam = "Prospect " & Uniek()}
+        Await d.Kbo.ZetStatusAsync(o, "Afspraak", Nothing)
+        o.Status = "Afspraak"
+        Try
+            Dim scherm As New KboView(d)
+            Dim laag As New Avalonia.Controls.Grid With {.IsVisible = False}
+            Dim venster As New Avalonia.Controls.Window
+            Dim namen As New Avalonia.Controls.NameScope
+            Avalonia.Controls.NameScope.SetNameScope(venster, namen)
+            namen.Register("DialoogLaag", laag)
+            Dim basis As New Avalonia.Controls.Grid
+            basis.Children.Add(scherm)
+            basis.Children.Add(laag)
+            venster.Content = basis
+            venster.Show()
+            Dim bezig = CType(GetType(KboView).GetMethod("ContactVensterAsync", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                              Invoke(scherm, New Object() {o, False}), Task)
+            For wacht = 1 To 100
+                If laag.Children.Count > 0 Then Exit For
+                Await Task.Delay(50)
+            Next
+            Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(laag).OfType(Of Avalonia.Controls.Button)().
+                First(Function(b) "Bewaren".Equals(b.Content)).RaiseEvent(New Avalonia.Interactivity.RoutedEventArgs(Avalonia.Controls.Button.ClickEvent))
+            Await bezig
+            Using c = Await StandIn.Database().OpenAsync()
+                Assert.Equal(1, Await c.ExecuteScalarAsync(Of Integer)("SELECT COUNT(*) FROM TALTENIX.erp_prospect_contact WHERE onderneming = @Id", New With {o.Id}))
+                Assert.Equal("Afspraak", Await c.ExecuteScalarAsync(Of String)("SELECT status FROM TALTENIX.erp_prospect WHERE onderneming = @Id", New With {o.Id}))
+            End Using
+        Finally
+            Using c = StandIn.Database().OpenAsync().GetAwaiter().GetResult()
+                c.Execute("DELETE FROM TALTENIX.erp_prospect_contact WHERE onderneming = @Id; DELETE FROM TALTENIX.erp_prospect WHERE onderneming = @Id", New With {o.Id})
+            End Using
+        End Try
+    End Function
+
 End Class
