@@ -209,7 +209,8 @@ Partial Public Class BoekhoudingView
                 ' 31 December, so a comparison always has a closed period.
                 Await Vergelijk(If(_compareFrom.SelectedDate, New Date(Date.Today.Year, 1, 1)), If(_compareTo.SelectedDate, New Date(Date.Today.Year, 12, 31)), pakketNaam)
             End Sub
-        AddHandler _cEnkel.IsCheckedChanged, Sub(s, e) ToonVergelijking()
+        RemoveHandler _cEnkel.IsCheckedChanged, AddressOf EnkelGewijzigd
+        AddHandler _cEnkel.IsCheckedChanged, AddressOf EnkelGewijzigd
         Dim uitleg = Kaart.CreateTextBlock(VtF($"Zet de facturen en creditnota's van de periode in TALTENIX naast die in {pakketNaam}: staat elke factuur erin, met hetzelfde bedrag, ") &
                     VtF($"dezelfde btw en klant, en klopt het vinkje 'doorgeboekt'? Er wordt enkel gelezen, in TALTENIX en in {pakketNaam}."), "Muted")
         uitleg.TextWrapping = TextWrapping.Wrap
@@ -272,6 +273,10 @@ Partial Public Class BoekhoudingView
     Private Shared Function KeuzesUit(Of T)(grid As DataGrid) As List(Of KiesRij(Of T))
         Return grid.SelectedItems.OfType(Of T).Select(Function(x) New KiesRij(Of T)(x)).ToList
     End Function
+
+    Private Sub EnkelGewijzigd(s As Object, e As Avalonia.Interactivity.RoutedEventArgs)
+        ToonVergelijking()
+    End Sub
 
     Private Sub ToonVergelijking()
         ' An unset checkbox counts as unchecked, so all rows are shown.
