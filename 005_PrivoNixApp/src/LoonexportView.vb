@@ -134,7 +134,7 @@ Public Class LoonexportView
         If _data Is Nothing Then Return
         Dim gegevens = _data
         If gegevens.Stand.Vergrendeld AndAlso
-                Await Dialoog.VraagAsync(Me, "Loonexport", VertaalFuncties.VtF($"{New Date(_jaar, _maand, 1).ToString("MMMM yyyy", UrenTaal.Datumcultuur)} is al geëxporteerd op {gegevens.Stand.ExportOp:dd/MM/yyyy}. Opnieuw een bestand maken?"),
+                Await Dialoog.VraagAsync(Me, "Loonexport", VertaalFuncties.VtF($"{New Date(gegevens.Jaar, gegevens.Maand, 1).ToString("MMMM yyyy", UrenTaal.Datumcultuur)} is al geëxporteerd op {gegevens.Stand.ExportOp:dd/MM/yyyy}. Opnieuw een bestand maken?"),
                                          "Annuleren", "Opnieuw exporteren") <> 1 Then Return
         Dim problemen = gegevens.Controles.Where(Function(c) Not c.Waarschuwing).ToList()
         If problemen.Count > 0 Then
@@ -147,7 +147,7 @@ Public Class LoonexportView
         Dim extensie = If(String.IsNullOrWhiteSpace(_profiel.Extensie), "csv", _profiel.Extensie.Trim().TrimStart("."c))
         Dim bestand = Await venster.StorageProvider.SaveFilePickerAsync(New Avalonia.Platform.Storage.FilePickerSaveOptions With {
             .Title = VertaalFuncties.Vt("Loonexport"),
-            .SuggestedFileName = $"Prestaties {_jaar}-{_maand:00}.{extensie}",
+            .SuggestedFileName = $"Prestaties {gegevens.Jaar}-{gegevens.Maand:00}.{extensie}",
             .DefaultExtension = extensie,
             .FileTypeChoices = New Avalonia.Platform.Storage.FilePickerFileType() {New Avalonia.Platform.Storage.FilePickerFileType(VertaalFuncties.Vt("Bestand")) With {.Patterns = New String() {"*." & extensie}}}
         })
@@ -162,20 +162,21 @@ Public Class LoonexportView
             Return
         End Try
         If Await Dialoog.VraagAsync(Me, "Loonexport",
-                                        VertaalFuncties.VtF($"Bewaard: {pad}{System.Environment.NewLine}{System.Environment.NewLine}De maand nu vergrendelen? Het ERP weigert dan wijzigingen in {New Date(_jaar, _maand, 1).ToString("MMMM yyyy", UrenTaal.Datumcultuur)}, en je ziet het als er in TALTENIX nog iets verandert."),
+                                        VertaalFuncties.VtF($"Bewaard: {pad}{System.Environment.NewLine}{System.Environment.NewLine}De maand nu vergrendelen? Het ERP weigert dan wijzigingen in {New Date(gegevens.Jaar, gegevens.Maand, 1).ToString("MMMM yyyy", UrenTaal.Datumcultuur)}, en je ziet het als er in TALTENIX nog iets verandert."),
                                         "Niet vergrendelen", "Vergrendelen") = 1 Then
-            Await _diensten.LoonExport.VergrendelAsync(_jaar, _maand, pad, gegevens.Regels.Sum(Function(r) r.Uren), gegevens.Regels.Count)
+            Await _diensten.LoonExport.VergrendelAsync(gegevens.Jaar, gegevens.Maand, pad, gegevens.Regels.Sum(Function(r) r.Uren), gegevens.Regels.Count)
         End If
         _melding.Text = VertaalFuncties.Vt("Bewaard: ") & pad
         Await LaadAsync()
     End Function
     Private Async Function OntgrendelAsync() As Task
+        Dim gegevens = _data
         Dim reden As New TextBox With {.Watermark = "waarom (bv. correctie ziekte Jan)"}
         Dim stapel As New StackPanel With {.Spacing = 8}
         stapel.Children.Add(Kaart.CreateTextBlock("Na het ontgrendelen kan je de uren van deze maand weer aanpassen. Vergeet niet de correctie aan het secretariaat te bezorgen.", "Muted"))
         stapel.Children.Add(reden)
         If Await Dialoog.ToonAsync(Me, "Maand ontgrendelen", stapel, 480, "Annuleren", "Ontgrendelen") <> 1 Then Return
-        Await _diensten.LoonExport.OntgrendelAsync(_jaar, _maand, If(reden.Text, ""))
+        Await _diensten.LoonExport.OntgrendelAsync(gegevens.Jaar, gegevens.Maand, If(reden.Text, ""))
         Await LaadAsync()
     End Function
 

@@ -155,4 +155,67 @@ Public Class Part005UrenTests
         Assert.Empty(CType(grid.ItemsSource, IEnumerable(Of Werkblok)))
     End Function
 
+    ''' <summary>A payroll export whose month loads wait until the test answers them, one per month.</summary>
+    Private Class TraagLoon
+        Implements ILoonExport
+        Public ReadOnly Vragen As New Dictionary(Of Integer, TaskCompletionSource(Of LoonMaand))
+        Public Function LoonProfielAsync() As Task(Of LoonProfiel) Implements ILoonExport.LoonProfielAsync
+            Return Task.FromResult(New LoonProfiel)
+        End Function
+        Public Function LoonMaandAsync(jaar As Integer, maand As Integer, p As LoonProfiel) As Task(Of LoonMaand) Implements ILoonExport.LoonMaandAsync
+            Vragen(maand) = New TaskCompletionSource(Of LoonMaand)
+            Return Vragen(maand).Task
+        End Function
+        Public Function BewaarLoonProfielAsync(p As LoonProfiel) As Task Implements ILoonExport.BewaarLoonProfielAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function VergrendelAsync(jaar As Integer, maand As Integer, bestand As String, uren As Double, lijnen As Integer) As Task Implements ILoonExport.VergrendelAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function OntgrendelAsync(jaar As Integer, maand As Integer, reden As String) As Task Implements ILoonExport.OntgrendelAsync
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    ''' <summary>LoonexportView: Exporteren clicked while the next month still loads exports the month on screen and
+    ''' names that month.</summary>
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function ExporterenTijdensHetLadenVanDeVolgendeMaandNoemtDeGetoondeMaand() As Task
+        Dim d = Await Part005BeheerTests.DienstenAsync()
+        Dim loon As New TraagLoon
+        GetType(PrivoNix.App.Diensten).GetField("_LoonExport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(d, loon)
+        Dim scherm As New PrivoNix.App.LoonexportView(d)
+        Dim laag As New Avalonia.Controls.Grid With {.IsVisible = False}
+        Dim venster As New Avalonia.Controls.Window
+        Dim namen As New Avalonia.Controls.NameScope
+        Avalonia.Controls.NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim basis As New Avalonia.Controls.Grid
+        basis.Children.Add(scherm) : basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Dim getoond = Date.Today.AddMonths(-1)
+        For wacht = 1 To 100
+            If loon.Vragen.ContainsKey(getoond.Month) Then Exit For
+            Await Task.Delay(20)
+        Next
+        loon.Vragen(getoond.Month).SetResult(New LoonMaand With {.Jaar = getoond.Year, .Maand = getoond.Month,
+                                                                   .Stand = New LoonMaandStand With {.Vergrendeld = True, .ExportOp = getoond}})
+        Dim knoppen = Function() Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(scherm).OfType(Of Avalonia.Controls.Button)()
+        For wacht = 1 To 100
+            If knoppen().Any(Function(b) "Ontgrendelen…".Equals(b.Content)) Then Exit For
+            Await Task.Delay(20)
+        Next
+
+        ' The next month is asked for and not yet answered when Exporteren is clicked.
+        For Each tekst In {"▶", "Exporteren…"}
+            knoppen().First(Function(b) tekst.Equals(b.Content)).RaiseEvent(New Avalonia.Interactivity.RoutedEventArgs(Avalonia.Controls.Button.ClickEvent))
+        Next
+
+        Dim vraag = Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(laag).OfType(Of Avalonia.Controls.TextBlock)().
+            Select(Function(t) t.Text).First(Function(t) t IsNot Nothing AndAlso t.Contains("geëxporteerd"))
+        PrivoNix.App.Dialoog.KlikKnop(scherm, "Annuleren")
+        Assert.StartsWith(getoond.ToString("MMMM yyyy", PrivoNix.App.UrenTaal.Datumcultuur()), vraag)
+    End Function
+
 End Class
