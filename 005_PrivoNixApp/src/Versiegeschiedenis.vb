@@ -159,9 +159,12 @@ Public Module Versiegeschiedenis
         ' The synchroniserend flag stops the list and the timeline from updating each other in
         ' a loop. When the slider moves, it sets the list selection with the flag raised. The
         ' list handler then still loads that version but does not write the slider back.
-        Dim toegepast = False, synchroniserend = False
+        ' verzoek counts the difference requests: only the last one fills the panel.
+        Dim toegepast = False, synchroniserend = False, verzoek = 0
         Dim binnengeladen As ValueReader(Of DocumentVersie, Task) =
             Async Function(v)
+                verzoek += 1
+                Dim dit = verzoek
                 inhoud.Text = $"{v.Tijd:dd/MM/yyyy HH:mm} · {If(v.Wie <> "", v.Wie, "?")} · {BronTekst(v.Bron)}"
                 bijlage.Children.Clear()
                 ' The first entry in the service's list counts as the current state, while the
@@ -179,6 +182,7 @@ Public Module Versiegeschiedenis
                 Try
                     Dim verschil As List(Of VersieVerschil)
                     verschil = Await diensten.Versies.VerschilAsync(soort, nummer, v.Id)
+                    If dit <> verzoek Then Return
                     ' This removes the "Laden…" placeholder before the result or the error
                     ' text is added.
                     bijlage.Children.Clear()
@@ -202,6 +206,7 @@ Public Module Versiegeschiedenis
                         Next
                     Next
                 Catch ex As Exception
+                    If dit <> verzoek Then Return
                     bijlage.Children.Clear()
                     bijlage.Children.Add(Kaart.CreateTextBlock(Vt("Vergelijken lukte niet: ") & ex.Message, "Muted"))
                 End Try

@@ -203,4 +203,69 @@ Public Class Part005VerkoopTests
         Assert.Equal(605, f.TotaalIncl, 2)
     End Function
 
+    ''' <summary>Versions 3 (now), 2 and 1 of a document, whose differences wait until the test answers them.</summary>
+    Private Class TraagVerschil
+        Implements IVersies
+        Public ReadOnly Vragen As New Dictionary(Of Long, TaskCompletionSource(Of List(Of VersieVerschil)))
+        Public Function LijstAsync(soort As String, nummer As String) As Task(Of List(Of DocumentVersie)) Implements IVersies.LijstAsync
+            Return Task.FromResult({3L, 2L, 1L}.Select(Function(id) New DocumentVersie With {.Id = id, .Tijd = Date.Today.AddDays(id)}).ToList())
+        End Function
+        Public Function VerschilAsync(soort As String, nummer As String, versieId As Long) As Task(Of List(Of VersieVerschil)) Implements IVersies.VerschilAsync
+            Vragen(versieId) = New TaskCompletionSource(Of List(Of VersieVerschil))
+            Return Vragen(versieId).Task
+        End Function
+        Public Function KanTerugzettenAsync(soort As String, nummer As String) As Task(Of String) Implements IVersies.KanTerugzettenAsync
+            Return Task.FromResult("")
+        End Function
+        Public Function VastleggenAsync(soort As String, nummer As String, bron As String) As Task(Of Boolean) Implements IVersies.VastleggenAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function TerugzettenAsync(soort As String, nummer As String, versieId As Long) As Task(Of String) Implements IVersies.TerugzettenAsync
+            Throw New NotImplementedException()
+        End Function
+        Public Function OfferteLijnenAsync(nummer As String, versieId As Long) As Task(Of List(Of PrivoNix.Offertes.OfferteLijn)) Implements IVersies.OfferteLijnenAsync
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+    ''' <summary>Versiegeschiedenis: version 1 is chosen while version 2's differences still load; version 2's
+    ''' late answer does not replace version 1's differences.</summary>
+    <Avalonia.Headless.XUnit.AvaloniaFact>
+    Public Async Function EenLaatVerschilVanEenVorigeKeuzeVervangtHetGetoondeNiet() As Task
+        Dim d = Await Part005BeheerTests.DienstenAsync()
+        Dim versies As New TraagVerschil
+        GetType(PrivoNix.App.Diensten).GetField("_Versies", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(d, versies)
+        Dim vanaf As New Avalonia.Controls.Border
+        Dim laag As New Avalonia.Controls.Grid With {.IsVisible = False}
+        Dim venster As New Avalonia.Controls.Window
+        Dim namen As New Avalonia.Controls.NameScope
+        Avalonia.Controls.NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim basis As New Avalonia.Controls.Grid
+        basis.Children.Add(vanaf) : basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Dim open = PrivoNix.App.Versiegeschiedenis.ToonAsync(vanaf, d, "factuur", "F1", True)
+        Dim teksten = Function() Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(laag).OfType(Of Avalonia.Controls.TextBlock)().Select(Function(t) t.Text).ToList()
+        For wacht = 1 To 100
+            If versies.Vragen.ContainsKey(2) Then Exit For
+            Await Task.Delay(20)
+        Next
+
+        Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(laag).OfType(Of Avalonia.Controls.ListBox)().Single().SelectedIndex = 2
+        versies.Vragen(1).SetResult(New List(Of VersieVerschil) From {New VersieVerschil With {.Waar = "Kop", .Veld = "Klant", .Toen = "A", .Nu = "B"}})
+        For wacht = 1 To 100
+            If teksten().Any(Function(t) t IsNot Nothing AndAlso t.StartsWith("Klant:")) Then Exit For
+            Await Task.Delay(20)
+        Next
+        versies.Vragen(2).SetResult(New List(Of VersieVerschil) From {New VersieVerschil With {.Waar = "Kop", .Veld = "Totaal", .Toen = "1", .Nu = "2"}})
+        Await Task.Delay(200)
+
+        Dim getoond = teksten()
+        PrivoNix.App.Dialoog.KlikKnop(vanaf, "Sluiten")
+        Await open
+        Assert.Contains(getoond, Function(t) t IsNot Nothing AndAlso t.StartsWith("Klant:"))
+        Assert.DoesNotContain(getoond, Function(t) t IsNot Nothing AndAlso t.StartsWith("Totaal:"))
+    End Function
+
 End Class
