@@ -398,8 +398,8 @@ Public Class RelatieOverzichtPaneel
             Return
         End If
         Try
-            ' Filtering by customer happens after the fetch. Only matching projects among
-            ' those 10 appear, so fewer or none may show.
+            ' RecentAsync gives all projects (a list loaded at most 10 minutes ago is reused);
+            ' this customer's are picked from it.
             Dim projecten = Await _diensten.Projecten.RecentAsync(10)
             Dim lijst As New StackPanel
             ' Running projects first, then the lowest expected margin first.
