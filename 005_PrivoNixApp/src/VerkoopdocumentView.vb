@@ -357,7 +357,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       ' project, remove posting.
       Dim alleActies As New List(Of Documentactie)
       ' Cost and margin are offered only when cost prices are not hidden for this user.
-      If Not _diensten.KostprijzenVerborgen Then
+      If _diensten IsNot Nothing AndAlso Not _diensten.KostprijzenVerborgen Then
         alleActies.Add(New Documentactie With {
                        .Tekst = "Marge en kostprijzen…",
                        .Uitleg = "Verkoop, kost en marge van dit " &
@@ -417,7 +417,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
       ' The create right for the bron's menu is passed to the gear menu.
       Me.FindControl(Of ContentControl)("Opties").Content =
         Documentopties.Tandwiel(_diensten, opties, alleActies,
-                                _diensten.Mag(_bron.MenuId, Toegang.Creatie))
+                                _diensten IsNot Nothing AndAlso _diensten.Mag(_bron.MenuId, Toegang.Creatie))
     End If
 
     AddHandler Me.FindControl(Of CalendarDatePicker)(

@@ -10,6 +10,7 @@ Imports PrivoNix.Documenten
 ''' <summary>
 ''' A sales document's header tick boxes: "Betaald" ticked on an invoice's screen and saved with Bewaren
 ''' reaches the invoice in the database. The invoice screen runs headless in a window, against the SQL Server stand-in.
+''' Also the screen built without services, as its constructor allows: it shows.
 ''' </summary>
 Public Class Part005VerkoopVinkjesTests
 
@@ -46,5 +47,12 @@ DELETE FROM TALTENIX.relation WHERE id = @klant; DELETE FROM {db.Sys}erp_versie 
             End Using
         End Try
     End Function
+
+    <AvaloniaFact>
+    Public Sub EenOfferteZonderDienstenToontZich()
+        Dim scherm As New VerkoopdocumentView(Nothing, New OfferteBron(Nothing), "")
+        Call New Window With {.Content = scherm}.Show()
+        Assert.Equal("OfferteBron", scherm.Bronsoort)
+    End Sub
 
 End Class
