@@ -211,9 +211,9 @@ Partial Public Class VerkoopdocumentView
         Dim kostVerborgen = If(Me._diensten?.KostprijzenVerborgen, True)
         ' Lot and serial number columns are only offered for invoices, credit notes and
         ' delivery notes.
-        Dim metLotEnSerie = ((Me._bron.Naam = "factuur") OrElse (Me._bron.Naam = "creditnota") OrElse (Me._bron.Naam = "leveringsbon"))
+        Dim metLotEnSerie = ((Me._bron?.Naam = "factuur") OrElse (Me._bron?.Naam = "creditnota") OrElse (Me._bron?.Naam = "leveringsbon"))
         ' Standard keys come first, in their own order, followed by the visible extra keys.
-        Return StandaardSleutels.Where(Function(s) s <> "aanvulling" OrElse Me._bron.AanvullingKolom <> "").Concat(
+        Return StandaardSleutels.Where(Function(s) s <> "aanvulling" OrElse Me._bron?.AanvullingKolom <> "").Concat(
             ExtraSleutels.Where(Function(s) Not (kostVerborgen AndAlso (s = "kostprijs" OrElse s = "marge")) AndAlso
                                     (metLotEnSerie OrElse (s <> "lot" AndAlso s <> "serie")))).ToList
     End Function

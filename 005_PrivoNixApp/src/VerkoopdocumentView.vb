@@ -428,7 +428,7 @@ Partial Public Class VerkoopdocumentView : Inherits UserControl
                              "DatDatum").SelectedDate
                  ' A cleared date is not passed to the bron but still marks the document as
                  ' changed; during filling neither happens.
-                 If datum IsNot Nothing Then _bron.DatumGewijzigd(datum.Value)
+                 If datum IsNot Nothing Then _bron?.DatumGewijzigd(datum.Value)
                  Gewijzigd
                End Sub
 

@@ -10,7 +10,7 @@ Imports PrivoNix.Documenten
 ''' <summary>
 ''' A sales document's header tick boxes: "Betaald" ticked on an invoice's screen and saved with Bewaren
 ''' reaches the invoice in the database. The invoice screen runs headless in a window, against the SQL Server stand-in.
-''' Also the screen built without services, as its constructor allows: it shows.
+''' Also the screen built without services or without a source, as its constructor allows: it shows, and takes a date.
 ''' </summary>
 Public Class Part005VerkoopVinkjesTests
 
@@ -53,6 +53,19 @@ DELETE FROM TALTENIX.relation WHERE id = @klant; DELETE FROM {db.Sys}erp_versie 
         Dim scherm As New VerkoopdocumentView(Nothing, New OfferteBron(Nothing), "")
         Call New Window With {.Content = scherm}.Show()
         Assert.Equal("OfferteBron", scherm.Bronsoort)
+    End Sub
+
+    <AvaloniaFact>
+    Public Sub EenDatumKiezenOpEenSchermZonderBron()
+        Dim scherm As New VerkoopdocumentView()
+        Call New Window With {.Content = scherm}.Show()
+        ' A handler added after the screen's own runs only when the screen's handler finished.
+        Dim gezien As Date? = Nothing
+        Dim datum = scherm.FindControl(Of CalendarDatePicker)("DatDatum")
+        AddHandler datum.SelectedDateChanged, Sub() gezien = datum.SelectedDate
+        datum.SelectedDate = New Date(2024, 5, 1)
+        Avalonia.Threading.Dispatcher.UIThread.RunJobs()
+        Assert.Equal(CType(New Date(2024, 5, 1), Date?), gezien)
     End Sub
 
 End Class
