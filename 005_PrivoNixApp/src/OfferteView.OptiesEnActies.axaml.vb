@@ -52,6 +52,7 @@ Partial Public Class OfferteView
             End If
             AddHandler vakje.Click, Sub(sender, e)
                                         OfferteOpties.Zet(sleutel, vakje.IsChecked.GetValueOrDefault())
+                                        If sleutel = "ChangeSameArticles" Then lijstOpties.IsEnabled = vakje.IsChecked.GetValueOrDefault()
                                     End Sub
             opties.Children.Add(vakje)
 

@@ -94,4 +94,36 @@ DELETE FROM {db.Sys}erp_versie WHERE soort = N'offerte' AND nummer = @id", New W
         End Try
     End Function
 
+    ''' <summary>The quote's options pop-up: ticking "same articles" makes the list of what to adjust along usable.</summary>
+    <AvaloniaFact>
+    Public Async Function ZelfdeArtikelsAanvinkenMaaktDeLijstBruikbaar() As Task
+        Dim was = OfferteOpties.Lees("ChangeSameArticles")
+        OfferteOpties.Zet("ChangeSameArticles", False)
+        Dim klant As Integer
+        Using c = Await StandIn.Database().OpenAsync()
+            klant = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.relation")
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer) VALUES (@klant, N'Optieklant', @ref, 1)", New With {klant, .ref = $"K{klant}"})
+        End Using
+        Dim id = Await New SqlOffertes(StandIn.Database()).NieuwAsync(klant, "Opties", New NieuweOfferteOpties)
+        Try
+            Dim s = Await OpenAsync(Await Part005BeheerTests.DienstenAsync(), id)
+            Dim opties = s.Scherm.GetLogicalDescendants().OfType(Of Button)().Select(Function(b) TryCast(TryCast(b.Flyout, Flyout)?.Content, StackPanel)) _
+                .First(Function(p) p IsNot Nothing AndAlso p.Children.OfType(Of CheckBox)().Any())
+            Dim schakelaar = opties.Children.OfType(Of CheckBox)().First(Function(v) "Artikelen met dezelfde artikelnummers gelijktijdig aanpassen".Equals(v.Content))
+            Dim lijst = CType(opties.Children(opties.Children.IndexOf(schakelaar) + 1), StackPanel)
+            Assert.False(lijst.IsEnabled)
+
+            schakelaar.IsChecked = True
+            schakelaar.RaiseEvent(New RoutedEventArgs(Button.ClickEvent))
+
+            Assert.True(lijst.IsEnabled)
+        Finally
+            OfferteOpties.Zet("ChangeSameArticles", was)
+            Using c = StandIn.Database().OpenAsync().GetAwaiter().GetResult()
+                c.Execute("DELETE FROM TALTENIX.estimate_lock WHERE estimate_id = @id; DELETE FROM TALTENIX.estimate_item WHERE estimate_id = @id;
+DELETE FROM TALTENIX.estimate WHERE id = @id; DELETE FROM TALTENIX.relation WHERE id = @klant", New With {id, klant})
+            End Using
+        End Try
+    End Function
+
 End Class
