@@ -120,6 +120,9 @@ Partial Public Class OnderhoudFicheView
 
     Private Async Function AndereKlantAsync(relatieId As Integer) As Task
         Dim nieuw As Onderhoudscontract = Await _diensten.Onderhoud.NieuwAsync(relatieId)
+        ' BouwAsync recreates every input from _contract, so unsaved edits must be copied back
+        ' first or they are lost; the new customer's data below then goes over them.
+        LeesVelden()
         ' Only the customer data is taken from the freshly created contract. All other contract
         ' fields keep their current values.
         _contract.RelatieId = nieuw.RelatieId
@@ -136,9 +139,6 @@ Partial Public Class OnderhoudFicheView
         ' The old customer's delivery addresses do not apply to the new one. Volgnr 0 is the
         ' "Adres van de klant" choice.
         _contract.LeveringsadresVolgnr = 0
-        ' BouwAsync recreates every input from _contract, so unsaved edits must be copied back
-        ' first or they are lost.
-        LeesVelden()
         Await BouwAsync()
         ' The rebuild reset _gewijzigd, so the customer switch is flagged as a change again. It is
         ' posted so it runs after the rebuild's own queued work.

@@ -269,6 +269,40 @@ VALUES (@offerte, 1, N'1.1', N'P', N'Metselwerk', N'm2', 100, 25, 2500, 1, 0), (
         Assert.Equal(270, Await FactuurExclAsync(res.Facturen.Single().Item3), 2)
     End Function
 
+    ''' <summary>"Andere klant…" on a new contract: the contract takes the new customer's VAT type and the customer's own
+    ''' address, not what the previous customer had in those boxes.</summary>
+    <AvaloniaFact>
+    Public Async Function EenAndereKlantOpHetContractBrengtZijnBtwTypeEnAdresMee() As Task
+        Dim eerste = Await KlantAsync("Klant Voor Wissel")
+        Dim andere = Await KlantAsync("Klant Na Wissel")
+        Using c = Await StandIn.Database().OpenAsync()
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation_delivery (relation_id, seq_nr, name, street, city, fl_active) VALUES (@eerste, 1, N'Werf', N'Dorp 2', N'Gent', 1);
+UPDATE TALTENIX.relation SET vat_type = 3, name = @naam WHERE id = @andere", New With {eerste, andere, .naam = $"Wisselklant {andere}"})
+        End Using
+        Dim scherm As New OnderhoudFicheView(Await Part005BeheerTests.DienstenAsync(), "", eerste)
+        Dim venster As New Window With {.Content = scherm}
+        venster.Show()
+        Await scherm.Geladen
+        Dim vak = Function(naam As String) CType(GetType(OnderhoudFicheView).GetField(naam, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(scherm), ComboBox)
+        ' The first customer's delivery address "Werf" is chosen as installation address.
+        vak("_adres").SelectedIndex = vak("_adres").ItemCount - 1
+        Dim zoeker = scherm.GetLogicalDescendants().OfType(Of ZoekVak)().First(Function(z) z.Watermark = "Andere klant…")
+        zoeker.Typ($"Wisselklant {andere}")
+        For wacht = 1 To 200
+            If zoeker.HeeftResultaten Then Exit For
+            Await Task.Delay(50)
+        Next
+        Dim voorheen = vak("_btwType")
+        zoeker.KiesEerste()
+        For wacht = 1 To 200
+            If vak("_btwType") IsNot voorheen Then Exit For
+            Await Task.Delay(50)
+        Next
+
+        Assert.Equal(3, CType(vak("_btwType").SelectedItem, PrivoNix.Relaties.Keuze).Waarde)
+        Assert.Equal(0, CType(vak("_adres").SelectedItem, PrivoNix.Relaties.Keuze).Waarde)
+    End Function
+
     ''' <summary>Two plan lines with the same text (as "+ Lijn" makes after a removal): the later one, edited and chosen, is
     ''' the one "Factuur maken…" offers after the save, with its own amount.</summary>
     <AvaloniaFact>
