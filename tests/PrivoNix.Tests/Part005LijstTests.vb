@@ -280,16 +280,7 @@ Public Class Part005LijstTests
         o.Status = "Afspraak"
         Try
             Dim scherm As New KboView(d)
-            Dim laag As New Avalonia.Controls.Grid With {.IsVisible = False}
-            Dim venster As New Avalonia.Controls.Window
-            Dim namen As New Avalonia.Controls.NameScope
-            Avalonia.Controls.NameScope.SetNameScope(venster, namen)
-            namen.Register("DialoogLaag", laag)
-            Dim basis As New Avalonia.Controls.Grid
-            basis.Children.Add(scherm)
-            basis.Children.Add(laag)
-            venster.Content = basis
-            venster.Show()
+            Dim laag = StandIn.ToonMetDialoogLaag(scherm)
             Dim bezig = CType(GetType(KboView).GetMethod("ContactVensterAsync", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
                               Invoke(scherm, New Object() {o, False}), Task)
             For wacht = 1 To 100

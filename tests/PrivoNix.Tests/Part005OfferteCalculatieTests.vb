@@ -53,12 +53,8 @@ Public Class Part005OfferteCalculatieTests
     <AvaloniaFact>
     Public Async Function FactorenBlijvenNaBewarenEnHeropenen() As Task
         Dim d = Await Part005BeheerTests.DienstenAsync()
-        Dim klant As Integer
-        Using c = Await StandIn.Database().OpenAsync()
-            klant = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.relation")
-            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer) VALUES (@klant, N'Calculatieklant', @ref, 1)", New With {klant, .ref = $"K{klant}"})
-        End Using
-        Dim id = Await New SqlOffertes(StandIn.Database()).NieuwAsync(klant, "Calculatie", New NieuweOfferteOpties)
+        Dim nieuw = Await NieuweOfferteAsync("Calculatieklant", "Calculatie")
+        Dim klant = nieuw.Klant, id = nieuw.Id
         Try
             Dim s = Await OpenAsync(d, id)
             ' Boxes 1-7: material, labour, equipment, subcontracting, unit price, hours %, extra hours; then the
@@ -83,28 +79,39 @@ Public Class Part005OfferteCalculatieTests
             Assert.Equal({"10", "20", "30", "40", "50", "60", "70", "5", "Risico", "2", "Algemeen", "8", "Winst"},
                          terug.Skip(1).Take(13).Select(Function(t) t.Text))
         Finally
-            Dim db = StandIn.Database()
-            Using c = db.OpenAsync().GetAwaiter().GetResult()
-                For Each tabel In {"estimate_calculation", "estimate_item", "estimate_lock"}
-                    c.Execute($"DELETE FROM TALTENIX.{tabel} WHERE estimate_id = @id", New With {id})
-                Next
-                c.Execute($"DELETE FROM TALTENIX.estimate WHERE id = @id; DELETE FROM TALTENIX.relation WHERE id = @klant;
-DELETE FROM {db.Sys}erp_versie WHERE soort = N'offerte' AND nummer = @id", New With {id, klant})
-            End Using
+            Verwijder(klant, id)
         End Try
     End Function
+
+    ''' <summary>A new customer and a new quote for it, as these tests start from.</summary>
+    Private Shared Async Function NieuweOfferteAsync(naam As String, omschrijving As String) As Task(Of (Klant As Integer, Id As String))
+        Dim klant As Integer
+        Using c = Await StandIn.Database().OpenAsync()
+            klant = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.relation")
+            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer) VALUES (@klant, @naam, @ref, 1)", New With {klant, naam, .ref = $"K{klant}"})
+        End Using
+        Return (klant, Await New SqlOffertes(StandIn.Database()).NieuwAsync(klant, omschrijving, New NieuweOfferteOpties))
+    End Function
+
+    ''' <summary>Removes what <see cref="NieuweOfferteAsync"/> made and what the quote gathered.</summary>
+    Private Shared Sub Verwijder(klant As Integer, id As String)
+        Dim db = StandIn.Database()
+        Using c = db.OpenAsync().GetAwaiter().GetResult()
+            For Each tabel In {"estimate_calculation", "estimate_item", "estimate_lock"}
+                c.Execute($"DELETE FROM TALTENIX.{tabel} WHERE estimate_id = @id", New With {id})
+            Next
+            c.Execute($"DELETE FROM TALTENIX.estimate WHERE id = @id; DELETE FROM TALTENIX.relation WHERE id = @klant;
+DELETE FROM {db.Sys}erp_versie WHERE soort = N'offerte' AND nummer = @id", New With {id, klant})
+        End Using
+    End Sub
 
     ''' <summary>The quote's options pop-up: ticking "same articles" makes the list of what to adjust along usable.</summary>
     <AvaloniaFact>
     Public Async Function ZelfdeArtikelsAanvinkenMaaktDeLijstBruikbaar() As Task
         Dim was = OfferteOpties.Lees("ChangeSameArticles")
         OfferteOpties.Zet("ChangeSameArticles", False)
-        Dim klant As Integer
-        Using c = Await StandIn.Database().OpenAsync()
-            klant = Await c.ExecuteScalarAsync(Of Integer)("SELECT ISNULL(MAX(id), 0) + 1 FROM TALTENIX.relation")
-            Await c.ExecuteAsync("INSERT INTO TALTENIX.relation (id, name, ref, tp_customer) VALUES (@klant, N'Optieklant', @ref, 1)", New With {klant, .ref = $"K{klant}"})
-        End Using
-        Dim id = Await New SqlOffertes(StandIn.Database()).NieuwAsync(klant, "Opties", New NieuweOfferteOpties)
+        Dim nieuw = Await NieuweOfferteAsync("Optieklant", "Opties")
+        Dim klant = nieuw.Klant, id = nieuw.Id
         Try
             Dim s = Await OpenAsync(Await Part005BeheerTests.DienstenAsync(), id)
             Dim opties = s.Scherm.GetLogicalDescendants().OfType(Of Button)().Select(Function(b) TryCast(TryCast(b.Flyout, Flyout)?.Content, StackPanel)) _
@@ -119,10 +126,7 @@ DELETE FROM {db.Sys}erp_versie WHERE soort = N'offerte' AND nummer = @id", New W
             Assert.True(lijst.IsEnabled)
         Finally
             OfferteOpties.Zet("ChangeSameArticles", was)
-            Using c = StandIn.Database().OpenAsync().GetAwaiter().GetResult()
-                c.Execute("DELETE FROM TALTENIX.estimate_lock WHERE estimate_id = @id; DELETE FROM TALTENIX.estimate_item WHERE estimate_id = @id;
-DELETE FROM TALTENIX.estimate WHERE id = @id; DELETE FROM TALTENIX.relation WHERE id = @klant", New With {id, klant})
-            End Using
+            Verwijder(klant, id)
         End Try
     End Function
 

@@ -185,15 +185,7 @@ Public Class Part005UrenTests
         Dim loon As New TraagLoon
         GetType(PrivoNix.App.Diensten).GetField("_LoonExport", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(d, loon)
         Dim scherm As New PrivoNix.App.LoonexportView(d)
-        Dim laag As New Avalonia.Controls.Grid With {.IsVisible = False}
-        Dim venster As New Avalonia.Controls.Window
-        Dim namen As New Avalonia.Controls.NameScope
-        Avalonia.Controls.NameScope.SetNameScope(venster, namen)
-        namen.Register("DialoogLaag", laag)
-        Dim basis As New Avalonia.Controls.Grid
-        basis.Children.Add(scherm) : basis.Children.Add(laag)
-        venster.Content = basis
-        venster.Show()
+        Dim laag = StandIn.ToonMetDialoogLaag(scherm)
         Dim getoond = Date.Today.AddMonths(-1)
         For wacht = 1 To 100
             If loon.Vragen.ContainsKey(getoond.Month) Then Exit For

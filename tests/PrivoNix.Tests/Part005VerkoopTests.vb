@@ -236,15 +236,7 @@ Public Class Part005VerkoopTests
         Dim versies As New TraagVerschil
         GetType(PrivoNix.App.Diensten).GetField("_Versies", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(d, versies)
         Dim vanaf As New Avalonia.Controls.Border
-        Dim laag As New Avalonia.Controls.Grid With {.IsVisible = False}
-        Dim venster As New Avalonia.Controls.Window
-        Dim namen As New Avalonia.Controls.NameScope
-        Avalonia.Controls.NameScope.SetNameScope(venster, namen)
-        namen.Register("DialoogLaag", laag)
-        Dim basis As New Avalonia.Controls.Grid
-        basis.Children.Add(vanaf) : basis.Children.Add(laag)
-        venster.Content = basis
-        venster.Show()
+        Dim laag = StandIn.ToonMetDialoogLaag(vanaf)
         Dim open = PrivoNix.App.Versiegeschiedenis.ToonAsync(vanaf, d, "factuur", "F1", True)
         Dim teksten = Function() Avalonia.LogicalTree.LogicalExtensions.GetLogicalDescendants(laag).OfType(Of Avalonia.Controls.TextBlock)().Select(Function(t) t.Text).ToList()
         For wacht = 1 To 100

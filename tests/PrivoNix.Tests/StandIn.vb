@@ -19,4 +19,19 @@ Public Module StandIn
     Public Function Database(Optional gebruiker As String = "test") As TaltenixDatabase
         Return New TaltenixDatabase(ConnectionString, gebruiker)
     End Function
+
+    ''' <summary>Shows <paramref name="scherm"/> in a window with the "DialoogLaag" layer that the program's dialogs
+    ''' open in, as the main window has, and returns that layer.</summary>
+    Public Function ToonMetDialoogLaag(scherm As Avalonia.Controls.Control) As Avalonia.Controls.Grid
+        Dim laag As New Avalonia.Controls.Grid With {.IsVisible = False}
+        Dim venster As New Avalonia.Controls.Window
+        Dim namen As New Avalonia.Controls.NameScope
+        Avalonia.Controls.NameScope.SetNameScope(venster, namen)
+        namen.Register("DialoogLaag", laag)
+        Dim basis As New Avalonia.Controls.Grid
+        basis.Children.Add(scherm) : basis.Children.Add(laag)
+        venster.Content = basis
+        venster.Show()
+        Return laag
+    End Function
 End Module
