@@ -122,4 +122,21 @@ INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, 
         End Using
     End Function
 
+    <Fact>
+    Public Async Function EenCreditnotaMetEenLagerTotaalKrijgtEenNegatieveAfrondingslijn() As Task
+        Dim db = StandIn.Database(), nummer = "U" & Random.Shared.Next(10000000)
+        Using c = Await db.OpenAsync()
+            ' The credit note's total is 0.01 below its one line of 2 x 50.
+            Await c.ExecuteAsync("
+INSERT INTO TALTENIX.invoice (id, type, [date], date_expiration, vat_type, vat_code, language, total_price_vat_excl) VALUES (@nummer, 2, GETDATE(), GETDATE(), 1, 1, 1, 99.99);
+INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, unit_price, vat_code, vat_type) VALUES (@nummer, 2, 1, N'CEM25', 2, 50, 1, 1);", New With {nummer})
+            Try
+                Dim ubl = Await PrivoNix.Data.Peppol.UblFactuur.MaakAsync(c, db.SchemaPrefix, nummer, 2, "")
+                Assert.Matches("<cbc:CreditedQuantity unitCode=""C62"">-1.00</cbc:CreditedQuantity>\s*<cbc:LineExtensionAmount currencyID=""EUR"">-0.01</cbc:LineExtensionAmount>", ubl)
+            Finally
+                c.Execute("DELETE FROM TALTENIX.invoice_line WHERE invoice_id = @nummer; DELETE FROM TALTENIX.invoice WHERE id = @nummer", New With {nummer})
+            End Try
+        End Using
+    End Function
+
 End Class

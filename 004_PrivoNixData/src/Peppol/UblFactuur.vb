@@ -1149,7 +1149,7 @@ Namespace Peppol
 
                 L(sb, "   <cbc:ID>" & (LastSequenceNr + 1).ToString(Invariant) & "</cbc:ID>")
                 If InvoiceType = C_INVOICE_CREDIT Then
-                    L(sb, "   <cbc:CreditedQuantity unitCode=""C62"">" & CDblS(1, 2) & "</cbc:CreditedQuantity>")
+                    L(sb, "   <cbc:CreditedQuantity unitCode=""C62"">" & CDblS(If(verschil > 0, 1, -1), 2) & "</cbc:CreditedQuantity>")
                 Else
                     If verschil > 0 Then
                         L(sb, "   <cbc:InvoicedQuantity unitCode=""C62"">" & CDblS(1, 2) & "</cbc:InvoicedQuantity>")
