@@ -27,4 +27,22 @@ INSERT INTO TALTENIX.[order] (id, relation_id, name, [date], language, total_pri
         End Try
     End Function
 
+    <Fact>
+    Public Sub DeUblOrderGeeftEenNederlandseLeverancierSchema9944EnSchrijftGeenLegeLijnopmerking()
+        Dim lv As New PrivoNix.Data.Aankoop.SqlOrderkoppeling.Partij With {.Naam = "Groothandel NL", .Btw = "NL123456789B01"}
+        PrivoNix.Data.Aankoop.SqlOrderkoppeling.ZetEndpoint(lv, "", "", "")
+        Dim b As New PrivoNix.Aankoop.Bestelbon With {.Nummer = "B48"}
+        b.Lijnen.Add(New PrivoNix.Aankoop.BestelLijn With {.SeqNr = 1, .Omschrijving = "Kabel", .Besteld = 2, .Aankoopprijs = 5})
+        b.Lijnen.Add(New PrivoNix.Aankoop.BestelLijn With {.SeqNr = 2, .Omschrijving = "Buis", .Besteld = 1, .Aankoopprijs = 3, .Opmerking = "grijs"})
+        Dim xml = System.Xml.Linq.XDocument.Parse(PrivoNix.Data.Aankoop.SqlOrderkoppeling.MaakUblOrder(b, New PrivoNix.Data.Aankoop.SqlOrderkoppeling.Partij, lv))
+        Dim cac As System.Xml.Linq.XNamespace = "urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2"
+        Dim cbc As System.Xml.Linq.XNamespace = "urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2"
+        Dim endpoint = xml.Root.Element(cac + "SellerSupplierParty").Element(cac + "Party").Element(cbc + "EndpointID")
+        Assert.Equal("9944", endpoint.Attribute("schemeID").Value)
+        Assert.Equal("NL123456789B01", endpoint.Value)
+        Dim lijnen = xml.Root.Elements(cac + "OrderLine").ToList()
+        Assert.Null(lijnen(0).Element(cbc + "Note"))
+        Assert.Equal("grijs", lijnen(1).Element(cbc + "Note").Value)
+    End Sub
+
 End Class

@@ -98,8 +98,10 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
                     p.EndpointSchema = If(schema = "9925", "9925", "0208")
                     p.EndpointId = If(p.EndpointSchema = "9925", "BE" & cijfers, cijfers)
                 End If
-            ElseIf btw.Length > 4 Then
-                p.EndpointSchema = "9925"
+            ElseIf btw.Length > 4 AndAlso {"DE", "LU", "NL"}.Contains(btw.Substring(0, 2)) Then
+                ' A foreign number takes its country's VAT scheme, as in UblFactuur: DE 9930,
+                ' LU 9938, NL 9944. Another country sets nothing.
+                p.EndpointSchema = If(btw.StartsWith("DE"), "9930", If(btw.StartsWith("LU"), "9938", "9944"))
                 p.EndpointId = btw
             End If
         End Sub
@@ -121,9 +123,9 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
                 Where(Function(x) Not String.IsNullOrWhiteSpace(x)).
                 Select(Function(x) x.Trim()))
             ' Child order follows the UBL schema sequence, so do not reorder elements. Nothing
-            ' children are skipped by LINQ to XML, and in VB a Nothing string equals "", so a
-            ' missing field behaves like an empty one. CustomerReference prefers Referentie and
-            ' only falls back to ProjectId.
+            ' children are skipped by LINQ to XML, and in VB a Nothing string equals "", so an
+            ' optional field (a note, a line's remark, ...) that is missing or empty is left out.
+            ' CustomerReference prefers Referentie and only falls back to ProjectId.
             Dim xml As XDocument = New XDocument(New XDeclaration("1.0", "UTF-8", Nothing),
                 New XElement(Ubl + "Order",
                     New XAttribute(XNamespace.Xmlns + "cac", Cac.NamespaceName),
@@ -148,7 +150,7 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
                     b.Lijnen.Select(Function(l) New XElement(Cac + "OrderLine",
                         New XElement(Cbc + "ID", CStr(l.SeqNr)),
                         bedrag("LineExtensionAmount", Math.Round(l.Besteld * l.Aankoopprijs, 2)),
-                        New XElement(Cbc + "Note", l.Opmerking),
+                        If(l.Opmerking <> "", New XElement(Cbc + "Note", l.Opmerking), Nothing),
                         New XElement(Cac + "Item",
                             New XElement(Cbc + "Name", l.Omschrijving),
                             New XElement(Cac + "ClassifiedTaxCategory",
