@@ -29,7 +29,7 @@ INSERT INTO TALTENIX.[order] (id, relation_id, name, [date], language, total_pri
 
     <Fact>
     Public Sub DeUblOrderGeeftEenNederlandseLeverancierSchema9944EnSchrijftGeenLegeLijnopmerking()
-        Dim lv As New PrivoNix.Data.Aankoop.SqlOrderkoppeling.Partij With {.Naam = "Groothandel NL", .Btw = "NL123456789B01"}
+        Dim lv As New PrivoNix.Data.Aankoop.SqlOrderkoppeling.Partij With {.Naam = "Groothandel NL", .Btw = "NL123456789B01", .Postcode = "NL3511"}
         PrivoNix.Data.Aankoop.SqlOrderkoppeling.ZetEndpoint(lv, "", "", "")
         Dim b As New PrivoNix.Aankoop.Bestelbon With {.Nummer = "B48"}
         b.Lijnen.Add(New PrivoNix.Aankoop.BestelLijn With {.SeqNr = 1, .Omschrijving = "Kabel", .Besteld = 2, .Aankoopprijs = 5})
@@ -40,6 +40,7 @@ INSERT INTO TALTENIX.[order] (id, relation_id, name, [date], language, total_pri
         Dim endpoint = xml.Root.Element(cac + "SellerSupplierParty").Element(cac + "Party").Element(cbc + "EndpointID")
         Assert.Equal("9944", endpoint.Attribute("schemeID").Value)
         Assert.Equal("NL123456789B01", endpoint.Value)
+        Assert.Equal("3511", xml.Root.Element(cac + "SellerSupplierParty").Element(cac + "Party").Element(cac + "PostalAddress").Element(cbc + "PostalZone").Value)
         Dim lijnen = xml.Root.Elements(cac + "OrderLine").ToList()
         Assert.Null(lijnen(0).Element(cbc + "Note"))
         Assert.Equal("grijs", lijnen(1).Element(cbc + "Note").Value)

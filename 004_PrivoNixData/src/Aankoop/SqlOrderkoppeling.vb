@@ -174,6 +174,7 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
         Private Shared Function PartijXml(p As Partij, contact As String) As XElement
             ' straat: alle regels op één regel
             Dim straat As String = (If(p.Straat, "")).Replace(vbCr, " ").Replace(vbLf, " ").Trim()
+            ' The stored postcode starts with its country ("BE9000"); PostalZone takes the rest.
             ' Naam fills both PartyName and RegistrationName. Contact is written only when at
             ' least one of contact, phone or e-mail is present.
             Return New XElement(Cac + "Party",
@@ -183,7 +184,7 @@ FROM TALTENIX.erp_leverancier_koppeling AS k LEFT JOIN TALTENIX.relation AS r ON
                 New XElement(Cac + "PostalAddress",
                     If(straat <> "", New XElement(Cbc + "StreetName", straat), Nothing),
                     If(p.Gemeente <> "", New XElement(Cbc + "CityName", p.Gemeente), Nothing),
-                    If(p.Postcode <> "", New XElement(Cbc + "PostalZone", p.Postcode), Nothing),
+                    If(p.Postcode <> "", New XElement(Cbc + "PostalZone", Regex.Replace(p.Postcode, "^[A-Z]{2}", "")), Nothing),
                     New XElement(Cac + "Country", New XElement(Cbc + "IdentificationCode", p.Land))),
                 If(p.Btw <> "", New XElement(Cac + "PartyTaxScheme",
                     New XElement(Cbc + "CompanyID", Regex.Replace(p.Btw, "[\s.]", "").ToUpperInvariant()),
