@@ -103,7 +103,7 @@ Partial Public Class OfferteView
             transport.Classes.Add("Secondary")
             ToolTip.SetTip(transport, "Zoals TALTENIX: km × transportkost per km × bestelwagens × mensen × (uren / 8 / mensen) × 2 (heen en terug).")
             AddHandler transport.Click, Sub()
-                                            Dim km = CDbl(TransportTextBox.Text), aantal = CDbl(EmployeeCountBox.Text)
+                                            Dim km = LeesVak(TransportTextBox), aantal = LeesVak(EmployeeCountBox)
                                             If km > 0 AndAlso aantal > 0 Then
                                                 ' Example: 40 km, 2 people and a Transportkost of 0.5
                                                 ' give 2 × 1 / 8 × 40 × 2 × 0.5 = 10. The result

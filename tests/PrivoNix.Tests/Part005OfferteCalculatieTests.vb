@@ -83,6 +83,23 @@ Public Class Part005OfferteCalculatieTests
         End Try
     End Function
 
+    ''' <summary>An empty km box on "Transport berekenen" gives the hint, as 0 km does, and no exception.</summary>
+    <AvaloniaFact>
+    Public Async Function TransportZonderKmGeeftDeHint() As Task
+        Dim nieuw = Await NieuweOfferteAsync("Transportklant", "Transport")
+        Dim klant = nieuw.Klant, id = nieuw.Id
+        Try
+            Dim s = Await OpenAsync(Await Part005BeheerTests.DienstenAsync(), id)
+            Calculatie(s)
+            Dim knop = s.Laag.GetLogicalDescendants().OfType(Of Button)().First(Function(b) "Transport berekenen".Equals(b.Content))
+            CType(knop.Parent, StackPanel).Children.OfType(Of TextBox)().First().Text = ""
+            Klik(s.Laag, "Transport berekenen")
+            Assert.Contains(s.Scherm.GetLogicalDescendants().OfType(Of TextBlock)(), Function(t) t.Text = "Vul de kilometerafstand tot de werf en het aantal mensen in.")
+        Finally
+            Verwijder(klant, id)
+        End Try
+    End Function
+
     ''' <summary>A new customer and a new quote for it, as these tests start from.</summary>
     Private Shared Async Function NieuweOfferteAsync(naam As String, omschrijving As String) As Task(Of (Klant As Integer, Id As String))
         Dim klant As Integer
