@@ -106,16 +106,13 @@ Public Class Part004UblTests
         Assert.Equal($"Factuur F{b} van deze leverancier is al geïmporteerd (journaal {r.Journaal}).", nogEens.Fout)
     End Function
 
-    <Fact>
-    Public Async Function EenMedecontractantlijnKrijgtHaarBtwCategorieInDeUbl() As Task
+    ''' <summary>The UBL that UblFactuur makes of the invoice that <paramref name="sql"/> writes as @nummer; removed afterwards.</summary>
+    Private Shared Async Function UblVanAsync(type As Integer, sql As String) As Task(Of String)
         Dim db = StandIn.Database(), nummer = "U" & Random.Shared.Next(10000000)
         Using c = Await db.OpenAsync()
-            Await c.ExecuteAsync("
-INSERT INTO TALTENIX.invoice (id, type, [date], date_expiration, vat_type, vat_code, language) VALUES (@nummer, 1, GETDATE(), GETDATE(), 3, 1, 1);
-INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, unit_price, vat_code, vat_type) VALUES (@nummer, 1, 1, N'CEM25', 2, 50, 1, 3);", New With {nummer})
+            Await c.ExecuteAsync(sql, New With {nummer})
             Try
-                Dim ubl = Await PrivoNix.Data.Peppol.UblFactuur.MaakAsync(c, db.SchemaPrefix, nummer, 1, "")
-                Assert.Matches("<cac:ClassifiedTaxCategory>\s*<cbc:ID>AE</cbc:ID>\s*<cbc:Percent>0.00</cbc:Percent>", ubl)
+                Return Await PrivoNix.Data.Peppol.UblFactuur.MaakAsync(c, db.SchemaPrefix, nummer, type, "")
             Finally
                 c.Execute("DELETE FROM TALTENIX.invoice_line WHERE invoice_id = @nummer; DELETE FROM TALTENIX.invoice WHERE id = @nummer", New With {nummer})
             End Try
@@ -123,20 +120,20 @@ INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, 
     End Function
 
     <Fact>
+    Public Async Function EenMedecontractantlijnKrijgtHaarBtwCategorieInDeUbl() As Task
+        Dim ubl = Await UblVanAsync(1, "
+INSERT INTO TALTENIX.invoice (id, type, [date], date_expiration, vat_type, vat_code, language) VALUES (@nummer, 1, GETDATE(), GETDATE(), 3, 1, 1);
+INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, unit_price, vat_code, vat_type) VALUES (@nummer, 1, 1, N'CEM25', 2, 50, 1, 3);")
+        Assert.Matches("<cac:ClassifiedTaxCategory>\s*<cbc:ID>AE</cbc:ID>\s*<cbc:Percent>0.00</cbc:Percent>", ubl)
+    End Function
+
+    <Fact>
     Public Async Function EenCreditnotaMetEenLagerTotaalKrijgtEenNegatieveAfrondingslijn() As Task
-        Dim db = StandIn.Database(), nummer = "U" & Random.Shared.Next(10000000)
-        Using c = Await db.OpenAsync()
-            ' The credit note's total is 0.01 below its one line of 2 x 50.
-            Await c.ExecuteAsync("
+        ' The credit note's total is 0.01 below its one line of 2 x 50.
+        Dim ubl = Await UblVanAsync(2, "
 INSERT INTO TALTENIX.invoice (id, type, [date], date_expiration, vat_type, vat_code, language, total_price_vat_excl) VALUES (@nummer, 2, GETDATE(), GETDATE(), 1, 1, 1, 99.99);
-INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, unit_price, vat_code, vat_type) VALUES (@nummer, 2, 1, N'CEM25', 2, 50, 1, 1);", New With {nummer})
-            Try
-                Dim ubl = Await PrivoNix.Data.Peppol.UblFactuur.MaakAsync(c, db.SchemaPrefix, nummer, 2, "")
-                Assert.Matches("<cbc:CreditedQuantity unitCode=""C62"">-1.00</cbc:CreditedQuantity>\s*<cbc:LineExtensionAmount currencyID=""EUR"">-0.01</cbc:LineExtensionAmount>", ubl)
-            Finally
-                c.Execute("DELETE FROM TALTENIX.invoice_line WHERE invoice_id = @nummer; DELETE FROM TALTENIX.invoice WHERE id = @nummer", New With {nummer})
-            End Try
-        End Using
+INSERT INTO TALTENIX.invoice_line (invoice_id, type, seq_nr, call_id, quantity, unit_price, vat_code, vat_type) VALUES (@nummer, 2, 1, N'CEM25', 2, 50, 1, 1);")
+        Assert.Matches("<cbc:CreditedQuantity unitCode=""C62"">-1.00</cbc:CreditedQuantity>\s*<cbc:LineExtensionAmount currencyID=""EUR"">-0.01</cbc:LineExtensionAmount>", ubl)
     End Function
 
 End Class
